@@ -1,0 +1,58 @@
+'   Centralized class for managing the album grouping settings
+Friend NotInheritable Class AlbumGroupingSettings
+
+    Public Shared ExcludeArtistFromAlbumGrouping As Boolean
+    Public Shared GroupByFolder As Boolean
+    Public Shared GroupingField1 As MusicBee.Media.TagCode
+    Public Shared GroupingField2 As MusicBee.Media.TagCode
+    Public Shared GroupByCompilation As Boolean
+    Public Shared CompilationValue As String
+
+
+    Public Shared Sub LoadAlbumGroupingSettings(ByVal reader As SettingsReader)
+
+        ' Both grouping fields are read before the reset below, so the reset applies to every
+        ' load.
+        ExcludeArtistFromAlbumGrouping = reader.zny("TagAlbumGroupingExcludeArtist")
+        GroupingField1 = reader.zoa("TagAlbumGroupingField1")
+        GroupingField2 = reader.zoa("TagAlbumGroupingField2")
+
+        ' These album-level fields are never kept as grouping fields; a stored value from this
+        ' list is reset to None.
+        Dim defaultTags() As MusicBee.Media.TagCode =
+            {
+            MusicBee.Media.TagCode.DiscAndTrackNo, MusicBee.Media.TagCode.AlbumDuration, _
+            MusicBee.Media.TagCode.AlbumComplete, MusicBee.Media.TagCode.AlbumPlayed, MusicBee.Media.TagCode.Album, MusicBee.Media.TagCode.AlbumAndYear, MusicBee.Media.TagCode.AlbumTrackCount
+            }
+        Dim i As Integer = 0
+        Do While (i < defaultTags.Length)
+            Dim es As MusicBee.Media.TagCode = defaultTags(i)
+            If (GroupingField1 = es) Then
+                GroupingField1 = MusicBee.Media.TagCode.None
+            End If
+            If (GroupingField2 = es) Then
+                GroupingField2 = MusicBee.Media.TagCode.None
+            End If
+            i += 1
+        Loop
+
+        GroupByFolder = reader.zny("NavigatorAlbumGroupByFolder")
+        GroupByCompilation = reader.zny("NavigatorAlbumGroupByCompilation")
+        CompilationValue = reader.znw("NavigatorAlbumGroupByCompilationValue")
+    End Sub
+
+    Public Shared Sub SaveAlbumGroupingSettings(ByVal writer As XmlSettingsWriter)
+
+        writer.WriteElement("TagAlbumGroupingExcludeArtist", ExcludeArtistFromAlbumGrouping)
+
+        ' Written as a Byte, so the TagCode value must lie in 0-255.
+        writer.WriteElement("TagAlbumGroupingField1", CType(GroupingField1, Byte))
+
+        writer.WriteElement("TagAlbumGroupingField2", CType(GroupingField2, Byte))
+
+        writer.WriteElement("NavigatorAlbumGroupByFolder", GroupByFolder)
+        writer.WriteElement("NavigatorAlbumGroupByCompilation", GroupByCompilation)
+        writer.WriteElement("NavigatorAlbumGroupByCompilationValue", CompilationValue)
+    End Sub
+
+End Class

@@ -1,0 +1,6 @@
+Partial Friend NotInheritable Class ArtworkDownloadForm2
+    Inherits FormBase
+
+    Private ReadOnly artworkDownloader As ArtworkDownloadForm
+
+End Class

@@ -1,0 +1,3 @@
+Partial Class BalloonForm
+    Inherits Form
+End Class

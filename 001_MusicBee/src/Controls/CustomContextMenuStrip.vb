@@ -1,0 +1,137 @@
+Imports System.ComponentModel
+
+Namespace Controls
+
+	''' <summary>
+	''' Context menu that keeps itself and its sub-menus on the right monitor. The shared fields
+	''' track whether any instance is open.
+	''' </summary>
+	Friend Class CustomContextMenuStrip
+		Inherits ContextMenuStrip
+
+		''' <summary>
+		''' Shared by every instance. MenuStrip.Show reads both fields to toggle its menu and to
+		''' avoid reopening it straight away.
+		''' </summary>
+		Public Shared IsVisible As Boolean = False
+		Public Shared LastClosed As DateTime
+		Public IsSystemTray As Boolean = False
+
+		Public Sub New()
+			MyBase.New()
+		End Sub
+
+		Public Sub New(ByVal container As IContainer)
+			MyBase.New(container)
+		End Sub
+
+		Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+
+			' Cleared here as well, because a menu disposed while open raises no Closed event.
+			IsVisible = False
+			MyBase.Dispose(disposing)
+
+		End Sub
+
+
+		Protected Overrides Sub SetBoundsCore(ByVal x As Integer, ByVal y As Integer, ByVal width As Integer, ByVal height As Integer, ByVal specified As BoundsSpecified)
+
+			' Only moves that change location alone are adjusted, and only with several monitors.
+			' Anything else goes straight to the base.
+			If specified = BoundsSpecified.Location AndAlso Screen.AllScreens.Length > 1 Then
+
+				Try
+
+					If Me.OwnerItem Is Nothing Then
+
+						Dim intX As Integer
+						Dim pt As Rectangle
+
+						If Me.IsSystemTray Then
+							pt = Screen.PrimaryScreen.Bounds
+							intX = pt.Right - 1
+						Else
+							Dim owner As Form = If(MusicBeeApplication.ActiveWindow.OwnedForms.Length = 0, Nothing, TryCast(Control.FromHandle(Win32.GetForegroundWindow()), Form))
+
+							If owner Is Nothing Then
+								owner = MusicBeeApplication.ActiveWindow
+							End If
+
+							pt = owner.Bounds
+
+							' A point 16 px in from the owner's right edge and 8 px down,
+							' DPI-scaled, picks the monitor whose working area limits the menu.
+							Dim pt2 As Point = New Point(pt.Right - Display.DpiScaledPx(16), pt.Top + Display.DpiScaledPx(8))
+
+							pt = Screen.GetWorkingArea(pt2)
+							intX = pt.Right - 1
+						End If
+
+						' Shifts the menu left so its right edge stays on screen. With intX 1919,
+						' x 1800 and width 200, x becomes 1719.
+						If x + width > intX Then
+							x = intX - width
+						End If
+					Else
+
+						' A cast failure lands in the empty Catch, so the base positions the menu
+						' unchanged.
+						Dim item As CustomToolStripMenuItem = DirectCast(Me.OwnerItem, CustomToolStripMenuItem)
+
+						If item.Owner Is Nothing Then
+							item.DropDownDirection = ToolStripDropDownDirection.Default
+						Else
+
+							Dim pt As Rectangle = item.Owner.Bounds
+							Dim intX_path As Integer = pt.Right - Display.DpiScaledPx(16)
+							Dim intX As Integer
+
+							If Me.IsSystemTray Then
+								pt = Screen.PrimaryScreen.Bounds
+								intX = pt.Right - 1
+							Else
+								pt = Screen.GetWorkingArea(New Point(intX_path, y))
+								intX = pt.Right - 1
+							End If
+
+							' The sub-menu opens leftwards when it would pass the monitor's right
+							' edge.
+							If intX_path + width > intX Then
+								item.DropDownDirection = ToolStripDropDownDirection.Left
+							Else
+								item.DropDownDirection = ToolStripDropDownDirection.Default
+							End If
+
+						End If
+
+					End If
+
+				Catch
+				End Try
+
+			End If
+
+			MyBase.SetBoundsCore(x, y, width, height, specified)
+
+		End Sub
+
+		Protected Overrides Sub OnOpened(ByVal e As EventArgs)
+
+			IsVisible = True
+
+			MyBase.OnOpened(e)
+
+		End Sub
+
+		Protected Overrides Sub OnClosed(ByVal e As ToolStripDropDownClosedEventArgs)
+
+			IsVisible = False
+			LastClosed = DateTime.UtcNow
+
+			MyBase.OnClosed(e)
+
+		End Sub
+
+	End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Partial Friend NotInheritable Class DuplicateDialog
+    Inherits FormBase
+
+    Private ReadOnly _duplicatesView As DuplicateFilesForm
+
+End Class

@@ -1,0 +1,6 @@
+Partial Class EqualiserSettingsDialog
+    Inherits MusicBee.Controls.Form
+
+    Private ReadOnly mainPanel As New EqualiserSettingsPanel(Me)
+
+End Class

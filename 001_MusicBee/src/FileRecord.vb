@@ -1,0 +1,38 @@
+Imports System.IO
+
+Friend NotInheritable Class FileRecord
+    Public _version As Integer
+    Public _filePath As FilePath2
+    Public _backupPath As FilePath2
+    Public _savedAt As DateTime
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(version As Integer, filePath As FilePath2, backupPath As FilePath2, savedAt As DateTime)
+        _version = version
+        _filePath = filePath
+        _backupPath = backupPath
+        _savedAt = savedAt
+    End Sub
+
+    ''' <summary>
+    ''' Reads in the same order Save writes: Int32, two strings, Int64 ticks.
+    ''' </summary>
+    Public Sub New(reader As BinaryReader)
+        _version = reader.ReadInt32()
+        _filePath = New FilePath2(reader.ReadString())
+        _backupPath = New FilePath2(reader.ReadString())
+        ' Ticks are read back as UTC. Save writes raw ticks, so _savedAt must already be UTC to
+        ' round-trip unchanged.
+        _savedAt = New DateTime(reader.ReadInt64(), DateTimeKind.Utc)
+    End Sub
+
+    Public Sub Save(writer As BinaryWriter)
+        writer.Write(_version)
+        writer.Write(_filePath.ToString())
+        writer.Write(_backupPath.ToString())
+        writer.Write(_savedAt.Ticks)
+        writer.Flush()
+    End Sub
+End Class

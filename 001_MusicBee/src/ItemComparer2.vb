@@ -1,0 +1,10 @@
+''' <summary>
+''' Orders SmartPlaylist2 items by display name, compared with FileServices.yem.
+''' </summary>
+Friend NotInheritable Class ItemComparer2
+    Inherits Comparer(Of SmartPlaylist2)
+
+    Public Overrides Function Compare(ByVal x As SmartPlaylist2, ByVal y As SmartPlaylist2) As Integer
+        Return FileServices.yem(x.GetDisplayName(), y.GetDisplayName())
+    End Function
+End Class

@@ -1,0 +1,60 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Class LibrarySettingsPanel
+    Inherits ActionHost
+
+    Private Label1 As TextLabel
+    Private Label2 As TextLabel
+    Private RescanIntervalTextBox As TextBoxControl
+    Private RescanCheckBox As CheckBoxControl2
+    Private UpdatePlayCountsCheckBox As CheckBoxControl2
+    Private Button1 As MessageButton
+    Private UpdateTagFromFilenameCheckBox As CheckBoxControl2
+    Private Label3 As TextLabel
+    Private WatchFoldersGrid As GridControlBase
+    Private UpdatePlaylistsNowButton As MessageButton
+    Private CheckBox1 As CheckBoxControl
+    Private MoveToLibraryCheckBox As CheckBoxControl
+    Private UpdatePlaylistsCheckBox As CheckBoxControl2
+    Private AutoMonitorCheckBox As CheckBoxControl2
+    Private RemoveMissingFilesCheckBox As CheckBoxControl2
+    Private Label4 As TextLabel
+    Private Separator1 As StaticStateControl
+    Private Button2 As MessageButton
+    Private AutoUpdateCheckBox As CheckBoxControl2
+    Private Button3 As MessageButton
+    Private Label5 As TextLabel
+    Private IgnoreHiddenFilesCheckBox As CheckBoxControl2
+    Private OrganiseNowButton As MessageButton
+    Private AutoOrganiseCheckBox As CheckBoxControl2
+    Private Label6 As TextLabel
+    Private Separator2 As StaticStateControl
+    Private PlaylistFormatCombo As ComboBoxControl
+    Private AppendDateCheckBox As CheckBoxControl2
+    Private SortDescendingCheckBox As CheckBoxControl2
+    Private Label7 As TextLabel
+    Private PasswordTextBox As TextBoxControl
+    Private UserNameTextBox As TextBoxControl
+    Private PlaylistsFolderTextBox As TextBoxControl
+    Private Label8 As TextLabel
+    Private LoginCheckBox As CheckBoxControl2
+    Private PodcastPlaylistFormatCombo As ComboBoxControl
+    Private PodcastFolderCombo As ComboBoxControl
+    Private Label9 As TextLabel
+    Private Label10 As TextLabel
+    Private Label11 As TextLabel
+    Private Separator3 As StaticStateControl
+    Private DownloadPolicyCombo As ComboBoxControl
+    Private Label12 As TextLabel
+    Private EpisodeScopeCombo As ComboBoxControl
+    Private Label13 As TextLabel
+    Private UpdateIntervalCombo As ComboBoxControl
+    Private Label14 As TextLabel
+    Private Label15 As TextLabel
+    Private Separator4 As StaticStateControl
+    Private FolderTemplateTextBox As TextBoxControl
+    Private ErrorProvider1 As ErrorProvider
+    Private components As System.ComponentModel.IContainer
+    Private Label16 As TextLabel
+    Private Button4 As MessageButton
+    Private Button5 As MessageButton
+End Class

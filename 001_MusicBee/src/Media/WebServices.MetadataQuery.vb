@@ -1,0 +1,9 @@
+Namespace Media
+Partial Class WebServices
+
+    Partial Public Class MetadataQuery
+
+    End Class
+
+End Class
+End Namespace

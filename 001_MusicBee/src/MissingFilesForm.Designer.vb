@@ -1,0 +1,3 @@
+Partial Class MissingFilesForm
+    Private ReadOnly table As MissingFileLocatorDialog
+End Class

@@ -1,0 +1,6 @@
+Partial Friend NotInheritable Class PictureChooserDialog
+    Inherits FormBase
+
+    Private ReadOnly m_LibrarySelector As LibrarySelectForm
+
+End Class

@@ -1,0 +1,26 @@
+''' <summary>
+''' Options for queueing a panel item. Item is fixed at construction, and flags not passed default
+''' to False.
+''' </summary>
+Friend Structure QueuedItemOptions
+    Public ReadOnly Item As PanelKind
+    Public IncludeHidden As Boolean
+    Public Enqueue As Boolean
+    Public PlayNext As Boolean
+
+    Public Sub New(ByVal kind As PanelKind)
+        Item = kind
+    End Sub
+
+    Public Sub New(ByVal kind As PanelKind, ByVal enqueueItem As Boolean)
+        Item = kind
+        Enqueue = enqueueItem
+    End Sub
+
+    Public Sub New(ByVal kind As PanelKind, ByVal includeHiddenItems As Boolean, ByVal enqueueItem As Boolean, ByVal playItemNext As Boolean)
+        Item = kind
+        IncludeHidden = includeHiddenItems
+        Enqueue = enqueueItem
+        PlayNext = playItemNext
+    End Sub
+End Structure

@@ -1,0 +1,240 @@
+''' <summary>
+''' Skins submenu: a borders toggle, one item per skin file with folders as submenus, Random, Time
+''' of Day, Add and Find More. Pressing Delete on a skin or folder removes it from disk after
+''' confirmation.
+''' </summary>
+Friend NotInheritable Class SkinsMenuItem
+    Inherits ScreenAwareMenuItem
+
+    Private ReadOnly tc As ToolStripLabel
+
+    Private ReadOnly tod As ScreenAwareMenuItem
+
+    Public Sub New(ByVal text As String)
+        MyBase.New(text)
+        Me.tc = New ToolStripLabel
+        Me.tod = New ScreenAwareMenuItem(Localiser.GetTextWithEllipsis("TODS.msg.TimoDSkin", "Time of Day"), AddressOf Me.OenTod)
+        Me.SetItems()
+        ' Only the top drop-down gets this here; SetItems attaches it to each folder submenu.
+        AddHandler Me.DropDown.KeyDown, AddressOf Me.OnClearRecentSkins
+    End Sub
+
+    Private Sub SetItems()
+        Me.DropDown.SuspendLayout()
+        ' Rebuilds everything, so it can run again after a delete.
+        Me.DropDownItems.Clear()
+        Dim tsmi2 As New CommandMenuItem(Localiser.GetText("Main.menu.SkWiBo", "Skin Window Borders"), ApplicationCommand.ViewSkinsToggleBorder)
+        ' Disabled for the Windows Theme skin or when borders are off in the display config.
+        ' Checked means borders are not active.
+        tsmi2.Enabled = (Settings.SkinSettings.CurrentSkin <> "Windows Theme") AndAlso Not BarImageRenderer.DisplayConfig.NoBorders
+        tsmi2.Checked = Not Settings.SkinSettings.BordersActive
+        Dim tsmi3 As ScreenAwareMenuItem
+        Dim index As Integer
+        Dim toolStripItem2 As ToolStripItem
+        Me.DropDownItems.AddRange(New ToolStripItem() {tsmi2, New ToolStripSeparator()})
+        Me.DropDownItems.AddRange(SkinsMenuItem.GetToDateSkinMenuItems())
+        Me.tc.Enabled = False
+        ' Shows the skin path only while Random is the current skin. Disabled, so it acts as a
+        ' label only.
+        Me.tc.Visible = (Settings.SkinSettings.CurrentSkin = "#Random#")
+        Me.tc.Text = BarImageRenderer.SkinPath
+        Me.DropDownItems.AddRange(New ToolStripItem() {New ToolStripSeparator(), New CommandMenuItem(Localiser.GetText("Main.menu.RandomSkin", "Random Skin"), ApplicationCommand.ViewSkinsSelect, False, "#Random#"), Me.tc, Me.tod, New ToolStripSeparator(), New ScreenAwareMenuItem(Localiser.GetText("Main.menu.AddSkin", "Add Skin..."), AddressOf Me.OnAddSkin), New ScreenAwareMenuItem(Localiser.GetText("Main.menu.FiMoSk", "Find More Skins..."), Sub(ByVal sender As Object, ByVal e As EventArgs)
+                                                                                                                                                                                                                                                                                                                                                                                                                                        Browser.OpenUrl("https://addons.example/s/?type=1", False)
+                                                                                                                                                                                                                                                                                                                                                                                                                                    End Sub)})
+        Me.DropDown.ResumeLayout()
+        ' Starts after the borders toggle and its separator. The upper bound depends on how many
+        ' fixed items are appended after the skin list, so changing those items shifts which items
+        ' this loop checks.
+        For index = 2 To Me.DropDownItems.Count - 5
+            toolStripItem2 = Me.DropDownItems(index)
+            If TypeOf toolStripItem2 Is ScreenAwareMenuItem Then
+                tsmi3 = DirectCast(toolStripItem2, ScreenAwareMenuItem)
+                If tsmi3.DropDownItems.Count = 0 Then
+                    ' Checked only when the tag equals the current skin and time-of-day switching
+                    ' is off.
+                    tsmi3.CheckState = If(CStr(tsmi3.Tag) <> Settings.SkinSettings.CurrentSkin OrElse Settings.SkinSettings.UseLightDark, CheckState.Unchecked, CheckState.Checked)
+                Else
+                    For Each tsmi As ScreenAwareMenuItem In tsmi3.DropDownItems
+                        tsmi.CheckState = If(CStr(tsmi.Tag) <> Settings.SkinSettings.CurrentSkin OrElse Settings.SkinSettings.UseLightDark, CheckState.Unchecked, CheckState.Checked)
+                    Next
+                    ' Lets Delete work on skins inside a folder submenu.
+                    AddHandler tsmi3.DropDown.KeyDown, AddressOf Me.OnClearRecentSkins
+                End If
+            End If
+        Next
+        Me.tod.CheckState = If(Settings.SkinSettings.UseLightDark, CheckState.Checked, CheckState.Unchecked)
+    End Sub
+
+    Private Sub OnClearRecentSkins(ByVal sender As Object, ByVal e As KeyEventArgs)
+        If (e.KeyCode = Keys.Delete) Then
+            ' Keeps the key from also reaching the menu's own key handling.
+            e.SuppressKeyPress = True
+            e.Handled = True
+            Dim stmi As ToolStripMenuItem
+            Dim text As String
+            Dim tsddm As ToolStripDropDownMenu = DirectCast(sender, ToolStripDropDownMenu)
+            stmi = Nothing
+            Dim warning As String
+            For Each item As ToolStripItem In tsddm.Items
+                If item.Selected Then
+                    stmi = DirectCast(item, ToolStripMenuItem)
+                    Exit For
+                End If
+            Next
+            ' When nothing inside is highlighted but the folder item that owns this submenu is,
+            ' the whole folder is the target. The top-level menu itself is never a target.
+            If stmi Is Nothing AndAlso tsddm.OwnerItem.Selected AndAlso tsddm.OwnerItem IsNot Me Then
+                stmi = DirectCast(tsddm.OwnerItem, ToolStripMenuItem)
+            End If
+            If stmi IsNot Nothing Then
+                text = stmi.Tag.ToString()
+                If Not stmi.HasDropDownItems Then
+                    warning = Localiser.GetText("Main.msg.DelSkin", "Delete skin '{0}' ?")
+                    ' A leading "\" marks a skin under the user-data Skins folder (see
+                    ' AddSkinItems). Other skin tags are relative to the program skins folder.
+                    ' Folder tags already hold the full path.
+                    If Not text.StartsWith("\") Then
+                        text = TempFiles.ResolveFile(AppEnvironment.SkinsFolder, text)
+                    Else
+                        text = TempFiles.ResolveFile(AppEnvironment.UserDataFolder, "Skins", text.Substring(1))
+                    End If
+                Else
+                    warning = Localiser.GetText("Main.msg.DelSkinFd", "Delete skin folder '{0}' and all it's contained skins ?")
+                End If
+                warning = String.Format(warning, stmi.Text)
+                If MessageDialog.ShowConfirmation(MessageBoxIcon.Question, warning, MessageBoxButtons.OKCancel, DialogResult.Cancel) = DialogResult.OK Then
+                    Dim deleted As Boolean
+                    If Not stmi.HasDropDownItems Then
+                        deleted = FileServices.FileServices.FileService.DeleteFile(text, True)
+                    Else
+                        deleted = FileServices.FileServices.FileSearch.DeleteFolder(text, True)
+                    End If
+                    ' On failure the menu is left as it was.
+                    If Not deleted Then
+                        MessageDialog.ShowError(Localiser.GetText("Main.msg.DelFail", "Unable to delete the selected skin"))
+                        Return
+                    End If
+                    Me.SetItems()
+                    StatusReporter.ShowMessage(Localiser.GetText("Tfr.msg.Deleted", "Deleted"))
+                End If
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Scan errors are swallowed, so the menu shows whatever was collected before the failure.
+    ''' </summary>
+    Private Shared Function GetToDateSkinMenuItems() As ToolStripItem()
+        Dim list As New List(Of ToolStripItem)
+        Try
+            SkinsMenuItem.AddSkinItems(AppEnvironment.GetFolders("Skins"), "", list)
+        Catch
+        End Try
+        Return list.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' The top-level call (empty folderPath) first adds a sorted submenu per subfolder, then a
+    ''' separator, then loose skins. Nested calls prefix tags with "name\" and never scan deeper.
+    ''' </summary>
+    Private Shared Sub AddSkinItems(ByVal folders As FolderPath(), ByVal folderPath As String, ByVal items As List(Of ToolStripItem))
+        Dim skinItems As List(Of ToolStripItem)
+        Dim lastModified As DateTime
+        If (folderPath.Length = 0) Then
+            For Each folder As FolderPath In folders
+                For Each subFolder As FolderPath In FileServices.FileServices.FileSearch.GetFolders(folder)
+                    Dim newList As New List(Of ToolStripItem)
+                    SkinsMenuItem.AddSkinItems(New FolderPath() {subFolder}, subFolder.GetFileName() & "\", newList)
+                    ' Subfolders with no skins get no submenu.
+                    If newList.Count > 0 Then
+                        Dim folderItem As New ScreenAwareMenuItem(subFolder.GetFileName()) With {.Tag = subFolder.ToString()}
+                        folderItem.DropDownItems.AddRange(newList.ToArray())
+                        items.Add(folderItem)
+                    End If
+                Next
+            Next
+            items.Sort(New ToolStripItemTextComparer())
+            ' The separator is added even when no folder submenus were made.
+            items.Add(New ToolStripSeparator())
+        End If
+
+        skinItems = New List(Of ToolStripItem)
+        For Each folder As FolderPath In folders
+            ' Portable installs never use the "\" tag prefix.
+            Dim isUserFolder As Boolean = Not AppEnvironment.IsPortable AndAlso AppEnvironment.UserDataFolder.IsUnderPathString(folder)
+            Dim current As String = Nothing
+            For Each fileItem As FileSnapshot In FileServices.FileServices.FileSearch.GetFiles(folder, Nothing, FileServices.SearchOption.TopDirectoryOnly, False)
+                ' Matches .xml, .xmlc and any other extension starting with ".xml".
+                If fileItem.Location.GetExtension().StartsWith(".xml", StringComparison.OrdinalIgnoreCase) Then
+                    ' Doubled so the menu shows a literal ampersand, not a mnemonic.
+                    Dim newSkinName As String = fileItem.Location.GetNameWithoutExtension().Replace("&", "&&")
+                    ' One fixed skin name is never listed, so it can't be picked or deleted here.
+                    If String.Compare(newSkinName, "MusicBee Default", StringComparison.Ordinal) <> 0 Then
+                        ' Only names that come next to each other in GetFiles order are merged.
+                        ' For example, Dark.xml followed by Dark.xmlc gives one item. The reset
+                        ' per folder means the same name in two folders gives two items.
+                        If String.Compare(newSkinName, current, StringComparison.OrdinalIgnoreCase) <> 0 Then
+                            Dim tsmi As New CommandMenuItem(newSkinName, ApplicationCommand.ViewSkinsSelect)
+                            tsmi.Tag = If(Not isUserFolder, folderPath, "\" & folderPath) & fileItem.Location.GetFileName()
+                            skinItems.Add(tsmi)
+                            current = newSkinName
+                            lastModified = fileItem.ModifiedTime
+                        ElseIf DateTime.Compare(fileItem.ModifiedTime, lastModified) > 0 Then
+                            skinItems(skinItems.Count - 1).Tag = If(Not isUserFolder, folderPath, "\" & folderPath) & fileItem.Location.GetFileName()
+                        End If
+                    End If
+                End If
+            Next
+        Next
+
+        ' Windows Theme appears only at top level, and its tag equals its text.
+        If folderPath.Length = 0 Then
+            Dim tsmi As New CommandMenuItem("Windows Theme", ApplicationCommand.ViewSkinsSelect)
+            tsmi.Tag = tsmi.Text
+            skinItems.Add(tsmi)
+        End If
+
+        ' Ordinal, case-insensitive, so accented names sort by code point.
+        skinItems.Sort(New ToolStripItemTextComparer())
+        items.AddRange(skinItems)
+    End Sub
+
+    Private Sub OenTod(ByVal sender As Object, ByVal e As EventArgs)
+        Dim fdl As New BackgroundSettingsForm(Program.DefaultLocation, True)
+        Try
+            fdl.ShowModal(Program.GetActiveForm())
+        Finally
+            DirectCast(fdl, IDisposable).Dispose()
+        End Try
+    End Sub
+
+    Private Sub OnAddSkin(ByVal sender As Object, ByVal e As EventArgs)
+        Dim ofd As New OpenFileDialog
+        Try
+            ofd.Title = Localiser.GetText("Main.msg.AddDoSk", "Select a skin .XML, .XMLC, or .ZIP file that you have downloaded...")
+            ofd.Filter = "Skins|*.xml;*.xmlc;*.zip"
+            ofd.Multiselect = False
+            ' The dialog opens in the Downloads folder under the user profile.
+            ofd.InitialDirectory = FolderPath.Combine(FolderPath.GetSpecialFolderPath(Environment.SpecialFolder.UserProfile), "Downloads")
+            If ofd.ShowDialog(Me.Owner) <> DialogResult.Cancel Then
+                ' An empty result means nothing was installed, so nothing is selected.
+                Dim qfn As FilePath2 = DragDropUtil.InstallFile("Skins", ofd.FileName, Nothing, New String() {".xml", ".xmlc"})
+                If Not qfn.IsEmpty() Then
+                    ' Uses the same "\" tag convention as AddSkinItems for non-portable installs.
+                    Program.CommandRouter.ExecuteCommand(ApplicationCommand.ViewSkinsSelect, If(AppEnvironment.IsPortable, "", "\") & qfn.GetFileName(), Nothing)
+                End If
+            End If
+        Finally
+            DirectCast(ofd, IDisposable).Dispose()
+        End Try
+    End Sub
+
+    Private NotInheritable Class ToolStripItemTextComparer
+        Inherits Comparer(Of ToolStripItem)
+
+        Public Overrides Function Compare(ByVal x As ToolStripItem, ByVal y As ToolStripItem) As Integer
+            Return String.Compare(x.Text, y.Text, StringComparison.OrdinalIgnoreCase)
+        End Function
+    End Class
+
+End Class
