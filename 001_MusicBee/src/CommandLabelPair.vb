@@ -280,7 +280,7 @@ Class CommandLabelPair
                 Return Localisation.GetTranslation("Sys.msg.STC(p", "Send To: Clipboard (now playing)")
             ' All eight external service slots share one translation key and differ only in the
             ' appended number. The now-playing variant below has its own key and no number.
-            Case ApplicationCommand.SendToExternalService1, ApplicationCommand.SendToExternalService2, ApplicationCommand.SendToExternalService3, ApplicationCommand.SendToExternalService4, ApplicationCommand.SendToExternalService5, ApplicationCommand.SendToExternalService6, ApplicationCommand.SendToExternalService7, ApplicationCommand.SendToExternalService8
+            Case ApplicationCommand.SendToExternalTool1, ApplicationCommand.SendToExternalTool2, ApplicationCommand.SendToExternalTool3, ApplicationCommand.SendToExternalTool4, ApplicationCommand.SendToExternalTool5, ApplicationCommand.SendToExternalTool6, ApplicationCommand.SendToExternalTool7, ApplicationCommand.SendToExternalTool8
                 ' The number in brackets is the command's offset from SendToExternalService1 plus
                 ' one, so SendToExternalService1 to SendToExternalService8 must stay consecutive
                 ' and ascending in ApplicationCommand. For example, if SendToExternalService1 were
@@ -288,7 +288,7 @@ Class CommandLabelPair
                 ' in " [3]". If another member were inserted between them, the later services
                 ' would show wrong numbers. The " [n]" suffix is added after translation, so every
                 ' language gets the same bracketed digit.
-                Return Localisation.GetTranslation("Sys.msg.STEA(f", "Send To: External Application (selected files)") & " [" & CStr(commandValue - ApplicationCommand.SendToExternalService1 + 1) & "]"
+                Return Localisation.GetTranslation("Sys.msg.STEA(f", "Send To: External Application (selected files)") & " [" & CStr(commandValue - ApplicationCommand.SendToExternalTool1 + 1) & "]"
             Case ApplicationCommand.SendToExternalServiceNowPlaying
                 Return Localisation.GetTranslation("Sys.msg.STEA(p", "Send To: External Application (now playing)")
             Case ApplicationCommand.SendToLibrary

@@ -44,7 +44,7 @@ Friend NotInheritable Class SendToMenuItem
             ' The command for slot i is SendToExternalTool0 + i, so the eight tool commands
             ' must be consecutive in ApplicationCommand. Text stays empty until the dropdown
             ' opens.
-            Me.sendToExternalToolsMenuItem(i) = New ToolStripCommandItem("", ApplicationCommand.SendToExternalTool0 + i)
+            Me.sendToExternalToolsMenuItem(i) = New ToolStripCommandItem("", ApplicationCommand.SendToExternalTool1 + i)
         Next
         Me.sendToAudioEditorToolMenuItem = New ToolStripCommandItem("", ApplicationCommand.SendToExternalAudioEditor)
 

@@ -155,7 +155,7 @@ Partial Friend Class MusicBeeApplication
             ' range, for example, gives 20. This arithmetic and the Case range both assume the
             ' members between these two are numbered consecutively. The same holds for the
             ' selected-files range.
-            Case ApplicationCommand.RatingNowPlaying5Stars To ApplicationCommand.RatingNowPlaying50Stars : If Player.CurrentMedia IsNot Nothing Then SetFileRating({Player.CurrentMedia}, parameters, CInt(commandId - ApplicationCommand.RatingNowPlaying5Stars) * 10)
+            Case ApplicationCommand.RatingNowPlaying0 To ApplicationCommand.RatingNowPlaying5 : If Player.CurrentMedia IsNot Nothing Then SetFileRating({Player.CurrentMedia}, parameters, CInt(commandId - ApplicationCommand.RatingNowPlaying0) * 10)
             ' -1 is the value passed for "no rating". The tick commands instead use the overload
             ' that steps the existing rating by 0.5.
             Case ApplicationCommand.RatingNowPlayingNone : If Player.CurrentMedia IsNot Nothing Then SetFileRating({Player.CurrentMedia}, parameters, -1)
@@ -447,7 +447,7 @@ Partial Friend Class MusicBeeApplication
                               End If
                            Next
                         Case ApplicationCommand.RatingSelectedFilesNone : SetFileRating(selectedFiles, parameters, -1)
-                        Case ApplicationCommand.Rating5Stars To ApplicationCommand.Rating50Stars : SetFileRating(selectedFiles, parameters, CInt(commandId - ApplicationCommand.Rating5Stars) * 10)
+                        Case ApplicationCommand.RatingSelectedFiles0 To ApplicationCommand.RatingSelectedFiles5 : SetFileRating(selectedFiles, parameters, CInt(commandId - ApplicationCommand.RatingSelectedFiles0) * 10)
                         Case ApplicationCommand.RatingSelectedFilesTickDown : SetFileRating(selectedFiles, -0.5F)
                         Case ApplicationCommand.RatingSelectedFilesTickUp : SetFileRating(selectedFiles, 0.5F)
                         Case ApplicationCommand.RatingSelectedFilesToggleLove : ToggleLoveBan(selectedFiles, True)

@@ -4,14 +4,14 @@
 ''' </summary>
 Friend Structure RelativeTime
     Public Amount As Integer
-    Public Unit As TimeSpan2
+    Public Unit As DateSpanPeriod
     Public Sub New(value As String)
         Dim result As RelativeTime
         If Not TryParse(value, result) Then Throw New ArgumentException
         Me.Amount = result.Amount
         Me.Unit = result.Unit
     End Sub
-    Public Sub New(amount As Integer, units As TimeSpan2)
+    Public Sub New(amount As Integer, units As DateSpanPeriod)
         Me.Amount = amount
         Me.Unit = units
     End Sub
@@ -22,18 +22,18 @@ Friend Structure RelativeTime
     Public Function GetStartDate() As Date
         Dim start As Date
         Select Case Me.Unit
-            Case TimeSpan2.Hour
+            Case DateSpanPeriod.Hour
                 Dim temp As Date = Date.Now
                 start = temp.AddHours(-Me.Amount)
-            Case TimeSpan2.Day
+            Case DateSpanPeriod.Day
                 Dim temp As Date = Date.Now
                 temp = temp.Date
                 start = temp.AddDays(-Me.Amount)
-            Case TimeSpan2.Week
+            Case DateSpanPeriod.Week
                 Dim temp As Date = Date.Now
                 temp = temp.Date
                 start = temp.AddDays(-Me.Amount * 7)
-            Case TimeSpan2.Month
+            Case DateSpanPeriod.Month
                 Dim temp As Date = Date.Now
                 temp = temp.Date
                 start = temp.AddMonths(-Me.Amount)
@@ -54,13 +54,13 @@ Friend Structure RelativeTime
         If String.IsNullOrEmpty(value) Then Return False
         Select Case Char.ToLower(value(value.Length - 1))
             Case "h"c
-                result.Unit = TimeSpan2.Hour
+                result.Unit = DateSpanPeriod.Hour
             Case "d"c
-                result.Unit = TimeSpan2.Day
+                result.Unit = DateSpanPeriod.Day
             Case "w"c
-                result.Unit = TimeSpan2.Week
+                result.Unit = DateSpanPeriod.Week
             Case "m"c
-                result.Unit = TimeSpan2.Month
+                result.Unit = DateSpanPeriod.Month
             Case Else
                 Return False
         End Select

@@ -8,34 +8,34 @@ Friend NotInheritable Class TextDecoder
     Public Shared DefaultEncoding As Encoding = Encoding.Default
     Public Sub New()
     End Sub
-    Public Shared Function ReadString(ByVal data() As Byte, ByVal offset As Integer, ByVal textEncoding As TextEncodingKind) As String
+    Public Shared Function ReadString(ByVal data() As Byte, ByVal offset As Integer, ByVal textEncoding As BitConverterEncoding) As String
         Dim endIndex As Integer
         Return ReadString(data, offset, textEncoding, False, endIndex)
     End Function
-    Public Shared Function ReadString(ByVal data() As Byte, ByVal offset As Integer, ByVal textEncoding As TextEncodingKind, ByVal ignoreTerminator As Boolean) As String
+    Public Shared Function ReadString(ByVal data() As Byte, ByVal offset As Integer, ByVal textEncoding As BitConverterEncoding, ByVal ignoreTerminator As Boolean) As String
         Dim endIndex As Integer
         Return ReadString(data, offset, textEncoding, ignoreTerminator, endIndex)
     End Function
-    Public Shared Function ReadString(ByVal data() As Byte, ByVal offset As Integer, ByVal textEncoding As TextEncodingKind, ByRef endIndex As Integer) As String
+    Public Shared Function ReadString(ByVal data() As Byte, ByVal offset As Integer, ByVal textEncoding As BitConverterEncoding, ByRef endIndex As Integer) As String
         Return ReadString(data, offset, textEncoding, False, endIndex)
     End Function
     ''' <summary>
     ''' endIndex is set to the first byte after the terminator so the caller can read the next
     ''' field. With ignoreTerminator True, the ASCII, UTF8 and UTF16 kinds leave it unchanged.
     ''' </summary>
-    Private Shared Function ReadString(ByVal data() As Byte, ByVal offset As Integer, ByVal textEncoding As TextEncodingKind, ByVal ignoreTerminator As Boolean, ByRef endIndex As Integer) As String
+    Private Shared Function ReadString(ByVal data() As Byte, ByVal offset As Integer, ByVal textEncoding As BitConverterEncoding, ByVal ignoreTerminator As Boolean, ByRef endIndex As Integer) As String
         If offset >= data.Length Then
             endIndex = data.Length
             Return ""
         End If
         ' An ASCII-tagged buffer whose bytes 1 and 2 are zero and byte 4 is 1 is reread as UTF16
         ' from byte 5, whatever offset was passed.
-        If textEncoding = TextEncodingKind.ASCII AndAlso data.Length > 4 AndAlso data(1) = 0 AndAlso data(2) = 0 AndAlso data(4) = 1 Then
+        If textEncoding = BitConverterEncoding.Iso AndAlso data.Length > 4 AndAlso data(1) = 0 AndAlso data(2) = 0 AndAlso data(4) = 1 Then
             offset = 5
-            textEncoding = TextEncodingKind.UTF16
+            textEncoding = BitConverterEncoding.UTF16
         End If
         Select Case textEncoding
-            Case TextEncodingKind.ASCII
+            Case BitConverterEncoding.Iso
                 Dim iBytes As Integer
                 If ignoreTerminator Then
                     iBytes = data.Length - offset
@@ -48,7 +48,7 @@ Friend NotInheritable Class TextDecoder
                     endIndex = offset + iBytes + 1
                 End If
                 Return TextDecoder.DefaultEncoding.GetString(data, offset, iBytes)
-            Case TextEncodingKind.UTF16
+            Case BitConverterEncoding.UTF16
                 Dim encodingToUse As Encoding, textByteCount As Integer
                 ' Fewer than two bytes left, or a double zero first, means an empty string.
                 ' endIndex then skips the two-byte terminator.
@@ -119,7 +119,7 @@ Friend NotInheritable Class TextDecoder
                     Return encodingToUse.GetString(data, textStart, textByteCount)
                 End If
             ' No byte order mark is expected here. Bytes are read big-endian straight from offset.
-            Case TextEncodingKind.UTF16_BE
+            Case BitConverterEncoding.Utf16be
                 Dim index As Integer
                 Dim textByteCount As Integer = data.Length - offset
                 If Not ignoreTerminator Then
@@ -133,7 +133,7 @@ Friend NotInheritable Class TextDecoder
                 If textByteCount Mod 2 <> 0 Then textByteCount -= 1
                 endIndex = offset + textByteCount + 2
                 Return System.Text.Encoding.BigEndianUnicode.GetString(data, offset, textByteCount)
-            Case TextEncodingKind.UTF8
+            Case BitConverterEncoding.UTF8
                 Dim iBytes As Integer
                 If ignoreTerminator Then
                     iBytes = data.Length - offset
@@ -148,15 +148,15 @@ Friend NotInheritable Class TextDecoder
                 Return ""
         End Select
     End Function
-    Public Shared Function ReadFixedString(ByVal data() As Byte, ByVal offset As Integer, ByVal endIndexOfData As Integer, ByVal textEncoding As TextEncodingKind) As String
+    Public Shared Function ReadFixedString(ByVal data() As Byte, ByVal offset As Integer, ByVal endIndexOfData As Integer, ByVal textEncoding As BitConverterEncoding) As String
         Dim i As Integer
         If offset >= data.Length Then Return ""
         Select Case textEncoding
-            Case TextEncodingKind.ASCII
+            Case BitConverterEncoding.Iso
                 Dim index As Integer = Array.IndexOf(Of Byte)(data, 0, offset, endIndexOfData) - offset
                 If index < 0 Then index = endIndexOfData
                 Return TextDecoder.DefaultEncoding.GetString(data, offset, index)
-            Case TextEncodingKind.UTF16
+            Case BitConverterEncoding.UTF16
                 Dim iBytes As Integer = endIndexOfData - offset - 2
                 For i = offset + 2 To offset + endIndexOfData - 2 Step 2
                     If data(i) = 0 AndAlso data(i + 1) = 0 Then iBytes = i - offset - 2 : Exit For
@@ -168,13 +168,13 @@ Friend NotInheritable Class TextDecoder
                 Else
                     Return System.Text.Encoding.Unicode.GetString(data, offset + 2, iBytes)
                 End If
-            Case TextEncodingKind.UTF16_BE
+            Case BitConverterEncoding.Utf16be
                 Dim iBytes As Integer = endIndexOfData - offset
                 For i = offset To offset + endIndexOfData - 2 Step 2
                     If data(i) = 0 AndAlso data(i + 1) = 0 Then iBytes = i - offset : Exit For
                 Next i
                 Return System.Text.Encoding.BigEndianUnicode.GetString(data, offset, iBytes)
-            Case TextEncodingKind.UTF8
+            Case BitConverterEncoding.UTF8
                 Dim index As Integer = Array.IndexOf(Of Byte)(data, 0, offset, endIndexOfData) - offset
                 If index < 0 Then index = endIndexOfData
                 Return System.Text.Encoding.UTF8.GetString(data, offset, index)
@@ -185,25 +185,25 @@ Friend NotInheritable Class TextDecoder
     ''' <summary>
     ''' Any character above 127 needs UTF16. An empty string stays ASCII.
     ''' </summary>
-    Public Shared Function GetRequiredEncoding(text As String) As TextEncodingKind
+    Public Shared Function GetRequiredEncoding(text As String) As BitConverterEncoding
         For i As Integer = 0 To text.Length - 1
-            If text(i) > Chr(127) Then Return TextEncodingKind.UTF16
+            If text(i) > Chr(127) Then Return BitConverterEncoding.UTF16
         Next i
-        Return TextEncodingKind.ASCII
+        Return BitConverterEncoding.Iso
     End Function
     ''' <summary>
     ''' Picks the encoding the same way as GetRequiredEncoding. UTF16 output is the FF FE preamble
     ''' then little-endian bytes, so "é" gives FF FE E9 00.
     ''' </summary>
     Public Shared Function GetBytes(text As String) As Byte()
-        Dim textEncoding As TextEncodingKind = TextEncodingKind.ASCII
+        Dim textEncoding As BitConverterEncoding = BitConverterEncoding.Iso
         For index As Integer = 0 To text.Length - 1
             If text(index) > Chr(127) Then
-                textEncoding = TextEncodingKind.UTF16
+                textEncoding = BitConverterEncoding.UTF16
                 Exit For
             End If
         Next
-        If textEncoding = TextEncodingKind.UTF16 Then
+        If textEncoding = BitConverterEncoding.UTF16 Then
             Dim encodingPreamble As Byte() = System.Text.Encoding.Unicode.GetPreamble
             Dim encodedText As Byte() = System.Text.Encoding.Unicode.GetBytes(text)
             Dim newArray(encodingPreamble.Length + encodedText.Length - 1) As Byte
@@ -213,22 +213,22 @@ Friend NotInheritable Class TextDecoder
         End If
         Return TextDecoder.DefaultEncoding.GetBytes(text)
     End Function
-    Public Shared Function GetBytes(text As String, textEncoding As TextEncodingKind) As Byte()
+    Public Shared Function GetBytes(text As String, textEncoding As BitConverterEncoding) As Byte()
         Select Case textEncoding
-            Case TextEncodingKind.ASCII
+            Case BitConverterEncoding.Iso
                 Return TextDecoder.DefaultEncoding.GetBytes(text)
-            Case TextEncodingKind.UTF16
+            Case BitConverterEncoding.UTF16
                 Dim encodingPreamble As Byte() = System.Text.Encoding.Unicode.GetPreamble
                 Dim encodedText As Byte() = System.Text.Encoding.Unicode.GetBytes(text)
                 Dim newArray(encodingPreamble.Length + encodedText.Length - 1) As Byte
                 Array.Copy(encodingPreamble, 0, newArray, 0, encodingPreamble.Length)
                 Array.Copy(encodedText, 0, newArray, encodingPreamble.Length, encodedText.Length)
                 Return newArray
-            Case TextEncodingKind.UTF16_BE
+            Case BitConverterEncoding.Utf16be
                 ' UTF16_BE and UTF8 are written without a byte order mark, matching what
                 ' ReadString expects. Unknown kinds return Nothing.
                 Return System.Text.Encoding.BigEndianUnicode.GetBytes(text)
-            Case TextEncodingKind.UTF8
+            Case BitConverterEncoding.UTF8
                 Return System.Text.Encoding.UTF8.GetBytes(text)
             Case Else
                 Return Nothing
@@ -237,14 +237,14 @@ Friend NotInheritable Class TextDecoder
     Public Shared Function GetBytesWithTerminator(text As String, terminate As Boolean) As Byte()
         If terminate Then
             Dim i As Integer
-            Dim textEncoding As TextEncodingKind = TextEncodingKind.ASCII
+            Dim textEncoding As BitConverterEncoding = BitConverterEncoding.Iso
             For i = 0 To text.Length - 1
                 If text(i) > Chr(127) Then
-                    textEncoding = TextEncodingKind.UTF16
+                    textEncoding = BitConverterEncoding.UTF16
                     Exit For
                 End If
             Next
-            If textEncoding = TextEncodingKind.UTF16 Then
+            If textEncoding = BitConverterEncoding.UTF16 Then
                 Dim encodingPreamble As Byte() = System.Text.Encoding.Unicode.GetPreamble
                 Dim encodedText As Byte() = System.Text.Encoding.Unicode.GetBytes(text)
                 ' The two extra bytes stay zero and form the UTF16 terminator: "é" gives FF FE E9
@@ -264,25 +264,25 @@ Friend NotInheritable Class TextDecoder
             Return GetBytes(text)
         End If
     End Function
-    Public Shared Function GetBytesWithTerminator(text As String, textEncoding As TextEncodingKind, terminate As Boolean) As Byte()
+    Public Shared Function GetBytesWithTerminator(text As String, textEncoding As BitConverterEncoding, terminate As Boolean) As Byte()
         If terminate Then
             Select Case textEncoding
-                Case TextEncodingKind.ASCII
+                Case BitConverterEncoding.Iso
                     Dim newArray As Byte() = TextDecoder.DefaultEncoding.GetBytes(text)
                     ReDim Preserve newArray(newArray.Length)
                     Return newArray
-                Case TextEncodingKind.UTF16
+                Case BitConverterEncoding.UTF16
                     Dim encodingPreamble As Byte() = System.Text.Encoding.Unicode.GetPreamble
                     Dim encodedText As Byte() = System.Text.Encoding.Unicode.GetBytes(text)
                     Dim newArray(encodingPreamble.Length + encodedText.Length + 2 - 1) As Byte
                     Array.Copy(encodingPreamble, 0, newArray, 0, encodingPreamble.Length)
                     Array.Copy(encodedText, 0, newArray, encodingPreamble.Length, encodedText.Length)
                     Return newArray
-                Case TextEncodingKind.UTF16_BE
+                Case BitConverterEncoding.Utf16be
                     Dim newArray As Byte() = System.Text.Encoding.BigEndianUnicode.GetBytes(text)
                     ReDim Preserve newArray(newArray.Length)
                     Return newArray
-                Case TextEncodingKind.UTF8
+                Case BitConverterEncoding.UTF8
                     Dim newArray As Byte() = System.Text.Encoding.UTF8.GetBytes(text)
                     ReDim Preserve newArray(newArray.Length)
                     Return newArray
