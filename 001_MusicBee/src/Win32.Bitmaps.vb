@@ -66,18 +66,6 @@ Partial Friend Module Win32
             Return CreateFromImage(New BufferedData(data), suppressErrors)
         End Function
 
-        ''' <summary>
-        ''' The picture of an image file, or Nothing when the file can't be read as one.
-        ''' </summary>
-        Public Shared Function CreateFromUrl(url As Url) As SynchronisedBitmap
-            If url.IsEmpty OrElse Not NativeIO.File.Exists(url) Then Return Nothing
-            Try
-                Return CreateFromImage(New BufferedData(NativeIO.File.ReadAllBytes(url)), True)
-            Catch ex As IO.IOException
-                Return Nothing
-            End Try
-        End Function
-
         Public ReadOnly Property Width As Integer
             Get
                 SyncLock syncRoot
@@ -156,14 +144,6 @@ Partial Friend Module Win32
                 End Using
             End SyncLock
         End Function
-
-        Public Sub Save(url As Url, format As ImageFormat)
-            SyncLock syncRoot
-                Using stream As IO.FileStream = NativeIO.File.OpenWriteStream(url, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 65536, False)
-                    bitmap.Save(stream, format)
-                End Using
-            End SyncLock
-        End Sub
 
         ''' <summary>
         ''' A copy of the picture, which the caller disposes.

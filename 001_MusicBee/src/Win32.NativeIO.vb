@@ -350,4 +350,75 @@ Partial Friend Module Win32
         End Class
     End Class
 
+    ''' <summary>
+    ''' The shell's icon for a folder, small or large.
+    ''' </summary>
+    Public Function GetFolderIcon(folder As FolderLocation, smallIcon As Boolean) As Bitmap
+        ' SHGFI_ICON (&H100) Or SHGFI_SMALLICON (1) / SHGFI_LARGEICON (0)
+        Dim info As New SHFILEINFO
+        If SHGetFileInfo(folder.Location, 0, info, Runtime.InteropServices.Marshal.SizeOf(info), &H100 Or If(smallIcon, 1, 0)) = IntPtr.Zero OrElse info.hIcon = IntPtr.Zero Then Return Nothing
+        Try
+            Using icon As Icon = Icon.FromHandle(info.hIcon)
+                Return icon.ToBitmap()
+            End Using
+        Finally
+            DestroyIcon(info.hIcon)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The shell's icon for a folder, drawn at the given size.
+    ''' </summary>
+    Public Function GetFolderIcon(folder As FolderLocation, size As Size, smallIcon As Boolean) As Bitmap
+        Dim icon As Bitmap = GetFolderIcon(folder, smallIcon)
+        If icon Is Nothing OrElse icon.Size = size Then Return icon
+        Using icon
+            Return New Bitmap(icon, size)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The icon of an .ico or program file at the first size it holds, else at the fallback size.
+    ''' </summary>
+    Public Function GetIconFromUrl(iconUrl As Url, size As Size, fallbackSize As Size) As Bitmap
+        For Each iconSize As Size In {size, fallbackSize}
+            Dim iconHandles(0) As IntPtr
+            Dim ids(0) As Integer
+            If PrivateExtractIcons(iconUrl.Location, 0, iconSize.Width, iconSize.Height, iconHandles, ids, 1, 0) > 0 AndAlso iconHandles(0) <> IntPtr.Zero Then
+                Try
+                    Using icon As Icon = Icon.FromHandle(iconHandles(0))
+                        Return icon.ToBitmap()
+                    End Using
+                Finally
+                    DestroyIcon(iconHandles(0))
+                End Try
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    Partial Public NotInheritable Class SynchronisedBitmap
+
+        ''' <summary>
+        ''' The picture of an image file, or Nothing when the file can't be read as one.
+        ''' </summary>
+        Public Shared Function CreateFromUrl(url As Url) As SynchronisedBitmap
+            If url.IsEmpty OrElse Not NativeIO.File.Exists(url) Then Return Nothing
+            Try
+                Return CreateFromImage(New BufferedData(NativeIO.File.ReadAllBytes(url)), True)
+            Catch ex As IO.IOException
+                Return Nothing
+            End Try
+        End Function
+
+        Public Sub Save(url As Url, format As Imaging.ImageFormat)
+            SyncLock syncRoot
+                Using stream As IO.FileStream = NativeIO.File.OpenWriteStream(url, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 65536, False)
+                    bitmap.Save(stream, format)
+                End Using
+            End SyncLock
+        End Sub
+
+    End Class
+
 End Module
