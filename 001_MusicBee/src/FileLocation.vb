@@ -367,16 +367,16 @@ Friend Class FileLocation
     ''' </summary>
     Public Shared Function GetMappedInvalidChar(ByVal sourceChar As Char) As Char
         Select Case sourceChar
-            Case """"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(0)
-            Case "<"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(1)
-            Case ">"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(2)
-            Case "|"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(3)
-            Case ":"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(4)
-            Case "*"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(5)
-            Case "?"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(6)
-            Case "\"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(7)
-            Case "/"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(8)
-            Case Else : Return Settings.EnvironmentConfiguration.InvalidCharMapping.Chars(9)
+            Case """"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(0)
+            Case "<"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(1)
+            Case ">"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(2)
+            Case "|"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(3)
+            Case ":"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(4)
+            Case "*"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(5)
+            Case "?"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(6)
+            Case "\"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(7)
+            Case "/"c : Return Settings.EnvironmentConfiguration.InvalidCharMapping(8)
+            Case Else : Return Settings.EnvironmentConfiguration.InvalidCharMapping(9)
         End Select
     End Function
 End Class

@@ -306,8 +306,8 @@ Friend Class Localisation
             ' field's translation and add a suffix.
             If lookup.TryGetValue("Main.field." & id, localized) Then Return localized
             If id = TagCode.YearOnly AndAlso lookup.TryGetValue("Main.field.88", localized) Then Return localized & " (yyyy)"
-            If id = TagCode.AlbumDateAdded AndAlso lookup.TryGetValue("Main.field.12", localized) Then Return localized & " (" & GetTranslation(TagCode.AlbumName, "Album") & ")"
-            If id = TagCode.AlbumLastPlayed AndAlso lookup.TryGetValue("Main.field.13", localized) Then Return localized & " (" & GetTranslation(TagCode.AlbumName, "Album") & ")"
+            If id = TagCode.AlbumDateAdded AndAlso lookup.TryGetValue("Main.field.12", localized) Then Return localized & " (" & GetTranslation(TagCode.Album, "Album") & ")"
+            If id = TagCode.AlbumLastPlayed AndAlso lookup.TryGetValue("Main.field.13", localized) Then Return localized & " (" & GetTranslation(TagCode.Album, "Album") & ")"
         End If
         Return value
     End Function

@@ -767,6 +767,14 @@ Friend Enum XmlElementType As Byte
     ProcessingInstruction
     Declaration
     [Error]
+    ''' <summary>
+    ''' The input ended inside a tag.
+    ''' </summary>
+    Empty
+    ''' <summary>
+    ''' The playlist readers' name for Element: a start tag.
+    ''' </summary>
+    OpeningElement = Element
 End Enum
 #End Region
 

@@ -31,7 +31,7 @@ Module NativeClipHelpers
         Else
             Dim hRgn As IntPtr = CreateRectRgn(bounds.X, bounds.Y, bounds.Right, bounds.Bottom)
             SelectClipRgn(hDC, hRgn)
-            FileServices.DeleteGdiObject(hRgn)
+            Win32.DeleteObject(hRgn)
         End If
         graphics.ReleaseHdc()
     End Sub

@@ -67,7 +67,7 @@ Friend Class OverlayForm
         Me.Owner = ownerForm
         MyBase.Show()
 
-        FileServices.yfv(Me)
+        Win32.BringToFrontWithoutActivation(Me)
     End Sub
 
 

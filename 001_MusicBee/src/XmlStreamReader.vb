@@ -157,9 +157,9 @@ Skip:
             Dim start As Integer = sectionStart + 1
             ' If nothing is left after the '<', the element is reported as Empty.
             If start >= bufferLength Then Return New XmlElement(XmlElementType.Empty)
-            ' "<?" tags are reported as Metadata, and their contents are not parsed.
+            ' "<?" tags are reported as ProcessingInstruction, and their contents are not parsed.
             If buffer(start) = questionChar Then
-                Return New XmlElement(XmlElementType.Metadata)
+                Return New XmlElement(XmlElementType.ProcessingInstruction)
             End If
             Dim elementType As XmlElementType
             If buffer(start) = slashChar Then

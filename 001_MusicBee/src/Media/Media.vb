@@ -62,8 +62,8 @@ Namespace Media
         Shared ReadOnly noneField As New Field
 
         ''' <summary>
-        ''' Builds one Field per TagCode member except None. Every such member must have a value of
-        ''' 181 or less, or the store into fieldsByCode fails and the whole type cannot initialise.
+        ''' Builds one Field per TagCode member except None, for the codes up to MaxTagCode; the
+        ''' tables hold no larger code, so those members get no field.
         ''' </summary>
         Shared Sub New()
             noneField.Code = TagCode.None
@@ -73,7 +73,7 @@ Namespace Media
             noneField.Type = DataType.String
 
             For Each tagValue As TagCode In System.Enum.GetValues(GetType(TagCode))
-                If tagValue <> TagCode.None Then
+                If tagValue <> TagCode.None AndAlso tagValue <= MaxTagCode Then
                     Dim tagInfo As EnumInfo = EnumHelper.GetEnumInfo(tagValue)
                     Dim newField As New Field
                     newField.Code = tagValue
@@ -155,7 +155,7 @@ Namespace Media
                             TagCode.StatusAlert,
                             TagCode.StatusDownloadProgress,
                             TagCode.StatusDownloadSaveTo,
-                            TagCode.StatusDownload, TagCode.FileMediaType, TagCode.FilePersistentId, TagCode.FileDownloadUrl, TagCode.FileGuid,
+                            TagCode.StatusDownload, TagCode.FileMimeType, TagCode.FilePersistentId, TagCode.FileDownloadUrl, TagCode.FileGuid,
                             TagCode.ArtistPeople, TagCode.AlbumArtistTagged, TagCode.TrackAndTitle, TagCode.ArtistAndTitle, TagCode.DisableCrossfade, TagCode.EqualiserName, TagCode.PlaybackStartTime, TagCode.PlaybackEndTime, TagCode.Rank, TagCode.Random, TagCode.RelativeVolumeAdjustment, TagCode.RememberPlaybackPosition, TagCode.SkipWhenShuffling, TagCode.GenreSplits, TagCode.ComposerPeople, TagCode.LastFmAuthorisationId, TagCode.LastFmScrobble, TagCode.CompilationFlag, TagCode.OtherTags, TagCode.PodcastFlag, TagCode.PodcastSubscription, TagCode.SynchronisedLyrics, TagCode.AlbumUniqueId, TagCode.Lyrics, TagCode.KeepTracksInSequence,
                             TagCode.FileTickedFlag,
                             TagCode.PictureDimensions,
@@ -175,7 +175,7 @@ Namespace Media
                             TagCode.StatusDownloadProgress,
                             TagCode.StatusDownloadSaveTo,
                             TagCode.StatusDownload,
-                            TagCode.Highlight, TagCode.FileMediaType, TagCode.FilePersistentId, TagCode.FileDownloadUrl, TagCode.FileGuid,
+                            TagCode.Highlight, TagCode.FileMimeType, TagCode.FilePersistentId, TagCode.FileDownloadUrl, TagCode.FileGuid,
                             TagCode.ArtistPeople, TagCode.AlbumArtistTagged, TagCode.TrackAndTitle, TagCode.ArtistAndTitle, TagCode.Artwork, TagCode.Category, TagCode.DisableCrossfade, TagCode.DiscAndTrackNo, TagCode.EpisodeDate, TagCode.EqualiserName, TagCode.HasLyrics, TagCode.Origin, TagCode.PlaybackStartTime, TagCode.PlaybackEndTime, TagCode.Rank, TagCode.Random, TagCode.RelativeVolumeAdjustment, TagCode.RememberPlaybackPosition, TagCode.SkipWhenShuffling, TagCode.GenreSplits, TagCode.ComposerPeople, TagCode.LastFmAuthorisationId, TagCode.LastFmScrobble, TagCode.CompilationFlag, TagCode.OtherTags, TagCode.ReplayGainTrack, TagCode.ReplayGainAlbum, TagCode.PodcastFlag, TagCode.PodcastSubscription, TagCode.SynchronisedLyrics, TagCode.AlbumUniqueId, TagCode.Lyrics, TagCode.KeepTracksInSequence, TagCode.Genres, TagCode.Artists,
                             TagCode.ArtistsWithArtistRole, TagCode.ArtistsWithPerformerRole, TagCode.ArtistsWithGuestRole, TagCode.ArtistsWithRemixerRole,
                             TagCode.ShowMovement, TagCode.MusicianCredits, TagCode.DisplayTitle

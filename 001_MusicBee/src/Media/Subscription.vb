@@ -246,7 +246,7 @@ Friend Class Subscription
                             End If
 
                             If Not new_episode.IsDownloaded Then
-                                existingEpisode.Item(TagCode.FileMediaType) = new_episode.Item(TagCode.FileMediaType)
+                                existingEpisode.Item(TagCode.FileMimeType) = new_episode.Item(TagCode.FileMimeType)
                                 If existingEpisode.Item(TagCode.Album) <> Name Then
                                     changes = changes Or SubscriptionEpisodeChanges.UpdatedEpisodes
                                     existingEpisode.Item(TagCode.Album) = Name
@@ -464,7 +464,7 @@ Friend Class Subscription
                                                                                 ' An enclosure that points at a picture disqualifies
                                                                                 ' the whole item.
                                                                                 validEpisodeUrl = Not ImagingHelper.IsPictureUrl(episode.Url)
-                                                                                episode.Item(TagCode.FileMediaType) = nl.GetAttribute("type")
+                                                                                episode.Item(TagCode.FileMimeType) = nl.GetAttribute("type")
                                                                             End If
                                                                         ' The link is used only as a fallback when there is
                                                                         ' no enclosure and the link is an audio file.

@@ -1174,7 +1174,7 @@ Namespace Media
 			' and AAC gives ".m4a". Otherwise a missing extension defaults to ".mp3" and an
 			' unknown one is kept.
 			If originalExtension.Length = 0 OrElse (File.IsAudioFile(originalExtension) = False AndAlso File.IsVideoFile(originalExtension) = False) Then
-				Select Case File.GetCodecFromMimeType(episode(TagCode.FileMediaType))
+				Select Case File.GetCodecFromMimeType(episode(TagCode.FileMimeType))
 					Case FileCodec.Mp3
 						originalExtension = ".mp3"
 					Case FileCodec.Aac
