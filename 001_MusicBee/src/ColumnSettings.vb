@@ -30,7 +30,7 @@ Friend NotInheritable Class ColumnSettings
     Public TextAlignment As ContentAlignment
     Public Visible As Boolean
     Public Frozen As Boolean
-    Public Dock As DockMode
+    Public Dock As AlbumTracksDisplayLocation
     Public Filter As TagColumnSettings = New TagColumnSettings()
     Public ViewState As bmz = Nothing
     Public OptionFlags As Boolean() = New Boolean(10) {}

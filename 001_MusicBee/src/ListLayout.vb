@@ -4,7 +4,7 @@
 ''' </summary>
 Friend Structure ListLayout
 
-	Public Source As PanelSlot
+	Public Source As ApplicationPanelId
 	Public SourceInfo As ViewKey
 	Public Grouping As MediaNode2
 	Public Filter As ContentLayoutKey

@@ -7,7 +7,7 @@ Friend NotInheritable Class MenuItemBuilder
     ''' on later calls.
     ''' </summary>
     Public Function BuildMenuItems(owner As Control, tip As TooltipControl) As ToolStripItem()
-        Dim kind As PanelKind = CType(tip.GetCategory(), PanelKind)
+        Dim kind As ControlClassId = CType(tip.GetCategory(), ControlClassId)
         If _headerItem Is Nothing Then
             ' Artwork panels and the compact player keep their own header state. Every other owner
             ' reads it from StatusReporter.

@@ -3,21 +3,21 @@
 ''' to False.
 ''' </summary>
 Friend Structure QueuedItemOptions
-    Public ReadOnly Item As PanelKind
+    Public ReadOnly Item As ControlClassId
     Public IncludeHidden As Boolean
     Public Enqueue As Boolean
     Public PlayNext As Boolean
 
-    Public Sub New(ByVal kind As PanelKind)
+    Public Sub New(ByVal kind As ControlClassId)
         Item = kind
     End Sub
 
-    Public Sub New(ByVal kind As PanelKind, ByVal enqueueItem As Boolean)
+    Public Sub New(ByVal kind As ControlClassId, ByVal enqueueItem As Boolean)
         Item = kind
         Enqueue = enqueueItem
     End Sub
 
-    Public Sub New(ByVal kind As PanelKind, ByVal includeHiddenItems As Boolean, ByVal enqueueItem As Boolean, ByVal playItemNext As Boolean)
+    Public Sub New(ByVal kind As ControlClassId, ByVal includeHiddenItems As Boolean, ByVal enqueueItem As Boolean, ByVal playItemNext As Boolean)
         Item = kind
         IncludeHidden = includeHiddenItems
         Enqueue = enqueueItem

@@ -125,13 +125,6 @@ End Enum
 
 Friend Delegate Sub ItemHandler(buffer As ByteBuffer)
 
-Friend Enum DockMode As Integer
-    None = 0
-    InPlace = 1
-    Bottom = 2
-    Right = 3
-End Enum
-
 Friend Delegate Function IndexPredicate(index As Integer) As Boolean
 
 Friend Enum ControlId As Integer
@@ -265,26 +258,6 @@ Friend Enum ArtworkSource2 As Byte
     PossibleEmbeddedInFile = 16
 End Enum
 
-Friend Enum PanelSlot As Integer
-    None = -1
-    TopPanel = 0
-    LeftSidebar = 1
-    LeftMainPanel = 2
-    MainPanel = 3
-    RightMainPanel = 4
-    RightSidebar = 5
-    BottomPanel = 6
-    HeaderBar = 7
-    Floating = 8
-    CompactPlayer = 9
-    NowPlayingSideBar = 10
-    NowPlayingMainPanel = 11
-    ''' <summary>
-    ''' Maximum aliases the last real slot, so iterating from 0 through Maximum inclusive visits all
-    ''' 12 slots. None (-1) lies outside that range.
-    ''' </summary>
-    Maximum = 11
-End Enum
 
 Friend Delegate Function HitTestHandler(bounds As Rectangle, index As Integer) As Boolean
 Friend Delegate Function TrackTextSelector(track As MediaFile) As String
@@ -544,58 +517,6 @@ Friend Enum SpectrumMode As Integer
     Logarithmic = 2
 End Enum
 
-Friend Enum PanelKind As Integer
-    Control = 0
-    Menu = 1
-    NavigationHeaderBar = 2
-    CommandButtons = 3
-    PanelsHeaderBar = 4
-    Navigator = 5
-    ThumbnailBrowser = 6
-    LibraryExplorer = 7
-    ArtistPicture = 8
-    AlbumCoverPicture = 9
-    Lyrics = 10
-    AzJumpBar = 11
-    ColumnBrowser = 12
-    MainContent = 13
-    TagManager = 14
-    NowPlayingBar = 15
-    PlayerSideBar = 16
-    PlayingTracks = 17
-    TrackInformation = 18
-    ArtistBiography = 19
-    SpectrumVisualiser = 20
-    WaveBar = 21
-    PlayerMain = 22
-    StatusBar = 23
-    Spacer1 = 24
-    Spacer2 = 25
-    Spacer3 = 26
-    Spacer4 = 27
-    Spacer5 = 28
-    Spacer6 = 29
-    Spacer7 = 30
-    Spacer8 = 31
-    Spacer9 = 32
-    Spacer10 = 33
-    GraphicVisualiser = 34
-    VolumeVisualiser = 35
-    PlaylistManager = 36
-    ArtworkPanelSideBar = 37
-    FolderBrowser = 38
-    VerticalTagEditor = 39
-    TrackInformation2 = 40
-    TagHierarchyExplorer = 41
-    TempoControl = 42
-    PitchControl = 43
-    SampleRateControl = 44
-    ''' <summary>
-    ''' Unlike PanelSlot.Maximum, this is one past the last kind, so 45 equals the number of kinds,
-    ''' 0 through 44.
-    ''' </summary>
-    Maximum = 45
-End Enum
 
 Friend Delegate Sub ControlHandler2(path As FilePath2)
 

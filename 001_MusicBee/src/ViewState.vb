@@ -1,7 +1,7 @@
 Friend NotInheritable Class ViewState
     Public ViewMode As ViewMode3
     Public Title As String
-    Public Category As PanelKind
+    Public Category As ControlClassId
     Public Source As ArtworkSize
     Public IsPinned As Boolean
     Public IsLocked As Boolean
@@ -9,10 +9,10 @@ Friend NotInheritable Class ViewState
     Public RightFilter As ThumbnailMode
     Public IsHidden As Boolean
     Public Options As FontSettings
-    Public PrimaryContent As PanelKind
-    Public SecondaryContent As PanelKind
-    Public TertiaryContent As PanelKind
-    Public QuaternaryContent As PanelKind
+    Public PrimaryContent As ControlClassId
+    Public SecondaryContent As ControlClassId
+    Public TertiaryContent As ControlClassId
+    Public QuaternaryContent As ControlClassId
     Public IsExpanded As Boolean
 
     Public Sub New()
@@ -24,11 +24,11 @@ Friend NotInheritable Class ViewState
     End Function
 
     Public Function HasLyricsContent() As Boolean
-        Return PrimaryContent = PanelKind.Lyrics OrElse TertiaryContent = PanelKind.Lyrics
+        Return PrimaryContent = ControlClassId.Lyrics OrElse TertiaryContent = ControlClassId.Lyrics
     End Function
 
     Public Function HasBiographyContent() As Boolean
-        Return PrimaryContent = PanelKind.ArtistBiography OrElse SecondaryContent = PanelKind.ArtistBiography OrElse TertiaryContent = PanelKind.ArtistBiography
+        Return PrimaryContent = ControlClassId.ArtistBiography OrElse SecondaryContent = ControlClassId.ArtistBiography OrElse TertiaryContent = ControlClassId.ArtistBiography
     End Function
 
     Public Function Clone() As ViewState
