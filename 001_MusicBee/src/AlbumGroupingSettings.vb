@@ -9,13 +9,13 @@ Friend NotInheritable Class AlbumGroupingSettings
     Public Shared CompilationValue As String
 
 
-    Public Shared Sub LoadAlbumGroupingSettings(ByVal reader As SettingsReader)
+    Public Shared Sub LoadAlbumGroupingSettings(ByVal reader As ApplicationSettings)
 
         ' Both grouping fields are read before the reset below, so the reset applies to every
         ' load.
-        ExcludeArtistFromAlbumGrouping = reader.zny("TagAlbumGroupingExcludeArtist")
-        GroupingField1 = reader.zoa("TagAlbumGroupingField1")
-        GroupingField2 = reader.zoa("TagAlbumGroupingField2")
+        ExcludeArtistFromAlbumGrouping = reader.GetBoolean("TagAlbumGroupingExcludeArtist")
+        GroupingField1 = reader.GetTagCode("TagAlbumGroupingField1")
+        GroupingField2 = reader.GetTagCode("TagAlbumGroupingField2")
 
         ' These album-level fields are never kept as grouping fields; a stored value from this
         ' list is reset to None.
@@ -36,23 +36,23 @@ Friend NotInheritable Class AlbumGroupingSettings
             i += 1
         Loop
 
-        GroupByFolder = reader.zny("NavigatorAlbumGroupByFolder")
-        GroupByCompilation = reader.zny("NavigatorAlbumGroupByCompilation")
-        CompilationValue = reader.znw("NavigatorAlbumGroupByCompilationValue")
+        GroupByFolder = reader.GetBoolean("NavigatorAlbumGroupByFolder")
+        GroupByCompilation = reader.GetBoolean("NavigatorAlbumGroupByCompilation")
+        CompilationValue = reader.GetString("NavigatorAlbumGroupByCompilationValue")
     End Sub
 
-    Public Shared Sub SaveAlbumGroupingSettings(ByVal writer As XmlSettingsWriter)
+    Public Shared Sub SaveAlbumGroupingSettings(ByVal writer As XmlStreamWriter)
 
-        writer.WriteElement("TagAlbumGroupingExcludeArtist", ExcludeArtistFromAlbumGrouping)
+        writer.WriteValue("TagAlbumGroupingExcludeArtist", ExcludeArtistFromAlbumGrouping)
 
         ' Written as a Byte, so the TagCode value must lie in 0-255.
-        writer.WriteElement("TagAlbumGroupingField1", CType(GroupingField1, Byte))
+        writer.WriteValue("TagAlbumGroupingField1", CType(GroupingField1, Byte))
 
-        writer.WriteElement("TagAlbumGroupingField2", CType(GroupingField2, Byte))
+        writer.WriteValue("TagAlbumGroupingField2", CType(GroupingField2, Byte))
 
-        writer.WriteElement("NavigatorAlbumGroupByFolder", GroupByFolder)
-        writer.WriteElement("NavigatorAlbumGroupByCompilation", GroupByCompilation)
-        writer.WriteElement("NavigatorAlbumGroupByCompilationValue", CompilationValue)
+        writer.WriteValue("NavigatorAlbumGroupByFolder", GroupByFolder)
+        writer.WriteValue("NavigatorAlbumGroupByCompilation", GroupByCompilation)
+        writer.WriteValue("NavigatorAlbumGroupByCompilationValue", CompilationValue)
     End Sub
 
 End Class

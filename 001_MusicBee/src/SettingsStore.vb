@@ -9,7 +9,7 @@ Friend NotInheritable Class SettingsStore
     ''' <summary>
     ''' LoadAll and SaveAll visit AutoNumber and SearchReplace in different orders.
     ''' </summary>
-    Public Shared Sub LoadAll(reader As SettingsReader)
+    Public Shared Sub LoadAll(reader As ApplicationSettings)
         ReplayGainSettings.Load(reader)
         AutoTagSettings.Load(reader)
         SearchReplaceSettings.Load(reader)
@@ -18,7 +18,7 @@ Friend NotInheritable Class SettingsStore
         ArtworkDownloaderSettings.Load(reader)
     End Sub
 
-    Public Shared Sub SaveAll(writer As XmlSettingsWriter)
+    Public Shared Sub SaveAll(writer As XmlStreamWriter)
         ReplayGainSettings.Save(writer)
         AutoTagSettings.Save(writer)
         AutoNumberSettings.Save(writer)
@@ -32,16 +32,16 @@ Friend NotInheritable Class SettingsStore
         Public Shared AutoNumberTrackNumberPadding As Boolean
         Public Shared AutoNumberResetOnDisc As Boolean
 
-        Public Shared Sub Load(reader As SettingsReader)
-            AutoNumberTrackCount = reader.zny("TagAutoNumberTrackCount")
-            AutoNumberTrackNumberPadding = reader.zny("TagAutoNumberTrackNumberPadding")
-            AutoNumberResetOnDisc = reader.zny("TagAutoNumberResetOnDisc")
+        Public Shared Sub Load(reader As ApplicationSettings)
+            AutoNumberTrackCount = reader.GetBoolean("TagAutoNumberTrackCount")
+            AutoNumberTrackNumberPadding = reader.GetBoolean("TagAutoNumberTrackNumberPadding")
+            AutoNumberResetOnDisc = reader.GetBoolean("TagAutoNumberResetOnDisc")
         End Sub
 
-        Public Shared Sub Save(writer As XmlSettingsWriter)
-            writer.WriteElement("TagAutoNumberTrackCount", AutoNumberTrackCount)
-            writer.WriteElement("TagAutoNumberTrackNumberPadding", AutoNumberTrackNumberPadding)
-            writer.WriteElement("TagAutoNumberResetOnDisc", AutoNumberResetOnDisc)
+        Public Shared Sub Save(writer As XmlStreamWriter)
+            writer.WriteValue("TagAutoNumberTrackCount", AutoNumberTrackCount)
+            writer.WriteValue("TagAutoNumberTrackNumberPadding", AutoNumberTrackNumberPadding)
+            writer.WriteValue("TagAutoNumberResetOnDisc", AutoNumberResetOnDisc)
         End Sub
     End Class
 
@@ -50,38 +50,38 @@ Friend NotInheritable Class SettingsStore
         Public Shared ArtistTypes As Integer
         Public Shared Preview As Boolean
 
-        Public Shared Sub Load(reader As SettingsReader)
-            Category = reader.zob("ArtworkDownloaderCategory")
-            ArtistTypes = reader.zob("ArtworkDownloaderArtistTypes")
-            Preview = reader.zny("ArtworkDownloaderPreview")
+        Public Shared Sub Load(reader As ApplicationSettings)
+            Category = reader.GetInteger("ArtworkDownloaderCategory")
+            ArtistTypes = reader.GetInteger("ArtworkDownloaderArtistTypes")
+            Preview = reader.GetBoolean("ArtworkDownloaderPreview")
         End Sub
 
-        Public Shared Sub Save(writer As XmlSettingsWriter)
-            writer.WriteElement("ArtworkDownloaderCategory", Category)
-            writer.WriteElement("ArtworkDownloaderArtistTypes", ArtistTypes)
-            writer.WriteElement("ArtworkDownloaderPreview", Preview)
+        Public Shared Sub Save(writer As XmlStreamWriter)
+            writer.WriteValue("ArtworkDownloaderCategory", Category)
+            writer.WriteValue("ArtworkDownloaderArtistTypes", ArtistTypes)
+            writer.WriteValue("ArtworkDownloaderPreview", Preview)
         End Sub
     End Class
 
     Public NotInheritable Class DuplicateSettings
         Public Shared Fields As List(Of TagCode)
-        Public Shared Action As DuplicateAction
+        Public Shared Action As DuplicatesAction
         Public Shared IgnoreApostrophes As Boolean
 
-        Public Shared Sub Load(reader As SettingsReader)
+        Public Shared Sub Load(reader As ApplicationSettings)
             ' Load reads this key with ".int" appended, while Save passes the plain name with
             ' True; rename both together.
-            Fields = reader.zot("TagDuplicatesFields.int")
-            ' Stored as an Integer and cast back, so DuplicateAction values must keep their
+            Fields = reader.GetTagList("TagDuplicatesFields.int")
+            ' Stored as an Integer and cast back, so DuplicatesAction values must keep their
             ' numbers across saves.
-            Action = CType(reader.zob("TagDuplicatesAction"), DuplicateAction)
-            IgnoreApostrophes = reader.zny("TagDuplicatesIgnoreApos")
+            Action = CType(reader.GetInteger("TagDuplicatesAction"), DuplicatesAction)
+            IgnoreApostrophes = reader.GetBoolean("TagDuplicatesIgnoreApos")
         End Sub
 
-        Public Shared Sub Save(writer As XmlSettingsWriter)
-            writer.WriteElement("TagDuplicatesFields", Fields, True)
-            writer.WriteElement("TagDuplicatesAction", CInt(Action))
-            writer.WriteElement("TagDuplicatesIgnoreApos", IgnoreApostrophes)
+        Public Shared Sub Save(writer As XmlStreamWriter)
+            writer.WriteValue("TagDuplicatesFields", Fields, True)
+            writer.WriteValue("TagDuplicatesAction", CInt(Action))
+            writer.WriteValue("TagDuplicatesIgnoreApos", IgnoreApostrophes)
         End Sub
     End Class
 
@@ -89,14 +89,14 @@ Friend NotInheritable Class SettingsStore
         Public Shared AlertClipping As Boolean
         Public Shared LastAdjustment As Single
 
-        Public Shared Sub Load(reader As SettingsReader)
-            AlertClipping = reader.zny("AlertReplayGainClipping")
-            LastAdjustment = reader.zod("LastReplayGainAdjustment")
+        Public Shared Sub Load(reader As ApplicationSettings)
+            AlertClipping = reader.GetBoolean("AlertReplayGainClipping")
+            LastAdjustment = reader.GetSingle("LastReplayGainAdjustment")
         End Sub
 
-        Public Shared Sub Save(writer As XmlSettingsWriter)
-            writer.WriteElement("AlertReplayGainClipping", AlertClipping)
-            writer.WriteElement("LastReplayGainAdjustment", LastAdjustment)
+        Public Shared Sub Save(writer As XmlStreamWriter)
+            writer.WriteValue("AlertReplayGainClipping", AlertClipping)
+            writer.WriteValue("LastReplayGainAdjustment", LastAdjustment)
         End Sub
     End Class
 
@@ -105,19 +105,19 @@ Friend NotInheritable Class SettingsStore
         Public Shared SearchField As TagCode
         Public Shared ReplaceHistory As String
 
-        Public Shared Sub Load(reader As SettingsReader)
-            SearchHistory = reader.znw("sRpl_SearchHistory")
-            ' Read back with zoa; keep it matching the byte written in Save.
-            SearchField = reader.zoa("sRpl_SearchField")
-            ReplaceHistory = reader.znw("sRpl_ReplaceHistory")
+        Public Shared Sub Load(reader As ApplicationSettings)
+            SearchHistory = reader.GetString("sRpl_SearchHistory")
+            ' Read back with GetTagCode; keep it matching the byte written in Save.
+            SearchField = reader.GetTagCode("sRpl_SearchField")
+            ReplaceHistory = reader.GetString("sRpl_ReplaceHistory")
         End Sub
 
-        Public Shared Sub Save(writer As XmlSettingsWriter)
-            writer.WriteElement("sRpl_SearchHistory", SearchHistory)
+        Public Shared Sub Save(writer As XmlStreamWriter)
+            writer.WriteValue("sRpl_SearchHistory", SearchHistory)
             ' CByte throws OverflowException outside 0 to 255, so any TagCode saved here must fit
             ' in a byte.
-            writer.WriteElement("sRpl_SearchField", CByte(SearchField))
-            writer.WriteElement("sRpl_ReplaceHistory", ReplaceHistory)
+            writer.WriteValue("sRpl_SearchField", CByte(SearchField))
+            writer.WriteValue("sRpl_ReplaceHistory", ReplaceHistory)
         End Sub
     End Class
 
@@ -133,40 +133,40 @@ Friend NotInheritable Class SettingsStore
         Public Shared ReleaseTypeRemix As Boolean
         Public Shared ReleaseTypeCompilation As Boolean
 
-        Public Shared Sub Load(reader As SettingsReader)
-            AllowManualLyricsSearch = reader.zny("AutoTagAllowManualLyricsSearch")
-            ReleaseTypeRestrict = reader.zny("AutoTagReleaseTypeRestrict")
-            ReleaseTypeAlbum = reader.zny("AutoTagReleaseTypeAlbum")
-            ReleaseTypeLive = reader.zny("AutoTagReleaseTypeLive")
-            ReleaseTypeRemix = reader.zny("AutoTagReleaseTypeRemix")
-            ReleaseTypeCompilation = reader.zny("AutoTagReleaseTypeCompilation")
-            AddToLibrary = reader.zny("AutoTagAddToLibrary")
-            MissingOnly = reader.zny("AutoTagMissingOnly")
+        Public Shared Sub Load(reader As ApplicationSettings)
+            AllowManualLyricsSearch = reader.GetBoolean("AutoTagAllowManualLyricsSearch")
+            ReleaseTypeRestrict = reader.GetBoolean("AutoTagReleaseTypeRestrict")
+            ReleaseTypeAlbum = reader.GetBoolean("AutoTagReleaseTypeAlbum")
+            ReleaseTypeLive = reader.GetBoolean("AutoTagReleaseTypeLive")
+            ReleaseTypeRemix = reader.GetBoolean("AutoTagReleaseTypeRemix")
+            ReleaseTypeCompilation = reader.GetBoolean("AutoTagReleaseTypeCompilation")
+            AddToLibrary = reader.GetBoolean("AutoTagAddToLibrary")
+            MissingOnly = reader.GetBoolean("AutoTagMissingOnly")
             ' New lists replace the old ones, so references taken before Load keep the earlier
             ' contents.
             UpdateFields = New List(Of TagCode)
             ' Each stored byte becomes one TagCode, in stored order.
-            For Each tc As Byte In reader.zon("AutoTagUpdateFields.int")
+            For Each tc As Byte In reader.GetByteList("AutoTagUpdateFields.int")
                 UpdateFields.Add(CType(tc, TagCode))
             Next
             AlbumFields = New List(Of TagCode)
-            For Each tc As Byte In reader.zon("AutoTagAlbumFields.int")
+            For Each tc As Byte In reader.GetByteList("AutoTagAlbumFields.int")
                 AlbumFields.Add(CType(tc, TagCode))
             Next
         End Sub
 
-        Public Shared Sub Save(writer As XmlSettingsWriter)
-            writer.WriteElement("AutoTagAllowManualLyricsSearch", AllowManualLyricsSearch)
-            writer.WriteElement("AutoTagReleaseTypeRestrict", ReleaseTypeRestrict)
-            writer.WriteElement("AutoTagReleaseTypeAlbum", ReleaseTypeAlbum)
-            writer.WriteElement("AutoTagReleaseTypeLive", ReleaseTypeLive)
-            writer.WriteElement("AutoTagReleaseTypeRemix", ReleaseTypeRemix)
-            writer.WriteElement("AutoTagReleaseTypeCompilation", ReleaseTypeCompilation)
-            writer.WriteElement("AutoTagAddToLibrary", AddToLibrary)
-            writer.WriteElement("AutoTagMissingOnly", MissingOnly)
-            ' The True argument pairs with the ".int" keys that Load reads through zon.
-            writer.WriteElement("AutoTagUpdateFields", UpdateFields, True)
-            writer.WriteElement("AutoTagAlbumFields", AlbumFields, True)
+        Public Shared Sub Save(writer As XmlStreamWriter)
+            writer.WriteValue("AutoTagAllowManualLyricsSearch", AllowManualLyricsSearch)
+            writer.WriteValue("AutoTagReleaseTypeRestrict", ReleaseTypeRestrict)
+            writer.WriteValue("AutoTagReleaseTypeAlbum", ReleaseTypeAlbum)
+            writer.WriteValue("AutoTagReleaseTypeLive", ReleaseTypeLive)
+            writer.WriteValue("AutoTagReleaseTypeRemix", ReleaseTypeRemix)
+            writer.WriteValue("AutoTagReleaseTypeCompilation", ReleaseTypeCompilation)
+            writer.WriteValue("AutoTagAddToLibrary", AddToLibrary)
+            writer.WriteValue("AutoTagMissingOnly", MissingOnly)
+            ' The True argument pairs with the ".int" keys that Load reads through GetByteList.
+            writer.WriteValue("AutoTagUpdateFields", UpdateFields, True)
+            writer.WriteValue("AutoTagAlbumFields", AlbumFields, True)
         End Sub
     End Class
 End Class
