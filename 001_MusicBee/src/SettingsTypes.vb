@@ -182,3 +182,21 @@ Friend Enum AlbumTracksDisplayLocation As Integer
     Right = 3
     Disabled = None
 End Enum
+
+Namespace Controls
+    ''' <summary>
+    ''' Index of a panel's scroll bar in its state arrays: the Win32 SB_HORZ and SB_VERT codes.
+    ''' </summary>
+    Friend Enum BarOrientation As Integer
+        Horizontal = 0
+        Vertical = 1
+    End Enum
+End Namespace
+
+''' <summary>
+''' The text padding of a list's cells: both sides, or the left side only.
+''' </summary>
+Friend Enum ColumnPadding As Integer
+    LeftAndRight = 0
+    Left = 1
+End Enum

@@ -861,7 +861,7 @@ Partial Friend Class ListView
                 For index As Integer = 0 To sortingColumns.Length - 1
                     Dim sortColumn As ColumnSortOrder = sortingColumns(index)
                     Dim num As Integer
-                    If sortColumn.SortMethod = SortMethodType.Alphabetic Then
+                    If sortColumn.SortMethod = SortMethod.Default Then
                         ' Logical comparison puts "2" before "10".
                         num = Win32.StrCmpLogicalW(DirectCast(item1(0), String())(sortColumn.ColumnIndex), DirectCast(item2(0), String())(sortColumn.ColumnIndex))
                     Else
@@ -897,7 +897,7 @@ Partial Friend Class ListView
             Public OffsetX As Integer
             Public OffsetY As Integer
             Public State As ControlElementState
-            Public Owner As ListView.ListViewGrid.ma
+            Public Owner As ListView.ListViewGrid
 
             ''' <summary>
             ''' A Nothing source leaves every field at its default. Owner is never copied.

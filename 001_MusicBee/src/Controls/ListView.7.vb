@@ -57,7 +57,7 @@ Namespace Controls
       ''' The untyped enumerator always yields ascending order.
       ''' </summary>
       Private Function GetUntypedEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return GetEnumeratorSorted()
+        Return GetTypedEnumerator()
       End Function
 
 
@@ -88,7 +88,7 @@ Namespace Controls
       ''' </summary>
       Public Function GetEnumerator(ByVal sorted As Boolean) As IEnumerator(Of Integer)
         If sorted Then
-          Return GetEnumeratorSorted()
+          Return GetTypedEnumerator()
         ElseIf Not parent.grid.AllItemsSelected Then
           Return selectedIndices.GetEnumerator()
         Else

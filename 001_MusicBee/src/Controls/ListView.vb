@@ -65,18 +65,6 @@ Partial Friend Class ListView
 	Private newMousePos As Point
 	Private lastMousePos As Point
 
-	''' <summary>
-	''' DefaultValue only informs designers and property grids; it assigns nothing, so this field
-	''' starts as False until code sets it.
-	''' </summary>
-	<System.ComponentModel.DefaultValue(True)>
-	Public AutoHideScrollBars As Boolean
-	''' <summary>
-	''' As above, the attribute sets no value; the field starts at its type's zero value until
-	''' assigned.
-	''' </summary>
-	<System.ComponentModel.DefaultValue(2)>
-	Public ScrollBars As ScrollBars
 
 End Class
 End Namespace

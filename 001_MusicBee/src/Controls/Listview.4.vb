@@ -367,6 +367,65 @@ Partial Friend Class ListView
             End If
         End Sub
 
+        ''' <summary>
+        ''' Paints the rows that cross clipRect, through the shared drawing buffer: onto g, or,
+        ''' with g Nothing, only into the buffer, which OnScroll then shows itself. Rows past the
+        ''' last item get no columns, so only their padding is filled.
+        ''' </summary>
+        Private Sub DrawGridPanel(ByVal g As Graphics, ByVal clipRect As Rectangle)
+            Dim painter As New Win32.BitmapGraphicHandler(Sub(bufferGraphics As Graphics) DrawGridRows(bufferGraphics, clipRect))
+            If g Is Nothing Then
+                Win32.drawingBuffer.SetImage(painter, Me.ClientRectangle)
+            Else
+                Win32.drawingBuffer.Render(g, painter, Me.ClientRectangle, clipRect)
+            End If
+        End Sub
+
+        Private Sub DrawGridRows(ByVal g As Graphics, ByVal clipRect As Rectangle)
+            SyncLock drawingLock
+                Dim rowHeight As Integer = Me.ItemHeight
+                Dim rowStartIndex As Integer = Me.TopIndex + Math.Max(0, clipRect.Top) \ rowHeight
+                Dim rowEndIndex As Integer = Me.TopIndex + Math.Max(0, clipRect.Bottom - 1) \ rowHeight
+                ' The columns that cross the clip, laid out from the horizontal scroll offset.
+                Dim cols As ColumnHeader() = adg.Columns
+                Dim columnStartIndex As Integer = -1, columnEndIndex As Integer = -1
+                Dim columnsLeft As Integer = 0
+                Dim x As Integer = -Me.AutoScrollPosition.X
+                For i As Integer = 0 To cols.Length - 1
+                    If x + cols(i).Width > clipRect.Left AndAlso x < clipRect.Right AndAlso cols(i).Width > 0 Then
+                        If columnStartIndex = -1 Then
+                            columnStartIndex = i
+                            columnsLeft = x
+                        End If
+                        columnEndIndex = i
+                    End If
+                    x += cols(i).Width
+                Next
+                Dim columnsRight As Integer = If(columnEndIndex = -1, Math.Max(x, clipRect.Left), x)
+                If columnStartIndex = -1 Then columnsLeft = columnsRight
+                OnDrawGridStarting(rowStartIndex, rowEndIndex)
+                Using fillBrush As New SolidBrush(adg.RowColors.Default.BackColor)
+                    For rowIndex As Integer = rowStartIndex To rowEndIndex
+                        Dim y As Integer = (rowIndex - Me.TopIndex) * rowHeight
+                        Dim rightPaddingBounds As New Rectangle(Math.Max(columnsRight, clipRect.Left), y, Math.Max(0, clipRect.Right - Math.Max(columnsRight, clipRect.Left)), rowHeight)
+                        Dim state As ControlElementState = ControlElementState.Default
+                        If Not Me.Enabled Then
+                            state = ControlElementState.Disabled
+                        ElseIf rowIndex < Me.ItemCount AndAlso Me.SelectedIndices(rowIndex) Then
+                            state = If(Me.Focused, ControlElementState.Highlight, ControlElementState.LowLight)
+                        End If
+                        If rowIndex < Me.ItemCount Then
+                            OnDrawItem(g, rowIndex, New Rectangle(columnsLeft, y, columnsRight - columnsLeft, rowHeight), columnStartIndex, columnEndIndex, fillBrush, state, rightPaddingBounds)
+                        Else
+                            OnDrawItem(g, rowIndex, New Rectangle(columnsLeft, y, 0, rowHeight), -1, -1, fillBrush, state, New Rectangle(Math.Min(columnsLeft, clipRect.Left), y, clipRect.Right - Math.Min(columnsLeft, clipRect.Left), rowHeight))
+                        End If
+                    Next
+                End Using
+                OnDrawGridEnding()
+            End SyncLock
+            OnDrawGridCompleted()
+        End Sub
+
         Protected Overridable Sub OnDrawGridStarting(ByVal rowStartIndex As Integer, ByVal rowEndIndex As Integer)
         End Sub
 
@@ -701,7 +760,7 @@ Partial Friend Class ListView
                             ' Left and Right scroll by 10 DPI-scaled pixels and leave the
                             ' selection alone.
                             delta = 0
-                            If Me(ScrollOrientation.HorizontalScroll) Then
+                            If Me.ScrollBarVisible(ScrollOrientation.HorizontalScroll) Then
                                 If Me.AutoScrollPosition.X > 0 Then
                                     Me.AutoScrollPosition = New Point(If(Me.AutoScrollPosition.X < Display.DpiScaledPx(10), 0, Me.AutoScrollPosition.X - Display.DpiScaledPx(10)), Me.AutoScrollPosition.Y)
                                 End If
@@ -709,7 +768,7 @@ Partial Friend Class ListView
                             Exit Select
                         Case Keys.Right
                             delta = 0
-                            If Me(ScrollOrientation.HorizontalScroll) Then
+                            If Me.ScrollBarVisible(ScrollOrientation.HorizontalScroll) Then
                                 Me.AutoScrollPosition = New Point(Me.AutoScrollPosition.X + Display.DpiScaledPx(10), Me.AutoScrollPosition.Y)
                             End If
                             Exit Select

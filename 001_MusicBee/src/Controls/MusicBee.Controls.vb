@@ -492,7 +492,7 @@ Namespace Controls
       End If
 
       RecalcColumnsWidth()
-      If grid(ScrollOrientation.HorizontalScroll) Then
+      If grid.ScrollBarVisible(ScrollOrientation.HorizontalScroll) Then
         MusicBeeApplication.Invoke(New MethodInvoker(Sub()
                                                        grid.AutoScrollSize = New Size(calculatedColumnsWidth, ItemCount)
                                                      End Sub))
@@ -546,7 +546,7 @@ Namespace Controls
     End Sub
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
-      Dim headerPainter As New Win32.BitmapGraphicHandler(AddressOf qk)
+      Dim headerPainter As New Win32.BitmapGraphicHandler(AddressOf PaintColumnsHeaderBackground)
       ' The header is painted when shown or padded, 1 px taller when borders are drawn.
       If ShowHeader OrElse Header.BottomPadding > 0 Then
         Win32.drawingBuffer.Render(e.Graphics, headerPainter, New Rectangle(0, 0, Width, If(Not ShowBorders, ColumnsHeaderHeight, ColumnsHeaderHeight + 1)), e.ClipRectangle)

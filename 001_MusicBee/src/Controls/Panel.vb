@@ -171,8 +171,8 @@ Namespace Controls
 
             SetClientRectangle()
 
-            Dim bothBarsDisplayed As Boolean = scrollBarState(Orientation.Vertical) > 1 AndAlso
-                                          scrollBarState(Orientation.Horizontal) > 1
+            Dim bothBarsDisplayed As Boolean = scrollBarState(BarOrientation.Vertical) > 1 AndAlso
+                                          scrollBarState(BarOrientation.Horizontal) > 1
 
             For i As Integer = 0 To 1
                 If scrollAllowed(i) Then ConfigureScrollBar(i, bothBarsDisplayed)
@@ -188,7 +188,7 @@ Namespace Controls
             UpdateColors()
 
             ' The vertical bar's margin follows the panel's margin.
-            If skinnedScrollBars(Orientation.Vertical) IsNot Nothing Then skinnedScrollBars(Orientation.Vertical).Margin = Margin
+            If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then skinnedScrollBars(BarOrientation.Vertical).Margin = Margin
 
         End Sub
 
@@ -276,7 +276,7 @@ Namespace Controls
             backgroundImageDisposable = False
 
             ' Only the vertical bar draws over the background image.
-            If skinnedScrollBars(Orientation.Vertical) IsNot Nothing Then skinnedScrollBars(Orientation.Vertical).SetBackgroundImage(image, sourceLocation, sliderColor)
+            If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then skinnedScrollBars(BarOrientation.Vertical).SetBackgroundImage(image, sourceLocation, sliderColor)
         End Sub
 
 
@@ -413,7 +413,7 @@ Namespace Controls
 
         Public ReadOnly Property ScrollBarBounds() As Rectangle
             Get
-                If skinnedScrollBars(Orientation.Vertical) Is Nothing Then
+                If skinnedScrollBars(BarOrientation.Vertical) Is Nothing Then
                     ' Without a skinned bar, the slider height is estimated from the visible share
                     ' of the content over the track between two arrow buttons. Y is the scroll
                     ' position value, not a pixel offset. Example: Height 300, AutoScrollHeight
@@ -423,7 +423,7 @@ Namespace Controls
                                          SystemInformation.VerticalScrollBarWidth,
                                          CInt(Height / AutoScrollHeight * (Height - SystemInformation.VerticalScrollBarWidth * 2)))
                 Else
-                    Return skinnedScrollBars(Orientation.Vertical).GetSliderBounds()
+                    Return skinnedScrollBars(BarOrientation.Vertical).GetSliderBounds()
                 End If
             End Get
         End Property
@@ -448,12 +448,12 @@ Namespace Controls
             End If
 
             If scrollBarMaxValue Is Nothing Then scrollBarMaxValue = Me.scrollBarMaxValue
-            Dim barState() As BarState = GetScrollBarsState(scrollBarMaxValue)
+            Dim barStates() As BarState = GetScrollBarsState(scrollBarMaxValue)
 
-            clientRect.Size = New Size(If(barState(1) = BarState.Hidden, clientRect.Width, clientRect.Width - scrollBarVerticalWidth), _
-                                     If(barState(0) = BarState.Hidden, clientRect.Height, clientRect.Height - GuiSettings.HorizontalScrollBarHeight))
+            clientRect.Size = New Size(If(barStates(1) = BarState.Hidden, clientRect.Width, clientRect.Width - scrollBarVerticalWidth), _
+                                     If(barStates(0) = BarState.Hidden, clientRect.Height, clientRect.Height - GuiSettings.HorizontalScrollBarHeight))
 
-            Return barState
+            Return barStates
         End Function
 
         Public Sub SetHeight(height As Integer)
@@ -466,7 +466,7 @@ Namespace Controls
         End Sub
 
         Public Sub ResetScrollBarMousePosition(pt As Point)
-            If skinnedScrollBars(Orientation.Vertical) IsNot Nothing Then skinnedScrollBars(Orientation.Vertical).ResetMousePosition(pt)
+            If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then skinnedScrollBars(BarOrientation.Vertical).ResetMousePosition(pt)
         End Sub
 
 
@@ -480,28 +480,28 @@ Namespace Controls
 
 
         Public Sub SuppressScrollBarVisibility(ByVal suppress As Boolean)
-            Dim current As Boolean = scrollBarSuppressed(Orientation.Vertical)
-            scrollBarSuppressed(Orientation.Vertical) = suppress
+            Dim current As Boolean = scrollBarSuppressed(BarOrientation.Vertical)
+            scrollBarSuppressed(BarOrientation.Vertical) = suppress
 
-            If scrollBarSuppressed(Orientation.Vertical) <> current AndAlso IsHandleCreated Then
+            If scrollBarSuppressed(BarOrientation.Vertical) <> current AndAlso IsHandleCreated Then
                 SetClientRectangle()
-                ConfigureScrollBar(Orientation.Vertical, False)
+                ConfigureScrollBar(BarOrientation.Vertical, False)
             End If
         End Sub
 
         Public Sub SetScrollbarHidden()
-            If skinnedScrollBars(Orientation.Vertical) IsNot Nothing Then skinnedScrollBars(Orientation.Vertical).Visible = False
+            If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then skinnedScrollBars(BarOrientation.Vertical).Visible = False
         End Sub
 
         Private Sub SetScrollBars()
             ' ScrollBars is None 0, Horizontal 1, Vertical 2, Both 3, so 2 or more means vertical.
             ' A horizontal bar is allowed only with Both. Horizontal alone gives no bars.
             verticalScrollBarAllowed = CInt(ScrollBars) >= 2
-            scrollAllowed(Orientation.Vertical) = verticalScrollBarAllowed
+            scrollAllowed(BarOrientation.Vertical) = verticalScrollBarAllowed
 
             horizontalScrollBarAllowed = ScrollBars = System.Windows.Forms.ScrollBars.Both
             horizontalScrollBarEnabled = horizontalScrollBarAllowed
-            scrollAllowed(Orientation.Horizontal) = horizontalScrollBarAllowed
+            scrollAllowed(BarOrientation.Horizontal) = horizontalScrollBarAllowed
 
             If Not visibleControlBounds.IsEmpty Then Bounds = visibleControlBounds
 
@@ -527,13 +527,13 @@ Namespace Controls
 
             If verticalScrollBarAllowed Then
                 clientPanel.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
-                verticalScrollBarAllowed = False : scrollAllowed(Orientation.Vertical) = False
+                verticalScrollBarAllowed = False : scrollAllowed(BarOrientation.Vertical) = False
             End If
 
             If horizontalScrollBarAllowed Then
                 ' Both replaces the Vertical value set just above.
                 clientPanel.ScrollBars = System.Windows.Forms.ScrollBars.Both
-                horizontalScrollBarAllowed = False : scrollAllowed(Orientation.Horizontal) = False
+                horizontalScrollBarAllowed = False : scrollAllowed(BarOrientation.Horizontal) = False
             End If
 
             ' Adding a control to another collection removes it from this one, so the children are
@@ -554,7 +554,7 @@ Namespace Controls
         End Sub
 
         Private Function GetScrollBarsState(scrollBarMaxValue() As Integer) As BarState()
-            Dim barState() As BarState = {BarState.Hidden, BarState.Hidden}
+            Dim barStates() As BarState = {BarState.Hidden, BarState.Hidden}
 
             Dim rect As Rectangle = New Rectangle(0, Margin.Top, Width, Height - Margin.Vertical)
             If ShowBorders Then
@@ -568,27 +568,27 @@ Namespace Controls
             ' Showing either bar takes space from the other, so both are enabled when each axis
             ' still overflows after losing room to the other bar. The vertical comparison counts
             ' rows, not pixels.
-            If horizontalScrollBarEnabled AndAlso verticalScrollBarAllowed AndAlso scrollBarMaxValue(Orientation.Horizontal) >= clientPaneRectWidth - scrollBarVerticalWidth AndAlso scrollBarMaxValue(Orientation.Vertical) >= (clientPaneRectHeight - GuiSettings.HorizontalScrollBarHeight) \ verticalScrollItemHeight Then
-                barState(Orientation.Horizontal) = BarState.Enabled
-                barState(Orientation.Vertical) = BarState.Enabled
+            If horizontalScrollBarEnabled AndAlso verticalScrollBarAllowed AndAlso scrollBarMaxValue(BarOrientation.Horizontal) >= clientPaneRectWidth - scrollBarVerticalWidth AndAlso scrollBarMaxValue(BarOrientation.Vertical) >= (clientPaneRectHeight - GuiSettings.HorizontalScrollBarHeight) \ verticalScrollItemHeight Then
+                barStates(BarOrientation.Horizontal) = BarState.Enabled
+                barStates(BarOrientation.Vertical) = BarState.Enabled
             Else
                 ' scrollBarMaxValue is content size minus 1, so a bar appears only when content
                 ' exceeds the space. Example: content 501 px wide in 500 px gives max 500, which
                 ' is 500 or more, so the bar shows. Content of 500 px does not. When bars are not
                 ' auto-hidden, the vertical bar's width is always reserved.
-                If horizontalScrollBarEnabled AndAlso scrollBarMaxValue(Orientation.Horizontal) >= If(AutoHideScrollBars, clientPaneRectWidth, clientPaneRectWidth - scrollBarVerticalWidth) Then
-                    barState(Orientation.Horizontal) = BarState.Enabled
-                    If verticalScrollBarAllowed AndAlso Not AutoHideScrollBars Then barState(Orientation.Vertical) = BarState.NotEnabled
-                ElseIf verticalScrollBarAllowed AndAlso scrollBarMaxValue(Orientation.Vertical) >= clientPaneRectHeight \ verticalScrollItemHeight Then
-                    barState(Orientation.Vertical) = BarState.Enabled
+                If horizontalScrollBarEnabled AndAlso scrollBarMaxValue(BarOrientation.Horizontal) >= If(AutoHideScrollBars, clientPaneRectWidth, clientPaneRectWidth - scrollBarVerticalWidth) Then
+                    barStates(BarOrientation.Horizontal) = BarState.Enabled
+                    If verticalScrollBarAllowed AndAlso Not AutoHideScrollBars Then barStates(BarOrientation.Vertical) = BarState.NotEnabled
+                ElseIf verticalScrollBarAllowed AndAlso scrollBarMaxValue(BarOrientation.Vertical) >= clientPaneRectHeight \ verticalScrollItemHeight Then
+                    barStates(BarOrientation.Vertical) = BarState.Enabled
                 ElseIf verticalScrollBarAllowed AndAlso Not AutoHideScrollBars Then
-                    barState(Orientation.Vertical) = BarState.NotEnabled
+                    barStates(BarOrientation.Vertical) = BarState.NotEnabled
                 End If
             End If
 
             ' Suppression overrides every other rule for the vertical bar.
-            If scrollBarSuppressed(Orientation.Vertical) Then barState(Orientation.Vertical) = BarState.Hidden
-            Return barState
+            If scrollBarSuppressed(BarOrientation.Vertical) Then barStates(BarOrientation.Vertical) = BarState.Hidden
+            Return barStates
         End Function
 
         Protected Sub SetHorizontalScrollBarEnabled(enabled As Boolean)
@@ -608,14 +608,14 @@ Namespace Controls
         <Browsable(False)> _
         Public ReadOnly Property HorizontalScrollBar() As BarState
             Get
-                Return scrollBarState(Orientation.Horizontal)
+                Return scrollBarState(BarOrientation.Horizontal)
             End Get
         End Property
 
         <Browsable(False)> _
         Public ReadOnly Property VerticalScrollBar() As BarState
             Get
-                Return scrollBarState(Orientation.Vertical)
+                Return scrollBarState(BarOrientation.Vertical)
             End Get
         End Property
 
@@ -629,20 +629,20 @@ Namespace Controls
         End Sub
 
         Protected Overrides Sub OnLocationChanged(e As EventArgs)
-            If skinnedScrollBars(Orientation.Vertical) IsNot Nothing Then skinnedScrollBars(Orientation.Vertical).Location = New Point(Left + clientRect.Width + If(Not ShowBorders, 0, 1), Top + If(Not ShowBorders, 0, 1))
-            If skinnedScrollBars(Orientation.Horizontal) IsNot Nothing Then skinnedScrollBars(Orientation.Horizontal).Location = New Point(Left, Top + clientRect.Height)
+            If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then skinnedScrollBars(BarOrientation.Vertical).Location = New Point(Left + clientRect.Width + If(Not ShowBorders, 0, 1), Top + If(Not ShowBorders, 0, 1))
+            If skinnedScrollBars(BarOrientation.Horizontal) IsNot Nothing Then skinnedScrollBars(BarOrientation.Horizontal).Location = New Point(Left, Top + clientRect.Height)
         End Sub
 
         Protected Sub ConfigureLayout()
-            Dim barState() As BarState = SetClientRectangle()
+            Dim barStates() As BarState = SetClientRectangle()
 
             If verticalScrollBarAllowed Then
-                Dim bothBarsDisplayed As Boolean = barState(Orientation.Vertical) > 1 AndAlso _
-                                                   barState(Orientation.Horizontal) > 1
+                Dim bothBarsDisplayed As Boolean = barStates(BarOrientation.Vertical) > 1 AndAlso _
+                                                   barStates(BarOrientation.Horizontal) > 1
 
                 For i As Integer = 0 To 1
                     If scrollAllowed(i) Then
-                        If barState(i) <> BarState.Hidden OrElse scrollBarState(i) <> BarState.Hidden Then
+                        If barStates(i) <> BarState.Hidden OrElse scrollBarState(i) <> BarState.Hidden Then
                             ConfigureScrollBar(i, bothBarsDisplayed)
                         ElseIf firstInitialisation Then
                             If skinnedScrollBars(i) IsNot Nothing Then skinnedScrollBars(i).Visible = False
@@ -675,22 +675,22 @@ Namespace Controls
         End Sub
 
         Public Overrides Sub AddControl(parent As Control)
-            If skinnedScrollBars(Orientation.Horizontal) IsNot Nothing Then
-                parent.Controls.Add(skinnedScrollBars(Orientation.Horizontal))
-                skinnedScrollBars(Orientation.Horizontal).BringToFront()
+            If skinnedScrollBars(BarOrientation.Horizontal) IsNot Nothing Then
+                parent.Controls.Add(skinnedScrollBars(BarOrientation.Horizontal))
+                skinnedScrollBars(BarOrientation.Horizontal).BringToFront()
             End If
 
-            If skinnedScrollBars(Orientation.Vertical) IsNot Nothing Then
-                parent.Controls.Add(skinnedScrollBars(Orientation.Vertical))
-                skinnedScrollBars(Orientation.Vertical).BringToFront()
+            If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then
+                parent.Controls.Add(skinnedScrollBars(BarOrientation.Vertical))
+                skinnedScrollBars(BarOrientation.Vertical).BringToFront()
             End If
             MyBase.AddControl(parent)
         End Sub
 
         Public Overrides Sub RemoveControlFromParent()
             If Parent Is Nothing Then Return
-            If skinnedScrollBars(Orientation.Horizontal) IsNot Nothing Then Parent.Controls.Remove(skinnedScrollBars(Orientation.Horizontal))
-            If skinnedScrollBars(Orientation.Vertical) IsNot Nothing Then Parent.Controls.Remove(skinnedScrollBars(Orientation.Vertical))
+            If skinnedScrollBars(BarOrientation.Horizontal) IsNot Nothing Then Parent.Controls.Remove(skinnedScrollBars(BarOrientation.Horizontal))
+            If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then Parent.Controls.Remove(skinnedScrollBars(BarOrientation.Vertical))
             MyBase.RemoveControlFromParent()
         End Sub
 
@@ -698,8 +698,8 @@ Namespace Controls
         Protected Overrides Sub OnVisibleChanged(e As EventArgs)
             MyBase.OnVisibleChanged(e)
 
-            If skinnedScrollBars(Orientation.Horizontal) IsNot Nothing Then skinnedScrollBars(Orientation.Horizontal).Visible = Visible AndAlso scrollBarState(Orientation.Horizontal) <> BarState.Hidden
-            If skinnedScrollBars(Orientation.Vertical) IsNot Nothing Then skinnedScrollBars(Orientation.Vertical).Visible = Visible AndAlso scrollBarState(Orientation.Vertical) <> BarState.Hidden
+            If skinnedScrollBars(BarOrientation.Horizontal) IsNot Nothing Then skinnedScrollBars(BarOrientation.Horizontal).Visible = Visible AndAlso scrollBarState(BarOrientation.Horizontal) <> BarState.Hidden
+            If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then skinnedScrollBars(BarOrientation.Vertical).Visible = Visible AndAlso scrollBarState(BarOrientation.Vertical) <> BarState.Hidden
         End Sub
 
         Public Overloads Sub Invalidate(ByVal invalidateChildren As Boolean)
@@ -729,12 +729,12 @@ Namespace Controls
                     ' allowed orientations are updated. Before the handle exists the value is only
                     ' stored.
                     Dim scrollBarMaxValue() As Integer = {Value.Width - 1, Value.Height - 1}
-                    Dim barState() As BarState = SetClientRectangle(scrollBarMaxValue)
+                    Dim barStates() As BarState = SetClientRectangle(scrollBarMaxValue)
 
                     For i As Integer = 0 To 1
                         If Not scrollAllowed(i) Then Continue For
                         Me.scrollBarMaxValue(i) = scrollBarMaxValue(i)
-                        If IsHandleCreated Then ConfigureScrollBar(i, barState(Orientation.Vertical) <> BarState.Hidden AndAlso barState(Orientation.Horizontal) <> BarState.Hidden)
+                        If IsHandleCreated Then ConfigureScrollBar(i, barStates(BarOrientation.Vertical) <> BarState.Hidden AndAlso barStates(BarOrientation.Horizontal) <> BarState.Hidden)
                     Next
                 End If
             End Set
@@ -764,7 +764,7 @@ Namespace Controls
 
             ' The horizontal page is in pixels. The vertical page is in whole items. Example:
             ' usable height 290 with verticalScrollItemHeight 20 gives a page of 14 rows.
-            scrollBarPageSize(orientation) = If(orientation = Orientation.Horizontal, rect.Width, rect.Height \ verticalScrollItemHeight)
+            scrollBarPageSize(orientation) = If(orientation = BarOrientation.Horizontal, rect.Width, rect.Height \ verticalScrollItemHeight)
 
             ' This keeps position + page <= max + 1 after a resize. Example: max 99, page 14,
             ' position 95 is pulled back to 86 and reported through OnScroll. When everything
@@ -778,14 +778,14 @@ Namespace Controls
             ' AndAlso binds tighter than OrElse. The bar is hidden when suppressed, or when the
             ' content fits and either auto-hide is on or the bar is horizontal. A horizontal bar
             ' is never shown disabled.
-            Dim customPanelHide As Boolean = scrollBarSuppressed(orientation) OrElse (AutoHideScrollBars OrElse orientation = Orientation.Horizontal) AndAlso scrollBarMaxValue(orientation) < scrollBarPageSize(orientation)
+            Dim customPanelHide As Boolean = scrollBarSuppressed(orientation) OrElse (AutoHideScrollBars OrElse orientation = BarOrientation.Horizontal) AndAlso scrollBarMaxValue(orientation) < scrollBarPageSize(orientation)
             Dim temporarilyRemove As Boolean = False
 
             Dim thumbBounds As Rectangle
             Dim bothBarsDisplayed2 As Boolean
             If Not customPanelHide AndAlso (Not CurrentTheme.Settings.UseNativeScrollBars OrElse ScrollBarDrawOnPicture) Then
 
-                If orientation = Orientation.Vertical Then
+                If orientation = BarOrientation.Vertical Then
                     bothBarsDisplayed2 = bothBarsDisplayed
                     If ScrollBarAlignment = Side.Left Then
                         thumbBounds = New Rectangle(Left, Top, scrollBarVerticalWidth, clientRect.Height)
@@ -922,7 +922,7 @@ Namespace Controls
         Public Property AutoScrollPosition() As Point
             Get
                 If clientPanel IsNot Nothing Then Return clientPanel.AutoScrollPosition
-                Return New Point(scrollBarPosition(Orientation.Horizontal), scrollBarPosition(Orientation.Vertical))
+                Return New Point(scrollBarPosition(BarOrientation.Horizontal), scrollBarPosition(BarOrientation.Vertical))
             End Get
             Set(ByVal Value As Point)
                 SetAutoScrollPosition(Value, ScrollSourceType.Application)
@@ -952,7 +952,7 @@ Namespace Controls
         Public ReadOnly Property HorizontalScrollPosition() As Integer
             Get
                 If clientPanel IsNot Nothing Then Return clientPanel.HorizontalScrollPosition
-                Return scrollBarPosition(Orientation.Horizontal)
+                Return scrollBarPosition(BarOrientation.Horizontal)
             End Get
         End Property
 
@@ -961,7 +961,7 @@ Namespace Controls
         Public Property VerticalScrollPosition() As Integer
             Get
                 If clientPanel IsNot Nothing Then Return clientPanel.VerticalScrollPosition
-                Return scrollBarPosition(Orientation.Vertical)
+                Return scrollBarPosition(BarOrientation.Vertical)
             End Get
             Set(ByVal value As Integer)
                 SetVerticalScrollPosition(value, ScrollSourceType.Application)
@@ -972,7 +972,7 @@ Namespace Controls
             ' Setting the current value again is ignored, so no scroll is started and no event is
             ' raised.
             If value = VerticalScrollPosition Then Return
-            SetAutoScrollPosition(New Point(scrollBarPosition(Orientation.Horizontal), value), source)
+            SetAutoScrollPosition(New Point(scrollBarPosition(BarOrientation.Horizontal), value), source)
         End Sub
 
         Protected Function GetMouseWheelVerticalScrollPosition() As Integer
@@ -999,7 +999,7 @@ Namespace Controls
             End If
 
             ' The wheel does nothing unless the vertical bar is allowed and enabled.
-            If Not verticalScrollBarAllowed OrElse Not scrollBarState(Orientation.Vertical) = BarState.Enabled Then Return
+            If Not verticalScrollBarAllowed OrElse Not scrollBarState(BarOrientation.Vertical) = BarState.Enabled Then Return
 
             ' The accumulated wheel delta is discarded when the direction reverses, or when more
             ' than 1000 ms have passed. Ticks are 100 ns, so dividing by 10000 gives ms.
@@ -1023,7 +1023,7 @@ Namespace Controls
                 ' positive move, down the list. With Alt held the step is a third of
                 ' ScrollMouseWheelIncrement, but never less than 1. Example: 9 gives 3, and
                 ' anything up to 3 gives 1.
-                SetScrollBarPosition(Orientation.Vertical, ScrollEventType.ThumbPosition, -(iterations * If(ModifierKeys = Keys.Alt, If(ScrollMouseWheelIncrement <= 3, 1, ScrollMouseWheelIncrement \ 3), ScrollMouseWheelIncrement)), ScrollSourceType.UserMouseWheel)
+                SetScrollBarPosition(BarOrientation.Vertical, ScrollEventType.ThumbPosition, -(iterations * If(ModifierKeys = Keys.Alt, If(ScrollMouseWheelIncrement <= 3, 1, ScrollMouseWheelIncrement \ 3), ScrollMouseWheelIncrement)), ScrollSourceType.UserMouseWheel)
             End If
         End Sub
 
@@ -1047,10 +1047,10 @@ Namespace Controls
                     ' The low word of wParam is the SB_ code. Its values match ScrollEventType, so
                     ' it is cast directly. Source Application means these moves are never
                     ' animated.
-                    SetScrollBarPosition(Orientation.Horizontal, CType(m.WParam.ToInt32 And &HFFFF, ScrollEventType), 0, ScrollSourceType.Application)
+                    SetScrollBarPosition(BarOrientation.Horizontal, CType(m.WParam.ToInt32 And &HFFFF, ScrollEventType), 0, ScrollSourceType.Application)
                     Return
                 Case &H115      'WM_VSCROLL
-                    SetScrollBarPosition(Orientation.Vertical, CType(m.WParam.ToInt32 And &HFFFF, ScrollEventType), 0, ScrollSourceType.Application)
+                    SetScrollBarPosition(BarOrientation.Vertical, CType(m.WParam.ToInt32 And &HFFFF, ScrollEventType), 0, ScrollSourceType.Application)
                     Return
 
                 Case &H85     'WM_NCPAINT
@@ -1061,7 +1061,7 @@ Namespace Controls
                     Return
 
                 Case &H20A    'WM_MOUSEWHEEL
-                    If Not verticalScrollBarAllowed OrElse Not scrollBarState(Orientation.Vertical) = BarState.Enabled Then
+                    If Not verticalScrollBarAllowed OrElse Not scrollBarState(BarOrientation.Vertical) = BarState.Enabled Then
                         MyBase.WndProc(m)
                         Return
                     End If
@@ -1486,7 +1486,7 @@ Namespace Controls
                 sliderPosition = If(maximumPosition < pageSize, 0, If(sliderPosition <= maximumPosition + 1 - pageSize, sliderPosition, maximumPosition + 1 - pageSize))
                 Me.sliderPosition = sliderPosition
 
-                If orientation = Orientation.Vertical Then
+                If orientation = BarOrientation.Vertical Then
 
                     Dim scrollHeight As Integer = bounds.Height - Margin.Vertical - thumbSize * 2
                     ' With both bars shown, the vertical bar extends over the corner box, so its
@@ -1597,7 +1597,7 @@ Namespace Controls
                                         backgroundImage.Render(g, rect, New Point(backgroundImageSourceLocation.X + bounds.X - parentPanel.Bounds.X, backgroundImageSourceLocation.Y + bounds.Y - parentPanel.Bounds.Y))
 
                                     Else
-                                        Using brush As New Drawing2D.LinearGradientBrush(New Rectangle(0, 0, bounds.Width, bounds.Height), colors.Background.BackColor, colors.Background.BackColor2, If(orientation = Orientation.Vertical, Drawing2D.LinearGradientMode.Horizontal, Drawing2D.LinearGradientMode.Vertical))
+                                        Using brush As New Drawing2D.LinearGradientBrush(New Rectangle(0, 0, bounds.Width, bounds.Height), colors.Background.BackColor, colors.Background.BackColor2, If(orientation = BarOrientation.Vertical, Drawing2D.LinearGradientMode.Horizontal, Drawing2D.LinearGradientMode.Vertical))
                                             g.FillRectangle(brush, 0, 0, bounds.Width, bounds.Height)
                                         End Using
 
@@ -1605,7 +1605,7 @@ Namespace Controls
 
                                         If Not CurrentTheme.Settings.ScrollBarEffectiveNoArrows AndAlso maximumPosition >= pageSize Then
 
-                                            If orientation = Orientation.Vertical Then
+                                            If orientation = BarOrientation.Vertical Then
 
                                                 Dim thumbBottom As Integer = If(Not showOverlapBox, bounds.Height, bounds.Height - GuiSettings.HorizontalScrollBarHeight)
 
@@ -1691,7 +1691,7 @@ Namespace Controls
                                     g.PixelOffsetMode = Drawing2D.PixelOffsetMode.Half
                                     g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
 
-                                    If orientation = Orientation.Vertical Then
+                                    If orientation = BarOrientation.Vertical Then
 
                                         If backgroundImage Is Nothing Then
                                             Using brush As New Drawing2D.LinearGradientBrush(New Rectangle(sliderBounds.X, sliderBounds.Y, sliderBounds.Width, 1), sliderColors.BackColor, sliderColors.BackColor2, Drawing2D.LinearGradientMode.Horizontal)
@@ -1830,7 +1830,7 @@ Namespace Controls
                     lastMouseDownSliderBarOffset = lastMousePos.Y - sliderBounds.Top - scrollableBounds.Top
                 End If
 
-                If orientation = Orientation.Vertical Then
+                If orientation = BarOrientation.Vertical Then
                     If Margin.Top > 0 AndAlso lastMousePos.Y < Margin.Top Then
                         StopMouseRepeatTimer()
                         RaiseEvent ButtonClick(Me, EventArgs.Empty)
