@@ -38,6 +38,22 @@ Namespace Media
     End Property
 
     ''' <summary>
+    ''' A number standing for the linked file (0 for none), to find the files linked to one
+    ''' picture file quickly; the case of the path does not count.
+    ''' </summary>
+    Public ReadOnly Property LinkedFileUrlId As Integer
+      Get
+        Return GetLinkedFileUrlId(LinkedFileUrl)
+      End Get
+    End Property
+
+    Public Shared Function GetLinkedFileUrlId(ByVal url As Url) As Integer
+      If url.IsEmpty Then Return 0
+      Dim id As Integer = StringComparer.OrdinalIgnoreCase.GetHashCode(url.Location)
+      Return If(id = 0, 1, id)
+    End Function
+
+    ''' <summary>
     ''' The linked picture file, with a relative link resolved against the folder of the file.
     ''' Empty when the picture is not linked.
     ''' </summary>
@@ -105,6 +121,29 @@ Namespace Media
         Return GetMimeType(Data)
       End Get
     End Property
+
+    Public ReadOnly Property Encoding As ImageEncoding
+      Get
+        If Data.IsNothing Then Return ImageEncoding.Invalid
+        Select Case MimeType
+          Case "image/png" : Return ImageEncoding.Png
+          Case "image/gif" : Return ImageEncoding.Gif
+          Case "image/bmp" : Return ImageEncoding.Bmp
+        End Select
+        Return If(Data.Length >= 2 AndAlso Data.Value(0) = &HFF AndAlso Data.Value(1) = &HD8, ImageEncoding.Jpeg, ImageEncoding.Unknown)
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' The image as a bitmap of its own (it does not hold on to the data).
+    ''' </summary>
+    Public Function ToBitmap() As Bitmap
+      Using stream As New IO.MemoryStream(Data.Value, 0, Data.Length, False)
+        Using image As Image = Image.FromStream(stream)
+          Return New Bitmap(image)
+        End Using
+      End Using
+    End Function
 
     Public Function GetDefaultFileExtension() As String
       Select Case MimeType

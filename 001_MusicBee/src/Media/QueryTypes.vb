@@ -107,16 +107,19 @@ Namespace Media
   Friend Class TagValuePair
     Public Name As String
     Public Code As TagCode
-    Public Value As String
+    ''' <summary>
+    ''' The text of the field, or a Picture for a picture field.
+    ''' </summary>
+    Public Value As Object
 
-    Public Sub New(ByVal name As String, ByVal code As TagCode, ByVal value As String)
+    Public Sub New(ByVal name As String, ByVal code As TagCode, ByVal value As Object)
       Me.Name = name
       Me.Code = code
       Me.Value = value
     End Sub
 
     Public Overrides Function ToString() As String
-      Return Name & "=" & Value
+      Return Name & "=" & CStr(If(TypeOf Value Is String, Value, ""))
     End Function
   End Class
 

@@ -158,6 +158,37 @@ Namespace Media
       Return NamedDeviceLabel
     End Function
 
+    Public Function GetTotalStorageCapacity() As ULong
+      Return TotalStorageCapacity()
+    End Function
+
+    Public ReadOnly Property FreeSpace As ULong
+      Get
+        Return GetStorageFreeSpace()
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Whether the device is connected now (it is among the active devices).
+    ''' </summary>
+    Public ReadOnly Property IsActive As Boolean
+      Get
+        SyncLock StorageManager.ActiveDevices
+          Return StorageManager.ActiveDevices.Contains(Me)
+        End SyncLock
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' Whether the device converts files as they are copied (a plug-in device may); others get
+    ''' converted copies.
+    ''' </summary>
+    Public Overridable ReadOnly Property IsOnTheFlyEncodingEnabled As Boolean
+      Get
+        Return False
+      End Get
+    End Property
+
 #End Region
 
 #Region " Device control "
@@ -272,6 +303,26 @@ Namespace Media
 
     Public Overridable Sub DeleteFile(ByVal url As Url, ByVal permanentErase As Boolean)
       DeleteFile(GetFile(url), permanentErase)
+    End Sub
+
+    Public Sub DeleteFiles(ByVal files As IList(Of MediaFile), ByVal permanentErase As Boolean)
+      For Each file As MediaFile In files
+        DeleteFile(file, permanentErase)
+      Next
+    End Sub
+
+    ''' <summary>
+    ''' Follows moved files in the device's cache of file details, where one is loaded.
+    ''' </summary>
+    Public Sub UpdateLinks(ByVal fromTo As List(Of KeyValuePair(Of Url, Url)))
+      If cache Is Nothing Then Return
+      For Each move As KeyValuePair(Of Url, Url) In fromTo
+        Dim file As MediaFile = Nothing
+        If Not cache.TryGetValue(move.Key, file) Then Continue For
+        cache.RemoveFromCache(move.Key)
+        file.Url = move.Value
+        cache.UpdateCache(file)
+      Next
     End Sub
 
     Public Overridable Sub SetFileInfo(ByVal url As Url, ByVal fileInfo As FileInfo)

@@ -29,6 +29,7 @@ Namespace Net
   Friend Class HttpSession
     Public Timeout As Duration = CType(15000, Duration)
     Public Username As String
+    Public UserAgent As String
     Public Password As String
     Public ProgressChangeHandler As ProgressChangeDelegate
     Public ProgressChangeCallerParameters As Object
@@ -49,6 +50,7 @@ Namespace Net
         request.ReadWriteTimeout = milliSeconds
       End If
       request.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
+      If UserAgent IsNot Nothing Then request.UserAgent = UserAgent
       If Not String.IsNullOrEmpty(Username) Then request.Credentials = New NetworkCredential(Username, Password)
       ConnectionManager.ApplyProxy(request)
       Return request
