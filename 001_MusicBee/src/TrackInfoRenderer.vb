@@ -234,7 +234,7 @@ Friend Class TrackInfoRenderer
                                                          Dim img As Win32.SynchronisedBitmap = Nothing
                                                          artworkSourcedFromWebValue = False
                                                          Dim drawDefault As Boolean = True
-                                                         If Me.Settings.DetailsSource = TrackDisplaySource.NowPlaying Then
+                                                         If Me.Settings.DetailsSource = TrackDisplaySource.PlayingTracks Then
                                                              img = Media.AlbumArtworkManager.NowPlaying.GetArtworkAsync(New MethodInvoker(AddressOf AlbumArtworkManager_WebSearchStarted), New Media.ArtworkNotificationDelegate(AddressOf AlbumArtworkManager_SearchCompleted), drawDefault)
                                                          ElseIf Me.pictureIndex = 0 Then
                                                              img = Media.AlbumArtworkManager.FindPrimaryPicture(Me.file)
@@ -359,7 +359,7 @@ Friend Class TrackInfoRenderer
                                 End If
                             End If
                             Dim measureText As String = splitValues(j)
-                            Dim trimStyle As TextTrimStyle = If(rowSpan = 1, TextTrimStyle.EndEllipsis, TextTrimStyle.EndEllipsisMultiline)
+                            Dim trimStyle As TextTrimStyle = If(rowSpan = 1, TextTrimStyle.EndEllipsis, TextTrimStyle.WordBreak)
                             Dim measureBounds As New Rectangle(point.X, point.Y, width, lineHeight * rowSpan + lineGap - lineHeight)
                             Dim measureTextFont As Font
                             If Me.Settings.DisableLinking Then
@@ -517,7 +517,7 @@ Friend Class TrackInfoRenderer
                                 Case "B"
                                     img = ImageGallery.LastFmBan
                                 Case Else
-                                    If Me.Settings.DetailsSource = TrackDisplaySource.NowPlaying AndAlso Control.ModifierKeys = Keys.Shift Then
+                                    If Me.Settings.DetailsSource = TrackDisplaySource.PlayingTracks AndAlso Control.ModifierKeys = Keys.Shift Then
                                         img = ImageGallery.LastFmNotBan
                                     Else
                                         Dim buttonColor As Color
@@ -627,7 +627,7 @@ Friend Class TrackInfoRenderer
                         Dim measureBounds As New Rectangle(point.X, point.Y, width, smallLineHeight)
                         ' The second-to-last summary entry is the file properties line.
                         Dim boundProperty As String = text(text.Length - 2)
-                        If Me.Settings.DetailsSource = TrackDisplaySource.NowPlaying Then
+                        If Me.Settings.DetailsSource = TrackDisplaySource.PlayingTracks Then
                             Dim d1 As Integer = Media.Player.CurrentMediaDsdRate
                             ' With a DSD rate, "DSD" and the rate replace the first three
                             ' characters of the properties text.

@@ -82,6 +82,11 @@ Partial Public NotInheritable Class Bass
             Return True
         End Function
 
+        ''' <summary>The tempo add-on is not here: no tempo stream is made.</summary>
+        Public Shared Function BASS_FX_TempoCreate(channel As Integer, flags As BASSFlag) As Integer
+            Return Fail(BASSError.BASS_ERROR_NOTAVAIL)
+        End Function
+
         Public Class BASS_BFX_VOLUME
             Public lChannel As Integer
             Public fVolume As Single = 1.0F

@@ -117,6 +117,7 @@ Partial Public NotInheritable Class Bass
         BASS_ATTRIB_FREQ = 1
         BASS_ATTRIB_VOL = 2
         BASS_ATTRIB_PAN = 3
+        BASS_ATTRIB_TEMPO = &H10000
     End Enum
 
     <Flags>
@@ -271,6 +272,8 @@ Partial Public NotInheritable Class Bass
         Public ReadOnly Attributes As New Dictionary(Of BASSAttribute, Single) From {{BASSAttribute.BASS_ATTRIB_VOL, 1.0F}, {BASSAttribute.BASS_ATTRIB_PAN, 0.0F}}
         Public ReadOnly Slides As New Dictionary(Of BASSAttribute, Slide)
         Public ReadOnly Effects As New Dictionary(Of Integer, Object)
+        Public FileProcs As BASS_FILEPROCS     ' a stream read through the caller's callbacks
+        Public FileProcsUser As IntPtr
 
         ''' <summary>Bytes per sample as the channel hands them out: 4 with BASS_SAMPLE_FLOAT, else 2 (1 for 8-bit sources).</summary>
         Public ReadOnly Property OutputSampleBytes As Integer
@@ -488,7 +491,14 @@ Partial Public NotInheritable Class Bass
                 pinned.Free()
             End Try
             Dim handle As Integer = CreateWavStream(content.ToArray(), Nothing, flags)
-            If handle = 0 Then procs.close(user)
+            If handle = 0 Then
+                procs.close(user)
+            Else
+                SyncLock engineLock
+                    channels(handle).FileProcs = procs
+                    channels(handle).FileProcsUser = user
+                End SyncLock
+            End If
             Return handle
         Catch ex As Exception
             Return Fail(BASSError.BASS_ERROR_FILEOPEN)
@@ -553,6 +563,7 @@ Partial Public NotInheritable Class Bass
         Return Ok()
     End Function
 
+    ''' <summary>Frees a channel (its sources too when it is a mixer made with BASS_FX_FREESOURCE) and queues its free syncs.</summary>
     Private Shared Sub FreeChannel(ch As Channel, fired As List(Of PendingSync))
         channels.Remove(ch.Handle)
         If ch.Mixer IsNot Nothing Then ch.Mixer.Sources.Remove(ch)
@@ -562,6 +573,14 @@ Partial Public NotInheritable Class Bass
         Next
         ch.Sources.Clear()
         ch.State = BASSActive.BASS_ACTIVE_STOPPED
+        If ch.FileProcs IsNot Nothing Then
+            Dim procs As BASS_FILEPROCS = ch.FileProcs
+            ch.FileProcs = Nothing
+            Try
+                procs.close(ch.FileProcsUser)
+            Catch
+            End Try
+        End If
         For Each s In ch.Syncs
             If s.Kind = BASSSync.BASS_SYNC_FREE Then fired.Add(New PendingSync With {.Sync = s, .Channel = ch.Handle})
         Next

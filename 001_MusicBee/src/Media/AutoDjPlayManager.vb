@@ -50,7 +50,7 @@ Namespace Media
 
             ' The gap is turned off in same-artist shuffle, since it would reject exactly the
             ' tracks that mode prefers.
-            If PlayerSettings.AutoDj.ShuffleMode = DB.ShuffleMode.SameArtist Then
+            If PlayerSettings.AutoDj.ShuffleMode = ShuffleMode.SameArtist Then
                 Me.minimumArtistGap = 0
             Else
                 Me.minimumArtistGap = PlayerSettings.AutoDj.MinimumArtistGap
@@ -150,7 +150,7 @@ Namespace Media
                         ' be combined.
                         If Me.source > 0 Then
                             If Me.source And FileSources.MusicLibrary Then
-                                sourceFiles = Library.GetFiles(MediaCategory.MusicLibrary, False)
+                                sourceFiles = Library.GetFiles(MediaCategory.Music, False)
                             Else
                                 sourceFiles = New List(Of MediaFile)()
                             End If
@@ -160,7 +160,7 @@ Namespace Media
                             End If
 
                             If Me.source And FileSources.Podcasts Then
-                                sourceFiles.AddRange(Library.GetFiles(MediaCategory.Podcasts, False))
+                                sourceFiles.AddRange(Library.GetFiles(MediaCategory.Podcast, False))
                             End If
                         Else
                             sourceFiles = New List(Of MediaFile)()
@@ -184,7 +184,7 @@ Namespace Media
                             ' When none of the chosen filters is currently active, the whole music
                             ' library is used.
                             If Not hasEnabledFilter Then
-                                sourceFiles = Library.GetFiles(DB.MediaCategory.MusicLibrary, False)
+                                sourceFiles = Library.GetFiles(MediaCategory.Music, False)
                             End If
                         End If
                 End Select

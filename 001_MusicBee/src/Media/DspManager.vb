@@ -36,7 +36,7 @@ Class DspManager
                         InitialisePlugins()
                         'start all enabled plugins
                         For Each plugin In DspChain
-                            If plugin.Enabled() Then
+                            If plugin.Enabled Then
                                 plugin.Start()
                             End If
                         Next

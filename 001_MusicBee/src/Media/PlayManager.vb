@@ -81,15 +81,16 @@ Namespace Media
 
         Private Shared Sub Player_PlayStateChanged(ByVal oldState As PlayState, ByVal newState As PlayState, ByVal temporaryPause As Boolean)
             RaiseEvent PlayStateChanged(oldState, newState)
-        End Sub
-
-        ''' <summary>The list ran out (or stop after current was set): the player stopped after the track.</summary>
-        Private Shared Sub Player_PlayStoppedAfterCurrent(ByVal pendingMusicFile As MediaFile)
-            If stoppingAtEndOfList Then
+            ' The list ran out: the player stopped after its last track.
+            If newState = PlayState.Stopped AndAlso stoppingAtEndOfList Then
                 stoppingAtEndOfList = False
-                Player.StopAtEndOfTrack = False
                 RaiseEvent PlaylistStopped(False)
             End If
+        End Sub
+
+        ''' <summary>Stop after current was set: the list stays on the track that would have come next.</summary>
+        Private Shared Sub Player_PlayStoppedAfterCurrent(ByVal pendingMusicFile As MediaFile)
+            If pendingMusicFile IsNot Nothing Then RaiseEvent PlaylistStopped(False)
         End Sub
 
         Private Shared Sub Player_StreamMetadataChanging(ByVal file As MediaFile)
@@ -120,8 +121,9 @@ Namespace Media
                 End If
             End SyncLock
             If nextFile Is Nothing Then
+                ' Nothing as the file asks the player to stop after this track with nothing following.
                 stoppingAtEndOfList = True
-                Player.StopAtEndOfTrack = True
+                Player.Play(CType(Nothing, MediaFile), AddressOf Player_PlayFailed)
             Else
                 Player.Play(nextFile, AddressOf Player_PlayFailed)
                 RaiseEvent PlaylistQueueChanged(False)

@@ -44,7 +44,7 @@ Partial Friend Class Player
         End If
 
         ' On Vista and later, BASS follows the system's default output device when it changes.
-        If EnvironmentSettings.OsVersion >= OsVersion.WinVista Then Bass.BASS_SetConfig(Bass.BASSConfig.BASS_CONFIG_DEV_DEFAULT, True)
+        If EnvironmentSettings.OsVersion >= WindowsVersion.Vista Then Bass.BASS_SetConfig(Bass.BASSConfig.BASS_CONFIG_DEV_DEFAULT, True)
         ' DirectSound devices are always listed, because they are the fallback when the chosen API
         ' yields no devices.
         Dim directSoundDevices = GetDirectSoundDevices()
@@ -211,7 +211,7 @@ Partial Friend Class Player
 
         ' AAC, M4A, M4B and MP2 are listed only on Vista or later, or when bass_aac.dll sits in
         ' the startup folder.
-        If EnvironmentSettings.OsVersion >= OsVersion.WinVista OrElse Win32.NativeIO.File.Exists(FileLocation.BuildUrl(CType(EnvironmentSettings.StartupPath, FolderLocation), "bass_aac.dll")) Then exts.AddRange(New String() {".aac", ".m4a", ".m4b", ".mp2"})
+        If EnvironmentSettings.OsVersion >= WindowsVersion.Vista OrElse Win32.NativeIO.File.Exists(FileLocation.BuildUrl(CType(EnvironmentSettings.StartupPath, FolderLocation), "bass_aac.dll")) Then exts.AddRange(New String() {".aac", ".m4a", ".m4b", ".mp2"})
 
         Dim pluginExtensions = Bass.BassWinamp.GetSupportedExtensions()
         If pluginExtensions.Length = 0 Then

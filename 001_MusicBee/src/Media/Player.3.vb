@@ -582,7 +582,7 @@ Namespace Media
             If CurrentMediaIsHighLatency OrElse UpnpOutputSingleFile Then
                 If forcePosition = False Then
                     'don't reposition the stream if latency is high, just update the current position which get read by Position
-                    Dim duration As TimePoint = CurrentMedia.DurationAdjusted
+                    Dim duration As Duration = CurrentMedia.DurationAdjusted
                     If jumpPosition > duration.MilliSeconds Then jumpPosition = duration.MilliSeconds
                     lastTrackMsPosition = CInt(jumpPosition)
                     lastTrackBytePosition = stream.SecondsToBytes(jumpPosition / 1000) - stream.PartialFileDecodedByteOffset

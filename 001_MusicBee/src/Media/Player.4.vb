@@ -387,18 +387,18 @@ Namespace Media
                         Catch
                         End Try
                     End If
-                Catch ex As Net.WebException
+                Catch ex As System.Net.WebException
                     pendingMusicFileQueued = False
                     ' Connection and name-resolution failures, and the listed HTTP statuses, are
                     ' reported as FileNotFoundException. Timeouts become TimeoutException.
                     ' Everything else is passed on with the last argument True.
                     Select Case ex.Status
-                        Case Net.WebExceptionStatus.ConnectFailure, Net.WebExceptionStatus.NameResolutionFailure
+                        Case System.Net.WebExceptionStatus.ConnectFailure, System.Net.WebExceptionStatus.NameResolutionFailure
                             OnPlayError(pendingStreamValue, errorHandler, New IO.FileNotFoundException(ex.Message, ex), False)
-                        Case Net.WebExceptionStatus.Timeout
+                        Case System.Net.WebExceptionStatus.Timeout
                             OnPlayError(pendingStreamValue, errorHandler, New TimeoutException(ex.Message, ex), False)
                         Case Else
-                            Dim response As Net.HttpWebResponse = DirectCast(ex.Response, Net.HttpWebResponse)
+                            Dim response As System.Net.HttpWebResponse = DirectCast(ex.Response, System.Net.HttpWebResponse)
                             If response Is Nothing Then
                                 OnPlayError(pendingStreamValue, errorHandler, ex, True)
                             Else

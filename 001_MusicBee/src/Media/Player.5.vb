@@ -723,7 +723,7 @@ Namespace Media
                     If currentMusicFile.IsContinuousStream Then
                         forceJumpPosition = CLng(Position)
                         [Stop]()
-                        Play(CurrentMedia, Nothing)
+                        Play(CurrentMedia, CType(Nothing, MusicPlayerErrorHandler))
                         Return
                     End If
                     SetPosition(CType(-Position.MilliSeconds, TimePoint))

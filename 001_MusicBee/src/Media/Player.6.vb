@@ -494,7 +494,7 @@ Partial Friend Class Player
                 audioFile.SampleRate = 44100
                 audioFile.ChannelCount = 2
                 ' 44100 × 2 × 16 \ 1000 = 1411 kbps.
-                audioFile.Bitrate = New Bitrate(BitrateType.Cbr, CShort(44100 * 2 * 16 \ 1000))
+                audioFile.Bitrate = New Bitrate(BitrateType.Constant, CShort(44100 * 2 * 16 \ 1000))
             Else
                 Dim streamHandle As Integer = Bass.BASS_StreamCreateFile(fileUrl, Bass.BASSFlag.BASS_STREAM_DECODE)
 
@@ -528,7 +528,7 @@ Partial Friend Class Player
                         Bass.BassTags.BASS_TAG_GetFromFile(streamHandle, tags)
 
                         'bitrate
-                        If tags.Bitrate > 0 AndAlso tags.Bitrate < Short.MaxValue Then audioFile.Bitrate = New Bitrate(BitrateType.Cbr, CShort(tags.Bitrate))
+                        If tags.Bitrate > 0 AndAlso tags.Bitrate < Short.MaxValue Then audioFile.Bitrate = New Bitrate(BitrateType.Constant, CShort(tags.Bitrate))
 
                         If fileUrl.Location.EndsWith(".wma", StringComparison.OrdinalIgnoreCase) Then
                             Dim codec As String = Runtime.InteropServices.Marshal.PtrToStringAnsi(Bass.BASS_ChannelGetTags(streamHandle, Bass.BASSTag.BASS_TAG_WMA_CODEC))
@@ -627,7 +627,7 @@ Partial Friend Class Player
                                         ' parse failure stops the search at the first Bitrate
                                         ' entry.
                                         If bitrateValue >= 8000 Then bitrateValue \= 1000
-                                        streamFile.Bitrate = New Bitrate(BitrateType.Cbr, CShort(bitrateValue))
+                                        streamFile.Bitrate = New Bitrate(BitrateType.Constant, CShort(bitrateValue))
                                         Exit For
                                     End If
                                 Next
