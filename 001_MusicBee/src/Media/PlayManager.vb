@@ -77,6 +77,7 @@ Namespace Media
             stoppingAtEndOfList = False
             RaiseEvent PlayStarted(file)
             If Not SuspendPlayCounters Then Scrobbling.NotifyNowPlaying(file)
+            Notification.ShowPopup(file, False)
         End Sub
 
         Private Shared Sub Player_PlayStateChanged(ByVal oldState As PlayState, ByVal newState As PlayState, ByVal temporaryPause As Boolean)
@@ -1042,6 +1043,74 @@ Namespace Media
                 RaiseEvent PlaylistChanged(True)
                 Return picked.Count
             End Function
+        End Class
+
+        ''' <summary>
+        ''' The now-playing popup: the lines and fonts of PanelConfiguration.PopupNotification for the
+        ''' track, at its place and opacity, for PlayerSettings.Notification.PopupDuration.
+        ''' </summary>
+        Public NotInheritable Class Notification
+            Private Shared popup As Form
+            Private Shared closeTimer As System.Windows.Forms.Timer
+
+            ''' <summary>Shows file's popup; unless force, only with popups on (and, if so set, while no window of the player is active).</summary>
+            Public Shared Sub ShowPopup(ByVal file As MediaFile, ByVal force As Boolean)
+                If file Is Nothing Then Return
+                If Not force AndAlso (Not PlayerSettings.Notification.PopupEnabled OrElse (PlayerSettings.Notification.PopupWhenInactiveOnly AndAlso Form.ActiveForm IsNot Nothing)) Then Return
+                MusicBeeApplication.Invoke(New MethodInvoker(Sub() Show(file)))
+            End Sub
+
+            ''' <summary>The popup for the playing track, asked for from the tray icon.</summary>
+            Public Shared Sub ShowNotificationTrayPopup()
+                ShowPopup(Player.CurrentMedia, True)
+            End Sub
+
+            ''' <summary>The layout settings changed: the next popup is built from them afresh.</summary>
+            Public Shared Sub ResetConfiguration()
+                MusicBeeApplication.Invoke(New MethodInvoker(AddressOf ClosePopup))
+            End Sub
+
+            Private Shared Sub Show(ByVal file As MediaFile)
+                ClosePopup()
+                Dim layout As Rectangle = Settings.PanelConfiguration.PopupNotification.Bounds
+                If layout.Width <= 0 OrElse layout.Height <= 0 Then layout.Size = New Size(320, 96)
+                If layout.X = 0 AndAlso layout.Y = 0 Then
+                    Dim area As Rectangle = Screen.PrimaryScreen.WorkingArea
+                    layout.Location = New Point(area.Right - layout.Width - 8, area.Bottom - layout.Height - 8)
+                End If
+                popup = New Form With {.FormBorderStyle = FormBorderStyle.None, .ShowInTaskbar = False, .TopMost = True, .StartPosition = FormStartPosition.Manual, .Bounds = layout}
+                If Settings.PanelConfiguration.PopupNotification.Opacity > 0 Then popup.Opacity = Settings.PanelConfiguration.PopupNotification.Opacity
+                Dim top As Integer = 4
+                For i As Integer = 0 To Settings.PanelConfiguration.PopupNotification.Lines.Length - 1
+                    Dim code As TagCode = Settings.PanelConfiguration.PopupNotification.Lines(i)
+                    If code = TagCode.None Then Continue For
+                    Dim text As String = file(code)
+                    If String.IsNullOrEmpty(text) Then Continue For
+                    Dim font As Font = Settings.PanelConfiguration.PopupNotification.Fonts(i)
+                    Dim line As New Label With {.AutoSize = False, .AutoEllipsis = True, .Text = text, .Location = New Point(6, top), .Width = layout.Width - 12}
+                    If font IsNot Nothing Then line.Font = font
+                    line.Height = line.PreferredHeight
+                    top += line.Height
+                    popup.Controls.Add(line)
+                Next
+                AddHandler popup.Click, Sub() ClosePopup()
+                popup.Show()
+                closeTimer = New System.Windows.Forms.Timer With {.Interval = Math.Max(1000, PlayerSettings.Notification.PopupDuration.MilliSeconds)}
+                AddHandler closeTimer.Tick, Sub() ClosePopup()
+                closeTimer.Start()
+            End Sub
+
+            Private Shared Sub ClosePopup()
+                If closeTimer IsNot Nothing Then
+                    closeTimer.Dispose()
+                    closeTimer = Nothing
+                End If
+                If popup IsNot Nothing Then
+                    popup.Close()
+                    popup.Dispose()
+                    popup = Nothing
+                End If
+            End Sub
         End Class
 
         ''' <summary>Last.fm scrobbling of what plays, through WebServices.LastFm, as the settings allow.</summary>
