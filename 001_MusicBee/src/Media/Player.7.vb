@@ -36,7 +36,7 @@ Partial Friend Class Player
       ''' Maps a requested source format to the format the WASAPI device opened with; cleared when
       ''' the device number changes.
       ''' </summary>
-      Private Shared adjustedSampleFormats As List(Of SampleFormatMapping)
+      Private Shared adjustedSampleFormats As New List(Of SampleFormatMapping)
 #End Region
 
 #Region "Playback Management"

@@ -60,7 +60,7 @@ Partial Friend Class Player
     Private Shared asioOutputChannelCount As Integer
 
     Private Shared httpUserAgent, httpProxy As IntPtr
-    Private Shared httpSession As MusicBee.Net.HttpSession
+    Private Shared httpSession As New MusicBee.Net.HttpSession
     Private Shared playerThread As Thread
     Private Shared captureFftTimer As System.Threading.Timer
     Private Shared rawFftData As Single()
@@ -78,20 +78,20 @@ Partial Friend Class Player
     ''' Same rule as the other lock objects: replace this instance only before any thread locks on
     ''' it.
     ''' </summary>
-    Private Shared pendingStreamLock As Object
+    Private Shared pendingStreamLock As New Object
 
     Private Shared currentStreamedPlaylistUrl As Url
     Private Shared currentStreamedPlaylist As List(Of MediaFile)
     Private Shared currentStreamedPlaylistIndex As Integer
 
-    Private Shared ReadOnly pendingPlayWait As ManualResetEvent
-    Private Shared ReadOnly streamResources As Dictionary(Of Integer, Object)
-    Private Shared ReadOnly playerStateLock As Object
-    Private Shared ReadOnly waitForPlaySignal As ManualResetEvent
+    Private Shared ReadOnly pendingPlayWait As New ManualResetEvent(True)
+    Private Shared ReadOnly streamResources As New Dictionary(Of Integer, Object)
+    Private Shared ReadOnly playerStateLock As New Object
+    Private Shared ReadOnly waitForPlaySignal As New ManualResetEvent(True)
     Private Shared stopFailed As Boolean
     Private Shared isStopAtEndOfTrackUpnp As Boolean
     Private Shared nextTrackLoader As Thread
-    Private Shared openStreamChannels As List(Of Integer)
+    Private Shared openStreamChannels As New List(Of Integer)
     Private Shared accumulatedPlayTime As Integer
     Private Shared playStartTime, pauseStartTime As Date
     ''' <summary>
@@ -114,7 +114,7 @@ Partial Friend Class Player
     Private Shared forceJumpPosition As Long
     Private Shared metadataChangedTimer As System.Threading.Timer
     Private Shared playPositionTimer As System.Threading.Timer
-    Private Shared ReadOnly playStartLock As Object
+    Private Shared ReadOnly playStartLock As New Object
     Private Const initialiseDeviceFailMessage As String = "Unable to initialise sound device"
     Private Shared defaultArrangement As SpeakerLocation()
     Private Shared fftBuffer As Single()
