@@ -1,0 +1,80 @@
+Imports System.IO
+Imports System.Threading
+Imports MusicBee.Media
+Imports Xunit
+
+''' <summary>
+''' Playback through the player's own classes: PlayManager plays a now-playing list of two WAV files
+''' on Media.Player (with the audio engine stand-in, which plays by the clock).
+''' </summary>
+Public Class PlayerTests
+
+    ''' <summary>Writes a 16-bit stereo PCM WAV file of a 440 Hz tone.</summary>
+    Private Shared Function WriteWav(ByVal name As String, ByVal milliSeconds As Integer) As String
+        Const rate As Integer = 8000
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "PlayerTests_" & name & ".wav")
+        Dim frames As Integer = rate * milliSeconds \ 1000
+        Using writer As New BinaryWriter(File.Create(path))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(36 + frames * 4)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            writer.Write(16)
+            writer.Write(CShort(1))
+            writer.Write(CShort(2))
+            writer.Write(rate)
+            writer.Write(rate * 4)
+            writer.Write(CShort(4))
+            writer.Write(CShort(16))
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(frames * 4)
+            For i As Integer = 0 To frames - 1
+                Dim sample As Short = CShort(Math.Sin(2 * Math.PI * 440 * i / rate) * 12000)
+                writer.Write(sample)
+                writer.Write(sample)
+            Next
+        End Using
+        Return path
+    End Function
+
+    <Fact>
+    Public Sub PlaysAListOfTwoFilesToItsEnd()
+        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("first", 1500))
+        Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("second", 1200))
+        Assert.Equal(1500, firstFile.Duration.MilliSeconds)
+
+        Dim started As New List(Of String)
+        Dim secondStarted As New ManualResetEvent(False)
+        Dim listStopped As New ManualResetEvent(False)
+        Dim onStarted As PlayManager.PlayStartedEventHandler = Sub(file)
+                                                                  SyncLock started
+                                                                      started.Add(CStr(file.Url))
+                                                                  End SyncLock
+                                                                  If file.Url = secondFile.Url Then secondStarted.Set()
+                                                              End Sub
+        Dim onStopped As PlayManager.PlaylistStoppedEventHandler = Sub(aborted) listStopped.Set()
+        AddHandler PlayManager.PlayStarted, onStarted
+        AddHandler PlayManager.PlaylistStopped, onStopped
+        Try
+            MusicBeeApplication.PlayerReady.Set()
+            Player.Initialise(IntPtr.Zero)
+            Assert.True(Player.IsInitialised)
+
+            PlayManager.PlayFiles(New MediaFile() {firstFile, secondFile}, New ContentLocation(ContentType.Music))
+            Thread.Sleep(700)
+            Assert.Equal(PlayState.Playing, Player.PlayState)
+            Assert.Equal(firstFile.Url, Player.CurrentMedia.Url)
+            Assert.Equal(1500, Player.CurrentMedia.Duration.MilliSeconds)
+            Assert.InRange(Player.Position.MilliSeconds, 300, 1500)
+
+            Assert.True(secondStarted.WaitOne(5000), "the list did not move on to the second file")
+            Assert.Equal(1, PlayManager.CurrentIndex)
+            Assert.True(listStopped.WaitOne(5000), "playback did not stop at the end of the list")
+            Assert.Equal(PlayState.Stopped, Player.PlayState)
+            Assert.Equal(New String() {CStr(firstFile.Url), CStr(secondFile.Url)}, started.ToArray())
+        Finally
+            RemoveHandler PlayManager.PlayStarted, onStarted
+            RemoveHandler PlayManager.PlaylistStopped, onStopped
+        End Try
+    End Sub
+
+End Class
