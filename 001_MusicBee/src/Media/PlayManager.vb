@@ -40,6 +40,7 @@ Namespace Media
         Private Shared stoppingAtEndOfList As Boolean
         Private Shared isReadyValue As Boolean
         Private Shared isInitialised As Boolean
+        Private Shared failedInARow As Integer
         Private Shared ReadOnly randomGenerator As New Random()
 
 #Region "Start and events from the player"
@@ -75,6 +76,7 @@ Namespace Media
 
         Private Shared Sub Player_PlayStarted(ByVal file As MediaFile)
             stoppingAtEndOfList = False
+            failedInARow = 0
             RaiseEvent PlayStarted(file)
             If Not SuspendPlayCounters Then Scrobbling.NotifyNowPlaying(file)
             Notification.ShowPopup(file, False)
@@ -135,6 +137,9 @@ Namespace Media
         Private Shared Sub Player_PlayFailed(ByVal file As MediaFile)
             RaiseEvent PlayStopped(file, TimePoint.Zero, True)
             Dim nextFile As MediaFile = Nothing
+            failedInARow += 1
+            ' When every track of the list failed in turn, the list stops instead of going round.
+            If failedInARow >= files.Count Then Return
             SyncLock listLock
                 Dim nextIndex As Integer = FindNextIndex(True, False)
                 If nextIndex <> -1 AndAlso files(nextIndex) IsNot file Then
@@ -375,6 +380,8 @@ Namespace Media
             End SyncLock
             stoppingAtEndOfList = False
             Player.StopAtEndOfTrack = False
+            ' A track playing (or a next one waiting to start) makes way, crossfading if set.
+            If Player.PlayState = PlayState.Playing OrElse Player.PlayState = PlayState.Paused OrElse Player.IsNextTrackPending Then Player.Stop(True, True)
             Player.Play(file, AddressOf Player_PlayFailed)
             RaiseEvent PlaylistQueueChanged(False)
         End Sub
