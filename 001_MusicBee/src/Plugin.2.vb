@@ -732,17 +732,4 @@ Partial Friend Class Plugin
     End Sub
 #End Region
 
-#Region "Private Variables"
-
-    ''' <summary>
-    ''' The notification thread gets a 512 KB stack, that is 524,288 bytes.
-    ''' </summary>
-    Private notificationThread As New Thread(AddressOf ProcessEventNotifications, 512 * 1024)
-    ''' <summary>
-    ''' Each Set releases one wait and then resets, so several quick Sets before the thread waits
-    ''' again count as a single wake.
-    ''' </summary>
-    Private notificationsPending As New Threading.AutoResetEvent(False)
-#End Region
-
 End Class

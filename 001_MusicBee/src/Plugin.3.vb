@@ -53,7 +53,7 @@ Partial Friend Class Plugin
             MusicBeeMain.RemovePluginTreeNode(treeNode)
         End If
     End Sub
-    Public Sub Startup(startupCompletionHandler As Interfaces.PluginStartupCompletedDelegate)
+    Public Sub Startup(startupCompletionHandler As PluginStartupCompletedDelegate)
         ' For a plugin file named mb_ProcessBar.dll, an "Always" taskbar progress setting is
         ' lowered to WhenNotPlaying. Other values are left as they are.
         If Url.Location.EndsWith("\mb_ProcessBar.dll", StringComparison.OrdinalIgnoreCase) AndAlso (Settings.EnvironmentSettings.TaskBarEnabled = TaskbarProgressSupport.Always) Then

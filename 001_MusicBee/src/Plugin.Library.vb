@@ -192,7 +192,7 @@ Partial Friend Class Plugin
                 If FileManager.TryGetFile(GetParsedUrlString(url), file) Then
                     Dim persistentId = file(TagCode.FilePersistentId)
                     If persistentId.Length > 0 Then
-                        For Each id In persistentId.Split(ChrW(0))
+                        For Each id As String In persistentId.Split(ChrW(0))
                             ' Library-local ids carry the prefix ChrW(255). An existing one is
                             ' returned without advancing the counter.
                             If id.StartsWith(ChrW(255)) Then Return id.Substring(1)
@@ -210,7 +210,7 @@ Partial Friend Class Plugin
         ElseIf 0 < idType AndAlso idType <= 16 Then
             Dim persistentId = Library_GetFileTag_Managed(url, 27)
             If Not String.IsNullOrEmpty(persistentId) Then
-                For Each id In persistentId.Split(ChrW(0))
+                For Each id As String In persistentId.Split(ChrW(0))
                     If id.StartsWith(ChrW(idType)) Then Return id.Substring(1)
                 Next
             End If
@@ -238,7 +238,7 @@ Partial Friend Class Plugin
         idValue = ChrW(idType) & idValue
         If Not String.IsNullOrEmpty(tagIdValue) Then
             Dim idsString = ""
-            For Each id In tagIdValue.Split(ChrW(0))
+            For Each id As String In tagIdValue.Split(ChrW(0))
                 If Not id.StartsWith(ChrW(idType)) Then
                     If idsString.Length = 0 Then
                         idsString = id
@@ -263,7 +263,7 @@ Partial Friend Class Plugin
             Dim results As New Dictionary(Of String, String)(StringComparer.Ordinal)
 
             FileManager.ProcessCachedFiles(Sub(file, tagUpdate)
-                                               For Each id In file(TagCode.FilePersistentId).Split(ChrW(0))
+                                               For Each id As String In file(TagCode.FilePersistentId).Split(ChrW(0))
                                                    Dim idString As String = ChrW(idType)
                                                    If id.StartsWith(idString) Then
                                                        Dim curId = id.Substring(idString.Length)
@@ -281,9 +281,9 @@ Partial Friend Class Plugin
             ' values lines up with ids, and unmatched positions stay Nothing. A duplicate in ids
             ' is filled only at its first position. True is returned even with no matches.
             ReDim values(ids.Length - 1)
-            For Each id In results
-                Dim index = Array.IndexOf(ids, id.Key)
-                If index <> -1 Then values(index) = id.Value
+            For Each pair In results
+                Dim index = Array.IndexOf(ids, pair.Key)
+                If index <> -1 Then values(index) = pair.Value
             Next
             Return True
         End If
