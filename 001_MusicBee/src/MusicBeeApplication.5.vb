@@ -13,7 +13,7 @@ Partial Friend Class MusicBeeApplication
 
          ' The status activity text is cleared before every command. The only exception is when
          ' the main player is docked and its effective progress bar is the wave bar.
-         If Settings.LayoutConfiguration.MainPlayerDock = ToolDockStyle.None OrElse Settings.PanelConfiguration.MainPlayer.EffectiveProgressBarType <> ProgressBarType.WaveBar Then
+         If Settings.LayoutConfiguration.MainPlayerDock = WindowDock.NotDisplayed OrElse Settings.PanelConfiguration.MainPlayer.EffectiveProgressBarType <> ProgressBarType.WaveBar Then
             MusicBeeMain.StatusActivityText = ""
          End If
 

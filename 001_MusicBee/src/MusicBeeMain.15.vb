@@ -34,6 +34,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private editHighlightingRulesSeparator As New ToolStripSeparator
                 Private editHighlightingRulesMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.SetHiRul", "Set Highlighting Rules"), ApplicationCommand.EditHighlightingRules)
                 Private fileListMenuSeparator6 As New ToolStripSeparator
+                Private searchInternetMenuItem As Controls.SearchInternetMenuItem
 
                 Public Sub New(parent As MainMediaListViewGrid, parentContentType As ContentType)
                     MyBase.New(parent, parentContentType)

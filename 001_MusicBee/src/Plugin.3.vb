@@ -430,12 +430,12 @@ Partial Friend Class Plugin
         End If
         Return Nothing
     End Function
-    Public Function GetReleaseInformation(ByVal id As String, ByVal provider As String) As Media.AlbumInformation
+    Public Function GetReleaseInformation(ByVal id As String, ByVal provider As String) As AlbumInformation
         If (managedGetReleasesInformationProc IsNot Nothing) Then
             ' Each pair's Byte key is compared against TagCode values. Keys not listed below are
             ' ignored.
             Dim tagPairs As Generic.KeyValuePair(Of Byte, String)() = DirectCast(managedGetReleasesInformationProc.Invoke(managedPlugin, New Object() {id, provider}), Generic.KeyValuePair(Of Byte, String)())
-            Dim album As New Media.AlbumInformation
+            Dim album As New AlbumInformation
             Dim genresSplitArray() As String = Nothing
             Dim artistsSplitArray() As String = Nothing
             Dim titlesSplitArray() As String = Nothing
@@ -476,7 +476,7 @@ Partial Friend Class Plugin
             ' Titles set the track count. The Artist and Duration lists must have at least as many
             ' entries as Title, or indexing them throws.
             For index As Integer = 0 To (titlesSplitArray.Length - 1)
-                Dim track As New Media.AlbumTrack
+                Dim track As New AlbumTrack
                 track.Title = titlesSplitArray(index).Trim
                 ' An empty per-track artist falls back to the album artist.
                 If String.IsNullOrEmpty(artistsSplitArray(index)) Then

@@ -613,4 +613,17 @@ Partial Friend Class Plugin
 		End Try
 	End Function
 
+	''' <summary>
+	''' Marks the cached files held on this plug-in's server as opened again, once its storage is
+	''' ready (see OnStorageReady).
+	''' </summary>
+	Private Sub ProcessServerRequest(ByVal files As IEnumerable(Of MediaFile))
+		For Each file As MediaFile In files
+			Dim fileStorage As Storage = file.Storage
+			If fileStorage.StorageType = StorageType.PluginStorage AndAlso fileStorage.Id.StartsWith(DeviceName, StringComparison.Ordinal) Then
+				file.SetStatus(MediaFileStatus.Opened)
+			End If
+		Next
+	End Sub
+
 End Class

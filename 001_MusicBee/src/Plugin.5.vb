@@ -87,7 +87,7 @@ Partial Friend Class Plugin
                 Dim activePlugin = PluginManager.ActivePlugins(i)
                 If String.Compare(activePlugin.Url.Filename, pluginFileName, StringComparison.OrdinalIgnoreCase) = 0 Then
                     Try
-                        MusicBeeApplication.Invoke(Sub() PluginManager.UninstallPlugin(activePlugin))
+                        MusicBeeApplication.Invoke(Sub() PluginManager.Uninstall(activePlugin))
                         Return True
                     Catch ex As Exception
                         ErrorHandler.LogError(ex)
@@ -244,9 +244,9 @@ Partial Friend Class Plugin
 
 #Region "MB_ Callbacks - GetPanelBounds, SetPanelScrollableArea, AddPanel, RemovePanel"
     Private Function MB_GetPanelBounds(ByVal dock As PluginPanelDock) As Rectangle
-        ' Only the Bottom dock has bounds; every other dock gives Rectangle.Empty.
+        ' Only the application window dock has bounds; every other dock gives Rectangle.Empty.
         Select Case dock
-            Case PluginPanelDock.Bottom
+            Case PluginPanelDock.ApplicationWindow
                 Return MusicBeeMain.CustomViewClientRectangle
             Case Else
                 Return Rectangle.Empty
@@ -267,6 +267,11 @@ Partial Friend Class Plugin
     End Function
 
     Private Function MB_AddPanel(pluginPanel As Control, dock As PluginPanelDock) As Control
+        ' A panel for the application window covers the main window's view area (the bounds
+        ' MB_GetPanelBounds gives) until it leaves the window again.
+        If dock = PluginPanelDock.ApplicationWindow Then
+            MusicBeeApplication.Invoke(Sub() PluginManager.ShowApplicationPanel(Me, pluginPanel))
+        End If
         ' The plugin context menu is attached only while the main window is active, or for
         ' TextBox and ComboBox docks. The panel is returned either way.
         If MusicBeeApplication.ActiveWindow Is MusicBeeApplication.MainWindow OrElse (dock = PluginPanelDock.TextBox OrElse dock = PluginPanelDock.ComboBox) Then
@@ -289,6 +294,10 @@ Partial Friend Class Plugin
     Private Sub MB_RemovePanel(ByVal pluginPanel As Control)
         MusicBeeApplication.Invoke(
             Sub()
+                If pluginPanel Is PluginManager.PluginApplicationPanel Then
+                    MusicBeeApplication.MainWindow.Controls.Remove(pluginPanel)
+                    Exit Sub
+                End If
                 ' The default view is shown only when this plugin's tree node is the active
                 ' one; otherwise nothing changes.
                 If Me.treeNode Is Nothing OrElse MusicBeeMain.ActiveTreeNode IsNot Me.treeNode Then

@@ -42,7 +42,7 @@ Partial Friend Class Plugin
 					files = New List(Of MediaFile)
 					MusicBeeApplication.Invoke(Sub()
 						Me.GetSelectedFiles(files)
-						If files.Count = 0 AndAlso Not MiniModeForm.Instance.IsActive Then Me.GetDisplayedFiles(files)
+						If files.Count = 0 AndAlso MusicBeeApplication.MiniPlayer Is Nothing Then Me.GetDisplayedFiles(files)
 					End Sub)
 
 				ElseIf String.Compare(query, "domain=Library", StringComparison.OrdinalIgnoreCase) = 0 Then
@@ -655,5 +655,18 @@ Partial Friend Class Plugin
 		Return True
 	End Function
 	#End Region
+
+	''' <summary>
+	''' Add the files selected, or shown, in the active window (MusicBeeApplication.GetFiles).
+	''' </summary>
+	Private Sub GetSelectedFiles(ByVal files As List(Of MediaFile))
+		Dim windowFiles As ItemList(Of MediaFile) = MusicBeeApplication.GetFiles(FileSelectMode.SelectedFiles)
+		If windowFiles IsNot Nothing Then files.AddRange(windowFiles)
+	End Sub
+
+	Private Sub GetDisplayedFiles(ByVal files As List(Of MediaFile))
+		Dim windowFiles As ItemList(Of MediaFile) = MusicBeeApplication.GetFiles(FileSelectMode.DisplayedFiles)
+		If windowFiles IsNot Nothing Then files.AddRange(windowFiles)
+	End Sub
 
 End Class

@@ -666,4 +666,19 @@ Partial Friend Class Plugin
     End Function
 
 #End Region
+    ''' <summary>
+    ''' Seeds the shared persistent id counter one past the highest library-local id (prefix
+    ''' ChrW(255)) that any cached file holds, or at 1 when there is none.
+    ''' </summary>
+    Private Shared Sub Library_GetDevicePersistentId_Processor(ByVal files As IEnumerable(Of MediaFile))
+        Dim highest As Integer = 0
+        For Each file As MediaFile In files
+            For Each id As String In file(TagCode.FilePersistentId).Split(ChrW(0))
+                Dim value As Integer
+                If id.StartsWith(ChrW(255)) AndAlso Integer.TryParse(id.Substring(1), value) AndAlso value > highest Then highest = value
+            Next
+        Next
+        nextPersistantId = highest + 1
+    End Sub
+
 End Class

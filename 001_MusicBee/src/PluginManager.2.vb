@@ -304,7 +304,7 @@ Friend Class PluginManager
             End If
         Next i
         plugin.RemoveSettings()
-        plugin.Close(If(uninstalling, PluginCloseReason.PluginUninstall, PluginCloseReason.PluginDisabled))
+        plugin.Close(If(uninstalling, PluginCloseReason.Uninstall, PluginCloseReason.UserDisabled))
         If uninstalling Then
             plugin.Uninstall()
         Else
@@ -317,6 +317,68 @@ Friend Class PluginManager
             End If
         Next i
         ActivePlugins = plugins.ToArray()
+    End Sub
+
+    ''' <summary>
+    ''' Closes every running add-on as the application shuts down and unloads it.
+    ''' </summary>
+    Public Shared Sub [Stop]()
+        Dim plugins As Plugin() = ActivePlugins
+        ActivePlugins = {}
+        For Each activePlugin As Plugin In plugins
+            activePlugin.Close(PluginCloseReason.MusicBeeClosing)
+            activePlugin.Unload()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Places an add-on's panel over the main window's view area (MusicBeeMain.CustomViewClientRectangle),
+    ''' in front of the window's own panels, and keeps it as PluginApplicationPanel, its Tag naming the
+    ''' add-on, until the panel leaves the window (the add-on closes it, MB_RemovePanel, or Close
+    ''' with StopNoUnload).
+    ''' </summary>
+    Public Shared Sub ShowApplicationPanel(ByVal plugin As Plugin, ByVal panel As Control)
+        Dim mainWindow As Form = MusicBeeApplication.MainWindow
+        If PluginApplicationPanel IsNot Nothing AndAlso PluginApplicationPanel IsNot panel Then mainWindow.Controls.Remove(PluginApplicationPanel)
+        panel.Tag = plugin
+        panel.Bounds = MusicBeeMain.CustomViewClientRectangle
+        panel.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
+        PluginApplicationPanel = panel
+        MainWindowCovered = True
+        AddHandler panel.ParentChanged, AddressOf applicationPanel_ParentChanged
+        mainWindow.Controls.Add(panel)
+        panel.BringToFront()
+    End Sub
+
+    Private Shared Sub applicationPanel_ParentChanged(ByVal sender As Object, ByVal e As EventArgs)
+        Dim panel = DirectCast(sender, Control)
+        If panel.Parent Is MusicBeeApplication.MainWindow Then Return
+        RemoveHandler panel.ParentChanged, AddressOf applicationPanel_ParentChanged
+        If PluginApplicationPanel Is panel Then
+            PluginApplicationPanel = Nothing
+            MainWindowCovered = False
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The context menu of the panels add-ons place in the main window: the items add-ons register
+    ''' under "context.Panel/", gathered each time it opens.
+    ''' </summary>
+    Public Shared ReadOnly Property PluginContextMenu As ContextMenuStrip
+        Get
+            If pluginPanelContextMenu Is Nothing Then
+                pluginPanelContextMenu = New CustomContextMenuStrip()
+                AddHandler pluginPanelContextMenu.Opening, AddressOf pluginPanelContextMenu_Opening
+            End If
+            Return pluginPanelContextMenu
+        End Get
+    End Property
+    Private Shared pluginPanelContextMenu As CustomContextMenuStrip
+
+    Private Shared Sub pluginPanelContextMenu_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+        pluginPanelContextMenu.Items.Clear()
+        pluginPanelContextMenu.Items.AddRange(GetContextMenuItems("Panel"))
+        e.Cancel = (pluginPanelContextMenu.Items.Count = 0)
     End Sub
 
     ''' <summary>
