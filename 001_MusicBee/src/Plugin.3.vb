@@ -461,7 +461,7 @@ Partial Friend Class Plugin
                         genresSplitArray = tagPair.Value.Split(ControlChars.NullChar)
                     Case Media.TagCode.DiscNo
                         Integer.TryParse(tagPair.Value, album.DiscNo)
-                    Case Media.TagCode.TotalDiscs
+                    Case Media.TagCode.DiscCount
                         Integer.TryParse(tagPair.Value, album.TotalDiscs)
                     Case Media.TagCode.Artist
                         ' Artist, Title and Duration values are NUL-separated lists in track

@@ -382,7 +382,7 @@ Partial Friend Class Plugin
         ' Comparison 20 ignores field1. It filters on artists similar to value1, using the
         ' AutoDj minimum similarity rating.
         If comparison1 = 20 Then
-            filter = New Query(New QueryCondition(TagCode.ArtistArtist, QueryComparisonType.IsIn, New List(Of String)(ArtistManager.Recommendations.GetSimilarArtists(value1, Settings.PlayerSettings.AutoDj.MinimumSimilarityRating))))
+            filter = New Query(New QueryCondition(TagCode.ArtistsWithArtistRole, QueryComparisonType.IsIn, New List(Of String)(ArtistManager.Recommendations.GetSimilarArtists(value1, Settings.PlayerSettings.AutoDj.MinimumSimilarityRating))))
         Else
             filter = New Query(New QueryCondition(CType(field1, TagCode), value1))
             If field2 <> 0 Then filter.AddCondition(New QueryCondition(CType(field2, TagCode), value2))

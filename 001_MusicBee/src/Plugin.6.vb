@@ -451,7 +451,7 @@ Partial Friend Class Plugin
 	Private Function Player_SetPosition(position As Integer) As Boolean
 		Try
 			MusicBeeApplication.Invoke(Sub()
-				Player.Position = position
+				Player.SetPosition(position)
 			End Sub)
 			Return True
 		Catch
@@ -595,7 +595,7 @@ Partial Friend Class Plugin
 		If Not found Then Return False
 		Try
 			MusicBeeApplication.Invoke(Sub()
-				Player.SetSoundDevice(d)
+				Player.SetSoundDevice(d.OutputApi, Settings.PlayerSettings.Output.UpnpDeviceName, Settings.PlayerSettings.Output.PluginUrl, d.DeviceNumber, d.Name, MusicBeeApplication.MainWindow.Handle)
 			End Sub)
 			Return True
 		Catch ex As Exception

@@ -129,7 +129,7 @@ Partial Friend Class Plugin
             ' the URL is captured from it.
             MusicBeeApplication.Invoke(
                 Sub()
-                    Dim playlist As PlaylistInfo = Library.Playlists.CreatePlaylist(PlaylistFormat.MusicBee, CStr(folderName), playlistName, files)
+                    Dim playlist As PlaylistInfo = Library.Playlists.CreatePlaylist(PlaylistFormat.Mbp, CStr(folderName), playlistName, files)
                     url = playlist.Url
                     Library.Playlists.SetNowPlaying(playlist)
                     MusicBeeMain.OnNotifyPlaylistsAdded()
@@ -233,7 +233,7 @@ Partial Friend Class Plugin
             If playlist IsNot Nothing Then
                 MusicBeeApplication.Invoke(Sub()
                                                ' Plays the files in stored order, without sorting.
-                                               Player.PlayNow(playlist.GetFiles(SortOrder.None), Nothing)
+                                               PlayManager.PlayFilesNow(playlist.GetFiles(SortOrder.None), Nothing)
                                                MusicBeeMain.OnNotifyContentInvalidated(New ContentLocation(Localisation.GetTranslation("Lbl.NowPlaying", "Now Playing")))
                                            End Sub)
                 Return True

@@ -320,18 +320,6 @@ Friend Class PluginManager
     End Sub
 
     ''' <summary>
-    ''' Closes every running add-on as the application shuts down and unloads it.
-    ''' </summary>
-    Public Shared Sub [Stop]()
-        Dim plugins As Plugin() = ActivePlugins
-        ActivePlugins = {}
-        For Each activePlugin As Plugin In plugins
-            activePlugin.Close(PluginCloseReason.MusicBeeClosing)
-            activePlugin.Unload()
-        Next
-    End Sub
-
-    ''' <summary>
     ''' Places an add-on's panel over the main window's view area (MusicBeeMain.CustomViewClientRectangle),
     ''' in front of the window's own panels, and keeps it as PluginApplicationPanel, its Tag naming the
     ''' add-on, until the panel leaves the window (the add-on closes it, MB_RemovePanel, or Close

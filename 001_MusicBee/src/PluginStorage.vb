@@ -379,7 +379,7 @@ Friend Class PluginStorage
     ''' </summary>
     Dim syncCallerParameters As Object
 
-    Protected Overrides Function Synchronise(ByVal estimateOnly As Boolean, ByVal partialSync As Boolean, ByVal sourceFileLookup As Dictionary(Of Url, MediaFile), ByVal sourcePlaylists As List(Of PlaylistInfo), ByVal callerParameters As Object) As Object
+    Protected Overloads Function Synchronise(ByVal estimateOnly As Boolean, ByVal partialSync As Boolean, ByVal sourceFileLookup As Dictionary(Of Url, MediaFile), ByVal sourcePlaylists As List(Of PlaylistInfo), ByVal callerParameters As Object) As Object
         ' The start and end callbacks receive only a filename, so the caller's parameters are kept
         ' here for them. Each sync call overwrites this field, so overlapping syncs on one
         ' instance would report to the wrong caller.
@@ -446,8 +446,63 @@ Friend Class PluginStorage
         Return Me.Synchronise(False, True, media, New List(Of PlaylistInfo), callerParameters)
     End Function
 
+    ''' <summary>
+    ''' The codec a file is converted to for the device, by the synchronisation settings' rule (as the
+    ''' transfer manager applies it): Unknown keeps the file's own format.
+    ''' </summary>
+    Private Function GetTargetCodec(ByVal file As MediaFile) As FileCodec
+        If SyncSettings.Codec = FileCodec.Unknown Then Return FileCodec.Unknown
+        Dim codec As FileCodec = Media.File.GetCodec(file)
+        Dim encodeFile As Boolean
+        If SyncSettings.ConvertUnsupportedFormatsOnly Then
+            encodeFile = Not SupportedAudioFormats.Contains(codec)
+        ElseIf SyncSettings.ConvertLosslessFormatsOnly Then
+            encodeFile = Media.File.IsLosslessCodec(codec)
+        Else
+            encodeFile = True
+        End If
+        Return If(encodeFile, SyncSettings.Codec, FileCodec.Unknown)
+    End Function
+
+    ''' <summary>
+    ''' The device folder a file goes to: the synchronisation folder of its category.
+    ''' </summary>
+    Private Function GetTargetUrl(ByVal file As MediaFile, ByVal sourceFileIndex As Integer) As String
+        Select Case file.Category
+            Case MediaCategory.Podcast : Return SyncToPodcastFolderPath.ToString
+            Case MediaCategory.AudioBook : Return SyncToAudioBookFolderPath.ToString
+            Case MediaCategory.Video : Return SyncToVideoFolderPath.ToString
+            Case Else : Return SyncToMusicFolderPath.ToString
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' The file the plugin copies: the source itself when it keeps its format, else the source
+    ''' converted to the target codec in a temporary file, or Nothing when the conversion fails.
+    ''' </summary>
+    Private Function GetPreparedSynchronisationFile(ByVal sourceFile As MediaFile, ByVal callerParameters As Object) As MediaFile
+        Dim targetCodec As FileCodec = GetTargetCodec(sourceFile)
+        If targetCodec = FileCodec.Unknown Then Return sourceFile
+        Dim targetUrl As Url = FileLocation.GetTempUrl(Media.File.GetDefaultFileExtension(targetCodec))
+        OnFileEncodeStarted(callerParameters, sourceFile.Url, sourceFile)
+        Try
+            FileEncoder.Encode(sourceFile, SyncSettings.EncodingProfile, 1.0, targetUrl)
+            Dim targetFile As New MediaFile()
+            targetFile.Url = targetUrl
+            OnFileEncodeCompleted(callerParameters, sourceFile.Url, targetFile)
+            Return targetFile
+        Catch ex As Exception
+            OnFileEncodeFailed(callerParameters, sourceFile.Url, sourceFile, ex)
+            Return Nothing
+        End Try
+    End Function
+
     Public Function PromptFileDeletion(ByVal deleteTargetList As List(Of MediaFile)) As Boolean
-        Return OnQueryFileDeletion(syncCallerParameters, deleteTargetList)
+        ' The listener answers through the event arguments, possibly from another thread.
+        Dim query As New QueryProceedEventArgs(deleteTargetList)
+        OnQueryFileDeletion(syncCallerParameters, query)
+        query.Proceed.WaitOne()
+        Return query.Action = DialogResult.Yes
     End Function
 
     Private Function StartFileDelete(ByVal filename As String) As String
