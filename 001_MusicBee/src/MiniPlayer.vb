@@ -1295,9 +1295,9 @@ Friend NotInheritable Class MiniPlayer
 			Dim fileStarPosition As String = file(Media.TagCode.RatingLoveBan)
 			Select Case fileStarPosition
 				Case "L"
-					Return If(Not narrowLayout, lastFmLoveIcon, ImageGallery.MiniPlayerLastFmLove())
+					Return If(Not narrowLayout, lastFmLoveIcon, ImageGallery.MiniPlayerLastFmLove)
 				Case "B"
-					Return If(Not narrowLayout, lastFmBanIcon, ImageGallery.MiniPlayerLastFmBan())
+					Return If(Not narrowLayout, lastFmBanIcon, ImageGallery.MiniPlayerLastFmBan)
 				Case Else
 					' With no love or ban tag, holding Shift shows the ban icon in place of the
 					' love icon, to match ToggleLoveBan's use of shiftKeyDown.
@@ -1790,8 +1790,8 @@ Friend NotInheritable Class MiniPlayer
 
 		Private Sub playlistSetFieldsMenuItem_Click(sender As Object, e As EventArgs)
 			Dim allowed As New List(Of Media.Field)
-			allowed.Add(Media.Fields.GetValue(Media.TagCode.Location))
-			allowed.Add(Media.Fields.GetValue(Media.TagCode.FileAddedDate))
+			allowed.Add(Media.Fields.GetValue(Media.TagCode.FileUrl))
+			allowed.Add(Media.Fields.GetValue(Media.TagCode.FileDateAdded))
 			allowed.AddRange(Media.Fields.GetValues(Media.FieldOperations.Display, True))
 			Dim pt As Point = MousePosition
 			MusicBee.Controls.FieldSelector.SelectFields(MusicBeeApplication.ActiveWindow, pt, Localisation.GetTranslation("Main.menu.DispFields", "Set Displayed Fields"), allowed, New Media.TagCode() {Media.TagCode.Album, Media.TagCode.AlbumArtist, Media.TagCode.Artist, Media.TagCode.DiscAndTrackNo, Media.TagCode.FileBitrate, Media.TagCode.FileDuration, Media.TagCode.FilePlayCount, Media.TagCode.Genre, Media.TagCode.Rating, Media.TagCode.Title, Media.TagCode.Year}, GetTickedFields(), AddressOf SelectFieldsAdd, AddressOf SelectFieldsRemove, AddressOf SelectFieldsMove, Nothing)

@@ -24,7 +24,7 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.SetMainPanelLayout, ApplicationCommand.GeneralSetLayoutSection
 
          Case Else
-            If Not MusicBeeApplication.IsCloseOk(False) Then Return
+            If Not MusicBeeApplication.Commands.IsCloseOk(False) Then Return
 
             ' Only the paste commands keep the clipboard. Any other command clears it, so copying
             ' and then running any non-paste command loses what was copied.
@@ -290,7 +290,7 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.GeneralExitApplication : MusicBeeApplication.Shutdown.InitiateApplicationShutdown()
             ' A restart asks IsCloseOk(True), a separate check from the IsCloseOk(False) done at
             ' the top.
-            Case ApplicationCommand.GeneralRestart : If MusicBeeApplication.IsCloseOk(True) Then MusicBeeApplication.Shutdown.RestartApplication()
+            Case ApplicationCommand.GeneralRestart : If MusicBeeApplication.Commands.IsCloseOk(True) Then MusicBeeApplication.Shutdown.RestartApplication()
             Case ApplicationCommand.EditClickedColumn
                ' If the focus is inside a media list, that list edits its clicked field. Otherwise
                ' the main window handles the focused control.
@@ -342,7 +342,7 @@ Partial Friend Class MusicBeeApplication
                         Else
                            ' When the panel shows upcoming tracks and shuffle is on, the sorted
                            ' index is used instead of the source index.
-                           PlayManager.QueueAddUpomingTracks(focusedGrid.GetSelectedIndices(If(PlayManager.ShuffleEnabled, SelectedIndexType.SortedFileIndex, SelectedIndexType.SourceFileIndex)))
+                           PlayManager.QueueAddUpomingTracks(focusedGrid.GetSelectedIndices(If(PlayManager.ShuffleEnabled, SelectedIndexType.ListIndex, SelectedIndexType.SourceFileIndex)))
                         End If
                      End If
 

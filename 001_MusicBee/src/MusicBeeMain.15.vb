@@ -84,7 +84,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' and enabled state is reset here before the content-specific cases adjust
                         ' it.
                         pasteArtworkMenuItem.ShortcutKeyDisplayString = ""
-                        pasteArtworkMenuItem.Visible = hasSelection AndAlso ClipboardManager.ContainsImage AndAlso Not Settings.EnvironmentSettings.ApplicationLocked
+                        pasteArtworkMenuItem.Visible = hasSelection AndAlso ClipboardManager.ContainsImage AndAlso Not MusicBee.Settings.EnvironmentSettings.ApplicationLocked
                         bookmarkMenuItem.Visible = False
                         ' Lists where deleting always prompts show "Delete", except radio lists,
                         ' which keep "Remove".
@@ -92,7 +92,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' The album rating is only offered in the large album layout, when album
                         ' ratings are not calculated automatically, and when more than one track
                         ' is selected.
-                        ratingAlbumMenuItem.Visible = parent.Settings.ListType = MediaListType.LargeAlbumAndTracks AndAlso Not Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings AndAlso numFils > 1
+                        ratingAlbumMenuItem.Visible = parent.Settings.ListType = MediaListType.LargeAlbumAndTracks AndAlso Not MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings AndAlso numFils > 1
                         ratingAlbumMenuItem.Enabled = hasSelection
                         podcastsSectionSeparator.Visible = False
                         homeMenuItem.Visible = False
@@ -245,7 +245,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 bookmarkMenuItem.Enabled = (Player.CurrentMedia IsNot Nothing)
                             Case Else
                                 ' Auto-tagging needs a selection and an unlocked application.
-                                Dim showAutoTagging As Boolean = hasSelection AndAlso Not Settings.EnvironmentSettings.ApplicationLocked
+                                Dim showAutoTagging As Boolean = hasSelection AndAlso Not MusicBee.Settings.EnvironmentSettings.ApplicationLocked
                                 autoTagSectionSeparator.Visible = showAutoTagging
                                 autoTagByAlbumMenuItem.Visible = showAutoTagging
                                 autoTagByTrackMenuItem.Visible = showAutoTagging
