@@ -35,7 +35,7 @@ Partial Friend Class MediaListView
     ' Column sorts are cleared so SortOverride alone sets the order. A false value returns to
     ' ByName.
     Settings.SortColumns = New ColumnSortOrder() {}
-    Settings.SortOverride = If(shuffle, DefinedSortOrder.Shuffle, DefinedSortOrder.ByName)
+    Settings.SortOverride = If(shuffle, DefinedSortOrder.Random, DefinedSortOrder.None)
 
     ' The configuration is updated before the reload starts.
     Me.UpdateConfiguration()

@@ -12,33 +12,6 @@ Partial Friend Class MediaListView
 
 #Region "Variables"
 
-        Protected ReadOnly parent As MediaListView
-        Protected statusAlertFieldHandler As StatusAlertFieldHanlderDelegate
-        Protected sourceIndexedFiles As IndexedMediaFile()
-        Protected sourceFilesFiltered As Boolean
-        Public SourceFiles As MediaFile()
-        Protected backingFileList As IndexedMediaFile()
-        Protected backingRowList As RowInformation()
-        Protected hiddenFileIndices As Integer()
-        Protected ReadOnly hiddenSelectedIndices As List(Of Integer)
-        Protected ReadOnly expandedAlbums As List(Of Integer)
-        Protected ReadOnly consolidatedAlbums As List(Of AlbumFiles)
-        Protected compressAlbumFiles As Boolean
-        Protected isAutoPlaylist As Boolean
-        Protected minRowsPerPicture As Integer
-        Protected applySortVersion As Integer
-        Protected buildPanelVersion As Integer
-        Protected mouseOverPictureTextRect As Rectangle
-        Protected mouseOverPictureTopRowIndex As Integer
-        Protected mouseOverPictureFieldIndex As Integer
-        Protected mouseOverPictureFieldCode As TagCode
-        Protected mouseOverHiddenFilesBounds As Rectangle
-        Protected currentPlayingTrackIndex As Integer
-        Public YearSortField As TagCode
-        ''' <summary>
-        ''' Held while SourceFiles or sourceIndexedFiles are replaced or reordered.
-        ''' </summary>
-        Private ReadOnly buildPanelLock As Object
 #End Region
 
         Default Public Overrides ReadOnly Property SubItemText(rowIndex As Integer, colIndex As Integer) As String

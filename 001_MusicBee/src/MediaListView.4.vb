@@ -4,20 +4,6 @@ Partial Friend Class MediaListView
 
     Partial Protected Class MediaListViewGrid
         Inherits MusicBee.Controls.ListView.VirtualListViewGrid
-        Public RowColors As ColorSet
-        Public RatingsColors As ColorSet
-
-        Protected showGroupingHeader As Boolean
-        Protected artworkColumnWidth As Integer
-        Protected ReadOnly ratingsHandler As StarRating
-        Protected minRightTextWidth As Integer
-
-        Protected leftThumbFieldBounds() As Rectangle
-        Protected rightThumbFieldBounds() As Rectangle
-
-        Protected textColorHighlighting As Color
-        Private Shared boldTextBaseY As Integer
-        Protected Shared ReadOnly artworkTextOverrideColor As Color
 
         Protected Overrides Sub OnDrawSubItem(ByVal g As System.Drawing.Graphics, ByVal rowIndex As Integer, ByVal colIndex As Integer,
          ByVal columnBounds As System.Drawing.Rectangle, ByVal alignment As System.Drawing.ContentAlignment,

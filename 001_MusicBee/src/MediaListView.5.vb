@@ -9,42 +9,6 @@ Partial Friend Class MediaListView
     Protected Partial Class MediaListViewGrid
         Inherits MusicBee.Controls.ListView.VirtualListViewGrid
 
-        Protected artworkColumnsSize As Size
-
-        ''' <summary>
-        ''' minRowsPerPicture holds the truncated value of this field.
-        ''' </summary>
-        Protected minRowsPerPictureUnrounded As Double
-
-        ''' <summary>
-        ''' Playing/playing paused status indicator.
-        ''' </summary>
-        Protected playStatusBackground As Bitmap
-
-        ''' <summary>
-        ''' Playing/playing paused custom status indicator.
-        ''' </summary>
-        Protected playingCustomIcon As Bitmap
-
-        ''' <summary>
-        ''' Playing/playing paused custom status indicator.
-        ''' </summary>
-        Protected playPausedCustomIcon As Bitmap
-
-        ''' <summary>
-        ''' Unknown album thumb icon.
-        ''' </summary>
-        Protected Shared unknownAlbumThumbIcon As Win32.GdiBitmap
-
-        ''' <summary>
-        ''' Maximum proportion of line height allowed as a gap below artwork before bumping line count up
-        ''' </summary>
-        Private Const partialLineGap As Double = 0.9
-
-        Private Shared ReadOnly selectedPrompt As String
-
-        Protected Shared ReadOnly unknownAlbumThumbIconLock As Object
-
         ''' <summary>
         ''' Draws the file info alert icon if needed on left padding of list view.
         ''' </summary>

@@ -9,14 +9,6 @@ Partial Friend Class MediaListView
     Protected Partial Class MediaListViewGrid
         Inherits ListView.VirtualListViewGrid
 
-        Protected snappedTrackRatingBounds As Rectangle
-        ''' <summary>
-        ''' A negative value means no rating; it is saved as -1.
-        ''' </summary>
-        Protected snappedTrackRating As Double
-        Protected snappedTrackLoveBounds As Rectangle
-        Protected ratingsYOffset As Int32
-
         Protected Overrides Sub OnMouseMove(ByVal e As MouseEventArgs)
             Try
                 MyBase.OnMouseMove(e)

@@ -9,21 +9,10 @@ Partial Class MediaListView
     Inherits Controls.ListView
     Implements IMediaFileGrid
 
-
     Protected Partial Class MediaListViewGrid
         Inherits Controls.ListView.VirtualListViewGrid
 
         Public Shadows Settings As MediaListViewSettings
-
-        Protected backingFilesReady As Boolean
-        Protected buildFileList() As IndexedMediaFile
-        Protected searchFor As String
-        Protected lastKeyPressTime As Long
-        Protected sidePanelHoverTimer As Timer
-        Protected dragStartTimer As Timer
-        Protected dragStartMousePos As Point
-
-        Protected contextMenu As CustomContextMenuStrip
 
         Protected Sub SelectFilesAssociatedToPicture(pictureTopRowInfo As RowInformation)
             Dim index As Integer = pictureTopRowInfo.PictureTopRowIndex
@@ -166,7 +155,7 @@ Partial Class MediaListView
                         ' In the large album layout, a double click on a cover cell with the Play
                         ' action and PlayClickedAlbumCoverOnly set plays just the selected files,
                         ' without expanding them for playback.
-                        If (Settings.ListType <> MediaListType.LargeAlbumAndTracks OrElse hitInfo.ColumnIndex <> 0 OrElse hitInfo.ItemIndex = -1 OrElse backingRowList(hitInfo.ItemIndex).PictureTopRowIndex = -1) OrElse action <> MediaListAction.Play OrElse Not MusicBee.Settings.PlayerSettings.List.PlayClickedAlbumCoverOnly Then
+                        If (Settings.ListType <> MediaListType.LargeAlbumAndTracks OrElse hitInfo.ColumnIndex <> 0 OrElse hitInfo.ItemIndex = -1 OrElse backingRowList(hitInfo.ItemIndex).PictureTopRowIndex = -1) OrElse action <> Media.PlayAction.PlayNow OrElse Not MusicBee.Settings.PlayerSettings.List.PlayClickedAlbumCoverOnly Then
                             files = Me.GetSelectedFilesForPlayback(action, files)
                         End If
 
@@ -186,7 +175,7 @@ Partial Class MediaListView
             If Settings.ContentLocation.Type = ContentType.Podcast AndAlso files.Count = 1 AndAlso TypeOf files(0) Is Media.PodcastEpisode Then
                 ' AndAlso binds tighter than OrElse. PlayOnlySelected always enters this branch;
                 ' ClearListAndPlaySelected enters only when the episode has no Guid.
-                If MusicBee.Settings.PlayerSettings.List.ListResetAction = Media.ListResetAction.PlayOnlySelected OrElse
+                If MusicBee.Settings.PlayerSettings.List.ListResetAction = Media.ListResetAction.ClearListAndPlayAll OrElse
                  MusicBee.Settings.PlayerSettings.List.ListResetAction = Media.ListResetAction.ClearListAndPlaySelected AndAlso DirectCast(files(0), Media.PodcastEpisode).Guid Is Nothing Then
 
                     'get the complete episode collection of the corresponding podcast and add the selected one if not existing
@@ -230,12 +219,12 @@ Partial Class MediaListView
                 ' Play with no selection uses all displayed files, and a single selection under
                 ' PlayOnlySelected uses SelectedOrDisplayedFiles. Other actions only fill an empty
                 ' selection. TrackSearch and Radio lists are returned unchanged.
-                If action = MediaListAction.Play Then
+                If action = Media.PlayAction.PlayNow Then
                     ' action is 'play'...
                     If files.Count = 0 Then
                         ' action is 'play', no selected files.  Get the files checked or displayed
                         files = Me.DisplayedFiles
-                    ElseIf MusicBee.Settings.PlayerSettings.List.ListResetAction = Media.ListResetAction.PlayOnlySelected AndAlso files.Count = 1 Then
+                    ElseIf MusicBee.Settings.PlayerSettings.List.ListResetAction = Media.ListResetAction.ClearListAndPlayAll AndAlso files.Count = 1 Then
                         ' action is 'play', a single ticked or displayed file, and the play option is just single selected files
                         files = Me.SelectedOrDisplayedFiles(2)
                     End If

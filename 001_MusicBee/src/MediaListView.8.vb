@@ -15,16 +15,10 @@ Imports MusicBee.Settings
 
 Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMediaFileGrid
 
-
 #Region "Sub-Classes"
 
     Protected Partial Class MediaListViewGrid
         Inherits Controls.ListView.VirtualListViewGrid
-
-        Protected parentIsMainWindow As Boolean
-        Protected compressedAlbums() As CompressedAlbumInformation
-        Protected hiddenFiles()() As MediaFile
-        Protected inPanelDragDrop As Boolean
 
 #Region "Sub-Classes"
 
@@ -505,14 +499,14 @@ NoLink:
                 Dim sortColumns As ColumnSortOrder() = parent.SortColumns
                 ' No sort column counts as rank order. A sort column index beyond Fields is
                 ' treated as not rank.
-                Return ((Settings.SortOverride = DefinedSortOrder.Rank OrElse Settings.SortOverride = DefinedSortOrder.Default) AndAlso (sortColumns.Length = 0 OrElse (sortColumns(0).ColumnIndex < Settings.Fields.Length AndAlso Settings.Fields(sortColumns(0).ColumnIndex).Code = TagCode.Rank AndAlso sortColumns(0).SortOrder <> SortOrder.Descending)))
+                Return ((Settings.SortOverride = DefinedSortOrder.Rank OrElse Settings.SortOverride = DefinedSortOrder.None) AndAlso (sortColumns.Length = 0 OrElse (sortColumns(0).ColumnIndex < Settings.Fields.Length AndAlso Settings.Fields(sortColumns(0).ColumnIndex).Code = TagCode.Rank AndAlso sortColumns(0).SortOrder <> SortOrder.Descending)))
             End Get
         End Property
 
         Private ReadOnly Property IsRankSorted As Boolean
             Get
                 Dim sortColumns As ColumnSortOrder() = parent.SortColumns
-                Return ((Settings.SortOverride = DefinedSortOrder.Rank OrElse Settings.SortOverride = DefinedSortOrder.Default) AndAlso (sortColumns.Length = 0 OrElse (sortColumns(0).ColumnIndex < Settings.Fields.Length AndAlso Settings.Fields(sortColumns(0).ColumnIndex).Code = TagCode.Rank)))
+                Return ((Settings.SortOverride = DefinedSortOrder.Rank OrElse Settings.SortOverride = DefinedSortOrder.None) AndAlso (sortColumns.Length = 0 OrElse (sortColumns(0).ColumnIndex < Settings.Fields.Length AndAlso Settings.Fields(sortColumns(0).ColumnIndex).Code = TagCode.Rank)))
             End Get
         End Property
 
@@ -679,7 +673,6 @@ NoLink:
             DrawBackground(g, Rectangle.Inflate(snappedTrackRatingBounds, 0, -1), ControlElementState.Highlight, Settings.ListType <> MediaListType.Thumbnail)
             ratingsHandler.DrawStars(g, -1, snappedTrackRating, True)
         End Sub
-
 
 #End Region
 

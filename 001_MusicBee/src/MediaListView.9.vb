@@ -469,7 +469,7 @@ Partial Class MediaListView
                 ' Flags outside SortTypeMask select a predefined sort, which replaces the caller's
                 ' fields. Otherwise the caller's list is copied, so appending below leaves the
                 ' caller's order unchanged.
-                If (sortOverride And Not DefinedSortOrder.SortTypeMask) = Nothing Then
+                If (sortOverride And Not DefinedSortOrder.Descending) = Nothing Then
                     ' take a copy, so that sorting table's order not altered
                     currentSortingFields = New List(Of FieldSortOrder)(sortingFields)
                 Else
@@ -480,33 +480,33 @@ Partial Class MediaListView
                     ' Album grouping always ends with DiscAndTrackNo, so tracks within an album
                     ' follow disc and track order after album and artist.
                     Case ListGrouping.Album
-                        If Not ListContains(currentSortingFields, TagCode.Album) AndAlso Not ListContains(currentSortingFields, groupingField) Then currentSortingFields.Add(New FieldSortOrder(groupingField))
+                        If Not ListContains(currentSortingFields, TagCode.Album) AndAlso Not ListContains(currentSortingFields, groupingField) Then currentSortingFields.Add(New FieldSortOrder(groupingField, SortOrder.Ascending))
                         If Not Settings.AlbumGroupingOptions.ExcludeArtist AndAlso Not ListContains(currentSortingFields, TagCode.AlbumArtist) AndAlso Not ListContains(currentSortingFields, TagCode.SortAlbumArtist) Then
-                            currentSortingFields.Add(New FieldSortOrder(TagCode.AlbumArtist))
+                            currentSortingFields.Add(New FieldSortOrder(TagCode.AlbumArtist, SortOrder.Ascending))
                         End If
-                        For Each sortingRequirement As FieldSortOrder In DefinedSorting.GetAlbumSortingFields()
+                        For Each sortingRequirement As FieldSortOrder In DefinedSorting.GetAlbumSortingFields(SortOrder.Ascending)
                             If Not ListContains(currentSortingFields, sortingRequirement.Field) Then currentSortingFields.Add(sortingRequirement)
                         Next
-                        currentSortingFields.Add(New FieldSortOrder(TagCode.DiscAndTrackNo))
+                        currentSortingFields.Add(New FieldSortOrder(TagCode.DiscAndTrackNo, SortOrder.Ascending))
                     ' An empty list gets a None placeholder, so sortingFields is never empty for
                     ' natural order.
                     Case ListGrouping.NaturalOrder
                         If groupingField <> Nothing AndAlso Not ListContains(currentSortingFields, groupingField) Then currentSortingFields.Add(New FieldSortOrder(groupingField, DefinedSorting.GetSortOrder(sortOverride)))
-                        If currentSortingFields.Count = 0 Then currentSortingFields.Add(New FieldSortOrder(TagCode.None))
+                        If currentSortingFields.Count = 0 Then currentSortingFields.Add(New FieldSortOrder(TagCode.None, SortOrder.Ascending))
                     Case Else
                         If groupingField <> Nothing AndAlso Not ListContains(currentSortingFields, groupingField) Then currentSortingFields.Add(New FieldSortOrder(groupingField, DefinedSorting.GetSortOrder(sortOverride)))
                         ' Disc/track number and title are appended only when the track number is
                         ' not already a sort field. Album fields and album artist join first only
                         ' for a caller-supplied order.
                         If Not ListContains(currentSortingFields, TagCode.DiscAndTrackNo) Then
-                            If (sortOverride And Not DefinedSortOrder.SortTypeMask) = Nothing Then
-                                For Each sortingRequirement As FieldSortOrder In DefinedSorting.GetAlbumSortingFields()
+                            If (sortOverride And Not DefinedSortOrder.Descending) = Nothing Then
+                                For Each sortingRequirement As FieldSortOrder In DefinedSorting.GetAlbumSortingFields(SortOrder.Ascending)
                                     If Not ListContains(currentSortingFields, sortingRequirement.Field) Then currentSortingFields.Add(sortingRequirement)
                                 Next
-                                If Not Settings.AlbumGroupingOptions.ExcludeArtist AndAlso Not ListContains(currentSortingFields, TagCode.AlbumArtist) Then currentSortingFields.Add(New FieldSortOrder(TagCode.AlbumArtist))
+                                If Not Settings.AlbumGroupingOptions.ExcludeArtist AndAlso Not ListContains(currentSortingFields, TagCode.AlbumArtist) Then currentSortingFields.Add(New FieldSortOrder(TagCode.AlbumArtist, SortOrder.Ascending))
                             End If
-                            currentSortingFields.Add(New FieldSortOrder(TagCode.DiscAndTrackNo))
-                            currentSortingFields.Add(New FieldSortOrder(TagCode.Title))
+                            currentSortingFields.Add(New FieldSortOrder(TagCode.DiscAndTrackNo, SortOrder.Ascending))
+                            currentSortingFields.Add(New FieldSortOrder(TagCode.Title, SortOrder.Ascending))
                         End If
                 End Select
 

@@ -2,20 +2,12 @@ Imports System.IO
 Imports System.Drawing.Text
 Imports System.Drawing.Drawing2D
 
-
 Partial Friend Class MediaListView
     Inherits Controls.ListView
     Implements IMediaFileGrid
 
     Partial Protected Class MediaListViewGrid
         Inherits Controls.ListView.VirtualListViewGrid
-
-        Protected included As BitArray 'null if all items are included
-        Protected includedCount As Integer
-        Protected buildRowList As RowInformation()
-        Protected backingIsAlternateRow As BitArray
-
-        Protected isHighlightFieldDisplayed As Boolean
 
 #Region "BuildPanel & ShowPanel"
         Overloads Sub BuildPanel(Optional included As BitArray = Nothing, Optional includedCount As Integer = -1)
@@ -565,7 +557,6 @@ Partial Friend Class MediaListView
             ' Synchronous artwork retrieval lasts for a single paint only.
             parent.synchronousArtworkRetrieval = False
         End Sub
-
 
 #End Region
     End Class

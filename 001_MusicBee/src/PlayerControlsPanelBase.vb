@@ -280,7 +280,7 @@ Friend MustInherit Class PlayerControlsPanelBase
                                           ByVal control As VirtualPanelControl)
         Select Case control.Id
             Case ElementType.PlayingTrackText
-                If trackTextPanel.BackgroundType <> Controls.MarqueeBackgroundType.Custom Then
+                If trackTextPanel.BackgroundType <> Global.MusicBee.Controls.MarqueeBackgroundType.Custom Then
                     ' only draw the information text here if it has not been done in OnPreRenderBackground
                     trackTextPanel.DrawText(e.Graphics, Nothing)
                 End If

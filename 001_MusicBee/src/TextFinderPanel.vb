@@ -98,13 +98,13 @@ Friend Class TextFinderPanel
         Get
             ' The button starts after the 20 px strip that OnPaint fills with the input colour to
             ' hold the close icon.
-            Return New Rectangle(textInputControl.Right + DpiScaledPx(20), Me.Bounds.Y + DpiScaledPx(3), buttonWidth, DefaultFontHeight + DpiScaledPx(3))
+            Return New Rectangle(textInputControl.Right + Display.DpiScaledPx(20), Me.Bounds.Y + Display.DpiScaledPx(3), buttonWidth, Display.DefaultFontHeight + Display.DpiScaledPx(3))
         End Get
     End Property
     Private ReadOnly Property CloseButtonBounds As Rectangle
         Get
             ' This centres the icon vertically: a 20 px box with a 16 px icon gives a 2 px offset.
-            Return New Rectangle(Me.textInputControl.Right + DpiScaledPx(1), Me.textInputControl.Top + ((Me.textInputControl.Height - IconSize) \ 2), IconSize, IconSize)
+            Return New Rectangle(Me.textInputControl.Right + Display.DpiScaledPx(1), Me.textInputControl.Top + ((Me.textInputControl.Height - Display.IconSize) \ 2), Display.IconSize, Display.IconSize)
         End Get
     End Property
 #End Region
@@ -176,8 +176,8 @@ Friend Class TextFinderPanel
         If Me.textInputControl Is Nothing Then Return
         ' The width leaves room for the button, the 20 px close-icon strip and 4 px of margins.
         ' For example, 300 - 46 - 20 - 4 = 230 at 100% scaling.
-        Dim inputBounds As Rectangle = New Rectangle(Me.Bounds.X + DpiScaledPx(2), Me.Bounds.Y + DpiScaledPx(3), Me.Bounds.Width - buttonWidth - DpiScaledPx(20) - DpiScaledPx(4), DefaultFontHeight + DpiScaledPx(3))
-        If Me.Bounds.Height < DefaultFontHeight + DpiScaledPx(9) Then inputBounds.Height -= 1 'make further adjustments to look better if the bounds are smaller
+        Dim inputBounds As Rectangle = New Rectangle(Me.Bounds.X + Display.DpiScaledPx(2), Me.Bounds.Y + Display.DpiScaledPx(3), Me.Bounds.Width - buttonWidth - Display.DpiScaledPx(20) - Display.DpiScaledPx(4), Display.DefaultFontHeight + Display.DpiScaledPx(3))
+        If Me.Bounds.Height < Display.DefaultFontHeight + Display.DpiScaledPx(9) Then inputBounds.Height -= 1 'make further adjustments to look better if the bounds are smaller
         If inputBounds <> Me.textInputControl.Bounds Then Me.textInputControl.Bounds = inputBounds
     End Sub
 #End Region

@@ -1,27 +1,13 @@
 Imports MusicBee
-Imports RenriLix.Controls
-Namespace Global.RenriLix
 Partial Friend Class MediaListView
     Inherits Controls.ListView
     Implements IMediaFileGrid
 
 #Region "Events"
 
-    Public Shadows Event DragDrop As DragDropEventHandler
-
-    Public Event FilesDeleted As FilesDeletedEventHandler
-
 #End Region
 
-    Public Settings As MediaListViewSettings
-    Private panelLoadThread As Threading.Thread
-
-    Protected ReadOnly sc As MediaListViewGrid
-
-
-
 #Region "Const"
-    Protected columnSortHandler As ColumnSortHandlerDelegate
 #End Region
 
 #Region "Sizing"
@@ -165,7 +151,6 @@ Partial Friend Class MediaListView
         Public RatingsColors As ColorSet
 #End Region
 
-        Public Settings As MediaListViewSettings
         Public SourceFiles As Media.MediaFile() = {}
         Public YearSortField As Media.TagCode
 
@@ -252,17 +237,17 @@ Partial Friend Class MediaListView
         Protected dragStartMousePos As Point
         Protected contextMenu As CustomContextMenuStrip = Nothing
 
-        Protected trackDetailsSeparatorColors As ColorElement = RenriLix.Settings.CurrentTheme.Colors.Content(0).TrackSeparator
+        Protected trackDetailsSeparatorColors As ColorElement = Global.MusicBee.Settings.CurrentTheme.Colors.Content(0).TrackSeparator
         Private Shared boldTextBaseY As Integer
 
-        Protected ReadOnly albumAndTrackDetailsSeparatorColors As ColorElement = RenriLix.Settings.CurrentTheme.Colors.Content(1).TrackSeparator
-        Protected Shared ReadOnly artworkTextOverrideColor As Color = RenriLix.Settings.CurrentTheme.Colors.Content(1).ArtworkText.ForeColor
+        Protected ReadOnly albumAndTrackDetailsSeparatorColors As ColorElement = Global.MusicBee.Settings.CurrentTheme.Colors.Content(1).TrackSeparator
+        Protected Shared ReadOnly artworkTextOverrideColor As Color = Global.MusicBee.Settings.CurrentTheme.Colors.Content(1).ArtworkText.ForeColor
         Private ReadOnly buildPanelLock As New Object
 
         Public Sub New(ByVal parent As MediaListView)
             MyBase.New(parent)
             Me.parent = parent
-            Me.ScrollMouseWheelIncrement = RenriLix.Settings.EnvironmentSettings.MouseWheelScrollLines * 2
+            Me.ScrollMouseWheelIncrement = Global.MusicBee.Settings.EnvironmentSettings.MouseWheelScrollLines * 2
             Me.AllowDrop = True
             Me.ratingsHandler.Bounds = New Rectangle(0, 0, StarRating.FixedSize.Width, StarRating.FixedSize.Height)
             ' These handlers sit on shared PlayManager events, which would keep this grid alive.
@@ -331,7 +316,7 @@ Partial Friend Class MediaListView
         Public Sub UpdatePictureSize()
             ' Reset on every call, because the Medium picture sizes below halve it to one wheel
             ' line.
-            Me.ScrollMouseWheelIncrement = RenriLix.Settings.EnvironmentSettings.MouseWheelScrollLines * 2
+            Me.ScrollMouseWheelIncrement = Global.MusicBee.Settings.EnvironmentSettings.MouseWheelScrollLines * 2
             Dim minRowsPerPicture As Integer = Math.Truncate(Me.GetMinRowsPerPicture)
             Dim imageRecompressionNeeded As Boolean = False
             Dim oldArtworkColumnWidth As Integer = Me.artworkColumnWidth
@@ -341,8 +326,8 @@ Partial Friend Class MediaListView
                         Me.artworkColumnWidth = 0
                         Me.SetPictureCaching(False, False, Nothing)
                     Else
-                        If RenriLix.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Medium Then Me.ScrollMouseWheelIncrement = RenriLix.Settings.EnvironmentSettings.MouseWheelScrollLines
-                        If Me.Settings.ContentLocation.Type <> ContentType.Radio AndAlso RenriLix.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Small Then
+                        If Global.MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Medium Then Me.ScrollMouseWheelIncrement = Global.MusicBee.Settings.EnvironmentSettings.MouseWheelScrollLines
+                        If Me.Settings.ContentLocation.Type <> ContentType.Radio AndAlso Global.MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Small Then
                             Me.artworkColumnWidth = Me.ItemHeight - 1
                         Else
                             ' Overrides the margin UpdateConfiguration set just before calling
@@ -354,11 +339,11 @@ Partial Friend Class MediaListView
                         Me.SetPictureCaching(True, imageRecompressionNeeded, Me.artworkColumnsSize)
                     End If
                 Case MediaListType.Thumbnail
-                    If RenriLix.Settings.PanelConfiguration.PlayingTracks.SideBar.ThumbSize = PictureSize.None Then
+                    If Global.MusicBee.Settings.PanelConfiguration.PlayingTracks.SideBar.ThumbSize = PictureSize.None Then
                         Me.artworkColumnWidth = 0
                         Me.SetPictureCaching(False, False, Nothing)
                     Else
-                        If RenriLix.Settings.PanelConfiguration.PlayingTracks.SideBar.ThumbSize = PictureSize.Medium Then Me.ScrollMouseWheelIncrement = RenriLix.Settings.EnvironmentSettings.MouseWheelScrollLines
+                        If Global.MusicBee.Settings.PanelConfiguration.PlayingTracks.SideBar.ThumbSize = PictureSize.Medium Then Me.ScrollMouseWheelIncrement = Global.MusicBee.Settings.EnvironmentSettings.MouseWheelScrollLines
                         Me.artworkColumnWidth = Me.ItemHeight - Display.DpiScaledPx(If(Me.Settings.CompressVerticalSpacing, 2, 4))
                         Me.artworkColumnsSize = New Size(Me.artworkColumnWidth, Me.artworkColumnWidth)
                         Me.SetPictureCaching(True, imageRecompressionNeeded, Me.artworkColumnsSize)
@@ -515,7 +500,7 @@ Partial Friend Class MediaListView
             ' Leave the ideal widths as they are unless auto-fit is on and they differ from the
             ' viewport, or they are narrower than the viewport. A list narrower than the view is
             ' always stretched.
-            If Not ((RenriLix.Settings.GuiSettings.AutoFitColumns AndAlso totalIdealWith <> viewPortWidth) OrElse totalIdealWith < viewPortWidth) Then Return
+            If Not ((Global.MusicBee.Settings.GuiSettings.AutoFitColumns AndAlso totalIdealWith <> viewPortWidth) OrElse totalIdealWith < viewPortWidth) Then Return
             ' First pass: fields with a positive minimum are scaled by viewport / ideal total and
             ' clamped to their minimum and maximum. An artwork field may only shrink here, never
             ' grow. Each fitted width is removed from both running totals so the second pass
@@ -565,4 +550,3 @@ Partial Friend Class MediaListView
 #End Region
 
 End Class
-End Namespace
