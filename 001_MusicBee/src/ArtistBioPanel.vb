@@ -8,7 +8,7 @@ Class ArtistBioPanel
 
 #Region "Fields"
     ' Configuration 
-    Public Settings As ArtistBioSettings
+    Public Settings As LyricsPanelSettings
 
     ' Appearance
     Public BackgroundMask As Color

@@ -53,7 +53,7 @@ Partial Friend Class MediaListView
     Dim refreshGrid As Boolean = (updatedField = 0 OrElse Me.GetColumnIndex(updatedField) <> -1)
     Dim redrawPicture As Boolean = (updatedField = 0 OrElse updatedField = TagCode.Artwork)
 
-    If Me.Settings.ListType = MediaListType.List Then
+    If Me.Settings.ListType = MediaListType.TrackDetail Then
       ' In a plain list, artwork is redrawn only when an Artwork column is shown.
       redrawPicture = (redrawPicture AndAlso Me.GetColumnIndex(TagCode.Artwork) <> -1)
 
@@ -111,6 +111,49 @@ Partial Friend Class MediaListView
     Me.panelLoadThread = New Thread(Sub() Me.ApplyTextSearchFilterThread(value))
     Me.panelLoadThread.Start()
   End Sub
+  ''' <summary>
+  ''' The text the list is narrowed to (ApplyTextSearchFilter); Nothing or empty lists every
+  ''' source file. Kept across loads and reloads.
+  ''' </summary>
+  Private textSearchFilter As String = Nothing
+
+  Private Sub LoadFilesThread(ByVal sourceFiles As List(Of MediaFile), ByVal state As PanelState, ByVal completionHandler As MethodInvoker, ByVal sourceFilesFiltered As Boolean, ByVal synchronousArtworkRetrieval As Boolean)
+    Me.WaitPreviousPanelLoadCompletion()
+    Me.synchronousArtworkRetrieval = synchronousArtworkRetrieval
+    sc.SetSourceFiles(If(sourceFiles Is Nothing, New MediaFile() {}, sourceFiles.ToArray()), sourceFilesFiltered)
+    Me.BuildAndShowPanel(True, state, completionHandler)
+  End Sub
+
+  Private Sub ReloadPanelThread(ByVal completionHandler As MethodInvoker)
+    Me.WaitPreviousPanelLoadCompletion()
+    Me.BuildAndShowPanel(True, sc.GetState(), completionHandler)
+  End Sub
+
+  Private Sub ApplyTextSearchFilterThread(ByVal value As String)
+    Me.WaitPreviousPanelLoadCompletion()
+    Me.textSearchFilter = value
+    ' The files are already sorted; only the rows change.
+    Me.BuildAndShowPanel(False, Nothing, Nothing)
+  End Sub
+
+  ''' <summary>
+  ''' Sorts the source files (when asked), builds the rows of those that pass the text filter
+  ''' and shows them on the list's own thread, then calls the completion handler there.
+  ''' </summary>
+  Private Sub BuildAndShowPanel(ByVal sort As Boolean, ByVal state As PanelState, ByVal completionHandler As MethodInvoker)
+    If sort Then sc.ApplySorting()
+    sc.BuildTextFilteredPanel(Me.textSearchFilter)
+    Dim show As MethodInvoker = Sub()
+                                  sc.ShowPanel(state)
+                                  If completionHandler IsNot Nothing Then completionHandler.Invoke()
+                                End Sub
+    If Me.IsHandleCreated AndAlso Me.InvokeRequired Then
+      Me.Invoke(show)
+    Else
+      show.Invoke()
+    End If
+  End Sub
+
   Public Function GetFileSummary() As String
     Return sc.GetFileSummary(True)
   End Function

@@ -245,6 +245,13 @@ Partial Friend Class MediaListView
         Public Function GetSelectedFilesForEditing() As ItemList(Of MediaFile)
             Return FileHelper.GetSplitFiles(SelectedFiles, AddressOf SplitVirtualFile)
         End Function
+        ''' <summary>
+        ''' A selected virtual (cue sheet) file was split into files of its own for editing, so
+        ''' the list is loaded again to show them in its place.
+        ''' </summary>
+        Private Sub SplitVirtualFile(ByVal fileUrl As Url)
+            parent.ReloadPanel()
+        End Sub
         Private ReadOnly Property SelectedOrDisplayedFiles(minimumSelectedFiles As Integer) As ItemList(Of MediaFile)
             Get
                 ' One consolidated row can stand for many files, so the minimum is tested against

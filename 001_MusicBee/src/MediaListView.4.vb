@@ -36,8 +36,8 @@ Partial Friend Class MediaListView
 
             Dim textShadowDepth As Double = Settings.TextShadowWeight
             Dim file As Media.MediaFile = Me.backingFileList(rowIndex).File
-            Dim useSnippet As Boolean = False, mapping As MethodInvoker = AddressOf Me.PerformStandardMapping
-            Dim mapper As MethodInvoker = AddressOf Me.DrawStatusAlertField
+            Dim useSnippet As Boolean = False
+            Dim mapper As MethodInvoker = Sub() Me.DrawFieldCell(g, rowIndex, colIndex, tagCode, columnBounds, alignment, colors, state, textShadowDepth)
 
             Select Case Settings.ListType
                 Case MediaListType.SmallAlbumAndTracks, MediaListType.TrackDetail
@@ -252,6 +252,83 @@ Partial Friend Class MediaListView
 
             End Select
         End Sub
+
+        ''' <summary>
+        ''' Draws one cell of a track row: the status alert icon, the love/ban icon, the stars of
+        ''' a rating field, or else the cell's text.
+        ''' </summary>
+        Private Sub DrawFieldCell(ByVal g As Graphics, ByVal rowIndex As Integer, ByVal colIndex As Integer, ByVal tagCode As Media.TagCode,
+                                  ByVal columnBounds As Rectangle, ByVal alignment As ContentAlignment, ByVal colors As ColorElement,
+                                  ByVal state As ControlElementState, ByVal textShadowDepth As Double)
+            Dim file As Media.MediaFile = Me.backingFileList(rowIndex).File
+            If file Is Nothing Then Return
+            If tagCode = Media.TagCode.StatusAlert Then
+                DrawStatusAlertIcon(g, columnBounds.Location, rowIndex, colIndex, state = ControlElementState.Highlight OrElse state = ControlElementState.LowLight)
+            ElseIf tagCode = Media.TagCode.RatingLoveBan Then
+                ' A row without love or ban shows the love icon only while the mouse previews it.
+                Dim icon As Bitmap = Nothing
+                Select Case file(Media.TagCode.RatingLoveBan)
+                    Case "L" : icon = ImageGallery.LastFmLove
+                    Case "B" : icon = ImageGallery.LastFmBan
+                    Case Else : If Not Me.snappedTrackLoveBounds.IsEmpty AndAlso Me.snappedTrackLoveBounds.IntersectsWith(columnBounds) Then icon = ImageGallery.LastFmLove
+                End Select
+                If icon IsNot Nothing Then g.DrawImage(icon, columnBounds.X + (columnBounds.Width - icon.Width) \ 2, columnBounds.Y + (columnBounds.Height - icon.Height) \ 2, icon.Width, icon.Height)
+            ElseIf Media.Fields.GetDataType(tagCode) = DataType.Rating Then
+                Me.ratingsHandler.Colors = Me.GetRatingsColors(state)
+                Me.ratingsHandler.Location = New Point(columnBounds.X + Display.DpiScaledPx(2), columnBounds.Y + 1 + Me.ratingsYOffset)
+                Me.ratingsHandler.DrawStars(g, GetRatingValue(file, tagCode) / 20.0, -1.0, True)
+            Else
+                TextRendering.DrawTextWithShadow(g, Me.SubItemText(rowIndex, colIndex), MyBase.Font, columnBounds, colors.ForeColor, colors.BackColor,
+                                                 alignment, TextTrimStyle.EndEllipsis, TextPaddingStyle.LeftAndRight, textShadowDepth, Me.parent.OverlayOpactity, 100)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Draws one line of a thumbnail row at fieldBounds and moves fieldBounds below it: its
+        ''' Height becomes the line's height and its Y the top of the next line. Contrast is a
+        ''' percentage of the way from the background to the text colour (0 is full contrast).
+        ''' </summary>
+        Private Sub DrawField(ByVal g As Graphics, ByVal rowIndex As Integer, ByVal tagCode As Media.TagCode, ByVal contrast As Integer,
+                              ByVal state As ControlElementState, ByVal file As Media.MediaFile, ByVal textFont As Font,
+                              ByRef fieldBounds As Rectangle, ByVal alignment As ContentAlignment, ByVal padding As TextPaddingStyle)
+            If textFont Is Nothing Then textFont = Fonts.Default
+            Dim colors As ColorElement = Me.RowColors(state)
+            Dim backColor As Color = If(Me.IsTransparentBackground, Color.FromArgb(116, 116, 116), colors.BackColor)
+            Dim textColor As Color = ColorElement.GetMidColor(colors.ForeColor, backColor, If(contrast = 0, 1.0, contrast / 100.0))
+            Dim lineHeight As Integer
+            If tagCode = Media.TagCode.RatingLoveBan Then
+                Dim icon As Bitmap = Nothing
+                Select Case file(Media.TagCode.RatingLoveBan)
+                    Case "L" : icon = ImageGallery.LastFmLove
+                    Case "B" : icon = ImageGallery.LastFmBan
+                End Select
+                If icon IsNot Nothing Then g.DrawImage(icon, fieldBounds.Right - icon.Width, fieldBounds.Y, icon.Width, icon.Height)
+                lineHeight = Display.IconSize
+            ElseIf Media.Fields.GetDataType(tagCode) = DataType.Rating Then
+                Me.ratingsHandler.Colors = Me.GetRatingsColors(state)
+                Me.ratingsHandler.Location = New Point(If(alignment = ContentAlignment.MiddleRight, fieldBounds.Right - StarRating.FixedSize.Width, fieldBounds.X), fieldBounds.Y)
+                Me.ratingsHandler.DrawStars(g, GetRatingValue(file, tagCode) / 20.0, -1.0, True)
+                lineHeight = StarRating.FixedSize.Height
+            Else
+                lineHeight = Display.GetFontHeight(textFont)
+                Dim lineBounds As New Rectangle(fieldBounds.X, fieldBounds.Y, fieldBounds.Width, lineHeight)
+                TextRendering.DrawTextWithShadow(g, file(tagCode), textFont, lineBounds, textColor, backColor, alignment, TextTrimStyle.EndEllipsis, padding,
+                                                 If(Me.IsTransparentBackground, 0, Settings.TextShadowWeight), Me.parent.OverlayOpactity, 100)
+            End If
+            fieldBounds.Height = lineHeight
+            fieldBounds.Y += lineHeight
+        End Sub
+
+        ''' <summary>
+        ''' The rating of a rating field on the 0 to 100 scale, -1 when it has none. Values from
+        ''' 1 to 5 are star counts and are scaled by 20.
+        ''' </summary>
+        Private Shared Function GetRatingValue(ByVal file As Media.MediaFile, ByVal tagCode As Media.TagCode) As Double
+            Dim rating As Double
+            If Not Double.TryParse(file(tagCode), rating) Then Return -1
+            If rating > 0 AndAlso rating <= 5 AndAlso Not (tagCode = Media.TagCode.RatingAlbum AndAlso MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings) Then rating *= 20
+            Return rating
+        End Function
 
         ''' <summary>
         ''' A transparent background uses the row's default fore colour with mid-grey for the

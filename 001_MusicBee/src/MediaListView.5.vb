@@ -386,7 +386,7 @@ Partial Friend Class MediaListView
                     ' Selected files compressed out of view are not rows, so they are added
                     ' from hiddenSelectedIndices.
                     If compressAlbumFiles Then
-                        For Each selectedIndex In hiddenSelectedIndices
+                        For Each selectedIndex As Integer In hiddenSelectedIndices
                             For Each file In GetHiddenFiles(selectedIndex)
                                 analyserDelegate.Invoke(file)
                             Next

@@ -346,7 +346,7 @@ Partial Class MediaListView
             End If
             ' With no sort but grouping in a standard list, the grouping field ascending becomes
             ' the search key.
-            If sort.Count = 0 AndAlso Settings.GroupingField <> Media.TagCode.None AndAlso Settings.ListType = MediaListType.Standard Then sort.Add(New Media.FieldSortOrder(Settings.GroupingField, SortOrder.Ascending))
+            If sort.Count = 0 AndAlso Settings.GroupingField <> Media.TagCode.None AndAlso Settings.ListType = MediaListType.TrackDetail Then sort.Add(New Media.FieldSortOrder(Settings.GroupingField, SortOrder.Ascending))
 
             If sort.Count > 0 Then
                 searchTag = sort(0).Field

@@ -265,7 +265,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                 If e.Data.GetDataPresent(DataFormats.FileDrop) Then
                     Dim hitInfo As ListViewHitInfo = GetHitInformation(PointToClient(New Point(e.[X], e.[Y])))
                     Dim dragUpdateVersion As Integer = buildPanelVersion
-                    Dim dragSourcePanel As ISidePanel = MusicBeeApplication.DragSourcePanel
+                    Dim dragSourcePanel As Control = MusicBeeApplication.DragSourcePanel
                     Dim contentLocation As ContentLocation = Settings.ContentLocation
                     Dim isRetagArtworkDrag As Boolean = (Settings.ListType = MediaListType.LargeAlbumAndTracks AndAlso hitInfo.ColumnIndex = 0 AndAlso hitInfo.ItemIndex <> -1 AndAlso Not Equals(backingRowList(hitInfo.ItemIndex).PictureTopRowIndex, -1))
                     Dim continuationHandler As New FileContinuatonHandler(

@@ -352,7 +352,7 @@ Partial Class MediaListView
                 ' the target stored in each tool's Tag.
                 If isNowPlayingList Then
                     PlaylistHelper.SetNowPlayingListMenuItems(listMenuItem.UndoPlaylistMenuItem)
-                    playlist = New StaticPlaylist(Nothing)
+                    playlist = New StaticPlaylist()
                 Else
                     playlist = bva.Settings.ContentSourceFolder
                 End If
@@ -481,7 +481,7 @@ Partial Class MediaListView
                     ' follow disc and track order after album and artist.
                     Case ListGrouping.Album
                         If Not ListContains(currentSortingFields, TagCode.Album) AndAlso Not ListContains(currentSortingFields, groupingField) Then currentSortingFields.Add(New FieldSortOrder(groupingField, SortOrder.Ascending))
-                        If Not Settings.AlbumGroupingOptions.ExcludeArtist AndAlso Not ListContains(currentSortingFields, TagCode.AlbumArtist) AndAlso Not ListContains(currentSortingFields, TagCode.SortAlbumArtist) Then
+                        If Not Global.MusicBee.Settings.AlbumGroupingOptions.ExcludeArtist AndAlso Not ListContains(currentSortingFields, TagCode.AlbumArtist) AndAlso Not ListContains(currentSortingFields, TagCode.SortAlbumArtist) Then
                             currentSortingFields.Add(New FieldSortOrder(TagCode.AlbumArtist, SortOrder.Ascending))
                         End If
                         For Each sortingRequirement As FieldSortOrder In DefinedSorting.GetAlbumSortingFields(SortOrder.Ascending)
@@ -503,7 +503,7 @@ Partial Class MediaListView
                                 For Each sortingRequirement As FieldSortOrder In DefinedSorting.GetAlbumSortingFields(SortOrder.Ascending)
                                     If Not ListContains(currentSortingFields, sortingRequirement.Field) Then currentSortingFields.Add(sortingRequirement)
                                 Next
-                                If Not Settings.AlbumGroupingOptions.ExcludeArtist AndAlso Not ListContains(currentSortingFields, TagCode.AlbumArtist) Then currentSortingFields.Add(New FieldSortOrder(TagCode.AlbumArtist, SortOrder.Ascending))
+                                If Not Global.MusicBee.Settings.AlbumGroupingOptions.ExcludeArtist AndAlso Not ListContains(currentSortingFields, TagCode.AlbumArtist) Then currentSortingFields.Add(New FieldSortOrder(TagCode.AlbumArtist, SortOrder.Ascending))
                             End If
                             currentSortingFields.Add(New FieldSortOrder(TagCode.DiscAndTrackNo, SortOrder.Ascending))
                             currentSortingFields.Add(New FieldSortOrder(TagCode.Title, SortOrder.Ascending))
@@ -538,7 +538,7 @@ Partial Class MediaListView
                                 Dim tagIndex As Integer = Tagging.VirtualTags.GetTagIndex(code)
                                 Dim Length As Integer = files.Length - 1
                                 For j As Integer = 0 To Length
-                                    tagKeys(files(j).FileId) = files(j).VirtualTags(tagIndex)
+                                    tagKeys(files(j).FileId) = files(j).VirtualTags(tagIndex, -1)
                                 Next
                                 Select Case Fields.GetDataType(code)
                                     Case DataType.Number

@@ -10,6 +10,34 @@ Partial Friend Class MediaListView
         Inherits Controls.ListView.VirtualListViewGrid
 
 #Region "BuildPanel & ShowPanel"
+        ''' <summary>
+        ''' Builds the rows from the source files whose tags contain the search text (words as
+        ''' StringHelper.ParseSearchText splits them). An empty text lists every source file.
+        ''' </summary>
+        Sub BuildTextFilteredPanel(ByVal searchText As String)
+            Dim words() As String = Nothing, orIndices() As Integer = Nothing
+            If Not String.IsNullOrEmpty(searchText) Then StringHelper.ParseSearchText(searchText, words, orIndices)
+            If words Is Nothing OrElse words.Length = 0 Then
+                BuildPanel(Nothing, 0)
+                Exit Sub
+            End If
+            Dim filter As BitArray
+            Dim count As Integer = 0
+            SyncLock buildPanelLock
+                ' The bits follow the order BuildPanel reads: the sorted indexed files when
+                ' they exist, else the source files.
+                Dim length As Integer = If(sourceIndexedFiles IsNot Nothing, sourceIndexedFiles.Length, If(SourceFiles Is Nothing, 0, SourceFiles.Length))
+                filter = New BitArray(length)
+                For i As Integer = 0 To length - 1
+                    Dim file As Media.MediaFile = If(sourceIndexedFiles IsNot Nothing, sourceIndexedFiles(i).File, SourceFiles(i))
+                    If file.TagsContain(words, orIndices) Then
+                        filter(i) = True
+                        count += 1
+                    End If
+                Next
+                BuildPanel(filter, count)
+            End SyncLock
+        End Sub
         Overloads Sub BuildPanel(Optional included As BitArray = Nothing, Optional includedCount As Integer = -1)
             SyncLock buildPanelLock
                 buildPanelVersion += 1
@@ -68,7 +96,7 @@ Partial Friend Class MediaListView
                             Dim [string] As String
                             For i = 0 To buildFileList.Length - 1
                                 Dim indexedFile = buildFileList(i)
-                                [string] = indexedFile.File.Fields(Settings.GroupingField)
+                                [string] = indexedFile.File.Tags(Settings.GroupingField)
                                 ' last starts as Nothing, so the first file always gets a header
                                 ' unless its field value is itself Nothing.
                                 If String.Compare([string], last, StringComparison.CurrentCultureIgnoreCase) <> 0 Then
@@ -180,14 +208,14 @@ Partial Friend Class MediaListView
                                         rows.Add(New RowInformation(RowType.Header1, firstAlbumRowIndex))
                                     Next
                                 Else
-                                    thisTrackFieldValue = indexedFile.File.Fields(groupField)
+                                    thisTrackFieldValue = indexedFile.File.Tags(groupField)
                                     ' isNewAlbum is True when the group field, and the sub-header
                                     ' field if one is set, match the previous group's values,
                                     ' ignoring case. The album then stays under the same header;
                                     ' when False a new group starts below.
                                     isNewAlbum = String.Compare(thisTrackFieldValue, lastArtist, StringComparison.OrdinalIgnoreCase) = 0
                                     If subHeaderField <> Media.TagCode.None Then
-                                        lastHeaderField = indexedFile.File.Fields(subHeaderField)
+                                        lastHeaderField = indexedFile.File.Tags(subHeaderField)
                                         isNewAlbum = isNewAlbum AndAlso String.Compare(lastHeaderField, lastAlbum, StringComparison.OrdinalIgnoreCase) = 0
                                     End If
                                     If compressAlbumFiles AndAlso hiddenTracks > 0 Then
@@ -233,7 +261,7 @@ Partial Friend Class MediaListView
                                             If lastLineRowIndex > 0 AndAlso showGroupingHeader AndAlso rows(lastLineRowIndex - 1).RowType = RowType.None Then
                                                 lastLineRowIndex -= 1
                                                 Dim firstLineFile As Media.MediaFile = indexedFiles(rows(lastLineRowIndex - 1).GroupTopRowIndex).File
-                                                If firstLineFile Is Nothing OrElse (String.Compare(firstLineFile.Fields(groupField), lastAlbumFile.Fields(groupField), StringComparison.OrdinalIgnoreCase) = 0 AndAlso (subHeaderField = Media.TagCode.None OrElse String.Compare(firstLineFile.Fields(subHeaderField), lastAlbumFile.Fields(subHeaderField), StringComparison.OrdinalIgnoreCase) = 0)) Then
+                                                If firstLineFile Is Nothing OrElse (String.Compare(firstLineFile.Tags(groupField), lastAlbumFile.Tags(groupField), StringComparison.OrdinalIgnoreCase) = 0 AndAlso (subHeaderField = Media.TagCode.None OrElse String.Compare(firstLineFile.Tags(subHeaderField), lastAlbumFile.Tags(subHeaderField), StringComparison.OrdinalIgnoreCase) = 0)) Then
                                                     indexedFiles.RemoveAt(lastLineRowIndex)
                                                     rows.RemoveAt(lastLineRowIndex)
                                                 End If
@@ -325,7 +353,7 @@ Partial Friend Class MediaListView
                                 End If
                             End If
                             If addSubHeader Then
-                                thisTrackFieldValue = indexedFile.File.Fields(aggregateSubHeaderField)
+                                thisTrackFieldValue = indexedFile.File.Tags(aggregateSubHeaderField)
                                 ' lastAggregateValue is reset per album, so a blank value only
                                 ' gets a heading after a non-blank one in the same album.
                                 If thisTrackFieldValue.Length > 0 OrElse lastAggregateValue IsNot Nothing Then 'don't skip blank heading
@@ -485,7 +513,7 @@ Partial Friend Class MediaListView
         End Sub
 #End Region
 
-        Sub RedrawPictures(ByVal files As IList(Of Media.MediaFile), ByVal synchronous As Boolean)
+        Overloads Sub RedrawPictures(ByVal files As IList(Of Media.MediaFile), ByVal synchronous As Boolean)
             Dim fileIds As New HashSet(Of Integer)
             If files Is Nothing Then 'force redraw current screen
                 RedrawPictures()

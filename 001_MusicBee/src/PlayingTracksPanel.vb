@@ -607,7 +607,7 @@ Friend Class PlayingTracksPanel
         If finder IsNot Nothing AndAlso finder.Visible Then
             ' The finder is drawn through this panel's paint, and only when it lies in the
             ' clip area.
-            If finder.Bounds.IntersectsWith(e.ClipRectangle) Then CType(finder, IThemeControl).OnPaint(New PaintEventArgs(e.Graphics, e.ClipRectangle))
+            If finder.Bounds.IntersectsWith(e.ClipRectangle) Then finder.OnPaint(New PaintEventArgs(e.Graphics, e.ClipRectangle))
         End If
 
         If Settings.ShowSummaryBar Then

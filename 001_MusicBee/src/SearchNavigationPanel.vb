@@ -721,7 +721,7 @@ Friend NotInheritable Class SearchNavigationPanel
     ''' either case.
     ''' </summary>
     Public Function TryGetFiles(ByVal mode As FileSelectMode, ByRef parentControl As IMediaFileGrid, ByRef origin As ContentLocation, ByRef files As ItemList(Of MediaFile)) As Boolean
-        With Me.fileList
+        With CType(Me.fileList, IMediaFileGrid)
             Select Case mode
                 Case FileSelectMode.SelectedFilesEditing : files = .GetSelectedFilesForEditing()
                 Case FileSelectMode.SelectedFilesPlayNow : files = .GetSelectedFilesForPlayback(PlayAction.PlayNow)

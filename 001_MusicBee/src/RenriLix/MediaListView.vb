@@ -1,4 +1,5 @@
 Imports MusicBee
+Imports MusicBee.Controls
 Partial Friend Class MediaListView
     Inherits Controls.ListView
     Implements IMediaFileGrid
@@ -95,12 +96,12 @@ Partial Friend Class MediaListView
     End Sub
     Private Sub OnColumnSortChanging()
         CancelCurrentPanelLoad()
-        Dim state As VirtualModeState = Me.GetState()
+        Dim state As PanelState = Me.GetState()
         state.GotoSelectedIndex = True
         ' The state is captured before the thread starts, and any earlier load is cancelled first,
         ' so only one panel load runs at a time. GotoSelectedIndex keeps the selection in view
         ' after re-sorting.
-        panelLoadThread = New System.Threading.Thread(Sub() Me.sc.ShowPanel(state))
+        panelLoadThread = New System.Threading.Thread(Sub() Me.BuildAndShowPanel(True, state, Nothing))
         panelLoadThread.Start()
     End Sub
 #End Region
