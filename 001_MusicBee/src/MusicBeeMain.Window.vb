@@ -1,0 +1,669 @@
+Imports MusicBee.Media
+
+''' <summary>
+''' The main window. There is one at a time: the constructor registers it as mainWindow (and as
+''' MusicBeeApplication.MainWindow), and the shared members act on it and on the current tab. The
+''' window is laid out from Settings.LayoutConfiguration (which element goes in which panel) and
+''' Settings.PanelConfiguration (sizes, dock of the menu, window bounds): the main menu, the player
+''' controls, the left and right sidebars with the navigator, the main panel with the current
+''' tab's view, and the status bar.
+''' </summary>
+Partial Friend NotInheritable Class MusicBeeMain
+    Inherits MusicBee.Controls.Form
+    Implements MusicBeeParentWindow, IHeaderPanel, IMessageFilter
+
+#Region "Types"
+    ''' <summary>
+    ''' A main panel view (the track list or the artwork panel) that the window loads files into.
+    ''' </summary>
+    Friend Interface IMainMediaFilePanel
+        Sub Invalidate(Optional resetCache As Boolean = False)
+        Sub Clear(Optional resetSourceFiles As Boolean = False)
+        Sub Reset(Optional resetTopIndex As Boolean = True, Optional resetCache As Boolean = True)
+        Sub SetSourceFiles(sourceFiles As MediaFile())
+        Sub BuildPanel(included As BitArray, includedCount As Integer)
+        Sub ShowPanel(state As PanelState, Optional asyncArtworkRetrieval As Boolean = True)
+        Function GetState(Optional fixTopIndex As Boolean = False) As PanelState
+        Function GotoFile(file As MediaFile) As Boolean
+        Sub OnFilterClicked()
+        ReadOnly Property YearSortField As TagCode
+        Sub ApplySorting()
+        Sub ApplyFilter()
+        Sub GotoTop()
+        Sub GotoPlayingTrack()
+        ReadOnly Property PicturesPanelFocused As Boolean
+        ReadOnly Property SelectedFiles As ItemList(Of MediaFile)
+        ReadOnly Property SelectedArtist As String
+    End Interface
+
+    ''' <summary>
+    ''' A window or panel whose header bar hosts selector menus (layouts, views); passed to the
+    ''' selector click handlers so they know where the click came from.
+    ''' </summary>
+    Friend Interface IHeaderPanel
+    End Interface
+
+    Friend Delegate Sub HeaderSelectorClickHandler(id As Integer, parameters As Object, parent As IHeaderPanel, activeControl As IMusicBeeControl, overlayControls As List(Of IMusicBeeControl))
+
+    ''' <summary>What LoadMediaPanel does with the files of a tab.</summary>
+    Friend Enum LoadAction
+        ''' <summary>Reads the files from their source again.</summary>
+        RetrieveContent
+        ''' <summary>Keeps the files and applies the filter again.</summary>
+        ApplyFilter
+        ''' <summary>Keeps the files and sorts them again.</summary>
+        ApplySort
+        ''' <summary>Shows the files in a new view.</summary>
+        SetView
+    End Enum
+
+    ''' <summary>Which filter caused a reload of the main panel.</summary>
+    Friend Enum FilterSource
+        None
+        SearchText
+        LibraryFilter
+        Navigator
+    End Enum
+
+    ''' <summary>
+    ''' The selector items of a main panel's header: the views (Tracks, Album and Tracks, Albums,
+    ''' Artists, Videos, custom views) and the view settings (fields, picture size, sort by, group
+    ''' by). The view items call selectorClickHandler with their id; the owner adds the group-by
+    ''' and picture-size entries.
+    ''' </summary>
+    Friend NotInheritable Class MainPanelHeaderMenu
+        Public ReadOnly TracksMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly AlbumAndTracksMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly AlbumsMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly ArtistsMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly VideosMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly CustomViewsMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly Separator As New ToolStripSeparator
+        Public ReadOnly CustomiseMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly FieldsMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly PictureSizeMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly PictureSizeNoneMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly PictureSizeSmallMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly PictureSizeMediumMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly SortByMenuItem As Controls.CustomToolStripMenuItem
+        Public ReadOnly GroupByMenuItem As Controls.CustomToolStripMenuItem
+        Private ReadOnly selectorClickHandler As HeaderSelectorClickHandler
+
+        ''' <summary>
+        ''' Ids passed to selectorClickHandler: 0 Tracks, 1 Album and Tracks, 2 Albums, 3 Artists,
+        ''' 4 Videos, 10 Fields, 11 to 13 picture size none, small, medium, 20 Customise.
+        ''' </summary>
+        Public Sub New(selectorClickHandler As HeaderSelectorClickHandler, sortByOpeningHandler As EventHandler, sortByClickHandler As EventHandler)
+            Me.selectorClickHandler = selectorClickHandler
+            TracksMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Tracks", "Tracks"), AddressOf selectorItem_Click, 0)
+            AlbumAndTracksMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.AlAndTr", "Album and Tracks"), AddressOf selectorItem_Click, 1)
+            AlbumsMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Albums", "Albums"), AddressOf selectorItem_Click, 2)
+            ArtistsMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Artists", "Artists"), AddressOf selectorItem_Click, 3)
+            VideosMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Video", "Video"), AddressOf selectorItem_Click, 4)
+            CustomViewsMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.CusVie", "Custom Views"))
+            AddHandler CustomViewsMenuItem.DropDownOpening, AddressOf customViewsMenuItem_DropDownOpening
+            CustomViewsMenuItem.DropDownItems.Add(New ToolStripSeparator)
+            CustomiseMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Custom", "Customise..."), AddressOf selectorItem_Click, 20)
+            FieldsMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.SetDisFi", "Set Displayed Fields..."), AddressOf selectorItem_Click, 10)
+            PictureSizeMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.PicSiz", "Artwork"))
+            PictureSizeNoneMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.NoDisp", "Not Displayed"), AddressOf selectorItem_Click, 11)
+            PictureSizeSmallMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Small", "Small"), AddressOf selectorItem_Click, 12)
+            PictureSizeMediumMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Medium", "Medium"), AddressOf selectorItem_Click, 13)
+            PictureSizeMenuItem.DropDownItems.AddRange(New ToolStripItem() {PictureSizeNoneMenuItem, PictureSizeSmallMenuItem, PictureSizeMediumMenuItem})
+            SortByMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.SortBy", "Sort By"))
+            AddHandler SortByMenuItem.DropDownOpening, sortByOpeningHandler
+            ' The sort fields are listed on opening; the click handler reads the item's Tag.
+            SortByMenuItem.DropDownItems.Add(New Controls.CustomToolStripMenuItem("", sortByClickHandler))
+            GroupByMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.GroBy", "Group By"))
+        End Sub
+
+        Private Sub selectorItem_Click(sender As Object, e As EventArgs)
+            selectorClickHandler.Invoke(CInt(DirectCast(sender, ToolStripItem).Tag), Nothing, mainWindow, Nothing, Nothing)
+        End Sub
+
+        Private Sub customViewsMenuItem_DropDownOpening(sender As Object, e As EventArgs)
+            CustomViewsMenuItem.DropDown.SuspendLayout()
+            For i As Integer = CustomViewsMenuItem.DropDownItems.Count - 1 To 0 Step -1
+                CustomViewsMenuItem.DropDownItems(i).Dispose()
+            Next
+            For Each name As String In LayoutConfiguration.CustomViews.GetSavedViewNames()
+                CustomViewsMenuItem.DropDownItems.Add(New Controls.CustomToolStripMenuItem(name, AddressOf customViewItem_Click, name) With {.Checked = String.Equals(currentTab.ContentView.CustomViewName, name, StringComparison.OrdinalIgnoreCase)})
+            Next
+            CustomViewsMenuItem.DropDown.ResumeLayout()
+        End Sub
+
+        Private Sub customViewItem_Click(sender As Object, e As EventArgs)
+            Dim name As String = CStr(DirectCast(sender, ToolStripItem).Tag)
+            SetViewLayout(New ContentView(LayoutConfiguration.CustomViews.GetConfiguration(name).ContentView.Layout, name), currentTab.ArtworkPanelGroupBy(CInt(currentTab.ContentLocation.Type)))
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A tab of the main window: what it shows (ContentLocation), how (ContentView, per content
+    ''' type artwork grouping), its search filter, the panels it hides, and the main panel view
+    ''' that shows it. A drill-down (an artist's albums opened from the artwork panel) keeps the
+    ''' location it came from in ParentContentLocation.
+    ''' </summary>
+    Private NotInheritable Class MainContentTab
+        Public ContentLocation As ContentLocation
+        Public ParentContentLocation As ContentLocation
+        Public ContentView As ContentView
+        Public IsLayoutPredefined As Boolean
+        Public IsDrillDownOfMainContent As Boolean
+        Public LibraryFilterName As String
+        Public CustomSearchFilter As Query
+        Public ReadOnly ArtworkPanelGroupBy(26) As PictureFileGrouping
+        Public ArtworkPanelParentGroupBy As PictureFileGrouping
+        Public ReadOnly PanelsDisplayState(11) As PanelDisplayState
+        Public MainPanel As Control
+        Public PredefinedViewContainer As Control
+        Public PlaylistManager As Control
+        Public SourceFiles As MediaFile() = {}
+        Public SavedState As PanelState
+        Public ReadOnly History As New List(Of ContentLocation)
+        Public HistoryIndex As Integer = -1
+
+        Public Sub New(config As InitialTabConfiguration)
+            ContentLocation = config.ContentLocation
+            ContentView = config.View
+            IsLayoutPredefined = Not config.IsCustomView
+            LibraryFilterName = config.LibraryFilterName
+            CustomSearchFilter = config.SearchQueryFilter
+            Array.Copy(LayoutConfiguration.ArtworkPictureGrouping, ArtworkPanelGroupBy, ArtworkPanelGroupBy.Length)
+            If config.ArtworkPanelGroupBy <> Nothing Then ArtworkPanelGroupBy(CInt(ContentLocation.Type)) = config.ArtworkPanelGroupBy
+            Array.Copy(config.PanelsDisplayState, PanelsDisplayState, PanelsDisplayState.Length)
+        End Sub
+
+        Public Function IsPanelHidden(panelId As ApplicationPanelId) As Boolean
+            Dim state As PanelDisplayState = PanelsDisplayState(PanelSide(panelId))
+            Return state = PanelDisplayState.Hide OrElse state = PanelDisplayState.HideAutoOpen
+        End Function
+
+        ''' <summary>Keeps the main panel's scroll and selection for when the tab is shown again.</summary>
+        Public Sub SaveContentState()
+            Dim panel = TryCast(MainPanel, IMainMediaFilePanel)
+            If panel IsNot Nothing Then SavedState = panel.GetState(True)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' The main player controls (buttons, progress bar, volume, track text) docked in the window
+    ''' as LayoutConfiguration.MainPlayerDock says.
+    ''' </summary>
+    Private NotInheritable Class MainPlayerControlsPanel
+        Inherits PlayerControlsPanelBase
+
+        Public Sub New(parent As Control)
+            MyBase.New(parent, ControlClassId.PlayerMain)
+        End Sub
+    End Class
+#End Region
+
+#Region "Shared state"
+    Private Shared mainWindow As MusicBeeMain
+    Private Shared currentTab As MainContentTab
+    Private Shared ReadOnly tabs As New List(Of MainContentTab)
+    Private Shared sidePanelPopup As Control
+    Private Shared statusActivityTextValue As String = ""
+    Private Shared visualiserStateValue As VisualiserMode = VisualiserMode.Off
+    Private Shared activeTreeNodeValue As Controls.Tree.TreeNode
+    Private Shared ReadOnly pluginTreeNodeHandlers As New Dictionary(Of Integer, EventHandler())
+    Private Shared lyricsEnlargedFont As Boolean
+    Private Shared lockedDown As Boolean
+#End Region
+
+#Region "Window"
+    Private components As ComponentModel.IContainer
+    Private ReadOnly mainMenu As New Controls.MenuStrip
+    Private ReadOnly statusBar As New StatusStrip
+    Private ReadOnly statusSummaryLabel As New ToolStripStatusLabel
+    Private ReadOnly statusActivityLabel As New ToolStripStatusLabel
+    Private Shared ReadOnly panels(11) As Panel
+    Private ReadOnly mainPanelHost As New Panel
+    Private playerControls As MainPlayerControlsPanel
+    Private navigator As Controls.TreePanel
+    Private tagEditorPanel As TagEditorPanel
+    Private ReadOnly fullscreenCloseButton As New Button
+    Private ReadOnly navigatorNodes As New Dictionary(Of Integer, ContentLocation)
+
+    Public Sub New()
+        mainWindow = Me
+        MusicBeeApplication.MainWindow = Me
+        InitializeComponent()
+        CreatePanels()
+        CreateMainMenu()
+        CreateInitialTabs()
+        Application.AddMessageFilter(Me)
+    End Sub
+
+    Private Sub InitializeComponent()
+        components = New ComponentModel.Container
+        SuspendLayout()
+        AutoScaleMode = AutoScaleMode.None
+        Text = "MusicBee"
+        KeyPreview = True
+        Font = Fonts.Default
+        BackColor = CurrentTheme.Colors.Panel.Body.Default.BackColor
+        ForeColor = CurrentTheme.Colors.Panel.Body.Default.ForeColor
+        MinimumSize = New Size(Display.DpiScaledPx(400), Display.DpiScaledPx(300))
+        StartPosition = FormStartPosition.Manual
+        ' The saved bounds are used while they are on a screen; otherwise the default location.
+        Dim bounds As Rectangle = PanelConfiguration.MainForm.NormalStateBounds
+        If bounds.Width > 0 AndAlso bounds.Height > 0 AndAlso Screen.AllScreens.Any(Function(s) s.WorkingArea.IntersectsWith(bounds)) Then
+            Me.Bounds = bounds
+        Else
+            Location = MusicBeeApplication.DefaultWindowLocation
+            Size = New Size(Display.DpiScaledPx(1100), Display.DpiScaledPx(700))
+        End If
+        If PanelConfiguration.MainForm.WindowState <> FormWindowState.Minimized Then WindowState = PanelConfiguration.MainForm.WindowState
+        statusBar.SizingGrip = False
+        statusSummaryLabel.Spring = True
+        statusSummaryLabel.TextAlign = ContentAlignment.MiddleLeft
+        statusActivityLabel.TextAlign = ContentAlignment.MiddleRight
+        statusBar.Items.AddRange(New ToolStripItem() {statusSummaryLabel, statusActivityLabel})
+        statusBar.Visible = LayoutConfiguration.ShowStatusBar
+        mainPanelHost.Dock = DockStyle.Fill
+        fullscreenCloseButton.Text = Localisation.CloseValue
+        fullscreenCloseButton.Visible = False
+        fullscreenCloseButton.Anchor = AnchorStyles.Top Or AnchorStyles.Right
+        ResumeLayout(False)
+    End Sub
+
+    ''' <summary>
+    ''' Creates a docked container for each panel of the layout that holds elements, and the
+    ''' element controls in it. Fill goes first so the docked edges are laid out around it.
+    ''' </summary>
+    Private Sub CreatePanels()
+        SuspendLayout()
+        Me.Controls.Add(mainPanelHost)
+        For Each panelId In {ApplicationPanelId.LeftMainPanel, ApplicationPanelId.RightMainPanel, ApplicationPanelId.LeftSidebar, ApplicationPanelId.RightSidebar, ApplicationPanelId.TopPanel, ApplicationPanelId.BottomPanel}
+            Dim elements As LayoutElement() = LayoutConfiguration.Elements(CInt(panelId))
+            If elements Is Nothing OrElse elements.Length = 0 Then Continue For
+            Dim container As New Panel With {.Tag = panelId}
+            Select Case panelId
+                Case ApplicationPanelId.LeftSidebar, ApplicationPanelId.LeftMainPanel : container.Dock = DockStyle.Left
+                Case ApplicationPanelId.RightSidebar, ApplicationPanelId.RightMainPanel : container.Dock = DockStyle.Right
+                Case ApplicationPanelId.TopPanel : container.Dock = DockStyle.Top
+                Case Else : container.Dock = DockStyle.Bottom
+            End Select
+            Dim savedSize As Integer = PanelConfiguration.MainForm.PanelWidth(Math.Min(CInt(panelId), PanelConfiguration.MainForm.PanelWidth.Length - 1))
+            If savedSize <= 0 Then savedSize = Display.DpiScaledPx(If(container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right, 220, 160))
+            If container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right Then container.Width = savedSize Else container.Height = savedSize
+            ' Overlay elements share the space of the element before them, so only the first of
+            ' each run is created.
+            For Each element As LayoutElement In elements
+                If element.Overlay Then Continue For
+                Dim elementControl As Control = CreateElementControl(element.ClassId, container)
+                If elementControl Is Nothing Then Continue For
+                elementControl.Dock = If(container.Controls.Count = 0, DockStyle.Fill, DockStyle.Top)
+                container.Controls.Add(elementControl)
+                If elementControl.Dock = DockStyle.Top Then elementControl.BringToFront() Else elementControl.SendToBack()
+            Next
+            If container.Controls.Count = 0 Then container.Dispose() : Continue For
+            panels(CInt(panelId)) = container
+            Me.Controls.Add(container)
+        Next
+        ' The player docks as configured, at the bottom by default; the status bar and the menu
+        ' are added last so they take the outer edges.
+        playerControls = New MainPlayerControlsPanel(Me)
+        playerControls.Height = Display.DpiScaledPx(64)
+        playerControls.Dock = If(LayoutConfiguration.MainPlayerDock = WindowDock.TopPane, DockStyle.Top, DockStyle.Bottom)
+        Me.Controls.Add(playerControls)
+        Me.Controls.Add(statusBar)
+        If LayoutConfiguration.MainPlayerAboveStatusBar Then statusBar.SendToBack()
+        mainMenu.Dock = If(PanelConfiguration.MainForm.MenuBarDock = MenuDock.Below, DockStyle.Bottom, DockStyle.Top)
+        Me.Controls.Add(mainMenu)
+        Me.Controls.Add(fullscreenCloseButton)
+        mainPanelHost.BringToFront()
+        ResumeLayout(True)
+    End Sub
+
+    ''' <summary>
+    ''' The control for an element of the layout, or Nothing for an element this window does not
+    ''' host in a sidebar (the main content is shown in the main panel).
+    ''' </summary>
+    Private Function CreateElementControl(classId As ControlClassId, container As Control) As Control
+        Select Case classId
+            Case ControlClassId.Navigator
+                navigator = New Controls.TreePanel(ControlClassId.Navigator)
+                AddHandler navigator.AfterSelect, AddressOf navigator_AfterSelect
+                LoadNavigator()
+                Return navigator
+            Case ControlClassId.PlayingTracks
+                Return New PlayingTracksPanel(PanelContainer.MainApplication, ControlClassId.PlayingTracks)
+            Case ControlClassId.Lyrics
+                Return New LyricsPanel(PanelContainer.MainApplication)
+            Case ControlClassId.ArtistBiography
+                Return New ArtistBioPanel()
+            Case ControlClassId.TrackInformation
+                Return New TrackInfoPanel(PanelContainer.MainApplication)
+            Case ControlClassId.ThumbnailBrowser
+                Return New ThumbBrowserPanel(PanelContainer.MainApplication)
+            Case Else
+                Return Nothing
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' The navigator lists the content locations the settings enable: the music library, its
+    ''' filters, the inbox, audiobooks, video, podcasts, radio, now playing, history and the
+    ''' playlists. Each node's Tag is its ContentLocation.
+    ''' </summary>
+    Private Sub LoadNavigator()
+        Dim nodes As New List(Of Controls.TreeNodeData)
+        Dim addNode = Sub(type As ContentType, text As String, show As Boolean)
+                          If show Then nodes.Add(New Controls.TreeNodeData(text, New ContentLocation(type), Nothing))
+                      End Sub
+        addNode(ContentType.Music, Localisation.GetTranslation("Main.tree.Music", "Music"), True)
+        addNode(ContentType.Inbox, Localisation.GetTranslation("Main.tree.Inbox", "Inbox"), PanelConfiguration.Navigator.ShowInbox)
+        addNode(ContentType.AudioBooks, Localisation.GetTranslation("Main.tree.AudioB", "Audiobooks"), PanelConfiguration.Navigator.ShowAudioBooks)
+        addNode(ContentType.Video, Localisation.GetTranslation("Main.tree.Video", "Video"), PanelConfiguration.Navigator.ShowVideo)
+        addNode(ContentType.Podcast, Localisation.GetTranslation("Main.tree.Podcasts", "Podcasts"), PanelConfiguration.Navigator.ShowPodcasts)
+        addNode(ContentType.Radio, Localisation.GetTranslation("Main.tree.Radio", "Radio"), PanelConfiguration.Navigator.ShowRadio)
+        addNode(ContentType.NowPlaying, Localisation.GetTranslation("Main.tree.NowPlay", "Now Playing"), PanelConfiguration.Navigator.ShowNowPlaying)
+        addNode(ContentType.History, Localisation.GetTranslation("Main.tree.History", "History"), PanelConfiguration.Navigator.ShowHistory)
+        Dim playlistsNode As New Controls.TreeNodeData(Localisation.GetTranslation("Main.tree.Playlists", "Playlists")) With {.Nodes = New List(Of Controls.TreeNodeData)}
+        For Each playlist As PlaylistInfo In Library.Playlists.GetPlaylists()
+            playlistsNode.Nodes.Add(New Controls.TreeNodeData(playlist.Name, playlist.ContentLocation, Nothing))
+        Next
+        nodes.Add(playlistsNode)
+        navigator.SetNodes(nodes)
+    End Sub
+
+    Private Sub navigator_AfterSelect(sender As Object, e As Controls.TreeNodeEventArgs)
+        If e.Node Is Nothing Then Return
+        If pluginTreeNodeHandlers.ContainsKey(e.Node.Id) Then
+            activeTreeNodeValue = e.Node
+            pluginTreeNodeHandlers(e.Node.Id)(0).Invoke(e.Node, EventArgs.Empty)
+            Return
+        End If
+        If TypeOf e.Node.Tag Is ContentLocation Then
+            activeTreeNodeValue = Nothing
+            LoadCurrentTab(DirectCast(e.Node.Tag, ContentLocation), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
+        End If
+    End Sub
+
+    Private Sub CreateInitialTabs()
+        For Each config As InitialTabConfiguration In PanelConfiguration.MainForm.InitialTabs
+            If Not config.TabHidden Then tabs.Add(New MainContentTab(config))
+        Next
+        If tabs.Count = 0 Then
+            tabs.Add(New MainContentTab(New InitialTabConfiguration With {.ContentLocation = New ContentLocation(ContentType.Music), .View = LayoutConfiguration.DefaultView(CInt(ContentType.Music))}))
+        End If
+        currentTab = tabs(Math.Max(0, Math.Min(PanelConfiguration.MainForm.InitialTabIndex, tabs.Count - 1)))
+    End Sub
+
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        RefreshIconAndText()
+        LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
+    End Sub
+
+    Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
+        MyBase.OnFormClosing(e)
+        If e.Cancel Then Return
+        If WindowState = FormWindowState.Normal Then PanelConfiguration.MainForm.NormalStateBounds = Bounds
+        PanelConfiguration.MainForm.WindowState = WindowState
+    End Sub
+
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If disposing Then
+            Application.RemoveMessageFilter(Me)
+            If components IsNot Nothing Then components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    ''' <summary>
+    ''' Passes nothing on: the window handles its keys through the menu's shortcut keys and the
+    ''' KeyboardHandler.
+    ''' </summary>
+    Private Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+        Return False
+    End Function
+
+    Public Sub SetTaskBarText(text As String)
+        Me.Text = text
+    End Sub
+
+    Public Sub RefreshIconAndText()
+        ShowIcon = Icon IsNot Nothing
+        MusicBeeApplication.SetTaskbarTitle(Player.CurrentMedia)
+    End Sub
+
+    ''' <summary>
+    ''' Locked down: the menu and the sidebars are hidden and only the main panel and the player
+    ''' stay usable.
+    ''' </summary>
+    Public Sub SetLockDown(locked As Boolean)
+        lockedDown = locked
+        mainMenu.Visible = Not locked
+        For Each container As Panel In panels
+            If container IsNot Nothing Then container.Visible = Not locked
+        Next
+    End Sub
+#End Region
+
+#Region "MusicBeeParentWindow"
+    Public Function TryGetFiles(mode As FileSelectMode, ByRef parentControl As IMediaFileGrid, ByRef origin As ContentLocation, ByRef files As ItemList(Of MediaFile)) As Boolean Implements MusicBeeParentWindow.TryGetFiles
+        parentControl = TryCast(currentTab.MainPanel, IMediaFileGrid)
+        origin = currentTab.ContentLocation
+        If parentControl Is Nothing Then Return False
+        Select Case mode
+            Case FileSelectMode.DisplayedFiles
+                files = parentControl.GetDisplayedFiles()
+            Case FileSelectMode.SelectedFilesEditing
+                files = parentControl.GetSelectedFilesForEditing()
+            Case FileSelectMode.SelectedFilesPlayNow
+                files = parentControl.GetSelectedFilesForPlayback(PlayAction.PlayNow)
+            Case FileSelectMode.SelectedOrDisplayedFiles
+                files = parentControl.GetSelectedFiles()
+                If files.Count = 0 Then files = parentControl.GetDisplayedFiles()
+            Case Else
+                files = parentControl.GetSelectedFiles()
+        End Select
+        Return files IsNot Nothing AndAlso files.Count > 0
+    End Function
+
+    Public Function GetSelectedIndices(indexType As SelectedIndexType) As Integer() Implements MusicBeeParentWindow.GetSelectedIndices
+        Dim grid = TryCast(currentTab.MainPanel, IMediaFileGrid)
+        If grid Is Nothing Then Return New Integer() {}
+        Return grid.GetSelectedIndices(indexType)
+    End Function
+
+    ''' <summary>
+    ''' The commands that Commands.Invoke passes on to the window: views and layouts, panel
+    ''' toggles, tabs, filters, selection.
+    ''' </summary>
+    Public Sub InvokeCommand(commandId As ApplicationCommand, parameters As Object, Optional files As ItemList(Of MediaFile) = Nothing) Implements MusicBeeParentWindow.InvokeCommand
+        Dim grid = TryCast(currentTab.MainPanel, IMediaFileGrid)
+        Select Case commandId
+            Case ApplicationCommand.ViewLayoutArtwork : SetViewLayout(New ContentView(ContentLayout.Artwork), PictureFileGrouping.Album)
+            Case ApplicationCommand.ViewLayoutArtists : SetViewLayout(New ContentView(ContentLayout.VariableHeightArtwork), PanelConfiguration.ArtworkPanel.DefaultArtistGrouping)
+            Case ApplicationCommand.ViewLayoutAlbumAndTracks : SetViewLayout(New ContentView(ContentLayout.AlbumAndTracks), PictureFileGrouping.Album)
+            Case ApplicationCommand.ViewLayoutTrackDetails : SetViewLayout(New ContentView(ContentLayout.TrackDetail), PictureFileGrouping.Album)
+            Case ApplicationCommand.SetMainPanelLayout : SetViewLayout(DirectCast(parameters, ContentView), currentTab.ArtworkPanelGroupBy(CInt(currentTab.ContentLocation.Type)))
+            Case ApplicationCommand.ViewToggleLeftPanel : TogglePanel(ApplicationPanelId.LeftSidebar)
+            Case ApplicationCommand.ViewToggleRightPanel : TogglePanel(ApplicationPanelId.RightSidebar)
+            Case ApplicationCommand.ViewToggleShowHeaderBar
+                PanelConfiguration.MainForm.HideHeaderBar = Not PanelConfiguration.MainForm.HideHeaderBar
+                SetMainMenuVisibility(Not PanelConfiguration.MainForm.HideHeaderBar, Nothing)
+            Case ApplicationCommand.ViewToggleNowPlayingBar
+                LayoutConfiguration.ShowStatusBar = Not LayoutConfiguration.ShowStatusBar
+                statusBar.Visible = LayoutConfiguration.ShowStatusBar
+            Case ApplicationCommand.ViewToggleVisualiser
+                VisualiserState = If(VisualiserState = VisualiserMode.Off, VisualiserMode.Normal, VisualiserMode.Off)
+            Case ApplicationCommand.ViewVisualiserToggleFullScreen
+                VisualiserState = If(VisualiserState = VisualiserMode.Fullscreen, VisualiserMode.Normal, VisualiserMode.Fullscreen)
+            Case ApplicationCommand.ViewToggleShowUpcomingTracks, ApplicationCommand.ViewResetTrackBrowser, ApplicationCommand.ViewResetThumbBrowser, ApplicationCommand.GeneralReload
+                LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, Nothing, True)
+            Case ApplicationCommand.FileNewTab
+                Dim tab As New MainContentTab(New InitialTabConfiguration With {.ContentLocation = currentTab.ContentLocation, .View = currentTab.ContentView})
+                tabs.Add(tab)
+                SelectTab(tab)
+            Case ApplicationCommand.FileCloseTab
+                If tabs.Count > 1 Then
+                    Dim index As Integer = tabs.IndexOf(currentTab)
+                    tabs.RemoveAt(index)
+                    SelectTab(tabs(Math.Min(index, tabs.Count - 1)))
+                End If
+            Case ApplicationCommand.GeneralSetFilter
+                currentTab.CustomSearchFilter = TryCast(parameters, Query)
+                LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.SearchText, Nothing, True)
+            Case ApplicationCommand.GeneralResetFilters
+                currentTab.CustomSearchFilter = Nothing
+                currentTab.LibraryFilterName = Nothing
+                LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.None, Nothing, True)
+            Case ApplicationCommand.EditSelectAll
+                If grid IsNot Nothing Then grid.SelectAll()
+            Case ApplicationCommand.PlaybackPlayAllInPanelShuffled
+                If grid IsNot Nothing Then PlayManager.PlayFilesShuffled(grid.GetDisplayedFiles(), Nothing, Nothing, False)
+            Case ApplicationCommand.ViewFilesToEdit
+                If files IsNot Nothing Then EditFiles(files)
+            Case ApplicationCommand.FileCreateLibrary
+                Using librarySelector As New LibrarySelectorDialog()
+                    If librarySelector.ShowDialog(Me) <> DialogResult.Cancel Then
+                        EnvironmentConfiguration.StartupLibraryPath = librarySelector.LibraryConfiguration.LibraryPath
+                        OpenLibrary(EnvironmentConfiguration.StartupLibraryPath)
+                    End If
+                End Using
+            Case ApplicationCommand.DeviceSafelyRemove
+                If currentTab.ContentLocation.DeviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(currentTab.ContentLocation.DeviceId).SafelyRemove()
+            Case ApplicationCommand.ViewNowPlayingTrackFinder, ApplicationCommand.GeneralGotoSearch, ApplicationCommand.EditCustomSearch, ApplicationCommand.GeneralToggleSearchScope
+                ' The search is run on the displayed files: focus goes to the main panel, where
+                ' typing finds files.
+                If currentTab.MainPanel IsNot Nothing Then currentTab.MainPanel.Focus()
+            Case Else
+                If files IsNot Nothing AndAlso grid IsNot Nothing Then grid.RefreshFiles(files, TagCode.None)
+        End Select
+    End Sub
+#End Region
+
+#Region "Tabs and the main panel"
+    Private Shared Sub SelectTab(tab As MainContentTab)
+        If currentTab IsNot Nothing Then currentTab.SaveContentState()
+        currentTab = tab
+        LoadCurrentTab(tab.ContentLocation, False, LoadAction.RetrieveContent, tab.SavedState, False, tab.ContentView, Nothing, False)
+    End Sub
+
+    ''' <summary>
+    ''' Shows contentLocation in the current tab. A drill-down keeps the location it came from;
+    ''' view (when given) replaces the tab's view; files (when given) are shown instead of the
+    ''' location's own files.
+    ''' </summary>
+    Private Shared Sub LoadCurrentTab(contentLocation As ContentLocation, isDrillDown As Boolean, action As LoadAction, state As PanelState, saveHistory As Boolean, view As ContentView, files As MediaFile(), focusPanel As Boolean)
+        If saveHistory AndAlso Not currentTab.ContentLocation.IsEmpty Then
+            currentTab.SaveContentState()
+            If currentTab.HistoryIndex < currentTab.History.Count - 1 Then currentTab.History.RemoveRange(currentTab.HistoryIndex + 1, currentTab.History.Count - currentTab.HistoryIndex - 1)
+            currentTab.History.Add(currentTab.ContentLocation)
+            currentTab.HistoryIndex = currentTab.History.Count - 1
+        End If
+        If isDrillDown Then
+            If Not currentTab.IsDrillDownOfMainContent Then currentTab.ParentContentLocation = currentTab.ContentLocation
+            currentTab.IsDrillDownOfMainContent = True
+        Else
+            currentTab.IsDrillDownOfMainContent = False
+            currentTab.ParentContentLocation = contentLocation
+        End If
+        currentTab.ContentLocation = contentLocation
+        If view.Layout <> Nothing OrElse view.CustomViewName IsNot Nothing Then
+            currentTab.ContentView = view
+        ElseIf Not isDrillDown Then
+            currentTab.ContentView = LayoutConfiguration.DefaultView(CInt(contentLocation.Type))
+        End If
+        If files IsNot Nothing Then currentTab.SourceFiles = files Else If action = LoadAction.RetrieveContent Then currentTab.SourceFiles = GetContentFiles(contentLocation)
+        LoadMediaPanel(currentTab, LoadAction.SetView, FilterSource.None, state, True, focusPanel)
+    End Sub
+
+    Private Shared Sub LoadCurrentMediaPanel(action As LoadAction, source As FilterSource, state As PanelState, keepState As Boolean)
+        If action = LoadAction.RetrieveContent Then currentTab.SourceFiles = GetContentFiles(currentTab.ContentLocation)
+        If keepState AndAlso state Is Nothing Then
+            Dim panel = TryCast(currentTab.MainPanel, IMainMediaFilePanel)
+            If panel IsNot Nothing Then state = panel.GetState(True)
+        End If
+        LoadMediaPanel(currentTab, action, source, state, True, False)
+    End Sub
+
+    ''' <summary>
+    ''' Puts the tab's files into its main panel view, creating the view when the layout needs a
+    ''' different one (the artwork layouts use the artwork panel, the others the track list).
+    ''' </summary>
+    Private Shared Sub LoadMediaPanel(tab As MainContentTab, action As LoadAction, source As FilterSource, state As PanelState, showPanel As Boolean, focusPanel As Boolean)
+        If mainWindow Is Nothing Then Return
+        Dim useArtworkPanel As Boolean = tab.ContentView.IsStandardArtworkLayout
+        Dim panel = TryCast(tab.MainPanel, IMainMediaFilePanel)
+        If panel Is Nothing OrElse (TypeOf panel Is MediaArtworkPanel) <> useArtworkPanel Then
+            If tab.MainPanel IsNot Nothing Then
+                mainWindow.mainPanelHost.Controls.Remove(tab.MainPanel)
+                tab.MainPanel.Dispose()
+            End If
+            Dim view As Win32Control
+            If useArtworkPanel Then view = New MediaArtworkPanel() Else view = New MainMediaListView()
+            view.Dock = DockStyle.Fill
+            tab.MainPanel = view
+            panel = DirectCast(view, IMainMediaFilePanel)
+        End If
+        If tab Is currentTab AndAlso Not mainWindow.mainPanelHost.Controls.Contains(tab.MainPanel) Then
+            mainWindow.mainPanelHost.Controls.Clear()
+            mainWindow.mainPanelHost.Controls.Add(tab.MainPanel)
+        End If
+        DirectCast(tab.MainPanel, Win32Control).UpdateConfiguration()
+        Select Case action
+            Case LoadAction.ApplySort
+                panel.ApplySorting()
+            Case LoadAction.ApplyFilter
+                panel.SetSourceFiles(FilterFiles(tab, tab.SourceFiles))
+            Case Else
+                panel.Clear()
+                panel.SetSourceFiles(FilterFiles(tab, tab.SourceFiles))
+                panel.ApplySorting()
+        End Select
+        If showPanel Then panel.ShowPanel(If(state, New PanelState(0, 0, False, New Integer() {}, New MediaFile() {})))
+        If focusPanel Then tab.MainPanel.Focus()
+        SetStatusSummaryText(StringHelper.GetCountPrompt(ItemType.File, tab.SourceFiles.Length))
+    End Sub
+
+    Private Shared Function FilterFiles(tab As MainContentTab, files As MediaFile()) As MediaFile()
+        If tab.CustomSearchFilter Is Nothing Then Return files
+        Return FileManager.GetFiles(tab.CustomSearchFilter, files).ToArray()
+    End Function
+
+    ''' <summary>The files a content location holds.</summary>
+    Private Shared Function GetContentFiles(location As ContentLocation) As MediaFile()
+        Select Case location.Type
+            Case ContentType.Music
+                Return Library.GetMusicFiles(GetActiveLibraryFilter(), True).ToArray()
+            Case ContentType.Inbox, ContentType.AudioBooks, ContentType.Video, ContentType.Podcast, ContentType.Radio
+                Return Library.GetFiles(ContentLocation.GetMediaCategory(location.Type), True).ToArray()
+            Case ContentType.NowPlaying
+                Return PlayManager.NowPlayingList.ToArray()
+            Case ContentType.Bookmarks
+                Return BookmarksManager.GetFiles().ToArray()
+            Case ContentType.Playlist
+                Dim playlist As PlaylistInfo = Library.Playlists.GetPlaylist(location.Url)
+                If playlist IsNot Nothing Then Return playlist.GetFiles().ToArray()
+        End Select
+        Return New MediaFile() {}
+    End Function
+
+    Private Shared Sub SetViewLayout(view As ContentView, groupBy As PictureFileGrouping)
+        currentTab.ContentView = view
+        currentTab.ArtworkPanelGroupBy(CInt(currentTab.ContentLocation.Type)) = groupBy
+        LayoutConfiguration.DefaultView(CInt(currentTab.ContentLocation.Type)) = view
+        LoadCurrentMediaPanel(LoadAction.SetView, FilterSource.None, Nothing, False)
+    End Sub
+
+    ''' <summary>The index into a tab's PanelsDisplayState for a panel of the window.</summary>
+    Private Shared Function PanelSide(panelId As ApplicationPanelId) As Integer
+        Return CInt(panelId)
+    End Function
+
+    Private Sub TogglePanel(panelId As ApplicationPanelId)
+        Dim container As Panel = panels(CInt(panelId))
+        If container Is Nothing Then Return
+        container.Visible = Not container.Visible
+        currentTab.PanelsDisplayState(PanelSide(panelId)) = If(container.Visible, PanelDisplayState.Show, PanelDisplayState.Hide)
+    End Sub
+#End Region
+
+End Class
