@@ -5,7 +5,7 @@ namespace ObvaTo
 {
     public partial class Plugin
     {
-        private sealed partial class TheatrePanel : Control
+        internal sealed partial class TheatrePanel : Control
         {
             /// <summary>
             /// Each toggle passes both its On and Off trigger, since elements tied to either state

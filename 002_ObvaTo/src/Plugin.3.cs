@@ -10,7 +10,7 @@ namespace ObvaTo
 {
     public partial class Plugin
     {
-        private sealed partial class TheatrePanel : Control
+        internal sealed partial class TheatrePanel : Control
         {
             /// <summary>
             /// Draws one bar per scaledFftData band plus an optional peak mark. Call ProcessFftData

@@ -13,38 +13,8 @@ namespace ObvaTo
 {
 	public partial class Plugin
 	{
-		private sealed partial class TheatrePanel : Control
+		internal sealed partial class TheatrePanel : Control
 		{
-			/// <summary>
-			/// The lyrics pane counts only when it has text, and then in theatre mode or when the
-			/// pane is switched on.
-			/// </summary>
-			private bool IsLyricsPanelVisible
-			{
-				get
-				{
-					return lyricsPanel.HasText && (MusicBeeTheatreMode || ShowLyricsPane);
-				}
-			}
-			
-			private bool IsArtistInfoPanelVisible
-			{
-				get
-				{
-					return ShowArtistInfo && artistInfoPanel.HasText;
-				}
-			}
-			
-			/// <summary>
-			/// The track list needs theatre mode, the option switched on, and text to show.
-			/// </summary>
-			private bool IsTracksListPanelVisible
-			{
-				get
-				{
-					return MusicBeeTheatreMode && ShowTracksList && tracksPanel.HasText;
-				}
-			}
 			/// <summary>
 			/// Handles presses only on the stand-alone panel. A right-click always opens the player
 			/// menu and skips every other hit test.

@@ -6,7 +6,7 @@ namespace ObvaTo
 {
     public partial class Plugin
     {
-        private sealed partial class TheatrePanel : Control
+        internal sealed partial class TheatrePanel : Control
         {
             private string RootFolder
             {

@@ -140,6 +140,9 @@ namespace ObvaTo
             if (isTheatreModeActive)
                 CloseTheatreMode(true);
 
+            // Keeps the panels pinned or floated in this session for the next start.
+            SaveState();
+
             // StopNoUnload keeps the plugin loaded, so the idle timer and screen saver state are
             // left in place for reuse.
             if (reason != PluginCloseReason.StopNoUnload)
@@ -273,7 +276,7 @@ namespace ObvaTo
                 case NotificationType.PlayerScrobbleChanged:
                 {
                     if (isTheatreModeActive)
-                        activePanel.SetShuffleOnOff();
+                        activePanel.SetScrobbleOnOff();
 
                     break;
                 }
@@ -695,6 +698,8 @@ namespace ObvaTo
                 startupMode = StartupModeType.Normal;
             else
                 startupMode = StartupModeType.Fullscreen;
+
+            SaveState();
         }
 
         private static void fullScreenDock_Click(object sender, EventArgs e)
@@ -705,6 +710,8 @@ namespace ObvaTo
                 fullScreenDock = FullscreenDockType.SecondaryScreen;
             else
                 fullScreenDock = FullscreenDockType.SameAsMusicBee;
+
+            SaveState();
         }
 
 #endregion
@@ -845,6 +852,16 @@ namespace ObvaTo
                 activePanel.Start();
 
                 isTheatreModeActive = true;
+
+                // A view picked from the menu becomes the default for the next start.
+                if (filename != null)
+                {
+                    defaultSettingsUrl   = activeSettings;
+                    defaultBackgroundUrl = activeBackground;
+                    defaultRotationPath  = rotationPath;
+
+                    SaveState();
+                }
             }
             catch(Exception ex)
             {

@@ -13,7 +13,7 @@ namespace ObvaTo
     {
 	#region Private Classes
 
-        private sealed partial class TheatrePanel : Control
+        internal sealed partial class TheatrePanel : Control
         {
             private void LoadDefaultSettings(Rectangle bounds, String settingsFilename,
                 String backgroundFilename, string rotationFolder)
