@@ -138,13 +138,22 @@ namespace ObvaTo
                 background = new GdiBuffer(this);
                 playerSettingsImage = CreateSettingsImage();
 
-                LoadDefaultSettings(bounds, settingsFilename, backgroundFilename, rotationFolder);
+                LoadDefaultSettings(bounds, LocalPath(settingsFilename), LocalPath(backgroundFilename), LocalPath(rotationFolder));
 
                 if (!isStandAlonePanel)
                     showPlayerControls = false;
 
                 SetPlayerPanelElements();
                 SetProgressBarImages();
+            }
+
+            /// <summary>
+            /// The plug-in builds its paths with backslashes; pictures are opened by the graphics
+            /// library, which takes only the system's own separator.
+            /// </summary>
+            private static string LocalPath(string path)
+            {
+                return (path == null ? null : path.Replace('\\', Path.DirectorySeparatorChar));
             }
 
             public string ActiveSettingsFilename { get; set; }
