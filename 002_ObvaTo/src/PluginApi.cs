@@ -440,9 +440,9 @@ namespace ObvaTo
         }
 
         /// <summary>
-        /// The notification numbers the host passes to ReceiveNotification. Only PluginStartup
-        /// (0) is fixed by the host's code; the rest are agreed with the host's enum of the same
-        /// names.
+        /// The notification numbers the host passes to ReceiveNotification: the same numbers as
+        /// the host's PluginNotifyType (only PluginStartup = 0 is fixed by the host's code; the
+        /// rest are agreed with it).
         /// </summary>
         public enum NotificationType
         {
@@ -458,19 +458,27 @@ namespace ObvaTo
             NowPlayingLyricsReady = 9,
             TagsChanging = 10,
             TagsChanged = 11,
-            RatingChanged = 12,
-            PlayCountersChanged = 13,
+            RatingChanging = 12,
+            RatingChanged = 13,
             ShutdownStarted = 14,
-            NowPlayingListEnded = 15,
-            TrackChanging = 16,
-            PlayingTracksChanged = 17,
-            PlayingTracksQueueChanged = 18,
-            PlayerEqualiserOnOffChanged = 19,
-            PlayerRepeatChanged = 20,
-            PlayerShuffleChanged = 21,
-            PlayerScrobbleChanged = 22,
-            DownloadCompleted = 23,
-            ApplicationWindowChanged = 24
+            PlayerRepeatChanged = 15,
+            PlayerShuffleChanged = 16,
+            PlayerEqualiserOnOffChanged = 17,
+            PlayerScrobbleChanged = 18,
+            ReplayGainChanged = 19,
+            FileDeleting = 20,
+            FileDeleted = 21,
+            ApplicationWindowChanged = 22,
+            StopAfterCurrentChanged = 23,
+            FiledAddedToLibrary = 24,
+            FileAddedToInbox = 25,
+            SyncCompleted = 26,
+            DownloadCompleted = 27,
+            MusicBeeStarted = 28,
+            PlayingTracksChanged = 29,
+            PlayingTracksQueueChanged = 30,
+            NowPlayingListEnded = 31,
+            TrackChanging = 32
         }
 
         public enum PluginCloseReason

@@ -206,9 +206,9 @@ namespace ObvaTo
         {
             try
             {
-                string folder = Application.StartupPath + @"\Plugins\TheaterMode.List";
+                string folder = Path.Combine(Path.Combine(Application.StartupPath, "Plugins"), "TheaterMode.List");
 
-                Process.Start(new ProcessStartInfo(Directory.Exists(folder) ? folder : Application.StartupPath + @"\Plugins") { UseShellExecute = true });
+                Process.Start(new ProcessStartInfo(Directory.Exists(folder) ? folder : Path.GetDirectoryName(folder)) { UseShellExecute = true });
             }
             catch (Exception)
             {
