@@ -141,6 +141,27 @@ namespace ObvaTo.Tests
         }
 
         [Fact]
+        public void EmbeddedPanel_IsCreatedForTheLayout_AndClosed()
+        {
+            using (FakeHost host = new FakeHost())
+            {
+                host.Initialise();
+                host.Plugin.ReceiveNotification(null, Plugin.NotificationType.PluginStartup);
+
+                Control panel = host.Plugin.CreatePanel(new Rectangle(0, 0, 300, 200), "Rdio Style");
+
+                Assert.Equal(new Size(300, 200), panel.Size);
+                Assert.EndsWith("TheaterMode.Embeded" + Path.DirectorySeparatorChar + "Rdio Style.xml", ((Panel)panel).ActiveSettingsFilename);
+                Assert.True((bool)FakeHost.GetStatic("isTheatreModeActive"));
+
+                host.Plugin.ClosePanel();
+
+                Assert.True(panel.IsDisposed);
+                Assert.False((bool)FakeHost.GetStatic("isTheatreModeActive"));
+            }
+        }
+
+        [Fact]
         public void StateFile_IsReadBack_AndWrittenInTheSameLayout()
         {
             using (FakeHost host = new FakeHost())
