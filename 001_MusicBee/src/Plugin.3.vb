@@ -30,7 +30,7 @@ Partial Friend Class Plugin
         Try
             If isDotNetDll Then
                 If managedCloseProc IsNot Nothing Then
-                    managedCloseProc.Invoke(managedPlugin, New Object() {reason})
+                    managedCloseProc.Invoke(managedPlugin, New Object() {CInt(reason)})
                     ' Clearing the entry point on MusicBeeClosing means a later Close call never
                     ' reaches the plugin's close routine again.
                     If reason = PluginCloseReason.MusicBeeClosing Then

@@ -431,7 +431,7 @@ Partial Friend Class Plugin
 					OnNotify(notifyType, notifyUrl)
 				End If
 			ElseIf isDotNetDll Then
-				managedNotifyProc.Invoke(managedPlugin, New Object() {notifyUrl, notifyType})
+				managedNotifyProc.Invoke(managedPlugin, New Object() {notifyUrl, CInt(notifyType)})
 			Else
 				unmanagedNotifyProc.Invoke(notifyUrl, notifyType)
 			End If
@@ -494,7 +494,7 @@ Partial Friend Class Plugin
 						Dim e As EventNotification = events(n)
 						Try
 							If isDotNetDll Then
-								managedNotifyProc.Invoke(managedPlugin, New Object() {e.Url, e.Type})
+								managedNotifyProc.Invoke(managedPlugin, New Object() {e.Url, CInt(e.Type)})
 							Else
 								unmanagedNotifyProc.Invoke(e.Url, e.Type)
 							End If
