@@ -3,8 +3,8 @@
 ''' </summary>
 Friend NotInheritable Class BitmapPool
     Private _size As Size
-    Private ReadOnly _inUse As New List(Of FileServices.Anchor)()
-    Private ReadOnly _free As New List(Of FileServices.Anchor)()
+    Private ReadOnly _inUse As New List(Of Win32.SynchronisedGdiBitmap)()
+    Private ReadOnly _free As New List(Of Win32.SynchronisedGdiBitmap)()
 
     Public Sub DisposeAll()
         SyncLock _inUse
@@ -44,26 +44,26 @@ Friend NotInheritable Class BitmapPool
         End SyncLock
     End Sub
 
-    Public Function Acquire() As FileServices.Anchor
+    Public Function Acquire() As Win32.SynchronisedGdiBitmap
         SyncLock _inUse
-            Dim item As FileServices.Anchor
+            Dim item As Win32.SynchronisedGdiBitmap
             ' Scanning from the end lets RemoveAt run without shifting unscanned items. Only items
-            ' whose ysx() returns True are reused.
+            ' that are Ready are reused.
             For i As Integer = _free.Count - 1 To 0 Step -1
                 item = _free(i)
-                If item.ysx() Then
+                If item.Ready Then
                     _free.RemoveAt(i)
                     Return item
                 End If
             Next
             ' New items go into _inUse so that DisposeAll reaches them.
-            item = New FileServices.Anchor(_size)
+            item = New Win32.SynchronisedGdiBitmap(_size)
             _inUse.Add(item)
             Return item
         End SyncLock
     End Function
 
-    Public Sub Release(ByVal item As FileServices.Anchor)
+    Public Sub Release(ByVal item As Win32.SynchronisedGdiBitmap)
         SyncLock _inUse
             _free.Add(item)
         End SyncLock

@@ -24,7 +24,7 @@ Friend NotInheritable Class PathComparer
     End Function
 
     Private Function Compare(ByVal x As FolderPath, ByVal y As FolderPath) As Integer Implements IComparer(Of FolderPath).Compare
-        Return FileServices.yem(x.Path, y.Path)
+        Return Win32.StrCmpLogicalW(x.Path, y.Path)
     End Function
 End Class
 #End Region

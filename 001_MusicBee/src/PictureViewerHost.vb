@@ -22,7 +22,7 @@ Partial Friend NotInheritable Class PictureViewerHost
     ''' </summary>
     Public Shared Sub ShowViewer(ByVal control As System.Windows.Forms.Control, ByVal picture As PictureInfo, ByVal file As String)
         Try
-            PictureViewerHost.ShowViewer(control, FileServices.ImageCodec.yko(ImageLoader.ezo(picture)), file, picture.Descriptor.vbl(), True)
+            PictureViewerHost.ShowViewer(control, Win32.SynchronisedBitmap.CreateFromImage(ImageLoader.ezo(picture)), file, picture.Descriptor.vbl(), True)
         Catch
         End Try
     End Sub
@@ -47,11 +47,11 @@ Partial Friend NotInheritable Class PictureViewerHost
     Private NotInheritable Class PictureViewerForm
         Inherits FormBase
 
-        Public ReadOnly _imageSource As FileServices.ImageCodec
+        Public ReadOnly _imageSource As Win32.SynchronisedBitmap
 
         Private _dragStart As System.Drawing.Point
 
-        Public Sub New(ByVal image As FileServices.ImageCodec, ByVal size As System.Drawing.Size)
+        Public Sub New(ByVal image As Win32.SynchronisedBitmap, ByVal size As System.Drawing.Size)
             MyBase.New()
             Me.ammi(size)
             Me._imageSource = image

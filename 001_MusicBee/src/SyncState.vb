@@ -15,19 +15,19 @@ Friend NotInheritable Class SyncState
     ''' disposal.
     ''' </summary>
     Public Sub ReleaseHandle()
-        Dim handle As FileServices.ImageCodec = TryCast(Me._activeHandle, FileServices.ImageCodec)
+        Dim handle As Win32.SynchronisedBitmap = TryCast(Me._activeHandle, Win32.SynchronisedBitmap)
         If handle IsNot Nothing Then
             handle.Dispose()
         End If
         Me._activeHandle = Nothing
     End Sub
 
-    Public Function GetHandle() As FileServices.ImageCodec
+    Public Function GetHandle() As Win32.SynchronisedBitmap
         ' DirectCast throws if the handle holds some other type.
-        Return DirectCast(Me._activeHandle, FileServices.ImageCodec)
+        Return DirectCast(Me._activeHandle, Win32.SynchronisedBitmap)
     End Function
 
-    Public Sub SetHandle(ByVal handle As FileServices.ImageCodec)
+    Public Sub SetHandle(ByVal handle As Win32.SynchronisedBitmap)
         Me._activeHandle = handle
     End Sub
 End Class

@@ -59,9 +59,9 @@ Friend NotInheritable Class WebBrowserFocusFilter
                ' window.
                Return frm IsNot Program.MainWindow
             ElseIf m.HWnd <> newTarget.Handle AndAlso Not TypeOf newTarget Is WebBrowser Then
-               ' The target handle and the original parameters go to ycu. Returning True stops
+               ' The target handle and the original parameters go to PostMessage. Returning True stops
                ' normal dispatch of the original message.
-               FileServices.ycu(newTarget.Handle, 522, m.WParam, m.LParam)
+               Win32.PostMessage(newTarget.Handle, 522, m.WParam, m.LParam)
                Return True
             End If
          End If
