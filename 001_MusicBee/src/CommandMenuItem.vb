@@ -60,7 +60,7 @@ Friend Class CommandMenuItem
             Select Case SelectionSource
                 Case MenuCommandFlags.NowPlayingFile
                     ' With nothing playing, Nothing is passed instead of an empty array.
-                    files = If(PlaybackService.ajhh() Is Nothing, Nothing, New MediaFile() {PlaybackService.ajhh()})
+                    files = If(Player.CurrentMedia Is Nothing, Nothing, New MediaFile() {Player.CurrentMedia})
                 Case MenuCommandFlags.CustomFiles
                     files = CustomItems
                 Case MenuCommandFlags.SelectedFiles

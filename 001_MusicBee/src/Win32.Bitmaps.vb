@@ -28,6 +28,18 @@ Partial Friend Module Win32
         End Sub
 
         ''' <summary>
+        ''' The picture of encoded image data read from a stream.
+        ''' </summary>
+        Public Sub New(stream As IO.Stream)
+            Using image As Image = Image.FromStream(stream)
+                bitmap = New Bitmap(image.Width, image.Height, PixelFormat.Format32bppPArgb)
+                Using g As Graphics = Graphics.FromImage(bitmap)
+                    g.DrawImage(image, New Rectangle(0, 0, image.Width, image.Height))
+                End Using
+            End Using
+        End Sub
+
+        ''' <summary>
         ''' A copy of image; with disposeSource the image is disposed afterwards.
         ''' </summary>
         Public Shared Function CreateFromImage(image As Image, Optional disposeSource As Boolean = False) As SynchronisedBitmap
@@ -253,21 +265,23 @@ Partial Friend Module Win32
         End Sub
 
         ''' <summary>
-        ''' Puts a picture on the surface fitted into bounds (keeping its shape), on backColor, with
-        ''' a one-pixel frame in borderColor unless that is empty, placed by alignment.
+        ''' Puts a picture on the surface fitted into size (keeping its shape), on backColor, with
+        ''' a one-pixel frame in borderColor unless that is empty, placed on the surface by
+        ''' alignment.
         ''' </summary>
-        Public Sub SetImage(image As SynchronisedBitmap, bounds As Rectangle, backColor As Color, borderColor As Color, alignment As ContentAlignment)
+        Public Sub SetImage(image As SynchronisedBitmap, size As Size, backColor As Color, borderColor As Color, alignment As ContentAlignment)
             Using g As Graphics = Graphics.FromImage(holder.Bitmap)
                 g.Clear(backColor)
                 If image Is Nothing Then Return
-                Dim pictureSize As Size = bounds.Size
-                If image.Width * bounds.Height > image.Height * bounds.Width Then
-                    pictureSize.Height = Math.Max(1, image.Height * bounds.Width \ Math.Max(1, image.Width))
+                Dim bounds As New Rectangle(Point.Empty, holder.Bitmap.Size)
+                Dim pictureSize As Size = size
+                If image.Width * size.Height > image.Height * size.Width Then
+                    pictureSize.Height = Math.Max(1, image.Height * size.Width \ Math.Max(1, image.Width))
                 Else
-                    pictureSize.Width = Math.Max(1, image.Width * bounds.Height \ Math.Max(1, image.Height))
+                    pictureSize.Width = Math.Max(1, image.Width * size.Height \ Math.Max(1, image.Height))
                 End If
-                Dim x As Integer = bounds.X
-                Dim y As Integer = bounds.Y
+                Dim x As Integer = 0
+                Dim y As Integer = 0
                 Select Case alignment
                     Case ContentAlignment.TopCenter, ContentAlignment.MiddleCenter, ContentAlignment.BottomCenter
                         x += (bounds.Width - pictureSize.Width) \ 2
@@ -378,9 +392,9 @@ Partial Friend Module Win32
             End SyncLock
         End Sub
 
-        Public Sub SetImage(picture As SynchronisedBitmap, bounds As Rectangle, backColor As Color, borderColor As Color, alignment As ContentAlignment)
+        Public Sub SetImage(picture As SynchronisedBitmap, size As Size, backColor As Color, borderColor As Color, alignment As ContentAlignment)
             SyncLock Me
-                image.SetImage(picture, bounds, backColor, borderColor, alignment)
+                image.SetImage(picture, size, backColor, borderColor, alignment)
                 Ready = True
             End SyncLock
         End Sub
