@@ -83,6 +83,10 @@ End Enum
 ''' Byte-backed like the other transfer enums, so every member must stay within 0 to 255.
 ''' </summary>
 Friend Enum FileTransferStatus As Byte
+    ''' <summary>
+    ''' Not transferred yet, the value of a new entry.
+    ''' </summary>
+    None
     Started
     Failed
     Completed
@@ -137,6 +141,11 @@ Friend Enum PictureFileGrouping
     File
     Artist
     SortArtist
+    None
+    All
+    AllFiles
+    Track
+    SortFolder
 End Enum
 
 Friend Enum PictureSize
@@ -172,6 +181,11 @@ Friend Enum ItemType
     ''' marker. MoreFile shares that value, so a loop to Count - 1 never reaches MoreFile.
     ''' </summary>
     Count = MoreFile
+    RadioStation
+    Albums = Album
+    Tracks = Track
+    AllTracks = Track
+    AllFiles = File
 End Enum
 #End Region
 
@@ -180,6 +194,7 @@ Friend Enum PanelDisplayState
    Show
    HideAutoOpen
    Hide
+   UserConfigurable
 End Enum
 
 Friend Enum PanelContainer
@@ -197,6 +212,7 @@ Friend Enum PanelSizingMode
     Fixed
     Resizable
     ResizableAutoFill
+    CenterControl
 End Enum
 
 Friend Enum PanelLoadStatus
@@ -219,6 +235,8 @@ Friend Enum ShowState
     Modal
     Activate
     NotActive
+    Show = Activate
+    FlashIfOpen = NotActive
 End Enum
 #End Region
 
@@ -255,6 +273,7 @@ Friend Enum MenuDock
     Inline = 1
     Button
     Below
+    MenuCaptionBar
 End Enum
 #End Region
 
@@ -280,6 +299,7 @@ Friend Enum MenuItemFilter
     HeaderParentAndChildItems
     PanelConfigParentItem
     PanelConfigChildItems
+    All
 End Enum
 
 Friend Enum Side
@@ -292,6 +312,8 @@ Friend Enum Side
     ''' once stored.
     ''' </summary>
     None = 3
+    LeftMain = Left
+    RightMain = Right
 End Enum
 #End Region
 
@@ -346,6 +368,7 @@ Friend Enum TabOrientation
     Vertical
     HorizontalCaptionBar
 
+    HorizontalInline
 End Enum
 
 Namespace Controls
@@ -540,6 +563,7 @@ Friend Enum SpectrumVisualiserType
     Averaged
     Centered
     Logarithmic
+    Full
 End Enum
 #End Region
 
@@ -567,6 +591,8 @@ Friend Enum ProgressBarType
     SlimAbove
     WaveBar
     Custom
+    None
+    Top
 End Enum
 
 Namespace Controls
@@ -630,6 +656,7 @@ Namespace Controls
         NoSlide
         Popup
         TextOnly
+        LevelFramedWithLabel
     End Enum
 End Namespace
 #End Region
@@ -641,6 +668,7 @@ Friend Enum TextPaddingStyle
     Standard
     LeftAndRight
 
+    Small
 End Enum
 
 Friend Enum TextTrimStyle
@@ -649,6 +677,8 @@ Friend Enum TextTrimStyle
     WordEllipsis
     PathEllipsis
     WordBreak
+    TrimCharacter = EndEllipsis
+    TrimWord = WordEllipsis
 End Enum
 #End Region
 
@@ -665,6 +695,7 @@ Friend Enum WindowDock
     RightSidebarTop
     RightSidebarBottom
     TopPane
+    Right = RightSidebar
 End Enum
 #End Region
 

@@ -13,6 +13,9 @@ Namespace Media
         Film
         TvShow
 
+        Podcast
+        Audio = Music
+        Video = Movie
     End Enum
     #End Region
 
@@ -63,6 +66,11 @@ Namespace Media
         Average
         Lossless
 
+        ' Other names the callers use.
+        None = Unknown
+        Cbr = Constant
+        Vbr = Variable
+        Avg = Average
     End Enum
 
     ''' <summary>
@@ -103,6 +111,7 @@ Namespace Media
         Radio = 10
         Mbp = 12
 
+        NotInList = 14
     End Enum
 
     Friend Enum PlaybackStartupMode
@@ -193,6 +202,14 @@ Namespace Media
         Custom8
         ArtistYearAlbum
         Random
+        ' Other names the callers use for the presets above.
+        AlbumDateDescending = Album
+        AlbumArtistAlbum = ArtistAlbum
+        Genre_AlbumArtist_Album = GenreArtistAlbum
+        ArtistDateAlbum = Artist
+        AlbumDate_Year = YearAlbum
+        AlbumDate = YearArtistAlbum
+        Date_AlbumArtist = ArtistYearAlbum
         'keep in this order
         Ascending = &H0
         Descending = &H80
@@ -211,6 +228,7 @@ Namespace Media
         ''' Remixer is 4, so 3 is unnamed.
         ''' </summary>
         Remixer = 4
+        None = 3
     End Enum
     #End Region
 
@@ -227,6 +245,7 @@ Namespace Media
         SourceFileIsOnDevice
         UnableToCopyFromSource
         TargetFileIsDuplicate
+        FileIsIdentical = TargetFileIsDuplicate
     End Enum
     #End Region
 
@@ -291,6 +310,8 @@ Namespace Media
         RootFolder = &H2
         ShellLibrary = &HB
         SubFolder = &H3
+        Folder = &H1
+        Drive = &H4
     End Enum
 
     Friend Enum CdFormat
@@ -316,6 +337,19 @@ Namespace Media
         History
         File
 
+        Ipod
+        Psp
+        ' Other names the callers use.
+        Undefined = None
+        Unknown = None
+        Audio = Music
+        MusicLibrary = Music
+        Podcasts = Podcast
+        PodcastLibrary = Podcast
+        Audiobooks = AudioBook
+        AudioBookLibrary = AudioBook
+        VideoLibrary = Video
+        WebRadio = Radio
     End Enum
 
     Friend Enum MediaFileStatus As Byte
@@ -330,6 +364,11 @@ Namespace Media
         NotAccessible
         InvalidValue
 
+        Unknown = Pending
+        ''' <summary>
+        ''' One past the highest status; a stored status from here on is not valid.
+        ''' </summary>
+        MaximumValue = 8
     End Enum
 
     Friend Enum MediaFileAlert As Byte
@@ -480,6 +519,7 @@ Namespace Media
         Six
         Seven
         Eight
+        Joint = JointStereo
     End Enum
 
     Friend Enum GainType
@@ -490,6 +530,7 @@ Namespace Media
         ''' Smart aliases All (2), so the two compare equal.
         ''' </summary>
         Smart = All
+        Both = All
     End Enum
 
     Friend Enum HdCdStatus
@@ -530,6 +571,7 @@ Namespace Media
         WebDownload
         Subscription
 
+        File
     End Enum
     #End Region
 
@@ -585,6 +627,7 @@ Namespace Media
         FormatFill
         FormatEscapeData = -3
 
+        None = -4
     End Enum
     #End Region
 
@@ -662,6 +705,7 @@ Namespace Media
     Friend Enum LibraryInitialiseStatus
         Normal
         LibraryRecovered
+        RestoredFromBackup = LibraryRecovered
     End Enum
     #End Region
 

@@ -20,6 +20,8 @@ Namespace Media
     AddPlaylist
     Rescan
     UpdateRatingOnly
+    MoveToOrganisedFolder
+    RenameFile
   End Enum
 
   ''' <summary>
@@ -132,6 +134,7 @@ Namespace Media
     Offline = 11
     UnableToConnect = 1
     Failed = 2
+    LoggedIn = Success
   End Enum
 
   Enum RipMode
@@ -145,6 +148,11 @@ Namespace Media
     PortableDevice
     WebStorage
     PluginStorage
+    NullStorage
+    Null = NullStorage
+    Disk = MassStorage
+    DiskStorage = MassStorage
+    File = MassStorage
   End Enum
 
   Enum PortableDeviceType
@@ -164,6 +172,7 @@ Namespace Media
     Append
     Prepend
     Remove
+    DontRemove
   End Enum
 
   Enum SubscriptionRefreshPeriod
@@ -272,6 +281,11 @@ Namespace Settings
     PanelMinusProgressBar
     WaveBar
     AlbumCover
+    Player
+    PlayingTrack
+    VolumeText
+    CoverDisplayTrackPrevious
+    LastFmAuthentication
   End Enum
 
   Enum SkinElementState
