@@ -7,6 +7,10 @@ Public Disabled As ColorElement
 Public Modified As ColorElement
 Public Lowlight As ColorElement
 Public Highlight As ColorElement
+''' <summary>
+''' The line under a search box on the header bar.
+''' </summary>
+Public BottomBorderHighlight As Color
 
 Default Property State(index As ControlElementState) As ColorElement
     Get

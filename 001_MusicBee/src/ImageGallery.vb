@@ -380,7 +380,7 @@ Friend Class ImageGallery
         Computer = resourceManager.GetScaledImage("Computer")
         ' Equivalent to OS version >= Vista. On earlier versions these icons stay Nothing, so
         ' every user of them must handle Nothing.
-        If Not Settings.EnvironmentSettings.OsVersion < OSVersion.WindowsVista Then
+        If Not Settings.EnvironmentSettings.OsVersion < WindowsVersion.Vista Then
             PrevTrackIcon = resourceManager.GetIcon("PrevTrack")
             PlayTrackIcon = resourceManager.GetIcon("PlayTrack")
             PauseTrackIcon = resourceManager.GetIcon("PauseTrack")

@@ -180,6 +180,10 @@ Friend Enum PanelDisplayState
    Show
    HideAutoOpen
    Hide
+   ''' <summary>
+   ''' Stored only: loads as Show with auto-open on.
+   ''' </summary>
+   UserConfigurable
 End Enum
 
 Friend Enum PanelContainer
@@ -197,6 +201,7 @@ Friend Enum PanelSizingMode
     Fixed
     Resizable
     ResizableAutoFill
+    CenterControl
 End Enum
 
 Friend Enum PanelLoadStatus
@@ -255,6 +260,7 @@ Friend Enum MenuDock
     Inline = 1
     Button
     Below
+    MenuCaptionBar
 End Enum
 #End Region
 
@@ -292,6 +298,8 @@ Friend Enum Side
     ''' once stored.
     ''' </summary>
     None = 3
+    LeftMain = 4
+    RightMain = 5
 End Enum
 #End Region
 
@@ -562,6 +570,7 @@ End Enum
 #Region "Progress Bar"
 Friend Enum ProgressBarType
 
+    None = -1
     SlimBelow
     SlimMiddle
     SlimAbove

@@ -200,3 +200,53 @@ Friend Enum ColumnPadding As Integer
     LeftAndRight = 0
     Left = 1
 End Enum
+
+''' <summary>
+''' Where the main window shows the command buttons. Stored as an integer.
+''' </summary>
+Friend Enum CommandButtonsDock As Integer
+    HeaderBarRight = 0
+    MainPanel = 1
+    CaptionBar = 2
+    Separate = 3
+End Enum
+
+''' <summary>
+''' The order of an artist's albums in the artwork and music explorer views. Stored as an integer.
+''' </summary>
+Friend Enum ArtistAlbumSort As Integer
+    Title = 0
+    YearAsc = 1
+    YearDesc = 2
+End Enum
+
+''' <summary>
+''' How the column browser lays out its columns.
+''' </summary>
+Friend Enum ColumnBrowserOrientation As Integer
+    Horizontal = 0
+    VerticalStacked = 1
+    VerticalSideBySide = 2
+End Enum
+
+''' <summary>
+''' Whether a control belongs to the basic or the advanced options of a settings page.
+''' </summary>
+Friend Enum ControlCategory As Integer
+    None = 0
+    Advanced = 1
+End Enum
+
+''' <summary>
+''' The kind of a formatting tag in a text template; the value is also the tag's control
+''' character.
+''' </summary>
+Friend Enum FormatTagKind As Integer
+    ForeColor = 2
+    DefaultColor = 3
+    ChangeFont = 4
+    DefaultFont = 5
+    Contrast = 6
+    DefaultContrast = 7
+    TabStop = 8
+End Enum

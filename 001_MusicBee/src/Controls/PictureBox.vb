@@ -429,7 +429,7 @@ Namespace Controls
                 Dim originalPicture As Media.Picture = Nothing, title As String = Nothing
                 OnOriginalPictureRequested(originalPicture, title)
                 If originalPicture IsNot Nothing Then
-                    MusicBee.PictureViewer.ShowPicture(Me, originalPicture, title)
+                    MusicBee.Controls.PictureViewer.ShowPicture(Me, originalPicture, title)
                 End If
             End If
             MyBase.OnMouseDoubleClick(e)

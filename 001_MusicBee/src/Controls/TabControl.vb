@@ -217,7 +217,7 @@ Namespace Controls
                 ' The border is inset 3 pixels and starts just below the header row.
                 Colors.[Default].DrawBorder(g, New Rectangle(3, HeaderTabSize.Height + 3, Me.Width - 6, Me.Height - HeaderTabSize.Height - 6))
             End If
-            For tabIndex = 0 To Me.TabPages.Count - 1
+            For tabIndex As Integer = 0 To Me.TabPages.Count - 1
                 If Not tabIndex = Me.SelectedIndex Then
                     DrawTabHeader(g, tabIndex)
                 End If
@@ -296,7 +296,7 @@ Namespace Controls
                 Case &H201
                     ' 0x201 is the left-button-down message.
                     Dim mp As Point = DataHelper.GetPointFromMessageParam(m.LParam)
-                    For tabIndex = 0 To Me.TabPages.Count - 1
+                    For tabIndex As Integer = 0 To Me.TabPages.Count - 1
                         Dim tabRect As Rectangle = Me.GetTabRect(tabIndex)
                         If tabRect.Contains(mp) Then
                             If Not tabIndex = Me.SelectedIndex Then

@@ -506,8 +506,8 @@ Namespace Controls
             ' "-" is shown.
             TextRendering.DrawText(e.Graphics, If(MyBase.Width < Display.GetFontScaledWidth(60), "-", Win32Control.mixedText), _
                                    Fonts.[Default], Me.Colors.[Default](If(MyBase.Width < Display.GetFontScaledWidth(60), 0.6, 0.4)), Me.textBoxControl.Bounds, _
-                                   If(MyBase.ShowHeaders, ContentAlignment.MiddleLeft, ContentAlignment.TopLeft), _
-                                   If(MyBase.ShowHeaders, TextPaddingStyle.Small, TextPaddingStyle.Standard), _
+                                   If(Not Me.MultiLine, ContentAlignment.MiddleLeft, ContentAlignment.TopLeft), _
+                                   If(Not Me.MultiLine, TextPaddingStyle.None, TextPaddingStyle.Standard), _
                                    TextTrimStyle.[Clip])
          End If
       End Sub

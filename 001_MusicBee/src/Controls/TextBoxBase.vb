@@ -4,7 +4,7 @@ Namespace Controls
 	''' TextBox that deletes the next word on Ctrl+Delete and uses the application's default font.
 	''' </summary>
 	Friend NotInheritable Class TextBoxBase
-		Inherits TextBox
+		Inherits System.Windows.Forms.TextBox
 
 #Region "Methods"
 

@@ -843,7 +843,7 @@ Namespace Controls
             ' The text box is created once and reused for every edit.
             If Me.userInputControl Is Nothing Then
                 Me.userInputControl = New TextBox
-                Me.userInputControl.BackColor = Me.Colors.Default.BackColor(0.25)
+                Me.userInputControl.BackColor = Me.Colors.Default(0.25)
                 Me.userInputControl.ForeColor = Me.Colors.Default.ForeColor
                 AddHandler Me.userInputControl.KeyDown, AddressOf userInputControl_KeyDown
                 AddHandler Me.userInputControl.Leave, AddressOf userInputControl_Leave

@@ -272,6 +272,11 @@ Namespace Settings
     PanelMinusProgressBar
     WaveBar
     AlbumCover
+    Player
+    PlayingTrack
+    VolumeText
+    LastFmAuthentication
+    CoverDisplayTrackPrevious
   End Enum
 
   Enum SkinElementState

@@ -10,63 +10,63 @@ Namespace Settings
         Private Shared Sub SetSkinnedImageColors()
             Dim clrHdrFnt As Color = Colors.Panel.HeaderButtonOverride.Default.ForeColor
             If Not clrHdrFnt.IsEmpty Then
-                ImagingHelper.RemapColors(ImageGallery.BrowseBackOn.Item(0), clrHdrFnt, True)
-                ImagingHelper.RemapColors(ImageGallery.BrowseForwardOn.Item(0), clrHdrFnt, True)
-                ImagingHelper.RemapColors(ImageGallery.DownloadButton.Item(0), clrHdrFnt, True)
+                ImagingHelper.RemapColors(ImageGallery.BrowseBackOn(0), clrHdrFnt, True)
+                ImagingHelper.RemapColors(ImageGallery.BrowseForwardOn(0), clrHdrFnt, True)
+                ImagingHelper.RemapColors(ImageGallery.DownloadButton(0), clrHdrFnt, True)
             Else
                 ' Without a button override, back, forward and download keep their skin colours.
                 ' The header text colour is still applied to the icons below.
                 clrHdrFnt = Colors.Panel.Header.Default.ForeColor
             End If
-            ImagingHelper.RemapColors(ImageGallery.PanelLayout.Item(0), clrHdrFnt, True)
+            ImagingHelper.RemapColors(ImageGallery.PanelLayout(0), clrHdrFnt, True)
             ' Notifications are drawn slightly darker than the header text: brightness adjusted by
             ' -0.075.
-            ImagingHelper.RemapColors(ImageGallery.Notifications.Item(0), ColorElement.GetBrightnessAdjustedColor(clrHdrFnt, -0.075F), True)
-            ImagingHelper.RemapColors(ImageGallery.DeviceReady.Item(0), clrHdrFnt, True)
+            ImagingHelper.RemapColors(ImageGallery.Notifications(0), ColorElement.GetBrightnessAdjustedColor(clrHdrFnt, -0.075F), True)
+            ImagingHelper.RemapColors(ImageGallery.DeviceReady(0), clrHdrFnt, True)
             Dim clrDisabled As Color
             ' Slot 0 disabled images are built only when the skin did not supply them. Slot 1
             ' disabled images below are always rebuilt.
-            If ImageGallery.BrowseBackOff.Item(0) Is Nothing Then
+            If ImageGallery.BrowseBackOff(0) Is Nothing Then
                 If Not Colors.Panel.HeaderButtonOverride.Disabled.ForeColor.IsEmpty Then
                     clrDisabled = Colors.Panel.HeaderButtonOverride.Disabled.ForeColor
                 Else
                     clrDisabled = ColorElement.GetMidColor(Color.FromArgb(200, 200, 200), Colors.Panel.HeaderControl.Default.BackColor, 0.85)
                 End If
-                ImageGallery.BrowseBackOff.Item(0) = ImagingHelper.RemapColors(ImageGallery.BrowseBackOn.Item(0), clrDisabled, False)
-                ImageGallery.BrowseForwardOff.Item(0) = ImagingHelper.RemapColors(ImageGallery.BrowseForwardOn.Item(0), clrDisabled, False)
-                ImageGallery.PanelLayoutDisabled.Item(0) = ImagingHelper.RemapColors(ImageGallery.PanelLayout.Item(0), clrDisabled, False)
+                ImageGallery.BrowseBackOff(0) = ImagingHelper.RemapColors(ImageGallery.BrowseBackOn(0), clrDisabled, False)
+                ImageGallery.BrowseForwardOff(0) = ImagingHelper.RemapColors(ImageGallery.BrowseForwardOn(0), clrDisabled, False)
+                ImageGallery.PanelLayoutDisabled(0) = ImagingHelper.RemapColors(ImageGallery.PanelLayout(0), clrDisabled, False)
             End If
-            If ImageGallery.NotificationsInactive.Item(0) Is Nothing Then ImageGallery.NotificationsInactive.Item(0) = ImagingHelper.RemapColors(ImageGallery.Notifications.Item(0), ColorElement.GetMidColor(clrHdrFnt, clrDisabled, 0.75), False)
+            If ImageGallery.NotificationsInactive(0) Is Nothing Then ImageGallery.NotificationsInactive(0) = ImagingHelper.RemapColors(ImageGallery.Notifications(0), ColorElement.GetMidColor(clrHdrFnt, clrDisabled, 0.75), False)
 
             If PanelConfiguration.MainForm.MenuInGlassCaptionBar Then
                 clrHdrFnt = Colors.WindowsGlassDefaultControl.ForeColor
             Else
                 clrHdrFnt = Colors.Panel.HeaderControlInCaption.Default.ForeColor
             End If
-            ImageGallery.BrowseBackOn.Item(1) = ImagingHelper.RemapColors(ImageGallery.BrowseBackOn.Item(0), clrHdrFnt, False)
-            ImageGallery.BrowseForwardOn.Item(1) = ImagingHelper.RemapColors(ImageGallery.BrowseForwardOn.Item(0), clrHdrFnt, False)
-            ImageGallery.PanelLayout.Item(1) = ImagingHelper.RemapColors(ImageGallery.PanelLayout.Item(0), clrHdrFnt, False)
-            ImageGallery.DownloadButton.Item(1) = ImagingHelper.RemapColors(ImageGallery.DownloadButton.Item(0), clrHdrFnt, False)
-            ImageGallery.Notifications.Item(1) = ImagingHelper.RemapColors(ImageGallery.Notifications.Item(0), clrHdrFnt, False)
-            ImageGallery.DeviceReady.Item(1) = ImagingHelper.RemapColors(ImageGallery.DeviceReady.Item(0), clrHdrFnt, False)
+            ImageGallery.BrowseBackOn(1) = ImagingHelper.RemapColors(ImageGallery.BrowseBackOn(0), clrHdrFnt, False)
+            ImageGallery.BrowseForwardOn(1) = ImagingHelper.RemapColors(ImageGallery.BrowseForwardOn(0), clrHdrFnt, False)
+            ImageGallery.PanelLayout(1) = ImagingHelper.RemapColors(ImageGallery.PanelLayout(0), clrHdrFnt, False)
+            ImageGallery.DownloadButton(1) = ImagingHelper.RemapColors(ImageGallery.DownloadButton(0), clrHdrFnt, False)
+            ImageGallery.Notifications(1) = ImagingHelper.RemapColors(ImageGallery.Notifications(0), clrHdrFnt, False)
+            ImageGallery.DeviceReady(1) = ImagingHelper.RemapColors(ImageGallery.DeviceReady(0), clrHdrFnt, False)
             If PanelConfiguration.MainForm.MenuInGlassCaptionBar Then
                 clrDisabled = Colors.WindowsGlassDisabledControl.ForeColor
             Else
                 clrDisabled = Colors.Panel.HeaderControlInCaption.Disabled.ForeColor
             End If
-            ImageGallery.BrowseBackOff.Item(1) = ImagingHelper.RemapColors(ImageGallery.BrowseBackOn.Item(0), clrDisabled, False)
-            ImageGallery.BrowseForwardOff.Item(1) = ImagingHelper.RemapColors(ImageGallery.BrowseForwardOn.Item(0), clrDisabled, False)
-            ImageGallery.PanelLayoutDisabled.Item(1) = ImagingHelper.RemapColors(ImageGallery.PanelLayout.Item(0), clrDisabled, False)
-            ImageGallery.NotificationsInactive.Item(1) = ImagingHelper.RemapColors(ImageGallery.Notifications.Item(0), ColorElement.GetMidColor(clrHdrFnt, clrDisabled, 0.75), False)
+            ImageGallery.BrowseBackOff(1) = ImagingHelper.RemapColors(ImageGallery.BrowseBackOn(0), clrDisabled, False)
+            ImageGallery.BrowseForwardOff(1) = ImagingHelper.RemapColors(ImageGallery.BrowseForwardOn(0), clrDisabled, False)
+            ImageGallery.PanelLayoutDisabled(1) = ImagingHelper.RemapColors(ImageGallery.PanelLayout(0), clrDisabled, False)
+            ImageGallery.NotificationsInactive(1) = ImagingHelper.RemapColors(ImageGallery.Notifications(0), ColorElement.GetMidColor(clrHdrFnt, clrDisabled, 0.75), False)
 
             ' The native-border branch must run before the remap below, because that remap
             ' recolours this same bitmap in place. Slot 1 is flattened onto an opaque glass
             ' background while the image is still grey 90,90,90, so the later header-bar recolour
             ' does not reach it.
-            Dim bmpSearchMenuButtonDkBg As Bitmap = ImageGallery.SearchMenuButton.Item(0)
+            Dim bmpSearchMenuButtonDkBg As Bitmap = ImageGallery.SearchMenuButton(0)
             If GuiSettings.EffectiveUseNativeWindowBorders Then
-                ImageGallery.SearchMenuButton.Item(1) = New Bitmap(bmpSearchMenuButtonDkBg.Width, bmpSearchMenuButtonDkBg.Height, Imaging.PixelFormat.Format32bppPArgb)
-                Using g As Graphics = Graphics.FromImage(ImageGallery.SearchMenuButton.Item(1))
+                ImageGallery.SearchMenuButton(1) = New Bitmap(bmpSearchMenuButtonDkBg.Width, bmpSearchMenuButtonDkBg.Height, Imaging.PixelFormat.Format32bppPArgb)
+                Using g As Graphics = Graphics.FromImage(ImageGallery.SearchMenuButton(1))
                     g.Clear(Colors.WindowsGlassText.BackColor)
                     ImagingHelper.RemapColors(bmpSearchMenuButtonDkBg, Color.FromArgb(90, 90, 90), True)
                     g.DrawImage(bmpSearchMenuButtonDkBg, New Point(0, 0))
@@ -77,9 +77,9 @@ Namespace Settings
                 If Colors.Controls.SearchBoxCaptionBar.Lowlight.ForeColor.IsEmpty Then
                     ' Without a caption-bar colour, slot 1 holds the same bitmap instance as slot
                     ' 0, not a copy.
-                    ImageGallery.SearchMenuButton.Item(1) = bmpSearchMenuButtonDkBg
+                    ImageGallery.SearchMenuButton(1) = bmpSearchMenuButtonDkBg
                 Else
-                    ImageGallery.SearchMenuButton.Item(1) = ImagingHelper.RemapColors(bmpSearchMenuButtonDkBg, Colors.Controls.SearchBoxCaptionBar.Lowlight.ForeColor, False)
+                    ImageGallery.SearchMenuButton(1) = ImagingHelper.RemapColors(bmpSearchMenuButtonDkBg, Colors.Controls.SearchBoxCaptionBar.Lowlight.ForeColor, False)
                 End If
             End If
             ImagingHelper.RemapColors(ImageGallery.LabelSelector, If(Not Colors.InputPanelPrompt.IsEmpty, Colors.InputPanelPrompt, Colors.InputPanel.Default.ForeColor), True)

@@ -360,17 +360,17 @@ Namespace Settings
                                     g.Clear(bodyColor)
                                     ' With the bar on top, each part gets a one-pixel border line
                                     ' along row 0.
-                                    If barType = ProgressBarType.Top Then g.DrawLine(borderPen, 0, 0, 5, 0)
+                                    If barType = ProgressBarType.SlimAbove Then g.DrawLine(borderPen, 0, 0, 5, 0)
                                 End Using
                                 Dim imageLeft As New Bitmap(3, h, PixelFormat.Format32bppArgb)
                                 Using g = Graphics.FromImage(imageLeft)
                                     g.Clear(borderColor)
-                                    If barType = ProgressBarType.Top Then g.DrawLine(borderPen, 0, 0, 2, 0)
+                                    If barType = ProgressBarType.SlimAbove Then g.DrawLine(borderPen, 0, 0, 2, 0)
                                 End Using
                                 Dim imageBtn As New Bitmap(Display.DpiScaledPx(9), h, PixelFormat.Format32bppArgb)
                                 Using g = Graphics.FromImage(imageBtn)
                                     g.Clear(If(Colors.Player.ProgressButton.ForeColor.IsEmpty, borderColor, Colors.Player.ProgressButton.ForeColor))
-                                    If barType = ProgressBarType.Top Then g.DrawLine(borderPen, 0, 0, Display.DpiScaledPx(9), 0)
+                                    If barType = ProgressBarType.SlimAbove Then g.DrawLine(borderPen, 0, 0, Display.DpiScaledPx(9), 0)
                                 End Using
                                 ' Sets in order: body, left part, button.
                                 ControlElements(i).SetImages(New Bitmap()() {New Bitmap() {imageBody}, New Bitmap() {imageLeft}, New Bitmap() {imageBtn}})

@@ -1,7 +1,7 @@
 Namespace Settings
 Partial Friend Class CurrentTheme
 
-    Partial Private Class SkinReader
+    Partial Friend Class SkinReader
         Implements IDisposable
 
         ''' <summary>

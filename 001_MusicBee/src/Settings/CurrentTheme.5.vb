@@ -3,7 +3,7 @@ Imports System.IO
 Namespace Settings
 Partial Class CurrentTheme
 
-	Partial Private Class SkinReader
+	Partial Friend Class SkinReader
 		Implements IDisposable
 
 		Public Function ReadScaledBitmap() As Bitmap
@@ -150,6 +150,8 @@ Partial Class CurrentTheme
 	End Class
 
 	Partial Friend NotInheritable Class ReaderClosure
+		Public SkinReaderInstance As SkinReader
+
 		Public Sub New(other As ReaderClosure)
 			' A null source leaves the default field values.
 			If other IsNot Nothing Then
@@ -191,6 +193,10 @@ Partial Class CurrentTheme
 		Public Flag7 As Boolean
 		Public Flag8 As Boolean
 		Public Flag9 As Boolean
+		''' <summary>
+		''' Loads a file the skin depends on into this same closure.
+		''' </summary>
+		Public Flag10 As ReadSkinDelegate
 		Public Flag11 As Boolean
 
 		Public Sub New(other As OptionsClosure)

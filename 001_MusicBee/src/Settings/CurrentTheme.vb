@@ -152,7 +152,7 @@ Namespace Settings
             ' Wide is the default. None or SinglePx is chosen only on Windows 8 or later with an
             ' opaque DWM accent colour and custom borders. A border width of exactly 4 stays Wide.
             WindowBorderType = FormWindowBorderType.Wide
-            If (EnvironmentSettings.OsVersion >= OperatingSystemVersion.Windows8 AndAlso EnvironmentSettings.DwmOpaqueAccentColor _
+            If (EnvironmentSettings.OsVersion >= WindowsVersion.Win8 AndAlso EnvironmentSettings.DwmOpaqueAccentColor _
                 AndAlso Not GuiSettings.EffectiveUseNativeWindowBorders) Then
                 If Settings.WindowBorderWidth = 0 Then
                     WindowBorderType = FormWindowBorderType.None
@@ -404,7 +404,7 @@ Namespace Settings
             ' Runs only before Windows 8 with custom borders. A top-left corner pixel that is
             ' mostly transparent (alpha below 128) or strong red (R above 220, G and B below 50)
             ' marks the rounded corner for filling with the bottom-left border colour.
-            If EnvironmentSettings.OsVersion < OperatingSystemVersion.Windows8 AndAlso Not GuiSettings.EffectiveUseNativeWindowBorders AndAlso ImageGallery.FormTopLeftBorder IsNot Nothing Then
+            If EnvironmentSettings.OsVersion < WindowsVersion.Win8 AndAlso Not GuiSettings.EffectiveUseNativeWindowBorders AndAlso ImageGallery.FormTopLeftBorder IsNot Nothing Then
                 Try
                     Dim color = ImageGallery.FormTopLeftBorder.GetPixel(0, 0)
                     If color.A < 128 OrElse (color.R > 220 AndAlso color.G < 50 AndAlso color.B < 50) Then

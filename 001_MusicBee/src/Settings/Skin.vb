@@ -1,5 +1,25 @@
 Namespace Settings
 Partial Friend Class Skin
+
+    Private Shared controlMetricsRead As Boolean
+    Private Shared nowPlayingTabMetricsRead As Boolean
+
+    ''' <summary>
+    ''' Records whether the skin just loaded supplied the slider button colours (the control
+    ''' metrics) and the now playing tab bar colours.
+    ''' </summary>
+    Friend Shared Sub SetMetricsRead(controlMetrics As Boolean, nowPlayingTabMetrics As Boolean)
+        controlMetricsRead = controlMetrics
+        nowPlayingTabMetricsRead = nowPlayingTabMetrics
+    End Sub
+
+    Public Shared Function ReadControlMetrics() As Boolean
+        Return controlMetricsRead
+    End Function
+
+    Public Shared Function ReadNowPlayingTabMetrics() As Boolean
+        Return nowPlayingTabMetricsRead
+    End Function
     ''' <summary>
     ''' Layout switches for one theme. Fields without an initialiser start at False, 0 or Nothing,
     ''' so ArtworkDisplayMask has no brush until something assigns one.
@@ -158,7 +178,7 @@ Partial Friend Class Skin
             Me.OverlayColor.BackColor = Color.FromArgb(116, 116, 116)
             ' Earlier Windows versions get glass colours on a black back colour. Windows 7 and
             ' later get dark text on white or light grey.
-            If EnvironmentSettings.OsVersion < OperatingSystemVersion.Windows7 Then
+            If EnvironmentSettings.OsVersion < WindowsVersion.Win7 Then
                 WindowsGlassText = New ColorElement With {.BackColor = Color.White, .ForeColor = Color.Black}
                 WindowsGlassLightControl = New ColorElement With {.BackColor = Color.Black, .ForeColor = Color.FromArgb(245, 245, 245)}
                 WindowsGlassDefaultControl = New ColorElement With {.BackColor = Color.Black, .ForeColor = Color.White}

@@ -3,7 +3,7 @@ Imports System.Drawing.Imaging
 Namespace Settings
 Partial Friend Class CurrentTheme
 
-	Private Delegate Sub ReadSkinDelegate(skinUrl As Url)
+	Friend Delegate Sub ReadSkinDelegate(skinUrl As Url)
 
 End Class
 
