@@ -74,7 +74,7 @@ Namespace Controls
                     Dim columnBounds As Rectangle = GetColumnBounds(dragColumnIndex)
                     columnBounds.Width -= 1
                     columnImageBuffer.SetDisplayArea(columnBounds.Size)
-                    columnImageBuffer.SetImage(Function(colHeaderBuffer As Graphics) PaintColumnsHeaderBuffer(colHeaderBuffer))
+                    columnImageBuffer.SetImage(Sub(colHeaderBuffer As Graphics) PaintColumnsHeaderBuffer(colHeaderBuffer))
                     DragCursor.StartDrag(Me, columnBounds.Location, 0.5, Orientation.Horizontal, columnImageBuffer.GdiBitmap, AddressOf dragCursor_Move, AddressOf dragCursor_DragEnded)
                 End If
             End If

@@ -459,7 +459,10 @@ Namespace Controls
 				End Sub
 
 				Public Sub DrawImage(ByVal g As Graphics, ByVal pt As Point, ByVal clipRect As Rectangle)
-					Image.Render(g, New Rectangle(pt.X + DrawingBounds.X, pt.Y + DrawingBounds.Y, DrawingBounds.Width, DrawingBounds.Height), clipRect)
+					' Only the part inside clipRect is drawn, from the matching part of the image.
+					Dim destination As New Rectangle(pt.X + DrawingBounds.X, pt.Y + DrawingBounds.Y, DrawingBounds.Width, DrawingBounds.Height)
+					Dim visible As Rectangle = Rectangle.Intersect(destination, clipRect)
+					If Not visible.IsEmpty Then Image.Render(g, visible, New Point(DrawingBounds.X + visible.X - destination.X, DrawingBounds.Y + visible.Y - destination.Y))
 				End Sub
 
 			End Class

@@ -581,6 +581,14 @@ Namespace Controls
       Return x + boxWidth + Display.DpiScaledPx(2)
     End Function
 
+    ''' <summary>
+    ''' Paints the header of the column being dragged, for the drag image.
+    ''' </summary>
+    Private Sub PaintColumnsHeaderBuffer(g As Graphics)
+      Header.Colors.Default.FillRectangle(g, New Rectangle(0, 0, Columns(dragColumnIndex).Width, ColumnsHeaderHeight))
+      DrawColumnHeader(g, dragColumnIndex, Point.Empty)
+    End Sub
+
     Private Sub DrawColumnHeader(g As Graphics, index As Integer, pt As Point)
       Dim column As ColumnHeader = Me.Columns(index)
       Dim columnPadding As Padding = HeaderColumnPadding

@@ -278,6 +278,12 @@ Friend Enum TagCode As Byte
     FileSizeInBytes = 217
 
     <DataTypeAttribute(DataType.Enum), Description("Filter Name")> LibraryFilterName = 218
+
+    ''' <summary>
+    ''' Links the music explorer can show for an artist; no file tag.
+    ''' </summary>
+    RelatedArtists = 219
+    WebLink = 220
 End Enum
 
 End Namespace

@@ -1659,7 +1659,7 @@ Namespace Settings
                     Details.Line(0) = {New NamingRule(TagCode.Title)}
                     Details.Line(1) = {New NamingRule(TagCode.Artist)}
                     Details.Line(2) = {New NamingRule(TagCode.AlbumAndYear)}
-                    Details.Line(3) = {New NamingRule(TagCode.TotalPlayCount)}
+                    Details.Line(3) = {New NamingRule(TagCode.FilePlayCount)}
                 End If
 
                 ' Read by enum name; Save writes ArtworkLocation.ToString to match.

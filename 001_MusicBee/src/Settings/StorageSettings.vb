@@ -134,7 +134,7 @@ Class StorageSettings
       ds.AudioBookNamingRules = New FileNamingConvention(appSettings.GetNamingRules("Devices.DeviceSettings.ABNamingRules.NamingRule", settings), False)
       ' With no stored rules, audiobooks fall back to album and artist, then a folder break, then
       ' track and title.
-      If ds.AudioBookNamingRules.Rules.Length = 0 Then ds.AudioBookNamingRules.SetRules(New NamingRule() {New NamingRule(TagCode.Album, " - "), New NamingRule(TagCode.Artist, "\"), New NamingRule(TagCode.Track, " "), New NamingRule(TagCode.Title)}, False)
+      If ds.AudioBookNamingRules.Rules.Length = 0 Then ds.AudioBookNamingRules.SetRules(New NamingRule() {New NamingRule(TagCode.Album, " - "), New NamingRule(TagCode.Artist, "\"), New NamingRule(TagCode.TrackNo, " "), New NamingRule(TagCode.Title)}, False)
       ds.VideoRootFolderPath = New FolderLocation(appSettings.GetString("Devices.DeviceSettings.VFolderPath", settings))
       ds.VideoNamingRules = New FileNamingConvention(appSettings.GetNamingRules("Devices.DeviceSettings.VNamingRules.NamingRule", settings), False)
       ' With no stored rules, videos fall back to an album folder holding files named by title.
