@@ -27,7 +27,7 @@ Sub New(fg As Color, bg As Color)
     ForeColor = fg
 End Sub
 
-Default ReadOnly Property MidColor(weight As Double) As Color
+Default ReadOnly Property Item(weight As Double) As Color
     Get
         ' Weight 1 gives ForeColor and 0 gives BackColor. The result is opaque. Weight must stay
         ' in 0..1, or a channel can leave 0..255 and FromArgb throws. Example: fore 255 and back 0
@@ -41,7 +41,7 @@ ReadOnly Property ContrastColor(contrast As Double) As Color
         ' Anything outside the open range (0,1) gives ForeColor itself, so 0 means full fore
         ' colour, not background.
         If contrast <= 0 OrElse contrast >= 1 Then Return ForeColor
-        Return MidColor(contrast)
+        Return Item(contrast)
     End Get
 End Property
 

@@ -23,8 +23,8 @@ Namespace Controls
       MyBase.New()
       Colors = MusicBee.Settings.CurrentTheme.Colors.InputPanel
       If MusicBee.Settings.CurrentTheme.Colors.Controls.SliderBar.Default.ForeColor.IsEmpty Then
-        Colors.Disabled.ForeColor = Colors.Default.MidColor(0.5)
-        Colors.Default.ForeColor = Colors.Default.MidColor(0.6)
+        Colors.Disabled.ForeColor = Colors.Default.Item(0.5)
+        Colors.Default.ForeColor = Colors.Default.Item(0.6)
       Else
         Colors.Default.ForeColor = MusicBee.Settings.CurrentTheme.Colors.Controls.SliderBar.Default.ForeColor
         Colors.Disabled.ForeColor = MusicBee.Settings.CurrentTheme.Colors.Controls.SliderBar.Disabled.ForeColor

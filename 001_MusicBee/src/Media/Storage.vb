@@ -125,7 +125,7 @@ Namespace Media
 
     Public Overridable ReadOnly Property SyncToPlaylistFolderPath As FolderLocation
       Get
-        Return If(SyncSettings Is Nothing, RootFolderPath, SyncSettings.PlaylistFolderPath)
+        Return If(SyncSettings Is Nothing, RootFolderPath, SyncSettings.PlaylistsRootFolderPath)
       End Get
     End Property
 
