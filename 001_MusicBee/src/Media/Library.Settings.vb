@@ -1,0 +1,415 @@
+Imports System.Xml.Linq
+
+Namespace Media
+
+  ''' <summary>
+  ''' Whether the tracks of an album have been played: none, all, or some of them.
+  ''' </summary>
+  Friend Enum AlbumPlayedStatus
+    Unknown
+    NotPlayed
+    Played
+    [Partial]
+  End Enum
+
+  ''' <summary>
+  ''' One person of a multi-valued artist or composer tag with the role they have. A value that
+  ''' is not a plain artist starts with the role's code as a character.
+  ''' </summary>
+  Friend Structure PersonAndRole
+    Public Name As String
+    Public Role As ArtistRole
+
+    Public Sub New(ByVal name As String, ByVal role As ArtistRole)
+      Me.Name = name
+      Me.Role = role
+    End Sub
+
+    Public Shared Function GetPersonAndRole(ByVal value As String) As PersonAndRole
+      If Not String.IsNullOrEmpty(value) Then
+        Select Case AscW(value(0))
+          Case ArtistRole.Guest, ArtistRole.Performer, ArtistRole.Remixer
+            Return New PersonAndRole(value.Substring(1), CType(AscW(value(0)), ArtistRole))
+        End Select
+      End If
+      Return New PersonAndRole(If(value, ""), ArtistRole.Artist)
+    End Function
+
+    Public Overrides Function ToString() As String
+      Return If(Role = ArtistRole.Artist, Name, ChrW(Role) & Name)
+    End Function
+  End Structure
+
+  Partial Friend Class Library
+
+    ''' <summary>
+    ''' The settings kept with a library, in MusicBeeLibrarySettings.xml in its folder: how its
+    ''' folders are monitored, where podcasts go, how files are organised, and the library's
+    ''' version.
+    ''' </summary>
+    Friend NotInheritable Class Settings
+
+      Public Const SettingsFilename As String = "MusicBeeLibrarySettings.xml"
+
+      Private Sub New()
+      End Sub
+
+      Friend NotInheritable Class FolderMonitorSettings
+        Public MonitoringEnabled As Boolean
+        Public ContinuousMonitoring As Boolean
+        Public CheckFileStatus As Boolean = True
+        Public DetectDuplicates As Boolean
+        Public IncludeVideoFiles As Boolean
+        Public IgnoreSmallFiles As Boolean
+        Public IgnoreSmallFileSize As Integer
+        Public AutoSweep As Boolean
+        Public AutoSweepFileNaming As New FileNamingConvention()
+        Public NewFileTarget As FileMonitorTarget = FileMonitorTarget.Library
+        Public MonitoredFolders As New List(Of FolderLocation)
+        Public MonitoredExcludeFolders As New List(Of FolderLocation)
+      End Class
+
+      Friend NotInheritable Class SubscriptionSettings
+        Public RootFolderPath As FolderLocation
+        Public NamingTemplate As String = ""
+        Public KeepPolicy As SubscriptionKeepOption = SubscriptionKeepOption.AllEpisodes
+        Public DownloadPolicy As SubscriptionDownloadPolicy = SubscriptionDownloadPolicy.DownloadMostRecent
+        Public RefreshInterval As SubscriptionRefreshPeriod = SubscriptionRefreshPeriod.EveryDay
+      End Class
+
+      Public Shared FolderMonitor As New FolderMonitorSettings()
+      Public Shared Subscriptions As New SubscriptionSettings()
+      Public Shared CopySourceFiles As Boolean
+      Public Shared MoveNonMediaFiles As Boolean
+      Public Shared AllowReorganiseTagsMissing As Boolean
+      Public Shared ExportTagData As Boolean
+      Public Shared CustomSortTagsUpgraded As Boolean
+      Public Shared LastScannedFolders As New List(Of FolderLocation)
+
+      ''' <summary>
+      ''' Reads the settings of the library in the folder; a library without a settings file
+      ''' (a new one) gets the defaults. The folder is created when it does not exist.
+      ''' </summary>
+      Public Shared Sub Load(ByVal path As FolderLocation)
+        IO.Directory.CreateDirectory(path.Location)
+        FolderMonitor = New FolderMonitorSettings()
+        Subscriptions = New SubscriptionSettings() With {.RootFolderPath = FolderLocation.BuildPath(path, "Podcasts")}
+        CopySourceFiles = False
+        MoveNonMediaFiles = False
+        AllowReorganiseTagsMissing = False
+        ExportTagData = False
+        CustomSortTagsUpgraded = True
+        LastScannedFolders = New List(Of FolderLocation)
+        Library.VersionNumber = LatestVersionNumber
+        Library.KeepOrganised = False
+        Library.OriginalPath = path
+        Library.Organisation = New LibraryOrganisation With {.MusicOrganisation = New FileOrganisation() {}, .AudioBookOrganisation = New FileOrganisation() {}, .VideoOrganisation = New FileOrganisation() {}}
+        Library.Playlists.RootFolderPath = FolderLocation.BuildPath(path, "Playlists")
+        Dim file As String = IO.Path.Combine(path.Location, SettingsFilename)
+        If Not IO.File.Exists(file) Then Return
+        Dim root As XElement = XDocument.Load(file).Root
+        Library.VersionNumber = GetInteger(root, "Version", LatestVersionNumber)
+        Library.OriginalPath = New FolderLocation(GetText(root, "OriginalPath", path.Location))
+        Library.KeepOrganised = GetBoolean(root, "KeepOrganised", False)
+        CopySourceFiles = GetBoolean(root, "CopySourceFiles", False)
+        MoveNonMediaFiles = GetBoolean(root, "MoveNonMediaFiles", False)
+        AllowReorganiseTagsMissing = GetBoolean(root, "AllowReorganiseTagsMissing", False)
+        ExportTagData = GetBoolean(root, "ExportTagData", False)
+        CustomSortTagsUpgraded = GetBoolean(root, "CustomSortTagsUpgraded", True)
+        LastScannedFolders = GetFolders(root, "LastScannedFolders")
+        Library.Playlists.RootFolderPath = New FolderLocation(GetText(root, "PlaylistsFolder", CStr(Library.Playlists.RootFolderPath)))
+        Dim monitor As XElement = root.Element("FolderMonitor")
+        If monitor IsNot Nothing Then
+          FolderMonitor.MonitoringEnabled = GetBoolean(monitor, "MonitoringEnabled", False)
+          FolderMonitor.ContinuousMonitoring = GetBoolean(monitor, "ContinuousMonitoring", False)
+          FolderMonitor.CheckFileStatus = GetBoolean(monitor, "CheckFileStatus", True)
+          FolderMonitor.DetectDuplicates = GetBoolean(monitor, "DetectDuplicates", False)
+          FolderMonitor.IncludeVideoFiles = GetBoolean(monitor, "IncludeVideoFiles", False)
+          FolderMonitor.IgnoreSmallFiles = GetBoolean(monitor, "IgnoreSmallFiles", False)
+          FolderMonitor.IgnoreSmallFileSize = GetInteger(monitor, "IgnoreSmallFileSize", 0)
+          FolderMonitor.AutoSweep = GetBoolean(monitor, "AutoSweep", False)
+          FolderMonitor.AutoSweepFileNaming = New FileNamingConvention(GetText(monitor, "AutoSweepFileNaming", ""), True)
+          FolderMonitor.NewFileTarget = CType(GetInteger(monitor, "NewFileTarget", FileMonitorTarget.Library), FileMonitorTarget)
+          FolderMonitor.MonitoredFolders = GetFolders(monitor, "MonitoredFolders")
+          FolderMonitor.MonitoredExcludeFolders = GetFolders(monitor, "MonitoredExcludeFolders")
+        End If
+        Dim podcasts As XElement = root.Element("Subscriptions")
+        If podcasts IsNot Nothing Then
+          Subscriptions.RootFolderPath = New FolderLocation(GetText(podcasts, "RootFolderPath", CStr(Subscriptions.RootFolderPath)))
+          Subscriptions.NamingTemplate = GetText(podcasts, "NamingTemplate", "")
+          Subscriptions.KeepPolicy = CType(GetInteger(podcasts, "KeepPolicy", 0), SubscriptionKeepOption)
+          Subscriptions.DownloadPolicy = CType(GetInteger(podcasts, "DownloadPolicy", 0), SubscriptionDownloadPolicy)
+          Subscriptions.RefreshInterval = CType(GetInteger(podcasts, "RefreshInterval", SubscriptionRefreshPeriod.EveryDay), SubscriptionRefreshPeriod)
+        End If
+        Dim organisation As XElement = root.Element("Organisation")
+        If organisation IsNot Nothing Then
+          Library.Organisation.MusicOrganisation = GetOrganisation(organisation, "Music")
+          Library.Organisation.AudioBookOrganisation = GetOrganisation(organisation, "AudioBook")
+          Library.Organisation.VideoOrganisation = GetOrganisation(organisation, "Video")
+        End If
+      End Sub
+
+      ''' <summary>
+      ''' Writes the settings of the open library to its folder.
+      ''' </summary>
+      Public Shared Sub Save()
+        Dim root As New XElement("LibrarySettings",
+          New XElement("Version", Library.VersionNumber),
+          New XElement("OriginalPath", CStr(Library.OriginalPath)),
+          New XElement("KeepOrganised", Library.KeepOrganised),
+          New XElement("CopySourceFiles", CopySourceFiles),
+          New XElement("MoveNonMediaFiles", MoveNonMediaFiles),
+          New XElement("AllowReorganiseTagsMissing", AllowReorganiseTagsMissing),
+          New XElement("ExportTagData", ExportTagData),
+          New XElement("CustomSortTagsUpgraded", CustomSortTagsUpgraded),
+          New XElement("PlaylistsFolder", CStr(Library.Playlists.RootFolderPath)),
+          FoldersElement("LastScannedFolders", LastScannedFolders),
+          New XElement("FolderMonitor",
+            New XElement("MonitoringEnabled", FolderMonitor.MonitoringEnabled),
+            New XElement("ContinuousMonitoring", FolderMonitor.ContinuousMonitoring),
+            New XElement("CheckFileStatus", FolderMonitor.CheckFileStatus),
+            New XElement("DetectDuplicates", FolderMonitor.DetectDuplicates),
+            New XElement("IncludeVideoFiles", FolderMonitor.IncludeVideoFiles),
+            New XElement("IgnoreSmallFiles", FolderMonitor.IgnoreSmallFiles),
+            New XElement("IgnoreSmallFileSize", FolderMonitor.IgnoreSmallFileSize),
+            New XElement("AutoSweep", FolderMonitor.AutoSweep),
+            New XElement("AutoSweepFileNaming", FolderMonitor.AutoSweepFileNaming.ToString()),
+            New XElement("NewFileTarget", CInt(FolderMonitor.NewFileTarget)),
+            FoldersElement("MonitoredFolders", FolderMonitor.MonitoredFolders),
+            FoldersElement("MonitoredExcludeFolders", FolderMonitor.MonitoredExcludeFolders)),
+          New XElement("Subscriptions",
+            New XElement("RootFolderPath", CStr(Subscriptions.RootFolderPath)),
+            New XElement("NamingTemplate", Subscriptions.NamingTemplate),
+            New XElement("KeepPolicy", CInt(Subscriptions.KeepPolicy)),
+            New XElement("DownloadPolicy", CInt(Subscriptions.DownloadPolicy)),
+            New XElement("RefreshInterval", CInt(Subscriptions.RefreshInterval))),
+          New XElement("Organisation",
+            OrganisationElement("Music", Library.Organisation.MusicOrganisation),
+            OrganisationElement("AudioBook", Library.Organisation.AudioBookOrganisation),
+            OrganisationElement("Video", Library.Organisation.VideoOrganisation)))
+        root.Save(IO.Path.Combine(Library.RootFolderPath.Location, SettingsFilename))
+      End Sub
+
+      ''' <summary>
+      ''' Writes the settings of a new library from the choices it was created with.
+      ''' </summary>
+      Public Shared Sub Save(ByVal config As LibraryConfigurationParameters)
+        If config.ScanFolderPaths IsNot Nothing Then LastScannedFolders = New List(Of FolderLocation)(config.ScanFolderPaths)
+        FolderMonitor.CheckFileStatus = config.CheckFileStatus
+        FolderMonitor.IgnoreSmallFiles = config.IgnoreFileSize > 0
+        FolderMonitor.IgnoreSmallFileSize = config.IgnoreFileSize
+        FolderMonitor.MonitoringEnabled = config.MonitorFolders
+        FolderMonitor.ContinuousMonitoring = config.MonitorScanContinuously
+        If config.MonitorFolders AndAlso config.ScanFolderPaths IsNot Nothing Then FolderMonitor.MonitoredFolders = New List(Of FolderLocation)(config.ScanFolderPaths)
+        Save()
+      End Sub
+
+      ''' <summary>
+      ''' After the library moved, the folders inside it move along.
+      ''' </summary>
+      Public Shared Sub UpdatePathDependentSettings(ByVal fromPath As FolderLocation, ByVal toPath As FolderLocation)
+        Dim rebase As Func(Of FolderLocation, FolderLocation) = Function(folder) If(folder.IsChildOf(fromPath) OrElse folder = fromPath, New FolderLocation(CStr(toPath).TrimEnd("\"c, "/"c) & CStr(folder).Substring(CStr(fromPath).TrimEnd("\"c, "/"c).Length)), folder)
+        Subscriptions.RootFolderPath = rebase(Subscriptions.RootFolderPath)
+        Library.Playlists.RootFolderPath = rebase(Library.Playlists.RootFolderPath)
+        For i As Integer = 0 To FolderMonitor.MonitoredFolders.Count - 1
+          FolderMonitor.MonitoredFolders(i) = rebase(FolderMonitor.MonitoredFolders(i))
+        Next
+        For i As Integer = 0 To LastScannedFolders.Count - 1
+          LastScannedFolders(i) = rebase(LastScannedFolders(i))
+        Next
+      End Sub
+
+      Private Shared Function GetText(ByVal parent As XElement, ByVal name As String, ByVal defaultValue As String) As String
+        Dim element As XElement = parent.Element(name)
+        Return If(element Is Nothing, defaultValue, element.Value)
+      End Function
+
+      Private Shared Function GetBoolean(ByVal parent As XElement, ByVal name As String, ByVal defaultValue As Boolean) As Boolean
+        Dim value As Boolean
+        Return If(Boolean.TryParse(GetText(parent, name, Nothing), value), value, defaultValue)
+      End Function
+
+      Private Shared Function GetInteger(ByVal parent As XElement, ByVal name As String, ByVal defaultValue As Integer) As Integer
+        Dim value As Integer
+        Return If(Integer.TryParse(GetText(parent, name, Nothing), value), value, defaultValue)
+      End Function
+
+      Private Shared Function GetFolders(ByVal parent As XElement, ByVal name As String) As List(Of FolderLocation)
+        Dim folders As New List(Of FolderLocation)
+        Dim element As XElement = parent.Element(name)
+        If element IsNot Nothing Then
+          For Each folder As XElement In element.Elements("Folder")
+            folders.Add(New FolderLocation(folder.Value))
+          Next
+        End If
+        Return folders
+      End Function
+
+      Private Shared Function FoldersElement(ByVal name As String, ByVal folders As List(Of FolderLocation)) As XElement
+        Dim element As New XElement(name)
+        For Each folder As FolderLocation In folders
+          element.Add(New XElement("Folder", CStr(folder)))
+        Next
+        Return element
+      End Function
+
+      Private Shared Function OrganisationElement(ByVal name As String, ByVal rules As FileOrganisation()) As XElement
+        Dim element As New XElement(name)
+        For Each rule As FileOrganisation In If(rules, New FileOrganisation() {})
+          element.Add(New XElement("Rule",
+            New XAttribute("Enabled", rule.Enabled),
+            New XAttribute("From", CStr(rule.FromRootFolderPath)),
+            New XAttribute("Root", CStr(rule.FileNaming.RootFolderPath)),
+            New XAttribute("Template", rule.FileNaming.ToString())))
+        Next
+        Return element
+      End Function
+
+      Private Shared Function GetOrganisation(ByVal parent As XElement, ByVal name As String) As FileOrganisation()
+        Dim rules As New List(Of FileOrganisation)
+        Dim element As XElement = parent.Element(name)
+        If element IsNot Nothing Then
+          For Each rule As XElement In element.Elements("Rule")
+            Dim naming As New FileNamingConvention(CStr(rule.Attribute("Template")), True)
+            naming.RootFolderPath = New FolderLocation(CStr(rule.Attribute("Root")))
+            rules.Add(New FileOrganisation With {.Enabled = CBool(rule.Attribute("Enabled")), .FromRootFolderPath = New FolderLocation(CStr(rule.Attribute("From"))), .FileNaming = naming})
+          Next
+        End If
+        Return rules.ToArray()
+      End Function
+    End Class
+
+    ''' <summary>
+    ''' Figures over the whole library, per album (by its unique id) and per artist, worked out
+    ''' from the library's files when first asked for after a change.
+    ''' </summary>
+    Friend NotInheritable Class Stats
+
+      Private Class AlbumFigures
+        Public TrackCount As Integer
+        Public Duration As Long
+        Public DateAdded As Date = Date.MaxValue
+        Public DateLastPlayed As Date = Date.MinValue
+        Public RatingTotal As Integer
+        Public RatedCount As Integer
+        Public PlayedCount As Integer
+        Public TrackTotal As Integer
+      End Class
+
+      Private Sub New()
+      End Sub
+
+      ''' <summary>
+      ''' Set when files change, so the figures are worked out again.
+      ''' </summary>
+      Public Shared IsDirty As Boolean = True
+      Private Shared ReadOnly figuresLock As New Object()
+      Private Shared albums As New Dictionary(Of Long, AlbumFigures)
+      Private Shared artists As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+
+      Private Shared Sub Refresh()
+        SyncLock figuresLock
+          If Not IsDirty Then Return
+          Dim newAlbums As New Dictionary(Of Long, AlbumFigures)
+          Dim newArtists As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+          For Each file As MediaFile In FileManager.GetLibraryFiles(MediaCategory.Music, True)
+            Dim artist As String = file(TagCode.Artist)
+            Dim count As Integer = 0
+            newArtists.TryGetValue(artist, count)
+            newArtists(artist) = count + 1
+            If Not file.AlbumHasValue Then Continue For
+            Dim figures As AlbumFigures = Nothing
+            If Not newAlbums.TryGetValue(file.AlbumUniqueId, figures) Then
+              figures = New AlbumFigures()
+              newAlbums(file.AlbumUniqueId) = figures
+            End If
+            figures.TrackCount += 1
+            figures.Duration += file.DurationAdjusted.MilliSeconds
+            If file.DateAdded < figures.DateAdded Then figures.DateAdded = file.DateAdded
+            If file.DateLastPlayed > figures.DateLastPlayed Then figures.DateLastPlayed = file.DateLastPlayed
+            If file.Rating >= 0 Then
+              figures.RatingTotal += file.Rating
+              figures.RatedCount += 1
+            End If
+            If file.PlayCount > 0 Then figures.PlayedCount += 1
+            Dim trackTotal As Integer
+            If Integer.TryParse(file(TagCode.TrackCount), trackTotal) AndAlso trackTotal > figures.TrackTotal Then figures.TrackTotal = trackTotal
+          Next
+          albums = newAlbums
+          artists = newArtists
+          IsDirty = False
+        End SyncLock
+      End Sub
+
+      Private Shared Function GetAlbum(ByVal albumId As Long) As AlbumFigures
+        Refresh()
+        Dim figures As AlbumFigures = Nothing
+        Return If(albums.TryGetValue(albumId, figures), figures, New AlbumFigures())
+      End Function
+
+      Public Shared Function AlbumTrackCount(ByVal albumId As Long) As Integer
+        Return GetAlbum(albumId).TrackCount
+      End Function
+
+      Public Shared Function AlbumDuration(ByVal albumId As Long) As Duration
+        Return New Duration(GetAlbum(albumId).Duration)
+      End Function
+
+      Public Shared Function AlbumDateAdded(ByVal albumId As Long) As Date
+        Dim value As Date = GetAlbum(albumId).DateAdded
+        Return If(value = Date.MaxValue, Date.MinValue, value)
+      End Function
+
+      Public Shared Function AlbumDateLastPlayed(ByVal albumId As Long) As Date
+        Return GetAlbum(albumId).DateLastPlayed
+      End Function
+
+      ''' <summary>
+      ''' The mean rating of the album's rated tracks, -1 when none is rated.
+      ''' </summary>
+      Public Shared Function AlbumRating(ByVal albumId As Long) As Integer
+        Dim figures As AlbumFigures = GetAlbum(albumId)
+        Return If(figures.RatedCount = 0, -1, CInt(Math.Round(figures.RatingTotal / figures.RatedCount)))
+      End Function
+
+      Public Shared Function AlbumPlayed(ByVal albumId As Long) As AlbumPlayedStatus
+        Dim figures As AlbumFigures = GetAlbum(albumId)
+        If figures.TrackCount = 0 Then Return AlbumPlayedStatus.Unknown
+        If figures.PlayedCount = 0 Then Return AlbumPlayedStatus.NotPlayed
+        Return If(figures.PlayedCount = figures.TrackCount, AlbumPlayedStatus.Played, AlbumPlayedStatus.Partial)
+      End Function
+
+      ''' <summary>
+      ''' The share of the album's tracks (by its track count tag) in the library, in percent.
+      ''' </summary>
+      Public Shared Function AlbumComplete(ByVal albumId As Long) As Integer
+        Dim figures As AlbumFigures = GetAlbum(albumId)
+        If figures.TrackTotal = 0 Then Return 100
+        Return Math.Min(100, figures.TrackCount * 100 \ figures.TrackTotal)
+      End Function
+
+      Public Shared Function ArtistTrackCount(ByVal artist As String) As Integer
+        Refresh()
+        Dim count As Integer = 0
+        artists.TryGetValue(If(artist, ""), count)
+        Return count
+      End Function
+
+      Public Shared Sub ResetCounters()
+        IsDirty = True
+      End Sub
+
+      Public Shared Sub SynchroniseCounters()
+        IsDirty = True
+        Refresh()
+      End Sub
+
+      Public Shared Sub ResetAlbumRatings()
+        IsDirty = True
+      End Sub
+
+    End Class
+
+  End Class
+
+End Namespace
