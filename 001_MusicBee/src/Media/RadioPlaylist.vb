@@ -1,7 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Windows.Forms
 
-#If WINDOWS OrElse ANDROIDAPP1 OrElse IOS Then
 Namespace Media
 ''' <summary>
 ''' Orders playlists with top-level ones after those in subfolders. Within each group names compare
@@ -437,4 +436,3 @@ Friend NotInheritable Class RadioPlaylist
     End Sub
 End Class
 End Namespace
-#End If
