@@ -13,7 +13,7 @@ Partial Friend Class MusicBeeApplication
 
          ' The status activity text is cleared before every command. The only exception is when
          ' the main player is docked and its effective progress bar is the wave bar.
-         If Settings.LayoutConfiguration.MainPlayerDock = ToolDockStyle.None OrElse Settings.PanelConfiguration.MainPlayer.EffectiveProgressBarType <> ProgressBarType.WaveBar Then
+         If Settings.LayoutConfiguration.MainPlayerDock = WindowDock.NotDisplayed OrElse Settings.PanelConfiguration.MainPlayer.EffectiveProgressBarType <> ProgressBarType.WaveBar Then
             MusicBeeMain.StatusActivityText = ""
          End If
 
@@ -24,7 +24,7 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.SetMainPanelLayout, ApplicationCommand.GeneralSetLayoutSection
 
          Case Else
-            If Not MusicBeeApplication.IsCloseOk(False) Then Return
+            If Not MusicBeeApplication.Commands.IsCloseOk(False) Then Return
 
             ' Only the paste commands keep the clipboard. Any other command clears it, so copying
             ' and then running any non-paste command loses what was copied.
@@ -155,7 +155,7 @@ Partial Friend Class MusicBeeApplication
             ' range, for example, gives 20. This arithmetic and the Case range both assume the
             ' members between these two are numbered consecutively. The same holds for the
             ' selected-files range.
-            Case ApplicationCommand.RatingNowPlaying5Stars To ApplicationCommand.RatingNowPlaying50Stars : If Player.CurrentMedia IsNot Nothing Then SetFileRating({Player.CurrentMedia}, parameters, CInt(commandId - ApplicationCommand.RatingNowPlaying5Stars) * 10)
+            Case ApplicationCommand.RatingNowPlaying0 To ApplicationCommand.RatingNowPlaying5 : If Player.CurrentMedia IsNot Nothing Then SetFileRating({Player.CurrentMedia}, parameters, CInt(commandId - ApplicationCommand.RatingNowPlaying0) * 10)
             ' -1 is the value passed for "no rating". The tick commands instead use the overload
             ' that steps the existing rating by 0.5.
             Case ApplicationCommand.RatingNowPlayingNone : If Player.CurrentMedia IsNot Nothing Then SetFileRating({Player.CurrentMedia}, parameters, -1)
@@ -290,7 +290,7 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.GeneralExitApplication : MusicBeeApplication.Shutdown.InitiateApplicationShutdown()
             ' A restart asks IsCloseOk(True), a separate check from the IsCloseOk(False) done at
             ' the top.
-            Case ApplicationCommand.GeneralRestart : If MusicBeeApplication.IsCloseOk(True) Then MusicBeeApplication.Shutdown.RestartApplication()
+            Case ApplicationCommand.GeneralRestart : If MusicBeeApplication.Commands.IsCloseOk(True) Then MusicBeeApplication.Shutdown.RestartApplication()
             Case ApplicationCommand.EditClickedColumn
                ' If the focus is inside a media list, that list edits its clicked field. Otherwise
                ' the main window handles the focused control.
@@ -342,7 +342,7 @@ Partial Friend Class MusicBeeApplication
                         Else
                            ' When the panel shows upcoming tracks and shuffle is on, the sorted
                            ' index is used instead of the source index.
-                           PlayManager.QueueAddUpomingTracks(focusedGrid.GetSelectedIndices(If(PlayManager.ShuffleEnabled, SelectedIndexType.SortedFileIndex, SelectedIndexType.SourceFileIndex)))
+                           PlayManager.QueueAddUpomingTracks(focusedGrid.GetSelectedIndices(If(PlayManager.ShuffleEnabled, SelectedIndexType.ListIndex, SelectedIndexType.SourceFileIndex)))
                         End If
                      End If
 
@@ -447,7 +447,7 @@ Partial Friend Class MusicBeeApplication
                               End If
                            Next
                         Case ApplicationCommand.RatingSelectedFilesNone : SetFileRating(selectedFiles, parameters, -1)
-                        Case ApplicationCommand.Rating5Stars To ApplicationCommand.Rating50Stars : SetFileRating(selectedFiles, parameters, CInt(commandId - ApplicationCommand.Rating5Stars) * 10)
+                        Case ApplicationCommand.RatingSelectedFiles0 To ApplicationCommand.RatingSelectedFiles5 : SetFileRating(selectedFiles, parameters, CInt(commandId - ApplicationCommand.RatingSelectedFiles0) * 10)
                         Case ApplicationCommand.RatingSelectedFilesTickDown : SetFileRating(selectedFiles, -0.5F)
                         Case ApplicationCommand.RatingSelectedFilesTickUp : SetFileRating(selectedFiles, 0.5F)
                         Case ApplicationCommand.RatingSelectedFilesToggleLove : ToggleLoveBan(selectedFiles, True)
