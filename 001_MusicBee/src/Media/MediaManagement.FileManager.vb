@@ -13,21 +13,6 @@ Partial Class FileManager
 
 #Region "Nested Types"
 
-        Private Enum FileSaveStatus
-            Success = 0
-            FailedAbort = 1
-            FailedRetry = 2
-        End Enum
-
-        Private Structure FileArtworkLink
-            Public ReadOnly File As MediaFile
-            Public OriginalPictureUrl As Url
-
-            Public Sub New(ByVal file As MediaFile, ByVal originalPictureUrl As Url)
-                Me.File = file
-                Me.OriginalPictureUrl = originalPictureUrl
-            End Sub
-        End Structure
 
 #End Region
 

@@ -1000,12 +1000,12 @@ Friend Class PlaylistInfo
 
         While Not reader.EndOfStream
             Dim element As XmlElement = reader.GetNextElement
-            If element.ElementType = XmlElementType.OpeningElement AndAlso String.Compare(element.Id, "track", StringComparison.OrdinalIgnoreCase) = 0 Then
+            If element.ElementType = XmlElementType.Element AndAlso String.Compare(element.Id, "track", StringComparison.OrdinalIgnoreCase) = 0 Then
                 Dim track As New MediaFile
                 While Not reader.EndOfStream
                     element = reader.GetNextElement
                     If element.ElementType = XmlElementType.Error Then Exit While
-                    If element.ElementType = XmlElementType.OpeningElement Then
+                    If element.ElementType = XmlElementType.Element Then
                         If String.Compare(element.Id, "location", StringComparison.OrdinalIgnoreCase) = 0 OrElse String.Compare(element.Id, "identifier", StringComparison.OrdinalIgnoreCase) = 0 Then
                             urlResolver.TryGetAbsolutePath(element.Value, track.Url)
                         ElseIf String.Compare(element.Id, "title", StringComparison.OrdinalIgnoreCase) = 0 Then

@@ -293,26 +293,26 @@ Friend Class SmartPlaylist
 			Dim element As XmlElement = reader.GetNextElement()
 
 			Select Case element.ElementType
-				Case XmlElementType.OpeningElement
+				Case XmlElementType.Element
 					Select Case element.Id
 						Case "SmartPlaylist"
 
-							saveStaticCopyValue = (String.Compare(element.Attributes("SaveStaticCopy"), "true", StringComparison.OrdinalIgnoreCase) = 0)
+							saveStaticCopyValue = (String.Compare(element("SaveStaticCopy"), "true", StringComparison.OrdinalIgnoreCase) = 0)
 							' ManualRefresh takes precedence and has the opposite sense:
 							' ManualRefresh="true" means not live. With neither attribute present,
 							' the comparison against "false" is unequal, so the playlist is live
 							' by default.
-							If element.Attributes("ManualRefresh") IsNot Nothing Then liveUpdatingValue = (String.Compare(element.Attributes("ManualRefresh"), "true", StringComparison.OrdinalIgnoreCase) <> 0) Else liveUpdatingValue = (String.Compare(element.Attributes("LiveUpdating"), "false", StringComparison.OrdinalIgnoreCase) <> 0)
-							If Not Integer.TryParse(element.Attributes("MinimumArtistGap"), minimumArtistGapValue) Then MinimumArtistGap = 0
-							shuffleEntireMixValue = (String.Compare(element.Attributes("ShuffleEntireMix"), "true", StringComparison.OrdinalIgnoreCase) = 0)
+							If element("ManualRefresh") IsNot Nothing Then liveUpdatingValue = (String.Compare(element("ManualRefresh"), "true", StringComparison.OrdinalIgnoreCase) <> 0) Else liveUpdatingValue = (String.Compare(element("LiveUpdating"), "false", StringComparison.OrdinalIgnoreCase) <> 0)
+							If Not Integer.TryParse(element("MinimumArtistGap"), minimumArtistGapValue) Then MinimumArtistGap = 0
+							shuffleEntireMixValue = (String.Compare(element("ShuffleEntireMix"), "true", StringComparison.OrdinalIgnoreCase) = 0)
 
 							Dim layoutByte As Byte
-							If Not Byte.TryParse(element.Attributes("Layout"), layoutByte) Then layoutByte = CByte(ContentLayout.Details)
-							viewValue = New ContentView(CType(layoutByte, ContentLayout), element.Attributes("CustomSettingsName"))
+							If Not Byte.TryParse(element("Layout"), layoutByte) Then layoutByte = CByte(ContentLayout.Details)
+							viewValue = New ContentView(CType(layoutByte, ContentLayout), element("CustomSettingsName"))
 
-							If Not Byte.TryParse(element.Attributes("LayoutGroupBy"), layoutByte) Then viewGrouping = PictureFileGrouping.Album Else viewGrouping = CType(layoutByte, PictureFileGrouping)
+							If Not Byte.TryParse(element("LayoutGroupBy"), layoutByte) Then viewGrouping = PictureFileGrouping.Album Else viewGrouping = CType(layoutByte, PictureFileGrouping)
 
-							Dim shuffleModeText As String = element.Attributes("ShuffleMode")
+							Dim shuffleModeText As String = element("ShuffleMode")
 							If String.Compare(shuffleModeText, "HigherRating", StringComparison.OrdinalIgnoreCase) = 0 Then
 								querySettings.Shuffle = ShuffleMode.HigherRating
 							ElseIf String.Compare(shuffleModeText, "RecentAdded", StringComparison.OrdinalIgnoreCase) = 0 Then
@@ -327,19 +327,19 @@ Friend Class SmartPlaylist
 								Dim shuffleFlag As Boolean
 								' When ShuffleMode is missing or unrecognised, the Boolean Shuffle
 								' attribute decides between Random and None.
-								If Not Boolean.TryParse(element.Attributes("Shuffle"), shuffleFlag) OrElse Not shuffleFlag Then
+								If Not Boolean.TryParse(element("Shuffle"), shuffleFlag) OrElse Not shuffleFlag Then
 									querySettings.Shuffle = ShuffleMode.None
 								Else
 									querySettings.Shuffle = ShuffleMode.Random
 								End If
 							End If
 							' A missing or invalid weight becomes 0.
-							Double.TryParse(element.Attributes("ShuffleSameArtistWeight"), querySettings.ShuffleSameArtistBias)
+							Double.TryParse(element("ShuffleSameArtistWeight"), querySettings.ShuffleSameArtistBias)
 
-							If String.Compare(element.Attributes("GroupBy"), "album", StringComparison.OrdinalIgnoreCase) = 0 Then querySettings.GroupByAlbum = True
-							Boolean.TryParse(element.Attributes("ConsolidateAlbums"), consolidateAlbumsValue)
+							If String.Compare(element("GroupBy"), "album", StringComparison.OrdinalIgnoreCase) = 0 Then querySettings.GroupByAlbum = True
+							Boolean.TryParse(element("ConsolidateAlbums"), consolidateAlbumsValue)
 
-							Dim musicLibraryFolder As New FolderLocation(element.Attributes("MusicLibraryPath"))
+							Dim musicLibraryFolder As New FolderLocation(element("MusicLibraryPath"))
 							If Not musicLibraryFolder.IsEmpty Then
 								musicLibraryResolver = New RelativeUrlResolver(CStr(musicLibraryFolder), Nothing)
 								' Paths are rebased only in portable mode and only when the stored
@@ -350,7 +350,7 @@ Friend Class SmartPlaylist
 
 						Case "Source"
 							Dim value As Integer
-							If Integer.TryParse(element.Attributes("Type"), value) Then
+							If Integer.TryParse(element("Type"), value) Then
 								FileSource = CType(value, FileSources)
 								' A negative Type is a library filter code. It is stored as the
 								' first filter, and later Filter elements add the rest, mirroring
@@ -360,7 +360,7 @@ Friend Class SmartPlaylist
 
 						Case "Filter"
 							Dim value As Integer
-							If Integer.TryParse(element.Attributes("Id"), value) Then
+							If Integer.TryParse(element("Id"), value) Then
 								SourceLibraryFilters.Add(value)
 							End If
 
@@ -368,9 +368,9 @@ Friend Class SmartPlaylist
 							' This relies on Source having been read first, so that FileSource is
 							' already set when SourcePath arrives.
 							If FileSource = FileSources.Playlist Then
-								SourcePlaylistUrl = New Url(GetFileUrl(element.Attributes("Location")))
+								SourcePlaylistUrl = New Url(GetFileUrl(element("Location")))
 							Else
-								SourceFolders.Add(New FolderLocation(GetFileUrl(element.Attributes("Location"))))
+								SourceFolders.Add(New FolderLocation(GetFileUrl(element("Location"))))
 							End If
 
 						Case "Description"
@@ -399,7 +399,7 @@ Friend Class SmartPlaylist
 								While Not reader.EndOfStream
 									element = reader.GetNextElement()
 
-									If element.ElementType = XmlElementType.OpeningElement AndAlso element.Id = "Condition" Then
+									If element.ElementType = XmlElementType.Element AndAlso element.Id = "Condition" Then
 										ParseCondition(element, nestQuery)
 									ElseIf element.ElementType = XmlElementType.ClosingElement AndAlso (element.Id = "And" OrElse element.Id = "Or") Then
 										Exit While
@@ -413,28 +413,28 @@ Friend Class SmartPlaylist
 							End If
 
 						Case "Limit"
-							Dim filterDuplicates As String = element.Attributes("FilterDuplicates")
+							Dim filterDuplicates As String = element("FilterDuplicates")
 							' Limit attributes are applied only when present, so the Query
 							' defaults stay otherwise. A count that is present but invalid becomes
 							' 0.
 							If filterDuplicates IsNot Nothing Then Boolean.TryParse(filterDuplicates, querySettings.FilterDuplicates)
 
-							Dim enabled As String = element.Attributes("Enabled")
+							Dim enabled As String = element("Enabled")
 							If enabled IsNot Nothing Then Boolean.TryParse(enabled, querySettings.LimitEnabled)
 
-							Dim limitCount As String = element.Attributes("Count")
+							Dim limitCount As String = element("Count")
 							If limitCount IsNot Nothing Then Integer.TryParse(limitCount, querySettings.LimitCount)
 
 							Dim limitType As System.Enum
-							If EnumHelper.TryParse(GetType(QueryLimitType), element.Attributes("Type"), limitType) Then querySettings.LimitType = CType(limitType, QueryLimitType)
+							If EnumHelper.TryParse(GetType(QueryLimitType), element("Type"), limitType) Then querySettings.LimitType = CType(limitType, QueryLimitType)
 
 							Dim selectedBy As System.Enum
-							If EnumHelper.TryParse(GetType(QueryLimitBy), element.Attributes("SelectedBy"), selectedBy) Then querySettings.LimitSelectedBy = CType(selectedBy, QueryLimitBy)
+							If EnumHelper.TryParse(GetType(QueryLimitBy), element("SelectedBy"), selectedBy) Then querySettings.LimitSelectedBy = CType(selectedBy, QueryLimitBy)
 
 						Case "SortBy"
 							Dim value As Byte
-							If Byte.TryParse(element.Attributes("Field"), value) Then
-								Dim orderText = CType(element.Attributes("Order"), String)
+							If Byte.TryParse(element("Field"), value) Then
+								Dim orderText = CType(element("Order"), String)
 								Dim so As SortOrder = SortOrder.None
 								If String.Compare(orderText, "Ascending", StringComparison.OrdinalIgnoreCase) = 0 Then
 									so = SortOrder.Ascending
@@ -449,14 +449,14 @@ Friend Class SmartPlaylist
 						Case "DefinedSort"
 							Dim value As Integer
 							' Id 0 or an invalid Id leaves the override at None.
-							If Integer.TryParse(element.Attributes("Id"), value) AndAlso value > 0 Then sortOverrideValue = CType(value, DefinedSortOrder)
+							If Integer.TryParse(element("Id"), value) AndAlso value > 0 Then sortOverrideValue = CType(value, DefinedSortOrder)
 
 						Case "GroupBy"
 							Dim value As Byte
-							If Byte.TryParse(element.Attributes("Field"), value) Then groupingFieldValue = File.Tagging.CustomTags.GetRemappedTag(value)
+							If Byte.TryParse(element("Field"), value) Then groupingFieldValue = File.Tagging.CustomTags.GetRemappedTag(value)
 
 						Case "Group"
-							groupId = element.Attributes("Id")
+							groupId = element("Id")
 							groupFields = New List(Of Field)
 							If fieldGroupsValue Is Nothing Then fieldGroupsValue = New List(Of KeyValuePair(Of String, List(Of Field)))
 							fieldGroupsValue.Add(New KeyValuePair(Of String, List(Of Field))(groupId, groupFields))
@@ -465,11 +465,11 @@ Friend Class SmartPlaylist
 							Dim value As Byte
 							' Field elements before any Group are dropped. Index is the field's
 							' position within its group.
-							If groupFields IsNot Nothing AndAlso Byte.TryParse(element.Attributes("Code"), value) Then
+							If groupFields IsNot Nothing AndAlso Byte.TryParse(element("Code"), value) Then
 								Dim f As Field = MusicBee.Media.Fields.GetValue(File.Tagging.CustomTags.GetRemappedTag(value))
 								f.Index = groupFields.Count
 								Dim width As Integer
-								If Integer.TryParse(element.Attributes("Width"), width) Then f.Width = width
+								If Integer.TryParse(element("Width"), width) Then f.Width = width
 								groupFields.Add(f)
 							End If
 
@@ -526,7 +526,7 @@ Friend Class SmartPlaylist
 		sortingFieldsValue = sortFields.ToArray
 	End Sub
 	Private Sub ParseCombineMethod(ByVal element As XmlElement, ByVal targetQuery As Query)
-		If String.Compare(element.Attributes("CombineMethod"), "any", StringComparison.OrdinalIgnoreCase) = 0 Then
+		If String.Compare(element("CombineMethod"), "any", StringComparison.OrdinalIgnoreCase) = 0 Then
 			targetQuery.CombineMethod = QueryCombineMethod.Any
 		Else
 			targetQuery.CombineMethod = QueryCombineMethod.All
@@ -534,10 +534,10 @@ Friend Class SmartPlaylist
 	End Sub
 	Private Sub ParseCondition(ByVal element As XmlElement, ByVal targetQuery As Query)
 		Dim condition As New QueryCondition()
-		Dim comparisonType As String = element.Attributes("Comparison")
+		Dim comparisonType As String = element("Comparison")
 		Select Case comparisonType
 			Case "InRange", "NotInRange"
-				If condition.TryParse(element.Attributes("Field"), comparisonType, element.Attributes("Value1"), element.Attributes("Value2")) Then targetQuery.AddCondition(condition)
+				If condition.TryParse(element("Field"), comparisonType, element("Value1"), element("Value2")) Then targetQuery.AddCondition(condition)
 			Case "IsIn", "IsNotIn"
 				Dim list As New List(Of String)
 				Dim value As String
@@ -546,7 +546,7 @@ Friend Class SmartPlaylist
 				' position 3 or later stops the loop. For example, Value1="a", Value2 empty,
 				' Value3="c", Value4 missing gives {a, c}.
 				Do
-					value = CType(element.Attributes("Value" & counter), String)
+					value = CType(element("Value" & counter), String)
 					If Not String.IsNullOrEmpty(value) Then
 						list.Add(value)
 					ElseIf counter >= 3 Then
@@ -554,12 +554,12 @@ Friend Class SmartPlaylist
 					End If
 					counter += 1
 				Loop
-				If condition.TryParse(element.Attributes("Field"), comparisonType, list) Then targetQuery.AddCondition(condition)
+				If condition.TryParse(element("Field"), comparisonType, list) Then targetQuery.AddCondition(condition)
 			Case "IsNull", "IsNotNull"
-				If condition.TryParse(element.Attributes("Field"), comparisonType) Then targetQuery.AddCondition(condition)
+				If condition.TryParse(element("Field"), comparisonType) Then targetQuery.AddCondition(condition)
 			Case Else
-				Dim value As String = element.Attributes("Value")
-				If condition.TryParse(element.Attributes("Field"), comparisonType, value) Then targetQuery.AddCondition(condition)
+				Dim value As String = element("Value")
+				If condition.TryParse(element("Field"), comparisonType, value) Then targetQuery.AddCondition(condition)
 		End Select
 	End Sub
 	Public Function IsConditionalDependency(ByVal field As TagCode) As Boolean

@@ -164,3 +164,16 @@ Public Enum PluginNotifyType
   NowPlayingListEnded = 31
   TrackChanging = 32
 End Enum
+
+''' <summary>
+''' The stage the program is at, in order: states compare with &lt; and &gt;=.
+''' </summary>
+Friend Enum ApplicationState
+  Loading
+  Startup
+  Displayed
+  Closing
+  ShuttingDown
+  ShutdownReady
+  Shutdown
+End Enum
