@@ -150,7 +150,7 @@ Partial Class Library
       Next
 
       Dim allUpdatedPlaylists As New List(Of SmartPlaylist)
-      For Each filter In LibraryFilterManager.ActiveFilters
+      For Each filter As SmartPlaylist In LibraryFilterManager.ActiveFilters
         GetUpdatedMoveFolderPlaylists(filter, fromStr, fromPath, toPath, allUpdatedPlaylists)
       Next
 
@@ -322,7 +322,7 @@ Partial Class Library
         End If
       Next
       Dim allUpdatedPlaylists As New List(Of SmartPlaylist)
-      For Each filter In LibraryFilterManager.ActiveFilters
+      For Each filter As SmartPlaylist In LibraryFilterManager.ActiveFilters
         GetUpdatedMovePlaylists(filter, textToSearchFor, oldFileUrl, toPath, allUpdatedPlaylists)
       Next
 
