@@ -55,7 +55,7 @@ Partial Friend Class MediaListView
 			Select Case fieldInfo.Code
 				' Play count, love and album rating, and any other rating-type field, are left
 				' out of the updateable field list.
-				Case TagCode.PlaybackCount, TagCode.RatingLove, TagCode.RatingAlbum : Continue For
+				Case TagCode.FilePlayCount, TagCode.RatingLoveBan, TagCode.RatingAlbum : Continue For
 				Case Else : If Fields.GetDataType(fieldInfo.Code) = DataType.Rating Then Continue For
 			End Select
 			updateableFields.Add(fieldInfo.Code)

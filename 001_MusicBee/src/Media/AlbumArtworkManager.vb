@@ -118,7 +118,7 @@ Friend Class AlbumArtworkManager
                         Dim artworkFiles As List(Of ArtworkLocation) = GetFolderPictures(file, True)
                         If artworkFiles IsNot Nothing AndAlso artworkFiles.Count > 0 Then
                             Dim pictureInfo As ArtworkLocation = artworkFiles(0)
-                            picture = New Picture(PictureCategory.Front)
+                            picture = New Picture(PictureCategory.AlbumCover)
                             picture.Properties.Locations = pictureInfo.Location
                             picture.Properties.LinkedFileUrl = pictureInfo.Url
                             picture.Data = ImagingHelper.GetData(pictureInfo.Url)
@@ -126,7 +126,7 @@ Friend Class AlbumArtworkManager
                     ElseIf ScanFolderJpg Then
                         Dim url As Url = FileLocation.GetFolderThumbUrl(file)
                         If Win32.NativeIO.File.Exists(url) Then
-                            picture = New Picture(PictureCategory.Front, ImagingHelper.GetData(url))
+                            picture = New Picture(PictureCategory.AlbumCover, ImagingHelper.GetData(url))
                             picture.Properties.Locations = PictureLocations.FolderThumb
                         End If
                     End If
@@ -367,7 +367,7 @@ NoPicture:
                                     embeddedPictures += 1
                                 End If
                             Else
-                                Dim newPictureInfo As New PictureInformation(PictureCategory.Front) With {.Locations = pictureInfo.Location}
+                                Dim newPictureInfo As New PictureInformation(PictureCategory.AlbumCover) With {.Locations = pictureInfo.Location}
                                 ' A FolderThumb entry stores no URL, because its path is derived
                                 ' from the track's folder.
                                 If pictureInfo.Location <> PictureLocations.FolderThumb Then newPictureInfo.LinkedFileUrl = pictureInfo.Url
@@ -775,13 +775,13 @@ NoPicture:
                                                 selectedFilesUpdated = New List(Of MediaFile)
                                                 selectedFilesUpdated.Add(selectedFile)
                                                 If selectedFile.AlbumHasValue Then
-                                                    For Each additional As MediaFile In Library.GetFiles(New Query(New QueryCondition(TagCode.AlbumId, selectedFile.AlbumUniqueId.ToString)), False)
+                                                    For Each additional As MediaFile In Library.GetFiles(New Query(New QueryCondition(TagCode.AlbumUniqueId, selectedFile.AlbumUniqueId.ToString)), False)
                                                         If additional.Url <> selectedFile.Url AndAlso additional.Artwork.Count = 0 Then
                                                             selectedFilesUpdated.Add(additional)
                                                         End If
                                                     Next
                                                 End If
-                                                Dim picture As New Picture(PictureCategory.Front, webResults.ImageData)
+                                                Dim picture As New Picture(PictureCategory.AlbumCover, webResults.ImageData)
                                                 ArtworkHelper.SetSaveArtworkToInformation(selectedFile, picture)
                                                 ArtworkHelper.SaveArtwork(selectedFilesUpdated, picture, 0, True, False)
                                             End If

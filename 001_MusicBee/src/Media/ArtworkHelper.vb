@@ -128,7 +128,7 @@ Namespace Media
             Dim picture As Picture
             Dim pictureIndex As Integer
             If file.Artwork.Count = 0 Then
-                picture = New Picture(PictureCategory.Front, sourceArtwork.ImageData)
+                picture = New Picture(PictureCategory.AlbumCover, sourceArtwork.ImageData)
                 pictureIndex = -1
                 SetSaveArtworkToInformation(file, picture)
             Else

@@ -22,7 +22,7 @@ Friend Structure Bitrate
     ''' </summary>
     Public Shared ReadOnly Property Empty() As Bitrate
         Get
-            Return New Bitrate(BitrateType.None)
+            Return New Bitrate(BitrateType.Unknown)
         End Get
     End Property
 

@@ -217,7 +217,7 @@ Friend NotInheritable Class CdStorage
                 file.Channels = ChannelMode.Stereo
                 file.Bitrate = New Bitrate(BitrateType.Lossless, 1411)
                 file(TagCode.TrackNo) = (index + 1).ToString
-                file(TagCode.TrackTitle) = "Track " & (index + 1).ToString("00")
+                file(TagCode.Title) = "Track " & (index + 1).ToString("00")
                 If file.Duration.MilliSeconds = 0 Then file.Status = MediaFileStatus.InvalidFormat
                 files.Add(file)
             Next

@@ -554,7 +554,7 @@ Namespace Media
             For Each currentFile In files
                 fileNumber += 1
 
-                If currentFile.Storage.StorageType = StorageType.DiskStorage Then
+                If currentFile.Storage.StorageType = StorageType.MassStorage Then
                     If currentFile.Status = MediaFileStatus.Opened OrElse currentFile.Status = MediaFileStatus.InvalidFormat Then
                         Try
                             Dim fileInfo As FileInfo = Win32.NativeIO.File.GetFileInformation(currentFile.Url)

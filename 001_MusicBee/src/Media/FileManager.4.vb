@@ -143,7 +143,7 @@ Partial Friend Class FileManager
 
                                                                    For Each fileUrl In filesToParseLyricsFrom
                                                                        Dim fileMI As MediaFile = Nothing
-                                                                       If FileManager.TryGetFile(fileUrl, fileMI) AndAlso fileMI.Storage.StorageType = StorageType.Disk Then
+                                                                       If FileManager.TryGetFile(fileUrl, fileMI) AndAlso fileMI.Storage.StorageType = StorageType.MassStorage Then
                                                                            Dim lyricsString As String = Nothing
                                                                            Dim hasUnsync = False
                                                                            Dim hasSync = False

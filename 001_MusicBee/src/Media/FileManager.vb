@@ -271,17 +271,17 @@ Partial Friend Class FileManager
                 Case QueryLimitBy.LowestRating
                     sortedAllFiles.Sort(New MediaFileComparer(TagCode.Rating, SortOrder.Ascending))
                 Case QueryLimitBy.MostRecentlyAdded
-                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.DateAddedLibrary, SortOrder.Descending))
+                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.FileDateAdded, SortOrder.Descending))
                 Case QueryLimitBy.LeastRecentlyAdded
-                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.DateAddedLibrary, SortOrder.Ascending))
+                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.FileDateAdded, SortOrder.Ascending))
                 Case QueryLimitBy.MostRecentlyPlayed
-                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.DateLastPlayed, SortOrder.Descending))
+                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.FileLastPlayed, SortOrder.Descending))
                 Case QueryLimitBy.LeastRecentlyPlayed
-                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.DateLastPlayed, SortOrder.Ascending))
+                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.FileLastPlayed, SortOrder.Ascending))
                 Case QueryLimitBy.MostOftenPlayed
-                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.PlayCount, SortOrder.Descending))
+                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.FilePlayCount, SortOrder.Descending))
                 Case QueryLimitBy.LeastOftenPlayed
-                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.PlayCount, SortOrder.Ascending))
+                    sortedAllFiles.Sort(New MediaFileComparer(TagCode.FilePlayCount, SortOrder.Ascending))
             End Select
         End If
 
@@ -464,23 +464,23 @@ Partial Friend Class FileManager
         For i As Integer = 0 To tags.Length - 1
             Dim item As KeyValuePair(Of Byte, String) = tags(i)
             Select Case item.Key
-                Case TagCode.Url
+                Case TagCode.FileUrl
                     ' rootFolderPath may be Nothing, and then the value is used as given.
                     file.Url = New Url(rootFolderPath & item.Value)
-                Case TagCode.Duration
+                Case TagCode.FileDuration
                     Dim ms As Integer
                     ' An unparsable duration or size is skipped, so the default is left in place.
                     If Not Int32.TryParse(item.Value, ms) Then Continue For
                     file.Duration = ms
-                Case TagCode.AudioBitrate
+                Case TagCode.FileBitrate
                     file.Bitrate.TryParse(item.Value)
-                Case TagCode.PlayCount
+                Case TagCode.FilePlayCount
                     ' A failed UInt16.TryParse writes 0, so a count that is unparsable or above
                     ' 65535 becomes 0. A failed date parse likewise gives Date.MinValue.
                     UInt16.TryParse(item.Value, file.PlayCount)
-                Case TagCode.SkipCount
+                Case TagCode.FileSkipCount
                     UInt16.TryParse(item.Value, file.SkipCount)
-                Case TagCode.DateLastPlayed
+                Case TagCode.FileLastPlayed
                     Date.TryParse(item.Value, file.DateLastPlayed)
                 Case TagCode.FileSize
                     Dim length As Long
@@ -490,10 +490,10 @@ Partial Friend Class FileManager
                     If String.IsNullOrEmpty(item.Value) Then Continue For
                     ' Without the link, a front cover entry is still added, but with no location.
                     If Not includeArtworkLink Then
-                        file.Artwork.Add(New PictureInformation(PictureCategory.FrontCover))
+                        file.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover))
                         Continue For
                     End If
-                    file.Artwork.Add(New PictureInformation(PictureCategory.FrontCover, String.Empty, PictureLocations.Url, New Url(item.Value), Nothing))
+                    file.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, String.Empty, PictureLocations.LinkToSource, New Url(item.Value), Nothing))
                 Case Else
                     file(CType(item.Key, TagCode)) = item.Value
             End Select
@@ -681,7 +681,7 @@ Partial Friend Class FileManager
         ' Set only when empty, so relinking keeps the first date added.
         If file.DateAdded = Nothing Then file.DateAdded = Date.UtcNow
         file.Category = targetCategory
-        If file.Status = MediaFileStatus.Unknown Then file.Status = MediaFileStatus.Opened
+        If file.Status = MediaFileStatus.Pending Then file.Status = MediaFileStatus.Opened
         ' The cache must hold the new URL before pending saves are redirected to it.
         cacheManager.Update(file)
 

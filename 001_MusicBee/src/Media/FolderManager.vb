@@ -10,7 +10,7 @@ Partial Friend Class FolderManager
         ' The whole list is built under one lock, so concurrent calls are handled one at a time.
         SyncLock resourceLock
             Dim nodes As New List(Of FolderInfo)
-            Dim computerNode As New FolderInfo(New ContentLocation(ContentType.ComputerFiles, "::Computer"), "Computer", FolderIcon.Computer, FolderType.Folder)
+            Dim computerNode As New FolderInfo(New ContentLocation(ContentType.ComputerFiles, "::Computer"), "Computer", FolderIcon.Computer, FolderType.RootFolder)
             Dim deviceNodes As New List(Of FolderInfo)
             Dim libraryNodes As New List(Of FolderInfo)
             Dim cdDrives As List(Of CdStorage)
@@ -74,12 +74,12 @@ Partial Friend Class FolderManager
                                     ' drive letter. Other removable types get the letter of their
                                     ' root folder.
                                     Case PortableDeviceType.WindowsPortableDevice, PortableDeviceType.Plugin
-                                        deviceNodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, driveFolder, driveStorage.Id), driveStorage.NamedDeviceLabel, FolderIcon.Storage, FolderType.Drive))
+                                        deviceNodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, driveFolder, driveStorage.Id), driveStorage.NamedDeviceLabel, FolderIcon.Storage, FolderType.RootFolder))
                                     Case Else
-                                        deviceNodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, driveFolder, driveStorage.Id), driveStorage.NamedDeviceLabel & " (" & driveStorage.RootFolderPath.Location(0) & ":)", FolderIcon.Storage, FolderType.Drive))
+                                        deviceNodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, driveFolder, driveStorage.Id), driveStorage.NamedDeviceLabel & " (" & driveStorage.RootFolderPath.Location(0) & ":)", FolderIcon.Storage, FolderType.RootFolder))
                                 End Select
                             Else
-                                deviceNodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, driveFolder), driveName, FolderIcon.Storage, FolderType.Drive))
+                                deviceNodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, driveFolder), driveName, FolderIcon.Storage, FolderType.RootFolder))
                             End If
                         End If
                     Catch
@@ -92,13 +92,13 @@ Partial Friend Class FolderManager
             If MusicBee.Settings.EnvironmentSettings.OsVersion >= WindowsVersion.Win7 Then
                 Dim musicFolder As FolderLocation = FolderLocation.GetSpecialFolder(Environment.SpecialFolder.MyMusic)
                 If Not musicFolder.IsEmpty Then
-                    nodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, musicFolder), musicFolder.Name, FolderIcon.Music, FolderType.Folder))
+                    nodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, musicFolder), musicFolder.Name, FolderIcon.Music, FolderType.RootFolder))
                 End If
                 ' Downloads is taken as the Downloads folder under the user profile, and is listed
                 ' only if it exists.
                 Dim downloadsFolder As FolderLocation = FolderLocation.BuildPath(FolderLocation.GetSpecialFolder(Environment.SpecialFolder.UserProfile), "Downloads")
                 If Win32.NativeIO.Directory.Exists(downloadsFolder) Then
-                    nodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, downloadsFolder), "Downloads", FolderIcon.Downloads, FolderType.Folder))
+                    nodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, downloadsFolder), "Downloads", FolderIcon.Downloads, FolderType.RootFolder))
                 End If
             End If
             nodes.AddRange(libraryNodes)
@@ -106,7 +106,7 @@ Partial Friend Class FolderManager
             For Each networkDrive As FolderLocation In MusicBee.Settings.StorageSettings.NetworkDriveMappings
                 ' Drops the last character, for example "\\server\share\" becomes
                 ' "\\server\share".
-                nodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, networkDrive), networkDrive.Location.Substring(0, networkDrive.Location.Length - 1), FolderIcon.NetworkDrive, FolderType.Drive))
+                nodes.Add(New FolderInfo(New ContentLocation(ContentType.ComputerFiles, networkDrive), networkDrive.Location.Substring(0, networkDrive.Location.Length - 1), FolderIcon.NetworkDrive, FolderType.RootFolder))
             Next
             For Each server As Storage In StorageManager.MediaServers
                 nodes.Add(New FolderInfo(server))

@@ -160,8 +160,8 @@ restart:
                 ' are cleaned up after every other folder.
                 Dim rootFolders As New List(Of FolderLocation)
                 rootFolders.Add(PrimaryRootFolder(MediaCategory.Music))
-                rootFolders.Add(PrimaryRootFolder(MediaCategory.Podcasts))
-                rootFolders.Add(PrimaryRootFolder(MediaCategory.Audiobooks))
+                rootFolders.Add(PrimaryRootFolder(MediaCategory.Podcast))
+                rootFolders.Add(PrimaryRootFolder(MediaCategory.AudioBook))
 
                 'Move folders
                 For Each fromDir As FolderLocation In Win32.NativeIO.Directory.GetDirectoryNames(fromPath, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, True)
@@ -534,7 +534,7 @@ restart:
         'library folders                                                            
         '******************************************************************************
         Public Shared Function IsParentOfLibraryFolder(ByVal path As FolderLocation) As Boolean
-            Return IsParentOfLibraryFolder(path, MediaCategory.Music) OrElse IsParentOfLibraryFolder(path, MediaCategory.Podcasts) OrElse IsParentOfLibraryFolder(path, MediaCategory.Audiobooks)
+            Return IsParentOfLibraryFolder(path, MediaCategory.Music) OrElse IsParentOfLibraryFolder(path, MediaCategory.Podcast) OrElse IsParentOfLibraryFolder(path, MediaCategory.AudioBook)
         End Function
 
         Private Shared Function IsParentOfLibraryFolder(ByVal path As FolderLocation, ByVal category As MediaCategory) As Boolean

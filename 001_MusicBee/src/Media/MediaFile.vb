@@ -115,7 +115,7 @@ Friend Class MediaFile
             If Url.Scheme <> UrlScheme.Web Then
                 Status = MediaFileStatus.InvalidFormat
             Else
-                Bitrate = New Bitrate(BitrateType.None)
+                Bitrate = New Bitrate(BitrateType.Unknown)
                 ' Web URLs of unknown type are treated as continuous streams (duration -1), titled
                 ' with the URL.
                 Duration = CType(-1, Duration)
@@ -1472,7 +1472,7 @@ Friend Class MediaFile
             Select Case Me.Channels
                 ' Joint and dual stereo count as two channels. Other modes use their numeric value
                 ' as the count.
-                Case ChannelMode.Joint, ChannelMode.Dual
+                Case ChannelMode.JointStereo, ChannelMode.Dual
                     Return 2
             End Select
             Return CInt(Me.Channels)
@@ -2926,7 +2926,7 @@ Friend Class MediaFile
         Else
             builder.Append(Me.Tags(TagCode.FileSampleRate))
         End If
-        If (Me.Bitrate.Type <> BitrateType.None) Then
+        If (Me.Bitrate.Type <> BitrateType.Unknown) Then
             If (builder.Length > 0) Then
                 builder.Append(", ")
             End If

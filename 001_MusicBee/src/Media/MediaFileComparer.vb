@@ -690,16 +690,16 @@ Loop1:
                 Case TagCode.Genre : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf MediaFile.CompareGenreSortField)
                 Case TagCode.Composer : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf ComposerComparer)
                 Case TagCode.FileUrl : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf UrlComparer)
-                Case TagCode.Path : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf PathComparer)
+                Case TagCode.FilePath : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf PathComparer)
                 Case TagCode.Filename : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf FilenameComparer)
                 Case TagCode.FileLastPlayed, TagCode.FileDateAdded, TagCode.FileDateModified, TagCode.EpisodeDate : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf DateComparer)
                 Case TagCode.Year, TagCode.AlbumAndYear : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf YearComparer)
-                Case TagCode.Duration : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf DurationComparer)
+                Case TagCode.FileDuration : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf DurationComparer)
                 Case TagCode.Rating : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf RatingComparer)
                 Case TagCode.Quality : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf QualityComparer)
                 Case TagCode.FileSize : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf FileSizeComparer)
-                Case TagCode.Bitrate : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf BitrateComparer)
-                Case TagCode.PlayCount : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf PlayCountComparer)
+                Case TagCode.FileBitrate : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf BitrateComparer)
+                Case TagCode.FilePlayCount : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf PlayCountComparer)
                 Case 15, 104, 41, 170, 171 : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf NumberComparer)
                 Case TagCode.ReplayGainTrack, TagCode.ReplayGainAlbum : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf ReplayGainComparer)
                 Case TagCode.TrackNo, TagCode.DiscNo : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf TrackNoComparer)
@@ -713,7 +713,7 @@ Loop1:
                 ' Number type for the field.
                 Case 109 To 113, 122 To 125, 135 To 141, 149 To 157
                     comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf VirtualFieldComparer)
-                Case TagCode.IsTicked : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf FileTickedComparer)
+                Case TagCode.FileTickedFlag : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf FileTickedComparer)
                 Case Else : comparerJumpTable(i) = New MediaFileComparerDelegate(AddressOf DefaultComparer)
             End Select
         Next i

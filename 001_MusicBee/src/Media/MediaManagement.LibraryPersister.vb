@@ -75,7 +75,7 @@ Partial Class FileManager
                     Me.LoadUnsavedCache()
 
                     Me.flushDatabaseTimer.Start()
-                    Return If(attempt = 1, LibraryInitialiseStatus.Normal, LibraryInitialiseStatus.RestoredFromBackup)
+                    Return If(attempt = 1, LibraryInitialiseStatus.Normal, LibraryInitialiseStatus.LibraryRecovered)
                 Catch ex1 As Threading.ThreadAbortException
                 Catch ex2 As Exception
                     ' An empty ThreadAbortException handler above lets the runtime re-raise the

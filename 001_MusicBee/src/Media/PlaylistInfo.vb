@@ -64,7 +64,7 @@ Friend Class PlaylistInfo
                     Case PlaylistFormat.M3uAscii, PlaylistFormat.M3uExtended, PlaylistFormat.M3u8
                         Format = MyBase.Storage.SyncSettings.PlaylistFormat
                 End Select
-            ElseIf Format = PlaylistFormat.NotInList Then
+            ElseIf Format = PlaylistFormat.Unknown Then
                 Format = PlaylistFormat.NativeDevice
             End If
         End If
@@ -606,7 +606,7 @@ Friend Class PlaylistInfo
                     If String.Compare(artwork, "embedded", StringComparison.Ordinal) = 0 Then
                         unsavedTrack.Artwork.Add(Nothing)
                     ElseIf Not String.IsNullOrEmpty(artwork) Then
-                        unsavedTrack.Artwork.Add(New PictureInformation(PictureCategory.FrontCoverArt, "", PictureLocations.LinkToSource, New Url(artwork), Nothing))
+                        unsavedTrack.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, "", PictureLocations.LinkToSource, New Url(artwork), Nothing))
                     Else
                         unsavedTrack.Artwork = New ArtworkCollection(url)
                     End If
@@ -1025,7 +1025,7 @@ Friend Class PlaylistInfo
                             If String.Compare(location, "embedded", StringComparison.Ordinal) = 0 Then
                                 track.Artwork.Add(Nothing)
                             ElseIf urlResolver.TryGetAbsolutePath(element.Value, location) Then
-                                track.Artwork.Add(New PictureInformation(PictureCategory.FrontCoverArt, "", PictureLocations.LinkToSource, New Url(location), Nothing))
+                                track.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, "", PictureLocations.LinkToSource, New Url(location), Nothing))
                             End If
                         End If
                     ElseIf element.ElementType = XmlElementType.ClosingElement AndAlso String.Compare(element.Id, "track", StringComparison.OrdinalIgnoreCase) = 0 Then

@@ -259,7 +259,7 @@ Friend NotInheritable Class PodcastEpisode
         If Not del Then
             Me.Url = Me.OriginUrl
             Me.Status = MediaFileStatus.Opened
-            Me.Item(TagCode.StatusAlert) = ""
+            Me.Tags(TagCode.StatusAlert) = ""
             Me.Category = MediaCategory.Podcast
             Me.DownloadDeleted = True
             Me.DownloadInitiated = False

@@ -834,11 +834,11 @@ Friend Class SmartPlaylist
 			' sources are the active library filters listed in SourceLibraryFilters, with
 			' duplicates removed by UniqueIdentifier.
 			If CInt(FileSource) > 0 Then
-				If (Me.FileSource And FileSources.MusicLibrary) = FileSources.MusicLibrary Then result.AddRange(Library.GetFiles(MediaCategory.MusicLibrary, True))
+				If (Me.FileSource And FileSources.MusicLibrary) = FileSources.MusicLibrary Then result.AddRange(Library.GetFiles(MediaCategory.Music, True))
 				If (Me.FileSource And FileSources.Inbox) = FileSources.Inbox Then result.AddRange(Library.GetFiles(MediaCategory.Inbox, True))
-				If (Me.FileSource And FileSources.Podcasts) = FileSources.Podcasts Then result.AddRange(Library.GetFiles(MediaCategory.PodcastLibrary, False))
-				If (Me.FileSource And FileSources.AudioBooks) = FileSources.AudioBooks Then result.AddRange(Library.GetFiles(MediaCategory.AudioBookLibrary, True))
-				If (Me.FileSource And FileSources.Video) = FileSources.Video Then result.AddRange(Library.GetFiles(MediaCategory.VideoLibrary, False))
+				If (Me.FileSource And FileSources.Podcasts) = FileSources.Podcasts Then result.AddRange(Library.GetFiles(MediaCategory.Podcast, False))
+				If (Me.FileSource And FileSources.AudioBooks) = FileSources.AudioBooks Then result.AddRange(Library.GetFiles(MediaCategory.AudioBook, True))
+				If (Me.FileSource And FileSources.Video) = FileSources.Video Then result.AddRange(Library.GetFiles(MediaCategory.Video, False))
 			Else
 
 				Dim added As New HashSet(Of Long)

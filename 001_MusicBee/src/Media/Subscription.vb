@@ -193,7 +193,7 @@ Friend Class Subscription
                 ' episode's Guid so that the dictionary lookup below finds it.
                 If episode.Guid = episode.Url AndAlso episode.Url.Scheme = UrlScheme.File Then
                     For Each new_episode As PodcastEpisode In subscription.Episodes
-                        If new_episode.Item(TagCode.Title) = episode.Item(TagCode.Title) Then
+                        If new_episode.Tags(TagCode.Title) = episode.Tags(TagCode.Title) Then
                             episode.ExistsOnWebsite = True
                             episode.Guid = new_episode.Guid
                             Exit For
@@ -242,34 +242,34 @@ Friend Class Subscription
                                 changes = changes Or SubscriptionEpisodeChanges.UpdatedEpisodes
                                 existingEpisode.DateModified = LastChecked
                                 existingEpisode.EpisodeDate = new_episode.EpisodeDate
-                                existingEpisode.Item(TagCode.EpisodeDate) = new_episode.Item(TagCode.EpisodeDate)
+                                existingEpisode.Tags(TagCode.EpisodeDate) = new_episode.Tags(TagCode.EpisodeDate)
                             End If
 
                             If Not new_episode.IsDownloaded Then
-                                existingEpisode.Item(TagCode.FileMediaType) = new_episode.Item(TagCode.FileMediaType)
-                                If existingEpisode.Item(TagCode.Album) <> Name Then
+                                existingEpisode.Tags(TagCode.FileMimeType) = new_episode.Tags(TagCode.FileMimeType)
+                                If existingEpisode.Tags(TagCode.Album) <> Name Then
                                     changes = changes Or SubscriptionEpisodeChanges.UpdatedEpisodes
-                                    existingEpisode.Item(TagCode.Album) = Name
+                                    existingEpisode.Tags(TagCode.Album) = Name
                                 End If
                                 ' Empty values from the feed never blank a stored title, artist,
                                 ' description or duration.
-                                If existingEpisode.Item(TagCode.Title) <> new_episode.Item(TagCode.Title) AndAlso new_episode.Item(TagCode.Title).Length > 0 Then
+                                If existingEpisode.Tags(TagCode.Title) <> new_episode.Tags(TagCode.Title) AndAlso new_episode.Tags(TagCode.Title).Length > 0 Then
                                     changes = changes Or SubscriptionEpisodeChanges.UpdatedEpisodes
                                     existingEpisode.DateModified = LastChecked
-                                    existingEpisode.Item(TagCode.Title) = new_episode.Item(TagCode.Title)
+                                    existingEpisode.Tags(TagCode.Title) = new_episode.Tags(TagCode.Title)
                                 End If
-                                If existingEpisode.Item(TagCode.Artist) <> new_episode.Item(TagCode.Artist) AndAlso new_episode.Item(TagCode.Artist).Length > 0 Then
+                                If existingEpisode.Tags(TagCode.Artist) <> new_episode.Tags(TagCode.Artist) AndAlso new_episode.Tags(TagCode.Artist).Length > 0 Then
                                     existingEpisode.DateModified = LastChecked
                                     changes = changes Or SubscriptionEpisodeChanges.UpdatedEpisodes
                                     ' With OverrideEpisodeAuthor set, a changed feed artist is
                                     ' still counted as an update but is not copied. The loop below
                                     ' sets Artist to Author anyway.
-                                    If Not OverrideEpisodeAuthor Then existingEpisode.Item(TagCode.Artist) = new_episode.Item(TagCode.Artist)
+                                    If Not OverrideEpisodeAuthor Then existingEpisode.Tags(TagCode.Artist) = new_episode.Tags(TagCode.Artist)
                                 End If
-                                If existingEpisode.Item(TagCode.EpisodeDescription) <> new_episode.Item(TagCode.EpisodeDescription) AndAlso new_episode.Item(TagCode.EpisodeDescription).Length > 0 Then
+                                If existingEpisode.Tags(TagCode.EpisodeDescription) <> new_episode.Tags(TagCode.EpisodeDescription) AndAlso new_episode.Tags(TagCode.EpisodeDescription).Length > 0 Then
                                     changes = changes Or SubscriptionEpisodeChanges.UpdatedEpisodes
                                     existingEpisode.DateModified = LastChecked
-                                    existingEpisode.Item(TagCode.EpisodeDescription) = new_episode.Item(TagCode.EpisodeDescription)
+                                    existingEpisode.Tags(TagCode.EpisodeDescription) = new_episode.Tags(TagCode.EpisodeDescription)
                                 End If
                                 If existingEpisode.Duration.MilliSeconds <> new_episode.Duration.MilliSeconds AndAlso new_episode.Duration.MilliSeconds > 0 Then
                                     changes = changes Or SubscriptionEpisodeChanges.UpdatedEpisodes
@@ -285,9 +285,9 @@ Friend Class Subscription
                     new_episode.SubscriptionId = Me.SubscriptionId
                     ' New episodes only get a subscription picture reference when the subscription
                     ' already has artwork.
-                    If Not ArtworkUrl.IsEmpty Then new_episode.Artwork.Add(New PictureInformation(PictureCategory.UnspecifiedFront, Nothing, PictureLocations.Subscription, ArtworkUrl, Nothing))
+                    If Not ArtworkUrl.IsEmpty Then new_episode.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, Nothing, PictureLocations.LinkToSource, ArtworkUrl, Nothing))
                     new_episode.BrandNewEpisode = True
-                    new_episode.Item(TagCode.Origin) = CStr(Me.Url)
+                    new_episode.Tags(TagCode.Origin) = CStr(Me.Url)
                     new_episode.DateModified = LastChecked
                     existing_episodes_tmp.Add(new_episode.Guid, new_episode)
                 End If
@@ -313,7 +313,7 @@ Friend Class Subscription
                     changes = changes Or SubscriptionEpisodeChanges.DeletedEpisodes
                     Continue For
                 End If
-                If OverrideEpisodeAuthor Then episode.Item(TagCode.Artist) = Author
+                If OverrideEpisodeAuthor Then episode.Tags(TagCode.Artist) = Author
                 Episodes.Add(episode)
                 FileManager.UpdateCache(episode)
             Next
@@ -433,7 +433,7 @@ Friend Class Subscription
                                                                 If nl.NodeType = Xml.XmlNodeType.Element Then
                                                                     Select Case nl.Name.ToLower
                                                                         Case "guid" : episode.Guid = nl.ReadString.Trim
-                                                                        Case "title" : episode.Item(TagCode.Title) = nl.ReadString.Trim
+                                                                        Case "title" : episode.Tags(TagCode.Title) = nl.ReadString.Trim
                                                                         Case "pubdate"
                                                                             If Not DateTimeHelper.TryParse(nl.ReadString.Trim(), episodeDate) Then
                                                                                 episodeDate = DateTime.UtcNow
@@ -464,7 +464,7 @@ Friend Class Subscription
                                                                                 ' An enclosure that points at a picture disqualifies
                                                                                 ' the whole item.
                                                                                 validEpisodeUrl = Not ImagingHelper.IsPictureUrl(episode.Url)
-                                                                                episode.Item(TagCode.FileMediaType) = nl.GetAttribute("type")
+                                                                                episode.Tags(TagCode.FileMimeType) = nl.GetAttribute("type")
                                                                             End If
                                                                         ' The link is used only as a fallback when there is
                                                                         ' no enclosure and the link is an audio file.
@@ -482,9 +482,9 @@ Friend Class Subscription
                                                                             ' Of description, itunes:summary and
                                                                             ' content:encoded, the longest decoded text is kept,
                                                                             ' whatever their order.
-                                                                            If description.Length > episode.Item(TagCode.EpisodeDescription).Length Then episode.Item(TagCode.EpisodeDescription) = description
-                                                                        Case "itunes:author", "author" : episode.Item(TagCode.Artist) = nl.ReadString.Trim
-                                                                        Case "itunes:keywords", "keywords" : episode.Item(TagCode.Keywords) = nl.ReadString.Trim()
+                                                                            If description.Length > episode.Tags(TagCode.EpisodeDescription).Length Then episode.Tags(TagCode.EpisodeDescription) = description
+                                                                        Case "itunes:author", "author" : episode.Tags(TagCode.Artist) = nl.ReadString.Trim
+                                                                        Case "itunes:keywords", "keywords" : episode.Tags(TagCode.Keywords) = nl.ReadString.Trim()
                                                                         Case "itunes:duration", "duration" : Duration.TryParse(nl.ReadString(), episode.Duration)
                                                                     End Select
                                                                 End If
@@ -500,9 +500,9 @@ Friend Class Subscription
                                                         ' LastPublished ends up as the latest item date,
                                                         ' including the tick offsets and any "now" defaults.
                                                         If episodeDate > newsubscription.LastPublished Then newsubscription.LastPublished = episodeDate
-                                                        If episode.Item(TagCode.Artist).Length = 0 Then episode.Item(TagCode.Artist) = If(Not String.IsNullOrEmpty(newsubscription.Author), newsubscription.Author, newsubscription.Name)
+                                                        If episode.Tags(TagCode.Artist).Length = 0 Then episode.Tags(TagCode.Artist) = If(Not String.IsNullOrEmpty(newsubscription.Author), newsubscription.Author, newsubscription.Name)
                                                         episode.EpisodeDate = episodeDate
-                                                        episode.Item(TagCode.EpisodeDate) = episodeDate.ToString(Settings.EnvironmentSettings.DateTimeFormat)
+                                                        episode.Tags(TagCode.EpisodeDate) = episodeDate.ToString(Settings.EnvironmentSettings.DateTimeFormat)
 
                                                         ' Without a guid, the enclosure URL becomes the key
                                                         ' that Refresh uses to match stored episodes.

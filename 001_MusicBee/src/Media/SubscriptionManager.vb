@@ -240,7 +240,7 @@ Namespace Media
 													If FileManager.IsCachedLocally(episode.Url) Then
 														episode.Load(True)
 													ElseIf Not subscription.ArtworkUrl.IsEmpty Then ' add artwork url, in case the new PodcastEpisode(subscription, mediaFile) bug has been fixed.
-														episode.Artwork.Add(New PictureInformation(PictureCategory.Front, Nothing, PictureLocations.AudioFile, subscription.ArtworkUrl, Nothing))
+														episode.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, Nothing, PictureLocations.LinkToSource, subscription.ArtworkUrl, Nothing))
 													End If
 
 													If subscription.OverrideEpisodeAuthor Then
@@ -1174,7 +1174,7 @@ Namespace Media
 			' and AAC gives ".m4a". Otherwise a missing extension defaults to ".mp3" and an
 			' unknown one is kept.
 			If originalExtension.Length = 0 OrElse (File.IsAudioFile(originalExtension) = False AndAlso File.IsVideoFile(originalExtension) = False) Then
-				Select Case File.GetCodecFromMimeType(episode(TagCode.FileMediaType))
+				Select Case File.GetCodecFromMimeType(episode(TagCode.FileMimeType))
 					Case FileCodec.Mp3
 						originalExtension = ".mp3"
 					Case FileCodec.Aac

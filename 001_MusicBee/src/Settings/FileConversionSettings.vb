@@ -77,7 +77,7 @@ Namespace Settings
                     New Media.NamingRule(TagCode.AlbumArtist, "\"),
                     New Media.NamingRule(TagCode.Album, "\"),
                     New Media.NamingRule(TagCode.TrackNo, " "),
-                    New Media.NamingRule(TagCode.TrackTitle)
+                    New Media.NamingRule(TagCode.Title)
                 }
             End If
             OrganisedFileNaming.SetRules(NamingRules, False)

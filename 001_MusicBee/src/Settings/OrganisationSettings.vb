@@ -76,7 +76,7 @@ Namespace Settings
                     New Media.NamingRule(Media.TagCode.AlbumArtist, "\"),
                     New Media.NamingRule(Media.TagCode.Album, "\"),
                     New Media.NamingRule(Media.TagCode.TrackNo, " "),
-                    New Media.NamingRule(Media.TagCode.TrackTitle)
+                    New Media.NamingRule(Media.TagCode.Title)
                 }
             End If
 
@@ -88,7 +88,7 @@ Namespace Settings
                     New Media.NamingRule(Media.TagCode.Album, " - "),
                     New Media.NamingRule(Media.TagCode.Artist, "\"),
                     New Media.NamingRule(Media.TagCode.TrackNo, " "),
-                    New Media.NamingRule(Media.TagCode.TrackTitle)
+                    New Media.NamingRule(Media.TagCode.Title)
                 }
             End If
 
@@ -97,7 +97,7 @@ Namespace Settings
             If VideoFileNaming.NamingRules.Length = 0 Then
                 VideoFileNaming.NamingRules = {
                     New Media.NamingRule(Media.TagCode.Album, "\"),
-                    New Media.NamingRule(Media.TagCode.TrackTitle)
+                    New Media.NamingRule(Media.TagCode.Title)
                 }
             End If
 
@@ -107,7 +107,7 @@ Namespace Settings
             If InPlaceFileNaming.Length = 0 Then
                 InPlaceFileNaming = {
                     New Media.NamingRule(Media.TagCode.Artist, " - "),
-                    New Media.NamingRule(Media.TagCode.TrackTitle)
+                    New Media.NamingRule(Media.TagCode.Title)
                 }
             End If
 
