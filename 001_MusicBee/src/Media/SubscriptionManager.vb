@@ -240,7 +240,7 @@ Namespace Media
 													If FileManager.IsCachedLocally(episode.Url) Then
 														episode.Load(True)
 													ElseIf Not subscription.ArtworkUrl.IsEmpty Then ' add artwork url, in case the new PodcastEpisode(subscription, mediaFile) bug has been fixed.
-														episode.Artwork.Add(New PictureInformation(PictureCategory.Front, Nothing, PictureLocations.AudioFile, subscription.ArtworkUrl, Nothing))
+														episode.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, Nothing, PictureLocations.LinkToSource, subscription.ArtworkUrl, Nothing))
 													End If
 
 													If subscription.OverrideEpisodeAuthor Then
