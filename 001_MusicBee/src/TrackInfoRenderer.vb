@@ -250,7 +250,7 @@ Friend Class TrackInfoRenderer
                                                          If img IsNot Nothing Then
                                                              Dim align As ContentAlignment = If(Me.Settings.ArtworkLocation = TextImageRelation.TextAboveImage, ContentAlignment.BottomCenter, ContentAlignment.TopCenter)
                                                              Try
-                                                                 cachedPicture.SetImage(img, cachedPictureSize, Colors.BackColor, If(MusicBee.Settings.CurrentTheme.Settings.UseArtworkBorders AndAlso Not Me.Settings.DisableArtworkBorder, MusicBee.Settings.CurrentTheme.Colors.Controls.ArtworkFrame, Nothing), align)
+                                                                 cachedPicture.SetImage(img, New Rectangle(Point.Empty, cachedPictureSize), Colors.BackColor, If(MusicBee.Settings.CurrentTheme.Settings.UseArtworkBorders AndAlso Not Me.Settings.DisableArtworkBorder, MusicBee.Settings.CurrentTheme.Colors.Controls.ArtworkFrame, Nothing), align)
                                                              Finally
                                                                  ' Only the selected-tracks path disposes the image
                                                                  ' after it is copied into the cache. The now-playing
@@ -260,7 +260,7 @@ Friend Class TrackInfoRenderer
                                                              End Try
                                                              cachedPictureValid = True
                                                          ElseIf drawDefault Then
-                                                             If Not webSearchStarted Then cachedPicture.SetImage(Nothing, cachedPictureSize, Colors.BackColor, Nothing, ContentAlignment.TopLeft)
+                                                             If Not webSearchStarted Then cachedPicture.SetImage(Nothing, New Rectangle(Point.Empty, cachedPictureSize), Colors.BackColor, Nothing, ContentAlignment.TopLeft)
                                                          Else
                                                              ' With no default requested, the unknown-album
                                                              ' placeholder is drawn and kept as valid.
@@ -268,7 +268,7 @@ Friend Class TrackInfoRenderer
                                                              cachedPictureValid = True
                                                          End If
                                                      End If
-                                                     cachedPicture.Render(g, artworkBounds, clipRect)
+                                                     cachedPicture.Render(g, artworkBounds)
                                                  End Sub)
             Select Case Me.Settings.ArtworkLocation
                 Case TextImageRelation.ImageAboveText
@@ -786,7 +786,7 @@ Friend Class TrackInfoRenderer
 		If image Is Nothing Then
 			SetUnknownAlbumImage()
 		Else
-            cachedPicture.SetImage(image, cachedPictureSize, Colors.BackColor, If(MusicBee.Settings.CurrentTheme.Settings.UseArtworkBorders AndAlso Not Me.Settings.DisableArtworkBorder, MusicBee.Settings.CurrentTheme.Colors.Controls.ArtworkFrame, Nothing), If(Me.Settings.ArtworkLocation = TextImageRelation.TextAboveImage, ContentAlignment.BottomCenter, ContentAlignment.TopCenter))
+            cachedPicture.SetImage(image, New Rectangle(Point.Empty, cachedPictureSize), Colors.BackColor, If(MusicBee.Settings.CurrentTheme.Settings.UseArtworkBorders AndAlso Not Me.Settings.DisableArtworkBorder, MusicBee.Settings.CurrentTheme.Colors.Controls.ArtworkFrame, Nothing), If(Me.Settings.ArtworkLocation = TextImageRelation.TextAboveImage, ContentAlignment.BottomCenter, ContentAlignment.TopCenter))
 		End If
 		parent.Invalidate(artworkBounds)
 	End Sub
@@ -887,11 +887,11 @@ Friend Class TrackInfoRenderer
 		ElseIf Rectangle.Inflate(trackRatingBounds, Display.DpiScaledPx(3), Display.DpiScaledPx(2)).Contains(e.Location) Then
 			Return New Media.TagCodeValuePair(Media.TagCode.Rating, StarRating.GetRatingAtPoint(trackRatingBounds.Location, e.Location, Me.file.Rating >= 0).ToString)
 		ElseIf fileUrlBounds.Contains(e.Location) Then
-			Return New Media.TagCodeValuePair(Media.TagCode.Url, CStr(Me.file.Url))
+			Return New Media.TagCodeValuePair(Media.TagCode.FileUrl, CStr(Me.file.Url))
 		Else
 			For i As Integer = 0 To 12
 				If Me.WebLinkEnabled(i) AndAlso webLinkBounds(i).Contains(e.Location) Then
-					Return New Media.TagCodeValuePair(Media.TagCode.WebLink, Me.GetWebLink(i))
+					Return New Media.TagCodeValuePair(Media.TagCode.Origin, Me.GetWebLink(i))
 				End If
 			Next
 		End If

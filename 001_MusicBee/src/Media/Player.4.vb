@@ -403,7 +403,7 @@ Namespace Media
                                 OnPlayError(pendingStreamValue, errorHandler, ex, True)
                             Else
                                 Select Case response.StatusCode
-                                    Case Net.HttpStatusCode.NoContent, Net.HttpStatusCode.MovedPermanently, Net.HttpStatusCode.BadRequest, Net.HttpStatusCode.Forbidden, Net.HttpStatusCode.NotFound, Net.HttpStatusCode.NotAcceptable, Net.HttpStatusCode.Gone, Net.HttpStatusCode.RequestedRangeNotSatisfiable
+                                    Case System.Net.HttpStatusCode.NoContent, System.Net.HttpStatusCode.MovedPermanently, System.Net.HttpStatusCode.BadRequest, System.Net.HttpStatusCode.Forbidden, System.Net.HttpStatusCode.NotFound, System.Net.HttpStatusCode.NotAcceptable, System.Net.HttpStatusCode.Gone, System.Net.HttpStatusCode.RequestedRangeNotSatisfiable
                                         OnPlayError(pendingStreamValue, errorHandler, New IO.FileNotFoundException(ex.Message, ex), False)
                                     Case Else
                                         OnPlayError(pendingStreamValue, errorHandler, ex, True)
