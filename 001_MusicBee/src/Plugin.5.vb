@@ -259,7 +259,7 @@ Partial Friend Class Plugin
         If TypeOf pluginPanel Is Controls.Panel Then
             MusicBeeApplication.Invoke(
                 Sub()
-                    DirectCast(pluginPanel, Controls.Panel).AutoScrollMinSize = scrollArea
+                    DirectCast(pluginPanel, Controls.Panel).AutoScrollSize = scrollArea
                 End Sub)
             Return True
         End If

@@ -496,6 +496,21 @@ Partial Friend Class Plugin
     Friend Delegate Sub ExecuteInvokeCommandDelegate(command As ApplicationCommand, parameter As Object)
     Friend Delegate Function QueueRandomTracksDelegate() As Integer
 
+    ''' <summary>
+    ''' The synchronisation options handed to a storage plug-in's PrepareSynchronise and
+    ''' Synchronise, one bit each (within Plugin, this name is these flags, not the device's
+    ''' settings class).
+    ''' </summary>
+    <Flags()>
+    Friend Enum SynchronisationSettings
+        None = 0
+        SyncRemoveMissingFiles = 1
+        SyncRating2Way = 2
+        SyncPlayCount2Way = 4
+        SyncConfirmRemoveFiles = 8
+        SyncPlaylists2Way = 16
+    End Enum
+
 End Class
 
 ''' <summary>
