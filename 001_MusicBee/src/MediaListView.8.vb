@@ -271,9 +271,9 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                     Dim continuationHandler As New FileContinuatonHandler(
                     Sub(files)
                         If isRetagArtworkDrag Then
-                            FeedbackController.UpdateArtwork(files.ToArray, hitInfo.ItemIndex)
+                            RetagFilesToAlbum(files.ToArray, hitInfo.ItemIndex)
                         Else
-                            OnExternalFilesDroppedInPanelPlaylist(files, lastUnderline, hitInfo, dragUpdateVersion, dragSourcePanel, contentLocation)
+                            OnExternalFilesDropped(e, files, lastUnderline, dragUpdateVersion, contentLocation)
                         End If
                     End Sub)
                     FileHelper.ProcessFilesFromDataObject(e.Data, False, continuationHandler)
@@ -285,6 +285,70 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
             MyBase.OnDragDrop(e)
 
             Win32.CustomDragDrop.OnDragDrop(e.Data, New Point(e.[X], e.[Y]), e.Effect)
+        End Sub
+
+        ''' <summary>
+        ''' Files dropped on an album's artwork join that album: each takes the album and album
+        ''' artist of the file on the album's top row and is saved.
+        ''' </summary>
+        Private Sub RetagFilesToAlbum(ByVal files As MediaFile(), ByVal rowIndex As Integer)
+            Dim albumFile As MediaFile = backingFileList(backingRowList(rowIndex).PictureTopRowIndex).File
+            If albumFile Is Nothing OrElse files.Length = 0 Then Return
+            Dim batchId As Integer = TagUndoManager.GetNextBatchId("Edit")
+            Dim savedFiles As New List(Of MediaFile)(files.Length)
+            For Each droppedFile As MediaFile In files
+                Dim file As MediaFile = droppedFile.Clone
+                Dim fileSaveInfo As New FileSaveInformation(file, batchId)
+                file.SetValue(TagCode.Album, albumFile(TagCode.Album))
+                file.SetValue(TagCode.AlbumArtist, albumFile(TagCode.AlbumArtist))
+                FileManager.SaveFile(fileSaveInfo, True)
+                savedFiles.Add(file)
+            Next
+            MusicBeeApplication.OnNotifyFilesUpdated(savedFiles, TagCode.Album, False)
+        End Sub
+
+        ''' <summary>
+        ''' Files dropped from outside the panel. Now Playing and a writable playlist take them
+        ''' in at the underlined row (at the end when there is no underline, or when the rows
+        ''' were rebuilt since the drag began); other content passes them to the list's owner
+        ''' (OnGridFileDragDrop), which adds them to the library, a folder or a playlist.
+        ''' </summary>
+        Private Sub OnExternalFilesDropped(ByVal e As DragEventArgs, ByVal files As List(Of MediaFile), ByVal lastUnderline As Integer, ByVal dragUpdateVersion As Integer, ByVal contentLocation As ContentLocation)
+            If files.Count = 0 Then Return
+            Dim playlist As PlaylistInfo = TryCast(Settings.ContentSourceFolder, PlaylistInfo)
+            Dim isNowPlaying As Boolean = (contentLocation.Type = ContentType.NowPlaying OrElse contentLocation.Type = ContentType.PlayQueue)
+            If Not isNowPlaying AndAlso Not (contentLocation.Type = ContentType.Playlist AndAlso playlist IsNot Nothing AndAlso playlist.IsWriteable) Then
+                parent.OnGridFileDragDrop(New MediaFileDragDropEventArgs(e, contentLocation, files))
+                Return
+            End If
+
+            Dim listFiles As List(Of MediaFile) = If(isNowPlaying, New List(Of MediaFile)(PlayManager.NowPlayingList), playlist.GetFiles(SortOrder.None))
+            Dim insertIndex As Integer = listFiles.Count
+            If lastUnderline <> Integer.MinValue AndAlso dragUpdateVersion = buildPanelVersion Then
+                If Settings.ListType = MediaListType.SmallAlbumAndTracks OrElse Settings.ListType = MediaListType.LargeAlbumAndTracks Then
+                    insertIndex = GetAlbumAndTracksDropIndex(lastUnderline)
+                ElseIf lastUnderline < 0 Then
+                    insertIndex = 0
+                ElseIf lastUnderline < backingFileList.Length Then
+                    insertIndex = backingFileList(lastUnderline).SourceIndex + 1
+                End If
+                If insertIndex < 0 OrElse insertIndex > listFiles.Count Then insertIndex = listFiles.Count
+            End If
+            listFiles.InsertRange(insertIndex, files)
+
+            If isNowPlaying Then
+                ' The playing track keeps playing at its new position.
+                Dim trackIndex As Integer = -1
+                If Player.CurrentMedia IsNot Nothing Then
+                    For n As Integer = 0 To listFiles.Count - 1
+                        If listFiles(n).UniqueIdentifier = Player.CurrentMedia.UniqueIdentifier Then trackIndex = n : Exit For
+                    Next
+                End If
+                PlayManager.SetPlaylist(listFiles, trackIndex, New ContentLocation)
+            Else
+                playlist.Save(listFiles)
+                parent.ReloadPanel()
+            End If
         End Sub
 
         Public Function GetHitField() As FieldHitInfo
