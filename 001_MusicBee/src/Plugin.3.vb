@@ -30,7 +30,7 @@ Partial Friend Class Plugin
         Try
             If isDotNetDll Then
                 If managedCloseProc IsNot Nothing Then
-                    managedCloseProc.Invoke(managedPlugin, New Object() {reason})
+                    managedCloseProc.Invoke(managedPlugin, New Object() {CInt(reason)})
                     ' Clearing the entry point on MusicBeeClosing means a later Close call never
                     ' reaches the plugin's close routine again.
                     If reason = PluginCloseReason.MusicBeeClosing Then
@@ -53,7 +53,7 @@ Partial Friend Class Plugin
             MusicBeeMain.RemovePluginTreeNode(treeNode)
         End If
     End Sub
-    Public Sub Startup(startupCompletionHandler As Interfaces.PluginStartupCompletedDelegate)
+    Public Sub Startup(startupCompletionHandler As PluginStartupCompletedDelegate)
         ' For a plugin file named mb_ProcessBar.dll, an "Always" taskbar progress setting is
         ' lowered to WhenNotPlaying. Other values are left as they are.
         If Url.Location.EndsWith("\mb_ProcessBar.dll", StringComparison.OrdinalIgnoreCase) AndAlso (Settings.EnvironmentSettings.TaskBarEnabled = TaskbarProgressSupport.Always) Then
@@ -430,12 +430,12 @@ Partial Friend Class Plugin
         End If
         Return Nothing
     End Function
-    Public Function GetReleaseInformation(ByVal id As String, ByVal provider As String) As Media.AlbumInformation
+    Public Function GetReleaseInformation(ByVal id As String, ByVal provider As String) As AlbumInformation
         If (managedGetReleasesInformationProc IsNot Nothing) Then
             ' Each pair's Byte key is compared against TagCode values. Keys not listed below are
             ' ignored.
             Dim tagPairs As Generic.KeyValuePair(Of Byte, String)() = DirectCast(managedGetReleasesInformationProc.Invoke(managedPlugin, New Object() {id, provider}), Generic.KeyValuePair(Of Byte, String)())
-            Dim album As New Media.AlbumInformation
+            Dim album As New AlbumInformation
             Dim genresSplitArray() As String = Nothing
             Dim artistsSplitArray() As String = Nothing
             Dim titlesSplitArray() As String = Nothing
@@ -461,7 +461,7 @@ Partial Friend Class Plugin
                         genresSplitArray = tagPair.Value.Split(ControlChars.NullChar)
                     Case Media.TagCode.DiscNo
                         Integer.TryParse(tagPair.Value, album.DiscNo)
-                    Case Media.TagCode.TotalDiscs
+                    Case Media.TagCode.DiscCount
                         Integer.TryParse(tagPair.Value, album.TotalDiscs)
                     Case Media.TagCode.Artist
                         ' Artist, Title and Duration values are NUL-separated lists in track
@@ -476,7 +476,7 @@ Partial Friend Class Plugin
             ' Titles set the track count. The Artist and Duration lists must have at least as many
             ' entries as Title, or indexing them throws.
             For index As Integer = 0 To (titlesSplitArray.Length - 1)
-                Dim track As New Media.AlbumTrack
+                Dim track As New AlbumTrack
                 track.Title = titlesSplitArray(index).Trim
                 ' An empty per-track artist falls back to the album artist.
                 If String.IsNullOrEmpty(artistsSplitArray(index)) Then

@@ -431,7 +431,7 @@ Partial Friend Class Plugin
 					OnNotify(notifyType, notifyUrl)
 				End If
 			ElseIf isDotNetDll Then
-				managedNotifyProc.Invoke(managedPlugin, New Object() {notifyUrl, notifyType})
+				managedNotifyProc.Invoke(managedPlugin, New Object() {notifyUrl, CInt(notifyType)})
 			Else
 				unmanagedNotifyProc.Invoke(notifyUrl, notifyType)
 			End If
@@ -494,7 +494,7 @@ Partial Friend Class Plugin
 						Dim e As EventNotification = events(n)
 						Try
 							If isDotNetDll Then
-								managedNotifyProc.Invoke(managedPlugin, New Object() {e.Url, e.Type})
+								managedNotifyProc.Invoke(managedPlugin, New Object() {e.Url, CInt(e.Type)})
 							Else
 								unmanagedNotifyProc.Invoke(e.Url, e.Type)
 							End If
@@ -612,5 +612,18 @@ Partial Friend Class Plugin
 			Return False
 		End Try
 	End Function
+
+	''' <summary>
+	''' Marks the cached files held on this plug-in's server as opened again, once its storage is
+	''' ready (see OnStorageReady).
+	''' </summary>
+	Private Sub ProcessServerRequest(ByVal files As IEnumerable(Of MediaFile))
+		For Each file As MediaFile In files
+			Dim fileStorage As Storage = file.Storage
+			If fileStorage.StorageType = StorageType.PluginStorage AndAlso fileStorage.Id.StartsWith(DeviceName, StringComparison.Ordinal) Then
+				file.SetStatus(MediaFileStatus.Opened)
+			End If
+		Next
+	End Sub
 
 End Class

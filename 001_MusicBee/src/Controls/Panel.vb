@@ -448,12 +448,12 @@ Namespace Controls
             End If
 
             If scrollBarMaxValue Is Nothing Then scrollBarMaxValue = Me.scrollBarMaxValue
-            Dim barState() As BarState = GetScrollBarsState(scrollBarMaxValue)
+            Dim barStates() As BarState = GetScrollBarsState(scrollBarMaxValue)
 
-            clientRect.Size = New Size(If(barState(1) = BarState.Hidden, clientRect.Width, clientRect.Width - scrollBarVerticalWidth), _
-                                     If(barState(0) = BarState.Hidden, clientRect.Height, clientRect.Height - GuiSettings.HorizontalScrollBarHeight))
+            clientRect.Size = New Size(If(barStates(1) = BarState.Hidden, clientRect.Width, clientRect.Width - scrollBarVerticalWidth), _
+                                     If(barStates(0) = BarState.Hidden, clientRect.Height, clientRect.Height - GuiSettings.HorizontalScrollBarHeight))
 
-            Return barState
+            Return barStates
         End Function
 
         Public Sub SetHeight(height As Integer)
@@ -554,7 +554,7 @@ Namespace Controls
         End Sub
 
         Private Function GetScrollBarsState(scrollBarMaxValue() As Integer) As BarState()
-            Dim barState() As BarState = {BarState.Hidden, BarState.Hidden}
+            Dim barStates() As BarState = {BarState.Hidden, BarState.Hidden}
 
             Dim rect As Rectangle = New Rectangle(0, Margin.Top, Width, Height - Margin.Vertical)
             If ShowBorders Then
@@ -569,26 +569,26 @@ Namespace Controls
             ' still overflows after losing room to the other bar. The vertical comparison counts
             ' rows, not pixels.
             If horizontalScrollBarEnabled AndAlso verticalScrollBarAllowed AndAlso scrollBarMaxValue(BarOrientation.Horizontal) >= clientPaneRectWidth - scrollBarVerticalWidth AndAlso scrollBarMaxValue(BarOrientation.Vertical) >= (clientPaneRectHeight - GuiSettings.HorizontalScrollBarHeight) \ verticalScrollItemHeight Then
-                barState(BarOrientation.Horizontal) = BarState.Enabled
-                barState(BarOrientation.Vertical) = BarState.Enabled
+                barStates(BarOrientation.Horizontal) = BarState.Enabled
+                barStates(BarOrientation.Vertical) = BarState.Enabled
             Else
                 ' scrollBarMaxValue is content size minus 1, so a bar appears only when content
                 ' exceeds the space. Example: content 501 px wide in 500 px gives max 500, which
                 ' is 500 or more, so the bar shows. Content of 500 px does not. When bars are not
                 ' auto-hidden, the vertical bar's width is always reserved.
                 If horizontalScrollBarEnabled AndAlso scrollBarMaxValue(BarOrientation.Horizontal) >= If(AutoHideScrollBars, clientPaneRectWidth, clientPaneRectWidth - scrollBarVerticalWidth) Then
-                    barState(BarOrientation.Horizontal) = BarState.Enabled
-                    If verticalScrollBarAllowed AndAlso Not AutoHideScrollBars Then barState(BarOrientation.Vertical) = BarState.NotEnabled
+                    barStates(BarOrientation.Horizontal) = BarState.Enabled
+                    If verticalScrollBarAllowed AndAlso Not AutoHideScrollBars Then barStates(BarOrientation.Vertical) = BarState.NotEnabled
                 ElseIf verticalScrollBarAllowed AndAlso scrollBarMaxValue(BarOrientation.Vertical) >= clientPaneRectHeight \ verticalScrollItemHeight Then
-                    barState(BarOrientation.Vertical) = BarState.Enabled
+                    barStates(BarOrientation.Vertical) = BarState.Enabled
                 ElseIf verticalScrollBarAllowed AndAlso Not AutoHideScrollBars Then
-                    barState(BarOrientation.Vertical) = BarState.NotEnabled
+                    barStates(BarOrientation.Vertical) = BarState.NotEnabled
                 End If
             End If
 
             ' Suppression overrides every other rule for the vertical bar.
-            If scrollBarSuppressed(BarOrientation.Vertical) Then barState(BarOrientation.Vertical) = BarState.Hidden
-            Return barState
+            If scrollBarSuppressed(BarOrientation.Vertical) Then barStates(BarOrientation.Vertical) = BarState.Hidden
+            Return barStates
         End Function
 
         Protected Sub SetHorizontalScrollBarEnabled(enabled As Boolean)
@@ -634,15 +634,15 @@ Namespace Controls
         End Sub
 
         Protected Sub ConfigureLayout()
-            Dim barState() As BarState = SetClientRectangle()
+            Dim barStates() As BarState = SetClientRectangle()
 
             If verticalScrollBarAllowed Then
-                Dim bothBarsDisplayed As Boolean = barState(BarOrientation.Vertical) > 1 AndAlso _
-                                                   barState(BarOrientation.Horizontal) > 1
+                Dim bothBarsDisplayed As Boolean = barStates(BarOrientation.Vertical) > 1 AndAlso _
+                                                   barStates(BarOrientation.Horizontal) > 1
 
                 For i As Integer = 0 To 1
                     If scrollAllowed(i) Then
-                        If barState(i) <> BarState.Hidden OrElse scrollBarState(i) <> BarState.Hidden Then
+                        If barStates(i) <> BarState.Hidden OrElse scrollBarState(i) <> BarState.Hidden Then
                             ConfigureScrollBar(i, bothBarsDisplayed)
                         ElseIf firstInitialisation Then
                             If skinnedScrollBars(i) IsNot Nothing Then skinnedScrollBars(i).Visible = False
@@ -729,12 +729,12 @@ Namespace Controls
                     ' allowed orientations are updated. Before the handle exists the value is only
                     ' stored.
                     Dim scrollBarMaxValue() As Integer = {Value.Width - 1, Value.Height - 1}
-                    Dim barState() As BarState = SetClientRectangle(scrollBarMaxValue)
+                    Dim barStates() As BarState = SetClientRectangle(scrollBarMaxValue)
 
                     For i As Integer = 0 To 1
                         If Not scrollAllowed(i) Then Continue For
                         Me.scrollBarMaxValue(i) = scrollBarMaxValue(i)
-                        If IsHandleCreated Then ConfigureScrollBar(i, barState(BarOrientation.Vertical) <> BarState.Hidden AndAlso barState(BarOrientation.Horizontal) <> BarState.Hidden)
+                        If IsHandleCreated Then ConfigureScrollBar(i, barStates(BarOrientation.Vertical) <> BarState.Hidden AndAlso barStates(BarOrientation.Horizontal) <> BarState.Hidden)
                     Next
                 End If
             End Set
