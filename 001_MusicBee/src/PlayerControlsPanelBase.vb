@@ -470,7 +470,7 @@ Friend MustInherit Class PlayerControlsPanelBase
         Else
             ' Example: a rating of 60 shows 3 stars.
             starRatingPanel.Value = file.Rating / 20
-            Select Case (file.Item(Media.TagCode.RatingLoveBan))
+            Select Case (file(Media.TagCode.RatingLoveBan))
                 Case "L"
                     newLoveImageIndex = 1
                 Case "B"

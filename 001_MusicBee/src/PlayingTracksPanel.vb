@@ -326,23 +326,23 @@ Friend Class PlayingTracksPanel
 
                 Protected Overrides Sub OnOpening(ByVal e As System.ComponentModel.CancelEventArgs)
                     MyBase.OnOpening(e)
-                    toggleShowUpcomingMenuItem.Text = If(sc.Settings.NowPlayingShowUpcoming, Localisation.GetTranslation("Main.msg.ShPlyTracks", "Show Playing Tracks"), Localisation.GetTranslation("Main.msg.ShUpcTracks", "Show Upcoming Tracks"))
+                    toggleShowUpcomingMenuItem.Text = If(bva.Settings.NowPlayingShowUpcoming, Localisation.GetTranslation("Main.msg.ShPlyTracks", "Show Playing Tracks"), Localisation.GetTranslation("Main.msg.ShUpcTracks", "Show Upcoming Tracks"))
                     playMenuItem.RemoveFromQueueMenuItem.Visible = False
                     playMenuItem.SkipTrackMenuItem.Checked = False
                     ' In the upcoming view, the playing track is added as the first row, so
                     ' selected rows are shifted back one to line up with the upcoming-file
                     ' indices.
-                    Dim nowPlayingExist As Boolean = (sc.Settings.NowPlayingShowUpcoming AndAlso Player.CurrentMedia IsNot Nothing)
+                    Dim nowPlayingExist As Boolean = (bva.Settings.NowPlayingShowUpcoming AndAlso Player.CurrentMedia IsNot Nothing)
                     Dim firstIndex As Boolean = True
-                    For Each i As Integer In sc.SelectedIndices
+                    For Each i As Integer In bva.SelectedIndices
                         If nowPlayingExist Then i -= 1
                         Dim index As Integer
-                        If sc.Settings.NowPlayingShowUpcoming Then
+                        If bva.Settings.NowPlayingShowUpcoming Then
                             index = PlayManager.GetUpcomingSourceFileIndex(i)
-                        ElseIf Not sc.Settings.ArtworkOrientedListType Then
-                            index = sc.GetListIndexBySourceIndex(i)
+                        ElseIf Not bva.Settings.ArtworkOrientedListType Then
+                            index = bva.GetListIndexBySourceIndex(i)
                         Else
-                            index = sc.GetSourceIndexByListIndex(i)
+                            index = bva.GetSourceIndexByListIndex(i)
                         End If
                         ' Remove-from-queue is shown if any selected track is queued.
                         If PlayManager.GetQueueIndexOf(index) <> -1 Then playMenuItem.RemoveFromQueueMenuItem.Visible = True
@@ -353,7 +353,7 @@ Friend Class PlayingTracksPanel
                         End If
                     Next
                     listMenuItem.ClearBeforeMenuItem.Visible = True
-                    listMenuItem.ClearBeforeMenuItem.Enabled = (sc.SelectedIndex <> -1)
+                    listMenuItem.ClearBeforeMenuItem.Enabled = (bva.SelectedIndex <> -1)
                     ' Plugin items are fetched again on each opening. OnClosing removes the
                     ' same arrays that were added here.
                     nowPlayingMenuItems = PluginManager.GetContextMenuItems("NowPlaying")
@@ -493,7 +493,7 @@ Friend Class PlayingTracksPanel
         End Get
     End Property
 
-    Public Sub SetBackgroundImage(ByVal image As Win32.SynchronisedGdiBitmap, Optional ByVal sourceLocation As Point = Nothing) Implements IMediaFileGrid.SetBackgroundImage
+    Public Sub SetBackgroundImage(ByVal image As Win32.SynchronisedGdiBitmap, Optional ByVal sourceLocation As Point = Nothing)
         ' A slider alpha of 0 is treated as 200.
         tracksPanel.SetBackgroundImage(image, sourceLocation, Color.FromArgb(If(Settings.SliderAlpha = 0, 200, Settings.SliderAlpha), Colors.Default.ForeColor))
     End Sub
@@ -524,11 +524,11 @@ Friend Class PlayingTracksPanel
         Return DirectCast(tracksPanel, IMediaFileGrid).GetSelectedIndices(indexType)
     End Function
 
-    Public Function GetSelectedFileCount() As Integer
+    Public Function GetSelectedFileCount() As Integer Implements IMediaFileGrid.GetSelectedFileCount
         Return tracksPanel.GetSelectedFileCount()
     End Function
 
-    Public Function GotoFile(ByVal file As MediaFile) As Boolean Implements IMediaFileGrid.GotoFile
+    Public Function GotoFile(ByVal file As MediaFile) As Boolean
         Return tracksPanel.GotoFile(file)
     End Function
 
@@ -540,7 +540,7 @@ Friend Class PlayingTracksPanel
         tracksPanel.GotoPlayingTrack()
     End Sub
 
-    Public Function Find(ByVal text As String, Optional ByVal startFromSelected As Boolean = False, Optional ByVal searchType As DataType = DataType.String) As Boolean
+    Public Function Find(ByVal text As String, Optional ByVal startFromSelected As Boolean = False, Optional ByVal searchType As DataType = DataType.String) As Boolean Implements IMediaFileGrid.Find
         Return tracksPanel.Find(text, startFromSelected, searchType)
     End Function
 
@@ -552,11 +552,11 @@ Friend Class PlayingTracksPanel
         Return DirectCast(tracksPanel, ISelectablePanel).GetPanels()
     End Function
 
-    Public Sub SelectAll(Optional ByVal [set] As Boolean = True)
+    Public Sub SelectAll(Optional ByVal [set] As Boolean = True) Implements IMediaFileGrid.SelectAll
         tracksPanel.SelectAll([set])
     End Sub
 
-    Public Sub EnsureSelectedItemVisible()
+    Public Sub EnsureSelectedItemVisible() Implements IMediaFileGrid.EnsureSelectedItemVisible
         tracksPanel.EnsureSelectedItemVisible()
     End Sub
 
@@ -578,7 +578,7 @@ Friend Class PlayingTracksPanel
         tracksPanel.ReloadPanel(Nothing)
     End Sub
 
-    Public Sub RefreshFiles(ByVal files As IList(Of MediaFile), ByVal updatedField As TagCode)
+    Public Sub RefreshFiles(ByVal files As IList(Of MediaFile), ByVal updatedField As TagCode) Implements IMediaFileGrid.RefreshFiles
         tracksPanel.RefreshFiles(files, updatedField)
     End Sub
 

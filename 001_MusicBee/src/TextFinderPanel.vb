@@ -132,7 +132,7 @@ Friend Class TextFinderPanel
         If Me.Visible = False Then Return
         Dim paintImage As New Win32.BitmapGraphicHandler(Sub(g)
                                                        Settings.CurrentTheme.Colors.Panel.BarHeader.Default.FillRectangle(g, Me.Bounds)
-                                                       Settings.CurrentTheme.Colors.Controls.InputControl.Default.FillRectangle(g, New Rectangle(textInputControl.Right, textInputControl.Top, DpiScaledPx(20), textInputControl.Height))
+                                                       Settings.CurrentTheme.Colors.Controls.InputControl.Default.FillRectangle(g, New Rectangle(textInputControl.Right, textInputControl.Top, Display.DpiScaledPx(20), textInputControl.Height))
                                                        If textInputControl.Text.Length > 0 Then
                                                            g.DrawImage(searchResetIcon, CloseButtonBounds.Location)
                                                        End If
@@ -156,7 +156,7 @@ Friend Class TextFinderPanel
                                                        Using myBackBrush As New SolidBrush(bColor)
                                                            g.FillRectangle(myBackBrush, searchButtonBoundsCopy)
                                                        End Using
-                                                       DrawText(g, Me.buttonText, Fonts.Default, fColor, Me.SearchButtonBounds, ContentAlignment.MiddleCenter, TextPaddingStyle.Standard, TextTrimStyle.Clip)
+                                                       TextRendering.DrawText(g, Me.buttonText, Fonts.Default, fColor, Me.SearchButtonBounds, ContentAlignment.MiddleCenter, TextPaddingStyle.Standard, TextTrimStyle.Clip)
                                                    End Sub)
         Win32.drawingBuffer.Render(e.Graphics, paintImage, Me.Bounds, e.ClipRectangle)
     End Sub

@@ -26,7 +26,7 @@ Friend MustInherit Class VirtualPanel
     ''' The panel's background, in panel coordinates: every element's FillBrush painted at its
     ''' place. Rebuilt by RefitControls.
     ''' </summary>
-    Protected background As Win32.GdiBitmap
+    Protected ReadOnly background As New Win32.GdiBuffer
 
     Public Bounds As Rectangle
     Public Visible As Boolean = True
@@ -41,8 +41,7 @@ Friend MustInherit Class VirtualPanel
     End Sub
 
     Public Overridable Sub Dispose()
-        If background IsNot Nothing Then background.Dispose()
-        background = Nothing
+        background.Dispose()
     End Sub
 
     Public Overridable Sub SetParent(ByVal parent As Control)
@@ -61,15 +60,13 @@ Friend MustInherit Class VirtualPanel
     ''' Rebuilds the background from the elements' fill brushes and repaints the panel.
     ''' </summary>
     Protected Overridable Sub RefitControls()
-        If background IsNot Nothing Then background.Dispose()
-        background = New Win32.GdiBitmap(New Size(Math.Max(1, Bounds.Width), Math.Max(1, Bounds.Height)))
-        Using g As Graphics = background.CreateGraphics()
-            For Each control As VirtualPanelControl In controls
-                If control.Visible AndAlso control.FillBrush IsNot Nothing Then
-                    g.FillRectangle(control.FillBrush, GetAdjustedBounds(control.Bounds))
-                End If
-            Next
-        End Using
+        background.SetImage(Sub(g As Graphics)
+                                For Each control As VirtualPanelControl In controls
+                                    If control.Visible AndAlso control.FillBrush IsNot Nothing Then
+                                        g.FillRectangle(control.FillBrush, GetAdjustedBounds(control.Bounds))
+                                    End If
+                                Next
+                            End Sub, New Rectangle(0, 0, Math.Max(1, Bounds.Width), Math.Max(1, Bounds.Height)))
         If parent IsNot Nothing Then parent.Invalidate(Bounds)
     End Sub
 
@@ -88,7 +85,7 @@ Friend MustInherit Class VirtualPanel
     ''' </summary>
     Public Overridable Sub OnPaint(ByVal e As PaintEventArgs)
         If Not Visible OrElse Not Bounds.IntersectsWith(e.ClipRectangle) Then Exit Sub
-        If background IsNot Nothing Then background.Render(e.Graphics, Bounds.Location)
+        background.Render(e.Graphics, Bounds.Location, New Rectangle(Point.Empty, Bounds.Size))
         For Each control As VirtualPanelControl In controls
             If Not control.Visible OrElse Not control.Bounds.IntersectsWith(e.ClipRectangle) Then Continue For
             Dim images As Bitmap() = control.SourceImages
