@@ -137,6 +137,8 @@ Friend Enum PictureFileGrouping
     File
     Artist
     SortArtist
+    ''' <summary>All files of the content as one group.</summary>
+    Track
 End Enum
 
 Friend Enum PictureSize

@@ -200,7 +200,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     pictureCacheManager.SuspendLookup.Reset()
                     ' Artist pictures are refreshed only when pictures are grouped, which
                     ' means neither None nor File.
-                    If pictureGroupBy <> PictureFileGrouping.None AndAlso pictureGroupBy <> PictureFileGrouping.File Then pictureCacheManager.RefreshCachedUserArtistPictures()
+                    If pictureGroupBy <> PictureFileGrouping.Album AndAlso pictureGroupBy <> PictureFileGrouping.File Then pictureCacheManager.RefreshCachedUserArtistPictures()
                     Do
                         Dim requestIndex As Integer
                         Dim foundPicture As CachedPicture
@@ -353,7 +353,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Private Sub DrawAlbumText(ByVal g As Graphics, ByVal groupedFile As GroupedFile, ByVal pt As Point, ByVal underline As Boolean, ByVal outlineOnly As Boolean)
 
                 Media.Library.Stats.SynchroniseCounters()
-                If pictureGroupBy = PictureFileGrouping.None OrElse pictureGroupBy = PictureFileGrouping.File Then
+                If pictureGroupBy = PictureFileGrouping.Album OrElse pictureGroupBy = PictureFileGrouping.File Then
                     renderer.DrawTemplate(g, pt, groupedFile.File, outlineOnly)
                 Else
                     renderer.DrawTemplate(g, pt, groupedFile.GroupId, StringHelper.GetCountPrompt(ItemType.Album, GetAlbumCount(groupedFile.GroupId)), underline, outlineOnly)
@@ -597,7 +597,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
                     ' The rating area is tracked only for a single newly added picture with no
                     ' grouping. Otherwise it is cleared.
-                    If addedIndices.Count <> 1 OrElse pictureGroupBy <> PictureFileGrouping.None Then
+                    If addedIndices.Count <> 1 OrElse pictureGroupBy <> PictureFileGrouping.Album Then
                         snappedAlbumRating = -1
                         snappedAlbumRatingBounds = Rectangle.Empty
                     Else

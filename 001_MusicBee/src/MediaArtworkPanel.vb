@@ -41,7 +41,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Dim headerAction As New MethodInvoker(
                 Sub()
                     'Add header (but only if all files have not been filtered out in the group)
-                    headerInfo.Add(New Headers.HeaderInfo(headerCaption, headerFiles.Count))
+                    headerInfo.Add(New GroupHeaderInfo(headerCaption, headerFiles.Count))
                     groupCount += 1
                     albumFile = Nothing
                     albumIndex = 0

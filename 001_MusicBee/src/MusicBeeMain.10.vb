@@ -49,7 +49,7 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                                 sourceBitmap = AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small)
                             End If
                         Else
-                            If PictureGrouping = PictureFileGrouping.All OrElse PictureGrouping = PictureFileGrouping.File Then
+                            If PictureGrouping = PictureFileGrouping.Track OrElse PictureGrouping = PictureFileGrouping.File Then
                                 sourceBitmap = AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small)
                             Else
                                 ' This keeps the first file of each run of consecutive equal
@@ -246,7 +246,7 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                                 ' inside a header is visited, as in the stacked picture in
                                 ' GetPicture. Otherwise every source file is visited, with
                                 ' duplicates removed.
-                                Dim iteratePanelHeaders As Boolean = PictureGrouping <> PictureFileGrouping.All AndAlso PictureGrouping <> PictureFileGrouping.File AndAlso Settings.Layout.AlwaysShowAlbums
+                                Dim iteratePanelHeaders As Boolean = PictureGrouping <> PictureFileGrouping.Track AndAlso PictureGrouping <> PictureFileGrouping.File AndAlso Settings.Layout.AlwaysShowAlbums
                                 If Not iteratePanelHeaders Then
                                     ' Files with an album are deduplicated by AlbumUniqueId, and
                                     ' the others by Url ignoring case. HashSet.Add returns False
@@ -332,7 +332,7 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                                             ' During a rebuild, a file already done is skipped,
                                             ' and IsRebuildDone marks a new one as done.
                                             If rebuildExistingCache AndAlso IsRebuildDone(file) Then
-                                            ElseIf PictureGrouping <> PictureFileGrouping.All AndAlso PictureGrouping <> PictureFileGrouping.File Then
+                                            ElseIf PictureGrouping <> PictureFileGrouping.Track AndAlso PictureGrouping <> PictureFileGrouping.File Then
                                                 ArtistManager.ThumbCache.SavePicture(items(i).Key, file)
                                             Else
                                                 AlbumArtworkManager.ThumbCache.UpdatePicture(file, PictureSize.Small, False)

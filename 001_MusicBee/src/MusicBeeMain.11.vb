@@ -81,7 +81,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim index As Integer = parent.SelectedItemIndex
                     MyClass.albumFile = parent.headerFiles(index).File
                     MyClass.albumArtist = MyClass.albumFile(Media.TagCode.AlbumArtist)
-                    MyClass.ArtistPanelShown = parent.Settings.PictureGroupBy <> Media.GroupBy.None
+                    MyClass.ArtistPanelShown = parent.Settings.PictureGroupBy <> PictureFileGrouping.Album
                     Dim cg As Boolean
                     ' cg means "lay out the album panel". It starts true only when no artist strip
                     ' is used.

@@ -166,7 +166,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim rect As Rectangle
                     Dim location As Point = New Point(Me.tracksLeft + Display.DpiScaledPx(9), Me.topGap + Display.DpiScaledPx(14))
                     Dim textLeft As Integer = Me.tracksLeft
-                    If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork AndAlso Me.parent.Settings.Layout.FixedPictureGap = 0 AndAlso Me.parent.pictureGroupBy <> PictureGrouping.None AndAlso Not Me.ArtistPanelShown AndAlso Not Me.parent.Settings.Layout.AlwaysShowAlbums AndAlso Me.albumPicture IsNot Nothing Then
+                    If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork AndAlso Me.parent.Settings.Layout.FixedPictureGap = 0 AndAlso Me.parent.pictureGroupBy <> PictureFileGrouping.Album AndAlso Not Me.ArtistPanelShown AndAlso Not Me.parent.Settings.Layout.AlwaysShowAlbums AndAlso Me.albumPicture IsNot Nothing Then
                         rect = New Rectangle(location.X, location.Y, Display.DpiScaledPx(48), Display.DpiScaledPx(48))
                         ' Fits the cover into the 48 px square by aspect ratio, using integer
                         ' division. A 600x400 cover gives 48x32.

@@ -519,8 +519,19 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.Bounds = bounds
                 Me.Text = text
             End Sub
+            ''' <summary>
+            ''' A group header over the pictures from startIndex; EndIndex is set when the group's
+            ''' last picture is known.
+            ''' </summary>
+            Public Sub New(ByVal text As String, ByVal startIndex As Integer)
+                Me.Text = text
+                Me.StartIndex = startIndex
+                Me.EndIndex = startIndex
+            End Sub
             Public ReadOnly Property Bounds As Rectangle
             Public ReadOnly Property Text As String
+            Public StartIndex As Integer
+            Public EndIndex As Integer
         End Class
 
         ''' <summary>

@@ -102,13 +102,13 @@ Partial Friend NotInheritable Class MusicBeeMain
 					MyBase.ScrollBarColors = Me.parent.ScrollBarColors
 					Me.Initialise()
 				End If
-				Me.pictureCacheManager.Settings = MyBase.Settings
+				Me.pictureCacheManager.Settings = Me.Settings
 				Me.showTracksLocation = Me.parent.showTracksLocation
 				Me.pictureGroupBy = Me.parent.pictureGroupBy
 				Me.contentGroupingEnabled = Me.parent.EffectiveContentGroupingEnabled
 				Me.albumContentGroupBy = Me.parent.contentGroupBy
 				Me.albumContentGroupByArtist = Me.parent.albumContentGroupByArtist
-				If MyBase.Settings.Layout.AlwaysShowAlbums Then
+				If Me.Settings.Layout.AlwaysShowAlbums Then
 					Me.pictureType = Media.PictureCategory.AlbumCover
 				Else
 					Select Case Me.pictureGroupBy
@@ -132,17 +132,17 @@ Partial Friend NotInheritable Class MusicBeeMain
 				Me.renderer.StarRatingColors = MusicBee.Settings.CurrentTheme.Colors.Panel.StarRating.Default
 				Me.renderer.OutlineTextColors = MyBase.Colors.Default
 				Me.renderer.LowlightTextColor = Color.Empty
-				If Not MyBase.Settings.Layout.FitPicturesToPanel Then
+				If Not Me.Settings.Layout.FitPicturesToPanel Then
 					Me.renderer.TextColors = MyBase.Colors.Default
 					Me.renderer.StarRatingColors.BackColor = MyBase.Colors.Default.BackColor
-				ElseIf MyBase.Settings.Layout.OverlayTextOnPicture Then
+				ElseIf Me.Settings.Layout.OverlayTextOnPicture Then
 					Me.renderer.TextColors.ForeColor = Color.White
 					Me.renderer.TextColors.BackColor = Color.Transparent
 					Me.renderer.StarRatingColors.ForeColor = Color.White
 					Me.renderer.StarRatingColors.ForeColor2 = Color.FromArgb(90, 90, 90)
 					Me.renderer.StarRatingColors.BackColor = Me.renderer.TextColors.BackColor
 				Else
-					If MyBase.Settings.Layout.TextTransparentBg Then
+					If Me.Settings.Layout.TextTransparentBg Then
 						Me.renderer.TextColors = MyBase.Colors.Default
 					ElseIf MusicBee.Settings.CurrentTheme.Colors.Content(2).ArtworkText.BackColor.IsEmpty Then
 						Me.renderer.TextColors.ForeColor = MyBase.Colors.Default(0.85)
@@ -442,7 +442,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 				If MyBase.isInitialised Then
 					' Usable width excludes the scrollbar plus a 3 px margin when fitting, or 16
 					' px otherwise.
-					Dim columnWidth As Integer = MyBase.Width - MusicBee.Settings.GuiSettings.VerticalScrollBarWidth - Display.DpiScaledPx(If(MyBase.Settings.Layout.FitPicturesToPanel, 3, 16))
+					Dim columnWidth As Integer = MyBase.Width - MusicBee.Settings.GuiSettings.VerticalScrollBarWidth - Display.DpiScaledPx(If(Me.Settings.Layout.FitPicturesToPanel, 3, 16))
 					Dim item, overflow As Integer
 					Dim align As AnchorStyles
 					' The item to keep in view is captured before sizes change. It is re-anchored
@@ -453,19 +453,19 @@ Partial Friend NotInheritable Class MusicBeeMain
 					Me.ResizePictures(Me.GetSmallImageSize(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale), rebuildCache OrElse MusicBee.Settings.EnvironmentConfiguration.CachedArtworkImageSize = 0)
 					' At the smallest scales, captions are trimmed by character instead of by
 					' word.
-					Me.renderer.Initialise(Me.templateLines, Me.lineFont, MyBase.Settings.Layout.Contrast, Me.pictureSizePx, MyBase.Settings.Layout.MergeFields, If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale < 0.21, TextTrimStyle.TrimCharacter, TextTrimStyle.TrimWord), MyBase.Settings.Layout.FitPicturesToPanel)
-					If MyBase.Settings.Layout.FitPicturesToPanel Then
+					Me.renderer.Initialise(Me.templateLines, Me.lineFont, Me.Settings.Layout.Contrast, Me.pictureSizePx, Me.Settings.Layout.MergeFields, If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale < 0.21, TextTrimStyle.TrimCharacter, TextTrimStyle.TrimWord), Me.Settings.Layout.FitPicturesToPanel)
+					If Me.Settings.Layout.FitPicturesToPanel Then
 						Me.pictureColumnPadding = Display.DpiScaledPx(3)
 						' Text overlaid on the picture needs no extra row height.
-						Me.pictureRowPadding = Display.DpiScaledPx(3) + If(MyBase.Settings.Layout.OverlayTextOnPicture, 0, Me.renderer.DrawingSize.Height)
+						Me.pictureRowPadding = Display.DpiScaledPx(3) + If(Me.Settings.Layout.OverlayTextOnPicture, 0, Me.renderer.DrawingSize.Height)
 						Me.pictureAndTextHeight = Me.pictureSizePx + Me.pictureRowPadding
 						Me.textGapY = 0
 						Me.textBottomPadding = 0
-					ElseIf MyBase.Settings.Layout.FixedPictureGap > 0 Then
-						Me.pictureColumnPadding = MyBase.Settings.Layout.FixedPictureGap
+					ElseIf Me.Settings.Layout.FixedPictureGap > 0 Then
+						Me.pictureColumnPadding = Me.Settings.Layout.FixedPictureGap
 						Me.textGapY = Display.DpiScaledPx(4)
 						Me.pictureAndTextHeight = Me.pictureSizePx + Me.textGapY + Me.renderer.DrawingSize.Height
-						Me.textBottomPadding = MyBase.Settings.Layout.FixedPictureGap
+						Me.textBottomPadding = Me.Settings.Layout.FixedPictureGap
 						Me.pictureRowPadding = Me.textGapY + Me.renderer.DrawingSize.Height + Me.textBottomPadding
 					ElseIf MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale < 0.5 Then
 						' Gaps shrink with scale below 0.5. Scale 0.3 gives a factor of 0.8, so at
@@ -494,7 +494,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 					' columnCount.
 					If Me.columnCount <= 0 Then Me.columnCount = 1
 					Dim columnSpacing As Integer = columnWidth - ((Me.columnCount - 1) * (Me.pictureSizePx + Me.pictureColumnPadding)) - Me.pictureSizePx
-					If MyBase.Settings.Layout.FitPicturesToPanel Then
+					If Me.Settings.Layout.FitPicturesToPanel Then
 						' When pictures are fitted, padding stays fixed and the remaining spacing
 						' is split evenly between the two sides.
 						Me.leftMargin = Display.DpiScaledPx(3) + ((columnSpacing + 1 - Display.DpiScaledPx(3)) \ 2)
@@ -537,7 +537,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 					' This is ceiling division, so a partial last row counts as a row: 10 pictures
 					' in 4 columns give 3 rows.
 					height = (((Me.headerFileCount + Me.columnCount - 1) \ Me.columnCount) * Me.RowHeight)
-					If MyBase.Settings.Layout.FitPicturesToPanel Then height += Display.DpiScaledPx(3)
+					If Me.Settings.Layout.FitPicturesToPanel Then height += Display.DpiScaledPx(3)
 					If Me.expandedPanel.Active Then height += Me.expandedPanel.Area.Height
 					' Only the last headerRowPadding entry is added to the height.
 					If Me.headerRowPadding IsNot Nothing AndAlso Me.headerRowPadding.Length > 0 Then height += Me.headerRowPadding(Me.headerRowPadding.Length - 1)
@@ -562,7 +562,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 				If Me.Settings.ArtworkSizeOverride <> 0 Then
 					newSize = Me.Settings.ArtworkSizeOverride
 				Else
-					If MyBase.Settings.Layout.FitPicturesToPanel Then
+					If Me.Settings.Layout.FitPicturesToPanel Then
 						newSize = Me.FitPictureSizeToPanel(resizeTo)
 					Else
 						newSize = resizeTo

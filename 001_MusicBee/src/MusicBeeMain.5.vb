@@ -523,7 +523,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 								End If
 							Next
 						End Using
-						If Me.showTracksLocation >= TrackListMode.Right Then Me.parent.PopulateSelectedTracksList(Nothing)
+						If Me.showTracksLocation >= AlbumTracksDisplayLocation.Right Then Me.parent.PopulateSelectedTracksList(Nothing)
 					End If
 				End If
 				Me.SetFileSummary()
@@ -652,7 +652,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 					' AndAlso binds tighter than OrElse, so this plays when tracks show at the
 					' right or beyond, or when grouped by track with DoubleClickPlayAlbum set, or
 					' whenever CustomDoubleClick is set.
-					If Me.showTracksLocation >= TrackListMode.Right OrElse (Me.pictureGroupBy = PictureFileGrouping.Track AndAlso MusicBee.Settings.PanelConfiguration.ArtworkPanel.DoubleClickPlayAlbum OrElse Me.Settings.CustomDoubleClick) Then
+					If Me.showTracksLocation >= AlbumTracksDisplayLocation.Right OrElse (Me.pictureGroupBy = PictureFileGrouping.Track AndAlso MusicBee.Settings.PanelConfiguration.ArtworkPanel.DoubleClickPlayAlbum OrElse Me.Settings.CustomDoubleClick) Then
 						Me.PlaySelectedAlbum()
 						Return
 					End If
@@ -676,7 +676,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
 			Private Sub PlaySelectedAlbum(Optional playSelectedFilesOnly As Boolean = False)
 				' if not forced show tracks and playing draggedfiles only or clicked album only then just play current selection
-				If MusicBee.Settings.PlayerSettings.List.ListResetAction = Media.ListResetAction.None AndAlso MusicBee.Settings.PlayerSettings.List.PlayClickedAlbumCoverOnly AndAlso Me.showTracksLocation < TrackListMode.Right Then playSelectedFilesOnly = True
+				If MusicBee.Settings.PlayerSettings.List.ListResetAction = Media.ListResetAction.None AndAlso MusicBee.Settings.PlayerSettings.List.PlayClickedAlbumCoverOnly AndAlso Me.showTracksLocation < AlbumTracksDisplayLocation.Right Then playSelectedFilesOnly = True
 
 				Dim files As IList(Of Media.MediaFile) = If(playSelectedFilesOnly, SelectedFiles, GetSelectedFilesForPlayback(Media.PlayAction.PlayNow))
 				' With the artist panel open and no album clicked, files are reordered by album

@@ -301,7 +301,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 If Not Me.SelectedIndices.Contains(fileIndex) Then
                                     Me.rightClickedIndex = fileIndex
                                     Select Case Me.pictureGroupBy
-                                        Case PictureFileGrouping.None, PictureFileGrouping.File
+                                        Case PictureFileGrouping.Album, PictureFileGrouping.File
                                             Me.rightClickedFiles = Me.GetFiles(fileIndex).ToArray()
                                         Case Else
                                             Me.rightClickedFiles = Me.GetAlbumSortedFiles(Me.GetFiles(fileIndex))
@@ -311,7 +311,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Else
                             Dim detailsOpenAlbumIndex As Integer = -1
                             ' Without grouping, there is no album menu to show.
-                            If Me.pictureGroupBy <> PictureFileGrouping.None Then
+                            If Me.pictureGroupBy <> PictureFileGrouping.Album Then
                                 detailsOpenAlbumIndex = fileIndex
                             End If
                             If detailsOpenAlbumIndex <> -1 Then

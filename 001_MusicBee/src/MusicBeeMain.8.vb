@@ -43,7 +43,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
             Private Shared Function GetGroupId(ByVal pictureFiles As IList(Of GroupedFile), ByVal index As Integer, ByVal grouping As PictureFileGrouping) As String
                 Select Case grouping
-                    Case PictureFileGrouping.SortFolder, PictureFileGrouping.SortArtist, PictureFileGrouping.SortAlbumArtist
+                    Case PictureFileGrouping.SortComposer, PictureFileGrouping.SortArtist, PictureFileGrouping.SortAlbumArtist
                         ' ComparableName only used to store 'Last, First Middle' for sort purposes - group by raw value
                         Dim groupId As String = pictureFiles(index).GroupId
                         ' Names stored as "Last, First Middle" are turned back into display order.
@@ -82,7 +82,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
             Private Function GetAlbumContextMenu(groupId As String, tracksOnly As Boolean, ByVal files As List(Of MediaFile)) As ToolStripItem()
                 ' In AllFiles grouping the menu never shows the album name in the Play label.
-                If pictureGroupBy = PictureFileGrouping.AllFiles Then
+                If pictureGroupBy = PictureFileGrouping.Track Then
                     Return GetAlbumContextMenuItems(files, False, tracksOnly)
                 End If
 
@@ -226,7 +226,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
                     menuItems.AddRange({New ToolStripSeparator, menuQueueNext, menuQueueLast})
                     ' Find All Albums appears only in AllFiles grouping.
-                    If pictureGroupBy = PictureFileGrouping.AllFiles Then
+                    If pictureGroupBy = PictureFileGrouping.Track Then
                         menuItems.AddRange({New ToolStripSeparator, _
                             New CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.FindAlAlb", "Find All Albums"), AddressOf findAlbumsMenu_Click)})
                     End If
@@ -279,7 +279,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
             Private Sub PlayManager_TrackChanged(file As MediaFile)
                 SetAlbumPlayButtonState(False)
-                If Settings.PanelConfiguration.MainPanel.HighlightPlayingTrack Then
+                If MusicBee.Settings.PanelConfiguration.MainPanel.HighlightPlayingTrack Then
                     ' While the tag editor is open or visible, the selection is not moved to the
                     ' playing track.
                     If MusicBeeApplication.DialogWindows.IsTagEditorOpen Then Return
@@ -335,7 +335,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' match is the first entry at or before the search text rather than at or
                     ' after it. ChrW(65535) is appended only in this case.
                     Dim inc As Integer = 1
-                    If pictureGroupBy = PictureFileGrouping.AllFiles AndAlso _
+                    If pictureGroupBy = PictureFileGrouping.Track AndAlso _
                         DefinedSorting.GetSortOrder(parent.SortingOrder) = SortOrder.Descending Then
                         inc = -1
                         _text &= ChrW(65535)
@@ -436,7 +436,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 If headerFiles IsNot Nothing Then
                     ' Only in AllFiles grouping are source files filtered by parent.included;
                     ' other groupings consider every source file.
-                    Dim included As BitArray = If(pictureGroupBy <> PictureFileGrouping.AllFiles, Nothing, parent.included)
+                    Dim included As BitArray = If(pictureGroupBy <> PictureFileGrouping.Track, Nothing, parent.included)
                     For i As Integer = 0 To sourceFiles.Length - 1
                         If included Is Nothing OrElse included(i) Then
                             If sourceFiles(i).UniqueIdentifier = uniqueId Then
@@ -552,7 +552,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
 
                     MusicBee.Settings.PanelConfiguration.ArtworkPanel.TracksList.SideBarFields = Me.Settings.Fields
-                    If PictureGroupBy = PictureFileGrouping.AllFiles Then
+                    If PictureGroupBy = PictureFileGrouping.Track Then
                         MusicBee.Settings.PanelConfiguration.ArtworkPanel.TracksList.SideBarTracksGroupingField = Me.Settings.GroupingField
                     Else
                         MusicBee.Settings.PanelConfiguration.ArtworkPanel.TracksList.SideBarArtistsGroupingField = Me.Settings.GroupingField
@@ -562,7 +562,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' and override to the side bar settings.
                     If Me.ClassId = ControlClassId.ArtistPageArtworkTrackDetailsList Then
                         MusicBee.Settings.PanelConfiguration.ArtworkPanel.TracksList.SideBarFields = Me.Settings.Fields
-                        If PictureGroupBy = PictureFileGrouping.AllFiles Then
+                        If PictureGroupBy = PictureFileGrouping.Track Then
                             MusicBee.Settings.PanelConfiguration.ArtworkPanel.TracksList.SideBarTracksGroupingField = Me.Settings.GroupingField
                         Else
                             MusicBee.Settings.PanelConfiguration.ArtworkPanel.TracksList.SideBarArtistsGroupingField = Me.Settings.GroupingField

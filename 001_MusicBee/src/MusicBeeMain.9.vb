@@ -93,7 +93,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim selectedFiles As List(Of MediaFile) = parent.SelectedFiles
                     Dim selectedFile As MediaFile
                     Dim selectedArtist As String
-                    Dim sortByTagCode As TagCode = If(parent.pictureGroupBy = PicturesGroupBy.None, TagCode.Artist, parent.GetGroupByTagCode(True))
+                    Dim sortByTagCode As TagCode = If(parent.pictureGroupBy = PictureFileGrouping.Album, TagCode.Artist, parent.GetGroupByTagCode(True))
                     ' With nothing selected, an empty artist and a blank MediaFile let the tag
                     ' reads below run without a selection.
                     If selectedFiles.Count = 0 Then
@@ -136,7 +136,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim isSelectedAlbumClicked As Boolean = parent.clickedExpandedAlbumArea AndAlso
                                                     (Not parent.expandedPanel.ArtistPanelShown OrElse
                                                         parent.expandedPanel.ArtistPanelShown AndAlso Not parent.expandedPanel.ArtistPanelClickedAlbumIndex = -1)
-                    If parent.pictureGroupBy = PicturesGroupBy.None OrElse isSelectedAlbumClicked Then
+                    If parent.pictureGroupBy = PictureFileGrouping.Album OrElse isSelectedAlbumClicked Then
                         pasteArtworkMenuItem.Text = Localisation.GetTranslation("Main.menu.PasteArt", "Paste Artwork")
                         pasteArtworkMenuItem.SetCommand(ApplicationCommand.EditPasteAlbumPicture)
                     Else
@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
                     pasteArtworkMenuItem.Visible = ClipboardManager.ContainsImage AndAlso Not MusicBee.Settings.EnvironmentSettings.ApplicationLocked
 
-                    Dim isAlbumRatingShown As Boolean = parent.pictureGroupBy = PicturesGroupBy.None OrElse (parent.clickedExpandedAlbumArea AndAlso parent.expandedPanel.ArtistPanelShown AndAlso Not parent.expandedPanel.ArtistPanelClickedAlbumIndex = -1)
+                    Dim isAlbumRatingShown As Boolean = parent.pictureGroupBy = PictureFileGrouping.Album OrElse (parent.clickedExpandedAlbumArea AndAlso parent.expandedPanel.ArtistPanelShown AndAlso Not parent.expandedPanel.ArtistPanelClickedAlbumIndex = -1)
                     Dim isAutoCalcAlbumRatingsDisabled As Boolean = Not MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings
                     ' Tracks of an expanded album were right-clicked. A track rating is offered
                     ' only for a single track. Clearing the flag also keeps the album rating menu

@@ -409,7 +409,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             End Get
         End Property
 
-        Public ReadOnly Property YearSortField As TagCode
+        Public ReadOnly Property YearSortField As TagCode Implements IMainMediaFilePanel.YearSortField
             Get
                 Return yearSortingField
             End Get
@@ -469,7 +469,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Me.sourceFiles = sourceFiles
         End Sub
 
-        Public Sub ApplySorting()
+        Public Sub ApplySorting() Implements IMainMediaFilePanel.ApplySorting
             ' Panel data must be rebuilt after sorting, and the new version lets older sort work
             ' be discarded.
             backingFilesReady = False
@@ -513,7 +513,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             End Select
         End Sub
 
-        Public Sub ApplyFilter()
+        Public Sub ApplyFilter() Implements IMainMediaFilePanel.ApplyFilter
             backingFilesReady = False
             buildPanelVersion += 1
         End Sub

@@ -68,17 +68,6 @@ Friend Enum FileAutoSelectMode
 End Enum
 
 ''' <summary>
-''' How a click changes the selection of a list: one item, a range from the anchor (Shift), a
-''' range added to the selection, or one item toggled (Ctrl).
-''' </summary>
-Friend Enum SelectionType
-    One
-    Range
-    MultiSelectInclusive
-    MultiSelectToggle
-End Enum
-
-''' <summary>
 ''' The kind of a cell of the expanded album panel. ExpandedPanelCell keeps it in the bits
 ''' masked by &amp;HF0, so every value is a multiple of 16.
 ''' </summary>
