@@ -163,7 +163,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End SyncLock
                     retrievePicturesList.AddRange(newList)
                 End SyncLock
-                Dim gridBitmap As New OutputBitmap(Me)
+                Dim gridBitmap As New Win32.BitmapGraphicHandler(Sub(g As Graphics) PaintGrid(g, first, last, clipRect))
                 ' While delayPanelDraw is set nothing is shown. RetrievePictures clears the
                 ' flag and repaints once the queue is empty.
                 If Not delayPanelDraw Then
@@ -190,7 +190,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
             Private Sub OnBeforeRetrievePicture(ByVal pictureIndex As Integer, ByVal picture As CachedPicture)
 
-                picture.Image.SetImage(New OutputBitmap(Me))
+                picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) g.Clear(Colors.Default.BackColor)))
             End Sub
 
             Private Sub RetrievePictures()
@@ -250,7 +250,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ' so no repaint is requested for them.
                 If pictureIndex >= headerFileCount Then Return False
                 If headerFiles(pictureIndex).File Is Nothing Then Return False
-                picture.Image.SetImage(New OutputBitmap(Me))
+                picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) PaintPicture(g, pictureIndex, picture)))
                 Return True
             End Function
 

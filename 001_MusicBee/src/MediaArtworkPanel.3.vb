@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
                     '*** End drawing background
 
-                    Dim showIcon = Array.IndexOf(Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields, Media.TagCode.Genre) <> -1
+                    Dim showIcon = Array.IndexOf(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields, Media.TagCode.Genre) <> -1
 
                     ' check for a genre color
                     '*** get genre color
@@ -171,7 +171,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         line1Rect.Width -= Display.DpiScaledPx(16)
                     End If
 
-                    Dim text = file(Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.TitleField)
+                    Dim text = file(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.TitleField)
                     If text.Length = 0 Then text = file.DerivedTitle
                     Dim textWidth = TextRenderer.MeasureText(g, text, line1Font, line1Rect.Size, TextFormatFlags.NoPrefix).Width
                     ' Measured against the shrunk line1Rect. OnMouseMove only starts the hover
@@ -206,8 +206,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' The artist (if ShowArtist) and the non-empty extra fields are joined
                         ' with ";  ". Empty fields are skipped so no separators double up.
                         Dim line2Text = If(Cells(index).ShowArtist, file(Media.TagCode.Artist), "")
-                        For i = 0 To Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields.Length - 1
-                            Dim col = Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields(i)
+                        For i = 0 To MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields.Length - 1
+                            Dim col = MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields(i)
                             Dim t = file(col)
                             If t.Length > 0 Then
                                 If line2Text.Length > 0 Then line2Text &= ";  "
@@ -479,7 +479,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
                                 Using g = parent.CreateGraphics()
                                     Dim action = New MethodInvoker(Sub()
-                                                                       DrawAlbumRating(g)
+                                                                       DrawAlbumRating(g, albumFile, rect, albumRatingActive)
                                                                    End Sub)
 
                                     'mouse enter

@@ -115,7 +115,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             End Enum
 
             Private ReadOnly parent As MediaArtworkPanel
-            Private Settings As ArtworkPanelSettings
+            Public Settings As ArtworkPanelSettings
             Private expandedPanel As ExpandedAlbumPanel
             Private sourceFiles As MediaFile() = {}
             Private headerFiles As GroupedFile() = {}
@@ -154,11 +154,56 @@ Partial Friend NotInheritable Class MusicBeeMain
             Private lastMouseDoubleClickPos As Point
             Private lastExpandedPanelOpenedTicks As Long
             Private dragStartMousePos As Point
-            Private rightClickedFiles As List(Of MediaFile)
+            Private rightClickedFiles As MediaFile()
             Private rightClickedIndex As Integer = -1
             Private displayRating As Double = -1
             Private textSearchValue As String = ""
             Private textSearchLastKeyPressTime As Long
+
+            ''' <summary>
+            ''' Paints the grid (DrawGridPanel's painter): the cached pictures first to last that
+            ''' clipRect touches (all with an empty clipRect), their text, the selection frames and
+            ''' the expanded album panel.
+            ''' </summary>
+            Private Sub PaintGrid(g As Graphics, first As Integer, last As Integer, clipRect As Rectangle)
+                g.Clear(Colors.Default.BackColor)
+                Dim panelFocused As Boolean = Focused
+                For i As Integer = first To Math.Min(last, headerFileCount - 1)
+                    Dim bounds As Rectangle = GetPictureAndTextBounds(i)
+                    If Not clipRect.IsEmpty AndAlso Not bounds.IntersectsWith(clipRect) Then Continue For
+                    Dim picture As CachedPicture = Nothing
+                    SyncLock pictureCache
+                        pictureCache.TryGetValue(i, picture)
+                    End SyncLock
+                    If picture IsNot Nothing Then
+                        If clipRect.IsEmpty Then picture.DrawImage(g, bounds.Location) Else picture.DrawImage(g, bounds.Location, clipRect)
+                    End If
+                    If headerFiles(i).File IsNot Nothing AndAlso Not Settings.Layout.OverlayTextOnPicture Then
+                        DrawAlbumText(g, headerFiles(i), New Point(bounds.X, bounds.Y + If(Settings.Layout.FitPicturesToPanel, pictureSizePx, pictureSizePx + textGapY)), False)
+                    End If
+                    If selectedIndexLookup.Contains(i) Then DrawPictureSelectedFrame(g, i, True, panelFocused, clipRect)
+                Next
+                If expandedPanel.Active Then expandedPanel.DrawPanel(g, clipRect)
+            End Sub
+
+            ''' <summary>
+            ''' Paints the picture of the group at pictureIndex into its cache entry: the artwork
+            ''' (or the unknown album image) scaled into the square, bottom aligned, centred when
+            ''' the text is centred. ArtworkBounds keeps where it landed for the selection frame.
+            ''' </summary>
+            Private Sub PaintPicture(g As Graphics, pictureIndex As Integer, picture As CachedPicture)
+                g.Clear(Colors.Default.BackColor)
+                Dim artwork As Bitmap = pictureCacheManager.GetPicture(pictureIndex, pictureSizePx, Settings.Layout.FitPicturesToPanel)
+                If artwork Is Nothing Then artwork = UnknownAlbumImage
+                If artwork Is Nothing Then Return
+                Dim width As Integer = pictureSizePx, height As Integer = pictureSizePx
+                If artwork.Width > artwork.Height Then height = artwork.Height * pictureSizePx \ artwork.Width Else width = artwork.Width * pictureSizePx \ artwork.Height
+                Dim x As Integer = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureTextAlign = ContentAlignment.MiddleCenter, (pictureSizePx - width) \ 2, 0)
+                picture.ArtworkBounds = New Rectangle(x, pictureSizePx - height, width, height)
+                g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
+                g.DrawImage(artwork, picture.ArtworkBounds)
+                picture.Ready = True
+            End Sub
 
             ''' <summary>Draws the album rating under the mouse (snapped) or the displayed rating.</summary>
             Private Sub RenderStarRating(g As Graphics)
@@ -174,7 +219,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Public Allowed As Boolean
                 Public Cells As ExpandedPanelCell() = {}
                 Public Files As MediaFile() = {}
-                Public ReadOnly SelectedIndices As New List(Of Integer)
+                Public SelectedIndices As New List(Of Integer)
                 Public LastActiveIndex As Integer = -1
                 Public ArtistPanelShown As Boolean
                 Public ArtistPanelSelectedIndex As Integer = -1
@@ -234,7 +279,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private albumNameRect As Rectangle
                 Private albumArtistRect As Rectangle
                 Private artistNameRect As Rectangle
-                Private artistNameSize As Size
+                Private artistNameSize As Integer
                 Private albumRatingRect As Rectangle
                 Private albumPlayRect As Rectangle
                 Private closeRect As Rectangle
@@ -269,12 +314,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private artistAlbumPointer As Win32.GdiBitmap
                 Private backgroundBuffer As Bitmap
                 Private backgroundBlurBuffer As Bitmap
-                Private closeButtonDrawingBuffer As Bitmap
-                Private speakerDrawingBuffer As Bitmap
-                Private flipImage As Bitmap
+                Private Shared closeButtonDrawingBuffer As Bitmap
+                Private Shared speakerDrawingBuffer As Bitmap
+                Private Shared flipImage As Bitmap
                 Private flipImageSize As Integer
-                Private loveImage As Bitmap
-                Private banImage As Bitmap
+                Private Shared loveImage As Bitmap
+                Private Shared banImage As Bitmap
                 ' artist panel (the artist's albums above the tracks)
                 Private artistPanelHeaderFiles As New List(Of MediaFile)
                 Private artistPanelCachedPictures As New List(Of Win32.GdiBitmap)
@@ -326,22 +371,6 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End Using
                 End Sub
 
-                ''' <summary>Draws the artist's albums: each picture with its album and year below.</summary>
-                Private Sub DrawArtistPanel(g As Graphics)
-                    g.Clear(artistPanelBg)
-                    Dim x As Integer = artistPanelLeftMargin
-                    For n As Integer = artistPanelScrollOffset To Math.Min(artistPanelHeaderFiles.Count, artistPanelScrollOffset + CInt(Math.Truncate(artistPanelMaxPictures))) - 1
-                        Dim file As MediaFile = artistPanelHeaderFiles(n)
-                        If n < artistPanelCachedPictures.Count AndAlso artistPanelCachedPictures(n) IsNot Nothing Then artistPanelCachedPictures(n).Render(g, New Point(x, 0))
-                        Dim titleRect As New Rectangle(x, artistPanelPictureSize + Display.DpiScaledPx(4), artistPanelPictureSize, artistPanelTrackFontHeight)
-                        TextRenderer.DrawText(g, If(file.AlbumHasValue, file(TagCode.Album), Localisation.GetTranslation("Main.msg.UnAl", "Unknown Album")), artistPanelTrackFont, titleRect, artistPanelFg, artistPanelBg, TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix)
-                        titleRect.Y += titleRect.Height
-                        titleRect.Height = Display.GetFontHeight(artistPanelAlbumYearFont)
-                        TextRenderer.DrawText(g, file(TagCode.YearOnly), artistPanelAlbumYearFont, titleRect, artistPanelFg, artistPanelBg, TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix)
-                        x += artistPanelPictureSize + artistPanelColumnSpacing
-                    Next
-                End Sub
-
                 ''' <summary>
                 ''' Runs on fileArtworkLoader: makes thumbnails of all pictures of the album file
                 ''' and shows them when done.
@@ -352,7 +381,6 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Dim file As MediaFile = albumFile
                         If file Is Nothing Then Return
                         For Each picture As Picture In file.GetPictures()
-                            If picture.Data Is Nothing Then Continue For
                             Using stream As New IO.MemoryStream(picture.Data.ToArray()), image As Image = Image.FromStream(stream)
                                 Dim thumb As New Win32.GdiBitmap(New Size(fileArtworkThumbSize, fileArtworkThumbSize))
                                 thumb.SetImage(Sub(tg As Graphics) tg.DrawImage(image, New Rectangle(0, 0, fileArtworkThumbSize, fileArtworkThumbSize)))
@@ -366,6 +394,16 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ErrorHandler.LogError(ex)
                     End Try
                 End Sub
+
+                ''' <summary>
+                ''' The part of a buffer drawn at rect that clipRect (empty: all) covers, in the
+                ''' buffer's own coordinates.
+                ''' </summary>
+                Private Shared Function GetBufferArea(rect As Rectangle, clipRect As Rectangle) As Rectangle
+                    Dim area As Rectangle = If(clipRect.IsEmpty, rect, Rectangle.Intersect(rect, clipRect))
+                    area.Offset(-rect.X, -rect.Y)
+                    Return area
+                End Function
 
                 ''' <summary>Shows the artist's page: the music explorer for artist.</summary>
                 Private Sub OpenArtistPage(artist As String)

@@ -353,7 +353,7 @@ NextTagValue:
                     Dim playlist As SmartPlaylist = DirectCast(Settings.ContentSourceFolder, SmartPlaylist)
                     ' A smart playlist whose limit is selected by sort order gets no override and
                     ' keeps None.
-                    playlist.SortOverride = If(playlist.Query.LimitEnabled AndAlso playlist.Query.LimitSelectedBy = LimitSelectedBy.SortOrder, DefinedSortOrder.None, value)
+                    playlist.SortOverride = If(playlist.Query.LimitEnabled AndAlso playlist.Query.LimitSelectedBy = QueryLimitBy.SortOrder, DefinedSortOrder.None, value)
                     playlist.SortingFields = New FieldSortOrder() {}
                     playlist.Save()
                 Else

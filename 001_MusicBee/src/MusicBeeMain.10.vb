@@ -390,10 +390,13 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                     Me.Image = picture
                 End Sub
                 Public Sub DrawImage(g As Graphics, pt As Point)
-                    Image.Render(g, New Rectangle(pt.X, pt.Y, Image.Width, Image.Height), New Point)
+                    Image.Render(g, pt)
                 End Sub
                 Public Sub DrawImage(g As Graphics, pt As Point, clipRect As Rectangle)
-                    Image.Render(g, New Rectangle(pt.X, pt.Y, Image.Width, Image.Height), clipRect)
+                    Dim state As Drawing2D.GraphicsState = g.Save()
+                    g.SetClip(clipRect)
+                    Image.Render(g, pt)
+                    g.Restore(state)
                 End Sub
             End Class
             Partial Private Structure ExpandedPanelCell

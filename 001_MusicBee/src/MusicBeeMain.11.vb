@@ -25,7 +25,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Public ReadOnly Property SelectedPictureIndex As Integer
                     Get
                         ' Unless all artwork is shown, this is 0 whatever index is stored.
-                        If Not Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowAllArtwork Then Return 0
+                        If Not MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowAllArtwork Then Return 0
                         Return Me.fileArtworkSelectedIndex
                     End Get
                 End Property
@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim cc As Single
                     cc = Display.DpiScale
                     Dim cd As Integer
-                    cd = CType(parent, Controls.Panel).Width - Settings.GuiSettings.VerticalScrollBarWidth
+                    cd = CType(parent, Controls.Panel).Width - MusicBee.Settings.GuiSettings.VerticalScrollBarWidth
                     ' lastFocusedTicks is stamped only when the parent gains focus between calls.
                     If parent.Focused AndAlso Not MyClass.isFocused Then
                         MyClass.lastFocusedTicks = DateTime.UtcNow.Ticks
@@ -88,7 +88,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     cg = Not MyClass.ArtistPanelShown
                     Media.Library.Stats.SynchroniseCounters()
                     ' A fixed picture gap also disables album artwork.
-                    MyClass.disableAlbumArtwork = Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork OrElse parent.Settings.Layout.FixedPictureGap <> 0
+                    MyClass.disableAlbumArtwork = MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork OrElse parent.Settings.Layout.FixedPictureGap <> 0
                     Me.SetTracks(parent.SelectedPanelFiles, cg)
                     ' Hit rectangles are cleared so that areas not laid out this time cannot
                     ' respond.
@@ -180,12 +180,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 Me.SetColors(Nothing)
                                 ' Without auto colour, or when the theme gives no expanded-panel
                                 ' back colour, the strip uses the panel's own bg and fg.
-                                If Not Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor OrElse Settings.CurrentTheme.Colors.ExpandedPanel.Default.BackColor.IsEmpty Then
+                                If Not MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor OrElse MusicBee.Settings.CurrentTheme.Colors.ExpandedPanel.Default.BackColor.IsEmpty Then
                                     MyClass.artistPanelBg = bg
                                     MyClass.artistPanelFg = fg
                                 Else
-                                    MyClass.artistPanelBg = Settings.CurrentTheme.Colors.ExpandedPanel.Default.BackColor
-                                    MyClass.artistPanelFg = Settings.CurrentTheme.Colors.ExpandedPanel.Default.ForeColor
+                                    MyClass.artistPanelBg = MusicBee.Settings.CurrentTheme.Colors.ExpandedPanel.Default.BackColor
+                                    MyClass.artistPanelFg = MusicBee.Settings.CurrentTheme.Colors.ExpandedPanel.Default.ForeColor
                                 End If
                                 ' The pointer bitmap is made once and is 2n - 1 wide by n high,
                                 ' where n is 13 scaled pixels. The odd width centres the tip, for
@@ -205,7 +205,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             MyClass.artistPanelHeight = MyClass.lineHeight
                             ' ignoreArtistPanel keeps the strip's current image.
                             If Not ignoreArtistPanel Then
-                                MyClass.artistPanel.SetImage(New Win32.BitmapGraphicHandler(AddressOf Me.DrawArtistPanel))
+                                MyClass.artistPanel.SetImage(New Win32.BitmapGraphicHandler(AddressOf Me.ExpandedCreate))
                             End If
                             ' Below the strip, the album panel is laid out only when an album in
                             ' the strip has been opened.
@@ -227,7 +227,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         RefreshConditionalHighlightParameters()
                         ' Artwork is only needed for the cover or for auto colours, so it is
                         ' skipped when both are off.
-                        If MyClass.disableAlbumArtwork AndAlso Not Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor AndAlso MyClass.ArtistPanelShown Then
+                        If MyClass.disableAlbumArtwork AndAlso Not MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor AndAlso MyClass.ArtistPanelShown Then
                             ck = Nothing
                         ElseIf Me.fileArtworkSelectedIndex = 0 Then
                             ck = Media.AlbumArtworkManager.ThumbCache.GetPicture(Me.albumFile, PictureSize.Large)
@@ -247,7 +247,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             End If
                             ' A solid background is used without artwork or auto colour, when
                             ' gradients are disabled, or before Vista.
-                            MyClass.useSolidBg = (artwork Is Nothing OrElse Not Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor) Or Settings.GuiSettings.DisableGradientColors OrElse Settings.EnvironmentSettings.OsVersion < EnvironmentSettings.OsVersion.Vista
+                            MyClass.useSolidBg = (artwork Is Nothing OrElse Not MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor) Or MusicBee.Settings.GuiSettings.DisableGradientColors OrElse MusicBee.Settings.EnvironmentSettings.OsVersion < EnvironmentSettings.OsVersion.Vista
                             ' With no cover, widths and heights are 0. The text then starts at 12
                             ' pixels and the track list gets the whole width.
                             If artwork Is Nothing OrElse MyClass.disableAlbumArtwork Then
@@ -276,13 +276,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 MyClass.minimalAlbumTracksHeight = MyClass.albumCoverHeight
                             End If
                             Dim cz As Font
-                            cz = If(Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont Is Nothing, Fonts.Big5Bold, Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont)
+                            cz = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont Is Nothing, Fonts.Big5Bold, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont)
                             Dim cy As Font
-                            cy = If(Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont Is Nothing, Fonts.Big3, Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont)
-                            MyClass.subHeaderFont = If(Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont Is Nothing, Fonts.BigItalicBold, Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont)
-                            MyClass.line1Font = If(Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont Is Nothing, Fonts.Big, Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont)
+                            cy = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont Is Nothing, Fonts.Big3, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont)
+                            MyClass.subHeaderFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont Is Nothing, Fonts.BigItalicBold, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont)
+                            MyClass.line1Font = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont Is Nothing, Fonts.Big, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont)
                             MyClass.line1FontHeight = Display.GetFontHeight(MyClass.line1Font)
-                            MyClass.line2Font = If(Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line2TextFont Is Nothing, Fonts.Small2, Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line2TextFont)
+                            MyClass.line2Font = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line2TextFont Is Nothing, Fonts.Small2, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line2TextFont)
                             MyClass.line2FontHeight = Display.GetFontHeight(MyClass.line2Font)
                             Dim da As Integer
                             da = If(MyClass.useSolidBg, 6, 10)
@@ -310,10 +310,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                             ' ceb is the minimum track column width. It adds 23 for love or
                             ' rating, 30 more for rating, and 20 when artwork is disabled.
                             ceb = Display.GetFontScaledWidth(310)
-                            If Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove OrElse Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then
+                            If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove OrElse MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then
                                 ceb += Display.DpiScaledPx(23)
                             End If
-                            If Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then
+                            If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then
                                 ceb += Display.DpiScaledPx(30)
                             End If
                             If MyClass.disableAlbumArtwork Then
@@ -434,8 +434,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                             MyClass.trackColumnWidth = cv \ MyClass.trackListColumns
                             Dim cbd As Integer
                             cbd = Display.GetFontScaledWidth(450)
-                            If Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove Then cbd += Display.DpiScaledPx(20)
-                            If Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then cbd += Display.DpiScaledPx(40)
+                            If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove Then cbd += Display.DpiScaledPx(20)
+                            If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then cbd += Display.DpiScaledPx(40)
                             If MyClass.trackColumnWidth > cbd Then MyClass.trackColumnWidth = cbd
                             ' The panel grows to hold the track list plus padding.
                             If pce + MyClass.trackListBottomPadding + MyClass.bottomMargin > MyClass.lineHeight Then MyClass.lineHeight = pce + MyClass.trackListBottomPadding + MyClass.bottomMargin
@@ -504,12 +504,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                             End If
                             MyClass.albumPanelArea = New Rectangle(0, MyClass.artistPanelHeight, cd, MyClass.lineHeight)
                             MyClass.albumPanel.SetDisplayArea(New Size(cd, MyClass.lineHeight))
-                            MyClass.albumPanel.SetImage(New Win32.BitmapGraphicHandler(AddressOf Me.DrawAlbumPanel))
+                            MyClass.albumPanel.SetImage(New Win32.BitmapGraphicHandler(AddressOf Me.DrawExpandedAlbum))
                         End Using
                         ' The background loader runs only when all artwork is shown, the cover was
                         ' placed and the file has more than one picture. Any previous loader is
                         ' aborted first.
-                        If Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowAllArtwork AndAlso Not MyClass.albumPictureBounds.IsEmpty AndAlso MyClass.albumFile.Artwork.Count > 1 Then
+                        If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowAllArtwork AndAlso Not MyClass.albumPictureBounds.IsEmpty AndAlso MyClass.albumFile.Artwork.Count > 1 Then
                             If MyClass.fileArtworkLoader IsNot Nothing Then MyClass.fileArtworkLoader.Abort()
                             MyClass.fileArtworkLoader = New Threading.Thread(AddressOf LoadFileArtwork)
                             MyClass.fileArtworkLoader.Start()

@@ -172,10 +172,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Sub DrawPanel(ByVal g As Graphics, Optional ByVal clipRect As Rectangle = Nothing)
                     Dim drawPt As Point = Me.Area.Location
                     If ArtistPanelShown Then
-                        Dim rect As New Rectangle(drawPt, Me.artistPanel.Size)
+                        Dim rect As New Rectangle(drawPt, New Size(Me.Area.Width, Me.artistPanelHeight))
                         ' An empty clipRect means a full redraw.
                         If clipRect.IsEmpty OrElse rect.IntersectsWith(clipRect) Then
-                            Me.artistPanel.Render(g, rect, If(clipRect.IsEmpty, rect, clipRect))
+                            Me.artistPanel.Render(g, rect.Location, GetBufferArea(rect, clipRect))
                             Me.DrawPicturePointer(g)
                         End If
                         ' The album panel is drawn directly below the artist strip.
@@ -183,10 +183,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
 
                     If Not ArtistPanelShown OrElse Me.artistPanelShowAlbum Then
-                        Dim rect As New Rectangle(drawPt, Me.albumPanel.Size)
+                        Dim rect As New Rectangle(drawPt, Me.albumPanelArea.Size)
                         If clipRect.IsEmpty OrElse rect.IntersectsWith(clipRect) Then
 
-                            Me.albumPanel.Render(g, rect, If(clipRect.IsEmpty, rect, clipRect))
+                            Me.albumPanel.Render(g, rect.Location, GetBufferArea(rect, clipRect))
 
                             If Me.fileArtworkThumbs IsNot Nothing Then Me.DrawAlbumThumbs(g, drawPt)
 
@@ -352,7 +352,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private Sub RefreshConditionalHighlightParameters()
 
                     ' Rules are refreshed only when LastPlayed is one of the extra fields shown.
-                    If Array.IndexOf(PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields, TagCode.LastPlayed) <> -1 Then
+                    If Array.IndexOf(PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields, TagCode.FileLastPlayed) <> -1 Then
                         For i As Integer = 0 To HighlightingRulesManager.ActiveFileRules.Length - 1
                             HighlightingRulesManager.ActiveFileRules(i).Filter.RefreshConditionalParameters()
                         Next

@@ -52,10 +52,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                         End If
 
                         rect = GetAdjustedBounds(albumRatingRect)
-                        If Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating AndAlso e.Button = MouseButtons.Left Then
+                        If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating AndAlso e.Button = MouseButtons.Left Then
                             ' The hit area is widened 3 px sideways only. Clicks do nothing
                             ' while album ratings are calculated automatically.
-                            If Rectangle.Inflate(rect, 3, 0).Contains(e.Location) AndAlso Not Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings AndAlso Files.Length > 0 Then
+                            If Rectangle.Inflate(rect, 3, 0).Contains(e.Location) AndAlso Not MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings AndAlso Files.Length > 0 Then
                                 ' The last argument tells whether the album already carries a
                                 ' rating.
                                 Dim albumRating = StarRating.GetRatingAtPoint(rect.Location, e.Location, Files(0)(TagCode.RatingAlbum).Length > 0)
@@ -108,7 +108,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 ' love icon sits left of a 113 px gap, and the star rating
                                 ' sits left of the love icon.
                                 rect.X = rect.Right - Display.DpiScaledPx(113)
-                                If Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove Then
+                                If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove Then
                                     rect.X -= Display.IconSize + Display.DpiScaledPx(2)
                                     rect.Width = Display.IconSize - Display.DpiScaledPx(3)
                                     If rect.Contains(e.Location) AndAlso e.Button = MouseButtons.Left Then
@@ -126,7 +126,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                     rect.X += Display.DpiScaledPx(2)
                                 End If
 
-                                If Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then
+                                If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then
                                     rect.X -= Display.DpiScaledPx(10) + StarRating.FixedSize.Width + Display.DpiScaledPx(3)
                                     rect.Width = StarRating.FixedSize.Width + Display.DpiScaledPx(3) * 2
                                     If rect.Contains(e.Location) AndAlso e.Button = MouseButtons.Left Then
@@ -175,7 +175,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             If selectIndex <> lastClickedTrackIndex Then
                                 If ModifierKeys = Nothing Then lastClickedTrackIndex = selectIndex
                             Else
-                                If Not Settings.EnvironmentSettings.ApplicationLocked AndAlso Not Settings.GuiSettings.DisableInPlaceEditing AndAlso e.Button = MouseButtons.Left Then
+                                If Not MusicBee.Settings.EnvironmentSettings.ApplicationLocked AndAlso Not MusicBee.Settings.GuiSettings.DisableInPlaceEditing AndAlso e.Button = MouseButtons.Left Then
                                     ' Ticks are converted to milliseconds, for example
                                     ' 5,000,000 ticks \ 10,000 = 500 ms. A click within the
                                     ' double-click time of the panel gaining focus does not
@@ -282,7 +282,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         End If
                     End If
 
-                    lastMouseDownTicks = DateTime.UtcNow.Ticks
+                    parent.lastMouseDownTicks = DateTime.UtcNow.Ticks
                 End Sub
 
                 Public Sub OnMouseClick(ByVal e As MouseEventArgs)

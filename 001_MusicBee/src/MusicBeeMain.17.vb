@@ -71,6 +71,92 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Sub
     End Class
 
+    ''' <summary>The main panel view of radio stations: the track list with the radio's columns.</summary>
+    Private NotInheritable Class RadioPanel
+        Inherits MainMediaListView
+    End Class
+
+    ''' <summary>
+    ''' The A to Z bar beside the main panel: a click on a letter (or, while the main panel is
+    ''' sorted by year, on a year) goes to the first displayed file whose sort value starts with
+    ''' it.
+    ''' </summary>
+    Private NotInheritable Class AzJumpBarPanel
+        Inherits Control
+
+        Private values As String() = GetLetters()
+        Private yearField As TagCode = TagCode.None
+
+        Public Sub New()
+            SetStyle(ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint, True)
+            Font = Fonts.Small
+            Width = Display.DpiScaledPx(18)
+        End Sub
+
+        Private Shared Function GetLetters() As String()
+            Dim letters As New List(Of String) From {"#"}
+            For c As Integer = AscW("A"c) To AscW("Z"c)
+                letters.Add(ChrW(c))
+            Next
+            Return letters.ToArray()
+        End Function
+
+        ''' <summary>
+        ''' With enabled, the bar lists the decades of field in files instead of the letters.
+        ''' </summary>
+        Public Sub SetYearValues(enabled As Boolean, field As TagCode, files As MediaFile())
+            If Not enabled OrElse files Is Nothing Then
+                yearField = TagCode.None
+                values = GetLetters()
+            Else
+                yearField = field
+                Dim decades As New SortedSet(Of String)
+                For Each file As MediaFile In files
+                    Dim year As String = file(field)
+                    If year.Length >= 4 Then decades.Add(year.Substring(0, 3) & "0")
+                Next
+                values = decades.ToArray()
+            End If
+            Invalidate()
+        End Sub
+
+        Protected Overrides Sub OnPaint(e As PaintEventArgs)
+            e.Graphics.Clear(CurrentTheme.Colors.Panel.Body.Default.BackColor)
+            If values.Length = 0 Then Return
+            Dim itemHeight As Single = CSng(ClientSize.Height) / values.Length
+            For i As Integer = 0 To values.Length - 1
+                TextRenderer.DrawText(e.Graphics, values(i), Font, New Rectangle(0, CInt(i * itemHeight), ClientSize.Width, CInt(itemHeight)), CurrentTheme.Colors.Panel.Body.Default.ForeColor, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPrefix)
+            Next
+        End Sub
+
+        Protected Overrides Sub OnMouseClick(e As MouseEventArgs)
+            MyBase.OnMouseClick(e)
+            If values.Length = 0 OrElse currentTab Is Nothing Then Return
+            Dim index As Integer = Math.Min(values.Length - 1, Math.Max(0, e.Y * values.Length \ Math.Max(1, ClientSize.Height)))
+            Dim value As String = values(index)
+            Dim field As TagCode = If(yearField <> TagCode.None, yearField, TagCode.SortArtist)
+            Dim panel = TryCast(currentTab.MainPanel, IMainMediaFilePanel)
+            Dim grid = TryCast(currentTab.MainPanel, IMediaFileGrid)
+            If panel Is Nothing OrElse grid Is Nothing Then Return
+            For Each file As MediaFile In grid.GetDisplayedFiles()
+                Dim text As String = file(field)
+                Dim matches As Boolean
+                If value = "#" Then
+                    matches = text.Length > 0 AndAlso Not Char.IsLetter(text(0))
+                Else
+                    matches = text.StartsWith(value, StringComparison.OrdinalIgnoreCase)
+                End If
+                If matches Then
+                    panel.GotoFile(file)
+                    Return
+                End If
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>The window's A to Z bar, shown where the layout places ControlClassId.AzJumpBar.</summary>
+    Private Shared AzJumpBar As New AzJumpBarPanel
+
     ''' <summary>
     ''' The panel of the window that holds an element of classId, as the layout places it.
     ''' </summary>
@@ -115,6 +201,11 @@ Partial Friend NotInheritable Class MusicBeeMain
             Next
         End Sub
 
+        ''' <summary>A filter was picked: the list starts again at its top.</summary>
+        Public Sub OnFilterClicked() Implements IMainMediaFilePanel.OnFilterClicked
+            MyBase.Reset(True)
+        End Sub
+
         Private Sub IMainMediaFilePanel_GotoTop() Implements IMainMediaFilePanel.GotoTop
             GotoTop()
         End Sub
@@ -147,10 +238,6 @@ Partial Friend NotInheritable Class MusicBeeMain
         Partial Private NotInheritable Class MainMediaListViewGrid
             Inherits MediaListView.MediaListViewGrid
 
-            Partial Private NotInheritable Class MainMediaContextMenu
-                Inherits MediaListView.MediaListViewGrid.MediaContextMenu
-                Private searchInternetMenuItem As Controls.SearchInternetMenuItem
-            End Class
         End Class
     End Class
 

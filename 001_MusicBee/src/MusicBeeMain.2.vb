@@ -40,10 +40,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                 headerMenu.SortByMenuItem.Visible = pictureGroupBy = PictureFileGrouping.Album
 
                 Select Case filter
-                    Case MenuItemFilter.All, MenuItemFilter.PanelConfigParentItem
+                    Case MenuItemFilter.HeaderParentAndChildItems, MenuItemFilter.PanelConfigParentItem
                         ' For the panel configuration parent, the header toggle is added only
                         ' while the header is hidden. The full menu always includes it.
-                        If filter = MenuItemFilter.All OrElse Not HeaderVisible Then
+                        If filter = MenuItemFilter.HeaderParentAndChildItems OrElse Not HeaderVisible Then
                             toggleHeaderMenuItem.HeaderVisible = MusicBeeMain.GetHeaderBarVisible(ControlClassId.MainContent)
                             menuItems.AddRange({toggleHeaderMenuItem, toggleHeaderSeparator})
                         End If
@@ -424,7 +424,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Sub
 
         Private Sub OnArtistLinkClicked(artistName As String)
-            RaiseEvent ArtistLinkClicked(artistName)
+            RaiseEvent ArtistLinkClicked(Me, artistName)
         End Sub
 
         Public Sub OnFilterClicked() Implements IMainMediaFilePanel.OnFilterClicked

@@ -73,10 +73,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                 End If
 
                 Select Case filter
-                    Case MenuItemFilter.All, MenuItemFilter.PanelConfigParentItem
+                    Case MenuItemFilter.HeaderParentAndChildItems, MenuItemFilter.PanelConfigParentItem
                         ' For the panel-config parent item, the header toggle is offered only
                         ' while the header is hidden, so the user can show it again.
-                        If filter = MenuItemFilter.All OrElse Not HeaderVisible Then
+                        If filter = MenuItemFilter.HeaderParentAndChildItems OrElse Not HeaderVisible Then
                             toggleHeaderMenuItem.HeaderVisible = GetHeaderBarVisible(ControlClassId.MainContent)
                             itemList.AddRange(New ToolStripItem() {toggleHeaderMenuItem, toggleHeaderSeparator})
                         End If
@@ -554,8 +554,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.ComparableName = comparableName
             End Sub
             Public ReadOnly Property File As MediaFile
-            Public ReadOnly Property SourceIndex As Integer
-            Public ReadOnly Property Count As Integer
+            Public Property SourceIndex As Integer
+            Public Property Count As Integer
             Public ReadOnly Property GroupId As String
             Public ReadOnly Property ComparableName As String
             Public ReadOnly Property EndIndex As Integer

@@ -201,13 +201,13 @@ Partial Friend NotInheritable Class MusicBeeMain
 			Private Sub SetLayout(resetScale As Boolean)
 				Select Case Me.pictureGroupBy
 					Case PictureFileGrouping.Artist, PictureFileGrouping.SortArtist, PictureFileGrouping.AlbumArtist, PictureFileGrouping.SortAlbumArtist, PictureFileGrouping.Composer, PictureFileGrouping.SortComposer
-						Me.templateLines(0) = New Media.NamingConvention(New Media.NamingRule(Media.TagCode.None))
+						Me.templateLines(0) = New Media.NamingConvention({New Media.NamingRule(Media.TagCode.None)})
 						' Hiding the album count drops the second caption line.
-						Me.templateLines(1) = If(Me.Settings.Layout.HideAlbumCount, Nothing, New Media.NamingConvention(New Media.NamingRule(Media.TagCode.None)))
+						Me.templateLines(1) = If(Me.Settings.Layout.HideAlbumCount, Nothing, New Media.NamingConvention({New Media.NamingRule(Media.TagCode.None)}))
 						Me.templateLines(2) = Nothing
 						Me.templateLines(3) = Nothing
 					Case PictureFileGrouping.File
-						Me.templateLines(0) = New Media.NamingConvention(New Media.NamingRule(Media.TagCode.FileName))
+						Me.templateLines(0) = New Media.NamingConvention({New Media.NamingRule(Media.TagCode.FileName)})
 						Me.templateLines(1) = Nothing
 						Me.templateLines(2) = Nothing
 						Me.templateLines(3) = Nothing
@@ -217,7 +217,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 								Me.templateLines(i) = Nothing
 							Else
 								Me.templateLines(i) = New Media.NamingConvention()
-								Me.templateLines(i).SetRules(New Media.NamingRule(Me.Settings.Layout.Field(i)))
+								Me.templateLines(i).SetRules({New Media.NamingRule(Me.Settings.Layout.Field(i))})
 								' The last rating field among the four lines becomes the album
 								' rating field. With none, the previous value stays.
 								If Media.Fields.GetDataType(Me.Settings.Layout.Field(i)) = DataType.Rating Then Me.albumRatingField = Me.Settings.Layout.Field(i)
@@ -453,7 +453,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 					Me.ResizePictures(Me.GetSmallImageSize(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale), rebuildCache OrElse MusicBee.Settings.EnvironmentConfiguration.CachedArtworkImageSize = 0)
 					' At the smallest scales, captions are trimmed by character instead of by
 					' word.
-					Me.renderer.Initialise(Me.templateLines, Me.lineFont, Me.Settings.Layout.Contrast, Me.pictureSizePx, Me.Settings.Layout.MergeFields, If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale < 0.21, TextTrimStyle.TrimCharacter, TextTrimStyle.TrimWord), Me.Settings.Layout.FitPicturesToPanel)
+					Me.renderer.Initialise(Me.templateLines, Me.lineFont, Me.Settings.Layout.Contrast, Me.pictureSizePx, Me.Settings.Layout.MergeFields, If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale < 0.21, TextTrimStyle.EndEllipsis, TextTrimStyle.WordEllipsis), Me.Settings.Layout.FitPicturesToPanel)
 					If Me.Settings.Layout.FitPicturesToPanel Then
 						Me.pictureColumnPadding = Display.DpiScaledPx(3)
 						' Text overlaid on the picture needs no extra row height.

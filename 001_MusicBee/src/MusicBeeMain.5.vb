@@ -585,7 +585,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 						Next
 						' The two duration forms are delimited by null characters in the returned
 						' text.
-						Return StringHelper.GetCountPrompt(If(Me.pictureGroupBy = PictureFileGrouping.Track, ItemType.AllFiles, If(Me.pictureGroupBy = PictureFileGrouping.File, ItemType.File, ItemType.AllTracks)), unfilteredSelItems) & Localisation.Separator & StringHelper.FileSizeToString(fileSize) & Localisation.Separator & vbNullChar & Duration.ToString(fileDuration, TimeFormatFlags.HoursFormat) & vbNullChar & Duration.ToString(fileDuration, TimeFormatFlags.Rounded)
+						Return StringHelper.GetCountPrompt(If(Me.pictureGroupBy = PictureFileGrouping.Track, ItemType.File, If(Me.pictureGroupBy = PictureFileGrouping.File, ItemType.File, ItemType.Item)), unfilteredSelItems) & Localisation.Separator & StringHelper.FileSizeToString(fileSize) & Localisation.Separator & vbNullChar & Duration.ToString(fileDuration, TimeFormatFlags.HoursFormat) & vbNullChar & Duration.ToString(fileDuration, TimeFormatFlags.Rounded)
 					ElseIf selDuration = 0 Then
 						Return Me.selectedPrompt & StringHelper.GetCountPrompt(ItemType.Album, selItems)
 					Else

@@ -416,7 +416,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Return False
             End Function
 
-            Public Function GotoNextFile(delta As Integer) As Boolean Implements ISelectablePanel.GotoNextFile
+            Public Function GotoNextFile(delta As Integer) As Boolean
                 If expandedPanel.Active Then Return expandedPanel.GotoNextFile(delta)
                 Return False
             End Function
@@ -635,7 +635,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
             Public Overrides Sub SetFileSummary()
                 ' ensure this doesn't get called if playlist tracks panel is a swap control and currently disposed
-                If TypeOf parent.Parent Is TagManagerPanel AndAlso parent.Parent.Parent Is Nothing Then Return
+                If parent.ClassId = ControlClassId.TagManager AndAlso parent.Parent Is Nothing Then Return
                 If SourceFiles Is Nothing Then
                     SetStatusSummaryText("")
                 Else

@@ -290,7 +290,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             End If
                             fontHeightValue(i) = (StarRating.FixedSize.Height + Display.DpiScaledPx(6))
                             height += (StarRating.FixedSize.Height + Display.DpiScaledPx(6))
-                        ElseIf i = 1 AndAlso line.Rules.Length = 1 AndAlso CType(line.Rules(0).Field, MetaDataType) = 0 Then
+                        ElseIf i = 1 AndAlso line.Rules.Length = 1 AndAlso line.Rules(0).Field = TagCode.None Then
                             validLineCount += 1
                             forceEndWrap(i) = True
                             Me.fontHeightValue(i) = Display.SmallFontHeight
@@ -420,7 +420,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 ' carry must still be drawn.
                                 If String.IsNullOrEmpty(text2) AndAlso String.IsNullOrEmpty(text1) Then Continue For
                                 Dim font2 As Font = Me.font(i)
-                                If i = 1 AndAlso nc.Rules.Length = 1 AndAlso CType(nc.Rules(0).Field, MetaDataType) = 0 Then
+                                If i = 1 AndAlso nc.Rules.Length = 1 AndAlso nc.Rules(0).Field = TagCode.None Then
                                     Select Case MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureTextAlign
                                     End Select
                                     ' The count text comes from the rule text set by the group

@@ -161,7 +161,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 panels(i) = Nothing
             End If
         Next
-        mainWindow.Controls.Remove(mainWindow.playerControls)
+        mainWindow.Controls.Remove(mainWindow.playerHost)
         mainWindow.playerControls.Dispose()
         mainWindow.Controls.Remove(mainWindow.statusBar)
         mainWindow.Controls.Remove(mainWindow.mainMenu)
@@ -193,7 +193,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Next
     End Sub
 
-    Public Shared Sub ReloadPodcastsPanel(state As PanelState)
+    Public Shared Sub ReloadPodcastsPanel(state As ContentState)
         If currentTab IsNot Nothing AndAlso currentTab.ContentLocation.Type = ContentType.Podcast Then LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, state, state Is Nothing)
     End Sub
 
@@ -215,7 +215,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>The main window closes: the state of the tabs is kept for the next start.</summary>
     Public Shared Sub OnApplicationClosing()
-        If currentTab IsNot Nothing Then currentTab.SaveContentState()
+        If currentTab IsNot Nothing Then currentTab.SaveContentState(True)
         If mainWindow IsNot Nothing AndAlso mainWindow.WindowState = FormWindowState.Normal Then PanelConfiguration.MainForm.NormalStateBounds = mainWindow.Bounds
         If mainWindow IsNot Nothing Then PanelConfiguration.MainForm.WindowState = mainWindow.WindowState
         PanelConfiguration.MainForm.InitialTabIndex = Math.Max(0, tabs.IndexOf(currentTab))
@@ -283,7 +283,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' <summary>Shows the list the playing track was started from (its playlist or the now playing list).</summary>
     Public Shared Sub LocateNowPlayingAtSource()
         If Player.CurrentMedia Is Nothing Then Return
-        Dim source As ContentLocation = PlayManager.NowPlayingListOrigin
+        Dim source As ContentLocation = PlayManager.PlaylistOrigin
         If source.IsEmpty Then source = New ContentLocation(ContentType.NowPlaying)
         LoadCurrentTab(source, False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
         DirectCast(currentTab.MainPanel, IMainMediaFilePanel).GotoFile(Player.CurrentMedia)
@@ -369,7 +369,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         mainWindow.SuspendLayout()
         mainWindow.mainMenu.Visible = Not fullscreen
         mainWindow.statusBar.Visible = Not fullscreen AndAlso LayoutConfiguration.ShowStatusBar
-        mainWindow.playerControls.Visible = Not fullscreen
+        mainWindow.playerHost.Visible = Not fullscreen
         For Each container As Panel In panels
             If container IsNot Nothing Then container.Visible = Not fullscreen
         Next

@@ -148,7 +148,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Public ContentLocation As ContentLocation
         Public ParentContentLocation As ContentLocation
         Public ContentView As ContentView
-        Public IsLayoutPredefined As Boolean
+        Private layoutPredefined As Boolean
         Public IsDrillDownOfMainContent As Boolean
         Public LibraryFilterName As String
         Public CustomSearchFilter As Query
@@ -156,17 +156,16 @@ Partial Friend NotInheritable Class MusicBeeMain
         Public ArtworkPanelParentGroupBy As PictureFileGrouping
         Public ReadOnly PanelsDisplayState(11) As PanelDisplayState
         Public MainPanel As Control
-        Public PredefinedViewContainer As Control
         Public PlaylistManager As Control
         Public SourceFiles As MediaFile() = {}
-        Public SavedState As PanelState
+        Public SavedState As ContentState
         Public ReadOnly History As New List(Of ContentLocation)
         Public HistoryIndex As Integer = -1
 
         Public Sub New(config As InitialTabConfiguration)
             ContentLocation = config.ContentLocation
             ContentView = config.View
-            IsLayoutPredefined = Not config.IsCustomView
+            layoutPredefined = Not config.IsCustomView
             LibraryFilterName = config.LibraryFilterName
             CustomSearchFilter = config.SearchQueryFilter
             Array.Copy(LayoutConfiguration.ArtworkPictureGrouping, ArtworkPanelGroupBy, ArtworkPanelGroupBy.Length)
@@ -179,11 +178,31 @@ Partial Friend NotInheritable Class MusicBeeMain
             Return state = PanelDisplayState.Hide OrElse state = PanelDisplayState.HideAutoOpen
         End Function
 
-        ''' <summary>Keeps the main panel's scroll and selection for when the tab is shown again.</summary>
-        Public Sub SaveContentState()
+        ''' <summary>True while the tab shows a view of the content's own (not a custom view).</summary>
+        Public Function IsLayoutPredefined() As Boolean
+            Return layoutPredefined AndAlso ContentView.CustomViewName Is Nothing
+        End Function
+
+        ''' <summary>
+        ''' The playlist that keeps the view of a playlist tab (its fields, sort and grouping), or
+        ''' Nothing for other content. forSaving asks only for a predefined layout's container.
+        ''' </summary>
+        Public Function PredefinedViewContainer(forSaving As Boolean) As PlaylistInfo
+            If ContentLocation.Type <> ContentType.Playlist Then Return Nothing
+            If forSaving AndAlso Not IsLayoutPredefined() Then Return Nothing
+            Return Library.Playlists.GetPlaylist(ContentLocation.Url)
+        End Function
+
+        ''' <summary>
+        ''' Keeps what the tab shows, its search and the main panel's scroll (and selection when
+        ''' saveSelection) for when the tab is shown again; returns that state.
+        ''' </summary>
+        Public Function SaveContentState(saveSelection As Boolean) As ContentState
             Dim panel = TryCast(MainPanel, IMainMediaFilePanel)
-            If panel IsNot Nothing Then SavedState = panel.GetState(True)
-        End Sub
+            Dim panelState As PanelState = If(panel Is Nothing, Nothing, panel.GetState(Not saveSelection))
+            SavedState = New ContentState(ContentLocation, ContentView, Nothing, -1, TagCode.None, Nothing, Nothing, CustomSearchFilter, panelState, False)
+            Return SavedState
+        End Function
     End Class
 
     ''' <summary>
@@ -195,6 +214,56 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         Public Sub New(parent As Control)
             MyBase.New(parent, ControlClassId.PlayerMain)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' The control that hosts the player controls: it paints them and passes the mouse on, and
+    ''' gives them its size.
+    ''' </summary>
+    Private NotInheritable Class PlayerControlsHost
+        Inherits Control
+
+        Public Panel As PlayerControlsPanelBase
+
+        Public Sub New()
+            SetStyle(ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint Or ControlStyles.ResizeRedraw, True)
+        End Sub
+
+        Protected Overrides Sub OnPaint(e As PaintEventArgs)
+            If Panel IsNot Nothing AndAlso Panel.Visible Then Panel.OnPaint(e)
+        End Sub
+
+        Protected Overrides Sub OnSizeChanged(e As EventArgs)
+            MyBase.OnSizeChanged(e)
+            If Panel Is Nothing Then Return
+            Panel.SetBounds(ClientRectangle)
+            Panel.OnLayoutSizeChanged()
+        End Sub
+
+        Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
+            MyBase.OnMouseMove(e)
+            If Panel IsNot Nothing Then Panel.OnMouseMove(e)
+        End Sub
+
+        Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
+            MyBase.OnMouseDown(e)
+            If Panel IsNot Nothing Then Panel.OnMouseDown(e)
+        End Sub
+
+        Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
+            MyBase.OnMouseUp(e)
+            If Panel IsNot Nothing Then Panel.OnMouseUp(e)
+        End Sub
+
+        Protected Overrides Sub OnMouseLeave(e As EventArgs)
+            MyBase.OnMouseLeave(e)
+            If Panel IsNot Nothing Then Panel.OnMouseLeave(e)
+        End Sub
+
+        Protected Overrides Sub OnMouseWheel(e As MouseEventArgs)
+            MyBase.OnMouseWheel(e)
+            If Panel IsNot Nothing Then Panel.OnMouseWheel(e)
         End Sub
     End Class
 #End Region
@@ -221,6 +290,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private Shared ReadOnly panels(11) As Panel
     Private ReadOnly mainPanelHost As New Panel
     Private playerControls As MainPlayerControlsPanel
+    Private ReadOnly playerHost As New PlayerControlsHost
     Private navigator As Controls.TreePanel
     Private tagEditorPanel As TagEditorPanel
     Private ReadOnly fullscreenCloseButton As New Button
@@ -305,10 +375,12 @@ Partial Friend NotInheritable Class MusicBeeMain
         Next
         ' The player docks as configured, at the bottom by default; the status bar and the menu
         ' are added last so they take the outer edges.
-        playerControls = New MainPlayerControlsPanel(Me)
-        playerControls.Height = Display.DpiScaledPx(64)
-        playerControls.Dock = If(LayoutConfiguration.MainPlayerDock = WindowDock.TopPane, DockStyle.Top, DockStyle.Bottom)
-        Me.Controls.Add(playerControls)
+        playerControls = New MainPlayerControlsPanel(playerHost)
+        playerHost.Panel = playerControls
+        playerHost.Height = Display.DpiScaledPx(64)
+        playerHost.Dock = If(LayoutConfiguration.MainPlayerDock = WindowDock.TopPane, DockStyle.Top, DockStyle.Bottom)
+        Me.Controls.Add(playerHost)
+        playerControls.Initialise()
         Me.Controls.Add(statusBar)
         If LayoutConfiguration.MainPlayerAboveStatusBar Then statusBar.SendToBack()
         mainMenu.Dock = If(PanelConfiguration.MainForm.MenuBarDock = MenuDock.Below, DockStyle.Bottom, DockStyle.Top)
@@ -339,6 +411,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Return New TrackInfoPanel(PanelContainer.MainApplication)
             Case ControlClassId.ThumbnailBrowser
                 Return New ThumbBrowserPanel(PanelContainer.MainApplication)
+            Case ControlClassId.AzJumpBar
+                Return AzJumpBar
             Case Else
                 Return Nothing
         End Select
@@ -528,7 +602,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
                 End Using
             Case ApplicationCommand.DeviceSafelyRemove
-                If currentTab.ContentLocation.DeviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(currentTab.ContentLocation.DeviceId).SafelyRemove()
+                If currentTab.ContentLocation.DeviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(currentTab.ContentLocation.DeviceId).Eject()
             Case ApplicationCommand.ViewNowPlayingTrackFinder, ApplicationCommand.GeneralGotoSearch, ApplicationCommand.EditCustomSearch, ApplicationCommand.GeneralToggleSearchScope
                 ' The search is run on the displayed files: focus goes to the main panel, where
                 ' typing finds files.
@@ -541,7 +615,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
 #Region "Tabs and the main panel"
     Private Shared Sub SelectTab(tab As MainContentTab)
-        If currentTab IsNot Nothing Then currentTab.SaveContentState()
+        If currentTab IsNot Nothing Then currentTab.SaveContentState(True)
         currentTab = tab
         LoadCurrentTab(tab.ContentLocation, False, LoadAction.RetrieveContent, tab.SavedState, False, tab.ContentView, Nothing, False)
     End Sub
@@ -551,9 +625,9 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' view (when given) replaces the tab's view; files (when given) are shown instead of the
     ''' location's own files.
     ''' </summary>
-    Private Shared Sub LoadCurrentTab(contentLocation As ContentLocation, isDrillDown As Boolean, action As LoadAction, state As PanelState, saveHistory As Boolean, view As ContentView, files As MediaFile(), focusPanel As Boolean)
+    Private Shared Sub LoadCurrentTab(contentLocation As ContentLocation, isDrillDown As Boolean, action As LoadAction, state As ContentState, saveHistory As Boolean, view As ContentView, files As MediaFile(), focusPanel As Boolean)
         If saveHistory AndAlso Not currentTab.ContentLocation.IsEmpty Then
-            currentTab.SaveContentState()
+            currentTab.SaveContentState(True)
             If currentTab.HistoryIndex < currentTab.History.Count - 1 Then currentTab.History.RemoveRange(currentTab.HistoryIndex + 1, currentTab.History.Count - currentTab.HistoryIndex - 1)
             currentTab.History.Add(currentTab.ContentLocation)
             currentTab.HistoryIndex = currentTab.History.Count - 1
@@ -575,12 +649,9 @@ Partial Friend NotInheritable Class MusicBeeMain
         LoadMediaPanel(currentTab, LoadAction.SetView, FilterSource.None, state, True, focusPanel)
     End Sub
 
-    Private Shared Sub LoadCurrentMediaPanel(action As LoadAction, source As FilterSource, state As PanelState, keepState As Boolean)
+    Private Shared Sub LoadCurrentMediaPanel(action As LoadAction, source As FilterSource, state As ContentState, keepState As Boolean)
         If action = LoadAction.RetrieveContent Then currentTab.SourceFiles = GetContentFiles(currentTab.ContentLocation)
-        If keepState AndAlso state Is Nothing Then
-            Dim panel = TryCast(currentTab.MainPanel, IMainMediaFilePanel)
-            If panel IsNot Nothing Then state = panel.GetState(True)
-        End If
+        If keepState AndAlso state Is Nothing Then state = currentTab.SaveContentState(True)
         LoadMediaPanel(currentTab, action, source, state, True, False)
     End Sub
 
@@ -588,7 +659,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' Puts the tab's files into its main panel view, creating the view when the layout needs a
     ''' different one (the artwork layouts use the artwork panel, the others the track list).
     ''' </summary>
-    Private Shared Sub LoadMediaPanel(tab As MainContentTab, action As LoadAction, source As FilterSource, state As PanelState, showPanel As Boolean, focusPanel As Boolean)
+    Private Shared Sub LoadMediaPanel(tab As MainContentTab, action As LoadAction, source As FilterSource, state As ContentState, showPanel As Boolean, focusPanel As Boolean)
         If mainWindow Is Nothing Then Return
         Dim useArtworkPanel As Boolean = tab.ContentView.IsStandardArtworkLayout
         Dim panel = TryCast(tab.MainPanel, IMainMediaFilePanel)
@@ -598,7 +669,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                 tab.MainPanel.Dispose()
             End If
             Dim view As Win32Control
-            If useArtworkPanel Then view = New MediaArtworkPanel() Else view = New MainMediaListView()
+            If useArtworkPanel Then
+                view = New MediaArtworkPanel()
+            ElseIf tab.ContentLocation.Type = ContentType.Radio Then
+                view = New RadioPanel()
+            Else
+                view = New MainMediaListView()
+            End If
             view.Dock = DockStyle.Fill
             tab.MainPanel = view
             panel = DirectCast(view, IMainMediaFilePanel)
@@ -618,7 +695,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 panel.SetSourceFiles(FilterFiles(tab, tab.SourceFiles))
                 panel.ApplySorting()
         End Select
-        If showPanel Then panel.ShowPanel(If(state, New PanelState(0, 0, False, New Integer() {}, New MediaFile() {})))
+        If showPanel Then panel.ShowPanel(If(state Is Nothing OrElse state.PanelState Is Nothing, New PanelState(0, 0, False, New Integer() {}, New MediaFile() {}), state.PanelState))
         If focusPanel Then tab.MainPanel.Focus()
         SetStatusSummaryText(StringHelper.GetCountPrompt(ItemType.File, tab.SourceFiles.Length))
     End Sub

@@ -9,7 +9,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Implements IMainMediaFilePanel, IMediaFileGrid, ISelectablePanel, IMessageFilter
 
         Public Event ArtistLinkClicked(sender As Object, artist As String)
-        Private Shared artworkPanelColors As MediaListViewColors = MusicBee.Settings.CurrentTheme.Colors.Content(2)
+        Private Shared artworkPanelColors As Skin.ContentColorSet = MusicBee.Settings.CurrentTheme.Colors.Content(2)
 
         Shared Sub New()
             artworkPanelColors.Body.ScrollBar = MusicBee.Settings.CurrentTheme.Colors.ArtworkPanelScrollBar    ' otherwise gets overriden by the customthemes colors
@@ -25,7 +25,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Private Settings As ArtworkPanelSettings = Nothing
 
         ' used in Paint:
-        Private ScrollBarColors As MediaListViewColors = artworkPanelColors.Body.ScrollBar
+        Private ScrollBarColors As Skin.ScrollBarColorSet = artworkPanelColors.Body.ScrollBar
 
         ' filled in BuildPanel, used in Paint and mouse events:
         Private headerFiles As New List(Of GroupedFile)()
@@ -50,8 +50,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         Private albumCount As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
         Private lastFitPicturesToPanel As Boolean
         Private lastPictureRowHeight As Integer
-        Private lastExpandedPanelSubHeader As ExpandedPanelSubHeader
-        Public ReadOnly Colors As ListColors = artworkPanelColors.Body.Row
+        Private lastExpandedPanelSubHeader As TagCode
+        Public ReadOnly Colors As ColorSet = artworkPanelColors.Body.Row
 
         ''' <summary>
         ''' Registered when the control is created and removed again in Dispose.
@@ -342,7 +342,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             End Get
         End Property
 
-        Private Function IMediaFileGrid_GetDisplayedFiles() As ItemList(Of MediaFile) Implements IMediaFileGrid.GetDisplayedFiles
+        Public Function GetDisplayedFiles() As ItemList(Of MediaFile) Implements IMediaFileGrid.GetDisplayedFiles
             ' This is the source index of the first selected header, or -1 when nothing is
             ' selected.
             Dim selectedFile As Integer = If(picturesPanel.SelectedIndices.Count = 0, -1, headerFiles(picturesPanel.SelectedIndices(0)).SourceIndex)

@@ -29,6 +29,8 @@ Namespace Media
     LeastRecentlyPlayed
     MostOftenPlayed
     LeastOftenPlayed
+    ''' <summary>The playlist's own sort order picks the files.</summary>
+    SortOrder
   End Enum
 
   ''' <summary>
