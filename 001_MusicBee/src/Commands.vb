@@ -335,7 +335,7 @@ Partial Friend Class MusicBeeApplication
 
                     FileManager.SaveFile(saveInfo, True)
 
-                    Invoke(New MethodInvoker(Sub() OnNotifyFilesUpdated(New MediaFile() {file}, TagCode.RatingLoveBan, False)))
+                    MusicBeeApplication.Invoke(New MethodInvoker(Sub() OnNotifyFilesUpdated(New MediaFile() {file}, TagCode.RatingLoveBan, False)))
 
                     ' update last.fm
 
@@ -356,7 +356,7 @@ Partial Friend Class MusicBeeApplication
                     If Not isLove Then  ' a ban/unban
                         ' Only bans touch the skip list: a ban adds the URL and an unban removes
                         ' it.
-                        Invoke(New MethodInvoker(Sub()
+                        MusicBeeApplication.Invoke(New MethodInvoker(Sub()
                                                      If newValue = "B" Then
                                                          PlayManager.SkipAdd(New Url() {file.Url})
                                                      Else
@@ -370,7 +370,7 @@ Partial Friend Class MusicBeeApplication
                     file(TagCode.RatingLoveBan) = currValue
                     FileManager.SaveFile(saveInfo, True)
 
-                    Invoke(New MethodInvoker(Sub() OnNotifyFilesUpdated(New MediaFile() {file}, TagCode.RatingLoveBan, False)))
+                    MusicBeeApplication.Invoke(New MethodInvoker(Sub() OnNotifyFilesUpdated(New MediaFile() {file}, TagCode.RatingLoveBan, False)))
 
                     ' Only the last failure message is kept, for the single dialog shown after the
                     ' loop.
@@ -381,7 +381,7 @@ Partial Friend Class MusicBeeApplication
             ' At most one dialog is shown, and a Last.fm failure takes precedence over the
             ' virtual-file notice.
             If revertSettings IsNot Nothing OrElse hasVirtualFiles Then
-                Invoke(New MethodInvoker(Sub()
+                MusicBeeApplication.Invoke(New MethodInvoker(Sub()
                                              If revertSettings IsNot Nothing Then
                                                  ConfirmationDialog.ShowError(String.Format(Localisation.GetTranslation("Main.msg.Uolf", "Update on last.fm failed: {0}"), revertSettings))
                                              ElseIf hasVirtualFiles Then

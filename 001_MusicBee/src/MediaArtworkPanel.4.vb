@@ -405,10 +405,6 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Return area
                 End Function
 
-                ''' <summary>Shows the artist's page: the music explorer for artist.</summary>
-                Private Sub OpenArtistPage(artist As String)
-                    LoadCurrentTab(New ContentLocation(ContentType.MusicExplorer, New Url(artist)), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
-                End Sub
             End Class
 
             Partial Private Class PicturesCacheManager

@@ -276,6 +276,12 @@ Partial Friend NotInheritable Class MusicBeeMain
         DirectCast(currentTab.MainPanel, IMainMediaFilePanel).GotoFile(file)
     End Sub
 
+    ''' <summary>Shows the artist's page: the music explorer for artist, in the current tab.</summary>
+    Public Shared Sub OpenArtistPage(artist As String)
+        If currentTab Is Nothing OrElse String.IsNullOrEmpty(artist) Then Return
+        LoadCurrentTab(New ContentLocation(ContentType.MusicExplorer, New Url(artist)), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
+    End Sub
+
     Public Shared Sub LocateNowPlayingInLibrary()
         LocateFileInLibrary(Player.CurrentMedia)
     End Sub

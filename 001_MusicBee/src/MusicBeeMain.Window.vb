@@ -218,6 +218,59 @@ Partial Friend NotInheritable Class MusicBeeMain
     End Class
 
     ''' <summary>
+    ''' The compact player: a small window with the player controls only, shown instead of the
+    ''' main window. Its bounds, opacity and always-on-top come from
+    ''' PanelConfiguration.CompactPlayer, and its bounds are kept there when it closes.
+    ''' </summary>
+    Friend NotInheritable Class CompactPlayer
+        Inherits MusicBee.Controls.Form
+
+        Private ReadOnly playerHost As New PlayerControlsHost
+        Private ReadOnly playerControls As MainPlayerControlsPanel
+
+        Public Sub New()
+            MyBase.New(True)
+            SuspendLayout()
+            Text = MusicBeeApplication.MainWindow.Text
+            Icon = MusicBeeApplication.MainWindow.Icon
+            BackColor = CurrentTheme.Colors.CompactPlayer.Background.BackColor
+            StartPosition = FormStartPosition.Manual
+            Dim bounds As Rectangle = PanelConfiguration.CompactPlayer.Bounds
+            If bounds.Width > 0 AndAlso bounds.Height > 0 Then
+                Me.Bounds = bounds
+            Else
+                Location = MusicBeeApplication.DefaultWindowLocation
+                ClientSize = New Size(Display.DpiScaledPx(420), Display.DpiScaledPx(80))
+            End If
+            TopMost = PanelConfiguration.CompactPlayer.AlwaysOnTop
+            If PanelConfiguration.CompactPlayer.ApplicationOpacity > 0 Then Opacity = PanelConfiguration.CompactPlayer.ApplicationOpacity
+            playerHost.Dock = DockStyle.Fill
+            playerControls = New MainPlayerControlsPanel(playerHost)
+            playerHost.Panel = playerControls
+            Me.Controls.Add(playerHost)
+            ResumeLayout(False)
+            playerControls.Initialise()
+        End Sub
+
+        Public Sub SetTaskBarText(text As String)
+            Me.Text = text
+        End Sub
+
+        ''' <summary>The tags of files changed: the player shows the playing track's again.</summary>
+        Public Sub RefreshFiles(files As IList(Of MediaFile), updatedField As TagCode)
+            Dim currentFile As MediaFile = Player.CurrentMedia
+            If currentFile Is Nothing OrElse files Is Nothing Then Return
+            If files.Any(Function(f) f.UniqueIdentifier = currentFile.UniqueIdentifier) Then playerControls.RefreshPlayerPanel()
+        End Sub
+
+        Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
+            If WindowState = FormWindowState.Normal Then PanelConfiguration.CompactPlayer.Bounds = Bounds
+            playerControls.Dispose()
+            MyBase.OnFormClosed(e)
+        End Sub
+    End Class
+
+    ''' <summary>
     ''' The control that hosts the player controls: it paints them and passes the mouse on, and
     ''' gives them its size.
     ''' </summary>
@@ -582,7 +635,18 @@ Partial Friend NotInheritable Class MusicBeeMain
                     SelectTab(tabs(Math.Min(index, tabs.Count - 1)))
                 End If
             Case ApplicationCommand.GeneralSetFilter
-                currentTab.CustomSearchFilter = TryCast(parameters, Query)
+                ' The filter comes as a query, or as a field and the value it must have (an
+                ' artist link, "search for this album"), which shows the library filtered by it.
+                Dim fieldAndValue = TryCast(parameters, Object())
+                If fieldAndValue IsNot Nothing AndAlso fieldAndValue.Length >= 2 Then
+                    currentTab.CustomSearchFilter = New Query(New QueryCondition(CType(fieldAndValue(0), TagCode), CStr(fieldAndValue(1))))
+                    If currentTab.ContentLocation.Type <> ContentType.Music Then
+                        LoadCurrentTab(New ContentLocation(ContentType.Music), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
+                        Return
+                    End If
+                Else
+                    currentTab.CustomSearchFilter = TryCast(parameters, Query)
+                End If
                 LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.SearchText, Nothing, True)
             Case ApplicationCommand.GeneralResetFilters
                 currentTab.CustomSearchFilter = Nothing

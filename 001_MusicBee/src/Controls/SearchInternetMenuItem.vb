@@ -91,10 +91,10 @@ Friend NotInheritable Class SearchInternetMenuItem
                                If image IsNot Nothing Then
                                    ' The first source file serves as the master for the save-to
                                    ' choice.
-                                   Dim picture = ArtworkHelper.GetPrimaryPictureSaveToInformation(ActiveWindow, SourceFiles(0), image, Url.Empty, TriState.UseDefault)
+                                   Dim picture = ArtworkHelper.GetPrimaryPictureSaveToInformation(MusicBeeApplication.ActiveWindow, SourceFiles(0), image, Url.Empty, TriState.UseDefault)
                                    If picture IsNot Nothing Then
                                        ArtworkHelper.SaveArtwork(SourceFiles, picture, 0, True, True)
-                                       OnNotifyFilesUpdated(SourceFiles, TagCode.Artwork, False)
+                                       MusicBeeApplication.OnNotifyFilesUpdated(SourceFiles, TagCode.Artwork, False)
                                        MusicBeeMain.StatusActivityText = StringHelper.GetFilesUpdatedCount(SourceFiles.Count)
                                    End If
                                End If

@@ -119,7 +119,7 @@ Class TemplateBuilderTextBox : Inherits TextBox
 
     Private Sub New(ByVal location As Point, ByVal textField As TextBox, ByVal includeTags As NamingTemplateFlags, ByVal defaultValue As String,
                     ByVal exampleFile As MediaFile)
-      disableActivation = False
+      MyBase.New(True)
       Me.textField = textField
       Me.sampleFile = exampleFile
       Me.SuspendLayout()
