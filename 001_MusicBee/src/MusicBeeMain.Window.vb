@@ -242,18 +242,32 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Location = MusicBeeApplication.DefaultWindowLocation
                 ClientSize = New Size(Display.DpiScaledPx(420), Display.DpiScaledPx(80))
             End If
-            TopMost = PanelConfiguration.CompactPlayer.AlwaysOnTop
-            If PanelConfiguration.CompactPlayer.ApplicationOpacity > 0 Then Opacity = PanelConfiguration.CompactPlayer.ApplicationOpacity
             playerHost.Dock = DockStyle.Fill
             playerControls = New MainPlayerControlsPanel(playerHost)
             playerHost.Panel = playerControls
             Me.Controls.Add(playerHost)
             ResumeLayout(False)
-            playerControls.Initialise()
+            UpdateConfiguration()
         End Sub
 
         Public Sub SetTaskBarText(text As String)
             Me.Text = text
+        End Sub
+
+        ''' <summary>The compact player settings changed: they are applied to the window again.</summary>
+        Public Sub UpdateConfiguration()
+            TopMost = PanelConfiguration.CompactPlayer.AlwaysOnTop
+            If PanelConfiguration.CompactPlayer.ApplicationOpacity > 0 Then Opacity = PanelConfiguration.CompactPlayer.ApplicationOpacity
+            FormBorderStyle = If(PanelConfiguration.CompactPlayer.HideCaptionBar, FormBorderStyle.None, FormBorderStyle.Sizable)
+            playerControls.Initialise()
+            playerControls.RefreshPlayerPanel()
+            playerHost.Invalidate()
+        End Sub
+
+        ''' <summary>Shows or hides the compact player's caption bar.</summary>
+        Public Sub SetHeaderBarVisibility(parentControl As Control, visible As Boolean)
+            PanelConfiguration.CompactPlayer.HideCaptionBar = Not visible
+            UpdateConfiguration()
         End Sub
 
         ''' <summary>The tags of files changed: the player shows the playing track's again.</summary>
@@ -350,6 +364,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private ReadOnly navigatorNodes As New Dictionary(Of Integer, ContentLocation)
 
     Public Sub New()
+        MyBase.New(True)
         mainWindow = Me
         MusicBeeApplication.MainWindow = Me
         InitializeComponent()
@@ -363,6 +378,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         components = New ComponentModel.Container
         SuspendLayout()
         AutoScaleMode = AutoScaleMode.None
+        ShowInTaskbar = True
         Text = "MusicBee"
         KeyPreview = True
         Font = Fonts.Default
@@ -466,9 +482,24 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Return New ThumbBrowserPanel(PanelContainer.MainApplication)
             Case ControlClassId.AzJumpBar
                 Return AzJumpBar
+            Case ControlClassId.CommandButtons
+                Return CreateCommandButtons()
             Case Else
                 Return Nothing
         End Select
+    End Function
+
+    ''' <summary>
+    ''' The command buttons the user set up (GuiSettings.Hotkeys.Buttons): one button per
+    ''' command, labelled as set, running the command.
+    ''' </summary>
+    Private Function CreateCommandButtons() As Control
+        Dim strip As New ToolStrip With {.GripStyle = ToolStripGripStyle.Hidden, .Font = Fonts.Default}
+        For Each pair As CommandLabelPair In GuiSettings.Hotkeys.Buttons
+            Dim command As ApplicationCommand = pair.Command
+            strip.Items.Add(New ToolStripButton(pair.Text, Nothing, Sub() MusicBeeApplication.Commands.Invoke(command)))
+        Next
+        Return strip
     End Function
 
     ''' <summary>
