@@ -758,7 +758,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         If mainWindow Is Nothing Then Return
         Dim useArtworkPanel As Boolean = tab.ContentView.IsStandardArtworkLayout
         Dim panel = TryCast(tab.MainPanel, IMainMediaFilePanel)
-        If panel Is Nothing OrElse (TypeOf panel Is MediaArtworkPanel) <> useArtworkPanel Then
+        If panel Is Nothing OrElse (TypeOf panel Is MediaArtworkPanel) <> useArtworkPanel OrElse (TypeOf panel Is RadioPanel) <> (Not useArtworkPanel AndAlso tab.ContentLocation.Type = ContentType.Radio) Then
             If tab.MainPanel IsNot Nothing Then
                 mainWindow.mainPanelHost.Controls.Remove(tab.MainPanel)
                 tab.MainPanel.Dispose()
@@ -779,7 +779,12 @@ Partial Friend NotInheritable Class MusicBeeMain
             mainWindow.mainPanelHost.Controls.Clear()
             mainWindow.mainPanelHost.Controls.Add(tab.MainPanel)
         End If
-        DirectCast(tab.MainPanel, Win32Control).UpdateConfiguration()
+        If TypeOf tab.MainPanel Is MediaArtworkPanel Then
+            DirectCast(tab.MainPanel, MediaArtworkPanel).LoadSettings(CreateArtworkPanelSettings(tab))
+        Else
+            DirectCast(tab.MainPanel, MainMediaListView).Settings = CreateListSettings(tab)
+            DirectCast(tab.MainPanel, Win32Control).UpdateConfiguration()
+        End If
         Select Case action
             Case LoadAction.ApplySort
                 panel.ApplySorting()
@@ -794,6 +799,53 @@ Partial Friend NotInheritable Class MusicBeeMain
         If focusPanel Then tab.MainPanel.Focus()
         SetStatusSummaryText(StringHelper.GetCountPrompt(ItemType.File, tab.SourceFiles.Length))
     End Sub
+
+    ''' <summary>The artwork panel's settings for a tab: its location and view, and the artwork layout.</summary>
+    Private Shared Function CreateArtworkPanelSettings(tab As MainContentTab) As ArtworkPanelSettings
+        Return New ArtworkPanelSettings With {
+            .ContentLocation = tab.ContentLocation,
+            .ContentSourceFolder = GetContentSourceFolder(tab.ContentLocation),
+            .ContentView = tab.ContentView,
+            .Layout = LayoutConfiguration.ArtworkLayout,
+            .PictureGroupBy = tab.ArtworkPanelGroupBy(CInt(tab.ContentLocation.Type))}
+    End Function
+
+    ''' <summary>
+    ''' The track list's settings for a tab: the fields, sort and grouping of its custom view, or
+    ''' of the content type's default view (slot 0 for the Tracks layout, 1 for the others).
+    ''' </summary>
+    Private Shared Function CreateListSettings(tab As MainContentTab) As MediaListViewSettings
+        Dim config As ContentViewConfiguration = Nothing
+        If tab.ContentView.CustomViewName IsNot Nothing Then config = LayoutConfiguration.CustomViews.GetConfiguration(tab.ContentView.CustomViewName)
+        If config Is Nothing Then config = LayoutConfiguration.ContentView(CInt(tab.ContentLocation.Type), If(tab.ContentView.Layout = ContentLayout.Tracks, 0, 1))
+        Dim listType As MediaListType
+        Select Case tab.ContentView.Layout
+            Case ContentLayout.AlbumAndTracks : listType = MediaListType.SmallAlbumAndTracks
+            Case ContentLayout.NowPlaying : listType = MediaListType.Thumbnail
+            Case Else : listType = MediaListType.TrackDetail
+        End Select
+        Return New MediaListViewSettings With {
+            .ParentPanelId = ApplicationPanelId.MainPanel,
+            .ContentLocation = tab.ContentLocation,
+            .ContentSourceFolder = GetContentSourceFolder(tab.ContentLocation),
+            .ContentView = tab.ContentView,
+            .ListType = listType,
+            .Fields = config.Fields,
+            .SortOverride = config.SortOverride,
+            .SortColumns = config.SortColumns,
+            .GroupingField = config.GroupingField,
+            .ConsolidateAlbums = config.ConsolidateAlbums,
+            .TrackDetailLayout = If(config.CustomTrackDetailLayout, LayoutConfiguration.TrackDetailLayout),
+            .AlbumAndTracksLayout = If(config.CustomAlbumAndTracksLayout, LayoutConfiguration.AlbumAndTracksLayout),
+            .AllowSortOverride = True,
+            .AllowArtworkHeader = True}
+    End Function
+
+    ''' <summary>The playlist a playlist location shows; Nothing for other content.</summary>
+    Private Shared Function GetContentSourceFolder(location As ContentLocation) As FolderInfo
+        If location.Type <> ContentType.Playlist Then Return Nothing
+        Return Library.Playlists.GetPlaylist(location.Url)
+    End Function
 
     Private Shared Function FilterFiles(tab As MainContentTab, files As MediaFile()) As MediaFile()
         If tab.CustomSearchFilter Is Nothing Then Return files
