@@ -163,7 +163,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End SyncLock
                     retrievePicturesList.AddRange(newList)
                 End SyncLock
-                Dim gridBitmap As New OutputBitmap(Me)
+                Dim gridBitmap As New Win32.BitmapGraphicHandler(Sub(g As Graphics) PaintGrid(g, first, last, clipRect))
                 ' While delayPanelDraw is set nothing is shown. RetrievePictures clears the
                 ' flag and repaints once the queue is empty.
                 If Not delayPanelDraw Then
@@ -190,7 +190,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
             Private Sub OnBeforeRetrievePicture(ByVal pictureIndex As Integer, ByVal picture As CachedPicture)
 
-                picture.Image.SetImage(New OutputBitmap(Me))
+                picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) g.Clear(Colors.Default.BackColor)))
             End Sub
 
             Private Sub RetrievePictures()
@@ -200,7 +200,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     pictureCacheManager.SuspendLookup.Reset()
                     ' Artist pictures are refreshed only when pictures are grouped, which
                     ' means neither None nor File.
-                    If pictureGroupBy <> PictureFileGrouping.None AndAlso pictureGroupBy <> PictureFileGrouping.File Then pictureCacheManager.RefreshCachedUserArtistPictures()
+                    If pictureGroupBy <> PictureFileGrouping.Album AndAlso pictureGroupBy <> PictureFileGrouping.File Then pictureCacheManager.RefreshCachedUserArtistPictures()
                     Do
                         Dim requestIndex As Integer
                         Dim foundPicture As CachedPicture
@@ -250,7 +250,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ' so no repaint is requested for them.
                 If pictureIndex >= headerFileCount Then Return False
                 If headerFiles(pictureIndex).File Is Nothing Then Return False
-                picture.Image.SetImage(New OutputBitmap(Me))
+                picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) PaintPicture(g, pictureIndex, picture)))
                 Return True
             End Function
 
@@ -353,7 +353,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Private Sub DrawAlbumText(ByVal g As Graphics, ByVal groupedFile As GroupedFile, ByVal pt As Point, ByVal underline As Boolean, ByVal outlineOnly As Boolean)
 
                 Media.Library.Stats.SynchroniseCounters()
-                If pictureGroupBy = PictureFileGrouping.None OrElse pictureGroupBy = PictureFileGrouping.File Then
+                If pictureGroupBy = PictureFileGrouping.Album OrElse pictureGroupBy = PictureFileGrouping.File Then
                     renderer.DrawTemplate(g, pt, groupedFile.File, outlineOnly)
                 Else
                     renderer.DrawTemplate(g, pt, groupedFile.GroupId, StringHelper.GetCountPrompt(ItemType.Album, GetAlbumCount(groupedFile.GroupId)), underline, outlineOnly)
@@ -597,7 +597,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
                     ' The rating area is tracked only for a single newly added picture with no
                     ' grouping. Otherwise it is cleared.
-                    If addedIndices.Count <> 1 OrElse pictureGroupBy <> PictureFileGrouping.None Then
+                    If addedIndices.Count <> 1 OrElse pictureGroupBy <> PictureFileGrouping.Album Then
                         snappedAlbumRating = -1
                         snappedAlbumRatingBounds = Rectangle.Empty
                     Else
