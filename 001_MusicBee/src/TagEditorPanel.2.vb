@@ -22,7 +22,7 @@ Partial Friend NotInheritable Class TagEditorPanel
             ' The focused handle is read once, before any case below touches a control. Every
             ' delegate call in this pass then sees the same value, captured together with the
             ' trimmed value and the key.
-            Dim focusedControlHandle As IntPtr = Win32.GetFocusedControl()
+            Dim focusedControlHandle As Control = Win32.GetFocusedControl()
             Dim updateFieldDelegate As New UpdateFieldDelegate(Sub(label As Control, field As TextBoxBase)
                                                                    Delegate_UpdateField(label, field, focusedControlHandle,
                                                                                         value, key)
@@ -157,7 +157,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                 ' Select Case ranges with To compare enum values, so each range covers every
                 ' TagCode between its two bounds. A code added inside one of these ranges
                 ' would land here and be looked up through CustomTags.GetTagIndex.
-                Case TagCode.CustomTagField1 To TagCode.CustomTagField5, TagCode.CustomTagNumericField1 To TagCode.CustomTagNumericField4, TagCode.CustomTagMusicBrainzField1 To TagCode.CustomTagMusicBrainzField7
+                Case TagCode.Custom1 To TagCode.Custom5, TagCode.Custom6 To TagCode.Custom9, TagCode.Custom10 To TagCode.Custom16
                     Dim index As Integer = CustomTags.GetTagIndex(key)
 
                     updateFieldDelegate(customLabels(index), customFields(index))

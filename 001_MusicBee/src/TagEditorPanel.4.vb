@@ -87,7 +87,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                     GoTo gotPicture
                 End If
             End If
-            picture = New Media.Picture(Media.PictureCategory.Media, e.Artwork.ImageData)
+            picture = New Media.Picture(Media.PictureCategory.MediaLabel, e.Artwork.ImageData)
             Media.ArtworkHelper.SetSaveArtworkToInformation(workingFile, picture)
             If pictureBox Is primaryPicture Then
                 pictureObject = primaryPicturePanel
@@ -139,7 +139,7 @@ gotPicture:
         Catch
             sb = ""
         End Try
-        If picture.Properties.Category <> MusicBee.Media.PictureCategory.Undefined Then sb &= MusicBee.Media.Picture.GetPictureCategoryName(picture.Properties.Category)
+        If picture.Properties.Category <> MusicBee.Media.PictureCategory.Unknown Then sb &= MusicBee.Media.Picture.GetPictureCategoryName(picture.Properties.Category)
         If Not String.IsNullOrEmpty(picture.Properties.Comments) Then sb &= Environment.NewLine & picture.Properties.Comments
         primaryPicture.ToolTipText = sb
     End Sub
@@ -155,7 +155,7 @@ gotPicture:
         ' With no existing artwork the image becomes a Media-category picture. Otherwise it
         ' carries over the properties of the first artwork.
         If workingFile.Artwork.Count = 0 Then
-            picture = New MusicBee.Media.Picture(MusicBee.Media.PictureCategory.Media, e.SourceArtwork.ImageData)
+            picture = New MusicBee.Media.Picture(MusicBee.Media.PictureCategory.MediaLabel, e.SourceArtwork.ImageData)
         Else
             picture = New MusicBee.Media.Picture(workingFile.Artwork(0), e.SourceArtwork.ImageData)
         End If
@@ -180,7 +180,7 @@ gotPicture:
 
     Private Sub picture_OriginalPictureRequested(ByVal sender As Object, ByRef picture As MusicBee.Media.Picture, ByRef title As String)
         picture = CType(sender, MusicBee.Controls.PictureBox).Picture
-        title = workingFile.Tag(MusicBee.Media.TagCode.ArtistAndTitle)
+        title = workingFile(MusicBee.Media.TagCode.ArtistAndTitle)
     End Sub
 #End Region
 
@@ -213,9 +213,9 @@ gotPicture:
         ' A negative value clears the album rating. Otherwise the value is scaled by 20, so 4
         ' stars is stored as "80".
         If albumRatingField.Value < 0D Then
-            workingFile.Tag(MusicBee.Media.TagCode.RatingAlbum) = ""
+            workingFile(MusicBee.Media.TagCode.RatingAlbum) = ""
         Else
-            workingFile.Tag(MusicBee.Media.TagCode.RatingAlbum) = CInt(albumRatingField.Value * 20).ToString
+            workingFile(MusicBee.Media.TagCode.RatingAlbum) = CInt(albumRatingField.Value * 20).ToString
         End If
     End Sub
 
@@ -320,16 +320,16 @@ gotPicture:
         Try
             ' Text typed but not yet committed is written to the tag first, so the dialog
             ' works on what the user sees in the field.
-            If artistField.Text <> workingFile.Tag(MusicBee.Media.TagCode.Artist) Then UpdateField(Media.TagCode.Artist, artistField.Text)
+            If artistField.Text <> workingFile(MusicBee.Media.TagCode.Artist) Then UpdateField(Media.TagCode.Artist, artistField.Text)
             If tagSplitter.ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then
                 IsDirty = True
                 isArtistSplitsChanged = True
                 ' ArtistPeople is read before UpdateField and written back after it, so the
                 ' split values chosen in the dialog are kept after the artist tag is
                 ' re-applied.
-                Dim oldArtistPeople As String = workingFile.Tag(MusicBee.Media.TagCode.ArtistPeople)
-                UpdateField(Media.TagCode.Artist, workingFile.Tag(MusicBee.Media.TagCode.Artist))
-                workingFile.Tag(MusicBee.Media.TagCode.ArtistPeople) = oldArtistPeople
+                Dim oldArtistPeople As String = workingFile(MusicBee.Media.TagCode.ArtistPeople)
+                UpdateField(Media.TagCode.Artist, workingFile(MusicBee.Media.TagCode.Artist))
+                workingFile(MusicBee.Media.TagCode.ArtistPeople) = oldArtistPeople
                 multiArtistLabel.Text = If(workingFile.TagHasValue(MusicBee.Media.TagCode.ArtistPeople), "+", " ")
             End If
         Finally
@@ -367,9 +367,9 @@ gotPicture:
             If tagSplitter.ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then
                 IsDirty = True
                 ' ComposerPeople is saved and restored around UpdateField for the same reason.
-                Dim oldComposerPeople As String = workingFile.Tag(MusicBee.Media.TagCode.ComposerPeople)
-                UpdateField(Media.TagCode.Composer, workingFile.Tag(MusicBee.Media.TagCode.Composer))
-                workingFile.Tag(MusicBee.Media.TagCode.ComposerPeople) = oldComposerPeople
+                Dim oldComposerPeople As String = workingFile(MusicBee.Media.TagCode.ComposerPeople)
+                UpdateField(Media.TagCode.Composer, workingFile(MusicBee.Media.TagCode.Composer))
+                workingFile(MusicBee.Media.TagCode.ComposerPeople) = oldComposerPeople
             End If
         Finally
             tagSplitter.Dispose()
@@ -391,7 +391,7 @@ gotPicture:
         Try
             If tagSplitter.ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then
                 IsDirty = True
-                UpdateField(Media.TagCode.Conductor, workingFile.Tag(MusicBee.Media.TagCode.Conductor))
+                UpdateField(Media.TagCode.Conductor, workingFile(MusicBee.Media.TagCode.Conductor))
             End If
         Finally
             tagSplitter.Dispose()
@@ -461,7 +461,7 @@ gotPicture:
         Try
             If tagSplitter.ShowDialog(Me) = System.Windows.Forms.DialogResult.OK Then
                 IsDirty = True
-                UpdateField(Media.TagCode.Genre, workingFile.Tag(MusicBee.Media.TagCode.Genre))
+                UpdateField(Media.TagCode.Genre, workingFile(MusicBee.Media.TagCode.Genre))
             End If
         Finally
             tagSplitter.Dispose()

@@ -530,7 +530,7 @@ Partial Friend NotInheritable Class TagEditorPanel
       If pictureItem Is Nothing Then
          previousPictureData = Nothing
          If (picturePanel Is Me.primaryPicturePanel) Then
-            pictureItem = New Picture(PictureCategory.FrontCover, imageData)
+            pictureItem = New Picture(PictureCategory.AlbumCover, imageData)
          Else
             pictureItem = New Picture(PictureCategory.Unknown, imageData)
          End If

@@ -211,7 +211,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                     ' The outer catch keeps an exception on this thread from ending the
                     ' process, including one from Invoke.
                     Try
-                        Dim lyricsResult As LyricsResult = Nothing
+                        Dim lyricsResult As LyricsInformation = Nothing
 
                         ' A failed lookup is treated like no result.
                         Try
@@ -230,7 +230,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                                     End If
 
                                     ' An empty result leaves the field untouched.
-                                    If lyricsResult.Lyrics.Length > 0 Then
+                                    If lyricsResult.Text.Length > 0 Then
                                         ' While the user is typing unsynchronised lyrics, the
                                         ' text is replaced in place, and the field's own Leave
                                         ' will commit it. Otherwise the Leave handler is
@@ -238,10 +238,10 @@ Partial Friend NotInheritable Class TagEditorPanel
                                         ' written now.
                                         If lyricsField.Focused AndAlso Not setSynchronisedLyrics Then
                                             lyricsField.SelectAll()
-                                            lyricsField.SelectedText = lyricsResult.Lyrics
+                                            lyricsField.SelectedText = lyricsResult.Text
                                         Else
-                                            lyricsField.Text = lyricsResult.Lyrics
-                                            lyricsField_Leave(Me, New TextChangedEventArgs(TextChangeSource.User))
+                                            lyricsField.Text = lyricsResult.Text
+                                            lyricsField_Leave(Me, New TextChangedEventArgs(TextChangeSource.User, "", lyricsField.Text))
                                         End If
 
                                         ' This focuses the field and puts the caret at the

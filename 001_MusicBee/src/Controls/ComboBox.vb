@@ -320,7 +320,7 @@ Namespace Controls
             itemList.Add(item)
         End Sub
 
-        Public Sub AddItems(ByVal items As Object())
+        Public Sub AddItems(ByVal ParamArray items As Object())
             If CheckBoxes Then checkedList.AddRange(New Boolean(items.Length - 1) {})
             itemList.AddRange(items)
         End Sub

@@ -365,9 +365,26 @@ Namespace Controls
          End Set
       End Property
 
+      ''' <summary>
+      ''' Replacing the selection counts as the user's typing, so the Leave event reports it.
+      ''' </summary>
+      Public Property SelectedText As String
+         Get
+            Return textBoxControl.SelectedText
+         End Get
+         Set(ByVal value As String)
+            Me.textChangedBy = TextChangeSource.User
+            textBoxControl.SelectedText = value
+         End Set
+      End Property
+
 #End Region
 
 #Region "Public Methods"
+
+      Public Sub SelectAll()
+         textBoxControl.SelectAll()
+      End Sub
 
       Public Shadows Sub [Select]()
          textBoxControl.Select()

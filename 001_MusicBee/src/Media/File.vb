@@ -168,6 +168,13 @@ Namespace Media
       Return IsVideoFile(file.Url)
     End Function
 
+    ''' <summary>
+    ''' With excludeMp4Audio, an MP4 file that holds only audio does not count as video.
+    ''' </summary>
+    Public Shared Function IsVideoFile(ByVal file As MediaFile, ByVal excludeMp4Audio As Boolean) As Boolean
+      Return IsVideoFile(file.Url) AndAlso Not (excludeMp4Audio AndAlso IsMp4AudioFile(file.Url))
+    End Function
+
     Public Shared Function IsAudioFile(ByVal url As Url) As Boolean
       Dim codec As FileCodec = GetCodecFromUrl(url)
       Return codec <> FileCodec.Unknown AndAlso codec <> FileCodec.Video AndAlso codec <> FileCodec.Asx AndAlso Not videoExtensions.Contains(GetExtension(url))

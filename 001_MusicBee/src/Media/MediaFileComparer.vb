@@ -438,6 +438,16 @@ Loop1:
             Return artistSortMapping.TryGetValue(name, value)
         End SyncLock
     End Function
+    ''' <summary>
+    ''' Whether name has an entry in the given mapping, or in the shared artist mapping when none is
+    ''' given.
+    ''' </summary>
+    Public Shared Function IsMapped(name As String, mapping As Dictionary(Of String, String)) As Boolean
+        If mapping IsNot Nothing Then Return mapping.ContainsKey(name)
+        SyncLock resourceLock
+            Return artistSortMapping.ContainsKey(name)
+        End SyncLock
+    End Function
     Public Shared Function TryGetComposerSortMapping(name As String, ByRef value As String) As Boolean
         SyncLock resourceLock
             Return If(artistSortMapping.TryGetValue("composer:" & name, value), True, artistSortMapping.TryGetValue(name, value))

@@ -11,6 +11,7 @@ Friend Class DialogWindowConfiguration
         AutoNumber.Load(appSettings)
         DuplicatesManager.Load(appSettings)
         ArtworkDownloader.Load(appSettings)
+        DialogStateSettings.Load(appSettings)
     End Sub
     ''' <summary>
     ''' The call order differs from Load, where AutoNumber comes after SearchAndReplaceSettings.
@@ -24,6 +25,7 @@ Friend Class DialogWindowConfiguration
         SearchAndReplaceSettings.Save(writer)
         DuplicatesManager.Save(writer)
         ArtworkDownloader.Save(writer)
+        DialogStateSettings.Save(writer)
     End Sub
     Public Class VolumeAnalysis
         Public Shared AlertReplayGainClipping As Boolean
