@@ -339,11 +339,11 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
   Private Sub ExecuteLoadPictures(parameters As Object)
     Dim host As WebHost = DirectCast(parameters, WebHost)
     Try
-      Dim albumArtwork As BufferedData = WebServices.ArtworkQuery.GetArtwork(targetFile.Item(TagCode.AlbumArtist), targetFile.Item(TagCode.Album), targetFile.Item(TagCode.Title), False, host, AddressOf Me.ExecuteLoadPicturesProgress, host)
+      Dim albumArtwork As BufferedData = WebServices.ArtworkQuery.GetArtwork(targetFile(TagCode.AlbumArtist), targetFile(TagCode.Album), targetFile(TagCode.Title), False, host, AddressOf Me.ExecuteLoadPicturesProgress, host)
       If albumArtwork.Value Is Nothing Then
         MusicBeeApplication.Invoke(New SetPictureStatusDelegate(AddressOf Me.SetPictureStatus), New Object() {host, Localisation.GetTranslation("Art.msg.noma", "no match")})
       Else
-        MusicBeeApplication.Invoke(New SetPictureDelegate(AddressOf Me.SetPicture), New Object() {host, New Picture(PictureCategory.FrontCover, albumArtwork)})
+        MusicBeeApplication.Invoke(New SetPictureDelegate(AddressOf Me.SetPicture), New Object() {host, New Picture(PictureCategory.AlbumCover, albumArtwork)})
       End If
     Catch
       Try
@@ -433,10 +433,10 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
 
   Private Sub header_MouseClick(sender As Object, e As EventArgs)
     ' The search dialog opens 30 px right of and below the parent dialog.
-    Using dialog As New GoogleSearchDialog(New Drawing.Point(Me.parentDialog.Left + 30, Me.parentDialog.Top + 30), Me.targetFile.Item(TagCode.AlbumArtist), Me.targetFile.Item(TagCode.Album), Me.targetFile.Item(TagCode.Title))
+    Using dialog As New GoogleSearchDialog(New Drawing.Point(Me.parentDialog.Left + 30, Me.parentDialog.Top + 30), Me.targetFile(TagCode.AlbumArtist), Me.targetFile(TagCode.Album), Me.targetFile(TagCode.Title))
       If dialog.ShowDialog(Me) <> DialogResult.OK OrElse dialog.ClickedImage Is Nothing Then Return
       Try
-        Dim imageData As New Picture(PictureCategory.FrontCover, ImagingHelper.GetData(dialog.ClickedImage))
+        Dim imageData As New Picture(PictureCategory.AlbumCover, ImagingHelper.GetData(dialog.ClickedImage))
         DirectCast(Me.artworkSelectorPanel.Controls.Item("GoogleArtworkPicture"), PictureBox).Load(imageData)
         ' The size is read before the Finally block disposes ClickedImage.
         DirectCast(Me.artworkSelectorPanel.Controls.Item("GoogleArtworkSizeLabel"), Label).Text = dialog.ClickedImage.Width & "x" & dialog.ClickedImage.Height
@@ -466,7 +466,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
   Private Sub thumbnail_OriginalPictureRequested(sender As Object, ByRef picture As Picture, ByRef title As String)
     Dim thumbnail As PictureBox = DirectCast(sender, PictureBox)
     picture = thumbnail.Picture
-    title = Me.targetFile.Item(TagCode.ArtistAndTitle)
+    title = Me.targetFile(TagCode.ArtistAndTitle)
     If thumbnail.Tag IsNot Nothing Then title = DirectCast(thumbnail.Tag, WebHost).ToString & ": " & title
   End Sub
 

@@ -795,7 +795,7 @@ Partial Friend Class DuplicatesManagerPanel
           ' there too.
           forDeletion.CopyTo(playlistFile)
           playlistFile.Url = keptFile.Url
-          playlistFile.Item(TagCode.Origin) = keptFile.Url.ToString
+          playlistFile(TagCode.Origin) = keptFile.Url.ToString
           playlistFile.RefreshFileProperties(True, False)
           Dim playlistFiles As New List(Of MediaFile)
           playlistFiles.Add(playlistFile)

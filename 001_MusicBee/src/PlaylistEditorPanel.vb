@@ -63,7 +63,7 @@ Partial Friend NotInheritable Class PlaylistEditorPanel
 			' Items 0 to 4 are the built-in views. Saved custom view names start at index 5
 			' and are matched ignoring case.
 			For i As Integer = 5 To Me.view.ItemCount - 1
-				If String.Compare(Me.view.Item(i).ToString(), playlist.View.CustomViewName, StringComparison.OrdinalIgnoreCase) = 0 Then
+				If String.Compare(Me.view(i).ToString(), playlist.View.CustomViewName, StringComparison.OrdinalIgnoreCase) = 0 Then
 					Me.view.SelectedIndex = i
 					Exit For
 				End If

@@ -293,7 +293,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                 ' whose value is Nothing. Move up and move down therefore change the order the
                 ' tags are written in.
                 For i = 0 To tagGrid.ItemCount - 1
-                    Dim tag = CType(tagGrid.Item(i).Tag, TagValuePair)
+                    Dim tag = CType(tagGrid(i).Tag, TagValuePair)
                     If formatFilter = TagFormat.Id3V2 Then
                         If tag.Code = TagCode.MusicianCredits OrElse IsCreditList(tag.Name) Then tag.Value = Media.File.Tagging.SetNormalisedArtistCreditList(CStr(tag.Value))
                     End If
@@ -306,7 +306,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                 Dim inspectorTagLookups As New List(Of String)
                 Dim inspectorTags As New List(Of TagValuePair)
                 For i = 0 To tagGrid.ItemCount - 1
-                    Dim item = tagGrid.Item(i)
+                    Dim item = tagGrid(i)
                     If Not item.Checked Then Continue For
                     Dim tag = CType(item.Tag, TagValuePair)
                     If formatFilter = TagFormat.Id3V2 Then
@@ -539,7 +539,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim renderer As ColorElement = e.Colors
         renderer.FillRectangle(e.Graphics, e.Bounds)
 
-        Dim item = tagGrid.Item(e.ItemIndex)
+        Dim item = tagGrid(e.ItemIndex)
         ' The checkbox column has width 0 in single-file mode, so checkboxes are only drawn for
         ' multiple files.
         If tagGrid.Columns(0).Width > 0 Then tagGrid.DrawCheckBox(e.Graphics, item.Item(0).Bounds, e.ItemIndex)
@@ -605,7 +605,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             tag.Value = e.TextAfter
             ' The changed pair is stored back on the row, as in DeleteSelectedItem.
             item.Tag = tag
-            item.Item(3).Text = e.TextAfter
+            item(3).Text = e.TextAfter
             tagGrid.InvalidateGridItem(e.ItemIndex)
         End If
     End Sub
@@ -633,7 +633,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             ' before the new name, so the new tag lands after rows with an equal name. If no row
             ' qualifies, it goes in at the top.
             For i = tagGrid.ItemCount - 1 To 0 Step -1
-                If String.Compare(tagGrid.Item(i).Item(1).Text, newTagEditor.TagName, StringComparison.OrdinalIgnoreCase) > 0 Then Continue For
+                If String.Compare(tagGrid(i)(1).Text, newTagEditor.TagName, StringComparison.OrdinalIgnoreCase) > 0 Then Continue For
                 newPosition = i + 1
                 tagGrid.Insert(newPosition, newItemData)
                 Exit For
@@ -673,7 +673,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim index = tagGrid.SelectedIndex
         If index = -1 Then Exit Sub
         SetChanged()
-        Dim item = tagGrid.Item(index)
+        Dim item = tagGrid(index)
         Dim tvp = CType(item.Tag, TagValuePair)
         tvp.Value = Nothing
         item.Checked = True
@@ -693,7 +693,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim selectedIndex = tagGrid.SelectedIndex
         If selectedIndex <= 0 Then Exit Sub
         SetChanged()
-        Dim temp = tagGrid.Item(selectedIndex).ToItemData()
+        Dim temp = tagGrid(selectedIndex).ToItemData()
         tagGrid.RemoveAt(selectedIndex)
         tagGrid.Insert(selectedIndex - 1, temp)
         tagGrid.SelectedIndex = selectedIndex - 1
@@ -708,7 +708,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim selectedIndex = tagGrid.SelectedIndex
         If selectedIndex >= tagGrid.ItemCount - 1 Then Exit Sub
         SetChanged()
-        Dim temp = tagGrid.Item(selectedIndex).ToItemData()
+        Dim temp = tagGrid(selectedIndex).ToItemData()
         tagGrid.RemoveAt(selectedIndex)
         tagGrid.Insert(selectedIndex + 1, temp)
         tagGrid.SelectedIndex = selectedIndex + 1
@@ -895,7 +895,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             If TagCode = TagCode.OtherTags Then
                 Dim existingLookupFound = False
                 For i = 0 To nameSelector.ItemCount - 1
-                    Dim lookup = CType(nameSelector.Item(i), TagLookup)
+                    Dim lookup = CType(nameSelector(i), TagLookup)
                     If String.Compare(lookup.Name, TagName, StringComparison.OrdinalIgnoreCase) <> 0 Then Continue For
                     existingLookupFound = True
                     TagId = lookup.Id

@@ -30,7 +30,7 @@ Namespace Controls
     Public Overrides Sub Initialise()
       MyBase.Initialise()
       ' ForeColor2 is the faded colour used for the header rule drawn in OnPaint.
-      Me.Colors.Default.ForeColor2 = Me.Colors.Default.Item(0.3)
+      Me.Colors.Default.ForeColor2 = Me.Colors.Default(0.3)
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
