@@ -6,6 +6,16 @@ Private ReadOnly mouseHandler As New MouseMessageFilter(Me)
 Private ReadOnly organisationType As FileOrganisationType
 Private isInitialised As Boolean = False
 Private saveWindowBounds As Boolean
+
+''' <summary>Whether the user can resize the window (a sizable or a fixed dialog border).</summary>
+Private Property isResizeable As Boolean
+  Get
+    Return Me.FormBorderStyle = FormBorderStyle.Sizable
+  End Get
+  Set(value As Boolean)
+    Me.FormBorderStyle = If(value, FormBorderStyle.Sizable, FormBorderStyle.FixedDialog)
+  End Set
+End Property
 #End Region
 
 #Region "Public Constructors"

@@ -179,7 +179,7 @@ Partial Friend NotInheritable Class FileScannerPanel
 
 #Region "Control Events"
 
-    Private Sub folderList_ItemCheckedChanged(ByVal sender As Object, ByVal e As ItemEventArgs)
+    Private Sub folderList_ItemCheckedChanged(ByVal sender As Object, ByVal e As Controls.ItemEventArgs)
         Dim checkedFolders As Integer = 0
         For i As Integer = 0 To folderList.ItemCount - 1
             If folderList(i).Checked Then

@@ -138,7 +138,7 @@ Partial Friend NotInheritable Class LibrarySelectorPanel
     Private Sub SelectLibrary()
         LibraryConfiguration.LibraryPath = DirectCast(fileList.SelectedItem.Tag, FolderLocation)
         LibraryConfiguration.CreateNew = False
-        If Not File.Exists(FileLocation.BuildUrl(LibraryConfiguration.LibraryPath, "MusicBeeLibrary.mbl")) Then
+        If Not IO.File.Exists(FileLocation.BuildUrl(LibraryConfiguration.LibraryPath, "MusicBeeLibrary.mbl")) Then
             MusicBee.Controls.ConfirmationDialog.ShowError("Library file: 'MusicBeeLibrary.mbl' is missing - this library is no longer valid. Create a new library and re-add your music tracks")
         Else
             OnPanelClosing(DialogResult.OK)

@@ -316,12 +316,12 @@ Partial Friend NotInheritable Class TagInspectorPanel
                     ' The match key is the upper-cased raw tag name, a NUL separator, and the
                     ' value the row had when loaded (column 5), not the edited value. The NUL
                     ' stops "AB"+"C" and "A"+"BC" from giving the same key.
-                    inspectorTagLookups.Add(tag.Name.ToUpper() & ChrW(0) & item.Item(5).Text) '(sub-item #5 holds original field value)
+                    inspectorTagLookups.Add(tag.Name.ToUpper() & ChrW(0) & item(5).Text) '(sub-item #5 holds original field value)
                 Next
                 ' Rebuilds each file's own tag list in file order. A tag matched by a checked row
                 ' is swapped for the row's edited version. Unmatched tags are kept as they are,
                 ' and checked rows no file tag matched, such as added tags, are appended after.
-                For Each tag In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
+                For Each tag As TagValuePair In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
                     If Not TypeOf tag.Value Is String Then Continue For
                     Dim found = False
                     Dim compareFieldValue = tag.Name.ToUpper() & ChrW(0) & CStr(tag.Value)
@@ -340,7 +340,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                     If Not found Then tags.Add(tag)
                     hiddenTags.Add(tag.Code)
                 Next
-                For Each tag In inspectorTags
+                For Each tag As TagValuePair In inspectorTags
                     tags.Add(tag)
                     hiddenTags.Add(tag.Code)
                 Next
@@ -405,7 +405,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                     ' The rating note shows only for ID3 sources whose file has a rating other
                     ' than -1.
                     hasRatingField = file.Rating <> -1 AndAlso sourceTagFormat = FileTagFormats.Id3
-                    For Each tag In Media.File.GetFileTags(file.Url, formatFilter, False)
+                    For Each tag As TagValuePair In Media.File.GetFileTags(file.Url, formatFilter, False)
                         Dim tagName As String = Nothing, value As String = Nothing
                         If Not TryGetTagNameAndValue(tag, tagName, value) Then Continue For
                         Dim lookup As New TagLookup(tag.Name, tagName, tag.Code, value)
@@ -420,7 +420,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                 For Each currentFile As MediaFile In files
                     If currentFile.Exists Then
                         If currentFile.Rating <> -1 AndAlso sourceTagFormat = FileTagFormats.Id3 Then hasRatingField = True
-                        For Each tag In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
+                        For Each tag As TagValuePair In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
                             Dim tagName As String = Nothing, value As String = Nothing
                             If Not TryGetTagNameAndValue(tag, tagName, value) Then Continue For
                             Dim key As String = tag.Name & ChrW(0) & value
@@ -542,7 +542,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim item = tagGrid(e.ItemIndex)
         ' The checkbox column has width 0 in single-file mode, so checkboxes are only drawn for
         ' multiple files.
-        If tagGrid.Columns(0).Width > 0 Then tagGrid.DrawCheckBox(e.Graphics, item.Item(0).Bounds, e.ItemIndex)
+        If tagGrid.Columns(0).Width > 0 Then tagGrid.DrawCheckBox(e.Graphics, item(0).Bounds, e.ItemIndex)
 
         Dim foreColor = e.Colors.ForeColor
         ' Deleted rows are drawn dimmed unless they are selected. Only columns 1–3 are drawn, so
@@ -552,7 +552,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             foreColor = renderer(0.4)
         End If
         For i = 1 To 3
-            TextRendering.DrawText(e.Graphics, item.Item(i).Text, Fonts.Default, foreColor, item.Item(i).Bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.LeftAndRight, TextTrimStyle.EndEllipsis)
+            TextRendering.DrawText(e.Graphics, item(i).Text, Fonts.Default, foreColor, item(i).Bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.LeftAndRight, TextTrimStyle.EndEllipsis)
         Next
     End Sub
 
@@ -678,7 +678,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         tvp.Value = Nothing
         item.Checked = True
         item.Tag = tvp
-        item.Item(3).Text = Localisation.GetTranslation("tIns.msg.<deleted>", "<deleted>")
+        item(3).Text = Localisation.GetTranslation("tIns.msg.<deleted>", "<deleted>")
         ' Selection moves to the next row, or stays put on the last row.
         If index < tagGrid.ItemCount - 1 Then index += 1
         tagGrid.SelectedIndex = index

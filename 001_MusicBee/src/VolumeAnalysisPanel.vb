@@ -353,7 +353,7 @@ Friend Partial Class VolumeAnalysisPanel
             group.FirstIndex = i
             ' Album basis off gives Track gain only. Album plus track gives Both. Album alone
             ' gives Album. The fix-up before the loop guarantees at least one basis is checked.
-            group.GainType = If(Not calcAlbumBasis.Checked, GainType.Track, If(calcTrackBasis.Checked, GainType.Both, GainType.Album))
+            group.GainType = If(Not calcAlbumBasis.Checked, GainType.Track, If(calcTrackBasis.Checked, GainType.All, GainType.Album))
             gainGroups.Add(groupName, group)
           End If
           group.Files.Add(mediaFile)
