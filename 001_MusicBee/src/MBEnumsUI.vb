@@ -141,10 +141,11 @@ Friend Enum PictureFileGrouping
     File
     Artist
     SortArtist
+    ''' <summary>All files of the content as one group.</summary>
+    Track
     None
     All
     AllFiles
-    Track
     SortFolder
 End Enum
 
@@ -194,6 +195,9 @@ Friend Enum PanelDisplayState
    Show
    HideAutoOpen
    Hide
+   ''' <summary>
+   ''' Stored only: loads as Show with auto-open on.
+   ''' </summary>
    UserConfigurable
 End Enum
 
@@ -312,8 +316,8 @@ Friend Enum Side
     ''' once stored.
     ''' </summary>
     None = 3
-    LeftMain = Left
-    RightMain = Right
+    LeftMain = 4
+    RightMain = 5
 End Enum
 #End Region
 
@@ -586,12 +590,12 @@ End Enum
 #Region "Progress Bar"
 Friend Enum ProgressBarType
 
+    None = -1
     SlimBelow
     SlimMiddle
     SlimAbove
     WaveBar
     Custom
-    None
     Top
 End Enum
 

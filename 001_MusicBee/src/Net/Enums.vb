@@ -284,8 +284,8 @@ Namespace Settings
     Player
     PlayingTrack
     VolumeText
-    CoverDisplayTrackPrevious
     LastFmAuthentication
+    CoverDisplayTrackPrevious
   End Enum
 
   Enum SkinElementState
