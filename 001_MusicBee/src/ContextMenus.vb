@@ -184,7 +184,7 @@ Friend NotInheritable Class SelectedTagsContextMenu
         For Each field In Media.Fields.GetValues(Media.FieldOperations.Update, True)
             Select Case field.Code
                 ' These codes are never offered under More; most already have a top-level item.
-                Case Media.TagCode.AlbumArtistSortable, Media.TagCode.ArtistSortable, Media.TagCode.AlbumSortable, Media.TagCode.Composer, Media.TagCode.DiscAndTrackNo, Media.TagCode.Genre, Media.TagCode.Grouping, Media.TagCode.HasLyrics, Media.TagCode.Title, Media.TagCode.Publisher, Media.TagCode.Year
+                Case Media.TagCode.SortAlbumArtist, Media.TagCode.SortArtist, Media.TagCode.SortAlbum, Media.TagCode.Composer, Media.TagCode.DiscAndTrackNo, Media.TagCode.Genre, Media.TagCode.Grouping, Media.TagCode.HasLyrics, Media.TagCode.Title, Media.TagCode.Publisher, Media.TagCode.Year
                     Continue For
             End Select
 

@@ -147,7 +147,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
         nextLocation += nextSectionVal
 
         albumArtistField.Bounds = New Rectangle(leftCtrlCol, nextLocation, ctrlWidth, TextBox.DefaultHeight)
-        albumArtistField.Text = Localisation.GetTranslation(TagCode.AlbumArtist, "Album Artist") & " (" & Localisation.GetTranslation(TagCode.Date, "Year") & ")"
+        albumArtistField.Text = Localisation.GetTranslation(TagCode.AlbumArtist, "Album Artist") & " (" & Localisation.GetTranslation(TagCode.Year, "Year") & ")"
         albumArtistField.Initialise()
 
         albumArtistFont.Bounds = New Rectangle(rightCtrlCol, nextLocation, ctrlWidth, TextBox.DefaultHeight)
@@ -199,7 +199,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
         Dim index As Integer = 0
 
         titleFields.Add(TagCode.Title)
-        titleFields.Add(TagCode.DisplayArtist)
+        titleFields.Add(TagCode.Artist)
         titleFields.AddRange(File.Tagging.VirtualTags.AllTagCodes)
 
         For Each titleCode As TagCode In titleFields

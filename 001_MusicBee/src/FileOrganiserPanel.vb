@@ -516,7 +516,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
                     Dim namingSettings As New Settings.FileNamingSettings
                     namingSettings.BaseFolderPath = Library.Settings.Subscriptions.RootFolderPath
                     If (Library.Settings.Subscriptions.NamingTemplate.Length = 0) Then
-                        namingSettings.NamingRules = {New NamingRule(TagCode.DatePublished, "\"), New NamingRule(TagCode.PodcastTitle)}
+                        namingSettings.NamingRules = {New NamingRule(TagCode.EpisodeDate, "\"), New NamingRule(TagCode.Title)}
                     Else
                         namingSettings.NamingRules = Library.Settings.Subscriptions.NamingTemplate
                     End If

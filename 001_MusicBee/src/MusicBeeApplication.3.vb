@@ -265,7 +265,7 @@ Partial Friend Class MusicBeeApplication
 						Else
 							' Folders are read recursively, and their files are ordered by path.
 							Dim files As List(Of MediaFile) = New FolderInfo(fileUrl).GetFiles(True)
-							files.Sort(New MediaFileComparer(TagCode.Path))
+							files.Sort(New MediaFileComparer(TagCode.FilePath))
 							mediaFiles.AddRange(FileHelper.GetSplitFiles(files))
 						End If
 					End If

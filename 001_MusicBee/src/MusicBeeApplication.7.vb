@@ -361,7 +361,7 @@ Partial Friend Class MusicBeeApplication
                 artistTracks = FileManager.GetFiles(New Query(New QueryCondition(TagCode.ArtistPeople, CStr(item.Tag))), _
                                                     Library.GetMusicFiles(MusicBeeMain.GetActiveLibraryFilter(), True))
             End If
-            artistTracks.Sort(New MediaFileComparer(TagCode.AlbumArtistSort, SortOrder.Ascending))
+            artistTracks.Sort(New MediaFileComparer(TagCode.SortAlbumArtist, SortOrder.Ascending))
             item.DropDown.SuspendLayout()
             Try
                 ' The artist item becomes clickable to play all its tracks only once they are

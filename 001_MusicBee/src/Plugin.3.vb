@@ -469,7 +469,7 @@ Partial Friend Class Plugin
                         artistsSplitArray = tagPair.Value.Split(ControlChars.NullChar)
                     Case Media.TagCode.Title
                         titlesSplitArray = tagPair.Value.Split(ControlChars.NullChar)
-                    Case Media.TagCode.Duration
+                    Case Media.TagCode.FileDuration
                         durationsSplitArray = tagPair.Value.Split(ControlChars.NullChar)
                 End Select
             Next index

@@ -574,7 +574,7 @@ Namespace Media
       If iPodTrack.IsCompilation Then
         result.Item(TagCode.CompilationFlag) = "1"
       End If
-      result.Item(TagCode.VolumeAdjustment) = iPodTrack.VolumeAdjustment.ToString()
+      result.Item(TagCode.RelativeVolumeAdjustment) = iPodTrack.VolumeAdjustment.ToString()
       result.Item(TagCode.RememberPlaybackPosition) = iPodTrack.RememberPlaybackPosition.ToString()
       result.Artwork = New ArtworkCollection(result.Url)
 

@@ -282,6 +282,34 @@ Friend Enum TagCode As Byte
 
     <DataFormat(DataType.Enum), Description("Filter Name")> LibraryFilterName = 218
 
+    ' Codes the program's callers name that have no field of their own in the tables (above
+    ' MaxTagCode): pseudo fields of the template builder and filters, and values of devices and
+    ' web services.
+    AlbumArtFolderPath = 219
+    AlbumArtistListSplits = 220
+    AlbumArtistOrArtist = 221
+    AlbumType = 222
+    Album_SortOrder = 223
+    AnyText = 224
+    ArtistArtwork = 225
+    Country = 226
+    EndOfField = 227
+    FolderNamesRelative = 228
+    FolderNamesReversed = 229
+    LastSkipped = 230
+    LastSynced = 231
+    MB_AlbumArtist = 232
+    MB_Artist = 233
+    PictureStreamLink = 234
+    PlayCountPerDay = 235
+    PodcastCastTime = 236
+    RemoteLastPlayed = 237
+    RemotePlayedCount = 238
+    RemoteRank = 239
+    RemoteSkippedCount = 240
+    SkipCountPerDay = 241
+    StatusError = 242
+
     ''' <summary>
     ''' Links the music explorer can show for an artist; no file tag.
     ''' </summary>

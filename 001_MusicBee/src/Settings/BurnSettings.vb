@@ -72,7 +72,7 @@ Namespace Settings
                     New Media.NamingRule(Nothing, "Music\"),
                     ArtistRule,
                     New Media.NamingRule(Media.TagCode.Artist, "-"),
-                    New Media.NamingRule(Media.TagCode.TrackTitle)
+                    New Media.NamingRule(Media.TagCode.Title)
                 }
             End If
 

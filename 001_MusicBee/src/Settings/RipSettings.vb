@@ -44,7 +44,7 @@ Class RipSettings
     Dim rules = appSettings.GetNamingRules("RipFilenameTemplate.NamingRule")
     ' With no stored template, tracks go under album-artist and album folders, named by track
     ' number and title.
-    If rules.Length = 0 Then rules = New NamingRule() {New NamingRule(TagCode.AlbumArtist, "\"), New NamingRule(TagCode.Album, "\"), New NamingRule(TagCode.Track, " "), New NamingRule(TagCode.Title)}
+    If rules.Length = 0 Then rules = New NamingRule() {New NamingRule(TagCode.AlbumArtist, "\"), New NamingRule(TagCode.Album, "\"), New NamingRule(TagCode.TrackNo, " "), New NamingRule(TagCode.Title)}
 
     FilenameTemplate.SetRules(rules, False)
     rules = appSettings.GetNamingRules("RipAlbumFilenameTemplate.NamingRule")
