@@ -24,6 +24,15 @@ Friend Structure Duration
         End Get
     End Property
 
+    ''' <summary>
+    ''' Two and a half seconds, the time a quick web request may take.
+    ''' </summary>
+    Public Shared ReadOnly Property Ms2500 As Duration
+        Get
+            Return New Duration(2500)
+        End Get
+    End Property
+
     Public ReadOnly Property Seconds As Double
         Get
             Return MilliSeconds / 1000

@@ -153,7 +153,7 @@ restart:
                 ' folder and exists.
                 If Settings.Subscriptions.RootFolderPath.IsChildOf(fromPath) AndAlso Win32.NativeIO.Directory.Exists(Settings.Subscriptions.RootFolderPath) Then
                     oldSubsPath = Settings.Subscriptions.RootFolderPath
-                    SubscriptionManager.SetSubscriptionsRootPath(FolderLocation.BuildPath(toPath, CStr(Settings.Subscriptions.RootFolderPath.RelativeTo(fromPath))))
+                    SubscriptionManager.SetSubscriptionsRootPath(FolderLocation.BuildPath(toPath, CStr(Settings.Subscriptions.RootFolderPath.RelativePath(fromPath))))
                 End If
 
                 ' The primary roots are computed from the organisation rules before the move and
@@ -186,7 +186,7 @@ restart:
 
                         ' Keeps each file's path relative to its top-level folder under the
                         ' matching folder in toPath.
-                        Dim toFile As Url = FileLocation.BuildUrl(toDir, CStr(file.RelativeTo(fromDir)))
+                        Dim toFile As Url = FileLocation.BuildUrl(toDir, CStr(file.RelativeUrl(fromDir)))
                         Try
                             ' Any failure while moving a file or updating its cache entry records
                             ' it in renamedFiles and carries on with the next file. The move as a
@@ -233,7 +233,7 @@ restart:
                 If Playlists.RootFolderPath.IsChildOf(fromPath) Then
                     ' The cache is invalidated before the root path changes.
                     Playlists.InvalidateCache()
-                    Playlists.RootFolderPath = FolderLocation.BuildPath(toPath, CStr(Playlists.RootFolderPath.RelativeTo(fromPath)))
+                    Playlists.RootFolderPath = FolderLocation.BuildPath(toPath, CStr(Playlists.RootFolderPath.RelativePath(fromPath)))
                 End If
 
                 Playlists.RenameFolder(fromPath, toPath, renamedFiles)

@@ -430,6 +430,17 @@ Namespace Media
         <ComponentModel.Description("Publisher Logotype")>
         PublisherLogotype
 
+        ' Other names the callers use; they carry the description of the member they stand for.
+        <ComponentModel.Description("Album Cover")>
+        FrontCover = AlbumCover
+        <ComponentModel.Description("Album Cover")>
+        CoverFront = AlbumCover
+        <ComponentModel.Description("Album Cover")>
+        Artwork = AlbumCover
+        <ComponentModel.Description("")>
+        Normal = Unknown
+        <ComponentModel.Description("")>
+        Special = Unknown
     End Enum
 
     <Flags()> Friend Enum PictureLocations As Byte
