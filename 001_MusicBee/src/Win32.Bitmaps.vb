@@ -23,7 +23,10 @@ Partial Friend Module Win32
             bitmap = New Bitmap(width, height, PixelFormat.Format32bppPArgb)
         End Sub
 
-        Private Sub New(image As Bitmap)
+        ''' <summary>
+        ''' Takes the bitmap over: the picture disposes it.
+        ''' </summary>
+        Public Sub New(image As Bitmap)
             bitmap = image
         End Sub
 
@@ -265,23 +268,29 @@ Partial Friend Module Win32
         End Sub
 
         ''' <summary>
-        ''' Puts a picture on the surface fitted into size (keeping its shape), on backColor, with
-        ''' a one-pixel frame in borderColor unless that is empty, placed on the surface by
-        ''' alignment.
+        ''' Puts a picture on the surface fitted into size, from the surface's top left corner (see
+        ''' the overload with bounds).
         ''' </summary>
         Public Sub SetImage(image As SynchronisedBitmap, size As Size, backColor As Color, borderColor As Color, alignment As ContentAlignment)
+            SetImage(image, New Rectangle(Point.Empty, size), backColor, borderColor, alignment)
+        End Sub
+
+        ''' <summary>
+        ''' Puts a picture on the surface fitted into bounds (keeping its shape) and placed in them by
+        ''' alignment, on backColor, with a one-pixel frame in borderColor unless that is empty.
+        ''' </summary>
+        Public Sub SetImage(image As SynchronisedBitmap, bounds As Rectangle, backColor As Color, borderColor As Color, alignment As ContentAlignment)
             Using g As Graphics = Graphics.FromImage(holder.Bitmap)
                 g.Clear(backColor)
                 If image Is Nothing Then Return
-                Dim bounds As New Rectangle(Point.Empty, holder.Bitmap.Size)
-                Dim pictureSize As Size = size
-                If image.Width * size.Height > image.Height * size.Width Then
-                    pictureSize.Height = Math.Max(1, image.Height * size.Width \ Math.Max(1, image.Width))
+                Dim pictureSize As Size = bounds.Size
+                If image.Width * bounds.Height > image.Height * bounds.Width Then
+                    pictureSize.Height = Math.Max(1, image.Height * bounds.Width \ Math.Max(1, image.Width))
                 Else
-                    pictureSize.Width = Math.Max(1, image.Width * size.Height \ Math.Max(1, image.Height))
+                    pictureSize.Width = Math.Max(1, image.Width * bounds.Height \ Math.Max(1, image.Height))
                 End If
-                Dim x As Integer = 0
-                Dim y As Integer = 0
+                Dim x As Integer = bounds.X
+                Dim y As Integer = bounds.Y
                 Select Case alignment
                     Case ContentAlignment.TopCenter, ContentAlignment.MiddleCenter, ContentAlignment.BottomCenter
                         x += (bounds.Width - pictureSize.Width) \ 2
@@ -395,6 +404,13 @@ Partial Friend Module Win32
         Public Sub SetImage(picture As SynchronisedBitmap, size As Size, backColor As Color, borderColor As Color, alignment As ContentAlignment)
             SyncLock Me
                 image.SetImage(picture, size, backColor, borderColor, alignment)
+                Ready = True
+            End SyncLock
+        End Sub
+
+        Public Sub SetImage(picture As SynchronisedBitmap, bounds As Rectangle, backColor As Color, borderColor As Color, alignment As ContentAlignment)
+            SyncLock Me
+                image.SetImage(picture, bounds, backColor, borderColor, alignment)
                 Ready = True
             End SyncLock
         End Sub
