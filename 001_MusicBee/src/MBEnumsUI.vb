@@ -137,6 +137,8 @@ Friend Enum PictureFileGrouping
     File
     Artist
     SortArtist
+    ''' <summary>All files of the content as one group.</summary>
+    Track
 End Enum
 
 Friend Enum PictureSize
@@ -776,6 +778,14 @@ Friend Enum XmlElementType As Byte
     ProcessingInstruction
     Declaration
     [Error]
+    ''' <summary>
+    ''' The input ended inside a tag.
+    ''' </summary>
+    Empty
+    ''' <summary>
+    ''' The playlist readers' name for Element: a start tag.
+    ''' </summary>
+    OpeningElement = Element
 End Enum
 #End Region
 
