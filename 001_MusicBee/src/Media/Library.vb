@@ -623,17 +623,17 @@ restart:
             ' The cast selects the Query overload. A Nothing query returns every library file.
             For Each existingFile As MediaFile In FileManager.GetLibraryFiles(CType(Nothing, Query), False)
                 key.Length = 0
-                key.Append(existingFile.Title)
+                key.Append(existingFile(TagCode.Title))
                 ' A NUL separator between fields keeps titles like "AB"+"C" and "A"+"BC" from
                 ' producing the same key. Keys compare case-insensitively.
                 key.Append(ChrW(0))
-                key.Append(existingFile.Artist)
+                key.Append(existingFile(TagCode.Artist))
                 key.Append(ChrW(0))
-                key.Append(existingFile.Album)
+                key.Append(existingFile(TagCode.Album))
                 key.Append(ChrW(0))
-                key.Append(existingFile.Year)
+                key.Append(existingFile(TagCode.Year))
                 key.Append(ChrW(0))
-                key.Append(existingFile.TrackNo)
+                key.Append(existingFile(TagCode.TrackNo))
                 existingFiles.Add(key.ToString())
             Next
 
@@ -644,15 +644,15 @@ restart:
                 ' Files already in a library are never flagged and are not added to the key set.
                 If importFile.IsInAnyLibrary Then Continue For
                 key.Length = 0
-                key.Append(importFile.Title)
+                key.Append(importFile(TagCode.Title))
                 key.Append(ChrW(0))
-                key.Append(importFile.Artist)
+                key.Append(importFile(TagCode.Artist))
                 key.Append(ChrW(0))
-                key.Append(importFile.Album)
+                key.Append(importFile(TagCode.Album))
                 key.Append(ChrW(0))
-                key.Append(importFile.Year)
+                key.Append(importFile(TagCode.Year))
                 key.Append(ChrW(0))
-                key.Append(importFile.TrackNo)
+                key.Append(importFile(TagCode.TrackNo))
                 ' Each import key is added to the same set, so the second of two identical import
                 ' files is flagged even when the library has no match.
                 If existingFiles.Add(key.ToString()) Then

@@ -177,3 +177,61 @@ Friend Enum ApplicationState
   ShutdownReady
   Shutdown
 End Enum
+
+Namespace Media
+
+  ''' <summary>
+  ''' The unit a smart playlist's limit counts in.
+  ''' </summary>
+  Friend Enum QueryLimitType
+    Items
+    Albums
+    Minutes
+    Hours
+    Megabytes
+    Gigabytes
+    Percent
+  End Enum
+
+  ''' <summary>
+  ''' A part of a file that a cue sheet or chapter list marks: where it starts, its title and
+  ''' how long it lasts.
+  ''' </summary>
+  Friend NotInheritable Class ChapterInfo
+    Public ReadOnly StartPosition As TimePoint
+    Public ReadOnly Title As String
+    Public ReadOnly Duration As Duration
+
+    Public Sub New(ByVal startPosition As TimePoint, ByVal title As String, ByVal duration As Duration)
+      Me.StartPosition = startPosition
+      Me.Title = title
+      Me.Duration = duration
+    End Sub
+  End Class
+
+  ''' <summary>
+  ''' A track of a CD rip with sectors that could not be read without error.
+  ''' </summary>
+  Friend NotInheritable Class CdStorageTrackError
+    Public ReadOnly TrackIndex As Integer
+    Public FailedSectorCount As Integer
+
+    Public Sub New(ByVal trackIndex As Integer, ByVal failedSectorCount As Integer)
+      Me.TrackIndex = trackIndex
+      Me.FailedSectorCount = failedSectorCount
+    End Sub
+  End Class
+
+  Friend Delegate Sub AssessingFileEventHandler(ByVal url As Url, ByVal scannedCount As Integer, ByVal totalCount As Integer, ByVal newCount As Integer)
+  Friend Delegate Sub AssessmentFailedEventHandler(ByVal url As Url, ByVal ex As Exception)
+  Friend Delegate Sub ReadFileEventHandler(ByVal url As Url, ByVal index As Integer, ByVal count As Integer)
+
+End Namespace
+
+''' <summary>
+''' What the files put on the clipboard are for: to be copied where they are pasted.
+''' </summary>
+Friend Enum ClipboardAction
+  None
+  Copy
+End Enum

@@ -123,7 +123,7 @@ Namespace Media
                 End Try
             End If
             ' Sibling lyric files are read only for system storage.
-            If sto.StorageType = StorageFileType.System Then
+            If sto.StorageType = StorageType.MassStorage Then
                 'try .txt lyrics file
                 Try
                     Dim targetFileUrl As Url = sourceFile.Url
@@ -211,7 +211,7 @@ Namespace Media
                 Catch
                 End Try
             End If
-            If sto.StorageType = StorageFileType.System Then
+            If sto.StorageType = StorageType.MassStorage Then
                 'try .lrc lyrics file
                 Try
                     Dim targetFileUrl As Url = sourceFile.Url
@@ -236,7 +236,7 @@ Namespace Media
 
         Public Shared Function UnsynchronisedLyricsFileExists(ByVal file As MediaFile) As Boolean
             ' Only system storage has sibling lyric files; failures count as absent.
-            If file.Storage.StorageType <> StorageFileType.System Then Return False
+            If file.Storage.StorageType <> StorageType.MassStorage Then Return False
             Try
                 Dim targetFileUrl As Url = file.Url
                 targetFileUrl.FilenameExtension = ".txt"
@@ -247,7 +247,7 @@ Namespace Media
         End Function
 
         Public Shared Function SynchronisedLyricsFileExists(ByVal file As MediaFile) As Boolean
-            If file.Storage.StorageType <> StorageFileType.System Then Return False
+            If file.Storage.StorageType <> StorageType.MassStorage Then Return False
             Try
                 Dim targetFileUrl As Url = file.Url
                 targetFileUrl.FilenameExtension = ".lrc"

@@ -2416,6 +2416,32 @@ Friend Class MediaFile
         Return False
     End Function
 
+    ''' <summary>
+    ''' The value stored for the code, without the computed values the indexer gives.
+    ''' </summary>
+    Public Function GetRawTag(ByVal key As TagCode) As String
+        Return GetTagValue(key)
+    End Function
+
+    Public Sub SetRawTag(ByVal key As TagCode, ByVal value As String)
+        Tags(key) = value
+    End Sub
+
+    ''' <summary>
+    ''' Tells the plug-ins that the file's tags were saved.
+    ''' </summary>
+    Public Sub NotifyTagsChanged()
+        PluginManager.Notify(Me, PluginNotifyType.TagsChanged, True)
+    End Sub
+
+    ''' <summary>
+    ''' Brings a copy of this file waiting to be saved to this file's location and category.
+    ''' </summary>
+    Public Sub UpdateFileSync(ByVal pendingFile As MediaFile)
+        pendingFile.Url = Me.Url
+        pendingFile.Category = Me.Category
+    End Sub
+
     Public Function GetTagValue(ByVal key As TagCode) As String
         If (Me.tagCodeAndValues IsNot Nothing) Then
             Dim num As Integer = (Me.tagCodeAndValues.Length - 1)

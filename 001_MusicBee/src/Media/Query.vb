@@ -78,20 +78,20 @@ Friend Class Query
         End If
     End Function
 
-    Public Function IsConditionalDependency(ByVal key As Tagging.TagCode) As Boolean
+    Public Function IsConditionalDependency(ByVal key As TagCode) As Boolean
         ' Nothing here is the enum's zero value and means any field, so the query depends on it
         ' whenever it has a condition.
         If key = Nothing Then Return Conditions.Length > 0
         ' Conditions are matched against the people and split codes, so Artist, Composer and Genre
         ' are remapped to them first.
         Select Case key
-            Case Tagging.TagCode.Artist : key = Tagging.TagCode.ArtistPeople
-            Case Tagging.TagCode.Composer : key = Tagging.TagCode.ComposerPeople
-            Case Tagging.TagCode.Genre : key = Tagging.TagCode.GenreSplits
+            Case TagCode.Artist : key = TagCode.ArtistPeople
+            Case TagCode.Composer : key = TagCode.ComposerPeople
+            Case TagCode.Genre : key = TagCode.GenreSplits
         End Select
         For Each condition As QueryCondition In Conditions
             If condition.Field = key Then Return True
-            If condition.Field = Tagging.TagCode.Playlists Then
+            If condition.Field = TagCode.Playlists Then
                 ' A playlist condition names an auto playlist by its title, so that playlist's own
                 ' query is checked too.
                 Dim autoPlaylist As SmartPlaylist = Library.Playlists.GetAutoPlaylistFromTitle(condition.CompareTo1)

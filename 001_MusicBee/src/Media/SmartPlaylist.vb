@@ -842,7 +842,7 @@ Friend Class SmartPlaylist
 			Else
 
 				Dim added As New HashSet(Of Long)
-				For Each filter In LibraryFilterManager.ActiveFilters
+				For Each filter As SmartPlaylist In LibraryFilterManager.ActiveFilters
 					Dim sourceCode As Integer = LibraryFilterManager.GetFilterSourceCode(filter.Name)
 					If SourceLibraryFilters.Contains(sourceCode) Then
 						For Each track In Library.GetMusicFiles(filter, True)

@@ -87,10 +87,10 @@ Namespace Media
 		Public Shared Function GetSoundTrackMovieKey(ByVal [file] As MediaFile) As String
 			' When the track artist differs from the album artist, each track gets its own key
 			' "Album--Title". Otherwise the whole album shares one key.
-			If String.Compare([file].Artist, [file].AlbumArtist, StringComparison.OrdinalIgnoreCase) <> 0 Then
-				Return [file].Album & "--" & [file].Title
+			If String.Compare([file](TagCode.Artist), [file](TagCode.AlbumArtist), StringComparison.OrdinalIgnoreCase) <> 0 Then
+				Return [file](TagCode.Album) & "--" & [file](TagCode.Title)
 			End If
-			Return [file].Album
+			Return [file](TagCode.Album)
 		End Function
 
 		Public Shared Function GetMovieTitle(ByVal [file] As MediaFile) As String
@@ -118,9 +118,9 @@ Namespace Media
 			Dim namedPictureUrls As New List(Of NamedPictureUrl)()
 			' Any error returns the pictures gathered so far.
 			Try
-				Dim album As String = [file].Album
-				Dim albumLocalFilename As String = FileLocation.GetLocalFilename(album & "--" & [file].Title)
-				Dim isSoundTrack As Boolean = String.Compare([file].Artist, [file].AlbumArtist, StringComparison.OrdinalIgnoreCase) <> 0
+				Dim album As String = [file](TagCode.Album)
+				Dim albumLocalFilename As String = FileLocation.GetLocalFilename(album & "--" & [file](TagCode.Title))
+				Dim isSoundTrack As Boolean = String.Compare([file](TagCode.Artist), [file](TagCode.AlbumArtist), StringComparison.OrdinalIgnoreCase) <> 0
 				Dim titlePictureUrls As New List(Of NamedPictureUrl)()
 				' The mask matches every file whose name begins with the album name, including
 				' per-track files named "Album--Title".

@@ -404,7 +404,7 @@ Namespace Media
 				For Each missingFile As PodcastEpisode In queuedForDownload.Values
 					' Downloads interrupted in the last session are queued again from their origin
 					' URL, unless the download manager already has a job for that URL.
-					If DownloadManager.GetJobStatus(missingFile.Url) = DownloadStatus.Uninitiated Then
+					If DownloadManager.GetJobStatus(missingFile.Url) = DownloadState.Unknown Then
 						Dim subscription As Subscription = GetSubscription(missingFile.SubscriptionId)
 						Dim targetUrl As Url = GetEpisodeTargetUrl(subscription, missingFile)
 						DownloadManager.QueueFile(missingFile, missingFile.Url, targetUrl, DownloadTargetContentType.Podcasts, DownloadCategory.Subscription, subscription.Username, subscription.Password)
@@ -606,7 +606,7 @@ Namespace Media
 						If episode IsNot Nothing Then
 							' An episode still flagged as downloading, for which the download
 							' manager has no job, is reset so it gets queued again.
-							If episode.IsDownloadInProgress AndAlso DownloadManager.GetJobStatus(episode.Url) = DownloadStatus.Uninitiated Then
+							If episode.IsDownloadInProgress AndAlso DownloadManager.GetJobStatus(episode.Url) = DownloadState.Unknown Then
 								episode.DownloadInitiated = False
 							End If
 							If episode.DownloadInitiated = False AndAlso episode.DownloadDeleted = False Then
@@ -623,7 +623,7 @@ Namespace Media
 					Case SubscriptionDownloadPolicy.DownloadAllNew
 						Dim counter As Integer = 0
 						For Each episode As PodcastEpisode In subscription.Episodes
-							If episode.IsDownloadInProgress AndAlso DownloadManager.GetJobStatus(episode.Url) = DownloadStatus.Uninitiated Then
+							If episode.IsDownloadInProgress AndAlso DownloadManager.GetJobStatus(episode.Url) = DownloadState.Unknown Then
 								episode.DownloadInitiated = False
 							End If
 
@@ -923,7 +923,7 @@ Namespace Media
 					If Library.Settings.Subscriptions.NamingTemplate.Length > 0 Then
 						destinationPath = FolderLocation.Empty
 						Dim rootLocation As FolderLocation = If(subscription.SaveToFolder.IsEmpty, path, subscription.SaveToFolder)
-						template = New FileNamingConvention(rootLocation, Library.Settings.Subscriptions.NamingTemplate, True)
+						template = New FileNamingConvention(rootLocation, NamingConvention.GetRules(Library.Settings.Subscriptions.NamingTemplate), True)
 					Else
 						template = Nothing
 						destinationPath = GetSubscriptionNonTemplatedFolder(subscription, path, False)
@@ -965,7 +965,7 @@ Namespace Media
 			' An empty path means templated naming. Without a template, one is built on the
 			' library root.
 			If path.IsEmpty AndAlso template Is Nothing Then
-				template = New FileNamingConvention(Library.Settings.Subscriptions.RootFolderPath, Library.Settings.Subscriptions.NamingTemplate, True)
+				template = New FileNamingConvention(Library.Settings.Subscriptions.RootFolderPath, NamingConvention.GetRules(Library.Settings.Subscriptions.NamingTemplate), True)
 			End If
 			For Each episode As PodcastEpisode In subscription.Episodes
 				If episode.IsDownloaded Then
@@ -1219,7 +1219,7 @@ Namespace Media
 				End If
 				' Templated names start in the custom folder when one is set, and in the library
 				' root otherwise.
-				Return New FileNamingConvention(path, Library.Settings.Subscriptions.NamingTemplate, True).GetFormatedUrl(episode, originalExtension)
+				Return New FileNamingConvention(path, NamingConvention.GetRules(Library.Settings.Subscriptions.NamingTemplate), True).GetFormatedUrl(episode, originalExtension)
 			End If
 		End Function
 
