@@ -670,8 +670,6 @@ Partial Class FileManager
 
         ' The frame hints are cleared and plugins notified with False on the UI thread.
         MusicBeeApplication.Invoke(Sub()
-                                     TagLib.Id3v2.Tag.ClearFrameOrderHints(saveInfo.File.Url)
-
                                      PluginManager.Notify(saveInfo.File, PluginNotifyType.TagsChanged, False)
                                      If saveInfo.IsRatingChange Then PluginManager.Notify(saveInfo.File, PluginNotifyType.RatingChanged, False)
                                    End Sub)
@@ -698,7 +696,7 @@ Partial Class FileManager
         ErrorHandler.LogMessage(prompt)
         result = DialogResult.No
       Else
-        MusicBeeApplication.Invoke(Sub() result = MessageBox.Show(targetFile.Url.Filename + ":" + Environment.NewLine + prompt, "", buttons, MessageBoxIcon.Exclamation, defaultButtons))
+        MusicBeeApplication.Invoke(Sub() result = MessageBox.Show(targetFile.Url.Filename + ":" + Environment.NewLine + prompt, "", buttons, MessageBoxIcon.Exclamation, If(defaultButtons = DialogResult.No OrElse (defaultButtons = DialogResult.Cancel AndAlso buttons <> MessageBoxButtons.YesNoCancel), MessageBoxDefaultButton.Button2, If(defaultButtons = DialogResult.Cancel, MessageBoxDefaultButton.Button3, MessageBoxDefaultButton.Button1))))
       End If
 
       ' Both Retry and Yes mean the save should be tried again.

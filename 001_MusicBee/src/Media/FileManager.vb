@@ -62,7 +62,7 @@ Partial Friend Class FileManager
         Return cacheManager.GetCachedFiles(path)
     End Function
 
-    Public Shared Sub ProcessCachedFiles(ByVal handler As FileManager.ProcessCachedFileHandler)
+    Public Shared Sub ProcessCachedFiles(ByVal handler As ProcessCachedFileHandler)
         cacheManager.ProcessCachedFiles(handler)
     End Sub
 

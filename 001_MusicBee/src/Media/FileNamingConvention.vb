@@ -22,7 +22,7 @@ Friend Class FileNamingConvention
 
     Public Sub New(ByVal usePathNaming As Boolean, ByVal path As String, ByVal useFileNaming As Boolean, ByVal fileNaming() As NamingRule, ByVal keepVirtualFilename As Boolean)
         If Not usePathNaming Then RootFolderPath = FolderLocation.Empty Else RootFolderPath = New FolderLocation(path)
-        If useFileNaming Then Me.SetRules(fileNaming)
+        If useFileNaming Then Me.SetRules(fileNaming, keepVirtualFilename)
         Me.KeepVirtualFilename = keepVirtualFilename
     End Sub
 

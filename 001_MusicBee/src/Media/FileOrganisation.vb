@@ -171,11 +171,11 @@ Namespace Media
 										If copyFiles Then
 											' A copy leaves assessment.File pointing at the
 											' original file.
-											FileManager.CopyFile(file, assessment.TargetUrl, MediaCategory.Unknown, Nothing)
+											FileManager.CopyFile(file, assessment.TargetUrl, MediaCategory.None, Nothing)
 										Else
 											Dim oldCategory As MediaCategory = file.Category
-											assessment.File = FileManager.MoveFile(file, assessment.TargetUrl, renamedFiles, MediaCategory.Unknown, Nothing)
-											' The move is made with MediaCategory.Unknown, so a
+											assessment.File = FileManager.MoveFile(file, assessment.TargetUrl, renamedFiles, MediaCategory.None, Nothing)
+											' The move is made with MediaCategory.None, so a
 											' file that came from the Inbox is put back in that
 											' category.
 											If oldCategory = MediaCategory.Inbox Then assessment.File.Category = MediaCategory.Inbox

@@ -345,12 +345,8 @@ Namespace Media
     Public Shared Function TryGetPrimaryPictureImage(ByVal file As MediaFile, ByRef image As Win32.SynchronisedBitmap) As Boolean
       Dim data As BufferedData = Nothing
       If Not TryGetPrimaryPictureData(file, data) Then Return False
-      Using stream As New IO.MemoryStream(data.Value, 0, data.Length, False)
-        Using source As Image = Image.FromStream(stream)
-          image = New Win32.SynchronisedBitmap(New Bitmap(source))
-        End Using
-      End Using
-      Return True
+      image = Win32.SynchronisedBitmap.CreateFromImage(data, True)
+      Return image IsNot Nothing
     End Function
   End Structure
 
