@@ -4,7 +4,7 @@ Namespace Controls
 	''' TextBox that deletes the next word on Ctrl+Delete and uses the application's default font.
 	''' </summary>
 	Friend NotInheritable Class TextBoxBase
-		Inherits TextBox
+		Inherits System.Windows.Forms.TextBox
 
 #Region "Methods"
 
@@ -81,7 +81,7 @@ Namespace Controls
 			End Get
 		End Property
 
-		Public ReadOnly Property IsModified(ByVal source As TextChangeSource) As Boolean
+		Default Public ReadOnly Property IsModified(ByVal source As TextChangeSource) As Boolean
 			Get
 				Return Me.modified AndAlso source = Me.Source
 			End Get
