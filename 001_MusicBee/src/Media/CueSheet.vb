@@ -129,10 +129,10 @@ Namespace Media
 						currentFile.DateLastPlayed = track.DateLastPlayed
 						currentFile.SkipCount = track.SkipCount
 
-						currentFile(TagCode.FilePlaybackSegmentStartOffset) = track.StartTime.MilliSeconds.ToString()
+						currentFile(TagCode.PlaybackStartTime) = track.StartTime.MilliSeconds.ToString()
 						currentFile(TagCode.PlaybackEndTime) = ""
 						If prevFile IsNot Nothing Then
-							prevFile(TagCode.FilePlaybackSegmentEndOffset) = track.StartTime.MilliSeconds.ToString()
+							prevFile(TagCode.PlaybackEndTime) = track.StartTime.MilliSeconds.ToString()
 						End If
 
 						currentFile(TagCode.AlbumArtist) = albumArtist
@@ -140,7 +140,7 @@ Namespace Media
 							currentFile(TagCode.Album) = Me.Album
 						End If
 
-						currentFile(TagCode.AudioTrackCount) = Me.AudioTrackCount.ToString()
+						currentFile(TagCode.TrackCount) = Me.AudioTrackCount.ToString()
 						If currentFile(TagCode.FileReplayGain).Length > 0 Then
 							currentFile.SetGain(currentFile.GetReplayGainValues())
 						End If

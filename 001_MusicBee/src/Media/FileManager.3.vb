@@ -344,7 +344,7 @@ Namespace Media
       End If
      Next file
     End SyncLock
-    files.Sort(New AlbumTrackComparer(files, Nothing))
+    files.Sort(New AlbumTrackComparer(files, CType(Nothing, IList(Of FieldSortOrder))))
     Return files
    End Function
 

@@ -75,7 +75,7 @@ Partial Friend Class FileManager
                                                                            Dim lyricsInfo As MediaFile = Nothing
                                                                            ' The lyrics string must be read even when it is not
                                                                            ' used, so the reader stays on the next url.
-                                                                           If LoadLyricsOnStartup AndAlso TryGetFile(url, lyricsInfo) Then
+                                                                           If LoadLyricsOnStartup AndAlso FileManager.TryGetFile(url, lyricsInfo) Then
                                                                                lyricsInfo.SearchableLyrics = cacheReader.ReadString()
                                                                            Else
                                                                                cacheReader.ReadString()
@@ -228,7 +228,7 @@ Partial Friend Class FileManager
                                     ' SearchableLyrics.
                                     If Not String.IsNullOrEmpty(lyrics) Then
                                         Dim mi As MediaFile = Nothing
-                                        If TryGetFile(url, mi) Then
+                                        If FileManager.TryGetFile(url, mi) Then
                                             mi.SearchableLyrics = lyrics
                                         End If
                                     End If

@@ -254,7 +254,7 @@ Partial Friend Class FileManager
             ' A random limit with no shuffle mode set still needs an order, so plain Random is
             ' used.
             Dim limitShuffleMode As ShuffleMode = If(query.Shuffle = ShuffleMode.None, ShuffleMode.Random, query.Shuffle)
-            sortedAllFiles = New PlayingListManager(filteredFiles, True, limitShuffleMode, query.ShuffleSameArtistBias, If(query.GroupByAlbum, ShuffleByMode.Album, ShuffleByMode.None), RepeatMode.None).GetAllFiles
+            sortedAllFiles = New PlayingListManager(filteredFiles, True, limitShuffleMode, query.ShuffleSameArtistBias, If(query.GroupByAlbum, ShuffleByMode.Album, ShuffleByMode.Track), RepeatMode.None).GetAllFiles
         Else
             ' This loop empties filteredFiles, so it must not be read after this point. The
             ' shuffle puts files with equal sort keys in random order before the sort below.

@@ -153,7 +153,7 @@ restart:
                 ' folder and exists.
                 If Settings.Subscriptions.RootFolderPath.IsChildOf(fromPath) AndAlso Win32.NativeIO.Directory.Exists(Settings.Subscriptions.RootFolderPath) Then
                     oldSubsPath = Settings.Subscriptions.RootFolderPath
-                    SubscriptionManager.SetSubscriptionsRootPath(FolderLocation.BuildPath(toPath, CStr(Settings.Subscriptions.RootFolderPath.RelativeTo(fromPath))))
+                    SubscriptionManager.SetSubscriptionsRootPath(FolderLocation.BuildPath(toPath, CStr(Settings.Subscriptions.RootFolderPath(fromPath))))
                 End If
 
                 ' The primary roots are computed from the organisation rules before the move and
@@ -186,7 +186,7 @@ restart:
 
                         ' Keeps each file's path relative to its top-level folder under the
                         ' matching folder in toPath.
-                        Dim toFile As Url = FileLocation.BuildUrl(toDir, CStr(file.RelativeTo(fromDir)))
+                        Dim toFile As Url = FileLocation.BuildUrl(toDir, CStr(file(fromDir)))
                         Try
                             ' Any failure while moving a file or updating its cache entry records
                             ' it in renamedFiles and carries on with the next file. The move as a
@@ -218,7 +218,7 @@ restart:
                 'Remove old subscriptions folder
                 If Not oldSubsPath.IsEmpty AndAlso Win32.NativeIO.Directory.Exists(oldSubsPath) Then
                     Try
-                        For Each dir In Win32.NativeIO.Directory.GetDirectoryNames(oldSubsPath, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, True)
+                        For Each dir As FolderLocation In Win32.NativeIO.Directory.GetDirectoryNames(oldSubsPath, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, True)
                             StorageManager.DeleteFolder(dir)
                         Next
                         StorageManager.DeleteFolder(oldSubsPath)
@@ -233,7 +233,7 @@ restart:
                 If Playlists.RootFolderPath.IsChildOf(fromPath) Then
                     ' The cache is invalidated before the root path changes.
                     Playlists.InvalidateCache()
-                    Playlists.RootFolderPath = FolderLocation.BuildPath(toPath, CStr(Playlists.RootFolderPath.RelativeTo(fromPath)))
+                    Playlists.RootFolderPath = FolderLocation.BuildPath(toPath, CStr(Playlists.RootFolderPath(fromPath)))
                 End If
 
                 Playlists.RenameFolder(fromPath, toPath, renamedFiles)

@@ -237,3 +237,22 @@ Friend Enum ClipboardAction
   None
   Copy
 End Enum
+
+Namespace Media
+
+  ''' <summary>
+  ''' A disc went into or out of a CD drive.
+  ''' </summary>
+  Friend NotInheritable Class CdMediaStatusChangeEventArgs
+    Inherits EventArgs
+
+    Public ReadOnly Drive As CdStorage
+    Public ReadOnly EventType As CdMediaStatusChangeType
+
+    Public Sub New(ByVal drive As CdStorage, ByVal eventType As CdMediaStatusChangeType)
+      Me.Drive = drive
+      Me.EventType = eventType
+    End Sub
+  End Class
+
+End Namespace

@@ -3312,10 +3312,10 @@ Friend Class MediaFile
                     If (value.Value.Length > 0) Then
                         differences.Add(value.Code)
                     End If
-                ElseIf (value.Code = File.Tagging.CustomTags.InvolvedPeopleField) Then
+                ElseIf (value.Code = Media.File.Tagging.CustomTags.InvolvedPeopleField) Then
                     ' The involved people field is compared after normalising this file's value,
                     ' since the other file's indexer returns the normalised form.
-                    If (String.Compare(file.Tags(value.Code), File.Tagging.GetNormalisedArtistCreditList(value.Value), StringComparison.OrdinalIgnoreCase) <> 0) Then
+                    If (String.Compare(file.Tags(value.Code), Media.File.Tagging.GetNormalisedArtistCreditList(value.Value), StringComparison.OrdinalIgnoreCase) <> 0) Then
                         Me.RemoveTag(value.Code)
                         differences.Add(value.Code)
                     End If

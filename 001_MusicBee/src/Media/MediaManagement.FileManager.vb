@@ -328,7 +328,7 @@ Partial Class FileManager
                     If type >= RecordState.InvalidValue Then Throw New IO.InvalidDataException
 
                     Dim status As MediaFileStatus = CType(reader.ReadByte(), MediaFileStatus)
-                    If status >= MediaFileStatus.MaximumValue Then Throw New IO.InvalidDataException
+                    If status > MediaFileStatus.InvalidValue Then Throw New IO.InvalidDataException
 
                     Dim rating As Integer = reader.ReadByte()
                     ' 255 on disk stands for -1; Write maps it back the same way.

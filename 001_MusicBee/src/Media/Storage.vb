@@ -337,6 +337,17 @@ Namespace Media
       Throw New NotSupportedException(NamedDeviceLabel & ": files cannot be moved")
     End Sub
 
+    ''' <summary>
+    ''' Copies a file from the device to the computer.
+    ''' </summary>
+    Public Sub CopyFile(ByVal fromUrl As Url, ByVal toUrl As Url)
+      Using source As Stream = OpenReadStream(fromUrl, FileOptions.SequentialScan)
+        Using target As New FileStream(toUrl.Location, FileMode.Create, FileAccess.Write, FileShare.None, RecommendedWriteBufferSize)
+          source.CopyTo(target, RecommendedWriteBufferSize)
+        End Using
+      End Using
+    End Sub
+
     Public Overridable Function CopyFile(ByVal file As MediaFile, ByVal toUrl As Url, ByVal preservePlayCounters As Boolean, Optional ByVal pictures As List(Of Picture) = Nothing) As MediaFile
       Throw New NotSupportedException(NamedDeviceLabel & ": files cannot be copied")
     End Function
