@@ -279,7 +279,7 @@ NoPicture:
             Dim mediaFile As MediaFile = files(h)
             ' Video files and non-file storage are skipped, and the callback is not called for
             ' them.
-            If mediaFile.Storage.StorageType = StorageType.File AndAlso Not File.IsVideoFile(mediaFile.Url) Then
+            If mediaFile.Storage.StorageType = StorageType.MassStorage AndAlso Not File.IsVideoFile(mediaFile.Url) Then
                 If callback IsNot Nothing Then callback(h)
                 Dim folderPath As FolderLocation = mediaFile.Url.FolderPath
                 Dim artworkFiles As Url()

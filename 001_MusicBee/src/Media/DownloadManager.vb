@@ -94,7 +94,7 @@ Friend Class DownloadManager
          For Each job As DownloadJob In jobsInQueue.Values
             Try
                Select Case job.Category
-                  Case DownloadCategory.File
+                  Case DownloadCategory.WebDownload
                      If job.SourceFile Is Nothing Then job.SourceFile = FileManager.GetFile(job.SourceUrl)
                      ' The job id is stored in the file's FileTempId tag; GetJobFromFile uses it
                      ' to find the job again.
@@ -151,7 +151,7 @@ Friend Class DownloadManager
          For Each job As DownloadJob In jobsInQueue.Values
             ' Jobs whose target lies under the moved folder are rebased onto the same relative
             ' path under the new folder.
-            If fromPath.IsParentOf(job.TargetUrl) Then job.TargetUrl = FileLocation.BuildUrl(toPath, DirectCast(job.TargetUrl(fromPath), String))
+            If fromPath.IsParentOf(job.TargetUrl) Then job.TargetUrl = FileLocation.BuildUrl(toPath, CStr(job.TargetUrl(fromPath)))
          Next
       End SyncLock
       Save(False)
@@ -392,7 +392,7 @@ Friend Class DownloadManager
       Try
          Dim job As DownloadJob = DirectCast(parameters, DownloadJob)
          Dim url As Url = job.SourceUrl
-         Dim requestedContentLengthBytes As Long = HttpSession.RequestContentLength(url, Duration.Ms2500)
+         Dim requestedContentLengthBytes As Long = HttpSession.RequestContentLength(url, CType(2500, Duration))
          ' If the server reports a size and the temp file already holds at least that many bytes,
          ' the job is finished without another request. A size of zero or less means unknown, and
          ' the download proceeds.

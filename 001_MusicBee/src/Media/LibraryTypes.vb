@@ -256,3 +256,58 @@ Namespace Media
   End Class
 
 End Namespace
+
+Friend Delegate Sub FilesLoadedEventHandler()
+Friend Delegate Sub FilesDeletedEventHandler(ByVal files As List(Of Media.MediaFile), ByVal forcePermanentDelete As Boolean)
+Friend Delegate Sub DragDropEventHandler(ByVal sender As Object, ByVal e As DragEventArgs)
+Friend Delegate Sub ContextMenuBeforeCreateEventHandler(ByVal menu As Controls.CustomContextMenuStrip)
+Friend Delegate Sub ContextMenuCreatedEventHandler(ByVal menu As Controls.CustomContextMenuStrip)
+Friend Delegate Sub ContextMenuInitialisingEventHandler(ByVal menu As Controls.CustomContextMenuStrip)
+Friend Delegate Sub ColumnSortHandlerDelegate()
+
+Namespace Media
+
+  ''' <summary>
+  ''' What is known of a picture file the library links to: a hash of its data, its encoding,
+  ''' size, dimensions and date, so the picture need not be read again.
+  ''' </summary>
+  Friend Structure ArtworkPropertiesData
+    Public Hash As Integer
+    Public Encoding As ImageEncoding
+    Public FileSize As Integer
+    ''' <summary>
+    ''' Width in the high 16 bits, height in the low 16 bits.
+    ''' </summary>
+    Public PictureDimensionsValue As UInteger
+    Public DateModified As Date
+
+    Public Property PictureDimensions As Size
+      Get
+        Return New Size(CInt(PictureDimensionsValue >> 16), CInt(PictureDimensionsValue And &HFFFFUI))
+      End Get
+      Set(value As Size)
+        PictureDimensionsValue = (CUInt(Math.Min(value.Width, &HFFFF)) << 16) Or CUInt(Math.Min(value.Height, &HFFFF))
+      End Set
+    End Property
+  End Structure
+
+  ''' <summary>
+  ''' Orders podcast episodes newest first; episodes of the same date by title when asked.
+  ''' </summary>
+  Friend NotInheritable Class EpisodeComparer
+    Inherits Comparer(Of PodcastEpisode)
+
+    Private ReadOnly byTitleWithinDate As Boolean
+
+    Public Sub New(ByVal byTitleWithinDate As Boolean)
+      Me.byTitleWithinDate = byTitleWithinDate
+    End Sub
+
+    Public Overrides Function Compare(ByVal episode1 As PodcastEpisode, ByVal episode2 As PodcastEpisode) As Integer
+      Dim result As Integer = episode2.EpisodeDate.CompareTo(episode1.EpisodeDate)
+      If result = 0 AndAlso byTitleWithinDate Then result = String.Compare(episode1(TagCode.Title), episode2(TagCode.Title), StringComparison.OrdinalIgnoreCase)
+      Return result
+    End Function
+  End Class
+
+End Namespace

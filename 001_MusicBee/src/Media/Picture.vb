@@ -75,6 +75,10 @@ Namespace Media
       Properties = New PictureInformation(PictureCategory.Unknown)
     End Sub
 
+    Public Sub New(ByVal category As PictureCategory)
+      Properties = New PictureInformation(category)
+    End Sub
+
     Public Sub New(ByVal category As PictureCategory, ByVal data As BufferedData)
       Properties = New PictureInformation(category)
       Me.Data = data
@@ -301,6 +305,15 @@ Namespace Media
       Dim info As PictureInformation = items(index)
       RemoveAt(index)
       Insert(0, info)
+    End Sub
+
+    ''' <summary>
+    ''' Moves the picture at index to the position toIndex.
+    ''' </summary>
+    Public Sub Promote(ByVal index As Integer, ByVal toIndex As Integer)
+      Dim info As PictureInformation = items(index)
+      RemoveAt(index)
+      Insert(Math.Min(toIndex, Count), info)
     End Sub
 
     Public Function GetEnumerator() As IEnumerator(Of PictureInformation) Implements IEnumerable(Of PictureInformation).GetEnumerator

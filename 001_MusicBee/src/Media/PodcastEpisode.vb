@@ -69,7 +69,7 @@ Friend NotInheritable Class PodcastEpisode
             file = FileManager.GetFile(Me.Url)
         End If
 
-        Load(file)
+        MyBase.Load(file)
 
         If Not Me.TagHasValue(TagCode.Artist) Then Me(TagCode.Artist) = artist
         If Not Me.TagHasValue(TagCode.Title) Then Me(TagCode.Title) = title

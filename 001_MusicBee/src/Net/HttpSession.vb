@@ -90,9 +90,9 @@ Namespace Net
       End Using
     End Function
 
-    Public Function RequestData(ByVal url As Url, Optional ByVal postData As String = Nothing) As Byte()
+    Public Function RequestData(ByVal url As Url, Optional ByVal postData As String = Nothing) As BufferedData
       Using stream As MemoryStream = DirectCast(RequestStream(url, postData), MemoryStream)
-        Return stream.ToArray()
+        Return New BufferedData(stream.ToArray())
       End Using
     End Function
 

@@ -197,7 +197,7 @@ Friend Class EnvironmentConfiguration
 
         ClipboardTrackInfoLine = New NamingConvention(appSettings.GetNamingRules("SystemClipboardTrackInfoLine1.NamingRule"))
         ' An empty stored rule list falls back to Artist " - " Title.
-        If ClipboardTrackInfoLine.Rules.Length = 0 Then ClipboardTrackInfoLine = New NamingConvention(New NamingRule(TagCode.Artist, " - "), New NamingRule(TagCode.Title))
+        If ClipboardTrackInfoLine.Rules.Length = 0 Then ClipboardTrackInfoLine = New NamingConvention(New NamingRule() {New NamingRule(TagCode.Artist, " - "), New NamingRule(TagCode.Title)})
 
         ExternalTools.Load(appSettings)
         Internet.Load(appSettings)
@@ -414,7 +414,7 @@ Friend Class EnvironmentConfiguration
         ''' </summary>
         Public Const CustomWebLinkCount As Integer = 9
         Public Shared UseProxy As Boolean
-        Public Shared Proxy As Net.WebProxy
+        Public Shared Proxy As System.Net.WebProxy
         Public Shared CustomWebLinkName(CustomWebLinkCount) As String
         Public Shared CustomWebLink(CustomWebLinkCount) As String
         Public Shared FreeDbServer As String
@@ -466,15 +466,15 @@ Friend Class EnvironmentConfiguration
             If String.IsNullOrEmpty(addr) Then
                 ' With no address, the proxy has a Nothing Address, and Save then omits
                 ' NetworkProxyAddress.
-                Proxy = New Net.WebProxy
+                Proxy = New System.Net.WebProxy
             Else
                 If addr.IndexOf("://", StringComparison.Ordinal) = -1 Then addr = "http://" & addr
-                Proxy = New Net.WebProxy(addr)
+                Proxy = New System.Net.WebProxy(addr)
             End If
             ' Credentials are always assigned, even when no address is set. This is why the
             ' Nothing check in Save passes after any Load, and why the cast there to
             ' NetworkCredential holds.
-            Proxy.Credentials = New Net.NetworkCredential(appSettings.GetString("NetworkUsername"), appSettings.GetString("NetworkPassword"))
+            Proxy.Credentials = New System.Net.NetworkCredential(appSettings.GetString("NetworkUsername"), appSettings.GetString("NetworkPassword"))
 
             For i As Integer = 0 To CustomWebLinkCount
                 CustomWebLinkName(i) = appSettings.GetString("FormNowPlayingCustom" & (i + 1) & "LinkName")
@@ -491,7 +491,7 @@ Friend Class EnvironmentConfiguration
             DownloadsArtworkFolderPath = appSettings.GetFolderLocation("WebDownloadsArtworkFolderPath")
             Dim artworkDownloadNamingRules As NamingRule() = appSettings.GetNamingRules("WebDownloadsArtworkFilenameRules.NamingRule")
             ' An empty stored rule list falls back to Album " - " AlbumArtistOrArtist.
-            If artworkDownloadNamingRules.Length = 0 Then artworkDownloadNamingRules = New NamingRule() {New NamingRule(TagCode.Album, " - "), New NamingRule(TagCode.AlbumArtistOrArtist)}
+            If artworkDownloadNamingRules.Length = 0 Then artworkDownloadNamingRules = New NamingRule() {New NamingRule(TagCode.Album, " - "), New NamingRule(TagCode.AlbumArtist)}
             DownloadsArtworkFileNaming.Rules = artworkDownloadNamingRules
 
             FreeDbServer = appSettings.GetString("WebFreeDbServer")
@@ -508,7 +508,7 @@ Friend Class EnvironmentConfiguration
             If Proxy.Address IsNot Nothing Then writer.WriteValue("NetworkProxyAddress", Proxy.Address.ToString)
 
             If Proxy.Credentials IsNot Nothing Then
-                Dim netCred As Net.NetworkCredential = CType(Proxy.Credentials, Net.NetworkCredential)
+                Dim netCred As System.Net.NetworkCredential = CType(Proxy.Credentials, System.Net.NetworkCredential)
                 writer.WriteValue("NetworkUsername", netCred.UserName)
                 writer.WriteValue("NetworkPassword", netCred.Password)
             End If
