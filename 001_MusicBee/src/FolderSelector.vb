@@ -156,7 +156,7 @@ Friend NotInheritable Class FolderSelector
                 System.Windows.Forms.Application.DoEvents()
                 If String.IsNullOrEmpty(browser.SelectedPath) Then
                     Return FolderLocation.Empty
-                ElseIf Not Directory.Exists(browser.SelectedPath) Then
+                ElseIf Not IO.Directory.Exists(browser.SelectedPath) Then
                     ConfirmationDialog.ShowError(String.Format(Localisation.GetTranslation("Main.msg.inarns", "'{0}' is not a recognised network share."), browser.SelectedPath))
                 Else
                     Dim found As Boolean = False

@@ -463,12 +463,13 @@ Namespace Media
     ''' Converts a file with the encoding profile into a file beside it (or a temporary file),
     ''' levelling its volume to the gain type when asked.
     ''' </summary>
-    Public Shared Function Encode(ByVal file As MediaFile, ByVal encodingProfile As CustomEncodingProfile, ByVal levelVolume As Boolean, ByVal levelVolumeType As GainType, ByVal useTempFile As Boolean) As MediaFile
+    Public Shared Function Encode(ByVal file As MediaFile, ByVal encodingProfile As EncodingProfile, ByVal levelVolume As Boolean, ByVal levelVolumeType As GainType, ByVal useTempFile As Boolean) As MediaFile
       Dim targetUrl As Url = If(useTempFile, New Url(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & GetDefaultFileExtension(encodingProfile.Codec))), New Url(Path.ChangeExtension(file.Url.Location, GetDefaultFileExtension(encodingProfile.Codec))))
-      Dim amplification As Double = 0
+      ' The encoder takes a linear factor: 1 leaves the volume as it is.
+      Dim amplification As Double = 1.0
       If levelVolume Then
         Dim gain As GainInformation = file.GetReplayGainValues(levelVolumeType)
-        If gain IsNot Nothing Then amplification = gain.AdjustmentDb
+        If gain IsNot Nothing AndAlso Not gain.IsEmpty Then amplification = Math.Pow(10, gain.AdjustmentDb / 20)
       End If
       Encode(file, encodingProfile, 0, amplification, targetUrl)
       Dim encoded As MediaFile = GetFile(targetUrl, encodingProfile.Codec)
@@ -476,8 +477,26 @@ Namespace Media
       Return encoded
     End Function
 
-    Public Shared Sub Encode(ByVal file As MediaFile, ByVal encodingProfile As CustomEncodingProfile, ByVal targetSampleRate As Integer, ByVal amplificationLevel As Double, ByVal encodeToUrl As Url)
-      FileEncoder.Encode(file, encodingProfile, amplificationLevel, encodeToUrl)
+    ''' <summary>
+    ''' A profile with its own settings (WMA) encodes directly; any other runs the codec's
+    ''' encoder program with the profile's parameters, the decoded audio on its standard input
+    ''' and the target file in place of [outputfile] (or last).
+    ''' </summary>
+    Public Shared Sub Encode(ByVal file As MediaFile, ByVal encodingProfile As EncodingProfile, ByVal targetSampleRate As Integer, ByVal amplificationLevel As Double, ByVal encodeToUrl As Url)
+      If TypeOf encodingProfile Is CustomEncodingProfile Then
+        FileEncoder.Encode(file, DirectCast(encodingProfile, CustomEncodingProfile), amplificationLevel, encodeToUrl)
+        Return
+      End If
+      If encodingProfile.Codec = FileCodec.Wave OrElse encodingProfile.Codec = FileCodec.Pcm Then
+        FileEncoder.Encode(file, encodingProfile.Codec, targetSampleRate, encodeToUrl.Location, Nothing, amplificationLevel)
+        Return
+      End If
+      Dim profile As FileSupportProfile = GetProfile(encodingProfile.Codec)
+      If profile Is Nothing OrElse profile.GetEncoderExePath().IsEmpty Then Throw New NotSupportedException("No encoder for " & encodingProfile.Codec.ToString())
+      Dim parameters As String = If(encodingProfile.EncodingParameters, "")
+      Dim target As String = """" & encodeToUrl.Location & """"
+      parameters = If(parameters.Contains("[outputfile]"), parameters.Replace("[outputfile]", target), parameters & " " & target)
+      FileEncoder.Encode(file, encodingProfile.Codec, targetSampleRate, """" & profile.GetEncoderExePath().Location & """ " & parameters, encodingProfile.LossyWavParameters, amplificationLevel)
     End Sub
 
 #End Region

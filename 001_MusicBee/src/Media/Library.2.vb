@@ -281,7 +281,7 @@ Partial Class Library
           Dim artworkKey As String = itunesFile(TagCode.FileTempId)
           Dim artworkUrl As Url
           If artworkKey.Length > 0 AndAlso artworks.TryGetValue(artworkKey, artworkUrl) Then
-            Dim artwork As New PictureInformation(PictureCategory.Artwork)
+            Dim artwork As New PictureInformation(PictureCategory.AlbumCover)
             artwork.LinkedFileUrl = artworkUrl
             artwork.Locations = artwork.Locations Or PictureLocations.LinkToSource
             itunesFile.Artwork.SetPrimaryPicture(artwork)

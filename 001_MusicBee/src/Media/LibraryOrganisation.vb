@@ -51,7 +51,7 @@ Namespace Media
 
 		Public Function IsRenameNeeded(ByVal file As MediaFile, ByVal category As MediaCategory) As Boolean
 			' Only files whose storage type is Null are checked. Any other storage returns False.
-			If file.Storage.StorageType <> StorageType.Null Then Return False
+			If file.Storage.StorageType <> StorageType.MassStorage Then Return False
 			Return FileOrganisation.IsRenameNeeded(file, GetNamingTemplate(file.Url, category))
 		End Function
 

@@ -311,3 +311,10 @@ Namespace Media
   End Class
 
 End Namespace
+
+''' <summary>
+''' The navigator's panels, by the slot their settings are kept in.
+''' </summary>
+Friend Enum PanelType
+  FolderTree = 4
+End Enum

@@ -169,7 +169,7 @@ Friend NotInheritable Class AlbumTrackComparer
 				Me.tagValueLookup(CInt(sortingField)) = tagValues
 				Dim tagIndex As Integer = File.Tagging.VirtualTags.GetTagIndex(sortingField)
 				For Each file As MediaFile In files
-					tagValues(file.FileId) = file.VirtualTags(tagIndex)
+					tagValues(file.FileId) = file.VirtualTags(tagIndex, -1)
 				Next
 
 				Select Case Fields.GetDataType(sortingField)

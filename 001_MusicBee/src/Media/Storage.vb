@@ -299,7 +299,9 @@ Namespace Media
     Public MustOverride Function GetFileArtwork(ByVal url As Url) As List(Of Picture)
     Public MustOverride Function GetFileArtworkReferences(ByVal pictureUrl As Url) As List(Of Url)
     Public MustOverride Function GetPicture(ByVal url As Url) As BufferedData
-    Public MustOverride Sub DeleteFile(ByVal file As MediaFile, ByVal permanentErase As Boolean, Optional ByVal cleanupReferences As Boolean = True)
+    Public Overridable Sub DeleteFile(ByVal file As MediaFile, ByVal permanentErase As Boolean, Optional ByVal cleanupReferences As Boolean = True)
+      Throw New NotSupportedException(NamedDeviceLabel & ": files cannot be deleted")
+    End Sub
 
     Public Overridable Sub DeleteFile(ByVal url As Url, ByVal permanentErase As Boolean)
       DeleteFile(GetFile(url), permanentErase)
@@ -536,54 +538,108 @@ Namespace Media
     End Function
 
     ''' <summary>
-    ''' Copies the files to the device's music folder, keeping each file's name, and reports each
-    ''' copy through the file events. Returns False when any copy failed.
+    ''' Synchronises the device as its settings say: the library's music files and the
+    ''' playlists chosen (all of them when so set).
     ''' </summary>
+    Public Overridable Function Synchronise(ByVal callerParameters As Object) As Boolean
+      Dim lookup As New Dictionary(Of Url, MediaFile)(UrlComparer.OrdinalIgnoreCase)
+      For Each file As MediaFile In FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        If Not lookup.ContainsKey(file.Url) Then lookup.Add(file.Url, file)
+      Next
+      Dim playlists As New List(Of PlaylistInfo)
+      For Each playlist As PlaylistInfo In Library.Playlists.GetPlaylists()
+        If SyncSettings IsNot Nothing AndAlso (SyncSettings.PlaylistsSyncAll OrElse SyncSettings.SourcePlaylists.Contains(New FolderLocation(playlist.Url))) Then playlists.Add(playlist)
+      Next
+      Return CBool(Synchronise(False, False, lookup, playlists, callerParameters))
+    End Function
+
     Public Overridable Function Synchronise(ByVal files As IList(Of MediaFile), ByVal callerParameters As Object) As Boolean
-      BeginSynchronisation(False)
-      OnSynchronisationStarting(callerParameters)
-      SyncProgressFileTotal = files.Count
-      SyncProgressWeightedTotal = files.Count
-      OnSynchronisationScanComplete(callerParameters)
-      Dim targetFolder As FolderLocation = If(SyncToMusicFolderPath.IsEmpty, RootFolderPath, SyncToMusicFolderPath)
+      Dim lookup As New Dictionary(Of Url, MediaFile)(UrlComparer.OrdinalIgnoreCase)
       For Each file As MediaFile In files
-        Dim targetUrl As Url = FileLocation.BuildUrl(targetFolder, file.Url.Filename)
-        OnFileCopyStarted(callerParameters, file.Url, file)
+        If Not lookup.ContainsKey(file.Url) Then lookup.Add(file.Url, file)
+      Next
+      Return CBool(Synchronise(False, True, lookup, New List(Of PlaylistInfo), callerParameters))
+    End Function
+
+    Public Overridable Function Synchronise(ByVal playlist As PlaylistInfo, ByVal callerParameters As Object) As Boolean
+      Return CBool(Synchronise(False, True, New Dictionary(Of Url, MediaFile)(UrlComparer.OrdinalIgnoreCase), New List(Of PlaylistInfo) From {playlist}, callerParameters))
+    End Function
+
+    ''' <summary>
+    ''' Where a file goes on the device: the music folder of the device, under the file's name.
+    ''' </summary>
+    Protected Overridable Function GetTargetUrl(ByVal file As MediaFile) As Url
+      Dim folder As FolderLocation = If(SyncToMusicFolderPath.IsEmpty, RootFolderPath, SyncToMusicFolderPath)
+      Return FileLocation.BuildUrl(folder, file.Url.Filename)
+    End Function
+
+    ''' <summary>
+    ''' Copies the files (and those of the playlists) that the device lacks, reporting each copy
+    ''' through the file events, then writes the playlists in the device's playlist folder. When
+    ''' estimateOnly, only counts what would be copied. The result is True when nothing failed.
+    ''' </summary>
+    Protected Overridable Function Synchronise(ByVal estimateOnly As Boolean, ByVal partialSync As Boolean, ByVal sourceFileLookup As Dictionary(Of Url, MediaFile), ByVal sourcePlaylists As List(Of PlaylistInfo), ByVal callerParameters As Object) As Object
+      BeginSynchronisation(estimateOnly)
+      OnSynchronisationStarting(callerParameters)
+      Dim playlistFiles As New Dictionary(Of PlaylistInfo, List(Of MediaFile))
+      For Each playlist As PlaylistInfo In sourcePlaylists
+        Dim files As List(Of MediaFile) = playlist.GetFiles(SortOrder.None)
+        playlistFiles(playlist) = files
+        For Each file As MediaFile In files
+          If Not sourceFileLookup.ContainsKey(file.Url) Then sourceFileLookup.Add(file.Url, file)
+        Next
+      Next
+      Dim toCopy As New List(Of KeyValuePair(Of MediaFile, Url))
+      Dim deviceFiles As New Dictionary(Of Url, MediaFile)(UrlComparer.OrdinalIgnoreCase)
+      For Each file As MediaFile In sourceFileLookup.Values
+        Dim targetUrl As Url = GetTargetUrl(file)
+        If FileExists(targetUrl) Then
+          OnFileNoUpdate(callerParameters, file.Url, file, FileNoUpdateReason.SourceFileIsOnDevice)
+        Else
+          toCopy.Add(New KeyValuePair(Of MediaFile, Url)(file, targetUrl))
+        End If
+      Next
+      SyncProgressFileTotal = toCopy.Count
+      SyncProgressWeightedTotal = toCopy.Count
+      OnSynchronisationScanComplete(callerParameters)
+      If estimateOnly Then
+        EndSynchronisation(True)
+        Return True
+      End If
+      For Each copy As KeyValuePair(Of MediaFile, Url) In toCopy
+        OnFileCopyStarted(callerParameters, copy.Key.Url, copy.Key)
         Try
-          Dim copied As MediaFile = CopyFile(file, targetUrl, True)
-          OnFileCopyCompleted(callerParameters, file.Url, copied)
+          deviceFiles(copy.Key.Url) = CopyFile(copy.Key, copy.Value, True)
+          OnFileCopyCompleted(callerParameters, copy.Key.Url, deviceFiles(copy.Key.Url))
         Catch ex As Exception
           synchronisationError = ex
-          OnFileCopyFailed(callerParameters, file.Url, file, ex)
+          OnFileCopyFailed(callerParameters, copy.Key.Url, copy.Key, ex)
         End Try
         SyncProgressFileCount += 1
         SyncProgressWeightedCount += 1
         OnSynchronisationProgressChanged(callerParameters)
       Next
+      For Each entry As KeyValuePair(Of PlaylistInfo, List(Of MediaFile)) In playlistFiles
+        OnPlaylistSynchroniseStarted(callerParameters, entry.Key)
+        Try
+          Dim onDevice As New List(Of MediaFile)
+          For Each file As MediaFile In entry.Value
+            Dim deviceFile As MediaFile = Nothing
+            If deviceFiles.TryGetValue(file.Url, deviceFile) Then
+              onDevice.Add(deviceFile)
+            ElseIf FileExists(GetTargetUrl(file)) Then
+              onDevice.Add(GetFile(GetTargetUrl(file)))
+            End If
+          Next
+          UpdatePlaylist(CreatePlaylist(SyncToPlaylistFolderPath, entry.Key.Name), onDevice)
+          OnPlaylistSynchroniseCompleted(callerParameters, entry.Key.Url, entry.Key)
+        Catch ex As Exception
+          synchronisationError = ex
+          OnPlaylistSynchroniseFailed(callerParameters, entry.Key.Url, entry.Key, ex)
+        End Try
+      Next
       EndSynchronisation(False)
       Return synchronisationError Is Nothing
-    End Function
-
-    ''' <summary>
-    ''' Copies the playlist's files, then writes the playlist in the device's playlist folder.
-    ''' </summary>
-    Public Overridable Function Synchronise(ByVal playlist As PlaylistInfo, ByVal callerParameters As Object) As Boolean
-      OnPlaylistSynchroniseStarted(callerParameters, playlist)
-      Dim files As List(Of MediaFile) = playlist.GetFiles(SortOrder.None)
-      If Not Synchronise(files, callerParameters) Then
-        OnPlaylistSynchroniseFailed(callerParameters, playlist.Url, playlist, synchronisationError)
-        Return False
-      End If
-      Try
-        Dim devicePlaylist As PlaylistInfo = CreatePlaylist(SyncToPlaylistFolderPath, playlist.Name)
-        UpdatePlaylist(devicePlaylist, files)
-        OnPlaylistSynchroniseCompleted(callerParameters, playlist.Url, playlist)
-        Return True
-      Catch ex As Exception
-        synchronisationError = ex
-        OnPlaylistSynchroniseFailed(callerParameters, playlist.Url, playlist, ex)
-        Return False
-      End Try
     End Function
 
 #End Region
