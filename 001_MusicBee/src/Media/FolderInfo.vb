@@ -102,7 +102,7 @@ Namespace Media
       Return Storage.IsFoldersSupported
     End Function
 
-    Public Function GetIcon() As Bitmap
+    Public Overridable Function GetIcon() As Bitmap
       Select Case Icon
         Case FolderIcon.Computer : Return ImageGallery.Computer
         Case FolderIcon.Storage : Return Storage.GetSmallIcon()
@@ -142,6 +142,51 @@ Namespace Media
 
     Public Overrides Function ToString() As String
       Return Name
+    End Function
+  End Class
+
+End Namespace
+
+Namespace Media
+
+  ''' <summary>
+  ''' A library of the Windows shell (Music, Videos, ...): a named set of folders shown as one
+  ''' node of the folder tree.
+  ''' </summary>
+  Friend NotInheritable Class ShellLibraryFolderInfo
+    Inherits FolderInfo
+
+    Public ReadOnly FolderPaths As List(Of FolderLocation)
+    Private ReadOnly icon As Bitmap
+
+    Public Sub New(ByVal name As String, ByVal url As Url, ByVal icon As Bitmap, ByVal folderPaths As List(Of FolderLocation))
+      MyBase.New(New ContentLocation(ContentType.ComputerFiles, url), name, FolderIcon.Folder, FolderType.ShellLibrary)
+      Me.icon = icon
+      Me.FolderPaths = folderPaths
+    End Sub
+
+    Public Overrides Function GetIcon() As Bitmap
+      Return If(icon, MyBase.GetIcon())
+    End Function
+
+    Public Overrides Function IsFoldersSupported() As Boolean
+      Return True
+    End Function
+
+    Public Overrides Function GetFolders() As List(Of FolderInfo)
+      Dim folders As New List(Of FolderInfo)
+      For Each path As FolderLocation In FolderPaths
+        folders.Add(New FolderInfo(path))
+      Next
+      Return folders
+    End Function
+
+    Public Overrides Function GetFiles(ByVal includeSubFolders As Boolean) As List(Of MediaFile)
+      Dim files As New List(Of MediaFile)
+      For Each path As FolderLocation In FolderPaths
+        files.AddRange(New FolderInfo(path).GetFiles(includeSubFolders))
+      Next
+      Return files
     End Function
   End Class
 

@@ -796,6 +796,13 @@ Partial Friend Class FolderManager
             Sub GetFolderDefinition(<Out(), MarshalAs(UnmanagedType.Struct)> ByRef definition As NativeFolderDefinition)
         End Interface
 
+        ''' <summary>
+        ''' The shell's known folder manager (a Windows COM class).
+        ''' </summary>
+        <ComImport(), Guid("4df0c730-df9d-4ae3-9153-aa6b82e9795a")> _
+        Private Class KnownFolderManagerClass
+        End Class
+
         <ComImport(), Guid("8BE2D872-86AA-4d47-B776-32CCA40C7018"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown)> _
         Private Interface IKnownFolderManager
             Sub FolderIdFromCsidl(ByVal csidl As Integer, <Out()> ByRef knownFolderID As Guid)

@@ -359,6 +359,46 @@ Partial Class Library
 
 #Region "Windows Media Player"
 
+    ''' <summary>
+    ''' Adds the files of Windows Media Player's library (and its playlists) that the library
+    ''' lacks, and brings the counters of those it has up to date when asked.
+    ''' </summary>
+    Public Shared Sub ImportWindowsMediaLibrary(ByVal importVideo As Boolean, ByVal updateExistingCounters As Boolean, ByVal moveToInbox As Boolean)
+      Dim files As List(Of MediaFile) = Nothing
+      Dim playlists As List(Of PlaylistInfo) = Nothing
+      GetWindowsMediaLibrary(files, playlists)
+      Dim actions As New List(Of ReorganisationAction)
+      For Each wmpFile As MediaFile In files
+        If IsInLibrary(wmpFile.Url) Then
+          If Not updateExistingCounters Then Continue For
+          Dim existingFile As MediaFile = FileManager.GetFile(wmpFile.Url)
+          If existingFile.Status <> MediaFileStatus.Opened Then Continue For
+          existingFile.PlayCount = wmpFile.PlayCount
+          existingFile.Rating = wmpFile.Rating
+          actions.Add(New ReorganisationAction(existingFile) With {.Action = ReorganisationActions.UpdateRatingOnly})
+          Continue For
+        End If
+        Dim video As Boolean = File.IsVideoFile(wmpFile.Url) AndAlso Not File.IsAudioFile(wmpFile.Url)
+        Dim action As New ReorganisationAction(wmpFile)
+        If video AndAlso Not importVideo Then
+          action.Action = ReorganisationActions.None
+        ElseIf moveToInbox Then
+          action.Action = ReorganisationActions.MoveToInbox
+        ElseIf video Then
+          action.Action = ReorganisationActions.MoveToVideo
+        ElseIf File.IsAudioBookFile(wmpFile) Then
+          action.Action = ReorganisationActions.MoveToAudiobooks
+        Else
+          action.Action = ReorganisationActions.MoveToMusic
+        End If
+        actions.Add(action)
+      Next
+      For Each playlist As PlaylistInfo In playlists
+        actions.Add(New ReorganisationAction() With {.Action = ReorganisationActions.AddPlaylist, .SourceUrl = playlist.Url})
+      Next
+      FileOrganisation.ExecuteReorganisation(actions, False, False)
+    End Sub
+
     Private Shared Sub GetWindowsMediaLibrary(ByRef files As List(Of MediaFile), ByRef playlists As List(Of PlaylistInfo))
       files = New List(Of MediaFile)
       playlists = New List(Of PlaylistInfo)
