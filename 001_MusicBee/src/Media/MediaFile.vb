@@ -1371,7 +1371,7 @@ Friend Class MediaFile
             virtualTagValue.Length = 0
             virtualNamingRule = virtualNamingRules(index)
             Dim position As Integer = 0
-            NamingConvention.GetFormatedValue(virtualNamingRule, Me, sourceFileIndex, NamingFieldFormat.None, False, virtualTagValue, position)
+            NamingConvention.GetFormatedValue(virtualNamingRule, Me, sourceFileIndex, NamingFieldFormat.FormatNoFill, False, virtualTagValue, position)
             Return virtualTagValue.ToString()
         End Get
     End Property
@@ -2416,6 +2416,32 @@ Friend Class MediaFile
         Return False
     End Function
 
+    ''' <summary>
+    ''' The value stored for the code, without the computed values the indexer gives.
+    ''' </summary>
+    Public Function GetRawTag(ByVal key As TagCode) As String
+        Return GetTagValue(key)
+    End Function
+
+    Public Sub SetRawTag(ByVal key As TagCode, ByVal value As String)
+        Tags(key) = value
+    End Sub
+
+    ''' <summary>
+    ''' Tells the plug-ins that the file's tags were saved.
+    ''' </summary>
+    Public Sub NotifyTagsChanged()
+        PluginManager.Notify(Me, PluginNotifyType.TagsChanged, True)
+    End Sub
+
+    ''' <summary>
+    ''' Brings a copy of this file waiting to be saved to this file's location and category.
+    ''' </summary>
+    Public Sub UpdateFileSync(ByVal pendingFile As MediaFile)
+        pendingFile.Url = Me.Url
+        pendingFile.Category = Me.Category
+    End Sub
+
     Public Function GetTagValue(ByVal key As TagCode) As String
         If (Me.tagCodeAndValues IsNot Nothing) Then
             Dim num As Integer = (Me.tagCodeAndValues.Length - 1)
@@ -3286,10 +3312,10 @@ Friend Class MediaFile
                     If (value.Value.Length > 0) Then
                         differences.Add(value.Code)
                     End If
-                ElseIf (value.Code = MusicBee.File.Tagging.CustomTags.InvolvedPeopleField) Then
+                ElseIf (value.Code = Media.File.Tagging.CustomTags.InvolvedPeopleField) Then
                     ' The involved people field is compared after normalising this file's value,
                     ' since the other file's indexer returns the normalised form.
-                    If (String.Compare(file.Tags(value.Code), MusicBee.File.Tagging.GetNormalisedArtistCreditList(value.Value), StringComparison.OrdinalIgnoreCase) <> 0) Then
+                    If (String.Compare(file.Tags(value.Code), Media.File.Tagging.GetNormalisedArtistCreditList(value.Value), StringComparison.OrdinalIgnoreCase) <> 0) Then
                         Me.RemoveTag(value.Code)
                         differences.Add(value.Code)
                     End If

@@ -75,6 +75,10 @@ Namespace Media
       Properties = New PictureInformation(PictureCategory.Unknown)
     End Sub
 
+    Public Sub New(ByVal category As PictureCategory)
+      Properties = New PictureInformation(category)
+    End Sub
+
     Public Sub New(ByVal category As PictureCategory, ByVal data As BufferedData)
       Properties = New PictureInformation(category)
       Me.Data = data
@@ -303,6 +307,15 @@ Namespace Media
       Insert(0, info)
     End Sub
 
+    ''' <summary>
+    ''' Moves the picture at index to the position toIndex.
+    ''' </summary>
+    Public Sub Promote(ByVal index As Integer, ByVal toIndex As Integer)
+      Dim info As PictureInformation = items(index)
+      RemoveAt(index)
+      Insert(Math.Min(toIndex, Count), info)
+    End Sub
+
     Public Function GetEnumerator() As IEnumerator(Of PictureInformation) Implements IEnumerable(Of PictureInformation).GetEnumerator
       Return CType(If(items, New PictureInformation() {}), IEnumerable(Of PictureInformation)).GetEnumerator()
     End Function
@@ -345,12 +358,8 @@ Namespace Media
     Public Shared Function TryGetPrimaryPictureImage(ByVal file As MediaFile, ByRef image As Win32.SynchronisedBitmap) As Boolean
       Dim data As BufferedData = Nothing
       If Not TryGetPrimaryPictureData(file, data) Then Return False
-      Using stream As New IO.MemoryStream(data.Value, 0, data.Length, False)
-        Using source As Image = Image.FromStream(stream)
-          image = New Win32.SynchronisedBitmap(New Bitmap(source))
-        End Using
-      End Using
-      Return True
+      image = Win32.SynchronisedBitmap.CreateFromImage(data, True)
+      Return image IsNot Nothing
     End Function
   End Structure
 
