@@ -250,7 +250,7 @@ Friend Class TrackInfoRenderer
                                                          If img IsNot Nothing Then
                                                              Dim align As ContentAlignment = If(Me.Settings.ArtworkLocation = TextImageRelation.TextAboveImage, ContentAlignment.BottomCenter, ContentAlignment.TopCenter)
                                                              Try
-                                                                 cachedPicture.SetImage(img, New Rectangle(Point.Empty, cachedPictureSize), Colors.BackColor, If(MusicBee.Settings.CurrentTheme.Settings.UseArtworkBorders AndAlso Not Me.Settings.DisableArtworkBorder, MusicBee.Settings.CurrentTheme.Colors.Controls.ArtworkFrame, Nothing), align)
+                                                                 cachedPicture.SetImage(img, cachedPictureSize, Colors.BackColor, If(MusicBee.Settings.CurrentTheme.Settings.UseArtworkBorders AndAlso Not Me.Settings.DisableArtworkBorder, MusicBee.Settings.CurrentTheme.Colors.Controls.ArtworkFrame, Nothing), align)
                                                              Finally
                                                                  ' Only the selected-tracks path disposes the image
                                                                  ' after it is copied into the cache. The now-playing
@@ -260,7 +260,7 @@ Friend Class TrackInfoRenderer
                                                              End Try
                                                              cachedPictureValid = True
                                                          ElseIf drawDefault Then
-                                                             If Not webSearchStarted Then cachedPicture.SetImage(Nothing, New Rectangle(Point.Empty, cachedPictureSize), Colors.BackColor, Nothing, ContentAlignment.TopLeft)
+                                                             If Not webSearchStarted Then cachedPicture.SetImage(Nothing, cachedPictureSize, Colors.BackColor, Nothing, ContentAlignment.TopLeft)
                                                          Else
                                                              ' With no default requested, the unknown-album
                                                              ' placeholder is drawn and kept as valid.
@@ -786,7 +786,7 @@ Friend Class TrackInfoRenderer
 		If image Is Nothing Then
 			SetUnknownAlbumImage()
 		Else
-            cachedPicture.SetImage(image, New Rectangle(Point.Empty, cachedPictureSize), Colors.BackColor, If(MusicBee.Settings.CurrentTheme.Settings.UseArtworkBorders AndAlso Not Me.Settings.DisableArtworkBorder, MusicBee.Settings.CurrentTheme.Colors.Controls.ArtworkFrame, Nothing), If(Me.Settings.ArtworkLocation = TextImageRelation.TextAboveImage, ContentAlignment.BottomCenter, ContentAlignment.TopCenter))
+            cachedPicture.SetImage(image, cachedPictureSize, Colors.BackColor, If(MusicBee.Settings.CurrentTheme.Settings.UseArtworkBorders AndAlso Not Me.Settings.DisableArtworkBorder, MusicBee.Settings.CurrentTheme.Colors.Controls.ArtworkFrame, Nothing), If(Me.Settings.ArtworkLocation = TextImageRelation.TextAboveImage, ContentAlignment.BottomCenter, ContentAlignment.TopCenter))
 		End If
 		parent.Invalidate(artworkBounds)
 	End Sub

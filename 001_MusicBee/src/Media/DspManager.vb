@@ -98,7 +98,7 @@ Class DspManager
         ' 2.
         Dim index As Integer = 0
         'order the plugins according to the preferences. Any initially disabled plugins will not be active.
-        For Each state In Settings.PlayerSettings.Dsp.DspState
+        For Each state As DspState In Settings.PlayerSettings.Dsp.DspState
             Dim plugin As Dsp = Nothing
             If pluginsById.TryGetValue(state.Id, plugin) Then
                 plugin.Enabled = state.Enabled
@@ -146,7 +146,7 @@ Class DspManager
         ' none.
         Dim index As Integer = 0
         'find state for this DSP
-        For Each state In Settings.PlayerSettings.Dsp.DspState
+        For Each state As DspState In Settings.PlayerSettings.Dsp.DspState
             If String.Compare(state.Id, pluginId, StringComparison.OrdinalIgnoreCase) = 0 Then
                 newDsp.Enabled = state.Enabled
                 Exit For
