@@ -258,7 +258,7 @@ Partial Friend Class MusicBeeApplication
             ' callback.
             If dialog.IsCustomFieldsChanged Then FileHelper.RescanLibrary(AddressOf RescanCompleted)
             ' Taskbar thumbnail features exist only from Windows 7 on.
-            If EnvironmentSettings.OsVersion >= OsVersion.Win7 Then TaskBar.ResetArtworkSetting()
+            If EnvironmentSettings.OsVersion >= WindowsVersion.Win7 Then TaskBar.ResetArtworkSetting()
         End Sub
 
         Private Shared Sub RescanCompleted(sender As TaskManager.TaskThread, normalCompletion As Boolean)
@@ -345,7 +345,7 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Public Shared Sub OpenCdBurner()
-            If EnvironmentSettings.OsVersion = OsVersion.XP Then
+            If EnvironmentSettings.OsVersion = WindowsVersion.XP Then
                 MusicBee.Controls.ConfirmationDialog.ShowError(Localisation.GetTranslation("Main.msg.DbisnfXP", "Disc burning is not supported for XP"))
                 Return
             End If

@@ -49,7 +49,7 @@ Partial Friend Class MusicBeeApplication
                 Return
             End If
 
-            If EnvironmentSettings.OsVersion = Media.OsVersion.Win2000 OrElse EnvironmentSettings.OsVersion = Media.OsVersion.WinXp Then
+            If EnvironmentSettings.OsVersion = WindowsVersion.XP Then
                 MessageBox.Show("MusicBee3 does not support Windows XP." & Environment.NewLine & Environment.NewLine & "The last version that supports Windows XP is MusicBee 2.5", "MusicBee")
                 Return
             End If
