@@ -987,14 +987,14 @@ Friend NotInheritable Class MiniPlayer
 				If Settings.PanelConfiguration.MiniPlayer.ShowRating Then avail -= StarRating.FixedSize.Width - Display.DpiScaledPx(6)
 				If Settings.PanelConfiguration.MiniPlayer.ShowLastFmLove Then avail -= Display.DpiScaledPx(22)
 				' The narrow layout uses the popup below 600 scaled px of effective width.
-				volumeMode = If(avail < Display.GetDpiScaledWidth(600), MusicBee.Controls.TrackerMode.Popup, MusicBee.Controls.TrackerMode.LevelFramedWithLabel)
+				volumeMode = If(avail < Display.GetDpiScaledWidth(600), MusicBee.Controls.TrackerMode.Popup, MusicBee.Controls.TrackerMode.BarSlideFatNoFill)
 				volumeSlider.Visible = (volumeMode <> MusicBee.Controls.TrackerMode.Popup)
 				buttons(ButtonType.VolumePopup).Visible = (volumeMode = MusicBee.Controls.TrackerMode.Popup)
 			Else
 				Dim avail As Integer = GetAvailableTextDisplayWidth(MusicBee.Controls.TrackerMode.BarSlideFatNoFill)
 				' A negative text width, or less than 100 scaled px with rating or love shown,
 				' switches the volume control to the popup.
-				volumeMode = If(avail < 0 OrElse (avail < Display.DpiScaledPx(100) AndAlso (Settings.PanelConfiguration.MiniPlayer.ShowRating OrElse Settings.PanelConfiguration.MiniPlayer.ShowLastFmLove)), MusicBee.Controls.TrackerMode.Popup, MusicBee.Controls.TrackerMode.LevelFramedWithLabel)
+				volumeMode = If(avail < 0 OrElse (avail < Display.DpiScaledPx(100) AndAlso (Settings.PanelConfiguration.MiniPlayer.ShowRating OrElse Settings.PanelConfiguration.MiniPlayer.ShowLastFmLove)), MusicBee.Controls.TrackerMode.Popup, MusicBee.Controls.TrackerMode.BarSlideFatNoFill)
 				volumeSlider.Visible = (volumeMode <> MusicBee.Controls.TrackerMode.Popup)
 				buttons(ButtonType.VolumePopup).Visible = (volumeMode = MusicBee.Controls.TrackerMode.Popup)
 
