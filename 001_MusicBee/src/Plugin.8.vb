@@ -133,7 +133,7 @@ Partial Friend Class Plugin
                     url = playlist.Url
                     Library.Playlists.SetNowPlaying(playlist)
                     MusicBeeMain.OnNotifyPlaylistsAdded()
-                    MusicBeeMain.OnNotifyContentInvalidated(New ContentLocation(ContentType.Playlist, MusicBeeApplication.GetPlaylistTitle(playlist)))
+                    MusicBeeMain.OnNotifyContentInvalidated(New ContentLocation(ContentType.Playlist, PlaylistInfo.GetPlaylistTitle(playlist.Url)))
                 End Sub)
             ' The path is returned only when the new playlist file exists on disk. Otherwise the
             ' result is Nothing.

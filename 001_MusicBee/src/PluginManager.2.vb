@@ -629,9 +629,9 @@ Friend Class PluginManager
         Notify(Nothing, type, True)
     End Sub
     Public Shared Sub Notify(ByVal file As MediaFile, ByVal type As PluginNotifyType, Optional ByVal asynchronous As Boolean = True)
-        ' Asynchronous notifications stop once the application reaches ShutdownReady; synchronous
+        ' Asynchronous notifications stop once the application reaches Finalising; synchronous
         ' ones are always sent. fileUrl is Nothing when there is no file.
-        If MusicBeeApplication.State < ApplicationState.ShutdownReady OrElse Not asynchronous Then
+        If MusicBeeApplication.State < ApplicationState.ShuttingDown OrElse Not asynchronous Then
             Dim fileUrl As String = If(file Is Nothing, Nothing, file.Url.ToString())
             For i As Integer = 0 To ActivePlugins.Length - 1
                 If ActivePlugins(i).Enabled Then
