@@ -51,8 +51,7 @@ Partial Friend Class MediaListView
                         If Not Integer.TryParse(file(TagCode.Rank), rank) Then Return String.Empty
                         Return rank.ToString()
 
-                    Case TagCode.FileSize, TagCode.FileLength, TagCode.PlayedCount, TagCode.SkippedCount, TagCode.LastPlayed, TagCode.LastSkipped, TagCode.DateAdded, TagCode.PlayCountPerDay, _
-                         TagCode.SkipCountPerDay, TagCode.Playlists, TagCode.LastSynced, TagCode.RemoteLastPlayed, TagCode.RemotePlayedCount, TagCode.RemoteSkippedCount, TagCode.RemoteRank
+                    Case TagCode.FileSize, TagCode.Playlists
                         ' These values are resolved together with the file's original source
                         ' position.
                         Return file.VirtualTags(field, backingFileList(rowIndex).SourceIndex)

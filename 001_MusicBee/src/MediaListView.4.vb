@@ -401,7 +401,7 @@ Partial Friend Class MediaListView
 
             ' The image handler is set before the Nothing check, so a row without a file still
             ' gets a handler.
-            picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub() picture.SetImage(Media.AlbumArtworkManager.ThumbCache.GetPicture(file))))
+            picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub() picture.SetImage(Media.AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small))))
             ' True when there is no file, or when the synchronous load reports success.
             ' Otherwise False.
             If file Is Nothing Then

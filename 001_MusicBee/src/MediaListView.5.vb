@@ -350,8 +350,8 @@ Partial Friend Class MediaListView
                     Sub(file)
                         ' Only local or CD files, or files with no URL path, add to the
                         ' duration and size totals.
-                        If (FileHelper.IsLocalOrCD(file.Url.Scheme)) Or file.Url.Path Is Nothing Then
-                            totalDuration += file.Duration
+                        If (FileHelper.IsLocalOrCD(file.Url.Scheme)) Or file.Url.Location Is Nothing Then
+                            totalDuration += file.Duration.MilliSeconds
                             totalSize += file.FileSize
                         End If
                     End Sub

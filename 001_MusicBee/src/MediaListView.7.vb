@@ -486,7 +486,7 @@ Partial Class MediaListView
                             If value.StartsWith(text, StringComparison.CurrentCultureIgnoreCase) Then
                                 found = True
                                 Exit For
-                            ElseIf field = Media.TagCode.ArtistInvolved OrElse field = Media.TagCode.ArtistPerformer OrElse field = Media.TagCode.AlbumArtist OrElse field = Media.TagCode.Title Then
+                            ElseIf field = Media.TagCode.Artists OrElse field = Media.TagCode.ArtistsWithPerformerRole OrElse field = Media.TagCode.AlbumArtist OrElse field = Media.TagCode.Title Then
                                 If value.IndexOf(searchTextSort, StringComparison.CurrentCultureIgnoreCase) <> -1 Then
                                     found = True
                                     Exit For
@@ -559,7 +559,7 @@ Partial Class MediaListView
                 i.Add(backingFileList(s).SourceIndex)
                 Invalidate(ItemBounds(s))
             Next
-            Media.PlayManager.QueueRemove(i)
+            Media.PlayManager.QueueRemoveAt(i)
         End Sub
 
         Public Sub ToggleSelectedFilesSkip()

@@ -65,7 +65,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                     If GuiSettings.ReTagFilesOnDrop Then
                         ' Non-picture files dropped on artwork are shown as a move. The drop
                         ' target becomes the album of the file on the picture block's top row.
-                        If Not FileHelper.IsAnyPictureFiles(urls) Then
+                        If Not Media.FileHelper.IsAnyPictureFiles(urls) Then
                             e.Effect = DragDropEffects.Move
                             Win32.CustomDragDrop.ActiveDropTarget.Type = ContentType.ComputerFile
                             Dim rowInfo As RowInformation = backingRowList(hitInfo.ItemIndex)
@@ -94,7 +94,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                         ' A drag from a tree panel into the computer files view is refused.
                         e.Effect = DragDropEffects.None
                     Else
-                        If FileHelper.IsAnyMediaFilesReferenced(urls) Then
+                        If Media.FileHelper.IsAnyMediaFilesReferenced(urls) Then
                             ' A reorder underline is only offered for Now Playing or a
                             ' writable playlist, and only in a flat layout: no large album
                             ' layout, no grouping and no consolidated albums.
@@ -135,7 +135,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                             Else
                                 e.Effect = Settings.ExternalFileDragDropEffect
                             End If
-                        ElseIf Settings.ContentLocation.Type = ContentType.NowPlaying AndAlso (FileHelper.IsAnyPlaylists(urls) OrElse FileHelper.IsAnyCuesheets(urls)) Then
+                        ElseIf Settings.ContentLocation.Type = ContentType.NowPlaying AndAlso (Media.FileHelper.IsAnyPlaylists(urls) OrElse Media.FileHelper.IsAnyCuesheets(urls)) Then
                             e.Effect = DragDropEffects.Link
 
                             'enable in-panel drag for Now Playing drops of playlists, but not for album/track group layouts
@@ -276,7 +276,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                             OnExternalFilesDropped(e, files, lastUnderline, dragUpdateVersion, contentLocation)
                         End If
                     End Sub)
-                    FileHelper.ProcessFilesFromDataObject(e.Data, False, continuationHandler)
+                    Media.FileHelper.ProcessFilesFromDataObject(e.Data, False, continuationHandler)
                 End If
             End If
 

@@ -67,7 +67,7 @@ Friend NotInheritable Class PlayerContolsMenuItem : Inherits Controls.CustomRend
 			Select Case Media.PlayManager.Scrobbling.LoginStatus
 				Case Media.WebServiceLoginStatus.Pending
 					img = lastFmOffImage
-				Case Media.WebServiceLoginStatus.LoggedIn
+				Case Media.WebServiceLoginStatus.Success
 					img = lastFmOnImage
 				Case Else
 					img = ImageGallery.LastFmLoginFailed

@@ -330,31 +330,31 @@ Friend NotInheritable Class SearchNavigationPanel
         Dim displayArtistAlbum As Boolean = activeGroupingIndex = GroupingType.Tracks OrElse activeContentType = ContentType.Podcast OrElse activeContentType = ContentType.Playlist
         Select Case activeContentType
             Case ContentType.Radio
-                columnCodes.Add(Fields.GetValue(TagCode.File))
-                columnCodes.Add(Fields.GetValue(TagCode.URL))
+                columnCodes.Add(Fields.GetValue(TagCode.Title))
+                columnCodes.Add(Fields.GetValue(TagCode.FileUrl))
                 columnCodes.Add(Fields.GetValue(TagCode.Comment))
-                columnCodes.Add(Fields.GetValue(TagCode.Bitrate))
+                columnCodes.Add(Fields.GetValue(TagCode.FileBitrate))
 
             Case ContentType.Podcast
-                columnCodes.Add(Fields.GetValue(TagCode.PodcastCastDate))
-                columnCodes.Add(Fields.GetValue(TagCode.PodcastCastTime))
-                columnCodes.Add(Fields.GetValue(TagCode.File))
-                columnCodes.Add(Fields.GetValue(TagCode.Duration))
+                columnCodes.Add(Fields.GetValue(TagCode.EpisodeDate))
+                columnCodes.Add(Fields.GetValue(TagCode.EpisodeDate))
+                columnCodes.Add(Fields.GetValue(TagCode.Title))
+                columnCodes.Add(Fields.GetValue(TagCode.FileDuration))
 
             Case ContentType.NowPlaying
-                columnCodes.Add(Fields.GetValue(TagCode.SourceFile))
-                columnCodes.Add(Fields.GetValue(TagCode.File))
-                columnCodes.Add(Fields.GetValue(TagCode.TagType))
-                columnCodes.Add(Fields.GetValue(TagCode.Duration))
+                columnCodes.Add(Fields.GetValue(TagCode.FilePath))
+                columnCodes.Add(Fields.GetValue(TagCode.Title))
+                columnCodes.Add(Fields.GetValue(TagCode.FileFormat))
+                columnCodes.Add(Fields.GetValue(TagCode.FileDuration))
 
             Case Else
                 If activeContentType = ContentType.Playlist Then
-                    columnCodes.Add(Fields.GetValue(TagCode.SourceFile))
+                    columnCodes.Add(Fields.GetValue(TagCode.FilePath))
                 End If
                 columnCodes.Add(Fields.GetValue(If(displayArtistAlbum, TagCode.Artist, TagCode.AlbumArtist)))
                 columnCodes.Add(Fields.GetValue(TagCode.Album))
                 columnCodes.Add(Fields.GetValue(If(displayArtistAlbum, TagCode.Title, TagCode.TrackAndTitle)))
-                columnCodes.Add(Fields.GetValue(TagCode.Duration))
+                columnCodes.Add(Fields.GetValue(TagCode.FileDuration))
         End Select
 
         Me.fileList.Settings.Fields = columnCodes.ToArray
@@ -655,7 +655,7 @@ Friend NotInheritable Class SearchNavigationPanel
                     file(TagCode.PodcastSubscription) = subscription.SubscriptionId.ToString
                     Me.sourceFiles.Add(file)
                 Next
-                Me.sourceFiles.Sort(New MediaFileComparer(TagCode.File))
+                Me.sourceFiles.Sort(New MediaFileComparer(TagCode.Title))
 
             Case ContentType.Playlist
                 Me.sourceFiles = New List(Of MediaFile)
@@ -961,7 +961,7 @@ Friend NotInheritable Class SearchNavigationPanel
 
                                                            ' The count is of finalFilteredFiles, after both the
                                                            ' text search and the filter selection.
-                                                           TextRenderer.DrawText(g, StringHelper.GetCountPrompt(If(activeGroupingIndex = GroupingType.Radio, ItemType.RadioStation, ItemType.Track), Me.finalFilteredFiles.Count), Fonts.Default, tmp, Me.headerLowlightFg)
+                                                           TextRenderer.DrawText(g, StringHelper.GetCountPrompt(If(activeGroupingIndex = GroupingType.Radio, ItemType.Item, ItemType.Track), Me.finalFilteredFiles.Count), Fonts.Default, tmp, Me.headerLowlightFg)
                                                        End Sub)
 
         Win32.drawingBuffer.Render(e.Graphics, renderer, Me.ClientRectangle, e.ClipRectangle)
@@ -1241,7 +1241,7 @@ Friend NotInheritable Class SearchNavigationPanel
                     Me.nodeSpecificSourceFiles.Add(episode)
                 Next
                 ' Episodes are then sorted by cast date, newest first.
-                Me.nodeSpecificSourceFiles.Sort(New MediaFileComparer(TagCode.PodcastCastDate, SortOrder.Descending)) ' Pre-sort the episodes, by date descending
+                Me.nodeSpecificSourceFiles.Sort(New MediaFileComparer(TagCode.EpisodeDate, SortOrder.Descending)) ' Pre-sort the episodes, by date descending
                 Me.finalFilteredFiles = Me.nodeSpecificSourceFiles
 
             Case GroupingType.Playlists
@@ -1265,16 +1265,16 @@ Friend NotInheritable Class SearchNavigationPanel
                     Dim q As Query
                     Select Case Me.filter.Settings.DisplayField
                         Case TagCode.Artist
-                            q = New Query(New QueryCondition(TagCode.MultiArtist, Me.filterValue))
+                            q = New Query(New QueryCondition(TagCode.Artists, Me.filterValue))
 
                         Case TagCode.Composer
-                            q = New Query(New QueryCondition(TagCode.MultiComposer, Me.filterValue))
+                            q = New Query(New QueryCondition(TagCode.Composers, Me.filterValue))
 
                         Case TagCode.Genre
-                            q = New Query(New QueryCondition(TagCode.MultiGenre, Me.filterValue))
+                            q = New Query(New QueryCondition(TagCode.Genres, Me.filterValue))
 
                         Case TagCode.Album
-                            q = New Query(New QueryCondition(TagCode.AlbumTitle, Me.filterValue))
+                            q = New Query(New QueryCondition(TagCode.Album, Me.filterValue))
 
                         Case Else
                             q = New Query(New QueryCondition(Me.filter.Settings.DisplayField, Me.filterValue))

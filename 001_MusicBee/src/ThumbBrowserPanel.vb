@@ -1659,7 +1659,7 @@ Class ThumbBrowserPanel
                                 baseTextBounds.X = Display.DpiScaledPx(3)
                             End If
 
-                            additional = StringHelper.GetCountPrompt(If(showAlbumCount, ItemType.Albums, ItemType.Tracks),
+                            additional = StringHelper.GetCountPrompt(If(showAlbumCount, ItemType.Album, ItemType.Track),
                                                                      listItems(rowIndex).Count)
 
                             Select Case effectiveDisplayField
@@ -1687,7 +1687,7 @@ Class ThumbBrowserPanel
 
                             mainResult = listItems(rowIndex).DisplayValue
 
-                            additional = StringHelper.GetCountPrompt(If(showAlbumCount, ItemType.Albums, ItemType.Tracks),
+                            additional = StringHelper.GetCountPrompt(If(showAlbumCount, ItemType.Album, ItemType.Track),
                                                                      listItems(rowIndex).Count)
                             ' Album rows show the album name with album artist and year
                             ' beneath instead of a count. An id with no lookup entry shows

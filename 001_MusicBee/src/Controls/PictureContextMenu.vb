@@ -85,7 +85,7 @@ Friend NotInheritable Class PictureContextMenu
         Else
             Dim labels As New List(Of String)
             For Each picture In masterFile.Artwork
-                If picture.Category = ArtworkCategory.None Then
+                If picture.Category = Media.PictureCategory.Unknown Then
                     labels.Add(Localisation.GetTranslation("Main.menu.UnknCat", "Not Labeled"))
                 Else
                     labels.Add(Media.Picture.GetPictureCategoryName(picture.Category))
