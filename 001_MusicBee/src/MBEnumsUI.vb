@@ -137,6 +137,8 @@ Friend Enum PictureFileGrouping
     File
     Artist
     SortArtist
+    ''' <summary>All files of the content as one group.</summary>
+    Track
 End Enum
 
 Friend Enum PictureSize
@@ -180,6 +182,10 @@ Friend Enum PanelDisplayState
    Show
    HideAutoOpen
    Hide
+   ''' <summary>
+   ''' Stored only: loads as Show with auto-open on.
+   ''' </summary>
+   UserConfigurable
 End Enum
 
 Friend Enum PanelContainer
@@ -197,6 +203,7 @@ Friend Enum PanelSizingMode
     Fixed
     Resizable
     ResizableAutoFill
+    CenterControl
 End Enum
 
 Friend Enum PanelLoadStatus
@@ -255,6 +262,7 @@ Friend Enum MenuDock
     Inline = 1
     Button
     Below
+    MenuCaptionBar
 End Enum
 #End Region
 
@@ -292,6 +300,8 @@ Friend Enum Side
     ''' once stored.
     ''' </summary>
     None = 3
+    LeftMain = 4
+    RightMain = 5
 End Enum
 #End Region
 
@@ -562,6 +572,7 @@ End Enum
 #Region "Progress Bar"
 Friend Enum ProgressBarType
 
+    None = -1
     SlimBelow
     SlimMiddle
     SlimAbove
@@ -767,6 +778,14 @@ Friend Enum XmlElementType As Byte
     ProcessingInstruction
     Declaration
     [Error]
+    ''' <summary>
+    ''' The input ended inside a tag.
+    ''' </summary>
+    Empty
+    ''' <summary>
+    ''' The playlist readers' name for Element: a start tag.
+    ''' </summary>
+    OpeningElement = Element
 End Enum
 #End Region
 

@@ -41,7 +41,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Dim headerAction As New MethodInvoker(
                 Sub()
                     'Add header (but only if all files have not been filtered out in the group)
-                    headerInfo.Add(New Headers.HeaderInfo(headerCaption, headerFiles.Count))
+                    headerInfo.Add(New GroupHeaderInfo(headerCaption, headerFiles.Count))
                     groupCount += 1
                     albumFile = Nothing
                     albumIndex = 0
@@ -353,7 +353,7 @@ NextTagValue:
                     Dim playlist As SmartPlaylist = DirectCast(Settings.ContentSourceFolder, SmartPlaylist)
                     ' A smart playlist whose limit is selected by sort order gets no override and
                     ' keeps None.
-                    playlist.SortOverride = If(playlist.Query.LimitEnabled AndAlso playlist.Query.LimitSelectedBy = LimitSelectedBy.SortOrder, DefinedSortOrder.None, value)
+                    playlist.SortOverride = If(playlist.Query.LimitEnabled AndAlso playlist.Query.LimitSelectedBy = QueryLimitBy.SortOrder, DefinedSortOrder.None, value)
                     playlist.SortingFields = New FieldSortOrder() {}
                     playlist.Save()
                 Else

@@ -64,7 +64,7 @@ Friend Class PlaylistInfo
                     Case PlaylistFormat.M3uAscii, PlaylistFormat.M3uExtended, PlaylistFormat.M3u8
                         Format = MyBase.Storage.SyncSettings.PlaylistFormat
                 End Select
-            ElseIf Format = PlaylistFormat.NotInList Then
+            ElseIf Format = PlaylistFormat.Unknown Then
                 Format = PlaylistFormat.NativeDevice
             End If
         End If
@@ -606,7 +606,7 @@ Friend Class PlaylistInfo
                     If String.Compare(artwork, "embedded", StringComparison.Ordinal) = 0 Then
                         unsavedTrack.Artwork.Add(Nothing)
                     ElseIf Not String.IsNullOrEmpty(artwork) Then
-                        unsavedTrack.Artwork.Add(New PictureInformation(PictureCategory.FrontCoverArt, "", PictureLocations.LinkToSource, New Url(artwork), Nothing))
+                        unsavedTrack.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, "", PictureLocations.LinkToSource, New Url(artwork), Nothing))
                     Else
                         unsavedTrack.Artwork = New ArtworkCollection(url)
                     End If
@@ -1000,12 +1000,12 @@ Friend Class PlaylistInfo
 
         While Not reader.EndOfStream
             Dim element As XmlElement = reader.GetNextElement
-            If element.ElementType = XmlElementType.OpeningElement AndAlso String.Compare(element.Id, "track", StringComparison.OrdinalIgnoreCase) = 0 Then
+            If element.ElementType = XmlElementType.Element AndAlso String.Compare(element.Id, "track", StringComparison.OrdinalIgnoreCase) = 0 Then
                 Dim track As New MediaFile
                 While Not reader.EndOfStream
                     element = reader.GetNextElement
                     If element.ElementType = XmlElementType.Error Then Exit While
-                    If element.ElementType = XmlElementType.OpeningElement Then
+                    If element.ElementType = XmlElementType.Element Then
                         If String.Compare(element.Id, "location", StringComparison.OrdinalIgnoreCase) = 0 OrElse String.Compare(element.Id, "identifier", StringComparison.OrdinalIgnoreCase) = 0 Then
                             urlResolver.TryGetAbsolutePath(element.Value, track.Url)
                         ElseIf String.Compare(element.Id, "title", StringComparison.OrdinalIgnoreCase) = 0 Then
@@ -1025,7 +1025,7 @@ Friend Class PlaylistInfo
                             If String.Compare(location, "embedded", StringComparison.Ordinal) = 0 Then
                                 track.Artwork.Add(Nothing)
                             ElseIf urlResolver.TryGetAbsolutePath(element.Value, location) Then
-                                track.Artwork.Add(New PictureInformation(PictureCategory.FrontCoverArt, "", PictureLocations.LinkToSource, New Url(location), Nothing))
+                                track.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, "", PictureLocations.LinkToSource, New Url(location), Nothing))
                             End If
                         End If
                     ElseIf element.ElementType = XmlElementType.ClosingElement AndAlso String.Compare(element.Id, "track", StringComparison.OrdinalIgnoreCase) = 0 Then
