@@ -339,7 +339,7 @@ Partial Class MediaListView
 
             ' get the sort order to allow finding by the fixed sort field of the view
             Dim sort As List(Of Media.FieldSortOrder)
-            If Settings.SortOverride = Media.MediaFileListSort.FixedDefault Then
+            If Settings.SortOverride = Media.DefinedSortOrder.None Then
                 sort = parent.SortFields
             Else
                 sort = Media.DefinedSorting.GetSortingFields(Settings.SortOverride, True)

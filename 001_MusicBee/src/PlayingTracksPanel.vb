@@ -578,6 +578,16 @@ Friend Class PlayingTracksPanel
         tracksPanel.ReloadPanel(Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Shows or hides the list's column header (the panel menu's header item). The control the
+    ''' menu belongs to is repainted.
+    ''' </summary>
+    Public Sub SetHeaderBarVisibility(ByVal parentControl As Win32Control, ByVal visible As Boolean)
+        Settings.HideHeader = Not visible
+        UpdateConfiguration(False)
+        If parentControl IsNot Nothing AndAlso parentControl IsNot Me Then parentControl.Invalidate()
+    End Sub
+
     Public Sub RefreshFiles(ByVal files As IList(Of MediaFile), ByVal updatedField As TagCode) Implements IMediaFileGrid.RefreshFiles
         tracksPanel.RefreshFiles(files, updatedField)
     End Sub

@@ -38,8 +38,8 @@ Friend NotInheritable Class TogglePanelHeaderMenuItem
         ' any other type matches no branch, and only the menu text changes.
         If parentPanel Is Nothing OrElse parentPanel Is MusicBeeApplication.MainWindow Then
             MusicBeeMain.SetHeaderBarVisibility(parentControl, Me.HeaderVisible)
-        ElseIf TypeOf parentPanel Is NowPlayingPanel Then
-            DirectCast(parentPanel, NowPlayingPanel).SetHeaderBarVisibility(parentControl, Me.HeaderVisible)
+        ElseIf TypeOf parentPanel Is PlayingTracksPanel Then
+            DirectCast(parentPanel, PlayingTracksPanel).SetHeaderBarVisibility(parentControl, Me.HeaderVisible)
         ElseIf parentPanel Is MusicBeeApplication.CompactPlayer Then
             MusicBeeApplication.CompactPlayer.SetHeaderBarVisibility(parentControl, Me.HeaderVisible)
         End If
