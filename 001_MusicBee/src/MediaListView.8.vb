@@ -299,8 +299,8 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
             For Each droppedFile As MediaFile In files
                 Dim file As MediaFile = droppedFile.Clone
                 Dim fileSaveInfo As New FileSaveInformation(file, batchId)
-                file.SetValue(TagCode.Album, albumFile(TagCode.Album))
-                file.SetValue(TagCode.AlbumArtist, albumFile(TagCode.AlbumArtist))
+                file(TagCode.Album) = albumFile(TagCode.Album)
+                file(TagCode.AlbumArtist) = albumFile(TagCode.AlbumArtist)
                 FileManager.SaveFile(fileSaveInfo, True)
                 savedFiles.Add(file)
             Next
