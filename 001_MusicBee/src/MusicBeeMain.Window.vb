@@ -573,12 +573,27 @@ Partial Friend NotInheritable Class MusicBeeMain
     End Sub
 
     ''' <summary>
-    ''' Passes nothing on: the window handles its keys through the menu's shortcut keys and the
-    ''' KeyboardHandler.
+    ''' The mouse's back and forward buttons (WM_XBUTTONUP) over this window run the commands set
+    ''' for them in the hotkey settings. Keys reach the commands through KeyboardHandler.
     ''' </summary>
     Private Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
-        Return False
+        Const WM_XBUTTONUP As Integer = &H20C
+        If m.Msg <> WM_XBUTTONUP OrElse Form.ActiveForm IsNot Me Then Return False
+        Dim command As ApplicationCommand = If(((m.WParam.ToInt64() >> 16) And &HFFFF) = 1, GuiSettings.Hotkeys.MouseX1Button, GuiSettings.Hotkeys.MouseX2Button)
+        If command = ApplicationCommand.None Then Return False
+        MusicBeeApplication.Commands.Invoke(command)
+        Return True
     End Function
+
+    ''' <summary>Media keys arrive as WM_APPCOMMAND; a bound one runs its command.</summary>
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        Const WM_APPCOMMAND As Integer = &H319
+        If m.Msg = WM_APPCOMMAND AndAlso KeyboardHandler.ProcessAppCommandKey(m.LParam) Then
+            m.Result = New IntPtr(1)
+            Return
+        End If
+        MyBase.WndProc(m)
+    End Sub
 
     Public Sub SetTaskBarText(text As String)
         Me.Text = text
