@@ -293,7 +293,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                 ' whose value is Nothing. Move up and move down therefore change the order the
                 ' tags are written in.
                 For i = 0 To tagGrid.ItemCount - 1
-                    Dim tag = CType(tagGrid.Item(i).Tag, TagValuePair)
+                    Dim tag = CType(tagGrid(i).Tag, TagValuePair)
                     If formatFilter = TagFormat.Id3V2 Then
                         If tag.Code = TagCode.MusicianCredits OrElse IsCreditList(tag.Name) Then tag.Value = Media.File.Tagging.SetNormalisedArtistCreditList(CStr(tag.Value))
                     End If
@@ -306,7 +306,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                 Dim inspectorTagLookups As New List(Of String)
                 Dim inspectorTags As New List(Of TagValuePair)
                 For i = 0 To tagGrid.ItemCount - 1
-                    Dim item = tagGrid.Item(i)
+                    Dim item = tagGrid(i)
                     If Not item.Checked Then Continue For
                     Dim tag = CType(item.Tag, TagValuePair)
                     If formatFilter = TagFormat.Id3V2 Then
@@ -316,12 +316,12 @@ Partial Friend NotInheritable Class TagInspectorPanel
                     ' The match key is the upper-cased raw tag name, a NUL separator, and the
                     ' value the row had when loaded (column 5), not the edited value. The NUL
                     ' stops "AB"+"C" and "A"+"BC" from giving the same key.
-                    inspectorTagLookups.Add(tag.Name.ToUpper() & ChrW(0) & item.Item(5).Text) '(sub-item #5 holds original field value)
+                    inspectorTagLookups.Add(tag.Name.ToUpper() & ChrW(0) & item(5).Text) '(sub-item #5 holds original field value)
                 Next
                 ' Rebuilds each file's own tag list in file order. A tag matched by a checked row
                 ' is swapped for the row's edited version. Unmatched tags are kept as they are,
                 ' and checked rows no file tag matched, such as added tags, are appended after.
-                For Each tag In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
+                For Each tag As TagValuePair In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
                     If Not TypeOf tag.Value Is String Then Continue For
                     Dim found = False
                     Dim compareFieldValue = tag.Name.ToUpper() & ChrW(0) & CStr(tag.Value)
@@ -340,7 +340,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                     If Not found Then tags.Add(tag)
                     hiddenTags.Add(tag.Code)
                 Next
-                For Each tag In inspectorTags
+                For Each tag As TagValuePair In inspectorTags
                     tags.Add(tag)
                     hiddenTags.Add(tag.Code)
                 Next
@@ -405,7 +405,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                     ' The rating note shows only for ID3 sources whose file has a rating other
                     ' than -1.
                     hasRatingField = file.Rating <> -1 AndAlso sourceTagFormat = FileTagFormats.Id3
-                    For Each tag In Media.File.GetFileTags(file.Url, formatFilter, False)
+                    For Each tag As TagValuePair In Media.File.GetFileTags(file.Url, formatFilter, False)
                         Dim tagName As String = Nothing, value As String = Nothing
                         If Not TryGetTagNameAndValue(tag, tagName, value) Then Continue For
                         Dim lookup As New TagLookup(tag.Name, tagName, tag.Code, value)
@@ -420,7 +420,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                 For Each currentFile As MediaFile In files
                     If currentFile.Exists Then
                         If currentFile.Rating <> -1 AndAlso sourceTagFormat = FileTagFormats.Id3 Then hasRatingField = True
-                        For Each tag In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
+                        For Each tag As TagValuePair In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
                             Dim tagName As String = Nothing, value As String = Nothing
                             If Not TryGetTagNameAndValue(tag, tagName, value) Then Continue For
                             Dim key As String = tag.Name & ChrW(0) & value
@@ -539,10 +539,10 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim renderer As ColorElement = e.Colors
         renderer.FillRectangle(e.Graphics, e.Bounds)
 
-        Dim item = tagGrid.Item(e.ItemIndex)
+        Dim item = tagGrid(e.ItemIndex)
         ' The checkbox column has width 0 in single-file mode, so checkboxes are only drawn for
         ' multiple files.
-        If tagGrid.Columns(0).Width > 0 Then tagGrid.DrawCheckBox(e.Graphics, item.Item(0).Bounds, e.ItemIndex)
+        If tagGrid.Columns(0).Width > 0 Then tagGrid.DrawCheckBox(e.Graphics, item(0).Bounds, e.ItemIndex)
 
         Dim foreColor = e.Colors.ForeColor
         ' Deleted rows are drawn dimmed unless they are selected. Only columns 1–3 are drawn, so
@@ -552,7 +552,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             foreColor = renderer(0.4)
         End If
         For i = 1 To 3
-            TextRendering.DrawText(e.Graphics, item.Item(i).Text, Fonts.Default, foreColor, item.Item(i).Bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.LeftAndRight, TextTrimStyle.EndEllipsis)
+            TextRendering.DrawText(e.Graphics, item(i).Text, Fonts.Default, foreColor, item(i).Bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.LeftAndRight, TextTrimStyle.EndEllipsis)
         Next
     End Sub
 
@@ -605,7 +605,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             tag.Value = e.TextAfter
             ' The changed pair is stored back on the row, as in DeleteSelectedItem.
             item.Tag = tag
-            item.Item(3).Text = e.TextAfter
+            item(3).Text = e.TextAfter
             tagGrid.InvalidateGridItem(e.ItemIndex)
         End If
     End Sub
@@ -633,7 +633,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             ' before the new name, so the new tag lands after rows with an equal name. If no row
             ' qualifies, it goes in at the top.
             For i = tagGrid.ItemCount - 1 To 0 Step -1
-                If String.Compare(tagGrid.Item(i).Item(1).Text, newTagEditor.TagName, StringComparison.OrdinalIgnoreCase) > 0 Then Continue For
+                If String.Compare(tagGrid(i)(1).Text, newTagEditor.TagName, StringComparison.OrdinalIgnoreCase) > 0 Then Continue For
                 newPosition = i + 1
                 tagGrid.Insert(newPosition, newItemData)
                 Exit For
@@ -673,12 +673,12 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim index = tagGrid.SelectedIndex
         If index = -1 Then Exit Sub
         SetChanged()
-        Dim item = tagGrid.Item(index)
+        Dim item = tagGrid(index)
         Dim tvp = CType(item.Tag, TagValuePair)
         tvp.Value = Nothing
         item.Checked = True
         item.Tag = tvp
-        item.Item(3).Text = Localisation.GetTranslation("tIns.msg.<deleted>", "<deleted>")
+        item(3).Text = Localisation.GetTranslation("tIns.msg.<deleted>", "<deleted>")
         ' Selection moves to the next row, or stays put on the last row.
         If index < tagGrid.ItemCount - 1 Then index += 1
         tagGrid.SelectedIndex = index
@@ -693,7 +693,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim selectedIndex = tagGrid.SelectedIndex
         If selectedIndex <= 0 Then Exit Sub
         SetChanged()
-        Dim temp = tagGrid.Item(selectedIndex).ToItemData()
+        Dim temp = tagGrid(selectedIndex).ToItemData()
         tagGrid.RemoveAt(selectedIndex)
         tagGrid.Insert(selectedIndex - 1, temp)
         tagGrid.SelectedIndex = selectedIndex - 1
@@ -708,7 +708,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim selectedIndex = tagGrid.SelectedIndex
         If selectedIndex >= tagGrid.ItemCount - 1 Then Exit Sub
         SetChanged()
-        Dim temp = tagGrid.Item(selectedIndex).ToItemData()
+        Dim temp = tagGrid(selectedIndex).ToItemData()
         tagGrid.RemoveAt(selectedIndex)
         tagGrid.Insert(selectedIndex + 1, temp)
         tagGrid.SelectedIndex = selectedIndex + 1
@@ -895,7 +895,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             If TagCode = TagCode.OtherTags Then
                 Dim existingLookupFound = False
                 For i = 0 To nameSelector.ItemCount - 1
-                    Dim lookup = CType(nameSelector.Item(i), TagLookup)
+                    Dim lookup = CType(nameSelector(i), TagLookup)
                     If String.Compare(lookup.Name, TagName, StringComparison.OrdinalIgnoreCase) <> 0 Then Continue For
                     existingLookupFound = True
                     TagId = lookup.Id

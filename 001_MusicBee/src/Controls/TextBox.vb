@@ -365,9 +365,26 @@ Namespace Controls
          End Set
       End Property
 
+      ''' <summary>
+      ''' Replacing the selection counts as the user's typing, so the Leave event reports it.
+      ''' </summary>
+      Public Property SelectedText As String
+         Get
+            Return textBoxControl.SelectedText
+         End Get
+         Set(ByVal value As String)
+            Me.textChangedBy = TextChangeSource.User
+            textBoxControl.SelectedText = value
+         End Set
+      End Property
+
 #End Region
 
 #Region "Public Methods"
+
+      Public Sub SelectAll()
+         textBoxControl.SelectAll()
+      End Sub
 
       Public Shadows Sub [Select]()
          textBoxControl.Select()
@@ -506,8 +523,8 @@ Namespace Controls
             ' "-" is shown.
             TextRendering.DrawText(e.Graphics, If(MyBase.Width < Display.GetFontScaledWidth(60), "-", Win32Control.mixedText), _
                                    Fonts.[Default], Me.Colors.[Default](If(MyBase.Width < Display.GetFontScaledWidth(60), 0.6, 0.4)), Me.textBoxControl.Bounds, _
-                                   If(MyBase.ShowHeaders, ContentAlignment.MiddleLeft, ContentAlignment.TopLeft), _
-                                   If(MyBase.ShowHeaders, TextPaddingStyle.Small, TextPaddingStyle.Standard), _
+                                   If(Not Me.MultiLine, ContentAlignment.MiddleLeft, ContentAlignment.TopLeft), _
+                                   If(Not Me.MultiLine, TextPaddingStyle.None, TextPaddingStyle.Standard), _
                                    TextTrimStyle.[Clip])
          End If
       End Sub
