@@ -159,6 +159,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             Private displayRating As Double = -1
             Private textSearchValue As String = ""
             Private textSearchLastKeyPressTime As Long
+            ''' <summary>Serialises the panel version check of a drop against the panel's rebuild.</summary>
+            Private Shared ReadOnly syncParentUpdate As New Object
 
             ''' <summary>
             ''' Paints the grid (DrawGridPanel's painter): the cached pictures first to last that

@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             Try
                                 Using bitmap As Bitmap = AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small)
                                     ' A missing thumbnail falls back to the unknown-album image.
-                                    p.SetImage((If(bitmap Is Nothing, Win32.SynchronisedBitmap.CreateFromImage(Me.parent.UnknownAlbumImage), Win32.SynchronisedBitmap.CreateFromImage(bitmap))), New Rectangle(Point.Empty, tileSize), Me.artistPanelBg, Color.FromArgb(180, ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.25)), ContentAlignment.BottomLeft)
+                                    p.SetImage((If(bitmap Is Nothing, Win32.SynchronisedBitmap.CreateFromImage(Me.parent.UnknownAlbumImage), Win32.SynchronisedBitmap.CreateFromImage(bitmap))), tileSize, Me.artistPanelBg, Color.FromArgb(180, ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.25)), ContentAlignment.BottomLeft)
                                 End Using
                                 ' The marker is painted after the cover, so it sits on top.
                                 If Not tileColor.IsEmpty OrElse tileIcon IsNot Nothing Then

@@ -666,8 +666,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                                                                                                   ' syncParentUpdate serialises the version check and
                                                                                                                   ' the file add against other holders of that lock.
                                                                                                                   SyncLock syncParentUpdate
-                                                                                                                      If Not parent.Disposing AndAlso dropPanelVersion = Me.parent.panelVersion Then
-                                                                                                                          ThreadManager.OnDataDropped()
+                                                                                                                      If Not parent.Disposing AndAlso dropPanelVersion = Me.parent.buildPanelVersion Then
                                                                                                                           FileHelper.OnDropFiles(filePaths, dropLocation)
                                                                                                                       End If
                                                                                                                   End SyncLock

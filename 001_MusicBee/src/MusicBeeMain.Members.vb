@@ -670,7 +670,12 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Using
     End Sub
 
-    Public Shared Sub SendFilesToFolder(folder As FolderLocation, files As IList(Of MediaFile), copy As Boolean)
+    ''' <summary>Moves or copies the files to the folder of target (a folder of the computer node).</summary>
+    Public Shared Sub SendFilesToFolder(target As ContentLocation, files As IList(Of MediaFile), copy As Boolean)
+        SendFilesToFolder(New FolderLocation(target.Url), files, copy)
+    End Sub
+
+    Private Shared Sub SendFilesToFolder(folder As FolderLocation, files As IList(Of MediaFile), copy As Boolean)
         If files Is Nothing Then Return
         For Each file As MediaFile In files
             Dim target As Url = FileLocation.BuildUrl(folder, file.Url.Filename)
