@@ -339,7 +339,7 @@ Friend NotInheritable Class SendToPlaylistMenuItem
         Me.sendToNewPlaylistMenuItem = New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.<NPl", "<New Playlist>"), ApplicationCommand.SendToNewPlaylist, autoSelectFiles, Nothing)
 
         Me.sendToExternalPlaylistMenuSeparator = New ToolStripSeparator
-        Me.sendToExternalPlaylistMenuItem = New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.ExtPlay", "External Playlist..."), ApplicationCommand.PlaylistExport, autoSelectFiles, Nothing) With {.Tag = Localisation.GetTranslation(Media.TagCode.Playlist, "Playlist")}
+        Me.sendToExternalPlaylistMenuItem = New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.ExtPlay", "External Playlist..."), ApplicationCommand.PlaylistExport, autoSelectFiles, Nothing) With {.Tag = Localisation.GetTranslation(Media.TagCode.Playlists, "Playlist")}
 
         Me.DropDownItems.Add(Me.sendToNewPlaylistMenuSeparator)
 

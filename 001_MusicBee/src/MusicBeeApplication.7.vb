@@ -361,7 +361,7 @@ Partial Friend Class MusicBeeApplication
                 artistTracks = FileManager.GetFiles(New Query(New QueryCondition(TagCode.ArtistPeople, CStr(item.Tag))), _
                                                     Library.GetMusicFiles(MusicBeeMain.GetActiveLibraryFilter(), True))
             End If
-            artistTracks.Sort(New MediaFileComparer(TagCode.AlbumArtistSort, SortOrder.Ascending))
+            artistTracks.Sort(New MediaFileComparer(TagCode.SortAlbumArtist, SortOrder.Ascending))
             item.DropDown.SuspendLayout()
             Try
                 ' The artist item becomes clickable to play all its tracks only once they are
@@ -448,11 +448,11 @@ Partial Friend Class MusicBeeApplication
                     ' on NUL later gives index 1 for the album and index 2 for the album artist.
                     ' Sorting and bucketing therefore follow the comparable name.
                     quickTrackValue.Length = 0
-                    quickTrackValue.Append(MediaFileComparer.GetComparableAlbumName(.Item(TagCode.Album)))
+                    quickTrackValue.Append(MediaFileComparer.GetComparableAlbumName(.Tags(TagCode.Album)))
                     quickTrackValue.Append(ChrW(0))
-                    quickTrackValue.Append(.Item(TagCode.Album))
+                    quickTrackValue.Append(.Tags(TagCode.Album))
                     quickTrackValue.Append(ChrW(0))
-                    quickTrackValue.Append(.Item(TagCode.AlbumArtist))
+                    quickTrackValue.Append(.Tags(TagCode.AlbumArtist))
                     distinctAlbums(n) = quickTrackValue.ToString()
                 End With
             Next

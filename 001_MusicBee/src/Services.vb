@@ -485,7 +485,7 @@ Friend Class MiniLyricsHelperPlugin
 
     Private Shared Sub Player_PlayStarted(ByVal file As Media.MediaFile)
         ' Only local files are polled.
-        If file.Storage.StorageType <> Media.MediaStorageTypes.File Then Exit Sub
+        If file.Storage.StorageType <> StorageType.MassStorage Then Exit Sub
 
         ' Nothing can be found unless downloaded-file search is on, or embedded search is on and
         ' the file is an MP3.

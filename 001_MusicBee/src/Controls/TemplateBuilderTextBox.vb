@@ -553,7 +553,7 @@ Class TemplateBuilderTextBox : Inherits TextBox
       Dim f As MediaFile = previewFiles(itemIndex)
       ' Column 0 is the rendered result, so tag columns are offset by one into previewFields.
       If colIndex = 0 Then Return previewTemplate.GetFormatedValue(f) _
-      Else Return f.Tag.GetTag(previewFields(colIndex - 1))
+      Else Return f(previewFields(colIndex - 1))
     End Function
 
 #End Region
