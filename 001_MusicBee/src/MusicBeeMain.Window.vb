@@ -356,6 +356,8 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private ReadOnly statusActivityLabel As New ToolStripStatusLabel
     Private Shared ReadOnly panels(11) As Panel
     Private ReadOnly mainPanelHost As New Panel
+    Private ReadOnly headerBar As New ToolStrip
+    Private ReadOnly searchBox As New ToolStripTextBox
     Private playerControls As MainPlayerControlsPanel
     Private ReadOnly playerHost As New PlayerControlsHost
     Private navigator As Controls.TreePanel
@@ -402,6 +404,15 @@ Partial Friend NotInheritable Class MusicBeeMain
         statusBar.Items.AddRange(New ToolStripItem() {statusSummaryLabel, statusActivityLabel})
         statusBar.Visible = LayoutConfiguration.ShowStatusBar
         mainPanelHost.Dock = DockStyle.Fill
+        ' The header bar over the main panel: the tabs, and the search box on the right.
+        headerBar.GripStyle = ToolStripGripStyle.Hidden
+        headerBar.Dock = DockStyle.Top
+        headerBar.Font = Fonts.Default
+        headerBar.Visible = Not PanelConfiguration.MainForm.HideHeaderBar
+        searchBox.Alignment = ToolStripItemAlignment.Right
+        searchBox.Width = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, Display.DpiScaledPx(180))
+        AddHandler searchBox.KeyDown, AddressOf searchBox_KeyDown
+        headerBar.Items.Add(searchBox)
         fullscreenCloseButton.Text = Localisation.CloseValue
         fullscreenCloseButton.Visible = False
         fullscreenCloseButton.Anchor = AnchorStyles.Top Or AnchorStyles.Right
@@ -415,6 +426,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private Sub CreatePanels()
         SuspendLayout()
         Me.Controls.Add(mainPanelHost)
+        mainPanelHost.Controls.Add(headerBar)
         For Each panelId In {ApplicationPanelId.LeftMainPanel, ApplicationPanelId.RightMainPanel, ApplicationPanelId.LeftSidebar, ApplicationPanelId.RightSidebar, ApplicationPanelId.TopPanel, ApplicationPanelId.BottomPanel}
             Dim elements As LayoutElement() = LayoutConfiguration.Elements(CInt(panelId))
             If elements Is Nothing OrElse elements.Length = 0 Then Continue For
@@ -660,7 +672,13 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ApplicationCommand.ViewToggleRightPanel : TogglePanel(ApplicationPanelId.RightSidebar)
             Case ApplicationCommand.ViewToggleShowHeaderBar
                 PanelConfiguration.MainForm.HideHeaderBar = Not PanelConfiguration.MainForm.HideHeaderBar
-                SetMainMenuVisibility(Not PanelConfiguration.MainForm.HideHeaderBar, Nothing)
+                headerBar.Visible = Not PanelConfiguration.MainForm.HideHeaderBar
+            Case ApplicationCommand.ViewToggleLeftMainPanel : TogglePanel(ApplicationPanelId.LeftMainPanel)
+            Case ApplicationCommand.ViewToggleRightMainPanel : TogglePanel(ApplicationPanelId.RightMainPanel)
+            Case ApplicationCommand.ViewToggleAzBar
+                PanelConfiguration.MainForm.ShowAzBar = Not PanelConfiguration.MainForm.ShowAzBar
+                AzJumpBar.Visible = PanelConfiguration.MainForm.ShowAzBar
+            Case ApplicationCommand.ViewLayoutJukebox : SetViewLayout(New ContentView(ContentLayout.Jukebox), PictureFileGrouping.Album)
             Case ApplicationCommand.ViewToggleNowPlayingBar
                 LayoutConfiguration.ShowStatusBar = Not LayoutConfiguration.ShowStatusBar
                 statusBar.Visible = LayoutConfiguration.ShowStatusBar
@@ -713,9 +731,16 @@ Partial Friend NotInheritable Class MusicBeeMain
                 End Using
             Case ApplicationCommand.DeviceSafelyRemove
                 If currentTab.ContentLocation.DeviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(currentTab.ContentLocation.DeviceId).Eject()
-            Case ApplicationCommand.ViewNowPlayingTrackFinder, ApplicationCommand.GeneralGotoSearch, ApplicationCommand.EditCustomSearch, ApplicationCommand.GeneralToggleSearchScope
-                ' The search is run on the displayed files: focus goes to the main panel, where
-                ' typing finds files.
+            Case ApplicationCommand.GeneralGotoSearch, ApplicationCommand.EditCustomSearch
+                headerBar.Visible = True
+                searchBox.Focus()
+                searchBox.SelectAll()
+            Case ApplicationCommand.GeneralToggleSearchScope
+                ' The search runs on the tab's content or on the whole music library.
+                searchWholeLibrary = Not searchWholeLibrary
+                If searchBox.TextLength > 0 Then ApplySearch()
+            Case ApplicationCommand.ViewNowPlayingTrackFinder
+                ' Typing in the main panel finds the displayed files.
                 If currentTab.MainPanel IsNot Nothing Then currentTab.MainPanel.Focus()
             Case Else
                 If files IsNot Nothing AndAlso grid IsNot Nothing Then grid.RefreshFiles(files, TagCode.None)
@@ -724,6 +749,70 @@ Partial Friend NotInheritable Class MusicBeeMain
 #End Region
 
 #Region "Tabs and the main panel"
+    Private searchWholeLibrary As Boolean
+
+    ''' <summary>Enter filters the tab by the search text (Escape clears it).</summary>
+    Private Sub searchBox_KeyDown(sender As Object, e As KeyEventArgs)
+        If e.KeyCode = Keys.Escape Then searchBox.Text = ""
+        If e.KeyCode = Keys.Return OrElse e.KeyCode = Keys.Escape Then
+            e.SuppressKeyPress = True
+            ApplySearch()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The search text filters the files whose title, artist, album artist or album contains it;
+    ''' with the whole library in scope it shows the music library filtered.
+    ''' </summary>
+    Private Sub ApplySearch()
+        Dim text As String = searchBox.Text.Trim()
+        If text.Length = 0 Then
+            currentTab.CustomSearchFilter = Nothing
+        Else
+            Dim conditions As New List(Of QueryCondition)
+            For Each field As TagCode In {TagCode.Title, TagCode.Artist, TagCode.AlbumArtist, TagCode.Album}
+                conditions.Add(New QueryCondition(field, QueryComparisonType.Contains, text))
+            Next
+            currentTab.CustomSearchFilter = New Query(conditions) With {.CombineMethod = QueryCombineMethod.Any, .SearchEntireLibrary = searchWholeLibrary}
+            If searchWholeLibrary AndAlso currentTab.ContentLocation.Type <> ContentType.Music Then
+                LoadCurrentTab(New ContentLocation(ContentType.Music), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
+                Return
+            End If
+        End If
+        LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.SearchText, Nothing, True)
+    End Sub
+
+    ''' <summary>The tabs in the header bar: one button per tab, the current one checked.</summary>
+    Private Shared Sub RefreshTabButtons()
+        If mainWindow Is Nothing Then Return
+        Dim bar As ToolStrip = mainWindow.headerBar
+        bar.SuspendLayout()
+        For i As Integer = bar.Items.Count - 1 To 0 Step -1
+            If bar.Items(i) IsNot mainWindow.searchBox Then bar.Items(i).Dispose()
+        Next
+        For Each tab As MainContentTab In tabs
+            Dim tabToSelect As MainContentTab = tab
+            Dim button As New ToolStripButton(GetLocationTitle(tab.ContentLocation), Nothing, Sub() SelectTab(tabToSelect)) With {.Checked = tab Is currentTab}
+            bar.Items.Insert(bar.Items.Count - 1, button)
+        Next
+        bar.ResumeLayout()
+    End Sub
+
+    ''' <summary>The name a location is shown under in the tabs.</summary>
+    Private Shared Function GetLocationTitle(location As ContentLocation) As String
+        Select Case location.Type
+            Case ContentType.Playlist : Return PlaylistInfo.GetPlaylistTitle(location.Url)
+            Case ContentType.Music : Return Localisation.GetTranslation("Main.tree.Music", "Music")
+            Case ContentType.Inbox : Return Localisation.GetTranslation("Main.tree.Inbox", "Inbox")
+            Case ContentType.AudioBooks : Return Localisation.GetTranslation("Main.tree.AudioB", "Audiobooks")
+            Case ContentType.Video : Return Localisation.GetTranslation("Main.tree.Video", "Video")
+            Case ContentType.Podcast : Return Localisation.GetTranslation("Main.tree.Podcasts", "Podcasts")
+            Case ContentType.Radio : Return Localisation.GetTranslation("Main.tree.Radio", "Radio")
+            Case ContentType.NowPlaying : Return Localisation.GetTranslation("Main.tree.NowPlay", "Now Playing")
+            Case ContentType.History : Return Localisation.GetTranslation("Main.tree.History", "History")
+            Case Else : Return location.Type.ToString()
+        End Select
+    End Function
     Private Shared Sub SelectTab(tab As MainContentTab)
         If currentTab IsNot Nothing Then currentTab.SaveContentState(True)
         currentTab = tab
@@ -757,6 +846,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         End If
         If files IsNot Nothing Then currentTab.SourceFiles = files Else If action = LoadAction.RetrieveContent Then currentTab.SourceFiles = GetContentFiles(contentLocation)
         LoadMediaPanel(currentTab, LoadAction.SetView, FilterSource.None, state, True, focusPanel)
+        RefreshTabButtons()
     End Sub
 
     Private Shared Sub LoadCurrentMediaPanel(action As LoadAction, source As FilterSource, state As ContentState, keepState As Boolean)
@@ -791,8 +881,12 @@ Partial Friend NotInheritable Class MusicBeeMain
             panel = DirectCast(view, IMainMediaFilePanel)
         End If
         If tab Is currentTab AndAlso Not mainWindow.mainPanelHost.Controls.Contains(tab.MainPanel) Then
-            mainWindow.mainPanelHost.Controls.Clear()
+            ' The header bar and the tag editor stay; the view of another tab goes.
+            For Each shownView As Control In mainWindow.mainPanelHost.Controls.Cast(Of Control)().ToList()
+                If shownView IsNot mainWindow.headerBar AndAlso shownView IsNot mainWindow.tagEditorPanel Then mainWindow.mainPanelHost.Controls.Remove(shownView)
+            Next
             mainWindow.mainPanelHost.Controls.Add(tab.MainPanel)
+            tab.MainPanel.BringToFront()
         End If
         If TypeOf tab.MainPanel Is MediaArtworkPanel Then
             DirectCast(tab.MainPanel, MediaArtworkPanel).LoadSettings(CreateArtworkPanelSettings(tab))
