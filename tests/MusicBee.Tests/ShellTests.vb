@@ -1,0 +1,41 @@
+Imports Xunit
+Imports MusicBee.Media
+
+' The shell runs every command through MusicBeeApplication.Commands.Invoke: the main menu's items
+' (ToolStripCommandItem) pass their command and their Tag as its parameters.
+Public Class ShellTests
+
+    <Fact>
+    Public Sub InvokeVolumeMuteTogglesTheMute()
+        Dim before As Boolean = Player.VolumeMute
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaybackVolumeMute)
+            Assert.Equal(Not before, Player.VolumeMute)
+        Finally
+            Player.VolumeMute = before
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CommandItemClickRunsItsCommandWithItsTag()
+        Dim before As Single = Player.Volume
+        Try
+            Using item As New ToolStripCommandItem("30%", ApplicationCommand.PlaybackVolumeGoto, FileAutoSelectMode.None, 0.3)
+                item.PerformClick()
+            End Using
+            Assert.Equal(0.3F, Player.Volume, 3)
+        Finally
+            Player.Volume = before
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CommandItemWithoutCommandRunsNothing()
+        Dim before As Boolean = Player.VolumeMute
+        Using item As New ToolStripCommandItem("Device", ApplicationCommand.None)
+            item.PerformClick()
+        End Using
+        Assert.Equal(before, Player.VolumeMute)
+    End Sub
+
+End Class
