@@ -18,12 +18,12 @@ Public Class ShellTests
 
     <Fact>
     Public Sub CommandItemClickRunsItsCommandWithItsTag()
-        Dim before As Single = Player.Volume
+        Dim before As Double = Player.Volume
         Try
             Using item As New ToolStripCommandItem("30%", ApplicationCommand.PlaybackVolumeGoto, FileAutoSelectMode.None, 0.3)
                 item.PerformClick()
             End Using
-            Assert.Equal(0.3F, Player.Volume, 3)
+            Assert.Equal(0.3, Player.Volume, 3)
         Finally
             Player.Volume = before
         End Try
