@@ -16,7 +16,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Get
         Set(value As String)
             statusActivityTextValue = If(value, "")
-            If mainWindow IsNot Nothing Then mainWindow.statusActivityLabel.Text = statusActivityTextValue
+            SetStatusLabelText(If(mainWindow Is Nothing, Nothing, mainWindow.statusActivityLabel), statusActivityTextValue)
         End Set
     End Property
 
@@ -26,7 +26,17 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>The left-hand status text: the summary of the displayed files.</summary>
     Public Shared Sub SetStatusSummaryText(text As String)
-        If mainWindow IsNot Nothing Then mainWindow.statusSummaryLabel.Text = text
+        SetStatusLabelText(If(mainWindow Is Nothing, Nothing, mainWindow.statusSummaryLabel), text)
+    End Sub
+
+    ''' <summary>Background tasks report from their own threads; the label is set on the window's.</summary>
+    Private Shared Sub SetStatusLabelText(label As ToolStripStatusLabel, text As String)
+        If label Is Nothing Then Return
+        If mainWindow.IsHandleCreated AndAlso mainWindow.InvokeRequired Then
+            mainWindow.BeginInvoke(New MethodInvoker(Sub() label.Text = text))
+        Else
+            label.Text = text
+        End If
     End Sub
 #End Region
 
