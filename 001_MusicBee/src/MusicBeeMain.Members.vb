@@ -16,7 +16,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Get
         Set(value As String)
             statusActivityTextValue = If(value, "")
-            If mainWindow IsNot Nothing Then mainWindow.statusActivityLabel.Text = statusActivityTextValue
+            SetStatusLabelText(If(mainWindow Is Nothing, Nothing, mainWindow.statusActivityLabel), statusActivityTextValue)
         End Set
     End Property
 
@@ -26,7 +26,17 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>The left-hand status text: the summary of the displayed files.</summary>
     Public Shared Sub SetStatusSummaryText(text As String)
-        If mainWindow IsNot Nothing Then mainWindow.statusSummaryLabel.Text = text
+        SetStatusLabelText(If(mainWindow Is Nothing, Nothing, mainWindow.statusSummaryLabel), text)
+    End Sub
+
+    ''' <summary>Background tasks report from their own threads; the label is set on the window's.</summary>
+    Private Shared Sub SetStatusLabelText(label As ToolStripStatusLabel, text As String)
+        If label Is Nothing Then Return
+        If mainWindow.IsHandleCreated AndAlso mainWindow.InvokeRequired Then
+            mainWindow.BeginInvoke(New MethodInvoker(Sub() label.Text = text))
+        Else
+            label.Text = text
+        End If
     End Sub
 #End Region
 
@@ -670,7 +680,12 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Using
     End Sub
 
-    Public Shared Sub SendFilesToFolder(folder As FolderLocation, files As IList(Of MediaFile), copy As Boolean)
+    ''' <summary>Moves or copies the files to the folder of target (a folder of the computer node).</summary>
+    Public Shared Sub SendFilesToFolder(target As ContentLocation, files As IList(Of MediaFile), copy As Boolean)
+        SendFilesToFolder(New FolderLocation(target.Url), files, copy)
+    End Sub
+
+    Private Shared Sub SendFilesToFolder(folder As FolderLocation, files As IList(Of MediaFile), copy As Boolean)
         If files Is Nothing Then Return
         For Each file As MediaFile In files
             Dim target As Url = FileLocation.BuildUrl(folder, file.Url.Filename)
