@@ -15,6 +15,8 @@ Partial Friend NotInheritable Class TagEditorPanel
     Private isInitialisationComplete As Boolean
     Private isArtworkLoaded As Boolean
     Private activeFieldControl As Control
+    ''' <summary>The working file as it was loaded, to find the fields an edit changed.</summary>
+    Private loadedFile As MediaFile
 
     ''' <summary>The field that last had the focus, given the focus back after a save or track switch.</summary>
     Public ReadOnly Property ActiveField As Control
@@ -92,6 +94,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         isMultiFile = files.Count > 1
         IsSingleVirtualFile = Not isMultiFile AndAlso originalFile.IsVirtualFile
         workingFile = originalFile.Clone()
+        loadedFile = originalFile.Clone()
         sourceFileStorage = StorageManager.GetStorage(originalFile.Url)
         isEnabled = True
         For Each sourceFile As MediaFile In files
@@ -200,7 +203,7 @@ Partial Friend NotInheritable Class TagEditorPanel
             Dim updatedFiles As New List(Of MediaFile)
             ' An edited cue sheet is saved with the file's tags.
             If isCueSheetChanged Then fieldsChanged.Add(TagCode.FileCueSheet)
-            Dim changed As TagCode() = fieldsChanged.ToArray()
+            Dim changed As TagCode() = GetChangedFields()
             Dim pictures As List(Of Picture) = Nothing
             If artworkChanged AndAlso Not isMultiFile Then
                 SynchroniseWorkingArtwork()
@@ -209,6 +212,9 @@ Partial Friend NotInheritable Class TagEditorPanel
             For Each sourceFile As MediaFile In originalFiles
                 Dim targetFile As MediaFile
                 If Not isMultiFile Then
+                    ' A new location (urlField) renames or moves the file first; the tags are then
+                    ' saved to the file at its new place.
+                    If workingFile.Url <> sourceFile.Url Then FileManager.MoveFile(sourceFile, workingFile.Url)
                     targetFile = workingFile.Clone()
                 Else
                     targetFile = sourceFile.Clone()
@@ -222,12 +228,14 @@ Partial Friend NotInheritable Class TagEditorPanel
                     Next
                 End If
                 Dim info As New FileSaveInformation(targetFile, pictures, batchId, True)
-                If Not artworkChanged Then info.UpdatedFields = changed
+                If Not artworkChanged AndAlso changed.Length > 0 Then info.UpdatedFields = changed
                 saveFiles.Add(info)
                 updatedFiles.Add(targetFile)
             Next
             FileManager.SaveFiles(saveFiles, False)
             ResetModifiedStatus()
+            isCueSheetChanged = False
+            artworkChanged = False
             If showStatus Then TaskManager.SetStatusMessage(StringHelper.GetCountPrompt(ItemType.File, updatedFiles.Count) & " updated")
             MusicBeeApplication.OnNotifyFilesUpdated(updatedFiles, If(changed.Length = 1, changed(0), TagCode.None), False)
             originalFiles = updatedFiles
@@ -235,6 +243,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                 Load(updatedFiles, False)
             Else
                 originalFile = updatedFiles(0)
+                loadedFile = workingFile.Clone()
             End If
             Return True
         Catch ex As Exception
@@ -291,6 +300,25 @@ Partial Friend NotInheritable Class TagEditorPanel
     End Sub
 
 #Region "Field bookkeeping"
+    ''' <summary>
+    ''' The fields edited since the load: those the field handlers recorded, and those the check
+    ''' boxes and option lists wrote straight into the working file.
+    ''' </summary>
+    Private Function GetChangedFields() As TagCode()
+        Dim changed As New HashSet(Of TagCode)(fieldsChanged)
+        For Each key As TagCode In [Enum].GetValues(GetType(TagCode))
+            If key = TagCode.None OrElse changed.Contains(key) Then Continue For
+            Try
+                If String.CompareOrdinal(workingFile(key), loadedFile(key)) <> 0 Then changed.Add(key)
+            Catch ex As Exception
+                ' A code that names no stored value (a computed or virtual field) is not saved.
+            End Try
+        Next
+        Dim result(changed.Count - 1) As TagCode
+        changed.CopyTo(result)
+        Return result
+    End Function
+
     Private Sub ResetAllTabs()
         ResetTags1Tab()
         ResetSummaryTab()
