@@ -279,7 +279,7 @@ Partial Class LibrarySelectorAddNewPanel
     Private Sub SaveAndClose()
         ' When registration fails, CreateNew is cleared and nothing is saved, but the panel still
         ' closes with OK. Callers must check CreateNew rather than the result.
-        If Not Manager.AddLibrary(LibraryConfiguration.LibraryPath) Then
+        If Not Library.Manager.AddLibrary(LibraryConfiguration.LibraryPath) Then
             LibraryConfiguration.CreateNew = False
         Else
             Library.Settings.Save(LibraryConfiguration)
