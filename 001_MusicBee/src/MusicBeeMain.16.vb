@@ -57,7 +57,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Dim file As MediaFile = Me.artistPanelHeaderFiles(n)
                         Dim tileSize As Size
                         Dim tileColor As Color = Color.Empty
-                        Dim tileIcon As Win32.GdiBitmap = Nothing
+                        Dim tileIcon As Win32.SynchronisedBitmap = Nothing
                         If Me.parent.Settings.Layout.IncludeHighlighting Then
                             ' Only the first matching rule applies. Its icon wins if it names one;
                             ' otherwise its colour is used.
@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             Try
                                 Using bitmap As Bitmap = AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small)
                                     ' A missing thumbnail falls back to the unknown-album image.
-                                    p.SetImage((If(bitmap Is Nothing, Win32.SynchronisedBitmap.CreateFromImage(Me.parent.UnknownAlbumImage), Win32.SynchronisedBitmap.CreateFromImage(bitmap))), tileSize, Me.artistPanelBg, Color.FromArgb(180, ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.25)), ContentAlignment.BottomLeft)
+                                    p.SetImage((If(bitmap Is Nothing, Win32.SynchronisedBitmap.CreateFromImage(Me.parent.UnknownAlbumImage), Win32.SynchronisedBitmap.CreateFromImage(bitmap))), New Rectangle(Point.Empty, tileSize), Me.artistPanelBg, Color.FromArgb(180, ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.25)), ContentAlignment.BottomLeft)
                                 End Using
                                 ' The marker is painted after the cover, so it sits on top.
                                 If Not tileColor.IsEmpty OrElse tileIcon IsNot Nothing Then
@@ -166,7 +166,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim rect As Rectangle
                     Dim location As Point = New Point(Me.tracksLeft + Display.DpiScaledPx(9), Me.topGap + Display.DpiScaledPx(14))
                     Dim textLeft As Integer = Me.tracksLeft
-                    If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork AndAlso Me.parent.Settings.Layout.FixedPictureGap = 0 AndAlso Me.parent.pictureGroupBy <> PictureGrouping.None AndAlso Not Me.ArtistPanelShown AndAlso Not Me.parent.Settings.Layout.AlwaysShowAlbums AndAlso Me.albumPicture IsNot Nothing Then
+                    If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork AndAlso Me.parent.Settings.Layout.FixedPictureGap = 0 AndAlso Me.parent.pictureGroupBy <> PictureFileGrouping.Album AndAlso Not Me.ArtistPanelShown AndAlso Not Me.parent.Settings.Layout.AlwaysShowAlbums AndAlso Me.albumPicture IsNot Nothing Then
                         rect = New Rectangle(location.X, location.Y, Display.DpiScaledPx(48), Display.DpiScaledPx(48))
                         ' Fits the cover into the 48 px square by aspect ratio, using integer
                         ' division. A 600x400 cover gives 48x32.

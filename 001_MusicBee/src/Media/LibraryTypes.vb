@@ -29,6 +29,8 @@ Namespace Media
     LeastRecentlyPlayed
     MostOftenPlayed
     LeastOftenPlayed
+    ''' <summary>The playlist's own sort order picks the files.</summary>
+    SortOrder
   End Enum
 
   ''' <summary>
@@ -163,4 +165,17 @@ Public Enum PluginNotifyType
   PlayingTracksQueueChanged = 30
   NowPlayingListEnded = 31
   TrackChanging = 32
+End Enum
+
+''' <summary>
+''' The stage the program is at, in order: states compare with &lt; and &gt;=.
+''' </summary>
+Friend Enum ApplicationState
+  Loading
+  Startup
+  Displayed
+  Closing
+  ShuttingDown
+  ShutdownReady
+  Shutdown
 End Enum
