@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class TagEditorPanel
             ' delegate call in this pass then sees the same value, captured together with the
             ' trimmed value and the key.
             Dim focusedControlHandle As Control = Win32.GetFocusedControl()
-            Dim updateFieldDelegate As New UpdateFieldDelegate(Sub(label As Control, field As TextBoxBase)
+            Dim updateFieldDelegate As New UpdateFieldDelegate(Sub(label As Control, field As Win32Control)
                                                                    Delegate_UpdateField(label, field, focusedControlHandle,
                                                                                         value, key)
                                                                End Sub)
