@@ -218,9 +218,8 @@ Friend NotInheritable Class ListSelector
                 ' item here, so a click inside the column is not toggled a second time by this
                 ' handler.
                 If e.Location.X > 16 + 5 Then
-                    With Me.selectionList.SelectedItem
-                        .Checked = Not .Checked
-                    End With
+                    Dim item As Object = Me.selectionList.SelectedItem
+                    item.Checked = Not item.Checked
                 End If
             End If
         ElseIf showAsDialog Then

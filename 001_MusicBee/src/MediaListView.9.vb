@@ -529,13 +529,13 @@ Partial Class MediaListView
                         ReDim comparerJumpTable(Me.sortingFields.Length - 1)
                         For i As Integer = 0 To comparerJumpTable.Length - 1
                             Dim code As TagCode = Me.sortingFields(i).Field
-                            If Tagging.VirtualTags.IsVirtualTag(code) Then
+                            If Media.File.Tagging.VirtualTags.IsVirtualTag(code) Then
                                 ' Virtual tag values are read once per file before sorting, keyed
                                 ' by FileId, so files sharing a FileId keep only the last value.
                                 ' The comparer chosen below matches the field's data type.
                                 Dim tagKeys As New Dictionary(Of Integer, String)(files.Length)
                                 virtualTagKeys(CByte(code)) = tagKeys
-                                Dim tagIndex As Integer = Tagging.VirtualTags.GetTagIndex(code)
+                                Dim tagIndex As Integer = Media.File.Tagging.VirtualTags.GetTagIndex(code)
                                 Dim Length As Integer = files.Length - 1
                                 For j As Integer = 0 To Length
                                     tagKeys(files(j).FileId) = files(j).VirtualTags(tagIndex, -1)
@@ -576,7 +576,7 @@ Partial Class MediaListView
             Private Function ListContains(ByVal list As List(Of FieldSortOrder), ByVal searchFor As TagCode) As Boolean
                 For Each field As FieldSortOrder In list
                     If field.Field = searchFor Then Return True
-                    If Tagging.VirtualTags.IsDependency(field.Field, searchFor) Then Return True
+                    If Media.File.Tagging.VirtualTags.IsDependency(field.Field, searchFor) Then Return True
                 Next
                 Return False
             End Function

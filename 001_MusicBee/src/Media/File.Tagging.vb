@@ -240,7 +240,21 @@ Namespace Media
 
 #Region " Writing "
 
+      ''' <summary>
+      ''' Creates the file's own tag when the file has none yet, so the values have a place.
+      ''' </summary>
+      Friend Shared Sub EnsureTag(ByVal tagFile As TagLib.File, ByVal format As FileTagFormats)
+        Select Case format
+          Case FileTagFormats.Id3, FileTagFormats.Wave, FileTagFormats.Aiff : tagFile.GetTag(TagLib.TagTypes.Id3v2, True)
+          Case FileTagFormats.VorbisComment : tagFile.GetTag(TagLib.TagTypes.Xiph, True)
+          Case FileTagFormats.Mpeg4 : tagFile.GetTag(TagLib.TagTypes.Apple, True)
+          Case FileTagFormats.Wma : tagFile.GetTag(TagLib.TagTypes.Asf, True)
+          Case FileTagFormats.Ape : tagFile.GetTag(TagLib.TagTypes.Ape, True)
+        End Select
+      End Sub
+
       Friend Shared Sub WriteTags(ByVal tagFile As TagLib.File, ByVal file As MediaFile, ByVal format As FileTagFormats)
+        EnsureTag(tagFile, format)
         Dim tag As TagLib.Tag = tagFile.Tag
         For Each code As TagCode In StandardCodes
           SetStandardValue(tagFile, tag, code, file(code), format)

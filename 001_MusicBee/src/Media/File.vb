@@ -436,7 +436,10 @@ Namespace Media
     Public Shared Sub SetFileTags(ByVal file As MediaFile, ByVal tags As List(Of TagValuePair), ByVal pictures As List(Of Picture), ByVal saveAsFormat As TagFormat)
       Using tagFile As TagLib.File = OpenTagFile(file.Url)
         Tagging.SetRawTags(tagFile, tags, saveAsFormat, GetTagFormatFromUrl(file.Url))
-        If pictures IsNot Nothing Then Tagging.WritePictures(tagFile, pictures)
+        If pictures IsNot Nothing Then
+          Tagging.EnsureTag(tagFile, GetTagFormatFromUrl(file.Url))
+          Tagging.WritePictures(tagFile, pictures)
+        End If
         tagFile.Save()
       End Using
       For Each pair As TagValuePair In tags

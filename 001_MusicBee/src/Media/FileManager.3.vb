@@ -446,7 +446,7 @@ Namespace Media
      For Each file As MediaFile In Cache.Values
       If (category = MediaCategory.None AndAlso file.IsLibraryMusicFile) OrElse (category <> MediaCategory.None AndAlso file.Category = category) Then
        Select Case key
-        Case TagCode.Artist, TagCode.Composer, TagCode.Genre, TagCode.GenreCategory, TagCode.WorkPart1, TagCode.WorkPart2, TagCode.WorkPart3, TagCode.WorkPart4, TagCode.BackingVocal1, TagCode.BackingVocal2, TagCode.BackingVocal3, TagCode.BackingVocal4, TagCode.BackingVocal5, TagCode.BackingVocal6, TagCode.BackingVocal7, TagCode.BackingVocal8, TagCode.BackingVocal9, TagCode.BackingVocal10, TagCode.BackingVocal11, TagCode.BackingVocal12, TagCode.BackingVocal13, TagCode.BackingVocal14, TagCode.BackingVocal15, TagCode.Grouping
+        Case TagCode.Artist, TagCode.Composer, TagCode.Genre, TagCode.GenreCategory, TagCode.Grouping
          For Each value As String In file.GetTagValues(key, key = TagCode.Artist)
           distinctValues.Add(value)
          Next value

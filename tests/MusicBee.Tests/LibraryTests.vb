@@ -1,0 +1,154 @@
+Imports System.IO
+Imports MusicBee.Media
+Imports Xunit
+
+''' <summary>
+''' The library part through its own classes: the file-type rules read from Configuration.xml, tags
+''' written to a file and read back (Media.File with TagLibSharp), and a library created, filled
+''' from a folder and opened again (Library, FileManager).
+''' </summary>
+Public Class LibraryTests
+
+    Private Shared ReadOnly root As String = Path.Combine(Path.GetTempPath(), "LibraryTests")
+
+    ''' <summary>
+    ''' Reads the supported files of the shipped Configuration.xml, as the start does.
+    ''' </summary>
+    Private Shared Sub LoadSupportedFiles()
+        Using stream As New FileStream(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Configuration.xml"), FileMode.Open, FileAccess.Read)
+            Dim reader As New XmlStreamReader(stream)
+            Do While Not reader.EndOfStream
+                If reader.GetNextElement().Id = "SupportedFiles" Then
+                    Media.File.LoadSupportedCodecs(reader)
+                    Exit Do
+                End If
+            Loop
+        End Using
+    End Sub
+
+    ''' <summary>Writes a second of 16-bit stereo PCM WAV.</summary>
+    Private Shared Function WriteWav(ByVal folder As String, ByVal name As String) As String
+        Const rate As Integer = 8000
+        Directory.CreateDirectory(folder)
+        Dim filePath As String = Path.Combine(folder, name & ".wav")
+        Using writer As New BinaryWriter(IO.File.Create(filePath))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(36 + rate * 4)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            writer.Write(16)
+            writer.Write(CShort(1))
+            writer.Write(CShort(2))
+            writer.Write(rate)
+            writer.Write(rate * 4)
+            writer.Write(CShort(4))
+            writer.Write(CShort(16))
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(rate * 4)
+            For i As Integer = 0 To rate - 1
+                Dim sample As Short = CShort(Math.Sin(2 * Math.PI * 440 * i / rate) * 12000)
+                writer.Write(sample)
+                writer.Write(sample)
+            Next
+        End Using
+        Return filePath
+    End Function
+
+    Private Shared Function NewFolder(ByVal name As String) As String
+        Dim folder As String = Path.Combine(root, name)
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    <Fact>
+    Public Sub FileTypesComeFromConfiguration()
+        LoadSupportedFiles()
+        Assert.Equal(FileCodec.Flac, Media.File.GetCodecFromUrl(New Url("C:\Music\a.FLAC")))
+        Assert.Equal(FileCodec.Unknown, Media.File.GetCodecFromUrl(New Url("C:\Music\a.txt")))
+        Assert.True(Media.File.IsVideoFile(New Url("C:\Video\a.mkv")))
+        Assert.False(Media.File.IsAudioFile(New Url("C:\Video\a.mkv")))
+        Assert.True(Media.File.IsAudioFile(New Url("C:\Music\a.mp3")))
+        Assert.True(Media.File.IsPlaylistFile(New Url("C:\Music\a.m3u8")))
+        Assert.True(Media.File.IsSmartPlaylist(New Url("C:\Playlists\a.xautopf")))
+        Assert.Equal(".m3u", Media.File.GetPlaylistFilenameExtension(PlaylistFormat.M3uExtended))
+        Assert.Equal(FileTagFormats.VorbisComment, Media.File.GetTagFormatFromUrl(New Url("C:\Music\a.ogg")))
+        Assert.True(Media.File.IsLosslessCodec(FileCodec.Flac))
+    End Sub
+
+    <Fact>
+    Public Sub TagsWrittenToAFileReadBackTheSame()
+        LoadSupportedFiles()
+        Dim url As New Url(WriteWav(NewFolder("tags"), "song"))
+        Dim file As New MediaFile(url)
+        Assert.Equal(MediaFileStatus.Opened, file.Status)
+        file(TagCode.Title) = "A Song"
+        file(TagCode.Artist) = "An Artist"
+        file(TagCode.Album) = "An Album"
+        file(TagCode.Genre) = "Jazz"
+        file(TagCode.Year) = "1999"
+        file(TagCode.TrackNo) = "7"
+        file.Rating = 80
+        Dim cover As New Picture(PictureCategory.AlbumCover, New Byte() {&H89, &H50, &H4E, &H47, 1, 2, 3, 4})
+        Media.File.SaveFile(file, New List(Of Picture) From {cover})
+
+        Dim reread As New MediaFile(url)
+        Assert.Equal("A Song", reread(TagCode.Title))
+        Assert.Equal("An Artist", reread(TagCode.Artist))
+        Assert.Equal("An Album", reread(TagCode.Album))
+        Assert.Equal("Jazz", reread(TagCode.Genre))
+        Assert.Equal("1999", reread(TagCode.Year))
+        Assert.Equal("7", reread(TagCode.TrackNo))
+        Assert.Equal(80, reread.Rating)
+        Assert.Equal(1000, reread.Duration.MilliSeconds)
+        Dim pictures As List(Of Picture) = Media.File.GetFileArtwork(url)
+        Assert.Equal(1, pictures.Count)
+        Assert.Equal(PictureCategory.AlbumCover, pictures(0).Properties.Category)
+        Assert.True(Picture.Equals(cover.Data, pictures(0).Data))
+    End Sub
+
+    <Fact>
+    Public Sub ALibraryIsCreatedFilledFromAFolderAndOpenedAgain()
+        LoadSupportedFiles()
+        Dim musicFolder As String = NewFolder("music")
+        For Each name As String In {"one", "two"}
+            Dim song As New MediaFile(New Url(WriteWav(musicFolder, name)))
+            song(TagCode.Title) = "Title " & name
+            song(TagCode.Artist) = "Artist " & name
+            Media.File.SaveFile(song, Nothing)
+        Next
+        Dim libraryFolder As String = NewFolder("library")
+
+        Library.OpenLibrary(New FolderLocation(libraryFolder))
+        Assert.Empty(FileManager.GetLibraryFiles(MediaCategory.Music, False))
+        Dim actions As List(Of ReorganisationAction) = Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing)
+        Library.Import.ImportFiles(actions)
+        FileManager.FlushCache()
+        Assert.True(IO.File.Exists(Path.Combine(libraryFolder, "MusicBeeLibrary.mbl")))
+
+        Library.OpenLibrary(New FolderLocation(libraryFolder))
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Assert.Equal(2, files.Count)
+        files.Sort(Function(a, b) String.Compare(a(TagCode.Title), b(TagCode.Title), StringComparison.Ordinal))
+        Assert.Equal("Title one", files(0)(TagCode.Title))
+        Assert.Equal("Artist two", files(1)(TagCode.Artist))
+        FileManager.FlushCache()
+    End Sub
+
+    <Fact>
+    Public Sub LibrarySettingsAreKeptWithTheLibrary()
+        Dim libraryFolder As String = NewFolder("settings")
+        Library.RootFolderPath = New FolderLocation(libraryFolder)
+        Library.Settings.Load(Library.RootFolderPath)
+        Library.Settings.FolderMonitor.MonitoredFolders.Add(New FolderLocation(Path.Combine(libraryFolder, "in")))
+        Library.Settings.ExportTagData = True
+        Library.Settings.Save()
+
+        Library.Settings.Load(Library.RootFolderPath)
+        Assert.True(Library.Settings.ExportTagData)
+        Assert.Equal(1, Library.Settings.FolderMonitor.MonitoredFolders.Count)
+        Library.Settings.Load(New FolderLocation(NewFolder("fresh")))
+        Assert.False(Library.Settings.ExportTagData)
+        Assert.Empty(Library.Settings.FolderMonitor.MonitoredFolders)
+    End Sub
+
+End Class
