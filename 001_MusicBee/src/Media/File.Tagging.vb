@@ -257,7 +257,7 @@ Namespace Media
         EnsureTag(tagFile, format)
         Dim tag As TagLib.Tag = tagFile.Tag
         For Each code As TagCode In StandardCodes
-          SetStandardValue(tagFile, tag, code, file(code), format)
+          SetStandardValue(tagFile, tag, code, GetValueToWrite(file, code), format)
         Next
         For index As Integer = 0 To CustomTags.AssignedTagMapping.Length - 1
           Dim mapping As CustomTagMapping = CustomTags.AssignedTagMapping(index)
@@ -265,6 +265,23 @@ Namespace Media
         Next
         WriteRating(tagFile, file.Rating, format)
       End Sub
+
+      ''' <summary>
+      ''' The value the file holds for a code, as tagged: the album artist as tagged (not the
+      ''' artist it falls back to), the stored sort names (not the computed ones).
+      ''' </summary>
+      Private Shared Function GetValueToWrite(ByVal file As MediaFile, ByVal code As TagCode) As String
+        Select Case code
+          Case TagCode.Title, TagCode.Artist, TagCode.Album, TagCode.Year, TagCode.Genre, TagCode.TrackNo, TagCode.DiscNo
+            Return file(code)
+          Case TagCode.AlbumArtist
+            Return file(TagCode.AlbumArtistTagged)
+          Case TagCode.CompilationFlag
+            Return If(file.IsCompilation, "1", "")
+          Case Else
+            Return file.GetRawTag(code)
+        End Select
+      End Function
 
       Private Shared Function ToNumber(ByVal value As String) As UInteger
         Dim number As UInteger
