@@ -103,7 +103,11 @@ Namespace Media
         Library.VersionNumber = LatestVersionNumber
         Library.KeepOrganised = False
         Library.OriginalPath = path
-        Library.Organisation = New LibraryOrganisation With {.MusicOrganisation = New FileOrganisation() {}, .AudioBookOrganisation = New FileOrganisation() {}, .VideoOrganisation = New FileOrganisation() {}}
+        ' Each category has at least its primary rule: rule 0 gives the category's folder.
+        Library.Organisation = New LibraryOrganisation With {
+          .MusicOrganisation = {DefaultRule(path, "Music")},
+          .AudioBookOrganisation = {DefaultRule(path, "Audiobooks")},
+          .VideoOrganisation = {DefaultRule(path, "Video")}}
         Library.Playlists.RootFolderPath = FolderLocation.BuildPath(path, "Playlists")
         Dim file As String = IO.Path.Combine(path.Location, SettingsFilename)
         If Not IO.File.Exists(file) Then Return
@@ -143,9 +147,9 @@ Namespace Media
         End If
         Dim organisation As XElement = root.Element("Organisation")
         If organisation IsNot Nothing Then
-          Library.Organisation.MusicOrganisation = GetOrganisation(organisation, "Music")
-          Library.Organisation.AudioBookOrganisation = GetOrganisation(organisation, "AudioBook")
-          Library.Organisation.VideoOrganisation = GetOrganisation(organisation, "Video")
+          Library.Organisation.MusicOrganisation = GetOrganisation(organisation, "Music", Library.Organisation.MusicOrganisation)
+          Library.Organisation.AudioBookOrganisation = GetOrganisation(organisation, "AudioBook", Library.Organisation.AudioBookOrganisation)
+          Library.Organisation.VideoOrganisation = GetOrganisation(organisation, "Video", Library.Organisation.VideoOrganisation)
         End If
       End Sub
 
@@ -265,7 +269,17 @@ Namespace Media
         Return element
       End Function
 
-      Private Shared Function GetOrganisation(ByVal parent As XElement, ByVal name As String) As FileOrganisation()
+      ''' <summary>
+      ''' The primary rule of a new library: files of the category stay where they are (the
+      ''' rule is off) and its folder is the one of that name in the library folder.
+      ''' </summary>
+      Private Shared Function DefaultRule(ByVal libraryPath As FolderLocation, ByVal folderName As String) As FileOrganisation
+        Dim naming As New FileNamingConvention()
+        naming.RootFolderPath = FolderLocation.BuildPath(libraryPath, folderName)
+        Return New FileOrganisation With {.Enabled = False, .FromRootFolderPath = FolderLocation.Empty, .FileNaming = naming}
+      End Function
+
+      Private Shared Function GetOrganisation(ByVal parent As XElement, ByVal name As String, ByVal defaultRules As FileOrganisation()) As FileOrganisation()
         Dim rules As New List(Of FileOrganisation)
         Dim element As XElement = parent.Element(name)
         If element IsNot Nothing Then
@@ -275,7 +289,7 @@ Namespace Media
             rules.Add(New FileOrganisation With {.Enabled = CBool(rule.Attribute("Enabled")), .FromRootFolderPath = New FolderLocation(CStr(rule.Attribute("From"))), .FileNaming = naming})
           Next
         End If
-        Return rules.ToArray()
+        Return If(rules.Count = 0, defaultRules, rules.ToArray())
       End Function
     End Class
 
