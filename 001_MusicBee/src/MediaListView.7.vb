@@ -339,7 +339,7 @@ Partial Class MediaListView
 
             ' get the sort order to allow finding by the fixed sort field of the view
             Dim sort As List(Of Media.FieldSortOrder)
-            If Settings.SortOverride = Media.MediaFileListSort.FixedDefault Then
+            If Settings.SortOverride = Media.DefinedSortOrder.None Then
                 sort = parent.SortFields
             Else
                 sort = Media.DefinedSorting.GetSortingFields(Settings.SortOverride, True)
@@ -486,7 +486,7 @@ Partial Class MediaListView
                             If value.StartsWith(text, StringComparison.CurrentCultureIgnoreCase) Then
                                 found = True
                                 Exit For
-                            ElseIf field = Media.TagCode.ArtistInvolved OrElse field = Media.TagCode.ArtistPerformer OrElse field = Media.TagCode.AlbumArtist OrElse field = Media.TagCode.Title Then
+                            ElseIf field = Media.TagCode.Artists OrElse field = Media.TagCode.ArtistsWithPerformerRole OrElse field = Media.TagCode.AlbumArtist OrElse field = Media.TagCode.Title Then
                                 If value.IndexOf(searchTextSort, StringComparison.CurrentCultureIgnoreCase) <> -1 Then
                                     found = True
                                     Exit For
@@ -559,7 +559,7 @@ Partial Class MediaListView
                 i.Add(backingFileList(s).SourceIndex)
                 Invalidate(ItemBounds(s))
             Next
-            Media.PlayManager.QueueRemove(i)
+            Media.PlayManager.QueueRemoveAt(i)
         End Sub
 
         Public Sub ToggleSelectedFilesSkip()
