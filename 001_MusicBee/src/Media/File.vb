@@ -328,7 +328,7 @@ Namespace Media
         Dim info As New IO.FileInfo(url.Location)
         If Not info.Exists Then Throw New FileNotFoundException("File not found", url.Location)
         file.FileSizeInBytes = info.Length
-        file.DateModified = info.LastWriteTimeUtc.ToLocalTime()
+        file.DateModified = info.LastWriteTimeUtc
       End If
       file.TagVersion = TagFormat.None
       Using tagFile As TagLib.File = OpenTagFile(url)
@@ -419,7 +419,7 @@ Namespace Media
         If pictures IsNot Nothing Then Tagging.WritePictures(tagFile, pictures)
         tagFile.Save()
       End Using
-      file.DateModified = IO.File.GetLastWriteTime(file.Url.Location)
+      file.DateModified = IO.File.GetLastWriteTimeUtc(file.Url.Location)
     End Sub
 
     Public Shared Sub SaveRating(ByVal file As MediaFile)
@@ -445,7 +445,7 @@ Namespace Media
       For Each pair As TagValuePair In tags
         If pair.Code <> TagCode.None AndAlso TypeOf pair.Value Is String Then file(pair.Code) = CStr(pair.Value)
       Next
-      file.DateModified = IO.File.GetLastWriteTime(file.Url.Location)
+      file.DateModified = IO.File.GetLastWriteTimeUtc(file.Url.Location)
     End Sub
 
     ''' <summary>
