@@ -1,0 +1,140 @@
+/*
+ * Stand-in for the Windows system DLLs (user32, shell32, kernel32, gdi32) that the player calls
+ * through P/Invoke. Linux has no window manager calls of that kind, so each entry point here does
+ * the plainest thing that lets its caller go on: window messages are not delivered (0), nothing is
+ * docked, flashed or shut down, no shell icon is found, native libraries are loaded with dlopen,
+ * and the special folders are the user's XDG folders. Mono maps the DLL names to this library
+ * through MusicBee.dll.config (see win32.targets), built with gcc beside the player.
+ * Paths go back to the player in its own form, with "\" as the separator.
+ */
+#include <dlfcn.h>
+#include <stdint.h>
+#include <stdio.h>
+#include <stdlib.h>
+#include <string.h>
+#include <unistd.h>
+#include <wchar.h>
+
+typedef void *HANDLE;
+typedef int32_t BOOL;
+typedef uint16_t WCHAR;
+
+/* ---- user32: window messages and windows ---- */
+intptr_t SendMessageW(HANDLE hWnd, int msg, intptr_t wParam, intptr_t lParam) { return 0; }
+intptr_t SendMessageA(HANDLE hWnd, int msg, intptr_t wParam, intptr_t lParam) { return 0; }
+intptr_t SendMessage(HANDLE hWnd, int msg, intptr_t wParam, intptr_t lParam) { return 0; }
+BOOL PostMessageW(HANDLE hWnd, int msg, intptr_t wParam, intptr_t lParam) { return 0; }
+int ScrollWindowEx(HANDLE hWnd, int dx, int dy, void *scroll, void *clip, HANDLE rgn, void *update, int flags) { return 0; }
+BOOL SetWindowPos(HANDLE hWnd, HANDLE after, int x, int y, int cx, int cy, int flags) { return 1; }
+BOOL SetForegroundWindow(HANDLE hWnd) { return 1; }
+HANDLE GetForegroundWindow(void) { return NULL; }
+HANDLE FindWindowExW(HANDLE parent, HANDLE after, const WCHAR *className, const WCHAR *title) { return NULL; }
+BOOL IsChild(HANDLE parent, HANDLE hWnd) { return 0; }
+HANDLE GetFocus(void) { return NULL; }
+short GetAsyncKeyState(int key) { return 0; }
+BOOL GetKeyboardState(uint8_t *state) { return 0; }
+int ToAscii(int key, int scan, const uint8_t *state, uint16_t *ch, int flags) { return 0; }
+BOOL FlashWindowEx(void *info) { return 0; }
+uint32_t GetClipboardSequenceNumber(void) { return 0; }
+BOOL ChangeWindowMessageFilter(uint32_t msg, uint32_t flags) { return 1; }
+BOOL ExitWindowsEx(int flags, int reason) { return 0; }
+HANDLE GetWindowDC(HANDLE hWnd) { return NULL; }
+int ReleaseDC(HANDLE hWnd, HANDLE hdc) { return 1; }
+BOOL DestroyIcon(HANDLE icon) { return 1; }
+int PrivateExtractIconsW(const WCHAR *file, int index, int cx, int cy, HANDLE *icons, int *ids, int count, int flags) { return 0; }
+
+/* Registered messages get distinct numbers from 0xC000 on, the same number for the same name. */
+static WCHAR *registered[256];
+static int registeredCount;
+int RegisterWindowMessageW(const WCHAR *name)
+{
+    size_t length = 0;
+    while (name && name[length]) length++;
+    for (int i = 0; i < registeredCount; i++)
+        if (memcmp(registered[i], name, (length + 1) * sizeof(WCHAR)) == 0) return 0xC000 + i;
+    if (registeredCount == 256) return 0;
+    registered[registeredCount] = malloc((length + 1) * sizeof(WCHAR));
+    memcpy(registered[registeredCount], name, (length + 1) * sizeof(WCHAR));
+    return 0xC000 + registeredCount++;
+}
+
+/* ---- gdi32: clip regions have no effect here ---- */
+static int regionCounter;
+HANDLE CreateRectRgn(int left, int top, int right, int bottom) { return (HANDLE)(intptr_t)(0x1000 + (++regionCounter & 0xFFFF)); }
+int SelectClipRgn(HANDLE hdc, HANDLE rgn) { return 1; /* NULLREGION */ }
+BOOL DeleteObject(HANDLE obj) { return 1; }
+
+/* ---- kernel32 ---- */
+uint32_t SetThreadExecutionState(uint32_t flags) { return 0x80000000u; }
+
+static char *Utf16ToUtf8(const WCHAR *text)
+{
+    size_t length = 0;
+    while (text && text[length]) length++;
+    char *result = malloc(length * 3 + 1), *out = result;
+    for (size_t i = 0; i < length; i++) {
+        uint32_t c = text[i];
+        if (c >= 0xD800 && c < 0xDC00 && i + 1 < length) c = 0x10000 + ((c - 0xD800) << 10) + (text[++i] - 0xDC00);
+        if (c < 0x80) *out++ = (char)c;
+        else if (c < 0x800) { *out++ = 0xC0 | (c >> 6); *out++ = 0x80 | (c & 0x3F); }
+        else if (c < 0x10000) { *out++ = 0xE0 | (c >> 12); *out++ = 0x80 | ((c >> 6) & 0x3F); *out++ = 0x80 | (c & 0x3F); }
+        else { *out++ = 0xF0 | (c >> 18); *out++ = 0x80 | ((c >> 12) & 0x3F); *out++ = 0x80 | ((c >> 6) & 0x3F); *out++ = 0x80 | (c & 0x3F); }
+    }
+    *out = 0;
+    for (char *p = result; *p; p++) if (*p == '\\') *p = '/';
+    return result;
+}
+
+HANDLE LoadLibraryW(const WCHAR *fileName)
+{
+    char *path = Utf16ToUtf8(fileName);
+    HANDLE module = dlopen(path, RTLD_NOW | RTLD_LOCAL);
+    free(path);
+    return module;
+}
+void *GetProcAddress(HANDLE module, const char *name) { return module ? dlsym(module, name) : NULL; }
+BOOL FreeLibrary(HANDLE module) { return module && dlclose(module) == 0; }
+
+/* ---- shell32 ---- */
+intptr_t SHAppBarMessage(int message, void *data) { return 0; }
+intptr_t SHGetFileInfoW(const WCHAR *path, int attributes, void *info, int size, int flags) { return 0; }
+int SHQueryUserNotificationState(int *state) { *state = 5; /* QUNS_ACCEPTS_NOTIFICATIONS */ return 0; }
+BOOL IsUserAnAdmin(void) { return geteuid() == 0; }
+
+/* CSIDL numbers to the XDG folders of the user. */
+static void FolderOf(int csidl, char *path, size_t size)
+{
+    const char *home = getenv("HOME");
+    const char *config = getenv("XDG_CONFIG_HOME");
+    const char *data = getenv("XDG_DATA_HOME");
+    const char *cache = getenv("XDG_CACHE_HOME");
+    if (!home) home = "/tmp";
+    switch (csidl & 0xFF) {
+        case 0x05: snprintf(path, size, "%s/Documents", home); break;   /* PERSONAL */
+        case 0x0D: snprintf(path, size, "%s/Music", home); break;       /* MYMUSIC */
+        case 0x0E: snprintf(path, size, "%s/Videos", home); break;      /* MYVIDEO */
+        case 0x27: snprintf(path, size, "%s/Pictures", home); break;    /* MYPICTURES */
+        case 0x00: case 0x10: snprintf(path, size, "%s/Desktop", home); break; /* DESKTOP */
+        case 0x1A: if (config) snprintf(path, size, "%s", config); else snprintf(path, size, "%s/.config", home); break; /* APPDATA */
+        case 0x1C: if (data) snprintf(path, size, "%s", data); else snprintf(path, size, "%s/.local/share", home); break; /* LOCAL_APPDATA */
+        case 0x20: if (cache) snprintf(path, size, "%s", cache); else snprintf(path, size, "%s/.cache", home); break; /* INTERNET_CACHE */
+        case 0x23: snprintf(path, size, "/usr/share"); break;           /* COMMON_APPDATA */
+        case 0x14: snprintf(path, size, "/usr/share/fonts"); break;     /* FONTS */
+        case 0x26: case 0x2A: snprintf(path, size, "/usr/lib"); break;  /* PROGRAM_FILES */
+        case 0x24: case 0x25: snprintf(path, size, "/"); break;         /* WINDOWS, SYSTEM */
+        default: snprintf(path, size, "%s", home); break;               /* PROFILE and the rest */
+    }
+    for (char *p = path; *p; p++) if (*p == '/') *p = '\\';
+}
+
+int SHGetFolderPath(HANDLE owner, int csidl, HANDLE token, int flags, char *path) { FolderOf(csidl, path, 260); return 0; }
+int SHGetFolderPathA(HANDLE owner, int csidl, HANDLE token, int flags, char *path) { FolderOf(csidl, path, 260); return 0; }
+int SHGetFolderPathW(HANDLE owner, int csidl, HANDLE token, int flags, WCHAR *path)
+{
+    char folder[260];
+    FolderOf(csidl, folder, sizeof folder);
+    size_t i = 0;
+    for (; folder[i] && i < 259; i++) path[i] = (unsigned char)folder[i];
+    path[i] = 0;
+    return 0;
+}
