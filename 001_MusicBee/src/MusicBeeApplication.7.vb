@@ -448,11 +448,11 @@ Partial Friend Class MusicBeeApplication
                     ' on NUL later gives index 1 for the album and index 2 for the album artist.
                     ' Sorting and bucketing therefore follow the comparable name.
                     quickTrackValue.Length = 0
-                    quickTrackValue.Append(MediaFileComparer.GetComparableAlbumName(.Item(TagCode.Album)))
+                    quickTrackValue.Append(MediaFileComparer.GetComparableAlbumName(.Tags(TagCode.Album)))
                     quickTrackValue.Append(ChrW(0))
-                    quickTrackValue.Append(.Item(TagCode.Album))
+                    quickTrackValue.Append(.Tags(TagCode.Album))
                     quickTrackValue.Append(ChrW(0))
-                    quickTrackValue.Append(.Item(TagCode.AlbumArtist))
+                    quickTrackValue.Append(.Tags(TagCode.AlbumArtist))
                     distinctAlbums(n) = quickTrackValue.ToString()
                 End With
             Next

@@ -179,3 +179,142 @@ Friend Enum ApplicationState
   ShutdownReady
   Shutdown
 End Enum
+
+Namespace Media
+
+  ''' <summary>
+  ''' The unit a smart playlist's limit counts in.
+  ''' </summary>
+  Friend Enum QueryLimitType
+    Items
+    Albums
+    Minutes
+    Hours
+    Megabytes
+    Gigabytes
+    Percent
+  End Enum
+
+  ''' <summary>
+  ''' A part of a file that a cue sheet or chapter list marks: where it starts, its title and
+  ''' how long it lasts.
+  ''' </summary>
+  Friend NotInheritable Class ChapterInfo
+    Public ReadOnly StartPosition As TimePoint
+    Public ReadOnly Title As String
+    Public ReadOnly Duration As Duration
+
+    Public Sub New(ByVal startPosition As TimePoint, ByVal title As String, ByVal duration As Duration)
+      Me.StartPosition = startPosition
+      Me.Title = title
+      Me.Duration = duration
+    End Sub
+  End Class
+
+  ''' <summary>
+  ''' A track of a CD rip with sectors that could not be read without error.
+  ''' </summary>
+  Friend NotInheritable Class CdStorageTrackError
+    Public ReadOnly TrackIndex As Integer
+    Public FailedSectorCount As Integer
+
+    Public Sub New(ByVal trackIndex As Integer, ByVal failedSectorCount As Integer)
+      Me.TrackIndex = trackIndex
+      Me.FailedSectorCount = failedSectorCount
+    End Sub
+  End Class
+
+  Friend Delegate Sub AssessingFileEventHandler(ByVal url As Url, ByVal scannedCount As Integer, ByVal totalCount As Integer, ByVal newCount As Integer)
+  Friend Delegate Sub AssessmentFailedEventHandler(ByVal url As Url, ByVal ex As Exception)
+  Friend Delegate Sub ReadFileEventHandler(ByVal url As Url, ByVal index As Integer, ByVal count As Integer)
+
+End Namespace
+
+''' <summary>
+''' What the files put on the clipboard are for: to be copied where they are pasted.
+''' </summary>
+Friend Enum ClipboardAction
+  None
+  Copy
+End Enum
+
+Namespace Media
+
+  ''' <summary>
+  ''' A disc went into or out of a CD drive.
+  ''' </summary>
+  Friend NotInheritable Class CdMediaStatusChangeEventArgs
+    Inherits EventArgs
+
+    Public ReadOnly Drive As CdStorage
+    Public ReadOnly EventType As CdMediaStatusChangeType
+
+    Public Sub New(ByVal drive As CdStorage, ByVal eventType As CdMediaStatusChangeType)
+      Me.Drive = drive
+      Me.EventType = eventType
+    End Sub
+  End Class
+
+End Namespace
+
+Friend Delegate Sub FilesLoadedEventHandler()
+Friend Delegate Sub FilesDeletedEventHandler(ByVal files As List(Of Media.MediaFile), ByVal forcePermanentDelete As Boolean)
+Friend Delegate Sub DragDropEventHandler(ByVal sender As Object, ByVal e As DragEventArgs)
+Friend Delegate Sub ContextMenuBeforeCreateEventHandler(ByVal menu As Controls.CustomContextMenuStrip)
+Friend Delegate Sub ContextMenuCreatedEventHandler(ByVal menu As Controls.CustomContextMenuStrip)
+Friend Delegate Sub ContextMenuInitialisingEventHandler(ByVal menu As Controls.CustomContextMenuStrip)
+Friend Delegate Sub ColumnSortHandlerDelegate()
+
+Namespace Media
+
+  ''' <summary>
+  ''' What is known of a picture file the library links to: a hash of its data, its encoding,
+  ''' size, dimensions and date, so the picture need not be read again.
+  ''' </summary>
+  Friend Structure ArtworkPropertiesData
+    Public Hash As Integer
+    Public Encoding As ImageEncoding
+    Public FileSize As Integer
+    ''' <summary>
+    ''' Width in the high 16 bits, height in the low 16 bits.
+    ''' </summary>
+    Public PictureDimensionsValue As UInteger
+    Public DateModified As Date
+
+    Public Property PictureDimensions As Size
+      Get
+        Return New Size(CInt(PictureDimensionsValue >> 16), CInt(PictureDimensionsValue And &HFFFFUI))
+      End Get
+      Set(value As Size)
+        PictureDimensionsValue = (CUInt(Math.Min(value.Width, &HFFFF)) << 16) Or CUInt(Math.Min(value.Height, &HFFFF))
+      End Set
+    End Property
+  End Structure
+
+  ''' <summary>
+  ''' Orders podcast episodes newest first; episodes of the same date by title when asked.
+  ''' </summary>
+  Friend NotInheritable Class EpisodeComparer
+    Inherits Comparer(Of PodcastEpisode)
+
+    Private ReadOnly byTitleWithinDate As Boolean
+
+    Public Sub New(ByVal byTitleWithinDate As Boolean)
+      Me.byTitleWithinDate = byTitleWithinDate
+    End Sub
+
+    Public Overrides Function Compare(ByVal episode1 As PodcastEpisode, ByVal episode2 As PodcastEpisode) As Integer
+      Dim result As Integer = episode2.EpisodeDate.CompareTo(episode1.EpisodeDate)
+      If result = 0 AndAlso byTitleWithinDate Then result = String.Compare(episode1(TagCode.Title), episode2(TagCode.Title), StringComparison.OrdinalIgnoreCase)
+      Return result
+    End Function
+  End Class
+
+End Namespace
+
+''' <summary>
+''' The navigator's panels, by the slot their settings are kept in.
+''' </summary>
+Friend Enum PanelType
+  FolderTree = 4
+End Enum
