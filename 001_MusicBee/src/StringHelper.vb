@@ -537,6 +537,15 @@ Rescan:
 #End Region
 
 #Region "Comparing Values"
+   ''' <summary>
+   ''' True when value occurs in text; with ignoreCase letters compare without their case. Nothing
+   ''' contains nothing.
+   ''' </summary>
+   Public Shared Function Contains(ByVal text As String, ByVal value As String, ByVal ignoreCase As Boolean) As Boolean
+      If text Is Nothing OrElse value Is Nothing Then Return False
+      Return text.IndexOf(value, If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)) <> -1
+   End Function
+
    Public Shared Function IndexOfWord(ByVal text As String, ByVal word As String, ByVal startIndex As Integer, ByVal comparison As StringComparison) As Integer
       If text Is Nothing Then Return -1
       Dim i, j As Integer

@@ -309,6 +309,7 @@ Friend Enum TagCode As Byte
     RemoteSkippedCount = 240
     SkipCountPerDay = 241
     StatusError = 242
+    Subtitle = 243
 
     ''' <summary>
     ''' Links the music explorer can show for an artist; no file tag.

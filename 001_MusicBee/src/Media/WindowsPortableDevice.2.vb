@@ -266,21 +266,21 @@ Namespace Media
                     Dim key As PortableDeviceApiLib._tagpropertykey
                     keys.GetAt(co, key)
                     If (key.fmtid.Equals(PortableDeviceKeys.WPD_MEDIA_COMPOSER.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MEDIA_COMPOSER.pid) Then
-                        supportedFileProperties.Add(TagCode.ID3v2Composer)
+                        supportedFileProperties.Add(TagCode.Composer)
                     ElseIf (key.fmtid.Equals(PortableDeviceKeys.WPD_MUSIC_MOOD.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MUSIC_MOOD.pid) Then
-                        supportedFileProperties.Add(TagCode.ID3v2Mood)
+                        supportedFileProperties.Add(TagCode.Mood)
                     ElseIf (key.fmtid.Equals(PortableDeviceKeys.WPD_MUSIC_LYRICS.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MUSIC_LYRICS.pid) Then
-                        supportedFileProperties.Add(TagCode.ID3v2Lyrics)
+                        supportedFileProperties.Add(TagCode.Lyrics)
                     ElseIf (key.fmtid.Equals(PortableDeviceKeys.WPD_MEDIA_SUB_DESCRIPTION.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MEDIA_SUB_DESCRIPTION.pid) Then
-                        supportedFileProperties.Add(TagCode.ID3v2Subtitle)
+                        supportedFileProperties.Add(TagCode.Subtitle)
                     ElseIf (key.fmtid.Equals(PortableDeviceKeys.WPD_MEDIA_DESCRIPTION.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MEDIA_DESCRIPTION.pid) Then
-                        supportedFileProperties.Add(TagCode.ID3v2Comment)
+                        supportedFileProperties.Add(TagCode.Comment)
                     ElseIf (key.fmtid.Equals(PortableDeviceKeys.WPD_MEDIA_USER_EFFECTIVE_RATING.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MEDIA_USER_EFFECTIVE_RATING.pid) Then
-                        supportedFileProperties.Add(TagCode.ID3v2UserRating)
+                        supportedFileProperties.Add(TagCode.Rating)
                     ElseIf (key.fmtid.Equals(PortableDeviceKeys.WPD_MEDIA_STAR_RATING.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MEDIA_STAR_RATING.pid) Then
                         ' Both rating keys map to the same tag code, so it can be added twice.
                         ' Later Contains checks are unaffected.
-                        supportedFileProperties.Add(TagCode.ID3v2UserRating)
+                        supportedFileProperties.Add(TagCode.Rating)
                     End If
                 Next
             End If
@@ -403,14 +403,14 @@ Namespace Media
             contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MUSIC_TRACK)
             contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_RELEASE_DATE)
             contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_GENRE)
-            If supportedFileProperties.Contains(TagCode.ID3v2Composer) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_COMPOSER)
-            If supportedFileProperties.Contains(TagCode.ID3v2Comment) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_DESCRIPTION)
-            If supportedFileProperties.Contains(TagCode.ID3v2Subtitle) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_SUB_DESCRIPTION)
-            If supportedFileProperties.Contains(TagCode.ID3v2Mood) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MUSIC_MOOD)
-            If supportedFileProperties.Contains(TagCode.ID3v2Lyrics) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MUSIC_LYRICS)
+            If supportedFileProperties.Contains(TagCode.Composer) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_COMPOSER)
+            If supportedFileProperties.Contains(TagCode.Comment) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_DESCRIPTION)
+            If supportedFileProperties.Contains(TagCode.Subtitle) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_SUB_DESCRIPTION)
+            If supportedFileProperties.Contains(TagCode.Mood) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MUSIC_MOOD)
+            If supportedFileProperties.Contains(TagCode.Lyrics) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MUSIC_LYRICS)
             ' The colon puts both Add calls under the If, so both rating keys are requested
             ' whenever either one was reported.
-            If supportedFileProperties.Contains(TagCode.ID3v2UserRating) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_USER_EFFECTIVE_RATING) : contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_STAR_RATING)
+            If supportedFileProperties.Contains(TagCode.Rating) Then contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_USER_EFFECTIVE_RATING) : contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_STAR_RATING)
             contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_USE_COUNT)
             contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_LAST_ACCESSED_TIME)
             contentFilePropertyKeys.Add(PortableDeviceKeys.WPD_MEDIA_SKIP_COUNT)
