@@ -34,34 +34,34 @@ Friend NotInheritable Class FontSettings
         If Me._primaryFont IsNot Nothing Then
             Return Me._primaryFont
         End If
-        Return Fonts.BaseFont
+        Return Fonts.Default
     End Function
 
     Public Function GetSecondaryFont() As Font
         If Me._secondaryFont IsNot Nothing Then
             Return Me._secondaryFont
         End If
-        Return Fonts.BoldFont
+        Return Fonts.Bold
     End Function
 
     Public Function GetTertiaryFont() As Font
         If Me._tertiaryFont IsNot Nothing Then
             Return Me._tertiaryFont
         End If
-        Return Fonts.UnderlineFont
+        Return Fonts.Underline
     End Function
 
     Public Function GetQuaternaryFont() As Font
         If Me._quaternaryFont IsNot Nothing Then
             Return Me._quaternaryFont
         End If
-        Return Fonts.SmallFont
+        Return Fonts.Small
     End Function
 
     Public Function GetQuinaryFont() As Font
         If Me._quinaryFont IsNot Nothing Then
             Return Me._quinaryFont
         End If
-        Return Fonts.SmallUnderlineFont
+        Return Fonts.SmallUnderline
     End Function
 End Class

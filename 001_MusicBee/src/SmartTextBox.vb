@@ -10,7 +10,7 @@ Friend NotInheritable Class SmartTextBox
     Private _pasteHandler As PasteHandler
 
     Public Sub New()
-        Font = Fonts.BaseFont
+        Font = Fonts.Default
     End Sub
 
     Public Sub AddPasteHandler(ByVal handler As PasteHandler)
