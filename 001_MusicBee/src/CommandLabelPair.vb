@@ -281,10 +281,10 @@ Class CommandLabelPair
             ' All eight external service slots share one translation key and differ only in the
             ' appended number. The now-playing variant below has its own key and no number.
             Case ApplicationCommand.SendToExternalTool1, ApplicationCommand.SendToExternalTool2, ApplicationCommand.SendToExternalTool3, ApplicationCommand.SendToExternalTool4, ApplicationCommand.SendToExternalTool5, ApplicationCommand.SendToExternalTool6, ApplicationCommand.SendToExternalTool7, ApplicationCommand.SendToExternalTool8
-                ' The number in brackets is the command's offset from SendToExternalService1 plus
-                ' one, so SendToExternalService1 to SendToExternalService8 must stay consecutive
-                ' and ascending in ApplicationCommand. For example, if SendToExternalService1 were
-                ' 40, then SendToExternalService3 at 42 gives 42 - 40 + 1 = 3 and the label ends
+                ' The number in brackets is the command's offset from SendToExternalTool1 plus
+                ' one, so SendToExternalTool1 to SendToExternalTool8 must stay consecutive
+                ' and ascending in ApplicationCommand. For example, if SendToExternalTool1 were
+                ' 40, then SendToExternalTool3 at 42 gives 42 - 40 + 1 = 3 and the label ends
                 ' in " [3]". If another member were inserted between them, the later services
                 ' would show wrong numbers. The " [n]" suffix is added after translation, so every
                 ' language gets the same bracketed digit.

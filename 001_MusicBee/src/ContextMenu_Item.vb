@@ -41,7 +41,7 @@ Friend NotInheritable Class SendToMenuItem
 
         Me.sendToExternalToolsMenu = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.ExTo", "External Tool"))
         For i = 0 To 7
-            ' The command for slot i is SendToExternalTool0 + i, so the eight tool commands
+            ' The command for slot i is SendToExternalTool1 + i, so the eight tool commands
             ' must be consecutive in ApplicationCommand. Text stays empty until the dropdown
             ' opens.
             Me.sendToExternalToolsMenuItem(i) = New ToolStripCommandItem("", ApplicationCommand.SendToExternalTool1 + i)
