@@ -271,7 +271,7 @@ Namespace Controls
                                         scaledSize.Height -= CInt(PictureBorderPen.Width * 2)
                                     End If
                                     cachedImage = New Win32.GdiBitmap(scaledSize)
-                                    cachedImage.SetImage(Win32.SynchronisedBitmap.CreateFromImage(sourceBitmap), New Rectangle(Point.Empty, scaledSize), Colors.Default.BackColor, Nothing, ContentAlignment.TopLeft)
+                                    cachedImage.SetImage(Win32.SynchronisedBitmap.CreateFromImage(sourceBitmap), scaledSize, Colors.Default.BackColor, Nothing, ContentAlignment.TopLeft)
                                 Finally
                                     ' Only a bitmap decoded from pictureData belongs to this
                                     ' method. The Image bitmap is held in pictureImage and must

@@ -81,7 +81,7 @@ Namespace Controls
 			End Get
 		End Property
 
-		Default Public ReadOnly Property IsModified(ByVal source As TextChangeSource) As Boolean
+		Default Public ReadOnly Property IsModifiedBy(ByVal source As TextChangeSource) As Boolean
 			Get
 				Return Me.modified AndAlso source = Me.Source
 			End Get
