@@ -51,7 +51,8 @@ Partial Friend Class MediaListView
                         If Not Integer.TryParse(file(TagCode.Rank), rank) Then Return String.Empty
                         Return rank.ToString()
 
-                    Case TagCode.FileSize, TagCode.Playlists
+                    Case TagCode.FileSize, TagCode.FileDuration, TagCode.FilePlayCount, TagCode.FileSkipCount, TagCode.FileLastPlayed, TagCode.LastSkipped, TagCode.FileDateAdded, TagCode.PlayCountPerDay, _
+                         TagCode.SkipCountPerDay, TagCode.Playlists, TagCode.LastSynced, TagCode.RemoteLastPlayed, TagCode.RemotePlayedCount, TagCode.RemoteSkippedCount, TagCode.RemoteRank
                         ' These values are resolved together with the file's original source
                         ' position.
                         Return file.VirtualTags(field, backingFileList(rowIndex).SourceIndex)

@@ -330,21 +330,21 @@ Friend NotInheritable Class SearchNavigationPanel
         Dim displayArtistAlbum As Boolean = activeGroupingIndex = GroupingType.Tracks OrElse activeContentType = ContentType.Podcast OrElse activeContentType = ContentType.Playlist
         Select Case activeContentType
             Case ContentType.Radio
-                columnCodes.Add(Fields.GetValue(TagCode.Title))
+                columnCodes.Add(Fields.GetValue(TagCode.FileName))
                 columnCodes.Add(Fields.GetValue(TagCode.FileUrl))
                 columnCodes.Add(Fields.GetValue(TagCode.Comment))
                 columnCodes.Add(Fields.GetValue(TagCode.FileBitrate))
 
             Case ContentType.Podcast
                 columnCodes.Add(Fields.GetValue(TagCode.EpisodeDate))
-                columnCodes.Add(Fields.GetValue(TagCode.EpisodeDate))
-                columnCodes.Add(Fields.GetValue(TagCode.Title))
+                columnCodes.Add(Fields.GetValue(TagCode.PodcastCastTime))
+                columnCodes.Add(Fields.GetValue(TagCode.FileName))
                 columnCodes.Add(Fields.GetValue(TagCode.FileDuration))
 
             Case ContentType.NowPlaying
                 columnCodes.Add(Fields.GetValue(TagCode.FilePath))
-                columnCodes.Add(Fields.GetValue(TagCode.Title))
-                columnCodes.Add(Fields.GetValue(TagCode.FileFormat))
+                columnCodes.Add(Fields.GetValue(TagCode.FileName))
+                columnCodes.Add(Fields.GetValue(TagCode.FileTagVersion))
                 columnCodes.Add(Fields.GetValue(TagCode.FileDuration))
 
             Case Else
@@ -655,7 +655,7 @@ Friend NotInheritable Class SearchNavigationPanel
                     file(TagCode.PodcastSubscription) = subscription.SubscriptionId.ToString
                     Me.sourceFiles.Add(file)
                 Next
-                Me.sourceFiles.Sort(New MediaFileComparer(TagCode.Title))
+                Me.sourceFiles.Sort(New MediaFileComparer(TagCode.FileName))
 
             Case ContentType.Playlist
                 Me.sourceFiles = New List(Of MediaFile)
