@@ -961,7 +961,7 @@ Friend NotInheritable Class SearchNavigationPanel
 
                                                            ' The count is of finalFilteredFiles, after both the
                                                            ' text search and the filter selection.
-                                                           TextRenderer.DrawText(g, StringHelper.GetCountPrompt(If(activeGroupingIndex = GroupingType.Radio, ItemType.RadioStation, ItemType.Track), Me.finalFilteredFiles.Count), Fonts.Default, tmp, Me.headerLowlightFg)
+                                                           TextRenderer.DrawText(g, StringHelper.GetCountPrompt(If(activeGroupingIndex = GroupingType.Radio, ItemType.Item, ItemType.Track), Me.finalFilteredFiles.Count), Fonts.Default, tmp, Me.headerLowlightFg)
                                                        End Sub)
 
         Win32.drawingBuffer.Render(e.Graphics, renderer, Me.ClientRectangle, e.ClipRectangle)
