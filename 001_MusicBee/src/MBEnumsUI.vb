@@ -83,6 +83,10 @@ End Enum
 ''' Byte-backed like the other transfer enums, so every member must stay within 0 to 255.
 ''' </summary>
 Friend Enum FileTransferStatus As Byte
+    ''' <summary>
+    ''' Not transferred yet, the value of a new entry.
+    ''' </summary>
+    None
     Started
     Failed
     Completed
@@ -139,6 +143,10 @@ Friend Enum PictureFileGrouping
     SortArtist
     ''' <summary>All files of the content as one group.</summary>
     Track
+    None
+    All
+    AllFiles
+    SortFolder
 End Enum
 
 Friend Enum PictureSize
@@ -174,6 +182,11 @@ Friend Enum ItemType
     ''' marker. MoreFile shares that value, so a loop to Count - 1 never reaches MoreFile.
     ''' </summary>
     Count = MoreFile
+    RadioStation
+    Albums = Album
+    Tracks = Track
+    AllTracks = Track
+    AllFiles = File
 End Enum
 #End Region
 
@@ -226,6 +239,8 @@ Friend Enum ShowState
     Modal
     Activate
     NotActive
+    Show = Activate
+    FlashIfOpen = NotActive
 End Enum
 #End Region
 
@@ -288,6 +303,7 @@ Friend Enum MenuItemFilter
     HeaderParentAndChildItems
     PanelConfigParentItem
     PanelConfigChildItems
+    All
 End Enum
 
 Friend Enum Side
@@ -356,6 +372,7 @@ Friend Enum TabOrientation
     Vertical
     HorizontalCaptionBar
 
+    HorizontalInline
 End Enum
 
 Namespace Controls
@@ -550,6 +567,7 @@ Friend Enum SpectrumVisualiserType
     Averaged
     Centered
     Logarithmic
+    Full
 End Enum
 #End Region
 
@@ -578,6 +596,7 @@ Friend Enum ProgressBarType
     SlimAbove
     WaveBar
     Custom
+    Top
 End Enum
 
 Namespace Controls
@@ -641,6 +660,7 @@ Namespace Controls
         NoSlide
         Popup
         TextOnly
+        LevelFramedWithLabel
     End Enum
 End Namespace
 #End Region
@@ -652,6 +672,7 @@ Friend Enum TextPaddingStyle
     Standard
     LeftAndRight
 
+    Small
 End Enum
 
 Friend Enum TextTrimStyle
@@ -660,6 +681,8 @@ Friend Enum TextTrimStyle
     WordEllipsis
     PathEllipsis
     WordBreak
+    TrimCharacter = EndEllipsis
+    TrimWord = WordEllipsis
 End Enum
 #End Region
 
@@ -676,6 +699,7 @@ Friend Enum WindowDock
     RightSidebarTop
     RightSidebarBottom
     TopPane
+    Right = RightSidebar
 End Enum
 #End Region
 

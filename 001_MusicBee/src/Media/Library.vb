@@ -153,7 +153,7 @@ restart:
                 ' folder and exists.
                 If Settings.Subscriptions.RootFolderPath.IsChildOf(fromPath) AndAlso Win32.NativeIO.Directory.Exists(Settings.Subscriptions.RootFolderPath) Then
                     oldSubsPath = Settings.Subscriptions.RootFolderPath
-                    SubscriptionManager.SetSubscriptionsRootPath(FolderLocation.BuildPath(toPath, CStr(Settings.Subscriptions.RootFolderPath.RelativeTo(fromPath))))
+                    SubscriptionManager.SetSubscriptionsRootPath(FolderLocation.BuildPath(toPath, CStr(Settings.Subscriptions.RootFolderPath.RelativePath(fromPath))))
                 End If
 
                 ' The primary roots are computed from the organisation rules before the move and
@@ -186,7 +186,7 @@ restart:
 
                         ' Keeps each file's path relative to its top-level folder under the
                         ' matching folder in toPath.
-                        Dim toFile As Url = FileLocation.BuildUrl(toDir, CStr(file.RelativeTo(fromDir)))
+                        Dim toFile As Url = FileLocation.BuildUrl(toDir, CStr(file.RelativeUrl(fromDir)))
                         Try
                             ' Any failure while moving a file or updating its cache entry records
                             ' it in renamedFiles and carries on with the next file. The move as a
@@ -218,7 +218,7 @@ restart:
                 'Remove old subscriptions folder
                 If Not oldSubsPath.IsEmpty AndAlso Win32.NativeIO.Directory.Exists(oldSubsPath) Then
                     Try
-                        For Each dir In Win32.NativeIO.Directory.GetDirectoryNames(oldSubsPath, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, True)
+                        For Each dir As FolderLocation In Win32.NativeIO.Directory.GetDirectoryNames(oldSubsPath, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, True)
                             StorageManager.DeleteFolder(dir)
                         Next
                         StorageManager.DeleteFolder(oldSubsPath)
@@ -233,7 +233,7 @@ restart:
                 If Playlists.RootFolderPath.IsChildOf(fromPath) Then
                     ' The cache is invalidated before the root path changes.
                     Playlists.InvalidateCache()
-                    Playlists.RootFolderPath = FolderLocation.BuildPath(toPath, CStr(Playlists.RootFolderPath.RelativeTo(fromPath)))
+                    Playlists.RootFolderPath = FolderLocation.BuildPath(toPath, CStr(Playlists.RootFolderPath.RelativePath(fromPath)))
                 End If
 
                 Playlists.RenameFolder(fromPath, toPath, renamedFiles)
@@ -623,17 +623,17 @@ restart:
             ' The cast selects the Query overload. A Nothing query returns every library file.
             For Each existingFile As MediaFile In FileManager.GetLibraryFiles(CType(Nothing, Query), False)
                 key.Length = 0
-                key.Append(existingFile.Title)
+                key.Append(existingFile(TagCode.Title))
                 ' A NUL separator between fields keeps titles like "AB"+"C" and "A"+"BC" from
                 ' producing the same key. Keys compare case-insensitively.
                 key.Append(ChrW(0))
-                key.Append(existingFile.Artist)
+                key.Append(existingFile(TagCode.Artist))
                 key.Append(ChrW(0))
-                key.Append(existingFile.Album)
+                key.Append(existingFile(TagCode.Album))
                 key.Append(ChrW(0))
-                key.Append(existingFile.Year)
+                key.Append(existingFile(TagCode.Year))
                 key.Append(ChrW(0))
-                key.Append(existingFile.TrackNo)
+                key.Append(existingFile(TagCode.TrackNo))
                 existingFiles.Add(key.ToString())
             Next
 
@@ -644,15 +644,15 @@ restart:
                 ' Files already in a library are never flagged and are not added to the key set.
                 If importFile.IsInAnyLibrary Then Continue For
                 key.Length = 0
-                key.Append(importFile.Title)
+                key.Append(importFile(TagCode.Title))
                 key.Append(ChrW(0))
-                key.Append(importFile.Artist)
+                key.Append(importFile(TagCode.Artist))
                 key.Append(ChrW(0))
-                key.Append(importFile.Album)
+                key.Append(importFile(TagCode.Album))
                 key.Append(ChrW(0))
-                key.Append(importFile.Year)
+                key.Append(importFile(TagCode.Year))
                 key.Append(ChrW(0))
-                key.Append(importFile.TrackNo)
+                key.Append(importFile(TagCode.TrackNo))
                 ' Each import key is added to the same set, so the second of two identical import
                 ' files is flagged even when the library has no match.
                 If existingFiles.Add(key.ToString()) Then
