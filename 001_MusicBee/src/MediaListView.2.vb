@@ -236,16 +236,16 @@ Partial Friend Class MediaListView
       If Me.Settings.ContentLocation.Type = ContentType.Bookmarks Then
         Select Case fieldCode
           Case TagCode.Comment
-            file.SetValue(TagCode.Comment, e.TextAfter)
+            file(TagCode.Comment) = e.TextAfter
           Case TagCode.PlaybackStartTime, TagCode.PlaybackEndTime
             ' Empty text clears the time. Text TimePoint cannot parse leaves the value unchanged,
             ' but the bookmark is still updated.
             If e.TextAfter.Length = 0 Then
-              file.SetValue(fieldCode, "")
+              file(fieldCode) = ""
             Else
               Dim tP As New TimePoint
               If TimePoint.TryParse(e.TextAfter, tP) Then
-                file.SetValue(fieldCode, CStr(tP.MilliSeconds))
+                file(fieldCode) = CStr(tP.MilliSeconds)
               End If
             End If
         End Select
@@ -265,14 +265,14 @@ Partial Friend Class MediaListView
         ' One value sets Genre and clears GenreSplits. With values A and B, Genre becomes A and
         ' GenreSplits holds both.
         If genres.Length <= 1 Then
-          file.SetValue(TagCode.Genre, e.TextAfter)
-          file.SetValue(TagCode.GenreSplits, "")
+          file(TagCode.Genre) = e.TextAfter
+          file(TagCode.GenreSplits) = ""
         Else
-          file.SetValue(TagCode.Genre, genres(0))
-          file.SetValue(TagCode.GenreSplits, StringHelper.GetCombinedValue(genres))
+          file(TagCode.Genre) = genres(0)
+          file(TagCode.GenreSplits) = StringHelper.GetCombinedValue(genres)
         End If
       Else
-        file.SetValue(fieldCode, e.TextAfter)
+        file(fieldCode) = e.TextAfter
       End If
 
       FileManager.SaveFile(fileSaveInfo, True)
@@ -405,7 +405,7 @@ Partial Friend Class MediaListView
     If Not MusicBee.Settings.GuiSettings.AutoFitColumns Then
       Me.RefitHorizontalScrollBar()
 
-    ElseIf grid.HasHorizontalScrollBar Then
+    ElseIf grid.ScrollBarVisible(ScrollOrientation.HorizontalScroll) Then
       ' With columns kept sized to the panel, the scroll width is pinned to the client width, so
       ' nothing scrolls sideways.
       grid.AutoScrollSize = New Size(grid.ClientSize.Width, Me.ItemCount)

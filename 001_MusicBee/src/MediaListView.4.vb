@@ -401,7 +401,7 @@ Partial Friend Class MediaListView
 
             ' The image handler is set before the Nothing check, so a row without a file still
             ' gets a handler.
-            picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub() picture.SetImage(Media.AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small))))
+            picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) DrawArtwork(g, Media.AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small))))
             ' True when there is no file, or when the synchronous load reports success.
             ' Otherwise False.
             If file Is Nothing Then
@@ -447,12 +447,20 @@ Partial Friend Class MediaListView
             ' With no picture object the artwork is only written to the thumbnail cache at the
             ' chosen size, and nothing is drawn.
             If picture IsNot Nothing Then
-                picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub() picture.SetImage(Media.AlbumArtworkManager.ThumbCache.GetPicture(file, artworkSize))))
+                picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) DrawArtwork(g, Media.AlbumArtworkManager.ThumbCache.GetPicture(file, artworkSize))))
             Else
                 Media.AlbumArtworkManager.ThumbCache.SavePicture(file, artworkSize)
             End If
             Return True
         End Function
+
+        ''' <summary>
+        ''' Paints the artwork from the cache into a cached picture, at its top left corner; a
+        ''' file without artwork leaves the picture empty.
+        ''' </summary>
+        Private Shared Sub DrawArtwork(ByVal g As Graphics, ByVal artwork As Bitmap)
+            If artwork IsNot Nothing Then g.DrawImage(artwork, 0, 0, artwork.Width, artwork.Height)
+        End Sub
 
         ''' <summary>
         ''' Draws the text, stars and highlight icons beside or under album artwork. It only
