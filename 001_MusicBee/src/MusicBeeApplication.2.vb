@@ -81,7 +81,7 @@ Partial Friend Class MusicBeeApplication
                 ' NewSubscription is set by the panel when it closes. The podcasts panel is
                 ' reloaded only on OK.
                 If dialog.ShowDialog(ActiveWindow) = DialogResult.OK Then
-                    ReloadPodcastsPanel(dialog.NewSubscription)
+                    MusicBeeMain.ReloadPodcastsPanel(dialog.NewSubscription)
                 End If
             End Using
         End Sub
@@ -98,7 +98,7 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Private Shared Sub podcastDirectory_SubscriptionsChanged(sender As Object, subscription As Subscription)
-            ReloadPodcastsPanel(subscription)
+            MusicBeeMain.ReloadPodcastsPanel(subscription)
         End Sub
 
         Public Shared Sub EditRadioStation(Optional station As MediaFile = Nothing)
@@ -250,7 +250,7 @@ Partial Friend Class MusicBeeApplication
             ' A full reload also picks up moved files, so the move notice is sent only when no
             ' reload is needed.
             If dialog.IsFilesReloadNeeded Then
-                OnNotifyContentInvalidated(New ContentLocation())
+                MusicBeeMain.OnNotifyContentInvalidated(New ContentLocation())
             ElseIf dialog.IsFilesMoved Then
                 OnNotifyFilesMoved(False)
             End If
@@ -262,7 +262,7 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Private Shared Sub RescanCompleted(sender As TaskManager.TaskThread, normalCompletion As Boolean)
-            OnNotifyRedrawGridPanels()
+            MusicBeeMain.OnNotifyRedrawGridPanels()
         End Sub
 
         Private Shared Sub preferencesWindow_FormClosed(sender As Object, e As FormClosedEventArgs)
@@ -270,7 +270,7 @@ Partial Friend Class MusicBeeApplication
             If Not preferencesWindow.MoveLibraryTo.IsEmpty Then
                 If MusicBeeApplication.Commands.IsCloseOk(True) Then
                     MusicBeeApplication.MainWindow.Cursor = Cursors.WaitCursor
-                    SetStatusActivityText(String.Format(Localisation.GetTranslation("Sys.msg.Movilibto", "Moving library to {0}..."), preferencesWindow.MoveLibraryTo.Name.ToString))
+                    MusicBeeMain.SetStatusActivityText(String.Format(Localisation.GetTranslation("Sys.msg.Movilibto", "Moving library to {0}..."), preferencesWindow.MoveLibraryTo.Name.ToString))
                     ' The move runs from a 100 ms UI timer so that this closing handler returns
                     ' first, and the wait cursor and status text can paint before the move blocks
                     ' the UI thread. The target travels in Tag because preferencesWindow is
@@ -294,7 +294,7 @@ Partial Friend Class MusicBeeApplication
             startDelayTimer.Dispose()
             startDelayTimer = Nothing
             If Library.MoveLibrary(newPath) Then
-                SetStatusSummaryText("")
+                MusicBeeMain.SetStatusSummaryText("")
                 MusicBee.Controls.ConfirmationDialog.ShowInformation(Localisation.GetTranslation("Main.msg.TlhbsmcO", "The library has been successfully moved - click OK to restart MusicBee"))
                 MusicBeeApplication.Shutdown.RestartApplication()
             Else
@@ -305,7 +305,7 @@ Partial Friend Class MusicBeeApplication
         Public Shared Sub OpenHighlightingRulesEditor()
             Using dialog As New HighlightingRulesEditor(MusicBeeApplication.DefaultWindowLocation, True)
                 If dialog.ShowDialog(ActiveWindow) = DialogResult.OK Then
-                    OnNotifyRedrawGridPanels()
+                    MusicBeeMain.OnNotifyRedrawGridPanels()
                 End If
             End Using
         End Sub
@@ -434,7 +434,7 @@ Partial Friend Class MusicBeeApplication
             Using dialog As New DuplicatesManagerDialog()
                 dialog.Load(files)
                 If dialog.ShowDialog(ActiveWindow) = DialogResult.OK Then
-                    OnNotifyFilesRemoved(New ContentLocation(), Nothing, True)
+                    MusicBeeMain.OnNotifyFilesRemoved(New ContentLocation(), Nothing, True)
                 End If
             End Using
         End Sub

@@ -203,8 +203,16 @@ Partial Friend NotInheritable Class MusicBeeMain
         Next
     End Sub
 
-    Public Shared Sub ReloadPodcastsPanel(state As ContentState)
-        If currentTab IsNot Nothing AndAlso currentTab.ContentLocation.Type = ContentType.Podcast Then LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, state, state Is Nothing)
+    ''' <summary>
+    ''' The podcast subscriptions changed: a podcasts tab reads them again and shows the most
+    ''' recent episode of subscription (a new one) when given.
+    ''' </summary>
+    Public Shared Sub ReloadPodcastsPanel(subscription As Subscription)
+        If currentTab Is Nothing OrElse currentTab.ContentLocation.Type <> ContentType.Podcast Then Return
+        LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, Nothing, True)
+        If subscription IsNot Nothing AndAlso subscription.MostRecentEpisode IsNot Nothing Then
+            DirectCast(currentTab.MainPanel, IMainMediaFilePanel).GotoFile(subscription.MostRecentEpisode)
+        End If
     End Sub
 
     Public Shared Sub ReloadPlayingTracksPanel(reset As Boolean)
