@@ -138,6 +138,15 @@ Friend NotInheritable Partial Class ImagingHelper
     End Function
 
     ''' <summary>
+    ''' Picture data decoded and drawn at size (a thumbnail), or Nothing for no data.
+    ''' </summary>
+    Public Shared Function GetBitmap(data As BufferedData, size As Size) As Bitmap
+        Dim decoded As Bitmap = GetBitmap(data)
+        If decoded Is Nothing Then Return Nothing
+        Return GetBitmap(decoded, size, True)
+    End Function
+
+    ''' <summary>
     ''' The icon's image nearest to size, drawn at size.
     ''' </summary>
     Public Shared Function GetBitmap(icon As Icon, size As Size) As Bitmap

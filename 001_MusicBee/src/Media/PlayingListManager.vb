@@ -186,6 +186,14 @@ Namespace Media
         Return mappingValue
       End Get
     End Property
+
+    ''' <summary>
+    ''' Takes the mapping edited in the genre mapping editor as the one the files' genre
+    ''' categories are read from.
+    ''' </summary>
+    Public Shared Sub Save(mapping As Dictionary(Of String, String))
+      mappingValue = New Dictionary(Of String, String)(mapping, StringComparer.OrdinalIgnoreCase)
+    End Sub
   End Class
 
 End Namespace
