@@ -10,15 +10,6 @@ Namespace Media
 
 #Region "Variable Declarations"
 
-        Private supportedFileProperties As Generic.List(Of TagCode) = New Generic.List(Of TagCode)
-        ''' <summary>
-        ''' Object ids are matched case-sensitively, but folder paths in the reverse cache are
-        ''' matched ignoring case. Two paths that differ only in case therefore collide there.
-        ''' </summary>
-        Private folderObjectIdCache As New Generic.Dictionary(Of String, FolderLocation)(StringComparer.Ordinal)
-        Private folderLocationCache As New Generic.Dictionary(Of FolderLocation, String)(FolderLocationComparer.OrdinalIgnoreCase)
-        Private playlistLocationCache As New Generic.Dictionary(Of Url, String)(UrlComparer.OrdinalIgnoreCase)
-        Private storageObjectIds As New Generic.List(Of String)
 
 #End Region
 

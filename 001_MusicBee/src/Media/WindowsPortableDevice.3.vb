@@ -399,7 +399,7 @@ Namespace Media
       Return New List(Of MediaFile)
     End Function
 
-    Private Sub GetFolderFiles(path As FolderLocation, category As MediaCategory, includeSubFolders As Boolean, files As List(Of MediaFile))
+    Private Overloads Sub GetFolderFiles(path As FolderLocation, category As MediaCategory, includeSubFolders As Boolean, files As List(Of MediaFile))
       ' Subfolders are scanned depth-first, so their files are added to the list before this
       ' folder's own files.
       If includeSubFolders Then
