@@ -522,7 +522,7 @@ Partial Class CdBurnerPanel
         
         If Not Me.IsActive Then
             
-            If (e.Type = CdEventTypes.MediaInserted) Then
+            If (e.EventType = CdMediaStatusChangeType.CdInserted) Then
                 Dim i As Integer = 1
                 
                 Do While (i <= 40)
@@ -1239,7 +1239,7 @@ Partial Class CdBurnerPanel
             Settings.BurnSettings.LevelMode = If(Me.levelVolumeByTrack.Checked, GainType.Track, GainType.Album)
             Settings.BurnSettings.Mp3Cd = Me.convertMp3Check.Checked
             Dim formatTemplate As New FileNamingConvention
-            formatTemplate.Parse(Me.fileNamingTemplate.Text)
+            formatTemplate.Parse(Me.fileNamingTemplate.Text, False)
             Settings.BurnSettings.FileNameTemplate = formatTemplate
             Settings.BurnSettings.PlaylistSubFolders = Me.createPlaylistFoldersCheck.Checked
             Settings.BurnSettings.SaveArtwork = Me.saveArtwork.Checked

@@ -274,7 +274,7 @@ Partial Friend Class MusicBeeApplication
                 Media.Player.SetAutoFade(CType(0, TimePoint), CType(0, Duration))
             End If
 
-            If Settings.EnvironmentConfiguration.AutoShutdown.Activated AndAlso Settings.EnvironmentConfiguration.AutoShutdown.ShutdownTrigger = Api.ShutdownTrigger.ElapsedDuration Then
+            If Settings.EnvironmentConfiguration.AutoShutdown.Activated AndAlso Settings.EnvironmentConfiguration.AutoShutdown.ShutdownTrigger = ShutdownTrigger.ElapsedDuration Then
                 shutdownTimer = New Timer
                 ' This counts one tick per second for whole minutes only, dropping any remainder.
                 ' 90,000 ms gives 60 ticks. A period under 60,000 ms gives 0 ticks, so the
@@ -310,13 +310,13 @@ Partial Friend Class MusicBeeApplication
             ' Sleep and StopPlayback clear Activated so they act only once. The exit modes leave
             ' it set, and Triggered is true only for TurnOffComputer.
             Select Case Settings.EnvironmentConfiguration.AutoShutdown.ShutdownMode
-                Case Api.ShutdownMode.Sleep
+                Case ShutdownMode.Sleep
                     Settings.EnvironmentConfiguration.AutoShutdown.Activated = False
                     Win32.ShutdownMachine(False)
-                Case Api.ShutdownMode.TurnOffComputer, Api.ShutdownMode.ExitApplication
-                    Settings.EnvironmentConfiguration.AutoShutdown.Triggered = (Settings.EnvironmentConfiguration.AutoShutdown.ShutdownMode = Api.ShutdownMode.TurnOffComputer)
+                Case ShutdownMode.TurnOffComputer, ShutdownMode.ExitApplication
+                    Settings.EnvironmentConfiguration.AutoShutdown.Triggered = (Settings.EnvironmentConfiguration.AutoShutdown.ShutdownMode = ShutdownMode.TurnOffComputer)
                     Invoke(Sub() Shutdown.InitiateApplicationShutdown())
-                Case Api.ShutdownMode.StopPlayback
+                Case ShutdownMode.StopPlayback
                     Settings.EnvironmentConfiguration.AutoShutdown.Activated = False
                     ' The auto-fade is cleared after stopping so a pending fade does not affect
                     ' the next playback.
@@ -333,19 +333,19 @@ Partial Friend Class MusicBeeApplication
 
             Dim modeString As String
             Select Case Settings.EnvironmentConfiguration.AutoShutdown.ShutdownMode
-                Case Api.ShutdownMode.TurnOffComputer
+                Case ShutdownMode.TurnOffComputer
                     modeString = Localisation.GetTranslation("AutoSD.msg.Cowishut", "Computer will shutdown")
-                Case Api.ShutdownMode.Sleep
+                Case ShutdownMode.Sleep
                     modeString = Localisation.GetTranslation("AutoSD.msg.Cowisle", "Computer will sleep")
-                Case Api.ShutdownMode.StopPlayback
+                Case ShutdownMode.StopPlayback
                     modeString = Localisation.GetTranslation("AutoSD.msg.Plwistop", "Playback will stop")
-                Case Api.ShutdownMode.ExitApplication
+                Case ShutdownMode.ExitApplication
                     modeString = Localisation.GetTranslation("AutoSD.msg.MBwillcl", "MusicBee will close")
             End Select
 
 
             Select Case Settings.EnvironmentConfiguration.AutoShutdown.ShutdownTrigger
-                Case Api.ShutdownTrigger.ElapsedDuration
+                Case ShutdownTrigger.ElapsedDuration
                     ' Above 90 seconds the countdown is shown in minutes. CInt rounds halves to
                     ' even, so 150 ticks shows 2 and 210 shows 4. At 90 seconds or less it shows a
                     ' duration built from ticks × 1000 ms.
@@ -354,9 +354,9 @@ Partial Friend Class MusicBeeApplication
                     Else
                         MusicBeeMain.StatusActivityText = String.Format(Localisation.GetTranslation("AutoSD.msg.0in1", "{0} in {1}"), modeString, New Duration(shutdownTicks * 1000).ToString)
                     End If
-                Case Api.ShutdownTrigger.EndOfPlaylist
+                Case ShutdownTrigger.EndOfPlaylist
                     MusicBeeMain.StatusActivityText = String.Format(Localisation.GetTranslation("AutoSD.msg.endofpl", "{0} at the end of the playlist"), modeString)
-                Case Api.ShutdownTrigger.EndOfTrack
+                Case ShutdownTrigger.EndOfTrack
                     MusicBeeMain.StatusActivityText = String.Format(Localisation.GetTranslation("AutoSD.msg.endofct", "{0} at the end of the current track"), modeString)
             End Select
         End Sub

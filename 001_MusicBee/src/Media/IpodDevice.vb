@@ -376,6 +376,14 @@ Namespace Media
     End Function
 
     ''' <summary>
+    ''' The artist an iPod track holds for a file: the tag's value, as SetFilePropertiesBag and
+    ''' CopyFile write it.
+    ''' </summary>
+    Private Shared Function GetEffectiveArtist(file As MediaFile, tag As TagCode) As String
+      Return file(tag)
+    End Function
+
+    ''' <summary>
     ''' Matches on title and artist, ignoring case. Podcasts match any podcast track with the same
     ''' title and artist; other files must also match album and track number. The first match in
     ''' track order is returned.
@@ -467,7 +475,7 @@ Namespace Media
 
     End Function
 
-    Private Function GetFile(trackId As Integer) As MediaFile
+    Private Overloads Function GetFile(trackId As Integer) As MediaFile
       Dim miniFile As Track = iPod.Tracks.FindById(trackId)
       If miniFile IsNot Nothing Then
         Dim trackUrl As Url = FileLocation.BuildUrl(Me.RootFolderPath, miniFile.FilePath)
@@ -544,38 +552,38 @@ Namespace Media
         result.Rating = iPodTrack.Rating.StarRating * 20
       End If
       result.Duration = New Duration(CLng((iPodTrack.Length.MilliSeconds)))
-      result.Item(TagCode.Title) = iPodTrack.Title
-      result.Item(TagCode.Artist) = iPodTrack.Artist
-      result.Item(TagCode.AlbumArtist) = iPodTrack.AlbumArtist
+      result(TagCode.Title) = iPodTrack.Title
+      result(TagCode.Artist) = iPodTrack.Artist
+      result(TagCode.AlbumArtist) = iPodTrack.AlbumArtist
       ' A compilation with no album artist is shown under "Various Artists".
       If String.IsNullOrEmpty(iPodTrack.AlbumArtist) AndAlso iPodTrack.IsCompilation Then
-        result.Item(TagCode.AlbumArtist) = "Various Artists"
+        result(TagCode.AlbumArtist) = "Various Artists"
       End If
-      result.Item(TagCode.Album) = iPodTrack.Album
+      result(TagCode.Album) = iPodTrack.Album
       ' Zero values leave the tag empty instead of showing "0".
       If iPodTrack.Year > 0 Then
-        result.Item(TagCode.Year) = iPodTrack.Year.ToString()
+        result(TagCode.Year) = iPodTrack.Year.ToString()
       End If
-      result.Item(TagCode.Genre) = iPodTrack.Genre
-      result.Item(TagCode.Comment) = iPodTrack.Comment
-      result.Item(TagCode.Composer) = iPodTrack.Composer
+      result(TagCode.Genre) = iPodTrack.Genre
+      result(TagCode.Comment) = iPodTrack.Comment
+      result(TagCode.Composer) = iPodTrack.Composer
       If iPodTrack.DiscNumber > 0 Then
-        result.Item(TagCode.DiscNo) = iPodTrack.DiscNumber.ToString()
+        result(TagCode.DiscNo) = iPodTrack.DiscNumber.ToString()
       End If
       If iPodTrack.TotalDiscCount > 0 Then
-        result.Item(TagCode.DiscCount) = iPodTrack.TotalDiscCount.ToString()
+        result(TagCode.DiscCount) = iPodTrack.TotalDiscCount.ToString()
       End If
       If iPodTrack.TrackNumber > 0 Then
-        result.Item(TagCode.TrackNo) = iPodTrack.TrackNumber.ToString()
+        result(TagCode.TrackNo) = iPodTrack.TrackNumber.ToString()
       End If
       If iPodTrack.AlbumTrackCount > 0 Then
-        result.Item(TagCode.TrackCount) = iPodTrack.AlbumTrackCount.ToString()
+        result(TagCode.TrackCount) = iPodTrack.AlbumTrackCount.ToString()
       End If
       If iPodTrack.IsCompilation Then
-        result.Item(TagCode.CompilationFlag) = "1"
+        result(TagCode.CompilationFlag) = "1"
       End If
-      result.Item(TagCode.RelativeVolumeAdjustment) = iPodTrack.VolumeAdjustment.ToString()
-      result.Item(TagCode.RememberPlaybackPosition) = iPodTrack.RememberPlaybackPosition.ToString()
+      result(TagCode.RelativeVolumeAdjustment) = iPodTrack.VolumeAdjustment.ToString()
+      result(TagCode.RememberPlaybackPosition) = iPodTrack.RememberPlaybackPosition.ToString()
       result.Artwork = New ArtworkCollection(result.Url)
 
       Return result
