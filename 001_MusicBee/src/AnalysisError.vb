@@ -4,7 +4,7 @@ Imports Microsoft.VisualBasic
 ''' Error type for analysis failures; the message defaults to an empty string.
 ''' </summary>
 Friend NotInheritable Class AnalysisError
-    Inherits BassException
+    Inherits PlayerException
     Public Sub New(Optional m As String = "")
         MyBase.New(m)
     End Sub

@@ -541,7 +541,7 @@ Namespace Media
                     ' end.
                     If currentIndex < 0 OrElse playPosition.MilliSeconds < chapters(currentIndex).StartPosition.MilliSeconds Then
                         changed = True
-                    ElseIf currentIndex < chapters.Length - 1 AndAlso playPosition.MilliSeconds > chapters(currentIndex).EndPosition.MilliSeconds Then
+                    ElseIf currentIndex < chapters.Length - 1 AndAlso playPosition.MilliSeconds > chapters(currentIndex).StartPosition.MilliSeconds + chapters(currentIndex).Duration.MilliSeconds Then
                         changed = True
                     End If
                     If changed Then
