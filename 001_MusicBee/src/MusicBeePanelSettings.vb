@@ -828,7 +828,7 @@ Partial Friend NotInheritable Class MusicBeePanelSettings
             If Not CurrentTheme.Colors.Controls.PanelArrangementDropAreaIndicator.IsEmpty Then
                 colorDropIndicator = CurrentTheme.Colors.Controls.PanelArrangementDropAreaIndicator
             Else
-                colorDropIndicator = ColorElement.GetMidColor(CurrentTheme.Colors.InputPanel.Default.Alpha05, Drawing.Color.Red, 0.5)
+                colorDropIndicator = ColorElement.GetMidColor(CurrentTheme.Colors.InputPanel.Default.Item(0.5), Drawing.Color.Red, 0.5)
             End If
 
             Using brush As New SolidBrush(colorDropIndicator)

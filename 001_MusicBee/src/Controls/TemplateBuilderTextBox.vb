@@ -70,13 +70,13 @@ Class TemplateBuilderTextBox : Inherits TextBox
       'close buttons
       Dim cbColors As New ColorElement With
       {
-         .BorderColor = Settings.CurrentTheme.Colors.Panel.Header.Default.Color(0.5),
+         .BorderColor = Settings.CurrentTheme.Colors.Panel.Header.Default.Item(0.5),
         .BackColor = Settings.CurrentTheme.Colors.Panel.Header.Default.BackColor,
-        .ForeColor = Settings.CurrentTheme.Colors.Panel.Header.Default.Color(0.8)
+        .ForeColor = Settings.CurrentTheme.Colors.Panel.Header.Default.Item(0.8)
       }
       closeImage = ImageGenerator.GetCloseButton(cbColors, False)
       ' The highlighted close image differs only in a darker background.
-      cbColors.BackColor = Settings.CurrentTheme.Colors.Panel.Header.Default.Color(0.15)
+      cbColors.BackColor = Settings.CurrentTheme.Colors.Panel.Header.Default.Item(0.15)
       closeImageHighlighted = ImageGenerator.GetCloseButton(cbColors, True)
     End Sub
 
@@ -194,7 +194,7 @@ Class TemplateBuilderTextBox : Inherits TextBox
       If String.IsNullOrEmpty(textField.Text) AndAlso String.IsNullOrEmpty(defaultValue) Then
         prompt = New Label
         prompt.Colors = Settings.CurrentTheme.Colors.Controls.InputControl
-        prompt.Colors.Default.ForeColor = Settings.CurrentTheme.Colors.Controls.InputControl.Default.Color(0.4)
+        prompt.Colors.Default.ForeColor = Settings.CurrentTheme.Colors.Controls.InputControl.Default.Item(0.4)
         prompt.Font = Fonts.Italic
         prompt.Text = Localisation.GetTranslation("TB.msg.EntForm", "Enter the template fields")
         prompt.Location = New Point(Display.DpiScaledPx(8), textBoxControl.Top)
