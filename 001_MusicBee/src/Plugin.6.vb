@@ -91,16 +91,17 @@ Partial Friend Class Plugin
 						Dim queryconds2 As QueryCondition() = queryconds.ToArray()
 
 						If libraryLookupIsSimilar Then
-							FileManager.ProcessCachedFiles(Function(f)
-								For Each cond In queryconds2
-									' A file is skipped as soon as any condition is not contained
-									' in its tag.
-									If Not StringHelper.Contains(f(cond.TagCode), cond.Value, True) Then Return True
+							FileManager.ProcessCachedFiles(Sub(cachedFiles)
+								For Each f As MediaFile In cachedFiles
+									Dim matched As Boolean = True
+									For Each cond In queryconds2
+										' A file is skipped as soon as any condition is not contained
+										' in its tag, compared the same normalised way.
+										If Not StringHelper.GetSimilarComparableString(f(cond.Field)).Contains(cond.CompareTo1) Then matched = False : Exit For
+									Next
+									If matched Then files.Add(f)
 								Next
-
-								files.Add(f)
-								Return True
-							End Function)
+							End Sub)
 						Else
 							Dim query3 As New Query(queryconds2)
 							For Each f As MediaFile In FileManager.GetFiles(query3, FileManager.GetCachedFiles())
@@ -117,10 +118,7 @@ Partial Friend Class Plugin
 			' is groupBy=Album. All of these return every cached file.
 			If files Is Nothing Then
 				files = New List(Of MediaFile)
-				FileManager.ProcessCachedFiles(Function(f)
-					files.Add(f)
-					Return True
-				End Function)
+				FileManager.ProcessCachedFiles(Sub(cachedFiles) files.AddRange(cachedFiles))
 			End If
 
 			If groupByAlbum Then

@@ -262,7 +262,8 @@ Partial Friend Class Plugin
             Next
             Dim results As New Dictionary(Of String, String)(StringComparer.Ordinal)
 
-            FileManager.ProcessCachedFiles(Sub(file, tagUpdate)
+            FileManager.ProcessCachedFiles(Sub(cachedFiles)
+                                               For Each file As MediaFile In cachedFiles
                                                For Each id As String In file(TagCode.FilePersistentId).Split(ChrW(0))
                                                    Dim idString As String = ChrW(idType)
                                                    If id.StartsWith(idString) Then
@@ -275,6 +276,7 @@ Partial Friend Class Plugin
                                                            Exit For
                                                        End If
                                                    End If
+                                               Next
                                                Next
                                            End Sub)
 
