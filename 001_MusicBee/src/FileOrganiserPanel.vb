@@ -518,7 +518,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
                     If (Library.Settings.Subscriptions.NamingTemplate.Length = 0) Then
                         namingSettings.NamingRules = {New NamingRule(TagCode.EpisodeDate, "\"), New NamingRule(TagCode.Title)}
                     Else
-                        namingSettings.NamingRules = Library.Settings.Subscriptions.NamingTemplate
+                        namingSettings.NamingRules = NamingConvention.GetRules(Library.Settings.Subscriptions.NamingTemplate)
                     End If
                     namingSettings.UseFolderNaming = True
                     namingSettings.UseFileNaming = True
@@ -1410,7 +1410,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
             ' A podcast-only run does not move files here. It saves the template and applies it
             ' through the subscription manager, with a new root path when the folder changed.
             If (originalOrganisationType = FileOrganisationType.Podcast) Then
-                Library.Settings.Subscriptions.NamingTemplate = podcastsNamingTemplate.Rules
+                Library.Settings.Subscriptions.NamingTemplate = NamingConvention.ToString(podcastsNamingTemplate.Rules, True)
                 If (podcastsNamingTemplate.RootFolderPath = Library.Settings.Subscriptions.RootFolderPath) Then
                     SubscriptionManager.SetSubscriptionsTemplate()
                 Else
