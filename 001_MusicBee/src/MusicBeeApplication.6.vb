@@ -236,7 +236,7 @@ Partial Friend Class MusicBeeApplication
                 If TypeOf playlist Is StaticPlaylist Then
                     ' The Now Playing list is copied into a temporary StaticPlaylist to run
                     ' RemoveDeadLinks on it. The list is replaced only when something was removed.
-                    playlist = New StaticPlaylist(Nothing)
+                    playlist = New StaticPlaylist()
                     playlist.AddFiles(PlayManager.NowPlayingList)
                     If playlist.RemoveDeadLinks > 0 Then
                         SetNowPlayingList(playlist.GetFiles(SortOrder.None))
@@ -258,7 +258,7 @@ Partial Friend Class MusicBeeApplication
                 If TypeOf playlist Is StaticPlaylist Then
                     ' Same copy approach as for dead links. Duplicates are counted on the copy,
                     ' and Now Playing is replaced only if the count is above 0.
-                    playlist = New StaticPlaylist(Nothing)
+                    playlist = New StaticPlaylist()
                     playlist.AddFiles(PlayManager.NowPlayingList)
                     removedCount = playlist.RemoveDuplicates
                     If removedCount > 0 Then SetNowPlayingList(playlist.GetFiles(SortOrder.None))
@@ -330,9 +330,9 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Private Shared Sub CdManager_CdMediaStatusChange(e As CdMediaStatusChangeEventArgs)
-            Select Case e.Type
-                Case CdMediaStatusChangeType.Inserted
-                    If Settings.RipSettings.AutoRipOnInsert Then DialogWindows.OpenCdRipper(e.CdDrive)
+            Select Case e.EventType
+                Case CdMediaStatusChangeType.CdInserted
+                    If Settings.RipSettings.AutoRipOnInsert Then DialogWindows.OpenCdRipper(e.Drive)
             End Select
         End Sub
 
@@ -391,7 +391,7 @@ Partial Friend Class MusicBeeApplication
 
             ' The >= test relies on the order of the lock mode values. Only full-interface modes
             ' and above lock the window and disable Alt+Tab.
-            If Settings.EnvironmentConfiguration.ApplicationLock.LockMode >= ApplicationLck.LockFullInterface Then
+            If Settings.EnvironmentConfiguration.ApplicationLock.LockMode >= ApplicationLockMode.ApplicationOnly Then
                 If Settings.EnvironmentSettings.ApplicationLocked Then
                     MainWindow.SetLockDown(True)
                     KeyboardHandler.DisableAltTab = True
@@ -479,7 +479,7 @@ Partial Friend Class MusicBeeApplication
                 Return
             End If
             ' Runs in the background, and this call returns without waiting for it.
-            Task.Factory.StartNew(Sub() RateFilesViaItunes(files, love))
+            Task.Factory.StartNew(Sub() Commands.SetLoveBanStatus(files, love))
         End Sub
 
         Public Shared Sub SetDontDeleteEpisode(files As List(Of MediaFile), dontDelete As Boolean)

@@ -53,5 +53,13 @@ Friend NotInheritable Class DialogStateSettings
         End SyncLock
         writer.WriteValue("DialogStates", entries)
     End Sub
+
+    ''' <summary>
+    ''' The dialog states are kept in the settings file, so saving them writes the user
+    ''' configuration (which calls Save above).
+    ''' </summary>
+    Public Shared Sub SaveSettings()
+        UserConfiguration.SaveSettings()
+    End Sub
 End Class
 End Namespace
