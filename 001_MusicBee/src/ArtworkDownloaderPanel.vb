@@ -345,7 +345,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                         artists.AddRange(file.GetTagValuesWithRoleStripped(Media.TagCode.Artist))
                     End If
                     If (Settings.DialogWindowConfiguration.ArtworkDownloader.ArtistTypes And 2) = 2 Then
-                        artists.Add(file.Item(Media.TagCode.AlbumArtist))
+                        artists.Add(file(Media.TagCode.AlbumArtist))
                     End If
                     If (Settings.DialogWindowConfiguration.ArtworkDownloader.ArtistTypes And 4) = 4 Then
                         artists.AddRange(file.GetTagValues(Media.TagCode.Composer))
@@ -369,7 +369,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                     ' Albums are keyed by "Album - AlbumArtist", compared case-insensitively,
                     ' so albums with the same title by different album artists stay separate
                     ' rows. Files without an album are skipped.
-                    Dim name As String = file.Item(Media.TagCode.Album) & " - " & file.Item(Media.TagCode.AlbumArtist)
+                    Dim name As String = file(Media.TagCode.Album) & " - " & file(Media.TagCode.AlbumArtist)
                     If file.AlbumHasValue Then
                         If coverDownloadNames.Add(name) Then
                             Dim downloadInfo As New DownloadInformation(Not Media.AlbumArtworkManager.LocalArtworkExists(file), name)
@@ -389,7 +389,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                     ' AlbumArtist (case-insensitive); otherwise there is one entry per track
                     ' as "Album--Title". For example, album "A" and title "T" with differing
                     ' artist and album artist give "A--T".
-                    Dim name As String = If(String.Compare(file.Item(Media.TagCode.Artist), file.Item(Media.TagCode.AlbumArtist), StringComparison.OrdinalIgnoreCase) = 0, file.Item(Media.TagCode.Album), file.Item(Media.TagCode.Album) & "--" & file.Item(Media.TagCode.Title))
+                    Dim name As String = If(String.Compare(file(Media.TagCode.Artist), file(Media.TagCode.AlbumArtist), StringComparison.OrdinalIgnoreCase) = 0, file(Media.TagCode.Album), file(Media.TagCode.Album) & "--" & file(Media.TagCode.Title))
                     Dim genres() As String = file.GetTagValues(Media.TagCode.Genre)
                     ' The soundtracks-only filter also accepts "OST", although Load sets its
                     ' default from Soundtrack and Musical only.
@@ -617,7 +617,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
         Me.movieNameIndex = index
         ' The edit box is a sibling of the list, not a child. The movie cell bounds are
         ' therefore shifted by the list position and header height, plus 2 px horizontally.
-        Dim rect As Rectangle = Me.fileList.Item(index).Item(2).Bounds
+        Dim rect As Rectangle = Me.fileList(index)(2).Bounds
         rect.X = rect.X + Me.fileList.Left + 2
         rect.Y = rect.Y + Me.fileList.Top + Me.fileList.HeaderHeight
         Me.movieEditBox.Bounds = rect
@@ -752,7 +752,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
         End If
         ' Searches on the first file's album and album artist as two quoted phrases.
         Dim file As Media.MediaFile = albumFileList.Item(0)
-        MusicBee.Net.WebClient.OpenLink(CType("http://www.google.com/search?q=""" & Uri.EscapeDataString(file.Item(Media.TagCode.Album)) & """+""" & Uri.EscapeDataString(file.Item(Media.TagCode.AlbumArtist)) & """&btnG=Search&gbv=1&tbm=isch", Url), False)
+        MusicBee.Net.WebClient.OpenLink(CType("http://www.google.com/search?q=""" & Uri.EscapeDataString(file(Media.TagCode.Album)) & """+""" & Uri.EscapeDataString(file(Media.TagCode.AlbumArtist)) & """&btnG=Search&gbv=1&tbm=isch", Url), False)
     End Sub
 
     Private Sub closeButton_Click(ByVal sender As Object, ByVal e As EventArgs)
@@ -1124,7 +1124,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                         links = New KeyValuePair(Of Media.WebHost, Url)() {}
                     Else
                         Dim file As Media.MediaFile = fileList.Item(0)
-                        links = Media.WebServices.ArtworkQuery.GetArtworkUrls(file.Item(Media.TagCode.AlbumArtist), file.Item(Media.TagCode.Album), Nothing, False)
+                        links = Media.WebServices.ArtworkQuery.GetArtworkUrls(file(Media.TagCode.AlbumArtist), file(Media.TagCode.Album), Nothing, False)
                     End If
                 End If
                 Dim hasExisting As Boolean

@@ -205,8 +205,7 @@ Partial Friend NotInheritable Class CdRipperPanel
         End Sub
 
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-            If toolTip IsNot Nothing Then
-                toolTip.Dispose()
+            If disposing Then
                 results.Font.Dispose()
             End If
             MyBase.Dispose(disposing)
@@ -665,9 +664,9 @@ Partial Friend NotInheritable Class CdRipperPanel
     End Sub
 
     Private Sub StorageManager_CdMediaStatusChange(ByVal e As CdMediaStatusChangeEventArgs)
-        Select Case e.Type
+        Select Case e.EventType
             Case CdMediaStatusChangeType.CdInserted
-                selectedCdDrive = e.CdDrive
+                selectedCdDrive = e.Drive
                 'Select newly inserted cd drive
                 For i As Integer = 0 To driveSelector.ItemCount - 1
                     If CType(driveSelector(i), CdStorage) Is selectedCdDrive Then
@@ -1485,7 +1484,7 @@ Partial Friend NotInheritable Class CdRipperPanel
         Dim ripInfo As New RipInformation
         ripInfo.FilelistOffset = 0
         ripInfo.Tracks = New List(Of Integer)
-        ripInfo.Album = New AlbumInformation(albumArtist.Text.TrimEnd(), album.Text.TrimEnd())
+        ripInfo.Album = New AlbumInformation With {.Artist = albumArtist.Text.TrimEnd(), .Name = album.Text.TrimEnd()}
         ripInfo.Album.Composer = composer.Text.TrimEnd()
         ripInfo.Album.Genre = genre.Text.TrimEnd()
         ' A blank or non-numeric disc field leaves 0, which is then left out of the tags.

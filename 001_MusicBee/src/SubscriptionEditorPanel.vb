@@ -452,7 +452,7 @@ Friend NotInheritable Class SubscriptionEditorPanel
             If workingSub.ArtworkUrl.IsEmpty Then
                episode.Artwork.Clear()
             Else
-               episode.Artwork.SetPrimaryPicture(New PictureInformation(PictureCategory.FrontCover, Nothing, PictureLocations.Url, workingSub.ArtworkUrl, Nothing))
+               episode.Artwork.SetPrimaryPicture(New PictureInformation(PictureCategory.FrontCover, Nothing, PictureLocations.LinkToSource, workingSub.ArtworkUrl, Nothing))
             End If
          Next
 

@@ -975,7 +975,7 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
                             Me.fileList.Columns(2).Text = Localisation.GetTranslation("tTag.msg.Status", "Status")
                             ' The header goes back to "Status", and the template is parsed into
                             ' the settings that AutoTagInferTags reads on the worker thread.
-                            Settings.TaggingSettings.AutoTag.TagsFromFilenameTemplate.Parse(Me.inferNaming.Text)
+                            Settings.TaggingSettings.AutoTag.TagsFromFilenameTemplate.Parse(Me.inferNaming.Text, True)
 
                     End Select
 
@@ -989,7 +989,7 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
                     End If
                 Else
                     If Me.mode = AutoTagMode.InferTags Then
-                        Settings.TaggingSettings.AutoTag.TagsFromFilenameTemplate.Parse(Me.inferNaming.Text)
+                        Settings.TaggingSettings.AutoTag.TagsFromFilenameTemplate.Parse(Me.inferNaming.Text, True)
                     End If
                 End If
                 Me.task = TaskManager.CreateTaskThread(Me.autoTagger, AddressOf ExecuteAutoTagCompleted)
@@ -997,7 +997,7 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
 
             Case Localisation.GetTranslation("tTag.btn.Preview", "Preview")
                 ' Parses the template and locks it until "Start Over".
-                Settings.TaggingSettings.AutoTag.TagsFromFilenameTemplate.Parse(Me.inferNaming.Text)
+                Settings.TaggingSettings.AutoTag.TagsFromFilenameTemplate.Parse(Me.inferNaming.Text, True)
                 Me.inferNaming.Enabled = False
                 Me.inferNaming.Selector.Enabled = False
                 Me.task = TaskManager.CreateTaskThread(Me.autoTagger, AddressOf ExecuteInferTagsPreviewCompleted)

@@ -550,7 +550,7 @@ Namespace Media
         ''' Picks the submission set with the most exact track matches, breaking ties by more
         ''' frame-450 matches. It stops early once every track matches.
         ''' </summary>
-        Private Shared Function VerifyRip(ByVal cueSheet As CueSheet, ByVal expectedAccurateRip As List(Of AccurateRipInformation), ByVal calculatedResults As AccurateRipCrcCalculator, ByVal driveReadOffset As Integer) As AccurateRipResult
+        Private Overloads Shared Function VerifyRip(ByVal cueSheet As CueSheet, ByVal expectedAccurateRip As List(Of AccurateRipInformation), ByVal calculatedResults As AccurateRipCrcCalculator, ByVal driveReadOffset As Integer) As AccurateRipResult
             Dim result As New AccurateRipResult(expectedAccurateRip(0).AccurateRipId, expectedAccurateRip(0).DiscId1, expectedAccurateRip(0).DiscId2, expectedAccurateRip(0).CddbDiscId, driveReadOffset)
 
             Dim bestResult As List(Of AccurateRipTrackResult) = Nothing

@@ -220,7 +220,7 @@ Friend NotInheritable Class RadioPlaylist
     Private ReadOnly allRetrievedFiles As New HashSet(Of Url)(UrlComparer.OrdinalIgnoreCase)
     Private ReadOnly artistHistory As New List(Of String)
 
-    Private Function GetFiles(ByRef retryCount As Integer) As List(Of MediaFile)
+    Private Overloads Function GetFiles(ByRef retryCount As Integer) As List(Of MediaFile)
         Dim files As New List(Of MediaFile)
         Try
             LoadCriteria()

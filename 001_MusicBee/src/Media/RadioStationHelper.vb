@@ -32,7 +32,7 @@ Namespace Media
                             writer.WriteEndElement()
                             writer.WriteEndElement()
                             writer.WriteStartElement("body")
-                            For Each mf As MediaFile In FileManager.GetFiles(MediaCategory.Radio)
+                            For Each mf As MediaFile In Library.GetFiles(MediaCategory.Radio, False)
                                 writer.WriteStartElement("outline")
                                 writer.WriteAttributeString("text", mf(TagCode.Title))
                                 writer.WriteAttributeString("description", mf(TagCode.Comment))

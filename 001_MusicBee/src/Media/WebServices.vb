@@ -194,7 +194,7 @@ Partial Friend Class WebServices
 
                                 track.Artwork.Add(
                                     New PictureInformation(PictureCategory.FrontCover, "",
-                                                           PictureLocations.NetworkArtwork,
+                                                           PictureLocations.LinkToSource,
                                                            New Url(parser.ReadString().Replace("-large.jpg",
                                                                                                "-t200x200.jpg")),
                                                            New Size()))
