@@ -178,19 +178,19 @@ Namespace Media
                 Dim changedTracks As New List(Of MediaFile)()
                 FileManager.ProcessCachedFiles(Sub(files As IEnumerable(Of MediaFile))
                                                    For Each file In files
-                                                       Dim ratingLoveBan = file.Tag(TagCode.RatingLoveBan)
+                                                       Dim ratingLoveBan = file(TagCode.RatingLoveBan)
                                                        ' The NUL separator keeps "A"+"BC" distinct from
                                                        ' "AB"+"C". The key must be built the same way as
                                                        ' SimilarKey or no track will match.
-                                                       Dim currentKey = StringHelper.GetSimilarComparableString(file.Tag(TagCode.Artist) & ChrW(0) & file.Tag(TagCode.Title))
+                                                       Dim currentKey = StringHelper.GetSimilarComparableString(file(TagCode.Artist) & ChrW(0) & file(TagCode.Title))
                                                        If lovedTracks.Contains(currentKey)
                                                            If ratingLoveBan <> "L"
                                                                changedTracks.Add(file)
-                                                               file.Tag(TagCode.RatingLoveBan) = "L"
+                                                               file(TagCode.RatingLoveBan) = "L"
                                                            End If
                                                        ElseIf ratingLoveBan.Length > 0
                                                            changedTracks.Add(file)
-                                                           file.Tag(TagCode.RatingLoveBan) = ""
+                                                           file(TagCode.RatingLoveBan) = ""
                                                        End If
                                                    Next
                                                End Sub)
