@@ -562,7 +562,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         ' a Tag are skipped.
         Settings.PlayerSettings.Dsp.DspState.Clear()
         For index As Integer = 0 To Me.dspList.ItemCount - 1
-            Dim item As ListView.ListViewItem = Me.dspList.Item(index)
+            Dim item As ListView.ListViewItem = Me.dspList.Items(index)
             If (item.Tag IsNot Nothing) Then
                 Dim dsp As Dsp = DirectCast(item.Tag, Dsp)
                 Settings.PlayerSettings.Dsp.DspState.Add(New DspState(dsp.Id, dsp.Enabled))
@@ -574,7 +574,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         If (Not Me.isLoadCompleted) Then Return
         ' Selected first because ConfigureDspPlugin works on the selected item.
         Me.dspList.SelectedIndex = e.ItemIndex
-        Dim item As ListView.ListViewItem = Me.dspList.Item(e.ItemIndex)
+        Dim item As ListView.ListViewItem = Me.dspList.Items(e.ItemIndex)
         Dim dsp As Dsp = DirectCast(item.Tag, Dsp)
 
         If (item.Checked) Then  'add dsp to chain
@@ -600,7 +600,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         ' Rebuilt from the checked rows, in list order.
         Settings.PlayerSettings.Dsp.DspLastActive.Clear()
         For index As Integer = 0 To Me.dspList.ItemCount - 1
-            If (Me.dspList.ItemChecked(index)) Then Settings.PlayerSettings.Dsp.DspLastActive.Add(CType(Me.dspList.Item(index).Tag, Dsp).Id)
+            If (Me.dspList.ItemChecked(index)) Then Settings.PlayerSettings.Dsp.DspLastActive.Add(CType(Me.dspList.Items(index).Tag, Dsp).Id)
         Next
         Me.UpdateDspState()
         Player.OnEqualiserEnabledChanged()
@@ -666,7 +666,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
             ' Ranks are rewritten as list positions 0 to n-1 and sent to the player in one
             ' call.
             For index As Integer = 0 To Me.dspList.ItemCount - 1
-                Dim dsp As Dsp = CType(Me.dspList.Item(index).Tag, Dsp)
+                Dim dsp As Dsp = CType(Me.dspList.Items(index).Tag, Dsp)
                 dsp.Rank = index
                 modifiedDsp.Add(dsp)
             Next
@@ -678,16 +678,16 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         Me.dspList.Focus()
     End Sub
     Private Sub SwapDspItems(ByVal index1 As Integer, ByVal index2 As Integer)
-        Dim item1 As ListView.ListViewItem = Me.dspList.Item(index1)
-        Dim item2 As ListView.ListViewItem = Me.dspList.Item(index2)
+        Dim item1 As ListView.ListViewItem = Me.dspList.Items(index1)
+        Dim item2 As ListView.ListViewItem = Me.dspList.Items(index2)
         Dim checkState As Boolean = item1.Checked
         Me.dspList.ItemChecked(index1) = item2.Checked
         Me.dspList.ItemChecked(index2) = checkState
         ' Column 0 is the checkbox column with empty text, so only columns 1 to 3 are swapped.
         For subItemIndex As Integer = 1 To 3
-            Dim val As String = item1.Item(subItemIndex).Text
-            item1.Item(subItemIndex).Text = item2.Item(subItemIndex).Text
-            item2.Item(subItemIndex).Text = val
+            Dim val As String = item1.SubItems(subItemIndex).Text
+            item1.SubItems(subItemIndex).Text = item2.SubItems(subItemIndex).Text
+            item2.SubItems(subItemIndex).Text = val
         Next
         Dim dsp As Dsp = CType(item1.Tag, Dsp)
         item1.Tag = item2.Tag
@@ -703,7 +703,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         If (index > 0) Then
             Dim source As ListViewItemData = Me.dspList.SelectedItem.ToItemData
             Dim dsp As Dsp = CType(source.Tag, Dsp)
-            Dim dsp2 As Dsp = CType(Me.dspList.Item(index - 1).Tag, Dsp)
+            Dim dsp2 As Dsp = CType(Me.dspList.Items(index - 1).Tag, Dsp)
             ' Only the two swapped ranks change, which relies on each rank equalling its list
             ' position.
             dsp.Rank -= 1
@@ -727,7 +727,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         If (index < (Me.dspList.ItemCount - 1)) Then
             Dim source As ListViewItemData = Me.dspList.SelectedItem.ToItemData
             Dim dsp As Dsp = CType(source.Tag, Dsp)
-            Dim dsp2 As Dsp = CType(Me.dspList.Item(index + 1).Tag, Dsp)
+            Dim dsp2 As Dsp = CType(Me.dspList.Items(index + 1).Tag, Dsp)
             If Not dsp Is Nothing AndAlso Not dsp2 Is Nothing Then
                 dsp.Rank += 1
                 dsp2.Rank -= 1

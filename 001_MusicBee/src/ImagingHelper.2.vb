@@ -69,6 +69,20 @@ Partial Friend NotInheritable Class ImagingHelper
         End Using
     End Function
 
+    ''' <summary>
+    ''' A copy in which each pixel of sourceColors(i) (alpha kept) becomes targetColors(i).
+    ''' </summary>
+    Public Shared Function RemapColors(image As Bitmap, sourceColors As Color(), targetColors As Color()) As Bitmap
+        If image Is Nothing Then Return Nothing
+        Dim target As Bitmap = Clone(image)
+        Dim map As New Dictionary(Of Integer, Integer)
+        For i As Integer = 0 To Math.Min(sourceColors.Length, targetColors.Length) - 1
+            map(sourceColors(i).ToArgb() And &HFFFFFF) = targetColors(i).ToArgb() And &HFFFFFF
+        Next
+        TransformPixels(target, Function(argb As Integer) If(map.ContainsKey(argb And &HFFFFFF), (argb And &HFF000000) Or map(argb And &HFFFFFF), argb))
+        Return target
+    End Function
+
     Private Shared Function BucketColor(bucket As Integer) As Color
         ' The middle of the bucket.
         Return Color.FromArgb(255, ((bucket >> 16) And &HF0) Or 8, ((bucket >> 8) And &HF0) Or 8, (bucket And &HF0) Or 8)

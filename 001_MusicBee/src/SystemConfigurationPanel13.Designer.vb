@@ -39,7 +39,7 @@ Partial Class SystemConfigurationPanel13
         ' toolsEditorLocation
         ' 
         toolsEditorLocation.Bounds = New Rectangle(130, 311, 320, 19)
-        toolsEditorLocation.EditMask = Controls.StandardEditMask.FilePath
+        toolsEditorLocation.EditMask = MusicBee.Controls.StandardEditMask.FilePath
         toolsEditorLocation.Name = "toolsEditorLocation"
         toolsEditorLocation.Padding = New Padding(2, 2, 22, 2)
         toolsEditorLocation.TabIndex = 100

@@ -695,7 +695,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
         ' Falls back to the first listed profile when none matches.
         targetControl.SelectedIndex = 0
         For i As Integer = 0 To targetControl.ItemCount - 1
-            Dim encodingProfile As Media.CustomEncodingProfile = CType(targetControl.Item(i), Media.CustomEncodingProfile)
+            Dim encodingProfile As Media.CustomEncodingProfile = CType(targetControl.Items(i), Media.CustomEncodingProfile)
             ' Compares field by field, so a saved profile matches a listed one even when they are
             ' separate objects.
             If encodingProfile.CodecProfile = currentProfile.CodecProfile AndAlso

@@ -50,7 +50,7 @@ Inherits Controls.SettingsPanel
     devices.Sort(New DeviceComparer())
     Me.devicesAvailable.BeginUpdate()
     Me.devicesAvailable.Clear()
-    For Each device In devices
+    For Each device As Storage In devices
       ' Devices without a name are not listed. They are still sorted above, where a null name
       ' sorts first.
       If device.DeviceName IsNot Nothing Then Me.devicesAvailable.AddItem(device)

@@ -54,7 +54,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel3
 
         ' Below Windows 7 the thumbnail options stay disabled and unchecked, and no handlers
         ' are attached. UpdateConfiguration skips saving them too.
-        If Settings.EnvironmentSettings.OsVersion < Os.Win7 Then
+        If Settings.EnvironmentSettings.OsVersion < WindowsVersion.Win7 Then
             Me.layoutPlayerShowPreview.Enabled = False
             Me.layoutPlayerShowStopButton.Enabled = False
             Me.layoutPlayerShowRatingButtons.Enabled = False
@@ -90,7 +90,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel3
 #Region "Private Methods"
     Public Overrides Sub UpdateConfiguration()
         Me.miniPlayerSettings.UpdateConfiguration()
-        If Settings.EnvironmentSettings.OsVersion >= Os.Win7 Then
+        If Settings.EnvironmentSettings.OsVersion >= WindowsVersion.Win7 Then
             ' The thumbnail preview is only reset when this setting actually changed.
             If Me.layoutPlayerShowPreview.Checked <> Settings.PanelConfiguration.ThumbPlayer.ShowPlayingTrack Then
                 Settings.PanelConfiguration.ThumbPlayer.ShowPlayingTrack = Me.layoutPlayerShowPreview.Checked

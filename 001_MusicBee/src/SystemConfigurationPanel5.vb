@@ -68,7 +68,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel5
         If Settings.PlayerSettings.Output.Api = Media.DeviceOutputApi.WinampPlugin AndAlso outputPluginIndex = -1 Then
             Settings.PlayerSettings.Output.SoundDeviceNumber = -1
             Settings.PlayerSettings.Output.Api = Media.DeviceOutputApi.DirectSound
-        ElseIf Settings.EnvironmentSettings.OsVersion = OsVersions.WinXP AndAlso Settings.PlayerSettings.Output.Api = Media.DeviceOutputApi.Wasapi Then
+        ElseIf Settings.EnvironmentSettings.OsVersion = WindowsVersion.XP AndAlso Settings.PlayerSettings.Output.Api = Media.DeviceOutputApi.Wasapi Then
             Settings.PlayerSettings.Output.SoundDeviceNumber = -1
             Settings.PlayerSettings.Output.Api = Media.DeviceOutputApi.DirectSound
         End If
@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel5
             ' On Vista and later, a stored DirectSound device number n is shown at list row n - 1,
             ' so 3 selects row 2. Values 0 and -1 are left alone and both end up on the default
             ' row.
-            If selectedDirectSoundIndex > 0 AndAlso Settings.EnvironmentSettings.OsVersion >= OsVersions.WinVista Then selectedDirectSoundIndex -= 1
+            If selectedDirectSoundIndex > 0 AndAlso Settings.EnvironmentSettings.OsVersion >= WindowsVersion.Vista Then selectedDirectSoundIndex -= 1
             playerOutputApi.SelectedIndex = 0
         End If
 

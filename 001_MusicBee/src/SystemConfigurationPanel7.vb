@@ -90,7 +90,7 @@ Friend NotInheritable Class SystemConfigurationPanel7
 
         'podcasts
         Me.podcastNamingLabel.Text = Localisation.GetTranslation("Org.ctl.8B31E112", "naming template:")
-        Me.podcastFolder.Text = Library.Settings.Subscriptions.RootFolderPath(Library.RootFolderPath) & If(Library.Settings.Subscriptions.NamingTemplate.Length = 0, defaultPodcastNamingText, NamingConvention.ToString(Library.Settings.Subscriptions.NamingTemplate, True, False, False))
+        Me.podcastFolder.Text = Library.Settings.Subscriptions.RootFolderPath(Library.RootFolderPath) & If(Library.Settings.Subscriptions.NamingTemplate.Length = 0, defaultPodcastNamingText, NamingConvention.ToString(NamingConvention.GetRules(Library.Settings.Subscriptions.NamingTemplate), True, False, False))
         Me.podcastReorganiseButton.Text &= "..."
         Me.podcastReorganiseButton.Font = Fonts.Small
         AddHandler Me.podcastReorganiseButton.Click, AddressOf podcastReorganiseButton_Click
@@ -456,7 +456,7 @@ Friend NotInheritable Class SystemConfigurationPanel7
         End Using
         ' The organiser can change the naming template, so the displayed path is rebuilt the same
         ' way as in the constructor.
-        Me.podcastFolder.Text = Library.Settings.Subscriptions.RootFolderPath(Library.RootFolderPath) & If(Library.Settings.Subscriptions.NamingTemplate.Length = 0, defaultPodcastNamingText, NamingConvention.ToString(Library.Settings.Subscriptions.NamingTemplate, True, False, False))
+        Me.podcastFolder.Text = Library.Settings.Subscriptions.RootFolderPath(Library.RootFolderPath) & If(Library.Settings.Subscriptions.NamingTemplate.Length = 0, defaultPodcastNamingText, NamingConvention.ToString(NamingConvention.GetRules(Library.Settings.Subscriptions.NamingTemplate), True, False, False))
     End Sub
 
     Private Sub podcast_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)

@@ -147,7 +147,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel8
         Me.artworkOrganisedLink2.Checked = (Settings.TaggingSettings.Artwork.AlbumPictureLocations And Media.PictureLocations.LinkToOrganisedCopy) = Media.PictureLocations.LinkToOrganisedCopy
         ' Sized to show four entries.
         Me.artworkPriority.Height = (Display.DefaultFontHeight + Display.DpiScaledPx(2)) * 4 + 2
-        Form.FitToPrompts(New Win32Control() {Me.artworkEmbeded, Me.artworkCopyToFolder}, Me.artworkPriorityLabel, New Win32Control() {Me.artworkPriority})
+        Form.FitToPrompts(New Win32Control() {Me.artworkEmbeded, Me.artworkCopyToFolder}, New Win32Control() {Me.artworkPriorityLabel, Me.artworkPriority})
         Me.artworkOrganisedLink.Left = Me.artworkOrganisedLink2.Left + Display.DpiScaledPx(19)
         Me.artworkNamingTemplate.Text = Settings.TaggingSettings.Artwork.NamingRules.ToString()
         Me.artworkArtistPictureLocation.Text = Settings.TaggingSettings.Artwork.ArtistPicturesLocation.ToString

@@ -16,7 +16,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel9
   Public Sub New(ByVal parent As SystemConfigurationDialog)
     Me.parent = parent
     InitializeComponent()
-    SetTranslatedValues("Sys", Controls)
+    Localisation.SetTranslatedValues("Sys", Controls)
     ScaleToFont()
 
     autoTagHeader.Colors.Default = MusicBee.Settings.CurrentTheme.Colors.Controls.MessageHighlight
@@ -25,8 +25,8 @@ Partial Friend NotInheritable Class SystemConfigurationPanel9
     tagsHandlingHeader.Font = Fonts.Bold
 
     tagsFieldsButton.Font = Fonts.Small
-    tagsFieldsLabel.Text = GetTranslation("NPL.ctl.774682F2", "fields:")
-    tagsFieldsButton.Text = GetTranslation("Sys.btn.71F78508", "Configure Fields") + "..."
+    tagsFieldsLabel.Text = Localisation.GetTranslation("NPL.ctl.774682F2", "fields:")
+    tagsFieldsButton.Text = Localisation.GetTranslation("Sys.btn.71F78508", "Configure Fields") + "..."
     tagsCategoriseGenresButton.Font = Fonts.Small
     tagsHighlightingButton.Font = Fonts.Small
 
@@ -74,7 +74,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel9
     tagsEnableTagEditing.Checked = Not GuiSettings.DisableInPlaceEditing
     tagsEnableDropRetag.Checked = GuiSettings.ReTagFilesOnDrop
     tagsDiacritcSearch.Checked = GuiSettings.Search.IgnoreDiacriticMarks
-    tagsClipboardLine1Label.Text = GetTranslation("Sys.ctl.BB6C2FFE", "'send to clipboard' tags:")
+    tagsClipboardLine1Label.Text = Localisation.GetTranslation("Sys.ctl.BB6C2FFE", "'send to clipboard' tags:")
     ' Fits again because the label text was replaced on the line above, after the earlier fit.
     MusicBee.Controls.Form.FitToPrompts(New Win32Control() {tagsClipboardLine1Label}, New Win32Control() {tagsClipboardLine1})
     tagsClipboardLine1.Text = EnvironmentConfiguration.ClipboardTrackInfoLine.ToString()
@@ -206,10 +206,10 @@ Partial Friend NotInheritable Class SystemConfigurationPanel9
 
   Private Sub autoTagGenreButton_Click(ByVal sender As Object, ByVal e As EventArgs)
     Using dialog As New ListSelector(MousePosition)
-      dialog.Load(GetTranslation("Sys.msg.GeIn", "Genre Inclusions"),
-                GetTranslation("Sys.msg.ealovtatbi", "enter a list of values that are to be included when retrieving genres from last.fm:"),
+      dialog.Load(Localisation.GetTranslation("Sys.msg.GeIn", "Genre Inclusions"),
+                Localisation.GetTranslation("Sys.msg.ealovtatbi", "enter a list of values that are to be included when retrieving genres from last.fm:"),
                 False, TaggingSettings.AutoTag.GenreFilter.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries),
-                NpcFlags.None, True, 0)
+                -1, True, 0)
       If dialog.ShowDialog(Me) = DialogResult.OK Then
         ' The leading ";" plus one after each entry gives ";rock;pop;", so every value sits
         ' between two separators. An empty list stores just ";". 8192 is only the initial

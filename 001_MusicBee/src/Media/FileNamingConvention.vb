@@ -47,7 +47,7 @@ Friend Class FileNamingConvention
         Return New FileNamingConvention(Me, KeepVirtualFilename)
     End Function
 
-    Public Sub Parse(ByVal template As String, ByVal keepVirtualFilename As Boolean)
+    Public Overloads Sub Parse(ByVal template As String, ByVal keepVirtualFilename As Boolean)
         Me.Rules = NamingConvention.GetRules(template.Trim)
         Me.KeepVirtualFilename = keepVirtualFilename
     End Sub
@@ -57,7 +57,7 @@ Friend Class FileNamingConvention
         Me.KeepVirtualFilename = keepVirtualFilename
     End Sub
 
-    Public Sub Parse(ByVal path As String, ByVal template As String, ByVal keepVirtualFilename As Boolean)
+    Public Overloads Sub Parse(ByVal path As String, ByVal template As String, ByVal keepVirtualFilename As Boolean)
         Me.RootFolderPath = New FolderLocation(path)
         Me.Rules = NamingConvention.GetRules(template.Trim)
         Me.KeepVirtualFilename = keepVirtualFilename
