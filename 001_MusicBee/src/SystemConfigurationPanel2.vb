@@ -12,7 +12,6 @@ Inherits SettingsPanel
 	#End Region
 	
 	#Region "Public Delegates and Events"
-       Friend Event RestartHandler()
 	#End Region
 	
 	#End Region
@@ -86,7 +85,8 @@ Inherits SettingsPanel
        End Sub
        '-------------------
        Private Sub settingsPanel_RestartNeeded()
-           RaiseEvent RestartHandler()
+           ' RestartHandler is the dialog's (SettingsPanel.RestartHandler).
+           Me.RestartHandler.Invoke()
        End Sub
 	#End Region
 	
