@@ -396,7 +396,7 @@ Partial Friend Class MusicBeeApplication
             Else
                 Dim category As ArtworkDownloadCategory = artworkDownloaderWindow.DownloadCategory
                 artworkDownloaderWindow = Nothing
-                RefreshArtwork(category)
+                MusicBeeMain.RefreshArtwork(category)
             End If
         End Sub
 

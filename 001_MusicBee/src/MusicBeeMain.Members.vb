@@ -131,6 +131,11 @@ Partial Friend NotInheritable Class MusicBeeMain
         If mainWindow IsNot Nothing Then mainWindow.Invalidate(True)
     End Sub
 
+    ''' <summary>Pictures of the category were downloaded: the panels drop their cached artwork and redraw.</summary>
+    Public Shared Sub RefreshArtwork(category As ArtworkDownloadCategory)
+        If category <> ArtworkDownloadCategory.None Then RefreshPanels()
+    End Sub
+
     Public Shared Sub OnNotifyPlaylistsAdded()
         UpdateNavigatorPlaylists()
     End Sub

@@ -1,5 +1,5 @@
 /*
- * Stand-in for the Windows system DLLs (user32, shell32, kernel32, gdi32) that the player calls
+ * Stand-in for the Windows system DLLs (user32, shell32, kernel32, gdi32, dwmapi) that the player calls
  * through P/Invoke. Linux has no window manager calls of that kind, so each entry point here does
  * the plainest thing that lets its caller go on: window messages are not delivered (0), nothing is
  * docked, flashed or shut down, no shell icon is found, native libraries are loaded with dlopen,
@@ -138,3 +138,7 @@ int SHGetFolderPathW(HANDLE owner, int csidl, HANDLE token, int flags, WCHAR *pa
     path[i] = 0;
     return 0;
 }
+
+/* ---- dwmapi: no desktop composition here ---- */
+int DwmIsCompositionEnabled(BOOL *enabled) { if (enabled) *enabled = 0; return 0; }
+void DwmGetColorizationColor(int *color, BOOL *opaqueBlend) { if (color) *color = 0; if (opaqueBlend) *opaqueBlend = 1; }

@@ -28,11 +28,11 @@ Public Class CoreFileTests
     End Function
 
     <Theory>
-    <InlineData(DirectorySearchOption.TopDirectoryOnly, "a.mp3")>
-    <InlineData(DirectorySearchOption.ImmediateDirectory, "a.mp3 b.mp3")>
-    <InlineData(DirectorySearchOption.AllDirectories, "a.mp3 b.mp3 c.mp3")>
-    Public Sub FolderSearchGoesAsDeepAsItsOptionSays(searchOption As DirectorySearchOption, expected As String)
-        Assert.Equal(expected.Split(" "c), Names(NativeIO.Directory.EnumerateUrls(New FolderLocation(root), "*.mp3", searchOption, False)))
+    <InlineData(CInt(DirectorySearchOption.TopDirectoryOnly), "a.mp3")>
+    <InlineData(CInt(DirectorySearchOption.ImmediateDirectory), "a.mp3 b.mp3")>
+    <InlineData(CInt(DirectorySearchOption.AllDirectories), "a.mp3 b.mp3 c.mp3")>
+    Public Sub FolderSearchGoesAsDeepAsItsOptionSays(searchOption As Integer, expected As String)
+        Assert.Equal(expected.Split(" "c), Names(NativeIO.Directory.EnumerateUrls(New FolderLocation(root), "*.mp3", CType(searchOption, DirectorySearchOption), False)))
     End Sub
 
     <Fact>

@@ -60,7 +60,7 @@ Public Class DevicesTests
 
         Assert.True(IO.File.Exists(Path.Combine(deviceFolder, "one.wav")))
         Assert.True(IO.File.Exists(Path.Combine(deviceFolder, "two.wav")))
-        Assert.Equal(New FileInfo(Path.Combine(root, "source", "one.wav")).Length, New FileInfo(Path.Combine(deviceFolder, "one.wav")).Length)
+        Assert.Equal(New IO.FileInfo(Path.Combine(root, "source", "one.wav")).Length, New IO.FileInfo(Path.Combine(deviceFolder, "one.wav")).Length)
         Assert.Equal(2, setup.Key.SyncProgressFileCount)
     End Sub
 

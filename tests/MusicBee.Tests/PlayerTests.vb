@@ -14,7 +14,7 @@ Public Class PlayerTests
         Const rate As Integer = 8000
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "PlayerTests_" & name & ".wav")
         Dim frames As Integer = rate * milliSeconds \ 1000
-        Using writer As New BinaryWriter(File.Create(path))
+        Using writer As New BinaryWriter(IO.File.Create(path))
             writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
             writer.Write(36 + frames * 4)
             writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))

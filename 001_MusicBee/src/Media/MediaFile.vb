@@ -3537,7 +3537,7 @@ Friend Class MediaFile
     ''' Maps a TagCode value to its virtual tag index. It is filled in the shared constructor and
     ''' indexed by CInt(key).
     ''' </summary>
-    Private Shared ReadOnly virtualTagMapping As Integer() = New Integer(181) {}
+    Private Shared ReadOnly virtualTagMapping As Integer() = New Integer(Byte.MaxValue) {}
     Private Shared ReadOnly channelDescription As String() = New String(10) {}
     ''' <summary>
     ''' A one-element array holding Chr(0), the separator used by the people and genre split lists.

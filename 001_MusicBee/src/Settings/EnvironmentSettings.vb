@@ -81,9 +81,9 @@ Friend Class EnvironmentSettings
 
     Shared Sub New()
         Dim startupPath2 = System.Reflection.Assembly.GetExecutingAssembly().Location
-        Dim lastSlashPos = startupPath2.LastIndexOf("\"c)
+        Dim lastSlashPos = startupPath2.LastIndexOf(IO.Path.DirectorySeparatorChar)
 
-        ' Drops the file name and its backslash, e.g. "C:\Apps\MusicBee.exe" gives "C:\Apps".
+        ' Drops the file name and its separator, e.g. "C:\Apps\MusicBee.exe" gives "C:\Apps".
         StartupPath = startupPath2.Substring(0, lastSlashPos)
         PortableUrlResolver = New PartialUrlResolver(StartupPath + "\AppData")
         PortableAppDataPath = FolderLocation.BuildPath(StartupPath, "AppData")
