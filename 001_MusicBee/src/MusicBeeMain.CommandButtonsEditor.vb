@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             DisableControlsBox()
             Text = Localisation.GetTranslation("Sys.msg.ComBut", "Command Buttons")
             Font = Fonts.Default
-            ClientSize = New Size(Display.DpiScaledPx(420), Display.DpiScaledPx(300))
+            ClientSize = New Size(CInt(420 * Display.DpiScale), CInt(300 * Display.DpiScale))
             Dim margin As Integer = Display.DpiScaledPx(10)
             Dim rowHeight As Integer = Display.DpiScaledPx(26)
             Dim buttonWidth As Integer = Display.DpiScaledPx(80)

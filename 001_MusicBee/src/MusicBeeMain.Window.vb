@@ -214,6 +214,8 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         Public Sub New(parent As Control)
             MyBase.New(parent, ControlClassId.PlayerMain)
+            ' The playing track's text is drawn in the player's colour over a slice of its background.
+            trackTextPanel.SetConfiguration(CurrentTheme.Colors.Player.Control.Default.ForeColor, MusicBee.Controls.MarqueeBackgroundType.Brush, Fonts.Default)
         End Sub
     End Class
 
@@ -240,7 +242,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.Bounds = bounds
             Else
                 Location = MusicBeeApplication.DefaultWindowLocation
-                ClientSize = New Size(Display.DpiScaledPx(420), Display.DpiScaledPx(80))
+                ClientSize = New Size(CInt(420 * Display.DpiScale), Display.DpiScaledPx(80))
             End If
             playerHost.Dock = DockStyle.Fill
             playerControls = New MainPlayerControlsPanel(playerHost)
@@ -386,7 +388,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Font = Fonts.Default
         BackColor = CurrentTheme.Colors.Panel.Body.Default.BackColor
         ForeColor = CurrentTheme.Colors.Panel.Body.Default.ForeColor
-        MinimumSize = New Size(Display.DpiScaledPx(400), Display.DpiScaledPx(300))
+        MinimumSize = New Size(CInt(400 * Display.DpiScale), CInt(300 * Display.DpiScale))
         StartPosition = FormStartPosition.Manual
         ' The saved bounds are used while they are on a screen; otherwise the default location.
         Dim bounds As Rectangle = PanelConfiguration.MainForm.NormalStateBounds
@@ -394,7 +396,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Me.Bounds = bounds
         Else
             Location = MusicBeeApplication.DefaultWindowLocation
-            Size = New Size(Display.DpiScaledPx(1100), Display.DpiScaledPx(700))
+            Size = New Size(CInt(1100 * Display.DpiScale), CInt(700 * Display.DpiScale))
         End If
         If PanelConfiguration.MainForm.WindowState <> FormWindowState.Minimized Then WindowState = PanelConfiguration.MainForm.WindowState
         statusBar.SizingGrip = False
@@ -410,7 +412,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         headerBar.Font = Fonts.Default
         headerBar.Visible = Not PanelConfiguration.MainForm.HideHeaderBar
         searchBox.Alignment = ToolStripItemAlignment.Right
-        searchBox.Width = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, Display.DpiScaledPx(180))
+        searchBox.Width = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, CInt(180 * Display.DpiScale))
         AddHandler searchBox.KeyDown, AddressOf searchBox_KeyDown
         headerBar.Items.Add(searchBox)
         fullscreenCloseButton.Text = Localisation.CloseValue
@@ -904,6 +906,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                 panel.SetSourceFiles(FilterFiles(tab, tab.SourceFiles))
                 panel.ApplySorting()
         End Select
+        ' Every file of the sorted source becomes a row; ShowPanel then shows the rows built.
+        panel.BuildPanel(Nothing, -1)
         If showPanel Then panel.ShowPanel(If(state Is Nothing OrElse state.PanelState Is Nothing, New PanelState(0, 0, False, New Integer() {}, New MediaFile() {}), state.PanelState))
         If focusPanel Then tab.MainPanel.Focus()
         SetStatusSummaryText(StringHelper.GetCountPrompt(ItemType.File, tab.SourceFiles.Length))

@@ -41,6 +41,11 @@ BOOL ExitWindowsEx(int flags, int reason) { return 0; }
 HANDLE GetWindowDC(HANDLE hWnd) { return NULL; }
 int ReleaseDC(HANDLE hWnd, HANDLE hdc) { return 1; }
 BOOL DestroyIcon(HANDLE icon) { return 1; }
+/* No window classes or windows exist here: a class gets an atom, a window none (NULL). */
+uint16_t RegisterClassW(void *wndClass) { return 1; }
+HANDLE CreateWindowExW(uint32_t exStyle, const WCHAR *className, const WCHAR *title, uint32_t style, int x, int y, int cx, int cy, HANDLE parent, HANDLE menu, HANDLE instance, void *param) { return NULL; }
+intptr_t DefWindowProcW(HANDLE hWnd, int msg, intptr_t wParam, intptr_t lParam) { return 0; }
+BOOL DestroyWindow(HANDLE hWnd) { return 1; }
 int PrivateExtractIconsW(const WCHAR *file, int index, int cx, int cy, HANDLE *icons, int *ids, int count, int flags) { return 0; }
 
 /* Registered messages get distinct numbers from 0xC000 on, the same number for the same name. */
@@ -57,6 +62,58 @@ int RegisterWindowMessageW(const WCHAR *name)
     memcpy(registered[registeredCount], name, (length + 1) * sizeof(WCHAR));
     return 0xC000 + registeredCount++;
 }
+
+/* Scroll bars: none are drawn, but each window's bar keeps the range, page and position it is
+   given, with the position held inside the range as Windows does. */
+typedef struct { int cbSize, fMask, nMin, nMax, nPage, nPos, nTrackPos; } SCROLLINFO;
+static struct { HANDLE hWnd; int bar; SCROLLINFO info; } scrollBars[256];
+static SCROLLINFO *ScrollBarOf(HANDLE hWnd, int bar)
+{
+    for (int i = 0; i < 256; i++)
+        if (scrollBars[i].hWnd == hWnd && scrollBars[i].bar == bar) return &scrollBars[i].info;
+    for (int i = 0; i < 256; i++)
+        if (scrollBars[i].hWnd == NULL) { scrollBars[i].hWnd = hWnd; scrollBars[i].bar = bar; return &scrollBars[i].info; }
+    memset(scrollBars, 0, sizeof scrollBars);
+    scrollBars[0].hWnd = hWnd; scrollBars[0].bar = bar;
+    return &scrollBars[0].info;
+}
+static void ClampScrollPos(SCROLLINFO *bar)
+{
+    int last = bar->nMax - (bar->nPage > 0 ? bar->nPage - 1 : 0);
+    if (bar->nPos > last) bar->nPos = last;
+    if (bar->nPos < bar->nMin) bar->nPos = bar->nMin;
+    bar->nTrackPos = bar->nPos;
+}
+int SetScrollInfo(HANDLE hWnd, int bar, const SCROLLINFO *info, BOOL redraw)
+{
+    SCROLLINFO *current = ScrollBarOf(hWnd, bar);
+    if (info->fMask & 0x1) { current->nMin = info->nMin; current->nMax = info->nMax; } /* SIF_RANGE */
+    if (info->fMask & 0x2) current->nPage = info->nPage;                              /* SIF_PAGE */
+    if (info->fMask & 0x4) current->nPos = info->nPos;                                /* SIF_POS */
+    ClampScrollPos(current);
+    return current->nPos;
+}
+BOOL GetScrollInfo(HANDLE hWnd, int bar, SCROLLINFO *info)
+{
+    SCROLLINFO *current = ScrollBarOf(hWnd, bar);
+    if (info->fMask & 0x1) { info->nMin = current->nMin; info->nMax = current->nMax; }
+    if (info->fMask & 0x2) info->nPage = current->nPage;
+    if (info->fMask & 0x4) info->nPos = current->nPos;
+    if (info->fMask & 0x10) info->nTrackPos = current->nTrackPos;                     /* SIF_TRACKPOS */
+    return 1;
+}
+int GetScrollPos(HANDLE hWnd, int bar) { return ScrollBarOf(hWnd, bar)->nPos; }
+int SetScrollPos(HANDLE hWnd, int bar, int pos, BOOL redraw)
+{
+    SCROLLINFO *current = ScrollBarOf(hWnd, bar);
+    int previous = current->nPos;
+    current->nPos = pos;
+    ClampScrollPos(current);
+    return previous;
+}
+BOOL ShowScrollBar(HANDLE hWnd, int bar, BOOL show) { return 1; }
+HANDLE GetActiveWindow(void) { return NULL; }
+HANDLE FindWindowEx(HANDLE parent, HANDLE after, const WCHAR *className, const WCHAR *title) { return NULL; }
 
 /* ---- gdi32: clip regions have no effect here ---- */
 static int regionCounter;
