@@ -104,6 +104,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         mainMenu.Items = New ToolStripItem() {fileMenu, editMenu, viewMenu, controlsMenu, toolsMenu, helpMenu}
         mainMenu.Orientation = Orientation.Horizontal
         mainMenu.Height = Display.DpiScaledPx(24)
+        mainMenu.Colors.Default = CurrentTheme.SetMenuBarElementColors(PanelConfiguration.MainForm.EffectiveMenuBarDock = MenuDock.Inline)
         mainMenu.UpdateConfiguration()
         mainMenu.ResumeLayout()
     End Sub
