@@ -101,6 +101,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             NewItem("Main.menu.GoForw", "Go Forward", ApplicationCommand.GeneralGoForward),
             NewItem("Main.menu.LoPlTr", "Jump to Playing Track", ApplicationCommand.GeneralGotoNowPlayingTrack),
             NewItem("Main.menu.TrIn", "Track Information", ApplicationCommand.GeneralShowTrackInfo))
+        AddHandler viewMenu.DropDownOpening, AddressOf viewMenu_DropDownOpening
         mainMenu.Items = New ToolStripItem() {fileMenu, editMenu, viewMenu, controlsMenu, toolsMenu, helpMenu}
         mainMenu.Orientation = Orientation.Horizontal
         mainMenu.Height = Display.DpiScaledPx(24)
@@ -133,6 +134,24 @@ Partial Friend NotInheritable Class MusicBeeMain
         addToPlaylistMenuItem.Enabled = hasSelection
         sendToMenuItem.Enabled = hasSelection
         listMenuItem.Visible = currentTab.ContentLocation.Type = ContentType.Playlist OrElse currentTab.ContentLocation.Type = ContentType.NowPlaying
+    End Sub
+
+    Private ReadOnly pluginLayoutItems As New List(Of ToolStripItem)
+
+    ''' <summary>
+    ''' The layouts that add-ons register (menu path "mnuView/submnuLayout/...") follow the four
+    ''' layout entries at the top of the View menu; they are gathered afresh each time it opens.
+    ''' </summary>
+    Private Sub viewMenu_DropDownOpening(sender As Object, e As EventArgs)
+        Dim menu = DirectCast(sender, Controls.CustomToolStripMenuItem)
+        For Each item As ToolStripItem In pluginLayoutItems
+            menu.DropDownItems.Remove(item)
+        Next
+        pluginLayoutItems.Clear()
+        pluginLayoutItems.AddRange(PluginManager.GetMenuItems("mnuView/submnuLayout/", menu))
+        For i As Integer = 0 To pluginLayoutItems.Count - 1
+            menu.DropDownItems.Insert(4 + i, pluginLayoutItems(i))
+        Next
     End Sub
 
     ''' <summary>

@@ -569,6 +569,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         MyBase.OnLoad(e)
         RefreshIconAndText()
         LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
+        ' The add-ons load once the window exists, since they add their menu entries and panels to it.
+        PluginManager.Initialise()
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
