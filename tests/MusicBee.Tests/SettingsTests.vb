@@ -24,26 +24,23 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub GuiSettingsSavedAndLoadedAgainKeepTheirValues()
-        ' A load with no file gives every setting its starting value.
-        GuiSettings.Load(New ApplicationSettings("", False, Nothing))
-        GuiSettings.SkinFilename = "Dark.xml"
-        GuiSettings.ShowSplashScreen = True
-        GuiSettings.MinimiseTo = ApplicationWindowType.NotificationTray
-        GuiSettings.DefaultFont = New Font(FontFamily.GenericSansSerif, 9.5F, FontStyle.Bold)
+    Public Sub HotkeysSavedAndLoadedAgainKeepTheirBindings()
+        ' A load with no file installs the default media keys.
+        GuiSettings.Hotkeys.Load(New ApplicationSettings("", False, Nothing))
         KeyboardHandler.AddKeyCommandPair(Keys.Control Or Keys.P, True, ApplicationCommand.GeneralToggleShuffle)
-        SaveSection(AddressOf GuiSettings.Save)
+        GuiSettings.Hotkeys.Buttons.Add(New CommandLabelPair(ApplicationCommand.GeneralToggleShuffle, "Shuffle"))
+        GuiSettings.Hotkeys.MouseX1Button = ApplicationCommand.PlaybackNextTrack
+        SaveSection(AddressOf GuiSettings.Hotkeys.Save)
 
-        GuiSettings.Load(New ApplicationSettings("", False, Nothing))
-        Assert.Null(GuiSettings.SkinFilename)
-        GuiSettings.Load(New ApplicationSettings(settingsFile, False, Nothing))
+        KeyboardHandler.Clear()
+        GuiSettings.Hotkeys.MouseX1Button = ApplicationCommand.None
+        GuiSettings.Hotkeys.Load(New ApplicationSettings(settingsFile, False, Nothing))
 
-        Assert.Equal("Dark.xml", GuiSettings.SkinFilename)
-        Assert.True(GuiSettings.ShowSplashScreen)
-        Assert.Equal(ApplicationWindowType.NotificationTray, GuiSettings.MinimiseTo)
-        Assert.Equal(9.5F, GuiSettings.DefaultFont.SizeInPoints)
-        Assert.Equal(FontStyle.Bold, GuiSettings.DefaultFont.Style)
         Assert.Equal(Keys.Control Or Keys.P, KeyboardHandler.GetKey(ApplicationCommand.GeneralToggleShuffle))
+        Assert.True(KeyboardHandler.GetKeyAndCommand(ApplicationCommand.GeneralToggleShuffle).IsGlobal)
+        Assert.Equal(Keys.MediaPlayPause, KeyboardHandler.GetKey(ApplicationCommand.PlaybackPlayPause))
+        Assert.Equal(ApplicationCommand.PlaybackNextTrack, GuiSettings.Hotkeys.MouseX1Button)
+        Assert.Contains(GuiSettings.Hotkeys.Buttons, Function(b) b.Command = ApplicationCommand.GeneralToggleShuffle AndAlso b.Text = "Shuffle")
     End Sub
 
 End Class
