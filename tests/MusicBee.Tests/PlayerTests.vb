@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Threading
 Imports MusicBee.Media
+Imports MusicBee.Settings
 Imports Xunit
 
 ''' <summary>
@@ -55,6 +56,11 @@ Public Class PlayerTests
         AddHandler PlayManager.PlayStarted, onStarted
         AddHandler PlayManager.PlaylistStopped, onStopped
         Try
+            ' Settings as on a first start, with the application data in the temp folder, playing
+            ' through the default output.
+            EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())
+            PlayerSettings.Load(New ApplicationSettings("", False, Nothing))
+            PlayerSettings.Output.Api = DeviceOutputApi.DirectSound
             MusicBeeApplication.PlayerReady.Set()
             Player.Initialise(IntPtr.Zero)
             Assert.True(Player.IsInitialised)
