@@ -83,4 +83,55 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    Private Shared Function NewList(ParamArray names As String()) As MediaFile()
+        Return names.Select(Function(name) New MediaFile With {.Url = CType("/music/" & name & ".wav", Url)}).ToArray()
+    End Function
+
+    Private Shared Function UpcomingNames() As String()
+        Return PlayManager.GetUpcomingFiles().Select(Function(file) file.Url.FilenameWithoutExtension).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub QueuesNextAndLastAroundTheCurrentTrack()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        PlayManager.SetPlaylist(NewList("a", "b", "c"), 0, ContentLocation.Empty)
+        PlayManager.PlayFilesNext(NewList("x"))
+        PlayManager.PlayFilesNext(NewList("y"))
+        PlayManager.PlayFilesLast(NewList("z"))
+        Assert.Equal(New String() {"a", "x", "y", "b", "c", "z"}, UpcomingNames())
+        Assert.Equal(0, PlayManager.GetQueueIndexOf(1))
+        Assert.Equal(1, PlayManager.GetQueueIndexOf(2))
+    End Sub
+
+    <Fact>
+    Public Sub PassesOverSkippedTracksAndStopsAtTheEndUnlessRepeating()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        PlayManager.SetPlaylist(NewList("a", "b", "c"), 1, ContentLocation.Empty)
+        PlayManager.SkipAdd(New Integer() {2})
+        Assert.Equal(New String() {"b"}, UpcomingNames())
+        Assert.False(PlayManager.IsAnyFollowingSongs)
+        PlayManager.RepeatMode = RepeatMode.All
+        Assert.True(PlayManager.IsAnyFollowingSongs)
+        PlayManager.SkipRemove(New Integer() {2})
+        Assert.Equal(2, PlayManager.GetNextIndex(1))
+        PlayManager.RepeatMode = RepeatMode.None
+    End Sub
+
+    <Fact>
+    Public Sub ShuffleKeepsTheCurrentTrackAndPlaysEveryOtherOnce()
+        PlayManager.RepeatMode = RepeatMode.None
+        PlayManager.ShuffleEnabled = False
+        PlayManager.SetPlaylist(NewList("a", "b", "c", "d", "e"), 2, ContentLocation.Empty)
+        PlayManager.ShuffleEnabled = True
+        Try
+            Dim upcoming As String() = UpcomingNames()
+            Assert.Equal("c", upcoming(0))
+            Assert.Equal(New String() {"a", "b", "c", "d", "e"}, upcoming.OrderBy(Function(name) name).ToArray())
+        Finally
+            PlayManager.ShuffleEnabled = False
+        End Try
+    End Sub
+
 End Class
