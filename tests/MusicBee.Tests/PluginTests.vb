@@ -1,0 +1,51 @@
+Imports System.Threading
+Imports Xunit
+
+' The plug-in host: New Plugin(dllPath) loads the plug-in of 002_ObvaTo (built by the solution as
+' mb_TheaterModePlugin.dll and copied beside the tests), hands it the API structure and reads its
+' answer; started, the plug-in calls back through that structure.
+Public Class PluginTests
+    Private Shared ReadOnly pluginPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mb_TheaterModePlugin.dll")
+
+    <Fact>
+    Public Sub LoadsThePluginAndReadsWhatItAnswers()
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Try
+            Assert.Null(plugin.Error)
+            ' The plug-in builds its name and description with MB_GetLocalisation, one of the
+            ' delegates of the structure it was handed.
+            Assert.Equal("Theater Mode", plugin.Name)
+            Assert.Equal("Display a customisable theater mode view", plugin.Description)
+            Assert.Equal(MusicBee.PluginType.General, plugin.Type)
+        Finally
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MissingFileIsALoadError()
+        Dim plugin As New MusicBee.Plugin(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mb_NoSuchPlugin.dll"))
+        Assert.IsType(Of IO.FileNotFoundException)(plugin.Error)
+        Assert.False(plugin.Initialised)
+    End Sub
+
+    <Fact>
+    Public Sub StartedPluginAddsItsMenuItemAndCommands()
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Try
+            plugin.Enabled = True
+            Using started As New ManualResetEvent(False)
+                plugin.Startup(Sub(p) started.Set())
+                Assert.True(started.WaitOne(20000))
+            End Using
+            ' PluginStartup reached the plug-in, which answered with MB_AddMenuItem and
+            ' MB_RegisterCommand: the main window's View > Layout menu and the hotkey list get them.
+            Dim layoutMenu As New MusicBee.Controls.CustomToolStripMenuItem("Layout")
+            Dim items As System.Windows.Forms.ToolStripItem() = MusicBee.PluginManager.GetMenuItems("mnuView/submnuLayout/", layoutMenu)
+            Assert.Contains(items, Function(item) item.Text = "Start Theater Mode")
+            Assert.Contains(MusicBee.PluginManager.RegisteredCommands, Function(command) command.Key = "View: Theater Mode - Show List")
+        Finally
+            plugin.Unload()
+        End Try
+    End Sub
+End Class
