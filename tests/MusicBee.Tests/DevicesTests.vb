@@ -60,7 +60,7 @@ Public Class DevicesTests
 
         Assert.True(IO.File.Exists(Path.Combine(deviceFolder, "one.wav")))
         Assert.True(IO.File.Exists(Path.Combine(deviceFolder, "two.wav")))
-        Assert.Equal(New FileInfo(Path.Combine(root, "source", "one.wav")).Length, New FileInfo(Path.Combine(deviceFolder, "one.wav")).Length)
+        Assert.Equal(IO.File.ReadAllBytes(Path.Combine(root, "source", "one.wav")), IO.File.ReadAllBytes(Path.Combine(deviceFolder, "one.wav")))
         Assert.Equal(2, setup.Key.SyncProgressFileCount)
     End Sub
 
