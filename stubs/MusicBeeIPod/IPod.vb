@@ -1,5 +1,5 @@
 ' Stand-in for the iPod library (an iPod's database on a drive): no iPod can be had here, so
-' GetiPodByDrive finds none on any drive. Only the members the library part calls.
+' GetiPodByDrive finds none on any drive. Only the members the player's device code calls.
 Namespace MusicBeeIPod
 
   Public Enum IPodLoadAction
