@@ -6,48 +6,73 @@ Imports MusicBee.Settings
 
 ' Edit > Preferences: SystemConfigurationDialog shows a page per entry; Save has every opened page
 ' write its controls to the settings and raises ApplyChanges, where the host saves the settings
-' file that the next start loads.
+' file (UserConfiguration.SaveSettings) that the next start loads.
 Public Class PreferencesTests
     Implements IDisposable
 
-    Private ReadOnly settingsFile As String = Path.Combine(Path.GetTempPath(), "mbprefs" & Guid.NewGuid().ToString("N") & ".ini")
+    Private ReadOnly dataFolder As String = Path.Combine(Path.GetTempPath(), "mbprefs" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(dataFolder)
+        EnvironmentSettings.ApplicationDataPath = New FolderLocation(dataFolder)
+        ' As Main does at a first start (no settings file) before any window opens.
+        LoadSettingsFile(Url.Empty)
+        Fonts.Initialise()
+        Display.InitialiseMetrics()
+        ' and with a (new, empty) library open.
+        Media.Library.RootFolderPath = New FolderLocation(Path.Combine(dataFolder, "Library"))
+        Media.Library.Settings.Load(Media.Library.RootFolderPath)
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If File.Exists(settingsFile) Then File.Delete(settingsFile)
+        Directory.Delete(dataFolder, True)
+    End Sub
+
+    Private Shared Sub LoadSettingsFile(settingsUrl As Url)
+        GetType(UserConfiguration).GetMethod("LoadSettingsFile", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, New Object() {settingsUrl, Nothing})
     End Sub
 
     Private Shared Function GetField(owner As Object, name As String) As Object
         Return owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner)
     End Function
 
-    Private Sub SaveGuiSettings(sender As Object, e As EventArgs)
-        Using writer As New XmlStreamWriter(New Url(settingsFile))
-            writer.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
-            writer.WriteLine("<ApplicationSettings>")
-            GuiSettings.Save(writer)
-            writer.WriteLine("</ApplicationSettings>")
-        End Using
+    Private Shared Sub SaveSettingsFile(sender As Object, e As EventArgs)
+        UserConfiguration.SaveSettings()
     End Sub
 
     <Fact>
-    Public Sub SettingChangedOnAPageAndSavedIsReadBackAtTheNextLoad()
-        GuiSettings.Load(New ApplicationSettings("", False, Nothing))
-        GuiSettings.ShowSplashScreen = False
-        Using dialog As New SystemConfigurationDialog(Point.Empty)
+    Public Sub SettingChangedOnAPageAndSavedIsReadBackAtTheNextStart()
+        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty)
             ' The General page is opened with the dialog.
             Dim generalPage = CType(GetField(dialog, "panels"), Controls.SettingsPanel())(0)
             Assert.IsType(Of SystemConfigurationPanel1)(generalPage)
             CType(GetField(generalPage, "generalShowSplashScreen"), Controls.CheckBox).Checked = True
-            AddHandler dialog.ApplyChanges, AddressOf SaveGuiSettings
+            AddHandler dialog.ApplyChanges, AddressOf SaveSettingsFile
 
             Dim saved = CBool(GetType(SystemConfigurationDialog).GetMethod("SaveSettings", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dialog, Nothing))
 
             Assert.True(saved)
         End Using
-        GuiSettings.Load(New ApplicationSettings("", False, Nothing))
+        LoadSettingsFile(Url.Empty)
         Assert.False(GuiSettings.ShowSplashScreen)
-        GuiSettings.Load(New ApplicationSettings(settingsFile, False, Nothing))
+        LoadSettingsFile(New Url(Path.Combine(dataFolder, "MusicBee3Settings.ini")))
         Assert.True(GuiSettings.ShowSplashScreen)
+    End Sub
+
+    <Fact>
+    Public Sub EveryPageOpensWhenItsEntryIsSelected()
+        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty)
+            ' The one-time notice on Tags (1) is a modal message.
+            EnvironmentConfiguration.MusicianCreditsWarning = 1
+            dialog.Show()
+            Dim selector = CType(GetField(dialog, "optionsSelector"), Controls.ListBox)
+            Dim pages = CType(GetField(dialog, "panels"), Controls.SettingsPanel())
+            Assert.Equal(16, selector.ItemCount)
+            For i As Integer = 0 To selector.ItemCount - 1
+                selector.SelectedIndex = i
+                Assert.True(pages(i).Visible, "page " & i)
+            Next
+        End Using
     End Sub
 
 End Class
