@@ -35,6 +35,8 @@ Public Class ViewsTests
     ''' </summary>
     <Fact>
     Public Sub SearchTextNarrowsTheTrackList()
+        ' The start builds the shared fonts before any view is created.
+        Fonts.Initialise()
         Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
             Dim tracks As New List(Of MediaFile) From {
                 NewTrack("The Beatles", "Let It Be"),

@@ -43,7 +43,7 @@ Namespace Media
         IsRemoveableDevice = True
       Else
         SetDeviceProperties(driveInfo.DriveType)
-        RootFolderPath = New FolderLocation(driveInfo.RootDirectory.FullName)
+        RootFolderPath = New FolderLocation(Win32.NativeIO.FromSystemPath(driveInfo.RootDirectory.FullName))
         NamedDevicePath = New FolderLocation(DeviceName)
       End If
       Initialise()

@@ -56,7 +56,12 @@ Namespace Media
     Public DeviceName As String
     Public RootFolderPath As FolderLocation
     Public NamedDevicePath As FolderLocation
-    Public DevicePath As FolderLocation
+    ''' <summary>The key of the device in StorageManager's map by path, matched against a path's root folder.</summary>
+    Public ReadOnly Property DevicePath As FolderLocation
+      Get
+        Return RootFolderPath
+      End Get
+    End Property
     Public PortableDeviceId As String
     Public StorageType As StorageType
     Public PortableDeviceType As PortableDeviceType
