@@ -567,6 +567,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         MyBase.OnLoad(e)
         RefreshIconAndText()
         LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
+        ' The player plays on this window and brings back the now-playing list.
+        Media.PlayManager.Initialise(Handle)
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)

@@ -69,7 +69,45 @@ Namespace Media
             RaiseEvent Ready()
         End Sub
 
+        ''' <summary>
+        ''' Starts the player on the main window, brings back the now-playing list as it was left
+        ''' (its file in the library folder, the current track, queue and skip list), unless the
+        ''' list is cleared on restart, and tells the waiting play requests the player is ready.
+        ''' </summary>
+        Public Shared Sub Initialise(ByVal hWnd As IntPtr)
+            EnsureInitialised()
+            Player.Initialise(hWnd)
+            If Player.InitialisationException IsNot Nothing Then ErrorHandler.LogError(Player.InitialisationException)
+            If Not PlayerSettings.List.ClearListOnRestart AndAlso Not PlayerSettings.List.DontLoadNowPlayingList Then
+                Try
+                    Dim saved As List(Of MediaFile) = New PlaylistInfo(FileLocation.BuildUrl(Library.RootFolderPath, "NowPlaying.mbp"), PlaylistFormat.Mbp).GetFiles(SortOrder.None)
+                    Dim index As Integer = PlayerSettings.List.SavedTrackIndex
+                    If index < 0 OrElse index >= saved.Count OrElse saved(index).Url <> PlayerSettings.List.SavedTrackUrl Then index = saved.FindIndex(Function(f) f.Url = PlayerSettings.List.SavedTrackUrl)
+                    SetPlaylist(saved, index, PlayerSettings.List.SavedTrackOriginFolder)
+                    SyncLock listLock
+                        If PlayerSettings.List.SavedQueue IsNot Nothing Then queuedIndices.AddRange(PlayerSettings.List.SavedQueue.Where(Function(i) i >= 0 AndAlso i < files.Count AndAlso i <> currentIndexValue))
+                        If PlayerSettings.List.SavedSkipList IsNot Nothing Then skipUrls.AddRange(PlayerSettings.List.SavedSkipList.Where(Function(i) i >= 0 AndAlso i < files.Count).Select(Function(i) files(i).Url))
+                    End SyncLock
+                    If index <> -1 Then Player.Load(saved(index), PlayerSettings.List.SavedTrackPosition)
+                Catch ex As Exception
+                    ErrorHandler.LogError(ex)
+                End Try
+            End If
+            MusicBeeApplication.PlayerReady.Set()
+            OnReady()
+        End Sub
+
+        ''' <summary>Keeps where the list was (current track and position, queue, skip list) for the next start, and stops.</summary>
         Public Shared Sub Close()
+            SyncLock listLock
+                PlayerSettings.List.SavedTrackIndex = currentIndexValue
+                PlayerSettings.List.SavedTrackUrl = If(currentIndexValue = -1, Url.Empty, files(currentIndexValue).Url)
+                PlayerSettings.List.SavedTrackOriginFolder = PlaylistOrigin
+                PlayerSettings.List.SavedQueue = New List(Of Integer)(queuedIndices)
+                PlayerSettings.List.SavedSkipList = Enumerable.Range(0, files.Count).Where(Function(i) skipUrls.Contains(files(i).Url)).ToList()
+            End SyncLock
+            PlayerSettings.List.SavedTrackPosition = Player.Position
+            PlayerSettings.StartupResumePlayState = Player.PlayState
             Player.StopAtEndOfTrack = False
             Scrobbling.Close()
         End Sub
