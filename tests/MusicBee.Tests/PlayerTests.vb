@@ -37,6 +37,32 @@ Public Class PlayerTests
         Return path
     End Function
 
+    ''' <summary>Settings as on a first start (application data in the temp folder), playing through the default output.</summary>
+    Private Shared Sub StartPlayer()
+        If Player.IsInitialised Then Return
+        EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())
+        PlayerSettings.Load(New ApplicationSettings("", False, Nothing))
+        PlayerSettings.Output.Api = DeviceOutputApi.DirectSound
+        MusicBeeApplication.PlayerReady.Set()
+        Player.Initialise(IntPtr.Zero)
+        Assert.True(Player.IsInitialised)
+    End Sub
+
+    <Fact>
+    Public Sub SeeksWithinThePlayingTrack()
+        Dim file As MediaFile = Player.GetFileInformation(WriteWav("seek", 3000))
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.PlayFiles(New MediaFile() {file}, New ContentLocation(ContentType.Music))
+        Thread.Sleep(500)
+        Assert.Equal(PlayState.Playing, Player.PlayState)
+        Player.SetPosition(2000, True, True)
+        Thread.Sleep(300)
+        Assert.InRange(Player.Position.MilliSeconds, 2000, 2700)
+        PlayManager.Stop(0)
+        Assert.Equal(PlayState.Stopped, Player.PlayState)
+    End Sub
+
     <Fact>
     Public Sub PlaysAListOfTwoFilesToItsEnd()
         Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("first", 1500))
@@ -56,14 +82,7 @@ Public Class PlayerTests
         AddHandler PlayManager.PlayStarted, onStarted
         AddHandler PlayManager.PlaylistStopped, onStopped
         Try
-            ' Settings as on a first start, with the application data in the temp folder, playing
-            ' through the default output.
-            EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())
-            PlayerSettings.Load(New ApplicationSettings("", False, Nothing))
-            PlayerSettings.Output.Api = DeviceOutputApi.DirectSound
-            MusicBeeApplication.PlayerReady.Set()
-            Player.Initialise(IntPtr.Zero)
-            Assert.True(Player.IsInitialised)
+            StartPlayer()
 
             PlayManager.PlayFiles(New MediaFile() {firstFile, secondFile}, New ContentLocation(ContentType.Music))
             Thread.Sleep(700)
