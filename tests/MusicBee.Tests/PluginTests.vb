@@ -48,4 +48,26 @@ Public Class PluginTests
             plugin.Unload()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub InitialiseLoadsThePluginsOfThePluginsFolder()
+        Dim pluginsFolder As String = IO.Path.Combine(MusicBee.Settings.EnvironmentSettings.StartupPath, "Plugins")
+        IO.Directory.CreateDirectory(pluginsFolder)
+        IO.File.Copy(pluginPath, IO.Path.Combine(pluginsFolder, "mb_TheaterModePlugin.dll"), True)
+        MusicBee.Settings.EnvironmentConfiguration.PluginState = New List(Of MusicBee.PluginState)
+        MusicBee.PluginManager.Initialise()
+        ' Loading runs on the thread pool.
+        Dim deadline As Date = Date.UtcNow.AddSeconds(20)
+        While MusicBee.PluginManager.ActivePlugins.Length = 0 AndAlso Date.UtcNow < deadline
+            Thread.Sleep(50)
+        End While
+        Try
+            Assert.Contains(MusicBee.PluginManager.ActivePlugins, Function(plugin) plugin.Name = "Theater Mode" AndAlso plugin.Enabled)
+            Assert.Contains(MusicBee.Settings.EnvironmentConfiguration.PluginState, Function(state) state.Title = "Theater Mode" AndAlso state.Enabled)
+        Finally
+            For Each plugin As MusicBee.Plugin In MusicBee.PluginManager.ActivePlugins
+                plugin.Unload()
+            Next
+        End Try
+    End Sub
 End Class
