@@ -58,6 +58,56 @@ int RegisterWindowMessageW(const WCHAR *name)
     return 0xC000 + registeredCount++;
 }
 
+/* Scroll bars: there are no native ones here. Each window's range, page and position are kept so
+   that the position comes back clamped to the range, as Windows returns it. */
+typedef struct { uint32_t cbSize, fMask; int32_t nMin, nMax; uint32_t nPage; int32_t nPos, nTrackPos; } SCROLLINFO;
+static struct { HANDLE hWnd; int bar; SCROLLINFO info; } scrollBars[1024];
+static int scrollBarCount;
+static SCROLLINFO *ScrollBarOf(HANDLE hWnd, int bar)
+{
+    for (int i = 0; i < scrollBarCount; i++)
+        if (scrollBars[i].hWnd == hWnd && scrollBars[i].bar == bar) return &scrollBars[i].info;
+    int i = scrollBarCount < 1024 ? scrollBarCount++ : 1023;
+    scrollBars[i].hWnd = hWnd;
+    scrollBars[i].bar = bar;
+    memset(&scrollBars[i].info, 0, sizeof(SCROLLINFO));
+    return &scrollBars[i].info;
+}
+static int ClampScrollPos(const SCROLLINFO *s, int pos)
+{
+    int last = s->nMax - (s->nPage > 0 ? (int)s->nPage - 1 : 0);
+    if (pos > last) pos = last;
+    if (pos < s->nMin) pos = s->nMin;
+    return pos;
+}
+int SetScrollInfo(HANDLE hWnd, int bar, const SCROLLINFO *info, BOOL redraw)
+{
+    SCROLLINFO *s = ScrollBarOf(hWnd, bar);
+    if (info->fMask & 0x1) { s->nMin = info->nMin; s->nMax = info->nMax; } /* SIF_RANGE */
+    if (info->fMask & 0x2) s->nPage = info->nPage;                       /* SIF_PAGE */
+    if (info->fMask & 0x4) s->nPos = info->nPos;                         /* SIF_POS */
+    s->nPos = ClampScrollPos(s, s->nPos);
+    return s->nPos;
+}
+BOOL GetScrollInfo(HANDLE hWnd, int bar, SCROLLINFO *info)
+{
+    const SCROLLINFO *s = ScrollBarOf(hWnd, bar);
+    if (info->fMask & 0x1) { info->nMin = s->nMin; info->nMax = s->nMax; }
+    if (info->fMask & 0x2) info->nPage = s->nPage;
+    if (info->fMask & 0x4) info->nPos = s->nPos;
+    if (info->fMask & 0x10) info->nTrackPos = s->nPos;                   /* SIF_TRACKPOS */
+    return 1;
+}
+int GetScrollPos(HANDLE hWnd, int bar) { return ScrollBarOf(hWnd, bar)->nPos; }
+int SetScrollPos(HANDLE hWnd, int bar, int pos, BOOL redraw)
+{
+    SCROLLINFO *s = ScrollBarOf(hWnd, bar);
+    int previous = s->nPos;
+    s->nPos = ClampScrollPos(s, pos);
+    return previous;
+}
+BOOL ShowScrollBar(HANDLE hWnd, int bar, BOOL show) { return 1; }
+
 /* ---- gdi32: clip regions have no effect here ---- */
 static int regionCounter;
 HANDLE CreateRectRgn(int left, int top, int right, int bottom) { return (HANDLE)(intptr_t)(0x1000 + (++regionCounter & 0xFFFF)); }

@@ -135,12 +135,14 @@ Namespace Settings
         End Function
 
         ''' <summary>
-        ''' The enum member named by the value; Nothing when the value is missing or is a number,
-        ''' which is how a value with no name of its own is written.
+        ''' The enum member named by the value; Nothing when the value is a number, which is how a
+        ''' value with no name of its own is written. A missing value reads as the enum's zero
+        ''' member, like the other types' defaults, since callers cast the result straight away.
         ''' </summary>
         Public Function GetEnum(key As String, enumType As Type, Optional group As List(Of XmlField) = Nothing) As [Enum]
             Dim value As String = GetValue(key, group)
-            If String.IsNullOrEmpty(value) OrElse Not Char.IsLetter(value(0)) Then Return Nothing
+            If String.IsNullOrEmpty(value) Then Return DirectCast([Enum].ToObject(enumType, 0), [Enum])
+            If Not Char.IsLetter(value(0)) Then Return Nothing
             Try
                 Return DirectCast([Enum].Parse(enumType, value, True), [Enum])
             Catch ex As ArgumentException
