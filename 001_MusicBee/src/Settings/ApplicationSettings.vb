@@ -135,15 +135,9 @@ Namespace Settings
         End Function
 
         ''' <summary>
-<<<<<<< HEAD
         ''' The enum member named by the value, or the enum's zero value when there is none.
         ''' Nothing when the value is a number, which is how a value with no name of its own is
         ''' written, or a name the enum does not have.
-=======
-        ''' The enum member named by the value; the type's default (0) when the value is missing,
-        ''' since callers convert it straight to the enum; Nothing when it is a number, which is
-        ''' how a value with no name of its own is written.
->>>>>>> part/start
         ''' </summary>
         Public Function GetEnum(key As String, enumType As Type, Optional group As List(Of XmlField) = Nothing) As [Enum]
             Dim value As String = GetValue(key, group)
