@@ -277,7 +277,7 @@ Partial Friend Class MediaListView
             ' The top row is also kept as a fraction of the list (row 50 of 200 gives 0.25), so
             ' scroll position can be restored after the row count changes. Selected files are kept
             ' as well so selection survives reordering.
-            Return New PanelState(If(fixTopIndex, TopIndex, -1), CDbl(TopIndex) / backingFileList.Length, AllItemsSelected, If(AllItemsSelected, Nothing, SelectedIndices.ToArray()), SelectedFiles.ToArray())
+            Return New PanelState(If(fixTopIndex, TopIndex, -1), If(backingFileList.Length = 0, 0, CDbl(TopIndex) / backingFileList.Length), AllItemsSelected, If(AllItemsSelected, Nothing, SelectedIndices.ToArray()), SelectedFiles.ToArray())
         End Function
         Public Sub SetState(state As PanelState)
             Dim selIndices As New List(Of Integer)

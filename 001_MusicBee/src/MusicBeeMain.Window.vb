@@ -934,7 +934,10 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private Shared Function CreateListSettings(tab As MainContentTab) As MediaListViewSettings
         Dim config As ContentViewConfiguration = Nothing
         If tab.ContentView.CustomViewName IsNot Nothing Then config = LayoutConfiguration.CustomViews.GetConfiguration(tab.ContentView.CustomViewName)
-        If config Is Nothing Then config = LayoutConfiguration.ContentView(CInt(tab.ContentLocation.Type), If(tab.ContentView.Layout = ContentLayout.Tracks, 0, 1))
+        Dim slot As Integer = If(tab.ContentView.Layout = ContentLayout.Tracks, 0, 1)
+        If config Is Nothing Then config = If(LayoutConfiguration.ContentView(CInt(tab.ContentLocation.Type), slot), LayoutConfiguration.ContentView(CInt(tab.ContentLocation.Type), 0))
+        ' Now Playing and the other lists that keep no view of their own show as a playlist does.
+        If config Is Nothing Then config = LayoutConfiguration.ContentView(CInt(ContentType.Playlist), slot)
         Dim listType As MediaListType
         Select Case tab.ContentView.Layout
             Case ContentLayout.AlbumAndTracks : listType = MediaListType.SmallAlbumAndTracks
