@@ -64,6 +64,25 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
+    Public Sub StopsAfterTheCurrentTrackWhenAsked()
+        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("stopafter1", 1000))
+        Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("stopafter2", 1000))
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        PlayManager.PlayFiles(New MediaFile() {firstFile, secondFile}, New ContentLocation(ContentType.Music))
+        Thread.Sleep(300)
+        Player.StopAfterCurrent = True
+        Try
+            Thread.Sleep(2000)
+            Assert.Equal(PlayState.Stopped, Player.PlayState)
+            Assert.Equal(firstFile.Url, Player.CurrentMedia.Url)
+        Finally
+            Player.StopAfterCurrent = False
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PlaysAListOfTwoFilesToItsEnd()
         Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("first", 1500))
         Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("second", 1200))
