@@ -64,6 +64,26 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
+    Public Sub NextAndPreviousTrackMoveThroughTheList()
+        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("next1", 3000))
+        Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("next2", 3000))
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        PlayManager.PlayFiles(New MediaFile() {firstFile, secondFile}, New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        PlayManager.PlayNextTrack()
+        Thread.Sleep(600)
+        Assert.Equal(PlayState.Playing, Player.PlayState)
+        Assert.Equal(secondFile.Url, Player.CurrentMedia.Url)
+        PlayManager.PlayPreviousTrack()
+        Thread.Sleep(600)
+        Assert.Equal(firstFile.Url, Player.CurrentMedia.Url)
+        Assert.Equal(0, PlayManager.CurrentIndex)
+        PlayManager.Stop(0)
+    End Sub
+
+    <Fact>
     Public Sub StopsAfterTheCurrentTrackWhenAsked()
         Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("stopafter1", 1000))
         Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("stopafter2", 1000))

@@ -41,6 +41,8 @@ Namespace Media
         Private Shared isReadyValue As Boolean
         Private Shared isInitialised As Boolean
         Private Shared failedInARow As Integer
+        ''' <summary>The track handed to the player ahead of the end of the current one; -1 for none.</summary>
+        Private Shared pendingIndex As Integer = -1
         Private Shared ReadOnly randomGenerator As New Random()
 
 #Region "Start and events from the player"
@@ -115,6 +117,10 @@ Namespace Media
         Private Shared Sub Player_PlayStarted(ByVal file As MediaFile)
             stoppingAtEndOfList = False
             failedInARow = 0
+            SyncLock listLock
+                If pendingIndex <> -1 AndAlso pendingIndex < files.Count AndAlso file IsNot Nothing AndAlso files(pendingIndex).Url = file.Url Then MoveTo(pendingIndex)
+                pendingIndex = -1
+            End SyncLock
             RaiseEvent PlayStarted(file)
             If Not SuspendPlayCounters Then Scrobbling.NotifyNowPlaying(file)
             Notification.ShowPopup(file, False)
@@ -155,11 +161,10 @@ Namespace Media
             If timeListenedCountable AndAlso playedFile IsNot Nothing Then UpdatePlayCounter(playedFile, False)
             Dim nextFile As MediaFile = Nothing
             SyncLock listLock
-                Dim nextIndex As Integer = FindNextIndex(True, True)
-                If nextIndex <> -1 Then
-                    MoveTo(nextIndex)
-                    nextFile = files(nextIndex)
-                End If
+                ' The list moves on when the next track starts (Player_PlayStarted), not while it
+                ' is only being loaded ahead of the end of this one.
+                pendingIndex = FindNextIndex(True, True)
+                If pendingIndex <> -1 Then nextFile = files(pendingIndex)
             End SyncLock
             If nextFile Is Nothing Then
                 ' Nothing as the file asks the player to stop after this track with nothing following.
@@ -179,6 +184,9 @@ Namespace Media
             ' When every track of the list failed in turn, the list stops instead of going round.
             If failedInARow >= files.Count Then Return
             SyncLock listLock
+                ' The list carries on after the track that failed.
+                If pendingIndex <> -1 AndAlso pendingIndex < files.Count AndAlso file IsNot Nothing AndAlso files(pendingIndex).Url = file.Url Then MoveTo(pendingIndex)
+                pendingIndex = -1
                 Dim nextIndex As Integer = FindNextIndex(True, False)
                 If nextIndex <> -1 AndAlso files(nextIndex) IsNot file Then
                     MoveTo(nextIndex)
@@ -249,6 +257,7 @@ Namespace Media
         End Sub
 
         Private Shared Sub MoveTo(ByVal index As Integer)
+            pendingIndex = -1
             queuedIndices.Remove(index)
             currentIndexValue = index
             orderPosition = playOrder.IndexOf(index)
@@ -564,6 +573,7 @@ Namespace Media
         ''' <summary>Moves every stored index at or past from by count (negative for a removal).</summary>
         Private Shared Sub ShiftIndices(ByVal from As Integer, ByVal count As Integer)
             If currentIndexValue >= from Then currentIndexValue += count
+            If pendingIndex >= from Then pendingIndex += count
             For i As Integer = 0 To playOrder.Count - 1
                 If playOrder(i) >= from Then playOrder(i) += count
             Next
