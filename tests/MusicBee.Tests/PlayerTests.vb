@@ -8,6 +8,7 @@ Imports Xunit
 ''' Playback through the player's own classes: PlayManager plays a now-playing list of two WAV files
 ''' on Media.Player (with the audio engine stand-in, which plays by the clock).
 ''' </summary>
+<Collection("Player")>
 Public Class PlayerTests
 
     ''' <summary>Writes a 16-bit stereo PCM WAV file of a 440 Hz tone.</summary>
@@ -40,11 +41,13 @@ Public Class PlayerTests
     ''' <summary>Settings as on a first start (application data in the temp folder), playing through the default output.</summary>
     Private Shared Sub StartPlayer()
         If Player.IsInitialised Then Return
+        Dim applicationData As FolderLocation = EnvironmentSettings.ApplicationDataPath
         EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())
         PlayerSettings.Load(New ApplicationSettings("", False, Nothing))
         PlayerSettings.Output.Api = DeviceOutputApi.DirectSound
         MusicBeeApplication.PlayerReady.Set()
         Player.Initialise(IntPtr.Zero)
+        EnvironmentSettings.ApplicationDataPath = applicationData
         Assert.True(Player.IsInitialised)
     End Sub
 
@@ -122,6 +125,8 @@ Public Class PlayerTests
         AddHandler PlayManager.PlaylistStopped, onStopped
         Try
             StartPlayer()
+            PlayManager.ShuffleEnabled = False
+            PlayManager.RepeatMode = RepeatMode.None
 
             PlayManager.PlayFiles(New MediaFile() {firstFile, secondFile}, New ContentLocation(ContentType.Music))
             Thread.Sleep(700)
@@ -192,4 +197,9 @@ Public Class PlayerTests
         End Try
     End Sub
 
+End Class
+
+''' <summary>The player and its settings are shared by the whole process: its tests run on their own.</summary>
+<CollectionDefinition("Player", DisableParallelization:=True)>
+Public Class PlayerCollection
 End Class
