@@ -4,6 +4,13 @@ Imports Xunit
 ' The plug-in host: New Plugin(dllPath) loads the plug-in of 002_ObvaTo (built by the solution as
 ' mb_TheaterModePlugin.dll and copied beside the tests), hands it the API structure and reads its
 ' answer; started, the plug-in calls back through that structure.
+' The plug-in builds its menu items on the player's notification thread, and libgdiplus measures
+' text safely on one thread at a time, so these tests run apart from the other test classes.
+<CollectionDefinition("Plug-in host", DisableParallelization:=True)>
+Public Class PluginHostCollection
+End Class
+
+<Collection("Plug-in host")>
 Public Class PluginTests
     Private Shared ReadOnly pluginPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mb_TheaterModePlugin.dll")
 
