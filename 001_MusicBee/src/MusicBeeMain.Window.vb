@@ -573,6 +573,11 @@ Partial Friend NotInheritable Class MusicBeeMain
         Media.PlayManager.Initialise(Handle)
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
+        ' Start-up is complete: the command line's files and commands, and those a later copy
+        ' forwarded meanwhile, are acted on now.
+        MusicBeeApplication.StartupInitialised = True
+        MusicBeeApplication.StartupReady.Set()
+        MusicBeeApplication.Startup.ProcessStartupParameters()
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
