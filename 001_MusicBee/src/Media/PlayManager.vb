@@ -80,9 +80,10 @@ Namespace Media
             EnsureInitialised()
             Player.Initialise(hWnd)
             If Player.InitialisationException IsNot Nothing Then ErrorHandler.LogError(Player.InitialisationException)
-            If Not PlayerSettings.List.ClearListOnRestart AndAlso Not PlayerSettings.List.DontLoadNowPlayingList Then
+            Dim nowPlayingUrl As Url = FileLocation.BuildUrl(Library.RootFolderPath, "NowPlaying.mbp")
+            If Not PlayerSettings.List.ClearListOnRestart AndAlso Not PlayerSettings.List.DontLoadNowPlayingList AndAlso Win32.NativeIO.File.Exists(nowPlayingUrl) Then
                 Try
-                    Dim saved As List(Of MediaFile) = New PlaylistInfo(FileLocation.BuildUrl(Library.RootFolderPath, "NowPlaying.mbp"), PlaylistFormat.Mbp).GetFiles(SortOrder.None)
+                    Dim saved As List(Of MediaFile) = New PlaylistInfo(nowPlayingUrl, PlaylistFormat.Mbp).GetFiles(SortOrder.None)
                     Dim index As Integer = PlayerSettings.List.SavedTrackIndex
                     If index < 0 OrElse index >= saved.Count OrElse saved(index).Url <> PlayerSettings.List.SavedTrackUrl Then index = saved.FindIndex(Function(f) f.Url = PlayerSettings.List.SavedTrackUrl)
                     SetPlaylist(saved, index, PlayerSettings.List.SavedTrackOriginFolder)

@@ -487,7 +487,7 @@ Namespace Settings
             Public Shared SpeakerArrangement As Media.SpeakerLocation()
 
             Public Shared Sub Load(appSettings As MusicBee.Settings.ApplicationSettings)
-                Api = CType(appSettings.GetInteger("PlayerOutputApi"), Media.DeviceOutputApi)
+                If appSettings.ValueExists("PlayerOutputApi") Then Api = CType(appSettings.GetInteger("PlayerOutputApi"), Media.DeviceOutputApi)
                 UpnpDeviceName = appSettings.GetString("PlayerOutputUpnpName")
                 PluginUrl = appSettings.GetUrl("PlayerOutputPlugin")
                 SoundDeviceNumber = appSettings.GetInteger("PlayerSoundDeviceNumber")
