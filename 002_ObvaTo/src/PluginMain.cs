@@ -189,7 +189,11 @@ namespace ObvaTo
                         mbApiInterface.MB_RegisterCommand(mbApiInterface.MB_GetLocalisation("Sys.msg.ViShThLi", "View: Theater Mode - Show List"), OnViewTheatreList);
                         mbApiInterface.MB_RegisterCommand(mbApiInterface.MB_GetLocalisation("TMP.msg.VASS", "View: Activate Screen Saver"), OnViewWindowedScreenSavers);
 
-                        theatreModeMenuItem.DropDownItems.Add(new ToolStripSeparator());
+                        // The first use of DropDownItems creates the submenu's drop-down. Under Mono a
+                        // drop-down makes its window at once, on the creating thread, and only that
+                        // thread's messages reach it: it is made on the main window's thread, not on
+                        // this notification thread.
+                        Control.FromHandle(mbApiInterface.MB_GetWindowHandle()).Invoke(new Action(() => theatreModeMenuItem.DropDownItems.Add(new ToolStripSeparator())));
                         theatreModeMenuItem.DropDownOpening += theatreModeMenuItem_DropDownOpening;
 #endregion
 

@@ -68,6 +68,10 @@ Namespace Controls
 					recoloredImages.Add(img, img)
 				End If
 				e.Graphics.DrawImage(img, e.ImageRectangle.Location)
+			ElseIf e.Image Is Nothing Then
+				' Mono hands a checked menu item no check image (its own renderer then draws the
+				' glyph): the check glyph is drawn in the box.
+				ControlPaint.DrawMenuGlyph(e.Graphics, e.ImageRectangle, MenuGlyph.Checkmark)
 			Else
 				e.Graphics.DrawImage(e.Image, e.ImageRectangle.Location)
 			End If
