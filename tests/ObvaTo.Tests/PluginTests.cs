@@ -48,6 +48,22 @@ namespace ObvaTo.Tests
         }
 
         [Fact]
+        public void Startup_OnTheNotificationThread_MakesTheViewsSubmenuOnTheWindowsThread()
+        {
+            using (FakeHost host = new FakeHost())
+            {
+                host.Initialise();
+                System.Threading.Thread notificationThread = new System.Threading.Thread(() => host.Plugin.ReceiveNotification(null, Plugin.NotificationType.PluginStartup));
+                notificationThread.Start();
+                // The window's thread runs what the plug-in hands it while the notification waits.
+                while (notificationThread.IsAlive)
+                    Application.DoEvents();
+
+                Assert.False(host.MenuItems["mnuView/submnuLayout/Theater Mode"].DropDown.InvokeRequired);
+            }
+        }
+
+        [Fact]
         public void StartTheaterMode_ShowsTheDefaultViewDrawingThePlayingTrack_AndTogglesOff()
         {
             using (FakeHost host = new FakeHost())
