@@ -156,7 +156,8 @@ Partial Friend Class MusicBeeApplication
 								MusicBeeMain.OpenLibrary(EnvironmentConfiguration.StartupLibraryPath)
 							End If
 							Continue For
-						ElseIf value.StartsWith("/") Then
+						ElseIf value.StartsWith("/") AndAlso Not (IO.File.Exists(value) OrElse IO.Directory.Exists(value)) Then
+							' An unknown switch is skipped; on Linux a full path also starts with "/".
 							Continue For
 						ElseIf value.StartsWith("feed://", StringComparison.Ordinal) Then
 							If SubscriptionManager.Subscribe(New Url(value)) Then

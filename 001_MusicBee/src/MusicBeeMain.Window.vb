@@ -571,6 +571,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
         ' The player plays on this window and brings back the now-playing list.
         Media.PlayManager.Initialise(Handle)
+        ' The drives and devices are read, and their changes listened for, once the window exists.
+        Media.StorageManager.StartListening()
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
         ' Start-up is complete: the command line's files and commands, and those a later copy

@@ -189,6 +189,8 @@ Namespace Media
                 Dim cp As New CreateParams()
                 cp.Style = &H80000000
                 cp.ExStyle = &H80
+                ' An empty title: Mono's X11 window layer can't take a window without one.
+                cp.Caption = String.Empty
                 Me.CreateHandle(cp)
             End Sub
 
