@@ -26,7 +26,6 @@ Public Enum ContentType
     Plugin = 19
     MusicExplorer = 20
     MusicRecommendations = 21
-    Library = 22
     PlaylistDirectory = 23
     DeviceSummary = 24
     PlayQueue = 25
@@ -35,6 +34,8 @@ Public Enum ContentType
     Unknown = None
     ComputerFile = ComputerFiles
     AllFiles = Music
+    ' The library's music view: the file scanner reloads it, and a drag onto it refuses files already in the library.
+    Library = Music
 End Enum
 
 ''' <summary>

@@ -587,6 +587,9 @@ Partial Friend NotInheritable Class MusicBeeMain
         If e.Cancel Then Return
         If WindowState = FormWindowState.Normal Then PanelConfiguration.MainForm.NormalStateBounds = Bounds
         PanelConfiguration.MainForm.WindowState = WindowState
+        ' The program shuts down with its window: the library, the settings and the play list are
+        ' saved. A close the user takes back keeps the window open.
+        If Not MusicBeeApplication.Shutdown.StartShutdown(e.CloseReason) Then e.Cancel = True
     End Sub
 
     Protected Overrides Sub Dispose(disposing As Boolean)
