@@ -84,7 +84,8 @@ Friend Class EnvironmentSettings
         Dim lastSlashPos = startupPath2.LastIndexOf(IO.Path.DirectorySeparatorChar)
 
         ' Drops the file name and its separator, e.g. "C:\Apps\MusicBee.exe" gives "C:\Apps".
-        StartupPath = startupPath2.Substring(0, lastSlashPos)
+        ' Kept in the program's own form of paths (backslashes), as every path it builds on it is.
+        StartupPath = Win32.NativeIO.FromSystemPath(startupPath2.Substring(0, lastSlashPos))
         PortableUrlResolver = New PartialUrlResolver(StartupPath + "\AppData")
         PortableAppDataPath = FolderLocation.BuildPath(StartupPath, "AppData")
 
