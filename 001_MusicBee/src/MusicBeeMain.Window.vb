@@ -571,6 +571,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
         ' The player plays on this window and brings back the now-playing list.
         Media.PlayManager.Initialise(Handle)
+        ' The drives and devices are read, and their changes listened for, once the window exists.
+        Media.StorageManager.StartListening()
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
         ' Start-up is complete: the command line's files and commands, and those a later copy
@@ -585,6 +587,9 @@ Partial Friend NotInheritable Class MusicBeeMain
         If e.Cancel Then Return
         If WindowState = FormWindowState.Normal Then PanelConfiguration.MainForm.NormalStateBounds = Bounds
         PanelConfiguration.MainForm.WindowState = WindowState
+        ' The program shuts down with its window: the library, the settings and the play list are
+        ' saved. A close the user takes back keeps the window open.
+        If Not MusicBeeApplication.Shutdown.StartShutdown(e.CloseReason) Then e.Cancel = True
     End Sub
 
     Protected Overrides Sub Dispose(disposing As Boolean)
