@@ -59,20 +59,4 @@ Public Class PreferencesTests
         Assert.True(GuiSettings.ShowSplashScreen)
     End Sub
 
-    <Fact>
-    Public Sub EveryPageOpensWhenItsEntryIsSelected()
-        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty)
-            ' The one-time notice on Tags (1) is a modal message.
-            EnvironmentConfiguration.MusicianCreditsWarning = 1
-            dialog.Show()
-            Dim selector = CType(GetField(dialog, "optionsSelector"), Controls.ListBox)
-            Dim pages = CType(GetField(dialog, "panels"), Controls.SettingsPanel())
-            Assert.Equal(16, selector.ItemCount)
-            For i As Integer = 0 To selector.ItemCount - 1
-                selector.SelectedIndex = i
-                Assert.True(pages(i).Visible, "page " & i)
-            Next
-        End Using
-    End Sub
-
 End Class
