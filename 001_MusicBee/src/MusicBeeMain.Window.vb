@@ -582,6 +582,13 @@ Partial Friend NotInheritable Class MusicBeeMain
         MusicBeeApplication.Startup.ProcessStartupParameters()
     End Sub
 
+    Protected Overrides Sub OnShown(e As EventArgs)
+        MyBase.OnShown(e)
+        ' The window is on screen: what waits for the display (plug-ins' tree nodes and
+        ' parameterised commands, artist pictures) goes on.
+        MusicBeeApplication.DisplayReady.Set()
+    End Sub
+
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         MyBase.OnFormClosing(e)
         If e.Cancel Then Return

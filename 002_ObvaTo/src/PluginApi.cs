@@ -367,7 +367,7 @@ namespace ObvaTo
         public delegate string Setting_GetFileConvertCommandLineDelegate(int codec, int encodeQuality);
         public delegate int Player_OpenStreamHandleDelegate(string fileUrl, bool useMusicBeeSettings, bool enableDsp, int gainType);
         public delegate bool Player_UpdatePlayStatisticsDelegate(string fileUrl, int updateType, bool disableScrobble);
-        public delegate bool Library_GetArtworkExDelegate(string url, int index, bool retrievePictureData, ref int pictureLocations, ref string pictureUrl, ref byte[] imageData);
+        public delegate bool Library_GetArtworkExDelegate(string url, int index, bool retrievePictureData, ref byte pictureLocations, ref string pictureUrl, ref byte[] imageData);
         public delegate bool Library_SetArtworkExDelegate(string url, int index, byte[] imageData);
         public delegate bool MB_GetVisualiserInformationDelegate(ref string[] visualiserNames, ref string defaultVisualiserName, ref int defaultState, ref int currentState);
         public delegate bool MB_ShowVisualiserDelegate(string visualiserName, int state);
