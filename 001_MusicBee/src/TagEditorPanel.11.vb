@@ -165,7 +165,10 @@ Partial Friend NotInheritable Class TagEditorPanel
     End Sub
 
     Private Sub ResetModifiedStatus(container As Control)
-        For Each child As Control In container.Controls
+        ' A copy of the list: clearing an error can add the error provider's icon to the container.
+        Dim children(container.Controls.Count - 1) As Control
+        container.Controls.CopyTo(children, 0)
+        For Each child As Control In children
             Dim field As Win32Control = TryCast(child, Win32Control)
             If field IsNot Nothing AndAlso field.State = ControlElementState.Modified Then field.State = ControlElementState.Default
             If TypeOf child Is CheckBox AndAlso child.Tag IsNot Nothing Then DirectCast(child, CheckBox).Checked = False
@@ -424,10 +427,11 @@ Partial Friend NotInheritable Class TagEditorPanel
     End Sub
 
     ''' <summary>
-    ''' Shows a value set by code (not typed) in its field and marks the field and its label as
-    ''' changed. The field being typed in keeps its text.
+    ''' Writes an edited value to the working file, shows a value set by code (not typed) in its
+    ''' field and marks the field and its label as changed. The field being typed in keeps its text.
     ''' </summary>
     Private Sub Delegate_UpdateField(label As Control, field As Win32Control, focusedControl As Control, value As String, key As TagCode)
+        workingFile(key) = value
         If field Is Nothing Then Return
         If focusedControl Is Nothing OrElse (focusedControl IsNot field AndAlso Not field.Contains(focusedControl)) Then
             Dim textField As TextBox = TryCast(field, TextBox)

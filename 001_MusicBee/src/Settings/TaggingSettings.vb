@@ -100,6 +100,12 @@ Friend Class TaggingSettings
             FormatDiscNo = appSettings.GetString("TagFormatDiscNo")
             FormatDiscAndTrackNoSeparator = appSettings.GetString("TagFormatDiscAndTrackNoSeparator")
             FormatTrackNo = appSettings.GetString("TagFormatTrackNo")
+            ' With no stored track number format the defaults apply, as in TagSettings.vb.
+            If FormatTrackNo Is Nothing Then
+                FormatDiscNo = "0"
+                FormatDiscAndTrackNoSeparator = "-"
+                FormatTrackNo = "00"
+            End If
 
             ReplaceBitRateWithEncodingQuality = appSettings.GetBoolean("TagReplaceBitRateWithEncodingQuality")
 

@@ -1,0 +1,95 @@
+Imports System.IO
+Imports System.Reflection
+Imports MusicBee.Media
+Imports Xunit
+
+''' <summary>
+''' The tag editor (TagEditorPanel) on a file of a library made in a temporary folder.
+''' </summary>
+Public Class DialogsTests
+
+    Private Shared ReadOnly root As String = Path.Combine(Path.GetTempPath(), "DialogsTests")
+
+    ''' <summary>Reads the supported files of the shipped Configuration.xml, as the start does.</summary>
+    Private Shared Sub LoadSupportedFiles()
+        Using stream As New FileStream(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Configuration.xml"), FileMode.Open, FileAccess.Read)
+            Dim reader As New XmlStreamReader(stream)
+            Do While Not reader.EndOfStream
+                If reader.GetNextElement().Id = "SupportedFiles" Then
+                    Media.File.LoadSupportedCodecs(reader)
+                    Exit Do
+                End If
+            Loop
+        End Using
+    End Sub
+
+    ''' <summary>Writes a second of 16-bit stereo PCM WAV.</summary>
+    Private Shared Function WriteWav(ByVal folder As String, ByVal name As String) As String
+        Const rate As Integer = 8000
+        Directory.CreateDirectory(folder)
+        Dim filePath As String = Path.Combine(folder, name & ".wav")
+        Using writer As New BinaryWriter(IO.File.Create(filePath))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(36 + rate * 4)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            writer.Write(16)
+            writer.Write(CShort(1))
+            writer.Write(CShort(2))
+            writer.Write(rate)
+            writer.Write(rate * 4)
+            writer.Write(CShort(4))
+            writer.Write(CShort(16))
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(rate * 4)
+            For i As Integer = 0 To rate - 1
+                writer.Write(CShort(0))
+                writer.Write(CShort(0))
+            Next
+        End Using
+        Return filePath
+    End Function
+
+    ''' <summary>
+    ''' A title typed into the tag editor's title field and saved (PrepareForSave then Save, as the
+    ''' editor's Save button does) is written to the file's tags and to the library.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTagEditorSavesAnEditedTitleToTheFileAndTheLibrary()
+        LoadSupportedFiles()
+        If Directory.Exists(root) Then Directory.Delete(root, True)
+        Dim musicFolder As String = Path.Combine(root, "music")
+        Dim song As New MediaFile(New Url(WriteWav(musicFolder, "song")))
+        song(TagCode.Title) = "Old title"
+        Media.File.SaveFile(song, Nothing)
+        Library.OpenLibrary(New FolderLocation(Path.Combine(root, "library")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Assert.Equal(1, files.Count)
+
+        Fonts.Initialise()
+        ' The application data folder as installed, with its Equaliser folder.
+        Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Directory.CreateDirectory(Path.Combine(root, "Equaliser"))
+        Using form As New Form()
+            Dim panel As New TagEditorPanel(WindowDock.Floating) With {.Dock = DockStyle.Fill}
+            form.Controls.Add(panel)
+            form.Show()
+            panel.Load(files, True)
+            ' The user types into the title field.
+            Dim titleField = DirectCast(GetType(TagEditorPanel).GetField("titleField", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), MusicBee.Controls.TextBox)
+            titleField.Focus()
+            titleField.SelectAll()
+            titleField.SelectedText = "New title"
+            Assert.True(panel.PrepareForSave())
+            Assert.True(panel.Save(False, False))
+        End Using
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+
+        FileManager.FlushCache()
+        Dim reread As New MediaFile(song.Url)
+        Assert.Equal("New title", reread(TagCode.Title))
+        Library.OpenLibrary(New FolderLocation(Path.Combine(root, "library")))
+        Assert.Equal("New title", FileManager.GetLibraryFiles(MediaCategory.Music, False)(0)(TagCode.Title))
+    End Sub
+End Class
