@@ -6,6 +6,7 @@ Imports Xunit
 ''' <summary>
 ''' The tag editor (TagEditorPanel) on a file of a library made in a temporary folder.
 ''' </summary>
+<Collection("Library")>
 Public Class DialogsTests
 
     Private Shared ReadOnly root As String = Path.Combine(Path.GetTempPath(), "DialogsTests")

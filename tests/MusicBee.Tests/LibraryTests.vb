@@ -7,6 +7,7 @@ Imports Xunit
 ''' written to a file and read back (Media.File with TagLibSharp), and a library created, filled
 ''' from a folder and opened again (Library, FileManager).
 ''' </summary>
+<Collection("Library")>
 Public Class LibraryTests
 
     Private Shared ReadOnly root As String = Path.Combine(Path.GetTempPath(), "LibraryTests")
@@ -151,4 +152,10 @@ Public Class LibraryTests
         Assert.Empty(Library.Settings.FolderMonitor.MonitoredFolders)
     End Sub
 
+End Class
+
+' The library, its settings and the settings file are shared by the whole test process: the tests
+' that open them run one at a time, apart from the rest.
+<CollectionDefinition("Library", DisableParallelization:=True)>
+Public Class LibraryCollection
 End Class

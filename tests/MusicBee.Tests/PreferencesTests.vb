@@ -7,6 +7,7 @@ Imports MusicBee.Settings
 ' Edit > Preferences: SystemConfigurationDialog shows a page per entry; Save has every opened page
 ' write its controls to the settings and raises ApplyChanges, where the host saves the settings
 ' file (UserConfiguration.SaveSettings) that the next start loads.
+<Collection("Library")>
 Public Class PreferencesTests
     Implements IDisposable
 
