@@ -563,10 +563,14 @@ Namespace Media
 
 #Region " Format mappings "
 
+      ''' <summary>
+      ''' Field id and tag code pairs; each entry carries the format's field id as its Value, which
+      ''' the tag inspector and the tag remover read, and as its Name.
+      ''' </summary>
       Private Shared Function BuildMapping(ParamArray pairs As Object()) As List(Of TagValuePair)
         Dim mapping As New List(Of TagValuePair)
         For i As Integer = 0 To pairs.Length - 1 Step 2
-          mapping.Add(New TagValuePair(CStr(pairs(i)), CType(pairs(i + 1), TagCode), Nothing))
+          mapping.Add(New TagValuePair(CStr(pairs(i)), CType(pairs(i + 1), TagCode), CStr(pairs(i))))
         Next
         Return mapping
       End Function
