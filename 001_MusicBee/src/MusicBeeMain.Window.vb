@@ -209,7 +209,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' The main player controls (buttons, progress bar, volume, track text) docked in the window
     ''' as LayoutConfiguration.MainPlayerDock says.
     ''' </summary>
-    Private NotInheritable Class MainPlayerControlsPanel
+    Partial Private NotInheritable Class MainPlayerControlsPanel
         Inherits PlayerControlsPanelBase
 
         Public Sub New(parent As Control)
