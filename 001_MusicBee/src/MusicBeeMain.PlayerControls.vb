@@ -63,7 +63,6 @@ Partial Friend NotInheritable Class MusicBeeMain
             controls(ElementType.SpeakerIcon).SourceImages = speakerIcons(If(Media.Player.VolumeMute, 1, 0))
             If parent.IsHandleCreated OrElse Not Bounds.IsEmpty Then RefitControls()
             SetPanelButtonsState()
-            SetPlayButtonsState()
             RefreshPlayerPanel()
         End Sub
 
@@ -155,7 +154,8 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         ''' <summary>
         ''' Shows each toggle button's image set for the player's state: play or pause, the
-        ''' repeat mode, shuffle (or Auto DJ), the equaliser on or off.
+        ''' repeat mode, shuffle (or Auto DJ), the equaliser on or off; and which of previous,
+        ''' next and stop can be pressed.
         ''' </summary>
         Protected Overrides Sub SetPanelButtonsState()
             Dim themeElements As SkinElement() = CurrentTheme.ControlElements
@@ -164,6 +164,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             SetButtonImageSet(SkinElementType.RepeatButton, CInt(Media.PlayManager.RepeatMode))
             SetButtonImageSet(SkinElementType.ShuffleButton, If(Media.PlayManager.AutoDj.Activated, 2, If(Media.PlayManager.ShuffleEnabled, 1, 0)))
             SetButtonImageSet(SkinElementType.EqualiserButton, If(Settings.PlayerSettings.Dsp.EqualiserEnabled, 1, 0))
+            ' A new play state can come with another track: previous, next and stop follow it.
+            SetPlayButtonsState()
             parent.Invalidate(Bounds)
         End Sub
 
