@@ -79,6 +79,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                     controls(elementOfSkinElement(id)).Bounds = CurrentTheme.ControlElements(id).Bounds
                 Next
                 controls(ElementType.Background).Bounds = Bounds
+                ' The track text runs up to the first element shown to its right (the rating,
+                ' the speaker), as far from it as from the track position.
+                Dim text As VirtualPanelControl = controls(ElementType.PlayingTrackText)
+                For Each control As VirtualPanelControl In controls
+                    If control.Visible AndAlso control IsNot text AndAlso control.Id <> ElementType.Background AndAlso control.Id <> ElementType.ProgressBar AndAlso control.Left > text.Left AndAlso control.Left < text.Bounds.Right Then
+                        text.Bounds.Width = Math.Max(0, control.Left - Display.DpiScaledPx(20) - text.Left)
+                    End If
+                Next
             End If
             MyBase.RefitControls()
         End Sub
