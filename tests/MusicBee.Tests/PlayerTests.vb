@@ -197,6 +197,39 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The main window's player controls, built as the window builds them, lay out the play button
+    ''' from the theme's player elements: a click on it plays the list, and a second one pauses.
+    ''' </summary>
+    <Fact>
+    Public Sub PlayerControlsPlayButtonPlaysAndPauses()
+        Dim file As MediaFile = Player.GetFileInformation(WriteWav("controls", 3000))
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.SetPlaylist(New MediaFile() {file}, 0, New ContentLocation(ContentType.Music))
+        Fonts.Initialise()
+        Using host As New Control With {.Size = New Size(900, 64)}
+            Dim panelType As Type = GetType(MusicBeeMain).GetNestedType("MainPlayerControlsPanel", Reflection.BindingFlags.NonPublic)
+            Dim panel = DirectCast(Activator.CreateInstance(panelType, host), PlayerControlsPanelBase)
+            panel.SetBounds(host.ClientRectangle)
+            panel.Initialise()
+            Dim elements = DirectCast(GetType(VirtualPanel).GetField("controls", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(panel), VirtualPanelControl())
+            ' Element 2 is the play/pause button.
+            Dim button As Rectangle = elements(2).Bounds
+            Assert.True(elements(2).Visible AndAlso button.Width > 0 AndAlso host.ClientRectangle.Contains(button))
+            Dim click As New MouseEventArgs(MouseButtons.Left, 1, button.X + button.Width \ 2, button.Y + button.Height \ 2, 0)
+            panel.OnMouseDown(click)
+            panel.OnMouseUp(click)
+            Thread.Sleep(500)
+            Assert.Equal(PlayState.Playing, Player.PlayState)
+            panel.OnMouseDown(click)
+            panel.OnMouseUp(click)
+            Assert.Equal(PlayState.Paused, Player.PlayState)
+            panel.Dispose()
+        End Using
+        PlayManager.Stop(0)
+    End Sub
+
 End Class
 
 ''' <summary>The player and its settings are shared by the whole process: its tests run on their own.</summary>
