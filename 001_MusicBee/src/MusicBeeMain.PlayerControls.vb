@@ -50,7 +50,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Case ElementType.TrackLove
                         control.Visible = PanelConfiguration.MainPlayer.ShowLoveRating
                     Case ElementType.Visualiser
-                        control.Visible = PanelConfiguration.MainPlayer.ShowVisualiser
+                        control.Visible = IsSpectrumShown()
                     Case ElementType.WaveBar
                         control.Visible = False
                     Case Else
@@ -141,7 +141,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Case Else : Return Bounds.Bottom - 1
                     End Select
                 Case SkinElementType.Spectrum
-                    replaced = Not PanelConfiguration.MainPlayer.ShowVisualiser : replacement = CurrentTheme.SpectrumReplacement
+                    replaced = Not IsSpectrumShown() : replacement = CurrentTheme.SpectrumReplacement
                 Case SkinElementType.TrackLove
                     replaced = Not PanelConfiguration.MainPlayer.ShowLoveRating : replacement = CurrentTheme.TrackLoveReplacement
                 Case SkinElementType.TrackRating
@@ -158,6 +158,15 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Case SkinElementAnchor.Right : Return element.Right
                 Case Else : Return element.Bottom
             End Select
+        End Function
+
+        ''' <summary>
+        ''' The spectrum shows when the settings ask for it and the theme gives it a place (an
+        ''' image); the standard layout gives it none and puts the replacement rule in its place.
+        ''' </summary>
+        Private Shared Function IsSpectrumShown() As Boolean
+            Dim spectrum As SkinElement = CurrentTheme.ControlElements(SkinElementType.Spectrum)
+            Return PanelConfiguration.MainPlayer.ShowVisualiser AndAlso spectrum IsNot Nothing AndAlso spectrum.Images(SkinElementState.Default) IsNot Nothing
         End Function
 
         ''' <summary>
