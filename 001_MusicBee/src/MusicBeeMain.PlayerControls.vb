@@ -27,7 +27,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Dim themeElements As SkinElement() = CurrentTheme.ControlElements
             controls(ElementType.Background).FillBrush = New TextureBrush(themeElements(SkinElementType.Panel).Images(SkinElementState.Default))
             ' The background lies under every element: it takes no clicks.
-            controls(ElementType.Background).Decoration = True
+            controls(ElementType.Background).Enabled = False
             Dim bar As SkinElement = themeElements(SkinElementType.ProgressBar)
             ' The progress bar's image sets are its body, its played part and its button.
             controls(ElementType.ProgressBar).FillBrush = New TextureBrush(bar.Images(0)(0))

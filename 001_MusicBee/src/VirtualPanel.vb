@@ -93,7 +93,7 @@ Friend MustInherit Class VirtualPanel
                 Dim index As Integer = 0
                 If Not control.Enabled Then
                     index = images.Length - 1
-                ElseIf control Is mouseOverControl AndAlso images.Length > 1 Then
+                ElseIf control Is mouseOverControl AndAlso images.Length > 1 AndAlso Not control.Decoration Then
                     index = 1
                 End If
                 If images(index) IsNot Nothing Then e.Graphics.DrawImage(images(index), control.Bounds)
@@ -106,11 +106,11 @@ Friend MustInherit Class VirtualPanel
     End Sub
 
     ''' <summary>
-    ''' The element under the point that takes the mouse: visible, enabled and no decoration.
+    ''' The element under the point that takes the mouse: visible and enabled.
     ''' </summary>
     Protected Function GetControlAt(ByVal location As Point) As VirtualPanelControl
         For Each control As VirtualPanelControl In controls
-            If control.Visible AndAlso control.Enabled AndAlso Not control.Decoration AndAlso control.Bounds.Contains(location) Then Return control
+            If control.Visible AndAlso control.Enabled AndAlso control.Bounds.Contains(location) Then Return control
         Next
         Return Nothing
     End Function
@@ -173,7 +173,8 @@ Friend Class VirtualPanelControl
     Public Visible As Boolean = True
     Public Enabled As Boolean = True
     ''' <summary>
-    ''' A decoration is painted but takes no mouse input.
+    ''' A decoration draws its own hover state (a slider's button): the panel shows no hover
+    ''' image for it.
     ''' </summary>
     Public Decoration As Boolean = False
     Public FillBrush As Brush
