@@ -38,9 +38,14 @@ Friend NotInheritable Partial Class ImagingHelper
         Return Encode(image, format)
     End Function
 
+    ''' <summary>
+    ''' Writes data to a file, creating its folder; no data gives an empty file (the artwork cache
+    ''' keeps one for a track without a picture).
+    ''' </summary>
     Public Shared Sub Save(data As BufferedData, path As String)
+        Win32.NativeIO.Directory.Create(New Url(path).FolderPath, True)
         Using stream As New IO.FileStream(path, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
-            stream.Write(data.Value, 0, data.Length)
+            If Not data.IsNothing Then stream.Write(data.Value, 0, data.Length)
         End Using
     End Sub
 
@@ -94,9 +99,10 @@ Friend NotInheritable Partial Class ImagingHelper
 
     ''' <summary>
     ''' Picture data re-encoded in format, scaled down to fit within maxSize unless maxSize is
-    ''' empty.
+    ''' empty; no data gives no data.
     ''' </summary>
     Public Shared Function GetImageData(data As BufferedData, format As ImageFormat, maxSize As Size) As BufferedData
+        If data.IsNothing Then Return Nothing
         Using img As Bitmap = GetBitmap(data)
             Return GetImageData(img, format, maxSize)
         End Using

@@ -181,7 +181,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         If clipRect.IsEmpty Then picture.DrawImage(g, bounds.Location) Else picture.DrawImage(g, bounds.Location, clipRect)
                     End If
                     If headerFiles(i).File IsNot Nothing AndAlso Not Settings.Layout.OverlayTextOnPicture Then
-                        DrawAlbumText(g, headerFiles(i), New Point(bounds.X, bounds.Y + If(Settings.Layout.FitPicturesToPanel, pictureSizePx, pictureSizePx + textGapY)), False)
+                        DrawAlbumText(g, headerFiles(i), bounds.Location, False)
                     End If
                     If selectedIndexLookup.Contains(i) Then DrawPictureSelectedFrame(g, i, True, panelFocused, clipRect)
                 Next

@@ -862,7 +862,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             currentTab.ParentContentLocation = contentLocation
         End If
         currentTab.ContentLocation = contentLocation
-        If view.Layout <> Nothing OrElse view.CustomViewName IsNot Nothing Then
+        ' A drill-down always brings its view (Layout 0 is the track details layout).
+        If isDrillDown OrElse view.Layout <> Nothing OrElse view.CustomViewName IsNot Nothing Then
             currentTab.ContentView = view
         ElseIf Not isDrillDown Then
             currentTab.ContentView = LayoutConfiguration.DefaultView(CInt(contentLocation.Type))

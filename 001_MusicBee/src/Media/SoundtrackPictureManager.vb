@@ -206,6 +206,8 @@ Namespace Media
 					Win32.NativeIO.Directory.Create(ResourceCacheManager.rootPath, True)
 				End If
 			End If
+			' The album covers cache is listed before its first picture is saved.
+			Win32.NativeIO.Directory.Create(ResourceCacheManager.AlbumCoversCachePath, True)
 		End Sub
 
 		Public Shared ReadOnly Property CacheRootFolder As FolderLocation
