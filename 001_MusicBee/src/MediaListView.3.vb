@@ -51,8 +51,7 @@ Partial Friend Class MediaListView
                         If Not Integer.TryParse(file(TagCode.Rank), rank) Then Return String.Empty
                         Return rank.ToString()
 
-                    Case TagCode.FileSize, TagCode.FileDuration, TagCode.FilePlayCount, TagCode.FileSkipCount, TagCode.FileLastPlayed, TagCode.LastSkipped, TagCode.FileDateAdded, TagCode.PlayCountPerDay, _
-                         TagCode.SkipCountPerDay, TagCode.Playlists, TagCode.LastSynced, TagCode.RemoteLastPlayed, TagCode.RemotePlayedCount, TagCode.RemoteSkippedCount, TagCode.RemoteRank
+                    Case TagCode.Virtual1 To TagCode.Virtual5, TagCode.Virtual6 To TagCode.Virtual9, TagCode.Virtual10 To TagCode.Virtual16, TagCode.Virtual17 To TagCode.Virtual25
                         ' These values are resolved together with the file's original source
                         ' position.
                         Return file.VirtualTags(field, backingFileList(rowIndex).SourceIndex)

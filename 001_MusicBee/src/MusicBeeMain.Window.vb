@@ -412,8 +412,12 @@ Partial Friend NotInheritable Class MusicBeeMain
         headerBar.Font = Fonts.Default
         headerBar.Visible = Not PanelConfiguration.MainForm.HideHeaderBar
         searchBox.Alignment = ToolStripItemAlignment.Right
-        searchBox.Width = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, CInt(180 * Display.DpiScale))
+        Dim searchWidth As Integer = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, CInt(180 * Display.DpiScale))
+        searchBox.Width = searchWidth
+        ' Mono sizes a tool strip text box to its text box's preferred width, which is 0 there.
+        searchBox.TextBox.MinimumSize = New Size(searchWidth, 0)
         AddHandler searchBox.KeyDown, AddressOf searchBox_KeyDown
+        AddHandler searchBox.TextChanged, AddressOf searchBox_TextChanged
         headerBar.Items.Add(searchBox)
         fullscreenCloseButton.Text = Localisation.CloseValue
         fullscreenCloseButton.Visible = False
@@ -781,6 +785,16 @@ Partial Friend NotInheritable Class MusicBeeMain
             e.SuppressKeyPress = True
             ApplySearch()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Typing narrows the shown track list through its own text filter; emptying the box also
+    ''' drops a search applied with Enter.
+    ''' </summary>
+    Private Sub searchBox_TextChanged(sender As Object, e As EventArgs)
+        Dim list As MediaListView = TryCast(currentTab.MainPanel, MediaListView)
+        If list IsNot Nothing Then list.ApplyTextSearchFilter(searchBox.Text.Trim())
+        If searchBox.TextLength = 0 AndAlso currentTab.CustomSearchFilter IsNot Nothing Then ApplySearch()
     End Sub
 
     ''' <summary>
