@@ -56,4 +56,25 @@ Public Class ViewsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The Time column shows each track's length as m:ss (a plain field, not a virtual tag).
+    ''' </summary>
+    <Fact>
+    Public Sub TimeColumnShowsTheTrackLength()
+        Fonts.Initialise()
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.TrackDetail,
+                .Fields = {Fields.GetValue(TagCode.Title), Fields.GetValue(TagCode.FileDuration)},
+                .SortColumns = New ColumnSortOrder() {}}
+            list.UpdateConfiguration()
+            Dim track As MediaFile = NewTrack("Nina Simone", "Feeling Good")
+            track.Duration = New Duration(65000)
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(New List(Of MediaFile) From {track}, False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            Assert.Equal("1:05", New Controls.ListView.ListViewSubItem(list, 0, 1).Text)
+        End Using
+    End Sub
+
 End Class
