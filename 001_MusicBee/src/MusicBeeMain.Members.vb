@@ -585,14 +585,21 @@ Partial Friend NotInheritable Class MusicBeeMain
             n += 1
             url = FileLocation.BuildUrl(rootFolder, name & " (" & n & ")" & extension)
         End While
-        ' Created with its file, so the library lists it at once.
-        Dim playlist As New PlaylistInfo(url, True, format)
+        ' Created with its file, so the library lists it at once. An auto-playlist is created with
+        ' its rules (the music library, no conditions) and opens in the rules editor.
+        Dim playlist As PlaylistInfo
+        If format = PlaylistFormat.Smart Then
+            playlist = New SmartPlaylist(rootFolder, url.FilenameWithoutExtension)
+        Else
+            playlist = New PlaylistInfo(url, True, format)
+        End If
         If files IsNot Nothing AndAlso files.Count > 0 Then
             playlist.AddFiles(files)
             playlist.Save()
         End If
         UpdateNavigatorPlaylists()
         If show Then LoadCurrentTab(playlist.ContentLocation, False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
+        If show AndAlso format = PlaylistFormat.Smart Then EditSelectedPlaylist()
         Return playlist
     End Function
 
@@ -620,6 +627,18 @@ Partial Friend NotInheritable Class MusicBeeMain
         If currentTab.ContentLocation.Type <> ContentType.Playlist Then Return
         Dim playlist As PlaylistInfo = Library.Playlists.GetPlaylist(currentTab.ContentLocation.Url)
         If playlist Is Nothing Then Return
+        ' An auto-playlist is edited by its rules; on OK it is saved (and renamed) and shown again.
+        Dim autoPlaylist As SmartPlaylist = TryCast(playlist, SmartPlaylist)
+        If autoPlaylist IsNot Nothing Then
+            Using editor As New SmartPlaylistEditor(MusicBeeApplication.DefaultWindowLocation)
+                editor.Load(autoPlaylist)
+                If editor.ShowDialog(mainWindow) = DialogResult.OK Then
+                    UpdateNavigatorPlaylists()
+                    LoadCurrentTab(autoPlaylist.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
+                End If
+            End Using
+            Return
+        End If
         Using editor As New PlaylistEditor(MusicBeeApplication.DefaultWindowLocation)
             editor.Load(playlist, currentTab.ContentView, currentTab.ContentLocation.Type)
             If editor.ShowDialog(mainWindow) = DialogResult.OK Then

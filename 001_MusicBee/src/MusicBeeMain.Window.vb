@@ -754,7 +754,16 @@ Partial Friend NotInheritable Class MusicBeeMain
                 End Using
             Case ApplicationCommand.DeviceSafelyRemove
                 If currentTab.ContentLocation.DeviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(currentTab.ContentLocation.DeviceId).Eject()
-            Case ApplicationCommand.GeneralGotoSearch, ApplicationCommand.EditCustomSearch
+            Case ApplicationCommand.EditCustomSearch
+                ' The rules editor in its custom-search form edits the tab's search conditions;
+                ' on OK they filter the list (Reset puts back the conditions it opened with).
+                Dim searchQuery As Query = If(currentTab.CustomSearchFilter Is Nothing, New Query(), currentTab.CustomSearchFilter.Clone())
+                Using editor As New SmartPlaylistEditor(MusicBeeApplication.DefaultWindowLocation)
+                    editor.Load(searchQuery, Localisation.GetTranslation("Main.menu.CuSe", "Custom Search").TrimEnd("."c), Localisation.GetTranslation("Main.menu.Search", "Search"), True)
+                    editor.ShowResetButton()
+                    If editor.ShowDialog(Me) = DialogResult.OK Then InvokeCommand(ApplicationCommand.GeneralSetFilter, If(searchQuery.Conditions.Length = 0, Nothing, searchQuery))
+                End Using
+            Case ApplicationCommand.GeneralGotoSearch
                 headerBar.Visible = True
                 searchBox.Focus()
                 searchBox.SelectAll()

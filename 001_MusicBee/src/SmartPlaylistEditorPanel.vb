@@ -296,7 +296,8 @@ Friend NotInheritable Class SmartPlaylistEditorPanel
         End If
         ApplyTo(query)
         If playlist IsNot Nothing Then
-            If playlist.Name <> nameField.Text.Trim() Then playlist.Name = nameField.Text.Trim()
+            ' A new name moves the playlist's file (Rename), so no copy stays under the old name.
+            If playlist.Name <> nameField.Text.Trim() Then playlist.Rename(nameField.Text.Trim())
             playlist.Query = query
             playlist.Save()
             RaiseEvent RefreshPlaylist(Me, EventArgs.Empty)

@@ -93,4 +93,74 @@ Public Class DialogsTests
         Library.OpenLibrary(New FolderLocation(Path.Combine(root, "library")))
         Assert.Equal("New title", FileManager.GetLibraryFiles(MediaCategory.Music, False)(0)(TagCode.Title))
     End Sub
+
+    ''' <summary>A library of one tagged WAV per artist, the title being the artist's first word.</summary>
+    Private Shared Sub OpenLibraryOf(ParamArray artists As String())
+        LoadSupportedFiles()
+        If Directory.Exists(root) Then Directory.Delete(root, True)
+        Dim musicFolder As String = Path.Combine(root, "music")
+        For Each artist As String In artists
+            Dim song As New MediaFile(New Url(WriteWav(musicFolder, artist)))
+            song(TagCode.Artist) = artist
+            song(TagCode.Title) = artist.Split(" "c)(0)
+            Media.File.SaveFile(song, Nothing)
+        Next
+        Library.OpenLibrary(New FolderLocation(Path.Combine(root, "library")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+    End Sub
+
+    Private Shared Function PanelField(Of T)(panel As SmartPlaylistEditorPanel, name As String) As T
+        Return DirectCast(GetType(SmartPlaylistEditorPanel).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), T)
+    End Function
+
+    ''' <summary>
+    ''' Types value into the first rule (Artist Is, as a new rule starts) of the editor's panel and
+    ''' clicks its action button (Save or Search).
+    ''' </summary>
+    Private Shared Sub SetFirstRuleAndClickAction(editor As SmartPlaylistEditor, value As String, name As String)
+        editor.Show()
+        Dim panel As SmartPlaylistEditorPanel = editor.Controls.OfType(Of SmartPlaylistEditorPanel)().Single()
+        If name IsNot Nothing Then PanelField(Of MusicBee.Controls.TextBox)(panel, "nameField").Text = name
+        Dim row As Object = PanelField(Of IList)(panel, "rows")(0)
+        DirectCast(row.GetType().GetField("Value1").GetValue(row), MusicBee.Controls.TextBox).Text = value
+        PanelField(Of MusicBee.Controls.Button)(panel, "actionButton").PerformClick()
+        Assert.Equal(DialogResult.OK, editor.DialogResult)
+    End Sub
+
+    ''' <summary>
+    ''' New Auto-Playlist creates an auto-playlist; named and given a rule in its rules editor and
+    ''' saved, it is the library's file of that name (none stays under the first name) and selects
+    ''' the library tracks that match the rule.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewAutoPlaylistSavedFromItsRulesEditorSelectsTheMatchingTracks()
+        OpenLibraryOf("Alpha Band", "Beta Trio")
+        Fonts.Initialise()
+        Dim playlist As SmartPlaylist = Assert.IsType(Of SmartPlaylist)(MusicBeeMain.CreateNewPlaylist(PlaylistFormat.Smart, Nothing, Nothing, False))
+        Dim firstUrl As Url = playlist.Url
+        Using editor As New SmartPlaylistEditor(Point.Empty)
+            editor.Load(playlist)
+            SetFirstRuleAndClickAction(editor, "Beta Trio", "Jazz Mix")
+        End Using
+        Assert.False(IO.File.Exists(firstUrl))
+        Dim saved As New SmartPlaylist(FileLocation.BuildUrl(Library.Playlists.RootFolderPath, "Jazz Mix.xautopf"))
+        Assert.Equal({"Beta"}, saved.GetFiles().Select(Function(file) file(TagCode.Title)))
+    End Sub
+
+    ''' <summary>
+    ''' The custom search's editor (the rules editor on a query) writes the rule into the query
+    ''' when Search is clicked; as the list's filter it keeps the matching files.
+    ''' </summary>
+    <Fact>
+    Public Sub TheCustomSearchEditorsRuleFiltersTheFiles()
+        OpenLibraryOf("Alpha Band", "Beta Trio")
+        Fonts.Initialise()
+        Dim searchQuery As New Query()
+        Using editor As New SmartPlaylistEditor(Point.Empty)
+            editor.Load(searchQuery, "Custom Search", "Search", True)
+            SetFirstRuleAndClickAction(editor, "Alpha Band", Nothing)
+        End Using
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Assert.Equal({"Alpha"}, FileManager.GetFiles(searchQuery, files).Select(Function(file) file(TagCode.Title)))
+    End Sub
 End Class

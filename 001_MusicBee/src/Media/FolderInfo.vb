@@ -48,7 +48,7 @@ Namespace Media
       End Get
     End Property
 
-    Public ReadOnly Property FolderPath As FolderLocation
+    Public Overridable ReadOnly Property FolderPath As FolderLocation
       Get
         Return New FolderLocation(ContentLocation.Url)
       End Get

@@ -154,6 +154,16 @@ Friend Class PlaylistInfo
     End Function
 
     ''' <summary>
+    ''' A playlist's folder is the folder its file is in (where Rename, relative entries and
+    ''' device copies look), not the file's own location.
+    ''' </summary>
+    Public Overrides ReadOnly Property FolderPath As FolderLocation
+        Get
+            Return ContentLocation.Url.FolderPath
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Playlists on removable devices are labelled with the device path.
     ''' </summary>
     Public Overrides ReadOnly Property PathLabel() As String
