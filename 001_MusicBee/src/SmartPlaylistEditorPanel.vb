@@ -20,6 +20,8 @@ Friend NotInheritable Class SmartPlaylistEditorPanel
         Public ReadOnly Value1 As New TextBox()
         Public ReadOnly Value2 As New TextBox()
         Public ReadOnly RemoveButton As New Button() With {.Text = "-"}
+        ''' <summary>The field of each item of FieldSelector.</summary>
+        Public ReadOnly Codes As New List(Of TagCode)(fieldCodes)
         ''' <summary>A nested query of the condition, kept as it was.</summary>
         Public Nest As Query
         Public NestType As QueryNestType
@@ -62,12 +64,10 @@ Friend NotInheritable Class SmartPlaylistEditorPanel
     Shared Sub New()
         Dim codes As New List(Of TagCode)
         Dim names As New List(Of Object)
-        For Each code As TagCode In [Enum].GetValues(GetType(TagCode))
-            If code = TagCode.None OrElse codes.Contains(code) Then Continue For
-            Dim name As String = EnumHelper.GetDescription(code)
-            If name.Length = 0 Then Continue For
-            codes.Add(code)
-            names.Add(name)
+        ' The fields a filter condition can test.
+        For Each field As Field In Fields.GetValues(FieldOperations.FilterSearch)
+            codes.Add(field.Code)
+            names.Add(field.DisplayTitle)
         Next
         fieldCodes = codes.ToArray()
         fieldNames = names.ToArray()
@@ -214,7 +214,12 @@ Friend NotInheritable Class SmartPlaylistEditorPanel
             row.ComparisonSelector.AddItem(EnumHelper.GetDescription(comparison))
         Next
         If condition IsNot Nothing Then
-            row.FieldSelector.SelectedIndex = Array.IndexOf(fieldCodes, condition.Field)
+            ' A condition on a field not offered (any text, ...) keeps its field as one more item.
+            If Not row.Codes.Contains(condition.Field) Then
+                row.Codes.Add(condition.Field)
+                row.FieldSelector.AddItem(EnumHelper.GetDescription(condition.Field))
+            End If
+            row.FieldSelector.SelectedIndex = row.Codes.IndexOf(condition.Field)
             row.ComparisonSelector.SelectedIndex = Math.Max(0, Array.IndexOf(comparisonTypes, condition.ComparisonType))
             row.Value1.Text = If(condition.CompareTo1, If(condition.CompareToList Is Nothing, "", String.Join("; ", condition.CompareToList)))
             row.Value2.Text = If(condition.CompareTo2, "")
@@ -267,7 +272,7 @@ Friend NotInheritable Class SmartPlaylistEditorPanel
         target.ClearConditions()
         For Each row As ConditionRow In rows
             If row.FieldSelector.SelectedIndex < 0 Then Continue For
-            Dim field As TagCode = fieldCodes(row.FieldSelector.SelectedIndex)
+            Dim field As TagCode = row.Codes(row.FieldSelector.SelectedIndex)
             Dim comparison As QueryComparisonType = comparisonTypes(Math.Max(0, row.ComparisonSelector.SelectedIndex))
             Dim condition As QueryCondition
             Select Case comparison
