@@ -412,8 +412,12 @@ Partial Friend NotInheritable Class MusicBeeMain
         headerBar.Font = Fonts.Default
         headerBar.Visible = Not PanelConfiguration.MainForm.HideHeaderBar
         searchBox.Alignment = ToolStripItemAlignment.Right
-        searchBox.Width = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, CInt(180 * Display.DpiScale))
+        Dim searchWidth As Integer = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, CInt(180 * Display.DpiScale))
+        searchBox.Width = searchWidth
+        ' Mono sizes a tool strip text box to its text box's preferred width, which is 0 there.
+        searchBox.TextBox.MinimumSize = New Size(searchWidth, 0)
         AddHandler searchBox.KeyDown, AddressOf searchBox_KeyDown
+        AddHandler searchBox.TextChanged, AddressOf searchBox_TextChanged
         headerBar.Items.Add(searchBox)
         fullscreenCloseButton.Text = Localisation.CloseValue
         fullscreenCloseButton.Visible = False
@@ -754,7 +758,16 @@ Partial Friend NotInheritable Class MusicBeeMain
                 End Using
             Case ApplicationCommand.DeviceSafelyRemove
                 If currentTab.ContentLocation.DeviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(currentTab.ContentLocation.DeviceId).Eject()
-            Case ApplicationCommand.GeneralGotoSearch, ApplicationCommand.EditCustomSearch
+            Case ApplicationCommand.EditCustomSearch
+                ' The rules editor in its custom-search form edits the tab's search conditions;
+                ' on OK they filter the list (Reset puts back the conditions it opened with).
+                Dim searchQuery As Query = If(currentTab.CustomSearchFilter Is Nothing, New Query(), currentTab.CustomSearchFilter.Clone())
+                Using editor As New SmartPlaylistEditor(MusicBeeApplication.DefaultWindowLocation)
+                    editor.Load(searchQuery, Localisation.GetTranslation("Main.menu.CuSe", "Custom Search").TrimEnd("."c), Localisation.GetTranslation("Main.menu.Search", "Search"), True)
+                    editor.ShowResetButton()
+                    If editor.ShowDialog(Me) = DialogResult.OK Then InvokeCommand(ApplicationCommand.GeneralSetFilter, If(searchQuery.Conditions.Length = 0, Nothing, searchQuery))
+                End Using
+            Case ApplicationCommand.GeneralGotoSearch
                 headerBar.Visible = True
                 searchBox.Focus()
                 searchBox.SelectAll()
@@ -781,6 +794,16 @@ Partial Friend NotInheritable Class MusicBeeMain
             e.SuppressKeyPress = True
             ApplySearch()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Typing narrows the shown track list through its own text filter; emptying the box also
+    ''' drops a search applied with Enter.
+    ''' </summary>
+    Private Sub searchBox_TextChanged(sender As Object, e As EventArgs)
+        Dim list As MediaListView = TryCast(currentTab.MainPanel, MediaListView)
+        If list IsNot Nothing Then list.ApplyTextSearchFilter(searchBox.Text.Trim())
+        If searchBox.TextLength = 0 AndAlso currentTab.CustomSearchFilter IsNot Nothing Then ApplySearch()
     End Sub
 
     ''' <summary>
@@ -862,7 +885,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             currentTab.ParentContentLocation = contentLocation
         End If
         currentTab.ContentLocation = contentLocation
-        If view.Layout <> Nothing OrElse view.CustomViewName IsNot Nothing Then
+        ' A drill-down always brings its view (Layout 0 is the track details layout).
+        If isDrillDown OrElse view.Layout <> Nothing OrElse view.CustomViewName IsNot Nothing Then
             currentTab.ContentView = view
         ElseIf Not isDrillDown Then
             currentTab.ContentView = LayoutConfiguration.DefaultView(CInt(contentLocation.Type))
@@ -930,6 +954,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         ' Every file of the sorted source becomes a row; ShowPanel then shows the rows built.
         panel.BuildPanel(Nothing, -1)
         If showPanel Then panel.ShowPanel(If(state Is Nothing OrElse state.PanelState Is Nothing, New PanelState(0, 0, False, New Integer() {}, New MediaFile() {}), state.PanelState))
+        ' The text in the search box keeps narrowing the shown track list when it is loaded again.
+        If showPanel AndAlso tab Is currentTab AndAlso mainWindow.searchBox.TextLength > 0 AndAlso TypeOf tab.MainPanel Is MediaListView Then DirectCast(tab.MainPanel, MediaListView).ApplyTextSearchFilter(mainWindow.searchBox.Text.Trim())
         If focusPanel Then tab.MainPanel.Focus()
         SetStatusSummaryText(StringHelper.GetCountPrompt(ItemType.File, tab.SourceFiles.Length))
     End Sub
