@@ -122,6 +122,9 @@ Namespace Media
                 If pendingIndex <> -1 AndAlso pendingIndex < files.Count AndAlso file IsNot Nothing AndAlso files(pendingIndex).Url = file.Url Then MoveTo(pendingIndex)
                 pendingIndex = -1
             End SyncLock
+            ' A new current track is ready: the views that show it and the previous and next
+            ' buttons follow it.
+            RaiseEvent Ready()
             RaiseEvent PlayStarted(file)
             If Not SuspendPlayCounters Then Scrobbling.NotifyNowPlaying(file)
             Notification.ShowPopup(file, False)
