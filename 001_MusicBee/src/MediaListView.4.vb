@@ -401,7 +401,7 @@ Partial Friend Class MediaListView
 
             ' The image handler is set before the Nothing check, so a row without a file still
             ' gets a handler.
-            picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) DrawArtwork(g, Media.AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small))))
+            picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) DrawArtwork(g, Media.AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small), picture.Image.Size)))
             ' True when there is no file, or when the synchronous load reports success.
             ' Otherwise False.
             If file Is Nothing Then
@@ -447,7 +447,7 @@ Partial Friend Class MediaListView
             ' With no picture object the artwork is only written to the thumbnail cache at the
             ' chosen size, and nothing is drawn.
             If picture IsNot Nothing Then
-                picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) DrawArtwork(g, Media.AlbumArtworkManager.ThumbCache.GetPicture(file, artworkSize))))
+                picture.Image.SetImage(New Win32.BitmapGraphicHandler(Sub(g As Graphics) DrawArtwork(g, Media.AlbumArtworkManager.ThumbCache.GetPicture(file, artworkSize), artSize)))
             Else
                 Media.AlbumArtworkManager.ThumbCache.SavePicture(file, artworkSize)
             End If
@@ -455,11 +455,34 @@ Partial Friend Class MediaListView
         End Function
 
         ''' <summary>
-        ''' Paints the artwork from the cache into a cached picture, at its top left corner; a
-        ''' file without artwork leaves the picture empty.
+        ''' Paints the artwork from the cache into a cached picture, at its top left corner and
+        ''' scaled to fit within size; a file without artwork gets the unknown album picture.
         ''' </summary>
-        Private Shared Sub DrawArtwork(ByVal g As Graphics, ByVal artwork As Bitmap)
-            If artwork IsNot Nothing Then g.DrawImage(artwork, 0, 0, artwork.Width, artwork.Height)
+        Private Sub DrawArtwork(ByVal g As Graphics, ByVal artwork As Bitmap, ByVal size As Size)
+            If artwork Is Nothing Then
+                ImageGenerator.DrawUnknownAlbumThumbIcon(g, New Rectangle(Point.Empty, size), Me.RowColors.Default)
+            Else
+                Dim scale As Double = Math.Min(size.Width / artwork.Width, size.Height / artwork.Height)
+                g.DrawImage(artwork, 0, 0, CInt(artwork.Width * scale), CInt(artwork.Height * scale))
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' In the small album layout an album's header rows show no cells: each draws its strip of
+        ''' the album's picture and of the picture fields beside it.
+        ''' </summary>
+        Protected Overrides Sub OnDrawItem(ByVal g As Graphics, ByVal rowIndex As Integer, ByVal columnsBounds As Rectangle, ByVal columnStartIndex As Integer, ByVal columnEndIndex As Integer, ByVal fillBrush As SolidBrush, ByVal state As ControlElementState, ByVal rightPaddingBounds As Rectangle)
+            If Me.Settings.ListType <> MediaListType.SmallAlbumAndTracks OrElse Me.backingRowList Is Nothing OrElse rowIndex >= Me.backingRowList.Length OrElse Me.backingRowList(rowIndex).RowType <> RowType.Header1 Then
+                MyBase.OnDrawItem(g, rowIndex, columnsBounds, columnStartIndex, columnEndIndex, fillBrush, state, rightPaddingBounds)
+                Return
+            End If
+            Dim rowBounds As New Rectangle(0, columnsBounds.Y, MyBase.ClientSize.Width, columnsBounds.Height)
+            Me.RowColors(state).FillRectangle(g, rowBounds)
+            Me.OnDrawItemPicture(g, rowIndex, rowIndex, True)
+            Dim clip As Region = g.Clip
+            g.SetClip(rowBounds, Drawing2D.CombineMode.Intersect)
+            Me.DrawPictureText(g, Me.RowColors(state), Me.backingFileList(rowIndex).File, Me.artworkColumnsSize, Me.PictureLocation(Me.backingRowList(rowIndex).PictureTopRowIndex))
+            g.Clip = clip
         End Sub
 
         ''' <summary>

@@ -77,4 +77,53 @@ Public Class ViewsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' In the album and tracks layout an album's header rows show its picture (for an album
+    ''' without artwork the unknown album picture) with the album's name beside it.
+    ''' </summary>
+    <Fact>
+    Public Sub AlbumHeaderShowsItsPictureAndName()
+        Fonts.Initialise()
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            Dim colors As ColorSet = list.RowColors
+            colors.Default = New ColorElement With {.ForeColor = Color.Black, .BackColor = Color.White}
+            list.RowColors = colors
+            Dim layout As New Settings.AlbumAndTracksLayoutOptions()
+            layout.Field(0) = TagCode.Album
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.SmallAlbumAndTracks,
+                .Fields = {Fields.GetValue(TagCode.Title), Fields.GetValue(TagCode.Rating)},
+                .SortColumns = New ColumnSortOrder() {},
+                .AlbumAndTracksLayout = layout}
+            list.Size = New Size(400, 300)
+            list.UpdateConfiguration()
+            Dim track As MediaFile = NewTrack("Nina Simone", "Feeling Good")
+            track(TagCode.Album) = "Wild Is the Wind"
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(New List(Of MediaFile) From {track}, False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            Dim grid As Control = list.Controls(0)
+            Using shot As New Bitmap(grid.Width, grid.Height)
+                Using g As Graphics = Graphics.FromImage(shot)
+                    GetType(Control).GetMethod("OnPaint", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid, {New PaintEventArgs(g, grid.ClientRectangle)})
+                End Using
+                ' The picture at the top left is not left blank.
+                Assert.True(CountPixels(shot, New Rectangle(4, 6, 50, 40), 0.95) > 0)
+                ' The album's name is written in the first header row, right of the picture and
+                ' left of the Rating column.
+                Assert.True(CountPixels(shot, New Rectangle(80, 2, 75, 18), 0.5) > 0)
+            End Using
+        End Using
+    End Sub
+
+    Private Shared Function CountPixels(ByVal shot As Bitmap, ByVal area As Rectangle, ByVal belowBrightness As Single) As Integer
+        Dim count As Integer = 0
+        For x As Integer = area.Left To area.Right - 1
+            For y As Integer = area.Top To area.Bottom - 1
+                If shot.GetPixel(x, y).GetBrightness() < belowBrightness Then count += 1
+            Next
+        Next
+        Return count
+    End Function
+
 End Class
