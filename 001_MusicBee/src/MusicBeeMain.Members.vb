@@ -77,7 +77,26 @@ Partial Friend NotInheritable Class MusicBeeMain
         If grid Is Nothing OrElse currentTab Is Nothing OrElse sender IsNot currentTab.MainPanel Then Return
         Dim count As Integer = grid.GetSelectedFileCount()
         SetStatusSummaryText(If(count > 0, StringHelper.GetCountPrompt(ItemType.SelectedFile, count), StringHelper.GetCountPrompt(ItemType.File, currentTab.SourceFiles.Length)))
+        ' The side panels set to show the selected tracks (track information, lyrics, artist
+        ' biography) follow the selection.
+        For Each container As Panel In panels.Where(Function(p) p IsNot Nothing)
+            For Each sourcePanel As IConfigurableTrackSourcePanel In GetTrackSourcePanels(container)
+                If sourcePanel.TrackDisplaySource = TrackDisplaySource.SelectedTracks Then sourcePanel.SetSelectedFiles(grid.GetSelectedFiles())
+            Next
+        Next
     End Sub
+
+    Private Shared Iterator Function GetTrackSourcePanels(parent As Control) As IEnumerable(Of IConfigurableTrackSourcePanel)
+        For Each child As Control In parent.Controls
+            If TypeOf child Is IConfigurableTrackSourcePanel Then
+                Yield DirectCast(child, IConfigurableTrackSourcePanel)
+            Else
+                For Each sourcePanel As IConfigurableTrackSourcePanel In GetTrackSourcePanels(child)
+                    Yield sourcePanel
+                Next
+            End If
+        Next
+    End Function
 
     Public Shared Sub RefreshFiles(files As IList(Of MediaFile), updatedField As TagCode, libraryInvalidated As Boolean)
         If currentTab Is Nothing Then Return

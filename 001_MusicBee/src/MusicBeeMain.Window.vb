@@ -363,6 +363,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private playerControls As MainPlayerControlsPanel
     Private ReadOnly playerHost As New PlayerControlsHost
     Private navigator As Controls.TreePanel
+    Private playingTracksPanel As PlayingTracksPanel
     Private tagEditorPanel As TagEditorPanel
     Private ReadOnly fullscreenCloseButton As New Button
     Private ReadOnly navigatorNodes As New Dictionary(Of Integer, ContentLocation)
@@ -446,19 +447,43 @@ Partial Friend NotInheritable Class MusicBeeMain
             Dim savedSize As Integer = PanelConfiguration.MainForm.PanelWidth(Math.Min(CInt(panelId), PanelConfiguration.MainForm.PanelWidth.Length - 1))
             If savedSize <= 0 Then savedSize = Display.DpiScaledPx(If(container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right, 220, 160))
             If container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right Then container.Width = savedSize Else container.Height = savedSize
-            ' Overlay elements share the space of the element before them, so only the first of
-            ' each run is created.
+            ' The elements stack from the top in their order, with a splitter below each, and the
+            ' last fills the rest. Overlay elements share the space of the element before them,
+            ' as tabs beside it.
+            Dim slots As New List(Of Control)
+            Dim slotClassIds As New List(Of ControlClassId)
+            Dim elementControls As New List(Of Control)
             For Each element As LayoutElement In elements
-                If element.Overlay Then Continue For
                 Dim elementControl As Control = CreateElementControl(element.ClassId, container)
                 If elementControl Is Nothing Then Continue For
-                elementControl.Dock = If(container.Controls.Count = 0, DockStyle.Fill, DockStyle.Top)
-                container.Controls.Add(elementControl)
-                If elementControl.Dock = DockStyle.Top Then elementControl.BringToFront() Else elementControl.SendToBack()
+                elementControls.Add(elementControl)
+                If element.Overlay AndAlso slots.Count > 0 Then
+                    Dim tabs As TabControl = TryCast(slots(slots.Count - 1), TabControl)
+                    If tabs Is Nothing Then
+                        tabs = New TabControl
+                        AddElementTab(tabs, slots(slots.Count - 1), slotClassIds(slots.Count - 1))
+                        slots(slots.Count - 1) = tabs
+                    End If
+                    AddElementTab(tabs, elementControl, element.ClassId)
+                Else
+                    slots.Add(elementControl)
+                    slotClassIds.Add(element.ClassId)
+                End If
+            Next
+            For i As Integer = 0 To slots.Count - 1
+                slots(i).Dock = If(i = slots.Count - 1, DockStyle.Fill, DockStyle.Top)
+                If i < slots.Count - 1 Then slots(i).Height = (ClientSize.Height - Display.DpiScaledPx(120)) \ slots.Count
+                container.Controls.Add(slots(i))
+                slots(i).BringToFront()
+                If i < slots.Count - 1 Then container.Controls.Add(New Splitter With {.Dock = DockStyle.Top}) : container.Controls(container.Controls.Count - 1).BringToFront()
             Next
             If container.Controls.Count = 0 Then container.Dispose() : Continue For
             panels(CInt(panelId)) = container
             Me.Controls.Add(container)
+            ' The panels set themselves up (colours, fonts, what they show) once they have a size.
+            For Each elementControl As Win32Control In elementControls.OfType(Of Win32Control)()
+                elementControl.UpdateConfiguration()
+            Next
         Next
         ' The player docks as configured, at the bottom by default; the status bar and the menu
         ' are added last so they take the outer edges.
@@ -489,7 +514,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                 LoadNavigator()
                 Return navigator
             Case ControlClassId.PlayingTracks
-                Return New PlayingTracksPanel(PanelContainer.MainApplication, ControlClassId.PlayingTracks)
+                playingTracksPanel = New PlayingTracksPanel(PanelContainer.MainApplication, ControlClassId.PlayingTracks)
+                playingTracksPanel.Settings.ListType = PanelConfiguration.PlayingTracks.ListType
+                playingTracksPanel.Settings.AlbumAndTracksLayout = LayoutConfiguration.AlbumAndTracksLayout
+                playingTracksPanel.Settings.NowPlayingShowUpcoming = PanelConfiguration.PlayingTracks.ShowUpcomingTracks
+                Return playingTracksPanel
             Case ControlClassId.Lyrics
                 Return New LyricsPanel(PanelContainer.MainApplication)
             Case ControlClassId.ArtistBiography
@@ -504,6 +533,24 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Return CreateCommandButtons()
             Case Else
                 Return Nothing
+        End Select
+    End Function
+
+    Private Shared Sub AddElementTab(tabs As TabControl, elementControl As Control, classId As ControlClassId)
+        Dim page As New TabPage(GetElementTitle(classId))
+        elementControl.Dock = DockStyle.Fill
+        page.Controls.Add(elementControl)
+        tabs.TabPages.Add(page)
+    End Sub
+
+    ''' <summary>The name on the tab of a panel element that shares its space with others.</summary>
+    Private Shared Function GetElementTitle(classId As ControlClassId) As String
+        Select Case classId
+            Case ControlClassId.PlayingTracks : Return Localisation.GetTranslation("Main.tree.NowPlay", "Now Playing")
+            Case ControlClassId.TrackInformation : Return Localisation.GetTranslation("Main.msg.TrIn", "Track Information")
+            Case ControlClassId.Lyrics : Return Localisation.GetTranslation("Lyr.msg.Lyrics", "Lyrics")
+            Case ControlClassId.ArtistBiography : Return Localisation.GetTranslation("MBL.msg.artistbio", "artist biography")
+            Case Else : Return classId.ToString()
         End Select
     End Function
 
@@ -713,7 +760,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                 VisualiserState = If(VisualiserState = VisualiserMode.Off, VisualiserMode.Normal, VisualiserMode.Off)
             Case ApplicationCommand.ViewVisualiserToggleFullScreen
                 VisualiserState = If(VisualiserState = VisualiserMode.Fullscreen, VisualiserMode.Normal, VisualiserMode.Fullscreen)
-            Case ApplicationCommand.ViewToggleShowUpcomingTracks, ApplicationCommand.ViewResetTrackBrowser, ApplicationCommand.ViewResetThumbBrowser, ApplicationCommand.GeneralReload
+            Case ApplicationCommand.ViewToggleShowUpcomingTracks
+                PanelConfiguration.PlayingTracks.ShowUpcomingTracks = Not PanelConfiguration.PlayingTracks.ShowUpcomingTracks
+                If playingTracksPanel IsNot Nothing Then playingTracksPanel.ShowUpcomingTracks(PanelConfiguration.PlayingTracks.ShowUpcomingTracks)
+            Case ApplicationCommand.ViewResetTrackBrowser, ApplicationCommand.ViewResetThumbBrowser, ApplicationCommand.GeneralReload
                 LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, Nothing, True)
             Case ApplicationCommand.FileNewTab
                 Dim tab As New MainContentTab(New InitialTabConfiguration With {.ContentLocation = currentTab.ContentLocation, .View = currentTab.ContentView})

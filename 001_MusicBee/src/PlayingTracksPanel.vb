@@ -92,9 +92,8 @@ Friend Class PlayingTracksPanel
             Dim state As PanelState = GetState()
             Dim tracks As List(Of MediaFile)
             If Settings.NowPlayingShowUpcoming Then
-                tracks = New List(Of MediaFile)()
-                If Player.CurrentMedia IsNot Nothing Then tracks.Add(Player.CurrentMedia)
-                tracks.AddRange(PlayManager.GetUpcomingFiles())
+                ' The upcoming files start with the playing track (if any).
+                tracks = PlayManager.GetUpcomingFiles()
                 state.GotoIndex = 0
             Else
                 state.GotoIndex = sc.GetListIndexBySourceIndex(PlayManager.CurrentIndex)
@@ -329,13 +328,10 @@ Friend Class PlayingTracksPanel
                     toggleShowUpcomingMenuItem.Text = If(bva.Settings.NowPlayingShowUpcoming, Localisation.GetTranslation("Main.msg.ShPlyTracks", "Show Playing Tracks"), Localisation.GetTranslation("Main.msg.ShUpcTracks", "Show Upcoming Tracks"))
                     playMenuItem.RemoveFromQueueMenuItem.Visible = False
                     playMenuItem.SkipTrackMenuItem.Checked = False
-                    ' In the upcoming view, the playing track is added as the first row, so
-                    ' selected rows are shifted back one to line up with the upcoming-file
-                    ' indices.
-                    Dim nowPlayingExist As Boolean = (bva.Settings.NowPlayingShowUpcoming AndAlso Player.CurrentMedia IsNot Nothing)
+                    ' In the upcoming view, the rows are the upcoming-file indices (the playing
+                    ' track is the first of them).
                     Dim firstIndex As Boolean = True
                     For Each i As Integer In bva.SelectedIndices
-                        If nowPlayingExist Then i -= 1
                         Dim index As Integer
                         If bva.Settings.NowPlayingShowUpcoming Then
                             index = PlayManager.GetUpcomingSourceFileIndex(i)
