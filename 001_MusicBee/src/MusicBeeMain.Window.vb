@@ -705,9 +705,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 
 #Region "MusicBeeParentWindow"
     Public Function TryGetFiles(mode As FileSelectMode, ByRef parentControl As IMediaFileGrid, ByRef origin As ContentLocation, ByRef files As ItemList(Of MediaFile)) As Boolean Implements MusicBeeParentWindow.TryGetFiles
-        parentControl = TryCast(currentTab.MainPanel, IMediaFileGrid)
+        parentControl = GetFocusedGrid()
         origin = currentTab.ContentLocation
         If parentControl Is Nothing Then Return False
+        If parentControl IsNot currentTab.MainPanel Then origin = parentControl.ContentOrigin
         Select Case mode
             Case FileSelectMode.DisplayedFiles
                 files = parentControl.GetDisplayedFiles()
@@ -725,9 +726,23 @@ Partial Friend NotInheritable Class MusicBeeMain
     End Function
 
     Public Function GetSelectedIndices(indexType As SelectedIndexType) As Integer() Implements MusicBeeParentWindow.GetSelectedIndices
-        Dim grid = TryCast(currentTab.MainPanel, IMediaFileGrid)
+        Dim grid = GetFocusedGrid()
         If grid Is Nothing Then Return New Integer() {}
         Return grid.GetSelectedIndices(indexType)
+    End Function
+
+    ''' <summary>
+    ''' The file list the commands act on: the one that holds the focus (such as the playing tracks
+    ''' panel in a sidebar), else the current tab's main panel.
+    ''' </summary>
+    Private Function GetFocusedGrid() As IMediaFileGrid
+        Dim grid As IMediaFileGrid = Nothing
+        Dim control As Control = ActiveControl
+        Do While control IsNot Nothing AndAlso control IsNot Me
+            If TypeOf control Is IMediaFileGrid Then grid = DirectCast(control, IMediaFileGrid)
+            control = control.Parent
+        Loop
+        Return If(grid, TryCast(currentTab.MainPanel, IMediaFileGrid))
     End Function
 
     ''' <summary>
