@@ -127,3 +127,70 @@ Public Class ViewsTests
     End Function
 
 End Class
+
+''' <summary>
+''' The playing tracks panel (the right sidebar's Now Playing list) while the player plays.
+''' </summary>
+<Collection("Player")>
+Public Class PlayingTracksPanelTests
+
+    ''' <summary>
+    ''' With upcoming tracks shown, the list starts with the playing track, once, and goes on with
+    ''' the tracks still to come.
+    ''' </summary>
+    <Fact>
+    Public Sub UpcomingTracksShowThePlayingTrackOnceThenTheRest()
+        Fonts.Initialise()
+        If Not Player.IsInitialised Then
+            Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())
+            MusicBee.Settings.PlayerSettings.Load(New MusicBee.Settings.ApplicationSettings("", False, Nothing))
+            MusicBee.Settings.PlayerSettings.Output.Api = DeviceOutputApi.DirectSound
+            MusicBeeApplication.PlayerReady.Set()
+            Player.Initialise(IntPtr.Zero)
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End If
+        ' The sidebar's fields and thumbnail layout as on a first start.
+        MusicBee.Settings.PanelConfiguration.PlayingTracks.Load(New MusicBee.Settings.ApplicationSettings("", False, Nothing))
+        Dim files As MediaFile() = {"one", "two", "three"}.Select(Function(name) Player.GetFileInformation(WriteWav(name))).ToArray()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.PlayFiles(files, New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        Using panel As New PlayingTracksPanel(PanelContainer.MainApplication, ControlClassId.PlayingTracks)
+            panel.UpdateConfiguration()
+            panel.ShowUpcomingTracks(True)
+            Dim deadline As Date = Date.UtcNow.AddSeconds(10)
+            Do While panel.GetDisplayedFiles().Count < 3 AndAlso Date.UtcNow < deadline
+                Thread.Sleep(20)
+            Loop
+            Thread.Sleep(200)
+            Assert.Equal(files.Select(Function(file) file.Url.ToString()), panel.GetDisplayedFiles().Select(Function(file) file.Url.ToString()))
+        End Using
+        PlayManager.Stop(0)
+    End Sub
+
+    ''' <summary>Writes three seconds of 16-bit stereo PCM WAV.</summary>
+    Private Shared Function WriteWav(ByVal name As String) As String
+        Const rate As Integer = 8000
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "ViewsTests_" & name & ".wav")
+        Using writer As New IO.BinaryWriter(IO.File.Create(path))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(36 + rate * 12)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            writer.Write(16)
+            writer.Write(CShort(1))
+            writer.Write(CShort(2))
+            writer.Write(rate)
+            writer.Write(rate * 4)
+            writer.Write(CShort(4))
+            writer.Write(CShort(16))
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(rate * 12)
+            For i As Integer = 0 To rate * 3 - 1
+                writer.Write(0)
+            Next
+        End Using
+        Return path
+    End Function
+
+End Class
