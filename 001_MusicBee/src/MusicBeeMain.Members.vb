@@ -536,6 +536,11 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Public Shared Sub SetLyricsEnlargedFont(enlarge As Boolean)
         lyricsEnlargedFont = enlarge
+        For Each container As Panel In panels.Where(Function(p) p IsNot Nothing)
+            For Each lyricsPanel As LyricsPanel In GetTrackSourcePanels(container).OfType(Of LyricsPanel)()
+                lyricsPanel.SetEnlargedFont(enlarge)
+            Next
+        Next
         RefreshPanels()
     End Sub
 #End Region
