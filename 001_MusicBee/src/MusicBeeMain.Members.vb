@@ -100,6 +100,18 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Public Shared Sub RefreshFiles(files As IList(Of MediaFile), updatedField As TagCode, libraryInvalidated As Boolean)
         If currentTab Is Nothing Then Return
+        ' The side panels (playing tracks, track information, lyrics) show the new tags too.
+        If files IsNot Nothing AndAlso mainWindow IsNot Nothing Then
+            MusicBeeApplication.Invoke(Sub()
+                                           If mainWindow.playingTracksPanel IsNot Nothing Then mainWindow.playingTracksPanel.RefreshFiles(files, updatedField)
+                                           For Each container As Panel In panels.Where(Function(p) p IsNot Nothing)
+                                               For Each sourcePanel As IConfigurableTrackSourcePanel In GetTrackSourcePanels(container)
+                                                   If TypeOf sourcePanel Is TrackInfoPanel Then DirectCast(sourcePanel, TrackInfoPanel).RefreshFiles(files, updatedField)
+                                                   If TypeOf sourcePanel Is LyricsPanel Then DirectCast(sourcePanel, LyricsPanel).RefreshFiles(files, updatedField)
+                                               Next
+                                           Next
+                                       End Sub)
+        End If
         If libraryInvalidated Then
             LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, Nothing, True)
         Else
