@@ -90,7 +90,7 @@ Friend Enum ContentLayout As Integer
     Artwork = 2
     Jukebox = 3
     NowPlaying = 4
-    VariableHeightArtwork = 5
+    VariableHeightArtwork = Artwork
     ThumbList = 6
     AlbumArtist = 7
     Source = 8
