@@ -444,7 +444,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Case Else : container.Dock = DockStyle.Bottom
             End Select
             Dim savedSize As Integer = PanelConfiguration.MainForm.PanelWidth(Math.Min(CInt(panelId), PanelConfiguration.MainForm.PanelWidth.Length - 1))
-            If savedSize <= 0 Then savedSize = Display.DpiScaledPx(If(container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right, 220, 160))
+            If savedSize <= 0 Then savedSize = Display.GetDpiScaledWidth(If(container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right, 220, 160))
             If container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right Then container.Width = savedSize Else container.Height = savedSize
             ' Overlay elements share the space of the element before them, so only the first of
             ' each run is created.
