@@ -268,6 +268,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         If currentTab.IsDrillDownOfMainContent AndAlso allowParent Then
             LoadCurrentTab(currentTab.ParentContentLocation, False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
         ElseIf currentTab.HistoryIndex >= 0 Then
+            ' The location left from the end of the history is kept there for Go Forward.
+            If currentTab.HistoryIndex = currentTab.History.Count - 1 Then currentTab.History.Add(currentTab.ContentLocation)
             Dim location As ContentLocation = currentTab.History(currentTab.HistoryIndex)
             currentTab.HistoryIndex -= 1
             LoadCurrentTab(location, False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
@@ -276,8 +278,8 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Public Shared Sub GoForward()
         If currentTab Is Nothing OrElse currentTab.HistoryIndex + 2 > currentTab.History.Count - 1 Then Return
-        currentTab.HistoryIndex += 2
-        LoadCurrentTab(currentTab.History(currentTab.HistoryIndex), False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
+        currentTab.HistoryIndex += 1
+        LoadCurrentTab(currentTab.History(currentTab.HistoryIndex + 1), False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
     End Sub
 
     Public Shared Sub ShowDefaultView()

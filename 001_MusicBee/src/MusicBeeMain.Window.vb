@@ -486,6 +486,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ControlClassId.Navigator
                 navigator = New Controls.TreePanel(ControlClassId.Navigator)
                 AddHandler navigator.AfterSelect, AddressOf navigator_AfterSelect
+                navigator.Initialise()
                 LoadNavigator()
                 Return navigator
             Case ControlClassId.PlayingTracks
