@@ -126,4 +126,13 @@ Public Class ViewsTests
         Return count
     End Function
 
+    ''' <summary>
+    ''' View > Artists (and the album view's Albums and Artists items) set the VariableHeightArtwork
+    ''' layout: the main window shows it in the artwork panel, grouped by artist.
+    ''' </summary>
+    <Fact>
+    Public Sub ArtistsLayoutIsShownByTheArtworkPanel()
+        Assert.True(New ContentView(ContentLayout.VariableHeightArtwork).IsStandardArtworkLayout)
+    End Sub
+
 End Class
