@@ -161,6 +161,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Public SavedState As ContentState
         Public ReadOnly History As New List(Of ContentLocation)
         Public HistoryIndex As Integer = -1
+        Public ThumbBrowserDisplayField As TagCode
 
         Public Sub New(config As InitialTabConfiguration)
             ContentLocation = config.ContentLocation
@@ -171,6 +172,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             Array.Copy(LayoutConfiguration.ArtworkPictureGrouping, ArtworkPanelGroupBy, ArtworkPanelGroupBy.Length)
             If config.ArtworkPanelGroupBy <> Nothing Then ArtworkPanelGroupBy(CInt(ContentLocation.Type)) = config.ArtworkPanelGroupBy
             Array.Copy(config.PanelsDisplayState, PanelsDisplayState, PanelsDisplayState.Length)
+            ' A tab without a field of its own lists artists, as the settings read an unset older value.
+            ThumbBrowserDisplayField = If(config.ThumbBrowserDisplayField = TagCode.None, TagCode.Artist, config.ThumbBrowserDisplayField)
         End Sub
 
         Public Function IsPanelHidden(panelId As ApplicationPanelId) As Boolean
@@ -363,6 +366,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private playerControls As MainPlayerControlsPanel
     Private ReadOnly playerHost As New PlayerControlsHost
     Private navigator As Controls.TreePanel
+    Private Shared thumbBrowser As ThumbBrowserPanel
     Private tagEditorPanel As TagEditorPanel
     Private ReadOnly fullscreenCloseButton As New Button
     Private ReadOnly navigatorNodes As New Dictionary(Of Integer, ContentLocation)
@@ -498,7 +502,11 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ControlClassId.TrackInformation
                 Return New TrackInfoPanel(PanelContainer.MainApplication)
             Case ControlClassId.ThumbnailBrowser
-                Return New ThumbBrowserPanel(PanelContainer.MainApplication)
+                thumbBrowser = New ThumbBrowserPanel(PanelContainer.MainApplication)
+                thumbBrowser.Initialise()
+                ' Picking a value narrows the main panel to the files that have it.
+                AddHandler thumbBrowser.SelectedIndexChanged, Sub() LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.Navigator, Nothing, False)
+                Return thumbBrowser
             Case ControlClassId.AzJumpBar
                 Return AzJumpBar
             Case ControlClassId.CommandButtons
@@ -948,6 +956,13 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case LoadAction.ApplyFilter
                 panel.SetSourceFiles(FilterFiles(tab, tab.SourceFiles))
             Case Else
+                ' The thumbnail browser lists the values of the tab's files, none selected.
+                If tab Is currentTab AndAlso thumbBrowser IsNot Nothing Then
+                    thumbBrowser.Settings.DisplayField = tab.ThumbBrowserDisplayField
+                    thumbBrowser.SetSelectedValue(Nothing, False)
+                    thumbBrowser.UpdateConfiguration()
+                    thumbBrowser.LoadFiles(tab.SourceFiles.ToList())
+                End If
                 panel.Clear()
                 panel.SetSourceFiles(FilterFiles(tab, tab.SourceFiles))
                 panel.ApplySorting()
@@ -1012,6 +1027,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     End Function
 
     Private Shared Function FilterFiles(tab As MainContentTab, files As MediaFile()) As MediaFile()
+        If tab Is currentTab AndAlso thumbBrowser IsNot Nothing AndAlso thumbBrowser.SelectedValue IsNot Nothing Then files = FileManager.GetFiles(New Query(New QueryCondition(thumbBrowser.SelectedFilterField, thumbBrowser.SelectedValue)), files).ToArray()
         If tab.CustomSearchFilter Is Nothing Then Return files
         Return FileManager.GetFiles(tab.CustomSearchFilter, files).ToArray()
     End Function
