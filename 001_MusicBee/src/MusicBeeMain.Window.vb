@@ -416,6 +416,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         headerBar.Font = Fonts.Default
         headerBar.Visible = Not PanelConfiguration.MainForm.HideHeaderBar
         searchBox.Alignment = ToolStripItemAlignment.Right
+        ' Tabs that do not fit go to the overflow menu; the search box stays in the bar.
+        searchBox.Overflow = ToolStripItemOverflow.Never
         Dim searchWidth As Integer = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, CInt(180 * Display.DpiScale))
         searchBox.Width = searchWidth
         ' Mono sizes a tool strip text box to its text box's preferred width, which is 0 there.
