@@ -266,6 +266,8 @@ Partial Friend NotInheritable Class MusicBeeMain
     Public Shared Sub GoBack(allowParent As Boolean)
         If currentTab Is Nothing Then Return
         If currentTab.IsDrillDownOfMainContent AndAlso allowParent Then
+            ' The artwork panel's grouping from before the drill-down comes back with its location.
+            currentTab.ArtworkPanelGroupBy(CInt(currentTab.ParentContentLocation.Type)) = currentTab.ArtworkPanelParentGroupBy
             LoadCurrentTab(currentTab.ParentContentLocation, False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
         ElseIf currentTab.HistoryIndex >= 0 Then
             ' The location left from the end of the history is kept there for Go Forward.
