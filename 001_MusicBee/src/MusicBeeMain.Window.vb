@@ -366,7 +366,6 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private playerControls As MainPlayerControlsPanel
     Private ReadOnly playerHost As New PlayerControlsHost
     Private navigator As Controls.TreePanel
-    Private Shared thumbBrowser As ThumbBrowserPanel
     Private tagEditorPanel As TagEditorPanel
     Private ReadOnly fullscreenCloseButton As New Button
     Private ReadOnly navigatorNodes As New Dictionary(Of Integer, ContentLocation)
@@ -797,6 +796,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
 #Region "Tabs and the main panel"
     Private searchWholeLibrary As Boolean
+    Private Shared thumbBrowser As ThumbBrowserPanel
 
     ''' <summary>Enter filters the tab by the search text (Escape clears it).</summary>
     Private Sub searchBox_KeyDown(sender As Object, e As KeyEventArgs)
