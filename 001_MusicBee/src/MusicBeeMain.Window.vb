@@ -161,6 +161,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Public SavedState As ContentState
         Public ReadOnly History As New List(Of ContentLocation)
         Public HistoryIndex As Integer = -1
+        Public ThumbBrowserDisplayField As TagCode
 
         Public Sub New(config As InitialTabConfiguration)
             ContentLocation = config.ContentLocation
@@ -171,6 +172,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             Array.Copy(LayoutConfiguration.ArtworkPictureGrouping, ArtworkPanelGroupBy, ArtworkPanelGroupBy.Length)
             If config.ArtworkPanelGroupBy <> Nothing Then ArtworkPanelGroupBy(CInt(ContentLocation.Type)) = config.ArtworkPanelGroupBy
             Array.Copy(config.PanelsDisplayState, PanelsDisplayState, PanelsDisplayState.Length)
+            ' A tab without a field of its own lists artists, as the settings read an unset older value.
+            ThumbBrowserDisplayField = If(config.ThumbBrowserDisplayField = TagCode.None, TagCode.Artist, config.ThumbBrowserDisplayField)
         End Sub
 
         Public Function IsPanelHidden(panelId As ApplicationPanelId) As Boolean
@@ -413,6 +416,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         headerBar.Font = Fonts.Default
         headerBar.Visible = Not PanelConfiguration.MainForm.HideHeaderBar
         searchBox.Alignment = ToolStripItemAlignment.Right
+        ' Tabs that do not fit go to the overflow menu; the search box stays in the bar.
+        searchBox.Overflow = ToolStripItemOverflow.Never
         Dim searchWidth As Integer = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, CInt(180 * Display.DpiScale))
         searchBox.Width = searchWidth
         ' Mono sizes a tool strip text box to its text box's preferred width, which is 0 there.
@@ -445,7 +450,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Case Else : container.Dock = DockStyle.Bottom
             End Select
             Dim savedSize As Integer = PanelConfiguration.MainForm.PanelWidth(Math.Min(CInt(panelId), PanelConfiguration.MainForm.PanelWidth.Length - 1))
-            If savedSize <= 0 Then savedSize = Display.DpiScaledPx(If(container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right, 220, 160))
+            If savedSize <= 0 Then savedSize = Display.GetDpiScaledWidth(If(container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right, 220, 160))
             If container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right Then container.Width = savedSize Else container.Height = savedSize
             ' The elements stack from the top in their order, with a splitter below each, and the
             ' last fills the rest. Overlay elements share the space of the element before them,
@@ -511,6 +516,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ControlClassId.Navigator
                 navigator = New Controls.TreePanel(ControlClassId.Navigator)
                 AddHandler navigator.AfterSelect, AddressOf navigator_AfterSelect
+                navigator.Initialise()
                 LoadNavigator()
                 Return navigator
             Case ControlClassId.PlayingTracks
@@ -526,7 +532,11 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ControlClassId.TrackInformation
                 Return New TrackInfoPanel(PanelContainer.MainApplication)
             Case ControlClassId.ThumbnailBrowser
-                Return New ThumbBrowserPanel(PanelContainer.MainApplication)
+                thumbBrowser = New ThumbBrowserPanel(PanelContainer.MainApplication)
+                thumbBrowser.Initialise()
+                ' Picking a value narrows the main panel to the files that have it.
+                AddHandler thumbBrowser.SelectedIndexChanged, Sub() LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.Navigator, Nothing, False)
+                Return thumbBrowser
             Case ControlClassId.AzJumpBar
                 Return AzJumpBar
             Case ControlClassId.CommandButtons
@@ -851,6 +861,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
 #Region "Tabs and the main panel"
     Private searchWholeLibrary As Boolean
+    Private Shared thumbBrowser As ThumbBrowserPanel
 
     ''' <summary>Enter filters the tab by the search text (Escape clears it).</summary>
     Private Sub searchBox_KeyDown(sender As Object, e As KeyEventArgs)
@@ -1012,6 +1023,13 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case LoadAction.ApplyFilter
                 panel.SetSourceFiles(FilterFiles(tab, tab.SourceFiles))
             Case Else
+                ' The thumbnail browser lists the values of the tab's files, none selected.
+                If tab Is currentTab AndAlso thumbBrowser IsNot Nothing Then
+                    thumbBrowser.Settings.DisplayField = tab.ThumbBrowserDisplayField
+                    thumbBrowser.SetSelectedValue(Nothing, False)
+                    thumbBrowser.UpdateConfiguration()
+                    thumbBrowser.LoadFiles(tab.SourceFiles.ToList())
+                End If
                 panel.Clear()
                 panel.SetSourceFiles(FilterFiles(tab, tab.SourceFiles))
                 panel.ApplySorting()
@@ -1076,6 +1094,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     End Function
 
     Private Shared Function FilterFiles(tab As MainContentTab, files As MediaFile()) As MediaFile()
+        If tab Is currentTab AndAlso thumbBrowser IsNot Nothing AndAlso thumbBrowser.SelectedValue IsNot Nothing Then files = FileManager.GetFiles(New Query(New QueryCondition(thumbBrowser.SelectedFilterField, thumbBrowser.SelectedValue)), files).ToArray()
         If tab.CustomSearchFilter Is Nothing Then Return files
         Return FileManager.GetFiles(tab.CustomSearchFilter, files).ToArray()
     End Function
