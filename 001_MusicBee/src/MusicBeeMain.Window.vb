@@ -480,7 +480,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                 If i < slots.Count - 1 Then slots(i).Height = (ClientSize.Height - Display.DpiScaledPx(120)) \ slots.Count
                 container.Controls.Add(slots(i))
                 slots(i).BringToFront()
-                If i < slots.Count - 1 Then container.Controls.Add(New Splitter With {.Dock = DockStyle.Top}) : container.Controls(container.Controls.Count - 1).BringToFront()
+                If i < slots.Count - 1 Then
+                    Dim splitter As New Splitter With {.Dock = DockStyle.Top}
+                    container.Controls.Add(splitter)
+                    splitter.BringToFront()
+                End If
             Next
             If container.Controls.Count = 0 Then container.Dispose() : Continue For
             panels(CInt(panelId)) = container
