@@ -403,9 +403,9 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Private Shared Sub SetFileRating(files As IList(Of MediaFile), parameter As Object, rating As Integer)
-            ' The parameter must be a TagCode, because DirectCast throws otherwise. Any value
-            ' other than RatingAlbum is treated as the track rating.
-            Dim tc = If(DirectCast(parameter, TagCode) = TagCode.RatingAlbum, TagCode.RatingAlbum, TagCode.Rating)
+            ' The parameter is the rated field from a rating menu, or Nothing from a hotkey. Any
+            ' value other than RatingAlbum is treated as the track rating.
+            Dim tc = If(CType(parameter, TagCode) = TagCode.RatingAlbum, TagCode.RatingAlbum, TagCode.Rating)
             If tc = TagCode.Rating Then
                 For n = 0 To files.Count() - 1
                     FileManager.SaveRating(files(n), rating)

@@ -100,9 +100,12 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Public Shared Sub RefreshFiles(files As IList(Of MediaFile), updatedField As TagCode, libraryInvalidated As Boolean)
         If currentTab Is Nothing Then Return
-        ' The side panels (playing tracks, track information, lyrics) show the new tags too.
+        ' The side panels (playing tracks, track information, lyrics) and the player (its rating
+        ' of the playing track) show the new tags too.
         If files IsNot Nothing AndAlso mainWindow IsNot Nothing Then
             MusicBeeApplication.Invoke(Sub()
+                                           Dim currentFile As MediaFile = Player.CurrentMedia
+                                           If currentFile IsNot Nothing AndAlso files.Any(Function(f) f.UniqueIdentifier = currentFile.UniqueIdentifier) Then mainWindow.playerControls.RefreshPlayerPanel()
                                            If mainWindow.playingTracksPanel IsNot Nothing Then mainWindow.playingTracksPanel.RefreshFiles(files, updatedField)
                                            For Each container As Panel In panels.Where(Function(p) p IsNot Nothing)
                                                For Each sourcePanel As IConfigurableTrackSourcePanel In GetTrackSourcePanels(container)
