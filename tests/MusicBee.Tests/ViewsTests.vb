@@ -150,15 +150,7 @@ Public Class PlayingTracksPanelTests
     <Fact>
     Public Sub UpcomingTracksShowThePlayingTrackOnceThenTheRest()
         Fonts.Initialise()
-        If Not Player.IsInitialised Then
-            Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
-            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())
-            MusicBee.Settings.PlayerSettings.Load(New MusicBee.Settings.ApplicationSettings("", False, Nothing))
-            MusicBee.Settings.PlayerSettings.Output.Api = DeviceOutputApi.DirectSound
-            MusicBeeApplication.PlayerReady.Set()
-            Player.Initialise(IntPtr.Zero)
-            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
-        End If
+        StartPlayer()
         ' The sidebar's fields and thumbnail layout as on a first start.
         MusicBee.Settings.PanelConfiguration.PlayingTracks.Load(New MusicBee.Settings.ApplicationSettings("", False, Nothing))
         Dim files As MediaFile() = {"one", "two", "three"}.Select(Function(name) Player.GetFileInformation(WriteWav(name))).ToArray()
@@ -178,8 +170,20 @@ Public Class PlayingTracksPanelTests
         PlayManager.Stop(0)
     End Sub
 
+    ''' <summary>Settings as on a first start, playing through the default output.</summary>
+    Friend Shared Sub StartPlayer()
+        If Player.IsInitialised Then Return
+        Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())
+        MusicBee.Settings.PlayerSettings.Load(New MusicBee.Settings.ApplicationSettings("", False, Nothing))
+        MusicBee.Settings.PlayerSettings.Output.Api = DeviceOutputApi.DirectSound
+        MusicBeeApplication.PlayerReady.Set()
+        Player.Initialise(IntPtr.Zero)
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+    End Sub
+
     ''' <summary>Writes three seconds of 16-bit stereo PCM WAV.</summary>
-    Private Shared Function WriteWav(ByVal name As String) As String
+    Friend Shared Function WriteWav(ByVal name As String) As String
         Const rate As Integer = 8000
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "ViewsTests_" & name & ".wav")
         Using writer As New IO.BinaryWriter(IO.File.Create(path))
@@ -201,5 +205,32 @@ Public Class PlayingTracksPanelTests
         End Using
         Return path
     End Function
+
+End Class
+
+''' <summary>
+''' Rating the playing track through its commands (the hotkeys' path).
+''' </summary>
+<Collection("Player")>
+Public Class RatingTests
+
+    <Fact>
+    Public Sub RatingCommandRatesThePlayingTrack()
+        PlayingTracksPanelTests.StartPlayer()
+        Dim file As MediaFile = Player.GetFileInformation(PlayingTracksPanelTests.WriteWav("rated"))
+        PlayManager.ShuffleEnabled = False
+        PlayManager.PlayFiles(New MediaFile() {file}, New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        ' Saving asks whether the file is a temporary one, which reads the application data path.
+        Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.Combine(IO.Path.GetTempPath(), "ViewsTestsAppData"))
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.RatingNowPlaying4)
+            Assert.Equal(80, Player.CurrentMedia.Rating)
+        Finally
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+            PlayManager.Stop(0)
+        End Try
+    End Sub
 
 End Class
