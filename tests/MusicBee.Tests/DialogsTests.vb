@@ -8,8 +8,14 @@ Imports Xunit
 ''' </summary>
 <Collection("Library")>
 Public Class DialogsTests
+    Implements IDisposable
 
     Private Shared ReadOnly root As String = Path.Combine(Path.GetTempPath(), "DialogsTests")
+    Private ReadOnly applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+    End Sub
 
     ''' <summary>Reads the supported files of the shipped Configuration.xml, as the start does.</summary>
     Private Shared Sub LoadSupportedFiles()
@@ -92,5 +98,58 @@ Public Class DialogsTests
         Assert.Equal("New title", reread(TagCode.Title))
         Library.OpenLibrary(New FolderLocation(Path.Combine(root, "library")))
         Assert.Equal("New title", FileManager.GetLibraryFiles(MediaCategory.Music, False)(0)(TagCode.Title))
+    End Sub
+
+    ''' <summary>
+    ''' A library made in a temporary folder from one song with a title and a comment; the
+    ''' song as the library holds it.
+    ''' </summary>
+    Private Shared Function ImportSong(ByVal name As String) As MediaFile
+        LoadSupportedFiles()
+        If Directory.Exists(root) Then Directory.Delete(root, True)
+        Dim musicFolder As String = Path.Combine(root, "music")
+        Dim song As New MediaFile(New Url(WriteWav(musicFolder, name)))
+        song(TagCode.Title) = "A title"
+        song(TagCode.Comment) = "A comment"
+        Media.File.SaveFile(song, Nothing)
+        ' The application data folder is where the saves keep their temporary files.
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Library.OpenLibrary(New FolderLocation(Path.Combine(root, "library")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        Return FileManager.GetLibraryFiles(MediaCategory.Music, False)(0)
+    End Function
+
+    ''' <summary>The tag names the file holds in its own format, once the background save has written them.</summary>
+    Private Shared Function WaitForFileTags(ByVal url As Url, ByVal done As Func(Of List(Of String), Boolean)) As List(Of String)
+        Dim names As List(Of String) = Nothing
+        For i As Integer = 1 To 100
+            names = Media.File.GetFileTags(url, TagFormat.None, False).ConvertAll(Function(pair) pair.Name)
+            If done(names) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return names
+    End Function
+
+    ''' <summary>
+    ''' Remove Tags with one tag ticked (Execute, as the dialog's button does) removes that tag
+    ''' from the file and leaves the others.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTagRemoverRemovesTheTickedTagFromTheFile()
+        Dim song As MediaFile = ImportSong("remover")
+        Assert.Contains("COMM", WaitForFileTags(song.Url, Function(names) True))
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using dialog As New TagRemoverDialog()
+            GetType(TagRemoverDialog).GetField("files", flags).SetValue(dialog, New List(Of MediaFile) From {song})
+            DirectCast(GetType(TagRemoverDialog).GetField("removeOne", flags).GetValue(dialog), MusicBee.Controls.RadioButton).Checked = True
+            Dim removeTag = DirectCast(GetType(TagRemoverDialog).GetField("removeTag", flags).GetValue(dialog), MusicBee.Controls.ComboBox)
+            removeTag.AddItems("COMM  (COMM)", "TIT2  (TIT2)")
+            removeTag.Text = "COMM  (COMM)"
+            GetType(TagRemoverDialog).GetMethod("actionButton_Click", flags).Invoke(dialog, New Object() {Nothing, EventArgs.Empty})
+            Assert.Equal(1, dialog.UpdatedFileCount)
+        End Using
+        Dim remaining As List(Of String) = WaitForFileTags(song.Url, Function(names) Not names.Contains("COMM"))
+        Assert.DoesNotContain("COMM", remaining)
+        Assert.Contains("TIT2", remaining)
     End Sub
 End Class

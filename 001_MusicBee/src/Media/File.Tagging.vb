@@ -510,11 +510,12 @@ Namespace Media
             Return
         End Select
         For Each pair As TagValuePair In tags
-          If pair.Name Is Nothing OrElse Not TypeOf pair.Value Is String Then Continue For
+          ' A pair with no value (the tag remover's) clears that field.
+          If pair.Name Is Nothing OrElse (pair.Value IsNot Nothing AndAlso Not TypeOf pair.Value Is String) Then Continue For
           Dim value As String = CStr(pair.Value)
           If targetFormat = FileTagFormats.Id3 AndAlso (pair.Name = "COMM" OrElse pair.Name = "USLT") Then
             SetStandardValue(tagFile, tagFile.GetTag(TagLib.TagTypes.Id3v2, True), If(pair.Name = "COMM", TagCode.Comment, TagCode.Lyrics), value, targetFormat)
-          ElseIf targetFormat = FileTagFormats.Mpeg4 OrElse targetFormat = FileTagFormats.Wma Then
+          ElseIf targetFormat = FileTagFormats.Mpeg4 OrElse targetFormat = FileTagFormats.Wma OrElse targetFormat = FileTagFormats.Wave OrElse targetFormat = FileTagFormats.Aiff Then
             If pair.Code <> TagCode.OtherTags AndAlso pair.Code <> TagCode.None Then SetStandardValue(tagFile, tagFile.Tag, pair.Code, value, targetFormat) Else SetFieldValue(tagFile, pair.Name, value, targetFormat)
           Else
             SetFieldValue(tagFile, pair.Name, value, targetFormat)
