@@ -29,10 +29,11 @@ Namespace Media
     End Function
 
     ''' <summary>
-    ''' The files with each file holding a cue sheet given as its tracks.
+    ''' The files with each file holding a cue sheet given as its tracks, as the item list the
+    ''' list views hand on for editing.
     ''' </summary>
-    Public Shared Function GetSplitFiles(ByVal files As IEnumerable(Of MediaFile), Optional ByVal splitHandler As SplitVirtualFileDelegate = Nothing) As List(Of MediaFile)
-      Dim result As New List(Of MediaFile)
+    Public Shared Function GetSplitFiles(ByVal files As IEnumerable(Of MediaFile), Optional ByVal splitHandler As SplitVirtualFileDelegate = Nothing) As ItemList(Of MediaFile)
+      Dim result As New ItemList(Of MediaFile)
       For Each file As MediaFile In files
         If file Is Nothing OrElse Not file.IsVirtualFile Then
           result.Add(file)
