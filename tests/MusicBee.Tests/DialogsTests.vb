@@ -153,6 +153,24 @@ Public Class DialogsTests
         Assert.Contains("TIT2", remaining)
     End Sub
 
+    ''' <summary>
+    ''' The tag inspector on a file lists the file's tags (title and comment), in a grid whose rows
+    ''' area under the header is tall enough to show them.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTagInspectorListsTheFilesTagsInRowsThatShow()
+        Dim song As MediaFile = ImportSong("inspector")
+        Fonts.Initialise()
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using dialog As New TagInspectorDialog()
+            dialog.Load(song)
+            Dim panel As Object = GetType(TagInspectorDialog).GetField("mainPanel", flags).GetValue(dialog)
+            Dim tagGrid = DirectCast(GetType(TagInspectorPanel).GetField("tagGrid", flags).GetValue(panel), MusicBee.Controls.ListView)
+            Assert.Equal(2, tagGrid.ItemCount)
+            Assert.True(tagGrid.Controls(0).Height >= tagGrid.ItemCount * tagGrid.ItemHeight, "rows area " & tagGrid.Controls(0).Height)
+        End Using
+    End Sub
+
     ''' <summary>A library of one tagged WAV per artist, the title being the artist's first word.</summary>
     Private Shared Sub OpenLibraryOf(ParamArray artists As String())
         LoadSupportedFiles()

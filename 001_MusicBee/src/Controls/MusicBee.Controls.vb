@@ -368,9 +368,9 @@ Namespace Controls
       ' 100: rounding down gives 3 rows = 84, rounding up gives 4 rows = 104.
       Dim adjustDivident As Integer = If(Not roundUp, 0, ItemHeight - 1)
       If Not ShowBorders Then
-        Height = (Height - EffectiveHeaderHeight + adjustDivident) \ ItemHeight * ItemHeight + EffectiveHeaderHeight
+        Height = ((Height - EffectiveHeaderHeight + adjustDivident) \ ItemHeight) * ItemHeight + EffectiveHeaderHeight
       Else
-        Height = (Height - EffectiveHeaderHeight - 2 + adjustDivident) \ ItemHeight * ItemHeight + EffectiveHeaderHeight + 2
+        Height = ((Height - EffectiveHeaderHeight - 2 + adjustDivident) \ ItemHeight) * ItemHeight + EffectiveHeaderHeight + 2
       End If
     End Sub
 
