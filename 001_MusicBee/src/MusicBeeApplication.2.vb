@@ -311,6 +311,20 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         ''' <summary>
+        ''' The custom and virtual tags (Edit > Configure Fields). They are saved as the preferences
+        ''' save them, and the library is rescanned when the custom tags' mappings changed.
+        ''' </summary>
+        Public Shared Sub OpenCustomTagEditor()
+            Using dialog As New CustomTagEditor(MusicBeeApplication.DefaultWindowLocation)
+                If dialog.ShowDialog(ActiveWindow) = DialogResult.OK Then
+                    UserConfiguration.SaveSettings()
+                    If dialog.IsCustomFieldsChanged Then FileHelper.RescanLibrary(AddressOf RescanCompleted)
+                    MusicBeeMain.OnNotifyRedrawGridPanels()
+                End If
+            End Using
+        End Sub
+
+        ''' <summary>
         ''' A second open call only brings the existing window forward, and any arguments are
         ''' ignored until it is closed. The IsDisposed check also covers a window disposed without
         ''' raising FormClosed.

@@ -234,6 +234,7 @@ Partial Friend Class MusicBeeApplication
 
             Case ApplicationCommand.EditPreferences : DialogWindows.OpenPreferencesDialog()
             Case ApplicationCommand.EditHighlightingRules : DialogWindows.OpenHighlightingRulesEditor()
+            Case ApplicationCommand.EditConfigureCustomTags : DialogWindows.OpenCustomTagEditor()
 
             Case ApplicationCommand.FileOpenWindowsExplorer
                ' An explicit Url in parameters takes precedence over the selection. In that case
