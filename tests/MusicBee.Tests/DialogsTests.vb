@@ -171,6 +171,42 @@ Public Class DialogsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Volume analysis (the calculation behind Tools > Volume Analysis) measures a file's loudness
+    ''' and writes it to the file's tags: a 1 kHz stereo sine at -20 dBFS is -20 LUFS, so its track
+    ''' gain to the -18 LUFS reference is +2 dB and its peak 0.1.
+    ''' </summary>
+    <Fact>
+    Public Sub VolumeAnalysisMeasuresTheTrackGainOfAFile()
+        LoadSupportedFiles()
+        Const rate As Integer = 8000
+        Directory.CreateDirectory(root)
+        Dim filePath As String = Path.Combine(root, "sine.wav")
+        Using writer As New BinaryWriter(IO.File.Create(filePath))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(36 + rate * 3 * 4)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            writer.Write(16)
+            writer.Write(CShort(1))
+            writer.Write(CShort(2))
+            writer.Write(rate)
+            writer.Write(rate * 4)
+            writer.Write(CShort(4))
+            writer.Write(CShort(16))
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(rate * 3 * 4)
+            For i As Integer = 0 To rate * 3 - 1
+                Dim sample As Short = CShort(Math.Round(3276.7 * Math.Sin(2 * Math.PI * 1000 * i / rate)))
+                writer.Write(sample)
+                writer.Write(sample)
+            Next
+        End Using
+        Media.File.ReplayGain.CalculateReplayGainValues(New List(Of MediaFile) From {New MediaFile(New Url(filePath))}, GainType.Track, 0, Nothing)
+        Dim trackGain As GainInformation = Media.File.ReplayGain.GetReplayGainValues(New Url(filePath))(GainType.Track)
+        Assert.Equal(2.0, trackGain.AdjustmentDb, 1)
+        Assert.Equal(0.1, trackGain.PeakAmplitude, 2)
+    End Sub
+
     ''' <summary>A library of one tagged WAV per artist, the title being the artist's first word.</summary>
     Private Shared Sub OpenLibraryOf(ParamArray artists As String())
         LoadSupportedFiles()

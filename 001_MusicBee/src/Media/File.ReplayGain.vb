@@ -42,6 +42,17 @@ Namespace Media
           gains.Add(GainType.Track, trackGain)
           If albumGain IsNot Nothing Then gains.Add(GainType.Album, New GainInformation(albumGain.AdjustmentDb + adjustmentDb, albumGain.PeakAmplitude))
           files(i).SetGain(gains)
+          ' The values are written to the file's tags too: the volume analysis reads them back
+          ' from there.
+          Using tagFile As TagLib.File = OpenTagFile(files(i).Url)
+            tagFile.Tag.ReplayGainTrackGain = trackGain.AdjustmentDb
+            tagFile.Tag.ReplayGainTrackPeak = trackGain.PeakAmplitude
+            If albumGain IsNot Nothing Then
+              tagFile.Tag.ReplayGainAlbumGain = gains(GainType.Album).AdjustmentDb
+              tagFile.Tag.ReplayGainAlbumPeak = gains(GainType.Album).PeakAmplitude
+            End If
+            tagFile.Save()
+          End Using
           Dim applied As GainInformation = If(albumGain IsNot Nothing AndAlso gainType <> GainType.Track, gains(GainType.Album), trackGain)
           maximumAmplitude = Math.Max(maximumAmplitude, results(i).PeakAmplitude * Math.Pow(10, applied.AdjustmentDb / 20))
         Next
