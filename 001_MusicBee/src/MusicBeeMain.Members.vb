@@ -266,8 +266,12 @@ Partial Friend NotInheritable Class MusicBeeMain
     Public Shared Sub GoBack(allowParent As Boolean)
         If currentTab Is Nothing Then Return
         If currentTab.IsDrillDownOfMainContent AndAlso allowParent Then
+            ' The artwork panel's grouping from before the drill-down comes back with its location.
+            currentTab.ArtworkPanelGroupBy(CInt(currentTab.ParentContentLocation.Type)) = currentTab.ArtworkPanelParentGroupBy
             LoadCurrentTab(currentTab.ParentContentLocation, False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
         ElseIf currentTab.HistoryIndex >= 0 Then
+            ' The location left from the end of the history is kept there for Go Forward.
+            If currentTab.HistoryIndex = currentTab.History.Count - 1 Then currentTab.History.Add(currentTab.ContentLocation)
             Dim location As ContentLocation = currentTab.History(currentTab.HistoryIndex)
             currentTab.HistoryIndex -= 1
             LoadCurrentTab(location, False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
@@ -276,8 +280,8 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Public Shared Sub GoForward()
         If currentTab Is Nothing OrElse currentTab.HistoryIndex + 2 > currentTab.History.Count - 1 Then Return
-        currentTab.HistoryIndex += 2
-        LoadCurrentTab(currentTab.History(currentTab.HistoryIndex), False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
+        currentTab.HistoryIndex += 1
+        LoadCurrentTab(currentTab.History(currentTab.HistoryIndex + 1), False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
     End Sub
 
     Public Shared Sub ShowDefaultView()
