@@ -38,7 +38,7 @@ Class Button
                 BackColor = Parent.BackColor
                 nativeButton = New System.Windows.Forms.Button()
                 nativeButton.AutoSize = False
-                nativeButton.Padding = Padding
+                nativeButton.Padding = NativePadding(Padding)
                 nativeButton.Text = Text
                 nativeButton.TextAlign = ContentAlignment.MiddleCenter
                 nativeButton.TabIndex = 0
@@ -109,10 +109,19 @@ Class Button
         Set(value As Padding)
             MyBase.Padding = value
             If Not nativeButton Is Nothing Then
-                nativeButton.Padding = value
+                nativeButton.Padding = NativePadding(value)
             End If
         End Set
     End Property
+
+    ''' <summary>
+    ''' Under Mono a native button drops a text line taller than its text box (its height less 4 px
+    ''' a side) where Windows clips it, so small-font buttons showed no text: the text may reach
+    ''' 3 px into that frame, centred as before.
+    ''' </summary>
+    Private Shared Function NativePadding(value As Padding) As Padding
+        Return New Padding(value.Left, value.Top - 3, value.Right, value.Bottom - 3)
+    End Function
 
     Public Overrides Property Enabled As Boolean
         Get

@@ -411,6 +411,9 @@ Partial Friend Class Skin
             Me.InputPanel.Default.BackColor = Color.FromArgb(245, 245, 248)
             Me.InputPanel.Default.ForeColor = Color.FromArgb(55, 55, 81)
             Me.InputPanel.Highlight.ForeColor = Color.FromArgb(29, 86, 167)
+            ' As the skin reader does, a disabled check box or radio button label keeps the Default
+            ' colours; left unset its fore colour was empty and the label was not drawn.
+            Me.InputPanel.Disabled = Me.InputPanel.Default
             Me.Controls.InputControl.Default.BorderColor = Color.FromArgb(127, 157, 185)
             Me.Controls.InputControl.Default.BackColor = Color.White
             Me.Controls.InputControl.Default.ForeColor = Color.Black

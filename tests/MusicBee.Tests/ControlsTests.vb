@@ -1,0 +1,57 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports Xunit
+Imports MusicBee
+
+' The program's own controls (MusicBee.Controls) as they paint under Mono.
+Public Class ControlsTests
+
+    ''' <summary>
+    ''' A 20 px button in the small font (Scan Folders' "Choose Folders") shows its caption: under
+    ''' Mono the hosted native button dropped a text line taller than its text box.
+    ''' </summary>
+    <Fact>
+    Public Sub SmallFontButtonShowsItsText()
+        Fonts.Initialise()
+        Using host As New System.Windows.Forms.Form()
+            Dim button As New MusicBee.Controls.Button With {.Text = "Choose Folders", .Bounds = New Rectangle(0, 0, 117, 20)}
+            host.Controls.Add(button)
+            button.Initialise()
+            button.Font = Fonts.Small
+            Dim native As Control = button.Controls(0)
+            Using shot As New Bitmap(native.Width, native.Height)
+                native.DrawToBitmap(shot, New Rectangle(0, 0, native.Width, native.Height))
+                Assert.True(CountDarkPixels(shot, New Rectangle(10, 4, native.Width - 20, native.Height - 8)) > 20)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A disabled check box still writes its label (in the input panel's Disabled colours).
+    ''' </summary>
+    <Fact>
+    Public Sub DisabledCheckBoxShowsItsLabel()
+        Fonts.Initialise()
+        Using box As New MusicBee.Controls.CheckBox With {.Text = "include audio files"}
+            box.Initialise()
+            box.Enabled = False
+            Using shot As New Bitmap(box.Width, box.Height)
+                Using g As Graphics = Graphics.FromImage(shot)
+                    GetType(Control).GetMethod("OnPaint", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(box, {New PaintEventArgs(g, box.ClientRectangle)})
+                End Using
+                ' Right of the box and its margin.
+                Assert.True(CountDarkPixels(shot, New Rectangle(box.CheckBoxWidth + box.LabelMargin, 0, box.Width - box.CheckBoxWidth - box.LabelMargin, box.Height)) > 20)
+            End Using
+        End Using
+    End Sub
+
+    Private Shared Function CountDarkPixels(ByVal shot As Bitmap, ByVal area As Rectangle) As Integer
+        Dim count As Integer = 0
+        For x As Integer = area.Left To area.Right - 1
+            For y As Integer = area.Top To area.Bottom - 1
+                If shot.GetPixel(x, y).GetBrightness() < 0.5 Then count += 1
+            Next
+        Next
+        Return count
+    End Function
+End Class
