@@ -264,6 +264,15 @@ Partial Friend Class MediaListView
             If file Is Nothing Then Return
             If tagCode = Media.TagCode.StatusAlert Then
                 DrawStatusAlertIcon(g, columnBounds.Location, rowIndex, colIndex, state = ControlElementState.Highlight OrElse state = ControlElementState.LowLight)
+            ElseIf tagCode = Media.TagCode.Highlight Then
+                ' The matching rule's icon, else a block of its colour, inside the cell.
+                If Me.blockIconHighlighting IsNot Nothing Then
+                    Me.blockIconHighlighting.Render(g, New Rectangle(columnBounds.X + (columnBounds.Width - Display.IconSize) \ 2, columnBounds.Y + (columnBounds.Height - Display.IconSize) \ 2, Display.IconSize, Display.IconSize))
+                ElseIf Not Me.blockColorHighlighting.IsEmpty Then
+                    Using brush As New SolidBrush(Me.blockColorHighlighting)
+                        g.FillRectangle(brush, Rectangle.Inflate(columnBounds, -Display.DpiScaledPx(2), -Display.DpiScaledPx(2)))
+                    End Using
+                End If
             ElseIf tagCode = Media.TagCode.RatingLoveBan Then
                 ' A row without love or ban shows the love icon only while the mouse previews it.
                 Dim icon As Bitmap = Nothing
@@ -472,6 +481,20 @@ Partial Friend Class MediaListView
         ''' the album's picture and of the picture fields beside it.
         ''' </summary>
         Protected Overrides Sub OnDrawItem(ByVal g As Graphics, ByVal rowIndex As Integer, ByVal columnsBounds As Rectangle, ByVal columnStartIndex As Integer, ByVal columnEndIndex As Integer, ByVal fillBrush As SolidBrush, ByVal state As ControlElementState, ByVal rightPaddingBounds As Rectangle)
+            ' The first active rule that the row's file matches gives the row its highlight: the
+            ' colour block (or icon) of the Highlight column, and the text colour when the rule
+            ' includes the text.
+            Me.blockColorHighlighting = Color.Empty : Me.blockIconHighlighting = Nothing : Me.textColorHighlighting = Color.Empty
+            Dim file As Media.MediaFile = If(rowIndex < Me.backingFileList.Length, Me.backingFileList(rowIndex).File, Nothing)
+            If file IsNot Nothing AndAlso (Me.isHighlightFieldDisplayed OrElse HighlightingRulesManager.AnyTextFileRules) Then
+                For Each rule As HighlightingRule In HighlightingRulesManager.ActiveFileRules
+                    If rule.Filter.Compare(file) Then
+                        Me.blockColorHighlighting = rule.Color : Me.blockIconHighlighting = rule.Icon
+                        If rule.IncludeText Then Me.textColorHighlighting = rule.Color
+                        Exit For
+                    End If
+                Next
+            End If
             If Me.Settings.ListType <> MediaListType.SmallAlbumAndTracks OrElse Me.backingRowList Is Nothing OrElse rowIndex >= Me.backingRowList.Length OrElse Me.backingRowList(rowIndex).RowType <> RowType.Header1 Then
                 MyBase.OnDrawItem(g, rowIndex, columnsBounds, columnStartIndex, columnEndIndex, fillBrush, state, rightPaddingBounds)
                 Return

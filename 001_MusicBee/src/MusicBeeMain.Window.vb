@@ -867,6 +867,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ContentType.Radio : Return Localisation.GetTranslation("Main.tree.Radio", "Radio")
             Case ContentType.NowPlaying : Return Localisation.GetTranslation("Main.tree.NowPlay", "Now Playing")
             Case ContentType.History : Return Localisation.GetTranslation("Main.tree.History", "History")
+            Case ContentType.PlaylistDirectory : Return Localisation.Playlists
+            Case ContentType.MusicExplorer : Return If(location.Url.IsEmpty, "Music Explorer", location.Url.Location)
             Case Else : Return location.Type.ToString()
         End Select
     End Function

@@ -276,4 +276,41 @@ Public Class DialogsTests
         Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
         Assert.Equal({"Alpha"}, FileManager.GetFiles(searchQuery, files).Select(Function(file) file(TagCode.Title)))
     End Sub
+    ''' <summary>
+    ''' The genre mapping saved by the genre mapping editor (GenreCategories.Save) is read back by
+    ''' the start's reading of Configuration.xml, so it lasts past a restart.
+    ''' </summary>
+    <Fact>
+    Public Sub GenreMappingIsReadBackByTheNextStart()
+        Dim configurationPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Configuration.xml")
+        Dim shipped As Byte() = IO.File.ReadAllBytes(configurationPath)
+        Try
+            GenreCategories.Save(New Dictionary(Of String, String) From {{"Shoegaze", "Rock"}})
+            MusicBee.Settings.EnvironmentSettings.DefaultGenreCategoryMapping.Clear()
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+            GetType(MusicBeeApplication).GetMethod("LoadConfigurationSettings", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, Nothing)
+            Assert.Equal({New KeyValuePair(Of String, String)("Shoegaze", "Rock")}, MusicBee.Settings.EnvironmentSettings.DefaultGenreCategoryMapping)
+        Finally
+            IO.File.WriteAllBytes(configurationPath, shipped)
+            MusicBee.Settings.EnvironmentSettings.DefaultGenreCategoryMapping.Clear()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Remove Tags with "remove all tags" (Media.File.RemoveTags on the library's file) strips
+    ''' the file and the library's copy of it, so the track list no longer shows the old tags.
+    ''' </summary>
+    <Fact>
+    Public Sub RemovingAllTagsClearsTheLibrarysCopy()
+        LoadSupportedFiles()
+        Dim song As New MediaFile(New Url(WriteWav(Path.Combine(root, "remove"), "song")))
+        song(TagCode.Album) = "Old album"
+        Media.File.SaveFile(song, Nothing)
+        Dim libraryCopy As New MediaFile(song.Url)
+        Assert.Equal("Old album", libraryCopy(TagCode.Album))
+        Media.File.RemoveTags(libraryCopy)
+        Assert.Equal("", New MediaFile(song.Url).Tags(TagCode.Album))
+        Assert.Equal("", libraryCopy(TagCode.Album))
+    End Sub
+
 End Class

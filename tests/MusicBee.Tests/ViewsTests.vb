@@ -135,4 +135,53 @@ Public Class ViewsTests
         Assert.True(New ContentView(ContentLayout.VariableHeightArtwork).IsStandardArtworkLayout)
     End Sub
 
+    ''' <summary>
+    ''' A highlighting rule colours the Highlight cell of the rows whose files it matches, and
+    ''' leaves the other rows' cells blank.
+    ''' </summary>
+    <Fact>
+    Public Sub HighlightingRuleColoursTheMatchingRows()
+        Fonts.Initialise()
+        Dim savedRules As HighlightingRule() = HighlightingRulesManager.ActiveFileRules
+        HighlightingRulesManager.ActiveFileRules = {New HighlightingRule("Nina", New Query(New QueryCondition(TagCode.Artist, "Nina Simone")), Nothing, Color.Red, False, False)}
+        Try
+            Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+                list.Settings = New MediaListViewSettings With {
+                    .ListType = MediaListType.TrackDetail,
+                    .Fields = {Fields.GetValue(TagCode.Highlight), Fields.GetValue(TagCode.Title)},
+                    .SortColumns = New ColumnSortOrder() {}}
+                list.Size = New Size(400, 300)
+                list.UpdateConfiguration()
+                Dim loaded As New ManualResetEvent(False)
+                list.LoadFiles(New List(Of MediaFile) From {NewTrack("Nina Simone", "Feeling Good"), NewTrack("The Beatles", "Yesterday")}, False, False, Nothing, Sub() loaded.Set())
+                Assert.True(loaded.WaitOne(10000))
+                Dim grid As Control = list.Controls(0)
+                Using shot As New Bitmap(grid.Width, grid.Height)
+                    Using g As Graphics = Graphics.FromImage(shot)
+                        GetType(Control).GetMethod("OnPaint", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid, {New PaintEventArgs(g, grid.ClientRectangle)})
+                    End Using
+                    Dim rowHeight As Integer = list.ItemHeight
+                    Dim isRed = Function(c As Color) c.R > 200 AndAlso c.G < 60 AndAlso c.B < 60
+                    Dim redIn = Function(row As Integer) Enumerable.Range(0, shot.Width).Any(Function(x) isRed(shot.GetPixel(x, row * rowHeight + rowHeight \ 2)))
+                    Assert.True(redIn(0))
+                    Assert.False(redIn(1))
+                End Using
+            End Using
+        Finally
+            HighlightingRulesManager.ActiveFileRules = savedRules
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The main window's tabs name the playlist directory and the music explorer by the
+    ''' navigator's names (the explorer of an artist by the artist), not by their raw type names.
+    ''' </summary>
+    <Fact>
+    Public Sub TabsShowThePlaylistsAndMusicExplorerByName()
+        Dim title = Function(location As ContentLocation) CStr(GetType(MusicBeeMain).GetMethod("GetLocationTitle", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {location}))
+        Assert.Equal(Localisation.Playlists, title(New ContentLocation(ContentType.PlaylistDirectory)))
+        Assert.Equal("Music Explorer", title(New ContentLocation(ContentType.MusicExplorer)))
+        Assert.Equal("Nina Simone", title(New ContentLocation(ContentType.MusicExplorer, New Url("Nina Simone"))))
+    End Sub
+
 End Class

@@ -456,6 +456,9 @@ Namespace Media
         tagFile.RemoveTags(TagLib.TagTypes.AllTags)
         tagFile.Save()
       End Using
+      ' The library's copy is read again from the stripped file, as a saved file's is.
+      file.Synchronise(New MediaFile(file.Url), True, True)
+      FileManager.UpdateCache(file)
     End Sub
 
 #End Region

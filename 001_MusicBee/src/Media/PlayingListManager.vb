@@ -189,10 +189,23 @@ Namespace Media
 
     ''' <summary>
     ''' Takes the mapping edited in the genre mapping editor as the one the files' genre
-    ''' categories are read from.
+    ''' categories are read from, and writes it as the Genre elements of Configuration.xml, where
+    ''' the next start reads it.
     ''' </summary>
     Public Shared Sub Save(mapping As Dictionary(Of String, String))
       mappingValue = New Dictionary(Of String, String)(mapping, StringComparer.OrdinalIgnoreCase)
+      Dim configurationUrl As Url = FileLocation.BuildUrl(EnvironmentSettings.StartupPath, "Configuration.xml")
+      Dim configuration As XDocument
+      Using stream As IO.FileStream = Win32.NativeIO.File.OpenReadStream(configurationUrl, IO.FileShare.Read, IO.FileOptions.SequentialScan, False)
+        configuration = XDocument.Load(stream)
+      End Using
+      configuration.Root.Elements("Genre").Remove()
+      For Each pair As KeyValuePair(Of String, String) In mappingValue
+        configuration.Root.Add(New XElement("Genre", New XAttribute("Name", pair.Key), New XAttribute("Category", If(pair.Value, ""))))
+      Next
+      Using stream As IO.FileStream = Win32.NativeIO.File.OpenWriteStream(configurationUrl, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 4096, False)
+        configuration.Save(stream)
+      End Using
     End Sub
   End Class
 
