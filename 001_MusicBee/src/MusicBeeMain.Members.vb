@@ -77,10 +77,44 @@ Partial Friend NotInheritable Class MusicBeeMain
         If grid Is Nothing OrElse currentTab Is Nothing OrElse sender IsNot currentTab.MainPanel Then Return
         Dim count As Integer = grid.GetSelectedFileCount()
         SetStatusSummaryText(If(count > 0, StringHelper.GetCountPrompt(ItemType.SelectedFile, count), StringHelper.GetCountPrompt(ItemType.File, currentTab.SourceFiles.Length)))
+        ' The side panels set to show the selected tracks (track information, lyrics, artist
+        ' biography) follow the selection.
+        For Each container As Panel In panels.Where(Function(p) p IsNot Nothing)
+            For Each sourcePanel As IConfigurableTrackSourcePanel In GetTrackSourcePanels(container)
+                If sourcePanel.TrackDisplaySource = TrackDisplaySource.SelectedTracks Then sourcePanel.SetSelectedFiles(grid.GetSelectedFiles())
+            Next
+        Next
     End Sub
+
+    Private Shared Iterator Function GetTrackSourcePanels(parent As Control) As IEnumerable(Of IConfigurableTrackSourcePanel)
+        For Each child As Control In parent.Controls
+            If TypeOf child Is IConfigurableTrackSourcePanel Then
+                Yield DirectCast(child, IConfigurableTrackSourcePanel)
+            Else
+                For Each sourcePanel As IConfigurableTrackSourcePanel In GetTrackSourcePanels(child)
+                    Yield sourcePanel
+                Next
+            End If
+        Next
+    End Function
 
     Public Shared Sub RefreshFiles(files As IList(Of MediaFile), updatedField As TagCode, libraryInvalidated As Boolean)
         If currentTab Is Nothing Then Return
+        ' The side panels (playing tracks, track information, lyrics) and the player (its rating
+        ' of the playing track) show the new tags too.
+        If files IsNot Nothing AndAlso mainWindow IsNot Nothing Then
+            MusicBeeApplication.Invoke(Sub()
+                                           Dim currentFile As MediaFile = Player.CurrentMedia
+                                           If currentFile IsNot Nothing AndAlso files.Any(Function(f) f.UniqueIdentifier = currentFile.UniqueIdentifier) Then mainWindow.playerControls.RefreshPlayerPanel()
+                                           If mainWindow.playingTracksPanel IsNot Nothing Then mainWindow.playingTracksPanel.RefreshFiles(files, updatedField)
+                                           For Each container As Panel In panels.Where(Function(p) p IsNot Nothing)
+                                               For Each sourcePanel As IConfigurableTrackSourcePanel In GetTrackSourcePanels(container)
+                                                   If TypeOf sourcePanel Is TrackInfoPanel Then DirectCast(sourcePanel, TrackInfoPanel).RefreshFiles(files, updatedField)
+                                                   If TypeOf sourcePanel Is LyricsPanel Then DirectCast(sourcePanel, LyricsPanel).RefreshFiles(files, updatedField)
+                                               Next
+                                           Next
+                                       End Sub)
+        End If
         If libraryInvalidated Then
             LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, Nothing, True)
         Else
@@ -521,6 +555,11 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Public Shared Sub SetLyricsEnlargedFont(enlarge As Boolean)
         lyricsEnlargedFont = enlarge
+        For Each container As Panel In panels.Where(Function(p) p IsNot Nothing)
+            For Each lyricsPanel As LyricsPanel In GetTrackSourcePanels(container).OfType(Of LyricsPanel)()
+                lyricsPanel.SetEnlargedFont(enlarge)
+            Next
+        Next
         RefreshPanels()
     End Sub
 #End Region

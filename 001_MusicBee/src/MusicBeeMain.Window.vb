@@ -366,6 +366,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private playerControls As MainPlayerControlsPanel
     Private ReadOnly playerHost As New PlayerControlsHost
     Private navigator As Controls.TreePanel
+    Private playingTracksPanel As PlayingTracksPanel
     Private tagEditorPanel As TagEditorPanel
     Private ReadOnly fullscreenCloseButton As New Button
     Private ReadOnly navigatorNodes As New Dictionary(Of Integer, ContentLocation)
@@ -451,19 +452,47 @@ Partial Friend NotInheritable Class MusicBeeMain
             Dim savedSize As Integer = PanelConfiguration.MainForm.PanelWidth(Math.Min(CInt(panelId), PanelConfiguration.MainForm.PanelWidth.Length - 1))
             If savedSize <= 0 Then savedSize = Display.GetDpiScaledWidth(If(container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right, 220, 160))
             If container.Dock = DockStyle.Left OrElse container.Dock = DockStyle.Right Then container.Width = savedSize Else container.Height = savedSize
-            ' Overlay elements share the space of the element before them, so only the first of
-            ' each run is created.
+            ' The elements stack from the top in their order, with a splitter below each, and the
+            ' last fills the rest. Overlay elements share the space of the element before them,
+            ' as tabs beside it.
+            Dim slots As New List(Of Control)
+            Dim slotClassIds As New List(Of ControlClassId)
+            Dim elementControls As New List(Of Control)
             For Each element As LayoutElement In elements
-                If element.Overlay Then Continue For
                 Dim elementControl As Control = CreateElementControl(element.ClassId, container)
                 If elementControl Is Nothing Then Continue For
-                elementControl.Dock = If(container.Controls.Count = 0, DockStyle.Fill, DockStyle.Top)
-                container.Controls.Add(elementControl)
-                If elementControl.Dock = DockStyle.Top Then elementControl.BringToFront() Else elementControl.SendToBack()
+                elementControls.Add(elementControl)
+                If element.Overlay AndAlso slots.Count > 0 Then
+                    Dim tabs As TabControl = TryCast(slots(slots.Count - 1), TabControl)
+                    If tabs Is Nothing Then
+                        tabs = New TabControl
+                        AddElementTab(tabs, slots(slots.Count - 1), slotClassIds(slots.Count - 1))
+                        slots(slots.Count - 1) = tabs
+                    End If
+                    AddElementTab(tabs, elementControl, element.ClassId)
+                Else
+                    slots.Add(elementControl)
+                    slotClassIds.Add(element.ClassId)
+                End If
+            Next
+            For i As Integer = 0 To slots.Count - 1
+                slots(i).Dock = If(i = slots.Count - 1, DockStyle.Fill, DockStyle.Top)
+                If i < slots.Count - 1 Then slots(i).Height = (ClientSize.Height - Display.DpiScaledPx(120)) \ slots.Count
+                container.Controls.Add(slots(i))
+                slots(i).BringToFront()
+                If i < slots.Count - 1 Then
+                    Dim splitter As New Splitter With {.Dock = DockStyle.Top}
+                    container.Controls.Add(splitter)
+                    splitter.BringToFront()
+                End If
             Next
             If container.Controls.Count = 0 Then container.Dispose() : Continue For
             panels(CInt(panelId)) = container
             Me.Controls.Add(container)
+            ' The panels set themselves up (colours, fonts, what they show) once they have a size.
+            For Each elementControl As Win32Control In elementControls.OfType(Of Win32Control)()
+                elementControl.UpdateConfiguration()
+            Next
         Next
         ' The player docks as configured, at the bottom by default; the status bar and the menu
         ' are added last so they take the outer edges.
@@ -495,7 +524,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                 LoadNavigator()
                 Return navigator
             Case ControlClassId.PlayingTracks
-                Return New PlayingTracksPanel(PanelContainer.MainApplication, ControlClassId.PlayingTracks)
+                playingTracksPanel = New PlayingTracksPanel(PanelContainer.MainApplication, ControlClassId.PlayingTracks)
+                playingTracksPanel.Settings.ListType = PanelConfiguration.PlayingTracks.ListType
+                playingTracksPanel.Settings.AlbumAndTracksLayout = LayoutConfiguration.AlbumAndTracksLayout
+                playingTracksPanel.Settings.NowPlayingShowUpcoming = PanelConfiguration.PlayingTracks.ShowUpcomingTracks
+                Return playingTracksPanel
             Case ControlClassId.Lyrics
                 Return New LyricsPanel(PanelContainer.MainApplication)
             Case ControlClassId.ArtistBiography
@@ -514,6 +547,24 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Return CreateCommandButtons()
             Case Else
                 Return Nothing
+        End Select
+    End Function
+
+    Private Shared Sub AddElementTab(tabs As TabControl, elementControl As Control, classId As ControlClassId)
+        Dim page As New TabPage(GetElementTitle(classId))
+        elementControl.Dock = DockStyle.Fill
+        page.Controls.Add(elementControl)
+        tabs.TabPages.Add(page)
+    End Sub
+
+    ''' <summary>The name on the tab of a panel element that shares its space with others.</summary>
+    Private Shared Function GetElementTitle(classId As ControlClassId) As String
+        Select Case classId
+            Case ControlClassId.PlayingTracks : Return Localisation.GetTranslation("Main.tree.NowPlay", "Now Playing")
+            Case ControlClassId.TrackInformation : Return Localisation.GetTranslation("Main.msg.TrIn", "Track Information")
+            Case ControlClassId.Lyrics : Return Localisation.GetTranslation("Lyr.msg.Lyrics", "Lyrics")
+            Case ControlClassId.ArtistBiography : Return Localisation.GetTranslation("MBL.msg.artistbio", "artist biography")
+            Case Else : Return classId.ToString()
         End Select
     End Function
 
@@ -668,9 +719,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 
 #Region "MusicBeeParentWindow"
     Public Function TryGetFiles(mode As FileSelectMode, ByRef parentControl As IMediaFileGrid, ByRef origin As ContentLocation, ByRef files As ItemList(Of MediaFile)) As Boolean Implements MusicBeeParentWindow.TryGetFiles
-        parentControl = TryCast(currentTab.MainPanel, IMediaFileGrid)
+        parentControl = GetFocusedGrid()
         origin = currentTab.ContentLocation
         If parentControl Is Nothing Then Return False
+        If parentControl IsNot currentTab.MainPanel Then origin = parentControl.ContentOrigin
         Select Case mode
             Case FileSelectMode.DisplayedFiles
                 files = parentControl.GetDisplayedFiles()
@@ -688,9 +740,23 @@ Partial Friend NotInheritable Class MusicBeeMain
     End Function
 
     Public Function GetSelectedIndices(indexType As SelectedIndexType) As Integer() Implements MusicBeeParentWindow.GetSelectedIndices
-        Dim grid = TryCast(currentTab.MainPanel, IMediaFileGrid)
+        Dim grid = GetFocusedGrid()
         If grid Is Nothing Then Return New Integer() {}
         Return grid.GetSelectedIndices(indexType)
+    End Function
+
+    ''' <summary>
+    ''' The file list the commands act on: the one that holds the focus (such as the playing tracks
+    ''' panel in a sidebar), else the current tab's main panel.
+    ''' </summary>
+    Private Function GetFocusedGrid() As IMediaFileGrid
+        Dim grid As IMediaFileGrid = Nothing
+        Dim control As Control = ActiveControl
+        Do While control IsNot Nothing AndAlso control IsNot Me
+            If TypeOf control Is IMediaFileGrid Then grid = DirectCast(control, IMediaFileGrid)
+            control = control.Parent
+        Loop
+        Return If(grid, TryCast(currentTab.MainPanel, IMediaFileGrid))
     End Function
 
     ''' <summary>
@@ -723,7 +789,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                 VisualiserState = If(VisualiserState = VisualiserMode.Off, VisualiserMode.Normal, VisualiserMode.Off)
             Case ApplicationCommand.ViewVisualiserToggleFullScreen
                 VisualiserState = If(VisualiserState = VisualiserMode.Fullscreen, VisualiserMode.Normal, VisualiserMode.Fullscreen)
-            Case ApplicationCommand.ViewToggleShowUpcomingTracks, ApplicationCommand.ViewResetTrackBrowser, ApplicationCommand.ViewResetThumbBrowser, ApplicationCommand.GeneralReload
+            Case ApplicationCommand.ViewToggleShowUpcomingTracks
+                PanelConfiguration.PlayingTracks.ShowUpcomingTracks = Not PanelConfiguration.PlayingTracks.ShowUpcomingTracks
+                If playingTracksPanel IsNot Nothing Then playingTracksPanel.ShowUpcomingTracks(PanelConfiguration.PlayingTracks.ShowUpcomingTracks)
+            Case ApplicationCommand.ViewResetTrackBrowser, ApplicationCommand.ViewResetThumbBrowser, ApplicationCommand.GeneralReload
                 LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, Nothing, True)
             Case ApplicationCommand.FileNewTab
                 Dim tab As New MainContentTab(New InitialTabConfiguration With {.ContentLocation = currentTab.ContentLocation, .View = currentTab.ContentView})
