@@ -78,6 +78,57 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' A WAV tagged in its RIFF INFO chunk (artist in IART), as read by the scan, shows its artist
+    ''' in the Artist column.
+    ''' </summary>
+    <Fact>
+    Public Sub ArtistColumnShowsTheArtistOfAWaveTaggedInRiffInfo()
+        Fonts.Initialise()
+        Dim chunk As New IO.MemoryStream()
+        Using writer As New IO.BinaryWriter(chunk)
+            For Each field As String() In {New String() {"INAM", "Wave Title"}, New String() {"IART", "Wave Artist"}}
+                writer.Write(Text.Encoding.ASCII.GetBytes(field(0)))
+                writer.Write(12)
+                writer.Write(Text.Encoding.ASCII.GetBytes(field(1).PadRight(12, ChrW(0))))
+            Next
+        End Using
+        Dim info As Byte() = chunk.ToArray()
+        Dim filePath As String = IO.Path.Combine(IO.Path.GetTempPath(), "ViewsTests-riff-info.wav")
+        Using writer As New IO.BinaryWriter(IO.File.Create(filePath))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(4 + 24 + 8 + 1600 + 12 + info.Length)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            writer.Write(16)
+            writer.Write(CShort(1))
+            writer.Write(CShort(1))
+            writer.Write(8000)
+            writer.Write(16000)
+            writer.Write(CShort(2))
+            writer.Write(CShort(16))
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(1600)
+            writer.Write(New Byte(1599) {})
+            writer.Write(Text.Encoding.ASCII.GetBytes("LIST"))
+            writer.Write(4 + info.Length)
+            writer.Write(Text.Encoding.ASCII.GetBytes("INFO"))
+            writer.Write(info)
+        End Using
+        Dim track As MediaFile = Media.File.GetFile(New Url(filePath), FileCodec.Wave)
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.TrackDetail,
+                .Fields = {Fields.GetValue(TagCode.Title), Fields.GetValue(TagCode.Artist)},
+                .SortColumns = New ColumnSortOrder() {}}
+            list.UpdateConfiguration()
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(New List(Of MediaFile) From {track}, False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            Assert.Equal("Wave Title", New Controls.ListView.ListViewSubItem(list, 0, 0).Text)
+            Assert.Equal("Wave Artist", New Controls.ListView.ListViewSubItem(list, 0, 1).Text)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' In the album and tracks layout an album's header rows show its picture (for an album
     ''' without artwork the unknown album picture) with the album's name beside it.
     ''' </summary>

@@ -98,7 +98,12 @@ Namespace Media
       Private Shared Function GetStandardValue(ByVal tagFile As TagLib.File, ByVal tag As TagLib.Tag, ByVal code As TagCode, ByVal format As FileTagFormats) As String
         Select Case code
           Case TagCode.Title : Return tag.Title
-          Case TagCode.Artist : Return Join(tag.Performers)
+          Case TagCode.Artist
+            ' A wave file's RIFF INFO chunk holds the artist in IART, which TagLib reads as the
+            ' album artist (its performers are ISTR): with no performer tagged, IART is the artist.
+            Dim info As TagLib.Riff.InfoTag = TryCast(tagFile.GetTag(TagLib.TagTypes.RiffInfo, False), TagLib.Riff.InfoTag)
+            If tag.Performers.Length = 0 AndAlso info IsNot Nothing Then Return Join(info.GetValuesAsStrings(TagLib.ByteVector.FromString("IART", TagLib.StringType.Latin1)))
+            Return Join(tag.Performers)
           Case TagCode.AlbumArtist : Return Join(tag.AlbumArtists)
           Case TagCode.Album : Return tag.Album
           Case TagCode.Year
