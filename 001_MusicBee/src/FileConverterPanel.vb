@@ -701,7 +701,7 @@ Partial Friend Class FileConverterPanel
 
                 'Encode
                 ShowMessage(item.Index, Localisation.GetTranslation("Cvt.msg.Encoding...", "Encoding..."), True)
-                File.Encode(mfile, DirectCast(item.EncodingProfile, CustomEncodingProfile), item.TargetSampleRate, gaindb, tempTargetFile)
+                File.Encode(mfile, item.EncodingProfile, item.TargetSampleRate, gaindb, tempTargetFile)
 
                 'Update library
                 SyncLock resourceLock

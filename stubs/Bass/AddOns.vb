@@ -1,7 +1,8 @@
 ' Stand-in for the BASS add-ons the player calls (part of the Bass stand-in, see Bass.vb).
 ' BassMix mixes the player's streams on the stand-in's clock; BassFx effects are accepted and
-' kept; BassTags reads what a WAV stream has. CD, ASIO, WASAPI, WMA, the encoder and Winamp can't
-' be had here: they find no device or plug-in and answer with the engine's "not available" codes.
+' kept; BassTags reads what a WAV stream has; BassEnc writes a channel's samples to a WAV file
+' (BASS_ENCODE_PCM). CD, ASIO, WASAPI, WMA, command-line encoders and Winamp can't be had here:
+' they find no device or plug-in and answer with the engine's "not available" codes.
 Partial Public NotInheritable Class Bass
 
     Public NotInheritable Class BassMix
@@ -385,12 +386,31 @@ Partial Public NotInheritable Class Bass
             BASS_UNICODE = &H80000000
         End Enum
 
-        ' The encoder add-on is not here.
+        ' No command-line encoder is started here. With BASS_ENCODE_PCM the samples the channel hands
+        ' out are written to the file cmdline names: a WAV file (raw PCM with BASS_ENCODE_NOHEAD),
+        ' 16-bit, or 24-bit with BASS_ENCODE_FP_24BIT.
         Public Shared Function BASS_Encode_Start(handle As Integer, cmdline As String, flags As BASSEncode, proc As Object, user As IntPtr) As Integer
-            Return Fail(BASSError.BASS_ERROR_NOTAVAIL)
+            If (flags And BASSEncode.BASS_ENCODE_PCM) = 0 Then Return Fail(BASSError.BASS_ERROR_NOTAVAIL)
+            SyncLock engineLock
+                Dim ch = GetChannel(handle)
+                If ch Is Nothing Then Return 0
+                Try
+                    ch.Encoder = New PcmEncoder(NewHandle(), ch, cmdline, If((flags And BASSEncode.BASS_ENCODE_FP_24BIT) = BASSEncode.BASS_ENCODE_FP_24BIT, 3, 2), (flags And BASSEncode.BASS_ENCODE_NOHEAD) = 0)
+                Catch ex As Exception
+                    Return Fail(BASSError.BASS_ERROR_CREATE)
+                End Try
+                lastError = BASSError.BASS_OK
+                Return ch.Encoder.Handle
+            End SyncLock
         End Function
         Public Shared Function BASS_Encode_Stop(handle As Integer) As Boolean
-            Return Fail(BASSError.BASS_ERROR_HANDLE) <> 0
+            SyncLock engineLock
+                Dim ch = channels.Values.FirstOrDefault(Function(c) c.Encoder IsNot Nothing AndAlso c.Encoder.Handle = handle)
+                If ch Is Nothing Then Return Fail(BASSError.BASS_ERROR_HANDLE) <> 0
+                ch.Encoder.Close()
+                ch.Encoder = Nothing
+                Return Ok()
+            End SyncLock
         End Function
     End Class
 

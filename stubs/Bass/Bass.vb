@@ -3,8 +3,9 @@
 ' It reads PCM WAV files itself (format, length, samples for level and spectrum data), "plays" by
 ' advancing each playing channel's position with the clock, with no sound device, and fires the
 ' position, end, slide and free syncs the player registers. Other formats answer
-' BASS_ERROR_FILEFORM; CD, ASIO, WASAPI, WMA, the encoder and Winamp answer with the engine's own
-' "not available" error codes (see AddOns.vb).
+' BASS_ERROR_FILEFORM; the encoder writes WAV files only (BASS_ENCODE_PCM); CD, ASIO, WASAPI, WMA,
+' command-line encoders and Winamp answer with the engine's own "not available" error codes (see
+' AddOns.vb).
 Imports System.IO
 Imports System.Threading
 Imports System.Runtime.InteropServices
@@ -274,6 +275,7 @@ Partial Public NotInheritable Class Bass
         Public ReadOnly Effects As New Dictionary(Of Integer, Object)
         Public FileProcs As BASS_FILEPROCS     ' a stream read through the caller's callbacks
         Public FileProcsUser As IntPtr
+        Public Encoder As PcmEncoder           ' writes what the channel hands out (BassEnc)
 
         ''' <summary>Bytes per sample as the channel hands them out: 4 with BASS_SAMPLE_FLOAT, else 2 (1 for 8-bit sources).</summary>
         Public ReadOnly Property OutputSampleBytes As Integer
@@ -319,6 +321,48 @@ Partial Public NotInheritable Class Bass
                 Case Else : Return BitConverter.ToInt32(Data, CInt(i)) / 2147483648.0F
             End Select
         End Function
+    End Class
+
+    ''' <summary>A WAV (or headerless PCM) file that a channel's decoded samples are written to.</summary>
+    Friend Class PcmEncoder
+        Public ReadOnly Handle As Integer
+        Private ReadOnly file As FileStream
+        Private ReadOnly sampleBytes As Integer
+        Private ReadOnly hasHeader As Boolean
+
+        Public Sub New(handle As Integer, ch As Channel, fileName As String, sampleBytes As Integer, hasHeader As Boolean)
+            Me.Handle = handle
+            Me.sampleBytes = sampleBytes
+            Me.hasHeader = hasHeader
+            file = New FileStream(fileName, FileMode.Create, FileAccess.Write)
+            If Not hasHeader Then Return
+            Dim w As New BinaryWriter(file)
+            w.Write(Text.Encoding.ASCII.GetBytes("RIFF")) : w.Write(0) : w.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            w.Write(16) : w.Write(CShort(1)) : w.Write(CShort(ch.Chans)) : w.Write(ch.Freq) : w.Write(ch.Freq * ch.Chans * sampleBytes)
+            w.Write(CShort(ch.Chans * sampleBytes)) : w.Write(CShort(sampleBytes * 8))
+            w.Write(Text.Encoding.ASCII.GetBytes("data")) : w.Write(0)
+            w.Flush()
+        End Sub
+
+        ''' <summary>One sample, -1..1, as a little-endian integer of the encoder's size.</summary>
+        Public Sub Write(v As Single)
+            Dim full As Integer = 1 << (sampleBytes * 8 - 1)
+            Dim value As Integer = CInt(Math.Max(-full, Math.Min(full - 1, Math.Round(v * full))))
+            For b As Integer = 0 To sampleBytes - 1
+                file.WriteByte(CByte((value >> (8 * b)) And &HFF))
+            Next
+        End Sub
+
+        ''' <summary>Puts the sizes into the header and closes the file.</summary>
+        Public Sub Close()
+            If hasHeader Then
+                Dim w As New BinaryWriter(file)
+                file.Position = 4 : w.Write(CInt(file.Length - 8))
+                file.Position = 40 : w.Write(CInt(file.Length - 44))
+                w.Flush()
+            End If
+            file.Dispose()
+        End Sub
     End Class
 
     Friend Class Sync
@@ -858,6 +902,7 @@ Partial Public NotInheritable Class Bass
             For i As Integer = 0 To count - 1
                 Dim s As Long = firstSample + i
                 Dim v As Single = ch.Sample(s \ ch.Chans, CInt(s Mod ch.Chans))
+                If ch.Encoder IsNot Nothing Then ch.Encoder.Write(v)
                 If asFloat Then
                     Array.Copy(BitConverter.GetBytes(v), 0, raw, i * 4, 4)
                 ElseIf sampleBytes = 1 Then

@@ -3,6 +3,7 @@
  * through P/Invoke. Linux has no window manager calls of that kind, so each entry point here does
  * the plainest thing that lets its caller go on: window messages are not delivered (0), nothing is
  * docked, flashed or shut down, no shell icon is found, native libraries are loaded with dlopen,
+ * an encoder handle's process is this one,
  * and the special folders are the user's XDG folders. Mono maps the DLL names to this library
  * through MusicBee.dll.config (see win32.targets), built with gcc beside the player.
  * Paths go back to the player in its own form, with "\" as the separator.
@@ -123,6 +124,9 @@ BOOL DeleteObject(HANDLE obj) { return 1; }
 
 /* ---- kernel32 ---- */
 uint32_t SetThreadExecutionState(uint32_t flags) { return 0x80000000u; }
+/* The audio engine's stand-in encodes inside this process (no encoder program is started), so
+   the process behind an encoder handle is this one. */
+int GetProcessId(HANDLE process) { return getpid(); }
 
 static char *Utf16ToUtf8(const WCHAR *text)
 {

@@ -276,4 +276,44 @@ Public Class DialogsTests
         Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
         Assert.Equal({"Alpha"}, FileManager.GetFiles(searchQuery, files).Select(Function(file) file(TagCode.Title)))
     End Sub
+
+    ''' <summary>
+    ''' The format converter's WAVE choice: the encoding profile that Configuration.xml gives WAVE,
+    ''' encoded as the converter encodes (File.Encode), gives a WAV file with the source's samples.
+    ''' </summary>
+    <Fact>
+    Public Sub TheFormatConverterEncodesAFileToWave()
+        LoadSupportedFiles()
+        MusicBee.Settings.EnvironmentConfiguration.EncodingPriority = Threading.ThreadPriority.Normal
+        Dim source As String = WriteWav(Path.Combine(root, "convert"), "source")
+        Dim samples As Byte() = IO.File.ReadAllBytes(source)
+        For i As Integer = 44 To samples.Length - 1
+            samples(i) = CByte(i Mod 251)
+        Next
+        IO.File.WriteAllBytes(source, samples)
+        Dim target As String = Path.Combine(root, "convert", "converted.wav")
+        Media.File.Encode(New MediaFile(New Url(source)), Media.File.GetProfile(FileCodec.Wave).EncodingProfiles(0), 0, 1.0, New Url(target))
+        Assert.Equal(samples, IO.File.ReadAllBytes(target))
+    End Sub
+
+    ''' <summary>
+    ''' A track of a cue sheet selected for editing stays the one file (so the tag editor offers
+    ''' Edit Cuesheet), while the file holding the sheet gives its tracks; the sheet edited as the
+    ''' cue sheet editor does is saved to the .cue file beside the audio file.
+    ''' </summary>
+    <Fact>
+    Public Sub ACueSheetTrackIsEditedAloneAndItsEditedSheetIsSaved()
+        LoadSupportedFiles()
+        Dim folder As String = Path.Combine(root, "cue" & Guid.NewGuid().ToString("N"))
+        Dim album As New MediaFile(New Url(WriteWav(folder, "album").Replace("/"c, "\"c)))
+        Dim sheet As String = "FILE ""album.wav"" WAVE" & vbCrLf & "  TRACK 01 AUDIO" & vbCrLf & "    TITLE ""One""" & vbCrLf & "    INDEX 01 00:00:00" & vbCrLf & "  TRACK 02 AUDIO" & vbCrLf & "    TITLE ""Two""" & vbCrLf & "    INDEX 01 00:00:50"
+        IO.File.WriteAllText(Path.Combine(folder, "album.cue"), sheet)
+        album(TagCode.FileCueSheet) = ChrW(CueSheetType.External) & sheet
+        Dim tracks As List(Of MediaFile) = CueSheetManager.GetSplitFiles(album)
+        Assert.Equal(2, FileHelper.GetSplitFiles({album}).Count)
+        Assert.Same(tracks(1), Assert.Single(FileHelper.GetSplitFiles({tracks(1)})))
+        album(TagCode.FileCueSheet) = ChrW(CueSheetType.External) & sheet.Replace("Two", "Second")
+        CueSheetManager.UpdateCueSheet(album)
+        Assert.Equal(sheet.Replace("Two", "Second"), IO.File.ReadAllText(Path.Combine(folder, "album.cue")))
+    End Sub
 End Class

@@ -242,11 +242,11 @@ Namespace Media
 
 		Public NotOverridable Overrides Function ToString() As String
 			' Parsed text is returned unchanged. The sheet is only rebuilt from fields when
-			' nothing was parsed. The type marker is added back for types other than Embedded and
-			' External.
+			' nothing was parsed. The type marker is added back for types other than None and
+			' Embedded (an external sheet's text in the tag starts with its marker).
 			If Me.sourceText IsNot Nothing Then
 				Select Case Me.Type
-					Case CueSheetType.Embedded, CueSheetType.External
+					Case CueSheetType.None, CueSheetType.Embedded
 						Return Me.sourceText
 					Case Else
 						Return ChrW(CInt(Me.Type)) & Me.sourceText
@@ -254,7 +254,7 @@ Namespace Media
 			Else
 				Dim builder = New StringBuilder(256)
 				Select Case Me.Type
-					Case CueSheetType.Embedded, CueSheetType.External
+					Case CueSheetType.None, CueSheetType.Embedded
 					Case Else
 						builder.Append(ChrW(CInt(Me.Type)))
 				End Select

@@ -32,8 +32,10 @@ Namespace Media
     ''' Reads the children of the SupportedFiles element of Configuration.xml, up to its closing
     ''' tag. Each child is one file type:
     ''' &lt;File Codec="Mp3" Name="MPEG Audio" Extensions=".mp3 .mp2" MimeType="audio/mpeg"
-    ''' Encoder="lame.exe" Kind="Video|AudioBook|Midi|ZxTune" /&gt;. The first extension is the
-    ''' type's default one. A codec named twice adds to the first entry.
+    ''' Encoder="lame.exe" Kind="Video|AudioBook|Midi|ZxTune" SmallSize="..." Portable="..."
+    ''' HighQuality="..." Archiving="..." /&gt;. The first extension is the type's default one. Each
+    ''' category attribute gives an encoding profile with those encoder parameters (the converters'
+    ''' defaults). A codec named twice adds to the first entry.
     ''' </summary>
     Public Shared Sub LoadSupportedCodecs(ByVal reader As XmlStreamReader)
       Do While Not reader.EndOfStream
@@ -48,6 +50,9 @@ Namespace Media
           profile = New FileSupportProfile With {.Codec = codec, .Name = If(element("Name"), codec.ToString()), .Enabled = element("Enabled") <> "False"}
           If extensions.Length > 0 Then profile.DefaultFileExtension = extensions(0).ToLowerInvariant()
           If Not String.IsNullOrEmpty(element("Encoder")) Then profile.EncoderExePath = New Url(element("Encoder"))
+          For Each category As FileEncodingCategory In {FileEncodingCategory.SmallSize, FileEncodingCategory.Portable, FileEncodingCategory.HighQuality, FileEncodingCategory.Archiving}
+            If element(category.ToString()) IsNot Nothing Then profile.SetEncodingParameters(category, element(category.ToString()), Nothing)
+          Next
           Profiles.Add(profile)
           factoryProfiles(codec) = profile.Clone()
         End If

@@ -30,12 +30,12 @@ Namespace Media
 
     ''' <summary>
     ''' The files with each file holding a cue sheet given as its tracks, as the item list the
-    ''' list views hand on for editing.
+    ''' list views hand on for editing. A track of a sheet (it has its start time) is one already.
     ''' </summary>
     Public Shared Function GetSplitFiles(ByVal files As IEnumerable(Of MediaFile), Optional ByVal splitHandler As SplitVirtualFileDelegate = Nothing) As ItemList(Of MediaFile)
       Dim result As New ItemList(Of MediaFile)
       For Each file As MediaFile In files
-        If file Is Nothing OrElse Not file.IsVirtualFile Then
+        If file Is Nothing OrElse Not file.IsVirtualFile OrElse file(TagCode.PlaybackStartTime).Length > 0 Then
           result.Add(file)
           Continue For
         End If
