@@ -123,8 +123,12 @@ Public Class DialogsTests
     Private Shared Function WaitForFileTags(ByVal url As Url, ByVal done As Func(Of List(Of String), Boolean)) As List(Of String)
         Dim names As List(Of String) = Nothing
         For i As Integer = 1 To 100
-            names = Media.File.GetFileTags(url, TagFormat.None, False).ConvertAll(Function(pair) pair.Name)
-            If done(names) Then Exit For
+            ' The dialog writes the file on its own thread: a read while it writes is tried again.
+            Try
+                names = Media.File.GetFileTags(url, TagFormat.None, False).ConvertAll(Function(pair) pair.Name)
+                If done(names) Then Exit For
+            Catch ex As IO.IOException
+            End Try
             Threading.Thread.Sleep(100)
         Next
         Return names
