@@ -123,7 +123,7 @@ Public Class DialogsTests
     Private Shared Function WaitForFileTags(ByVal url As Url, ByVal done As Func(Of List(Of String), Boolean)) As List(Of String)
         Dim names As List(Of String) = Nothing
         For i As Integer = 1 To 100
-            ' The dialog writes the file on its own thread: a read while it writes is tried again.
+            ' A read that meets a write still in progress is tried again.
             Try
                 names = Media.File.GetFileTags(url, TagFormat.None, False).ConvertAll(Function(pair) pair.Name)
                 If done(names) Then Exit For
