@@ -91,6 +91,8 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Public Shared Sub ShuffleFiles(shuffle As Boolean)
         If currentTab Is Nothing Then Return
+        ' A list view shuffles by its sort override, and restores its natural order by clearing it.
+        If TypeOf currentTab.MainPanel Is MediaListView Then DirectCast(currentTab.MainPanel, MediaListView).ShuffleFiles(shuffle) : Return
         Dim files As New List(Of MediaFile)(currentTab.SourceFiles)
         If shuffle Then
             Dim random As New Random()
@@ -594,6 +596,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         Dim playlist As PlaylistInfo
         If format = PlaylistFormat.Smart Then
             playlist = New SmartPlaylist(rootFolder, url.FilenameWithoutExtension)
+        ElseIf format = PlaylistFormat.Radio Then
+            playlist = New RadioPlaylist(rootFolder, url.FilenameWithoutExtension)
         Else
             playlist = New PlaylistInfo(url, True, format)
         End If
@@ -603,7 +607,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         End If
         UpdateNavigatorPlaylists()
         If show Then LoadCurrentTab(playlist.ContentLocation, False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
-        If show AndAlso format = PlaylistFormat.Smart Then EditSelectedPlaylist()
+        If show AndAlso (format = PlaylistFormat.Smart OrElse format = PlaylistFormat.Radio) Then EditSelectedPlaylist()
         Return playlist
     End Function
 
@@ -639,6 +643,18 @@ Partial Friend NotInheritable Class MusicBeeMain
                 If editor.ShowDialog(mainWindow) = DialogResult.OK Then
                     UpdateNavigatorPlaylists()
                     LoadCurrentTab(autoPlaylist.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
+                End If
+            End Using
+            Return
+        End If
+        ' A radio playlist is edited by its mix criteria in the same way.
+        Dim mixPlaylist As RadioPlaylist = TryCast(playlist, RadioPlaylist)
+        If mixPlaylist IsNot Nothing Then
+            Using editor As New RadioPlaylistEditor(MusicBeeApplication.DefaultWindowLocation)
+                editor.Load(mixPlaylist)
+                If editor.ShowDialog(mainWindow) = DialogResult.OK Then
+                    UpdateNavigatorPlaylists()
+                    LoadCurrentTab(mixPlaylist.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, Nothing, Nothing, True)
                 End If
             End Using
             Return

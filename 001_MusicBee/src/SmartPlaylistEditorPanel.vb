@@ -301,10 +301,14 @@ Friend NotInheritable Class SmartPlaylistEditorPanel
         End If
         ApplyTo(query)
         If playlist IsNot Nothing Then
-            ' A new name moves the playlist's file (Rename), so no copy stays under the old name.
-            If playlist.Name <> nameField.Text.Trim() Then playlist.Rename(nameField.Text.Trim())
+            ' A new name moves the playlist's file (Rename), so no copy stays under the old name. A
+            ' playlist mixer's criterion has no file of its own: its mix saves it.
+            Dim hasFile As Boolean = Not playlist.ContentLocation.Url.IsEmpty
+            If playlist.Name <> nameField.Text.Trim() Then
+                If hasFile Then playlist.Rename(nameField.Text.Trim()) Else playlist.Name = nameField.Text.Trim()
+            End If
             playlist.Query = query
-            playlist.Save()
+            If hasFile Then playlist.Save()
             RaiseEvent RefreshPlaylist(Me, EventArgs.Empty)
         End If
         isModified = False

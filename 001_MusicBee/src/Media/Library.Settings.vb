@@ -110,7 +110,8 @@ Namespace Media
           .VideoOrganisation = {DefaultRule(path, "Video")}}
         Library.Playlists.RootFolderPath = FolderLocation.BuildPath(path, "Playlists")
         Dim file As String = IO.Path.Combine(path.Location, SettingsFilename)
-        If Not IO.File.Exists(file) Then Return
+        ' A new library starts with the default auto-playlists, which also makes its playlists folder.
+        If Not IO.File.Exists(file) Then Library.Playlists.InitialiseAutoPlaylists() : Return
         Dim root As XElement = XDocument.Load(file).Root
         Library.VersionNumber = GetInteger(root, "Version", LatestVersionNumber)
         Library.OriginalPath = New FolderLocation(GetText(root, "OriginalPath", path.Location))

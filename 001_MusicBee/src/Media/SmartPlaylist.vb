@@ -1048,7 +1048,8 @@ Friend Class SmartPlaylist
 					xmlWriter.WriteAttributeString("SaveStaticCopy", SaveStaticCopy.ToString)
 					xmlWriter.WriteAttributeString("LiveUpdating", LiveUpdating.ToString)
 
-					xmlWriter.WriteAttributeString("Layout", CByte(Me.View.Layout).ToString)
+					' Stored as a byte: no layout (-1) is written as 255, which reads back as no layout.
+					xmlWriter.WriteAttributeString("Layout", CByte(CInt(Me.View.Layout) And &HFF).ToString)
 					If Me.View.Layout <> ContentLayout.None AndAlso Not String.IsNullOrEmpty(Me.View.CustomViewName) Then
 						xmlWriter.WriteAttributeString("CustomSettingsName", Me.View.CustomViewName)
 					End If
