@@ -276,4 +276,18 @@ Public Class DialogsTests
         Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
         Assert.Equal({"Alpha"}, FileManager.GetFiles(searchQuery, files).Select(Function(file) file(TagCode.Title)))
     End Sub
+
+    ''' <summary>
+    ''' New Playlist on a fresh library (no playlists folder yet), given the library's tracks,
+    ''' saves the playlist's file, which lists those tracks.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewPlaylistOnAFreshLibrarySavesItsFileWithItsTracks()
+        OpenLibraryOf("Alpha Band", "Beta Trio")
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Dim playlist As PlaylistInfo = MusicBeeMain.CreateNewPlaylist(Library.Playlists.Format, Nothing, files, False)
+        Assert.True(IO.File.Exists(playlist.Url))
+        Dim saved As New PlaylistInfo(playlist.Url)
+        Assert.Equal({"Alpha", "Beta"}, saved.GetFiles(SortOrder.None).Select(Function(file) file(TagCode.Title)).OrderBy(Function(title) title))
+    End Sub
 End Class
