@@ -600,9 +600,19 @@ Partial Friend NotInheritable Class MusicBeeMain
         addNode(ContentType.NowPlaying, Localisation.GetTranslation("Main.tree.NowPlay", "Now Playing"), PanelConfiguration.Navigator.ShowNowPlaying)
         addNode(ContentType.History, Localisation.GetTranslation("Main.tree.History", "History"), PanelConfiguration.Navigator.ShowHistory)
         Dim playlistsNode As New Controls.TreeNodeData(Localisation.GetTranslation("Main.tree.Playlists", "Playlists")) With {.Nodes = New List(Of Controls.TreeNodeData)}
-        For Each playlist As PlaylistInfo In Library.Playlists.GetPlaylists()
-            playlistsNode.Nodes.Add(New Controls.TreeNodeData(playlist.Name, playlist.ContentLocation, Nothing))
-        Next
+        ' Each playlist folder is a node that holds its own folders and playlists, as on disc.
+        Dim addFolder As Action(Of PlaylistFolderInfo, Controls.TreeNodeData) = Nothing
+        addFolder = Sub(folder, parentNode)
+                        For Each subfolder As PlaylistFolderInfo In folder.Folders
+                            Dim folderNode As New Controls.TreeNodeData(subfolder.Path.Name) With {.Nodes = New List(Of Controls.TreeNodeData)}
+                            addFolder(subfolder, folderNode)
+                            parentNode.Nodes.Add(folderNode)
+                        Next
+                        For Each playlist As PlaylistInfo In folder.Playlists
+                            parentNode.Nodes.Add(New Controls.TreeNodeData(playlist.Name, playlist.ContentLocation, Nothing))
+                        Next
+                    End Sub
+        addFolder(Library.Playlists.GetRootFolder(), playlistsNode)
         nodes.Add(playlistsNode)
         navigator.SetNodes(nodes)
     End Sub
