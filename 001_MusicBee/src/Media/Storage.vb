@@ -636,7 +636,8 @@ Namespace Media
               onDevice.Add(GetFile(GetTargetUrl(file)))
             End If
           Next
-          UpdatePlaylist(CreatePlaylist(SyncToPlaylistFolderPath, entry.Key.Name), onDevice)
+          ' Save writes the file, or hands it to the storage where the device keeps its own playlists.
+          CreatePlaylist(SyncToPlaylistFolderPath, entry.Key.Name).Save(onDevice)
           OnPlaylistSynchroniseCompleted(callerParameters, entry.Key.Url, entry.Key)
         Catch ex As Exception
           synchronisationError = ex
