@@ -290,4 +290,82 @@ Public Class DialogsTests
         Dim saved As New PlaylistInfo(playlist.Url)
         Assert.Equal({"Alpha", "Beta"}, saved.GetFiles(SortOrder.None).Select(Function(file) file(TagCode.Title)).OrderBy(Function(title) title))
     End Sub
+
+    ''' <summary>
+    ''' The format converter's WAVE choice: the encoding profile that Configuration.xml gives WAVE,
+    ''' encoded as the converter encodes (File.Encode), gives a WAV file with the source's samples.
+    ''' </summary>
+    <Fact>
+    Public Sub TheFormatConverterEncodesAFileToWave()
+        LoadSupportedFiles()
+        MusicBee.Settings.EnvironmentConfiguration.EncodingPriority = Threading.ThreadPriority.Normal
+        Dim source As String = WriteWav(Path.Combine(root, "convert"), "source")
+        Dim samples As Byte() = IO.File.ReadAllBytes(source)
+        For i As Integer = 44 To samples.Length - 1
+            samples(i) = CByte(i Mod 251)
+        Next
+        IO.File.WriteAllBytes(source, samples)
+        Dim target As String = Path.Combine(root, "convert", "converted.wav")
+        Media.File.Encode(New MediaFile(New Url(source)), Media.File.GetProfile(FileCodec.Wave).EncodingProfiles(0), 0, 1.0, New Url(target))
+        Assert.Equal(samples, IO.File.ReadAllBytes(target))
+    End Sub
+
+    ''' <summary>
+    ''' A track of a cue sheet selected for editing stays the one file (so the tag editor offers
+    ''' Edit Cuesheet), while the file holding the sheet gives its tracks; the sheet edited as the
+    ''' cue sheet editor does is saved to the .cue file beside the audio file.
+    ''' </summary>
+    <Fact>
+    Public Sub ACueSheetTrackIsEditedAloneAndItsEditedSheetIsSaved()
+        LoadSupportedFiles()
+        Dim folder As String = Path.Combine(root, "cue" & Guid.NewGuid().ToString("N"))
+        Dim album As New MediaFile(New Url(WriteWav(folder, "album").Replace("/"c, "\"c)))
+        Dim sheet As String = "FILE ""album.wav"" WAVE" & vbCrLf & "  TRACK 01 AUDIO" & vbCrLf & "    TITLE ""One""" & vbCrLf & "    INDEX 01 00:00:00" & vbCrLf & "  TRACK 02 AUDIO" & vbCrLf & "    TITLE ""Two""" & vbCrLf & "    INDEX 01 00:00:50"
+        IO.File.WriteAllText(Path.Combine(folder, "album.cue"), sheet)
+        album(TagCode.FileCueSheet) = ChrW(CueSheetType.External) & sheet
+        Dim tracks As List(Of MediaFile) = CueSheetManager.GetSplitFiles(album)
+        Assert.Equal(2, FileHelper.GetSplitFiles({album}).Count)
+        Assert.Same(tracks(1), Assert.Single(FileHelper.GetSplitFiles({tracks(1)})))
+        album(TagCode.FileCueSheet) = ChrW(CueSheetType.External) & sheet.Replace("Two", "Second")
+        CueSheetManager.UpdateCueSheet(album)
+        Assert.Equal(sheet.Replace("Two", "Second"), IO.File.ReadAllText(Path.Combine(folder, "album.cue")))
+    End Sub
+
+    ''' <summary>
+    ''' The genre mapping saved by the genre mapping editor (GenreCategories.Save) is read back by
+    ''' the start's reading of Configuration.xml, so it lasts past a restart.
+    ''' </summary>
+    <Fact>
+    Public Sub GenreMappingIsReadBackByTheNextStart()
+        Dim configurationPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Configuration.xml")
+        Dim shipped As Byte() = IO.File.ReadAllBytes(configurationPath)
+        Try
+            GenreCategories.Save(New Dictionary(Of String, String) From {{"Shoegaze", "Rock"}})
+            MusicBee.Settings.EnvironmentSettings.DefaultGenreCategoryMapping.Clear()
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+            GetType(MusicBeeApplication).GetMethod("LoadConfigurationSettings", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, Nothing)
+            Assert.Equal({New KeyValuePair(Of String, String)("Shoegaze", "Rock")}, MusicBee.Settings.EnvironmentSettings.DefaultGenreCategoryMapping)
+        Finally
+            IO.File.WriteAllBytes(configurationPath, shipped)
+            MusicBee.Settings.EnvironmentSettings.DefaultGenreCategoryMapping.Clear()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Remove Tags with "remove all tags" (Media.File.RemoveTags on the library's file) strips
+    ''' the file and the library's copy of it, so the track list no longer shows the old tags.
+    ''' </summary>
+    <Fact>
+    Public Sub RemovingAllTagsClearsTheLibrarysCopy()
+        LoadSupportedFiles()
+        Dim song As New MediaFile(New Url(WriteWav(Path.Combine(root, "remove"), "song")))
+        song(TagCode.Album) = "Old album"
+        Media.File.SaveFile(song, Nothing)
+        Dim libraryCopy As New MediaFile(song.Url)
+        Assert.Equal("Old album", libraryCopy(TagCode.Album))
+        Media.File.RemoveTags(libraryCopy)
+        Assert.Equal("", New MediaFile(song.Url).Tags(TagCode.Album))
+        Assert.Equal("", libraryCopy(TagCode.Album))
+    End Sub
+
 End Class

@@ -78,6 +78,57 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' A WAV tagged in its RIFF INFO chunk (artist in IART), as read by the scan, shows its artist
+    ''' in the Artist column.
+    ''' </summary>
+    <Fact>
+    Public Sub ArtistColumnShowsTheArtistOfAWaveTaggedInRiffInfo()
+        Fonts.Initialise()
+        Dim chunk As New IO.MemoryStream()
+        Using writer As New IO.BinaryWriter(chunk)
+            For Each field As String() In {New String() {"INAM", "Wave Title"}, New String() {"IART", "Wave Artist"}}
+                writer.Write(Text.Encoding.ASCII.GetBytes(field(0)))
+                writer.Write(12)
+                writer.Write(Text.Encoding.ASCII.GetBytes(field(1).PadRight(12, ChrW(0))))
+            Next
+        End Using
+        Dim info As Byte() = chunk.ToArray()
+        Dim filePath As String = IO.Path.Combine(IO.Path.GetTempPath(), "ViewsTests-riff-info.wav")
+        Using writer As New IO.BinaryWriter(IO.File.Create(filePath))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(4 + 24 + 8 + 1600 + 12 + info.Length)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            writer.Write(16)
+            writer.Write(CShort(1))
+            writer.Write(CShort(1))
+            writer.Write(8000)
+            writer.Write(16000)
+            writer.Write(CShort(2))
+            writer.Write(CShort(16))
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(1600)
+            writer.Write(New Byte(1599) {})
+            writer.Write(Text.Encoding.ASCII.GetBytes("LIST"))
+            writer.Write(4 + info.Length)
+            writer.Write(Text.Encoding.ASCII.GetBytes("INFO"))
+            writer.Write(info)
+        End Using
+        Dim track As MediaFile = Media.File.GetFile(New Url(filePath), FileCodec.Wave)
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.TrackDetail,
+                .Fields = {Fields.GetValue(TagCode.Title), Fields.GetValue(TagCode.Artist)},
+                .SortColumns = New ColumnSortOrder() {}}
+            list.UpdateConfiguration()
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(New List(Of MediaFile) From {track}, False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            Assert.Equal("Wave Title", New Controls.ListView.ListViewSubItem(list, 0, 0).Text)
+            Assert.Equal("Wave Artist", New Controls.ListView.ListViewSubItem(list, 0, 1).Text)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' In the album and tracks layout an album's header rows show its picture (for an album
     ''' without artwork the unknown album picture) with the album's name beside it.
     ''' </summary>
@@ -133,6 +184,55 @@ Public Class ViewsTests
     <Fact>
     Public Sub ArtistsLayoutIsShownByTheArtworkPanel()
         Assert.True(New ContentView(ContentLayout.VariableHeightArtwork).IsStandardArtworkLayout)
+    End Sub
+
+    ''' <summary>
+    ''' A highlighting rule colours the Highlight cell of the rows whose files it matches, and
+    ''' leaves the other rows' cells blank.
+    ''' </summary>
+    <Fact>
+    Public Sub HighlightingRuleColoursTheMatchingRows()
+        Fonts.Initialise()
+        Dim savedRules As HighlightingRule() = HighlightingRulesManager.ActiveFileRules
+        HighlightingRulesManager.ActiveFileRules = {New HighlightingRule("Nina", New Query(New QueryCondition(TagCode.Artist, "Nina Simone")), Nothing, Color.Red, False, False)}
+        Try
+            Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+                list.Settings = New MediaListViewSettings With {
+                    .ListType = MediaListType.TrackDetail,
+                    .Fields = {Fields.GetValue(TagCode.Highlight), Fields.GetValue(TagCode.Title)},
+                    .SortColumns = New ColumnSortOrder() {}}
+                list.Size = New Size(400, 300)
+                list.UpdateConfiguration()
+                Dim loaded As New ManualResetEvent(False)
+                list.LoadFiles(New List(Of MediaFile) From {NewTrack("Nina Simone", "Feeling Good"), NewTrack("The Beatles", "Yesterday")}, False, False, Nothing, Sub() loaded.Set())
+                Assert.True(loaded.WaitOne(10000))
+                Dim grid As Control = list.Controls(0)
+                Using shot As New Bitmap(grid.Width, grid.Height)
+                    Using g As Graphics = Graphics.FromImage(shot)
+                        GetType(Control).GetMethod("OnPaint", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid, {New PaintEventArgs(g, grid.ClientRectangle)})
+                    End Using
+                    Dim rowHeight As Integer = list.ItemHeight
+                    Dim isRed = Function(c As Color) c.R > 200 AndAlso c.G < 60 AndAlso c.B < 60
+                    Dim redIn = Function(row As Integer) Enumerable.Range(0, shot.Width).Any(Function(x) isRed(shot.GetPixel(x, row * rowHeight + rowHeight \ 2)))
+                    Assert.True(redIn(0))
+                    Assert.False(redIn(1))
+                End Using
+            End Using
+        Finally
+            HighlightingRulesManager.ActiveFileRules = savedRules
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The main window's tabs name the playlist directory and the music explorer by the
+    ''' navigator's names (the explorer of an artist by the artist), not by their raw type names.
+    ''' </summary>
+    <Fact>
+    Public Sub TabsShowThePlaylistsAndMusicExplorerByName()
+        Dim title = Function(location As ContentLocation) CStr(GetType(MusicBeeMain).GetMethod("GetLocationTitle", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {location}))
+        Assert.Equal(Localisation.Playlists, title(New ContentLocation(ContentType.PlaylistDirectory)))
+        Assert.Equal("Music Explorer", title(New ContentLocation(ContentType.MusicExplorer)))
+        Assert.Equal("Nina Simone", title(New ContentLocation(ContentType.MusicExplorer, New Url("Nina Simone"))))
     End Sub
 
 End Class
