@@ -282,6 +282,20 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' New Playlist on a fresh library (no playlists folder yet), given the library's tracks,
+    ''' saves the playlist's file, which lists those tracks.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewPlaylistOnAFreshLibrarySavesItsFileWithItsTracks()
+        OpenLibraryOf("Alpha Band", "Beta Trio")
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Dim playlist As PlaylistInfo = MusicBeeMain.CreateNewPlaylist(Library.Playlists.Format, Nothing, files, False)
+        Assert.True(IO.File.Exists(playlist.Url))
+        Dim saved As New PlaylistInfo(playlist.Url)
+        Assert.Equal({"Alpha", "Beta"}, saved.GetFiles(SortOrder.None).Select(Function(file) file(TagCode.Title)).OrderBy(Function(title) title))
+    End Sub
+
+    ''' <summary>
     ''' The format converter's WAVE choice: the encoding profile that Configuration.xml gives WAVE,
     ''' encoded as the converter encodes (File.Encode), gives a WAV file with the source's samples.
     ''' </summary>
