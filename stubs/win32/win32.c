@@ -161,6 +161,9 @@ intptr_t SHAppBarMessage(int message, void *data) { return 0; }
 intptr_t SHGetFileInfoW(const WCHAR *path, int attributes, void *info, int size, int flags) { return 0; }
 int SHQueryUserNotificationState(int *state) { *state = 5; /* QUNS_ACCEPTS_NOTIFICATIONS */ return 0; }
 BOOL IsUserAnAdmin(void) { return geteuid() == 0; }
+/* The shell's folder browser (SHBrowseForFolder) has no stand-in: its root folder is not found,
+   so the player's folder browser returns Cancel. */
+int SHGetSpecialFolderLocation(HANDLE owner, int folder, void **idList) { *idList = NULL; return 0x80004005; /* E_FAIL */ }
 
 /* CSIDL numbers to the XDG folders of the user. */
 static void FolderOf(int csidl, char *path, size_t size)
