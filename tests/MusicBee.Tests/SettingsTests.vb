@@ -43,4 +43,21 @@ Public Class SettingsTests
         Assert.Contains(GuiSettings.Hotkeys.Buttons, Function(b) b.Command = ApplicationCommand.GeneralToggleShuffle AndAlso b.Text = "Shuffle")
     End Sub
 
+    <Fact>
+    Public Sub FirstStartGivesCustomAndVirtualTagsTheirTitlesAndSavesThem()
+        ' A first start loads the settings from no file; Main then hands each name to Fields.
+        TaggingSettings.MetaData.Load(New ApplicationSettings("", False, Nothing))
+        For i As Integer = 0 To 24
+            If i < 16 Then Media.Fields.SetCustomFieldDisplayTitle(i, TaggingSettings.MetaData.CustomTagName(i))
+            Media.Fields.SetVirtualFieldDisplayTitle(i, TaggingSettings.MetaData.VirtualTagId(i))
+        Next
+        Assert.Equal(Media.Fields.GetDisplayTitle(Media.TagCode.Custom16), TaggingSettings.MetaData.CustomTagName(15))
+
+        ' The names are saved, so the next start reads them from the file.
+        SaveSection(AddressOf TaggingSettings.MetaData.Save)
+        Dim saved As String = File.ReadAllText(settingsFile)
+        Assert.Contains("<TagCustom1Name>" & Media.Fields.GetDisplayTitle(Media.TagCode.Custom1) & "</TagCustom1Name>", saved)
+        Assert.Contains("<TagVirtual25Id>" & Media.Fields.GetDisplayTitle(Media.TagCode.Virtual25) & "</TagVirtual25Id>", saved)
+    End Sub
+
 End Class

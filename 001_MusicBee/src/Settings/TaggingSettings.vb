@@ -191,11 +191,12 @@ Friend Class TaggingSettings
             For i As Integer = 0 To 24
                 If i < 16 Then
                     Media.File.Tagging.CustomTags.AssignedTagId(i) = appSettings.GetString("TagCustom" & (i + 1) & "Id")
-                    CustomTagName(i) = appSettings.GetString("TagCustom" & (i + 1) & "Name")
+                    ' A name never saved (a first start) keeps the field's own title.
+                    CustomTagName(i) = If(appSettings.GetString("TagCustom" & (i + 1) & "Name"), Media.Fields.GetDisplayTitle(Media.File.Tagging.CustomTags.GetTagCode(i)))
                 End If
                 ' VirtualTagId has no storage of its own and writes straight into
                 ' VirtualTags.TagMappingId.
-                VirtualTagId(i) = appSettings.GetString("TagVirtual" & (i + 1) & "Id")
+                VirtualTagId(i) = If(appSettings.GetString("TagVirtual" & (i + 1) & "Id"), Media.Fields.GetDisplayTitle(Media.File.Tagging.VirtualTags.GetTagCode(i)))
                 Media.File.Tagging.VirtualTags.TagMappingId(i) = VirtualTagId(i)
                 Media.File.Tagging.VirtualTags.TagMappingTemplate(i) = New Media.NamingConvention(appSettings.GetNamingRules("TagVirtual" & (i + 1) & "Template.NamingRule"))
             Next i
