@@ -436,7 +436,9 @@ Friend NotInheritable Class TagSearchAndReplaceDialog
                 For Each searchTag In searchTags
                     searchField = searchTag
 
-                    Dim value As String = file(searchField)
+                    ' A field with nothing stored reads as empty, not as the value computed in its
+                    ' place (a sort title from the title), so only the fields holding the text change.
+                    Dim value As String = If(file.TagHasValue(searchField), file(searchField), "")
                     ' Inside this loop the local replaceWith hides the combo box.
                     ' GetReplaceWith still reads the box.
                     Dim replaceValue, replaceWith As String

@@ -372,4 +372,39 @@ Public Class DialogsTests
         Assert.Equal("", libraryCopy(TagCode.Album))
     End Sub
 
+    ''' <summary>
+    ''' The artists the tag editor's artist splitter keeps (ArtistPeople, NUL-ended names with
+    ''' their role marks) are saved to the file and read back from it.
+    ''' </summary>
+    <Fact>
+    Public Sub TheSplitArtistsAreSavedToTheFileAndReadBack()
+        LoadSupportedFiles()
+        Dim song As New MediaFile(New Url(WriteWav(Path.Combine(root, "split"), "song")))
+        Dim people As String = "Ann" & ChrW(0) & ChrW(ArtistRole.Guest) & "Bob" & ChrW(0)
+        song(TagCode.Artist) = "Ann feat. Bob"
+        song(TagCode.ArtistPeople) = people
+        Media.File.SaveFile(song, Nothing)
+        Dim reread As New MediaFile(song.Url)
+        Assert.Equal("Ann feat. Bob", reread(TagCode.Artist))
+        Assert.Equal(people, reread(TagCode.ArtistPeople))
+    End Sub
+
+    ''' <summary>
+    ''' Search and Replace over Any Field finds the text only in the fields that hold it: the
+    ''' title, not the sort title computed from it.
+    ''' </summary>
+    <Fact>
+    Public Sub SearchAndReplaceOverAnyFieldMatchesOnlyTheFieldsHoldingTheText()
+        Dim song As MediaFile = ImportSong("replace")
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using dialog As New TagSearchAndReplaceDialog()
+            dialog.Load(New List(Of MediaFile) From {song})
+            DirectCast(GetType(TagSearchAndReplaceDialog).GetField("searchFor", flags).GetValue(dialog), MusicBee.Controls.ComboBox).Text = "title"
+            DirectCast(GetType(TagSearchAndReplaceDialog).GetField("replaceWith", flags).GetValue(dialog), MusicBee.Controls.ComboBox).Text = "name"
+            GetType(TagSearchAndReplaceDialog).GetMethod("actionButton_Click", flags).Invoke(dialog, New Object() {Nothing, EventArgs.Empty})
+            Dim changes = DirectCast(GetType(TagSearchAndReplaceDialog).GetField("replaceWithList", flags).GetValue(dialog), List(Of KeyValuePair(Of TagCode, String)))
+            Assert.Equal({TagCode.Title}, changes.ConvertAll(Function(change) change.Key).ToArray())
+        End Using
+    End Sub
+
 End Class

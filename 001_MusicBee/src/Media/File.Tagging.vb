@@ -32,6 +32,8 @@ Namespace Media
         Dim tag As TagLib.Tag = tagFile.Tag
         For Each code As TagCode In StandardCodes
           Dim value As String = GetStandardValue(tagFile, tag, code, format)
+          ' The artists of the splitter are kept as one name a value, read back NUL-ended.
+          If code = TagCode.ArtistPeople AndAlso Not String.IsNullOrEmpty(value) Then value = value.Replace(multiValueSeparator, ChrW(0)).TrimEnd(ChrW(0)) & ChrW(0)
           If Not String.IsNullOrEmpty(value) Then tags.Add(New TagCodeValuePair(code, value))
         Next
         Dim lyrics As String = tag.Lyrics
@@ -79,7 +81,7 @@ Namespace Media
       ''' <summary>
       ''' The codes every tag format holds, read and written through TagLib's common tag.
       ''' </summary>
-      Friend Shared ReadOnly StandardCodes As TagCode() = {TagCode.Title, TagCode.Artist, TagCode.AlbumArtist, TagCode.Album, TagCode.Year, TagCode.Genre, TagCode.Composer, TagCode.Comment, TagCode.TrackNo, TagCode.TrackCount, TagCode.DiscNo, TagCode.DiscCount, TagCode.Grouping, TagCode.BeatsPerMin, TagCode.Conductor, TagCode.Publisher, TagCode.SortTitle, TagCode.SortAlbum, TagCode.SortArtist, TagCode.SortAlbumArtist, TagCode.SortComposer, TagCode.CompilationFlag}
+      Friend Shared ReadOnly StandardCodes As TagCode() = {TagCode.Title, TagCode.Artist, TagCode.AlbumArtist, TagCode.Album, TagCode.Year, TagCode.Genre, TagCode.Composer, TagCode.Comment, TagCode.TrackNo, TagCode.TrackCount, TagCode.DiscNo, TagCode.DiscCount, TagCode.Grouping, TagCode.BeatsPerMin, TagCode.Conductor, TagCode.Publisher, TagCode.SortTitle, TagCode.SortAlbum, TagCode.SortArtist, TagCode.SortAlbumArtist, TagCode.SortComposer, TagCode.CompilationFlag, TagCode.ArtistPeople}
 
       Private Shared Function Join(ByVal values As String()) As String
         If values Is Nothing OrElse values.Length = 0 Then Return Nothing
@@ -602,7 +604,7 @@ Namespace Media
           "TOPE", TagCode.OriginalArtist, "TOAL", TagCode.OriginalAlbum, "TDOR", TagCode.OriginalYear,
           "TSOT", TagCode.SortTitle, "TSOA", TagCode.SortAlbum, "TSOP", TagCode.SortArtist,
           "TSO2", TagCode.SortAlbumArtist, "TSOC", TagCode.SortComposer, "TMCL", TagCode.MusicianCredits,
-          "APIC", TagCode.Artwork, "POPM", TagCode.Rating)
+          "APIC", TagCode.Artwork, "POPM", TagCode.Rating, "TXXX/ARTISTS", TagCode.ArtistPeople)
 
         Private Sub New()
         End Sub
@@ -652,7 +654,7 @@ Namespace Media
           "Mood", TagCode.Mood, "Language", TagCode.Language, "Original Artist", TagCode.OriginalArtist,
           "Original Album", TagCode.OriginalAlbum, "Original Year", TagCode.OriginalYear,
           "TitleSort", TagCode.SortTitle, "AlbumSort", TagCode.SortAlbum, "ArtistSort", TagCode.SortArtist,
-          "AlbumArtistSort", TagCode.SortAlbumArtist, "ComposerSort", TagCode.SortComposer, "Rating", TagCode.Rating)
+          "AlbumArtistSort", TagCode.SortAlbumArtist, "ComposerSort", TagCode.SortComposer, "Rating", TagCode.Rating, "Artists", TagCode.ArtistPeople)
 
         Private Sub New()
         End Sub
@@ -676,7 +678,7 @@ Namespace Media
           "LYRICIST", TagCode.Lyricist, "ENCODER", TagCode.Encoder, "MOOD", TagCode.Mood, "LANGUAGE", TagCode.Language,
           "ORIGINALARTIST", TagCode.OriginalArtist, "ORIGINALALBUM", TagCode.OriginalAlbum, "ORIGINALDATE", TagCode.OriginalYear,
           "TITLESORT", TagCode.SortTitle, "ALBUMSORT", TagCode.SortAlbum, "ARTISTSORT", TagCode.SortArtist,
-          "ALBUMARTISTSORT", TagCode.SortAlbumArtist, "COMPOSERSORT", TagCode.SortComposer, "RATING", TagCode.Rating)
+          "ALBUMARTISTSORT", TagCode.SortAlbumArtist, "COMPOSERSORT", TagCode.SortComposer, "RATING", TagCode.Rating, "ARTISTS", TagCode.ArtistPeople)
 
         Private Sub New()
         End Sub
@@ -701,7 +703,7 @@ Namespace Media
           "soaa", TagCode.SortAlbumArtist, "soco", TagCode.SortComposer,
           "----:com.apple.iTunes:CONDUCTOR", TagCode.Conductor, "----:com.apple.iTunes:LABEL", TagCode.Publisher,
           "----:com.apple.iTunes:LYRICIST", TagCode.Lyricist, "----:com.apple.iTunes:MOOD", TagCode.Mood,
-          "----:com.apple.iTunes:LANGUAGE", TagCode.Language, "covr", TagCode.Artwork)
+          "----:com.apple.iTunes:LANGUAGE", TagCode.Language, "covr", TagCode.Artwork, "----:com.apple.iTunes:ARTISTS", TagCode.ArtistPeople)
 
         Private Sub New()
         End Sub
@@ -727,7 +729,7 @@ Namespace Media
           "WM/OriginalAlbumTitle", TagCode.OriginalAlbum, "WM/OriginalReleaseYear", TagCode.OriginalYear,
           "WM/TitleSortOrder", TagCode.SortTitle, "WM/AlbumSortOrder", TagCode.SortAlbum,
           "WM/ArtistSortOrder", TagCode.SortArtist, "WM/AlbumArtistSortOrder", TagCode.SortAlbumArtist,
-          "WM/Picture", TagCode.Artwork)
+          "WM/Picture", TagCode.Artwork, "WM/ARTISTS", TagCode.ArtistPeople)
 
         Private Sub New()
         End Sub
