@@ -296,6 +296,21 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' Scan Folders with "include playlists" (the scanner's assessment and import, as its Proceed
+    ''' runs them) turns an .m3u found in the folder into a library playlist with its tracks in the
+    ''' file's order.
+    ''' </summary>
+    <Fact>
+    Public Sub ScanningWithIncludePlaylistsImportsAnM3uInItsOrder()
+        OpenLibraryOf("Alpha Band", "Beta Trio")
+        Dim musicFolder As String = Path.Combine(root, "music")
+        IO.File.WriteAllLines(Path.Combine(musicFolder, "Mix.m3u"), {"#EXTM3U", "Beta Trio.wav", "Alpha Band.wav"})
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, True, False, False, Nothing, False, Nothing))
+        Dim mix As PlaylistInfo = Library.Playlists.GetPlaylists().Single(Function(playlist) playlist.Name = "Mix")
+        Assert.Equal({"Beta", "Alpha"}, mix.GetFiles(SortOrder.None).Select(Function(file) file(TagCode.Title)))
+    End Sub
+
+    ''' <summary>
     ''' The format converter's WAVE choice: the encoding profile that Configuration.xml gives WAVE,
     ''' encoded as the converter encodes (File.Encode), gives a WAV file with the source's samples.
     ''' </summary>
