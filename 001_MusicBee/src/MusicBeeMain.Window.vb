@@ -475,16 +475,17 @@ Partial Friend NotInheritable Class MusicBeeMain
                     slotClassIds.Add(element.ClassId)
                 End If
             Next
-            For i As Integer = 0 To slots.Count - 1
+            ' Docking lays out from the back of the z-order, so the last element goes in first and
+            ' the first last. Each is added behind the ones before rather than brought to the front
+            ' afterwards, which would put it in front of the skinned scroll bars it adds beside
+            ' itself when it gets its parent.
+            For i As Integer = slots.Count - 1 To 0 Step -1
                 slots(i).Dock = If(i = slots.Count - 1, DockStyle.Fill, DockStyle.Top)
-                If i < slots.Count - 1 Then slots(i).Height = (ClientSize.Height - Display.DpiScaledPx(120)) \ slots.Count
-                container.Controls.Add(slots(i))
-                slots(i).BringToFront()
                 If i < slots.Count - 1 Then
-                    Dim splitter As New Splitter With {.Dock = DockStyle.Top}
-                    container.Controls.Add(splitter)
-                    splitter.BringToFront()
+                    slots(i).Height = (ClientSize.Height - Display.DpiScaledPx(120)) \ slots.Count
+                    container.Controls.Add(New Splitter With {.Dock = DockStyle.Top})
                 End If
+                container.Controls.Add(slots(i))
             Next
             If container.Controls.Count = 0 Then container.Dispose() : Continue For
             panels(CInt(panelId)) = container
@@ -1014,8 +1015,10 @@ Partial Friend NotInheritable Class MusicBeeMain
             For Each shownView As Control In mainWindow.mainPanelHost.Controls.Cast(Of Control)().ToList()
                 If shownView IsNot mainWindow.headerBar AndAlso shownView IsNot mainWindow.tagEditorPanel Then mainWindow.mainPanelHost.Controls.Remove(shownView)
             Next
+            ' The header bar goes behind the view so it is docked first; bringing the view to the
+            ' front instead would put it in front of its own skinned scroll bars.
             mainWindow.mainPanelHost.Controls.Add(tab.MainPanel)
-            tab.MainPanel.BringToFront()
+            mainWindow.headerBar.SendToBack()
         End If
         If TypeOf tab.MainPanel Is MediaArtworkPanel Then
             DirectCast(tab.MainPanel, MediaArtworkPanel).LoadSettings(CreateArtworkPanelSettings(tab))

@@ -115,6 +115,20 @@ Namespace Settings
                 End If
             End If
 
+            ' Mono paints no system scroll bar in a window's scroll bar strip, so there the program
+            ' draws its own bars, in the system's scroll bar colours where the skin gives none.
+            If Settings.UseNativeScrollBars AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then
+                Settings.UseNativeScrollBars = False
+                If Colors.Panel.ScrollBar.Slider.Default.BackColor.IsEmpty Then
+                    Dim systemBar As Skin.ScrollBarColorSet
+                    systemBar.Background = New ColorElement With {.BackColor = SystemColors.ScrollBar, .BackColor2 = SystemColors.ScrollBar}
+                    systemBar.Thumb = New ColorElement With {.BackColor = SystemColors.Control, .BackColor2 = SystemColors.Control, .BorderColor = SystemColors.ControlDark, .ForeColor = SystemColors.ControlText}
+                    systemBar.Slider.Default = New ColorElement With {.BackColor = SystemColors.ControlDark, .BackColor2 = SystemColors.ControlDark, .BorderColor = SystemColors.ControlDark}
+                    Colors.Panel.ScrollBar = systemBar
+                    Colors.Controls.ScrollBar = systemBar
+                End If
+            End If
+
             ' Native scroll bars override both the user's narrow setting and the skin's panel
             ' margin.
             If Settings.UseNativeScrollBars Then
