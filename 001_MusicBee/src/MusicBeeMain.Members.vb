@@ -645,7 +645,10 @@ Partial Friend NotInheritable Class MusicBeeMain
             playlist.Save()
         End If
         UpdateNavigatorPlaylists()
-        If show Then LoadCurrentTab(playlist.ContentLocation, False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
+        If show Then
+            currentTab.CustomSearchFilter = Nothing
+            LoadCurrentTab(playlist.ContentLocation, False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
+        End If
         If show AndAlso (format = PlaylistFormat.Smart OrElse format = PlaylistFormat.Radio) Then EditSelectedPlaylist()
         Return playlist
     End Function

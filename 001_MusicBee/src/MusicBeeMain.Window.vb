@@ -627,6 +627,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         End If
         If TypeOf e.Node.Tag Is ContentLocation Then
             activeTreeNodeValue = Nothing
+            ' A custom search belongs to what it was made on, not to the source picked now.
+            currentTab.CustomSearchFilter = Nothing
             LoadCurrentTab(DirectCast(e.Node.Tag, ContentLocation), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
         End If
     End Sub
