@@ -100,7 +100,7 @@ Namespace Media
             OnReady()
         End Sub
 
-        ''' <summary>Keeps where the list was (current track and position, queue, skip list) for the next start, and stops.</summary>
+        ''' <summary>Keeps the list and where it was (current track and position, queue, skip list) for the next start, and stops.</summary>
         Public Shared Sub Close()
             SyncLock listLock
                 PlayerSettings.List.SavedTrackIndex = currentIndexValue
@@ -108,6 +108,7 @@ Namespace Media
                 PlayerSettings.List.SavedTrackOriginFolder = PlaylistOrigin
                 PlayerSettings.List.SavedQueue = New List(Of Integer)(queuedIndices)
                 PlayerSettings.List.SavedSkipList = Enumerable.Range(0, files.Count).Where(Function(i) skipUrls.Contains(files(i).Url)).ToList()
+                Library.Playlists.SaveNowPlayingList(files)
             End SyncLock
             PlayerSettings.List.SavedTrackPosition = Player.Position
             PlayerSettings.StartupResumePlayState = Player.PlayState
