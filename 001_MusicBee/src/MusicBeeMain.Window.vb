@@ -162,8 +162,10 @@ Partial Friend NotInheritable Class MusicBeeMain
         Public ReadOnly History As New List(Of ContentLocation)
         Public HistoryIndex As Integer = -1
         Public ThumbBrowserDisplayField As TagCode
+        Public ReadOnly Configuration As InitialTabConfiguration
 
         Public Sub New(config As InitialTabConfiguration)
+            Configuration = config
             ContentLocation = config.ContentLocation
             ContentView = config.View
             layoutPredefined = Not config.IsCustomView

@@ -146,6 +146,26 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    ''' <summary>Exit keeps the now-playing list in the library folder, where the next start reads it back.</summary>
+    <Fact>
+    Public Sub ClosingKeepsTheNowPlayingListForTheNextStart()
+        Dim libraryFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "PlayerTests_library")
+        If IO.Directory.Exists(libraryFolder) Then IO.Directory.Delete(libraryFolder, True)
+        IO.Directory.CreateDirectory(libraryFolder)
+        Dim rootFolder As FolderLocation = Library.RootFolderPath
+        Library.RootFolderPath = New FolderLocation(libraryFolder)
+        Try
+            Dim files As MediaFile() = {Player.GetFileInformation(WriteWav("kept1", 500)), Player.GetFileInformation(WriteWav("kept2", 500))}
+            PlayManager.SetPlaylist(files, 1, ContentLocation.Empty)
+            PlayManager.Close()
+            Dim saved As List(Of MediaFile) = New PlaylistInfo(FileLocation.BuildUrl(Library.RootFolderPath, "NowPlaying.mbp"), PlaylistFormat.Mbp).GetFiles()
+            Assert.Equal(files.Select(Function(f) CStr(f.Url)), saved.Select(Function(f) CStr(f.Url)))
+            Assert.Equal(files(1).Url, PlayerSettings.List.SavedTrackUrl)
+        Finally
+            Library.RootFolderPath = rootFolder
+        End Try
+    End Sub
+
     Private Shared Function NewList(ParamArray names As String()) As MediaFile()
         Return names.Select(Function(name) New MediaFile With {.Url = CType("/music/" & name & ".wav", Url)}).ToArray()
     End Function
