@@ -519,7 +519,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private Function CreateElementControl(classId As ControlClassId, container As Control) As Control
         Select Case classId
             Case ControlClassId.Navigator
-                navigator = New Controls.TreePanel(ControlClassId.Navigator)
+                navigator = New Controls.TreePanel(ControlClassId.Navigator) With {.ShowExpanderOnRootNode = True}
                 AddHandler navigator.AfterSelect, AddressOf navigator_AfterSelect
                 navigator.Initialise()
                 LoadNavigator()
