@@ -1138,20 +1138,21 @@ Class ThumbBrowserPanel
         ''' </summary>
         Protected Overrides Function OnRetrievePicture(ByVal pictureTopRowIndex As Integer,
                                                        ByVal picture As VirtualListViewGrid.CachedPicture) As Boolean
-            picture.Image.SetImage(
-                Sub(g)
-                    Dim targetRect As New Rectangle(New Point(0, 0), targetPictureSize)
-
-                    Dim cachedImage As Bitmap = Nothing
-                    If TryGetCachedPicture(pictureTopRowIndex, cachedImage) AndAlso cachedImage IsNot Nothing Then
+            ' SetImage starts from a cleared surface, so it runs only for a found picture: the
+            ' placeholder OnTryRetrievePicture drew stays otherwise.
+            Dim cachedImage As Bitmap = Nothing
+            If TryGetCachedPicture(pictureTopRowIndex, cachedImage) AndAlso cachedImage IsNot Nothing Then
+                picture.Image.SetImage(
+                    Sub(g)
+                        Dim targetRect As New Rectangle(New Point(0, 0), targetPictureSize)
                         g.Clear(RowColors.Default.BackColor)
                         DrawScaledPicture(g, cachedImage, targetRect)
-                    End If
+                    End Sub)
+            End If
 
-                    ' update state
-                    picture.ArtworkBounds.Size = targetPictureSize
-                    picture.Ready = True
-                End Sub)
+            ' update state
+            picture.ArtworkBounds.Size = targetPictureSize
+            picture.Ready = True
 
             Return True
         End Function
