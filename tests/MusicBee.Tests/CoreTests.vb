@@ -2,6 +2,9 @@ Imports System.Text
 Imports Xunit
 Imports Win32 = MusicBee.Win32
 
+' The player's state is shared (settings, library, the playing list): test classes run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' Lists sort file names, titles and playlists through Win32.StrCmpLogicalW, and playlists store
 ' their files as paths relative to the playlist (Win32.PathRelativePathTo, Win32.PathCombine).
 Public Class CoreTests

@@ -74,10 +74,11 @@ Public Class DialogsTests
         Assert.Equal(1, files.Count)
 
         Fonts.Initialise()
-        ' The application data folder as installed, with its Equaliser folder.
+        ' The application data folder as installed, with its Equaliser folder (where the equaliser
+        ' list reads it: a test that ran before may have fixed that folder already).
         Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
         MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
-        Directory.CreateDirectory(Path.Combine(root, "Equaliser"))
+        Directory.CreateDirectory(EqualiserManager.SettingsFolderPath.ToString())
         Using form As New Form()
             Dim panel As New TagEditorPanel(WindowDock.Floating) With {.Dock = DockStyle.Fill}
             form.Controls.Add(panel)
