@@ -84,6 +84,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                 If sourcePanel.TrackDisplaySource = TrackDisplaySource.SelectedTracks Then sourcePanel.SetSelectedFiles(grid.GetSelectedFiles())
             Next
         Next
+        ' An open tag editor window follows the selection (Save and Go to Next moves it).
+        MusicBeeApplication.OnSelectedFilesChanged()
     End Sub
 
     Private Shared Iterator Function GetTrackSourcePanels(parent As Control) As IEnumerable(Of IConfigurableTrackSourcePanel)

@@ -766,7 +766,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' </summary>
     Private Function GetFocusedGrid() As IMediaFileGrid
         Dim grid As IMediaFileGrid = Nothing
-        Dim control As Control = ActiveControl
+        Dim control As Control = If(MusicBeeApplication.FocusedControlOverride, ActiveControl)
         Do While control IsNot Nothing AndAlso control IsNot Me
             If TypeOf control Is IMediaFileGrid Then grid = DirectCast(control, IMediaFileGrid)
             control = control.Parent
