@@ -872,9 +872,56 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ApplicationCommand.ViewNowPlayingTrackFinder
                 ' Typing in the main panel finds the displayed files.
                 If currentTab.MainPanel IsNot Nothing Then currentTab.MainPanel.Focus()
+            Case ApplicationCommand.EditCopy, ApplicationCommand.EditCopyAll
+                ' The selected files are kept (MusicBeeApplication.Commands keeps them for the
+                ' paste commands only); Copy All also passes on play counters and rating.
+                If files IsNot Nothing AndAlso ClipboardManager.IsCopyValid(currentTab.ContentLocation.Type) Then
+                    copyCountersAndRating = (commandId = ApplicationCommand.EditCopyAll)
+                    ClipboardManager.Copy(ClipboardAction.Copy, currentTab.ContentLocation.Type, files)
+                End If
+            Case ApplicationCommand.EditPaste, ApplicationCommand.EditPasteTags, ApplicationCommand.EditPasteSpecial
+                If files IsNot Nothing AndAlso ClipboardManager.IsPasteValid(currentTab.ContentLocation.Type) Then PasteTags(files)
+            Case ApplicationCommand.EditToggleMarkNoLyrics
+                ' Marked as having no lyrics (the flag the lyrics search reads), or unmarked when
+                ' the first file is marked; only the library's copy changes.
+                If files Is Nothing Then Return
+                Dim mark As Boolean = Not files(0).IsLyricsSearchDisabled
+                For Each file As MediaFile In files
+                    Dim saveInfo As New FileSaveInformation(file.Clone()) With {.DisableFileUpdate = True}
+                    saveInfo.File.IsLyricsSearchDisabled = mark
+                    FileManager.SaveFile(saveInfo, True)
+                Next
+                MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.HasLyrics, False)
             Case Else
                 If files IsNot Nothing AndAlso grid IsNot Nothing Then grid.RefreshFiles(files, TagCode.None)
         End Select
+    End Sub
+
+    Private copyCountersAndRating As Boolean
+
+    ''' <summary>
+    ''' Pastes the tags and artwork of the copied files into files, one copied file into every
+    ''' file or each copied file into the file in its place, as one undo step.
+    ''' </summary>
+    Private Sub PasteTags(files As IList(Of MediaFile))
+        Dim sources As List(Of MediaFile) = ClipboardManager.SourceFiles
+        If sources.Count <> 1 AndAlso sources.Count <> files.Count Then Return
+        If GuiSettings.ConfirmationOptions.PromptPasteTags AndAlso MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Question, String.Format(Localisation.GetTranslation("Main.msg.PaCoTa", "Paste the copied tags into the {0}?"), StringHelper.GetCountPrompt(ItemType.SelectedFile, files.Count)), MessageBoxButtons.YesNo, DialogResult.No) <> DialogResult.Yes Then Return
+        Dim batchId As Integer = TagUndoManager.GetNextBatchId(Localisation.GetTranslation("Main.menu.Paste", "Paste"))
+        Dim saves As New List(Of FileSaveInformation)
+        For i As Integer = 0 To files.Count - 1
+            Dim source As MediaFile = sources(If(sources.Count = 1, 0, i))
+            Dim file As MediaFile = files(i).Clone()
+            source.CopyTagsTo(file)
+            If copyCountersAndRating Then
+                file.Rating = source.Rating
+                file.PlayCount = source.PlayCount
+                file.SkipCount = source.SkipCount
+            End If
+            saves.Add(New FileSaveInformation(file, source.GetPictures(), batchId, True))
+        Next
+        FileManager.SaveFiles(saves, True)
+        MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.None, False)
     End Sub
 #End Region
 
