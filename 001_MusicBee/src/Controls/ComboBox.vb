@@ -582,6 +582,9 @@ Namespace Controls
                 SetCheckedItemsFromText(vals)
             End If
 
+            ' A hidden list is made anew: under Mono one made before a modal dialog opened stays
+            ' disabled in it, and one that its owner gave up is left in a hidden parent window.
+            If popupList IsNot Nothing AndAlso Not popupList.Visible Then popupList.Dispose()
             If popupList Is Nothing OrElse popupList.IsDisposed Then
                 Parent.FindForm()
 
