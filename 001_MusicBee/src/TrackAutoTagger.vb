@@ -37,10 +37,11 @@ Friend NotInheritable Class TrackAutoTagger
         Me.Close()
     End Sub
 
+    ''' <summary>
+    ''' The panel fills the window, also when its Load grows the window before it is shown.
+    ''' </summary>
     Protected Overrides Sub OnLayoutSizeChanged(ByVal invalidatedHorizontalArea As Rectangle, ByVal invalidatedVerticalArea As Rectangle)
-        If IsHandleCreated Then
-            Me.mainPanel.Bounds = DefaultPanelBounds
-        End If
+        Me.mainPanel.Bounds = DefaultPanelBounds
     End Sub
 
 End Class
