@@ -159,20 +159,19 @@ Partial Friend NotInheritable Class TagEditorPanel
     Public Sub ResetModifiedStatus()
         IsDirty = False
         fieldsChanged.Clear()
+        ' The errors shown are cleared at once: a control the provider is asked about gets an
+        ' error icon window (under Mono a child of its container, such as the artwork panel).
+        errorProvider.Clear()
         For Each tab As System.Windows.Forms.TabPage In mainTabs.TabPages
             ResetModifiedStatus(tab)
         Next
     End Sub
 
     Private Sub ResetModifiedStatus(container As Control)
-        ' A copy of the list: clearing an error can add the error provider's icon to the container.
-        Dim children(container.Controls.Count - 1) As Control
-        container.Controls.CopyTo(children, 0)
-        For Each child As Control In children
+        For Each child As Control In container.Controls
             Dim field As Win32Control = TryCast(child, Win32Control)
             If field IsNot Nothing AndAlso field.State = ControlElementState.Modified Then field.State = ControlElementState.Default
             If TypeOf child Is CheckBox AndAlso child.Tag IsNot Nothing Then DirectCast(child, CheckBox).Checked = False
-            errorProvider.SetError(child, "")
             If child.HasChildren Then ResetModifiedStatus(child)
         Next
     End Sub
@@ -208,7 +207,9 @@ Partial Friend NotInheritable Class TagEditorPanel
             If isCueSheetChanged Then fieldsChanged.Add(TagCode.FileCueSheet)
             Dim changed As TagCode() = GetChangedFields()
             Dim pictures As List(Of Picture) = Nothing
-            If artworkChanged AndAlso Not isMultiFile Then
+            ' A single file keeps the pictures of its artwork tab (adding one there marks no
+            ' change: artworkChanged is the several-files choice).
+            If isArtworkLoaded AndAlso Not isMultiFile Then
                 SynchroniseWorkingArtwork()
                 pictures = New List(Of Picture)(workingPictures)
             End If

@@ -638,6 +638,9 @@ Partial Friend NotInheritable Class TagEditorPanel
         ' One mouse-wheel step scrolls by one text box height.
         artworkPanel.ScrollMouseWheelIncrement = MusicBee.Controls.TextBox.DefaultHeight
         artworkPanel.Initialise()
+        ' Each picture's panel holds the 150 px picture and its fields; larger fonts add eleven
+        ' rows' worth of their extra height.
+        artworkPanelHeight = 170 + 11 * fontDeltaHeight
 
         artworkTab.ResumeLayout(False)
 
