@@ -213,10 +213,13 @@ Namespace Media
     End Function
 
     ''' <summary>
-    ''' The url of a picture file: as given when no other file has it, else unique.
+    ''' The url of a picture file named by the artwork naming rules, with the picture's default
+    ''' extension added: a name that has its own picture extension ("Cover.jpg") keeps that one.
+    ''' The tracks of one folder share the one file.
     ''' </summary>
     Public Shared Function GetPictureFilename(ByVal url As Url) As Url
-      Return GetUniqueUrl(url)
+      If ImagingHelper.IsPictureUrl(url.FilenameWithoutExtension) Then url.Filename = url.FilenameWithoutExtension
+      Return url
     End Function
 
     ''' <summary>
