@@ -882,28 +882,19 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ApplicationCommand.EditPaste, ApplicationCommand.EditPasteTags, ApplicationCommand.EditPasteSpecial
                 If files IsNot Nothing AndAlso ClipboardManager.IsPasteValid(currentTab.ContentLocation.Type) Then PasteTags(files)
             Case ApplicationCommand.EditToggleMarkNoLyrics
-                ' Marked as having no lyrics (the flag the lyrics search reads), or unmarked when
-                ' the first file is marked; only the library's copy changes.
-                If files Is Nothing Then Return
-                Dim mark As Boolean = Not files(0).IsLyricsSearchDisabled
-                For Each file As MediaFile In files
-                    Dim saveInfo As New FileSaveInformation(file.Clone()) With {.DisableFileUpdate = True}
-                    saveInfo.File.IsLyricsSearchDisabled = mark
-                    FileManager.SaveFile(saveInfo, True)
-                Next
-                MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.HasLyrics, False)
+                If files IsNot Nothing Then ToggleMarkNoLyrics(files)
             Case Else
                 If files IsNot Nothing AndAlso grid IsNot Nothing Then grid.RefreshFiles(files, TagCode.None)
         End Select
     End Sub
 
-    Private copyCountersAndRating As Boolean
+    Private Shared copyCountersAndRating As Boolean
 
     ''' <summary>
     ''' Pastes the tags and artwork of the copied files into files, one copied file into every
     ''' file or each copied file into the file in its place, as one undo step.
     ''' </summary>
-    Private Sub PasteTags(files As IList(Of MediaFile))
+    Private Shared Sub PasteTags(files As IList(Of MediaFile))
         Dim sources As List(Of MediaFile) = ClipboardManager.SourceFiles
         If sources.Count <> 1 AndAlso sources.Count <> files.Count Then Return
         If GuiSettings.ConfirmationOptions.PromptPasteTags AndAlso MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Question, String.Format(Localisation.GetTranslation("Main.msg.PaCoTa", "Paste the copied tags into the {0}?"), StringHelper.GetCountPrompt(ItemType.SelectedFile, files.Count)), MessageBoxButtons.YesNo, DialogResult.No) <> DialogResult.Yes Then Return
@@ -922,6 +913,20 @@ Partial Friend NotInheritable Class MusicBeeMain
         Next
         FileManager.SaveFiles(saves, True)
         MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.None, False)
+    End Sub
+
+    ''' <summary>
+    ''' Marks files as having no lyrics (the flag the lyrics search reads), or unmarks them when
+    ''' the first one is marked; only the library's copy changes.
+    ''' </summary>
+    Private Shared Sub ToggleMarkNoLyrics(files As IList(Of MediaFile))
+        Dim mark As Boolean = Not files(0).IsLyricsSearchDisabled
+        For Each file As MediaFile In files
+            Dim saveInfo As New FileSaveInformation(file.Clone()) With {.DisableFileUpdate = True}
+            saveInfo.File.IsLyricsSearchDisabled = mark
+            FileManager.SaveFile(saveInfo, True)
+        Next
+        MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.HasLyrics, False)
     End Sub
 #End Region
 

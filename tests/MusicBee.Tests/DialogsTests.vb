@@ -423,4 +423,177 @@ Public Class DialogsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Edit Clicked Column on a key: the control that holds the focus (under Xvfb no form is
+    ''' active) is the track list's grid, and the list is found from it.
+    ''' </summary>
+    <Fact>
+    Public Sub EditClickedColumnFindsTheListFromItsFocusedGrid()
+        Fonts.Initialise()
+        Using form As New Form()
+            Dim list As New MediaListView(PanelContainer.None, ControlClassId.Control) With {.Dock = DockStyle.Fill}
+            form.Controls.Add(list)
+            form.Show()
+            Dim gridType As Type = GetType(MediaListView).GetNestedType("MediaListViewGrid", BindingFlags.NonPublic)
+            Dim grid As Control = list.Controls.Cast(Of Control)().First(Function(c) gridType.IsInstanceOfType(c))
+            grid.Focus()
+            Application.DoEvents()
+            Dim found As Control = Nothing
+            Assert.True(MediaListView.TryGetParentControl(Win32.GetFocusedControl(), found))
+            Assert.Same(list, found)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Edit Copy then Paste (the window's paste of ClipboardManager's files): the second file
+    ''' gets the first file's tags, in the file itself.
+    ''' </summary>
+    <Fact>
+    Public Sub PastedTagsOfTheCopiedFileAreSavedToTheOtherFile()
+        OpenLibraryOf("Alpha Band", "Beta Trio")
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Dim beta As MediaFile = files.Single(Function(file) file(TagCode.Title) = "Beta")
+        Dim prompt As Boolean = MusicBee.Settings.GuiSettings.ConfirmationOptions.PromptPasteTags
+        MusicBee.Settings.GuiSettings.ConfirmationOptions.PromptPasteTags = False
+        Try
+            ClipboardManager.Copy(ClipboardAction.Copy, ContentType.Music, files.Where(Function(file) file(TagCode.Title) = "Alpha").ToList())
+            GetType(MusicBeeMain).GetMethod("PasteTags", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {New List(Of MediaFile) From {beta}})
+        Finally
+            MusicBee.Settings.GuiSettings.ConfirmationOptions.PromptPasteTags = prompt
+            ClipboardManager.Clear()
+        End Try
+        ' The paste saves in the background, which reports back on this (the window's) thread.
+        Dim reread As New MediaFile(beta.Url)
+        For i As Integer = 1 To 100
+            If reread(TagCode.Artist) = "Alpha Band" Then Exit For
+            Application.DoEvents()
+            Threading.Thread.Sleep(100)
+            reread = New MediaFile(beta.Url)
+        Next
+        Assert.Equal("Alpha Band", reread(TagCode.Artist))
+        Assert.Equal("Alpha", reread(TagCode.Title))
+    End Sub
+
+    ''' <summary>
+    ''' Edit Toggle Mark No Lyrics sets the flag the lyrics search reads on the library's file.
+    ''' </summary>
+    <Fact>
+    Public Sub MarkNoLyricsSetsTheFlagTheLyricsSearchReads()
+        OpenLibraryOf("Alpha Band")
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Dim song As MediaFile = FileManager.GetLibraryFiles(MediaCategory.Music, False)(0)
+        Assert.False(song.IsLyricsSearchDisabled)
+        GetType(MusicBeeMain).GetMethod("ToggleMarkNoLyrics", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {New List(Of MediaFile) From {song}})
+        FileManager.WaitForFileSave(song)
+        Assert.True(FileManager.GetLibraryFiles(MediaCategory.Music, False)(0).IsLyricsSearchDisabled)
+    End Sub
+
+    ''' <summary>
+    ''' Auto-Tag by Track (update tags): the options Load adds make the window taller, and the
+    ''' panel grows with it, so its buttons stay inside it.
+    ''' </summary>
+    <Fact>
+    Public Sub AutoTagByTrackKeepsItsButtonsInsideThePanel()
+        Dim song As MediaFile = ImportSong("autotag")
+        Fonts.Initialise()
+        Dim updateFields As List(Of TagCode) = MusicBee.Settings.DialogWindowConfiguration.AutoTag.UpdateFields
+        MusicBee.Settings.DialogWindowConfiguration.AutoTag.UpdateFields = New List(Of TagCode)
+        Using window As New TrackAutoTagger(Point.Empty, AutoTagMode.UpdateTags)
+            window.Load(New List(Of MediaFile) From {song})
+            MusicBee.Settings.DialogWindowConfiguration.AutoTag.UpdateFields = updateFields
+            Dim panel As TrackAutoTaggerPanel = window.Controls.OfType(Of TrackAutoTaggerPanel)().Single()
+            Dim closeButton = DirectCast(GetType(TrackAutoTaggerPanel).GetField("closeButton", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), Control)
+            Assert.True(panel.ClientRectangle.Contains(closeButton.Bounds), "panel " & panel.Height & ", button " & closeButton.Bounds.ToString())
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The genres the start reads from the shipped Configuration.xml give a file its genre
+    ''' category (the genre mapping editor lists them).
+    ''' </summary>
+    <Fact>
+    Public Sub TheShippedGenresGiveAFileItsGenreCategory()
+        Dim mapping As FieldInfo = GetType(GenreCategories).GetField("mappingValue", BindingFlags.Static Or BindingFlags.NonPublic)
+        MusicBee.Settings.EnvironmentSettings.DefaultGenreCategoryMapping.Clear()
+        mapping.SetValue(Nothing, Nothing)
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Try
+            GetType(MusicBeeApplication).GetMethod("LoadConfigurationSettings", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, Nothing)
+            Dim song As New MediaFile()
+            song(TagCode.Genre) = "Hard Rock"
+            Assert.Equal("Rock", song(TagCode.GenreCategory))
+        Finally
+            MusicBee.Settings.EnvironmentSettings.DefaultGenreCategoryMapping.Clear()
+            mapping.SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Find Artwork with the category of the shipped first-start settings: the downloader opens
+    ''' (its designer texts are read) on album covers and lists the selected file's album.
+    ''' </summary>
+    <Fact>
+    Public Sub FindArtworkOpensOnTheAlbumsOfTheSelectedFiles()
+        Dim song As MediaFile = ImportSong("covers")
+        song(TagCode.Album) = "Weather"
+        Fonts.Initialise()
+        Dim category As Integer = MusicBee.Settings.DialogWindowConfiguration.ArtworkDownloader.Category
+        MusicBee.Settings.DialogWindowConfiguration.ArtworkDownloader.Load(New MusicBee.Settings.ApplicationSettings(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AppData", "MusicBee3Settings.ini"), False, Nothing))
+        Try
+            Using dialog As New ArtworkDownloaderDialog()
+                dialog.Load(New List(Of MediaFile) From {song}, ArtworkDownloadCategory.None)
+                Dim panel As ArtworkDownloaderPanel = dialog.Controls.OfType(Of ArtworkDownloaderPanel)().Single()
+                Assert.Equal(ArtworkDownloadCategory.AlbumCover, panel.DownloadCategory)
+                Dim fileList = DirectCast(GetType(ArtworkDownloaderPanel).GetField("fileList", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), MusicBee.Controls.VirtualListView)
+                Assert.Equal(1, fileList.ItemCount)
+            End Using
+        Finally
+            MusicBee.Settings.DialogWindowConfiguration.ArtworkDownloader.Category = category
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The tag editor's Artwork page shows a panel to add a picture to, and a picture added there
+    ''' (as its Add button does with the chosen file) is embedded in the file on Save.
+    ''' </summary>
+    <Fact>
+    Public Sub APictureAddedOnTheArtworkPageIsEmbeddedOnSave()
+        Dim song As MediaFile = ImportSong("artwork")
+        Fonts.Initialise()
+        Directory.CreateDirectory(EqualiserManager.SettingsFolderPath.ToString())
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Dim locations As PictureLocations = MusicBee.Settings.TaggingSettings.Artwork.AlbumPictureLocations
+        MusicBee.Settings.TaggingSettings.Artwork.AlbumPictureLocations = PictureLocations.EmbedInFile
+        Dim rules As FileNamingConvention = MusicBee.Settings.TaggingSettings.Artwork.NamingRules
+        MusicBee.Settings.TaggingSettings.Artwork.NamingRules = New FileNamingConvention With {.Rules = {New NamingRule(CType(0, TagCode), "Cover.jpg")}}
+        Dim charMapping As KeyValuePair(Of Char, String)() = MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping
+        MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping = {}
+        Try
+            Using form As New Form()
+                Dim panel As New TagEditorPanel(WindowDock.Floating) With {.Dock = DockStyle.Fill}
+                form.Controls.Add(panel)
+                form.Show()
+                panel.Load(New List(Of MediaFile) From {song}, True)
+                Dim tabs As Object = GetType(TagEditorPanel).GetField("mainTabs", flags).GetValue(panel)
+                tabs.SelectedTab = GetType(TagEditorPanel).GetField("artworkTab", flags).GetValue(panel)
+                Dim addPanel As Control = DirectCast(GetType(TagEditorPanel).GetField("artworkPanel", flags).GetValue(panel), Control).Controls(0)
+                Assert.True(addPanel.Height > addPanel.Controls("picture").Bottom, "panel height " & addPanel.Height)
+                Dim picture As BufferedData
+                Using image As New Bitmap(4, 4)
+                    picture = ImagingHelper.GetImageData(image, Imaging.ImageFormat.Jpeg, Size.Empty)
+                End Using
+                Assert.True(CBool(GetType(TagEditorPanel).GetMethod("SetSaveImageInformation", flags).Invoke(panel, {addPanel, picture, Url.Empty, Nothing})))
+                Assert.True(panel.Save(False, False))
+                panel.Clear()
+            End Using
+        Finally
+            MusicBee.Settings.TaggingSettings.Artwork.AlbumPictureLocations = locations
+            MusicBee.Settings.TaggingSettings.Artwork.NamingRules = rules
+            MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping = charMapping
+        End Try
+        FileManager.FlushCache()
+        Assert.Contains("PICTURE", WaitForFileTags(song.Url, Function(names) names.Contains("PICTURE")))
+    End Sub
+
 End Class

@@ -152,6 +152,40 @@ Public Class LibraryTests
         Assert.Empty(Library.Settings.FolderMonitor.MonitoredFolders)
     End Sub
 
+    ''' <summary>
+    ''' Organising two tracks of an album whose cover is linked as an organised copy (a file move
+    ''' to another folder) leaves one cover there, named as the artwork naming rule says.
+    ''' </summary>
+    <Fact>
+    Public Sub OrganisingTheTracksOfAnAlbumKeepsOneCoverNamedByTheRule()
+        LoadSupportedFiles()
+        Dim folder As String = NewFolder("organise")
+        Dim cover As String = Path.Combine(folder, "cover.jpg")
+        Using image As New Bitmap(4, 4)
+            image.Save(cover, Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim target As String = Path.Combine(folder, "organised")
+        Dim rules As FileNamingConvention = MusicBee.Settings.TaggingSettings.Artwork.NamingRules
+        MusicBee.Settings.TaggingSettings.Artwork.NamingRules = New FileNamingConvention With {.Rules = {New NamingRule(CType(0, TagCode), "Cover.jpg")}}
+        Dim charMapping As KeyValuePair(Of Char, String)() = MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping
+        MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping = {}
+        ' The application data folder is where a move keeps its temporary files.
+        Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Try
+            For Each name As String In {"one", "two"}
+                Dim song As New MediaFile(New Url(WriteWav(folder, name).Replace("/"c, "\"c)))
+                song.Artwork.Add(New PictureInformation(PictureCategory.FrontCover, "", PictureLocations.LinkToOrganisedCopy, New Url(cover.Replace("/"c, "\"c)), Nothing))
+                FileManager.MoveFile(song, New Url(Path.Combine(target, name & ".wav").Replace("/"c, "\"c)), New List(Of KeyValuePair(Of Url, Url)), MediaCategory.None, Nothing)
+            Next
+        Finally
+            MusicBee.Settings.TaggingSettings.Artwork.NamingRules = rules
+            MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping = charMapping
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End Try
+        Assert.Equal({"Cover.jpg"}, Directory.GetFiles(target, "*.jpg").Select(Function(file) Path.GetFileName(file)))
+    End Sub
+
 End Class
 
 ' The library, its settings and the settings file are shared by the whole test process: the tests
