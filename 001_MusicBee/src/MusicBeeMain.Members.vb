@@ -220,7 +220,10 @@ Partial Friend NotInheritable Class MusicBeeMain
         mainWindow.Controls.Remove(mainWindow.fullscreenCloseButton)
         mainWindow.CreatePanels()
         mainWindow.ResumeLayout(True)
-        If resetTabs Then LoadCurrentMediaPanel(LoadAction.SetView, FilterSource.None, Nothing, True)
+        ' The player host keeps its size, so the new player controls take it here; the new
+        ' thumbnail browser lists the current tab's values again.
+        mainWindow.playerControls.SetBounds(mainWindow.playerHost.ClientRectangle)
+        LoadCurrentMediaPanel(LoadAction.SetView, FilterSource.None, Nothing, True)
     End Sub
 
     Public Shared Sub UpdateConfiguration()

@@ -253,7 +253,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             playerControls = New MainPlayerControlsPanel(playerHost)
             playerHost.Panel = playerControls
             Me.Controls.Add(playerHost)
-            ResumeLayout(False)
+            ' The host is laid out to the window's size before the controls take its height.
+            ResumeLayout()
             UpdateConfiguration()
         End Sub
 

@@ -60,4 +60,13 @@ Public Class SettingsTests
         Assert.Contains("<TagVirtual25Id>" & Media.Fields.GetDisplayTitle(Media.TagCode.Virtual25) & "</TagVirtual25Id>", saved)
     End Sub
 
+    <Fact>
+    Public Sub PlayerElementsBuiltAgainForAnotherHeightKeepTheStandardLayout()
+        ' The main window builds the player elements, then the compact player builds them for its own height.
+        CurrentTheme.SetPlayerPanelElements(0, 16)
+        CurrentTheme.SetPlayerPanelElements(20, 16)
+        Assert.True(CurrentTheme.IsStandardPlayerLayout)
+        Assert.Equal(CurrentTheme.PlayerPanelHeight + 20, CurrentTheme.ControlElements(0).Images(SkinElementState.Default).Height)
+    End Sub
+
 End Class
