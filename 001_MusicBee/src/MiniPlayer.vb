@@ -29,7 +29,9 @@ Friend NotInheritable Class MiniPlayer
 		narrowLayout = Settings.PanelConfiguration.MiniPlayer.EffectiveNarrowLayout
 
 		StartPosition = FormStartPosition.Manual
-		ShowInTaskbar = False
+		' Set as UpdateConfiguration sets it on load: a change while the window is shown rebuilds its
+		' handle, and under Mono the first window then stays on screen, passing its mouse to this one.
+		ShowInTaskbar = Settings.PanelConfiguration.MiniPlayer.Dock <> DockStyle.Top AndAlso Settings.PanelConfiguration.MiniPlayer.Dock <> DockStyle.Bottom AndAlso Not Settings.PanelConfiguration.MiniPlayer.HideInTaskbar
 		Icon = ImageGallery.ApplicationIconLarge
 		Text = MusicBeeApplication.MainWindow.Text
 		ControlBox = False
