@@ -69,4 +69,17 @@ Public Class SettingsTests
         Assert.Equal(CurrentTheme.PlayerPanelHeight + 20, CurrentTheme.ControlElements(0).Images(SkinElementState.Default).Height)
     End Sub
 
+    <Fact>
+    Public Sub ShippedSettingsGiveTheNowPlayingPopupItsTrackLines()
+        ' The shipped (portable) settings file is not a first start: the popup's lines are read from it.
+        Dim firstStart As Boolean = UserConfiguration.IsFirstInitialisation
+        UserConfiguration.IsFirstInitialisation = False
+        Try
+            PanelConfiguration.PopupNotification.Load(New ApplicationSettings(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AppData", "MusicBee3Settings.ini"), False, Nothing))
+            Assert.Equal({Media.TagCode.FileDuration, Media.TagCode.Title, Media.TagCode.Artist, Media.TagCode.AlbumAndYear}, PanelConfiguration.PopupNotification.Lines.Take(4).ToArray())
+        Finally
+            UserConfiguration.IsFirstInitialisation = firstStart
+        End Try
+    End Sub
+
 End Class
