@@ -464,10 +464,71 @@ Partial Friend NotInheritable Class MusicBeeMain
             Return visualiserStateValue
         End Get
         Set(value As VisualiserMode)
+            Dim wasFullscreen As Boolean = (visualiserStateValue = VisualiserMode.Fullscreen)
             visualiserStateValue = value
             Player.CaptureFftData = (value <> VisualiserMode.Off)
+            ShowVisualiser(value, wasFullscreen)
         End Set
     End Property
+
+    Private Shared visualiserControl As VisualiserHost
+
+    ''' <summary>
+    ''' The built-in spectrum shows while the mode is Normal, docked as a separate tab over the
+    ''' main panel (VisualiserPanel.NormalDock), or Fullscreen, where the window's other parts are
+    ''' hidden as for a full-screen panel and its close button goes back to Normal.
+    ''' </summary>
+    Private Shared Sub ShowVisualiser(mode As VisualiserMode, wasFullscreen As Boolean)
+        If mainWindow Is Nothing Then Return
+        If visualiserControl Is Nothing Then
+            visualiserControl = New VisualiserHost With {.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right, .Visible = False}
+            mainWindow.mainPanelHost.Controls.Add(visualiserControl)
+        End If
+        Dim fullscreen As Boolean = (mode = VisualiserMode.Fullscreen)
+        If fullscreen <> wasFullscreen Then SetPanelFullscreen(fullscreen, AddressOf visualiserCloseButton_Click)
+        ' It covers the main panel whole, whatever the panel's docked parts.
+        visualiserControl.Bounds = mainWindow.mainPanelHost.ClientRectangle
+        visualiserControl.Visible = fullscreen OrElse mode = VisualiserMode.Normal
+        If visualiserControl.Visible Then visualiserControl.BringToFront()
+    End Sub
+
+    Private Shared Sub visualiserCloseButton_Click(sender As Object, e As EventArgs)
+        VisualiserState = VisualiserMode.Normal
+    End Sub
+
+    ''' <summary>The control that shows the spectrum renderer over its whole area.</summary>
+    Private NotInheritable Class VisualiserHost
+        Inherits Control
+
+        Private ReadOnly renderer As SpectrumVisualiserRenderer
+
+        Public Sub New()
+            SetStyle(ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint, True)
+            ' The bars take the parent's fore colour.
+            ForeColor = CurrentTheme.Colors.FileListContent.Default.ForeColor
+            renderer = New SpectrumVisualiserRenderer(Me) With {.SpectrumType = PanelConfiguration.SpectrumVisualiserPanel.SpectrumType, .BackgroundColors = CurrentTheme.Colors.FileListContent.Default}
+        End Sub
+
+        Protected Overrides Sub OnSizeChanged(e As EventArgs)
+            MyBase.OnSizeChanged(e)
+            renderer.Bounds = ClientRectangle
+            renderer.SetFillBackground()
+        End Sub
+
+        Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+            MyBase.OnVisibleChanged(e)
+            renderer.Visible = Visible
+        End Sub
+
+        Protected Overrides Sub OnPaint(e As PaintEventArgs)
+            renderer.OnPaint(e.Graphics)
+        End Sub
+
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            If disposing Then renderer.Dispose()
+            MyBase.Dispose(disposing)
+        End Sub
+    End Class
 
     ''' <summary>
     ''' The visualisers in the Plugins folder: Sonique (*.svp) and WinAmp (vis_*.dll) plugins. The

@@ -88,8 +88,8 @@ Friend Class SpectrumVisualiserRenderer
 					' Both graph dimensions are rounded down to a multiple of
 					' blockVerticalSpan, so whole blocks fit. For example, height 51 with span
 					' 2 gives 50.
-					Dim graphHeight As Integer = containerBounds.Height \ Me.blockVerticalSpan * Me.blockVerticalSpan
-					graphBounds = New Rectangle(containerBounds.Left, containerBounds.Bottom - graphHeight, containerBounds.Width \ Me.blockVerticalSpan * Me.blockVerticalSpan, graphHeight)
+					Dim graphHeight As Integer = (containerBounds.Height \ Me.blockVerticalSpan) * Me.blockVerticalSpan
+					graphBounds = New Rectangle(containerBounds.Left, containerBounds.Bottom - graphHeight, (containerBounds.Width \ Me.blockVerticalSpan) * Me.blockVerticalSpan, graphHeight)
 
 					'set up the image used for double buffering
 					If Me.drawingBuffer Is Nothing OrElse visibleBounds.Width > Me.drawingBuffer.Width OrElse visibleBounds.Height > Me.drawingBuffer.Height Then
@@ -235,7 +235,7 @@ Friend Class SpectrumVisualiserRenderer
 								' Data is a percentage of maxHeight, snapped down to whole
 								' blocks. For example, maxHeight 100, value 37 and span 2 give
 								' 36, so yPos is 64.
-								yPos = maxHeight - CInt(Me.scaledFftData(i) * maxHeight / 100) \ Me.blockVerticalSpan * Me.blockVerticalSpan
+								yPos = maxHeight - (CInt(Me.scaledFftData(i) * maxHeight / 100) \ Me.blockVerticalSpan) * Me.blockVerticalSpan
 								If yPos < 0 Then
 									yPos = 0
 								ElseIf yPos > maxHeight Then
@@ -277,7 +277,7 @@ Friend Class SpectrumVisualiserRenderer
 							End If
 
 							If playHasStarted AndAlso Not showPeaks Then
-								Dim peakYPos As Integer = CInt(Me.peakScaledFftData(i) * maxHeight / 100) \ Me.blockVerticalSpan * Me.blockVerticalSpan
+								Dim peakYPos As Integer = (CInt(Me.peakScaledFftData(i) * maxHeight / 100) \ Me.blockVerticalSpan) * Me.blockVerticalSpan
 								' A peak is drawn only when it sits above the first block row.
 								If peakYPos > Me.blockVerticalSpan Then
 									yPos = maxHeight - peakYPos

@@ -38,4 +38,22 @@ Public Class ShellTests
         Assert.Equal(before, Player.VolumeMute)
     End Sub
 
+    ''' <summary>
+    ''' View > Visualiser shows the spectrum over the main panel: stopped, it fills the whole area
+    ''' it is given with its blocks, from the top-left corner on.
+    ''' </summary>
+    <Fact>
+    Public Sub StoppedSpectrumFillsTheWholeAreaItIsGiven()
+        Using parent As New Control With {.ForeColor = Color.Black}, canvas As New Bitmap(120, 100)
+            Dim renderer As New SpectrumVisualiserRenderer(parent) With {.BackgroundColors = New ColorElement(Color.Black, Color.White)}
+            renderer.Bounds = New Rectangle(0, 0, 120, 100)
+            renderer.SetFillBackground()
+            Using g As Graphics = Graphics.FromImage(canvas)
+                renderer.OnPaint(g)
+            End Using
+            renderer.Dispose()
+            Assert.NotEqual(Color.White.ToArgb(), canvas.GetPixel(3, 0).ToArgb())
+        End Using
+    End Sub
+
 End Class
