@@ -156,11 +156,12 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>
     ''' Shows or hides the main menu. A menu shown while hidden (from the header bar's menu
-    ''' button) drops down at location.
+    ''' button) drops down at location. Not visible, the menu bar stays only while the
+    ''' application is not locked.
     ''' </summary>
     Friend Shared Sub SetMainMenuVisibility(visible As Boolean, location As Object)
         If mainWindow Is Nothing Then Return
-        mainWindow.mainMenu.Visible = visible AndAlso Not lockedDown
+        mainWindow.mainMenu.Visible = (visible OrElse Not EnvironmentSettings.ApplicationLocked) AndAlso Not lockedDown
     End Sub
 #End Region
 
