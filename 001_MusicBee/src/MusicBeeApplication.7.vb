@@ -85,12 +85,14 @@ Partial Friend Class MusicBeeApplication
                         End If
                         ' The volume menu becomes the icon's context menu. The non-public
                         ' ShowContextMenu is then called by reflection to pop it up the way a
-                        ' right click would.
+                        ' right click would; Mono's NotifyIcon has none, so there the menu pops up
+                        ' at the mouse.
                         notifyIcon.ContextMenuStrip = volumeContextMenu
                         ' Check states are refreshed on every opening because the volume may have
                         ' changed since.
                         SetVolumeMenuCheckState(volumeContextMenu.Items)
-                        GetType(NotifyIcon).GetMethod("ShowContextMenu", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(notifyIcon, Nothing)
+                        Dim showContextMenu As Reflection.MethodInfo = GetType(NotifyIcon).GetMethod("ShowContextMenu", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                        If showContextMenu IsNot Nothing Then showContextMenu.Invoke(notifyIcon, Nothing) Else volumeContextMenu.Show(Control.MousePosition)
                     Case ApplicationCommand.GeneralShowTrackInfo
                         PlayManager.Notification.ShowNotificationTrayPopup()
                 End Select

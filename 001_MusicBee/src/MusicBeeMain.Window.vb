@@ -661,6 +661,23 @@ Partial Friend NotInheritable Class MusicBeeMain
         MusicBeeApplication.StartupInitialised = True
         MusicBeeApplication.StartupReady.Set()
         MusicBeeApplication.Startup.ProcessStartupParameters()
+        ' The tray icon shows from the start when the settings keep it always shown.
+        MusicBeeApplication.NotificationTray.ShowNotifyIcon(GuiSettings.AlwaysShowTrayIcon)
+    End Sub
+
+    Private lastWindowState As FormWindowState
+
+    ''' <summary>
+    ''' Minimised, the window goes to the notification tray when the settings say so. Only the
+    ''' change counts: a window shown again is still minimised for a moment.
+    ''' </summary>
+    Protected Overrides Sub OnResize(e As EventArgs)
+        MyBase.OnResize(e)
+        If WindowState = FormWindowState.Minimized AndAlso lastWindowState <> FormWindowState.Minimized AndAlso GuiSettings.MinimiseTo = ApplicationWindowType.NotificationTray Then
+            Visible = False
+            MusicBeeApplication.NotificationTray.ShowNotifyIcon(True)
+        End If
+        lastWindowState = WindowState
     End Sub
 
     Protected Overrides Sub OnShown(e As EventArgs)

@@ -150,9 +150,9 @@ Partial Friend Class MusicBeeApplication
 
                     notifyIcon.ContextMenuStrip = notifyContextMenu
                     ' Opens the new menu at once by calling NotifyIcon's non-public
-                    ' ShowContextMenu through reflection. If GetMethod finds no such member, this
-                    ' line throws NullReferenceException.
-                    GetType(NotifyIcon).GetMethod("ShowContextMenu", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(notifyIcon, Nothing)
+                    ' ShowContextMenu through reflection. Mono's NotifyIcon has no such member: it
+                    ' opens the attached menu itself when the button is released.
+                    GetType(NotifyIcon).GetMethod("ShowContextMenu", BindingFlags.Instance Or BindingFlags.NonPublic)?.Invoke(notifyIcon, Nothing)
                     ' Skips the reattach below, because the new menu is already attached.
                     Return
                 End If
