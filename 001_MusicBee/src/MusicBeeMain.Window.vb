@@ -656,6 +656,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         Media.StorageManager.StartListening()
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
+        ' CD Art Display is linked (and launched, if so set) once the window is up.
+        CdArtDisplay.Initialise(True)
         ' Start-up is complete: the command line's files and commands, and those a later copy
         ' forwarded meanwhile, are acted on now.
         MusicBeeApplication.StartupInitialised = True

@@ -3,10 +3,12 @@
 ''' zero handle means not connected. Every outgoing notifier checks the handle first.
 ''' </summary>
 Friend Class CdArtDisplay
+    ' The class name goes as a plain wide string: Mono can't pass Nothing as the by-reference
+    ' string that a Declare makes of it.
     Private Declare Unicode Function FindWindowEx Lib "user32.dll" (
      ByVal parentHandle As IntPtr,
      ByVal childAfter As IntPtr,
-     ByVal lclassName As String,
+     <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal lclassName As String,
      ByVal windowTitle As String) As IntPtr
 
 #Region "Delegates"

@@ -56,4 +56,36 @@ Public Class ShellTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Once the main window is up, CD Art Display is linked, and started from where its install
+    ''' registered it when "launch on startup" is set (here a script stands in for it; no display
+    ''' window answers, so no link is made).
+    ''' </summary>
+    <Fact>
+    Public Sub CdArtDisplayIsLaunchedOnStartupWhenSoSet()
+        Dim started As String = IO.Path.Combine(IO.Path.GetTempPath(), "cdart" & Guid.NewGuid().ToString("N"))
+        Dim script As String = started & ".sh"
+        IO.File.WriteAllText(script, "#!/bin/sh" & vbLf & "touch " & started & vbLf)
+        Process.Start("chmod", "+x " & script).WaitForExit()
+        Dim enabled As Boolean = Settings.ServicesConfiguration.CdArtDisplay.Enabled
+        Dim launch As Boolean = Settings.ServicesConfiguration.CdArtDisplay.LaunchOnStartup
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\CD Art Display").SetValue("", script)
+        Try
+            Settings.ServicesConfiguration.CdArtDisplay.Enabled = True
+            Settings.ServicesConfiguration.CdArtDisplay.LaunchOnStartup = True
+            Assert.False(CdArtDisplay.Initialise(True))
+            For i As Integer = 1 To 50
+                If IO.File.Exists(started) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.True(IO.File.Exists(started))
+        Finally
+            Settings.ServicesConfiguration.CdArtDisplay.Enabled = enabled
+            Settings.ServicesConfiguration.CdArtDisplay.LaunchOnStartup = launch
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\CD Art Display")
+            IO.File.Delete(script)
+            If IO.File.Exists(started) Then IO.File.Delete(started)
+        End Try
+    End Sub
+
 End Class
