@@ -77,11 +77,11 @@ Friend Class ErrorHandler
                                                          Controls.ConfirmationDialog.ShowError(message)
                                                      End If
                                                  End Sub
-                ' With no active window, the log opens in Notepad and a plain MessageBox
-                ' appears. The message argument is ignored on this path.
+                ' With no active window, a plain MessageBox appears and the log then opens in
+                ' Notepad (where there is one). The message argument is ignored on this path.
                 If source Is Nothing Then
-                    Process.Start("notepad.exe", """" & ErrorLogUrl & """")
                     MessageBox.Show(ex.Message, "MusicBee Startup Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                    Process.Start("notepad.exe", """" & ErrorLogUrl & """")
                 ElseIf Not source.IsHandleCreated OrElse Not source.InvokeRequired Then
                     uiInvoker.Invoke()
                 Else

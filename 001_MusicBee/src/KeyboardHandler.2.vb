@@ -1,7 +1,13 @@
 Partial Friend NotInheritable Class KeyboardHandler
 
     Private Shared Sub InvokeCommand(command As ApplicationCommand, ByRef handled As Boolean)
-        MusicBeeApplication.Commands.Invoke(command)
+        ' The keys come through a message filter, outside the window procedure that hands a
+        ' menu item's failure to the thread exception handler: a failure is handed on here.
+        Try
+            MusicBeeApplication.Commands.Invoke(command)
+        Catch ex As Exception
+            Application.OnThreadException(ex)
+        End Try
         handled = True
     End Sub
 

@@ -6,8 +6,8 @@
  * blocks at -70 LUFS and then 10 LU under their mean. The loudness range takes 3 s blocks every
  * 1 s, gated at -70 LUFS and 20 LU under their mean, from the 10th to the 95th percentile.
  * Each context holds "count" measurements; reading a track's loudness hands its blocks on to the
- * album and starts the next track. Built with gcc beside the player (lib1770.targets); Mono maps
- * lib1770.dll to it through the program's dllmap (stubs/win32/dllmap.config).
+ * album and starts the next track. Built with gcc beside the player under the name lib1770.dll
+ * (lib1770.targets), where Mono loads it.
  */
 #include <math.h>
 #include <stdlib.h>

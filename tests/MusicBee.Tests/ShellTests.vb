@@ -88,4 +88,28 @@ Public Class ShellTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A command run from a key that fails is handed to the application's thread exception
+    ''' handler, as a menu item's is, instead of leaving the message loop (here Minimise fails: there
+    ''' is no window).
+    ''' </summary>
+    <Fact>
+    Public Sub FailingKeyCommandIsReportedAsAMenuItemsIs()
+        Dim bound As ApplicationCommand = KeyboardHandler.GetCommand(Keys.MediaStop)
+        Dim reported As Exception = Nothing
+        Dim handler As Threading.ThreadExceptionEventHandler = Sub(sender, e) reported = e.Exception
+        KeyboardHandler.RemoveKeyCommandPair(Keys.MediaStop)
+        KeyboardHandler.AddKeyCommandPair(Keys.MediaStop, True, ApplicationCommand.ViewApplicationMinimise)
+        AddHandler Application.ThreadException, handler
+        Try
+            ' WM_APPCOMMAND's APPCOMMAND_MEDIA_STOP (13) in the high word.
+            Assert.True(KeyboardHandler.ProcessAppCommandKey(New IntPtr(13 << 16)))
+            Assert.IsType(Of NullReferenceException)(reported)
+        Finally
+            RemoveHandler Application.ThreadException, handler
+            KeyboardHandler.RemoveKeyCommandPair(Keys.MediaStop)
+            If bound <> ApplicationCommand.None Then KeyboardHandler.AddKeyCommandPair(Keys.MediaStop, True, bound)
+        End Try
+    End Sub
+
 End Class
