@@ -654,6 +654,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         Media.PlayManager.Initialise(Handle)
         ' The drives and devices are read, and their changes listened for, once the window exists.
         Media.StorageManager.StartListening()
+        ' The devices present now, folder devices included, are read once: only a change is announced later.
+        Media.StorageManager.Refresh(True)
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
         ' CD Art Display is linked (and launched, if so set) once the window is up.
@@ -871,7 +873,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
                 End Using
             Case ApplicationCommand.DeviceSafelyRemove
-                If currentTab.ContentLocation.DeviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(currentTab.ContentLocation.DeviceId).Eject()
+                ' The device named (by a storage plug-in's eject), else the one the tab shows.
+                Dim deviceId As String = If(TryCast(parameters, String), currentTab.ContentLocation.DeviceId)
+                If deviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(deviceId).Eject()
             Case ApplicationCommand.EditCustomSearch
                 ' The rules editor in its custom-search form edits the tab's search conditions;
                 ' on OK they filter the list (Reset puts back the conditions it opened with).

@@ -77,4 +77,31 @@ Public Class DevicesTests
         Assert.Equal(1, setup.Key.SyncProgressFileTotal)
     End Sub
 
+    ''' <summary>
+    ''' A folder device set in the settings is found by the refresh the main window runs at start;
+    ''' a playlist of two songs synchronised to it puts the songs and the playlist there, and a
+    ''' safe removal takes the device off the list.
+    ''' </summary>
+    <Fact>
+    Public Sub AFolderDeviceFromTheSettingsIsFoundSynchronisedAndSafelyRemoved()
+        Dim deviceFolder As New FolderLocation(NewFolder("folderdevice"))
+        Dim playlist As PlaylistInfo = NewDeviceAndPlaylist(Nothing).Value
+        ' The program has a library open, with its playlists folder.
+        Dim playlistsFolder As FolderLocation = Library.Playlists.RootFolderPath
+        Library.Playlists.RootFolderPath = New FolderLocation(NewFolder("Playlists"))
+        Settings.StorageSettings.VirtualDeviceFolders.Add(deviceFolder)
+        Try
+            StorageManager.Refresh(True)
+            Dim device As Storage = StorageManager.ActiveDevices.Find(Function(d) d.RootFolderPath = deviceFolder)
+            Assert.True(device.Synchronise(playlist, Nothing))
+            Assert.Equal(3, Directory.GetFiles(CStr(deviceFolder)).Length)
+            Assert.True(device.Eject())
+            Assert.DoesNotContain(device, StorageManager.ActiveDevices)
+        Finally
+            Settings.StorageSettings.VirtualDeviceFolders.Remove(deviceFolder)
+            StorageManager.Refresh(False)
+            Library.Playlists.RootFolderPath = playlistsFolder
+        End Try
+    End Sub
+
 End Class

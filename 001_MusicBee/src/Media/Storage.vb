@@ -637,7 +637,7 @@ Namespace Media
             End If
           Next
           ' Save writes the file, or hands it to the storage where the device keeps its own playlists.
-          CreatePlaylist(SyncToPlaylistFolderPath, entry.Key.Name).Save(onDevice)
+          CreatePlaylist(If(SyncToPlaylistFolderPath.IsEmpty, RootFolderPath, SyncToPlaylistFolderPath), entry.Key.Name).Save(onDevice)
           OnPlaylistSynchroniseCompleted(callerParameters, entry.Key.Url, entry.Key)
         Catch ex As Exception
           synchronisationError = ex
