@@ -247,7 +247,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.Bounds = bounds
             Else
                 Location = MusicBeeApplication.DefaultWindowLocation
-                ClientSize = New Size(CInt(420 * Display.DpiScale), Display.DpiScaledPx(80))
+                ClientSize = New Size(CInt(560 * Display.DpiScale), Display.DpiScaledPx(80))
             End If
             playerHost.Dock = DockStyle.Fill
             playerControls = New MainPlayerControlsPanel(playerHost)
@@ -660,11 +660,10 @@ Partial Friend NotInheritable Class MusicBeeMain
         PluginManager.Initialise()
         ' CD Art Display is linked (and launched, if so set) once the window is up.
         CdArtDisplay.Initialise(True)
-        ' Start-up is complete: the command line's files and commands, and those a later copy
-        ' forwarded meanwhile, are acted on now.
+        ' Start-up is complete: those a later copy forwarded meanwhile are acted on now, the
+        ' command line's files and commands once the window is shown.
         MusicBeeApplication.StartupInitialised = True
         MusicBeeApplication.StartupReady.Set()
-        MusicBeeApplication.Startup.ProcessStartupParameters()
         ' The tray icon shows from the start when the settings keep it always shown.
         MusicBeeApplication.NotificationTray.ShowNotifyIcon(GuiSettings.AlwaysShowTrayIcon)
     End Sub
@@ -689,6 +688,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         ' The window is on screen: what waits for the display (plug-ins' tree nodes and
         ' parameterised commands, artist pictures) goes on.
         MusicBeeApplication.DisplayReady.Set()
+        ' A command that opens another window in its place (/OpenCompactPlayer) finds this one shown.
+        MusicBeeApplication.Startup.ProcessStartupParameters()
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
