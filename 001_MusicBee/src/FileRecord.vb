@@ -2,14 +2,14 @@ Imports System.IO
 
 Friend NotInheritable Class FileRecord
     Public _version As Integer
-    Public _filePath As FilePath2
-    Public _backupPath As FilePath2
+    Public _filePath As Url
+    Public _backupPath As Url
     Public _savedAt As DateTime
 
     Public Sub New()
     End Sub
 
-    Public Sub New(version As Integer, filePath As FilePath2, backupPath As FilePath2, savedAt As DateTime)
+    Public Sub New(version As Integer, filePath As Url, backupPath As Url, savedAt As DateTime)
         _version = version
         _filePath = filePath
         _backupPath = backupPath
@@ -21,8 +21,8 @@ Friend NotInheritable Class FileRecord
     ''' </summary>
     Public Sub New(reader As BinaryReader)
         _version = reader.ReadInt32()
-        _filePath = New FilePath2(reader.ReadString())
-        _backupPath = New FilePath2(reader.ReadString())
+        _filePath = New Url(reader.ReadString())
+        _backupPath = New Url(reader.ReadString())
         ' Ticks are read back as UTC. Save writes raw ticks, so _savedAt must already be UTC to
         ' round-trip unchanged.
         _savedAt = New DateTime(reader.ReadInt64(), DateTimeKind.Utc)

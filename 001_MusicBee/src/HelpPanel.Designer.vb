@@ -1,15 +1,15 @@
 Partial Class HelpPanel
-    Inherits FormBase
+    Inherits MusicBee.Controls.Form
 
-    Private ReadOnly titleLabel As TextLabel
-    Private ReadOnly logoImage As ImageBox
-    Private ReadOnly contentHost As ScrollHost
-    Private ReadOnly helpText As TextBoxControl
-    Private ReadOnly sectionLabel1 As TextLabel
-    Private ReadOnly sectionLabel2 As TextLabel
-    Private ReadOnly sectionLabel3 As TextLabel
-    Private ReadOnly detailText As TextBoxControl
-    Private ReadOnly forumButton As MessageButton
-    Private ReadOnly closeButton As MessageButton
+    Private ReadOnly titleLabel As MusicBee.Controls.Label
+    Private ReadOnly logoImage As MusicBee.Controls.PictureBox
+    Private ReadOnly contentHost As MusicBee.Controls.Panel
+    Private ReadOnly helpText As MusicBee.Controls.TextBox
+    Private ReadOnly sectionLabel1 As MusicBee.Controls.Label
+    Private ReadOnly sectionLabel2 As MusicBee.Controls.Label
+    Private ReadOnly sectionLabel3 As MusicBee.Controls.Label
+    Private ReadOnly detailText As MusicBee.Controls.TextBox
+    Private ReadOnly forumButton As MusicBee.Controls.Button
+    Private ReadOnly closeButton As MusicBee.Controls.Button
 
 End Class

@@ -4,7 +4,7 @@ Friend NotInheritable Class HelpPanel
     ''' Opens the support forum board in the browser.
     ''' </summary>
     Private Sub OpenForum(ByVal sender As Object, ByVal e As EventArgs)
-        Browser.pyy(CType("http://forum.example/index.php?board=6.0", FilePath2), False)
+        MusicBee.Net.WebClient.OpenLink("http://forum.example/index.php?board=6.0", False)
     End Sub
 
     Private Sub CloseHelp(ByVal sender As Object, ByVal e As EventArgs)
