@@ -5,15 +5,15 @@ Imports System.Xml
 
 Friend NotInheritable Class OpmlOutline
  Public Title As String = ""
- Public Url As FilePath2 = Nothing
+ Public Url As Url = Nothing
  Public Children As New List(Of OpmlOutline)
- Public Feeds As New List(Of FeedEntry)
+ Public Feeds As New List(Of KeyValuePair(Of String, Url))
 
 #Region " Methods "
 
  Public Function LoadFromText() As Boolean
-  Dim requester As New HttpRequester
-  Dim text As String = requester.GetString2(Url)
+  Dim requester As New Net.HttpSession
+  Dim text As String = requester.RequestXml(Url)
   Dim parsed As OpmlOutline = Nothing
   ' The loop runs backwards so Remove does not shift characters not yet checked. Control
   ' characters other than whitespace are dropped because XML 1.0 does not allow them.
@@ -73,26 +73,24 @@ Friend NotInheritable Class OpmlOutline
             If Not feedsOnly AndAlso Not String.IsNullOrEmpty(outlineText) Then
              ' Include outlines record their URL for a later LoadFromText and do not change the
              ' current level.
-             Dim child As New OpmlOutline() With {.Title = WebUtility.HtmlDecode(outlineText), .Url = New FilePath2(xmlSubtree.GetAttribute("url"))}
+             Dim child As New OpmlOutline() With {.Title = WebUtility.HtmlDecode(outlineText), .Url = New Url(xmlSubtree.GetAttribute("url"))}
              current.Children.Add(child)
             End If
            ElseIf outlineType = "rss" OrElse outlineType = "link" Then
-            Dim feedUrl As New FilePath2(xmlSubtree.GetAttribute("xmlUrl"))
+            Dim feedUrl As New Url(xmlSubtree.GetAttribute("xmlUrl"))
             ' xmlUrl is preferred, with url as the fallback.
-            If feedUrl.IsEmpty() Then
-             feedUrl = New FilePath2(xmlSubtree.GetAttribute("url"))
+            If feedUrl.IsEmpty Then
+             feedUrl = New Url(xmlSubtree.GetAttribute("url"))
             End If
-            If Not feedUrl.IsEmpty() Then
+            If Not feedUrl.IsEmpty Then
              ' A trailing "?format=pcast" (13 characters) is cut off, so "feed?format=pcast"
              ' becomes "feed".
-             If feedUrl.GetRaw().EndsWith("?format=pcast", StringComparison.OrdinalIgnoreCase) Then
-              feedUrl = New FilePath2(feedUrl.GetRaw().Substring(0, feedUrl.GetRaw().Length - 13))
+             If feedUrl.Location.EndsWith("?format=pcast", StringComparison.OrdinalIgnoreCase) Then
+              feedUrl = New Url(feedUrl.Location.Substring(0, feedUrl.Location.Length - 13))
              End If
              ' Feeds without text are dropped even when they have a URL.
              If Not String.IsNullOrEmpty(outlineText) Then
-              Dim entry As New FeedEntry()
-              entry.qgx = feedUrl
-              entry.qgw = WebUtility.HtmlDecode(outlineText)
+              Dim entry As New KeyValuePair(Of String, Url)(WebUtility.HtmlDecode(outlineText), feedUrl)
               current.Feeds.Add(entry)
              End If
             End If
@@ -123,14 +121,14 @@ Friend NotInheritable Class OpmlOutline
    End If
    Return isOpml
   Catch ex As Exception
-   ErrorLog.LogWithTimestamp(ex.Message)
+   ErrorHandler.LogMessage(ex.Message)
    Return False
   End Try
  End Function
 
- Public Shared Sub SaveOpml(ByVal feeds As List(Of PodcastFeed), ByVal path As FilePath2)
+ Public Shared Sub SaveOpml(ByVal feeds As List(Of Media.Subscription), ByVal path As Url)
   ' FileMode.Create overwrites any existing file.
-  Using fs As FileStream = FileServices.FileServices.FileService.yqk(path, FileMode.Create, FileAccess.Write, FileShare.None, 4096, False)
+  Using fs As FileStream = Win32.NativeIO.File.OpenWriteStream(path, FileMode.Create, FileAccess.Write, FileShare.None, 4096, False)
    Using xw As New XmlTextWriter(fs, Encoding.UTF8)
     xw.Formatting = Formatting.Indented
     xw.Indentation = 2
@@ -143,15 +141,15 @@ Friend NotInheritable Class OpmlOutline
     xw.WriteEndElement()
     xw.WriteEndElement()
     xw.WriteStartElement("body")
-    For Each feed As PodcastFeed In feeds
+    For Each feed As Media.Subscription In feeds
      xw.WriteStartElement("outline")
      ' Both text and title take the feed title, and htmlUrl is written only when a website is set.
-     xw.WriteAttributeString("text", feed.Title)
-     xw.WriteAttributeString("title", feed.Title)
+     xw.WriteAttributeString("text", feed.Name)
+     xw.WriteAttributeString("title", feed.Name)
      xw.WriteAttributeString("type", "rss")
-     xw.WriteAttributeString("xmlUrl", feed.FeedUrl.ToString)
-     If Not feed.WebsiteUrl.IsEmpty() Then
-      xw.WriteAttributeString("htmlUrl", feed.WebsiteUrl.ToString)
+     xw.WriteAttributeString("xmlUrl", feed.Url.ToString)
+     If Not feed.HomePage.IsEmpty Then
+      xw.WriteAttributeString("htmlUrl", feed.HomePage.ToString)
      End If
      xw.WriteEndElement()
     Next feed

@@ -77,4 +77,21 @@ Public Class DevicesTests
         Assert.Equal(1, setup.Key.SyncProgressFileTotal)
     End Sub
 
+    ''' <summary>
+    ''' Podcast subscriptions exported as OPML (SubscriptionFileHelper.ExportOpml) import back as
+    ''' feeds; a feed address ending in "?format=pcast" loses that ending.
+    ''' </summary>
+    <Fact>
+    Public Sub SubscriptionsSavedAsOpmlReadBackAsFeeds()
+        Dim opmlFile As String = Path.Combine(NewFolder("opml"), "podcasts.xml")
+        Dim feed As New Subscription With {.Name = "News & Views", .Url = New Url("http://feeds.example/news?format=pcast")}
+
+        OpmlOutline.SaveOpml(New List(Of Subscription) From {feed}, New Url(opmlFile))
+        Dim outline As OpmlOutline = Nothing
+
+        Assert.True(OpmlOutline.ParseOpml(IO.File.ReadAllText(opmlFile), True, outline))
+        Assert.Equal("News & Views", outline.Feeds.Single().Key)
+        Assert.Equal("http://feeds.example/news", outline.Feeds.Single().Value.Location)
+    End Sub
+
 End Class
