@@ -1,6 +1,7 @@
 ' Stand-in for the BASS audio engine binding that the player drives (the native engine can't be
 ' had here: it is a sound device and a set of decoders). Only the members the player calls.
-' It reads PCM WAV files itself (format, length, samples for level and spectrum data), "plays" by
+' It reads PCM WAV files itself (format, length, samples for level and spectrum data), and http(s)
+' urls of WAV data through the engine's proxy setting (BASS_StreamCreateURL), "plays" by
 ' advancing each playing channel's position with the clock, with no sound device, and fires the
 ' position, end, slide and free syncs the player registers. Other formats answer
 ' BASS_ERROR_FILEFORM; the encoder writes WAV files only (BASS_ENCODE_PCM); CD, ASIO, WASAPI, WMA,
@@ -483,6 +484,7 @@ Partial Public NotInheritable Class Bass
     End Function
 
     Public Shared Function BASS_SetConfigPtr([option] As BASSConfig, newValue As IntPtr) As Boolean
+        If [option] = BASSConfig.BASS_CONFIG_NET_PROXY Then netProxy = If(newValue = IntPtr.Zero, Nothing, Marshal.PtrToStringAnsi(newValue))
         Return Ok()
     End Function
 
@@ -549,10 +551,41 @@ Partial Public NotInheritable Class Bass
         End Try
     End Function
 
-    ''' <summary>No network or codecs for internet streams here.</summary>
+    ''' <summary>The proxy of BASS_CONFIG_NET_PROXY ("user:password@host:port", or "host:port"); none when Nothing or empty.</summary>
+    Private Shared netProxy As String
+
+    ''' <summary>
+    ''' An http(s) url of WAV data is read whole (through the proxy of BASS_CONFIG_NET_PROXY, within
+    ''' BASS_CONFIG_NET_TIMEOUT) and played as a file is; the offset is not used. Other schemes and
+    ''' codecs of internet streams are not here.
+    ''' </summary>
     Public Shared Function BASS_StreamCreateURL(url As String, offset As Integer, flags As BASSFlag) As Integer
         If url IsNot Nothing AndAlso Not url.Contains("://") Then Return BASS_StreamCreateFile(url, flags)
-        Return Fail(BASSError.BASS_ERROR_NOTAVAIL)
+        If url Is Nothing OrElse Not (url.StartsWith("http://", StringComparison.OrdinalIgnoreCase) OrElse url.StartsWith("https://", StringComparison.OrdinalIgnoreCase)) Then Return Fail(BASSError.BASS_ERROR_NOTAVAIL)
+        Dim content As New MemoryStream()
+        Try
+            Dim request As Net.HttpWebRequest = DirectCast(Net.WebRequest.Create(url), Net.HttpWebRequest)
+            Dim timeout As Integer = BASS_GetConfig(BASSConfig.BASS_CONFIG_NET_TIMEOUT)
+            If timeout > 0 Then request.Timeout = timeout : request.ReadWriteTimeout = timeout
+            request.Proxy = Nothing
+            If Not String.IsNullOrEmpty(netProxy) Then
+                Dim at As Integer = netProxy.LastIndexOf("@"c)
+                Dim proxy As New Net.WebProxy("http://" & netProxy.Substring(at + 1))
+                If at > 0 Then
+                    Dim login As String() = netProxy.Substring(0, at).Split({":"c}, 2)
+                    proxy.Credentials = New Net.NetworkCredential(login(0), If(login.Length > 1, login(1), ""))
+                End If
+                request.Proxy = proxy
+            End If
+            Using response As Net.WebResponse = request.GetResponse(), body As Stream = response.GetResponseStream()
+                body.CopyTo(content)
+            End Using
+        Catch ex As Net.WebException When ex.Status = Net.WebExceptionStatus.Timeout
+            Return Fail(BASSError.BASS_ERROR_TIMEOUT)
+        Catch ex As Exception
+            Return Fail(BASSError.BASS_ERROR_FILEOPEN)
+        End Try
+        Return CreateWavStream(content.ToArray(), url, flags)
     End Function
 
     ''' <summary>Reads a RIFF/WAVE file: PCM (8, 16, 24, 32 bit) or IEEE float. Anything else is BASS_ERROR_FILEFORM.</summary>
