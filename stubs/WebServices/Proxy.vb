@@ -78,6 +78,7 @@ Friend NotInheritable Class Proxy
                 url = request.Url
                 If request.Method = "CONNECT" Then
                     Dim host As String = request.Host
+                    url = "CONNECT " & host
                     WriteAscii(stream, "HTTP/1.1 200 Connection established" & vbCrLf & vbCrLf)
                     Dim tunnel As New SslStream(stream, False)
                     tunnel.AuthenticateAsServer(Certificates.ForHost(host), False, SslProtocols.Tls12 Or SslProtocols.Tls11 Or SslProtocols.Tls, False)
@@ -92,7 +93,7 @@ Friend NotInheritable Class Proxy
                 End If
                 Answer(request, stream)
             Catch ex As Exception
-                Program.Log("? " & url & " -> connection failed: " & ex.Message)
+                Program.Log("? " & url & " -> connection failed: " & If(ex.InnerException, ex).Message)
             Finally
                 stream.Dispose()
             End Try

@@ -406,8 +406,8 @@ Friend NotInheritable Class Services
             Next
             Return text.Append(""""c).ToString()
         End If
-        If TypeOf value Is IDictionary Then
-            Dim members = From entry In DirectCast(value, IDictionary).Cast(Of DictionaryEntry)() Select Json(CStr(entry.Key)) & ":" & Json(entry.Value)
+        If TypeOf value Is Dictionary(Of String, Object) Then
+            Dim members = From entry In DirectCast(value, Dictionary(Of String, Object)) Select Json(entry.Key) & ":" & Json(entry.Value)
             Return "{" & String.Join(",", members) & "}"
         End If
         If TypeOf value Is IEnumerable Then Return "[" & String.Join(",", DirectCast(value, IEnumerable).Cast(Of Object)().Select(AddressOf Json)) & "]"

@@ -303,6 +303,10 @@ Namespace Settings
                 writer.WriteValue("WebLastFmExcludeDevices", ExcludeDevices)
                 writer.WriteValue("WebLastFmExcludePodcasts", ExcludePodcasts)
                 writer.WriteFolderLocationList("WebLastFmExcludeFolders", ExcludeFolders)
+                If Not String.IsNullOrEmpty(Media.WebServices.LastFm.Username) Then
+                    writer.WriteValue("WebLastFmUsername", Media.WebServices.LastFm.Username)
+                    writer.WriteValue("WebLastFmPassword", Media.WebServices.LastFm.Password)
+                End If
             End Sub
         End Class
 
