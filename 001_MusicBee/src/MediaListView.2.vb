@@ -138,12 +138,13 @@ Partial Friend Class MediaListView
 
   ''' <summary>
   ''' Sorts the source files (when asked), builds the rows of those that pass the text filter
-  ''' and shows them on the list's own thread, then calls the completion handler there.
+  ''' and shows them, all on the list's own thread (sorting and building clear the shown rows,
+  ''' which the window may be painting), then calls the completion handler there.
   ''' </summary>
   Private Sub BuildAndShowPanel(ByVal sort As Boolean, ByVal state As PanelState, ByVal completionHandler As MethodInvoker)
-    If sort Then sc.ApplySorting()
-    sc.BuildTextFilteredPanel(Me.textSearchFilter)
     Dim show As MethodInvoker = Sub()
+                                  If sort Then sc.ApplySorting()
+                                  sc.BuildTextFilteredPanel(Me.textSearchFilter)
                                   sc.ShowPanel(state)
                                   If completionHandler IsNot Nothing Then completionHandler.Invoke()
                                 End Sub

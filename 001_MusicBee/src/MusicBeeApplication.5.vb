@@ -94,6 +94,13 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.PlaybackSkipForward : Player.SkipForward(CType(5000, Duration))
             Case ApplicationCommand.PlaybackLargeSkipBack : Player.SkipBack(CType(60000, Duration))
             Case ApplicationCommand.PlaybackLargeSkipForward : Player.SkipForward(CType(60000, Duration))
+            ' The tempo moves in steps of 10% within the tempo control's range of -50% to +100%;
+            ' the preset keeps one tempo to come back to.
+            Case ApplicationCommand.PlaybackTempoIncrease : Player.ResetTempo(Math.Min(100, Player.Tempo + 10))
+            Case ApplicationCommand.PlaybackTempoDecrease : Player.ResetTempo(Math.Max(-50, Player.Tempo - 10))
+            Case ApplicationCommand.PlaybackTempoReset : Player.ResetTempo(0)
+            Case ApplicationCommand.PlaybackTempoAssignPreset : Settings.PlayerSettings.Dsp.TempoPreset = Player.Tempo
+            Case ApplicationCommand.PlaybackTempoUsePreset : Player.ResetTempo(Settings.PlayerSettings.Dsp.TempoPreset)
 
             '
             '  GENERAL
@@ -203,14 +210,16 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.FileNewMusicFolder : MusicBeeMain.CreateNewMusicFolder()
 
             Case ApplicationCommand.NowPlayingBookmark : SetBookmark(Player.CurrentMedia, Player.AudiblePosition)
-            Case ApplicationCommand.PlaylistClear : ClearPlaylist(DirectCast(parameters, PlaylistInfo))
+            ' The playlist commands act on the playlist in parameters (the List menu's), or else
+            ' (from a key) on the playlist shown in the current tab.
+            Case ApplicationCommand.PlaylistClear : ClearPlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist))
             Case ApplicationCommand.NowPlayingListClear : ClearNowPlayingList()
             Case ApplicationCommand.NowPlayingListClearBefore : ClearNowPlayingBeforeSelected()
-            Case ApplicationCommand.PlaylistShuffle : ShufflePlaylist(DirectCast(parameters, PlaylistInfo), True)
-            Case ApplicationCommand.PlaylistRestoreOrder : ShufflePlaylist(DirectCast(parameters, PlaylistInfo), False)
-            Case ApplicationCommand.PlaylistUpdateOrder : UpdatePlaylistOrder(DirectCast(parameters, PlaylistInfo))
-            Case ApplicationCommand.ToolsRemoveDeadLinks : RemoveDeadFilesFromPlaylist(DirectCast(parameters, PlaylistInfo))
-            Case ApplicationCommand.ToolsRemoveDuplicates : RemoveDuplicateFilesFromPlaylist(DirectCast(parameters, PlaylistInfo))
+            Case ApplicationCommand.PlaylistShuffle : ShufflePlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist), True)
+            Case ApplicationCommand.PlaylistRestoreOrder : ShufflePlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist), False)
+            Case ApplicationCommand.PlaylistUpdateOrder : UpdatePlaylistOrder(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist))
+            Case ApplicationCommand.ToolsRemoveDeadLinks : RemoveDeadFilesFromPlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist))
+            Case ApplicationCommand.ToolsRemoveDuplicates : RemoveDuplicateFilesFromPlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist))
 
             Case ApplicationCommand.DeviceSynchronise, ApplicationCommand.DeviceCopyPlaylist
                ' parameters holds the device id string. The flag selects playlist copy rather than
@@ -430,6 +439,9 @@ Partial Friend Class MusicBeeApplication
                      End If
 
                      Select Case commandId
+
+                        ' The album of the (first) selected track, in album order.
+                        Case ApplicationCommand.PlaybackPlayAlbumNow : PlayManager.PlayFilesNow(FileManager.GetAlbumFiles(selectedFiles(0)), location)
 
                         '
                         '  RATINGS

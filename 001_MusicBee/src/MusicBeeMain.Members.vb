@@ -55,6 +55,18 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Get
     End Property
 
+    ''' <summary>
+    ''' The playlist the current tab shows, as its List menu hands it to the playlist commands: a
+    ''' StaticPlaylist for Now Playing, Nothing for content that is no playlist.
+    ''' </summary>
+    Public Shared ReadOnly Property CurrentTabPlaylist As PlaylistInfo
+        Get
+            If currentTab Is Nothing Then Return Nothing
+            If currentTab.ContentLocation.Type = ContentType.NowPlaying Then Return New StaticPlaylist()
+            Return TryCast(GetContentSourceFolder(currentTab.ContentLocation), PlaylistInfo)
+        End Get
+    End Property
+
     ''' <summary>Files for the preview of a template: the selection, or else the displayed files.</summary>
     Public Shared ReadOnly Property CurrentTabPreviewFiles As MediaFile()
         Get

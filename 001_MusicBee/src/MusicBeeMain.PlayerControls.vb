@@ -186,6 +186,20 @@ Partial Friend NotInheritable Class MusicBeeMain
             parent.Invalidate(Bounds)
         End Sub
 
+        Private contextMenu As PlayerContextMenuStrip
+
+        ''' <summary>A right click opens the player's menu (stop, play more, shuffle settings, send to, search).</summary>
+        Public Overrides Sub OnMouseDown(e As MouseEventArgs)
+            If e.Button <> MouseButtons.Right Then MyBase.OnMouseDown(e) : Return
+            If contextMenu Is Nothing Then contextMenu = New PlayerContextMenuStrip(Nothing, True, False, True, False)
+            contextMenu.Show(parent, e.Location)
+        End Sub
+
+        Public Overrides Sub Dispose()
+            If contextMenu IsNot Nothing Then contextMenu.Dispose()
+            MyBase.Dispose()
+        End Sub
+
         Private Sub SetButtonImageSet(id As SkinElementType, index As Integer)
             Dim element As SkinElement = CurrentTheme.ControlElements(id)
             If element Is Nothing OrElse index >= element.ImageSetCount OrElse element.Images(index) Is Nothing Then Return

@@ -83,9 +83,13 @@ Partial Public NotInheritable Class Bass
             Return True
         End Function
 
-        ''' <summary>The tempo add-on is not here: no tempo stream is made.</summary>
+        ''' <summary>The tempo stream is the channel itself: its BASS_ATTRIB_TEMPO (in percent) sets how fast the clock plays it.</summary>
         Public Shared Function BASS_FX_TempoCreate(channel As Integer, flags As BASSFlag) As Integer
-            Return Fail(BASSError.BASS_ERROR_NOTAVAIL)
+            SyncLock engineLock
+                If GetChannel(channel) Is Nothing Then Return 0
+                Ok()
+                Return channel
+            End SyncLock
         End Function
 
         Public Class BASS_BFX_VOLUME

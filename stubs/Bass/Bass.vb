@@ -1103,6 +1103,9 @@ Partial Public NotInheritable Class Bass
 
     Private Shared Sub Advance(ch As Channel, seconds As Double, fired As List(Of PendingSync))
         If seconds <= 0 Then Return
+        ' A tempo of +10% plays the channel 10% faster.
+        Dim tempo As Single
+        If ch.Attributes.TryGetValue(BASSAttribute.BASS_ATTRIB_TEMPO, tempo) Then seconds *= 1 + tempo / 100
         Dim align As Integer = ch.Chans * ch.OutputSampleBytes
         Dim oldPos As Long = ch.Position
         Dim newPos As Long = Math.Min(ch.Length, oldPos + CLng(seconds * ch.Freq) * align)

@@ -119,10 +119,14 @@ Namespace Media
         Private Shared Sub Player_PlayStarted(ByVal file As MediaFile)
             stoppingAtEndOfList = False
             failedInARow = 0
+            Dim missingUpcoming As Integer
             SyncLock listLock
                 If pendingIndex <> -1 AndAlso pendingIndex < files.Count AndAlso file IsNot Nothing AndAlso files(pendingIndex).Url = file.Url Then MoveTo(pendingIndex)
                 pendingIndex = -1
+                missingUpcoming = PlayerSettings.AutoDj.UpcomingTrackCount - GetUpcomingIndices().Count
             End SyncLock
+            ' Auto DJ keeps its count of upcoming tracks after the new track.
+            If AutoDj.Activated AndAlso missingUpcoming > 0 Then AutoDj.AddTracks(missingUpcoming)
             ' A new current track is ready: the views that show it and the previous and next
             ' buttons follow it.
             RaiseEvent Ready()
@@ -137,6 +141,8 @@ Namespace Media
             If newState = PlayState.Stopped AndAlso stoppingAtEndOfList Then
                 stoppingAtEndOfList = False
                 RaiseEvent PlaylistStopped(False)
+                ' An auto-shutdown set for the end of the list (or of the track) comes now.
+                If EnvironmentConfiguration.AutoShutdown.Activated AndAlso EnvironmentConfiguration.AutoShutdown.ShutdownTrigger <> ShutdownTrigger.ElapsedDuration Then MusicBeeApplication.AutoShutdownHandler.ShutdownNow()
             End If
         End Sub
 
@@ -168,7 +174,8 @@ Namespace Media
             SyncLock listLock
                 ' The list moves on when the next track starts (Player_PlayStarted), not while it
                 ' is only being loaded ahead of the end of this one.
-                pendingIndex = FindNextIndex(True, True)
+                ' With an auto-shutdown at the end of the track nothing follows it.
+                pendingIndex = If(EnvironmentConfiguration.AutoShutdown.Activated AndAlso EnvironmentConfiguration.AutoShutdown.ShutdownTrigger = ShutdownTrigger.EndOfTrack, -1, FindNextIndex(True, True))
                 If pendingIndex <> -1 Then nextFile = files(pendingIndex)
             End SyncLock
             If nextFile Is Nothing Then

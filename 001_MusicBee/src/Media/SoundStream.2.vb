@@ -90,6 +90,8 @@ Partial Friend Class Player
                     silenceRemover = Nothing
                 End If
             End If
+            ' A played stream goes through a tempo stream, so that the tempo can change while it plays.
+            If Not decodeOnly AndAlso Not isTakStream AndAlso Not IsPluginStream Then CreateTempoStream(If(info Is Nothing, Bass.BASSFlag.BASS_STREAM_DECODE, info.flags))
         End Sub
 
         ''' <summary>Wraps the stream in a tempo stream at Player.Tempo; without a tempo stream the stream plays at its own speed.</summary>

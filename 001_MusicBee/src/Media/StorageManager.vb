@@ -387,6 +387,8 @@ Namespace Media
 
         Public Shared Function GetStorage(ByVal url As Url) As Storage
             If url.IsEmpty Then Return unknownStorage
+            ' A web address (http or https) has no root folder: it is the web storage's.
+            If url.Scheme = UrlScheme.Web Then Return GetStorageByDeviceId("http://")
 
             Dim foundStorage As Storage
             If storageByPath.TryGetValue(url.RootFolderPath, foundStorage) Then

@@ -19,12 +19,20 @@ Namespace Settings
         Private ReadOnly baseSettings As ApplicationSettings
 
         ''' <summary>
-        ''' An empty url reads no file, so every value is missing. A value missing from the file is
-        ''' read from baseSettings when given. Names are compared ignoring case unless
+        ''' An empty url (a first start, with no settings file) reads the first-start values the
+        ''' program ships (AppData\MusicBee3Settings.ini, embedded in the exe). A value missing from
+        ''' the file is read from baseSettings when given. Names are compared ignoring case unless
         ''' caseSensitive.
         ''' </summary>
         Public Sub New(url As String, caseSensitive As Boolean, baseSettings As ApplicationSettings)
-            Me.fields = If(String.IsNullOrEmpty(url), New List(Of XmlField), XmlParser.Load(url))
+            If String.IsNullOrEmpty(url) Then
+                Using stream As IO.Stream = GetType(ApplicationSettings).Assembly.GetManifestResourceStream("MusicBee3Settings.ini"), data As New IO.MemoryStream()
+                    stream.CopyTo(data)
+                    Me.fields = XmlParser.Load(data.ToArray())
+                End Using
+            Else
+                Me.fields = XmlParser.Load(url)
+            End If
             Me.comparison = If(caseSensitive, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
             Me.baseSettings = baseSettings
             Me.firstIndex = New Dictionary(Of String, Integer)(If(caseSensitive, StringComparer.Ordinal, StringComparer.OrdinalIgnoreCase))

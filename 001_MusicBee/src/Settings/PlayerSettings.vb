@@ -561,6 +561,7 @@ Namespace Settings
             Public Shared NormaliseStreamVolume As Boolean
             Public Shared SoundEnhancerLevel As Single
             Public Shared DefaultTempo As Single
+            Public Shared TempoPreset As Single
             Public Shared AddSilencePeriod As Duration
             Public Shared SilenceRemoverEnabled As Boolean
             Public Shared CrossfadeEnabled As Boolean
@@ -597,6 +598,7 @@ Namespace Settings
 
                 ' tempo 
                 DefaultTempo = appSettings.GetSingle("PlayerTempo")
+                TempoPreset = appSettings.GetSingle("PlayerTempoPreset")
 
                 ' dsp components 
                 DspState = New List(Of Media.DspState)
@@ -665,6 +667,7 @@ Namespace Settings
 
                 ' tempo
                 writer.WriteValue("PlayerTempo", DefaultTempo)
+                writer.WriteValue("PlayerTempoPreset", TempoPreset)
 
                 ' dsp components 
                 writer.WriteStartElement("PlayerDspState")
