@@ -18,7 +18,7 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>Reads the supported files of the shipped Configuration.xml, as the start does.</summary>
-    Private Shared Sub LoadSupportedFiles()
+    Friend Shared Sub LoadSupportedFiles()
         Using stream As New FileStream(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Configuration.xml"), FileMode.Open, FileAccess.Read)
             Dim reader As New XmlStreamReader(stream)
             Do While Not reader.EndOfStream

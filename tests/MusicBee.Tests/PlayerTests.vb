@@ -250,6 +250,200 @@ Public Class PlayerTests
         PlayManager.Stop(0)
     End Sub
 
+    ''' <summary>Runs the window messages of this thread until done is set (or ten seconds pass).</summary>
+    Private Shared Sub PumpUntil(ByVal done As ManualResetEvent)
+        Dim deadline As Date = Date.UtcNow.AddSeconds(10)
+        Do Until done.WaitOne(10) OrElse Date.UtcNow > deadline
+            Application.DoEvents()
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' A list that the window shows (the Now Playing list reloads on each track start) keeps its
+    ''' rows while the new list is built: the new one is swapped in on the window's thread.
+    ''' </summary>
+    <Fact>
+    Public Sub AReloadedListKeepsItsRowsUntilTheWindowShowsTheNewOnes()
+        Fonts.Initialise()
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            Dim handle As IntPtr = list.Handle
+            Dim shown As New ManualResetEvent(False)
+            list.LoadFiles(NewList("a", "b", "c").ToList(), False, False, Nothing, Sub() shown.Set())
+            PumpUntil(shown)
+            Assert.Equal(3, list.ItemCount)
+            shown.Reset()
+            list.LoadFiles(NewList("d").ToList(), False, False, Nothing, Sub() shown.Set())
+            Thread.Sleep(300)
+            Assert.Equal(3, list.ItemCount)
+            PumpUntil(shown)
+            Assert.Equal(1, list.ItemCount)
+        End Using
+    End Sub
+
+    ''' <summary>A right click on the main window's player controls opens the player menu, with its shuffle modes.</summary>
+    <Fact>
+    Public Sub PlayerControlsRightClickOpensThePlayerMenuWithTheShuffleModes()
+        Fonts.Initialise()
+        Using host As New Control With {.Size = New Size(900, 64)}
+            Dim panelType As Type = GetType(MusicBeeMain).GetNestedType("MainPlayerControlsPanel", Reflection.BindingFlags.NonPublic)
+            Dim panel = DirectCast(Activator.CreateInstance(panelType, host), PlayerControlsPanelBase)
+            panel.OnMouseDown(New MouseEventArgs(MouseButtons.Right, 1, 450, 32, 0))
+            Dim menu = DirectCast(panelType.GetField("contextMenu", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(panel), PlayerContextMenuStrip)
+            Try
+                Assert.True(menu.Visible)
+                Dim shuffleSettings = menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(item) item.Text = "Shuffle Settings")
+                Assert.Contains(shuffleSettings.DropDownItems.OfType(Of ToolStripItem)(), Function(item) item.Text = "Shuffle with Same Artist Bias")
+            Finally
+                menu.Close()
+                panel.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Tempo Increase (+10%), five times: the track plays half as fast again.</summary>
+    <Fact>
+    Public Sub TempoIncreasePlaysTheTrackFaster()
+        Dim file As MediaFile = Player.GetFileInformation(WriteWav("tempo", 6000))
+        StartPlayer()
+        Dim defaultTempo As Single = PlayerSettings.Dsp.DefaultTempo
+        PlayManager.ShuffleEnabled = False
+        PlayManager.PlayFiles(New MediaFile() {file}, New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        Try
+            For i As Integer = 1 To 5
+                MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaybackTempoIncrease)
+            Next
+            Dim start As Integer = Player.Position.MilliSeconds
+            Thread.Sleep(2000)
+            Assert.InRange(Player.Position.MilliSeconds - start, 2700, 3400)
+        Finally
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaybackTempoReset)
+            PlayerSettings.Dsp.DefaultTempo = defaultTempo
+            PlayManager.Stop(0)
+        End Try
+    End Sub
+
+    ''' <summary>Play Album Now on a track plays that track's album from its first track, in album order.</summary>
+    <Fact>
+    Public Sub PlayAlbumNowPlaysTheAlbumOfTheTrackInOrder()
+        Dim tracks As MediaFile() = {"album2", "album1", "single"}.Select(Function(name) Player.GetFileInformation(WriteWav(name, 2000))).ToArray()
+        tracks(0)(TagCode.Album) = "Player Tests Album"
+        tracks(0)(TagCode.TrackNo) = "2"
+        tracks(1)(TagCode.Album) = "Player Tests Album"
+        tracks(1)(TagCode.TrackNo) = "1"
+        tracks(2)(TagCode.Album) = "Player Tests Single"
+        For Each track As MediaFile In tracks
+            FileManager.UpdateCache(track)
+        Next
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.SetPlaylist(New MediaFile() {}, -1, ContentLocation.Empty)
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaybackPlayAlbumNow, Nothing, New MediaFile() {tracks(0)})
+            Thread.Sleep(400)
+            Assert.Equal(New String() {CStr(tracks(1).Url), CStr(tracks(0).Url)}, PlayManager.NowPlayingList.Select(Function(f) CStr(f.Url)).ToArray())
+            Assert.Equal(tracks(1).Url, Player.CurrentMedia.Url)
+        Finally
+            PlayManager.Stop(0)
+            For Each track As MediaFile In tracks
+                FileManager.RemoveFromCache(track)
+            Next
+        End Try
+    End Sub
+
+    ''' <summary>Auto-DJ (here from a folder) keeps its count of upcoming tracks after each track start.</summary>
+    <Fact>
+    Public Sub AutoDjKeepsItsCountOfUpcomingTracks()
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "PlayerTests_autodj")
+        IO.Directory.CreateDirectory(folder)
+        For i As Integer = 1 To 6
+            WriteWav("autodj/" & i, 1000)
+        Next
+        DialogsTests.LoadSupportedFiles()
+        StartPlayer()
+        Dim source As FileSources = PlayerSettings.AutoDj.FileSource
+        Dim folders As List(Of FolderLocation) = PlayerSettings.AutoDj.SourceFolders
+        Dim upcoming As Integer = PlayerSettings.AutoDj.UpcomingTrackCount
+        PlayerSettings.AutoDj.FileSource = FileSources.Folder
+        PlayerSettings.AutoDj.SourceFolders = New List(Of FolderLocation) From {New FolderLocation(folder)}
+        PlayerSettings.AutoDj.UpcomingTrackCount = 3
+        PlayManager.ShuffleEnabled = False
+        Try
+            PlayManager.AutoDj.Start(Nothing, True)
+            Thread.Sleep(500)
+            Assert.Equal(1 + 3, PlayManager.GetUpcomingFiles().Count)
+            PlayManager.PlayNextTrack()
+            Thread.Sleep(500)
+            Assert.Equal(1 + 3, PlayManager.GetUpcomingFiles().Count)
+        Finally
+            PlayManager.AutoDj.Stop(True)
+            PlayManager.Stop(0)
+            PlayerSettings.AutoDj.FileSource = source
+            PlayerSettings.AutoDj.SourceFolders = folders
+            PlayerSettings.AutoDj.UpcomingTrackCount = upcoming
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' An auto-shutdown that stops playback at the end of the track: the next track doesn't
+    ''' start, and the shutdown, done, is no longer active.
+    ''' </summary>
+    <Fact>
+    Public Sub AutoShutdownAtTheEndOfTheTrackStopsThere()
+        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("shutdown1", 1000))
+        Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("shutdown2", 1000))
+        StartPlayer()
+        Dim mode As ShutdownMode = EnvironmentConfiguration.AutoShutdown.ShutdownMode
+        Dim trigger As ShutdownTrigger = EnvironmentConfiguration.AutoShutdown.ShutdownTrigger
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        EnvironmentConfiguration.AutoShutdown.ShutdownMode = ShutdownMode.StopPlayback
+        EnvironmentConfiguration.AutoShutdown.ShutdownTrigger = ShutdownTrigger.EndOfTrack
+        Try
+            MusicBeeApplication.AutoShutdownHandler.Activate(True)
+            PlayManager.PlayFiles(New MediaFile() {firstFile, secondFile}, New ContentLocation(ContentType.Music))
+            Thread.Sleep(2200)
+            Assert.Equal(PlayState.Stopped, Player.PlayState)
+            Assert.Equal(firstFile.Url, Player.CurrentMedia.Url)
+            Assert.False(EnvironmentConfiguration.AutoShutdown.Activated)
+        Finally
+            EnvironmentConfiguration.AutoShutdown.Activated = False
+            EnvironmentConfiguration.AutoShutdown.ShutdownMode = mode
+            EnvironmentConfiguration.AutoShutdown.ShutdownTrigger = trigger
+        End Try
+    End Sub
+
+    ''' <summary>Open Stream URL takes an http(s) address: the web storage answers that it is there.</summary>
+    <Fact>
+    Public Sub AWebAddressIsAcceptedAsAFileThatIsThere()
+        Assert.True(StorageManager.FileExists(New Url("https://localhost/stream.mp3")))
+    End Sub
+
+    ''' <summary>List > Shuffle from a key (no playlist passed) shuffles the list of the current tab: Now Playing.</summary>
+    <Fact>
+    Public Sub ShuffleFromAKeyShufflesTheNowPlayingListOfTheCurrentTab()
+        Dim names As String() = Enumerable.Range(1, 10).Select(Function(i) "track" & i).ToArray()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.SetPlaylist(NewList(names), 0, ContentLocation.Empty)
+        Dim currentTab As Reflection.FieldInfo = GetType(MusicBeeMain).GetField("currentTab", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        currentTab.SetValue(Nothing, Activator.CreateInstance(GetType(MusicBeeMain).GetNestedType("MainContentTab", Reflection.BindingFlags.NonPublic), New InitialTabConfiguration With {.ContentLocation = New ContentLocation(ContentType.NowPlaying)}))
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaylistShuffle)
+        Finally
+            currentTab.SetValue(Nothing, Nothing)
+        End Try
+        Dim shuffled As String() = PlayManager.NowPlayingList.Select(Function(file) file.Url.FilenameWithoutExtension).ToArray()
+        Assert.NotEqual(names, shuffled)
+        Assert.Equal(names.OrderBy(Function(name) name), shuffled.OrderBy(Function(name) name))
+    End Sub
+
+    ''' <summary>A first start, with no settings file, starts from the shipped first-start settings: at full volume.</summary>
+    <Fact>
+    Public Sub AFirstStartPlaysAtFullVolume()
+        PlayerSettings.Load(New ApplicationSettings("", False, Nothing))
+        Assert.Equal(1.0, PlayerSettings.Volume)
+    End Sub
+
 End Class
 
 ''' <summary>The player and its settings are shared by the whole process: its tests run on their own.</summary>
