@@ -188,7 +188,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         Private contextMenu As PlayerContextMenuStrip
 
-        ''' <summary>A right click opens the player's menu (stop, play more, shuffle settings, send to, search).</summary>
+        ''' <summary>A right click opens the player's menu (play more, stop after current, shuffle settings, send to, search).</summary>
         Public Overrides Sub OnMouseDown(e As MouseEventArgs)
             If e.Button <> MouseButtons.Right Then MyBase.OnMouseDown(e) : Return
             If contextMenu Is Nothing Then contextMenu = New PlayerContextMenuStrip(Nothing, True, False, True, False)
