@@ -78,3 +78,213 @@ Public Class DevicesTests
     End Sub
 
 End Class
+
+''' <summary>
+''' The web services stand-in (stubs/WebServices) for a test class: started with a state folder of
+''' its own, its certificate authority trusted for the run (cert-sync --user, taken back at the
+''' end) and the player's proxy setting (Net.ConnectionManager, and the audio engine's through
+''' Player.SetProxy) pointed at it.
+''' </summary>
+Public Class WebServicesStandIn
+    Implements IDisposable
+
+    Public ReadOnly StateFolder As String = Path.Combine(Path.GetTempPath(), "WebServicesTests")
+    Private ReadOnly standIn As Process
+    Private ReadOnly trusted As New List(Of String)
+    Private ReadOnly useProxy As Boolean = MusicBee.Net.ConnectionManager.UseProxy
+    Private ReadOnly proxy As System.Net.WebProxy = MusicBee.Net.ConnectionManager.Proxy
+
+    Public Sub New()
+        If Directory.Exists(StateFolder) Then Directory.Delete(StateFolder, True)
+        standIn = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" --port 0 --state ""{1}""", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WebServices.exe"), StateFolder)) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim listening As String = standIn.StandardOutput.ReadLine()
+        Dim output As New Threading.Thread(Sub() standIn.StandardOutput.ReadToEnd()) With {.IsBackground = True}
+        output.Start()
+        Dim trustFolders As String() = {"new-certs", "certs"}.Select(Function(store) Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", store, "Trust")).ToArray()
+        Dim before As String() = trustFolders.Where(AddressOf Directory.Exists).SelectMany(AddressOf Directory.GetFiles).ToArray()
+        Process.Start(New ProcessStartInfo("cert-sync", "--quiet --user """ & Path.Combine(StateFolder, "ca.crt") & """") With {.UseShellExecute = False}).WaitForExit()
+        trusted.AddRange(trustFolders.Where(AddressOf Directory.Exists).SelectMany(AddressOf Directory.GetFiles).Except(before))
+        MusicBee.Net.ConnectionManager.UseProxy = True
+        MusicBee.Net.ConnectionManager.Proxy = New System.Net.WebProxy("http://" & listening.Substring(listening.LastIndexOf(" "c) + 1))
+        Player.SetProxy(MusicBee.Net.ConnectionManager.Proxy)
+    End Sub
+
+    ''' <summary>What the stand-in keeps of the Last.fm user (loved, scrobbles): one line each.</summary>
+    Public Function Kept(name As String) As String()
+        Dim filePath As String = Path.Combine(StateFolder, "lastfm", "listener", name & ".tsv")
+        Return If(IO.File.Exists(filePath), IO.File.ReadAllLines(filePath), New String() {})
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        MusicBee.Net.ConnectionManager.UseProxy = useProxy
+        MusicBee.Net.ConnectionManager.Proxy = proxy
+        Bass.BASS_SetConfigPtr(Bass.BASSConfig.BASS_CONFIG_NET_PROXY, IntPtr.Zero)
+        standIn.Kill()
+        For Each filePath As String In trusted
+            IO.File.Delete(filePath)
+        Next
+    End Sub
+End Class
+
+''' <summary>
+''' The web jobs through the player's own web-service classes, answered by the web services
+''' stand-in through the proxy setting: Last.fm login, scrobble, love and loved-tracks sync, lyrics,
+''' an artist picture, the podcast directory search and a radio station of a WAV url.
+''' </summary>
+<Collection("Library")>
+Public Class WebServicesTests
+    Implements IClassFixture(Of WebServicesStandIn)
+
+    Private Const user As String = "listener", password As String = "stand-in-password"
+    Private ReadOnly standIn As WebServicesStandIn
+
+    Public Sub New(standIn As WebServicesStandIn)
+        Me.standIn = standIn
+    End Sub
+
+    Private Shared Function Song(artist As String, title As String) As MediaFile
+        Dim file As New MediaFile()
+        file(TagCode.Artist) = artist
+        file(TagCode.Title) = title
+        Return file
+    End Function
+
+    Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        Dim deadline As Date = Date.UtcNow.AddSeconds(20)
+        Do Until condition()
+            If Date.UtcNow > deadline Then Return False
+            Threading.Thread.Sleep(100)
+        Loop
+        Return True
+    End Function
+
+    <Fact>
+    Public Sub LoggingInToLastFmOpensASessionForTheUsersPassword()
+        Assert.Equal(WebServiceLoginStatus.Success, WebServices.LastFm.Login(user, password))
+        Assert.Equal(WebServiceLoginStatus.InvalidUsernamePassword, WebServices.LastFm.Login(user, "not the password"))
+    End Sub
+
+    ''' <summary>A WAV file of the stand-in's data tagged with artist and title, the love flag as given, in a library of its own.</summary>
+    Private Function OpenLibraryOf(ParamArray tracks As String()()) As List(Of MediaFile)
+        Dim musicFolder As String = Path.Combine(standIn.StateFolder, "music")
+        If Directory.Exists(musicFolder) Then Directory.Delete(musicFolder, True)
+        Directory.CreateDirectory(musicFolder)
+        Using stream As New FileStream(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Configuration.xml"), FileMode.Open, FileAccess.Read)
+            Dim reader As New XmlStreamReader(stream)
+            Do Until reader.EndOfStream OrElse reader.GetNextElement().Id = "SupportedFiles"
+            Loop
+            Media.File.LoadSupportedCodecs(reader)
+        End Using
+        For Each track As String() In tracks
+            Dim filePath As String = Path.Combine(musicFolder, track(1) & ".wav")
+            IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WebServicesData", "files", "radio.example", "morning-tones.wav"), filePath)
+            Dim file As MediaFile = Song(track(0), track(1))
+            file.Url = New Url(filePath)
+            Media.File.SaveFile(file, Nothing)
+        Next
+        Library.OpenLibrary(New FolderLocation(Path.Combine(standIn.StateFolder, "library")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        For Each track As String() In tracks
+            files.Single(Function(f) f(TagCode.Title) = track(1))(TagCode.RatingLoveBan) = track(2)
+        Next
+        Return files
+    End Function
+
+    <Fact>
+    Public Sub APlayedTrackIsScrobbledToLastFm()
+        Dim played As MediaFile = OpenLibraryOf({"Nora Field", "Morning Light", ""})(0)
+        Dim scrobbleLog As Url = WebServices.LastFm.ScrobbleLogUrl
+        WebServices.LastFm.ScrobbleLogUrl = New Url(Path.Combine(standIn.StateFolder, "LastFmScrobble.log"))
+        WebServices.LastFm.SaveConnectionDetails(user, password)
+        Settings.PlayerSettings.Scrobbling.ScrobbleEnabled = True
+        Try
+            PlayManager.UpdatePlayCounter(played, False)
+            Assert.True(WaitFor(Function() standIn.Kept("scrobbles").Any(Function(line) line.Contains(vbTab & "Nora Field" & vbTab & "Morning Light" & vbTab))))
+            Assert.True(WaitFor(Function() Not IO.File.Exists(CStr(WebServices.LastFm.ScrobbleLogUrl))), "the sent play stayed in the scrobble log")
+        Finally
+            Settings.PlayerSettings.Scrobbling.ScrobbleEnabled = False
+            WebServices.LastFm.ScrobbleLogUrl = scrobbleLog
+        End Try
+    End Sub
+
+    ''' <summary>A love reaches Last.fm, and the loved-tracks sync ticks it in the library and unticks a track that Last.fm has no love for.</summary>
+    <Fact>
+    Public Sub ALovedTrackIsTickedInTheLibraryByTheLovedTracksSync()
+        Dim libraryFiles As List(Of MediaFile) = OpenLibraryOf({"Nora Field", "Morning Light", ""}, {"The Lanterns", "Neon Rain", "L"})
+        WebServices.LastFm.SaveConnectionDetails(user, password)
+
+        WebServices.LastFm.SetRating("Nora Field", "Morning Light", LastFmRating.Love, False)
+        Dim changed As List(Of MediaFile) = WebServices.LastFm.SynchroniseLovedTracks(user)
+
+        Assert.Single(standIn.Kept("loved"))
+        Assert.Equal(2, changed.Count)
+        Assert.Equal("L", libraryFiles.Single(Function(f) f(TagCode.Title) = "Morning Light")(TagCode.RatingLoveBan))
+        Assert.Equal("", libraryFiles.Single(Function(f) f(TagCode.Title) = "Neon Rain")(TagCode.RatingLoveBan))
+        FileManager.FlushCache()
+    End Sub
+
+    <Fact>
+    Public Sub LyricsComeFromTheFirstProviderThatHasThem()
+        Dim providers As New List(Of WebHost) From {WebHost.LyricWiki, WebHost.ChartLyrics}
+        Dim lyrics As LyricsInformation = WebServices.LyricsQuery.GetLyrics(Song("Nora Field", "Morning Light"), providers)
+        Assert.Equal(WebHost.ChartLyrics, lyrics.Host)
+        Assert.StartsWith("The kettle sings before the birds", lyrics.Text)
+        Assert.Null(WebServices.LyricsQuery.GetLyrics(Song("Tomas Reyes", "Dust"), providers))
+    End Sub
+
+    <Fact>
+    Public Sub AnArtistPictureIsDownloaded()
+        Dim picture As KeyValuePair(Of WebHost, BufferedData) = WebServices.ArtistProfileQuery.GetArtistThumbPicture("Nora Field")
+        Assert.Equal(WebHost.FanArt, picture.Key)
+        Using stream As New MemoryStream(picture.Value.Value, 0, picture.Value.Length), image As Image = Image.FromStream(stream)
+            Assert.Equal(500, image.Width)
+        End Using
+    End Sub
+
+    ''' <summary>The podcast directory's search (as its Search button runs it, on the window's thread here) lists the podcasts found with their feeds.</summary>
+    <Fact>
+    Public Sub APodcastDirectorySearchFindsAFeed()
+        Dim guiThread As Integer = MusicBeeApplication.GuiThreadId
+        MusicBeeApplication.GuiThreadId = Threading.Thread.CurrentThread.ManagedThreadId
+        Try
+            Using panel As New PodcastsDirectoryPanel()
+                GetType(PodcastsDirectoryPanel).GetMethod("ExecuteSearch", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(panel, {"field recordings"})
+                Dim results As ListBox = panel.Controls.OfType(Of ListBox)().Single()
+                Assert.Equal(New Object() {"Field Recordings Weekly"}, results.Items.Cast(Of Object)().ToArray())
+                Dim feeds = DirectCast(GetType(PodcastsDirectoryPanel).GetField("feeds", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(panel), List(Of KeyValuePair(Of String, Url)))
+                Assert.Equal("http://podcasts.example/field-recordings.xml", CStr(feeds.Single().Value))
+            End Using
+        Finally
+            MusicBeeApplication.GuiThreadId = guiThread
+        End Try
+    End Sub
+
+    ''' <summary>A station of a WAV url, opened as Open Stream URL opens it, plays through the audio engine (which reads it through its proxy setting).</summary>
+    <Fact>
+    Public Sub ARadioStationOfAWavUrlPlays()
+        If Not Player.IsInitialised Then
+            Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+            Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(Path.GetTempPath())
+            Settings.PlayerSettings.Load(New Settings.ApplicationSettings("", False, Nothing))
+            Settings.PlayerSettings.Output.Api = DeviceOutputApi.DirectSound
+            MusicBeeApplication.PlayerReady.Set()
+            Player.Initialise(IntPtr.Zero)
+            Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End If
+        Dim station As MediaFile = FileManager.GetFile(New Url("http://radio.example/morning-tones.wav"))
+        Dim started As New Threading.ManualResetEvent(False)
+        Dim onStarted As PlayManager.PlayStartedEventHandler = Sub(file) If file.Url = station.Url Then started.Set()
+        AddHandler PlayManager.PlayStarted, onStarted
+        Try
+            PlayManager.PlayFilesNow({station}, New ContentLocation())
+            Assert.True(started.WaitOne(20000), "the station did not start")
+            Assert.Equal(PlayState.Playing, Player.PlayState)
+            Assert.Equal(5000, Player.CurrentMedia.Duration.MilliSeconds)
+        Finally
+            RemoveHandler PlayManager.PlayStarted, onStarted
+            PlayManager.Stop(0)
+        End Try
+    End Sub
+
+End Class
