@@ -193,7 +193,7 @@ Friend NotInheritable Class Services
         If request.Value("group_id") Is Nothing AndAlso tags.Contains("music") Then
             For Each artist In Catalogue.Artists.Where(Function(a) tags.Contains(a("name").ToLowerInvariant()))
                 For Each name In {artist("thumb")}.Concat(Catalogue.List(artist("backgrounds")))
-                    photos.Add(<photo id=<%= name %> owner="stand-in" secret=<%= (name.GetHashCode() And &HFFFFFF).ToString("x6") %> server="pictures" farm="1" title=<%= artist("name") %> ispublic="1" isfriend="0" isfamily="0"/>)
+                    photos.Add(<photo id=<%= name %> owner="stand-in" secret=<%= name.Sum(Function(c) AscW(c)).ToString("x4") %> server="pictures" farm="1" title=<%= artist("name") %> ispublic="1" isfriend="0" isfamily="0"/>)
                 Next
             Next
         End If
