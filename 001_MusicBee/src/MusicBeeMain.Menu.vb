@@ -12,8 +12,9 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>
     ''' The main menu: MusicBee (file and library), Edit, View, Controls, Tools and Help. Every
-    ''' entry is a command item that runs its ApplicationCommand through Commands.Invoke; the
-    ''' shortcut keys are set from the key bindings each time a menu opens.
+    ''' entry is a command item that runs its ApplicationCommand through Commands.Invoke (the
+    ''' library's backup and import and the about box, which have no command, open their dialogs);
+    ''' the shortcut keys are set from the key bindings each time a menu opens.
     ''' </summary>
     Private Sub CreateMainMenu()
         mainMenu.SuspendLayout()
@@ -29,6 +30,10 @@ Partial Friend NotInheritable Class MusicBeeMain
             NewItem("Main.menu.OpUrl", "Open Stream URL...", ApplicationCommand.FileOpenUrl),
             NewItem("Main.menu.ScFoNeFi", "Scan Folders for New Files...", ApplicationCommand.FileScanNewMedia),
             NewItem("Main.menu.CrLi", "Create Library...", ApplicationCommand.FileCreateLibrary),
+            NewMenu(Localisation.GetTranslation("Main.tree.Library", "Library"),
+                New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.BaLi", "Backup Library"), Sub() MusicBeeApplication.DialogWindows.OpenLibraryBackupDialog()),
+                New Controls.CustomToolStripMenuItem(String.Format(Localisation.GetTranslation("IMP.msg.Imfr0", "Import from {0}"), "iTunes"), Sub() ShowDialogWindow(New ExternalLibraryImportDialog("iTunes"))),
+                New Controls.CustomToolStripMenuItem(String.Format(Localisation.GetTranslation("IMP.msg.Imfr0", "Import from {0}"), "Windows Media Player"), Sub() ShowDialogWindow(New ExternalLibraryImportDialog("Windows Media Player")))),
             New ToolStripSeparator,
             NewItem("Main.menu.Restart", "Restart", ApplicationCommand.GeneralRestart),
             NewItem("Main.menu.Exit", "Exit", ApplicationCommand.GeneralExitApplication))
@@ -100,7 +105,9 @@ Partial Friend NotInheritable Class MusicBeeMain
             NewItem("Main.menu.GoBack", "Go Back", ApplicationCommand.GeneralGoBack),
             NewItem("Main.menu.GoForw", "Go Forward", ApplicationCommand.GeneralGoForward),
             NewItem("Main.menu.LoPlTr", "Jump to Playing Track", ApplicationCommand.GeneralGotoNowPlayingTrack),
-            NewItem("Main.menu.TrIn", "Track Information", ApplicationCommand.GeneralShowTrackInfo))
+            NewItem("Main.menu.TrIn", "Track Information", ApplicationCommand.GeneralShowTrackInfo),
+            New ToolStripSeparator,
+            New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("About.msg.AbMu", "About MusicBee"), Sub() ShowDialogWindow(New HelpAboutDialog())))
         AddHandler viewMenu.DropDownOpening, AddressOf viewMenu_DropDownOpening
         mainMenu.Items = New ToolStripItem() {fileMenu, editMenu, viewMenu, controlsMenu, toolsMenu, helpMenu}
         mainMenu.Orientation = Orientation.Horizontal
@@ -113,6 +120,12 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private Shared Function NewItem(textId As String, text As String, command As ApplicationCommand) As ToolStripCommandItem
         Return New ToolStripCommandItem(Localisation.GetTranslation(textId, text), command)
     End Function
+
+    Private Sub ShowDialogWindow(dialog As Form)
+        Using dialog
+            dialog.ShowDialog(Me)
+        End Using
+    End Sub
 
     Private Function NewMenu(text As String, ParamArray items As ToolStripItem()) As Controls.CustomToolStripMenuItem
         Dim menu As New Controls.CustomToolStripMenuItem(text)

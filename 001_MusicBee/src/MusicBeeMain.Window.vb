@@ -372,6 +372,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private tagEditorPanel As TagEditorPanel
     Private ReadOnly fullscreenCloseButton As New Button
     Private ReadOnly navigatorNodes As New Dictionary(Of Integer, ContentLocation)
+    Private Shared ReadOnly computerFolder As New FolderInfo(New ContentLocation(ContentType.ComputerFiles, New Url("::Computer")), "Computer", FolderIcon.Computer, FolderType.RootFolder)
 
     Public Sub New()
         MyBase.New(True)
@@ -414,12 +415,12 @@ Partial Friend NotInheritable Class MusicBeeMain
         mainPanelHost.Dock = DockStyle.Fill
         ' The header bar over the main panel: the tabs, and the search box on the right.
         headerBar.GripStyle = ToolStripGripStyle.Hidden
+        ' Tabs that do not fit go on a further row (Mono's tool strip shows no overflow button).
+        headerBar.LayoutStyle = ToolStripLayoutStyle.Flow
         headerBar.Dock = DockStyle.Top
         headerBar.Font = Fonts.Default
         headerBar.Visible = Not PanelConfiguration.MainForm.HideHeaderBar
         searchBox.Alignment = ToolStripItemAlignment.Right
-        ' Tabs that do not fit go to the overflow menu; the search box stays in the bar.
-        searchBox.Overflow = ToolStripItemOverflow.Never
         Dim searchWidth As Integer = If(PanelConfiguration.MainForm.HeaderBarSearchTextWidth > 0, PanelConfiguration.MainForm.HeaderBarSearchTextWidth, CInt(180 * Display.DpiScale))
         searchBox.Width = searchWidth
         ' Mono sizes a tool strip text box to its text box's preferred width, which is 0 there.
@@ -523,6 +524,9 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ControlClassId.Navigator
                 navigator = New Controls.TreePanel(ControlClassId.Navigator) With {.ShowExpanderOnRootNode = True}
                 AddHandler navigator.AfterSelect, AddressOf navigator_AfterSelect
+                AddHandler navigator.NodesLoading, AddressOf navigator_NodesLoading
+                ' A device that comes or goes is added to or taken from the Devices node.
+                AddHandler StorageManager.DeviceStatusChange, Sub(added, removed) MusicBeeApplication.Invoke(New MethodInvoker(AddressOf LoadNavigator))
                 navigator.Initialise()
                 LoadNavigator()
                 Return navigator
@@ -586,8 +590,9 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>
     ''' The navigator lists the content locations the settings enable: the music library, its
-    ''' filters, the inbox, audiobooks, video, podcasts, radio, now playing, history and the
-    ''' playlists. Each node's Tag is its ContentLocation.
+    ''' filters, the inbox, audiobooks, video, podcasts, radio, now playing, history, the
+    ''' playlists, the devices and the computer. Each node's Tag is its ContentLocation, or for the
+    ''' devices and the computer the FolderInfo of its folder.
     ''' </summary>
     Private Sub LoadNavigator()
         Dim nodes As New List(Of Controls.TreeNodeData)
@@ -617,7 +622,22 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End Sub
         addFolder(Library.Playlists.GetRootFolder(), playlistsNode)
         nodes.Add(playlistsNode)
+        Dim devicesNode As New Controls.TreeNodeData(Localisation.GetTranslation("Main.tree.Devices", "Devices")) With {.Nodes = New List(Of Controls.TreeNodeData)}
+        For Each device As Storage In StorageManager.ActiveDevices.ToArray()
+            devicesNode.Nodes.Add(New Controls.TreeNodeData(device.NamedDeviceLabel, New FolderInfo(device), device.GetSmallIcon()) With {.HasNodesPending = True})
+        Next
+        If devicesNode.Nodes.Count > 0 Then nodes.Add(devicesNode)
+        If PanelConfiguration.Navigator.ShowComputerTab Then nodes.Add(New Controls.TreeNodeData(Localisation.GetTranslation("Main.tree.Computer", "Computer"), computerFolder, ImageGallery.Computer) With {.HasNodesPending = True})
         navigator.SetNodes(nodes)
+    End Sub
+
+    ''' <summary>The computer's drives and folders, and a folder's sub-folders, are read when their node is first opened.</summary>
+    Private Sub navigator_NodesLoading(sender As Object, e As Controls.TreeNodeEventArgs)
+        If e.Node.Tag Is computerFolder Then
+            FolderTreeManager.PopulateComputerNodes(e.Node, navigator.SelectedNode)
+        ElseIf TypeOf e.Node.Tag Is FolderInfo Then
+            FolderTreeManager.ExpandFolderNode(e.Node)
+        End If
     End Sub
 
     Private Sub navigator_AfterSelect(sender As Object, e As Controls.TreeNodeEventArgs)
@@ -627,11 +647,12 @@ Partial Friend NotInheritable Class MusicBeeMain
             pluginTreeNodeHandlers(e.Node.Id)(0).Invoke(e.Node, EventArgs.Empty)
             Return
         End If
-        If TypeOf e.Node.Tag Is ContentLocation Then
+        Dim folder = TryCast(e.Node.Tag, FolderInfo)
+        If TypeOf e.Node.Tag Is ContentLocation OrElse folder IsNot Nothing Then
             activeTreeNodeValue = Nothing
             ' A custom search belongs to what it was made on, not to the source picked now.
             currentTab.CustomSearchFilter = Nothing
-            LoadCurrentTab(DirectCast(e.Node.Tag, ContentLocation), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
+            LoadCurrentTab(If(folder Is Nothing, DirectCast(e.Node.Tag, ContentLocation), folder.ContentLocation), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
         End If
     End Sub
 
@@ -667,6 +688,14 @@ Partial Friend NotInheritable Class MusicBeeMain
         ' The window is on screen: what waits for the display (plug-ins' tree nodes and
         ' parameterised commands, artist pictures) goes on.
         MusicBeeApplication.DisplayReady.Set()
+        ' A first start goes on from the language dialog to the welcome dialog, which fills the
+        ' new library from the folders and the libraries of other players that it is given; the
+        ' window then shows what it added.
+        If UserConfiguration.IsFirstInitialisation Then
+            ShowDialogWindow(New WelcomeDialog())
+            OnNotifyContentInvalidated(New ContentLocation())
+            OnNotifyPlaylistsAdded()
+        End If
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
@@ -953,6 +982,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ContentType.History : Return Localisation.GetTranslation("Main.tree.History", "History")
             Case ContentType.PlaylistDirectory : Return Localisation.Playlists
             Case ContentType.MusicExplorer : Return If(location.Url.IsEmpty, "Music Explorer", location.Url.Location)
+            Case ContentType.ComputerFiles : Return location.Url.FolderPath.Name
             Case Else : Return location.Type.ToString()
         End Select
     End Function
@@ -1133,6 +1163,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Return PlayManager.NowPlayingList.ToArray()
             Case ContentType.Bookmarks
                 Return BookmarksManager.GetFiles().ToArray()
+            Case ContentType.History
+                Return PlayHistoryManager.GetFiles().ToArray()
+            Case ContentType.ComputerFiles
+                ' A computer or device folder shows its files; a located file shows the files of its folder.
+                If Not location.Url.FolderPath.IsEmpty Then Return New FolderInfo(New ContentLocation(location.Type, location.Url.FolderPath, location.DeviceId), Nothing, FolderIcon.Folder).GetFiles(PanelConfiguration.Navigator.ShowSubFolderFiles).ToArray()
             Case ContentType.Playlist
                 Dim playlist As PlaylistInfo = Library.Playlists.GetPlaylist(location.Url)
                 If playlist IsNot Nothing Then Return playlist.GetFiles().ToArray()

@@ -435,6 +435,9 @@ Partial Friend Class WelcomeDialogPanel
                 ErrorHandler.LogMessage("Unable to scan: " & errorList(i).Key.ToString() & " - " & errorList(i).Value.Message)
             Next
         End If
+        ' The worker has done its work and only waits for this call to return, so the close
+        ' below does not ask whether to abort it.
+        workerThread = Nothing
         OnPanelClosing(DialogResult.OK)
     End Sub
 

@@ -61,6 +61,8 @@ restart:
 
             'Initialise the file manager
             Dim result As LibraryInitialiseStatus = FileManager.LoadCache()
+            ' The library chooser lists every library opened, not only those created or located there.
+            Manager.AddLibrary(path)
 
             'Upgrade the Custom Sort data (mini-upgrade) if not done yet
             If Not Settings.CustomSortTagsUpgraded Then
