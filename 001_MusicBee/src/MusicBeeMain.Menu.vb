@@ -61,6 +61,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             NewItem("Main.menu.HeBa", "Header Bar", ApplicationCommand.ViewToggleShowHeaderBar),
             NewItem("Main.menu.StBa", "Status Bar", ApplicationCommand.ViewToggleNowPlayingBar),
             NewItem("Main.menu.Visual", "Visualiser", ApplicationCommand.ViewToggleVisualiser),
+            New SkinsMenuItem(Localisation.GetTranslation("Main.menu.Skins", "Skins")),
             New ToolStripSeparator,
             NewItem("Main.menu.Equal", "Equaliser", ApplicationCommand.ViewEqualiser),
             NewItem("Main.menu.MiPl", "Mini Player", ApplicationCommand.ViewToggleMiniPlayer),

@@ -1,19 +1,13 @@
 ''' <summary>
-''' Skins submenu: a borders toggle, one item per skin file with folders as submenus, Random, Time
-''' of Day, Add and Find More. Pressing Delete on a skin or folder removes it from disk after
-''' confirmation.
+''' Skins submenu (View > Skins): a borders toggle, one item per skin file of the Skins folders
+''' with folders as submenus, Random, Add and Find More. Pressing Delete on a skin or folder
+''' removes it from disk after confirmation. Each skin item runs ViewSkinsSelect with its file.
 ''' </summary>
 Friend NotInheritable Class SkinsMenuItem
-    Inherits ScreenAwareMenuItem
-
-    Private ReadOnly tc As ToolStripLabel
-
-    Private ReadOnly tod As ScreenAwareMenuItem
+    Inherits Controls.CustomToolStripMenuItem
 
     Public Sub New(ByVal text As String)
         MyBase.New(text)
-        Me.tc = New ToolStripLabel
-        Me.tod = New ScreenAwareMenuItem(Localiser.GetTextWithEllipsis("TODS.msg.TimoDSkin", "Time of Day"), AddressOf Me.OenTod)
         Me.SetItems()
         ' Only the top drop-down gets this here; SetItems attaches it to each folder submenu.
         AddHandler Me.DropDown.KeyDown, AddressOf Me.OnClearRecentSkins
@@ -23,46 +17,39 @@ Friend NotInheritable Class SkinsMenuItem
         Me.DropDown.SuspendLayout()
         ' Rebuilds everything, so it can run again after a delete.
         Me.DropDownItems.Clear()
-        Dim tsmi2 As New CommandMenuItem(Localiser.GetText("Main.menu.SkWiBo", "Skin Window Borders"), ApplicationCommand.ViewSkinsToggleBorder)
-        ' Disabled for the Windows Theme skin or when borders are off in the display config.
-        ' Checked means borders are not active.
-        tsmi2.Enabled = (Settings.SkinSettings.CurrentSkin <> "Windows Theme") AndAlso Not BarImageRenderer.DisplayConfig.NoBorders
-        tsmi2.Checked = Not Settings.SkinSettings.BordersActive
-        Dim tsmi3 As ScreenAwareMenuItem
+        Dim tsmi2 As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.SkWiBo", "Skin Window Borders"), ApplicationCommand.ViewSkinsToggleBorder)
+        ' Disabled for the Windows Theme skin or when the skin keeps the native borders.
+        ' Checked means the skin draws the borders.
+        tsmi2.Enabled = (Settings.GuiSettings.SkinFilename <> "Windows Theme") AndAlso Not Settings.CurrentTheme.Settings.ForceUseNativeWindow
+        tsmi2.Checked = Not Settings.GuiSettings.EffectiveUseNativeWindowBorders
+        Dim tsmi3 As Controls.CustomToolStripMenuItem
         Dim index As Integer
         Dim toolStripItem2 As ToolStripItem
         Me.DropDownItems.AddRange(New ToolStripItem() {tsmi2, New ToolStripSeparator()})
         Me.DropDownItems.AddRange(SkinsMenuItem.GetToDateSkinMenuItems())
-        Me.tc.Enabled = False
-        ' Shows the skin path only while Random is the current skin. Disabled, so it acts as a
-        ' label only.
-        Me.tc.Visible = (Settings.SkinSettings.CurrentSkin = "#Random#")
-        Me.tc.Text = BarImageRenderer.SkinPath
-        Me.DropDownItems.AddRange(New ToolStripItem() {New ToolStripSeparator(), New CommandMenuItem(Localiser.GetText("Main.menu.RandomSkin", "Random Skin"), ApplicationCommand.ViewSkinsSelect, False, "#Random#"), Me.tc, Me.tod, New ToolStripSeparator(), New ScreenAwareMenuItem(Localiser.GetText("Main.menu.AddSkin", "Add Skin..."), AddressOf Me.OnAddSkin), New ScreenAwareMenuItem(Localiser.GetText("Main.menu.FiMoSk", "Find More Skins..."), Sub(ByVal sender As Object, ByVal e As EventArgs)
-                                                                                                                                                                                                                                                                                                                                                                                                                                        Browser.OpenUrl("https://addons.example/s/?type=1", False)
+        Me.DropDownItems.AddRange(New ToolStripItem() {New ToolStripSeparator(), New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.RandomSkin", "Random Skin"), ApplicationCommand.ViewSkinsSelect, FileAutoSelectMode.None, "#Random#"), New ToolStripSeparator(), New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.AddSkin", "Add Skin..."), AddressOf Me.OnAddSkin), New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.FiMoSk", "Find More Skins..."), Sub(ByVal sender As Object, ByVal e As EventArgs)
+                                                                                                                                                                                                                                                                                                                                                                                                                                        Net.WebClient.OpenLinkWithErrorHandling(New Url("https://addons.example/s/?type=1"))
                                                                                                                                                                                                                                                                                                                                                                                                                                     End Sub)})
         Me.DropDown.ResumeLayout()
         ' Starts after the borders toggle and its separator. The upper bound depends on how many
         ' fixed items are appended after the skin list, so changing those items shifts which items
         ' this loop checks.
-        For index = 2 To Me.DropDownItems.Count - 5
+        For index = 2 To Me.DropDownItems.Count - 4
             toolStripItem2 = Me.DropDownItems(index)
-            If TypeOf toolStripItem2 Is ScreenAwareMenuItem Then
-                tsmi3 = DirectCast(toolStripItem2, ScreenAwareMenuItem)
+            If TypeOf toolStripItem2 Is Controls.CustomToolStripMenuItem Then
+                tsmi3 = DirectCast(toolStripItem2, Controls.CustomToolStripMenuItem)
                 If tsmi3.DropDownItems.Count = 0 Then
-                    ' Checked only when the tag equals the current skin and time-of-day switching
-                    ' is off.
-                    tsmi3.CheckState = If(CStr(tsmi3.Tag) <> Settings.SkinSettings.CurrentSkin OrElse Settings.SkinSettings.UseLightDark, CheckState.Unchecked, CheckState.Checked)
+                    ' Checked only when the tag equals the current skin.
+                    tsmi3.CheckState = If(CStr(tsmi3.Tag) <> Settings.GuiSettings.SkinFilename, CheckState.Unchecked, CheckState.Checked)
                 Else
-                    For Each tsmi As ScreenAwareMenuItem In tsmi3.DropDownItems
-                        tsmi.CheckState = If(CStr(tsmi.Tag) <> Settings.SkinSettings.CurrentSkin OrElse Settings.SkinSettings.UseLightDark, CheckState.Unchecked, CheckState.Checked)
+                    For Each tsmi As Controls.CustomToolStripMenuItem In tsmi3.DropDownItems
+                        tsmi.CheckState = If(CStr(tsmi.Tag) <> Settings.GuiSettings.SkinFilename, CheckState.Unchecked, CheckState.Checked)
                     Next
                     ' Lets Delete work on skins inside a folder submenu.
                     AddHandler tsmi3.DropDown.KeyDown, AddressOf Me.OnClearRecentSkins
                 End If
             End If
         Next
-        Me.tod.CheckState = If(Settings.SkinSettings.UseLightDark, CheckState.Checked, CheckState.Unchecked)
     End Sub
 
     Private Sub OnClearRecentSkins(ByVal sender As Object, ByVal e As KeyEventArgs)
@@ -89,33 +76,33 @@ Friend NotInheritable Class SkinsMenuItem
             If stmi IsNot Nothing Then
                 text = stmi.Tag.ToString()
                 If Not stmi.HasDropDownItems Then
-                    warning = Localiser.GetText("Main.msg.DelSkin", "Delete skin '{0}' ?")
+                    warning = Localisation.GetTranslation("Main.msg.DelSkin", "Delete skin '{0}' ?")
                     ' A leading "\" marks a skin under the user-data Skins folder (see
                     ' AddSkinItems). Other skin tags are relative to the program skins folder.
                     ' Folder tags already hold the full path.
                     If Not text.StartsWith("\") Then
-                        text = TempFiles.ResolveFile(AppEnvironment.SkinsFolder, text)
+                        text = FileLocation.BuildUrl(Settings.EnvironmentSettings.StartupPath, "Skins", text)
                     Else
-                        text = TempFiles.ResolveFile(AppEnvironment.UserDataFolder, "Skins", text.Substring(1))
+                        text = FileLocation.BuildUrl(Settings.EnvironmentSettings.ApplicationDataPath, "Skins", text.Substring(1))
                     End If
                 Else
-                    warning = Localiser.GetText("Main.msg.DelSkinFd", "Delete skin folder '{0}' and all it's contained skins ?")
+                    warning = Localisation.GetTranslation("Main.msg.DelSkinFd", "Delete skin folder '{0}' and all it's contained skins ?")
                 End If
                 warning = String.Format(warning, stmi.Text)
-                If MessageDialog.ShowConfirmation(MessageBoxIcon.Question, warning, MessageBoxButtons.OKCancel, DialogResult.Cancel) = DialogResult.OK Then
+                If Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Question, warning, MessageBoxButtons.OKCancel, DialogResult.Cancel) = DialogResult.Yes Then
                     Dim deleted As Boolean
                     If Not stmi.HasDropDownItems Then
-                        deleted = FileServices.FileServices.FileService.DeleteFile(text, True)
+                        deleted = Win32.NativeIO.File.Delete(New Url(text), True)
                     Else
-                        deleted = FileServices.FileServices.FileSearch.DeleteFolder(text, True)
+                        deleted = Win32.NativeIO.Directory.Delete(New FolderLocation(text), True, True)
                     End If
                     ' On failure the menu is left as it was.
                     If Not deleted Then
-                        MessageDialog.ShowError(Localiser.GetText("Main.msg.DelFail", "Unable to delete the selected skin"))
+                        Controls.ConfirmationDialog.ShowError(Localisation.GetTranslation("Main.msg.DelFail", "Unable to delete the selected skin"))
                         Return
                     End If
                     Me.SetItems()
-                    StatusReporter.ShowMessage(Localiser.GetText("Tfr.msg.Deleted", "Deleted"))
+                    MusicBeeMain.SetStatusActivityText(Localisation.GetTranslation("Tfr.msg.Deleted", "Deleted"))
                 End If
             End If
         End If
@@ -127,7 +114,7 @@ Friend NotInheritable Class SkinsMenuItem
     Private Shared Function GetToDateSkinMenuItems() As ToolStripItem()
         Dim list As New List(Of ToolStripItem)
         Try
-            SkinsMenuItem.AddSkinItems(AppEnvironment.GetFolders("Skins"), "", list)
+            SkinsMenuItem.AddSkinItems(Settings.EnvironmentSettings.GetCustomisationFolders("Skins"), "", list)
         Catch
         End Try
         Return list.ToArray()
@@ -137,17 +124,17 @@ Friend NotInheritable Class SkinsMenuItem
     ''' The top-level call (empty folderPath) first adds a sorted submenu per subfolder, then a
     ''' separator, then loose skins. Nested calls prefix tags with "name\" and never scan deeper.
     ''' </summary>
-    Private Shared Sub AddSkinItems(ByVal folders As FolderPath(), ByVal folderPath As String, ByVal items As List(Of ToolStripItem))
+    Private Shared Sub AddSkinItems(ByVal folders As FolderLocation(), ByVal folderPath As String, ByVal items As List(Of ToolStripItem))
         Dim skinItems As List(Of ToolStripItem)
         Dim lastModified As DateTime
         If (folderPath.Length = 0) Then
-            For Each folder As FolderPath In folders
-                For Each subFolder As FolderPath In FileServices.FileServices.FileSearch.GetFolders(folder)
+            For Each folder As FolderLocation In folders
+                For Each subFolder As FolderLocation In Win32.NativeIO.Directory.GetDirectoryNames(folder, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, True)
                     Dim newList As New List(Of ToolStripItem)
-                    SkinsMenuItem.AddSkinItems(New FolderPath() {subFolder}, subFolder.GetFileName() & "\", newList)
+                    SkinsMenuItem.AddSkinItems(New FolderLocation() {subFolder}, subFolder.Name & "\", newList)
                     ' Subfolders with no skins get no submenu.
                     If newList.Count > 0 Then
-                        Dim folderItem As New ScreenAwareMenuItem(subFolder.GetFileName()) With {.Tag = subFolder.ToString()}
+                        Dim folderItem As New Controls.CustomToolStripMenuItem(subFolder.Name) With {.Tag = subFolder.ToString()}
                         folderItem.DropDownItems.AddRange(newList.ToArray())
                         items.Add(folderItem)
                     End If
@@ -159,28 +146,28 @@ Friend NotInheritable Class SkinsMenuItem
         End If
 
         skinItems = New List(Of ToolStripItem)
-        For Each folder As FolderPath In folders
+        For Each folder As FolderLocation In folders
             ' Portable installs never use the "\" tag prefix.
-            Dim isUserFolder As Boolean = Not AppEnvironment.IsPortable AndAlso AppEnvironment.UserDataFolder.IsUnderPathString(folder)
+            Dim isUserFolder As Boolean = Not Settings.EnvironmentSettings.PortableMode AndAlso Settings.EnvironmentSettings.ApplicationDataPath.IsParentOf(folder)
             Dim current As String = Nothing
-            For Each fileItem As FileSnapshot In FileServices.FileServices.FileSearch.GetFiles(folder, Nothing, FileServices.SearchOption.TopDirectoryOnly, False)
+            For Each fileItem As DirectoryFileInfo In Win32.NativeIO.Directory.GetFiles(folder, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, True)
                 ' Matches .xml, .xmlc and any other extension starting with ".xml".
-                If fileItem.Location.GetExtension().StartsWith(".xml", StringComparison.OrdinalIgnoreCase) Then
+                If fileItem.Url.FilenameExtension.StartsWith(".xml", StringComparison.OrdinalIgnoreCase) Then
                     ' Doubled so the menu shows a literal ampersand, not a mnemonic.
-                    Dim newSkinName As String = fileItem.Location.GetNameWithoutExtension().Replace("&", "&&")
+                    Dim newSkinName As String = fileItem.Url.FilenameWithoutExtension.Replace("&", "&&")
                     ' One fixed skin name is never listed, so it can't be picked or deleted here.
                     If String.Compare(newSkinName, "MusicBee Default", StringComparison.Ordinal) <> 0 Then
                         ' Only names that come next to each other in GetFiles order are merged.
                         ' For example, Dark.xml followed by Dark.xmlc gives one item. The reset
                         ' per folder means the same name in two folders gives two items.
                         If String.Compare(newSkinName, current, StringComparison.OrdinalIgnoreCase) <> 0 Then
-                            Dim tsmi As New CommandMenuItem(newSkinName, ApplicationCommand.ViewSkinsSelect)
-                            tsmi.Tag = If(Not isUserFolder, folderPath, "\" & folderPath) & fileItem.Location.GetFileName()
+                            Dim tsmi As New ToolStripCommandItem(newSkinName, ApplicationCommand.ViewSkinsSelect)
+                            tsmi.Tag = If(Not isUserFolder, folderPath, "\" & folderPath) & fileItem.Url.Filename
                             skinItems.Add(tsmi)
                             current = newSkinName
-                            lastModified = fileItem.ModifiedTime
-                        ElseIf DateTime.Compare(fileItem.ModifiedTime, lastModified) > 0 Then
-                            skinItems(skinItems.Count - 1).Tag = If(Not isUserFolder, folderPath, "\" & folderPath) & fileItem.Location.GetFileName()
+                            lastModified = fileItem.DateModified
+                        ElseIf DateTime.Compare(fileItem.DateModified, lastModified) > 0 Then
+                            skinItems(skinItems.Count - 1).Tag = If(Not isUserFolder, folderPath, "\" & folderPath) & fileItem.Url.Filename
                         End If
                     End If
                 End If
@@ -189,7 +176,7 @@ Friend NotInheritable Class SkinsMenuItem
 
         ' Windows Theme appears only at top level, and its tag equals its text.
         If folderPath.Length = 0 Then
-            Dim tsmi As New CommandMenuItem("Windows Theme", ApplicationCommand.ViewSkinsSelect)
+            Dim tsmi As New ToolStripCommandItem("Windows Theme", ApplicationCommand.ViewSkinsSelect)
             tsmi.Tag = tsmi.Text
             skinItems.Add(tsmi)
         End If
@@ -199,29 +186,21 @@ Friend NotInheritable Class SkinsMenuItem
         items.AddRange(skinItems)
     End Sub
 
-    Private Sub OenTod(ByVal sender As Object, ByVal e As EventArgs)
-        Dim fdl As New BackgroundSettingsForm(Program.DefaultLocation, True)
-        Try
-            fdl.ShowModal(Program.GetActiveForm())
-        Finally
-            DirectCast(fdl, IDisposable).Dispose()
-        End Try
-    End Sub
-
     Private Sub OnAddSkin(ByVal sender As Object, ByVal e As EventArgs)
         Dim ofd As New OpenFileDialog
         Try
-            ofd.Title = Localiser.GetText("Main.msg.AddDoSk", "Select a skin .XML, .XMLC, or .ZIP file that you have downloaded...")
+            ofd.Title = Localisation.GetTranslation("Main.msg.AddDoSk", "Select a skin .XML, .XMLC, or .ZIP file that you have downloaded...")
             ofd.Filter = "Skins|*.xml;*.xmlc;*.zip"
             ofd.Multiselect = False
             ' The dialog opens in the Downloads folder under the user profile.
-            ofd.InitialDirectory = FolderPath.Combine(FolderPath.GetSpecialFolderPath(Environment.SpecialFolder.UserProfile), "Downloads")
+            ofd.InitialDirectory = CStr(FolderLocation.BuildPath(FolderLocation.GetSpecialFolder(Environment.SpecialFolder.UserProfile), "Downloads"))
             If ofd.ShowDialog(Me.Owner) <> DialogResult.Cancel Then
                 ' An empty result means nothing was installed, so nothing is selected.
-                Dim qfn As FilePath2 = DragDropUtil.InstallFile("Skins", ofd.FileName, Nothing, New String() {".xml", ".xmlc"})
-                If Not qfn.IsEmpty() Then
-                    ' Uses the same "\" tag convention as AddSkinItems for non-portable installs.
-                    Program.CommandRouter.ExecuteCommand(ApplicationCommand.ViewSkinsSelect, If(AppEnvironment.IsPortable, "", "\") & qfn.GetFileName(), Nothing)
+                Dim qfn As Url = Media.FileHelper.CopyFilesToCustomisationFolder("Skins", New Url(ofd.FileName), New String() {".xml", ".xmlc"})
+                If Not qfn.IsEmpty Then
+                    ' The file is copied into the application data Skins folder, which the "\" tag
+                    ' names (as AddSkinItems does for non-portable installs).
+                    MusicBeeApplication.Commands.Invoke(ApplicationCommand.ViewSkinsSelect, "\" & qfn.Filename)
                 End If
             End If
         Finally

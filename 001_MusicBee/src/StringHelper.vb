@@ -406,6 +406,31 @@ Rescan:
    End Function
 #End Region
 
+#Region "Framework hash"
+   ''' <summary>
+   ''' The hash code the .NET Framework gives a string in a 32-bit process (String.GetHashCode,
+   ''' and so StringComparer.Ordinal), which ids hashed there are stored as (a skin file's element
+   ''' ids); the runtime's own string hash may differ. Two lanes each take one 32-bit word in
+   ''' turn: two characters, the first in the low half, with the string's closing NUL filling an
+   ''' odd last word.
+   ''' </summary>
+   Public Shared Function GetFrameworkStringHashCode(ByVal value As String) As Integer
+      Dim hash1 As Integer = (5381 << 16) + 5381
+      Dim hash2 As Integer = hash1
+      Dim word = Function(i As Integer) CLng(AscW(value(i))) Or If(i + 1 < value.Length, CLng(AscW(value(i + 1))) << 16, 0L)
+      For i As Integer = 0 To value.Length - 1 Step 4
+         hash1 = ToInt32Bits(((CLng(hash1) << 5) + hash1 + (hash1 >> 27)) Xor word(i))
+         If i + 2 < value.Length Then hash2 = ToInt32Bits(((CLng(hash2) << 5) + hash2 + (hash2 >> 27)) Xor word(i + 2))
+      Next i
+      Return ToInt32Bits(hash1 + CLng(hash2) * 1566083941L)
+   End Function
+
+   ''' <summary>The low 32 bits of value as a signed integer, as 32-bit arithmetic wraps around.</summary>
+   Private Shared Function ToInt32Bits(ByVal value As Long) As Integer
+      Return CInt((value And &HFFFFFFFFL) - If((value And &H80000000L) = 0, 0L, &H100000000L))
+   End Function
+#End Region
+
 #Region "Display"
    Public Shared Function GetCharBucket(ByVal value As String) As Char
       If value.Length = 0 Then Return "#"c

@@ -234,8 +234,9 @@ Partial Friend Class CurrentTheme
 
                 Return element
             Else
-                ' XML ids are turned into integers by an ordinal hash of the id attribute.
-                Return StringComparer.Ordinal.GetHashCode(Me.xmlReader.GetAttribute("id"))
+                ' XML ids are turned into integers by the .NET Framework's ordinal hash of the id
+                ' attribute, which the element constants were made with.
+                Return StringHelper.GetFrameworkStringHashCode(Me.xmlReader.GetAttribute("id"))
             End If
         End Function
 
