@@ -729,9 +729,16 @@ Partial Friend NotInheritable Class MusicBeeMain
         Return True
     End Function
 
-    ''' <summary>Media keys arrive as WM_APPCOMMAND; a bound one runs its command.</summary>
+    ''' <summary>
+    ''' Media keys arrive as WM_APPCOMMAND; a bound one runs its command. The taskbar's messages (its
+    ''' button made, a thumbnail button clicked) go to TaskBar first.
+    ''' </summary>
     Protected Overrides Sub WndProc(ByRef m As Message)
         Const WM_APPCOMMAND As Integer = &H319
+        If TaskBar.Enabled Then
+            If m.Msg = Win32.WM_TASKBARBUTTONCREATED Then TaskBar.Initialise()
+            TaskBar.DispatchMessage(m)
+        End If
         If m.Msg = WM_APPCOMMAND AndAlso KeyboardHandler.ProcessAppCommandKey(m.LParam) Then
             m.Result = New IntPtr(1)
             Return

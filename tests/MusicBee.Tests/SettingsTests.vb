@@ -60,4 +60,45 @@ Public Class SettingsTests
         Assert.Contains("<TagVirtual25Id>" & Media.Fields.GetDisplayTitle(Media.TagCode.Virtual25) & "</TagVirtual25Id>", saved)
     End Sub
 
+    ''' <summary>
+    ''' The shipped first-start settings show the navigator's Inbox, Audiobooks, Video, Podcasts,
+    ''' Radio and Computer nodes.
+    ''' </summary>
+    <Fact>
+    Public Sub TheShippedSettingsShowTheNavigatorsLibraryNodes()
+        Dim shipped As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AppData", "MusicBee3Settings.ini")
+        Dim navigator As Type = GetType(PanelConfiguration.Navigator)
+        Dim names As String() = {"ShowInbox", "ShowAudioBooks", "ShowVideo", "ShowPodcasts", "ShowRadio", "ShowComputerTab"}
+        Dim before As Object() = names.Select(Function(name) navigator.GetField(name).GetValue(Nothing)).ToArray()
+        Try
+            PanelConfiguration.Navigator.Load(New ApplicationSettings(shipped, False, Nothing))
+            Assert.All(names, Sub(name) Assert.True(CBool(navigator.GetField(name).GetValue(Nothing)), name))
+        Finally
+            For i As Integer = 0 To names.Length - 1
+                navigator.GetField(names(i)).SetValue(Nothing, before(i))
+            Next
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A skin's elements are matched by their ids as the .NET Framework hashes them: a skin of two
+    ''' elements sets the panel body and the player background.
+    ''' </summary>
+    <Fact>
+    Public Sub ASkinsElementsSetTheirColours()
+        File.WriteAllText(settingsFile, "<skin><element id=""Panel.Body.Default"" bg=""30,40,110"" fg=""250,240,120"" /><element id=""Player.Background"" bg=""140,30,30"" /></skin>")
+        Dim body As ColorElement = CurrentTheme.Colors.Panel.Body.Default
+        Dim playerBackground As ColorElement = CurrentTheme.Colors.Player.Background
+        Try
+            Dim loader As New CurrentTheme.OptionsClosure(Nothing)
+            loader.Load(New Url(settingsFile))
+            Assert.Equal(Color.FromArgb(30, 40, 110), CurrentTheme.Colors.Panel.Body.Default.BackColor)
+            Assert.Equal(Color.FromArgb(250, 240, 120), CurrentTheme.Colors.Panel.Body.Default.ForeColor)
+            Assert.Equal(Color.FromArgb(140, 30, 30), CurrentTheme.Colors.Player.Background.BackColor)
+        Finally
+            CurrentTheme.Colors.Panel.Body.Default = body
+            CurrentTheme.Colors.Player.Background = playerBackground
+        End Try
+    End Sub
+
 End Class

@@ -1,5 +1,8 @@
+Imports System.IO
+Imports System.Reflection
 Imports Xunit
 Imports MusicBee.Media
+Imports MusicBee.Settings
 
 ' The shell runs every command through MusicBeeApplication.Commands.Invoke: the main menu's items
 ' (ToolStripCommandItem) pass their command and their Tag as its parameters.
@@ -36,6 +39,114 @@ Public Class ShellTests
             item.PerformClick()
         End Using
         Assert.Equal(before, Player.VolumeMute)
+    End Sub
+
+    Private Shared ReadOnly root As String = Path.Combine(Path.GetTempPath(), "ShellTests")
+
+    ''' <summary>Reads the supported files of the shipped Configuration.xml, as the start does.</summary>
+    Private Shared Sub LoadSupportedFiles()
+        Using stream As New FileStream(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Configuration.xml"), FileMode.Open, FileAccess.Read)
+            Dim reader As New XmlStreamReader(stream)
+            Do Until reader.GetNextElement().Id = "SupportedFiles"
+            Loop
+            Media.File.LoadSupportedCodecs(reader)
+        End Using
+    End Sub
+
+    ''' <summary>Writes a silent 16-bit mono PCM WAV of 25 ms into folder.</summary>
+    Private Shared Function WriteWav(ByVal folder As String, ByVal name As String) As String
+        Directory.CreateDirectory(folder)
+        Dim filePath As String = Path.Combine(folder, name & ".wav")
+        Using writer As New BinaryWriter(IO.File.Create(filePath))
+            writer.Write(Text.Encoding.ASCII.GetBytes("RIFF"))
+            writer.Write(36 + 400)
+            writer.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            For Each value As Integer In {16, 1 Or (1 << 16), 8000, 16000, 2 Or (16 << 16)}
+                writer.Write(value)
+            Next
+            writer.Write(Text.Encoding.ASCII.GetBytes("data"))
+            writer.Write(400)
+            writer.Write(New Byte(399) {})
+        End Using
+        Return filePath
+    End Function
+
+    ''' <summary>
+    ''' A click on a taskbar thumbnail button comes to the window as WM_COMMAND with THBN_CLICKED
+    ''' and the button's id; TaskBar runs the button's command (with the mute button shown, the
+    ''' fourth button mutes).
+    ''' </summary>
+    <Fact>
+    Public Sub ATaskbarThumbnailButtonRunsItsCommand()
+        Dim before As Boolean = Player.VolumeMute
+        Dim shown As Boolean() = {PanelConfiguration.ThumbPlayer.ShowStopButton, PanelConfiguration.ThumbPlayer.ShowRatingButtons, PanelConfiguration.ThumbPlayer.ShowLastFmLoveButton, PanelConfiguration.ThumbPlayer.ShowMuteButton}
+        Try
+            PanelConfiguration.ThumbPlayer.ShowStopButton = False
+            PanelConfiguration.ThumbPlayer.ShowRatingButtons = False
+            PanelConfiguration.ThumbPlayer.ShowLastFmLoveButton = False
+            PanelConfiguration.ThumbPlayer.ShowMuteButton = True
+            TaskBar.RebuildButtons()
+            TaskBar.DispatchMessage(Message.Create(IntPtr.Zero, &H111, New IntPtr((&H1800 << 16) Or 3), IntPtr.Zero))
+            Assert.Equal(Not before, Player.VolumeMute)
+        Finally
+            Player.VolumeMute = before
+            PanelConfiguration.ThumbPlayer.ShowStopButton = shown(0)
+            PanelConfiguration.ThumbPlayer.ShowRatingButtons = shown(1)
+            PanelConfiguration.ThumbPlayer.ShowLastFmLoveButton = shown(2)
+            PanelConfiguration.ThumbPlayer.ShowMuteButton = shown(3)
+            TaskBar.RebuildButtons()
+        End Try
+    End Sub
+
+    ''' <summary>A library that is opened is one the library chooser lists afterwards.</summary>
+    <Fact>
+    Public Sub AnOpenedLibraryIsListedByTheLibraryChooser()
+        Dim folder As New FolderLocation(Path.Combine(root, "library"))
+        Dim known As New List(Of String)(EnvironmentConfiguration.KnownLibraryPaths)
+        Try
+            Library.OpenLibrary(folder)
+            Assert.Contains(Library.Manager.GetKnownLibraries(), Function(info) info.Location = folder)
+        Finally
+            EnvironmentConfiguration.KnownLibraryPaths.Clear()
+            EnvironmentConfiguration.KnownLibraryPaths.AddRange(known)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Locate in Computer Node shows the computer location of a track: the files of its folder.
+    ''' </summary>
+    <Fact>
+    Public Sub AComputerLocationListsTheFilesOfItsFolder()
+        LoadSupportedFiles()
+        Dim folder As String = Path.Combine(root, "computer")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Dim located As String = WriteWav(folder, "one")
+        WriteWav(folder, "two")
+        Dim getContentFiles As MethodInfo = GetType(MusicBeeMain).GetMethod("GetContentFiles", BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim files = DirectCast(getContentFiles.Invoke(Nothing, {New ContentLocation(ContentType.ComputerFiles, New Url(Win32.NativeIO.FromSystemPath(located)))}), MediaFile())
+        Assert.Equal({"one.wav", "two.wav"}, files.Select(Function(file) file.Url.Filename).OrderBy(Function(name) name))
+    End Sub
+
+    ''' <summary>
+    ''' MusicBee > Library > Import from iTunes reads the iTunes library file: its two tracks come
+    ''' into the library with their names and play counts.
+    ''' </summary>
+    <Fact>
+    Public Sub AnITunesLibraryOfTwoTracksIsImported()
+        LoadSupportedFiles()
+        Dim folder As String = Path.Combine(root, "itunes")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Dim tracks As String = ""
+        For Each track In {New With {.Id = 1, .Name = "Star Light", .File = WriteWav(folder, "star")}, New With {.Id = 2, .Name = "Cloud Nine", .File = WriteWav(folder, "cloud")}}
+            tracks &= String.Format("<key>{0}</key><dict><key>Track ID</key><integer>{0}</integer><key>Name</key><string>{1}</string><key>Play Count</key><integer>{0}</integer><key>Location</key><string>{2}</string></dict>", track.Id, track.Name, New Uri(track.File).AbsoluteUri)
+        Next
+        Dim itunesFile As String = Path.Combine(folder, "iTunes Music Library.xml")
+        IO.File.WriteAllText(itunesFile, "<plist version=""1.0""><dict><key>Tracks</key><dict>" & tracks & "</dict></dict></plist>")
+        Library.OpenLibrary(New FolderLocation(Path.Combine(folder, "library")))
+        Library.Import.ImportItunesMediaLibrary(New Url(itunesFile), False, False, False)
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Assert.Equal({"Cloud Nine", "Star Light"}, files.Select(Function(file) file(TagCode.Title)).OrderBy(Function(name) name))
+        Assert.Equal(2, files.First(Function(file) file(TagCode.Title) = "Cloud Nine").PlayCount)
     End Sub
 
 End Class
