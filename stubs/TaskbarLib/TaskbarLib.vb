@@ -90,7 +90,7 @@ Namespace TaskbarLib
 
   ''' <summary>
   ''' The taskbar list. There is one taskbar, so what it shows is kept once for every instance: the
-  ''' buttons by their id, the progress (Nothing while none is shown) and its state.
+  ''' buttons of the window they were last added to, by their id, and the progress and its state.
   ''' </summary>
   Public Class TaskbarList
     Implements ITaskbarList3
@@ -99,6 +99,7 @@ Namespace TaskbarLib
     Public Shared ProgressState As TBPFLAG = TBPFLAG.TBPF_NOPROGRESS
     Public Shared ProgressValue As ULong
     Public Shared ProgressTotal As ULong
+    Private Shared buttonsWindow As IntPtr
 
     Public Sub HrInit() Implements ITaskbarList3.HrInit
     End Sub
@@ -115,8 +116,10 @@ Namespace TaskbarLib
     End Sub
 
     Public Sub ThumbBarAddButtons(ByVal hwnd As IntPtr, ByVal cButtons As UInteger, ByVal pButton As THUMBBUTTON()) Implements ITaskbarList3.ThumbBarAddButtons
-      ' The buttons can be added once; later calls only update them.
-      If Buttons.Count > 0 Then Throw New InvalidOperationException("The thumbnail buttons were added already.")
+      ' A window's buttons can be added once; later calls only update them.
+      If hwnd = buttonsWindow Then Throw New InvalidOperationException("The thumbnail buttons were added already.")
+      buttonsWindow = hwnd
+      Buttons.Clear()
       ThumbBarUpdateButtons(hwnd, cButtons, pButton)
     End Sub
 
