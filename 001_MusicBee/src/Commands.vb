@@ -52,11 +52,12 @@ Partial Friend Class MusicBeeApplication
             For Each file As MediaFile In files
                 Using process As New Process
                     ' prepare the process to run
-                    process.StartInfo.WorkingDirectory = EnvironmentConfiguration.ExternalTools.ToolLocation(toolIndex).FolderPath
-                    process.StartInfo.FileName = EnvironmentConfiguration.ExternalTools.ToolLocation(toolIndex)
+                    process.StartInfo.WorkingDirectory = Win32.NativeIO.ToSystemPath(EnvironmentConfiguration.ExternalTools.ToolLocation(toolIndex).FolderPath)
+                    process.StartInfo.FileName = Win32.NativeIO.ToSystemPath(EnvironmentConfiguration.ExternalTools.ToolLocation(toolIndex))
                     ' Quotes are swapped for NullChar during formatting and restored afterwards,
-                    ' so the formatter never sees them. The URL list replaces the marker last.
-                    process.StartInfo.Arguments = NamingConvention.GetFormatedValue(externalToolParameters.Replace(""""c, ControlChars.NullChar), file, False).Replace(ControlChars.NullChar, """"c).Replace(ChrW(1), evaluatedValues)
+                    ' so the formatter never sees them. The URL list replaces the marker last, and
+                    ' the paths go to the tool in the system's form.
+                    process.StartInfo.Arguments = Win32.NativeIO.ToSystemPath(NamingConvention.GetFormatedValue(externalToolParameters.Replace(""""c, ControlChars.NullChar), file, False).Replace(ControlChars.NullChar, """"c).Replace(ChrW(1), evaluatedValues))
                     process.StartInfo.CreateNoWindow = True
                     process.StartInfo.UseShellExecute = True
 
@@ -80,9 +81,9 @@ Partial Friend Class MusicBeeApplication
             Try
                 Using process As New Process
                     ' prepare the process to run
-                    process.StartInfo.WorkingDirectory = EnvironmentConfiguration.ExternalTools.EditorLocation.FolderPath
-                    process.StartInfo.FileName = EnvironmentConfiguration.ExternalTools.EditorLocation
-                    process.StartInfo.Arguments = """" & file.Url & """"
+                    process.StartInfo.WorkingDirectory = Win32.NativeIO.ToSystemPath(EnvironmentConfiguration.ExternalTools.EditorLocation.FolderPath)
+                    process.StartInfo.FileName = Win32.NativeIO.ToSystemPath(EnvironmentConfiguration.ExternalTools.EditorLocation)
+                    process.StartInfo.Arguments = """" & Win32.NativeIO.ToSystemPath(file.Url) & """"
                     process.StartInfo.CreateNoWindow = True
                     process.StartInfo.UseShellExecute = True
 

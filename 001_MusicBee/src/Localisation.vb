@@ -141,13 +141,13 @@ Friend Class Localisation
                         Case Else
                             German = language
                     End Select
-                    fp = FileLocation.BuildUrl(EnvironmentSettings.StartupPath, "localisation", German & ".lngc")
+                    fp = FileLocation.BuildUrl(EnvironmentSettings.StartupPath, "Localisation", German & ".lngc")
                     useLngc = True
                     fpLngcExists = Win32.NativeIO.File.Exists(fp)
                     ' If the mapped English file name is missing, a file named after the
                     ' display name itself is tried.
                     If Not fpLngcExists AndAlso language <> German Then
-                        fp = FileLocation.BuildUrl(EnvironmentSettings.StartupPath, "localisation", language & ".lngc")
+                        fp = FileLocation.BuildUrl(EnvironmentSettings.StartupPath, "Localisation", language & ".lngc")
                         fpLngcExists = Win32.NativeIO.File.Exists(fp)
                     End If
                 End If

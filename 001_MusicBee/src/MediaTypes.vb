@@ -824,7 +824,7 @@ Friend Structure Url
 
     ''' <summary>
     ''' On any failure, result is Url.Empty and the return is False. Relative locations are resolved
-    ''' against baseUri. File results become unescaped local paths, and Web results become unescaped
+    ''' against baseUri. File results become unescaped local paths in the program's form, and Web results become unescaped
     ''' absolute addresses.
     ''' </summary>
     Public Shared Function TryParse(location As String, baseUri As Uri, ByRef result As Url) As Boolean
@@ -839,12 +839,12 @@ Friend Structure Url
                 Return False
             End If
             If parsed.IsFile Then
-                result = New Url(Uri.UnescapeDataString(parsed.LocalPath))
+                result = New Url(Win32.NativeIO.FromSystemPath(Uri.UnescapeDataString(parsed.LocalPath)))
                 Return True
             End If
         End If
         If parsed.IsFile Then
-            result = New Url(parsed.LocalPath)
+            result = New Url(Win32.NativeIO.FromSystemPath(parsed.LocalPath))
         Else
             result = New Url(Uri.UnescapeDataString(parsed.AbsoluteUri))
         End If

@@ -172,7 +172,8 @@ Partial Friend Class MusicBeeApplication
 							' A bare drive such as D: gets "\" appended so it names the drive
 							' root.
 							If value.EndsWith(":") Then value &= "\"
-							playlistUrls.Add(New Url(value))
+							' A path from the system is taken into the program's form; a web address stays as it is.
+							playlistUrls.Add(New Url(If(value.Contains("://"), value, Win32.NativeIO.FromSystemPath(value))))
 						End If
 					Catch
 					End Try

@@ -722,7 +722,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         If export Then
             Using dialog As New SaveFileDialog With {.FileName = name, .Filter = "M3U|*.m3u"}
                 If dialog.ShowDialog(mainWindow) <> DialogResult.OK Then Return
-                Dim playlist As New PlaylistInfo(New Url(dialog.FileName), PlaylistFormat.M3u, True)
+                Dim playlist As New PlaylistInfo(New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)), PlaylistFormat.M3u, True)
                 playlist.Save(New List(Of MediaFile)(files))
             End Using
         Else
@@ -805,10 +805,10 @@ Partial Friend NotInheritable Class MusicBeeMain
         Using dialog As New OpenFileDialog()
             If dialog.ShowDialog(mainWindow) <> DialogResult.OK Then Return
             If selectTarget Then
-                Dim target As MediaFile = FileManager.GetFile(New Url(dialog.FileName))
+                Dim target As MediaFile = FileManager.GetFile(New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)))
                 If target IsNot Nothing Then FileManager.MergeFile(target, files(0).Url)
             Else
-                FileManager.MergeFile(files(0), New Url(dialog.FileName))
+                FileManager.MergeFile(files(0), New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)))
             End If
         End Using
         OnNotifyContentInvalidated(ContentLocation.Empty)

@@ -53,7 +53,7 @@ Friend Class RelativeUrlResolver
     Public Sub New(ByVal relativeTo As String, Optional ByVal driveRoot As String = Nothing)
         Me.relativeTo = relativeTo
         If relativeTo IsNot Nothing Then
-            Uri.TryCreate(relativeTo, UriKind.Absolute, baseUri)
+            Uri.TryCreate(Win32.NativeIO.ToSystemPath(relativeTo), UriKind.Absolute, baseUri)
             If driveRoot IsNot Nothing Then
                 ' A trailing backslash is trimmed so that prepending the drive to a "\"-led
                 ' location does not double the slash.

@@ -142,8 +142,8 @@ Friend NotInheritable Class RemapMusicFoldersDialog
         ' auto-build target directories
 
 
-        Dim sourceRootPath As New Uri(Media.Library.OriginalPath)
-        Dim targetRootPath As New Uri(Settings.EnvironmentConfiguration.StartupLibraryPath)
+        Dim sourceRootPath As New Uri(Win32.NativeIO.ToSystemPath(Media.Library.OriginalPath))
+        Dim targetRootPath As New Uri(Win32.NativeIO.ToSystemPath(Settings.EnvironmentConfiguration.StartupLibraryPath))
 
 
         Dim y As Integer = 0
@@ -159,7 +159,7 @@ Friend NotInheritable Class RemapMusicFoldersDialog
                 ' path. For example, with old C:\Lib\, new D:\Lib\ and source C:\Lib\Rock\,
                 ' the target is D:\Lib\Rock\. UnescapeDataString undoes Uri escaping such as
                 ' %20.
-                targetFolder = New FolderLocation(Uri.UnescapeDataString(New Uri(targetRootPath, sourceRootPath.MakeRelativeUri(New Uri(sourceFolder))).LocalPath))
+                targetFolder = New FolderLocation(Win32.NativeIO.FromSystemPath(Uri.UnescapeDataString(New Uri(targetRootPath, sourceRootPath.MakeRelativeUri(New Uri(Win32.NativeIO.ToSystemPath(sourceFolder)))).LocalPath)))
             End If
 
             ' A suggestion is shown only if it exists on disk; otherwise the box is left blank

@@ -278,6 +278,8 @@ Partial Friend Module Win32
                     Next
                     For Each folder As DirectoryInfo In subFolders
                         If skipHidden AndAlso (folder.Attributes And FileAttributes.Hidden) = FileAttributes.Hidden Then Continue For
+                        ' A linked folder is not walked into: a link to a folder above it (as in /proc) never ends.
+                        If (folder.Attributes And FileAttributes.ReparsePoint) = FileAttributes.ReparsePoint Then Continue For
                         pending.Enqueue(New KeyValuePair(Of DirectoryInfo, Integer)(folder, current.Value + 1))
                     Next
                 Loop
@@ -297,8 +299,14 @@ Partial Friend Module Win32
                 Return IO.Path.GetExtension(ToSystemPath(path))
             End Function
 
+            ''' <summary>
+            ''' Where the system has no drives ("/" roots every path), a path's root is the mount it
+            ''' lies on, as the storage of each drive has it.
+            ''' </summary>
             Public Shared Function GetPathRoot(path As String) As String
-                Return FromSystemPath(IO.Path.GetPathRoot(ToSystemPath(path)))
+                Dim root As String = IO.Path.GetPathRoot(ToSystemPath(path))
+                If root = "/" Then root = New DriveInfo(ToSystemPath(path)).RootDirectory.FullName.TrimEnd("/"c) & "/"
+                Return FromSystemPath(root)
             End Function
 
             Public Shared Function IsPathRooted(path As String) As Boolean

@@ -3,7 +3,7 @@
  * through P/Invoke. Linux has no window manager calls of that kind, so each entry point here does
  * the plainest thing that lets its caller go on: window messages are not delivered (0), nothing is
  * docked, flashed or shut down, no shell icon is found, native libraries are loaded with dlopen,
- * an encoder handle's process is this one,
+ * an encoder handle's process is this one, a file located in the file manager has its folder opened with xdg-open,
  * and the special folders are the user's XDG folders. Mono maps the DLL names to this library
  * through MusicBee.dll.config (see win32.targets), built with gcc beside the player.
  * Paths go back to the player in its own form, with "\" as the separator.
@@ -164,6 +164,26 @@ BOOL IsUserAnAdmin(void) { return geteuid() == 0; }
 /* The shell's folder browser (SHBrowseForFolder) has no stand-in: its root folder is not found,
    so the player's folder browser returns Cancel. */
 int SHGetSpecialFolderLocation(HANDLE owner, int folder, void **idList) { *idList = NULL; return 0x80004005; /* E_FAIL */ }
+
+/* Locate in the file manager: an item id list is the item's system path; opening it with no
+   items named opens the folder that holds it with the desktop's opener, xdg-open. */
+#include <sys/wait.h>
+void *ILCreateFromPath(const WCHAR *path) { return Utf16ToUtf8(path); }
+void ILFree(void *idList) { free(idList); }
+int SHOpenFolderAndSelectItems(const char *idList, uint32_t count, void **items, uint32_t flags)
+{
+    if (!idList) return 0x80070057; /* E_INVALIDARG */
+    char *folder = strdup(idList), *slash = strrchr(folder, '/');
+    if (slash) *(slash == folder ? slash + 1 : slash) = 0;
+    pid_t child = fork();
+    if (child == 0) {
+        if (fork() == 0) { execlp("xdg-open", "xdg-open", folder, (char *)NULL); _exit(127); }
+        _exit(0);
+    }
+    if (child > 0) waitpid(child, NULL, 0);
+    free(folder);
+    return child > 0 ? 0 : 0x80004005; /* S_OK, E_FAIL */
+}
 
 /* CSIDL numbers to the XDG folders of the user. */
 static void FolderOf(int csidl, char *path, size_t size)
