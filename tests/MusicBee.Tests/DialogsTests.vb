@@ -18,7 +18,7 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>Reads the supported files of the shipped Configuration.xml, as the start does.</summary>
-    Private Shared Sub LoadSupportedFiles()
+    Friend Shared Sub LoadSupportedFiles()
         Using stream As New FileStream(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Configuration.xml"), FileMode.Open, FileAccess.Read)
             Dim reader As New XmlStreamReader(stream)
             Do While Not reader.EndOfStream
@@ -31,7 +31,7 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>Writes a second of 16-bit stereo PCM WAV.</summary>
-    Private Shared Function WriteWav(ByVal folder As String, ByVal name As String) As String
+    Friend Shared Function WriteWav(ByVal folder As String, ByVal name As String) As String
         Const rate As Integer = 8000
         Directory.CreateDirectory(folder)
         Dim filePath As String = Path.Combine(folder, name & ".wav")
