@@ -31,7 +31,7 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>Writes a second of 16-bit stereo PCM WAV.</summary>
-    Private Shared Function WriteWav(ByVal folder As String, ByVal name As String) As String
+    Friend Shared Function WriteWav(ByVal folder As String, ByVal name As String) As String
         Const rate As Integer = 8000
         Directory.CreateDirectory(folder)
         Dim filePath As String = Path.Combine(folder, name & ".wav")
