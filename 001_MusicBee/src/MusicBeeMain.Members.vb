@@ -55,6 +55,18 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Get
     End Property
 
+    ''' <summary>
+    ''' The playlist the current tab shows, as its List menu hands it to the playlist commands: a
+    ''' StaticPlaylist for Now Playing, Nothing for content that is no playlist.
+    ''' </summary>
+    Public Shared ReadOnly Property CurrentTabPlaylist As PlaylistInfo
+        Get
+            If currentTab Is Nothing Then Return Nothing
+            If currentTab.ContentLocation.Type = ContentType.NowPlaying Then Return New StaticPlaylist()
+            Return TryCast(GetContentSourceFolder(currentTab.ContentLocation), PlaylistInfo)
+        End Get
+    End Property
+
     ''' <summary>Files for the preview of a template: the selection, or else the displayed files.</summary>
     Public Shared ReadOnly Property CurrentTabPreviewFiles As MediaFile()
         Get
@@ -786,7 +798,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         If export Then
             Using dialog As New SaveFileDialog With {.FileName = name, .Filter = "M3U|*.m3u"}
                 If dialog.ShowDialog(mainWindow) <> DialogResult.OK Then Return
-                Dim playlist As New PlaylistInfo(New Url(dialog.FileName), PlaylistFormat.M3u, True)
+                Dim playlist As New PlaylistInfo(New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)), PlaylistFormat.M3u, True)
                 playlist.Save(New List(Of MediaFile)(files))
             End Using
         Else
@@ -869,10 +881,10 @@ Partial Friend NotInheritable Class MusicBeeMain
         Using dialog As New OpenFileDialog()
             If dialog.ShowDialog(mainWindow) <> DialogResult.OK Then Return
             If selectTarget Then
-                Dim target As MediaFile = FileManager.GetFile(New Url(dialog.FileName))
+                Dim target As MediaFile = FileManager.GetFile(New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)))
                 If target IsNot Nothing Then FileManager.MergeFile(target, files(0).Url)
             Else
-                FileManager.MergeFile(files(0), New Url(dialog.FileName))
+                FileManager.MergeFile(files(0), New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)))
             End If
         End Using
         OnNotifyContentInvalidated(ContentLocation.Empty)
