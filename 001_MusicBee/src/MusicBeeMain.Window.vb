@@ -942,6 +942,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                 End If
             Case ApplicationCommand.EditPaste, ApplicationCommand.EditPasteTags, ApplicationCommand.EditPasteSpecial
                 If files IsNot Nothing AndAlso ClipboardManager.IsPasteValid(currentTab.ContentLocation.Type) Then PasteTags(files)
+            Case ApplicationCommand.EditPasteAlbumPicture
+                If files IsNot Nothing Then PasteAlbumPicture(files, ClipboardManager.GetImageData())
+            Case ApplicationCommand.EditPasteArtistPicture
+                ' The artist of the clicked picture, else of the first file (as the album view's
+                ' menu takes it).
+                Dim panel = TryCast(currentTab.MainPanel, IMainMediaFilePanel)
+                If files IsNot Nothing Then PasteArtistPicture(If(panel?.SelectedArtist, files(0)(TagCode.Artist)), files, ClipboardManager.GetImageData())
             Case ApplicationCommand.EditToggleMarkNoLyrics
                 If files IsNot Nothing Then ToggleMarkNoLyrics(files)
             Case Else
@@ -974,6 +981,26 @@ Partial Friend NotInheritable Class MusicBeeMain
         Next
         FileManager.SaveFiles(saves, True)
         MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.None, False)
+    End Sub
+
+    ''' <summary>
+    ''' The picture becomes the album artwork of files, stored where the artwork settings say (the
+    ''' save options are asked for when they say so or the album has artwork), as the artwork
+    ''' menu's Paste does.
+    ''' </summary>
+    Private Shared Sub PasteAlbumPicture(files As List(Of MediaFile), imageData As BufferedData)
+        If Not imageData.HasValue Then Return
+        Dim picture As Picture = ArtworkHelper.GetPrimaryPictureSaveToInformation(MusicBeeApplication.ActiveWindow, files(0), New ArtworkInformation(imageData), Url.Empty)
+        If picture Is Nothing Then Return
+        ArtworkHelper.SaveArtwork(files, picture)
+        MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.Artwork, False)
+    End Sub
+
+    ''' <summary>The picture becomes the artist's own picture, the one artist thumbnails show.</summary>
+    Private Shared Sub PasteArtistPicture(artist As String, files As List(Of MediaFile), imageData As BufferedData)
+        If Not imageData.HasValue Then Return
+        ArtistManager.ThumbCache.SaveUserPicture(artist, imageData)
+        MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.Artwork, False)
     End Sub
 
     ''' <summary>

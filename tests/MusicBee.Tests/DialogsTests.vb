@@ -490,6 +490,62 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' Paste Artwork (the album view's menu) saves the picture as the album's artwork where the
+    ''' settings say: here the album folder's Cover.jpg, which the library's file links to.
+    ''' </summary>
+    <Fact>
+    Public Sub APastedAlbumPictureIsSavedWhereTheArtworkSettingsSay()
+        Dim song As MediaFile = ImportSong("pasted")
+        Dim locations As PictureLocations = MusicBee.Settings.TaggingSettings.Artwork.AlbumPictureLocations
+        MusicBee.Settings.TaggingSettings.Artwork.AlbumPictureLocations = PictureLocations.LinkToOrganisedCopy
+        Dim rules As FileNamingConvention = MusicBee.Settings.TaggingSettings.Artwork.NamingRules
+        MusicBee.Settings.TaggingSettings.Artwork.NamingRules = New FileNamingConvention With {.Rules = {New NamingRule(CType(0, TagCode), "Cover.jpg")}}
+        Dim charMapping As KeyValuePair(Of Char, String)() = MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping
+        MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping = {}
+        Dim cover As String = Path.Combine(root, "music", "Cover.jpg")
+        Try
+            GetType(MusicBeeMain).GetMethod("PasteAlbumPicture", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {New List(Of MediaFile) From {song}, SolidPicture(Color.Orange)})
+            ' The save runs in the background (reading the settings), which reports back on this
+            ' (the window's) thread.
+            For i As Integer = 1 To 100
+                If IO.File.Exists(cover) Then Exit For
+                Application.DoEvents()
+                Threading.Thread.Sleep(100)
+            Next
+        Finally
+            MusicBee.Settings.TaggingSettings.Artwork.AlbumPictureLocations = locations
+            MusicBee.Settings.TaggingSettings.Artwork.NamingRules = rules
+            MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping = charMapping
+        End Try
+        Assert.True(IO.File.Exists(cover))
+        Assert.Equal(1, FileManager.GetLibraryFiles(MediaCategory.Music, False)(0).Artwork.Count)
+    End Sub
+
+    ''' <summary>
+    ''' Paste Artist Picture saves the picture as the artist's own picture, the one the artist
+    ''' thumbnails are drawn from.
+    ''' </summary>
+    <Fact>
+    Public Sub APastedArtistPictureIsTheArtistsThumbnail()
+        Dim song As MediaFile = ImportSong("artist")
+        GetType(MusicBeeMain).GetMethod("PasteArtistPicture", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {"Gamma Choir", New List(Of MediaFile) From {song}, SolidPicture(Color.Lime)})
+        Assert.True(ArtistManager.ThumbCache.IsUserPictureSaved("Gamma Choir"))
+        Using thumb As Bitmap = ArtistManager.ThumbCache.GetPicture("Gamma Choir")
+            Assert.Equal(Color.Lime.ToArgb(), thumb.GetPixel(thumb.Width \ 2, thumb.Height \ 2).ToArgb())
+        End Using
+    End Sub
+
+    ''' <summary>A picture of one colour, as a copied picture's data.</summary>
+    Private Shared Function SolidPicture(ByVal colour As Color) As BufferedData
+        Using image As New Bitmap(8, 8)
+            Using g As Graphics = Graphics.FromImage(image)
+                g.Clear(colour)
+            End Using
+            Return ImagingHelper.GetImageData(image, Imaging.ImageFormat.Png, Size.Empty)
+        End Using
+    End Function
+
+    ''' <summary>
     ''' Auto-Tag by Track (update tags): the options Load adds make the window taller, and the
     ''' panel grows with it, so its buttons stay inside it.
     ''' </summary>

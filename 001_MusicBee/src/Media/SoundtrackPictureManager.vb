@@ -206,8 +206,10 @@ Namespace Media
 					Win32.NativeIO.Directory.Create(ResourceCacheManager.rootPath, True)
 				End If
 			End If
-			' The album covers cache is listed before its first picture is saved.
+			' The album covers and artist thumbnail caches are listed before their first picture
+			' is saved.
 			Win32.NativeIO.Directory.Create(ResourceCacheManager.AlbumCoversCachePath, True)
+			Win32.NativeIO.Directory.Create(ResourceCacheManager.ArtistThumbCachePath, True)
 		End Sub
 
 		Public Shared ReadOnly Property CacheRootFolder As FolderLocation
