@@ -262,6 +262,7 @@ Public Enum ApplicationCommand
     ViewToolbarSeparator
     ViewVisualiserToggleFullScreen
     WebDownloadNow
-    WebOpenLink0SelectedFile
     WebSearchPodcasts
+    ' WebOpenLink0SelectedFile + 1 to + 14 (custom web links) follow it unnamed.
+    WebOpenLink0SelectedFile
 End Enum

@@ -507,7 +507,13 @@ Friend Class OpenWebLinkMenuItems
     End Sub
 
     Private Shared Sub openWebLinkMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Dim host As Media.WebHost = CType(DirectCast(sender, Controls.CustomToolStripMenuItem).Tag, Media.WebHost)
+        OpenWebLink(File, CType(DirectCast(sender, Controls.CustomToolStripMenuItem).Tag, Media.WebHost))
+    End Sub
+
+    ''' <summary>
+    ''' Opens the file's page on the site in the browser: a built-in site, or a custom link (45 to 54).
+    ''' </summary>
+    Public Shared Sub OpenWebLink(ByVal file As Media.MediaFile, ByVal host As Media.WebHost)
         Dim webLink As Url
 
         If File IsNot Nothing Then

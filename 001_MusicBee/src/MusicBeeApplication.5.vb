@@ -266,6 +266,13 @@ Partial Friend Class MusicBeeApplication
                End If
 
             Case ApplicationCommand.FileOpenUrl : DialogWindows.OpenMusicFileSelector()
+            ' The library filtered by the artists that Last.fm gives as similar to the artist (the
+            ' Find menu's, else the selected track's), as the Find menu's other entries filter it.
+            Case ApplicationCommand.GeneralFindSimilarArtist
+               If parameters IsNot Nothing OrElse selectedFiles IsNot Nothing OrElse dialog.TryGetFiles(FileSelectMode.SelectedFiles, focusedGrid, location, selectedFiles) Then
+                  Dim similarArtists As New List(Of String)(ArtistManager.Recommendations.GetSimilarArtists(If(CStr(parameters), selectedFiles(0)(TagCode.Artist)), Settings.PlayerSettings.AutoDj.MinimumSimilarityRating))
+                  dialog.InvokeCommand(ApplicationCommand.GeneralSetFilter, New Query(New QueryCondition(TagCode.ArtistsWithArtistRole, QueryComparisonType.IsIn, similarArtists)) With {.SearchEntireLibrary = True}, Nothing)
+               End If
 
             Case ApplicationCommand.ViewIncreaseLyricsFont : SetLyricsEnlargedFont(True)
             Case ApplicationCommand.ViewDecreaseLyricsFont : SetLyricsEnlargedFont(False)
@@ -497,6 +504,10 @@ Partial Friend Class MusicBeeApplication
 
                         Case ApplicationCommand.ViewShowFullSizeArtwork : DialogWindows.ShowSelectedArtwork(selectedFiles)
                         Case ApplicationCommand.WebDownloadNow : DownloadSelectedFiles(selectedFiles, location)
+                        ' The first selected file's Wikipedia page, or (+1 to +10) the custom web link
+                        ' of that number, in the browser.
+                        Case ApplicationCommand.WebOpenLink0SelectedFile To ApplicationCommand.WebOpenLink0SelectedFile + EnvironmentConfiguration.Internet.CustomWebLinkCount + 1
+                           OpenWebLinkMenuItems.OpenWebLink(selectedFiles(0), If(commandId = ApplicationCommand.WebOpenLink0SelectedFile, WebHost.Wikipedia, CType(WebHost.Custom1 - 1 + (commandId - ApplicationCommand.WebOpenLink0SelectedFile), WebHost)))
                         ' Unrecognised commands are forwarded to the window along with the
                         ' selection.
                         Case Else : dialog.InvokeCommand(commandId, parameters, selectedFiles)

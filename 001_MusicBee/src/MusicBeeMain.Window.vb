@@ -674,8 +674,13 @@ Partial Friend NotInheritable Class MusicBeeMain
         Media.PlayManager.Initialise(Handle)
         ' The drives and devices are read, and their changes listened for, once the window exists.
         Media.StorageManager.StartListening()
+        ' The saved download queue goes on before an add-on can queue more.
+        Media.DownloadManager.Initialise()
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
+        ' The library's status check runs once: its folders, the Last.fm sync, the touring
+        ' artists, then the podcast updates.
+        Library.InitiateStatusCheck(New MethodInvoker(AddressOf StartupStatusCheckCompleted))
         ' Start-up is complete: the command line's files and commands, and those a later copy
         ' forwarded meanwhile, are acted on now.
         MusicBeeApplication.StartupInitialised = True
@@ -860,13 +865,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ' artist link, "search for this album"), which shows the library filtered by it.
                 Dim fieldAndValue = TryCast(parameters, Object())
                 If fieldAndValue IsNot Nothing AndAlso fieldAndValue.Length >= 2 Then
-                    currentTab.CustomSearchFilter = New Query(New QueryCondition(CType(fieldAndValue(0), TagCode), CStr(fieldAndValue(1))))
-                    If currentTab.ContentLocation.Type <> ContentType.Music Then
-                        LoadCurrentTab(New ContentLocation(ContentType.Music), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
-                        Return
-                    End If
+                    currentTab.CustomSearchFilter = New Query(New QueryCondition(CType(fieldAndValue(0), TagCode), CStr(fieldAndValue(1)))) With {.SearchEntireLibrary = True}
                 Else
                     currentTab.CustomSearchFilter = TryCast(parameters, Query)
+                End If
+                ' A filter over the whole library (Find Artist, Find Similar) shows the music library.
+                If currentTab.CustomSearchFilter IsNot Nothing AndAlso currentTab.CustomSearchFilter.SearchEntireLibrary AndAlso currentTab.ContentLocation.Type <> ContentType.Music Then
+                    LoadCurrentTab(New ContentLocation(ContentType.Music), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
+                    Return
                 End If
                 LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.SearchText, Nothing, True)
             Case ApplicationCommand.GeneralResetFilters

@@ -58,7 +58,9 @@ Partial Friend Module Win32
                 End Try
             End Function
 
+            ''' <summary>The file's bytes, or Nothing when there is no such file.</summary>
             Public Shared Function ReadAllBytes(url As Url) As Byte()
+                If Not Exists(url) Then Return Nothing
                 Return IO.File.ReadAllBytes(ToSystemPath(url.Location))
             End Function
 

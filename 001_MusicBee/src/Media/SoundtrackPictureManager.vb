@@ -206,8 +206,9 @@ Namespace Media
 					Win32.NativeIO.Directory.Create(ResourceCacheManager.rootPath, True)
 				End If
 			End If
-			' The album covers cache is listed before its first picture is saved.
+			' The album covers and artist data caches are there before their first file is saved.
 			Win32.NativeIO.Directory.Create(ResourceCacheManager.AlbumCoversCachePath, True)
+			Win32.NativeIO.Directory.Create(ResourceCacheManager.ArtistDataCachePath, True)
 		End Sub
 
 		Public Shared ReadOnly Property CacheRootFolder As FolderLocation

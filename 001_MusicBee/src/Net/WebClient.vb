@@ -17,6 +17,8 @@ Namespace Net
                Not (location.Length > 1 AndAlso (location.Chars(1) = ":"c OrElse location.Chars(0) = "\"c)) Then
                 location = "http://" & location
             End If
+            ' Mono's shell execute finds no program for a link on Linux: the desktop's opener opens it.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start(New ProcessStartInfo("xdg-open", """" & location & """") With {.UseShellExecute = False}) : Return
             Process.Start(New ProcessStartInfo(location) With {.UseShellExecute = True})
         End Sub
 
