@@ -681,6 +681,9 @@ Partial Friend NotInheritable Class MusicBeeMain
         ' The library's status check runs once: its folders, the Last.fm sync, the touring
         ' artists, then the podcast updates.
         Library.InitiateStatusCheck(New MethodInvoker(AddressOf StartupStatusCheckCompleted))
+        ' Podcast feeds read again (at start, by the timer, Check for Updates) show their new episodes.
+        AddHandler SubscriptionManager.EpisodesUpdated, Sub(subscription) MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(subscription)))
+        AddHandler SubscriptionManager.SubscriptionsUpdated, Sub() MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(Nothing)))
         ' Start-up is complete: the command line's files and commands, and those a later copy
         ' forwarded meanwhile, are acted on now.
         MusicBeeApplication.StartupInitialised = True
@@ -849,6 +852,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                 PanelConfiguration.PlayingTracks.ShowUpcomingTracks = Not PanelConfiguration.PlayingTracks.ShowUpcomingTracks
                 If playingTracksPanel IsNot Nothing Then playingTracksPanel.ShowUpcomingTracks(PanelConfiguration.PlayingTracks.ShowUpcomingTracks)
             Case ApplicationCommand.ViewResetTrackBrowser, ApplicationCommand.ViewResetThumbBrowser, ApplicationCommand.GeneralReload
+                ' On the podcasts, Check for Updates reads the feed of the selected episode (every
+                ' feed with none selected) again; the list reloads when its episodes change.
+                If commandId = ApplicationCommand.GeneralReload AndAlso currentTab.ContentLocation.Type = ContentType.Podcast AndAlso grid IsNot Nothing Then
+                    Dim episode As PodcastEpisode = TryCast(grid.GetSelectedFiles().FirstOrDefault(), PodcastEpisode)
+                    SubscriptionManager.RefreshSubscription(If(episode Is Nothing, Nothing, SubscriptionManager.GetSubscription(episode.SubscriptionId)))
+                End If
                 LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, Nothing, True)
             Case ApplicationCommand.FileNewTab
                 Dim tab As New MainContentTab(New InitialTabConfiguration With {.ContentLocation = currentTab.ContentLocation, .View = currentTab.ContentView})

@@ -287,4 +287,21 @@ Public Class WebServicesTests
         End Try
     End Sub
 
+    ''' <summary>Subscribing to a feed downloads its episode through the download queue: the podcasts list holds the downloaded episode once.</summary>
+    <Fact>
+    Public Sub ASubscribedFeedsEpisodeIsDownloadedAndListedOnce()
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(standIn.StateFolder)
+        Settings.StorageSettings.DeviceConfiguration = New List(Of Storage)
+        Library.OpenLibrary(New FolderLocation(Path.Combine(standIn.StateFolder, "podcasts")))
+        SubscriptionManager.LoadSubscriptions()
+        Assert.True(SubscriptionManager.Subscribe(New Url("feed://podcasts.example/field-recordings.xml")))
+        Assert.True(WaitFor(Function() FileManager.GetLibraryFiles(MediaCategory.Podcast, False).Any(Function(f) f.Url.Scheme = UrlScheme.File)), "the episode was not downloaded")
+        Threading.Thread.Sleep(500)
+        For Each f In FileManager.GetLibraryFiles(MediaCategory.Podcast, False)
+            Console.WriteLine("DBG " & CStr(f.Url) & " " & f.GetType().Name)
+        Next
+        Dim episode As MediaFile = Assert.Single(FileManager.GetLibraryFiles(MediaCategory.Podcast, False))
+        Assert.True(IO.File.Exists(CStr(episode.Url)))
+    End Sub
+
 End Class

@@ -714,6 +714,8 @@ Namespace Media
 
 		Private Shared Sub DownloadManager_DownloadStatusChanged(ByVal job As DownloadJob)
 			If job.Completed AndAlso TypeOf job.TargetFile Is PodcastEpisode Then
+				' The downloaded episode takes the place of the web one in the library's files too.
+				FileManager.RemoveFromCache(job.SourceUrl)
 				' Every finished podcast download saves the whole file.
 				Save()
 				RaiseEvent EpisodeDownloaded()
