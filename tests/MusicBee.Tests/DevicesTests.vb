@@ -290,18 +290,131 @@ Public Class WebServicesTests
     ''' <summary>Subscribing to a feed downloads its episode through the download queue: the podcasts list holds the downloaded episode once.</summary>
     <Fact>
     Public Sub ASubscribedFeedsEpisodeIsDownloadedAndListedOnce()
+        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
         Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(standIn.StateFolder)
         Settings.StorageSettings.DeviceConfiguration = New List(Of Storage)
-        Library.OpenLibrary(New FolderLocation(Path.Combine(standIn.StateFolder, "podcasts")))
-        SubscriptionManager.LoadSubscriptions()
-        Assert.True(SubscriptionManager.Subscribe(New Url("feed://podcasts.example/field-recordings.xml")))
-        Assert.True(WaitFor(Function() FileManager.GetLibraryFiles(MediaCategory.Podcast, False).Any(Function(f) f.Url.Scheme = UrlScheme.File)), "the episode was not downloaded")
-        Threading.Thread.Sleep(500)
-        For Each f In FileManager.GetLibraryFiles(MediaCategory.Podcast, False)
-            Console.WriteLine("DBG " & CStr(f.Url) & " " & f.GetType().Name)
-        Next
-        Dim episode As MediaFile = Assert.Single(FileManager.GetLibraryFiles(MediaCategory.Podcast, False))
-        Assert.True(IO.File.Exists(CStr(episode.Url)))
+        Try
+            Library.OpenLibrary(New FolderLocation(Path.Combine(standIn.StateFolder, "podcasts")))
+            SubscriptionManager.LoadSubscriptions()
+            Assert.True(SubscriptionManager.Subscribe(New Url("feed://podcasts.example/field-recordings.xml")))
+            Assert.True(WaitFor(Function() FileManager.GetLibraryFiles(MediaCategory.Podcast, False).Any(Function(f) f.Url.Scheme = UrlScheme.File)), "the episode was not downloaded")
+            Threading.Thread.Sleep(200)
+            Dim episode As MediaFile = Assert.Single(FileManager.GetLibraryFiles(MediaCategory.Podcast, False))
+            Assert.True(IO.File.Exists(CStr(episode.Url)))
+        Finally
+            Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End Try
+    End Sub
+
+    ''' <summary>A download still pending when the player closed (its entry in Downloads.dat, as the queue saves it) goes on when the queue starts again, and reaches its target.</summary>
+    <Fact>
+    Public Sub ADownloadPendingAtCloseCompletesAtTheNextStart()
+        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(standIn.StateFolder)
+        Settings.StorageSettings.DeviceConfiguration = New List(Of Storage)
+        Dim target As String = Path.Combine(standIn.StateFolder, "downloaded", "morning-tones.wav")
+        IO.File.WriteAllLines(Path.Combine(standIn.StateFolder, "Downloads.dat"), {Now.ToString(), "#" & CStr(Library.RootFolderPath), "http://radio.example/morning-tones.wav",
+            Win32.NativeIO.FromSystemPath(Path.Combine(standIn.StateFolder, "Downloads", "morning-tones.wav")), Win32.NativeIO.FromSystemPath(target), CStr(CInt(DownloadTargetContentType.Folder)), CStr(CInt(DownloadCategory.WebDownload)), "0", "Download"})
+        Try
+            DownloadManager.Initialise()
+            Assert.True(WaitFor(Function() IO.File.Exists(target)), "the download did not complete")
+        Finally
+            Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End Try
+    End Sub
+
+    ''' <summary>The status check that starts with the main window marks the library's artists that the concerts service has on tour.</summary>
+    <Fact>
+    Public Sub TheStartupStatusCheckMarksTouringArtists()
+        Dim files As List(Of MediaFile) = OpenLibraryOf({"Nora Field", "Morning Light", ""}, {"Tomas Reyes", "Dust", ""})
+        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(standIn.StateFolder)
+        Settings.ServicesConfiguration.Concerts.RefreshCache = True
+        WebServices.Concerts.ChangeLocation("24426")
+        Try
+            Library.InitiateStatusCheck(New MethodInvoker(Sub() Return), True)
+            Assert.True(WaitFor(Function() files.Single(Function(f) f(TagCode.Artist) = "Nora Field").IsArtistTouring), "Nora Field is not marked as touring")
+            Assert.False(files.Single(Function(f) f(TagCode.Artist) = "Tomas Reyes").IsArtistTouring)
+        Finally
+            Library.AbortStatusCheck()
+            Settings.ServicesConfiguration.Concerts.RefreshCache = False
+            Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End Try
+    End Sub
+
+    ''' <summary>The artist biography comes from Last.fm and is kept in the artist data cache.</summary>
+    <Fact>
+    Public Sub AnArtistBiographyIsRetrievedAndCached()
+        Dim cached As String = Win32.NativeIO.ToSystemPath(CStr(FileLocation.BuildUrl(ResourceCacheManager.ArtistDataCachePath, "Nora Field.bio.dat")))
+        If IO.File.Exists(cached) Then IO.File.Delete(cached)
+        Assert.StartsWith("Nora Field is a folk singer", ArtistManager.Biography.RetrieveText("Nora Field"))
+        Assert.True(IO.File.Exists(cached))
+    End Sub
+
+    ''' <summary>Web: Open Link [1] opens the selected file's page of the first custom web link in the desktop's browser.</summary>
+    <Fact>
+    Public Sub TheOpenLinkCommandOpensTheCustomWebLinkOfTheSelectedFile()
+        Dim opener As String = Path.Combine(standIn.StateFolder, "bin")
+        Directory.CreateDirectory(opener)
+        IO.File.WriteAllText(Path.Combine(opener, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > """ & Path.Combine(opener, "opened") & """" & vbLf)
+        Process.Start("chmod", "+x """ & Path.Combine(opener, "xdg-open") & """").WaitForExit()
+        Dim searchPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", opener & ":" & searchPath)
+        Dim linkName As String = Settings.EnvironmentConfiguration.Internet.CustomWebLinkName(0), link As String = Settings.EnvironmentConfiguration.Internet.CustomWebLink(0)
+        Settings.EnvironmentConfiguration.Internet.CustomWebLinkName(0) = "Artist page"
+        Settings.EnvironmentConfiguration.Internet.CustomWebLink(0) = "http://links.example/<Artist>"
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.WebOpenLink0SelectedFile + 1, Nothing, {Song("Nora Field", "Morning Light")})
+            Assert.True(WaitFor(Function() IO.File.Exists(Path.Combine(opener, "opened"))), "no browser was opened")
+            Assert.Equal("http://links.example/Nora%20Field", IO.File.ReadAllText(Path.Combine(opener, "opened")).Trim())
+        Finally
+            Environment.SetEnvironmentVariable("PATH", searchPath)
+            Settings.EnvironmentConfiguration.Internet.CustomWebLinkName(0) = linkName
+            Settings.EnvironmentConfiguration.Internet.CustomWebLink(0) = link
+        End Try
+    End Sub
+
+    ''' <summary>Find Similar's filter: the library's tracks by the artists that Last.fm gives as similar to the artist (the artist among them).</summary>
+    <Fact>
+    Public Sub TheSimilarArtistsFilterFindsTheLibrarysSimilarArtists()
+        OpenLibraryOf({"Nora Field", "Morning Light", ""}, {"The Lanterns", "Neon Rain", ""}, {"Someone Else", "Other Song", ""})
+        Dim similar As New List(Of String)(ArtistManager.Recommendations.GetSimilarArtists("The Lanterns", 0.5))
+        Dim found As List(Of MediaFile) = Library.GetFiles(New Query(New QueryCondition(TagCode.ArtistsWithArtistRole, QueryComparisonType.IsIn, similar)), False)
+        Assert.Equal({"Morning Light", "Neon Rain"}, found.Select(Function(f) f(TagCode.Title)).OrderBy(Function(t) t).ToArray())
+    End Sub
+
+    ''' <summary>Turning scrobbling on with no Last.fm account asks for the user name and password (answered here), logs in and keeps them.</summary>
+    <Fact>
+    Public Sub TurningScrobblingOnWithNoAccountAsksForItAndLogsIn()
+        WebServices.LastFm.SaveConnectionDetails(Nothing, Nothing)
+        Settings.PlayerSettings.Scrobbling.ScrobbleEnabled = False
+        Dim answers As New Queue(Of String)({user, password})
+        Using answerer As New Timer With {.Interval = 100}
+            AddHandler answerer.Tick, Sub()
+                                          For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Text = "last.fm").ToArray()
+                                              box.Controls.OfType(Of TextBox)().Single().Text = answers.Dequeue()
+                                              box.AcceptButton.PerformClick()
+                                          Next
+                                      End Sub
+            answerer.Start()
+            Try
+                PlayManager.Scrobbling.ToggleScrobbleStatus(True)
+            Finally
+                answerer.Stop()
+                Settings.PlayerSettings.Scrobbling.ScrobbleEnabled = False
+            End Try
+        End Using
+        Assert.Equal(WebServiceLoginStatus.Success, PlayManager.Scrobbling.LoginStatus)
+        Assert.Equal(user, WebServices.LastFm.Username)
+        Assert.Equal(password, WebServices.LastFm.Password)
+    End Sub
+
+    ''' <summary>The radio station editor's connect test of a WAV url: the engine opens it and gives the station's details.</summary>
+    <Fact>
+    Public Sub TheStationEditorConnectsToAWavUrl()
+        Dim station As MediaFile = Player.GetStreamInformation(New Url("http://radio.example/morning-tones.wav"))
+        Assert.NotNull(station)
+        Assert.Equal(-1, station.Duration.MilliSeconds)
     End Sub
 
 End Class

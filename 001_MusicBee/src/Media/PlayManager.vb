@@ -1193,7 +1193,13 @@ Namespace Media
             ''' <summary>Turns scrobbling on or off; login asks for a login when it is turned on.</summary>
             Public Shared Sub ToggleScrobbleStatus(ByVal login As Boolean)
                 PlayerSettings.Scrobbling.ScrobbleEnabled = Not PlayerSettings.Scrobbling.ScrobbleEnabled
-                If PlayerSettings.Scrobbling.ScrobbleEnabled AndAlso login Then
+                If PlayerSettings.Scrobbling.ScrobbleEnabled AndAlso login AndAlso String.IsNullOrEmpty(WebServices.LastFm.Username) Then
+                    ' With no account yet the user gives it, and it is kept once last.fm accepts it.
+                    Dim username As String = InputBox("last.fm username:", "last.fm")
+                    Dim password As String = If(username.Length = 0, "", InputBox("last.fm password:", "last.fm"))
+                    loginStatusValue = WebServices.LastFm.Login(username, password)
+                    If loginStatusValue = WebServiceLoginStatus.Success Then WebServices.LastFm.SaveConnectionDetails(username, password)
+                ElseIf PlayerSettings.Scrobbling.ScrobbleEnabled AndAlso login Then
                     loginStatusValue = WebServices.LastFm.Login()
                 End If
                 RaiseEvent ScrobbleStatusChanged()

@@ -128,10 +128,15 @@ Namespace Net
       End Using
     End Function
 
+    ''' <summary>The size the server gives for the url; -1 (unknown) when it gives none or refuses the request.</summary>
     Public Shared Function RequestContentLength(ByVal url As Url, ByVal timeout As Duration) As Long
-      Using response As HttpWebResponse = RequestHead(url, timeout)
-        Return response.ContentLength
-      End Using
+      Try
+        Using response As HttpWebResponse = RequestHead(url, timeout)
+          Return response.ContentLength
+        End Using
+      Catch ex As WebException
+        Return -1
+      End Try
     End Function
 
     Public Shared Function RequestDateModified(ByVal url As Url, ByVal timeout As Duration) As Date
