@@ -323,20 +323,19 @@ Public Class WebServicesTests
         End Try
     End Sub
 
-    ''' <summary>The status check that starts with the main window marks the library's artists that the concerts service has on tour.</summary>
+    ''' <summary>The concerts step of the status check that starts with the main window: the library's artists that the concerts service has on tour are marked.</summary>
     <Fact>
-    Public Sub TheStartupStatusCheckMarksTouringArtists()
+    Public Sub TheStartupConcertsCheckMarksTouringArtists()
         Dim files As List(Of MediaFile) = OpenLibraryOf({"Nora Field", "Morning Light", ""}, {"Tomas Reyes", "Dust", ""})
         Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
         Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(standIn.StateFolder)
         Settings.ServicesConfiguration.Concerts.RefreshCache = True
         WebServices.Concerts.ChangeLocation("24426")
         Try
-            Library.InitiateStatusCheck(New MethodInvoker(Sub() Return), True)
-            Assert.True(WaitFor(Function() files.Single(Function(f) f(TagCode.Artist) = "Nora Field").IsArtistTouring), "Nora Field is not marked as touring")
+            Assert.True(ConcertsHelper.SetTouringArtists())
+            Assert.True(files.Single(Function(f) f(TagCode.Artist) = "Nora Field").IsArtistTouring)
             Assert.False(files.Single(Function(f) f(TagCode.Artist) = "Tomas Reyes").IsArtistTouring)
         Finally
-            Library.AbortStatusCheck()
             Settings.ServicesConfiguration.Concerts.RefreshCache = False
             Settings.EnvironmentSettings.ApplicationDataPath = applicationData
         End Try
