@@ -215,6 +215,7 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.PlaylistClear : ClearPlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist))
             Case ApplicationCommand.NowPlayingListClear : ClearNowPlayingList()
             Case ApplicationCommand.NowPlayingListClearBefore : ClearNowPlayingBeforeSelected()
+            Case ApplicationCommand.NowPlayingListSave : MusicBeeMain.CreateNewPlaylist(Library.Playlists.Format, Nothing, PlayManager.NowPlayingList, True)
             Case ApplicationCommand.PlaylistShuffle : ShufflePlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist), True)
             Case ApplicationCommand.PlaylistRestoreOrder : ShufflePlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist), False)
             Case ApplicationCommand.PlaylistUpdateOrder : UpdatePlaylistOrder(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist))

@@ -717,6 +717,13 @@ Partial Friend NotInheritable Class MusicBeeMain
             OnNotifyContentInvalidated(New ContentLocation())
             OnNotifyPlaylistsAdded()
         End If
+        ' The player opens in the window it was left in, or minimised when the settings say so (once
+        ' shown: Mono drops a minimise asked for before the window manager has the window).
+        Select Case EnvironmentConfiguration.StartupWindow
+            Case ApplicationWindowType.CompactPlayer : MusicBeeApplication.ShowCompactPlayer(True)
+            Case ApplicationWindowType.MiniPlayer : MusicBeeApplication.ShowMiniPlayer(True)
+            Case Else : If GuiSettings.StartMinimised Then BeginInvoke(New MethodInvoker(Sub() WindowState = FormWindowState.Minimized))
+        End Select
         ' A command that opens another window in its place (/OpenCompactPlayer) finds this one shown.
         MusicBeeApplication.Startup.ProcessStartupParameters()
     End Sub

@@ -111,7 +111,7 @@ Inherits Controls.SettingsPanel
       If browser.ShowDialog(Me) <> DialogResult.OK Then
         Exit Sub
       End If
-      newFolder = New FolderLocation(browser.SelectedPath)
+      newFolder = New FolderLocation(Win32.NativeIO.FromSystemPath(browser.SelectedPath))
     End Using
     Settings.StorageSettings.VirtualDeviceFolders.Add(newFolder)
 

@@ -95,6 +95,16 @@ Public Class DevicesTests
     End Sub
 
     ''' <summary>
+    ''' A folder device (Preferences > Devices > Add Virtual Device) is offered in Send To by its
+    ''' folder's name.
+    ''' </summary>
+    <Fact>
+    Public Sub AFolderDeviceIsLabelledByItsFoldersName()
+        Dim device As New VirtualStorage(New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(NewFolder("Walkman"))))
+        Assert.Equal("Virtual Device (Walkman)", device.NamedDeviceLabel(True))
+    End Sub
+
+    ''' <summary>
     ''' A folder device set in the settings is found by the refresh the main window runs at start;
     ''' a playlist of two songs synchronised to it puts the songs and the playlist there, and a
     ''' safe removal takes the device off the list.

@@ -91,6 +91,19 @@ Public Class PathsTests
     End Sub
 
     ''' <summary>
+    ''' Add to Playlist > External Playlist... writes the selected files as system paths, which the
+    ''' programs here can open (job 35).
+    ''' </summary>
+    <Fact>
+    Public Sub AnExportedPlaylistHoldsTheSystemPathsOfItsFiles()
+        Dim folder As String = NewFolder("export")
+        Dim songs As String() = {DialogsTests.WriteWav(folder, "one"), DialogsTests.WriteWav(folder, "two")}
+        Dim playlist As New PlaylistInfo(New Url(NativeIO.FromSystemPath(Path.Combine(folder, "Mix.m3u"))), PlaylistFormat.M3u, True)
+        playlist.Save(songs.Select(Function(song) New MediaFile(New Url(NativeIO.FromSystemPath(song)))).ToList())
+        Assert.Equal(songs, IO.File.ReadAllLines(Path.Combine(folder, "Mix.m3u")))
+    End Sub
+
+    ''' <summary>
     ''' Locate in Windows Explorer hands the folder of the file to the desktop's opener (the
     ''' shell stand-in runs xdg-open, here a script earlier on the PATH) (job 40).
     ''' </summary>

@@ -437,6 +437,31 @@ Public Class PlayerTests
         Assert.Equal(names.OrderBy(Function(name) name), shuffled.OrderBy(Function(name) name))
     End Sub
 
+    ''' <summary>
+    ''' Now Playing List: Save from a key saves the Now Playing list, in its order, as a new playlist
+    ''' that the current tab then shows (job 24).
+    ''' </summary>
+    <Fact>
+    Public Sub SaveFromAKeySavesTheNowPlayingListAsANewPlaylist()
+        Dim tracks As MediaFile() = {New MediaFile(New Url(WriteWav("saved2", 100))), New MediaFile(New Url(WriteWav("saved1", 100)))}
+        PlayManager.SetPlaylist(tracks, 0, ContentLocation.Empty)
+        Dim playlistsFolder As FolderLocation = Library.Playlists.RootFolderPath
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "PlayerTests_Playlists")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Library.Playlists.RootFolderPath = New FolderLocation(Directory.CreateDirectory(folder).FullName)
+        Dim currentTab As Reflection.FieldInfo = GetType(MusicBeeMain).GetField("currentTab", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        currentTab.SetValue(Nothing, Activator.CreateInstance(GetType(MusicBeeMain).GetNestedType("MainContentTab", Reflection.BindingFlags.NonPublic), New InitialTabConfiguration With {.ContentLocation = New ContentLocation(ContentType.NowPlaying)}))
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.NowPlayingListSave)
+            Dim shown As Object = currentTab.GetValue(Nothing)
+            Dim saved As New PlaylistInfo(DirectCast(shown.GetType().GetField("ContentLocation").GetValue(shown), ContentLocation).Url)
+            Assert.Equal(tracks.Select(Function(file) CStr(file.Url)), saved.GetFiles(SortOrder.None).Select(Function(file) CStr(file.Url)))
+        Finally
+            currentTab.SetValue(Nothing, Nothing)
+            Library.Playlists.RootFolderPath = playlistsFolder
+        End Try
+    End Sub
+
     ''' <summary>A first start, with no settings file, starts from the shipped first-start settings: at full volume.</summary>
     <Fact>
     Public Sub AFirstStartPlaysAtFullVolume()

@@ -1618,15 +1618,15 @@ Friend Class PlaylistInfo
         If storage.SyncSettings.PlaylistRelativePath Then
             Dim pathBuilder As New StringBuilder(260)
             If Win32.PathRelativePathTo(pathBuilder, FolderPath, 16, file.Url, 0) Then
-                Return pathBuilder.ToString()
+                Return Win32.NativeIO.ToSystemPath(pathBuilder.ToString())
             Else
-                Return file.Url
+                Return Win32.NativeIO.ToSystemPath(file.Url)
             End If
         Else
             Dim path As String = storage.SyncSettings.PlaylistTrackPathPrefix + file.Url(storage.RootFolderPath).ToString()
             ' A prefix containing '/' switches every separator to '/'. The prefix /Music/ and
             ' Artist\Song.mp3 give /Music/Artist/Song.mp3.
-            If storage.SyncSettings.PlaylistTrackPathPrefix.IndexOf("/"c) = -1 Then Return path
+            If storage.SyncSettings.PlaylistTrackPathPrefix.IndexOf("/"c) = -1 Then Return Win32.NativeIO.ToSystemPath(path)
             Return path.Replace("\"c, "/"c)
         End If
     End Function
@@ -1653,7 +1653,7 @@ Friend Class PlaylistInfo
             path = Library.Playlists.ExportBaseFilePathTo + path.Substring(Library.Playlists.ExportBaseFilePathFrom.Length)
         End If
         If Library.Playlists.ExportUnixConvention Then Return path.Replace("\"c, "/"c)
-        Return path
+        Return Win32.NativeIO.ToSystemPath(path)
     End Function
     ''' <summary>
     ''' Only File queries go further than setting the URL. Web entries are marked pending, with the

@@ -154,7 +154,7 @@ Namespace Media
     ''' </summary>
     Public ReadOnly Property NamedDeviceLabel(Optional ByVal includePath As Boolean = False) As String
       Get
-        If Not includePath OrElse NamedDevicePath.IsEmpty OrElse NamedDevicePath.Location = DeviceName Then Return DeviceName
+        If Not includePath OrElse NamedDevicePath.IsEmpty OrElse NamedDevicePath = New FolderLocation(DeviceName) Then Return DeviceName
         Return DeviceName & " (" & NamedDevicePath.Location & ")"
       End Get
     End Property
