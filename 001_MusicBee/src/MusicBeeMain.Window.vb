@@ -247,13 +247,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.Bounds = bounds
             Else
                 Location = MusicBeeApplication.DefaultWindowLocation
-                ClientSize = New Size(CInt(420 * Display.DpiScale), Display.DpiScaledPx(80))
+                ClientSize = New Size(CInt(560 * Display.DpiScale), Display.DpiScaledPx(80))
             End If
             playerHost.Dock = DockStyle.Fill
             playerControls = New MainPlayerControlsPanel(playerHost)
             playerHost.Panel = playerControls
             Me.Controls.Add(playerHost)
-            ResumeLayout(False)
+            ' The host is laid out to the window's size before the controls take its height.
+            ResumeLayout()
             UpdateConfiguration()
         End Sub
 
@@ -674,21 +675,41 @@ Partial Friend NotInheritable Class MusicBeeMain
         Media.PlayManager.Initialise(Handle)
         ' The drives and devices are read, and their changes listened for, once the window exists.
         Media.StorageManager.StartListening()
+        ' The devices present now, folder devices included, are read once: only a change is announced later.
+        Media.StorageManager.Refresh(True)
         ' The saved download queue goes on before an add-on can queue more.
         Media.DownloadManager.Initialise()
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
+        ' CD Art Display is linked (and launched, if so set) once the window is up.
+        CdArtDisplay.Initialise(True)
         ' The library's status check runs once: its folders, the Last.fm sync, the touring
         ' artists, then the podcast updates.
         Library.InitiateStatusCheck(New MethodInvoker(AddressOf StartupStatusCheckCompleted))
         ' Podcast feeds read again (at start, by the timer, Check for Updates) show their new episodes.
         AddHandler SubscriptionManager.EpisodesUpdated, Sub(subscription) MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(subscription)))
         AddHandler SubscriptionManager.SubscriptionsUpdated, Sub() MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(Nothing)))
-        ' Start-up is complete: the command line's files and commands, and those a later copy
-        ' forwarded meanwhile, are acted on now.
+        ' Start-up is complete: those a later copy forwarded meanwhile are acted on now, the
+        ' command line's files and commands once the window is shown.
         MusicBeeApplication.StartupInitialised = True
         MusicBeeApplication.StartupReady.Set()
-        MusicBeeApplication.Startup.ProcessStartupParameters()
+        ' The tray icon shows from the start when the settings keep it always shown.
+        MusicBeeApplication.NotificationTray.ShowNotifyIcon(GuiSettings.AlwaysShowTrayIcon)
+    End Sub
+
+    Private lastWindowState As FormWindowState
+
+    ''' <summary>
+    ''' Minimised, the window goes to the notification tray when the settings say so. Only the
+    ''' change counts: a window shown again is still minimised for a moment.
+    ''' </summary>
+    Protected Overrides Sub OnResize(e As EventArgs)
+        MyBase.OnResize(e)
+        If WindowState = FormWindowState.Minimized AndAlso lastWindowState <> FormWindowState.Minimized AndAlso GuiSettings.MinimiseTo = ApplicationWindowType.NotificationTray Then
+            Visible = False
+            MusicBeeApplication.NotificationTray.ShowNotifyIcon(True)
+        End If
+        lastWindowState = WindowState
     End Sub
 
     Protected Overrides Sub OnShown(e As EventArgs)
@@ -704,6 +725,15 @@ Partial Friend NotInheritable Class MusicBeeMain
             OnNotifyContentInvalidated(New ContentLocation())
             OnNotifyPlaylistsAdded()
         End If
+        ' The player opens in the window it was left in, or minimised when the settings say so (once
+        ' shown: Mono drops a minimise asked for before the window manager has the window).
+        Select Case EnvironmentConfiguration.StartupWindow
+            Case ApplicationWindowType.CompactPlayer : MusicBeeApplication.ShowCompactPlayer(True)
+            Case ApplicationWindowType.MiniPlayer : MusicBeeApplication.ShowMiniPlayer(True)
+            Case Else : If GuiSettings.StartMinimised Then BeginInvoke(New MethodInvoker(Sub() WindowState = FormWindowState.Minimized))
+        End Select
+        ' A command that opens another window in its place (/OpenCompactPlayer) finds this one shown.
+        MusicBeeApplication.Startup.ProcessStartupParameters()
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
@@ -810,7 +840,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' </summary>
     Private Function GetFocusedGrid() As IMediaFileGrid
         Dim grid As IMediaFileGrid = Nothing
-        Dim control As Control = ActiveControl
+        Dim control As Control = If(MusicBeeApplication.FocusedControlOverride, ActiveControl)
         Do While control IsNot Nothing AndAlso control IsNot Me
             If TypeOf control Is IMediaFileGrid Then grid = DirectCast(control, IMediaFileGrid)
             control = control.Parent
@@ -902,7 +932,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
                 End Using
             Case ApplicationCommand.DeviceSafelyRemove
-                If currentTab.ContentLocation.DeviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(currentTab.ContentLocation.DeviceId).Eject()
+                ' The device named (by a storage plug-in's eject), else the one the tab shows.
+                Dim deviceId As String = If(TryCast(parameters, String), currentTab.ContentLocation.DeviceId)
+                If deviceId IsNot Nothing Then StorageManager.GetStorageByDeviceId(deviceId).Eject()
             Case ApplicationCommand.EditCustomSearch
                 ' The rules editor in its custom-search form edits the tab's search conditions;
                 ' on OK they filter the list (Reset puts back the conditions it opened with).
@@ -923,9 +955,61 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ApplicationCommand.ViewNowPlayingTrackFinder
                 ' Typing in the main panel finds the displayed files.
                 If currentTab.MainPanel IsNot Nothing Then currentTab.MainPanel.Focus()
+            Case ApplicationCommand.EditCopy, ApplicationCommand.EditCopyAll
+                ' The selected files are kept (MusicBeeApplication.Commands keeps them for the
+                ' paste commands only); Copy All also passes on play counters and rating.
+                If files IsNot Nothing AndAlso ClipboardManager.IsCopyValid(currentTab.ContentLocation.Type) Then
+                    copyCountersAndRating = (commandId = ApplicationCommand.EditCopyAll)
+                    ClipboardManager.Copy(ClipboardAction.Copy, currentTab.ContentLocation.Type, files)
+                End If
+            Case ApplicationCommand.EditPaste, ApplicationCommand.EditPasteTags, ApplicationCommand.EditPasteSpecial
+                If files IsNot Nothing AndAlso ClipboardManager.IsPasteValid(currentTab.ContentLocation.Type) Then PasteTags(files)
+            Case ApplicationCommand.EditToggleMarkNoLyrics
+                If files IsNot Nothing Then ToggleMarkNoLyrics(files)
             Case Else
                 If files IsNot Nothing AndAlso grid IsNot Nothing Then grid.RefreshFiles(files, TagCode.None)
         End Select
+    End Sub
+
+    Private Shared copyCountersAndRating As Boolean
+
+    ''' <summary>
+    ''' Pastes the tags and artwork of the copied files into files, one copied file into every
+    ''' file or each copied file into the file in its place, as one undo step.
+    ''' </summary>
+    Private Shared Sub PasteTags(files As IList(Of MediaFile))
+        Dim sources As List(Of MediaFile) = ClipboardManager.SourceFiles
+        If sources.Count <> 1 AndAlso sources.Count <> files.Count Then Return
+        If GuiSettings.ConfirmationOptions.PromptPasteTags AndAlso MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Question, String.Format(Localisation.GetTranslation("Main.msg.PaCoTa", "Paste the copied tags into the {0}?"), StringHelper.GetCountPrompt(ItemType.SelectedFile, files.Count)), MessageBoxButtons.YesNo, DialogResult.No) <> DialogResult.Yes Then Return
+        Dim batchId As Integer = TagUndoManager.GetNextBatchId(Localisation.GetTranslation("Main.menu.Paste", "Paste"))
+        Dim saves As New List(Of FileSaveInformation)
+        For i As Integer = 0 To files.Count - 1
+            Dim source As MediaFile = sources(If(sources.Count = 1, 0, i))
+            Dim file As MediaFile = files(i).Clone()
+            source.CopyTagsTo(file)
+            If copyCountersAndRating Then
+                file.Rating = source.Rating
+                file.PlayCount = source.PlayCount
+                file.SkipCount = source.SkipCount
+            End If
+            saves.Add(New FileSaveInformation(file, source.GetPictures(), batchId, True))
+        Next
+        FileManager.SaveFiles(saves, True)
+        MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.None, False)
+    End Sub
+
+    ''' <summary>
+    ''' Marks files as having no lyrics (the flag the lyrics search reads), or unmarks them when
+    ''' the first one is marked; only the library's copy changes.
+    ''' </summary>
+    Private Shared Sub ToggleMarkNoLyrics(files As IList(Of MediaFile))
+        Dim mark As Boolean = Not files(0).IsLyricsSearchDisabled
+        For Each file As MediaFile In files
+            Dim saveInfo As New FileSaveInformation(file.Clone()) With {.DisableFileUpdate = True}
+            saveInfo.File.IsLyricsSearchDisabled = mark
+            FileManager.SaveFile(saveInfo, True)
+        Next
+        MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.HasLyrics, False)
     End Sub
 #End Region
 

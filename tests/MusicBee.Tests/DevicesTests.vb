@@ -77,6 +77,64 @@ Public Class DevicesTests
         Assert.Equal(1, setup.Key.SyncProgressFileTotal)
     End Sub
 
+    ''' <summary>
+    ''' Podcast subscriptions exported as OPML (SubscriptionFileHelper.ExportOpml) import back as
+    ''' feeds; a feed address ending in "?format=pcast" loses that ending.
+    ''' </summary>
+    <Fact>
+    Public Sub SubscriptionsSavedAsOpmlReadBackAsFeeds()
+        Dim opmlFile As String = Path.Combine(NewFolder("opml"), "podcasts.xml")
+        Dim feed As New Subscription With {.Name = "News & Views", .Url = New Url("http://feeds.example/news?format=pcast")}
+
+        OpmlOutline.SaveOpml(New List(Of Subscription) From {feed}, New Url(opmlFile))
+        Dim outline As OpmlOutline = Nothing
+
+        Assert.True(OpmlOutline.ParseOpml(IO.File.ReadAllText(opmlFile), True, outline))
+        Assert.Equal("News & Views", outline.Feeds.Single().Key)
+        Assert.Equal("http://feeds.example/news", outline.Feeds.Single().Value.Location)
+    End Sub
+
+    ''' <summary>
+    ''' A folder device (Preferences > Devices > Add Virtual Device) is offered in Send To by its
+    ''' folder's name.
+    ''' </summary>
+    <Fact>
+    Public Sub AFolderDeviceIsLabelledByItsFoldersName()
+        Dim device As New VirtualStorage(New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(NewFolder("Walkman"))))
+        Assert.Equal("Virtual Device (Walkman)", device.NamedDeviceLabel(True))
+    End Sub
+
+    ''' <summary>
+    ''' A folder device set in the settings is found by the refresh the main window runs at start;
+    ''' a playlist of two songs synchronised to it puts the songs and the playlist there, and a
+    ''' safe removal takes the device off the list.
+    ''' </summary>
+    <Fact>
+    Public Sub AFolderDeviceFromTheSettingsIsFoundSynchronisedAndSafelyRemoved()
+        Dim deviceFolder As New FolderLocation(NewFolder("folderdevice"))
+        Dim playlist As PlaylistInfo = NewDeviceAndPlaylist(Nothing).Value
+        ' The program has a library open, with its playlists folder, and its data folder (where a
+        ' device's file cache is kept).
+        Dim playlistsFolder As FolderLocation = Library.Playlists.RootFolderPath
+        Dim dataFolder As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Library.Playlists.RootFolderPath = New FolderLocation(NewFolder("Playlists"))
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(NewFolder("AppData"))
+        Settings.StorageSettings.VirtualDeviceFolders.Add(deviceFolder)
+        Try
+            StorageManager.Refresh(True)
+            Dim device As Storage = StorageManager.ActiveDevices.Find(Function(d) d.RootFolderPath = deviceFolder)
+            Assert.True(device.Synchronise(playlist, Nothing))
+            Assert.Equal(3, Directory.GetFiles(CStr(deviceFolder)).Length)
+            Assert.True(device.Eject())
+            Assert.DoesNotContain(device, StorageManager.ActiveDevices)
+        Finally
+            Settings.StorageSettings.VirtualDeviceFolders.Remove(deviceFolder)
+            StorageManager.Refresh(False)
+            Library.Playlists.RootFolderPath = playlistsFolder
+            Settings.EnvironmentSettings.ApplicationDataPath = dataFolder
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>

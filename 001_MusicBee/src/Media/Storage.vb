@@ -154,7 +154,7 @@ Namespace Media
     ''' </summary>
     Public ReadOnly Property NamedDeviceLabel(Optional ByVal includePath As Boolean = False) As String
       Get
-        If Not includePath OrElse NamedDevicePath.IsEmpty OrElse NamedDevicePath.Location = DeviceName Then Return DeviceName
+        If Not includePath OrElse NamedDevicePath.IsEmpty OrElse NamedDevicePath = New FolderLocation(DeviceName) Then Return DeviceName
         Return DeviceName & " (" & NamedDevicePath.Location & ")"
       End Get
     End Property
@@ -637,7 +637,7 @@ Namespace Media
             End If
           Next
           ' Save writes the file, or hands it to the storage where the device keeps its own playlists.
-          CreatePlaylist(SyncToPlaylistFolderPath, entry.Key.Name).Save(onDevice)
+          CreatePlaylist(If(SyncToPlaylistFolderPath.IsEmpty, RootFolderPath, SyncToPlaylistFolderPath), entry.Key.Name).Save(onDevice)
           OnPlaylistSynchroniseCompleted(callerParameters, entry.Key.Url, entry.Key)
         Catch ex As Exception
           synchronisationError = ex
