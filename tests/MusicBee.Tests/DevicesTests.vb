@@ -348,7 +348,7 @@ Public Class WebServicesTests
     ''' <summary>Subscribing to a feed downloads its episode through the download queue: the podcasts list holds the downloaded episode once.</summary>
     <Fact>
     Public Sub ASubscribedFeedsEpisodeIsDownloadedAndListedOnce()
-        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath, devices As List(Of Storage) = Settings.StorageSettings.DeviceConfiguration
         Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(standIn.StateFolder)
         Settings.StorageSettings.DeviceConfiguration = New List(Of Storage)
         Try
@@ -358,16 +358,17 @@ Public Class WebServicesTests
             Assert.True(WaitFor(Function() FileManager.GetLibraryFiles(MediaCategory.Podcast, False).Any(Function(f) f.Url.Scheme = UrlScheme.File)), "the episode was not downloaded")
             Threading.Thread.Sleep(200)
             Dim episode As MediaFile = Assert.Single(FileManager.GetLibraryFiles(MediaCategory.Podcast, False))
-            Assert.True(IO.File.Exists(CStr(episode.Url)))
+            Assert.True(IO.File.Exists(Win32.NativeIO.ToSystemPath(CStr(episode.Url))))
         Finally
             Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+            Settings.StorageSettings.DeviceConfiguration = devices
         End Try
     End Sub
 
     ''' <summary>A download still pending when the player closed (its entry in Downloads.dat, as the queue saves it) goes on when the queue starts again, and reaches its target.</summary>
     <Fact>
     Public Sub ADownloadPendingAtCloseCompletesAtTheNextStart()
-        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath, devices As List(Of Storage) = Settings.StorageSettings.DeviceConfiguration
         Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(standIn.StateFolder)
         Settings.StorageSettings.DeviceConfiguration = New List(Of Storage)
         Dim target As String = Path.Combine(standIn.StateFolder, "downloaded", "morning-tones.wav")
@@ -378,6 +379,7 @@ Public Class WebServicesTests
             Assert.True(WaitFor(Function() IO.File.Exists(target)), "the download did not complete")
         Finally
             Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+            Settings.StorageSettings.DeviceConfiguration = devices
         End Try
     End Sub
 
