@@ -84,7 +84,7 @@ Partial Friend Class MusicBeeApplication
                     End If
                 End If
 
-                PluginManager.Notify(PluginNotifyType.ShutdownStarted)
+                PluginManager.Notify(Nothing, PluginNotifyType.ShutdownStarted, False)
                 State = ApplicationState.Shutdown
                 ActiveWindow.Visible = False
 

@@ -479,6 +479,7 @@ Partial Friend Class MusicBeeApplication
         End If
         ' The spectrum timer is suspended while a compact or mini player is showing.
         Player.SuspendFftTimer(show)
+        PluginManager.Notify(PluginNotifyType.ApplicationWindowChanged)
     End Sub
 
     Public Shared Sub RestartCompactPlayer()
@@ -523,6 +524,7 @@ Partial Friend Class MusicBeeApplication
             RestoreMainWindow()
         End If
         Player.SuspendFftTimer(show)
+        PluginManager.Notify(PluginNotifyType.ApplicationWindowChanged)
     End Sub
 
     Private Shared Sub miniPlayer_Restart()

@@ -714,6 +714,9 @@ Partial Friend Class Plugin
                     AddHandler MusicBee.Media.PlayManager.PlaylistChanged, AddressOf MediaPlayManager_PlaylistChanged
                     AddHandler MusicBee.Media.PlayManager.PlaylistQueueChanged, AddressOf MediaPlayManager_PlaylistQueueChanged
                     AddHandler MusicBee.Media.PlayManager.PlaylistStopped, AddressOf MediaPlayManager_PlaylistStopped
+                    AddHandler MusicBee.Media.PlayManager.RepeatModeChanged, AddressOf MediaPlayManager_RepeatModeChanged
+                    AddHandler MusicBee.Media.PlayManager.ShuffleEnabledChanged, AddressOf MediaPlayManager_ShuffleEnabledChanged
+                    AddHandler MusicBee.Media.PlayManager.ScrobbleStatusChanged, AddressOf MediaPlayManager_ScrobbleStatusChanged
                 End If
                 ' This is only ever True for managed plugins, because only the managed branch
                 ' reads bit 8.

@@ -96,6 +96,7 @@ Partial Friend Class Plugin
                     End If
                 Next
         End Select
+        OnNotify(PluginNotifyType.MusicBeeStarted, Nothing)
     End Sub
     Public Sub Unload()
         Try
@@ -118,6 +119,9 @@ Partial Friend Class Plugin
                 RemoveHandler PlayManager.PlaylistChanged, AddressOf MediaPlayManager_PlaylistChanged
                 RemoveHandler PlayManager.PlaylistQueueChanged, AddressOf MediaPlayManager_PlaylistQueueChanged
                 RemoveHandler PlayManager.PlaylistStopped, AddressOf MediaPlayManager_PlaylistStopped
+                RemoveHandler PlayManager.RepeatModeChanged, AddressOf MediaPlayManager_RepeatModeChanged
+                RemoveHandler PlayManager.ShuffleEnabledChanged, AddressOf MediaPlayManager_ShuffleEnabledChanged
+                RemoveHandler PlayManager.ScrobbleStatusChanged, AddressOf MediaPlayManager_ScrobbleStatusChanged
             End If
             If receiveDownloadNotifications Then
                 RemoveHandler DownloadManager.DownloadStatusChanged, AddressOf DownloadManager_DownloadStatusChanged
@@ -269,6 +273,9 @@ Partial Friend Class Plugin
         End If
         Return Nothing
     End Function
+    Public Sub ShowView(viewName As String, state As Integer)
+        If managedSetViewProc IsNot Nothing Then managedSetViewProc.Invoke(managedPlugin, New Object() {viewName, state})
+    End Sub
     Public Sub ClosePanel()
         If managedClosePanelProc IsNot Nothing Then
             ' Exceptions from the plugin's panel close are swallowed.

@@ -407,6 +407,18 @@ Partial Friend Class Plugin
 		OnNotify(PluginNotifyType.NowPlayingListEnded, Nothing)
 	End Sub
 
+	Private Sub MediaPlayManager_RepeatModeChanged()
+		OnNotify(PluginNotifyType.PlayerRepeatChanged, Nothing)
+	End Sub
+
+	Private Sub MediaPlayManager_ShuffleEnabledChanged()
+		OnNotify(PluginNotifyType.PlayerShuffleChanged, Nothing)
+	End Sub
+
+	Private Sub MediaPlayManager_ScrobbleStatusChanged()
+		OnNotify(PluginNotifyType.PlayerScrobbleChanged, Nothing)
+	End Sub
+
 	Private Sub DownloadManager_DownloadStatusChanged(ByVal job As DownloadJob)
 		' Only downloads this plugin requested are reported. Removing the URL makes each one
 		' report once.
@@ -585,6 +597,7 @@ Partial Friend Class Plugin
 	End Sub
 
 	Private Sub MB_Trace(ByVal p1 As String)
+		ErrorHandler.LogMessage(p1)
 	End Sub
 
 	Private Function MB_GetWindowHandle() As IntPtr

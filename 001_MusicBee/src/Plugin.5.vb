@@ -7,6 +7,7 @@ Imports MusicBee.Media
 Partial Friend Class Plugin
 
 #Region "Fields"
+    Private Shared windowSizeBeforePlugin As Size
 #End Region ' Fields
 
 #Region "MB_ Callbacks - ShowVisualiser, GetPluginViewInformation, ShowPluginView, DownloadFile"
@@ -267,7 +268,7 @@ Partial Friend Class Plugin
     End Function
 
     Private Function MB_AddPanel(pluginPanel As Control, dock As PluginPanelDock) As Control
-        ' A panel for the application window covers the main window's view area (the bounds
+        ' A panel for the application window covers the main window's client area (the bounds
         ' MB_GetPanelBounds gives) until it leaves the window again.
         If dock = PluginPanelDock.ApplicationWindow Then
             MusicBeeApplication.Invoke(Sub() PluginManager.ShowApplicationPanel(Me, pluginPanel))
@@ -344,7 +345,7 @@ Partial Friend Class Plugin
     End Function
 
     ''' <summary>
-    ''' Command numbers 1 to 5 are handled; any other number returns True with no action.
+    ''' Command numbers 1 to 5 are handled; any other number returns False with no action.
     ''' Command 5 returns the result of saving settings on the UI thread. Exceptions are logged
     ''' and give False.
     ''' </summary>
@@ -367,6 +368,8 @@ Partial Friend Class Plugin
                     Dim res As Boolean = False
                     MusicBeeApplication.Invoke(Sub() res = MusicBeeMain.SaveSettings())
                     Return res
+                Case Else
+                    Return False
             End Select
             Return True
         Catch ex As Exception
@@ -392,7 +395,18 @@ Partial Friend Class Plugin
     End Function
 
     Private Function MB_SetWindowSize(ByVal width As Integer, ByVal height As Integer) As Boolean
-
+        ' (0, 0) gives the main window back the size it had before a plugin first set one.
+        MusicBeeApplication.Invoke(Sub()
+                                       Dim window As Form = MusicBeeApplication.MainWindow
+                                       If width = 0 AndAlso height = 0 Then
+                                           If Not windowSizeBeforePlugin.IsEmpty Then window.Size = windowSizeBeforePlugin
+                                           windowSizeBeforePlugin = Size.Empty
+                                       Else
+                                           If windowSizeBeforePlugin.IsEmpty Then windowSizeBeforePlugin = window.Size
+                                           window.Size = New Size(width, height)
+                                       End If
+                                   End Sub)
+        Return True
     End Function
 
     Private Function Setting_GetSkin_Unmanaged() As IntPtr

@@ -449,7 +449,7 @@ Partial Friend Class Plugin
 	Private Function Player_SetPosition(position As Integer) As Boolean
 		Try
 			MusicBeeApplication.Invoke(Sub()
-				Player.SetPosition(position)
+				Player.SetPosition(position, False, False)
 			End Sub)
 			Return True
 		Catch

@@ -298,6 +298,8 @@ Partial Friend Module Win32
             End Function
 
             Public Shared Function GetPathRoot(path As String) As String
+                ' A web address has the root the web storage is registered under (StorageManager).
+                If path IsNot Nothing AndAlso path.IndexOf("://", StringComparison.Ordinal) <> -1 Then Return "http://"
                 Return FromSystemPath(IO.Path.GetPathRoot(ToSystemPath(path)))
             End Function
 
