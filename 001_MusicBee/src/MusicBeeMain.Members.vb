@@ -382,56 +382,49 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>
     ''' A plugin's node in the navigator, under the node named treePath (a new root node when none
-    ''' has that name). Selecting the node calls openHandler; removing it calls closeHandler.
+    ''' has that name); its Tag holds the handlers. Selecting the node calls openHandler; removing
+    ''' it calls closeHandler. It stays when the navigator is loaded again (LoadNavigator).
     ''' </summary>
     Public Shared Function AddPluginTreeNode(treePath As String, nodeName As String, icon As Bitmap, openHandler As EventHandler, closeHandler As EventHandler) As Controls.Tree.TreeNode
         If mainWindow Is Nothing OrElse mainWindow.navigator Is Nothing Then Return Nothing
-        Dim tree As Controls.Tree = mainWindow.navigator.Tree
-        Dim parentNode As Controls.Tree.TreeNode = Nothing
-        Dim ordinalIndex As Integer
-        If Not String.IsNullOrEmpty(treePath) AndAlso Not tree.Find(treePath, True, parentNode, ordinalIndex) Then parentNode = Nothing
-        Dim node As Controls.Tree.TreeNode
-        If parentNode Is Nothing Then
-            mainWindow.navigator.SetNodes(New List(Of Controls.TreeNodeData) From {New Controls.TreeNodeData(nodeName, Nothing, icon)})
-            tree.Find(nodeName, True, node, ordinalIndex)
-        Else
-            node = parentNode.AddNode(nodeName, Nothing, icon)
-        End If
-        If node IsNot Nothing Then pluginTreeNodeHandlers(node.Id) = {openHandler, closeHandler}
+        Dim nodeData As New Controls.TreeNodeData(nodeName, New EventHandler() {openHandler, closeHandler}, icon)
+        Dim node As Controls.Tree.TreeNode = Nothing
+        MusicBeeApplication.Invoke(Sub()
+                                       node = AddNavigatorNode(mainWindow.navigator.Tree, treePath, nodeData)
+                                       pluginTreeNodes(node) = Tuple.Create(treePath, nodeData)
+                                       mainWindow.navigator.SetScrollBarMetrics()
+                                       mainWindow.navigator.Invalidate()
+                                   End Sub)
         Return node
     End Function
 
+    Private Shared Function AddNavigatorNode(tree As Controls.Tree, treePath As String, nodeData As Controls.TreeNodeData) As Controls.Tree.TreeNode
+        Dim parentNode As Controls.Tree.TreeNode = Nothing
+        Dim ordinalIndex As Integer
+        If String.IsNullOrEmpty(treePath) OrElse Not tree.Find(treePath, True, parentNode, ordinalIndex) Then parentNode = tree.Root
+        Return parentNode.AddNode(nodeData.Text, nodeData.Tag, nodeData.Image)
+    End Function
+
     Public Shared Sub RemovePluginTreeNode(node As Controls.Tree.TreeNode)
-        If node Is Nothing Then Return
-        Dim handlers As EventHandler() = Nothing
-        If pluginTreeNodeHandlers.TryGetValue(node.Id, handlers) Then
-            pluginTreeNodeHandlers.Remove(node.Id)
-            If handlers(1) IsNot Nothing Then handlers(1).Invoke(node, EventArgs.Empty)
-        End If
+        If node Is Nothing OrElse Not pluginTreeNodes.Remove(node) Then Return
+        Dim handlers As EventHandler() = DirectCast(node.Tag, EventHandler())
+        If handlers(1) IsNot Nothing Then handlers(1).Invoke(node, EventArgs.Empty)
         If activeTreeNodeValue Is node Then activeTreeNodeValue = Nothing : ShowDefaultView()
         node.Remove()
     End Sub
 
-    ''' <summary>The main panel area a plugin's custom view may use, in window coordinates.</summary>
+    ''' <summary>The area a plugin's view for the application window covers: the window's client area.</summary>
     Public Shared ReadOnly Property CustomViewClientRectangle As Rectangle
         Get
             If mainWindow Is Nothing Then Return Rectangle.Empty
-            Return mainWindow.RectangleToClient(mainWindow.mainPanelHost.RectangleToScreen(mainWindow.mainPanelHost.ClientRectangle))
+            Return mainWindow.ClientRectangle
         End Get
     End Property
 
-    ''' <summary>Shows a plugin's view in the main panel.</summary>
-    Public Shared Sub ShowPluginView(pluginId As String, viewName As String, state As Integer)
-        For Each node In pluginTreeNodeHandlers
-            If mainWindow IsNot Nothing AndAlso mainWindow.navigator IsNot Nothing Then
-                Dim ordinalIndex As Integer
-                Dim treeNode As Controls.Tree.TreeNode = Nothing
-                If mainWindow.navigator.Tree.Find(viewName, False, treeNode, ordinalIndex) AndAlso treeNode.Id = node.Key Then
-                    activeTreeNodeValue = treeNode
-                    node.Value(0).Invoke(treeNode, EventArgs.Empty)
-                    Return
-                End If
-            End If
+    ''' <summary>Shows a plugin's view: the plugin opens it (its ShowView).</summary>
+    Public Shared Sub ShowPluginView(pluginId As Integer, viewName As String, state As Integer)
+        For Each plugin As Plugin In PluginManager.ActivePlugins
+            If plugin.Id = pluginId Then plugin.ShowView(viewName, state)
         Next
     End Sub
 

@@ -103,6 +103,11 @@ Partial Friend NotInheritable Class MusicBeeMain
             NewItem("Main.menu.TrIn", "Track Information", ApplicationCommand.GeneralShowTrackInfo))
         AddHandler viewMenu.DropDownOpening, AddressOf viewMenu_DropDownOpening
         mainMenu.Items = New ToolStripItem() {fileMenu, editMenu, viewMenu, controlsMenu, toolsMenu, helpMenu}
+        ' The names add-ons' menu paths start with: "mnuTools/Name" is an item of the Tools menu.
+        Dim menuNames As String() = {"mnuFile", "mnuEdit", "mnuView", "mnuControls", "mnuTools", "mnuHelp"}
+        For i As Integer = 0 To menuNames.Length - 1
+            mainMenu.Items(i).Name = menuNames(i)
+        Next
         mainMenu.Orientation = Orientation.Horizontal
         mainMenu.Height = Display.DpiScaledPx(24)
         mainMenu.Colors.Default = CurrentTheme.SetMenuBarElementColors(PanelConfiguration.MainForm.EffectiveMenuBarDock = MenuDock.Inline)
@@ -134,7 +139,14 @@ Partial Friend NotInheritable Class MusicBeeMain
         addToPlaylistMenuItem.Enabled = hasSelection
         sendToMenuItem.Enabled = hasSelection
         listMenuItem.Visible = currentTab.ContentLocation.Type = ContentType.Playlist OrElse currentTab.ContentLocation.Type = ContentType.NowPlaying
+        ' The items add-ons register under the menu's name follow its own entries, gathered afresh.
+        Dim pluginItems As List(Of ToolStripItem) = Nothing
+        If pluginMenuItems.TryGetValue(menu, pluginItems) Then pluginItems.ForEach(Sub(item) menu.DropDownItems.Remove(item))
+        pluginMenuItems(menu) = New List(Of ToolStripItem)(PluginManager.GetMenuItems(menu.Name & "/", DirectCast(menu, Controls.CustomToolStripMenuItem)))
+        menu.DropDownItems.AddRange(pluginMenuItems(menu).ToArray())
     End Sub
+
+    Private ReadOnly pluginMenuItems As New Dictionary(Of ToolStripMenuItem, List(Of ToolStripItem))
 
     Private ReadOnly pluginLayoutItems As New List(Of ToolStripItem)
 

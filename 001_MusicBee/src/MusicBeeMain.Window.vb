@@ -234,6 +234,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         Private ReadOnly playerHost As New PlayerControlsHost
         Private ReadOnly playerControls As MainPlayerControlsPanel
+        Private ReadOnly theatre As NowPlayingPluginRenderer
 
         Public Sub New()
             MyBase.New(True)
@@ -253,6 +254,18 @@ Partial Friend NotInheritable Class MusicBeeMain
             playerControls = New MainPlayerControlsPanel(playerHost)
             playerHost.Panel = playerControls
             Me.Controls.Add(playerHost)
+            ' With the theatre background, the theatre plug-in's panel for the chosen skin fills the
+            ' window above the player controls.
+            If PanelConfiguration.CompactPlayer.Layout.Feature = NowPlayingFeatureType.TheatreMode Then
+                Dim theatreHost As New Win32Control With {.Dock = DockStyle.Fill}
+                playerHost.Dock = DockStyle.Bottom
+                playerHost.Height = Display.DpiScaledPx(80)
+                If bounds.Height <= 0 Then ClientSize = New Size(ClientSize.Width, Display.DpiScaledPx(320))
+                Me.Controls.Add(theatreHost)
+                theatreHost.BringToFront()
+                theatre = New NowPlayingPluginRenderer(theatreHost, PanelContainer.CompactPlayer, PluginManager.TheatreModePluginId, PanelConfiguration.CompactPlayer.Layout.TheatreMode)
+                AddHandler theatreHost.SizeChanged, Sub() theatre.RefitControls()
+            End If
             ResumeLayout(False)
             UpdateConfiguration()
         End Sub
@@ -286,6 +299,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
             If WindowState = FormWindowState.Normal Then PanelConfiguration.CompactPlayer.Bounds = Bounds
+            If theatre IsNot Nothing Then theatre.Dispose()
             playerControls.Dispose()
             MyBase.OnFormClosed(e)
         End Sub
@@ -350,7 +364,8 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private Shared statusActivityTextValue As String = ""
     Private Shared visualiserStateValue As VisualiserMode = VisualiserMode.Off
     Private Shared activeTreeNodeValue As Controls.Tree.TreeNode
-    Private Shared ReadOnly pluginTreeNodeHandlers As New Dictionary(Of Integer, EventHandler())
+    ''' <summary>The plugins' navigator nodes (the handles the plugins hold), with their tree path and data.</summary>
+    Private Shared ReadOnly pluginTreeNodes As New Dictionary(Of Controls.Tree.TreeNode, Tuple(Of String, Controls.TreeNodeData))
     Private Shared lyricsEnlargedFont As Boolean
     Private Shared lockedDown As Boolean
 #End Region
@@ -618,13 +633,18 @@ Partial Friend NotInheritable Class MusicBeeMain
         addFolder(Library.Playlists.GetRootFolder(), playlistsNode)
         nodes.Add(playlistsNode)
         navigator.SetNodes(nodes)
+        ' The plugins' nodes are added again, and the handle each plugin holds points at its node.
+        For Each pluginNode In pluginTreeNodes
+            pluginNode.Key.Id = AddNavigatorNode(navigator.Tree, pluginNode.Value.Item1, pluginNode.Value.Item2).Id
+        Next
     End Sub
 
     Private Sub navigator_AfterSelect(sender As Object, e As Controls.TreeNodeEventArgs)
         If e.Node Is Nothing Then Return
-        If pluginTreeNodeHandlers.ContainsKey(e.Node.Id) Then
-            activeTreeNodeValue = e.Node
-            pluginTreeNodeHandlers(e.Node.Id)(0).Invoke(e.Node, EventArgs.Empty)
+        Dim pluginNode As Controls.Tree.TreeNode = pluginTreeNodes.Keys.FirstOrDefault(Function(node) node.Id = e.Node.Id)
+        If pluginNode IsNot Nothing Then
+            activeTreeNodeValue = pluginNode
+            DirectCast(pluginNode.Tag, EventHandler())(0).Invoke(pluginNode, EventArgs.Empty)
             Return
         End If
         If TypeOf e.Node.Tag Is ContentLocation Then
@@ -1064,6 +1084,23 @@ Partial Friend NotInheritable Class MusicBeeMain
         If showPanel AndAlso tab Is currentTab AndAlso mainWindow.searchBox.TextLength > 0 AndAlso TypeOf tab.MainPanel Is MediaListView Then DirectCast(tab.MainPanel, MediaListView).ApplyTextSearchFilter(mainWindow.searchBox.Text.Trim())
         If focusPanel Then tab.MainPanel.Focus()
         SetStatusSummaryText(StringHelper.GetCountPrompt(ItemType.File, tab.SourceFiles.Length))
+        If tab Is currentTab Then ShowNowPlayingTheatre(tab)
+    End Sub
+
+    Private Shared nowPlayingTheatre As NowPlayingPluginRenderer
+    Private Shared nowPlayingTheatreHost As Control
+
+    ''' <summary>
+    ''' The Now Playing view with the theatre background (NowPlayingFeatureType.TheatreMode): the
+    ''' theatre plug-in's panel for the chosen skin covers the view, as long as it is shown.
+    ''' </summary>
+    Private Shared Sub ShowNowPlayingTheatre(tab As MainContentTab)
+        Dim show As Boolean = tab.ContentLocation.Type = ContentType.NowPlaying AndAlso PanelConfiguration.NowPlayingPanel.Layout.Feature = NowPlayingFeatureType.TheatreMode
+        If nowPlayingTheatre IsNot Nothing AndAlso (Not show OrElse nowPlayingTheatreHost IsNot tab.MainPanel) Then nowPlayingTheatre.Dispose() : nowPlayingTheatre = Nothing
+        If Not show OrElse nowPlayingTheatre IsNot Nothing Then Return
+        nowPlayingTheatreHost = tab.MainPanel
+        nowPlayingTheatre = New NowPlayingPluginRenderer(DirectCast(tab.MainPanel, Win32Control), PanelContainer.NowPlayingPanel, PluginManager.TheatreModePluginId, PanelConfiguration.NowPlayingPanel.Layout.TheatreMode)
+        AddHandler tab.MainPanel.SizeChanged, Sub() If nowPlayingTheatre IsNot Nothing Then nowPlayingTheatre.RefitControls()
     End Sub
 
     ''' <summary>The artwork panel's settings for a tab: its location and view, and the artwork layout.</summary>

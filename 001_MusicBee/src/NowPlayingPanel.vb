@@ -20,7 +20,7 @@ Class NowPlayingPluginRenderer
         activePluginId = pluginId
         ' This id selects the theatre-mode path: the theatre plugin creates a panel itself instead
         ' of attaching a docked panel.
-        If activePluginId = -224432526 Then
+        If activePluginId = PluginManager.TheatreModePluginId Then
             Me.theatreSkin = theatreSkin
             theatreModePlugin = PluginManager.GetPlugin("mb_TheaterModePlugin.dll")
             LoadTheatreModePanel()
@@ -112,7 +112,7 @@ Class NowPlayingPluginRenderer
     Private Sub PluginManager_PluginStartupCompleted(pluginPanelInfo As PluginPanelInfo)
         ' The theatre plugin reference is refreshed on every startup of this id. The panel is
         ' rebuilt only when theatre mode is the active choice.
-        If pluginPanelInfo.Plugin.Id = -224432526 Then
+        If pluginPanelInfo.Plugin.Id = PluginManager.TheatreModePluginId Then
             theatreModePlugin = pluginPanelInfo.Plugin
             If theatreModePlugin.Id = activePluginId Then
                 MusicBeeApplication.Invoke(AddressOf LoadTheatreModePanel)

@@ -320,7 +320,7 @@ Friend Class PluginManager
     End Sub
 
     ''' <summary>
-    ''' Places an add-on's panel over the main window's view area (MusicBeeMain.CustomViewClientRectangle),
+    ''' Places an add-on's panel over the main window's client area (MusicBeeMain.CustomViewClientRectangle),
     ''' in front of the window's own panels, and keeps it as PluginApplicationPanel, its Tag naming the
     ''' add-on, until the panel leaves the window (the add-on closes it, MB_RemovePanel, or Close
     ''' with StopNoUnload).
@@ -571,7 +571,8 @@ Friend Class PluginManager
             Return GetProviderHosts(PluginType.ArtworkRetrieval, PluginType.TagOrArtworkRetrieval)
         End Get
     End Property
-    Public Const TheatreModePluginId As Integer = -224432526
+    ''' <summary>The id of the theatre plug-in, computed from its file name as Plugin.Id is.</summary>
+    Public Shared ReadOnly TheatreModePluginId As Integer = -Math.Abs(StringComparer.OrdinalIgnoreCase.GetHashCode("mb_TheaterModePlugin.dll"))
     Private Shared Function GetArtworkFromPlugin(ByVal artistName As String, ByVal albumName As String, ByVal provider As String) As Url
         If Not String.IsNullOrEmpty(provider) Then
             For i As Integer = 0 To ActivePlugins.Length - 1
