@@ -480,11 +480,13 @@ Partial Class SystemConfigurationPanel16
 			pluginInfo.Enabled = False
 			pluginSurface.Controls(5).Enabled = False
 		Else
-			' Enable returns a new Plugin for the same file, so the Tag is replaced for later
-			' clicks. If it returns Nothing, the entry keeps its disabled look.
+			' Enable returns a new Plugin for the same file, so the Tags of the entry's buttons are
+			' replaced for later clicks. If it returns Nothing, the entry keeps its disabled look.
 			selectedPlugin = PluginManager.Enable(selectedPlugin.Url)
 			If selectedPlugin IsNot Nothing Then
 				pluginToggleEnable.Tag = selectedPlugin
+				pluginSurface.Controls(4).Tag = selectedPlugin
+				If TypeOf pluginSurface.Controls(5) Is Controls.Button Then pluginSurface.Controls(5).Tag = selectedPlugin
 				pluginToggleEnable.Text = Localisation.GetTranslation("Sys.btn.Disable", "Disable")
 				pluginHeader.Font = Fonts.Bold
 				pluginHeader.Text = "  " & If(Localisation.AllowLowerCase, selectedPlugin.Name.ToLower, selectedPlugin.Name) & " "

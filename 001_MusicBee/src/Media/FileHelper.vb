@@ -252,19 +252,31 @@ Namespace Media
     End Sub
 
     ''' <summary>
-    ''' Copies files into a folder of the customisation folder (for example a plug-in into
-    ''' Plugins) and returns the copied file with the first extension asked for.
+    ''' Copies files into a folder of the customisation folder that is read at start (for example a
+    ''' plug-in into Plugins; a .zip is unpacked there) and returns the copied file with the first
+    ''' extension asked for (in a .zip, the first "mb_" file).
     ''' </summary>
     Public Shared Function CopyFilesToCustomisationFolder(ByVal folderName As String, ByVal sourceUrl As Url, ByVal extensions As String()) As Url
-      Dim targetFolder As String = Path.Combine(CStr(EnvironmentSettings.ApplicationDataPath), folderName)
-      IO.Directory.CreateDirectory(targetFolder)
+      Dim targetFolder As FolderLocation = EnvironmentSettings.GetCustomisationFolders(folderName).Last()
+      Win32.NativeIO.Directory.Create(targetFolder, False)
       Dim result As Url = Url.Empty
+      If String.Compare(sourceUrl.FilenameExtension, ".zip", StringComparison.OrdinalIgnoreCase) = 0 Then
+        Using archive As IO.Compression.ZipArchive = IO.Compression.ZipFile.OpenRead(Win32.NativeIO.ToSystemPath(sourceUrl.Location))
+          For Each entry As IO.Compression.ZipArchiveEntry In archive.Entries.Where(Function(e) e.Name.Length > 0)
+            Dim target As Url = FileLocation.BuildUrl(targetFolder, entry.FullName.Replace("/"c, "\"c))
+            Win32.NativeIO.Directory.Create(target.FolderPath, False)
+            IO.Compression.ZipFileExtensions.ExtractToFile(entry, Win32.NativeIO.ToSystemPath(target.Location), True)
+            If result.IsEmpty AndAlso entry.Name.StartsWith("mb_", StringComparison.OrdinalIgnoreCase) AndAlso Array.IndexOf(extensions, target.FilenameExtension.ToLowerInvariant()) <> -1 Then result = target
+          Next
+        End Using
+        Return result
+      End If
       Dim sourceFolder As String = Path.GetDirectoryName(sourceUrl.Location)
       Dim baseName As String = Path.GetFileNameWithoutExtension(sourceUrl.Location)
       For Each sourceFile As String In IO.Directory.GetFiles(sourceFolder, baseName & ".*")
-        Dim target As String = Path.Combine(targetFolder, Path.GetFileName(sourceFile))
-        IO.File.Copy(sourceFile, target, True)
-        If result.IsEmpty AndAlso Array.IndexOf(extensions, Path.GetExtension(sourceFile).ToLowerInvariant()) <> -1 Then result = New Url(target)
+        Dim target As Url = FileLocation.BuildUrl(targetFolder, Path.GetFileName(sourceFile))
+        Win32.NativeIO.File.Copy(New Url(sourceFile), target, True, False)
+        If result.IsEmpty AndAlso Array.IndexOf(extensions, Path.GetExtension(sourceFile).ToLowerInvariant()) <> -1 Then result = target
       Next
       Return result
     End Function
