@@ -13,6 +13,7 @@
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <time.h>
 #include <unistd.h>
 #include <wchar.h>
 
@@ -115,6 +116,26 @@ int SetScrollPos(HANDLE hWnd, int bar, int pos, BOOL redraw)
 BOOL ShowScrollBar(HANDLE hWnd, int bar, BOOL show) { return 1; }
 HANDLE GetActiveWindow(void) { return NULL; }
 HANDLE FindWindowEx(HANDLE parent, HANDLE after, const WCHAR *className, const WCHAR *title) { return NULL; }
+
+/* ---- user32: the time of the last input (GetLastInputInfo), on the clock of GetTickCount ----
+   It is the X server's idle time (its MIT-SCREEN-SAVER extension, through libXss where that is
+   installed); without it no input is seen here, and the last input is when the player started. */
+typedef struct { uint32_t cbSize, dwTime; } LASTINPUTINFO;
+typedef struct { unsigned long window; int state, kind; unsigned long tilOrSince, idle, eventMask; } XScreenSaverInfo;
+static uint32_t TickCount(void) { struct timespec t; clock_gettime(CLOCK_MONOTONIC, &t); return (uint32_t)(t.tv_sec * 1000 + t.tv_nsec / 1000000); }
+static uint32_t startTick;
+__attribute__((constructor)) static void RememberStartTick(void) { startTick = TickCount(); }
+BOOL GetLastInputInfo(LASTINPUTINFO *info)
+{
+    static void *display, *x11, *xss;
+    static XScreenSaverInfo saver;
+    if (!x11 && (x11 = dlopen("libX11.so.6", RTLD_NOW)) && (xss = dlopen("libXss.so.1", RTLD_NOW)))
+        display = ((void *(*)(const char *))dlsym(x11, "XOpenDisplay"))(NULL);
+    info->dwTime = startTick;
+    if (display && ((int (*)(void *, unsigned long, XScreenSaverInfo *))dlsym(xss, "XScreenSaverQueryInfo"))(display, ((unsigned long (*)(void *))dlsym(x11, "XDefaultRootWindow"))(display), &saver))
+        info->dwTime = TickCount() - (uint32_t)saver.idle;
+    return 1;
+}
 
 /* ---- gdi32: clip regions have no effect here ---- */
 static int regionCounter;
