@@ -12,7 +12,7 @@ Imports Xunit
 Public Class PlayerTests
 
     ''' <summary>Writes a 16-bit stereo PCM WAV file of a 440 Hz tone.</summary>
-    Private Shared Function WriteWav(ByVal name As String, ByVal milliSeconds As Integer) As String
+    Friend Shared Function WriteWav(ByVal name As String, ByVal milliSeconds As Integer) As String
         Const rate As Integer = 8000
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "PlayerTests_" & name & ".wav")
         Dim frames As Integer = rate * milliSeconds \ 1000
@@ -39,7 +39,7 @@ Public Class PlayerTests
     End Function
 
     ''' <summary>Settings as on a first start (application data in the temp folder), playing through the default output.</summary>
-    Private Shared Sub StartPlayer()
+    Friend Shared Sub StartPlayer()
         If Player.IsInitialised Then Return
         Dim applicationData As FolderLocation = EnvironmentSettings.ApplicationDataPath
         EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())

@@ -1,4 +1,6 @@
+Imports System.Reflection
 Imports System.Threading
+Imports MusicBee.Media
 Imports Xunit
 
 ' The plug-in host: New Plugin(dllPath) loads the plug-in of 002_ObvaTo (built by the solution as
@@ -12,7 +14,7 @@ End Class
 
 <Collection("Plug-in host")>
 Public Class PluginTests
-    Private Shared ReadOnly pluginPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mb_TheaterModePlugin.dll")
+    Friend Shared ReadOnly pluginPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mb_TheaterModePlugin.dll")
 
     <Fact>
     Public Sub LoadsThePluginAndReadsWhatItAnswers()
@@ -77,4 +79,257 @@ Public Class PluginTests
             Next
         End Try
     End Sub
+
+    ' ---- The calls a plug-in makes, through the structure the host handed it ----
+
+    <Fact>
+    Public Sub SetPositionSeeksInThePlayingFile()
+        Dim file As MediaFile = Player.GetFileInformation(PlayerTests.WriteWav("pluginseek", 3000))
+        PlayerTests.StartPlayer()
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Dim guiThreadId As Integer = MusicBee.MusicBeeApplication.GuiThreadId
+        MusicBee.MusicBeeApplication.GuiThreadId = Thread.CurrentThread.ManagedThreadId
+        Try
+            PlayManager.PlayFiles(New MediaFile() {file}, New MusicBee.ContentLocation(MusicBee.ContentType.Music))
+            Thread.Sleep(500)
+            Assert.True(Api(plugin).Player_SetPosition(2000))
+            Thread.Sleep(300)
+            Assert.InRange(Player.Position.MilliSeconds, 2000, 2700)
+            Assert.Equal(PlayState.Playing, Player.PlayState)
+        Finally
+            PlayManager.Stop(0)
+            MusicBee.MusicBeeApplication.GuiThreadId = guiThreadId
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShuffleRepeatAndScrobbleChangesAreQueuedForThePlugin()
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Dim shuffle As Boolean = PlayManager.ShuffleEnabled
+        Dim repeat As RepeatMode = PlayManager.RepeatMode
+        Try
+            ' Enabled but not started, the plug-in keeps what it is notified of in its queue.
+            plugin.Enabled = True
+            PlayManager.ShuffleEnabled = Not shuffle
+            PlayManager.RepeatMode = If(repeat = RepeatMode.All, RepeatMode.None, RepeatMode.All)
+            PlayManager.Scrobbling.ToggleScrobbleStatus(False)
+            Dim queue As IList = DirectCast(GetType(MusicBee.Plugin).GetField("notificationQueue", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(plugin), IList)
+            Dim types As List(Of MusicBee.PluginNotifyType) = queue.Cast(Of Object)().Select(Function(n) CType(n.GetType().GetField("Type").GetValue(n), MusicBee.PluginNotifyType)).ToList()
+            Assert.Contains(MusicBee.PluginNotifyType.PlayerShuffleChanged, types)
+            Assert.Contains(MusicBee.PluginNotifyType.PlayerRepeatChanged, types)
+            Assert.Contains(MusicBee.PluginNotifyType.PlayerScrobbleChanged, types)
+        Finally
+            PlayManager.ShuffleEnabled = shuffle
+            PlayManager.RepeatMode = repeat
+            PlayManager.Scrobbling.ToggleScrobbleStatus(False)
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TraceIsWrittenToTheErrorLog()
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Dim errorLog As MusicBee.Url = MusicBee.ErrorHandler.ErrorLogUrl
+        MusicBee.ErrorHandler.ErrorLogUrl = New MusicBee.Url(IO.Path.GetTempFileName())
+        Try
+            Api(plugin).MB_Trace("theatre view opened")
+            Assert.Contains("theatre view opened", IO.File.ReadAllText(MusicBee.ErrorHandler.ErrorLogUrl.Location))
+        Finally
+            IO.File.Delete(MusicBee.ErrorHandler.ErrorLogUrl.Location)
+            MusicBee.ErrorHandler.ErrorLogUrl = errorLog
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DownloadOfAWebFileIsQueuedAndAnUnknownCommandRefused()
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Dim applicationData As MusicBee.FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        Dim dataFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "mbdownload" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dataFolder)
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New MusicBee.FolderLocation(dataFolder)
+        Const fileUrl As String = "http://localhost:9/plugin.mp3"
+        Try
+            ' Target 3: into the folder given.
+            Assert.True(Api(plugin).MB_DownloadFile(fileUrl, 3, dataFolder, False))
+            Assert.NotEqual(DownloadState.Unknown, DownloadManager.GetJobStatus(New MusicBee.Url(fileUrl)))
+            Assert.False(Api(plugin).MB_InvokeCommand(99, Nothing))
+        Finally
+            Api(plugin).MB_DownloadFile(fileUrl, 3, dataFolder, True)
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+            IO.Directory.Delete(dataFolder, True)
+            plugin.Unload()
+        End Try
+    End Sub
+
+    ''' <summary>The structure of calls the host handed the plug-in in Initialise.</summary>
+    Friend Shared Function Api(plugin As MusicBee.Plugin) As MusicBee.Plugin.ManagedApiInterface
+        Return DirectCast(GetType(MusicBee.Plugin).GetField("managedInterface", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(plugin), MusicBee.Plugin.ManagedApiInterface)
+    End Function
+End Class
+
+''' <summary>
+''' The main window as the start makes it with the shipped settings (not shown, its handle on the
+''' tests' thread), made once for the tests that place what plug-ins add in it: the skin's player
+''' background is fitted to the player only once in a process.
+''' </summary>
+Public Class MainWindowFixture
+    Implements IDisposable
+
+    Friend ReadOnly Window As MusicBee.MusicBeeMain
+
+    Public Sub New()
+        GetType(MusicBee.Settings.UserConfiguration).GetMethod("LoadSettingsFile", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {New MusicBee.Url(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AppData", "MusicBee3Settings.ini")), Nothing})
+        MusicBee.Fonts.Initialise()
+        MusicBee.Display.InitialiseMetrics()
+        Window = New MusicBee.MusicBeeMain()
+        Dim handle As IntPtr = Window.Handle
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Window.Dispose()
+        MusicBee.MusicBeeApplication.MainWindow = Nothing
+        GetType(MusicBee.MusicBeeMain).GetField("mainWindow", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+    End Sub
+End Class
+
+<Collection("Plug-in host")>
+Public Class PluginWindowTests
+    Implements IClassFixture(Of MainWindowFixture)
+
+    Private ReadOnly window As MusicBee.MusicBeeMain
+
+    Public Sub New(fixture As MainWindowFixture)
+        window = fixture.Window
+    End Sub
+
+    <Fact>
+    Public Sub SetWindowSizeSizesTheMainWindowAndZeroZeroRestoresIt()
+        Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
+        Try
+            Dim size As Size = window.Size
+            Assert.True(PluginTests.Api(plugin).MB_SetWindowSize(700, 500))
+            Assert.Equal(New Size(700, 500), window.Size)
+            PluginTests.Api(plugin).MB_SetWindowSize(0, 0)
+            Assert.Equal(size, window.Size)
+        Finally
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShowPluginViewOpensTheTheatreViewOverTheWholeWindow()
+        Dim plugin As MusicBee.Plugin = StartPlugin()
+        Dim activePlugins As MusicBee.Plugin() = MusicBee.PluginManager.ActivePlugins
+        MusicBee.PluginManager.ActivePlugins = {plugin}
+        Try
+            Assert.True(PluginTests.Api(plugin).MB_ShowPluginView("mb_TheaterModePlugin.dll", Nothing, 0))
+            Assert.NotNull(MusicBee.PluginManager.PluginApplicationPanel)
+            Assert.Equal(window.ClientRectangle, MusicBee.PluginManager.PluginApplicationPanel.Bounds)
+            ' -1 closes it again.
+            PluginTests.Api(plugin).MB_ShowPluginView("mb_TheaterModePlugin.dll", Nothing, -1)
+            Assert.Null(MusicBee.PluginManager.PluginApplicationPanel)
+        Finally
+            MusicBee.PluginManager.ActivePlugins = activePlugins
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TreeNodeStaysWhenTheNavigatorIsLoadedAgain()
+        Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
+        Dim opened As Integer
+        MusicBee.MusicBeeApplication.DisplayReady.Set()
+        Try
+            Assert.True(PluginTests.Api(plugin).MB_AddTreeNode(Nothing, "Plug-in View", New Bitmap(16, 16), Sub() opened += 1, Nothing))
+            ' A new playlist loads the navigator again.
+            MusicBee.MusicBeeMain.UpdateNavigatorPlaylists()
+            Dim navigator As MusicBee.Controls.TreePanel = DirectCast(WindowField("navigator"), MusicBee.Controls.TreePanel)
+            Assert.True(navigator.Find("Plug-in View", True))
+            Assert.Equal(1, opened)
+            Assert.True(navigator.Find("Music", True))
+            Assert.Equal(1, opened)
+        Finally
+            plugin.Close(MusicBee.PluginCloseReason.UserDisabled)
+            plugin.Unload()
+            MusicBee.MusicBeeApplication.DisplayReady.Reset()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MenuItemUnderToolsIsInTheToolsMenu()
+        Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
+        Try
+            PluginTests.Api(plugin).MB_AddMenuItem("mnuTools/Plug-in Tool", Nothing, Nothing)
+            Dim toolsMenu As ToolStripMenuItem = DirectCast(DirectCast(WindowField("mainMenu"), MusicBee.Controls.MenuStrip).Items(4), ToolStripMenuItem)
+            ' As the menu opens.
+            GetType(MusicBee.MusicBeeMain).GetMethod("mainMenu_DropDownOpening", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(window, {toolsMenu, EventArgs.Empty})
+            Assert.Contains(toolsMenu.DropDownItems.Cast(Of ToolStripItem)(), Function(item) item.Text = "Plug-in Tool")
+        Finally
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub NowPlayingViewWithTheTheatreBackgroundShowsThePluginsPanelOnceItStarts()
+        Dim layout As MusicBee.Settings.NowPlayingPanelLayout = MusicBee.Settings.PanelConfiguration.NowPlayingPanel.Layout
+        layout.Feature = MusicBee.NowPlayingFeatureType.TheatreMode
+        layout.TheatreMode = "Rdio Style"
+        MusicBee.Settings.PanelConfiguration.Navigator.ShowNowPlaying = True
+        MusicBee.MusicBeeMain.UpdateNavigatorPlaylists()
+        Dim pluginsFolder As String = IO.Path.Combine(MusicBee.Settings.EnvironmentSettings.StartupPath, "Plugins")
+        Dim activePlugins As MusicBee.Plugin() = MusicBee.PluginManager.ActivePlugins
+        Try
+            ' The view is shown at the start, before the plug-ins are loaded.
+            Assert.True(DirectCast(WindowField("navigator"), MusicBee.Controls.TreePanel).Find("Now Playing", True))
+            IO.Directory.CreateDirectory(pluginsFolder)
+            IO.File.Copy(PluginTests.pluginPath, IO.Path.Combine(pluginsFolder, "mb_TheaterModePlugin.dll"), True)
+            MusicBee.Settings.EnvironmentConfiguration.PluginState = New List(Of MusicBee.PluginState)
+            MusicBee.PluginManager.Initialise()
+            Dim deadline As Date = Date.UtcNow.AddSeconds(20)
+            While FindControl(window, "TheatrePanel") Is Nothing AndAlso Date.UtcNow < deadline
+                Application.DoEvents()
+                Thread.Sleep(20)
+            End While
+            Assert.NotNull(FindControl(window, "TheatrePanel"))
+        Finally
+            Dim theatre As FieldInfo = GetType(MusicBee.MusicBeeMain).GetField("nowPlayingTheatre", BindingFlags.NonPublic Or BindingFlags.Static)
+            DirectCast(theatre.GetValue(Nothing), MusicBee.NowPlayingPluginRenderer).Dispose()
+            theatre.SetValue(Nothing, Nothing)
+            For Each plugin As MusicBee.Plugin In MusicBee.PluginManager.ActivePlugins
+                plugin.Unload()
+            Next
+            MusicBee.PluginManager.ActivePlugins = activePlugins
+            layout.Feature = MusicBee.NowPlayingFeatureType.ArtistPicture
+            MusicBee.Settings.PanelConfiguration.Navigator.ShowNowPlaying = False
+        End Try
+    End Sub
+
+    ''' <summary>The plug-in started as the loader starts it; it makes its menu on the window's thread meanwhile.</summary>
+    Private Shared Function StartPlugin() As MusicBee.Plugin
+        Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
+        plugin.Enabled = True
+        Using started As New ManualResetEvent(False)
+            plugin.Startup(Sub(p) started.Set())
+            Dim deadline As Date = Date.UtcNow.AddSeconds(20)
+            While Not started.WaitOne(20) AndAlso Date.UtcNow < deadline
+                Application.DoEvents()
+            End While
+        End Using
+        Return plugin
+    End Function
+
+    Private Function WindowField(name As String) As Object
+        Return GetType(MusicBee.MusicBeeMain).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window)
+    End Function
+
+    Private Shared Function FindControl(parent As Control, typeName As String) As Control
+        For Each child As Control In parent.Controls
+            If child.GetType().Name = typeName Then Return child
+            Dim found As Control = FindControl(child, typeName)
+            If found IsNot Nothing Then Return found
+        Next
+        Return Nothing
+    End Function
 End Class

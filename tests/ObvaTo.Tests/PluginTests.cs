@@ -157,6 +157,26 @@ namespace ObvaTo.Tests
         }
 
         [Fact]
+        public void IdleTimeOver_TheIdleTimerStartsTheScreenSaver()
+        {
+            using (FakeHost host = new FakeHost())
+            {
+                host.Initialise();
+                host.Plugin.ReceiveNotification(null, Plugin.NotificationType.PluginStartup);
+                FakeHost.SetStatic("idleTimeMs", 1);
+
+                typeof(Plugin).GetMethod("idleTimer_Tick", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).Invoke(null, new object[] { null });
+                // it opens the windows on the main window's thread
+                Application.DoEvents();
+
+                Assert.True((bool)FakeHost.GetStatic("isScreenSaverActive"));
+                Assert.True((bool)FakeHost.GetStatic("autoActivated"));
+
+                FakeHost.Call(typeof(Plugin), "CloseWindows");
+            }
+        }
+
+        [Fact]
         public void EmbeddedPanel_IsCreatedForTheLayout_AndClosed()
         {
             using (FakeHost host = new FakeHost())

@@ -16,9 +16,9 @@ Namespace Settings
             Dim e As SkinElement
             e = ControlElements(0)
             ' Slot 0 is the panel background. A skin without a default background image gets the
-            ' standard, generated layout.
+            ' standard, generated layout (whose image a former call generated is no skin image).
             IsStandardPlayerLayout =
-                e Is Nothing OrElse e.Images(SkinElementState.Default) Is Nothing
+                e Is Nothing OrElse e.SourceImages(0)(SkinElementState.Default) Is Nothing
             Dim barType = PanelConfiguration.MainPlayer.EffectiveProgressBarType
             Dim iconColor As Color = Colors.Player.Control.Default.ForeColor
             ' A SettingActive colour set by the theme replaces the default fore colour for the
