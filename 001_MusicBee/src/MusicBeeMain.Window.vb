@@ -248,7 +248,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.Bounds = bounds
             Else
                 Location = MusicBeeApplication.DefaultWindowLocation
-                ClientSize = New Size(CInt(420 * Display.DpiScale), Display.DpiScaledPx(80))
+                ClientSize = New Size(CInt(420 * Display.DpiScale), If(PanelConfiguration.CompactPlayer.Layout.Feature = NowPlayingFeatureType.TheatreMode, Display.GetDpiScaledHeight(320), Display.DpiScaledPx(80)))
             End If
             playerHost.Dock = DockStyle.Fill
             playerControls = New MainPlayerControlsPanel(playerHost)
@@ -260,13 +260,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Dim theatreHost As New Win32Control With {.Dock = DockStyle.Fill}
                 playerHost.Dock = DockStyle.Bottom
                 playerHost.Height = Display.DpiScaledPx(80)
-                If bounds.Height <= 0 Then ClientSize = New Size(ClientSize.Width, Display.DpiScaledPx(320))
                 Me.Controls.Add(theatreHost)
                 theatreHost.BringToFront()
                 theatre = New NowPlayingPluginRenderer(theatreHost, PanelContainer.CompactPlayer, PluginManager.TheatreModePluginId, PanelConfiguration.CompactPlayer.Layout.TheatreMode)
                 AddHandler theatreHost.SizeChanged, Sub() theatre.RefitControls()
             End If
-            ResumeLayout(False)
+            ResumeLayout()
             UpdateConfiguration()
         End Sub
 
