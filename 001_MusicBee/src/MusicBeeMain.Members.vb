@@ -55,6 +55,18 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Get
     End Property
 
+    ''' <summary>
+    ''' The playlist the current tab shows, as its List menu hands it to the playlist commands: a
+    ''' StaticPlaylist for Now Playing, Nothing for content that is no playlist.
+    ''' </summary>
+    Public Shared ReadOnly Property CurrentTabPlaylist As PlaylistInfo
+        Get
+            If currentTab Is Nothing Then Return Nothing
+            If currentTab.ContentLocation.Type = ContentType.NowPlaying Then Return New StaticPlaylist()
+            Return TryCast(GetContentSourceFolder(currentTab.ContentLocation), PlaylistInfo)
+        End Get
+    End Property
+
     ''' <summary>Files for the preview of a template: the selection, or else the displayed files.</summary>
     Public Shared ReadOnly Property CurrentTabPreviewFiles As MediaFile()
         Get
@@ -220,7 +232,10 @@ Partial Friend NotInheritable Class MusicBeeMain
         mainWindow.Controls.Remove(mainWindow.fullscreenCloseButton)
         mainWindow.CreatePanels()
         mainWindow.ResumeLayout(True)
-        If resetTabs Then LoadCurrentMediaPanel(LoadAction.SetView, FilterSource.None, Nothing, True)
+        ' The player host keeps its size, so the new player controls take it here; the new
+        ' thumbnail browser lists the current tab's values again.
+        mainWindow.playerControls.SetBounds(mainWindow.playerHost.ClientRectangle)
+        LoadCurrentMediaPanel(LoadAction.SetView, FilterSource.None, Nothing, True)
     End Sub
 
     Public Shared Sub UpdateConfiguration()
@@ -454,10 +469,71 @@ Partial Friend NotInheritable Class MusicBeeMain
             Return visualiserStateValue
         End Get
         Set(value As VisualiserMode)
+            Dim wasFullscreen As Boolean = (visualiserStateValue = VisualiserMode.Fullscreen)
             visualiserStateValue = value
             Player.CaptureFftData = (value <> VisualiserMode.Off)
+            ShowVisualiser(value, wasFullscreen)
         End Set
     End Property
+
+    Private Shared visualiserControl As VisualiserHost
+
+    ''' <summary>
+    ''' The built-in spectrum shows while the mode is Normal, docked as a separate tab over the
+    ''' main panel (VisualiserPanel.NormalDock), or Fullscreen, where the window's other parts are
+    ''' hidden as for a full-screen panel and its close button goes back to Normal.
+    ''' </summary>
+    Private Shared Sub ShowVisualiser(mode As VisualiserMode, wasFullscreen As Boolean)
+        If mainWindow Is Nothing Then Return
+        If visualiserControl Is Nothing Then
+            visualiserControl = New VisualiserHost With {.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right, .Visible = False}
+            mainWindow.mainPanelHost.Controls.Add(visualiserControl)
+        End If
+        Dim fullscreen As Boolean = (mode = VisualiserMode.Fullscreen)
+        If fullscreen <> wasFullscreen Then SetPanelFullscreen(fullscreen, AddressOf visualiserCloseButton_Click)
+        ' It covers the main panel whole, whatever the panel's docked parts.
+        visualiserControl.Bounds = mainWindow.mainPanelHost.ClientRectangle
+        visualiserControl.Visible = fullscreen OrElse mode = VisualiserMode.Normal
+        If visualiserControl.Visible Then visualiserControl.BringToFront()
+    End Sub
+
+    Private Shared Sub visualiserCloseButton_Click(sender As Object, e As EventArgs)
+        VisualiserState = VisualiserMode.Normal
+    End Sub
+
+    ''' <summary>The control that shows the spectrum renderer over its whole area.</summary>
+    Private NotInheritable Class VisualiserHost
+        Inherits Control
+
+        Private ReadOnly renderer As SpectrumVisualiserRenderer
+
+        Public Sub New()
+            SetStyle(ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint, True)
+            ' The bars take the parent's fore colour.
+            ForeColor = CurrentTheme.Colors.FileListContent.Default.ForeColor
+            renderer = New SpectrumVisualiserRenderer(Me) With {.SpectrumType = PanelConfiguration.SpectrumVisualiserPanel.SpectrumType, .BackgroundColors = CurrentTheme.Colors.FileListContent.Default}
+        End Sub
+
+        Protected Overrides Sub OnSizeChanged(e As EventArgs)
+            MyBase.OnSizeChanged(e)
+            renderer.Bounds = ClientRectangle
+            renderer.SetFillBackground()
+        End Sub
+
+        Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+            MyBase.OnVisibleChanged(e)
+            renderer.Visible = Visible
+        End Sub
+
+        Protected Overrides Sub OnPaint(e As PaintEventArgs)
+            renderer.OnPaint(e.Graphics)
+        End Sub
+
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            If disposing Then renderer.Dispose()
+            MyBase.Dispose(disposing)
+        End Sub
+    End Class
 
     ''' <summary>
     ''' The visualisers in the Plugins folder: Sonique (*.svp) and WinAmp (vis_*.dll) plugins. The
@@ -715,7 +791,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         If export Then
             Using dialog As New SaveFileDialog With {.FileName = name, .Filter = "M3U|*.m3u"}
                 If dialog.ShowDialog(mainWindow) <> DialogResult.OK Then Return
-                Dim playlist As New PlaylistInfo(New Url(dialog.FileName), PlaylistFormat.M3u, True)
+                Dim playlist As New PlaylistInfo(New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)), PlaylistFormat.M3u, True)
                 playlist.Save(New List(Of MediaFile)(files))
             End Using
         Else
@@ -798,10 +874,10 @@ Partial Friend NotInheritable Class MusicBeeMain
         Using dialog As New OpenFileDialog()
             If dialog.ShowDialog(mainWindow) <> DialogResult.OK Then Return
             If selectTarget Then
-                Dim target As MediaFile = FileManager.GetFile(New Url(dialog.FileName))
+                Dim target As MediaFile = FileManager.GetFile(New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)))
                 If target IsNot Nothing Then FileManager.MergeFile(target, files(0).Url)
             Else
-                FileManager.MergeFile(files(0), New Url(dialog.FileName))
+                FileManager.MergeFile(files(0), New Url(Win32.NativeIO.FromSystemPath(dialog.FileName)))
             End If
         End Using
         OnNotifyContentInvalidated(ContentLocation.Empty)

@@ -16,7 +16,8 @@ Namespace Settings
             Dim e As SkinElement
             e = ControlElements(0)
             ' Slot 0 is the panel background. A skin without a default background image gets the
-            ' standard, generated layout (whose image a former call generated is no skin image).
+            ' standard, generated layout. The skin's own image is the source image: the generated
+            ' strip below fills only the working image.
             IsStandardPlayerLayout =
                 e Is Nothing OrElse e.SourceImages(0)(SkinElementState.Default) Is Nothing
             Dim barType = PanelConfiguration.MainPlayer.EffectiveProgressBarType

@@ -303,6 +303,10 @@ Namespace Settings
                 writer.WriteValue("WebLastFmExcludeDevices", ExcludeDevices)
                 writer.WriteValue("WebLastFmExcludePodcasts", ExcludePodcasts)
                 writer.WriteFolderLocationList("WebLastFmExcludeFolders", ExcludeFolders)
+                If Not String.IsNullOrEmpty(Media.WebServices.LastFm.Username) Then
+                    writer.WriteValue("WebLastFmUsername", Media.WebServices.LastFm.Username)
+                    writer.WriteValue("WebLastFmPassword", Media.WebServices.LastFm.Password)
+                End If
             End Sub
         End Class
 
@@ -561,6 +565,7 @@ Namespace Settings
             Public Shared NormaliseStreamVolume As Boolean
             Public Shared SoundEnhancerLevel As Single
             Public Shared DefaultTempo As Single
+            Public Shared TempoPreset As Single
             Public Shared AddSilencePeriod As Duration
             Public Shared SilenceRemoverEnabled As Boolean
             Public Shared CrossfadeEnabled As Boolean
@@ -597,6 +602,7 @@ Namespace Settings
 
                 ' tempo 
                 DefaultTempo = appSettings.GetSingle("PlayerTempo")
+                TempoPreset = appSettings.GetSingle("PlayerTempoPreset")
 
                 ' dsp components 
                 DspState = New List(Of Media.DspState)
@@ -665,6 +671,7 @@ Namespace Settings
 
                 ' tempo
                 writer.WriteValue("PlayerTempo", DefaultTempo)
+                writer.WriteValue("PlayerTempoPreset", TempoPreset)
 
                 ' dsp components 
                 writer.WriteStartElement("PlayerDspState")
