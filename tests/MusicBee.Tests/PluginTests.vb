@@ -191,6 +191,18 @@ Public Class MainWindowFixture
         Window.Dispose()
         MusicBee.MusicBeeApplication.MainWindow = Nothing
         GetType(MusicBee.MusicBeeMain).GetField("mainWindow", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+        ' The window's and its panels' handlers of the player's shared events go with them (the
+        ' program's window lives as long as the program).
+        For Each type As Type In GetType(MusicBee.MusicBeeMain).Assembly.GetTypes().Where(Function(t) Not t.ContainsGenericParameters)
+            For Each field As FieldInfo In type.GetFields(BindingFlags.NonPublic Or BindingFlags.Static).Where(Function(f) GetType([Delegate]).IsAssignableFrom(f.FieldType))
+                Dim handlers As [Delegate] = DirectCast(field.GetValue(Nothing), [Delegate])
+                If handlers Is Nothing Then Continue For
+                For Each handler As [Delegate] In handlers.GetInvocationList().Where(Function(h) TypeOf h.Target Is Control AndAlso DirectCast(h.Target, Control).IsDisposed)
+                    handlers = [Delegate].Remove(handlers, handler)
+                Next
+                field.SetValue(Nothing, handlers)
+            Next
+        Next
     End Sub
 End Class
 
