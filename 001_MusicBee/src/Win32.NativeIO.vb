@@ -58,7 +58,9 @@ Partial Friend Module Win32
                 End Try
             End Function
 
+            ''' <summary>The file's bytes, or Nothing when there is no such file.</summary>
             Public Shared Function ReadAllBytes(url As Url) As Byte()
+                If Not Exists(url) Then Return Nothing
                 Return IO.File.ReadAllBytes(ToSystemPath(url.Location))
             End Function
 
@@ -304,6 +306,8 @@ Partial Friend Module Win32
             ''' lies on, as the storage of each drive has it.
             ''' </summary>
             Public Shared Function GetPathRoot(path As String) As String
+                ' A web address has the root the web storage is registered under (StorageManager).
+                If path IsNot Nothing AndAlso path.IndexOf("://", StringComparison.Ordinal) <> -1 Then Return "http://"
                 Dim root As String = IO.Path.GetPathRoot(ToSystemPath(path))
                 If root = "/" Then root = New DriveInfo(ToSystemPath(path)).RootDirectory.FullName.TrimEnd("/"c) & "/"
                 Return FromSystemPath(root)

@@ -12,7 +12,7 @@ Imports Xunit
 Public Class PlayerTests
 
     ''' <summary>Writes a 16-bit stereo PCM WAV file of a 440 Hz tone.</summary>
-    Private Shared Function WriteWav(ByVal name As String, ByVal milliSeconds As Integer) As String
+    Friend Shared Function WriteWav(ByVal name As String, ByVal milliSeconds As Integer) As String
         Const rate As Integer = 8000
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "PlayerTests_" & name & ".wav")
         Dim frames As Integer = rate * milliSeconds \ 1000
@@ -39,7 +39,7 @@ Public Class PlayerTests
     End Function
 
     ''' <summary>Settings as on a first start (application data in the temp folder), playing through the default output.</summary>
-    Private Shared Sub StartPlayer()
+    Friend Shared Sub StartPlayer()
         If Player.IsInitialised Then Return
         Dim applicationData As FolderLocation = EnvironmentSettings.ApplicationDataPath
         EnvironmentSettings.ApplicationDataPath = New FolderLocation(IO.Path.GetTempPath())
@@ -435,6 +435,31 @@ Public Class PlayerTests
         Dim shuffled As String() = PlayManager.NowPlayingList.Select(Function(file) file.Url.FilenameWithoutExtension).ToArray()
         Assert.NotEqual(names, shuffled)
         Assert.Equal(names.OrderBy(Function(name) name), shuffled.OrderBy(Function(name) name))
+    End Sub
+
+    ''' <summary>
+    ''' Now Playing List: Save from a key saves the Now Playing list, in its order, as a new playlist
+    ''' that the current tab then shows (job 24).
+    ''' </summary>
+    <Fact>
+    Public Sub SaveFromAKeySavesTheNowPlayingListAsANewPlaylist()
+        Dim tracks As MediaFile() = {New MediaFile(New Url(WriteWav("saved2", 100))), New MediaFile(New Url(WriteWav("saved1", 100)))}
+        PlayManager.SetPlaylist(tracks, 0, ContentLocation.Empty)
+        Dim playlistsFolder As FolderLocation = Library.Playlists.RootFolderPath
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "PlayerTests_Playlists")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Library.Playlists.RootFolderPath = New FolderLocation(Directory.CreateDirectory(folder).FullName)
+        Dim currentTab As Reflection.FieldInfo = GetType(MusicBeeMain).GetField("currentTab", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        currentTab.SetValue(Nothing, Activator.CreateInstance(GetType(MusicBeeMain).GetNestedType("MainContentTab", Reflection.BindingFlags.NonPublic), New InitialTabConfiguration With {.ContentLocation = New ContentLocation(ContentType.NowPlaying)}))
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.NowPlayingListSave)
+            Dim shown As Object = currentTab.GetValue(Nothing)
+            Dim saved As New PlaylistInfo(DirectCast(shown.GetType().GetField("ContentLocation").GetValue(shown), ContentLocation).Url)
+            Assert.Equal(tracks.Select(Function(file) CStr(file.Url)), saved.GetFiles(SortOrder.None).Select(Function(file) CStr(file.Url)))
+        Finally
+            currentTab.SetValue(Nothing, Nothing)
+            Library.Playlists.RootFolderPath = playlistsFolder
+        End Try
     End Sub
 
     ''' <summary>A first start, with no settings file, starts from the shipped first-start settings: at full volume.</summary>
