@@ -516,6 +516,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                                                ' position.
                                                paintAutoScrollPosition = VerticalScrollPosition ' Reset painter offset
                                                SetAlbumPlayButtonState(False)
+                                               ' The pictures are read again on the next paint.
+                                               Invalidate(False)
                                            End Sub)
             End Sub
 

@@ -224,6 +224,30 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' A refresh of the files (a rating set by a hotkey) empties the album view's picture cache,
+    ''' which only a paint fills again: the pictures are redrawn.
+    ''' </summary>
+    <Fact>
+    Public Sub AlbumViewIsRepaintedAfterItsFilesAreRefreshed()
+        Fonts.Initialise()
+        Dim guiThreadId As Integer = MusicBeeApplication.GuiThreadId
+        MusicBeeApplication.GuiThreadId = Thread.CurrentThread.ManagedThreadId
+        Dim panel = DirectCast(Activator.CreateInstance(GetType(MusicBeeMain).GetNestedType("MediaArtworkPanel", Reflection.BindingFlags.NonPublic)), Control)
+        Try
+            Using form As New Form()
+                form.Controls.Add(panel)
+                form.Show()
+                Dim invalidated As Boolean
+                AddHandler panel.Controls(0).Invalidated, Sub() invalidated = True
+                DirectCast(panel, IMediaFileGrid).RefreshFiles({NewTrack("Nina Simone", "Feeling Good")}, TagCode.Rating)
+                Assert.True(invalidated)
+            End Using
+        Finally
+            MusicBeeApplication.GuiThreadId = guiThreadId
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The main window's tabs name the playlist directory and the music explorer by the
     ''' navigator's names (the explorer of an artist by the artist), not by their raw type names.
     ''' </summary>
