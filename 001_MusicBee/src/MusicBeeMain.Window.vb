@@ -919,11 +919,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                     SelectTab(tabs(Math.Min(index, tabs.Count - 1)))
                 End If
             Case ApplicationCommand.GeneralSetFilter
-                ' The filter comes as a query, or as a field and the value it must have (an
-                ' artist link, "search for this album"), which shows the library filtered by it.
+                ' The filter comes as a query (alone in an array from a plug-in's filter in tab), or
+                ' as a field and the value it must have (an artist link, "search for this album"),
+                ' which shows the library filtered by it.
                 Dim fieldAndValue = TryCast(parameters, Object())
                 If fieldAndValue IsNot Nothing AndAlso fieldAndValue.Length >= 2 Then
                     currentTab.CustomSearchFilter = New Query(New QueryCondition(CType(fieldAndValue(0), TagCode), CStr(fieldAndValue(1)))) With {.SearchEntireLibrary = True}
+                ElseIf fieldAndValue IsNot Nothing Then
+                    currentTab.CustomSearchFilter = TryCast(fieldAndValue(0), Query)
                 Else
                     currentTab.CustomSearchFilter = TryCast(parameters, Query)
                 End If

@@ -318,6 +318,21 @@ Public Class PluginWindowTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub OpenFilterInTabFiltersTheTabByThePluginsQuery()
+        Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
+        Dim currentTab As FieldInfo = GetType(MusicBee.MusicBeeMain).GetField("currentTab", BindingFlags.NonPublic Or BindingFlags.Static)
+        Try
+            Assert.True(PluginTests.Api(plugin).MB_OpenFilterInTab(CInt(TagCode.Artist), 0, "Nora Field", 0, 0, Nothing))
+            Dim filter As Query = currentTab.GetValue(Nothing).CustomSearchFilter
+            Assert.Equal(TagCode.Artist, filter.Conditions(0).Field)
+            Assert.Equal("Nora Field", filter.Conditions(0).CompareTo1)
+        Finally
+            currentTab.GetValue(Nothing).CustomSearchFilter = Nothing
+            plugin.Unload()
+        End Try
+    End Sub
+
     ''' <summary>The plug-in started as the loader starts it; it makes its menu on the window's thread meanwhile.</summary>
     Private Shared Function StartPlugin() As MusicBee.Plugin
         Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
