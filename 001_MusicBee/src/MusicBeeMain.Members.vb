@@ -134,6 +134,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         Else
             Dim grid = TryCast(currentTab.MainPanel, IMediaFileGrid)
             If grid IsNot Nothing Then grid.RefreshFiles(files, updatedField)
+            ' The thumbnail browser lists the tab's values and pictures too.
+            If thumbBrowser IsNot Nothing Then thumbBrowser.RefreshFiles(files, updatedField)
         End If
     End Sub
 

@@ -333,6 +333,41 @@ Public Class PluginWindowTests
         End Try
     End Sub
 
+    ''' <summary>Tags saved anew reach the thumbnail browser too, which lists the new value.</summary>
+    <Fact>
+    Public Sub ThumbnailBrowserListsTheValuesOfUpdatedFiles()
+        Dim thumbBrowser As MusicBee.ThumbBrowserPanel = DirectCast(GetType(MusicBee.MusicBeeMain).GetField("thumbBrowser", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), MusicBee.ThumbBrowserPanel)
+        Dim displayField As TagCode = thumbBrowser.Settings.DisplayField
+        Dim guiThreadId As Integer = MusicBee.MusicBeeApplication.GuiThreadId
+        MusicBee.MusicBeeApplication.GuiThreadId = Thread.CurrentThread.ManagedThreadId
+        Dim track As New MediaFile()
+        track(TagCode.Artist) = "Tomas Reyes"
+        Try
+            ' As a tab that lists artists loads it.
+            thumbBrowser.Settings.DisplayField = TagCode.Artist
+            thumbBrowser.UpdateConfiguration()
+            Dim loaded As Boolean
+            thumbBrowser.LoadFiles(New List(Of MediaFile) From {track}, Sub() loaded = True)
+            Dim deadline As Date = Date.UtcNow.AddSeconds(10)
+            While Not loaded AndAlso Date.UtcNow < deadline
+                Application.DoEvents()
+            End While
+            track(TagCode.Artist) = "Tomas Reyes Trio"
+            MusicBee.MusicBeeApplication.OnNotifyFilesUpdated({track}, TagCode.None)
+            deadline = Date.UtcNow.AddSeconds(10)
+            Do
+                Application.DoEvents()
+                thumbBrowser.SetSelectedValue("Tomas Reyes Trio", False)
+            Loop While thumbBrowser.SelectedValue Is Nothing AndAlso Date.UtcNow < deadline
+            Assert.Equal("Tomas Reyes Trio", thumbBrowser.SelectedValue, ignoreCase:=True)
+        Finally
+            thumbBrowser.SetSelectedValue(Nothing, False)
+            thumbBrowser.Settings.DisplayField = displayField
+            thumbBrowser.UpdateConfiguration()
+            MusicBee.MusicBeeApplication.GuiThreadId = guiThreadId
+        End Try
+    End Sub
+
     ''' <summary>The plug-in started as the loader starts it; it makes its menu on the window's thread meanwhile.</summary>
     Private Shared Function StartPlugin() As MusicBee.Plugin
         Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
