@@ -129,6 +129,8 @@ Partial Friend Class MusicBeeApplication
 
             Media.File.SetOverrides(FileConversionSettings.ConverterOverrides)
 
+            ' Loaded: the main window starts up, until it is displayed.
+            State = ApplicationState.Startup
             Dim context As New ApplicationContext() With {.MainForm = New MusicBeeMain()}
             AddHandler context.ThreadExit, AddressOf OnThreadExit
 

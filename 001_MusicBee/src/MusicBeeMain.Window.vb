@@ -735,6 +735,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         MyBase.OnShown(e)
         ' The window is on screen: what waits for the display (plug-ins' tree nodes and
         ' parameterised commands, artist pictures) goes on.
+        MusicBeeApplication.State = ApplicationState.Displayed
         MusicBeeApplication.DisplayReady.Set()
         ' A first start goes on from the language dialog to the welcome dialog, which fills the
         ' new library from the folders and the libraries of other players that it is given; the
