@@ -3,8 +3,9 @@ Imports MusicBee.Media
 
 ''' <summary>
 ''' The synchronisation settings of a device: which playlists go to it and how the device is kept
-''' in step. It previews how many files a synchronisation would copy, and shows the progress of a
-''' running one.
+''' in step. Each choice goes into the settings given to Load as it is made (the device's summary
+''' gives the device's own settings, its editor a copy). It previews how many files a
+''' synchronisation would copy, and shows the progress of a running one.
 ''' </summary>
 Friend NotInheritable Class DeviceSettingsPanel
     Inherits Controls.Panel
@@ -29,16 +30,27 @@ Friend NotInheritable Class DeviceSettingsPanel
         Me.syncRatings.Text = Localisation.GetTranslation("dSet.chk.SyncRatings", "update the library's ratings from the device")
         Me.playlistList.CheckOnClick = True
         Me.playlistList.IntegralHeight = False
+        Me.syncAllPlaylists.AutoSize = True
         For Each option1 As CheckBox In {Me.syncAllPlaylists, Me.deleteUnmatched, Me.syncPlayCounts, Me.syncRatings}
-            option1.AutoSize = True
+            AddHandler option1.CheckedChanged, Sub() If Me.settings IsNot Nothing Then Me.Save()
         Next
         Me.statusLabel.AutoSize = False
         Me.Controls.AddRange(New Control() {Me.syncAllPlaylists, Me.playlistList, Me.deleteUnmatched, Me.syncPlayCounts, Me.syncRatings, Me.statusLabel})
         AddHandler Me.syncAllPlaylists.CheckedChanged, Sub() Me.playlistList.Enabled = Not Me.syncAllPlaylists.Checked
+        AddHandler Me.playlistList.ItemCheck, AddressOf Me.playlistList_ItemCheck
     End Sub
 
     ''' <summary>
-    ''' The width of the options column beside the playlist list.
+    ''' A playlist is chosen or left out as its tick changes (the list's ticks change after this event).
+    ''' </summary>
+    Private Sub playlistList_ItemCheck(sender As Object, e As ItemCheckEventArgs)
+        If Me.settings Is Nothing Then Return
+        Dim playlist As New FolderLocation(Me.playlists(e.Index).Url)
+        If e.NewValue = CheckState.Checked Then Me.settings.SourcePlaylists.Add(playlist) Else Me.settings.SourcePlaylists.Remove(playlist)
+    End Sub
+
+    ''' <summary>
+    ''' The width of the options column beside the playlist list, where the sync options stand.
     ''' </summary>
     Public ReadOnly Property OptionsSelectorWidth As Integer
         Get
@@ -59,11 +71,14 @@ Friend NotInheritable Class DeviceSettingsPanel
         MyBase.OnSizeChanged(e)
         Dim optionsWidth As Integer = Me.Width \ 3
         Me.syncAllPlaylists.Location = New Point(optionsWidth, 8)
-        Me.playlistList.Bounds = New Rectangle(optionsWidth, 32, Math.Max(0, Me.Width - optionsWidth - 8), Math.Max(0, Me.Height - 140))
-        Me.deleteUnmatched.Location = New Point(optionsWidth, Me.playlistList.Bottom + 8)
-        Me.syncPlayCounts.Location = New Point(optionsWidth, Me.deleteUnmatched.Bottom + 4)
-        Me.syncRatings.Location = New Point(optionsWidth, Me.syncPlayCounts.Bottom + 4)
-        Me.statusLabel.Bounds = New Rectangle(optionsWidth, Me.syncRatings.Bottom + 8, Math.Max(0, Me.Width - optionsWidth - 8), 20)
+        Me.playlistList.Bounds = New Rectangle(optionsWidth, 32, Math.Max(0, Me.Width - optionsWidth - 8), Math.Max(0, Me.Height - 64))
+        ' The options fill the column one under another, their text wrapped to its width.
+        Dim top As Integer = 32
+        For Each option1 As CheckBox In {Me.deleteUnmatched, Me.syncPlayCounts, Me.syncRatings}
+            option1.Bounds = New Rectangle(8, top, Math.Max(0, optionsWidth - 16), TextRenderer.MeasureText(option1.Text, option1.Font, New Size(Math.Max(1, optionsWidth - 40), 0), TextFormatFlags.WordBreak).Height + 6)
+            top = option1.Bottom + 4
+        Next
+        Me.statusLabel.Bounds = New Rectangle(optionsWidth, Me.playlistList.Bottom + 8, Math.Max(0, Me.Width - optionsWidth - 8), 20)
     End Sub
 
     ''' <summary>
@@ -72,7 +87,8 @@ Friend NotInheritable Class DeviceSettingsPanel
     ''' </summary>
     Public Sub Load(device As Storage, settings As SynchronisationSettings)
         Me.device = device
-        Me.settings = settings
+        ' The settings take choices once the controls show them.
+        Me.settings = Nothing
         Me.playlists = Library.Playlists.GetPlaylists()
         Me.playlistList.Items.Clear()
         For Each playlist As PlaylistInfo In Me.playlists
@@ -84,6 +100,7 @@ Friend NotInheritable Class DeviceSettingsPanel
         Me.syncPlayCounts.Checked = settings.SyncPlayCount2Way
         Me.syncRatings.Checked = settings.SyncRating2Way
         Me.statusLabel.Text = ""
+        Me.settings = settings
     End Sub
 
     ''' <summary>

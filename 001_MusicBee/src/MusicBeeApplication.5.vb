@@ -223,9 +223,11 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.ToolsRemoveDuplicates : RemoveDuplicateFilesFromPlaylist(If(DirectCast(parameters, PlaylistInfo), MusicBeeMain.CurrentTabPlaylist))
 
             Case ApplicationCommand.DeviceSynchronise, ApplicationCommand.DeviceCopyPlaylist
-               ' parameters holds the device id string. The flag selects playlist copy rather than
-               ' a full synchronise.
-               Synchronise(StorageManager.GetStorageByDeviceId(CStr(parameters)), commandId = ApplicationCommand.DeviceCopyPlaylist)
+               ' parameters holds the device id string, or else (from a key) the device the current
+               ' tab shows is meant; without one nothing is done. The flag selects playlist copy
+               ' rather than a full synchronise.
+               Dim deviceId As String = If(CStr(parameters), MusicBeeMain.CurrentTabContentLocation.DeviceId)
+               If deviceId IsNot Nothing Then Synchronise(StorageManager.GetStorageByDeviceId(deviceId), commandId = ApplicationCommand.DeviceCopyPlaylist)
 
             Case ApplicationCommand.ToolsSyncLastFmLovedTracks : Commands.LastFmSync.SyncLastFmLovedTracks()
             ' If parameters is absent, the value defaults to True.

@@ -653,7 +653,10 @@ Partial Friend NotInheritable Class MusicBeeMain
             activeTreeNodeValue = Nothing
             ' A custom search belongs to what it was made on, not to the source picked now.
             currentTab.CustomSearchFilter = Nothing
-            LoadCurrentTab(If(folder Is Nothing, DirectCast(e.Node.Tag, ContentLocation), folder.ContentLocation), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
+            Dim location As ContentLocation = If(folder Is Nothing, DirectCast(e.Node.Tag, ContentLocation), folder.ContentLocation)
+            ' A device's own node shows its summary (as a device tab is read back); its folders show their files.
+            If folder IsNot Nothing AndAlso folder.FolderType = FolderType.RootFolder AndAlso location.DeviceId IsNot Nothing Then location.Type = ContentType.DeviceSummary
+            LoadCurrentTab(location, False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
         End If
     End Sub
 
@@ -670,13 +673,14 @@ Partial Friend NotInheritable Class MusicBeeMain
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
         RefreshIconAndText()
-        LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
-        ' The player plays on this window and brings back the now-playing list.
-        Media.PlayManager.Initialise(Handle)
         ' The drives and devices are read, and their changes listened for, once the window exists.
         Media.StorageManager.StartListening()
         ' The devices present now, folder devices included, are read once: only a change is announced later.
+        ' They are read before the first tab shows, since a device tab shows that device's summary.
         Media.StorageManager.Refresh(True)
+        LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
+        ' The player plays on this window and brings back the now-playing list.
+        Media.PlayManager.Initialise(Handle)
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
         ' CD Art Display is linked (and launched, if so set) once the window is up.
@@ -1074,6 +1078,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ContentType.PlaylistDirectory : Return Localisation.Playlists
             Case ContentType.MusicExplorer : Return If(location.Url.IsEmpty, "Music Explorer", location.Url.Location)
             Case ContentType.ComputerFiles : Return location.Url.FolderPath.Name
+            Case ContentType.DeviceSummary : Return StorageManager.GetStorageByDeviceId(location.DeviceId).NamedDeviceLabel
             Case Else : Return location.Type.ToString()
         End Select
     End Function
@@ -1122,19 +1127,25 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>
     ''' Puts the tab's files into its main panel view, creating the view when the layout needs a
-    ''' different one (the artwork layouts use the artwork panel, the others the track list).
+    ''' different one (the artwork layouts use the artwork panel, the others the track list; a
+    ''' device's summary is its DeviceSummaryPanel).
     ''' </summary>
     Private Shared Sub LoadMediaPanel(tab As MainContentTab, action As LoadAction, source As FilterSource, state As ContentState, showPanel As Boolean, focusPanel As Boolean)
         If mainWindow Is Nothing Then Return
         Dim useArtworkPanel As Boolean = tab.ContentView.IsStandardArtworkLayout
         Dim panel = TryCast(tab.MainPanel, IMainMediaFilePanel)
-        If panel Is Nothing OrElse (TypeOf panel Is MediaArtworkPanel) <> useArtworkPanel OrElse (TypeOf panel Is RadioPanel) <> (Not useArtworkPanel AndAlso tab.ContentLocation.Type = ContentType.Radio) Then
+        ' A device's summary, which shows no files, is made again only for another device.
+        Dim isDeviceSummary As Boolean = tab.ContentLocation.Type = ContentType.DeviceSummary
+        If If(isDeviceSummary, tab.MainPanel Is Nothing OrElse Not Equals(tab.MainPanel.Tag, tab.ContentLocation.DeviceId), panel Is Nothing OrElse (TypeOf panel Is MediaArtworkPanel) <> useArtworkPanel OrElse (TypeOf panel Is RadioPanel) <> (Not useArtworkPanel AndAlso tab.ContentLocation.Type = ContentType.Radio)) Then
             If tab.MainPanel IsNot Nothing Then
                 mainWindow.mainPanelHost.Controls.Remove(tab.MainPanel)
                 tab.MainPanel.Dispose()
             End If
             Dim view As Win32Control
-            If useArtworkPanel Then
+            If isDeviceSummary Then
+                view = New DeviceSummaryPanel With {.Tag = tab.ContentLocation.DeviceId}
+                DirectCast(view, DeviceSummaryPanel).Load(StorageManager.GetStorageByDeviceId(tab.ContentLocation.DeviceId))
+            ElseIf useArtworkPanel Then
                 view = New MediaArtworkPanel()
             ElseIf tab.ContentLocation.Type = ContentType.Radio Then
                 view = New RadioPanel()
@@ -1143,7 +1154,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             End If
             view.Dock = DockStyle.Fill
             tab.MainPanel = view
-            panel = DirectCast(view, IMainMediaFilePanel)
+            panel = TryCast(view, IMainMediaFilePanel)
         End If
         If tab Is currentTab AndAlso Not mainWindow.mainPanelHost.Controls.Contains(tab.MainPanel) Then
             ' The header bar and the tag editor stay; the view of another tab goes.
@@ -1155,6 +1166,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             mainWindow.mainPanelHost.Controls.Add(tab.MainPanel)
             mainWindow.headerBar.SendToBack()
         End If
+        If isDeviceSummary Then Return
         If TypeOf tab.MainPanel Is MediaArtworkPanel Then
             DirectCast(tab.MainPanel, MediaArtworkPanel).LoadSettings(CreateArtworkPanelSettings(tab))
         Else

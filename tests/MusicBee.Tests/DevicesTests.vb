@@ -135,6 +135,46 @@ Public Class DevicesTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A folder device's summary, as the main window shows it for a device (job 98): a playlist
+    ''' ticked there is in the device's settings at once, and the synchronisation that its
+    ''' Synchronise starts copies the playlist's songs and writes the playlist, not the rest of the
+    ''' library.
+    ''' </summary>
+    <Fact>
+    Public Sub APlaylistTickedInADevicesSummaryIsWhatItsSynchronisationCopies()
+        Dim deviceFolder As New FolderLocation(NewFolder("Walkman"))
+        Dim playlistsFolder As FolderLocation = Library.Playlists.RootFolderPath
+        Dim dataFolder As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Library.Playlists.RootFolderPath = New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(NewFolder("Playlists")))
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(NewFolder("AppData"))
+        Settings.StorageSettings.VirtualDeviceFolders.Add(deviceFolder)
+        Try
+            StorageManager.Refresh(True)
+            Dim device As Storage = StorageManager.ActiveDevices.Find(Function(d) d.RootFolderPath = deviceFolder)
+            Library.Playlists.CreatePlaylist(PlaylistFormat.Mbp, Nothing, "Mix", NewDeviceAndPlaylist(Nothing).Value.GetFiles(SortOrder.None))
+            Using summary As New DeviceSummaryPanel()
+                summary.Load(device)
+                Dim playlists As CheckedListBox = summary.Controls.OfType(Of DeviceSettingsPanel)().Single().Controls.OfType(Of CheckedListBox)().Single()
+                playlists.SetItemChecked(playlists.Items.IndexOf("Mix"), True)
+            End Using
+
+            Assert.True(device.Synchronise(Nothing))
+            Assert.Equal({"Mix", "one", "two"}, Directory.GetFiles(CStr(deviceFolder)).Select(Function(file) Path.GetFileNameWithoutExtension(file)).OrderBy(Function(name) name))
+        Finally
+            Settings.StorageSettings.VirtualDeviceFolders.Remove(deviceFolder)
+            StorageManager.Refresh(False)
+            Library.Playlists.RootFolderPath = playlistsFolder
+            Settings.EnvironmentSettings.ApplicationDataPath = dataFolder
+        End Try
+    End Sub
+
+    ''' <summary>DeviceSynchronise from a key names no device: with no device tab shown it does nothing.</summary>
+    <Fact>
+    Public Sub DeviceSynchroniseFromAKeyWithNoDeviceShownDoesNothing()
+        MusicBeeApplication.Commands.Invoke(ApplicationCommand.DeviceSynchronise)
+    End Sub
+
 End Class
 
 ''' <summary>

@@ -543,14 +543,16 @@ Namespace Media
     End Function
 
     ''' <summary>
-    ''' Synchronises the device as its settings say: the library's music files and the
-    ''' playlists chosen (all of them when so set).
+    ''' Synchronises the device as its settings say: the library's music files when the music
+    ''' library is one of its sources, and the playlists chosen (all of them when so set).
     ''' </summary>
     Public Overridable Function Synchronise(ByVal callerParameters As Object) As Boolean
       Dim lookup As New Dictionary(Of Url, MediaFile)(UrlComparer.OrdinalIgnoreCase)
-      For Each file As MediaFile In FileManager.GetLibraryFiles(MediaCategory.Music, False)
-        If Not lookup.ContainsKey(file.Url) Then lookup.Add(file.Url, file)
-      Next
+      If SyncSettings IsNot Nothing AndAlso (SyncSettings.FileSource And FileSources.MusicLibrary) = FileSources.MusicLibrary Then
+        For Each file As MediaFile In FileManager.GetLibraryFiles(MediaCategory.Music, False)
+          If Not lookup.ContainsKey(file.Url) Then lookup.Add(file.Url, file)
+        Next
+      End If
       Dim playlists As New List(Of PlaylistInfo)
       For Each playlist As PlaylistInfo In Library.Playlists.GetPlaylists()
         If SyncSettings IsNot Nothing AndAlso (SyncSettings.PlaylistsSyncAll OrElse SyncSettings.SourcePlaylists.Contains(New FolderLocation(playlist.Url))) Then playlists.Add(playlist)
