@@ -165,7 +165,35 @@ Public Class DevicesTests
             Settings.StorageSettings.VirtualDeviceFolders.Remove(deviceFolder)
             StorageManager.Refresh(False)
             Library.Playlists.RootFolderPath = playlistsFolder
+            Library.Playlists.InvalidateCache()
             Settings.EnvironmentSettings.ApplicationDataPath = dataFolder
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The playlists chosen for a device are read back from the settings as the files they are
+    ''' (with no folder separator after the name), so the choice holds after a restart.
+    ''' </summary>
+    <Fact>
+    Public Sub ADevicesChosenPlaylistIsKeptByTheSettings()
+        Dim settingsFile As String = Path.Combine(NewFolder("settings"), "settings.ini")
+        Dim playlist As New FolderLocation(New Url(MusicBee.Win32.NativeIO.FromSystemPath(Path.Combine(root, "Mix.mbp"))))
+        Dim devices As List(Of Storage) = Settings.StorageSettings.DeviceConfiguration
+        Dim device As New VirtualStorage(New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(NewFolder("Walkman"))))
+        device.SyncSettings.SourcePlaylists.Add(playlist)
+        Settings.StorageSettings.DeviceConfiguration = New List(Of Storage) From {device}
+        Try
+            Using writer As New XmlStreamWriter(New Url(settingsFile))
+                writer.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
+                writer.WriteLine("<ApplicationSettings>")
+                Settings.StorageSettings.Save(writer)
+                writer.WriteLine("</ApplicationSettings>")
+            End Using
+            Settings.StorageSettings.Load(New Settings.ApplicationSettings(settingsFile, False, Nothing))
+
+            Assert.True(Settings.StorageSettings.DeviceConfiguration.Single().SyncSettings.SourcePlaylists.Contains(playlist))
+        Finally
+            Settings.StorageSettings.DeviceConfiguration = devices
         End Try
     End Sub
 

@@ -54,10 +54,11 @@ Namespace Settings
         End Function
 
         ''' <summary>
-        ''' The file urls of a list, in the list type XmlStreamWriter.WriteUrlList writes.
+        ''' The file urls of a list, in the list type XmlStreamWriter.WriteUrlList writes (taken as
+        ''' urls, so no separator is added after a file's name).
         ''' </summary>
         Public Function GetUrlList(key As String, Optional group As List(Of XmlField) = Nothing) As List(Of FolderLocation)
-            Return GetFolderLocationList(key, group)
+            Return GetValues(key, group).Where(Function(value) value.Length > 0).Select(Function(value) New FolderLocation(New Url(EnvironmentSettings.PortableUrlResolver.GetAbsolutePath(value)))).ToList()
         End Function
 
         ''' <summary>
