@@ -16,12 +16,14 @@ Partial Friend Class MusicBeeApplication
     Public Class Shutdown
 
         ''' <summary>
-        ''' The mini player, when present, is closed before the main window.
+        ''' The mini player or compact player, when present, is closed before the main window (so
+        ''' the compact player's bounds are kept in the settings saved on closing).
         ''' </summary>
         Public Shared Sub InitiateApplicationShutdown()
             If (MiniPlayer IsNot Nothing) Then
                 MiniPlayer.Close()
             End If
+            If CompactPlayer IsNot Nothing Then CompactPlayer.Close()
             MainWindow.Close()
         End Sub
 

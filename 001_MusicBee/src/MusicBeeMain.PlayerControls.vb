@@ -79,11 +79,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                     controls(elementOfSkinElement(id)).Bounds = CurrentTheme.ControlElements(id).Bounds
                 Next
                 controls(ElementType.Background).Bounds = Bounds
-                ' The track text runs up to the first element shown to its right (the rating,
-                ' the speaker), as far from it as from the track position.
+                ' The track text runs up to the first element shown in its way (the rating, the
+                ' speaker), as far from it as from the track position; in a strip too narrow for
+                ' it, an element that reaches over its start leaves it no room.
                 Dim text As VirtualPanelControl = controls(ElementType.PlayingTrackText)
                 For Each control As VirtualPanelControl In controls
-                    If control.Visible AndAlso control IsNot text AndAlso control.Id <> ElementType.Background AndAlso control.Id <> ElementType.ProgressBar AndAlso control.Left > text.Left AndAlso control.Left < text.Bounds.Right Then
+                    If control.Visible AndAlso control IsNot text AndAlso control.Id <> ElementType.Background AndAlso control.Id <> ElementType.ProgressBar AndAlso control.Bounds.Right > text.Left AndAlso control.Left < text.Bounds.Right Then
                         text.Bounds.Width = Math.Max(0, control.Left - Display.DpiScaledPx(20) - text.Left)
                     End If
                 Next

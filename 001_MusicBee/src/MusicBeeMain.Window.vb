@@ -231,6 +231,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' </summary>
     Friend NotInheritable Class CompactPlayer
         Inherits MusicBee.Controls.Form
+        Implements MusicBeeParentWindow
 
         Private ReadOnly playerHost As New PlayerControlsHost
         Private ReadOnly playerControls As MainPlayerControlsPanel
@@ -247,7 +248,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.Bounds = bounds
             Else
                 Location = MusicBeeApplication.DefaultWindowLocation
-                ClientSize = New Size(CInt(560 * Display.DpiScale), Display.DpiScaledPx(80))
+                ClientSize = New Size(CInt(800 * Display.DpiScale), Display.DpiScaledPx(80))
             End If
             playerHost.Dock = DockStyle.Fill
             playerControls = New MainPlayerControlsPanel(playerHost)
@@ -283,6 +284,30 @@ Partial Friend NotInheritable Class MusicBeeMain
             Dim currentFile As MediaFile = Player.CurrentMedia
             If currentFile Is Nothing OrElse files Is Nothing Then Return
             If files.Any(Function(f) f.UniqueIdentifier = currentFile.UniqueIdentifier) Then playerControls.RefreshPlayerPanel()
+        End Sub
+
+        ''' <summary>
+        ''' The commands run while the compact player is the active window: it shows no file list,
+        ''' so they find no selection in it, and it has no view of its own for the window commands.
+        ''' </summary>
+        Public Function TryGetFiles(mode As FileSelectMode, ByRef parentControl As IMediaFileGrid, ByRef origin As ContentLocation, ByRef files As ItemList(Of MediaFile)) As Boolean Implements MusicBeeParentWindow.TryGetFiles
+            Return False
+        End Function
+
+        Public Function GetSelectedIndices(indexType As SelectedIndexType) As Integer() Implements MusicBeeParentWindow.GetSelectedIndices
+            Return New Integer() {}
+        End Function
+
+        Public Sub InvokeCommand(commandId As ApplicationCommand, parameters As Object, Optional files As ItemList(Of MediaFile) = Nothing) Implements MusicBeeParentWindow.InvokeCommand
+        End Sub
+
+        ''' <summary>The window's own close (its caption's close button) exits the application, as the mini player's does.</summary>
+        Protected Overrides Sub WndProc(ByRef m As Message)
+            If m.Msg = &H112 AndAlso (m.WParam.ToInt32() And 65520) = 61536 Then 'WM_SYSCOMMAND, SC_CLOSE
+                MusicBeeApplication.Commands.Invoke(ApplicationCommand.GeneralExitApplication, Nothing, Nothing)
+                Return
+            End If
+            MyBase.WndProc(m)
         End Sub
 
         Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)

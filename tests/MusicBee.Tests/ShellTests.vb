@@ -223,4 +223,32 @@ Public Class ShellTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The compact player shows the main player's strip in a window of its own size: where the
+    ''' strip is too narrow for the track text beside the rating (the rating reaches over the text's
+    ''' start), the text gets no room rather than being drawn over the stars.
+    ''' </summary>
+    <Fact>
+    Public Sub NarrowPlayerStripKeepsTheTrackTextOffTheRating()
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Fonts.Initialise()
+        Dim showRating As Boolean = PanelConfiguration.MainPlayer.ShowRating
+        PanelConfiguration.MainPlayer.ShowRating = True
+        Using host As New Control With {.ClientSize = New Size(560, 80)}
+            Dim panel = DirectCast(Activator.CreateInstance(GetType(MusicBeeMain).GetNestedType("MainPlayerControlsPanel", BindingFlags.NonPublic), host), PlayerControlsPanelBase)
+            Try
+                panel.SetBounds(host.ClientRectangle)
+                panel.Initialise()
+                Dim controls = DirectCast(GetType(VirtualPanel).GetField("controls", flags).GetValue(panel), VirtualPanelControl())
+                Dim elementType As Type = GetType(PlayerControlsPanelBase).GetNestedType("ElementType", BindingFlags.NonPublic)
+                Dim rating As VirtualPanelControl = controls(CInt([Enum].Parse(elementType, "TrackRating")))
+                Assert.True(rating.Visible)
+                Assert.Equal(0, Rectangle.Intersect(controls(CInt([Enum].Parse(elementType, "PlayingTrackText"))).Bounds, rating.Bounds).Width)
+            Finally
+                panel.Dispose()
+                PanelConfiguration.MainPlayer.ShowRating = showRating
+            End Try
+        End Using
+    End Sub
+
 End Class
