@@ -235,6 +235,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         Private ReadOnly playerHost As New PlayerControlsHost
         Private ReadOnly playerControls As MainPlayerControlsPanel
+        Private ReadOnly theatre As NowPlayingPluginRenderer
 
         Public Sub New()
             MyBase.New(True)
@@ -248,12 +249,23 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.Bounds = bounds
             Else
                 Location = MusicBeeApplication.DefaultWindowLocation
-                ClientSize = New Size(CInt(800 * Display.DpiScale), Display.DpiScaledPx(80))
+                ClientSize = New Size(CInt(800 * Display.DpiScale), If(PanelConfiguration.CompactPlayer.Layout.Feature = NowPlayingFeatureType.TheatreMode, Display.GetDpiScaledHeight(320), Display.DpiScaledPx(80)))
             End If
             playerHost.Dock = DockStyle.Fill
             playerControls = New MainPlayerControlsPanel(playerHost)
             playerHost.Panel = playerControls
             Me.Controls.Add(playerHost)
+            ' With the theatre background, the theatre plug-in's panel for the chosen skin fills the
+            ' window above the player controls.
+            If PanelConfiguration.CompactPlayer.Layout.Feature = NowPlayingFeatureType.TheatreMode Then
+                Dim theatreHost As New Win32Control With {.Dock = DockStyle.Fill}
+                playerHost.Dock = DockStyle.Bottom
+                playerHost.Height = Display.DpiScaledPx(80)
+                Me.Controls.Add(theatreHost)
+                theatreHost.BringToFront()
+                theatre = New NowPlayingPluginRenderer(theatreHost, PanelContainer.CompactPlayer, PluginManager.TheatreModePluginId, PanelConfiguration.CompactPlayer.Layout.TheatreMode)
+                AddHandler theatreHost.SizeChanged, Sub() theatre.RefitControls()
+            End If
             ' The host is laid out to the window's size before the controls take its height.
             ResumeLayout()
             UpdateConfiguration()
@@ -312,6 +324,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
             If WindowState = FormWindowState.Normal Then PanelConfiguration.CompactPlayer.Bounds = Bounds
+            If theatre IsNot Nothing Then theatre.Dispose()
             playerControls.Dispose()
             MyBase.OnFormClosed(e)
         End Sub
@@ -376,7 +389,8 @@ Partial Friend NotInheritable Class MusicBeeMain
     Private Shared statusActivityTextValue As String = ""
     Private Shared visualiserStateValue As VisualiserMode = VisualiserMode.Off
     Private Shared activeTreeNodeValue As Controls.Tree.TreeNode
-    Private Shared ReadOnly pluginTreeNodeHandlers As New Dictionary(Of Integer, EventHandler())
+    ''' <summary>The plugins' navigator nodes (the handles the plugins hold), with their tree path and data.</summary>
+    Private Shared ReadOnly pluginTreeNodes As New Dictionary(Of Controls.Tree.TreeNode, Tuple(Of String, Controls.TreeNodeData))
     Private Shared lyricsEnlargedFont As Boolean
     Private Shared lockedDown As Boolean
 #End Region
@@ -655,6 +669,10 @@ Partial Friend NotInheritable Class MusicBeeMain
         If devicesNode.Nodes.Count > 0 Then nodes.Add(devicesNode)
         If PanelConfiguration.Navigator.ShowComputerTab Then nodes.Add(New Controls.TreeNodeData(Localisation.GetTranslation("Main.tree.Computer", "Computer"), computerFolder, ImageGallery.Computer) With {.HasNodesPending = True})
         navigator.SetNodes(nodes)
+        ' The plugins' nodes are added again, and the handle each plugin holds points at its node.
+        For Each pluginNode In pluginTreeNodes
+            pluginNode.Key.Id = AddNavigatorNode(navigator.Tree, pluginNode.Value.Item1, pluginNode.Value.Item2).Id
+        Next
     End Sub
 
     ''' <summary>The computer's drives and folders, and a folder's sub-folders, are read when their node is first opened.</summary>
@@ -668,9 +686,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Private Sub navigator_AfterSelect(sender As Object, e As Controls.TreeNodeEventArgs)
         If e.Node Is Nothing Then Return
-        If pluginTreeNodeHandlers.ContainsKey(e.Node.Id) Then
-            activeTreeNodeValue = e.Node
-            pluginTreeNodeHandlers(e.Node.Id)(0).Invoke(e.Node, EventArgs.Empty)
+        Dim pluginNode As Controls.Tree.TreeNode = pluginTreeNodes.Keys.FirstOrDefault(Function(node) node.Id = e.Node.Id)
+        If pluginNode IsNot Nothing Then
+            activeTreeNodeValue = pluginNode
+            DirectCast(pluginNode.Tag, EventHandler())(0).Invoke(pluginNode, EventArgs.Empty)
             Return
         End If
         Dim folder = TryCast(e.Node.Tag, FolderInfo)
@@ -702,10 +721,18 @@ Partial Friend NotInheritable Class MusicBeeMain
         Media.StorageManager.StartListening()
         ' The devices present now, folder devices included, are read once: only a change is announced later.
         Media.StorageManager.Refresh(True)
+        ' The saved download queue goes on before an add-on can queue more.
+        Media.DownloadManager.Initialise()
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
         PluginManager.Initialise()
         ' CD Art Display is linked (and launched, if so set) once the window is up.
         CdArtDisplay.Initialise(True)
+        ' The library's status check runs once: its folders, the Last.fm sync, the touring
+        ' artists, then the podcast updates.
+        Library.InitiateStatusCheck(New MethodInvoker(AddressOf StartupStatusCheckCompleted))
+        ' Podcast feeds read again (at start, by the timer, Check for Updates) show their new episodes.
+        AddHandler SubscriptionManager.EpisodesUpdated, Sub(subscription) MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(subscription)))
+        AddHandler SubscriptionManager.SubscriptionsUpdated, Sub() MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(Nothing)))
         ' Start-up is complete: those a later copy forwarded meanwhile are acted on now, the
         ' command line's files and commands once the window is shown.
         MusicBeeApplication.StartupInitialised = True
@@ -899,6 +926,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                 PanelConfiguration.PlayingTracks.ShowUpcomingTracks = Not PanelConfiguration.PlayingTracks.ShowUpcomingTracks
                 If playingTracksPanel IsNot Nothing Then playingTracksPanel.ShowUpcomingTracks(PanelConfiguration.PlayingTracks.ShowUpcomingTracks)
             Case ApplicationCommand.ViewResetTrackBrowser, ApplicationCommand.ViewResetThumbBrowser, ApplicationCommand.GeneralReload
+                ' On the podcasts, Check for Updates reads the feed of the selected episode (every
+                ' feed with none selected) again; the list reloads when its episodes change.
+                If commandId = ApplicationCommand.GeneralReload AndAlso currentTab.ContentLocation.Type = ContentType.Podcast AndAlso grid IsNot Nothing Then
+                    Dim episode As PodcastEpisode = TryCast(grid.GetSelectedFiles().FirstOrDefault(), PodcastEpisode)
+                    SubscriptionManager.RefreshSubscription(If(episode Is Nothing, Nothing, SubscriptionManager.GetSubscription(episode.SubscriptionId)))
+                End If
                 LoadCurrentMediaPanel(LoadAction.RetrieveContent, FilterSource.None, Nothing, True)
             Case ApplicationCommand.FileNewTab
                 Dim tab As New MainContentTab(New InitialTabConfiguration With {.ContentLocation = currentTab.ContentLocation, .View = currentTab.ContentView})
@@ -915,13 +948,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ' artist link, "search for this album"), which shows the library filtered by it.
                 Dim fieldAndValue = TryCast(parameters, Object())
                 If fieldAndValue IsNot Nothing AndAlso fieldAndValue.Length >= 2 Then
-                    currentTab.CustomSearchFilter = New Query(New QueryCondition(CType(fieldAndValue(0), TagCode), CStr(fieldAndValue(1))))
-                    If currentTab.ContentLocation.Type <> ContentType.Music Then
-                        LoadCurrentTab(New ContentLocation(ContentType.Music), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
-                        Return
-                    End If
+                    currentTab.CustomSearchFilter = New Query(New QueryCondition(CType(fieldAndValue(0), TagCode), CStr(fieldAndValue(1)))) With {.SearchEntireLibrary = True}
                 Else
                     currentTab.CustomSearchFilter = TryCast(parameters, Query)
+                End If
+                ' A filter over the whole library (Find Artist, Find Similar) shows the music library.
+                If currentTab.CustomSearchFilter IsNot Nothing AndAlso currentTab.CustomSearchFilter.SearchEntireLibrary AndAlso currentTab.ContentLocation.Type <> ContentType.Music Then
+                    LoadCurrentTab(New ContentLocation(ContentType.Music), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, True)
+                    Return
                 End If
                 LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.SearchText, Nothing, True)
             Case ApplicationCommand.GeneralResetFilters
@@ -974,6 +1008,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                 End If
             Case ApplicationCommand.EditPaste, ApplicationCommand.EditPasteTags, ApplicationCommand.EditPasteSpecial
                 If files IsNot Nothing AndAlso ClipboardManager.IsPasteValid(currentTab.ContentLocation.Type) Then PasteTags(files)
+            Case ApplicationCommand.EditPasteAlbumPicture
+                If files IsNot Nothing Then PasteAlbumPicture(files, ClipboardManager.GetImageData())
+            Case ApplicationCommand.EditPasteArtistPicture
+                ' The artist of the clicked picture, else of the first file (as the album view's
+                ' menu takes it).
+                Dim panel = TryCast(currentTab.MainPanel, IMainMediaFilePanel)
+                If files IsNot Nothing Then PasteArtistPicture(If(panel?.SelectedArtist, files(0)(TagCode.Artist)), files, ClipboardManager.GetImageData())
             Case ApplicationCommand.EditToggleMarkNoLyrics
                 If files IsNot Nothing Then ToggleMarkNoLyrics(files)
             Case Else
@@ -1006,6 +1047,26 @@ Partial Friend NotInheritable Class MusicBeeMain
         Next
         FileManager.SaveFiles(saves, True)
         MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.None, False)
+    End Sub
+
+    ''' <summary>
+    ''' The picture becomes the album artwork of files, stored where the artwork settings say (the
+    ''' save options are asked for when they say so or the album has artwork), as the artwork
+    ''' menu's Paste does.
+    ''' </summary>
+    Private Shared Sub PasteAlbumPicture(files As List(Of MediaFile), imageData As BufferedData)
+        If Not imageData.HasValue Then Return
+        Dim picture As Picture = ArtworkHelper.GetPrimaryPictureSaveToInformation(MusicBeeApplication.ActiveWindow, files(0), New ArtworkInformation(imageData), Url.Empty)
+        If picture Is Nothing Then Return
+        ArtworkHelper.SaveArtwork(files, picture)
+        MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.Artwork, False)
+    End Sub
+
+    ''' <summary>The picture becomes the artist's own picture, the one artist thumbnails show.</summary>
+    Private Shared Sub PasteArtistPicture(artist As String, files As List(Of MediaFile), imageData As BufferedData)
+        If Not imageData.HasValue Then Return
+        ArtistManager.ThumbCache.SaveUserPicture(artist, imageData)
+        MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.Artwork, False)
     End Sub
 
     ''' <summary>
@@ -1210,6 +1271,23 @@ Partial Friend NotInheritable Class MusicBeeMain
         If showPanel AndAlso tab Is currentTab AndAlso mainWindow.searchBox.TextLength > 0 AndAlso TypeOf tab.MainPanel Is MediaListView Then DirectCast(tab.MainPanel, MediaListView).ApplyTextSearchFilter(mainWindow.searchBox.Text.Trim())
         If focusPanel Then tab.MainPanel.Focus()
         SetStatusSummaryText(StringHelper.GetCountPrompt(ItemType.File, tab.SourceFiles.Length))
+        If tab Is currentTab Then ShowNowPlayingTheatre(tab)
+    End Sub
+
+    Private Shared nowPlayingTheatre As NowPlayingPluginRenderer
+    Private Shared nowPlayingTheatreHost As Control
+
+    ''' <summary>
+    ''' The Now Playing view with the theatre background (NowPlayingFeatureType.TheatreMode): the
+    ''' theatre plug-in's panel for the chosen skin covers the view, as long as it is shown.
+    ''' </summary>
+    Private Shared Sub ShowNowPlayingTheatre(tab As MainContentTab)
+        Dim show As Boolean = tab.ContentLocation.Type = ContentType.NowPlaying AndAlso PanelConfiguration.NowPlayingPanel.Layout.Feature = NowPlayingFeatureType.TheatreMode
+        If nowPlayingTheatre IsNot Nothing AndAlso (Not show OrElse nowPlayingTheatreHost IsNot tab.MainPanel) Then nowPlayingTheatre.Dispose() : nowPlayingTheatre = Nothing
+        If Not show OrElse nowPlayingTheatre IsNot Nothing Then Return
+        nowPlayingTheatreHost = tab.MainPanel
+        nowPlayingTheatre = New NowPlayingPluginRenderer(DirectCast(tab.MainPanel, Win32Control), PanelContainer.NowPlayingPanel, PluginManager.TheatreModePluginId, PanelConfiguration.NowPlayingPanel.Layout.TheatreMode)
+        AddHandler tab.MainPanel.SizeChanged, Sub() If nowPlayingTheatre IsNot Nothing Then nowPlayingTheatre.RefitControls()
     End Sub
 
     ''' <summary>The artwork panel's settings for a tab: its location and view, and the artwork layout.</summary>
