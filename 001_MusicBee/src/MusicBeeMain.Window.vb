@@ -231,6 +231,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' </summary>
     Friend NotInheritable Class CompactPlayer
         Inherits MusicBee.Controls.Form
+        Implements MusicBeeParentWindow
 
         Private ReadOnly playerHost As New PlayerControlsHost
         Private ReadOnly playerControls As MainPlayerControlsPanel
@@ -248,7 +249,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.Bounds = bounds
             Else
                 Location = MusicBeeApplication.DefaultWindowLocation
-                ClientSize = New Size(CInt(560 * Display.DpiScale), If(PanelConfiguration.CompactPlayer.Layout.Feature = NowPlayingFeatureType.TheatreMode, Display.GetDpiScaledHeight(320), Display.DpiScaledPx(80)))
+                ClientSize = New Size(CInt(800 * Display.DpiScale), If(PanelConfiguration.CompactPlayer.Layout.Feature = NowPlayingFeatureType.TheatreMode, Display.GetDpiScaledHeight(320), Display.DpiScaledPx(80)))
             End If
             playerHost.Dock = DockStyle.Fill
             playerControls = New MainPlayerControlsPanel(playerHost)
@@ -295,6 +296,30 @@ Partial Friend NotInheritable Class MusicBeeMain
             Dim currentFile As MediaFile = Player.CurrentMedia
             If currentFile Is Nothing OrElse files Is Nothing Then Return
             If files.Any(Function(f) f.UniqueIdentifier = currentFile.UniqueIdentifier) Then playerControls.RefreshPlayerPanel()
+        End Sub
+
+        ''' <summary>
+        ''' The commands run while the compact player is the active window: it shows no file list,
+        ''' so they find no selection in it, and it has no view of its own for the window commands.
+        ''' </summary>
+        Public Function TryGetFiles(mode As FileSelectMode, ByRef parentControl As IMediaFileGrid, ByRef origin As ContentLocation, ByRef files As ItemList(Of MediaFile)) As Boolean Implements MusicBeeParentWindow.TryGetFiles
+            Return False
+        End Function
+
+        Public Function GetSelectedIndices(indexType As SelectedIndexType) As Integer() Implements MusicBeeParentWindow.GetSelectedIndices
+            Return New Integer() {}
+        End Function
+
+        Public Sub InvokeCommand(commandId As ApplicationCommand, parameters As Object, Optional files As ItemList(Of MediaFile) = Nothing) Implements MusicBeeParentWindow.InvokeCommand
+        End Sub
+
+        ''' <summary>The window's own close (its caption's close button) exits the application, as the mini player's does.</summary>
+        Protected Overrides Sub WndProc(ByRef m As Message)
+            If m.Msg = &H112 AndAlso (m.WParam.ToInt32() And 65520) = 61536 Then 'WM_SYSCOMMAND, SC_CLOSE
+                MusicBeeApplication.Commands.Invoke(ApplicationCommand.GeneralExitApplication, Nothing, Nothing)
+                Return
+            End If
+            MyBase.WndProc(m)
         End Sub
 
         Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
@@ -672,7 +697,10 @@ Partial Friend NotInheritable Class MusicBeeMain
             activeTreeNodeValue = Nothing
             ' A custom search belongs to what it was made on, not to the source picked now.
             currentTab.CustomSearchFilter = Nothing
-            LoadCurrentTab(If(folder Is Nothing, DirectCast(e.Node.Tag, ContentLocation), folder.ContentLocation), False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
+            Dim location As ContentLocation = If(folder Is Nothing, DirectCast(e.Node.Tag, ContentLocation), folder.ContentLocation)
+            ' A device's own node shows its summary (as a device tab is read back); its folders show their files.
+            If folder IsNot Nothing AndAlso folder.FolderType = FolderType.RootFolder AndAlso location.DeviceId IsNot Nothing Then location.Type = ContentType.DeviceSummary
+            LoadCurrentTab(location, False, LoadAction.RetrieveContent, Nothing, True, Nothing, Nothing, False)
         End If
     End Sub
 
@@ -689,13 +717,14 @@ Partial Friend NotInheritable Class MusicBeeMain
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
         RefreshIconAndText()
-        LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
-        ' The player plays on this window and brings back the now-playing list.
-        Media.PlayManager.Initialise(Handle)
         ' The drives and devices are read, and their changes listened for, once the window exists.
         Media.StorageManager.StartListening()
         ' The devices present now, folder devices included, are read once: only a change is announced later.
+        ' They are read before the first tab shows, since a device tab shows that device's summary.
         Media.StorageManager.Refresh(True)
+        LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
+        ' The player plays on this window and brings back the now-playing list.
+        Media.PlayManager.Initialise(Handle)
         ' The saved download queue goes on before an add-on can queue more.
         Media.DownloadManager.Initialise()
         ' The add-ons load once the window exists, since they add their menu entries and panels to it.
@@ -1139,6 +1168,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ContentType.PlaylistDirectory : Return Localisation.Playlists
             Case ContentType.MusicExplorer : Return If(location.Url.IsEmpty, "Music Explorer", location.Url.Location)
             Case ContentType.ComputerFiles : Return location.Url.FolderPath.Name
+            Case ContentType.DeviceSummary : Return StorageManager.GetStorageByDeviceId(location.DeviceId).NamedDeviceLabel
             Case Else : Return location.Type.ToString()
         End Select
     End Function
@@ -1187,19 +1217,25 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>
     ''' Puts the tab's files into its main panel view, creating the view when the layout needs a
-    ''' different one (the artwork layouts use the artwork panel, the others the track list).
+    ''' different one (the artwork layouts use the artwork panel, the others the track list; a
+    ''' device's summary is its DeviceSummaryPanel).
     ''' </summary>
     Private Shared Sub LoadMediaPanel(tab As MainContentTab, action As LoadAction, source As FilterSource, state As ContentState, showPanel As Boolean, focusPanel As Boolean)
         If mainWindow Is Nothing Then Return
         Dim useArtworkPanel As Boolean = tab.ContentView.IsStandardArtworkLayout
         Dim panel = TryCast(tab.MainPanel, IMainMediaFilePanel)
-        If panel Is Nothing OrElse (TypeOf panel Is MediaArtworkPanel) <> useArtworkPanel OrElse (TypeOf panel Is RadioPanel) <> (Not useArtworkPanel AndAlso tab.ContentLocation.Type = ContentType.Radio) Then
+        ' A device's summary, which shows no files, is made again only for another device.
+        Dim isDeviceSummary As Boolean = tab.ContentLocation.Type = ContentType.DeviceSummary
+        If If(isDeviceSummary, tab.MainPanel Is Nothing OrElse Not Equals(tab.MainPanel.Tag, tab.ContentLocation.DeviceId), panel Is Nothing OrElse (TypeOf panel Is MediaArtworkPanel) <> useArtworkPanel OrElse (TypeOf panel Is RadioPanel) <> (Not useArtworkPanel AndAlso tab.ContentLocation.Type = ContentType.Radio)) Then
             If tab.MainPanel IsNot Nothing Then
                 mainWindow.mainPanelHost.Controls.Remove(tab.MainPanel)
                 tab.MainPanel.Dispose()
             End If
             Dim view As Win32Control
-            If useArtworkPanel Then
+            If isDeviceSummary Then
+                view = New DeviceSummaryPanel With {.Tag = tab.ContentLocation.DeviceId}
+                DirectCast(view, DeviceSummaryPanel).Load(StorageManager.GetStorageByDeviceId(tab.ContentLocation.DeviceId))
+            ElseIf useArtworkPanel Then
                 view = New MediaArtworkPanel()
             ElseIf tab.ContentLocation.Type = ContentType.Radio Then
                 view = New RadioPanel()
@@ -1208,7 +1244,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             End If
             view.Dock = DockStyle.Fill
             tab.MainPanel = view
-            panel = DirectCast(view, IMainMediaFilePanel)
+            panel = TryCast(view, IMainMediaFilePanel)
         End If
         If tab Is currentTab AndAlso Not mainWindow.mainPanelHost.Controls.Contains(tab.MainPanel) Then
             ' The header bar and the tag editor stay; the view of another tab goes.
@@ -1220,6 +1256,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             mainWindow.mainPanelHost.Controls.Add(tab.MainPanel)
             mainWindow.headerBar.SendToBack()
         End If
+        If isDeviceSummary Then Return
         If TypeOf tab.MainPanel Is MediaArtworkPanel Then
             DirectCast(tab.MainPanel, MediaArtworkPanel).LoadSettings(CreateArtworkPanelSettings(tab))
         Else
