@@ -35,6 +35,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private editHighlightingRulesMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.SetHiRul", "Set Highlighting Rules"), ApplicationCommand.EditHighlightingRules)
                 Private fileListMenuSeparator6 As New ToolStripSeparator
                 Private searchInternetMenuItem As Controls.SearchInternetMenuItem
+                Private customisePanelMenuItem As New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.CuPaSe", "Customise Panel") & "...", AddressOf customisePanelMenuItem_Click)
 
                 Public Sub New(parent As MainMediaListViewGrid, parentContentType As ContentType)
                     MyBase.New(parent, parentContentType)
@@ -49,7 +50,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' The order here is the on-screen order. The play items come first, from the
                     ' line above.
                     Items.AddRange(New ToolStripItem() { _
-                                       listSectionSeparator, listMenuItem, New ToolStripSeparator, locateMenuItem, bookmarkMenuItem, _
+                                       listSectionSeparator, listMenuItem, customisePanelMenuItem, New ToolStripSeparator, locateMenuItem, bookmarkMenuItem, _
                                        editMenuItem, removeCuesheetMenuItem, showPictureMenuItem, pasteArtworkMenuItem, _
                                        ratingTrackMenuItem, ratingAlbumMenuItem, addToPlaylistMenuItem, sendToMenuItem, removeMenuItem, _
                                        tickedItemsMenuSeparator, tickSelectionMenuItem, untickSelectionMenuItem, selectUntickedMenuItem, _
@@ -86,6 +87,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         pasteArtworkMenuItem.ShortcutKeyDisplayString = ""
                         pasteArtworkMenuItem.Visible = hasSelection AndAlso ClipboardManager.ContainsImage AndAlso Not MusicBee.Settings.EnvironmentSettings.ApplicationLocked
                         bookmarkMenuItem.Visible = False
+                        customisePanelMenuItem.Visible = listContentType = Global.MusicBee.ContentType.NowPlaying
                         ' Lists where deleting always prompts show "Delete", except radio lists,
                         ' which keep "Remove".
                         removeMenuItem.Text = If(FileHelper.IsDeletePromptMandatory(listContentType) AndAlso listContentType <> Global.MusicBee.ContentType.Radio, Localisation.GetTranslation("Main.menu.Delete", "Delete"), Localisation.GetTranslation("Main.menu.Remove", "Remove"))
@@ -286,6 +288,17 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Me.Items.Remove(pluginsMenuSeparator)
                         Me.ResumeLayout()
                     End If
+                End Sub
+
+                ''' <summary>
+                ''' Customise Panel (the Now Playing view): its layout editor; what it applies is shown
+                ''' in the window's panels again.
+                ''' </summary>
+                Private Sub customisePanelMenuItem_Click(sender As Object, e As EventArgs)
+                    Using editor As New NowPlayingSettingsEditor()
+                        AddHandler editor.ApplyChanges, Sub() MusicBeeMain.OnPanelConfigurationChanged(False)
+                        editor.ShowDialog(mainWindow)
+                    End Using
                 End Sub
 
                 Private Sub importStationsMenuItem_Click(sender As Object, e As EventArgs)

@@ -186,7 +186,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             parent.Invalidate(Bounds)
         End Sub
 
-        Private contextMenu As PlayerContextMenuStrip
+        Friend contextMenu As PlayerContextMenuStrip
 
         ''' <summary>A right click opens the player's menu (play more, stop after current, shuffle settings, send to, search).</summary>
         Public Overrides Sub OnMouseDown(e As MouseEventArgs)

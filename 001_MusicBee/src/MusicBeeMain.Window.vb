@@ -234,7 +234,8 @@ Partial Friend NotInheritable Class MusicBeeMain
 
         Private ReadOnly playerHost As New PlayerControlsHost
         Private ReadOnly playerControls As MainPlayerControlsPanel
-        Private ReadOnly theatre As NowPlayingPluginRenderer
+        Private ReadOnly theatreHost As New Win32Control With {.Dock = DockStyle.Fill, .Visible = False}
+        Private theatre As NowPlayingPluginRenderer
 
         Public Sub New()
             MyBase.New(True)
@@ -254,17 +255,12 @@ Partial Friend NotInheritable Class MusicBeeMain
             playerControls = New MainPlayerControlsPanel(playerHost)
             playerHost.Panel = playerControls
             Me.Controls.Add(playerHost)
-            ' With the theatre background, the theatre plug-in's panel for the chosen skin fills the
-            ' window above the player controls.
-            If PanelConfiguration.CompactPlayer.Layout.Feature = NowPlayingFeatureType.TheatreMode Then
-                Dim theatreHost As New Win32Control With {.Dock = DockStyle.Fill}
-                playerHost.Dock = DockStyle.Bottom
-                playerHost.Height = Display.DpiScaledPx(80)
-                Me.Controls.Add(theatreHost)
-                theatreHost.BringToFront()
-                theatre = New NowPlayingPluginRenderer(theatreHost, PanelContainer.CompactPlayer, PluginManager.TheatreModePluginId, PanelConfiguration.CompactPlayer.Layout.TheatreMode)
-                AddHandler theatreHost.SizeChanged, Sub() theatre.RefitControls()
-            End If
+            Me.Controls.Add(theatreHost)
+            theatreHost.BringToFront()
+            AddHandler theatreHost.SizeChanged, Sub() If theatre IsNot Nothing Then theatre.RefitControls()
+            ' The player's menu, with the compact player's layout editor at its end.
+            playerControls.contextMenu = New PlayerContextMenuStrip(Nothing, True, True, True, False)
+            playerControls.contextMenu.Items.AddRange({New ToolStripSeparator, New MusicBee.Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.CuPaSe", "Customise Panel") & "...", AddressOf customisePanelMenuItem_Click)})
             ' The host is laid out to the window's size before the controls take its height.
             ResumeLayout()
             UpdateConfiguration()
@@ -279,9 +275,31 @@ Partial Friend NotInheritable Class MusicBeeMain
             TopMost = PanelConfiguration.CompactPlayer.AlwaysOnTop
             If PanelConfiguration.CompactPlayer.ApplicationOpacity > 0 Then Opacity = PanelConfiguration.CompactPlayer.ApplicationOpacity
             FormBorderStyle = If(PanelConfiguration.CompactPlayer.HideCaptionBar, FormBorderStyle.None, FormBorderStyle.Sizable)
+            ' With the theatre background, the theatre plug-in's panel for the chosen skin fills the
+            ' window above the player controls; switched on or off in the open player, the window
+            ' takes the height it starts with.
+            Dim showTheatre As Boolean = PanelConfiguration.CompactPlayer.Layout.Feature = NowPlayingFeatureType.TheatreMode
+            If Created AndAlso showTheatre <> (theatre IsNot Nothing) Then ClientSize = New Size(ClientSize.Width, If(showTheatre, Display.GetDpiScaledHeight(320), Display.DpiScaledPx(80)))
+            If theatre IsNot Nothing Then theatre.Dispose() : theatre = Nothing
+            theatreHost.Visible = showTheatre
+            playerHost.Dock = If(showTheatre, DockStyle.Bottom, DockStyle.Fill)
+            playerHost.Height = Display.DpiScaledPx(80)
+            If showTheatre Then theatre = New NowPlayingPluginRenderer(theatreHost, PanelContainer.CompactPlayer, PluginManager.TheatreModePluginId, PanelConfiguration.CompactPlayer.Layout.TheatreMode)
             playerControls.Initialise()
             playerControls.RefreshPlayerPanel()
             playerHost.Invalidate()
+        End Sub
+
+        ''' <summary>
+        ''' Customise Panel (the compact player's menu): its layout editor opens near the player, and
+        ''' what it saves is applied here (CompactPlayerSettingsPanel.Save calls UpdateConfiguration).
+        ''' This player has no sidebar: the fields' header takes a sidebar's default width.
+        ''' </summary>
+        Private Sub customisePanelMenuItem_Click(sender As Object, e As EventArgs)
+            Using editor As New CompactPlayerSettingsEditor(Location, Display.GetDpiScaledWidth(200))
+                editor.TopMost = TopMost
+                editor.ShowDialog(Me)
+            End Using
         End Sub
 
         ''' <summary>Shows or hides the compact player's caption bar.</summary>

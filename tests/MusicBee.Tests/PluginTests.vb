@@ -318,6 +318,64 @@ Public Class PluginWindowTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The compact player's menu item Customise Panel opens its layout editor (answered here as a
+    ''' user would: the theater skin background, Save); the player then shows the plug-in's panel.
+    ''' </summary>
+    <Fact>
+    Public Sub CompactPlayerShowsTheTheatreBackgroundSavedInItsLayoutEditor()
+        Dim layout As MusicBee.Settings.NowPlayingPanelLayout = MusicBee.Settings.PanelConfiguration.CompactPlayer.Layout
+        Dim bounds As Rectangle = MusicBee.Settings.PanelConfiguration.CompactPlayer.Bounds
+        Dim skin As String = layout.TheatreMode
+        Dim pluginsFolder As String = IO.Path.Combine(MusicBee.Settings.EnvironmentSettings.StartupPath, "Plugins")
+        Dim activePlugins As MusicBee.Plugin() = MusicBee.PluginManager.ActivePlugins
+        layout.Feature = MusicBee.NowPlayingFeatureType.ArtistPicture
+        ' The plug-in with its embedded view in the Plugins folder, where the player lists the views.
+        IO.Directory.CreateDirectory(IO.Path.Combine(pluginsFolder, "TheaterMode.Embeded"))
+        IO.File.Copy(PluginTests.pluginPath, IO.Path.Combine(pluginsFolder, "mb_TheaterModePlugin.dll"), True)
+        For Each file As String In IO.Directory.GetFiles(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TheaterMode.Embeded"))
+            IO.File.Copy(file, IO.Path.Combine(pluginsFolder, "TheaterMode.Embeded", IO.Path.GetFileName(file)), True)
+        Next
+        MusicBee.Settings.EnvironmentConfiguration.PluginState = New List(Of MusicBee.PluginState)
+        MusicBee.PluginManager.Initialise()
+        MusicBee.MusicBeeApplication.CompactPlayer = New MusicBee.MusicBeeMain.CompactPlayer()
+        Dim compact As MusicBee.MusicBeeMain.CompactPlayer = MusicBee.MusicBeeApplication.CompactPlayer
+        Using user As New System.Windows.Forms.Timer With {.Interval = 100}
+            AddHandler user.Tick, Sub()
+                                      For Each editor As MusicBee.CompactPlayerSettingsEditor In Application.OpenForms.OfType(Of MusicBee.CompactPlayerSettingsEditor)().ToArray()
+                                          DirectCast(editor.Controls.Find("backgroundTheatreSkin", True).Single(), MusicBee.Controls.RadioButton).Checked = True
+                                          DirectCast(editor.Controls.Find("actionButton", True).Single(), MusicBee.Controls.Button).PerformClick()
+                                      Next
+                                  End Sub
+            Try
+                Dim deadline As Date = Date.UtcNow.AddSeconds(20)
+                While MusicBee.PluginManager.GetPlugin("mb_TheaterModePlugin.dll") Is Nothing AndAlso Date.UtcNow < deadline
+                    Application.DoEvents()
+                    Thread.Sleep(20)
+                End While
+                compact.Show()
+                user.Start()
+                Dim controls As Object = compact.GetType().GetField("playerControls", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(compact)
+                Dim menu As ContextMenuStrip = DirectCast(controls.GetType().GetField("contextMenu", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(controls), ContextMenuStrip)
+                menu.Items(menu.Items.Count - 1).PerformClick()
+                Assert.Equal(MusicBee.NowPlayingFeatureType.TheatreMode, layout.Feature)
+                Assert.Equal("Rdio Style", layout.TheatreMode)
+                Assert.NotNull(FindControl(compact, "TheatrePanel"))
+            Finally
+                user.Stop()
+                layout.Feature = MusicBee.NowPlayingFeatureType.ArtistPicture
+                layout.TheatreMode = skin
+                compact.Close()
+                MusicBee.MusicBeeApplication.CompactPlayer = Nothing
+                MusicBee.Settings.PanelConfiguration.CompactPlayer.Bounds = bounds
+                For Each plugin As MusicBee.Plugin In MusicBee.PluginManager.ActivePlugins
+                    plugin.Unload()
+                Next
+                MusicBee.PluginManager.ActivePlugins = activePlugins
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>The plug-in started as the loader starts it; it makes its menu on the window's thread meanwhile.</summary>
     Private Shared Function StartPlugin() As MusicBee.Plugin
         Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
