@@ -87,7 +87,7 @@ Partial Friend Class MusicBeeApplication
                 End If
 
                 PluginManager.Notify(Nothing, PluginNotifyType.ShutdownStarted, False)
-                State = ApplicationState.Shutdown
+                State = ApplicationState.Closing
                 ActiveWindow.Visible = False
 
                 ' These share one Try, so an exception skips the remaining disposals in this block
@@ -120,6 +120,9 @@ Partial Friend Class MusicBeeApplication
                 Catch ex As Exception
                     ErrorHandler.LogError(ex)
                 End Try
+                ' The files are saved and plug-ins told of them: no further asynchronous
+                ' notifications, and a stream closed from here on starts no save.
+                State = ApplicationState.ShuttingDown
                 Try
                     Media.Library.SaveLibrary()
                 Catch ex As Exception
@@ -155,6 +158,8 @@ Partial Friend Class MusicBeeApplication
                 Catch
                 End Try
 
+                ' Everything is saved: plug-ins queue no more events.
+                State = ApplicationState.ShutdownReady
                 ' Plugins are stopped before the player and DSP are disposed. A failure here skips
                 ' the rest of this block.
                 Try
@@ -164,6 +169,7 @@ Partial Friend Class MusicBeeApplication
                 Catch ex As Exception
                 End Try
 
+                State = ApplicationState.Shutdown
                 ' These are disposed only on the non-startup path.
                 StartupReady.Dispose()
                 StorageLoaded.Dispose()
