@@ -549,6 +549,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                 container.Controls.Add(slots(i))
             Next
             If container.Controls.Count = 0 Then container.Dispose() : Continue For
+            ' A sidebar made again stays as the tab shows it (View > Left/Right Panel, the tab's
+            ' overrides in the Now Playing layout editor).
+            If currentTab IsNot Nothing AndAlso (panelId = ApplicationPanelId.LeftSidebar OrElse panelId = ApplicationPanelId.RightSidebar) Then container.Visible = Not currentTab.IsPanelHidden(panelId)
             panels(CInt(panelId)) = container
             Me.Controls.Add(container)
             ' The panels set themselves up (colours, fonts, what they show) once they have a size.

@@ -426,6 +426,23 @@ Public Class PluginWindowTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The Now Playing layout editor's Save with "left sidebar: hide" for the tab: the panels made
+    ''' again leave the sidebar hidden, so the panel beside it starts at the window's edge.
+    ''' </summary>
+    <Fact>
+    Public Sub LeftSidebarHiddenForTheTabStaysHiddenWhenThePanelsAreMadeAgain()
+        Dim panels As Panel() = DirectCast(GetType(MusicBee.MusicBeeMain).GetField("panels", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Panel())
+        Try
+            MusicBee.MusicBeeMain.CurrentPanelState(MusicBee.ApplicationPanelId.LeftSidebar) = MusicBee.PanelDisplayState.Hide
+            MusicBee.MusicBeeMain.OnPanelConfigurationChanged(False)
+            Assert.Equal(0, panels(CInt(MusicBee.ApplicationPanelId.LeftMainPanel)).Left)
+        Finally
+            MusicBee.MusicBeeMain.CurrentPanelState(MusicBee.ApplicationPanelId.LeftSidebar) = MusicBee.PanelDisplayState.Show
+            MusicBee.MusicBeeMain.OnPanelConfigurationChanged(False)
+        End Try
+    End Sub
+
     ''' <summary>The plug-in started as the loader starts it; it makes its menu on the window's thread meanwhile.</summary>
     Private Shared Function StartPlugin() As MusicBee.Plugin
         Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
