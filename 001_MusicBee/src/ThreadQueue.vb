@@ -283,6 +283,19 @@ Friend Class ThreadQueue
         Return count
     End Function
 
+    ''' <summary>
+    ''' An abort that reaches the thread after its job has returned (or a thread that has just
+    ''' ended) never signals AbortComplete: the thread's end completes the abort too.
+    ''' </summary>
+    Private Function WaitForAbort(ByVal slot As ThreadSlot, ByVal timeout As Integer) As Boolean
+        Dim thread As Threading.Thread = slot.Thread
+        Dim deadline As Date = Date.UtcNow.AddMilliseconds(timeout)
+        Do Until slot.AbortComplete.WaitOne(20) OrElse Not thread.IsAlive
+            If timeout <> -1 AndAlso Date.UtcNow > deadline Then Return False
+        Loop
+        Return True
+    End Function
+
     Public Function Abort(ByVal timeout As Integer) As Boolean
         Dim allInitialisedSlotsAborted As Boolean = True
         SyncLock Me.queuedItems
@@ -297,7 +310,7 @@ Friend Class ThreadQueue
                 ' timeout of -1 waits without limit.
                 slot.AbortComplete.Reset()
                 slot.Thread.Abort()
-                If Not slot.AbortComplete.WaitOne(timeout) Then
+                If Not Me.WaitForAbort(slot, timeout) Then
                     allInitialisedSlotsAborted = False
                 End If
             End If
@@ -331,7 +344,7 @@ Friend Class ThreadQueue
                 slot.GroupId = -1
                 slot.AbortComplete.Reset()
                 slot.Thread.Abort()
-                If Not slot.AbortComplete.WaitOne(timeout) Then
+                If Not Me.WaitForAbort(slot, timeout) Then
                     allInitialisedSlotsAborted = False
                 End If
             End If
