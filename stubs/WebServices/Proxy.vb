@@ -113,7 +113,9 @@ Friend NotInheritable Class Proxy
         head.Append("Content-Type: ").Append(answered.ContentType).Append(vbCrLf)
         head.Append("Content-Length: ").Append(answered.Body.Length).Append(vbCrLf)
         If answered.LastModified.HasValue Then head.Append("Last-Modified: ").Append(answered.LastModified.Value.ToUniversalTime().ToString("R")).Append(vbCrLf)
-        head.Append("Connection: close").Append(vbCrLf).Append(vbCrLf)
+        ' A client talking to a proxy reads Proxy-Connection (Mono's does): without it, it would
+        ' send its next request on this connection, which is closing.
+        head.Append("Connection: close").Append(vbCrLf).Append("Proxy-Connection: close").Append(vbCrLf).Append(vbCrLf)
         WriteAscii(stream, head.ToString())
         If request.Method <> "HEAD" Then stream.Write(answered.Body, 0, answered.Body.Length)
         stream.Flush()

@@ -153,6 +153,8 @@ Public Class DialogsTests
             GetType(TagRemoverDialog).GetMethod("actionButton_Click", flags).Invoke(dialog, New Object() {Nothing, EventArgs.Empty})
             Assert.Equal(1, dialog.UpdatedFileCount)
         End Using
+        ' The dialog saves in the background: a read of the file meanwhile would make the save fail.
+        FileManager.WaitForFileSave(song)
         Dim remaining As List(Of String) = WaitForFileTags(song.Url, Function(names) Not names.Contains("COMM"))
         Assert.DoesNotContain("COMM", remaining)
         Assert.Contains("TIT2", remaining)
