@@ -457,6 +457,12 @@ Partial Class FileManager
             Case FileSaveStatus.Success
               currentStatus += 1
 
+              ' The save is done: lookups go back to the disk, and WaitForFileSave returns.
+              SyncLock pendingUnsavedFiles
+                fileSaveComplete.Set()
+                currentFileSaveUrl = Url.Empty
+              End SyncLock
+
             Case FileSaveStatus.FailedRetry
 
               abortDueToError = True
