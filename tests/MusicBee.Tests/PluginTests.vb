@@ -64,6 +64,8 @@ Public Class PluginTests
         IO.Directory.CreateDirectory(pluginsFolder)
         IO.File.Copy(pluginPath, IO.Path.Combine(pluginsFolder, "mb_TheaterModePlugin.dll"), True)
         MusicBee.Settings.EnvironmentConfiguration.PluginState = New List(Of MusicBee.PluginState)
+        ' A main window made by another test has loaded plug-ins already: this waits for its own load.
+        MusicBee.PluginManager.ActivePlugins = New MusicBee.Plugin() {}
         MusicBee.PluginManager.Initialise()
         ' Loading runs on the thread pool.
         Dim deadline As Date = Date.UtcNow.AddSeconds(20)
