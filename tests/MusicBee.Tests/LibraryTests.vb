@@ -186,6 +186,47 @@ Public Class LibraryTests
         Assert.Equal({"Cover.jpg"}, Directory.GetFiles(target, "*.jpg").Select(Function(file) Path.GetFileName(file)))
     End Sub
 
+    ''' <summary>
+    ''' With auto-organise on, a title edit of a library file, saved in the background, moves the
+    ''' file to the path the organisation rule's pattern gives.
+    ''' </summary>
+    <Fact>
+    Public Sub ASavedTagEditMovesTheFileToTheOrganisationRulesPath()
+        LoadSupportedFiles()
+        Dim musicFolder As String = NewFolder("autoorganise")
+        Dim song As New MediaFile(New Url(WriteWav(musicFolder, "song")))
+        song(TagCode.Artist) = "Nora"
+        song(TagCode.Title) = "Old"
+        Media.File.SaveFile(song, Nothing)
+        Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Library.OpenLibrary(New FolderLocation(NewFolder("autoorganiselibrary")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        Dim rules As FileOrganisation() = Library.Organisation.MusicOrganisation
+        Dim folder As String = musicFolder.Replace("/"c, "\"c)
+        Library.Organisation.MusicOrganisation = {New FileOrganisation With {.Enabled = True, .FromRootFolderPath = New FolderLocation(folder), .FileNaming = New FileNamingConvention(True, folder, True, NamingConvention.GetRules("<Artist>\<Title>"), True)}}
+        Library.KeepOrganised = True
+        Dim charMapping As KeyValuePair(Of Char, String)() = MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping
+        MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping = {}
+        Dim organised As String = Path.Combine(musicFolder, "Nora", "New.wav")
+        Try
+            Dim file As MediaFile = FileManager.GetLibraryFiles(MediaCategory.Music, False)(0)
+            file(TagCode.Title) = "New"
+            FileManager.SaveFiles({New FileSaveInformation(file)})
+            For i As Integer = 1 To 100
+                If IO.File.Exists(organised) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+        Finally
+            Library.KeepOrganised = False
+            MusicBee.Settings.EnvironmentConfiguration.CustomInvalidCharMapping = charMapping
+            Library.Organisation.MusicOrganisation = rules
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End Try
+        Assert.True(IO.File.Exists(organised))
+        Assert.False(IO.File.Exists(Path.Combine(musicFolder, "song.wav")))
+    End Sub
+
 End Class
 
 ' The library, its settings and the settings file are shared by the whole test process: the tests

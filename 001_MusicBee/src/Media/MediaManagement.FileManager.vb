@@ -65,9 +65,11 @@ Partial Class FileManager
 
         ''' <summary>
         ''' Blocks until the url is neither queued in either list nor being saved, polling every 33
-        ''' ms. A queued entry is moved to the front so it is saved next.
+        ''' ms. A queued entry is moved to the front so it is saved next. The save thread itself (a
+        ''' saved file that auto-organise moves) returns at once: it would wait for its own save.
         ''' </summary>
         Public Shared Sub WaitForFileSave(ByVal url As Url)
+            If Thread.CurrentThread Is fileSaveThread Then Return
 
             Do
                 Dim isInCurrentInfo As Boolean
