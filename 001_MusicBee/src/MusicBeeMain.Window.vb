@@ -744,6 +744,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         ' They are read before the first tab shows, since a device tab shows that device's summary.
         Media.StorageManager.Refresh(True)
         LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
+        ' The now-playing list, brought back below or changed later, shows in a Now Playing tab.
+        AddHandler Media.PlayManager.PlaylistChanged, Sub(disableGotoPlayingTrack) MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPlayingTracksPanel(False)))
         ' The player plays on this window and brings back the now-playing list.
         Media.PlayManager.Initialise(Handle)
         ' The saved download queue goes on before an add-on can queue more.
