@@ -137,7 +137,7 @@ Friend NotInheritable Class MiniPlayer
 	End Function
 
 	Public Function GetSelectedIndices(indexType As SelectedIndexType) As Integer() Implements MusicBeeParentWindow.GetSelectedIndices
-		If tracksPanel Is Nothing Then Return Nothing
+		If tracksPanel Is Nothing Then Return New Integer() {}
 		Return tracksPanel.GetSelectedIndices(indexType)
 	End Function
 

@@ -199,10 +199,10 @@ Partial Friend Class MusicBeeApplication
                 ' With shuffle False a static list is left in its current order.
                 If shuffle Then
                     ' Builds a random, track-level shuffle of the Now Playing list just to read
-                    ' back the shuffled order. The index -1 sets no current track.
+                    ' back the shuffled order. The playing track stays current at its new place.
                     Dim nlm = New PlayingListManager(PlayManager.NowPlayingList, True, ShuffleMode.Random, 0.0, ShuffleByMode.Track, RepeatMode.None)
                     Dim files = nlm.GetAllFiles
-                    PlayManager.SetPlaylist(files, -1, New ContentLocation)
+                    SetNowPlayingList(files)
                 End If
             End If
         End Sub

@@ -437,6 +437,23 @@ Public Class PlayerTests
         Assert.Equal(names.OrderBy(Function(name) name), shuffled.OrderBy(Function(name) name))
     End Sub
 
+    ''' <summary>List > Shuffle of the Now Playing list keeps the playing track current, at its new place (job 57).</summary>
+    <Fact>
+    Public Sub ShuffleOfTheNowPlayingListKeepsThePlayingTrackCurrent()
+        Dim files As MediaFile() = Enumerable.Range(1, 6).Select(Function(i) Player.GetFileInformation(WriteWav("shuffled" & i, 3000))).ToArray()
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.PlayFiles(files, New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaylistShuffle, New StaticPlaylist())
+            Assert.InRange(PlayManager.CurrentIndex, 0, files.Length - 1)
+            Assert.Equal(Player.CurrentMedia.Url, PlayManager.NowPlayingList(PlayManager.CurrentIndex).Url)
+        Finally
+            PlayManager.Stop(0)
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Now Playing List: Save from a key saves the Now Playing list, in its order, as a new playlist
     ''' that the current tab then shows (job 24).

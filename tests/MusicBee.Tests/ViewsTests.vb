@@ -358,3 +358,27 @@ Public Class RatingTests
     End Sub
 
 End Class
+
+''' <summary>
+''' The mini player (job 92): Clear List Before Selected from a key while its playing-tracks list is
+''' closed, with the window as it stands before that list is first opened, leaves the list whole.
+''' </summary>
+<Collection("Player")>
+Public Class MiniPlayerTests
+
+    <Fact>
+    Public Sub ClearBeforeSelectedWithTheListClosedKeepsTheNowPlayingList()
+        ' Not constructed: its constructor copies the title of the main window, which these tests don't make.
+        Dim miniPlayer As MiniPlayer = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(MiniPlayer)), MiniPlayer)
+        GC.SuppressFinalize(miniPlayer)
+        PlayManager.SetPlaylist({New MediaFile(), New MediaFile()}, 1, ContentLocation.Empty)
+        MusicBeeApplication.MiniPlayer = miniPlayer
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.NowPlayingListClearBefore)
+        Finally
+            MusicBeeApplication.MiniPlayer = Nothing
+        End Try
+        Assert.Equal(2, PlayManager.NowPlayingListCount)
+    End Sub
+
+End Class
