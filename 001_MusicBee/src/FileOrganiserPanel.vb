@@ -389,6 +389,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
                 Next
                 Me.ruleRows(0).CheckedControl.Checked = True
                 Me.ruleRows(0).CheckedControl.Enabled = False
+                SetRuleActive(Me.ruleRows(0))
             End If
 
             If (canMoveToAudioBooksFolder) Then
@@ -713,7 +714,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
                             Case Else
                                 category = Localisation.GetTranslation("Org.msg.music", "music")
                         End Select
-                        Dim device = assessment.File.Url.FolderPath.RootDevicePath
+                        Dim device = assessment.File.Url.FolderPath.RootFolderPath
                         ' The device path loses its last character in the message. Example: "D:\"
                         ' gives "no Video rule for D:".
                         Return String.Format(Localisation.GetTranslation("Org.msg.norudef0", "no {0} rule for {1}"), StrConv(category, VbStrConv.ProperCase), device.Substring(0, device.Length - 1))
@@ -1930,11 +1931,11 @@ Friend NotInheritable Partial Class FileOrganiserPanel
             'can leave it empty - excludes the rule
             Me.actionButton.Enabled = False
             Exit Sub
-        ElseIf Not (fromFolder.IsPathRooted) Then
+        ElseIf Not (Win32.NativeIO.Path.IsPathRooted(fromFolder)) Then
             Me.actionButton.Enabled = False
             ConfirmationDialog.ShowError(Localisation.GetTranslation("Org.msg.Ynteadlons", "You need to enter a drive identifier (eg. Z:\) or network share path (eg. \\server\folder)"))
             Exit Sub
-        ElseIf Not (fromFolder.Location.StartsWith("\\", StringComparison.Ordinal)) AndAlso String.Compare(fromFolder.RootDevicePath, inputControl.Text, StringComparison.OrdinalIgnoreCase) <> 0 Then
+        ElseIf Not (fromFolder.Location.StartsWith("\\", StringComparison.Ordinal)) AndAlso String.Compare(fromFolder.RootFolderPath, inputControl.Text, StringComparison.OrdinalIgnoreCase) <> 0 Then
             Me.actionButton.Enabled = False
             ConfirmationDialog.ShowError(Localisation.GetTranslation("Org.msg.Tpntobrf", "The path needs to be the root folder eg. Z:\ or \\server\folder"))
             Exit Sub
