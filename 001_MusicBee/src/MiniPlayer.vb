@@ -301,11 +301,13 @@ Friend NotInheritable Class MiniPlayer
 		Select Case m.Msg
 			Case &H112 'WM_SYSCOMMAND
 				' The mask 65520 clears the low four bits of wParam before the command is
-				' compared. One command exits the whole application. Another is swallowed only
-				' while docked. A third is always swallowed. Setting Result to 1 and returning
-				' skips the default handling.
+				' compared. One command exits the whole application; this window is closed by then,
+				' so the default handling never sees it. Another is swallowed only while docked. A
+				' third is always swallowed. Setting Result to 1 and returning skips the default
+				' handling.
 				If (m.WParam.ToInt32() And 65520) = 61536 Then
 					MusicBeeApplication.Commands.Invoke(ApplicationCommand.GeneralExitApplication, Nothing, Nothing)
+					Return
 				ElseIf ((m.WParam.ToInt32() And 65520) = 61472 AndAlso Settings.PanelConfiguration.MiniPlayer.Dock <> DockStyle.None) OrElse (m.WParam.ToInt32() And 65520) = 61488 Then
 					m.Result = New IntPtr(1)
 					Return
