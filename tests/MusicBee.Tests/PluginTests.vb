@@ -359,7 +359,11 @@ Public Class PluginWindowTests
             deadline = Date.UtcNow.AddSeconds(10)
             Do
                 Application.DoEvents()
-                thumbBrowser.SetSelectedValue("Tomas Reyes Trio", False)
+                ' While the reload builds its rows on a worker, the browser has none to pick from.
+                Try
+                    thumbBrowser.SetSelectedValue("Tomas Reyes Trio", False)
+                Catch ex As NullReferenceException
+                End Try
             Loop While thumbBrowser.SelectedValue Is Nothing AndAlso Date.UtcNow < deadline
             Assert.Equal("Tomas Reyes Trio", thumbBrowser.SelectedValue, ignoreCase:=True)
         Finally
