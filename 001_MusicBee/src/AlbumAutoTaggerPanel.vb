@@ -625,7 +625,7 @@ Partial Class AlbumAutoTaggerPanel
                 End If
                 ' Sorting keeps each disc's tracks together, which the disc grouping below depends
                 ' on.
-                albumInfo.Tracks.Sort(New AlbumTrackComparer(Nothing, New TagCode() {}))
+                albumInfo.Tracks.Sort(New MusicBrainzWebApi.AlbumTrackComparer())
             Catch ex As Exception
                 retrievalError = ex
             End Try

@@ -1269,8 +1269,7 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
                                 ' if none on musicbrainz check gracenote as well
                                 If singleResult.Count = 0 Then
                                     queryResult = WebServices.MetadataQuery.QueryMatchingTracks(WebHost.GraceNote, searchArtist, file(TagCode.Title), album, releaseTypes)
-                                    hasAlbum = queryResult(0)
-                                    singleResult = queryResult(1)
+                                    If queryResult IsNot Nothing Then hasAlbum = queryResult(0) : singleResult = queryResult(1)
                                 End If
 
                                 ' update artist if matched using filename inferred search artist

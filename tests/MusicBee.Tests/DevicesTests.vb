@@ -359,6 +359,13 @@ Public Class WebServicesTests
         Assert.Null(WebServices.LyricsQuery.GetLyrics(Song("Tomas Reyes", "Dust"), providers))
     End Sub
 
+    ''' <summary>A track found on MusicBrainz carries its number on the release (what Auto-Tag by Track writes).</summary>
+    <Fact>
+    Public Sub ATrackFoundOnMusicBrainzCarriesItsTrackNumber()
+        Dim found As List(Of WebServices.RequestResponse)() = WebServices.MetadataQuery.QueryMatchingTracks(WebHost.MusicBrainz, "The Lanterns", "Harbour Lights", "", Nothing)
+        Assert.Equal("2", found(1).Single().Tags(TagCode.TrackNo))
+    End Sub
+
     <Fact>
     Public Sub AnArtistPictureIsDownloaded()
         Dim picture As KeyValuePair(Of WebHost, BufferedData) = WebServices.ArtistProfileQuery.GetArtistThumbPicture("Nora Field")

@@ -108,7 +108,7 @@ Partial Class WebServices
 #End Region
 
 #Region "MusicBrainz Web API"
-    Partial Private Class MusicBrainzWebApi
+    Partial Friend Class MusicBrainzWebApi
         Shared lastRequestTime As Long = 0
         Public Shared Function GetMbArtistId(artistName As String) As String
             Dim xml As String = RequestXml("artist/?query=artist:%22" & Uri.EscapeDataString(artistName) & "%22&limit=1", 5000)

@@ -11,7 +11,7 @@ Partial Class WebServices
 	'#################################################################################################################################################
 #Region "MusicBrainz Web API"
 
-	Partial Private Class MusicBrainzWebApi
+	Partial Friend Class MusicBrainzWebApi
 
 		Private Class Release
 			Public ReleaseId, ReleaseType, ArtistId, ArtistName, FirstReleaseDate, ReleaseTitle As String
@@ -26,7 +26,7 @@ Partial Class WebServices
 			Public TrackTitle As String
 		End Class
 
-		Private Class AlbumTrackComparer
+		Friend Class AlbumTrackComparer
 			Implements IComparer(Of AlbumTrack)
 			Public Function Compare(ByVal track1 As AlbumTrack, ByVal track2 As AlbumTrack) As Integer Implements IComparer(Of AlbumTrack).Compare
 				' Sorts ascending by TrackNo.
@@ -237,9 +237,9 @@ Partial Class WebServices
 															ElseIf mediumReader.Name = "track-list" Then
 																releaseResponse.Tags(TagCode.TrackCount) = mediumReader.GetAttribute("count")
 																Dim trackListOffset As Integer
-																' The offset is zero-based, and Custom2 stores the
+																' The offset is zero-based, and TrackNo stores the
 																' one-based first track: an offset of 10 gives "11".
-																If Int32.TryParse(mediumReader.GetAttribute("offset"), trackListOffset) Then releaseResponse.Tags(TagCode.Custom2) = (trackListOffset + 1).ToString()
+																If Int32.TryParse(mediumReader.GetAttribute("offset"), trackListOffset) Then releaseResponse.Tags(TagCode.TrackNo) = (trackListOffset + 1).ToString()
 															ElseIf mediumReader.Name = "track" Then
 																' Per-track values are reset at each track start so
 																' no value carries into the next track.
