@@ -171,7 +171,7 @@ Partial Friend Class MusicBeeApplication
             ' their files were removed.
             If TypeOf playlist Is StaticPlaylist Then
                 PlayManager.SetPlaylist(New MediaFile() {}, -1, New ContentLocation)
-            Else
+            ElseIf playlist IsNot Nothing Then
                 playlist.Save(Nothing)
                 MusicBeeMain.OnNotifyFilesRemoved(playlist.ContentLocation, Nothing, True)
             End If
@@ -208,6 +208,7 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Private Shared Sub UpdatePlaylistOrder(playlist As PlaylistInfo)
+            If playlist Is Nothing Then Return
             Dim files = MusicBeeMain.GetFiles(FileSelectMode.DisplayedFiles)
             If Not TypeOf playlist Is StaticPlaylist Then
                 playlist.Save(files)
@@ -241,7 +242,7 @@ Partial Friend Class MusicBeeApplication
                     If playlist.RemoveDeadLinks > 0 Then
                         SetNowPlayingList(playlist.GetFiles(SortOrder.None))
                     End If
-                Else
+                ElseIf playlist IsNot Nothing Then
                     Dim removedCount = playlist.RemoveDeadLinks
                     If removedCount > 0 Then MusicBeeMain.OnNotifyFilesRemoved(playlist.ContentLocation, Nothing, True)
 
@@ -253,6 +254,7 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Private Shared Sub RemoveDuplicateFilesFromPlaylist(playlist As PlaylistInfo)
+            If playlist Is Nothing Then Return
             Try
                 Dim removedCount As Integer
                 If TypeOf playlist Is StaticPlaylist Then

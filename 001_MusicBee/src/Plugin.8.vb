@@ -280,7 +280,7 @@ Partial Friend Class Plugin
     Private Function GetParsedUrlString(url As String) As String
         Dim parsed As Uri = Nothing
         If Not String.IsNullOrEmpty(url) AndAlso Uri.TryCreate(url, UriKind.Absolute, parsed) AndAlso parsed.Scheme = "file" Then
-            Return parsed.LocalPath
+            Return Win32.NativeIO.FromSystemPath(parsed.LocalPath)
         End If
         Return url
     End Function

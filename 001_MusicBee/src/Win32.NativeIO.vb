@@ -82,8 +82,10 @@ Partial Friend Module Win32
                 End Try
             End Function
 
+            ''' <summary>Copies a file; the target's folder is made where it is missing.</summary>
             Public Shared Function Copy(fromUrl As Url, toUrl As Url, overwrite As Boolean, suppressErrors As Boolean) As Boolean
                 Try
+                    IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(ToSystemPath(toUrl.Location)))
                     IO.File.Copy(ToSystemPath(fromUrl.Location), ToSystemPath(toUrl.Location), overwrite)
                     Return True
                 Catch When suppressErrors

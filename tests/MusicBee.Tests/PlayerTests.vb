@@ -437,6 +437,13 @@ Public Class PlayerTests
         Assert.Equal(names.OrderBy(Function(name) name), shuffled.OrderBy(Function(name) name))
     End Sub
 
+    ''' <summary>List > Clear and Update Order from a key, with no playlist in the current tab, have nothing to act on.</summary>
+    <Fact>
+    Public Sub PlaylistCommandsFromAKeyWithNoPlaylistShownDoNothing()
+        MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaylistClear)
+        MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaylistUpdateOrder)
+    End Sub
+
     ''' <summary>List > Shuffle of the Now Playing list keeps the playing track current, at its new place (job 57).</summary>
     <Fact>
     Public Sub ShuffleOfTheNowPlayingListKeepsThePlayingTrackCurrent()

@@ -165,6 +165,20 @@ Public Class PluginTests
         End Try
     End Sub
 
+    ''' <summary>A file a plug-in adds by its system path is the library's entry in the player's own path form.</summary>
+    <Fact>
+    Public Sub AFileAddedByItsSystemPathTakesThePlayersPathForm()
+        DialogsTests.LoadSupportedFiles()
+        Library.OpenLibrary(New FolderLocation(IO.Path.Combine(IO.Path.GetTempPath(), "PluginTests_library")))
+        Dim wav As String = PlayerTests.WriteWav("pluginadd", 500)
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Try
+            Assert.Equal(MusicBee.Win32.NativeIO.FromSystemPath(wav), Api(plugin).Library_AddFileToLibrary(wav, 0))
+        Finally
+            plugin.Unload()
+        End Try
+    End Sub
+
     ''' <summary>The structure of calls the host handed the plug-in in Initialise.</summary>
     Friend Shared Function Api(plugin As MusicBee.Plugin) As MusicBee.Plugin.ManagedApiInterface
         Return DirectCast(GetType(MusicBee.Plugin).GetField("managedInterface", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(plugin), MusicBee.Plugin.ManagedApiInterface)

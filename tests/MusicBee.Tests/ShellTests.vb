@@ -128,8 +128,9 @@ Public Class ShellTests
     End Sub
 
     ''' <summary>
-    ''' MusicBee > Library > Import from iTunes reads the iTunes library file: its two tracks come
-    ''' into the library with their names and play counts.
+    ''' MusicBee > Library > Import from iTunes reads the iTunes library file: its new track comes
+    ''' into the library with its name and play count, and the track the library has already (in
+    ''' the player's own path form) is matched, one entry with its play count updated.
     ''' </summary>
     <Fact>
     Public Sub AnITunesLibraryOfTwoTracksIsImported()
@@ -143,10 +144,12 @@ Public Class ShellTests
         Dim itunesFile As String = Path.Combine(folder, "iTunes Music Library.xml")
         IO.File.WriteAllText(itunesFile, "<plist version=""1.0""><dict><key>Tracks</key><dict>" & tracks & "</dict></dict></plist>")
         Library.OpenLibrary(New FolderLocation(Path.Combine(folder, "library")))
-        Library.Import.ImportItunesMediaLibrary(New Url(itunesFile), False, False, False)
+        FileManager.MoveToLibrary(MediaCategory.Music, FileManager.GetFile(New Url(Win32.NativeIO.FromSystemPath(Path.Combine(folder, "star.wav")))))
+        Library.Import.ImportItunesMediaLibrary(New Url(itunesFile), False, True, False)
         Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
-        Assert.Equal({"Cloud Nine", "Star Light"}, files.Select(Function(file) file(TagCode.Title)).OrderBy(Function(name) name))
+        Assert.Equal({"cloud.wav", "star.wav"}, files.Select(Function(file) file.Url.Filename).OrderBy(Function(name) name))
         Assert.Equal(2, files.First(Function(file) file(TagCode.Title) = "Cloud Nine").PlayCount)
+        Assert.Equal(1, files.First(Function(file) file.Url.Filename = "star.wav").PlayCount)
     End Sub
 
     ''' <summary>

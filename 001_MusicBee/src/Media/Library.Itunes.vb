@@ -168,7 +168,7 @@ Namespace Media
       ''' </summary>
       Private Shared Function ToUrl(ByVal location As String) As Url
         Dim uri As Uri = Nothing
-        If Uri.TryCreate(location, UriKind.Absolute, uri) AndAlso uri.IsFile Then Return New Url(uri.LocalPath)
+        If Uri.TryCreate(location, UriKind.Absolute, uri) AndAlso uri.IsFile Then Return New Url(Win32.NativeIO.FromSystemPath(uri.LocalPath))
         Return New Url(Uri.UnescapeDataString(location))
       End Function
 
