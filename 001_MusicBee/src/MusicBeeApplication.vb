@@ -242,6 +242,8 @@ Partial Friend Class MusicBeeApplication
                     remapDialog.ShowDialog()
                 End If
             End Using
+            ' Updated or skipped, the folder the library was opened from is its original one from now on.
+            Library.OriginalPath = EnvironmentConfiguration.StartupLibraryPath
 
         Catch ex As Exception
             ErrorHandler.ReportError(ex, Nothing)

@@ -379,6 +379,9 @@ Friend NotInheritable Class RemapMusicFoldersDialog
         Next
 
         Dim changedPlaylistRelPathList As New List(Of Url)
+        ' The saved now-playing list and its current track move along (PlayManager.Initialise
+        ' brings them back only after the remap).
+        Dim nowPlaying As New Media.PlaylistInfo(FileLocation.BuildUrl(Media.Library.RootFolderPath, "NowPlaying.mbp"), PlaylistFormat.Mbp)
 
         For i = Me.mappedFolders.Length - 1 To 0 Step -1
             Dim fromPath As FolderLocation = Me.mappedFolders(i).FromFolderPath
@@ -390,6 +393,8 @@ Friend NotInheritable Class RemapMusicFoldersDialog
             ' playlists
             If Media.Library.Playlists.RootFolderPath.IsChildOf(fromPath) Then Media.Library.Playlists.RootFolderPath = FolderLocation.BuildPath(toPath, CStr(Media.Library.Playlists.RootFolderPath(fromPath)))
             Media.Library.Playlists.RenameFolder(fromPath, toPath, changedPlaylistRelPathList)
+            If Win32.NativeIO.File.Exists(nowPlaying.ContentLocation.Url) Then nowPlaying.RenameFolder(fromPath, toPath, changedPlaylistRelPathList)
+            Media.FileHelper.SetPath(Settings.PlayerSettings.List.SavedTrackUrl, fromPath, toPath)
 
             Media.FileManager.MoveFolderReferences(fromPath, toPath)
         Next
@@ -407,8 +412,5 @@ Friend NotInheritable Class RemapMusicFoldersDialog
             Settings.UserConfiguration.UpdatePathDependentSettings(fromPath, toPath)
             Media.Library.Settings.UpdatePathDependentSettings(fromPath, toPath)
         End If
-
-        ' The now-playing list is saved last, after every path has been rewritten.
-        Media.Library.Playlists.SaveNowPlayingList(Media.PlayManager.NowPlayingList)
     End Sub
 End Class

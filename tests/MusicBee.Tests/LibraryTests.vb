@@ -153,6 +153,25 @@ Public Class LibraryTests
     End Sub
 
     ''' <summary>
+    ''' Create New in the library chooser, at start (no library open) and from a running player,
+    ''' writes the new library's settings to its own folder; the open library keeps its own.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewLibrarysSettingsGoToItsOwnFolder()
+        Dim first As New FolderLocation(NewFolder("first")), second As New FolderLocation(NewFolder("second"))
+        Library.RootFolderPath = Nothing
+        Library.Settings.Save(New LibraryConfigurationParameters With {.LibraryPath = first})
+        Library.RootFolderPath = first
+        Library.Settings.Load(first)
+        Library.Settings.ExportTagData = True
+        Library.Settings.Save(New LibraryConfigurationParameters With {.LibraryPath = second, .IgnoreFileSize = 20})
+        Assert.True(Library.Settings.ExportTagData)
+        Library.Settings.Load(second)
+        Assert.Equal(second, Library.OriginalPath)
+        Assert.Equal({False, True}, {Library.Settings.ExportTagData, Library.Settings.FolderMonitor.IgnoreSmallFiles})
+    End Sub
+
+    ''' <summary>
     ''' Organising two tracks of an album whose cover is linked as an organised copy (a file move
     ''' to another folder) leaves one cover there, named as the artwork naming rule says.
     ''' </summary>

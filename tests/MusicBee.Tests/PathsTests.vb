@@ -149,6 +149,45 @@ Public Class PathsTests
     End Sub
 
     ''' <summary>
+    ''' After Update in the remap dialog at start, the saved Now Playing list (not yet brought back)
+    ''' is kept with its entries in the library's new folder, and that folder is the library's
+    ''' original one, so the next start does not offer the remap again (job 3).
+    ''' </summary>
+    <Fact>
+    Public Sub TheRemapAtStartKeepsTheNowPlayingListAndIsNotOfferedAgain()
+        Dim oldFolder As String = NewFolder("before")
+        Dim moved As New FolderLocation(NativeIO.FromSystemPath(Path.Combine(NewFolder("after"), "library")))
+        OpenLibrary(oldFolder, Path.Combine(oldFolder, "music"))
+        Library.Playlists.SaveNowPlayingList(FileManager.GetLibraryFiles(MediaCategory.Music, False))
+        FileManager.FlushCache()
+        Library.Settings.Save()
+        Directory.Move(oldFolder, NativeIO.ToSystemPath(moved))
+        Dim portable As Boolean = EnvironmentSettings.PortableMode, dataFolder As FolderLocation = EnvironmentSettings.ApplicationDataPath
+        Using user As New Timer With {.Interval = 100}
+            AddHandler user.Tick, Sub()
+                                      For Each dialog As RemapMusicFoldersDialog In Application.OpenForms.OfType(Of RemapMusicFoldersDialog)().ToArray()
+                                          DirectCast(GetType(RemapMusicFoldersDialog).GetField("actionButton", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(dialog), MusicBee.Controls.Button).PerformClick()
+                                      Next
+                                  End Sub
+            Try
+                EnvironmentSettings.PortableMode = False
+                ' The user settings as at a first start, kept in the test's own folder.
+                EnvironmentSettings.ApplicationDataPath = New FolderLocation(NewFolder("settings"))
+                GetType(UserConfiguration).GetMethod("LoadSettingsFile", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {Url.Empty, Nothing})
+                Library.OpenLibrary(moved)
+                user.Start()
+                GetType(MusicBeeApplication).GetMethod("RemapLibraryFolders", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, Nothing)
+            Finally
+                user.Stop()
+                EnvironmentSettings.PortableMode = portable
+                EnvironmentSettings.ApplicationDataPath = dataFolder
+            End Try
+        End Using
+        Assert.Equal(moved, Library.OriginalPath)
+        Assert.Equal(2, New PlaylistInfo(FileLocation.BuildUrl(moved, "NowPlaying.mbp"), PlaylistFormat.Mbp).GetLinks().Where(Function(link) moved.IsParentOf(link)).Count())
+    End Sub
+
+    ''' <summary>
     ''' A language file in the Localisation folder beside the program, as the language list shows
     ''' it, is the one that is loaded (job 4).
     ''' </summary>

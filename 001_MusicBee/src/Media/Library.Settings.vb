@@ -155,9 +155,9 @@ Namespace Media
       End Sub
 
       ''' <summary>
-      ''' Writes the settings of the open library to its folder.
+      ''' Writes the settings to the library's folder (the open library's when none is given).
       ''' </summary>
-      Public Shared Sub Save()
+      Public Shared Sub Save(Optional ByVal folder As FolderLocation = Nothing)
         Dim root As New XElement("LibrarySettings",
           New XElement("Version", Library.VersionNumber),
           New XElement("OriginalPath", CStr(Library.OriginalPath)),
@@ -192,13 +192,17 @@ Namespace Media
             OrganisationElement("Music", Library.Organisation.MusicOrganisation),
             OrganisationElement("AudioBook", Library.Organisation.AudioBookOrganisation),
             OrganisationElement("Video", Library.Organisation.VideoOrganisation)))
-        root.Save(IO.Path.Combine(Library.RootFolderPath.Location, SettingsFilename))
+        root.Save(IO.Path.Combine(If(folder.IsEmpty, Library.RootFolderPath, folder).Location, SettingsFilename))
       End Sub
 
       ''' <summary>
-      ''' Writes the settings of a new library from the choices it was created with.
+      ''' Writes the settings of a new library, its defaults with the choices it was created with,
+      ''' to its own folder; an open library's settings stay as they are (saved, and read back after).
       ''' </summary>
       Public Shared Sub Save(ByVal config As LibraryConfigurationParameters)
+        Dim openFolder As FolderLocation = Library.RootFolderPath
+        If Not openFolder.IsEmpty Then Save()
+        Load(config.LibraryPath)
         If config.ScanFolderPaths IsNot Nothing Then LastScannedFolders = New List(Of FolderLocation)(config.ScanFolderPaths)
         FolderMonitor.CheckFileStatus = config.CheckFileStatus
         FolderMonitor.IgnoreSmallFiles = config.IgnoreFileSize > 0
@@ -206,7 +210,8 @@ Namespace Media
         FolderMonitor.MonitoringEnabled = config.MonitorFolders
         FolderMonitor.ContinuousMonitoring = config.MonitorScanContinuously
         If config.MonitorFolders AndAlso config.ScanFolderPaths IsNot Nothing Then FolderMonitor.MonitoredFolders = New List(Of FolderLocation)(config.ScanFolderPaths)
-        Save()
+        Save(config.LibraryPath)
+        If Not openFolder.IsEmpty Then Load(openFolder)
       End Sub
 
       ''' <summary>
