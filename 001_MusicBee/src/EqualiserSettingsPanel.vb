@@ -49,12 +49,12 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
             Dim bandValue As New TrackBar
 
             bandValue.LargeChange = 30
+            bandValue.Orientation = Orientation.Vertical
             ' The step and width grow with DPI; at a DpiScale of 1.5 the step is 33 and the
             ' width 49.
             bandValue.Bounds = New Rectangle(109 + index * CInt(31 + (Display.DpiScale - 1) * 4), 60, 45 + CInt((Display.DpiScale - 1) * 8), 139)
             bandValue.Maximum = 150
             bandValue.Minimum = -150
-            bandValue.Orientation = Orientation.Vertical
             bandValue.TabIndex = 0
             bandValue.TabStop = False
             bandValue.TickFrequency = 30

@@ -253,6 +253,7 @@ Partial Friend Class MusicBeeApplication
     End Sub
 
     Private Shared Sub OnThreadExit(sender As Object, e As EventArgs)
+        If EnvironmentConfiguration.AutoShutdown.Triggered Then Win32.ShutdownMachine(False)
     End Sub
 
     Private Shared Sub UnhandledGuiExceptionHandler(sender As Object, e As Threading.ThreadExceptionEventArgs)

@@ -754,6 +754,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         PluginManager.Initialise()
         ' CD Art Display is linked (and launched, if so set) once the window is up.
         CdArtDisplay.Initialise(True)
+        ' The touring artists' pages that the last check kept are read back before it runs again.
+        Media.ConcertsHelper.Initialise()
         ' The library's status check runs once: its folders, the Last.fm sync, the touring
         ' artists, then the podcast updates.
         Library.InitiateStatusCheck(New MethodInvoker(AddressOf StartupStatusCheckCompleted))
@@ -1388,7 +1390,7 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' <summary>The files a content location holds.</summary>
     Private Shared Function GetContentFiles(location As ContentLocation) As MediaFile()
         Select Case location.Type
-            Case ContentType.Music
+            Case ContentType.Music, ContentType.MusicExplorer
                 Return Library.GetMusicFiles(GetActiveLibraryFilter(), True).ToArray()
             Case ContentType.Inbox, ContentType.AudioBooks, ContentType.Video, ContentType.Podcast, ContentType.Radio
                 Return Library.GetFiles(ContentLocation.GetMediaCategory(location.Type), True).ToArray()

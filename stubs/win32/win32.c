@@ -2,7 +2,7 @@
  * Stand-in for the Windows system DLLs (user32, shell32, kernel32, gdi32, dwmapi) that the player calls
  * through P/Invoke. Linux has no window manager calls of that kind, so each entry point here does
  * the plainest thing that lets its caller go on: window messages are not delivered (0), nothing is
- * docked, flashed or shut down, no shell icon is found, native libraries are loaded with dlopen,
+ * docked, flashed or shut down (a shutdown asked for is written to the standard output), no shell icon is found, native libraries are loaded with dlopen,
  * an encoder handle's process is this one, a file located in the file manager has its folder opened with xdg-open,
  * and the special folders are the user's XDG folders. Mono maps the DLL names to this library
  * through MusicBee.dll.config (see win32.targets), built with gcc beside the player.
@@ -39,7 +39,7 @@ int ToAscii(int key, int scan, const uint8_t *state, uint16_t *ch, int flags) { 
 BOOL FlashWindowEx(void *info) { return 0; }
 uint32_t GetClipboardSequenceNumber(void) { return 0; }
 BOOL ChangeWindowMessageFilter(uint32_t msg, uint32_t flags) { return 1; }
-BOOL ExitWindowsEx(int flags, int reason) { return 0; }
+BOOL ExitWindowsEx(int flags, int reason) { printf("win32: ExitWindowsEx flags 0x%X reason 0x%X\n", flags, reason); fflush(stdout); return 0; }
 HANDLE GetWindowDC(HANDLE hWnd) { return NULL; }
 int ReleaseDC(HANDLE hWnd, HANDLE hdc) { return 1; }
 BOOL DestroyIcon(HANDLE icon) { return 1; }

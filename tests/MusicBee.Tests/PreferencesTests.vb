@@ -60,4 +60,17 @@ Public Class PreferencesTests
         Assert.True(GuiSettings.ShowSplashScreen)
     End Sub
 
+    ''' <summary>
+    ''' The equaliser's band sliders span the pre-amp's +15 to -15 dB scale, so a preset's gains show
+    ''' against the scale's labels.
+    ''' </summary>
+    <Fact>
+    Public Sub TheEqualiserBandSlidersSpanThePreAmpScale()
+        Directory.CreateDirectory(Media.EqualiserManager.SettingsFolderPath.ToString())
+        Using owner As New Controls.Form(), panel As New EqualiserSettingsPanel(owner)
+            Dim preAmp = CType(GetField(panel, "preAmp"), TrackBar)
+            Assert.All(CType(GetField(panel, "bandValue"), TrackBar()), Sub(band) Assert.Equal(preAmp.Height, band.Height))
+        End Using
+    End Sub
+
 End Class

@@ -127,6 +127,20 @@ Public Class ShellTests
         Assert.Equal({"one.wav", "two.wav"}, files.Select(Function(file) file.Url.Filename).OrderBy(Function(name) name))
     End Sub
 
+    ''' <summary>The Music Explorer tab explores the library's music: it lists the library's tracks.</summary>
+    <Fact>
+    Public Sub TheMusicExplorerListsTheLibrarysMusic()
+        LoadSupportedFiles()
+        Dim folder As String = Path.Combine(root, "explorer")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        WriteWav(folder, "one")
+        Library.OpenLibrary(New FolderLocation(Path.Combine(root, "explorerlibrary")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(folder)}, False, False, False, Nothing, False, Nothing))
+        Dim getContentFiles As MethodInfo = GetType(MusicBeeMain).GetMethod("GetContentFiles", BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim files = DirectCast(getContentFiles.Invoke(Nothing, {New ContentLocation(ContentType.MusicExplorer)}), MediaFile())
+        Assert.Equal({"one.wav"}, files.Select(Function(file) file.Url.Filename))
+    End Sub
+
     ''' <summary>
     ''' MusicBee > Library > Import from iTunes reads the iTunes library file: its two tracks come
     ''' into the library with their names and play counts.
