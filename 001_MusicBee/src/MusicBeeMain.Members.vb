@@ -432,11 +432,12 @@ Partial Friend NotInheritable Class MusicBeeMain
         node.Remove()
     End Sub
 
-    ''' <summary>The area a plugin's view for the application window covers: the window's client area.</summary>
+    ''' <summary>The area a plugin's view for the application window covers: the window's client area less the main menu bar, but where the shown window hides the menu.</summary>
     Public Shared ReadOnly Property CustomViewClientRectangle As Rectangle
         Get
             If mainWindow Is Nothing Then Return Rectangle.Empty
-            Return mainWindow.ClientRectangle
+            If Not mainWindow.mainMenu.Visible AndAlso mainWindow.Visible Then Return mainWindow.ClientRectangle
+            Return New Rectangle(0, If(mainWindow.mainMenu.Dock = DockStyle.Top, mainWindow.mainMenu.Bottom, 0), mainWindow.ClientSize.Width, mainWindow.ClientSize.Height - mainWindow.mainMenu.Height)
         End Get
     End Property
 

@@ -206,7 +206,7 @@ Partial Friend Class Plugin
                     managedInterface.Sync_FileDeleteEnd = AddressOf Sync_FileDeleteEnd
 
                     'initialise plugin
-                    Dim obj As [Assembly] = [Assembly].LoadFrom(Url)
+                    Dim obj As [Assembly] = [Assembly].LoadFrom(Win32.NativeIO.ToSystemPath(Url))
                     ' The class must be named ObvaTo.Plugin, matched ignoring case.
                     ' CreateInstance returns Nothing when no such type exists, and that is
                     ' recorded as the load error.

@@ -268,8 +268,8 @@ Partial Friend Class Plugin
     End Function
 
     Private Function MB_AddPanel(pluginPanel As Control, dock As PluginPanelDock) As Control
-        ' A panel for the application window covers the main window's client area (the bounds
-        ' MB_GetPanelBounds gives) until it leaves the window again.
+        ' A panel for the application window covers the main window's client area less its menu
+        ' bar (the bounds MB_GetPanelBounds gives) until it leaves the window again.
         If dock = PluginPanelDock.ApplicationWindow Then
             MusicBeeApplication.Invoke(Sub() PluginManager.ShowApplicationPanel(Me, pluginPanel))
         End If

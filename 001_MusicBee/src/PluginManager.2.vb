@@ -320,7 +320,7 @@ Friend Class PluginManager
     End Sub
 
     ''' <summary>
-    ''' Places an add-on's panel over the main window's client area (MusicBeeMain.CustomViewClientRectangle),
+    ''' Places an add-on's panel over the main window's client area less its menu bar (MusicBeeMain.CustomViewClientRectangle),
     ''' in front of the window's own panels, and keeps it as PluginApplicationPanel, its Tag naming the
     ''' add-on, until the panel leaves the window (the add-on closes it, MB_RemovePanel, or Close
     ''' with StopNoUnload).

@@ -233,14 +233,15 @@ Public Class PluginWindowTests
     End Sub
 
     <Fact>
-    Public Sub ShowPluginViewOpensTheTheatreViewOverTheWholeWindow()
+    Public Sub ShowPluginViewOpensTheTheatreViewBelowTheMenuBar()
         Dim plugin As MusicBee.Plugin = StartPlugin()
         Dim activePlugins As MusicBee.Plugin() = MusicBee.PluginManager.ActivePlugins
         MusicBee.PluginManager.ActivePlugins = {plugin}
         Try
             Assert.True(PluginTests.Api(plugin).MB_ShowPluginView("mb_TheaterModePlugin.dll", Nothing, 0))
             Assert.NotNull(MusicBee.PluginManager.PluginApplicationPanel)
-            Assert.Equal(window.ClientRectangle, MusicBee.PluginManager.PluginApplicationPanel.Bounds)
+            Dim menuBar As Control = window.Controls.OfType(Of MusicBee.Controls.MenuStrip)().Single()
+            Assert.Equal(Rectangle.FromLTRB(0, menuBar.Bottom, window.ClientSize.Width, window.ClientSize.Height), MusicBee.PluginManager.PluginApplicationPanel.Bounds)
             ' -1 closes it again.
             PluginTests.Api(plugin).MB_ShowPluginView("mb_TheaterModePlugin.dll", Nothing, -1)
             Assert.Null(MusicBee.PluginManager.PluginApplicationPanel)
