@@ -1746,6 +1746,9 @@ Friend NotInheritable Class MiniPlayer
 				AddHandler editor.ApplyChanges, AddressOf editor_ApplyChanges
 				editor.ShowDialog(Me)
 			End Using
+			' A change between narrow and wide needs a Restart, made once the editor has closed
+			' (the window does not close while its dialog is open).
+			If Settings.PanelConfiguration.MiniPlayer.EffectiveNarrowLayout <> narrowLayout Then playerForm.OnRestart()
 		End Sub
 
 		Private Sub ResetPlaylistLayout(layout As MediaListType)
@@ -1782,11 +1785,9 @@ Friend NotInheritable Class MiniPlayer
 		End Sub
 
 		Private Sub editor_ApplyChanges(sender As Object, e As EventArgs)
-			' A change between narrow and wide needs a Restart, while other changes are applied in
-			' place.
-			If Settings.PanelConfiguration.MiniPlayer.EffectiveNarrowLayout <> narrowLayout Then
-				playerForm.OnRestart()
-			Else
+			' A change between narrow and wide waits for the editor's close; other changes are
+			' applied in place.
+			If Settings.PanelConfiguration.MiniPlayer.EffectiveNarrowLayout = narrowLayout Then
 				UpdateConfiguration()
 				Invalidate()
 			End If

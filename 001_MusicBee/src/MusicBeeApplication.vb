@@ -478,6 +478,8 @@ Partial Friend Class MusicBeeApplication
             MainWindow.Visible = True
             MainWindow.WindowState = PanelConfiguration.MainForm.WindowState
             CompactPlayer.Close()
+            ' The main player's panel is laid out with its own options again.
+            MusicBeeMain.OnNotifyPlayerSettingsChanged()
         End If
         ' The spectrum timer is suspended while a compact or mini player is showing.
         Player.SuspendFftTimer(show)

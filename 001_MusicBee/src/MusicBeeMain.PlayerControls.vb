@@ -22,7 +22,11 @@ Partial Friend NotInheritable Class MusicBeeMain
             trackDetailFont = If(PanelConfiguration.MainPlayer.TrackTextFont, Fonts.Default)
             trackPositionFont = Fonts.Default
             trackPositionFg = CurrentTheme.Colors.Player.Control.Default.ForeColor
+            ' The compact player's panel draws the options of the compact player's layout editor;
+            ' the standard layout, once made, is made again for the player it is now laid out for.
+            CurrentTheme.CompactPlayerLayout = TypeOf parent.Parent Is CompactPlayer
             trackTextPanel.SetConfiguration(trackPositionFg, MusicBee.Controls.MarqueeBackgroundType.Brush, trackDetailFont)
+            If CurrentTheme.IsStandardPlayerLayout Then CurrentTheme.ResetPlayerPanelElements(parent.ClientSize.Height - CurrentTheme.PlayerPanelHeight, Display.GetFontHeight(trackDetailFont))
             CurrentTheme.SetPlayerPanelElements(parent.ClientSize.Height - CurrentTheme.PlayerPanelHeight, Display.GetFontHeight(trackDetailFont))
             Dim themeElements As SkinElement() = CurrentTheme.ControlElements
             controls(ElementType.Background).FillBrush = New TextureBrush(themeElements(SkinElementType.Panel).Images(SkinElementState.Default))
@@ -46,9 +50,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Case ElementType.Background, ElementType.ProgressBar, ElementType.PlayingTrackText, ElementType.TrackPositionOnly
                         control.Visible = True
                     Case ElementType.TrackRating
-                        control.Visible = PanelConfiguration.MainPlayer.ShowRating
+                        control.Visible = If(CurrentTheme.CompactPlayerLayout, PanelConfiguration.CompactPlayer.PlayerShowTrackRating, PanelConfiguration.MainPlayer.ShowRating)
                     Case ElementType.TrackLove
-                        control.Visible = PanelConfiguration.MainPlayer.ShowLoveRating
+                        control.Visible = If(CurrentTheme.CompactPlayerLayout, PanelConfiguration.CompactPlayer.PlayerShowLoveRating, PanelConfiguration.MainPlayer.ShowLoveRating)
                     Case ElementType.Visualiser
                         control.Visible = IsSpectrumShown()
                     Case ElementType.WaveBar
@@ -72,7 +76,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         ''' </summary>
         Protected Overrides Sub RefitControls()
             If CurrentTheme.ControlElements(SkinElementType.Panel) IsNot Nothing AndAlso controls(ElementType.Background).FillBrush IsNot Nothing Then
-                Dim placed(CurrentTheme.ControlElements.Length - 1) As Boolean
+                Dim placed(CurrentTheme.ControlElements.Length - 1, 1) As Boolean
                 For id As Integer = 1 To elementOfSkinElement.Length - 1
                     If elementOfSkinElement(id) = ElementType.None OrElse CurrentTheme.ControlElements(id) Is Nothing Then Continue For
                     PlaceThemeElement(id, placed)
@@ -98,12 +102,14 @@ Partial Friend NotInheritable Class MusicBeeMain
         ''' the element in the one it names, below (or right of) the offset. An edge without a
         ''' rule follows from the element's image size: to the right of (below) an edge placed
         ''' with a positive offset, to the left of (above) one placed with a negative offset.
+        ''' Each axis is placed on its own (onlyAxis), so an element placed from another's
+        ''' horizontal edge never reads that element's vertical edges before they are placed.
         ''' </summary>
-        Private Sub PlaceThemeElement(id As Integer, placed As Boolean())
-            If placed(id) Then Return
-            placed(id) = True
+        Private Sub PlaceThemeElement(id As Integer, placed As Boolean(,), Optional onlyAxis As Integer = -1)
             Dim element As SkinElement = CurrentTheme.ControlElements(id)
             For axis As Integer = 0 To 1
+                If placed(id, axis) OrElse onlyAxis = 1 - axis Then Continue For
+                placed(id, axis) = True
                 Dim nearRule As SkinElementLocationRule = element.LayoutRules(axis)
                 Dim farRule As SkinElementLocationRule = element.LayoutRules(axis + 2)
                 Dim size As Integer = element.DefaultSize(CType(axis, SkinElementAnchor))
@@ -130,7 +136,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         ''' The given edge of a theme element, of the panel for Panel; a spectrum, love or rating
         ''' element that the player does not show stands at its replacement rule.
         ''' </summary>
-        Private Function GetThemeElementEdge(id As SkinElementType, anchor As SkinElementAnchor, placed As Boolean()) As Integer
+        Private Function GetThemeElementEdge(id As SkinElementType, anchor As SkinElementAnchor, placed As Boolean(,)) As Integer
             Dim replaced As Boolean
             Dim replacement As SkinElementLocationRule
             Select Case id
@@ -144,14 +150,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Case SkinElementType.Spectrum
                     replaced = Not IsSpectrumShown() : replacement = CurrentTheme.SpectrumReplacement
                 Case SkinElementType.TrackLove
-                    replaced = Not PanelConfiguration.MainPlayer.ShowLoveRating : replacement = CurrentTheme.TrackLoveReplacement
+                    replaced = Not If(CurrentTheme.CompactPlayerLayout, PanelConfiguration.CompactPlayer.PlayerShowLoveRating, PanelConfiguration.MainPlayer.ShowLoveRating) : replacement = CurrentTheme.TrackLoveReplacement
                 Case SkinElementType.TrackRating
-                    replaced = Not PanelConfiguration.MainPlayer.ShowRating : replacement = CurrentTheme.TrackRatingReplacement
+                    replaced = Not If(CurrentTheme.CompactPlayerLayout, PanelConfiguration.CompactPlayer.PlayerShowTrackRating, PanelConfiguration.MainPlayer.ShowRating) : replacement = CurrentTheme.TrackRatingReplacement
             End Select
             If replaced AndAlso replacement.RelativeTo <> id Then
                 Return GetThemeElementEdge(replacement.RelativeTo, replacement.Anchor, placed) + replacement.Offset
             End If
-            PlaceThemeElement(id, placed)
+            PlaceThemeElement(id, placed, CInt(anchor) Mod 2)
             Dim element As SkinElement = CurrentTheme.ControlElements(id)
             Select Case anchor
                 Case SkinElementAnchor.Left, SkinElementAnchor.HorizontalCenter : Return element.Left
@@ -167,7 +173,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         ''' </summary>
         Private Shared Function IsSpectrumShown() As Boolean
             Dim spectrum As SkinElement = CurrentTheme.ControlElements(SkinElementType.Spectrum)
-            Return PanelConfiguration.MainPlayer.ShowVisualiser AndAlso spectrum IsNot Nothing AndAlso spectrum.Images(SkinElementState.Default) IsNot Nothing
+            Return If(CurrentTheme.CompactPlayerLayout, PanelConfiguration.CompactPlayer.Layout.ShowVisualiser, PanelConfiguration.MainPlayer.ShowVisualiser) AndAlso spectrum IsNot Nothing AndAlso spectrum.Images(SkinElementState.Default) IsNot Nothing
         End Function
 
         ''' <summary>

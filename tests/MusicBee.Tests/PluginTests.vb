@@ -467,6 +467,56 @@ Public Class PluginWindowTests
         Return GetType(MusicBee.MusicBeeMain).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window)
     End Function
 
+    ''' <summary>
+    ''' The mini player's Panel Layout > Customise Panel... editor, Save with the wide layout (answered
+    ''' as a user would): the window is made again once the editor has closed.
+    ''' </summary>
+    <Fact>
+    Public Sub MiniPlayerLayoutEditorSaveToTheWideLayoutRestartsItAfterTheEditorCloses()
+        Dim wide As Boolean = MusicBee.Settings.PanelConfiguration.MiniPlayer.WideLayoutFloating
+        MusicBee.Settings.PanelConfiguration.MiniPlayer.WideLayoutFloating = False
+        Dim mini As New MusicBee.MiniPlayer()
+        MusicBee.MusicBeeApplication.MiniPlayer = mini
+        Dim editorOpenAtRestart As Boolean? = Nothing
+        AddHandler mini.Restart, Sub() editorOpenAtRestart = Application.OpenForms.OfType(Of MusicBee.MiniPlayerSettingsEditor)().Any(Function(f) f.Visible)
+        Using user As New System.Windows.Forms.Timer With {.Interval = 100}
+            AddHandler user.Tick, Sub()
+                                      For Each editor As MusicBee.MiniPlayerSettingsEditor In Application.OpenForms.OfType(Of MusicBee.MiniPlayerSettingsEditor)().ToArray()
+                                          DirectCast(editor.Controls.Find("wideLayout", True).Single(), MusicBee.Controls.RadioButton).Checked = True
+                                          DirectCast(editor.Controls.Find("actionButton", True).Single(), MusicBee.Controls.Button).PerformClick()
+                                      Next
+                                  End Sub
+            Try
+                user.Start()
+                Dim panel As Object = GetType(MusicBee.MiniPlayer).GetField("mainPanel", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mini)
+                panel.GetType().GetMethod("configureLayoutMenuItem_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(panel, {Nothing, EventArgs.Empty})
+                Assert.Equal(False, editorOpenAtRestart)
+            Finally
+                user.Stop()
+                mini.Dispose()
+                MusicBee.MusicBeeApplication.MiniPlayer = Nothing
+                MusicBee.Settings.PanelConfiguration.MiniPlayer.WideLayoutFloating = wide
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>The compact player's panel draws the rating its layout editor saves, not the main player's.</summary>
+    <Fact>
+    Public Sub CompactPlayerDrawsTheRatingOfItsOwnLayout()
+        Dim rating As Boolean = MusicBee.Settings.PanelConfiguration.CompactPlayer.PlayerShowTrackRating
+        MusicBee.Settings.PanelConfiguration.CompactPlayer.PlayerShowTrackRating = Not MusicBee.Settings.PanelConfiguration.MainPlayer.ShowRating
+        Dim compact As New MusicBee.MusicBeeMain.CompactPlayer()
+        Try
+            Dim controls As Object = compact.GetType().GetField("playerControls", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(compact)
+            Dim elements As MusicBee.VirtualPanelControl() = DirectCast(GetType(MusicBee.VirtualPanel).GetField("controls", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(controls), MusicBee.VirtualPanelControl())
+            Assert.Equal(MusicBee.Settings.PanelConfiguration.CompactPlayer.PlayerShowTrackRating, elements(19).Visible) ' ElementType.TrackRating
+        Finally
+            compact.Dispose()
+            MusicBee.Settings.PanelConfiguration.CompactPlayer.PlayerShowTrackRating = rating
+            MusicBee.MusicBeeMain.OnNotifyPlayerSettingsChanged()
+        End Try
+    End Sub
+
     Private Shared Function FindControl(parent As Control, typeName As String) As Control
         For Each child As Control In parent.Controls
             If child.GetType().Name = typeName Then Return child

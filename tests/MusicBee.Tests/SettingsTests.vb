@@ -123,4 +123,12 @@ Public Class SettingsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ShippedSettingsGiveTheTrayIconsClicksTheActionPreferencesShows()
+        ' Preferences shows Show Main Window for both clicks; read as GuiSettings.Load reads them, an unset action is None.
+        Dim shipped As New ApplicationSettings(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AppData", "MusicBee3Settings.ini"), False, Nothing)
+        Assert.Equal(ApplicationCommand.GeneralShowMainPanel, DirectCast(shipped.GetEnum("SystemTraySingleClickAction", GetType(ApplicationCommand)), ApplicationCommand))
+        Assert.Equal(ApplicationCommand.GeneralShowMainPanel, DirectCast(shipped.GetEnum("SystemTrayDoubleClickAction", GetType(ApplicationCommand)), ApplicationCommand))
+    End Sub
+
 End Class

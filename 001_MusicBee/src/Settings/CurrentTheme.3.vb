@@ -6,6 +6,12 @@ Namespace Settings
         ' for use by display
 
         ''' <summary>
+        ''' The player panel last laid out is the compact player's: the layout takes the compact
+        ''' player's progress bar type, rating and visualiser in place of the main player's.
+        ''' </summary>
+        Public Shared CompactPlayerLayout As Boolean
+
+        ''' <summary>
         ''' Builds or refreshes every player panel element image in the current theme colours. The
         ''' background comes first, then each control slot by type, then the love icon's extent and
         ''' extra ban sets. Replacement rules are set last, for the standard layout only.
@@ -20,7 +26,7 @@ Namespace Settings
             ' strip below fills only the working image.
             IsStandardPlayerLayout =
                 e Is Nothing OrElse e.SourceImages(0)(SkinElementState.Default) Is Nothing
-            Dim barType = PanelConfiguration.MainPlayer.EffectiveProgressBarType
+            Dim barType = If(CompactPlayerLayout, PanelConfiguration.CompactPlayer.ProgressBarType, PanelConfiguration.MainPlayer.EffectiveProgressBarType)
             Dim iconColor As Color = Colors.Player.Control.Default.ForeColor
             ' A SettingActive colour set by the theme replaces the default fore colour for the
             ' active equaliser, repeat and shuffle icons.
@@ -475,7 +481,7 @@ Namespace Settings
         ''' current progress bar type.
         ''' </summary>
         Private Shared Sub ResetElementReplacementRules(panelHeightAdjustment As Integer)
-            Select Case PanelConfiguration.MainPlayer.EffectiveProgressBarType
+            Select Case If(CompactPlayerLayout, PanelConfiguration.CompactPlayer.ProgressBarType, PanelConfiguration.MainPlayer.EffectiveProgressBarType)
                 Case ProgressBarType.SlimMiddle
                     SpectrumReplacement = New SkinElementLocationRule(SkinElementAnchor.Right, Display.DpiScaledPx(9), SkinElementType.Panel)
                     ' At 100% scaling the offset is 20 + GetFontScaledWidth(3) - 22, which is the

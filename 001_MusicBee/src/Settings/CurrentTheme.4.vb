@@ -513,7 +513,7 @@ Partial Friend Class CurrentTheme
 
     Private Shared Function SetPlayerElementLayout(ByVal elementIndex As Integer, ByVal panelHeightAdjustment As Integer, ByVal trackDetailFontHeight As Integer) As SkinElement
         Dim yOffset As Integer
-        Dim barType = PanelConfiguration.MainPlayer.EffectiveProgressBarType
+        Dim barType = If(CompactPlayerLayout, PanelConfiguration.CompactPlayer.ProgressBarType, PanelConfiguration.MainPlayer.EffectiveProgressBarType)
         Dim progressOnTextPanel = barType = ProgressBarType.SlimMiddle OrElse barType = ProgressBarType.WaveBar
         Dim rules(3) As SkinElementLocationRule
         ' Rules 2 and 3 stay unset (RelativeTo None) unless a case below assigns them.
@@ -555,7 +555,7 @@ Partial Friend Class CurrentTheme
 
         ' Extra room of 15 scaled px is given only when the progress bar is in the text panel and
         ' the visualiser is hidden.
-        Dim trackPosOffset = If(Not progressOnTextPanel OrElse PanelConfiguration.MainPlayer.ShowVisualiser, 0, Display.DpiScaledPx(15))
+        Dim trackPosOffset = If(Not progressOnTextPanel OrElse If(CompactPlayerLayout, PanelConfiguration.CompactPlayer.Layout.ShowVisualiser, PanelConfiguration.MainPlayer.ShowVisualiser), 0, Display.DpiScaledPx(15))
 
         Select Case elementIndex
             Case SkinElementType.PrevTrackButton
@@ -651,7 +651,7 @@ Partial Friend Class CurrentTheme
                         rules(1).Offset -= (trackDetailFontHeight - Display.DpiScaledPx(17) + Display.DpiScaledPx(1) - 1)
                     End If
                     rules(3) = rules(1)
-                    rules(0) = New SkinElementLocationRule(SkinElementAnchor.Left, If(PanelConfiguration.MainPlayer.ShowRating, Display.DpiScaledPx(90), Display.DpiScaledPx(20)), SkinElementType.TrackRating)
+                    rules(0) = New SkinElementLocationRule(SkinElementAnchor.Left, If(If(CompactPlayerLayout, PanelConfiguration.CompactPlayer.PlayerShowTrackRating, PanelConfiguration.MainPlayer.ShowRating), Display.DpiScaledPx(90), Display.DpiScaledPx(20)), SkinElementType.TrackRating)
                     rules(2) = New SkinElementLocationRule(SkinElementAnchor.Left, -Display.DpiScaledPx(20), SkinElementType.TrackPosition)
                 Else
                     rules(1) = New SkinElementLocationRule(SkinElementAnchor.VerticalCenter, yOffset, SkinElementType.Panel)
