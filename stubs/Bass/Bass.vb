@@ -891,7 +891,7 @@ Partial Public NotInheritable Class Bass
         End SyncLock
     End Function
 
-    ''' <summary>DSPs are set through the player's own native helper, which is not here: there is none to remove.</summary>
+    ''' <summary>DSPs are set through the player's own native helper (stubs/MusicBeeBass), which sets none in the engine: there is none to remove.</summary>
     Public Shared Function BASS_ChannelRemoveDSP(handle As Integer, dsp As Integer) As Boolean
         Return Fail(BASSError.BASS_ERROR_HANDLE) <> 0
     End Function
