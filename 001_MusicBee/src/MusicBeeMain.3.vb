@@ -300,7 +300,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             If ClassId <> 37 AndAlso ClassId <> 14 Then
                 ' Slot 0 holds the Tracks layout; every other layout shares slot 1.
                 Dim idx As Integer = If(Settings.ContentView.Layout = ContentLayout.Tracks, 0, 1)
-                Dim contentViewConfig As ContentViewConfiguration = MusicBee.Settings.LayoutConfiguration.ContentView(CInt(Settings.ContentLocation.Type), idx)
+                ' The view the list was made from (CreateListSettings): the content type's own, or a playlist's.
+                Dim contentViewConfig As ContentViewConfiguration = If(If(MusicBee.Settings.LayoutConfiguration.ContentView(CInt(Settings.ContentLocation.Type), idx), MusicBee.Settings.LayoutConfiguration.ContentView(CInt(Settings.ContentLocation.Type), 0)), MusicBee.Settings.LayoutConfiguration.ContentView(CInt(ContentType.Playlist), idx))
                 ' A predefined view stores its own fields, sort and grouping instead of the
                 ' per-content-type defaults.
                 Dim predefinedView As PlaylistInfo = currentTab.PredefinedViewContainer(True)

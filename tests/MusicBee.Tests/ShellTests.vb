@@ -142,6 +142,34 @@ Public Class ShellTests
     End Sub
 
     ''' <summary>
+    ''' The Music Explorer keeps no view of its own: its list is made from a playlist's view, and a
+    ''' change of its columns is kept in that view.
+    ''' </summary>
+    <Fact>
+    Public Sub TheMusicExplorersColumnsAreKeptInThePlaylistView()
+        Dim privateShared As BindingFlags = BindingFlags.Static Or BindingFlags.NonPublic
+        Fonts.Initialise()
+        Dim tab As Object = Activator.CreateInstance(GetType(MusicBeeMain).GetNestedType("MainContentTab", BindingFlags.NonPublic), New InitialTabConfiguration With {.ContentLocation = New ContentLocation(ContentType.MusicExplorer), .View = New ContentView(ContentLayout.Tracks)})
+        Dim currentTab As FieldInfo = GetType(MusicBeeMain).GetField("currentTab", privateShared)
+        Dim savedTab As Object = currentTab.GetValue(Nothing)
+        Dim savedView As ContentViewConfiguration = LayoutConfiguration.ContentView(CInt(ContentType.Playlist), 0)
+        Dim playlistView As New ContentViewConfiguration(ContentLayout.Tracks) With {.Fields = FieldHelper.GetFields(TagCode.Artist), .SortColumns = {}}
+        LayoutConfiguration.ContentView(CInt(ContentType.Playlist), 0) = playlistView
+        currentTab.SetValue(Nothing, tab)
+        Dim list = DirectCast(Activator.CreateInstance(GetType(MusicBeeMain).GetNestedType("MainMediaListView", BindingFlags.NonPublic), ControlClassId.MainContent), MediaListView)
+        Try
+            list.Settings = DirectCast(GetType(MusicBeeMain).GetMethod("CreateListSettings", privateShared).Invoke(Nothing, {tab}), MediaListViewSettings)
+            list.Settings.Fields = FieldHelper.GetFields(TagCode.Artist, TagCode.Genre)
+            GetType(MediaListView).GetMethod("UpdateDefaultSettings", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(list, Nothing)
+            Assert.Same(list.Settings.Fields, playlistView.Fields)
+        Finally
+            list.Dispose()
+            currentTab.SetValue(Nothing, savedTab)
+            LayoutConfiguration.ContentView(CInt(ContentType.Playlist), 0) = savedView
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' MusicBee > Library > Import from iTunes reads the iTunes library file: its new track comes
     ''' into the library with its name and play count, and the track the library has already (in
     ''' the player's own path form) is matched, one entry with its play count updated.
