@@ -23,7 +23,7 @@ Partial Friend Class ListView
 	''' <summary>
 	''' Shared by all instances, so one buffer serves every list's column drawing.
 	''' </summary>
-	Private Shared columnImageBuffer As Win32.GdiBuffer
+	Private Shared columnImageBuffer As New Win32.GdiBuffer
 
 
 	' Public ---------------------------------------------------------------------------------------------------------
