@@ -212,14 +212,14 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
     Private Sub LoadEqualiserSettings(ByVal settings As EqualiserSettings)
 
         ' Manual and Auto-Select are found by their fixed positions 0 and 1; other presets are
-        ' selected by their text.
+        ' selected by their text, but one read without a name keeps the selection.
         If (settings.Name = "Manual") Then
             If (Me.equaliserName.SelectedIndex <> 0) Then Me.equaliserName.SelectedIndex = 0
         Else
             If (settings.Name = "Auto-Select by Genre") Then
                 If (Me.equaliserName.SelectedIndex <> 1) Then Me.equaliserName.SelectedIndex = 1
             Else
-                If (settings.Name <> Me.equaliserName.Text) Then Me.equaliserName.Text = settings.Name
+                If (settings.Name <> "" AndAlso settings.Name <> Me.equaliserName.Text) Then Me.equaliserName.Text = settings.Name
             End If
         End If
 

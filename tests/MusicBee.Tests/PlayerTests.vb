@@ -493,6 +493,27 @@ Public Class PlayerTests
         Assert.Equal(1.0, PlayerSettings.Volume)
     End Sub
 
+    ''' <summary>Skip Silence ticked (its effect enabled as the DSP list does): the track plays through the silence remover.</summary>
+    <Fact>
+    Public Sub SkipSilencePlaysThroughTheSilenceRemover()
+        Dim file As MediaFile = Player.GetFileInformation(WriteWav("skipsilence", 2000))
+        StartPlayer()
+        Dim skipSilence As Dsp = DspManager.GetClonedDspChain().Single(Function(dsp) dsp.Category = DspCategory.SkipSilence)
+        skipSilence.Enabled = True
+        Player.UpdateDsp(skipSilence, False)
+        Try
+            PlayManager.ShuffleEnabled = False
+            PlayManager.PlayFiles(New MediaFile() {file}, New ContentLocation(ContentType.Music))
+            Thread.Sleep(400)
+            Dim stream As Object = GetType(Player).GetField("currentStream", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+            Assert.NotNull(stream.GetType().GetField("silenceRemover", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(stream))
+        Finally
+            skipSilence.Enabled = False
+            Player.UpdateDsp(skipSilence, False)
+            PlayManager.Stop(0)
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>The player and its settings are shared by the whole process: its tests run on their own.</summary>

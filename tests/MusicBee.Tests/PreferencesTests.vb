@@ -73,4 +73,42 @@ Public Class PreferencesTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' At a first start a band moved on the equaliser (Manual) is kept in Manual's bands, saved and
+    ''' read back at the next start.
+    ''' </summary>
+    <Fact>
+    Public Sub AManualBandMovedAtAFirstStartIsKeptAfterARestart()
+        Directory.CreateDirectory(Media.EqualiserManager.SettingsFolderPath.ToString())
+        Using owner As New Controls.Form(), panel As New EqualiserSettingsPanel(owner)
+            Dim band = CType(GetField(panel, "bandValue"), TrackBar())(1)
+            band.Value = 96
+            panel.GetType().GetMethod("band_Scroll", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(panel, {band, EventArgs.Empty})
+        End Using
+        UserConfiguration.SaveSettings()
+        LoadSettingsFile(New Url(Path.Combine(dataFolder, "MusicBee3Settings.ini")))
+        Assert.Equal({0, 9.6F, 0, 0, 0, 0, 0, 0, 0, 0}, PlayerSettings.Dsp.ManualEqualiser.GainDb)
+    End Sub
+
+    ''' <summary>
+    ''' A preset whose file lacks its [Equalizer] line is chosen in the list: it stays chosen, shown
+    ''' flat, and the player goes on.
+    ''' </summary>
+    <Fact>
+    Public Sub APresetFileWithoutItsHeaderIsShownFlat()
+        Directory.CreateDirectory(Media.EqualiserManager.SettingsFolderPath.ToString())
+        Dim preset As String = Path.Combine(Media.EqualiserManager.SettingsFolderPath.ToString(), "NoHeader.sde")
+        File.WriteAllText(preset, "Left1=6.0" & Environment.NewLine & "Bands=10")
+        Try
+            Using owner As New Controls.Form(), panel As New EqualiserSettingsPanel(owner)
+                Dim names = CType(GetField(panel, "equaliserName"), Controls.ComboBox)
+                names.SelectedIndex = 2 + Media.EqualiserManager.GetEqualiserNames().IndexOf("NoHeader")
+                Assert.Equal("NoHeader", names.Text)
+                Assert.All(CType(GetField(panel, "bandValue"), TrackBar()), Sub(band) Assert.Equal(0, band.Value))
+            End Using
+        Finally
+            File.Delete(preset)
+        End Try
+    End Sub
+
 End Class

@@ -67,7 +67,7 @@ Partial Friend Class Player
 
         ''' <summary>
         ''' Takes over an opened decoder stream (0 when opening failed) and reads its format and
-        ''' length. Played streams get the silence remover when the setting asks for it.
+        ''' length. Played streams get the silence remover when Trim Silence or Skip Silence asks for it.
         ''' </summary>
         Public Sub Initialise(ByVal streamHandle As Integer, ByVal decodeOnly As Boolean)
             Handle = streamHandle
@@ -81,7 +81,7 @@ Partial Friend Class Player
                 SourceBitsPerSample = If(info.origres = 0, OutputBitsPerSample, info.origres)
             End If
             Length = If(isTakStream, TakFile.GetLength(streamHandle), Bass.BASS_ChannelGetLength(streamHandle))
-            If Not decodeOnly AndAlso Not isTakStream AndAlso Not IsPluginStream AndAlso MusicBee.Settings.PlayerSettings.Dsp.TrimSilence Then
+            If Not decodeOnly AndAlso Not isTakStream AndAlso Not IsPluginStream AndAlso (MusicBee.Settings.PlayerSettings.Dsp.TrimSilence OrElse MusicBee.Settings.PlayerSettings.Dsp.SilenceRemoverEnabled) Then
                 silenceRemover = New SilenceRemoverDsp(streamHandle, If(info Is Nothing, Bass.BASSFlag.BASS_STREAM_DECODE, info.flags))
                 If silenceRemover.Handle <> 0 Then
                     Handle = silenceRemover.Handle
