@@ -374,11 +374,6 @@ Friend Class PluginStorage
         plugin.SaveSynchronisationParameters({SyncToMusicFolderPath.ToString, SyncToAudioBookFolderPath.ToString, SyncToVideoFolderPath.ToString, SyncToPodcastFolderPath.ToString, SyncToPlaylistFolderPath.ToString}, Nothing)
     End Sub
 
-    ''' <summary>
-    ''' Shared with the start/end callbacks passed to the plugin in Synchronise.
-    ''' </summary>
-    Dim syncCallerParameters As Object
-
     Protected Overloads Function Synchronise(ByVal estimateOnly As Boolean, ByVal partialSync As Boolean, ByVal sourceFileLookup As Dictionary(Of Url, MediaFile), ByVal sourcePlaylists As List(Of PlaylistInfo), ByVal callerParameters As Object) As Object
         ' The start and end callbacks receive only a filename, so the caller's parameters are kept
         ' here for them. Each sync call overwrites this field, so overlapping syncs on one
@@ -495,14 +490,6 @@ Friend Class PluginStorage
             OnFileEncodeFailed(callerParameters, sourceFile.Url, sourceFile, ex)
             Return Nothing
         End Try
-    End Function
-
-    Public Function PromptFileDeletion(ByVal deleteTargetList As List(Of MediaFile)) As Boolean
-        ' The listener answers through the event arguments, possibly from another thread.
-        Dim query As New QueryProceedEventArgs(deleteTargetList)
-        OnQueryFileDeletion(syncCallerParameters, query)
-        query.Proceed.WaitOne()
-        Return query.Action = DialogResult.Yes
     End Function
 
     Private Function StartFileDelete(ByVal filename As String) As String

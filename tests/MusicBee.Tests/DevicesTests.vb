@@ -197,6 +197,42 @@ Public Class DevicesTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A full synchronisation of a folder device set to delete unmatched files deletes the device's
+    ''' music file that no synchronised file maps to, and reports it through the delete events.
+    ''' </summary>
+    <Fact>
+    Public Sub AFullSynchronisationDeletesTheDevicesUnmatchedFiles()
+        Dim deviceFolder As New FolderLocation(NewFolder("Walkman"))
+        Dim playlistsFolder As FolderLocation = Library.Playlists.RootFolderPath
+        Dim dataFolder As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Library.Playlists.RootFolderPath = New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(NewFolder("Playlists")))
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(NewFolder("AppData"))
+        Settings.StorageSettings.VirtualDeviceFolders.Add(deviceFolder)
+        Try
+            ' The supported file types, which tell the device's music files, come from Configuration.xml.
+            GetType(MusicBeeApplication).GetMethod("LoadConfigurationSettings", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, Nothing)
+            StorageManager.Refresh(True)
+            Dim device As Storage = StorageManager.ActiveDevices.Find(Function(d) d.RootFolderPath = deviceFolder)
+            Dim playlist As PlaylistInfo = Library.Playlists.CreatePlaylist(PlaylistFormat.Mbp, Nothing, "Mix", NewDeviceAndPlaylist(Nothing).Value.GetFiles(SortOrder.None))
+            device.SyncSettings.SourcePlaylists.Add(New FolderLocation(playlist.Url))
+            device.SyncSettings.DeleteUnmatchedTargetFiles = True
+            WriteWav(CStr(deviceFolder), "removed")
+            Dim deleted As New List(Of Url)
+            AddHandler device.FileDeleteCompleted, Sub(sender, callerParameters, url, file) deleted.Add(url)
+
+            Assert.True(device.Synchronise(Nothing))
+            Assert.Equal({"Mix", "one", "two"}, Directory.GetFiles(CStr(deviceFolder)).Select(Function(file) Path.GetFileNameWithoutExtension(file)).OrderBy(Function(name) name))
+            Assert.Equal("removed.wav", deleted.Single().Filename)
+        Finally
+            Settings.StorageSettings.VirtualDeviceFolders.Remove(deviceFolder)
+            StorageManager.Refresh(False)
+            Library.Playlists.RootFolderPath = playlistsFolder
+            Library.Playlists.InvalidateCache()
+            Settings.EnvironmentSettings.ApplicationDataPath = dataFolder
+        End Try
+    End Sub
+
     ''' <summary>DeviceSynchronise from a key names no device: with no device tab shown it does nothing.</summary>
     <Fact>
     Public Sub DeviceSynchroniseFromAKeyWithNoDeviceShownDoesNothing()

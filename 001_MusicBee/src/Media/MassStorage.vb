@@ -273,10 +273,10 @@ Namespace Media
         Select Case category
           Case MediaCategory.Music
             ' Music excludes podcasts, video, and anything under the sync podcast or audiobook
-            ' folders.
+            ' folders (where the device has them).
             If scannedFile.IsPodcast OrElse File.IsVideoFile(url) _
-              OrElse scannedFile.Url.Location.StartsWith(cachePodcastFolderPath) _
-              OrElse scannedFile.Url.Location.StartsWith(cacheAudioBookFolderPath) Then Continue For
+              OrElse (Not cachePodcastFolderPath.IsEmpty AndAlso scannedFile.Url.Location.StartsWith(cachePodcastFolderPath)) _
+              OrElse (Not cacheAudioBookFolderPath.IsEmpty AndAlso scannedFile.Url.Location.StartsWith(cacheAudioBookFolderPath)) Then Continue For
             files.Add(scannedFile)
             OnScanned(files, scanned)
           Case MediaCategory.Podcast

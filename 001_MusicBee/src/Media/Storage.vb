@@ -106,6 +106,11 @@ Namespace Media
     Protected totalStorage As ULong
     Protected cache As FileManager.DeviceCache
     Protected synchronisationError As Exception
+    ''' <summary>
+    ''' The caller's parameters of the synchronisation under way, for the callbacks that get only
+    ''' a file (and the deletion prompt).
+    ''' </summary>
+    Protected syncCallerParameters As Object
 
     Private Shared ReadOnly smallDeviceIcons As New Dictionary(Of String, Bitmap)(StringComparer.OrdinalIgnoreCase)
 
@@ -498,6 +503,14 @@ Namespace Media
       RaiseEvent QueryFileDeletion(Me, callerParameters, e)
     End Sub
 
+    Public Function PromptFileDeletion(ByVal deleteTargetList As List(Of MediaFile)) As Boolean
+      ' The listener answers through the event arguments, possibly from another thread.
+      Dim query As New QueryProceedEventArgs(deleteTargetList)
+      OnQueryFileDeletion(syncCallerParameters, query)
+      query.Proceed.WaitOne()
+      Return query.Action = DialogResult.Yes
+    End Function
+
     Protected Sub OnFileDeleteStarted(ByVal callerParameters As Object, ByVal sourceUrl As Url, ByVal file As MediaFile)
       RaiseEvent FileDeleteStarted(Me, callerParameters, sourceUrl, file)
     End Sub
@@ -582,8 +595,11 @@ Namespace Media
 
     ''' <summary>
     ''' Copies the files (and those of the playlists) that the device lacks, reporting each copy
-    ''' through the file events, then writes the playlists in the device's playlist folder. When
-    ''' estimateOnly, only counts what would be copied. The result is True when nothing failed.
+    ''' through the file events, then writes the playlists in the device's playlist folder. A full
+    ''' synchronisation set to delete unmatched files first deletes the device's music files that
+    ''' no synchronised file maps to (asking first when set to), reporting each through the delete
+    ''' events. When estimateOnly, only counts what would be copied or deleted. The result is True
+    ''' when nothing failed.
     ''' </summary>
     Protected Overridable Function Synchronise(ByVal estimateOnly As Boolean, ByVal partialSync As Boolean, ByVal sourceFileLookup As Dictionary(Of Url, MediaFile), ByVal sourcePlaylists As List(Of PlaylistInfo), ByVal callerParameters As Object) As Object
       BeginSynchronisation(estimateOnly)
@@ -606,12 +622,33 @@ Namespace Media
           toCopy.Add(New KeyValuePair(Of MediaFile, Url)(file, targetUrl))
         End If
       Next
-      SyncProgressFileTotal = toCopy.Count
-      SyncProgressWeightedTotal = toCopy.Count
+      Dim toDelete As New List(Of MediaFile)
+      If Not partialSync AndAlso SyncSettings IsNot Nothing AndAlso SyncSettings.DeleteUnmatchedTargetFiles Then
+        Dim targetUrls As New HashSet(Of Url)(sourceFileLookup.Values.Select(AddressOf GetTargetUrl), UrlComparer.OrdinalIgnoreCase)
+        toDelete = GetFolderFiles(MediaCategory.Music, If(SyncToMusicFolderPath.IsEmpty, RootFolderPath, SyncToMusicFolderPath), True).FindAll(Function(file) Not targetUrls.Contains(file.Url))
+      End If
+      SyncProgressFileTotal = toCopy.Count + toDelete.Count
+      SyncProgressWeightedTotal = SyncProgressFileTotal
       OnSynchronisationScanComplete(callerParameters)
       If estimateOnly Then
         EndSynchronisation(True)
         Return True
+      End If
+      syncCallerParameters = callerParameters
+      If toDelete.Count > 0 AndAlso (Not SyncSettings.ConfirmDeletion OrElse PromptFileDeletion(toDelete)) Then
+        For Each file As MediaFile In toDelete
+          OnFileDeleteStarted(callerParameters, file.Url, file)
+          Try
+            DeleteFile(file.Url, True)
+            OnFileDeleteCompleted(callerParameters, file.Url, file)
+          Catch ex As Exception
+            synchronisationError = ex
+            OnFileDeleteFailed(callerParameters, file.Url, file, ex)
+          End Try
+          SyncProgressFileCount += 1
+          SyncProgressWeightedCount += 1
+          OnSynchronisationProgressChanged(callerParameters)
+        Next
       End If
       For Each copy As KeyValuePair(Of MediaFile, Url) In toCopy
         OnFileCopyStarted(callerParameters, copy.Key.Url, copy.Key)
