@@ -274,7 +274,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         ''' <summary>The compact player settings changed: they are applied to the window again.</summary>
         Public Sub UpdateConfiguration()
             TopMost = PanelConfiguration.CompactPlayer.AlwaysOnTop
-            If PanelConfiguration.CompactPlayer.ApplicationOpacity > 0 Then Opacity = PanelConfiguration.CompactPlayer.ApplicationOpacity
+            Opacity = 1 - PanelConfiguration.CompactPlayer.ApplicationOpacity
             FormBorderStyle = If(PanelConfiguration.CompactPlayer.HideCaptionBar, FormBorderStyle.None, FormBorderStyle.Sizable)
             ' With the theatre background, the theatre plug-in's panel for the chosen skin fills the
             ' window above the player controls; switched on or off in the open player, the window

@@ -349,7 +349,7 @@ Friend NotInheritable Class Services
                                                <event id=<%= e("id") %> type="Concert" displayName=<%= e("name") & " at " & e("venue") & " (" & day.ToString("MMMM d, yyyy", invariant) & ")" %> uri=<%= "https://events.example/concerts/" & e("id") %>>
                                                    <start date=<%= day.ToString("yyyy-MM-dd") %> time="20:00:00"/>
                                                    <%= From artist In Catalogue.List(e("artists")) Select
-                                                       <performance billing=<%= If(artist = Catalogue.List(e("artists"))(0), "headline", "support") %> displayName=<%= artist %>><artist displayName=<%= artist %> uri=<%= "/artists/" & Uri.EscapeDataString(artist) %>/></performance> %>
+                                                       <performance billing=<%= If(artist = Catalogue.List(e("artists"))(0), "headline", "support") %> displayName=<%= artist %>><artist displayName=<%= artist %> uri=<%= "/artists/" & Uri.EscapeDataString(artist) & "?utm_source=stand-in&utm_medium=partner" %>/></performance> %>
                                                    <venue displayName=<%= e("venue") %> uri=<%= "https://events.example/venues/" & Uri.EscapeDataString(e("venue")) %>><metroArea displayName=<%= If(location Is Nothing, "", location("name")) %> id=<%= locationId %>/></venue>
                                                </event> %>
                                        </results></resultsPage>)

@@ -532,6 +532,20 @@ Public Class PluginWindowTests
         End Try
     End Sub
 
+    ''' <summary>The compact player's opacity setting is the amount of transparency its editor saves: the slider's middle (0.25) shows the window at 0.75.</summary>
+    <Fact>
+    Public Sub CompactPlayerShowsItsTransparencySettingAsOpacity()
+        Dim transparency As Double = MusicBee.Settings.PanelConfiguration.CompactPlayer.ApplicationOpacity
+        MusicBee.Settings.PanelConfiguration.CompactPlayer.ApplicationOpacity = 0.25
+        Dim compact As New MusicBee.MusicBeeMain.CompactPlayer()
+        Try
+            Assert.Equal(0.75, compact.Opacity, 2)
+        Finally
+            compact.Dispose()
+            MusicBee.Settings.PanelConfiguration.CompactPlayer.ApplicationOpacity = transparency
+        End Try
+    End Sub
+
     Private Shared Function FindControl(parent As Control, typeName As String) As Control
         For Each child As Control In parent.Controls
             If child.GetType().Name = typeName Then Return child

@@ -381,4 +381,22 @@ Public Class MiniPlayerTests
         Assert.Equal(2, PlayManager.NowPlayingListCount)
     End Sub
 
+    ''' <summary>
+    ''' Touring, added through the column header menu's Set Displayed Fields, comes in as a column
+    ''' wide enough to show its "Y" cells.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTouringFieldIsAddedAsAVisibleColumn()
+        Fonts.Initialise()
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.TrackDetail,
+                .Fields = {Fields.GetValue(TagCode.Title)},
+                .SortColumns = New ColumnSortOrder() {}}
+            list.UpdateConfiguration()
+            GetType(MediaListView).GetMethod("SelectFieldsAdd", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {TagCode.ArtistTouring, -1})
+            Assert.True(list.Columns(1).Width > 0)
+        End Using
+    End Sub
+
 End Class

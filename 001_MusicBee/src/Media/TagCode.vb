@@ -124,7 +124,7 @@ Friend Enum TagCode As Byte
     <Description("Title"), DisplayWidth(160)> Title = 65
     <DisplayWidth(120), DataFormat(DataType.Enum)> Occasion = 66
     <MinimumDisplayWidth(15), Description("Origin"), DisplayWidth(16)> Origin = 67
-    <Description("Touring")> ArtistTouring = 68
+    <Description("Touring"), DisplayWidth(60)> ArtistTouring = 68
     <DataFormat(DataType.Time), Description("Start"), DisplayWidth(50)> PlaybackStartTime = 70
     <Description("End"), DataFormat(DataType.Time), DisplayWidth(50)> PlaybackEndTime = 71
     <Description("Playlist"), DisplayWidth(145), DataFormat(DataType.Enum)> Playlists = 72
