@@ -100,8 +100,8 @@ Partial Friend NotInheritable Class LibraryBackupPanel
 
             ' Fill in the folders
             If i < Settings.OrganisationSettings.MappedBackupFolders.Count Then
-                sourceFolderControl.Text = Settings.OrganisationSettings.MappedBackupFolders(i).FromFolderPath
-                targetFolderControl.Text = Settings.OrganisationSettings.MappedBackupFolders(i).ToFolderPath
+                sourceFolderControl.Text = Win32.NativeIO.FromSystemPath(Settings.OrganisationSettings.MappedBackupFolders(i).FromFolderPath)
+                targetFolderControl.Text = Win32.NativeIO.FromSystemPath(Settings.OrganisationSettings.MappedBackupFolders(i).ToFolderPath)
             End If
 
             ' Is this the MusicBee settings folder?
@@ -309,10 +309,10 @@ Partial Friend NotInheritable Class LibraryBackupPanel
             If i = 0 Then
                 ' Row 0 is always added, even with an empty target. Later steps skip empty
                 ' targets instead.
-                mappedFolders.Add(New FolderMapping(Settings.EnvironmentSettings.ApplicationDataPath, New FolderLocation(Me.targetFolders(0).Text)))
+                mappedFolders.Add(New FolderMapping(Settings.EnvironmentSettings.ApplicationDataPath, New FolderLocation(Win32.NativeIO.FromSystemPath(Me.targetFolders(0).Text))))
             Else
                 If isReady Then
-                    mappedFolders.Add(New FolderMapping(New FolderLocation(Me.sourceFolders(i).Text), New FolderLocation(Me.targetFolders(i).Text)))
+                    mappedFolders.Add(New FolderMapping(New FolderLocation(Win32.NativeIO.FromSystemPath(Me.sourceFolders(i).Text)), New FolderLocation(Win32.NativeIO.FromSystemPath(Me.targetFolders(i).Text))))
                 End If
             End If
         Next

@@ -183,7 +183,7 @@ intptr_t SHGetFileInfoW(const WCHAR *path, int attributes, void *info, int size,
 int SHQueryUserNotificationState(int *state) { *state = 5; /* QUNS_ACCEPTS_NOTIFICATIONS */ return 0; }
 BOOL IsUserAnAdmin(void) { return geteuid() == 0; }
 /* The shell's folder browser (SHBrowseForFolder) has no stand-in: its root folder is not found,
-   so the player's folder browser returns Cancel. */
+   so the player's folder browser shows Windows Forms' own folder dialog. */
 int SHGetSpecialFolderLocation(HANDLE owner, int folder, void **idList) { *idList = NULL; return 0x80004005; /* E_FAIL */ }
 
 /* Locate in the file manager: an item id list is the item's system path; opening it with no

@@ -45,6 +45,22 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A "..." folder button's FolderBrowser, where there is no Windows shell, shows Windows Forms'
+    ''' folder dialog with its Description at its SelectedPath; OK there gives that folder in the
+    ''' program's path form.
+    ''' </summary>
+    <Fact>
+    Public Sub TheFolderBrowserGivesTheFolderChosenInItsDialog()
+        Dim folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "FolderBrowser")).FullName
+        Using user As New Timer With {.Interval = 100}, browser As New MusicBee.Controls.FolderBrowser With {.Description = "Choose the backup folder", .SelectedPath = Win32.NativeIO.FromSystemPath(folder)}
+            AddHandler user.Tick, Sub() Application.OpenForms.OfType(Of Form)().Where(Function(f) f.Controls.OfType(Of Label)().Any(Function(l) l.Text = browser.Description)).ToList().ForEach(Sub(f) f.AcceptButton.PerformClick())
+            user.Start()
+            Assert.Equal(DialogResult.OK, browser.ShowDialog())
+            Assert.Equal(New FolderLocation(Win32.NativeIO.FromSystemPath(folder)), browser.SelectedPath)
+        End Using
+    End Sub
+
     Private Shared Function CountDarkPixels(ByVal shot As Bitmap, ByVal area As Rectangle) As Integer
         Dim count As Integer = 0
         For x As Integer = area.Left To area.Right - 1

@@ -532,6 +532,39 @@ Public Class PluginWindowTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Backup Library run twice with its music row's folders typed as a Linux user types them: the
+    ''' second run keeps the first's backup, and the music file is left as it was.
+    ''' </summary>
+    <Fact>
+    Public Sub ARepeatBackupOfTypedFoldersKeepsTheBackupAndTheMusic()
+        Dim root As String = IO.Path.Combine(IO.Path.GetTempPath(), "backup" & Guid.NewGuid().ToString("N"))
+        Dim song As Byte() = IO.File.ReadAllBytes(DialogsTests.WriteWav(IO.Path.Combine(root, "Music"), "song"))
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Using user As New System.Windows.Forms.Timer With {.Interval = 100}
+            ' A failed run's error box is closed as a user would close it.
+            AddHandler user.Tick, Sub() Application.OpenForms.OfType(Of MusicBee.Controls.ConfirmationDialog)().ToList().ForEach(Sub(box) box.Close())
+            user.Start()
+            For run As Integer = 1 To 2
+                Using dialog As New MusicBee.LibraryBackupDialog()
+                    dialog.Show()
+                    Dim panel As MusicBee.LibraryBackupPanel = DirectCast(GetType(MusicBee.LibraryBackupDialog).GetField("mainPanel", flags).GetValue(dialog), MusicBee.LibraryBackupPanel)
+                    ' The second run backs up the folders as the dialog shows them again.
+                    If run = 1 Then
+                        DirectCast(GetType(MusicBee.LibraryBackupPanel).GetField("sourceFolders", flags).GetValue(panel), Control())(1).Text = IO.Path.Combine(root, "Music")
+                        DirectCast(GetType(MusicBee.LibraryBackupPanel).GetField("targetFolders", flags).GetValue(panel), Control())(1).Text = IO.Path.Combine(root, "Backup")
+                    End If
+                    DirectCast(GetType(MusicBee.LibraryBackupPanel).GetField("actionButton", flags).GetValue(panel), MusicBee.Controls.Button).PerformClick()
+                    While panel.IsActive
+                        Application.DoEvents()
+                    End While
+                End Using
+            Next
+        End Using
+        Assert.Equal(song, IO.File.ReadAllBytes(IO.Path.Combine(root, "Music", "song.wav")))
+        Assert.Equal(song, IO.File.ReadAllBytes(IO.Path.Combine(root, "Backup", "song.wav")))
+    End Sub
+
     Private Shared Function FindControl(parent As Control, typeName As String) As Control
         For Each child As Control In parent.Controls
             If child.GetType().Name = typeName Then Return child

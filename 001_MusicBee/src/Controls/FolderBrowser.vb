@@ -111,11 +111,15 @@ Friend NotInheritable Class FolderBrowser
             hwndOwner = NativeMethods.GetActiveWindow
         End If
 
-        ' If the root folder can't be resolved, Cancel is returned before anything is allocated,
-        ' so the cleanup below never sees an empty root.
+        ' If the root folder can't be resolved (no shell, as under Mono), Windows Forms' own folder
+        ' dialog is shown before anything is allocated, so the cleanup below never sees an empty root.
         NativeMethods.Shell32.SHGetSpecialFolderLocation(hwndOwner, CInt(Me.RootFolder), pidlRoot)
         If (pidlRoot = IntPtr.Zero) Then
-            Return DialogResult.Cancel
+            Using dialog As New FolderBrowserDialog With {.Description = Me.Description, .SelectedPath = Win32.NativeIO.ToSystemPath(Me.SelectedPath.Location)}
+                If dialog.ShowDialog(owner) <> DialogResult.OK Then Return DialogResult.Cancel
+                Me.SelectedPath = New FolderLocation(Win32.NativeIO.FromSystemPath(dialog.SelectedPath))
+            End Using
+            Return DialogResult.OK
         End If
 
         Try
@@ -154,7 +158,7 @@ Friend NotInheritable Class FolderBrowser
                 Return DialogResult.Cancel
             End If
 
-            ' SelectedPath changes only on this path, right before OK is returned.
+            ' SelectedPath changes only right before OK is returned.
             Me.SelectedPath = New FolderLocation(sb.ToString)
         Finally
             pidlMalloc = Nothing
