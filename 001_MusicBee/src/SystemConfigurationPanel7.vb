@@ -356,13 +356,13 @@ Friend NotInheritable Class SystemConfigurationPanel7
         Dim newFolder As New FolderLocation
         Using dialog As New FolderBrowserDialog
             dialog.Description = Localisation.GetTranslation("Sys.msg.Clfl12", "Select the new location for the MusicBee database, podcast subscriptions and any music sub-folders. Files not located in a library sub-folder will not be moved.")
-            dialog.SelectedPath = CStr(Library.RootFolderPath)
+            dialog.SelectedPath = Win32.NativeIO.ToSystemPath(CStr(Library.RootFolderPath))
             dialog.ShowNewFolderButton = True
             ' The dialog is shown again until a folder passes every check or the user cancels.
             ' Choosing the current root returns without changes.
             Do
                 If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
-                newFolder = New FolderLocation(dialog.SelectedPath)
+                newFolder = New FolderLocation(Win32.NativeIO.FromSystemPath(dialog.SelectedPath))
                 If newFolder = Library.RootFolderPath Then Return
 
                 If newFolder.IsChildOf(Library.RootFolderPath) Then
