@@ -453,6 +453,9 @@ Partial Friend Class MusicBeeApplication
         Else
             MainWindow.WindowState = FormWindowState.Maximized
         End If
+        ' Mono raises no Resize for the restored state, so the window's next minimise would not be
+        ' seen as one and would leave it minimised outside the tray, with no icon to bring it back.
+        MainWindow.lastWindowState = FormWindowState.Normal
         Player.SuspendFftTimer(False)
         MainWindow.Invalidate()
         Win32.SetForegroundWindow(MainWindow.Handle)

@@ -770,7 +770,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         MusicBeeApplication.NotificationTray.ShowNotifyIcon(GuiSettings.AlwaysShowTrayIcon)
     End Sub
 
-    Private lastWindowState As FormWindowState
+    Friend lastWindowState As FormWindowState
 
     ''' <summary>
     ''' Minimised, the window goes to the notification tray when the settings say so. Only the

@@ -10,7 +10,7 @@ Partial Friend Class MusicBeeApplication
         ''' One tray icon is shared by the whole application. The shared constructor sets its text,
         ''' icon and mouse handlers.
         ''' </summary>
-        Private Shared ReadOnly notifyIcon As New NotifyIcon
+        Private Shared notifyIcon As New NotifyIcon
         Private Shared doubleClickDetected As Boolean
         Private Shared clickDelayTimer As Timer = Nothing
 
@@ -46,10 +46,6 @@ Partial Friend Class MusicBeeApplication
             AddHandler notifyIcon.MouseDoubleClick, AddressOf notifyIcon_MouseDoubleClick
         End Sub
 
-        ''' <summary>
-        ''' The icon field is read-only and never recreated, so after this call the tray icon cannot
-        ''' be shown again.
-        ''' </summary>
         Public Shared Sub Dispose()
             notifyIcon.Dispose()
         End Sub
@@ -61,6 +57,18 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Public Shared Sub ShowNotifyIcon(ByVal show As Boolean)
+            If Not show AndAlso notifyIcon.Visible Then
+                ' Mono hides an icon by unmapping its window, which the tray keeps (an empty box, or
+                ' nothing to click once shown again), and its Dispose leaves that window: both are
+                ' disposed, and a new icon with the same text, icon and menu waits to be shown.
+                Dim lastIcon As NotifyIcon = notifyIcon
+                notifyIcon = New NotifyIcon With {.Text = lastIcon.Text, .Icon = lastIcon.Icon, .ContextMenuStrip = lastIcon.ContextMenuStrip}
+                AddHandler notifyIcon.MouseDown, AddressOf notifyIcon_MouseDown
+                AddHandler notifyIcon.MouseClick, AddressOf notifyIcon_MouseClick
+                AddHandler notifyIcon.MouseDoubleClick, AddressOf notifyIcon_MouseDoubleClick
+                lastIcon.Dispose()
+                TryCast(GetType(NotifyIcon).GetField("window", BindingFlags.Instance Or BindingFlags.NonPublic)?.GetValue(lastIcon), Control)?.Dispose()
+            End If
             notifyIcon.Visible = show
         End Sub
 

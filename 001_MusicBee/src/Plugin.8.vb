@@ -121,8 +121,8 @@ Partial Friend Class Plugin
     Private Function Playlist_CreatePlaylist_Managed(folderName As String, playlistName As String, filenames() As String) As String
         Try
             Dim files As New List(Of MediaFile)
-            For Each filename As Url In filenames
-                files.Add(FileManager.GetFile(filename))
+            For Each filename As String In filenames
+                files.Add(FileManager.GetFile(CType(GetParsedUrlString(filename), Url)))
             Next
             Dim url As Url
             ' The playlist is created, set as now playing and announced inside this delegate, and
@@ -166,8 +166,8 @@ Partial Friend Class Plugin
         If playlist IsNot Nothing Then
             Try
                 Dim files As New List(Of MediaFile)
-                For Each filename As Url In filenames
-                    files.Add(FileManager.GetFile(filename))
+                For Each filename As String In filenames
+                    files.Add(FileManager.GetFile(CType(GetParsedUrlString(filename), Url)))
                 Next
                 ' Replaces the whole contents, unlike AddFiles, which appends.
                 playlist.Save(files)
@@ -184,7 +184,7 @@ Partial Friend Class Plugin
             If playlist IsNot Nothing Then
                 Dim files As New List(Of MediaFile)
                 For Each filename As String In filenames
-                    files.Add(FileManager.GetFile(filename))
+                    files.Add(FileManager.GetFile(CType(GetParsedUrlString(filename), Url)))
                 Next
                 playlist.AddFiles(files)
                 MusicBeeApplication.Invoke(AddressOf Me.ReloadAllPlaylistTabs)

@@ -286,6 +286,22 @@ Public Class PluginWindowTests
         End Try
     End Sub
 
+    ''' <summary>A playlist a plug-in makes from a system path holds the library's entry, in the player's path form.</summary>
+    <Fact>
+    Public Sub PlaylistMadeFromASystemPathTakesThePlayersPathForm()
+        DialogsTests.LoadSupportedFiles()
+        Library.OpenLibrary(New FolderLocation(IO.Path.Combine(IO.Path.GetTempPath(), "PluginTests_library")))
+        Dim wav As String = PlayerTests.WriteWav("pluginplaylist", 500)
+        Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
+        Try
+            Dim files As String() = Nothing
+            Assert.True(PluginTests.Api(plugin).Playlist_QueryFilesEx(PluginTests.Api(plugin).Playlist_CreatePlaylist("", "PluginTests", {wav}), files))
+            Assert.Equal({MusicBee.Win32.NativeIO.FromSystemPath(wav)}, files)
+        Finally
+            plugin.Unload()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub MenuItemUnderToolsIsInTheToolsMenu()
         Dim plugin As New MusicBee.Plugin(PluginTests.pluginPath)
