@@ -93,8 +93,10 @@ Partial Friend Module Win32
                 End Try
             End Function
 
+            ''' <summary>Moves a file; the target's folder is made where it is missing.</summary>
             Public Shared Function Move(fromUrl As Url, toUrl As Url, suppressErrors As Boolean) As Boolean
                 Try
+                    IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(ToSystemPath(toUrl.Location)))
                     IO.File.Move(ToSystemPath(fromUrl.Location), ToSystemPath(toUrl.Location))
                     Return True
                 Catch When suppressErrors

@@ -4,7 +4,7 @@
  * the plainest thing that lets its caller go on: window messages are not delivered (0), nothing is
  * docked, flashed or shut down (a shutdown asked for is written to the standard output), no shell icon is found, native libraries are loaded with dlopen,
  * an encoder handle's process is this one, a file located in the file manager has its folder opened with xdg-open,
- * and the special folders are the user's XDG folders. Mono maps the DLL names to this library
+ * the special folders are the user's XDG folders, and a file the shell is to delete is deleted (no recycle bin). Mono maps the DLL names to this library
  * through MusicBee.dll.config (see win32.targets), built with gcc beside the player.
  * Paths go back to the player in its own form, with "\" as the separator.
  */
@@ -204,6 +204,24 @@ int SHOpenFolderAndSelectItems(const char *idList, uint32_t count, void **items,
     if (child > 0) waitpid(child, NULL, 0);
     free(folder);
     return child > 0 ? 0 : 0x80004005; /* S_OK, E_FAIL */
+}
+
+/* The shell's file delete (FO_DELETE, the only operation the player asks for): there is no
+   recycle bin here, so each file of the list (each path ended by a null, the list by two) is deleted. */
+#pragma pack(push, 1)
+typedef struct { HANDLE hWnd; int32_t wFunc; const WCHAR *pFrom; } SHFILEOPSTRUCTW;
+#pragma pack(pop)
+int SHFileOperation(SHFILEOPSTRUCTW *op)
+{
+    if (op->wFunc != 3) return 0x78; /* DE_ACCESSDENIEDSRC */
+    for (const WCHAR *name = op->pFrom; name && *name; name++) {
+        char *path = Utf16ToUtf8(name);
+        int failed = remove(path);
+        free(path);
+        if (failed) return 0x78;
+        while (*name) name++;
+    }
+    return 0;
 }
 
 /* CSIDL numbers to the XDG folders of the user. */

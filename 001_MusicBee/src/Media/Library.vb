@@ -158,11 +158,11 @@ restart:
                     SubscriptionManager.SetSubscriptionsRootPath(FolderLocation.BuildPath(toPath, CStr(Settings.Subscriptions.RootFolderPath.RelativePath(fromPath))))
                 End If
 
-                ' The primary roots are computed from the organisation rules before the move and
-                ' are cleaned up after every other folder.
+                ' The primary roots (from the organisation rules; for podcasts, which have none, the
+                ' old subscriptions folder) are cleaned up after every other folder.
                 Dim rootFolders As New List(Of FolderLocation)
                 rootFolders.Add(PrimaryRootFolder(MediaCategory.Music))
-                rootFolders.Add(PrimaryRootFolder(MediaCategory.Podcast))
+                rootFolders.Add(oldSubsPath)
                 rootFolders.Add(PrimaryRootFolder(MediaCategory.AudioBook))
 
                 'Move folders
