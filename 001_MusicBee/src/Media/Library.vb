@@ -151,9 +151,9 @@ restart:
                 Next
 
                 Dim oldSubsPath As FolderLocation = FolderLocation.Empty
-                ' The subscriptions folder is only relocated when it lies inside the old library
-                ' folder and exists.
-                If Settings.Subscriptions.RootFolderPath.IsChildOf(fromPath) AndAlso Win32.NativeIO.Directory.Exists(Settings.Subscriptions.RootFolderPath) Then
+                ' The subscriptions folder is relocated when it lies inside the old library folder,
+                ' also before it exists, so that the subscriptions are saved at the new one.
+                If Settings.Subscriptions.RootFolderPath.IsChildOf(fromPath) Then
                     oldSubsPath = Settings.Subscriptions.RootFolderPath
                     SubscriptionManager.SetSubscriptionsRootPath(FolderLocation.BuildPath(toPath, CStr(Settings.Subscriptions.RootFolderPath.RelativePath(fromPath))))
                 End If
@@ -254,7 +254,11 @@ restart:
                         EnvironmentConfiguration.KnownLibraryPaths(i) = toPath
                     End If
                 Next
+                ' The open library is the moved one from here on, so that the saves until the restart
+                ' (settings, Now Playing) go to it and the next start sees no remapped library.
                 EnvironmentConfiguration.StartupLibraryPath = toPath
+                RootFolderPath = toPath
+                OriginalPath = toPath
 
 
                 Settings.FolderMonitor.MonitoredFolders.AddRange(monitoredFolders)
