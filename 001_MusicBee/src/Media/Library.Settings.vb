@@ -227,6 +227,10 @@ Namespace Media
         For i As Integer = 0 To LastScannedFolders.Count - 1
           LastScannedFolders(i) = rebase(LastScannedFolders(i))
         Next
+        For Each rule As FileOrganisation In Library.Organisation.MusicOrganisation.Concat(Library.Organisation.AudioBookOrganisation).Concat(Library.Organisation.VideoOrganisation)
+          rule.FromRootFolderPath = rebase(rule.FromRootFolderPath)
+          rule.FileNaming.RootFolderPath = rebase(rule.FileNaming.RootFolderPath)
+        Next
       End Sub
 
       Private Shared Function GetText(ByVal parent As XElement, ByVal name As String, ByVal defaultValue As String) As String
