@@ -29,9 +29,9 @@ Friend NotInheritable Class PlaylistEditor
 	Public Shadows Sub Load(ByVal playlist As Media.PlaylistInfo, ByVal currentView As ContentView, ByVal currentContentType As ContentType)
 		MyBase.Text = String.Format(Localisation.GetTranslation("ePlay.msg.Play-0", "Playlist - {0}"), playlist.Name)
 
-		' AlbumAndTracks uses its own field set and every other layout uses the None layout's
-		' fields. A custom view's fields replace these only for those two layouts.
-		Dim currentFields As Media.Field() = Settings.LayoutConfiguration.ContentView(currentContentType, If(currentView.Layout = ContentLayout.AlbumAndTracks, ContentLayout.AlbumAndTracks, ContentLayout.None)).Fields
+		' AlbumAndTracks uses its own field set and every other layout uses the track detail
+		' layout's fields (slot 0). A custom view's fields replace these only for those two layouts.
+		Dim currentFields As Media.Field() = Settings.LayoutConfiguration.ContentView(currentContentType, If(currentView.Layout = ContentLayout.AlbumAndTracks, ContentLayout.AlbumAndTracks, ContentLayout.TrackDetail)).Fields
 		If currentView.CustomViewName IsNot Nothing Then
 			Dim configuration As ContentViewConfiguration = Settings.LayoutConfiguration.CustomViews.GetConfiguration(currentView.CustomViewName)
 			If configuration IsNot Nothing AndAlso (currentView.Layout = ContentLayout.None OrElse currentView.Layout = ContentLayout.AlbumAndTracks) Then currentFields = configuration.Fields
