@@ -299,6 +299,20 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' The playlist editor's "Default" view is the layout None (-1); saving the playlist with it
+    ''' (editor Save) keeps the playlist's file with its tracks.
+    ''' </summary>
+    <Fact>
+    Public Sub APlaylistSavedWithTheDefaultViewKeepsItsTracks()
+        OpenLibraryOf("Alpha Band", "Beta Trio")
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Dim playlist As PlaylistInfo = MusicBeeMain.CreateNewPlaylist(PlaylistFormat.Mbp, Nothing, files, False)
+        playlist.View = New ContentView(ContentLayout.None, Nothing)
+        playlist.Save()
+        Assert.Equal(2, New PlaylistInfo(playlist.Url).GetFiles(SortOrder.None).Count)
+    End Sub
+
+    ''' <summary>
     ''' Scan Folders with "include playlists" (the scanner's assessment and import, as its Proceed
     ''' runs them) turns an .m3u found in the folder into a library playlist with its tracks in the
     ''' file's order.

@@ -677,7 +677,7 @@ Friend Class PlaylistInfo
             ' root and artwork grouping number. In portable mode the reader uses the root to
             ' rebase entry paths.
             writer.Write(descriptionValue + ControlChars.NullChar + viewValue.CustomViewName + ControlChars.NullChar + Library.RootFolderPath.ToString() + ControlChars.NullChar + CInt(viewGrouping).ToString())
-            writer.Write(CByte(viewValue.Layout))
+            writer.Write(CByte(CInt(viewValue.Layout) And &HFF))
             writer.Write(saveStaticCopyValue)
 
             If fieldGroupsValue Is Nothing Then
