@@ -111,4 +111,18 @@ Public Class PreferencesTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Preferences > Library > auto-organise: a music rule with a naming template, saved with the
+    ''' library and read again at the next start, opens in the library organiser.
+    ''' </summary>
+    <Fact>
+    Public Sub ASavedLibraryOrganisationRuleOpensInTheOrganiser()
+        Media.Library.Organisation.MusicOrganisation = {New Media.FileOrganisation With {.Enabled = True, .FromRootFolderPath = New FolderLocation("\"), .FileNaming = New Media.FileNamingConvention("<Artist>\<Title>", True) With {.RootFolderPath = New FolderLocation("\Music\")}}}
+        Media.Library.Settings.Save()
+        Media.Library.Settings.Load(Media.Library.RootFolderPath)
+        Using dialog As New FileOrganiserDialog(New System.Drawing.Point(Integer.MinValue, 0), FileOrganisationType.LibraryAutoOrganise)
+            dialog.Load(New List(Of Media.MediaFile), False)
+        End Using
+    End Sub
+
 End Class

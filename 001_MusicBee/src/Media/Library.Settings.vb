@@ -292,6 +292,8 @@ Namespace Media
           For Each rule As XElement In element.Elements("Rule")
             Dim naming As New FileNamingConvention(CStr(rule.Attribute("Template")), True)
             naming.RootFolderPath = New FolderLocation(CStr(rule.Attribute("Root")))
+            ' Exceptions are not stored with a rule: a read rule gets an empty list, which the organiser copies.
+            naming.Exceptions = {}
             rules.Add(New FileOrganisation With {.Enabled = CBool(rule.Attribute("Enabled")), .FromRootFolderPath = New FolderLocation(CStr(rule.Attribute("From"))), .FileNaming = naming})
           Next
         End If
