@@ -850,6 +850,9 @@ Friend NotInheritable Partial Class FileOrganiserPanel
             currentRunId += 1
             ExecuteAssessReorganisation(New Object() {currentRunId, False})
             If (anyDuplicates) Then Exit Sub
+            ' Proceed organises the library now, before Preferences are saved: MoveToLibrary moves
+            ' files only while KeepOrganised is on.
+            Library.KeepOrganised = True
         End If
 
         ' Only one prompt is shown, with long filenames taking precedence over missing tags.
