@@ -107,10 +107,10 @@ Friend Partial Class VolumeAnalysisPanel
     Select Case mode
       Case VolumeAdjustmentMode.None
         Me.modeSelected = VolumeAdjustmentMode.CalculateOnly
-        Me.Text = Localisation.GetTranslation("Vol.msg.AnVo","Analyse Volume")
+        parentDialog.Text = Localisation.GetTranslation("Vol.msg.AnVo","Analyse Volume")
       Case VolumeAdjustmentMode.Undo
         Me.modeSelected = VolumeAdjustmentMode.Undo
-        Me.Text = Localisation.GetTranslation("Vol.msg.ReOrVo","Restore Original Volume")
+        parentDialog.Text = Localisation.GetTranslation("Vol.msg.ReOrVo","Restore Original Volume")
         fileList.Height = actionButton.Top - fileList.Top - 26
         selectAllCheck.Visible = False
         calculateAdjustments.Visible = False
