@@ -141,6 +141,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         End With
         With Me.albumLabel
             .Tag = TagCode.Album
+            .Text = Localisation.GetTranslation("Tag.ctl.album:", "album:")
         End With
         With Me.albumField
             .AutoCompleteItems = Library.GetDistinctValues(TagCode.Album)
@@ -152,18 +153,22 @@ Partial Friend NotInheritable Class TagEditorPanel
         With Me.seasonLabel
             .Tag = TagCode.VideoSeason
             .Text = Localisation.GetTranslation("Tag.ctl.season:", "season/ episode:")
+            .Visible = False
         End With
         With Me.seasonField
             .Tag = TagCode.VideoSeason
             .TabIndex = 90
+            .Visible = False
         End With
         With Me.episodeLabel
             .Tag = TagCode.VideoEpisode
             .Text = "/"
+            .Visible = False
         End With
         With Me.episodeField
             .Tag = TagCode.VideoEpisode
             .TabIndex = 91
+            .Visible = False
         End With
         With Me.yearLabel
             .Tag = TagCode.Year

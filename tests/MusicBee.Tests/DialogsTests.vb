@@ -654,4 +654,24 @@ Public Class DialogsTests
         Assert.Contains("PICTURE", WaitForFileTags(song.Url, Function(names) names.Contains("PICTURE")))
     End Sub
 
+    ''' <summary>
+    ''' For a music file the tag editor's album row shows the album field under its "album:" label:
+    ''' the video season and episode fields laid on the same row stay hidden.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTagEditorShowsTheAlbumFieldForAMusicFile()
+        Dim song As MediaFile = ImportSong("album")
+        Fonts.Initialise()
+        Directory.CreateDirectory(EqualiserManager.SettingsFolderPath.ToString())
+        Using form As New Form()
+            Dim panel As New TagEditorPanel(WindowDock.Floating) With {.Dock = DockStyle.Fill}
+            form.Controls.Add(panel)
+            form.Show()
+            panel.Load(New List(Of MediaFile) From {song}, True)
+            Dim field = Function(name As String) DirectCast(GetType(TagEditorPanel).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), Control)
+            Assert.False(field("seasonField").Visible)
+            Assert.Equal("album:", field("albumLabel").Text)
+        End Using
+    End Sub
+
 End Class
