@@ -408,6 +408,22 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' The original album and the encoder, as the tag editor's Tags (2) and Properties pages set
+    ''' them, are saved to the file and read back from it.
+    ''' </summary>
+    <Fact>
+    Public Sub TheOriginalAlbumAndEncoderAreSavedToTheFileAndReadBack()
+        LoadSupportedFiles()
+        Dim song As New MediaFile(New Url(WriteWav(Path.Combine(root, "original"), "song")))
+        song(TagCode.OriginalAlbum) = "Old album"
+        song(TagCode.Encoder) = "An encoder"
+        Media.File.SaveFile(song, Nothing)
+        Dim reread As New MediaFile(song.Url)
+        Assert.Equal("Old album", reread(TagCode.OriginalAlbum))
+        Assert.Equal("An encoder", reread(TagCode.Encoder))
+    End Sub
+
+    ''' <summary>
     ''' Search and Replace over Any Field finds the text only in the fields that hold it: the
     ''' title, not the sort title computed from it.
     ''' </summary>

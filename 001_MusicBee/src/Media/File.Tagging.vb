@@ -81,7 +81,7 @@ Namespace Media
       ''' <summary>
       ''' The codes every tag format holds, read and written through TagLib's common tag.
       ''' </summary>
-      Friend Shared ReadOnly StandardCodes As TagCode() = {TagCode.Title, TagCode.Artist, TagCode.AlbumArtist, TagCode.Album, TagCode.Year, TagCode.Genre, TagCode.Composer, TagCode.Comment, TagCode.TrackNo, TagCode.TrackCount, TagCode.DiscNo, TagCode.DiscCount, TagCode.Grouping, TagCode.BeatsPerMin, TagCode.Conductor, TagCode.Publisher, TagCode.SortTitle, TagCode.SortAlbum, TagCode.SortArtist, TagCode.SortAlbumArtist, TagCode.SortComposer, TagCode.CompilationFlag, TagCode.ArtistPeople}
+      Friend Shared ReadOnly StandardCodes As TagCode() = {TagCode.Title, TagCode.Artist, TagCode.AlbumArtist, TagCode.Album, TagCode.Year, TagCode.Genre, TagCode.Composer, TagCode.Comment, TagCode.TrackNo, TagCode.TrackCount, TagCode.DiscNo, TagCode.DiscCount, TagCode.Grouping, TagCode.BeatsPerMin, TagCode.Conductor, TagCode.Publisher, TagCode.SortTitle, TagCode.SortAlbum, TagCode.SortArtist, TagCode.SortAlbumArtist, TagCode.SortComposer, TagCode.CompilationFlag, TagCode.ArtistPeople, TagCode.Encoder, TagCode.Mood, TagCode.Language, TagCode.OriginalArtist, TagCode.OriginalAlbum, TagCode.OriginalYear}
 
       Private Shared Function Join(ByVal values As String()) As String
         If values Is Nothing OrElse values.Length = 0 Then Return Nothing
