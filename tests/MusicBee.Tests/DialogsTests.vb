@@ -422,6 +422,22 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' The original album and the encoder, as the tag editor's Tags (2) and Properties pages set
+    ''' them, are saved to the file and read back from it.
+    ''' </summary>
+    <Fact>
+    Public Sub TheOriginalAlbumAndEncoderAreSavedToTheFileAndReadBack()
+        LoadSupportedFiles()
+        Dim song As New MediaFile(New Url(WriteWav(Path.Combine(root, "original"), "song")))
+        song(TagCode.OriginalAlbum) = "Old album"
+        song(TagCode.Encoder) = "An encoder"
+        Media.File.SaveFile(song, Nothing)
+        Dim reread As New MediaFile(song.Url)
+        Assert.Equal("Old album", reread(TagCode.OriginalAlbum))
+        Assert.Equal("An encoder", reread(TagCode.Encoder))
+    End Sub
+
+    ''' <summary>
     ''' Search and Replace over Any Field finds the text only in the fields that hold it: the
     ''' title, not the sort title computed from it.
     ''' </summary>
@@ -666,6 +682,26 @@ Public Class DialogsTests
         End Try
         FileManager.FlushCache()
         Assert.Contains("PICTURE", WaitForFileTags(song.Url, Function(names) names.Contains("PICTURE")))
+    End Sub
+
+    ''' <summary>
+    ''' For a music file the tag editor's album row shows the album field under its "album:" label:
+    ''' the video season and episode fields laid on the same row stay hidden.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTagEditorShowsTheAlbumFieldForAMusicFile()
+        Dim song As MediaFile = ImportSong("album")
+        Fonts.Initialise()
+        Directory.CreateDirectory(EqualiserManager.SettingsFolderPath.ToString())
+        Using form As New Form()
+            Dim panel As New TagEditorPanel(WindowDock.Floating) With {.Dock = DockStyle.Fill}
+            form.Controls.Add(panel)
+            form.Show()
+            panel.Load(New List(Of MediaFile) From {song}, True)
+            Dim field = Function(name As String) DirectCast(GetType(TagEditorPanel).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), Control)
+            Assert.False(field("seasonField").Visible)
+            Assert.Equal("album:", field("albumLabel").Text)
+        End Using
     End Sub
 
 End Class
