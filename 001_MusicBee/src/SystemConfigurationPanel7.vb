@@ -245,12 +245,13 @@ Friend NotInheritable Class SystemConfigurationPanel7
         Library.Settings.FolderMonitor.DetectDuplicates = Me.monitoredFoldersDuplicates.Checked
         Library.Settings.FolderMonitor.AutoSweep = Me.monitoredFoldersSweepToEnabled.Checked
         ' The list is rebuilt from ticked rows only, so unticked folders are dropped from the
-        ' monitored set.
+        ' monitored set; monitoring is on while a folder is ticked.
         Library.Settings.FolderMonitor.MonitoredFolders = New List(Of FolderLocation)
         For i As Integer = 0 To Me.monitoredFolderList.ItemCount - 1
             Dim lvi As ListView.ListViewItem = Me.monitoredFolderList(i)
             If lvi.Checked Then Library.Settings.FolderMonitor.MonitoredFolders.Add(DirectCast(lvi.Tag, FolderLocation))
         Next i
+        Library.Settings.FolderMonitor.MonitoringEnabled = Library.Settings.FolderMonitor.MonitoredFolders.Count > 0
 
         'playlists
         Dim playlistsFolder As FolderLocation = GetPlaylistsFolder(Me.playlistsFolder)
