@@ -273,7 +273,7 @@ Namespace Media
           element.Add(New XElement("Rule",
             New XAttribute("Enabled", rule.Enabled),
             New XAttribute("From", CStr(rule.FromRootFolderPath)),
-            New XAttribute("Root", CStr(rule.FileNaming.RootFolderPath)),
+            New XAttribute("Root", If(CStr(rule.FileNaming.RootFolderPath), "")),
             New XAttribute("Template", rule.FileNaming.ToString())))
         Next
         Return element
@@ -281,12 +281,13 @@ Namespace Media
 
       ''' <summary>
       ''' The primary rule of a new library: files of the category stay where they are (the
-      ''' rule is off) and its folder is the one of that name in the library folder.
+      ''' rule is off), it covers the library's drive and its folder is the one of that name in
+      ''' the library folder.
       ''' </summary>
       Private Shared Function DefaultRule(ByVal libraryPath As FolderLocation, ByVal folderName As String) As FileOrganisation
         Dim naming As New FileNamingConvention()
         naming.RootFolderPath = FolderLocation.BuildPath(libraryPath, folderName)
-        Return New FileOrganisation With {.Enabled = False, .FromRootFolderPath = FolderLocation.Empty, .FileNaming = naming}
+        Return New FileOrganisation With {.Enabled = False, .FromRootFolderPath = New FolderLocation(libraryPath.RootFolderPath), .FileNaming = naming}
       End Function
 
       Private Shared Function GetOrganisation(ByVal parent As XElement, ByVal name As String, ByVal defaultRules As FileOrganisation()) As FileOrganisation()
@@ -296,6 +297,7 @@ Namespace Media
           For Each rule As XElement In element.Elements("Rule")
             Dim naming As New FileNamingConvention(CStr(rule.Attribute("Template")), True)
             naming.RootFolderPath = New FolderLocation(CStr(rule.Attribute("Root")))
+            naming.Exceptions = New FileNamingException() {}
             rules.Add(New FileOrganisation With {.Enabled = CBool(rule.Attribute("Enabled")), .FromRootFolderPath = New FolderLocation(CStr(rule.Attribute("From"))), .FileNaming = naming})
           Next
         End If
