@@ -407,6 +407,16 @@ Public Class DialogsTests
         Assert.Equal(people, reread(TagCode.ArtistPeople))
     End Sub
 
+    ''' <summary>Lyrics set on a file (Update Missing Lyrics, the tag editor) are saved to the file.</summary>
+    <Fact>
+    Public Sub LyricsSetOnAFileAreSavedToIt()
+        LoadSupportedFiles()
+        Dim song As New MediaFile(New Url(WriteWav(Path.Combine(root, "lyrics"), "song")))
+        song(TagCode.Lyrics) = "Paper boats on the river"
+        Media.File.SaveFile(song, Nothing)
+        Assert.Equal("Paper boats on the river", Media.File.GetFileTags(song.Url, TagCode.Lyrics))
+    End Sub
+
     ''' <summary>
     ''' Search and Replace over Any Field finds the text only in the fields that hold it: the
     ''' title, not the sort title computed from it.

@@ -266,6 +266,7 @@ Namespace Media
         For Each code As TagCode In StandardCodes
           SetStandardValue(tagFile, tag, code, GetValueToWrite(file, code), format)
         Next
+        If file.IsLyricsCached Then SetStandardValue(tagFile, tag, TagCode.Lyrics, file.GetRawTag(TagCode.Lyrics), format)
         For index As Integer = 0 To CustomTags.AssignedTagMapping.Length - 1
           Dim mapping As CustomTagMapping = CustomTags.AssignedTagMapping(index)
           If mapping IsNot Nothing Then SetFieldValue(tagFile, CustomTags.GetFieldName(mapping, format), file.CustomTags(index), format)
