@@ -261,6 +261,7 @@ Partial Public NotInheritable Class Bass
         Public Data As Byte()                ' the WAV data chunk, as stored in the file
         Public DataOffset As Long            ' where the data chunk starts in the file
         Public FileSize As Long
+        Public LengthUnknown As Boolean      ' an internet stream sent with no length (a live stream)
         Public Position As Long              ' in output bytes
         Public State As BASSActive = BASSActive.BASS_ACTIVE_STOPPED
         Public IsMixer As Boolean
@@ -556,13 +557,13 @@ Partial Public NotInheritable Class Bass
 
     ''' <summary>
     ''' An http(s) url of WAV data is read whole (through the proxy of BASS_CONFIG_NET_PROXY, within
-    ''' BASS_CONFIG_NET_TIMEOUT) and played as a file is; the offset is not used. Other schemes and
-    ''' codecs of internet streams are not here.
+    ''' BASS_CONFIG_NET_TIMEOUT) and played as a file is; the offset is not used. One sent with no
+    ''' length (a live stream) has none. Other schemes and codecs of internet streams are not here.
     ''' </summary>
     Public Shared Function BASS_StreamCreateURL(url As String, offset As Integer, flags As BASSFlag) As Integer
         If url IsNot Nothing AndAlso Not url.Contains("://") Then Return BASS_StreamCreateFile(url, flags)
         If url Is Nothing OrElse Not (url.StartsWith("http://", StringComparison.OrdinalIgnoreCase) OrElse url.StartsWith("https://", StringComparison.OrdinalIgnoreCase)) Then Return Fail(BASSError.BASS_ERROR_NOTAVAIL)
-        Dim content As New MemoryStream()
+        Dim content As New MemoryStream(), live As Boolean
         Try
             Dim request As Net.HttpWebRequest = DirectCast(Net.WebRequest.Create(url), Net.HttpWebRequest)
             Dim timeout As Integer = BASS_GetConfig(BASSConfig.BASS_CONFIG_NET_TIMEOUT)
@@ -579,13 +580,20 @@ Partial Public NotInheritable Class Bass
             End If
             Using response As Net.WebResponse = request.GetResponse(), body As Stream = response.GetResponseStream()
                 body.CopyTo(content)
+                live = response.ContentLength < 0
             End Using
         Catch ex As Net.WebException When ex.Status = Net.WebExceptionStatus.Timeout
             Return Fail(BASSError.BASS_ERROR_TIMEOUT)
         Catch ex As Exception
             Return Fail(BASSError.BASS_ERROR_FILEOPEN)
         End Try
-        Return CreateWavStream(content.ToArray(), url, flags)
+        Dim handle As Integer = CreateWavStream(content.ToArray(), url, flags)
+        If handle <> 0 Then
+            SyncLock engineLock
+                channels(handle).LengthUnknown = live
+            End SyncLock
+        End If
+        Return handle
     End Function
 
     ''' <summary>Reads a RIFF/WAVE file: PCM (8, 16, 24, 32 bit) or IEEE float. Anything else is BASS_ERROR_FILEFORM.</summary>
@@ -676,7 +684,7 @@ Partial Public NotInheritable Class Bass
         SyncLock engineLock
             Dim ch = GetChannel(handle)
             If ch Is Nothing Then Return -1
-            If ch.IsMixer Then lastError = BASSError.BASS_ERROR_NOTAVAIL : Return -1
+            If ch.IsMixer OrElse ch.LengthUnknown Then lastError = BASSError.BASS_ERROR_NOTAVAIL : Return -1
             lastError = BASSError.BASS_OK
             Return ch.Length
         End SyncLock

@@ -52,6 +52,8 @@ Friend Class Reply
     Public Body As Byte() = {}
     Public LastModified As Date?
     Public Note As String
+    ''' <summary>A live stream (a radio station's): sent with no Content-Length, its end the connection's.</summary>
+    Public Live As Boolean
 
     Public Shared Function Text(content As String, contentType As String, Optional status As Integer = 200) As Reply
         Return New Reply With {.Status = status, .ContentType = contentType & "; charset=utf-8", .Body = Encoding.UTF8.GetBytes(content)}
@@ -111,7 +113,7 @@ Friend NotInheritable Class Proxy
         Dim head As New StringBuilder()
         head.Append("HTTP/1.1 ").Append(answered.Status).Append(" "c).Append(ReasonPhrase(answered.Status)).Append(vbCrLf)
         head.Append("Content-Type: ").Append(answered.ContentType).Append(vbCrLf)
-        head.Append("Content-Length: ").Append(answered.Body.Length).Append(vbCrLf)
+        If Not answered.Live Then head.Append("Content-Length: ").Append(answered.Body.Length).Append(vbCrLf)
         If answered.LastModified.HasValue Then head.Append("Last-Modified: ").Append(answered.LastModified.Value.ToUniversalTime().ToString("R")).Append(vbCrLf)
         ' A client talking to a proxy reads Proxy-Connection (Mono's does): without it, it would
         ' send its next request on this connection, which is closing.

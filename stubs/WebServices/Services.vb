@@ -35,7 +35,7 @@ Friend NotInheritable Class Services
             Case "yp.shoutcast.com" : If request.Path = "/sbin/tunein-station.pls" Then Return ShoutcastTuneIn(request)
         End Select
         Dim served As String = Catalogue.ServedFilePath(request.Host, request.Path)
-        If served IsNot Nothing Then Return New Reply With {.ContentType = ContentType(served), .Body = File.ReadAllBytes(served), .LastModified = File.GetLastWriteTimeUtc(served)}
+        If served IsNot Nothing Then Return New Reply With {.ContentType = ContentType(served), .Body = File.ReadAllBytes(served), .LastModified = File.GetLastWriteTimeUtc(served), .Live = Catalogue.Stations.Any(Function(s) s("url") = request.Url)}
         Return Reply.NotFound()
     End Function
 

@@ -449,7 +449,8 @@ Public Class WebServicesTests
             PlayManager.PlayFilesNow({station}, New ContentLocation())
             Assert.True(started.WaitOne(20000), "the station did not start")
             Assert.Equal(PlayState.Playing, Player.PlayState)
-            Assert.Equal(5000, Player.CurrentMedia.Duration.MilliSeconds)
+            ' A live stream has no length: the station keeps its own duration (a saved station's -1 keeps it a station).
+            Assert.Equal(station.Duration.MilliSeconds, Player.CurrentMedia.Duration.MilliSeconds)
         Finally
             RemoveHandler PlayManager.PlayStarted, onStarted
             PlayManager.Stop(0)
