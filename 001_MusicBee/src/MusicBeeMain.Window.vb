@@ -746,6 +746,11 @@ Partial Friend NotInheritable Class MusicBeeMain
         LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
         ' The now-playing list, brought back below or changed later, shows in a Now Playing tab.
         AddHandler Media.PlayManager.PlaylistChanged, Sub(disableGotoPlayingTrack) MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPlayingTracksPanel(False)))
+        ' Podcast feeds read again (at start, by the timer, Check for Updates) show their new episodes. The
+        ' subscriptions load here (SubscriptionManager's first use), before the now-playing list comes
+        ' back, so its episodes are the subscriptions' own (with the subscription's picture).
+        AddHandler SubscriptionManager.EpisodesUpdated, Sub(subscription) MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(subscription)))
+        AddHandler SubscriptionManager.SubscriptionsUpdated, Sub() MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(Nothing)))
         ' The player plays on this window and brings back the now-playing list.
         Media.PlayManager.Initialise(Handle)
         ' The saved download queue goes on before an add-on can queue more.
@@ -759,9 +764,6 @@ Partial Friend NotInheritable Class MusicBeeMain
         ' The library's status check runs once: its folders, the Last.fm sync, the touring
         ' artists, then the podcast updates.
         Library.InitiateStatusCheck(New MethodInvoker(AddressOf StartupStatusCheckCompleted))
-        ' Podcast feeds read again (at start, by the timer, Check for Updates) show their new episodes.
-        AddHandler SubscriptionManager.EpisodesUpdated, Sub(subscription) MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(subscription)))
-        AddHandler SubscriptionManager.SubscriptionsUpdated, Sub() MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPodcastsPanel(Nothing)))
         ' Start-up is complete: those a later copy forwarded meanwhile are acted on now, the
         ' command line's files and commands once the window is shown.
         MusicBeeApplication.StartupInitialised = True
