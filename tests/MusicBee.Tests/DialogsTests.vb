@@ -421,6 +421,16 @@ Public Class DialogsTests
         Assert.Equal(people, reread(TagCode.ArtistPeople))
     End Sub
 
+    ''' <summary>Lyrics set on a file (Update Missing Lyrics, the tag editor) are saved to the file.</summary>
+    <Fact>
+    Public Sub LyricsSetOnAFileAreSavedToIt()
+        LoadSupportedFiles()
+        Dim song As New MediaFile(New Url(WriteWav(Path.Combine(root, "lyrics"), "song")))
+        song(TagCode.Lyrics) = "Paper boats on the river"
+        Media.File.SaveFile(song, Nothing)
+        Assert.Equal("Paper boats on the river", Media.File.GetFileTags(song.Url, TagCode.Lyrics))
+    End Sub
+
     ''' <summary>
     ''' The original album and the encoder, as the tag editor's Tags (2) and Properties pages set
     ''' them, are saved to the file and read back from it.
