@@ -86,6 +86,23 @@ Public Class PlayerTests
         PlayManager.Stop(0)
     End Sub
 
+    ''' <summary>Play Now hands the displayed list with the chosen track as its SelectedIndex.</summary>
+    <Fact>
+    Public Sub PlayNowPlaysTheSelectedTrackOfTheList()
+        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("now1", 3000))
+        Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("now2", 3000))
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.ClearPlaylist()
+        PlayManager.PlayFilesNow(New ItemList(Of MediaFile)({firstFile, secondFile}, 1), New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        Assert.Equal(secondFile.Url, Player.CurrentMedia.Url)
+        PlayManager.PlayFilesNow(New ItemList(Of MediaFile)({firstFile, secondFile}, 1), New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        Assert.Equal(3, PlayManager.CurrentIndex)
+        PlayManager.Stop(0)
+    End Sub
+
     <Fact>
     Public Sub StopsAfterTheCurrentTrackWhenAsked()
         Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("stopafter1", 1000))
