@@ -651,7 +651,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>
     ''' The navigator lists the content locations the settings enable: the music library, its
-    ''' filters, the inbox, audiobooks, video, podcasts, radio, now playing, history, the
+    ''' filters, the inbox, audiobooks, video, podcasts, radio, now playing, history, bookmarks, the
     ''' playlists, the devices and the computer. Each node's Tag is its ContentLocation, or for the
     ''' devices and the computer the FolderInfo of its folder.
     ''' </summary>
@@ -668,6 +668,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         addNode(ContentType.Radio, Localisation.GetTranslation("Main.tree.Radio", "Radio"), PanelConfiguration.Navigator.ShowRadio)
         addNode(ContentType.NowPlaying, Localisation.GetTranslation("Main.tree.NowPlay", "Now Playing"), PanelConfiguration.Navigator.ShowNowPlaying)
         addNode(ContentType.History, Localisation.GetTranslation("Main.tree.History", "History"), PanelConfiguration.Navigator.ShowHistory)
+        addNode(ContentType.Bookmarks, Localisation.GetTranslation("Main.tree.Bookmarks", "Bookmarks"), PanelConfiguration.Navigator.ShowBookmarks)
         Dim playlistsNode As New Controls.TreeNodeData(Localisation.GetTranslation("Main.tree.Playlists", "Playlists")) With {.Nodes = New List(Of Controls.TreeNodeData)}
         ' Each playlist folder is a node that holds its own folders and playlists, as on disc.
         Dim addFolder As Action(Of PlaylistFolderInfo, Controls.TreeNodeData) = Nothing
