@@ -348,6 +348,7 @@ Partial Friend Class MediaListView
                 Dim contentNoun = ItemType.File
                 Dim analyserDelegate As New CountFileDelegate(
                     Sub(file)
+                        numFiles += 1
                         ' Only local or CD files, or files with no URL path, add to the
                         ' duration and size totals.
                         If (FileHelper.IsLocalOrCD(file.Url.Scheme)) Or file.Url.Location Is Nothing Then
