@@ -567,7 +567,7 @@ Friend Enum SpectrumVisualiserType
     Averaged
     Centered
     Logarithmic
-    Full
+    Full = Averaged
 End Enum
 #End Region
 

@@ -344,7 +344,7 @@ Friend Class SpectrumVisualiserRenderer
 			Select Case Player.PlayState
 				Case PlayState.Playing
 					Select Case Me.SpectrumType
-						Case SpectrumVisualiserType.Logarithmic
+						Case SpectrumVisualiserType.Full
 							Player.GetSpectrumData(fftData)
 
 						Case Else
