@@ -175,6 +175,19 @@ Public Class PlayerTests
     End Function
 
     <Fact>
+    Public Sub PlayNowPlaysTheSelectedOfTheDisplayedFiles()
+        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("playnow1", 3000))
+        Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("playnow2", 3000))
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.SetPlaylist(NewList("a"), 0, ContentLocation.Empty)
+        PlayManager.PlayFilesNow(New ItemList(Of MediaFile)(New MediaFile() {firstFile, secondFile}, 1), New ContentLocation(ContentType.Music))
+        Thread.Sleep(600)
+        Assert.Equal(secondFile.Url, Player.CurrentMedia.Url)
+        PlayManager.Stop(0)
+    End Sub
+
+    <Fact>
     Public Sub QueuesNextAndLastAroundTheCurrentTrack()
         PlayManager.ShuffleEnabled = False
         PlayManager.RepeatMode = RepeatMode.None

@@ -511,18 +511,19 @@ Namespace Media
             End If
         End Sub
 
-        ''' <summary>Puts files right after the current track and plays the first of them.</summary>
+        ''' <summary>Puts files right after the current track and plays the selected one of them (an ItemList's), else the first.</summary>
         Public Shared Sub PlayFilesNow(ByVal newFiles As IEnumerable(Of MediaFile), ByVal location As ContentLocation)
             If newFiles Is Nothing Then Return
             Dim list As New List(Of MediaFile)(newFiles)
             If list.Count = 0 Then Return
             If files.Count = 0 Then
-                PlayFiles(list, location)
+                PlayFiles(newFiles, location)
                 Return
             End If
             Dim first As Integer = InsertAfterCurrent(list, False)
             If PlaylistOrigin.IsEmpty Then PlaylistOrigin = location
-            PlayIndex(first)
+            Dim itemList = TryCast(newFiles, ItemList(Of MediaFile))
+            PlayIndex(first + If(itemList IsNot Nothing AndAlso itemList.SelectedIndex > 0, itemList.SelectedIndex, 0))
         End Sub
 
         ''' <summary>Queues files to play next, after what is already queued.</summary>
