@@ -1066,7 +1066,7 @@ Namespace Media
                     PlayFilesLast(seeds)
                 End If
                 AddTracks(Math.Max(1, PlayerSettings.AutoDj.InitialPlaylistSize - seeds.Count))
-                If Player.PlayState <> PlayState.Playing AndAlso Player.PlayState <> PlayState.Paused Then
+                If Player.PlayState <> PlayState.Playing AndAlso (replaceList OrElse Player.PlayState <> PlayState.Paused) Then
                     If replaceList OrElse currentIndexValue = -1 Then PlayNextTrack() Else [Resume]()
                 End If
             End Sub
