@@ -32,7 +32,7 @@ Partial Friend Class MusicBeeApplication
         Private Shared volumeContextMenu As CustomContextMenuStrip = Nothing
         Private Shared volumeMenuItem As CustomToolStripMenuItem
 
-        Private Shared quickTrackValue As StringBuilder
+        Private Shared quickTrackValue As New StringBuilder(512)
         Private Shared quickTrackMenu As CustomContextMenuStrip
 
         Private Shared playingTracksWindow As PlayingTracksPopupWindow
