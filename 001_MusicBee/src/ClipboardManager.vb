@@ -85,7 +85,7 @@ Class ClipboardManager
     Public Shared ReadOnly Property ContainsImage As Boolean
         Get
             Try
-                If Clipboard.GetDataObject.GetDataPresent(DataFormats.Bitmap) Then Return True
+                If Clipboard.ContainsImage Then Return True
 
                 If Clipboard.GetDataObject.GetDataPresent(DataFormats.FileDrop) Then
                     Dim files As String() = Clipboard.GetDataObject.GetData(DataFormats.FileDrop)
@@ -101,9 +101,8 @@ Class ClipboardManager
     End Property
 
     Public Shared Sub SetImage(ByVal imageData As BufferedData)
-        Using img As Bitmap = ImagingHelper.GetBitmap(imageData)
-            Clipboard.SetImage(img)
-        End Using
+        ' Not disposed: Mono's clipboard keeps the bitmap itself and reads it only when asked for it.
+        Clipboard.SetImage(ImagingHelper.GetBitmap(imageData))
         ' The sequence number is recorded after SetImage so reads can tell whether the clipboard
         ' still holds this picture.
         lastWindowsSequenceNumber = Win32.GetClipboardSequenceNumber()
@@ -137,7 +136,7 @@ Class ClipboardManager
 
     Public Shared Function GetImageData() As BufferedData
         Try
-            If Clipboard.GetDataObject.GetDataPresent(DataFormats.Bitmap) Then
+            If Clipboard.ContainsImage Then
                 If Win32.GetClipboardSequenceNumber = lastWindowsSequenceNumber Then Return ImagingHelper.GetData(tempPictureUrl)
 
                 Using bmp As Bitmap = Clipboard.GetImage

@@ -577,6 +577,17 @@ Public Class DialogsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Copy in a picture's menu puts the picture on the clipboard, where Paste (Paste Artwork)
+    ''' finds it and takes it.
+    ''' </summary>
+    <Fact>
+    Public Sub ACopiedPictureIsThereToPaste()
+        ClipboardManager.SetImage(SolidPicture(Color.Teal))
+        Assert.True(ClipboardManager.ContainsImage)
+        Assert.True(ClipboardManager.GetImageData().HasValue)
+    End Sub
+
     ''' <summary>A picture of one colour, as a copied picture's data.</summary>
     Private Shared Function SolidPicture(ByVal colour As Color) As BufferedData
         Using image As New Bitmap(8, 8)
