@@ -15,7 +15,7 @@ Friend NotInheritable Class PictureBoxContextMenu
         Initialise(True, searchBeginHandler, searchCompleteHandler, callerParameters)
     End Sub
     Protected Overrides Sub Dispose(disposing As Boolean)
-        If userControls IsNot Nothing Then
+        If disposing AndAlso userControls IsNot Nothing Then
             ' Items are disposed last-first.
             For i = userControls.Count - 1 To 0 Step -1
                 userControls(i).Dispose()
