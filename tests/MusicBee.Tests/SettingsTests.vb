@@ -44,6 +44,18 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub SwitchPlayerWhenPlaybackStartsIsKeptAsSaved()
+        ' Preferences > Now Playing: "switch player when playback starts" off, or to the mini player.
+        PlayerTests.StartPlayer()
+        For Each choice As ApplicationWindowType In {ApplicationWindowType.None, ApplicationWindowType.MiniPlayer}
+            PlayerSettings.AutoSwitchPlayerTo = choice
+            SaveSection(AddressOf PlayerSettings.Save)
+            PlayerSettings.Load(New ApplicationSettings(settingsFile, False, Nothing))
+            Assert.Equal(choice, PlayerSettings.AutoSwitchPlayerTo)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub FirstStartGivesCustomAndVirtualTagsTheirTitlesAndSavesThem()
         ' A first start loads the settings from no file; Main then hands each name to Fields.
         TaggingSettings.MetaData.Load(New ApplicationSettings("", False, Nothing))

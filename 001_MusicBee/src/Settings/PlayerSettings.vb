@@ -29,16 +29,7 @@ Namespace Settings
         Public Shared Sub Load(appSettings As MusicBee.Settings.ApplicationSettings)
 
             ' gui
-            Select Case appSettings.GetInteger("SystemSwitchCompact")
-                ' Stored 2 selects MiniPlayer, and 3 or 6 select CompactPlayer. Every other value,
-                ' including 0 from an absent key, falls back to Taskbar.
-                Case 2
-                    AutoSwitchPlayerTo = ApplicationWindowType.MiniPlayer
-                Case 3, 6
-                    AutoSwitchPlayerTo = ApplicationWindowType.CompactPlayer
-                Case Else
-                    AutoSwitchPlayerTo = ApplicationWindowType.Taskbar
-            End Select
+            AutoSwitchPlayerTo = CType(appSettings.GetInteger("SystemSwitchCompact"), ApplicationWindowType)
 
             ' startup
             StartupResumeMode = Media.PlaybackStartupMode.None
