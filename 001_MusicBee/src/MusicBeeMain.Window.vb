@@ -1034,7 +1034,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 If searchBox.TextLength > 0 Then ApplySearch()
             Case ApplicationCommand.ViewNowPlayingTrackFinder
                 ' Typing in the main panel finds the displayed files.
-                If currentTab.MainPanel IsNot Nothing Then currentTab.MainPanel.Focus()
+                If currentTab.MainPanel IsNot Nothing Then DirectCast(currentTab.MainPanel, Win32Control).Focus()
             Case ApplicationCommand.EditCopy, ApplicationCommand.EditCopyAll
                 ' The selected files are kept (MusicBeeApplication.Commands keeps them for the
                 ' paste commands only); Copy All also passes on play counters and rating.
