@@ -206,6 +206,23 @@ Public Class LibraryTests
     End Sub
 
     ''' <summary>
+    ''' A cue sheet track scanned in and then played keeps its sheet's tracks in the library: the
+    ''' play count goes to the sheet's track, not over the file holding the sheet.
+    ''' </summary>
+    <Fact>
+    Public Sub APlayedCueSheetTrackKeepsTheSheetsTracksInTheLibrary()
+        LoadSupportedFiles()
+        Dim musicFolder As String = NewFolder("cuesheet")
+        WriteWav(musicFolder, "live")
+        IO.File.WriteAllText(Path.Combine(musicFolder, "live.cue"), "FILE ""live.wav"" WAVE" & vbCrLf & "  TRACK 01 AUDIO" & vbCrLf & "    TITLE ""One""" & vbCrLf & "    INDEX 01 00:00:00" & vbCrLf & "  TRACK 02 AUDIO" & vbCrLf & "    TITLE ""Two""" & vbCrLf & "    INDEX 01 00:00:50")
+        Library.OpenLibrary(New FolderLocation(NewFolder("cuesheetlibrary")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        PlayManager.UpdatePlayCounter(FileManager.GetLibraryFiles(MediaCategory.Music, True)(0), True)
+        Assert.Equal({"One", "Two"}, FileManager.GetLibraryFiles(MediaCategory.Music, True).Select(Function(file) file(TagCode.Title)))
+        FileManager.FlushCache()
+    End Sub
+
+    ''' <summary>
     ''' With auto-organise on, a title edit of a library file, saved in the background, moves the
     ''' file to the path the organisation rule's pattern gives.
     ''' </summary>

@@ -1022,7 +1022,7 @@ Namespace Media
                 file.PlayCount += 1
                 file.DateLastPlayed = DateTime.Now
             End SyncLock
-            FileManager.UpdateCache(file)
+            FileManager.UpdateCachedAttributes(file)
             If Not disableScrobble Then Scrobbling.Submit(file)
         End Sub
 
@@ -1031,7 +1031,7 @@ Namespace Media
             SyncLock file
                 file.SkipCount += 1
             End SyncLock
-            FileManager.UpdateCache(file)
+            FileManager.UpdateCachedAttributes(file)
         End Sub
 #End Region
 
