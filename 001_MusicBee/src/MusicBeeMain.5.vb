@@ -671,7 +671,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 				' keep the value set by the first.
 				If Not MusicBeeMain.currentTab.IsDrillDownOfMainContent Then MusicBeeMain.currentTab.ArtworkPanelParentGroupBy = Me.pictureGroupBy
 				MusicBeeMain.LoadCurrentTab(MusicBeeMain.currentTab.ParentContentLocation, True, MusicBeeMain.LoadAction.RetrieveContent, Nothing, True, panelConfig, files.ToArray(), True)
-				MusicBeeMain.currentTab.MainPanel.Focus()
+				DirectCast(MusicBeeMain.currentTab.MainPanel, Win32Control).Focus()
 			End Sub
 
 			Private Sub PlaySelectedAlbum(Optional playSelectedFilesOnly As Boolean = False)

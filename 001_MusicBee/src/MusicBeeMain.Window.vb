@@ -1313,7 +1313,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         If showPanel Then panel.ShowPanel(If(state Is Nothing OrElse state.PanelState Is Nothing, New PanelState(0, 0, False, New Integer() {}, New MediaFile() {}), state.PanelState))
         ' The text in the search box keeps narrowing the shown track list when it is loaded again.
         If showPanel AndAlso tab Is currentTab AndAlso mainWindow.searchBox.TextLength > 0 AndAlso TypeOf tab.MainPanel Is MediaListView Then DirectCast(tab.MainPanel, MediaListView).ApplyTextSearchFilter(mainWindow.searchBox.Text.Trim())
-        If focusPanel Then tab.MainPanel.Focus()
+        If focusPanel Then DirectCast(tab.MainPanel, Win32Control).Focus()
         SetStatusSummaryText(StringHelper.GetCountPrompt(ItemType.File, tab.SourceFiles.Length))
         If tab Is currentTab Then ShowNowPlayingTheatre(tab)
     End Sub

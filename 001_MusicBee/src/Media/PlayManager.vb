@@ -96,6 +96,8 @@ Namespace Media
                     ErrorHandler.LogError(ex)
                 End Try
             End If
+            ' Auto DJ left on at the last exit starts again (AutoDj.Stop(True) clears the setting).
+            If PlayerSettings.AutoDj.Enabled Then AutoDj.Start(Nothing, False)
             MusicBeeApplication.PlayerReady.Set()
             OnReady()
         End Sub
