@@ -401,6 +401,40 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    ''' <summary>Auto-DJ left on at the last exit, with no list to bring back: the start fills Now Playing and plays nothing.</summary>
+    <Fact>
+    Public Sub AutoDjLeftOnStartsAgainWithoutPlaying()
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "PlayerTests_autodj")
+        IO.Directory.CreateDirectory(folder)
+        WriteWav("autodj/start", 1000)
+        Dim libraryFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "PlayerTests_nolist")
+        IO.Directory.CreateDirectory(libraryFolder)
+        DialogsTests.LoadSupportedFiles()
+        StartPlayer()
+        Dim rootFolder As FolderLocation = Library.RootFolderPath
+        Dim source As FileSources = PlayerSettings.AutoDj.FileSource
+        Dim folders As List(Of FolderLocation) = PlayerSettings.AutoDj.SourceFolders
+        Library.RootFolderPath = New FolderLocation(libraryFolder)
+        PlayerSettings.AutoDj.FileSource = FileSources.Folder
+        PlayerSettings.AutoDj.SourceFolders = New List(Of FolderLocation) From {New FolderLocation(folder)}
+        PlayerSettings.AutoDj.Enabled = True
+        PlayManager.Stop(0)
+        PlayManager.ClearPlaylist()
+        Try
+            PlayManager.Initialise(IntPtr.Zero)
+            Thread.Sleep(500)
+            Assert.True(PlayManager.AutoDj.Activated)
+            Assert.NotEmpty(PlayManager.NowPlayingList)
+            Assert.NotEqual(PlayState.Playing, Player.PlayState)
+        Finally
+            PlayManager.AutoDj.Stop(True)
+            PlayManager.Stop(0)
+            Library.RootFolderPath = rootFolder
+            PlayerSettings.AutoDj.FileSource = source
+            PlayerSettings.AutoDj.SourceFolders = folders
+        End Try
+    End Sub
+
     ''' <summary>
     ''' An auto-shutdown that stops playback at the end of the track: the next track doesn't
     ''' start, and the shutdown, done, is no longer active.

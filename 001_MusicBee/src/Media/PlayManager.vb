@@ -96,8 +96,8 @@ Namespace Media
                     ErrorHandler.LogError(ex)
                 End Try
             End If
-            ' Auto DJ left on at the last exit starts again (AutoDj.Stop(True) clears the setting).
-            If PlayerSettings.AutoDj.Enabled Then AutoDj.Start(Nothing, False)
+            ' Auto DJ left on at the last exit starts again (AutoDj.Stop(True) clears the setting), without playing.
+            If PlayerSettings.AutoDj.Enabled Then AutoDj.Start(Nothing, False, False)
             MusicBeeApplication.PlayerReady.Set()
             OnReady()
         End Sub
@@ -1055,7 +1055,7 @@ Namespace Media
             End Property
 
             ''' <summary>Starts Auto DJ with the seed files first; replaceList starts a new list, else it carries on after the current track.</summary>
-            Public Shared Sub Start(ByVal seedFiles As IEnumerable(Of MediaFile), Optional ByVal replaceList As Boolean = False)
+            Public Shared Sub Start(ByVal seedFiles As IEnumerable(Of MediaFile), Optional ByVal replaceList As Boolean = False, Optional ByVal play As Boolean = True)
                 Dim seeds As List(Of MediaFile) = If(seedFiles Is Nothing, New List(Of MediaFile), New List(Of MediaFile)(seedFiles))
                 manager = New AutoDjPlayManager()
                 manager.SetConfiguration(If(seeds.Count > 0, seeds(seeds.Count - 1), Player.CurrentMedia))
@@ -1068,7 +1068,7 @@ Namespace Media
                     PlayFilesLast(seeds)
                 End If
                 AddTracks(Math.Max(1, PlayerSettings.AutoDj.InitialPlaylistSize - seeds.Count))
-                If Player.PlayState <> PlayState.Playing AndAlso (replaceList OrElse Player.PlayState <> PlayState.Paused) Then
+                If play AndAlso Player.PlayState <> PlayState.Playing AndAlso (replaceList OrElse Player.PlayState <> PlayState.Paused) Then
                     If replaceList OrElse currentIndexValue = -1 Then PlayNextTrack() Else [Resume]()
                 End If
             End Sub
