@@ -21,10 +21,18 @@ Friend Class XmlStreamWriter
         indent = 1
     End Sub
 
+    ''' <summary>
+    ''' Writes into the caller's stream (a part of another settings file), with nothing flushed to disc.
+    ''' </summary>
+    Public Sub New(stream As IO.Stream)
+        writer = New IO.StreamWriter(stream)
+        indent = 1
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         ' The writer is cleared, so a second Dispose does nothing.
         If Not writer Is Nothing Then
-            stream.FlushToDisc()
+            If stream IsNot Nothing Then stream.FlushToDisc()
             writer.Dispose()
             writer = Nothing
         End If

@@ -125,4 +125,22 @@ Public Class PreferencesTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A library rule's naming exception ("except when Genre is Jazz") and the auto-sweep folder
+    ''' that the organiser sets come back when the library's settings are read again.
+    ''' </summary>
+    <Fact>
+    Public Sub ASavedRuleExceptionAndAutoSweepFolderComeBackWithTheLibrarySettings()
+        Dim query As New Media.Query(New Media.QueryCondition(Media.TagCode.Genre, Media.QueryComparisonType.Is, "Jazz"))
+        Dim naming As New Media.FileNamingConvention("<Artist>\<Title>", True) With {.RootFolderPath = New FolderLocation("\Music\"), .Exceptions = {New Media.FileNamingException(query, Media.NamingConvention.GetRules("<Album>\<Title>"), True)}}
+        Media.Library.Organisation.MusicOrganisation = {New Media.FileOrganisation With {.Enabled = True, .FromRootFolderPath = New FolderLocation("\"), .FileNaming = naming}}
+        Media.Library.Settings.FolderMonitor.AutoSweepFileNaming.RootFolderPath = New FolderLocation("\Sweep\")
+        Media.Library.Settings.Save()
+        Media.Library.Settings.Load(Media.Library.RootFolderPath)
+        Dim exception As Media.FileNamingException = Media.Library.Organisation.MusicOrganisation(0).FileNaming.Exceptions.Single()
+        Assert.Equal("<Album>\<Title>", exception.ToString())
+        Assert.True(Media.Query.Equals(query, exception.Query))
+        Assert.Equal("\Sweep\", CStr(Media.Library.Settings.FolderMonitor.AutoSweepFileNaming.RootFolderPath))
+    End Sub
+
 End Class

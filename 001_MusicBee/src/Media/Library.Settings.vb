@@ -63,7 +63,7 @@ Namespace Media
         Public IgnoreSmallFiles As Boolean
         Public IgnoreSmallFileSize As Integer
         Public AutoSweep As Boolean
-        Public AutoSweepFileNaming As New FileNamingConvention()
+        Public AutoSweepFileNaming As New FileNamingConvention() With {.Exceptions = {}}
         Public NewFileTarget As FileMonitorTarget = FileMonitorTarget.Library
         Public MonitoredFolders As New List(Of FolderLocation)
         Public MonitoredExcludeFolders As New List(Of FolderLocation)
@@ -113,6 +113,7 @@ Namespace Media
         ' A new library starts with the default auto-playlists, which also makes its playlists folder.
         If Not IO.File.Exists(file) Then Library.Playlists.InitialiseAutoPlaylists() : Return
         Dim root As XElement = XDocument.Load(file).Root
+        Dim appSettings As New Global.MusicBee.Settings.ApplicationSettings(file, True, Nothing)
         Library.VersionNumber = GetInteger(root, "Version", LatestVersionNumber)
         Library.OriginalPath = New FolderLocation(GetText(root, "OriginalPath", path.Location))
         Library.KeepOrganised = GetBoolean(root, "KeepOrganised", False)
@@ -134,6 +135,8 @@ Namespace Media
           FolderMonitor.IgnoreSmallFileSize = GetInteger(monitor, "IgnoreSmallFileSize", 0)
           FolderMonitor.AutoSweep = GetBoolean(monitor, "AutoSweep", False)
           FolderMonitor.AutoSweepFileNaming = New FileNamingConvention(GetText(monitor, "AutoSweepFileNaming", ""), True)
+          FolderMonitor.AutoSweepFileNaming.RootFolderPath = New FolderLocation(GetText(monitor, "AutoSweepFolder", ""))
+          FolderMonitor.AutoSweepFileNaming.Exceptions = GetExceptions(appSettings, "FolderMonitor.AutoSweepExceptions", 0)
           FolderMonitor.NewFileTarget = CType(GetInteger(monitor, "NewFileTarget", FileMonitorTarget.Library), FileMonitorTarget)
           FolderMonitor.MonitoredFolders = GetFolders(monitor, "MonitoredFolders")
           FolderMonitor.MonitoredExcludeFolders = GetFolders(monitor, "MonitoredExcludeFolders")
@@ -148,9 +151,9 @@ Namespace Media
         End If
         Dim organisation As XElement = root.Element("Organisation")
         If organisation IsNot Nothing Then
-          Library.Organisation.MusicOrganisation = GetOrganisation(organisation, "Music", Library.Organisation.MusicOrganisation)
-          Library.Organisation.AudioBookOrganisation = GetOrganisation(organisation, "AudioBook", Library.Organisation.AudioBookOrganisation)
-          Library.Organisation.VideoOrganisation = GetOrganisation(organisation, "Video", Library.Organisation.VideoOrganisation)
+          Library.Organisation.MusicOrganisation = GetOrganisation(organisation, appSettings, "Music", Library.Organisation.MusicOrganisation)
+          Library.Organisation.AudioBookOrganisation = GetOrganisation(organisation, appSettings, "AudioBook", Library.Organisation.AudioBookOrganisation)
+          Library.Organisation.VideoOrganisation = GetOrganisation(organisation, appSettings, "Video", Library.Organisation.VideoOrganisation)
         End If
       End Sub
 
@@ -179,6 +182,8 @@ Namespace Media
             New XElement("IgnoreSmallFileSize", FolderMonitor.IgnoreSmallFileSize),
             New XElement("AutoSweep", FolderMonitor.AutoSweep),
             New XElement("AutoSweepFileNaming", FolderMonitor.AutoSweepFileNaming.ToString()),
+            New XElement("AutoSweepFolder", If(CStr(FolderMonitor.AutoSweepFileNaming.RootFolderPath), "")),
+            ExceptionsElement("AutoSweepExceptions", FolderMonitor.AutoSweepFileNaming.Exceptions),
             New XElement("NewFileTarget", CInt(FolderMonitor.NewFileTarget)),
             FoldersElement("MonitoredFolders", FolderMonitor.MonitoredFolders),
             FoldersElement("MonitoredExcludeFolders", FolderMonitor.MonitoredExcludeFolders)),
@@ -274,9 +279,39 @@ Namespace Media
             New XAttribute("Enabled", rule.Enabled),
             New XAttribute("From", CStr(rule.FromRootFolderPath)),
             New XAttribute("Root", If(CStr(rule.FileNaming.RootFolderPath), "")),
-            New XAttribute("Template", rule.FileNaming.ToString())))
+            New XAttribute("Template", rule.FileNaming.ToString())),
+            ExceptionsElement("Exceptions", rule.FileNaming.Exceptions))
         Next
         Return element
+      End Function
+
+      ''' <summary>
+      ''' A naming's exceptions, each its Template and its Query as the program's settings file
+      ''' writes them. A rule's exceptions follow its element: under the Rule's attributes the
+      ''' settings reader would not find them.
+      ''' </summary>
+      Private Shared Function ExceptionsElement(ByVal name As String, ByVal exceptions As FileNamingException()) As XElement
+        Dim data As New IO.MemoryStream()
+        Using writer As New XmlStreamWriter(data)
+          writer.WriteStartElement(name)
+          For Each exception As FileNamingException In If(exceptions, {})
+            writer.WriteStartElement("Exception")
+            writer.WriteValue("Template", exception.ToString())
+            writer.WriteValue(Nothing, exception.Query)
+            writer.WriteEndElement()
+          Next
+          writer.WriteEndElement()
+        End Using
+        Return XElement.Parse(Text.Encoding.UTF8.GetString(data.ToArray()))
+      End Function
+
+      ''' <summary>
+      ''' The exceptions in the index-th element of the key; none where the file has no such element.
+      ''' </summary>
+      Private Shared Function GetExceptions(ByVal appSettings As Global.MusicBee.Settings.ApplicationSettings, ByVal key As String, ByVal index As Integer) As FileNamingException()
+        Dim groups As List(Of List(Of XmlField)) = appSettings.GetFilteredGroup(key)
+        If index >= groups.Count Then Return {}
+        Return appSettings.GetFilteredGroup(key & ".Exception", groups(index)).Select(Function(group) New FileNamingException(appSettings.GetQuery(key & ".Exception.Query", group, False), New FileNamingConvention(appSettings.GetString(key & ".Exception.Template", group), True).Rules, True)).ToArray()
       End Function
 
       ''' <summary>
@@ -290,15 +325,14 @@ Namespace Media
         Return New FileOrganisation With {.Enabled = False, .FromRootFolderPath = New FolderLocation(libraryPath.RootFolderPath), .FileNaming = naming}
       End Function
 
-      Private Shared Function GetOrganisation(ByVal parent As XElement, ByVal name As String, ByVal defaultRules As FileOrganisation()) As FileOrganisation()
+      Private Shared Function GetOrganisation(ByVal parent As XElement, ByVal appSettings As Global.MusicBee.Settings.ApplicationSettings, ByVal name As String, ByVal defaultRules As FileOrganisation()) As FileOrganisation()
         Dim rules As New List(Of FileOrganisation)
         Dim element As XElement = parent.Element(name)
         If element IsNot Nothing Then
           For Each rule As XElement In element.Elements("Rule")
             Dim naming As New FileNamingConvention(CStr(rule.Attribute("Template")), True)
             naming.RootFolderPath = New FolderLocation(CStr(rule.Attribute("Root")))
-            ' Exceptions are not stored with a rule: a read rule gets an empty list, which the organiser copies.
-            naming.Exceptions = {}
+            naming.Exceptions = GetExceptions(appSettings, "Organisation." & name & ".Exceptions", rules.Count)
             rules.Add(New FileOrganisation With {.Enabled = CBool(rule.Attribute("Enabled")), .FromRootFolderPath = New FolderLocation(CStr(rule.Attribute("From"))), .FileNaming = naming})
           Next
         End If
