@@ -266,6 +266,8 @@ Friend NotInheritable Class DeviceSummaryPanel
                 ' Runs whether or not the sync completed normally.
                 Me.previewButton.Enabled = True
                 Me.synchroniseButton.Text = Localisation.GetTranslation("dSum.btn.Synchronise", "Synchronise")
+                ' A sync that did not complete (aborted, or the deletion prompt refused) clears its status, as Cancel does.
+                If Not normalCompletion Then Me.syncSettingsTab.StopPreview()
             End Sub
         )
     End Sub

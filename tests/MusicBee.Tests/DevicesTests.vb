@@ -198,11 +198,10 @@ Public Class DevicesTests
     End Sub
 
     ''' <summary>
-    ''' A full synchronisation of a folder device set to delete unmatched files deletes the device's
-    ''' music file that no synchronised file maps to, and reports it through the delete events.
+    ''' Runs check on a virtual device (a folder, MassStorage) that synchronises the playlist Mix of
+    ''' one and two, deletes unmatched files (asking first when confirmDeletion) and holds "removed".
     ''' </summary>
-    <Fact>
-    Public Sub AFullSynchronisationDeletesTheDevicesUnmatchedFiles()
+    Private Shared Sub WithADeviceHoldingAnUnmatchedFile(ByVal confirmDeletion As Boolean, ByVal check As Action(Of Storage, FolderLocation))
         Dim deviceFolder As New FolderLocation(NewFolder("Walkman"))
         Dim playlistsFolder As FolderLocation = Library.Playlists.RootFolderPath
         Dim dataFolder As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
@@ -217,13 +216,9 @@ Public Class DevicesTests
             Dim playlist As PlaylistInfo = Library.Playlists.CreatePlaylist(PlaylistFormat.Mbp, Nothing, "Mix", NewDeviceAndPlaylist(Nothing).Value.GetFiles(SortOrder.None))
             device.SyncSettings.SourcePlaylists.Add(New FolderLocation(playlist.Url))
             device.SyncSettings.DeleteUnmatchedTargetFiles = True
+            device.SyncSettings.ConfirmDeletion = confirmDeletion
             WriteWav(CStr(deviceFolder), "removed")
-            Dim deleted As New List(Of Url)
-            AddHandler device.FileDeleteCompleted, Sub(sender, callerParameters, url, file) deleted.Add(url)
-
-            Assert.True(device.Synchronise(Nothing))
-            Assert.Equal({"Mix", "one", "two"}, Directory.GetFiles(CStr(deviceFolder)).Select(Function(file) Path.GetFileNameWithoutExtension(file)).OrderBy(Function(name) name))
-            Assert.Equal("removed.wav", deleted.Single().Filename)
+            check(device, deviceFolder)
         Finally
             Settings.StorageSettings.VirtualDeviceFolders.Remove(deviceFolder)
             StorageManager.Refresh(False)
@@ -231,6 +226,38 @@ Public Class DevicesTests
             Library.Playlists.InvalidateCache()
             Settings.EnvironmentSettings.ApplicationDataPath = dataFolder
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' A full synchronisation of a folder device set to delete unmatched files deletes the device's
+    ''' music file that no synchronised file maps to, and reports it through the delete events.
+    ''' </summary>
+    <Fact>
+    Public Sub AFullSynchronisationDeletesTheDevicesUnmatchedFiles()
+        WithADeviceHoldingAnUnmatchedFile(False,
+            Sub(device, deviceFolder)
+                Dim deleted As New List(Of Url)
+                AddHandler device.FileDeleteCompleted, Sub(sender, callerParameters, url, file) deleted.Add(url)
+
+                Assert.True(device.Synchronise(Nothing))
+                Assert.Equal({"Mix", "one", "two"}, Directory.GetFiles(CStr(deviceFolder)).Select(Function(file) Path.GetFileNameWithoutExtension(file)).OrderBy(Function(name) name))
+                Assert.Equal("removed.wav", deleted.Single().Filename)
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Refusing the deletion prompt (as the transfer panel's Cancel does) ends the synchronisation
+    ''' there: nothing is deleted, copied or written on the device.
+    ''' </summary>
+    <Fact>
+    Public Sub ARefusedDeletionEndsTheSynchronisationBeforeAnythingIsWritten()
+        WithADeviceHoldingAnUnmatchedFile(True,
+            Sub(device, deviceFolder)
+                AddHandler device.QueryFileDeletion, Sub(sender, callerParameters, e) e.Cancel()
+
+                Assert.False(device.Synchronise(Nothing))
+                Assert.Equal({"removed.wav"}, Directory.GetFiles(CStr(deviceFolder)).Select(AddressOf Path.GetFileName))
+            End Sub)
     End Sub
 
     ''' <summary>DeviceSynchronise from a key names no device: with no device tab shown it does nothing.</summary>

@@ -598,8 +598,9 @@ Namespace Media
     ''' through the file events, then writes the playlists in the device's playlist folder. A full
     ''' synchronisation set to delete unmatched files first deletes the device's music files that
     ''' no synchronised file maps to (asking first when set to), reporting each through the delete
-    ''' events. When estimateOnly, only counts what would be copied or deleted. The result is True
-    ''' when nothing failed.
+    ''' events; a refused deletion ends it there, before anything is copied or written. When
+    ''' estimateOnly, only counts what would be copied or deleted. The result is True when nothing
+    ''' failed or was refused.
     ''' </summary>
     Protected Overridable Function Synchronise(ByVal estimateOnly As Boolean, ByVal partialSync As Boolean, ByVal sourceFileLookup As Dictionary(Of Url, MediaFile), ByVal sourcePlaylists As List(Of PlaylistInfo), ByVal callerParameters As Object) As Object
       BeginSynchronisation(estimateOnly)
@@ -649,6 +650,9 @@ Namespace Media
           SyncProgressWeightedCount += 1
           OnSynchronisationProgressChanged(callerParameters)
         Next
+      ElseIf toDelete.Count > 0 Then
+        EndSynchronisation(False)
+        Return False
       End If
       For Each copy As KeyValuePair(Of MediaFile, Url) In toCopy
         OnFileCopyStarted(callerParameters, copy.Key.Url, copy.Key)
