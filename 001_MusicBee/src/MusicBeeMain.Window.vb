@@ -747,6 +747,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         LoadCurrentTab(currentTab.ContentLocation, False, LoadAction.RetrieveContent, Nothing, False, currentTab.ContentView, Nothing, False)
         ' The now-playing list, brought back below or changed later, shows in a Now Playing tab.
         AddHandler Media.PlayManager.PlaylistChanged, Sub(disableGotoPlayingTrack) MusicBeeApplication.Invoke(New MethodInvoker(Sub() ReloadPlayingTracksPanel(False)))
+        ' Playback starting while this window shows opens the player that Preferences > Now Playing names.
+        AddHandler Media.PlayManager.PlayStateChanged, AddressOf PlayManager_PlayStateChanged
         ' Podcast feeds read again (at start, by the timer, Check for Updates) show their new episodes. The
         ' subscriptions load here (SubscriptionManager's first use), before the now-playing list comes
         ' back, so its episodes are the subscriptions' own (with the subscription's picture).
@@ -771,6 +773,29 @@ Partial Friend NotInheritable Class MusicBeeMain
         MusicBeeApplication.StartupReady.Set()
         ' The tray icon shows from the start when the settings keep it always shown.
         MusicBeeApplication.NotificationTray.ShowNotifyIcon(GuiSettings.AlwaysShowTrayIcon)
+    End Sub
+
+    ' The state a track change (StoppedTrackFollowing) came from: a track that follows a playing one
+    ' is no start of playback.
+    Private playStateBeforeTrackChange As PlayState
+
+    ''' <summary>
+    ''' Playback starting (from stopped or paused; not a pause, a stop or the next track) switches to
+    ''' the compact or mini player when the Now Playing preferences say so and this window shows. An
+    ''' automatic switch is not kept as the start-up window.
+    ''' </summary>
+    Private Sub PlayManager_PlayStateChanged(oldState As PlayState, newState As PlayState)
+        If oldState = PlayState.StoppedTrackFollowing Then oldState = playStateBeforeTrackChange
+        playStateBeforeTrackChange = oldState
+        If newState = PlayState.Playing AndAlso oldState <> PlayState.Playing Then MusicBeeApplication.Invoke(New MethodInvoker(AddressOf SwitchPlayerOnPlay))
+    End Sub
+
+    Private Sub SwitchPlayerOnPlay()
+        If Not Visible OrElse WindowState = FormWindowState.Minimized Then Return
+        Select Case MusicBee.Settings.PlayerSettings.AutoSwitchPlayerTo
+            Case ApplicationWindowType.CompactPlayer : EnvironmentSettings.PlayerAutoSwitched = True : MusicBeeApplication.ShowCompactPlayer(True)
+            Case ApplicationWindowType.MiniPlayer : EnvironmentSettings.PlayerAutoSwitched = True : MusicBeeApplication.ShowMiniPlayer(True)
+        End Select
     End Sub
 
     Friend lastWindowState As FormWindowState
