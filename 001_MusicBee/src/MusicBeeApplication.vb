@@ -478,6 +478,7 @@ Partial Friend Class MusicBeeApplication
             MainWindow.Visible = False
             CompactPlayer.Activate()
         ElseIf CompactPlayer IsNot Nothing Then
+            EnvironmentSettings.PlayerAutoSwitched = False
             EnvironmentConfiguration.StartupWindow = ApplicationWindowType.Taskbar
             ' The main window is shown before the compact player closes, so at least one
             ' window stays visible.
