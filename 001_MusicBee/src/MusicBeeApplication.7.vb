@@ -138,7 +138,7 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Private Shared Sub notifyContextMenu_Opening(ByVal sender As Object, ByVal e As CancelEventArgs)
-            Dim form As Form = MusicBeeApplication.ActiveWindow
+            Dim form As System.Windows.Forms.Form = MusicBeeApplication.ActiveWindow
 
             ' window shown - we will show the hide to tray option
             If form.Visible AndAlso form.WindowState <> FormWindowState.Minimized Then
