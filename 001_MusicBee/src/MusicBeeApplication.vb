@@ -522,6 +522,8 @@ Partial Friend Class MusicBeeApplication
                     AddHandler MiniPlayer.FormClosed, AddressOf miniPlayer_FormClosed
                     MiniPlayer.Show()
                     TaskBar.RefreshJumpList()
+                    ' An automatic switch is not saved as the start-up window.
+                    If Not EnvironmentSettings.PlayerAutoSwitched Then EnvironmentConfiguration.StartupWindow = ApplicationWindowType.MiniPlayer
                 ElseIf Not MiniPlayer.Visible Then
                     MiniPlayer.Show()
                 End If
