@@ -125,7 +125,7 @@ Friend Class FieldSelector
       MyBase.Dispose(disposing)
    End Sub
 
-   Public Shared Sub SelectFields(parent As Form, pt As Point, header As String, allFields As List(Of Field), commonFields As TagCode(), tickedFields As TagCode(), addFieldHandler As FieldSelectorAddDelegate, removeFieldHandler As FieldSelectorRemoveDelegate, moveFieldHandler As FieldSelectorMoveDelegate, Optional closeHandler As MethodInvoker = Nothing)
+   Public Shared Sub SelectFields(parent As System.Windows.Forms.Form, pt As Point, header As String, allFields As List(Of Field), commonFields As TagCode(), tickedFields As TagCode(), addFieldHandler As FieldSelectorAddDelegate, removeFieldHandler As FieldSelectorRemoveDelegate, moveFieldHandler As FieldSelectorMoveDelegate, Optional closeHandler As MethodInvoker = Nothing)
       ' At most one selector exists at a time. A call while one is open reuses it, so column mode,
       ' size and closeHandler are set only on the first call; later calls only refill the lists.
       If dialog Is Nothing Then
