@@ -892,7 +892,7 @@ Namespace Controls
             End Sub
 
             Public Overloads Sub Show(ByVal parentCombo As ComboBox)
-                Dim parentForm As Form = parentCombo.FindForm
+                Dim parentForm As System.Windows.Forms.Form = parentCombo.FindForm
                 Dim isTopMost As Boolean = parentForm IsNot Nothing AndAlso parentForm.TopMost
                 ' The popup copies its owner form's TopMost so it isn't hidden behind a topmost
                 ' form. The Finally block makes sure topMostChanging is cleared even if the change
