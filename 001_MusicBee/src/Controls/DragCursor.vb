@@ -30,7 +30,7 @@ Namespace Controls
     End Sub
 
     Private Sub Start(ByVal parent As Control, ByVal pt As Point, ByVal opacity As Double, ByVal dragOrientation As Orientation, ByVal dragImage As Win32.GdiBitmap, ByVal dragMoveHandler As DragMoveHandler, ByVal dragEndedHandler As DragEndedHandler)
-      Dim ownerForm As Form = parent.FindForm
+      Dim ownerForm As System.Windows.Forms.Form = parent.FindForm
       Me.Hide(False)
 
       ' A drag starts only while the owner form is in the foreground. Otherwise nothing is shown
