@@ -432,6 +432,27 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' Synchronised lyrics set on an MP3 (the tag editor's synchronised lyrics view, a lyrics
+    ''' provider's timed lyrics) are saved to its ID3 tag and read back from it.
+    ''' </summary>
+    <Fact>
+    Public Sub SynchronisedLyricsSetOnAnMp3AreSavedToIt()
+        LoadSupportedFiles()
+        Dim folder As String = Path.Combine(root, "synchronised")
+        Directory.CreateDirectory(folder)
+        ' Forty silent MPEG-1 Layer III frames (128 kbit/s, 44.1 kHz, 417 bytes each).
+        Dim frame(416) As Byte
+        frame(0) = &HFF : frame(1) = &HFB : frame(2) = &H90
+        Using stream As FileStream = IO.File.Create(Path.Combine(folder, "song.mp3"))
+            For i As Integer = 1 To 40 : stream.Write(frame, 0, frame.Length) : Next
+        End Using
+        Dim song As New MediaFile(New Url(Path.Combine(folder, "song.mp3")))
+        song(TagCode.SynchronisedLyrics) = "[00:05.000]first line" & vbCrLf & "[00:10.500]second line"
+        Media.File.SaveFile(song, Nothing)
+        Assert.Equal("[00:05.000]first line" & Environment.NewLine & "[00:10.500]second line" & Environment.NewLine, Media.File.GetFileTags(song.Url, TagCode.SynchronisedLyrics))
+    End Sub
+
+    ''' <summary>
     ''' The original album and the encoder, as the tag editor's Tags (2) and Properties pages set
     ''' them, are saved to the file and read back from it.
     ''' </summary>

@@ -61,7 +61,7 @@ Namespace Media
               For Each frame As TagLib.Id3v2.SynchronisedLyricsFrame In id3.GetFrames(Of TagLib.Id3v2.SynchronisedLyricsFrame)()
                 Dim text As New Text.StringBuilder()
                 For Each line As TagLib.Id3v2.SynchedText In frame.Text
-                  text.AppendFormat("[{0:00}:{1:00}.{2:00}]{3}", line.Time \ 60000, (line.Time \ 1000) Mod 60, (line.Time \ 10) Mod 100, line.Text).AppendLine()
+                  text.AppendFormat("[{0:00}:{1:00}.{2:000}]{3}", line.Time \ 60000, (line.Time \ 1000) Mod 60, line.Time Mod 1000, line.Text).AppendLine()
                 Next
                 Return text.ToString()
               Next
@@ -267,6 +267,7 @@ Namespace Media
           SetStandardValue(tagFile, tag, code, GetValueToWrite(file, code), format)
         Next
         If file.IsLyricsCached Then SetStandardValue(tagFile, tag, TagCode.Lyrics, file.GetRawTag(TagCode.Lyrics), format)
+        If file.IsLyricsCached AndAlso format = FileTagFormats.Id3 Then WriteSynchronisedLyrics(tagFile, file.GetRawTag(TagCode.SynchronisedLyrics))
         For index As Integer = 0 To CustomTags.AssignedTagMapping.Length - 1
           Dim mapping As CustomTagMapping = CustomTags.AssignedTagMapping(index)
           If mapping IsNot Nothing Then SetFieldValue(tagFile, CustomTags.GetFieldName(mapping, format), file.CustomTags(index), format)
@@ -376,6 +377,19 @@ Namespace Media
             If ape Is Nothing Then Return
             If value Is Nothing Then ape.RemoveItem(name) Else ape.SetValue(name, Split(value))
         End Select
+      End Sub
+
+      ''' <summary>
+      ''' Writes synchronised lyrics (LRC text) as the ID3 tag's SYLT frame, which GetTagValue reads back.
+      ''' </summary>
+      Private Shared Sub WriteSynchronisedLyrics(ByVal tagFile As TagLib.File, ByVal lyrics As String)
+        Dim id3 As TagLib.Id3v2.Tag = DirectCast(tagFile.GetTag(TagLib.TagTypes.Id3v2, True), TagLib.Id3v2.Tag)
+        id3.RemoveFrames("SYLT")
+        Dim segments As LyricsSegment() = Media.Lyrics.ParseLyrics(lyrics)
+        If segments Is Nothing OrElse segments.Length = 0 Then Return
+        Dim frame As New TagLib.Id3v2.SynchronisedLyricsFrame("", "XXX", TagLib.Id3v2.SynchedTextType.Lyrics) With {.Format = TagLib.Id3v2.TimestampFormat.AbsoluteMilliseconds}
+        frame.Text = Array.ConvertAll(segments, Function(segment) New TagLib.Id3v2.SynchedText(segment.StartTime.MilliSeconds, segment.Text.TrimEnd()))
+        id3.AddFrame(frame)
       End Sub
 
       Friend Shared Sub WriteRating(ByVal tagFile As TagLib.File, ByVal rating As Integer, ByVal format As FileTagFormats)
