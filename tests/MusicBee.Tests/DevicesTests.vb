@@ -260,6 +260,21 @@ Public Class DevicesTests
             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' A file deleted on a folder device whose settings name no playlist folder is deleted (the
+    ''' playlists it is taken out of are those in the device's root, where a synchronisation writes them).
+    ''' </summary>
+    <Fact>
+    Public Sub AFileOnAFolderDeviceWithNoPlaylistFolderIsDeleted()
+        Dim deviceFolder As String = NewFolder("Walkman")
+        Dim device As New VirtualStorage(New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(deviceFolder)))
+        Dim file As New MediaFile(New Url(MusicBee.Win32.NativeIO.FromSystemPath(WriteWav(deviceFolder, "one"))))
+
+        device.DeleteFile(file, True)
+
+        Assert.False(IO.File.Exists(Path.Combine(deviceFolder, "one.wav")))
+    End Sub
+
     ''' <summary>DeviceSynchronise from a key names no device: with no device tab shown it does nothing.</summary>
     <Fact>
     Public Sub DeviceSynchroniseFromAKeyWithNoDeviceShownDoesNothing()

@@ -820,10 +820,11 @@ Namespace Media
     End Sub
 
     Public NotOverridable Overrides Sub DeleteFile(file As MediaFile, permanentErase As Boolean, Optional cleanupReferences As Boolean = True)
-      ' Removes the file from every playlist in the sync playlist folder before deleting it. This
-      ' applies only to removable drives with sync settings.
+      ' Removes the file from every playlist in the sync playlist folder (the device's root when
+      ' none is set, as Synchronise writes them) before deleting it. This applies only to removable
+      ' drives with sync settings.
       If cleanupReferences AndAlso Me.IsRemoveableDevice AndAlso SyncSettings IsNot Nothing Then
-        For Each playlist As PlaylistInfo In GetPlaylists(Me.SyncToPlaylistFolderPath)
+        For Each playlist As PlaylistInfo In GetPlaylists(If(Me.SyncToPlaylistFolderPath.IsEmpty, RootFolderPath, Me.SyncToPlaylistFolderPath))
           playlist.RemoveFiles(New MediaFile() {file})
         Next
       End If
