@@ -261,6 +261,27 @@ Public Class DevicesTests
     End Sub
 
     ''' <summary>
+    ''' A device file that cannot be deleted (immutable here) is reported through the delete-failed
+    ''' event, and the synchronisation does not report success.
+    ''' </summary>
+    <Fact>
+    Public Sub AFileTheSynchronisationCannotDeleteIsReportedAsFailed()
+        WithADeviceHoldingAnUnmatchedFile(False,
+            Sub(device, deviceFolder)
+                Dim failed As New List(Of Url)
+                AddHandler device.FileDeleteFailed, Sub(sender, callerParameters, url, file, ex) failed.Add(url)
+                Dim removed As String = Path.Combine(root, "Walkman", "removed.wav")
+                Process.Start("chattr", "+i " & removed).WaitForExit()
+                Try
+                    Assert.False(device.Synchronise(Nothing))
+                    Assert.Equal("removed.wav", failed.Single().Filename)
+                Finally
+                    Process.Start("chattr", "-i " & removed).WaitForExit()
+                End Try
+            End Sub)
+    End Sub
+
+    ''' <summary>
     ''' A file deleted on a folder device whose settings name no playlist folder is deleted (the
     ''' playlists it is taken out of are those in the device's root, where a synchronisation writes them).
     ''' </summary>

@@ -833,7 +833,8 @@ Namespace Media
 
     Public NotOverridable Overrides Sub DeleteFile(url As Url, permanentErase As Boolean)
       If permanentErase Then
-        DeleteFile(url)
+        ' A file the retries could not delete is tried once more, so its error is thrown as the recycle bin's is.
+        If Not DeleteFile(url) Then Win32.NativeIO.File.Delete(url, False)
       Else
         DeleteFileToRecycleBin(url)
       End If
