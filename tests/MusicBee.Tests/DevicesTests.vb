@@ -261,6 +261,21 @@ Public Class DevicesTests
     End Sub
 
     ''' <summary>
+    ''' A synchronisation with nothing to copy or delete still reports its progress (0 of 0), which
+    ''' the device's status (DeviceSettingsPanel) shows in place of "Synchronising...".
+    ''' </summary>
+    <Fact>
+    Public Sub ASynchronisationWithNothingToDoReportsItsProgress()
+        Dim device As New VirtualStorage(New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(NewFolder("Walkman"))))
+        Dim reported As New List(Of Integer)
+        AddHandler device.SynchronisationProgressChanged, Sub(sender, callerParameters) reported.Add(sender.SyncProgressFileTotal)
+
+        Assert.True(device.Synchronise(New List(Of MediaFile), Nothing))
+
+        Assert.Equal({0}, reported)
+    End Sub
+
+    ''' <summary>
     ''' A device file that cannot be deleted (immutable here) is reported through the delete-failed
     ''' event, and the synchronisation does not report success.
     ''' </summary>

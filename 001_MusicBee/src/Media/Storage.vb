@@ -636,6 +636,8 @@ Namespace Media
         Return True
       End If
       syncCallerParameters = callerParameters
+      ' The totals are reported before any step, so a synchronisation with nothing to do reports 0 of 0.
+      OnSynchronisationProgressChanged(callerParameters)
       If toDelete.Count > 0 AndAlso (Not SyncSettings.ConfirmDeletion OrElse PromptFileDeletion(toDelete)) Then
         For Each file As MediaFile In toDelete
           OnFileDeleteStarted(callerParameters, file.Url, file)
