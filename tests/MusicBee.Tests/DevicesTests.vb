@@ -260,6 +260,57 @@ Public Class DevicesTests
             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' A synchronisation with nothing to copy or delete still reports its progress (0 of 0), which
+    ''' the device's status (DeviceSettingsPanel) shows in place of "Synchronising...".
+    ''' </summary>
+    <Fact>
+    Public Sub ASynchronisationWithNothingToDoReportsItsProgress()
+        Dim device As New VirtualStorage(New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(NewFolder("Walkman"))))
+        Dim reported As New List(Of Integer)
+        AddHandler device.SynchronisationProgressChanged, Sub(sender, callerParameters) reported.Add(sender.SyncProgressFileTotal)
+
+        Assert.True(device.Synchronise(New List(Of MediaFile), Nothing))
+
+        Assert.Equal({0}, reported)
+    End Sub
+
+    ''' <summary>
+    ''' A device file that cannot be deleted (immutable here) is reported through the delete-failed
+    ''' event, and the synchronisation does not report success.
+    ''' </summary>
+    <Fact>
+    Public Sub AFileTheSynchronisationCannotDeleteIsReportedAsFailed()
+        WithADeviceHoldingAnUnmatchedFile(False,
+            Sub(device, deviceFolder)
+                Dim failed As New List(Of Url)
+                AddHandler device.FileDeleteFailed, Sub(sender, callerParameters, url, file, ex) failed.Add(url)
+                Dim removed As String = Path.Combine(root, "Walkman", "removed.wav")
+                Process.Start("chattr", "+i " & removed).WaitForExit()
+                Try
+                    Assert.False(device.Synchronise(Nothing))
+                    Assert.Equal("removed.wav", failed.Single().Filename)
+                Finally
+                    Process.Start("chattr", "-i " & removed).WaitForExit()
+                End Try
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' A file deleted on a folder device whose settings name no playlist folder is deleted (the
+    ''' playlists it is taken out of are those in the device's root, where a synchronisation writes them).
+    ''' </summary>
+    <Fact>
+    Public Sub AFileOnAFolderDeviceWithNoPlaylistFolderIsDeleted()
+        Dim deviceFolder As String = NewFolder("Walkman")
+        Dim device As New VirtualStorage(New FolderLocation(MusicBee.Win32.NativeIO.FromSystemPath(deviceFolder)))
+        Dim file As New MediaFile(New Url(MusicBee.Win32.NativeIO.FromSystemPath(WriteWav(deviceFolder, "one"))))
+
+        device.DeleteFile(file, True)
+
+        Assert.False(IO.File.Exists(Path.Combine(deviceFolder, "one.wav")))
+    End Sub
+
     ''' <summary>DeviceSynchronise from a key names no device: with no device tab shown it does nothing.</summary>
     <Fact>
     Public Sub DeviceSynchroniseFromAKeyWithNoDeviceShownDoesNothing()
