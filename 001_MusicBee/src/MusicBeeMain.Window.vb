@@ -1024,6 +1024,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 currentTab.LibraryFilterName = Nothing
                 LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.None, Nothing, True)
             Case ApplicationCommand.EditSelectAll
+                grid = GetFocusedGrid()
                 If grid IsNot Nothing Then grid.SelectAll()
             Case ApplicationCommand.PlaybackPlayAllInPanelShuffled
                 If grid IsNot Nothing Then PlayManager.PlayFilesShuffled(grid.GetDisplayedFiles(), Nothing, Nothing, False)

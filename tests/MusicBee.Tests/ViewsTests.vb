@@ -400,3 +400,55 @@ Public Class MiniPlayerTests
     End Sub
 
 End Class
+
+''' <summary>
+''' The main window's view commands on its track lists.
+''' </summary>
+<Collection("Plug-in host")>
+Public Class MainWindowViewsTests
+    Implements IClassFixture(Of MainWindowFixture)
+
+    Private ReadOnly window As MusicBeeMain
+
+    Public Sub New(fixture As MainWindowFixture)
+        window = fixture.Window
+    End Sub
+
+    Private Shared Function NewTracks(ParamArray titles As String()) As List(Of MediaFile)
+        Dim tracks As New List(Of MediaFile)
+        For Each title As String In titles
+            Dim track As New MediaFile()
+            track(TagCode.Title) = title
+            tracks.Add(track)
+        Next
+        Return tracks
+    End Function
+
+    ''' <summary>
+    ''' Select All (Edit > Select All or its key) selects every row of the list that holds the
+    ''' focus, such as the Now Playing list in a sidebar, not of the tab's main panel.
+    ''' </summary>
+    <Fact>
+    Public Sub SelectAllSelectsEveryRowOfTheFocusedList()
+        Using list As New MediaListView(PanelContainer.MainApplication, ControlClassId.Control)
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.TrackDetail,
+                .Fields = {Fields.GetValue(TagCode.Title)},
+                .SortColumns = New ColumnSortOrder() {}}
+            list.UpdateConfiguration()
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(NewTracks("Alpha", "Bravo", "Charlie"), False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            window.Controls.Add(list)
+            MusicBeeApplication.FocusedControlOverride = list
+            Try
+                window.InvokeCommand(ApplicationCommand.EditSelectAll, Nothing)
+            Finally
+                MusicBeeApplication.FocusedControlOverride = Nothing
+                window.Controls.Remove(list)
+            End Try
+            Assert.Equal(3, DirectCast(list, IMediaFileGrid).GetSelectedFiles().Count)
+        End Using
+    End Sub
+
+End Class
