@@ -426,6 +426,7 @@ Partial Friend Class MediaListView
   End Sub
   Private Sub keepColumnsSizedMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
     MusicBee.Settings.GuiSettings.AutoFitColumns = Not MusicBee.Settings.GuiSettings.AutoFitColumns
+    Me.UpdateConfiguration()
 
     Me.Invalidate(True)
 

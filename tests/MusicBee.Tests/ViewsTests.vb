@@ -451,4 +451,30 @@ Public Class MainWindowViewsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Ticking Keep Columns Sized to Panel in the column header menu fits the shown list's columns
+    ''' into the panel at once (nothing left to scroll sideways).
+    ''' </summary>
+    <Fact>
+    Public Sub KeepColumnsSizedToPanelFitsTheColumnsAtOnce()
+        Fonts.Initialise()
+        Dim autoFit As Boolean = Settings.GuiSettings.AutoFitColumns
+        Settings.GuiSettings.AutoFitColumns = False
+        Try
+            Using list As New MediaListView(PanelContainer.MainApplication, ControlClassId.Control)
+                list.Size = New Size(300, 200)
+                list.Settings = New MediaListViewSettings With {
+                    .ListType = MediaListType.TrackDetail,
+                    .Fields = {Fields.GetValue(TagCode.Title), Fields.GetValue(TagCode.Artist)},
+                    .SortColumns = New ColumnSortOrder() {}}
+                list.Settings.Fields(0).Width = 600
+                list.UpdateConfiguration()
+                GetType(MediaListView).GetMethod("keepColumnsSizedMenuItem_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {Nothing, EventArgs.Empty})
+                Assert.True(list.Columns.Sum(Function(column) column.Width) <= list.ClientSize.Width)
+            End Using
+        Finally
+            Settings.GuiSettings.AutoFitColumns = autoFit
+        End Try
+    End Sub
+
 End Class
