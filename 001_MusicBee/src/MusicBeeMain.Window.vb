@@ -1396,6 +1396,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             .Fields = config.Fields,
             .SortOverride = config.SortOverride,
             .SortColumns = config.SortColumns,
+            .RankUsingPosition = tab.ContentLocation.Type = ContentType.Playlist OrElse tab.ContentLocation.Type = ContentType.NowPlaying,
             .GroupingField = config.GroupingField,
             .ConsolidateAlbums = config.ConsolidateAlbums,
             .TrackDetailLayout = If(config.CustomTrackDetailLayout, LayoutConfiguration.TrackDetailLayout),

@@ -452,6 +452,22 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' A playlist shown in a tab (here the Now Playing list) numbers its tracks in the # column by
+    ''' their place in the list.
+    ''' </summary>
+    <Fact>
+    Public Sub PlaylistRankColumnNumbersTheTracks()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        Dim location As New ContentLocation(ContentType.NowPlaying)
+        GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {location, False, Nothing, Nothing, False, New ContentView(), NewTracks("Alpha", "Bravo").ToArray(), False})
+        Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", flags).GetValue(Nothing)
+        Dim list = DirectCast(tab.GetType().GetField("MainPanel").GetValue(tab), MediaListView)
+        Dim rankColumn As Integer = Array.FindIndex(list.Settings.Fields, Function(field) field.Code = TagCode.Rank)
+        Assert.True(rankColumn >= 0)
+        Assert.Equal("2.", New Controls.ListView.ListViewSubItem(list, 1, rankColumn).Text)
+    End Sub
+
+    ''' <summary>
     ''' Ticking Keep Columns Sized to Panel in the column header menu fits the shown list's columns
     ''' into the panel at once (nothing left to scroll sideways).
     ''' </summary>
