@@ -154,7 +154,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Sub
     End Class
 
-    ''' <summary>The window's A to Z bar, shown where the layout places ControlClassId.AzJumpBar.</summary>
+    ''' <summary>The window's A to Z bar, shown beside the main panel's view while ShowAzBar is on.</summary>
     Private Shared AzJumpBar As New AzJumpBarPanel
 
     ''' <summary>

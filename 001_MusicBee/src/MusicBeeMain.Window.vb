@@ -500,6 +500,9 @@ Partial Friend NotInheritable Class MusicBeeMain
         SuspendLayout()
         Me.Controls.Add(mainPanelHost)
         mainPanelHost.Controls.Add(headerBar)
+        AzJumpBar.Dock = DockStyle.Left
+        AzJumpBar.Visible = PanelConfiguration.MainForm.ShowAzBar
+        mainPanelHost.Controls.Add(AzJumpBar)
         For Each panelId In {ApplicationPanelId.LeftMainPanel, ApplicationPanelId.RightMainPanel, ApplicationPanelId.LeftSidebar, ApplicationPanelId.RightSidebar, ApplicationPanelId.TopPanel, ApplicationPanelId.BottomPanel}
             Dim elements As LayoutElement() = LayoutConfiguration.Elements(CInt(panelId))
             If elements Is Nothing OrElse elements.Length = 0 Then Continue For
@@ -1301,13 +1304,14 @@ Partial Friend NotInheritable Class MusicBeeMain
             panel = TryCast(view, IMainMediaFilePanel)
         End If
         If tab Is currentTab AndAlso Not mainWindow.mainPanelHost.Controls.Contains(tab.MainPanel) Then
-            ' The header bar and the tag editor stay; the view of another tab goes.
+            ' The header bar, the A to Z bar and the tag editor stay; the view of another tab goes.
             For Each shownView As Control In mainWindow.mainPanelHost.Controls.Cast(Of Control)().ToList()
-                If shownView IsNot mainWindow.headerBar AndAlso shownView IsNot mainWindow.tagEditorPanel Then mainWindow.mainPanelHost.Controls.Remove(shownView)
+                If shownView IsNot mainWindow.headerBar AndAlso shownView IsNot mainWindow.tagEditorPanel AndAlso shownView IsNot AzJumpBar Then mainWindow.mainPanelHost.Controls.Remove(shownView)
             Next
             ' The header bar goes behind the view so it is docked first; bringing the view to the
             ' front instead would put it in front of its own skinned scroll bars.
             mainWindow.mainPanelHost.Controls.Add(tab.MainPanel)
+            AzJumpBar.SendToBack()
             mainWindow.headerBar.SendToBack()
         End If
         If isDeviceSummary Then Return

@@ -493,4 +493,16 @@ Public Class MainWindowViewsTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The A to Z bar (View: Toggle Show AZ Bar) is placed at the side of the main panel, beside
+    ''' the track list or album covers.
+    ''' </summary>
+    <Fact>
+    Public Sub AzBarIsPlacedBesideTheMainPanelView()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim bar = DirectCast(GetType(MusicBeeMain).GetField("AzJumpBar", flags).GetValue(Nothing), Control)
+        Assert.Same(GetType(MusicBeeMain).GetField("mainPanelHost", flags).GetValue(window), bar.Parent)
+        Assert.Equal(DockStyle.Left, bar.Dock)
+    End Sub
+
 End Class
