@@ -400,3 +400,109 @@ Public Class MiniPlayerTests
     End Sub
 
 End Class
+
+''' <summary>
+''' The main window's view commands on its track lists.
+''' </summary>
+<Collection("Plug-in host")>
+Public Class MainWindowViewsTests
+    Implements IClassFixture(Of MainWindowFixture)
+
+    Private ReadOnly window As MusicBeeMain
+
+    Public Sub New(fixture As MainWindowFixture)
+        window = fixture.Window
+    End Sub
+
+    Private Shared Function NewTracks(ParamArray titles As String()) As List(Of MediaFile)
+        Dim tracks As New List(Of MediaFile)
+        For Each title As String In titles
+            Dim track As New MediaFile()
+            track(TagCode.Title) = title
+            tracks.Add(track)
+        Next
+        Return tracks
+    End Function
+
+    ''' <summary>
+    ''' Select All (Edit > Select All or its key) selects every row of the list that holds the
+    ''' focus, such as the Now Playing list in a sidebar, not of the tab's main panel.
+    ''' </summary>
+    <Fact>
+    Public Sub SelectAllSelectsEveryRowOfTheFocusedList()
+        Using list As New MediaListView(PanelContainer.MainApplication, ControlClassId.Control)
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.TrackDetail,
+                .Fields = {Fields.GetValue(TagCode.Title)},
+                .SortColumns = New ColumnSortOrder() {}}
+            list.UpdateConfiguration()
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(NewTracks("Alpha", "Bravo", "Charlie"), False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            window.Controls.Add(list)
+            MusicBeeApplication.FocusedControlOverride = list
+            Try
+                window.InvokeCommand(ApplicationCommand.EditSelectAll, Nothing)
+            Finally
+                MusicBeeApplication.FocusedControlOverride = Nothing
+                window.Controls.Remove(list)
+            End Try
+            Assert.Equal(3, DirectCast(list, IMediaFileGrid).GetSelectedFiles().Count)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A playlist shown in a tab (here the Now Playing list) numbers its tracks in the # column by
+    ''' their place in the list.
+    ''' </summary>
+    <Fact>
+    Public Sub PlaylistRankColumnNumbersTheTracks()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        Dim location As New ContentLocation(ContentType.NowPlaying)
+        GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {location, False, Nothing, Nothing, False, New ContentView(), NewTracks("Alpha", "Bravo").ToArray(), False})
+        Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", flags).GetValue(Nothing)
+        Dim list = DirectCast(tab.GetType().GetField("MainPanel").GetValue(tab), MediaListView)
+        Dim rankColumn As Integer = Array.FindIndex(list.Settings.Fields, Function(field) field.Code = TagCode.Rank)
+        Assert.True(rankColumn >= 0)
+        Assert.Equal("2.", New Controls.ListView.ListViewSubItem(list, 1, rankColumn).Text)
+    End Sub
+
+    ''' <summary>
+    ''' Ticking Keep Columns Sized to Panel in the column header menu fits the shown list's columns
+    ''' into the panel at once (nothing left to scroll sideways).
+    ''' </summary>
+    <Fact>
+    Public Sub KeepColumnsSizedToPanelFitsTheColumnsAtOnce()
+        Fonts.Initialise()
+        Dim autoFit As Boolean = Settings.GuiSettings.AutoFitColumns
+        Settings.GuiSettings.AutoFitColumns = False
+        Try
+            Using list As New MediaListView(PanelContainer.MainApplication, ControlClassId.Control)
+                list.Size = New Size(300, 200)
+                list.Settings = New MediaListViewSettings With {
+                    .ListType = MediaListType.TrackDetail,
+                    .Fields = {Fields.GetValue(TagCode.Title), Fields.GetValue(TagCode.Artist)},
+                    .SortColumns = New ColumnSortOrder() {}}
+                list.Settings.Fields(0).Width = 600
+                list.UpdateConfiguration()
+                GetType(MediaListView).GetMethod("keepColumnsSizedMenuItem_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {Nothing, EventArgs.Empty})
+                Assert.True(list.Columns.Sum(Function(column) column.Width) <= list.ClientSize.Width)
+            End Using
+        Finally
+            Settings.GuiSettings.AutoFitColumns = autoFit
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The A to Z bar (View: Toggle Show AZ Bar) is placed at the side of the main panel, beside
+    ''' the track list or album covers.
+    ''' </summary>
+    <Fact>
+    Public Sub AzBarIsPlacedBesideTheMainPanelView()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim bar = DirectCast(GetType(MusicBeeMain).GetField("AzJumpBar", flags).GetValue(Nothing), Control)
+        Assert.Same(GetType(MusicBeeMain).GetField("mainPanelHost", flags).GetValue(window), bar.Parent)
+        Assert.Equal(DockStyle.Left, bar.Dock)
+    End Sub
+
+End Class
