@@ -268,7 +268,13 @@ Class TemplateBuilderTextBox : Inherits TextBox
 
     Protected Overrides Sub OnDeactivate(ByVal e As System.EventArgs)
       ' An unedited dialog closes as soon as it is deactivated, like a drop-down.
-      If Not isDirty AndAlso Not topMostChanging Then Me.Dispose()
+      ' A click on its own selector's drop-down, which lies over it, takes the activation: the
+      ' dialog takes it back, so the keyboard stays with its text box.
+      If Bounds.Contains(MousePosition) Then
+        Activate() : textBoxControl.Focus()
+      ElseIf Not isDirty AndAlso Not topMostChanging Then
+        Me.Dispose()
+      End If
     End Sub
 
 #End Region
