@@ -150,8 +150,8 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.PlaybackVolumeUp
                If Player.Volume > 0.98 Then Player.Volume = 1 Else Player.Volume += 0.02
             ' parameters must hold a boxed Double. DirectCast throws for a boxed Single or
-            ' Integer.
-            Case ApplicationCommand.PlaybackVolumeGoto : Player.Volume = DirectCast(parameters, Double)
+            ' Integer. A level chosen while muted unmutes, as the volume sliders do.
+            Case ApplicationCommand.PlaybackVolumeGoto : Player.Volume = DirectCast(parameters, Double) : If Player.VolumeMute Then Player.VolumeMute = False
 
             Case ApplicationCommand.EditProperties : If selectedFiles IsNot Nothing OrElse dialog.TryGetFiles(FileSelectMode.SelectedFilesEditing, focusedGrid, location, selectedFiles) Then DialogWindows.EditTags(focusedGrid, selectedFiles, location)
             Case ApplicationCommand.EditSave : DialogWindows.EditSave(False)

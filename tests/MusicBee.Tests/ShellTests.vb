@@ -33,6 +33,20 @@ Public Class ShellTests
     End Sub
 
     <Fact>
+    Public Sub VolumeGotoWhileMutedUnmutesAtTheChosenLevel()
+        Dim before As Double = Player.Volume
+        Try
+            Player.VolumeMute = True
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaybackVolumeGoto, 0.5)
+            Assert.False(Player.VolumeMute)
+            Assert.Equal(0.5, Player.Volume, 3)
+        Finally
+            Player.VolumeMute = False
+            Player.Volume = before
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CommandItemWithoutCommandRunsNothing()
         Dim before As Boolean = Player.VolumeMute
         Using item As New ToolStripCommandItem("Device", ApplicationCommand.None)
