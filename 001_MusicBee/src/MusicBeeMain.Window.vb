@@ -271,6 +271,15 @@ Partial Friend NotInheritable Class MusicBeeMain
             Me.Text = text
         End Sub
 
+        ''' <summary>Minimised, the compact player goes to the notification tray when its settings say so.</summary>
+        Protected Overrides Sub OnResize(e As EventArgs)
+            MyBase.OnResize(e)
+            If WindowState = FormWindowState.Minimized AndAlso PanelConfiguration.CompactPlayer.ApplicationMinimiseTo = ApplicationWindowType.NotificationTray Then
+                Visible = False
+                MusicBeeApplication.NotificationTray.ShowNotifyIcon(True)
+            End If
+        End Sub
+
         ''' <summary>The compact player settings changed: they are applied to the window again.</summary>
         Public Sub UpdateConfiguration()
             TopMost = PanelConfiguration.CompactPlayer.AlwaysOnTop
@@ -804,14 +813,20 @@ Partial Friend NotInheritable Class MusicBeeMain
     Friend lastWindowState As FormWindowState
 
     ''' <summary>
-    ''' Minimised, the window goes to the notification tray when the settings say so. Only the
-    ''' change counts: a window shown again is still minimised for a moment.
+    ''' Minimised, the window goes to the notification tray, the mini player or the compact player
+    ''' when the settings say so. Only the change counts: a window shown again is still minimised
+    ''' for a moment.
     ''' </summary>
     Protected Overrides Sub OnResize(e As EventArgs)
         MyBase.OnResize(e)
-        If WindowState = FormWindowState.Minimized AndAlso lastWindowState <> FormWindowState.Minimized AndAlso GuiSettings.MinimiseTo = ApplicationWindowType.NotificationTray Then
-            Visible = False
-            MusicBeeApplication.NotificationTray.ShowNotifyIcon(True)
+        If WindowState = FormWindowState.Minimized AndAlso lastWindowState <> FormWindowState.Minimized Then
+            Select Case GuiSettings.MinimiseTo
+                Case ApplicationWindowType.NotificationTray
+                    Visible = False
+                    MusicBeeApplication.NotificationTray.ShowNotifyIcon(True)
+                Case ApplicationWindowType.MiniPlayer : MusicBeeApplication.ShowMiniPlayer(True)
+                Case ApplicationWindowType.CompactPlayer : MusicBeeApplication.ShowCompactPlayer(True)
+            End Select
         End If
         lastWindowState = WindowState
     End Sub
