@@ -41,13 +41,14 @@ Partial Friend Class MusicBeeApplication
 			End If
 
 			Dim playManagerAction As MethodInvoker
-			' The task reads playManagerAction when it runs, not when it is queued. The SyncLock
-			' makes commands waiting on PlayerReady run one at a time.
+			' Each task takes the command set when it is queued. The SyncLock makes commands
+			' waiting on PlayerReady run one at a time.
 			Dim playWhenReady As MethodInvoker = New MethodInvoker(Sub()
+																	   Dim queuedAction As MethodInvoker = playManagerAction
 																	   Task.Factory.StartNew(Sub()
 																								 SyncLock PlayerReady
 																									 PlayerReady.WaitOne()
-																									 playManagerAction.Invoke()
+																									 queuedAction.Invoke()
 																								 End SyncLock
 																							 End Sub)
 																   End Sub)
