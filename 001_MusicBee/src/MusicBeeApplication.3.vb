@@ -268,7 +268,7 @@ Partial Friend Class MusicBeeApplication
 						Else
 							' Folders are read recursively, and their files are ordered by path.
 							Dim files As List(Of MediaFile) = New FolderInfo(fileUrl).GetFiles(True)
-							files.Sort(New MediaFileComparer(TagCode.FilePath))
+							files.Sort(New MediaFileComparer(TagCode.FileUrl))
 							mediaFiles.AddRange(FileHelper.GetSplitFiles(files))
 						End If
 					End If
