@@ -41,13 +41,14 @@ Partial Friend Class MusicBeeApplication
 			End If
 
 			Dim playManagerAction As MethodInvoker
-			' The task reads playManagerAction when it runs, not when it is queued. The SyncLock
-			' makes commands waiting on PlayerReady run one at a time.
+			' Each task takes the command set when it is queued. The SyncLock makes commands
+			' waiting on PlayerReady run one at a time.
 			Dim playWhenReady As MethodInvoker = New MethodInvoker(Sub()
+																	   Dim queuedAction As MethodInvoker = playManagerAction
 																	   Task.Factory.StartNew(Sub()
 																								 SyncLock PlayerReady
 																									 PlayerReady.WaitOne()
-																									 playManagerAction.Invoke()
+																									 queuedAction.Invoke()
 																								 End SyncLock
 																							 End Sub)
 																   End Sub)
@@ -267,7 +268,7 @@ Partial Friend Class MusicBeeApplication
 						Else
 							' Folders are read recursively, and their files are ordered by path.
 							Dim files As List(Of MediaFile) = New FolderInfo(fileUrl).GetFiles(True)
-							files.Sort(New MediaFileComparer(TagCode.FilePath))
+							files.Sort(New MediaFileComparer(TagCode.FileUrl))
 							mediaFiles.AddRange(FileHelper.GetSplitFiles(files))
 						End If
 					End If
