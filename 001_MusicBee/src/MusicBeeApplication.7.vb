@@ -568,6 +568,7 @@ Partial Friend Class MusicBeeApplication
             ' The flag is set before building, so a failed build is not retried until the menus
             ' are reset.
             isQuickTracksByGenreInitialised = True
+            quickTrackByGenreMenuItem.DropDownDirection = ToolStripDropDownDirection.Left
             quickTrackByGenreMenuItem.DropDown.SuspendLayout()
             Try
                 InitialiseQuickTrackByGenre(quickTrackByGenreMenuItem.DropDownItems)
@@ -578,7 +579,6 @@ Partial Friend Class MusicBeeApplication
 
         Private Shared Sub InitialiseQuickTrackByGenre(ByVal items As ToolStripItemCollection)
             items.Clear()
-            quickTrackByGenreMenuItem.DropDownDirection = ToolStripDropDownDirection.Left
             Dim allGenres() As String = FileManager.GetDistinctValues(TagCode.Genre, MediaCategory.None)
             For n As Integer = 0 To allGenres.Length - 1
                 Dim genre As String = allGenres(n)
