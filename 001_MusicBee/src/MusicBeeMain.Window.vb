@@ -1058,8 +1058,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                 searchWholeLibrary = Not searchWholeLibrary
                 If searchBox.TextLength > 0 Then ApplySearch()
             Case ApplicationCommand.ViewNowPlayingTrackFinder
-                ' Typing in the main panel finds the displayed files.
-                If currentTab.MainPanel IsNot Nothing Then DirectCast(currentTab.MainPanel, Win32Control).Focus()
+                ' The playing tracks list shows or hides its finder, as in the mini player; without
+                ' the list, typing in the main panel finds the displayed files.
+                If playingTracksPanel IsNot Nothing Then
+                    playingTracksPanel.ShowTrackFinder(Not playingTracksPanel.TrackFinderVisible)
+                ElseIf currentTab.MainPanel IsNot Nothing Then
+                    DirectCast(currentTab.MainPanel, Win32Control).Focus()
+                End If
             Case ApplicationCommand.EditCopy, ApplicationCommand.EditCopyAll
                 ' The selected files are kept (MusicBeeApplication.Commands keeps them for the
                 ' paste commands only); Copy All also passes on play counters and rating.
