@@ -144,9 +144,10 @@ Friend NotInheritable Class MiniPlayer
 	Public Sub InvokeCommand(commandId As ApplicationCommand, parameters As Object, Optional selectedFiles As ItemList(Of Media.MediaFile) = Nothing) Implements MusicBeeParentWindow.InvokeCommand
 		Select Case commandId
 			Case ApplicationCommand.ViewNowPlayingTrackFinder
-				' The track finder lives in the list, so the list is opened first.
+				' The track finder lives in the list, so the list is opened first; with nothing in Now
+				' Playing no list opens and there is no finder.
 				If tracksPanel Is Nothing Then ShowPlayingTracks(True)
-				tracksPanel.ShowTrackFinder(Not tracksPanel.TrackFinderVisible)
+				If tracksPanel IsNot Nothing Then tracksPanel.ShowTrackFinder(Not tracksPanel.TrackFinderVisible)
 			Case ApplicationCommand.ViewToggleShowUpcomingTracks
 				If tracksPanel IsNot Nothing Then
 					Settings.PanelConfiguration.MiniPlayer.ShowUpcomingTracks = Not Settings.PanelConfiguration.MiniPlayer.ShowUpcomingTracks

@@ -531,6 +531,19 @@ Public Class PluginWindowTests
         End Using
     End Sub
 
+    ''' <summary>The mini player's Show Now Playing Track Finder (its hotkey) with nothing in Now Playing: no list opens, and no error.</summary>
+    <Fact>
+    Public Sub MiniPlayerTrackFinderWithNothingInNowPlayingOpensNoList()
+        MusicBee.Media.PlayManager.ClearPlaylist()
+        Dim mini As New MusicBee.MiniPlayer()
+        Try
+            mini.InvokeCommand(MusicBee.ApplicationCommand.ViewNowPlayingTrackFinder, Nothing)
+            Assert.Null(GetType(MusicBee.MiniPlayer).GetField("tracksPanel", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mini))
+        Finally
+            mini.Dispose()
+        End Try
+    End Sub
+
     ''' <summary>The compact player's panel draws the rating its layout editor saves, not the main player's.</summary>
     <Fact>
     Public Sub CompactPlayerDrawsTheRatingOfItsOwnLayout()
