@@ -143,4 +143,24 @@ Public Class PreferencesTests
         Assert.Equal("\Sweep\", CStr(Media.Library.Settings.FolderMonitor.AutoSweepFileNaming.RootFolderPath))
     End Sub
 
+    ''' <summary>Preferences > Player > on startup 'resume playback': the track playing at the last exit plays on at the next start.</summary>
+    <Fact>
+    Public Sub ResumePlaybackOnStartupPlaysTheTrackLeftPlaying()
+        Dim file As Media.MediaFile = Media.Player.GetFileInformation(PlayerTests.WriteWav("resume", 5000))
+        PlayerTests.StartPlayer()
+        Try
+            Media.PlayManager.PlayFiles(New Media.MediaFile() {file}, New ContentLocation(ContentType.Music))
+            Threading.Thread.Sleep(300)
+            Media.PlayManager.Close()
+            Media.PlayManager.Stop(0)
+            PlayerSettings.StartupEffectiveResumeMode = Media.PlaybackStartupMode.ResumePlayback
+
+            Media.PlayManager.Initialise(IntPtr.Zero)
+
+            Assert.Equal(Media.PlayState.Playing, Media.Player.PlayState)
+        Finally
+            Media.PlayManager.Stop(0)
+            PlayerSettings.StartupEffectiveResumeMode = Media.PlaybackStartupMode.None
+        End Try
+    End Sub
 End Class

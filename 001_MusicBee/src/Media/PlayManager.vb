@@ -92,6 +92,8 @@ Namespace Media
                         If PlayerSettings.List.SavedSkipList IsNot Nothing Then skipUrls.AddRange(PlayerSettings.List.SavedSkipList.Where(Function(i) i >= 0 AndAlso i < files.Count).Select(Function(i) files(i).Url))
                     End SyncLock
                     If index <> -1 Then Player.Load(saved(index), PlayerSettings.List.SavedTrackPosition)
+                    ' Preferences > Player > on startup 'resume playback': a track playing at the last exit plays on.
+                    If index <> -1 AndAlso PlayerSettings.StartupEffectiveResumeMode = PlaybackStartupMode.ResumePlayback AndAlso PlayerSettings.StartupResumePlayState = PlayState.Playing Then [Resume]()
                 Catch ex As Exception
                     ErrorHandler.LogError(ex)
                 End Try
