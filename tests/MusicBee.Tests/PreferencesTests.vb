@@ -143,6 +143,14 @@ Public Class PreferencesTests
         Assert.Equal("\Sweep\", CStr(Media.Library.Settings.FolderMonitor.AutoSweepFileNaming.RootFolderPath))
     End Sub
 
+    ''' <summary>Preferences > Now Playing at a first start: one of the shuffle choices is ticked (the player shuffles randomly).</summary>
+    <Fact>
+    Public Sub TheNowPlayingPageShowsTheFirstStartShuffleChoice()
+        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty), page As New SystemConfigurationPanel6(dialog)
+            Assert.True(CType(GetField(page, "shuffleRandom"), Controls.RadioButton).Checked)
+        End Using
+    End Sub
+
     ''' <summary>Preferences > Player > on startup 'resume playback': the track playing at the last exit plays on at the next start.</summary>
     <Fact>
     Public Sub ResumePlaybackOnStartupPlaysTheTrackLeftPlaying()
