@@ -143,4 +143,32 @@ Public Class PreferencesTests
         Assert.Equal("\Sweep\", CStr(Media.Library.Settings.FolderMonitor.AutoSweepFileNaming.RootFolderPath))
     End Sub
 
+    ''' <summary>Preferences > Now Playing at a first start: one of the shuffle choices is ticked (the player shuffles randomly).</summary>
+    <Fact>
+    Public Sub TheNowPlayingPageShowsTheFirstStartShuffleChoice()
+        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty), page As New SystemConfigurationPanel6(dialog)
+            Assert.True(CType(GetField(page, "shuffleRandom"), Controls.RadioButton).Checked)
+        End Using
+    End Sub
+
+    ''' <summary>Preferences > Player > on startup 'resume playback': the track playing at the last exit plays on at the next start.</summary>
+    <Fact>
+    Public Sub ResumePlaybackOnStartupPlaysTheTrackLeftPlaying()
+        Dim file As Media.MediaFile = Media.Player.GetFileInformation(PlayerTests.WriteWav("resume", 5000))
+        PlayerTests.StartPlayer()
+        Try
+            Media.PlayManager.PlayFiles(New Media.MediaFile() {file}, New ContentLocation(ContentType.Music))
+            Threading.Thread.Sleep(300)
+            Media.PlayManager.Close()
+            Media.PlayManager.Stop(0)
+            PlayerSettings.StartupEffectiveResumeMode = Media.PlaybackStartupMode.ResumePlayback
+
+            Media.PlayManager.Initialise(IntPtr.Zero)
+
+            Assert.Equal(Media.PlayState.Playing, Media.Player.PlayState)
+        Finally
+            Media.PlayManager.Stop(0)
+            PlayerSettings.StartupEffectiveResumeMode = Media.PlaybackStartupMode.None
+        End Try
+    End Sub
 End Class
