@@ -296,10 +296,11 @@ Partial Friend NotInheritable Class MusicBeeMain
         If currentTab IsNot Nothing Then currentTab.SaveContentState(True)
         If mainWindow IsNot Nothing AndAlso mainWindow.WindowState = FormWindowState.Normal Then PanelConfiguration.MainForm.NormalStateBounds = mainWindow.Bounds
         If mainWindow IsNot Nothing Then PanelConfiguration.MainForm.WindowState = mainWindow.WindowState
-        ' Each open tab is kept as it is now (what it shows, its view), hidden tabs after them.
+        ' Each open tab is kept as it is now (what it shows, its view, its search), hidden tabs after them.
         For Each tab As MainContentTab In tabs
             tab.Configuration.ContentLocation = tab.ContentLocation
             tab.Configuration.View = tab.ContentView
+            tab.Configuration.SearchQueryFilter = tab.CustomSearchFilter
         Next
         PanelConfiguration.MainForm.InitialTabs = tabs.Select(Function(t) t.Configuration).Concat(PanelConfiguration.MainForm.InitialTabs.Where(Function(c) c.TabHidden)).ToList()
         PanelConfiguration.MainForm.InitialTabIndex = Math.Max(0, tabs.IndexOf(currentTab))

@@ -452,6 +452,23 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' A tab's search (a custom search's conditions) is kept in the tabs the settings write on
+    ''' exit, so it comes back at the next start.
+    ''' </summary>
+    <Fact>
+    Public Sub TabSearchIsKeptForTheNextStart()
+        Dim search As New Query(New QueryCondition(TagCode.Artist, "Beta Band"))
+        window.InvokeCommand(ApplicationCommand.GeneralSetFilter, search)
+        Try
+            MusicBeeMain.OnApplicationClosing()
+            Dim initialTabs = Settings.PanelConfiguration.MainForm.InitialTabs
+            Assert.Same(search, initialTabs(Settings.PanelConfiguration.MainForm.InitialTabIndex).SearchQueryFilter)
+        Finally
+            window.InvokeCommand(ApplicationCommand.GeneralResetFilters, Nothing)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A playlist shown in a tab (here the Now Playing list) numbers its tracks in the # column by
     ''' their place in the list.
     ''' </summary>
