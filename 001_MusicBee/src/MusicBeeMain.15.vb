@@ -152,6 +152,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 toggleListenedMenuItem.Tag = True
                                 toggleListenedMenuItem.Visible = True
                                 toggleListenedMenuItem.Enabled = False
+                                moveEpisodeMenuItem.Visible = True
+                                moveEpisodeMenuItem.Enabled = False
                                 downloadSectionSeparator.Visible = True
                                 downloadMenuItem.Visible = True
                                 downloadToMenuItem.Visible = False
@@ -338,10 +340,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim files As List(Of MediaFile) = parent.SelectedFiles
                     Dim n As Integer
                     ' Counts down from the end so each Dispose, which takes the item out of the
-                    ' drop-down, never shifts an index still to be visited. The first two
-                    ' drop-down items are kept and only the subscription entries added below are
-                    ' rebuilt.
-                    For n = moveEpisodeMenuItem.DropDownItems.Count - 1 To 2 Step -1
+                    ' drop-down, never shifts an index still to be visited. The drop-down holds
+                    ' only the subscription entries added below, so all are rebuilt.
+                    For n = moveEpisodeMenuItem.DropDownItems.Count - 1 To 0 Step -1
                         moveEpisodeMenuItem.DropDownItems(n).Dispose()
                     Next
                     For Each _subscription As Subscription In SubscriptionManager.GetSubscriptions
