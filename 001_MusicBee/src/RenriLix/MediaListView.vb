@@ -261,7 +261,7 @@ Partial Friend Class MediaListView
             RemoveHandler Media.PlayManager.PlayStarted, AddressOf Me.PlayManager_PlayStarted
             RemoveHandler Media.PlayManager.PlayStateChanged, AddressOf Me.PlayManager_PlayStateChanged
             RemoveHandler Media.PlayManager.PlayStopped, AddressOf Me.PlayManager_PlayStopped
-            If Not Me.contextMenu Is Nothing Then Me.contextMenu.Dispose()
+            If disposing AndAlso Not Me.contextMenu Is Nothing Then Me.contextMenu.Dispose()
             If Not Me.playingCustomIcon Is Nothing Then Me.playingCustomIcon.Dispose() : Me.playPausedCustomIcon.Dispose()
             If Not Me.playStatusBackground Is Nothing Then Me.playStatusBackground.Dispose()
             If Not Me.sidePanelHoverTimer Is Nothing Then Me.sidePanelHoverTimer.Dispose()
