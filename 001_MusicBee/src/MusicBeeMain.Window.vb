@@ -853,7 +853,9 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case Else : If GuiSettings.StartMinimised Then BeginInvoke(New MethodInvoker(Sub() WindowState = FormWindowState.Minimized))
         End Select
         ' A command that opens another window in its place (/OpenCompactPlayer) finds this one shown.
-        MusicBeeApplication.Startup.ProcessStartupParameters()
+        ' It runs once this returns: Mono raises Shown again, nested, when the window is hidden and
+        ' shown again (/OpenMainPlayer) before then, and this would run the command line again.
+        BeginInvoke(New MethodInvoker(Sub() MusicBeeApplication.Startup.ProcessStartupParameters()))
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
