@@ -232,6 +232,8 @@ Partial Friend NotInheritable Class TagEditorPanel
                     Next
                 End If
                 Dim info As New FileSaveInformation(targetFile, pictures, batchId, True)
+                ' The list's cached thumbnail goes with the artwork it was made from.
+                If pictures IsNot Nothing Then AlbumArtworkManager.ThumbCache.DeletePicture(targetFile, False)
                 If Not artworkChanged AndAlso changed.Length > 0 Then info.UpdatedFields = changed
                 saveFiles.Add(info)
                 updatedFiles.Add(targetFile)
