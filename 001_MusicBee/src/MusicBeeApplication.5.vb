@@ -145,9 +145,12 @@ Partial Friend Class MusicBeeApplication
             Case ApplicationCommand.PlaybackVolumeMute : Player.VolumeMute = Not Player.VolumeMute
             Case ApplicationCommand.PlaybackVolumeDown
                ' Volume moves in steps of 0.02 within 0 to 1, which is 50 steps across the full
-               ' range. The edges are clamped: 0.015 goes down to 0, and 0.99 goes up to 1.
+               ' range. The edges are clamped: 0.015 goes down to 0, and 0.99 goes up to 1. A step
+               ' while muted unmutes first, so it moves from the level kept through the mute.
+               If Player.VolumeMute Then Player.VolumeMute = False
                If Player.Volume < 0.02 Then Player.Volume = 0 Else Player.Volume -= 0.02
             Case ApplicationCommand.PlaybackVolumeUp
+               If Player.VolumeMute Then Player.VolumeMute = False
                If Player.Volume > 0.98 Then Player.Volume = 1 Else Player.Volume += 0.02
             ' parameters must hold a boxed Double. DirectCast throws for a boxed Single or
             ' Integer. A level chosen while muted unmutes, as the volume sliders do.

@@ -539,6 +539,21 @@ Public Class PlayerTests
 
     ''' <summary>A first start, with no settings file, starts from the shipped first-start settings: at full volume.</summary>
     <Fact>
+    Public Sub VolumeDownWhileMutedUnmutesAndStepsFromTheKeptLevel()
+        Dim before As Double = Player.Volume
+        Try
+            Player.Volume = 0.5
+            Player.VolumeMute = True
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaybackVolumeDown, Nothing)
+            Assert.False(Player.VolumeMute)
+            Assert.Equal(0.48, Player.Volume, 3)
+        Finally
+            Player.VolumeMute = False
+            Player.Volume = before
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AFirstStartPlaysAtFullVolume()
         PlayerSettings.Load(New ApplicationSettings("", False, Nothing))
         Assert.Equal(1.0, PlayerSettings.Volume)
