@@ -117,6 +117,7 @@ Public Class PlayerTests
             Thread.Sleep(2000)
             Assert.Equal(PlayState.Stopped, Player.PlayState)
             Assert.Equal(firstFile.Url, Player.CurrentMedia.Url)
+            Assert.Equal(1, PlayManager.CurrentIndex)
         Finally
             Player.StopAfterCurrent = False
         End Try

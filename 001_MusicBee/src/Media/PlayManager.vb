@@ -152,7 +152,11 @@ Namespace Media
 
         ''' <summary>Stop after current was set: the list stays on the track that would have come next.</summary>
         Private Shared Sub Player_PlayStoppedAfterCurrent(ByVal pendingMusicFile As MediaFile)
-            If pendingMusicFile IsNot Nothing Then RaiseEvent PlaylistStopped(False)
+            If pendingMusicFile Is Nothing Then Return
+            SyncLock listLock
+                If pendingIndex <> -1 AndAlso pendingIndex < files.Count AndAlso files(pendingIndex).Url = pendingMusicFile.Url Then MoveTo(pendingIndex)
+            End SyncLock
+            RaiseEvent PlaylistStopped(False)
         End Sub
 
         Private Shared Sub Player_StreamMetadataChanging(ByVal file As MediaFile)
