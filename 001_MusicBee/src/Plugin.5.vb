@@ -212,6 +212,7 @@ Partial Friend Class Plugin
         End SyncLock
         MusicBeeApplication.Invoke(
             Sub()
+                If updatedFiles.Count > 0 Then MusicBeeApplication.OnNotifyFilesUpdated(updatedFiles, TagCode.None)
                 MusicBeeMain.RefreshPanels()
             End Sub)
     End Sub

@@ -212,7 +212,7 @@ namespace ObvaTo
 						// the new rating.
 						mbApiInterface.Library_CommitTagsToFile.Invoke(lastUrl);
 						mbApiInterface.MB_RefreshPanels.Invoke();
-						Invalidate(trackRatingBounds);
+						InvalidateTrackInfo(lastUrl);
 					}
 					else if(loveRatingBounds.Contains(e.Location))
 					{

@@ -116,6 +116,30 @@ namespace ObvaTo.Tests
         }
 
         [Fact]
+        public void ClickOnTheRating_SetsItAndShowsTheNewRating()
+        {
+            using (FakeHost host = new FakeHost())
+            {
+                string rating = "";
+                host.Api.NowPlaying_GetFileTag = field => (field == Plugin.MetaDataType.Rating ? rating : "");
+                host.Api.Library_SetFileTag = (url, field, value) => { rating = value; return true; };
+                host.Api.Library_CommitTagsToFile = url => true;
+                host.WriteStateFile(false, 0);
+                host.Initialise();
+                host.Plugin.ReceiveNotification(null, Plugin.NotificationType.PluginStartup);
+                host.MenuItems[StartItem].PerformClick();
+
+                Control panel = host.AddedPanel;
+                using (Bitmap bitmap = new Bitmap(panel.Width, panel.Height))
+                    panel.DrawToBitmap(bitmap, new Rectangle(Point.Empty, panel.Size));
+                Rectangle stars = (Rectangle)FakeHost.Field(panel, "trackRatingBounds");
+                FakeHost.Call(panel, "OnMouseDown", new MouseEventArgs(MouseButtons.Left, 1, stars.X + 45, stars.Y + 5, 0));
+
+                Assert.Equal("2.5", FakeHost.Call(panel, "GetTag", Plugin.MetaDataType.Rating));
+            }
+        }
+
+        [Fact]
         public void ScrobbleNotification_RedrawsTheElementsTiedToScrobbling()
         {
             using (FakeHost host = new FakeHost())
