@@ -581,6 +581,30 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    ''' <summary>Skip count +1: less than 20 % of the track played: Next past that counts no skip, Next before it does.</summary>
+    <Fact>
+    Public Sub NextCountsASkipOnlyBelowTheSkipRule()
+        Dim files As MediaFile() = {Player.GetFileInformation(WriteWav("skiprule1", 5000)), Player.GetFileInformation(WriteWav("skiprule2", 5000))}
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        PlayerSettings.PlayCountRules.SkipPercent = 20
+        Try
+            PlayManager.PlayFiles(files, New ContentLocation(ContentType.Music))
+            Thread.Sleep(1600)
+            Dim playedPastTheRule As MediaFile = Player.CurrentMedia
+            PlayManager.PlayNextTrack()
+            Thread.Sleep(400)
+            Dim skipped As MediaFile = Player.CurrentMedia
+            PlayManager.PlayNextTrack()
+            Assert.Equal(0, CInt(playedPastTheRule.SkipCount))
+            Assert.Equal(1, CInt(skipped.SkipCount))
+        Finally
+            PlayerSettings.PlayCountRules.SkipPercent = 0
+            PlayManager.Stop(0)
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>The player and its settings are shared by the whole process: its tests run on their own.</summary>

@@ -662,7 +662,8 @@ Namespace Media
         Public Shared Sub PlayNextTrack()
             Dim index As Integer
             Dim playing As MediaFile = Player.CurrentMedia
-            If playing IsNot Nothing AndAlso Player.PlayState = PlayState.Playing Then UpdateSkipCounter(playing)
+            ' A skip counts as Preferences > Now Playing sets it: less than SkipPercent % of the track or SkipSecs seconds listened.
+            If playing IsNot Nothing AndAlso Player.PlayState = PlayState.Playing AndAlso (Player.TimeListened.MilliSeconds < PlayerSettings.PlayCountRules.SkipSecs * 1000 OrElse Player.TimeListened.MilliSeconds < playing.DurationAdjusted.MilliSeconds * PlayerSettings.PlayCountRules.SkipPercent \ 100) Then UpdateSkipCounter(playing)
             SyncLock listLock
                 index = FindNextIndex(False, True)
             End SyncLock
