@@ -105,7 +105,8 @@ Public Class PlayerTests
 
     <Fact>
     Public Sub StopsAfterTheCurrentTrackWhenAsked()
-        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("stopafter1", 1000))
+        ' Long enough that stop after current is set before the player asks for the next track.
+        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("stopafter1", 4500))
         Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("stopafter2", 1000))
         StartPlayer()
         PlayManager.ShuffleEnabled = False
@@ -114,10 +115,11 @@ Public Class PlayerTests
         Thread.Sleep(300)
         Player.StopAfterCurrent = True
         Try
-            Thread.Sleep(2000)
+            Thread.Sleep(5500)
             Assert.Equal(PlayState.Stopped, Player.PlayState)
             Assert.Equal(firstFile.Url, Player.CurrentMedia.Url)
             Assert.Equal(1, PlayManager.CurrentIndex)
+            Assert.Equal(1, CInt(Player.CurrentMedia.PlayCount))
         Finally
             Player.StopAfterCurrent = False
         End Try

@@ -13,9 +13,10 @@ Namespace Media
                         ' A zero handle marks the sync as already fired, so later paths do not try
                         ' to remove it.
                         currentStream.PreloadSyncHandle = 0
-                        If StopAtEndOfTrack Then
-                            currentStream.StopAtEndOfTrack = True
-                        ElseIf nextTrackLoader Is Nothing OrElse Not nextTrackLoader.IsAlive Then
+                        ' Stop after current marks the stream to stop at its end; the next track is still
+                        ' asked for, so the list moves on to it and this track is counted.
+                        If StopAtEndOfTrack Then currentStream.StopAtEndOfTrack = True
+                        If nextTrackLoader Is Nothing OrElse Not nextTrackLoader.IsAlive Then
                             currentStream.DisableSilenceRemover()
                             nextTrackLoader = New Thread(AddressOf ExecuteLoadNextTrack)
                             nextTrackLoader.IsBackground = True
