@@ -124,7 +124,7 @@ Partial Class LibrarySelectorAddNewPanel
             openDialog.Filter = "MusicBee Library (*.mbl)|*.mbl"
             openDialog.FilterIndex = 0
             If openDialog.ShowDialog(Me) = DialogResult.OK Then
-                Dim libraryUrl As New Url(openDialog.FileName)
+                Dim libraryUrl As New Url(Win32.NativeIO.FromSystemPath(openDialog.FileName))
                 LibraryConfiguration.CreateNew = False
                 ' Only the file's folder is kept, not the file name.
                 LibraryConfiguration.LibraryPath = libraryUrl.FolderPath

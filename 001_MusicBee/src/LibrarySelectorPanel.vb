@@ -121,7 +121,7 @@ Partial Friend NotInheritable Class LibrarySelectorPanel
                 dialog.Filter = "MusicBee Library (*.mbl)|*.mbl"
                 dialog.FilterIndex = 0
                 If dialog.ShowDialog(Me) = DialogResult.OK Then
-                    Dim libraryUrl As New Url(dialog.FileName)
+                    Dim libraryUrl As New Url(Win32.NativeIO.FromSystemPath(dialog.FileName))
                     LibraryConfiguration.CreateNew = False
                     LibraryConfiguration.LibraryPath = libraryUrl.FolderPath
                     Library.Manager.AddLibrary(LibraryConfiguration.LibraryPath)

@@ -15,6 +15,9 @@ Partial Friend Class MusicBeeApplication
 			Dim startupArgs As String() = args
 			If startupArgs Is Nothing Then
 				startupArgs = Startup.startupArgs
+				' A library created in the start's library chooser takes in the folders chosen for it,
+				' and the library's view shows them.
+				If LibraryScanNewFolders IsNot Nothing Then Library.ScanNewLibraryFolders(LibraryScanNewFolders, Sub(task, normalCompletion) MusicBeeMain.OnNotifyContentInvalidated(New ContentLocation(ContentType.Library)))
 			Else
 				' Arguments sent before startup has finished are held back. Only the first held
 				' set starts a task, which waits for StartupReady and then replays every held set
