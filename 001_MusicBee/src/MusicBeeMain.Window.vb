@@ -1055,6 +1055,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                     If librarySelector.ShowDialog(Me) <> DialogResult.Cancel Then
                         EnvironmentConfiguration.StartupLibraryPath = librarySelector.LibraryConfiguration.LibraryPath
                         OpenLibrary(EnvironmentConfiguration.StartupLibraryPath)
+                        ' A new library takes in the folders chosen for it, as at the start.
+                        If librarySelector.LibraryConfiguration.CreateNew AndAlso librarySelector.LibraryConfiguration.ScanFolderPaths IsNot Nothing Then Library.ScanNewLibraryFolders(librarySelector.LibraryConfiguration.ScanFolderPaths, Sub(task, normalCompletion) OnNotifyContentInvalidated(New ContentLocation(ContentType.Library)))
                     End If
                 End Using
             Case ApplicationCommand.DeviceSafelyRemove
