@@ -156,6 +156,27 @@ Public Class LibraryTests
     ''' Create New in the library chooser, at start (no library open) and from a running player,
     ''' writes the new library's settings to its own folder; the open library keeps its own.
     ''' </summary>
+    ''' <summary>
+    ''' A reopened library's monitored folder is refreshed (the start's status check and Reload
+    ''' Hard): a file put there since comes into the library.
+    ''' </summary>
+    <Fact>
+    Public Sub ARefreshAddsANewFileOfAMonitoredFolder()
+        LoadSupportedFiles()
+        Dim libraryFolder As String = NewFolder("monitoredlibrary")
+        Dim musicFolder As String = NewFolder("monitored")
+        Library.OpenLibrary(New FolderLocation(libraryFolder))
+        Library.Settings.FolderMonitor.MonitoredFolders.Add(New FolderLocation(musicFolder.Replace("/"c, "\"c) & "\"))
+        Library.Settings.Save()
+        WriteWav(musicFolder, "new")
+        Library.OpenLibrary(New FolderLocation(libraryFolder))
+        FileManager.RefreshLibrary(0, 0, 0, New List(Of MediaFile))
+        Dim files As List(Of MediaFile) = FileManager.GetLibraryFiles(MediaCategory.Music, False)
+        Library.Settings.FolderMonitor.MonitoredFolders.Clear()
+        FileManager.FlushCache()
+        Assert.Equal(1, files.Count)
+    End Sub
+
     <Fact>
     Public Sub ANewLibrarysSettingsGoToItsOwnFolder()
         Dim first As New FolderLocation(NewFolder("first")), second As New FolderLocation(NewFolder("second"))

@@ -61,6 +61,8 @@ restart:
 
             'Initialise the file manager
             Dim result As LibraryInitialiseStatus = FileManager.LoadCache()
+            ' The monitored folders are read from the settings just loaded, for the status check.
+            FolderManager.Monitoring.Initialise()
             ' The library chooser lists every library opened, not only those created or located there.
             Manager.AddLibrary(path)
 
