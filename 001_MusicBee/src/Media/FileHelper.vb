@@ -392,7 +392,7 @@ Namespace Media
       Using dialog As New OpenFileDialog With {.Title = title, .Filter = GetMusicFileFilters(True), .CheckFileExists = True}
         If Not folder.IsEmpty AndAlso IO.Directory.Exists(folder.Location) Then dialog.InitialDirectory = folder.Location
         If dialog.ShowDialog(owner) <> DialogResult.OK Then Return Url.Empty
-        Return New Url(dialog.FileName)
+        Return New Url(Win32.NativeIO.FromSystemPath(dialog.FileName))
       End Using
     End Function
 
