@@ -70,4 +70,24 @@ Public Class ControlsTests
         Next
         Return count
     End Function
+    ''' <summary>
+    ''' A scrolling panel moves the controls it holds (Preferences > Layout (1)): the system's
+    ''' window scroll is not to be had here, so the controls stayed where they were.
+    ''' </summary>
+    <Fact>
+    Public Sub ScrolledPanelMovesItsControls()
+        Fonts.Initialise()
+        Using host As New System.Windows.Forms.Form()
+            Dim panel As New MusicBee.Controls.Panel With {.ScrollBars = ScrollBars.Vertical, .Size = New Size(300, 150)}
+            Dim content As New System.Windows.Forms.Panel With {.Bounds = New Rectangle(0, 0, 280, 600)}
+            panel.Initialise()
+            panel.Controls.Add(content)
+            host.Controls.Add(panel)
+            host.CreateControl()
+            panel.AutoScrollHeight = content.Height
+            panel.VerticalScrollPosition = 200
+            Assert.Equal(-200, content.Top)
+        End Using
+    End Sub
+
 End Class
