@@ -435,7 +435,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Protected Overrides Function PopupDragToLeftSidebarEnabled() As Boolean
             ' The popup is offered only when the left sidebar is hidden, display state 1 is
             ' HideAutoOpen, and no playlist manager is open.
-            Return currentTab.IsPanelHidden(ApplicationPanelId.LeftSidebar) AndAlso currentTab.PanelsDisplayState(1) = PanelDisplayState.HideAutoOpen AndAlso currentTab.PlaylistManager Is Nothing
+            Return currentTab.IsPanelHidden(ApplicationPanelId.LeftSidebar) AndAlso currentTab.PanelsDisplayState(Side.Left) = PanelDisplayState.HideAutoOpen AndAlso currentTab.PlaylistManager Is Nothing
         End Function
 
         Protected Overrides Function ShowDragToLeftSidebarPopup() As Boolean

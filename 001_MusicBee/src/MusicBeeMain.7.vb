@@ -568,7 +568,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ' The timer is set up only when the left sidebar is hidden with auto-open and
                 ' holds no navigator or playlist manager. It lets a drag open that sidebar as a
                 ' popup.
-                If MusicBeeMain.currentTab.IsPanelHidden(ApplicationPanelId.LeftSidebar) AndAlso MusicBeeMain.currentTab.PanelsDisplayState(1) = PanelDisplayState.HideAutoOpen AndAlso MusicBee.Settings.LayoutConfiguration.GetPanel(ControlClassId.Navigator) <> ApplicationPanelId.LeftMainPanel AndAlso MusicBeeMain.currentTab.PlaylistManager Is Nothing AndAlso Me.dragStartTimer Is Nothing Then
+                If MusicBeeMain.currentTab.IsPanelHidden(ApplicationPanelId.LeftSidebar) AndAlso MusicBeeMain.currentTab.PanelsDisplayState(Side.Left) = PanelDisplayState.HideAutoOpen AndAlso MusicBee.Settings.LayoutConfiguration.GetPanel(ControlClassId.Navigator) <> ApplicationPanelId.LeftMainPanel AndAlso MusicBeeMain.currentTab.PlaylistManager Is Nothing AndAlso Me.dragStartTimer Is Nothing Then
                     Me.dragStartMousePos = e.Location
                     Me.dragStartTimer = New System.Windows.Forms.Timer With {
                         .Interval = 100

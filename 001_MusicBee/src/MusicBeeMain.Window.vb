@@ -446,9 +446,9 @@ Partial Friend NotInheritable Class MusicBeeMain
         mainWindow = Me
         MusicBeeApplication.MainWindow = Me
         InitializeComponent()
+        CreateInitialTabs()
         CreatePanels()
         CreateMainMenu()
-        CreateInitialTabs()
         Application.AddMessageFilter(Me)
     End Sub
 
@@ -561,9 +561,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                 container.Controls.Add(slots(i))
             Next
             If container.Controls.Count = 0 Then container.Dispose() : Continue For
-            ' A sidebar made again stays as the tab shows it (View > Left/Right Panel, the tab's
-            ' overrides in the Now Playing layout editor).
-            If currentTab IsNot Nothing AndAlso (panelId = ApplicationPanelId.LeftSidebar OrElse panelId = ApplicationPanelId.RightSidebar) Then container.Visible = Not currentTab.IsPanelHidden(panelId)
+            ' A sidebar or main side panel made again stays as the tab shows it (View > Left/Right
+            ' Panel, the main panel toggles, the tab's overrides in the Now Playing layout editor).
+            If currentTab IsNot Nothing AndAlso PanelSide(panelId) <> Side.Centre Then container.Visible = Not currentTab.IsPanelHidden(panelId)
             panels(CInt(panelId)) = container
             Me.Controls.Add(container)
             ' The panels set themselves up (colours, fonts, what they show) once they have a size.
@@ -1475,9 +1475,15 @@ Partial Friend NotInheritable Class MusicBeeMain
         LoadCurrentMediaPanel(LoadAction.SetView, FilterSource.None, Nothing, False)
     End Sub
 
-    ''' <summary>The index into a tab's PanelsDisplayState for a panel of the window.</summary>
+    ''' <summary>The index into a tab's PanelsDisplayState (a Side, as the settings store it) for a panel of the window.</summary>
     Private Shared Function PanelSide(panelId As ApplicationPanelId) As Integer
-        Return CInt(panelId)
+        Select Case panelId
+            Case ApplicationPanelId.LeftSidebar : Return Side.Left
+            Case ApplicationPanelId.RightSidebar : Return Side.Right
+            Case ApplicationPanelId.LeftMainPanel : Return Side.LeftMain
+            Case ApplicationPanelId.RightMainPanel : Return Side.RightMain
+            Case Else : Return Side.Centre
+        End Select
     End Function
 
     Private Sub TogglePanel(panelId As ApplicationPanelId)

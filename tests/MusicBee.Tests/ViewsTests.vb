@@ -469,6 +469,22 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' A left panel hidden with View > Left Panel is kept hidden, at the index the settings read
+    ''' it from, in the tabs the settings write on exit, so it stays hidden at the next start.
+    ''' </summary>
+    <Fact>
+    Public Sub HiddenLeftPanelIsKeptForTheNextStart()
+        window.InvokeCommand(ApplicationCommand.ViewToggleLeftPanel, Nothing)
+        Try
+            MusicBeeMain.OnApplicationClosing()
+            Dim initialTabs = Settings.PanelConfiguration.MainForm.InitialTabs
+            Assert.Equal(PanelDisplayState.Hide, initialTabs(Settings.PanelConfiguration.MainForm.InitialTabIndex).PanelsDisplayState(Side.Left))
+        Finally
+            window.InvokeCommand(ApplicationCommand.ViewToggleLeftPanel, Nothing)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A playlist shown in a tab (here the Now Playing list) numbers its tracks in the # column by
     ''' their place in the list.
     ''' </summary>

@@ -502,15 +502,13 @@ Namespace Settings
                     ' The lambda reads the captured location variable when it is called, not when
                     ' it is declared, so location must be assigned before every call. The five
                     ' calls below add Music, Now Playing, Playlist Directory, Music Explorer and
-                    ' Podcast tabs in that order. Each starts as a thumb list with the left main
-                    ' panel hidden and set to auto-open.
+                    ' Podcast tabs in that order. Each starts as a thumb list with every panel
+                    ' shown.
                     Dim addInitialTab As System.Windows.Forms.MethodInvoker =
                         Sub()
                             Dim tab As New InitialTabConfiguration
                             tab.ContentLocation = location
                             tab.View = New ContentView(ContentLayout.ThumbList)
-                            tab.PanelsDisplayState(Side.LeftMain) = PanelDisplayState.HideAutoOpen
-                            tab.PanelsDefaultToAutoOpen(Side.LeftMain) = True
                             InitialTabs.Add(tab)
                         End Sub
                     location = New ContentLocation(ContentType.Music)
