@@ -8,13 +8,15 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' <summary>
     ''' The Sort By menu of the main panel views. Its entries sit at fixed positions that the
     ''' views address by index: 0 playlist order (Rank), 1 the column sort (None), 2 a separator,
-    ''' then the predefined orders, 10 Random, a separator and Descending. Each entry's Tag is its
-    ''' DefinedSortOrder and it calls clickHandler.
+    ''' then the predefined orders, 10 Random, the defined sorting sets 1 to 8 (listed while they
+    ''' hold fields), a separator and Descending. Each entry's Tag is its DefinedSortOrder and it
+    ''' calls clickHandler.
     ''' </summary>
     Friend NotInheritable Class SortByContextMenuItem
         Inherits CustomToolStripMenuItem
 
         Private Shared ReadOnly predefinedOrders As DefinedSortOrder() = {DefinedSortOrder.ArtistAlbum, DefinedSortOrder.ArtistYearAlbum, DefinedSortOrder.Album, DefinedSortOrder.YearArtistAlbum, DefinedSortOrder.YearAlbum, DefinedSortOrder.GenreArtistAlbum, DefinedSortOrder.Title}
+        Private Shared ReadOnly definedSortings As DefinedSortOrder() = {DefinedSortOrder.Custom1, DefinedSortOrder.Custom2, DefinedSortOrder.Custom3, DefinedSortOrder.Custom4, DefinedSortOrder.Custom5, DefinedSortOrder.Custom6, DefinedSortOrder.Custom7, DefinedSortOrder.Custom8}
         Private ReadOnly descendingMenuItem As CustomToolStripMenuItem
 
         Public Sub New(openingHandler As EventHandler, clickHandler As EventHandler, tag As Object)
@@ -27,10 +29,23 @@ Partial Friend NotInheritable Class MusicBeeMain
                 DropDownItems.Add(New CustomToolStripMenuItem(GetSortOrderText(order), clickHandler, order))
             Next
             DropDownItems.Add(New CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Random", "Random"), clickHandler, DefinedSortOrder.Random))
+            For Each order As DefinedSortOrder In definedSortings
+                DropDownItems.Add(New CustomToolStripMenuItem(String.Empty, clickHandler, order))
+            Next
             DropDownItems.Add(New ToolStripSeparator)
             descendingMenuItem = New CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.Descend", "Descending"), clickHandler, DefinedSortOrder.Descending)
             DropDownItems.Add(descendingMenuItem)
+            AddHandler DropDownOpening, AddressOf ShowDefinedSortings
             AddHandler DropDownOpening, openingHandler
+        End Sub
+
+        ''' <summary>Lists each defined sorting set that holds fields, by its fields.</summary>
+        Private Sub ShowDefinedSortings(sender As Object, e As EventArgs)
+            For index As Integer = 0 To definedSortings.Length - 1
+                Dim hasFields As Boolean = DefinedSorting.CustomSortSet(index).Length > 0
+                DropDownItems(11 + index).Visible = hasFields
+                If hasFields Then DropDownItems(11 + index).Text = DefinedSorting.ToString(index)
+            Next
         End Sub
 
         Private Shared Function GetSortOrderText(order As DefinedSortOrder) As String

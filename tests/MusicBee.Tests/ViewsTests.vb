@@ -522,4 +522,33 @@ Public Class MainWindowViewsTests
         Assert.Equal(DockStyle.Left, bar.Dock)
     End Sub
 
+    ''' <summary>
+    ''' The Sort By menu lists each defined sorting set that holds fields (Preferences >
+    ''' Sorting/Grouping) by its fields, with its DefinedSortOrder as Tag, and ticks it as the order.
+    ''' </summary>
+    <Fact>
+    Public Sub SortByMenuListsTheDefinedSortingSets()
+        Dim sortSets As FieldSortOrder()() = DirectCast(DefinedSorting.CustomSortSet.Clone(), FieldSortOrder()())
+        Try
+            For index As Integer = 0 To 7
+                DefinedSorting.CustomSortSet(index) = New FieldSortOrder() {}
+            Next
+            DefinedSorting.CustomSortSet(4) = {New FieldSortOrder(TagCode.Artist, SortOrder.Descending)}
+            Using host As New ContextMenuStrip, menu As New MusicBeeMain.SortByContextMenuItem(Sub(sender, e) Return, Nothing, Nothing)
+                host.Items.Add(menu)
+                host.Show(0, 0)
+                menu.ShowDropDown()
+                Dim entries = menu.DropDownItems.OfType(Of ToolStripMenuItem)().Where(Function(item) item.Available)
+                Assert.DoesNotContain(entries, Function(item) item.Text = "")
+                Dim listed As ToolStripMenuItem = Assert.Single(entries, Function(item) item.Text = "Artist (Desc)")
+                Assert.Equal(DefinedSortOrder.Custom5, listed.Tag)
+                menu.SetCheckedState(DefinedSortOrder.Custom5)
+                Assert.True(listed.Checked)
+                host.Close()
+            End Using
+        Finally
+            DefinedSorting.CustomSortSet = sortSets
+        End Try
+    End Sub
+
 End Class
