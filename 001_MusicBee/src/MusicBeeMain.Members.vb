@@ -298,6 +298,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         If mainWindow IsNot Nothing Then PanelConfiguration.MainForm.WindowState = mainWindow.WindowState
         ' Each open tab is kept as it is now (what it shows, its view, its search), hidden tabs after them.
         For Each tab As MainContentTab In tabs
+            tab.Configuration.SearchTextFilterValue = If(tab Is currentTab AndAlso mainWindow IsNot Nothing, mainWindow.searchBox.Text, Nothing)
             tab.Configuration.ContentLocation = tab.ContentLocation
             tab.Configuration.View = tab.ContentView
             tab.Configuration.SearchQueryFilter = tab.CustomSearchFilter

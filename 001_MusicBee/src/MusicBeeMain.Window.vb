@@ -746,6 +746,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             tabs.Add(New MainContentTab(New InitialTabConfiguration With {.ContentLocation = New ContentLocation(ContentType.Music), .View = LayoutConfiguration.DefaultView(CInt(ContentType.Music))}))
         End If
         currentTab = tabs(Math.Max(0, Math.Min(PanelConfiguration.MainForm.InitialTabIndex, tabs.Count - 1)))
+        ' The box shows the tab's search text again (set only when there is one: an empty box drops a custom search).
+        If Not String.IsNullOrEmpty(currentTab.Configuration.SearchTextFilterValue) Then searchBox.Text = currentTab.Configuration.SearchTextFilterValue
     End Sub
 
     Protected Overrides Sub OnLoad(e As EventArgs)

@@ -452,19 +452,23 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
-    ''' A tab's search (a custom search's conditions) is kept in the tabs the settings write on
-    ''' exit, so it comes back at the next start.
+    ''' A tab's search (a custom search's conditions) and the search box's text are kept in the
+    ''' tabs the settings write on exit, so they come back at the next start.
     ''' </summary>
     <Fact>
     Public Sub TabSearchIsKeptForTheNextStart()
         Dim search As New Query(New QueryCondition(TagCode.Artist, "Beta Band"))
+        Dim searchBox = DirectCast(GetType(MusicBeeMain).GetField("searchBox", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(window), ToolStripTextBox)
+        searchBox.Text = "Beta Band"
         window.InvokeCommand(ApplicationCommand.GeneralSetFilter, search)
         Try
             MusicBeeMain.OnApplicationClosing()
             Dim initialTabs = Settings.PanelConfiguration.MainForm.InitialTabs
             Assert.Same(search, initialTabs(Settings.PanelConfiguration.MainForm.InitialTabIndex).SearchQueryFilter)
+            Assert.Equal("Beta Band", initialTabs(Settings.PanelConfiguration.MainForm.InitialTabIndex).SearchTextFilterValue)
         Finally
             window.InvokeCommand(ApplicationCommand.GeneralResetFilters, Nothing)
+            searchBox.Text = ""
         End Try
     End Sub
 
