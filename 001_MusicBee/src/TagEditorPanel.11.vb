@@ -232,13 +232,14 @@ Partial Friend NotInheritable Class TagEditorPanel
                     Next
                 End If
                 Dim info As New FileSaveInformation(targetFile, pictures, batchId, True)
-                ' The list's cached thumbnail goes with the artwork it was made from.
-                If pictures IsNot Nothing Then AlbumArtworkManager.ThumbCache.DeletePicture(targetFile, False)
                 If Not artworkChanged AndAlso changed.Length > 0 Then info.UpdatedFields = changed
                 saveFiles.Add(info)
                 updatedFiles.Add(targetFile)
             Next
             FileManager.SaveFiles(saveFiles, False)
+            ' The list's cached thumbnail goes with the artwork it was made from, once the save has
+            ' updated the record (a view could make it anew from the record before the save).
+            If pictures IsNot Nothing Then updatedFiles.ForEach(Sub(file) AlbumArtworkManager.ThumbCache.DeletePicture(file, False))
             ResetModifiedStatus()
             isCueSheetChanged = False
             artworkChanged = False
