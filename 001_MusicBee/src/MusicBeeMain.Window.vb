@@ -1044,6 +1044,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             Case ApplicationCommand.GeneralResetFilters
                 currentTab.CustomSearchFilter = Nothing
                 currentTab.LibraryFilterName = Nothing
+                searchBox.Text = ""
                 LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.None, Nothing, True)
             Case ApplicationCommand.EditSelectAll
                 grid = GetFocusedGrid()
@@ -1189,12 +1190,12 @@ Partial Friend NotInheritable Class MusicBeeMain
     End Sub
 
     ''' <summary>
-    ''' Typing narrows the shown track list through its own text filter; emptying the box also
-    ''' drops a search applied with Enter.
+    ''' Typing narrows the shown track list through its own text filter (the artwork panel is
+    ''' loaded again); emptying the box also drops a search applied with Enter.
     ''' </summary>
     Private Sub searchBox_TextChanged(sender As Object, e As EventArgs)
         Dim list As MediaListView = TryCast(currentTab.MainPanel, MediaListView)
-        If list IsNot Nothing Then list.ApplyTextSearchFilter(searchBox.Text.Trim())
+        If list IsNot Nothing Then list.ApplyTextSearchFilter(searchBox.Text.Trim()) Else If TypeOf currentTab.MainPanel Is MediaArtworkPanel Then LoadCurrentMediaPanel(LoadAction.ApplyFilter, FilterSource.SearchText, Nothing, True)
         If searchBox.TextLength = 0 AndAlso currentTab.CustomSearchFilter IsNot Nothing Then ApplySearch()
     End Sub
 
@@ -1443,6 +1444,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     Private Shared Function FilterFiles(tab As MainContentTab, files As MediaFile()) As MediaFile()
         If tab Is currentTab AndAlso thumbBrowser IsNot Nothing AndAlso thumbBrowser.SelectedValue IsNot Nothing Then files = FileManager.GetFiles(New Query(New QueryCondition(thumbBrowser.SelectedFilterField, thumbBrowser.SelectedValue)), files).ToArray()
+        ' The text in the search box narrows the artwork panel as the track list narrows its rows.
+        Dim words() As String = Nothing, orIndices() As Integer = Nothing
+        If tab Is currentTab AndAlso TypeOf tab.MainPanel Is MediaArtworkPanel AndAlso mainWindow.searchBox.TextLength > 0 Then StringHelper.ParseSearchText(mainWindow.searchBox.Text.Trim(), words, orIndices)
+        If words IsNot Nothing AndAlso words.Length > 0 Then files = files.Where(Function(file) file.TagsContain(words, orIndices)).ToArray()
         If tab.CustomSearchFilter Is Nothing Then Return files
         Return FileManager.GetFiles(tab.CustomSearchFilter, files).ToArray()
     End Function

@@ -473,6 +473,36 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' Reset Search and Browse Filters also empties the search box, whose text would otherwise
+    ''' keep narrowing the shown files.
+    ''' </summary>
+    <Fact>
+    Public Sub ResetFiltersClearsTheSearchText()
+        Dim searchBox = DirectCast(GetType(MusicBeeMain).GetField("searchBox", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(window), ToolStripTextBox)
+        searchBox.Text = "Beta Band"
+        window.InvokeCommand(ApplicationCommand.GeneralResetFilters, Nothing)
+        Assert.Equal("", searchBox.Text)
+    End Sub
+
+    ''' <summary>
+    ''' The text in the search box narrows the Album Covers view to the matching files, as it
+    ''' narrows the track list.
+    ''' </summary>
+    <Fact>
+    Public Sub SearchTextNarrowsTheAlbumCovers()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        Dim searchBox = DirectCast(GetType(MusicBeeMain).GetField("searchBox", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(window), ToolStripTextBox)
+        searchBox.Text = "Alpha"
+        Try
+            GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {New ContentLocation(ContentType.Music), False, Nothing, Nothing, False, New ContentView(ContentLayout.Artwork), NewTracks("Alpha", "Bravo").ToArray(), False})
+            Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", flags).GetValue(Nothing)
+            Assert.Equal(1, DirectCast(tab.GetType().GetField("MainPanel").GetValue(tab), IMediaFileGrid).GetDisplayedFiles().Count)
+        Finally
+            searchBox.Text = ""
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A left panel hidden with View > Left Panel is kept hidden, at the index the settings read
     ''' it from, in the tabs the settings write on exit, so it stays hidden at the next start.
     ''' </summary>
