@@ -403,9 +403,6 @@ Partial Friend Class MediaListView
                                                              sourceIndexedFiles(i) = New IndexedMediaFile(i, SourceFiles(i))
                                                          Next
                                                      End Sub
-                ' Podcast content is left in the order it was given; the backing list is still
-                ' cleared.
-                If Settings.ContentLocation.Type = ContentType.Podcast Then Return
                 If sortOverride = DefinedSortOrder.Random Then
                     Dim gen As New Random
                     'this sort ignores sort options, just shuffle the files

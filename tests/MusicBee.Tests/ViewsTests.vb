@@ -57,6 +57,27 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' A podcast list sorted by Title shows its episodes in title order, whatever order the
+    ''' library gives them in.
+    ''' </summary>
+    <Fact>
+    Public Sub PodcastEpisodesFollowTheListSort()
+        Fonts.Initialise()
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.TrackDetail,
+                .ContentLocation = New ContentLocation(ContentType.Podcast),
+                .Fields = {Fields.GetValue(TagCode.Title)},
+                .SortColumns = {New ColumnSortOrder(0, SortOrder.Ascending)}}
+            list.UpdateConfiguration()
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(New List(Of MediaFile) From {NewTrack("Cast", "First"), NewTrack("Cast", "Third"), NewTrack("Cast", "Second")}, False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            Assert.Equal({"First", "Second", "Third"}, DirectCast(list, IMediaFileGrid).GetDisplayedFiles().Select(Function(f) f(TagCode.Title)))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The Time column shows each track's length as m:ss (a plain field, not a virtual tag).
     ''' </summary>
     <Fact>
