@@ -1698,13 +1698,13 @@ Friend NotInheritable Class MiniPlayer
 
 		Private Sub showRatingsMenuItem_Click(sender As Object, e As EventArgs)
 			Settings.PanelConfiguration.MiniPlayer.ShowRating = Not Settings.PanelConfiguration.MiniPlayer.ShowRating
-			UpdateConfiguration()
+			playerForm.UpdateConfiguration()
 			Invalidate()
 		End Sub
 
 		Private Sub showLastFmLoveMenuItem_Click(sender As Object, e As EventArgs)
 			Settings.PanelConfiguration.MiniPlayer.ShowLastFmLove = Not Settings.PanelConfiguration.MiniPlayer.ShowLastFmLove
-			UpdateConfiguration()
+			playerForm.UpdateConfiguration()
 			Invalidate()
 		End Sub
 
@@ -1789,7 +1789,7 @@ Friend NotInheritable Class MiniPlayer
 			' A change between narrow and wide waits for the editor's close; other changes are
 			' applied in place.
 			If Settings.PanelConfiguration.MiniPlayer.EffectiveNarrowLayout = narrowLayout Then
-				UpdateConfiguration()
+				playerForm.UpdateConfiguration()
 				Invalidate()
 			End If
 		End Sub

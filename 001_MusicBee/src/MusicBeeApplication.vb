@@ -483,7 +483,7 @@ Partial Friend Class MusicBeeApplication
             ' The main window is shown before the compact player closes, so at least one
             ' window stays visible.
             MainWindow.Visible = True
-            MainWindow.WindowState = PanelConfiguration.MainForm.WindowState
+            MainWindow.WindowState = If(PanelConfiguration.MainForm.WindowState = FormWindowState.Maximized, FormWindowState.Maximized, FormWindowState.Normal)
             CompactPlayer.Close()
             ' The main player's panel is laid out with its own options again.
             MusicBeeMain.OnNotifyPlayerSettingsChanged()

@@ -575,6 +575,29 @@ Public Class PluginWindowTests
         End Try
     End Sub
 
+    ''' <summary>The mini player's Show Rating in its wide layout: the window takes the height of its panel with the rating row.</summary>
+    <Fact>
+    Public Sub MiniPlayerWindowTakesTheHeightOfItsLayoutWithRating()
+        Dim wide As Boolean = MusicBee.Settings.PanelConfiguration.MiniPlayer.WideLayoutFloating
+        Dim dock As DockStyle = MusicBee.Settings.PanelConfiguration.MiniPlayer.Dock
+        Dim rating As Boolean = MusicBee.Settings.PanelConfiguration.MiniPlayer.ShowRating
+        MusicBee.Settings.PanelConfiguration.MiniPlayer.WideLayoutFloating = True
+        MusicBee.Settings.PanelConfiguration.MiniPlayer.Dock = DockStyle.None
+        MusicBee.Settings.PanelConfiguration.MiniPlayer.ShowRating = False
+        Dim mini As New MusicBee.MiniPlayer()
+        Try
+            mini.Show()
+            Dim panel As Object = GetType(MusicBee.MiniPlayer).GetField("mainPanel", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mini)
+            panel.GetType().GetMethod("showRatingsMenuItem_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(panel, {Nothing, EventArgs.Empty})
+            Assert.Equal(CInt(panel.GetType().GetField("FixedHeight").GetValue(panel)), mini.Height)
+        Finally
+            mini.Dispose()
+            MusicBee.Settings.PanelConfiguration.MiniPlayer.WideLayoutFloating = wide
+            MusicBee.Settings.PanelConfiguration.MiniPlayer.Dock = dock
+            MusicBee.Settings.PanelConfiguration.MiniPlayer.ShowRating = rating
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Backup Library run twice with its music row's folders typed as a Linux user types them: the
     ''' second run keeps the first's backup, and the music file is left as it was.
