@@ -112,7 +112,7 @@ Partial Friend Class MusicBeeApplication
                 ' the bookmark time is made absolute. For example, a start time of "30000" and a
                 ' position of 5000 ms give 35000. A missing or non-numeric tag leaves the position
                 ' unchanged.
-                If Integer.TryParse(file(TagCode.PlaybackStartTime), playbackStartTime) Then
+                If Integer.TryParse(file.GetTagValue(TagCode.PlaybackStartTime), playbackStartTime) Then
                     playPosition.MilliSeconds += playbackStartTime
                 End If
 

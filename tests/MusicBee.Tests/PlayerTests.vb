@@ -467,6 +467,42 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    ''' <summary>A bookmark set while a bookmark plays counts from the start of the track: its start time (raw milliseconds) is added.</summary>
+    <Fact>
+    Public Sub ABookmarkInABookmarkCountsFromTheTrackStart()
+        Dim file As MediaFile = Player.GetFileInformation(WriteWav("bookmark", 1000))
+        file(TagCode.PlaybackStartTime) = "30000"
+        Dim dataFolder As FolderLocation = EnvironmentSettings.ApplicationDataPath
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "BookmarkTest")
+        IO.Directory.CreateDirectory(folder)
+        EnvironmentSettings.ApplicationDataPath = New FolderLocation(folder)
+        Try
+            Dim setBookmark = GetType(MusicBeeApplication.Commands).GetMethod("SetBookmark", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
+            setBookmark.Invoke(Nothing, {file, New TimePoint(5000)})
+            setBookmark.Invoke(Nothing, {file, New TimePoint(8000)})
+            Using reader As New BinaryReader(IO.File.OpenRead(IO.Path.Combine(folder, "bookmarks.dat")))
+                reader.ReadInt32()
+                Dim count As Integer = reader.ReadInt32()
+                For i As Integer = 1 To count - 1
+                    reader.ReadString() : reader.ReadString() : reader.ReadInt32() : reader.ReadInt32()
+                Next
+                reader.ReadString() : reader.ReadString()
+                Assert.Equal(35000, reader.ReadInt32())
+                Assert.Equal(38000, reader.ReadInt32())
+            End Using
+        Finally
+            EnvironmentSettings.ApplicationDataPath = dataFolder
+        End Try
+    End Sub
+
+    ''' <summary>A track counted as played shows in the History view's list.</summary>
+    <Fact>
+    Public Sub ACountedPlayIsLoggedInThePlayHistory()
+        Dim file As MediaFile = Player.GetFileInformation(WriteWav("history", 1000))
+        PlayManager.UpdatePlayCounter(file, True)
+        Assert.Contains(PlayHistoryManager.GetFiles(), Function(f) f.Url = file.Url)
+    End Sub
+
     ''' <summary>Open Stream URL takes an http(s) address: the web storage answers that it is there.</summary>
     <Fact>
     Public Sub AWebAddressIsAcceptedAsAFileThatIsThere()

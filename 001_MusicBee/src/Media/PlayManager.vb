@@ -1032,6 +1032,7 @@ Namespace Media
                 file.DateLastPlayed = DateTime.Now
             End SyncLock
             FileManager.UpdateCachedAttributes(file)
+            PlayHistoryManager.LogFilePlayed(file)
             If Not disableScrobble Then Scrobbling.Submit(file)
         End Sub
 
