@@ -641,6 +641,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
             If newPosition = 0 Then tagGrid.Insert(0, newItemData)
             tagGrid.SelectedIndex = newPosition
             tagGrid.EnsureVisible(newPosition)
+            tagGrid.InvalidateGrid()
         End Using
     End Sub
 
