@@ -51,6 +51,8 @@ Partial Friend Module Win32
         Private Shared Function GetHelper() As IDropTargetHelper
             If Not helperCreated Then
                 helperCreated = True
+                ' Only Windows has the shell's helper; elsewhere creating a COM class aborts the runtime.
+                If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return Nothing
                 Try
                     Dim helperType As Type = Type.GetTypeFromCLSID(dragDropHelperClassId, False)
                     If helperType IsNot Nothing Then helper = TryCast(Activator.CreateInstance(helperType), IDropTargetHelper)

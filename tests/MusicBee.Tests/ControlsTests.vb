@@ -90,4 +90,14 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A drag over a track list reports the pointer to the shell's drag image helper; where the
+    ''' system has none, creating it aborted the whole player (Mono has no COM).
+    ''' </summary>
+    <Fact>
+    Public Sub DragOverAListGoesOnWithoutTheShellsDragImageHelper()
+        MusicBee.Win32.CustomDragDrop.OnDragOver(New Point(10, 10), DragDropEffects.Move)
+        MusicBee.Win32.CustomDragDrop.OnDragLeave()
+    End Sub
+
 End Class
