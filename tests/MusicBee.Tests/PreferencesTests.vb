@@ -143,6 +143,24 @@ Public Class PreferencesTests
         Assert.Equal("\Sweep\", CStr(Media.Library.Settings.FolderMonitor.AutoSweepFileNaming.RootFolderPath))
     End Sub
 
+    ''' <summary>Preferences > Library > playlists: the library's playlist format (M3U) and the export folder come back at the next start, so the converted playlists stay listed.</summary>
+    <Fact>
+    Public Sub ThePlaylistFormatAndExportFolderComeBackWithTheLibrarySettings()
+        Media.Library.Playlists.Format = Media.PlaylistFormat.M3u
+        Media.Library.Playlists.ExportFolderPath = New FolderLocation("\Exported\")
+        Try
+            Media.Library.Settings.Save()
+            Media.Library.Playlists.Format = Media.PlaylistFormat.Mbp
+            Media.Library.Settings.Load(Media.Library.RootFolderPath)
+            Assert.Equal(Media.PlaylistFormat.M3u, Media.Library.Playlists.Format)
+            Assert.Equal("\Exported\", CStr(Media.Library.Playlists.ExportFolderPath))
+        Finally
+            Media.Library.Playlists.Format = Media.PlaylistFormat.Mbp
+            Media.Library.Playlists.ExportFolderPath = Nothing
+            Media.Library.Settings.Save()
+        End Try
+    End Sub
+
     ''' <summary>Preferences > Now Playing at a first start: one of the shuffle choices is ticked (the player shuffles randomly).</summary>
     <Fact>
     Public Sub TheNowPlayingPageShowsTheFirstStartShuffleChoice()

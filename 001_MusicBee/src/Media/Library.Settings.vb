@@ -124,6 +124,13 @@ Namespace Media
         CustomSortTagsUpgraded = GetBoolean(root, "CustomSortTagsUpgraded", True)
         LastScannedFolders = GetFolders(root, "LastScannedFolders")
         Library.Playlists.RootFolderPath = New FolderLocation(GetText(root, "PlaylistsFolder", CStr(Library.Playlists.RootFolderPath)))
+        Library.Playlists.Format = CType(GetInteger(root, "PlaylistsFormat", PlaylistFormat.Mbp), PlaylistFormat)
+        Library.Playlists.ExportFolderPath = New FolderLocation(GetText(root, "PlaylistsExportFolder", ""))
+        Library.Playlists.ExportAsFormat = CType(GetInteger(root, "PlaylistsExportFormat", PlaylistFormat.M3u), PlaylistFormat)
+        Library.Playlists.ExportRelativeFilePaths = GetBoolean(root, "PlaylistsExportRelativePaths", False)
+        Library.Playlists.ExportUnixConvention = GetBoolean(root, "PlaylistsExportUnix", False)
+        Library.Playlists.ExportBaseFilePathFrom = GetText(root, "PlaylistsExportBaseFrom", "")
+        Library.Playlists.ExportBaseFilePathTo = GetText(root, "PlaylistsExportBaseTo", "")
         Dim monitor As XElement = root.Element("FolderMonitor")
         If monitor IsNot Nothing Then
           FolderMonitor.MonitoringEnabled = GetBoolean(monitor, "MonitoringEnabled", False)
@@ -171,6 +178,13 @@ Namespace Media
           New XElement("ExportTagData", ExportTagData),
           New XElement("CustomSortTagsUpgraded", CustomSortTagsUpgraded),
           New XElement("PlaylistsFolder", CStr(Library.Playlists.RootFolderPath)),
+          New XElement("PlaylistsFormat", CInt(Library.Playlists.Format)),
+          New XElement("PlaylistsExportFolder", If(CStr(Library.Playlists.ExportFolderPath), "")),
+          New XElement("PlaylistsExportFormat", CInt(Library.Playlists.ExportAsFormat)),
+          New XElement("PlaylistsExportRelativePaths", Library.Playlists.ExportRelativeFilePaths),
+          New XElement("PlaylistsExportUnix", Library.Playlists.ExportUnixConvention),
+          New XElement("PlaylistsExportBaseFrom", Library.Playlists.ExportBaseFilePathFrom),
+          New XElement("PlaylistsExportBaseTo", Library.Playlists.ExportBaseFilePathTo),
           FoldersElement("LastScannedFolders", LastScannedFolders),
           New XElement("FolderMonitor",
             New XElement("MonitoringEnabled", FolderMonitor.MonitoringEnabled),
