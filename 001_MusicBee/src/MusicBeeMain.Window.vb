@@ -668,6 +668,8 @@ Partial Friend NotInheritable Class MusicBeeMain
     ''' devices and the computer the FolderInfo of its folder.
     ''' </summary>
     Private Sub LoadNavigator()
+        ' The nodes are made anew (collapsed): the ones the user had open are opened again.
+        Dim expandedPaths As List(Of String()) = navigator.Tree.GetExpandedNodes()
         Dim nodes As New List(Of Controls.TreeNodeData)
         Dim addNode = Sub(type As ContentType, text As String, show As Boolean)
                           If show Then nodes.Add(New Controls.TreeNodeData(text, New ContentLocation(type), Nothing))
@@ -707,6 +709,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         For Each pluginNode In pluginTreeNodes
             pluginNode.Key.Id = AddNavigatorNode(navigator.Tree, pluginNode.Value.Item1, pluginNode.Value.Item2).Id
         Next
+        navigator.SetExpandedNodes(expandedPaths, SortOrder.None, False)
+        navigator.Invalidate()
     End Sub
 
     ''' <summary>The computer's drives and folders, and a folder's sub-folders, are read when their node is first opened.</summary>

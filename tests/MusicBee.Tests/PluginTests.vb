@@ -286,6 +286,16 @@ Public Class PluginWindowTests
         End Try
     End Sub
 
+    ''' <summary>A new playlist loads the navigator again: the Playlists node the user opened stays open.</summary>
+    <Fact>
+    Public Sub OpenPlaylistsNodeStaysOpenWhenTheNavigatorIsLoadedAgain()
+        Dim navigator As MusicBee.Controls.TreePanel = DirectCast(WindowField("navigator"), MusicBee.Controls.TreePanel)
+        Dim root As MusicBee.Controls.Tree.TreeNode = navigator.Tree.Root
+        Enumerable.Range(0, root.NodesCount).Select(Function(i) root.Nodes(i)).Single(Function(node) node.Text = "Playlists").Expanded = True
+        MusicBee.MusicBeeMain.UpdateNavigatorPlaylists()
+        Assert.Contains(navigator.Tree.GetExpandedNodes(), Function(path) path.SequenceEqual({"Playlists"}))
+    End Sub
+
     ''' <summary>A playlist a plug-in makes from a system path holds the library's entry, in the player's path form.</summary>
     <Fact>
     Public Sub PlaylistMadeFromASystemPathTakesThePlayersPathForm()
