@@ -49,6 +49,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
             e.Effect = DragDropEffects.None
             e.Underline = False
             inPanelDragDrop = False
+            querySourcePanel = MusicBeeApplication.DragSourcePanel
             ' While the application is locked, only Now Playing accepts drops.
             If EnvironmentSettings.ApplicationLocked AndAlso Settings.ContentLocation.Type <> ContentType.NowPlaying Then Return
             If e.Data.GetDataPresent(DataFormats.FileDrop) Then
@@ -265,7 +266,9 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                 If e.Data.GetDataPresent(DataFormats.FileDrop) Then
                     Dim hitInfo As ListViewHitInfo = GetHitInformation(PointToClient(New Point(e.[X], e.[Y])))
                     Dim dragUpdateVersion As Integer = buildPanelVersion
-                    Dim dragSourcePanel As Control = MusicBeeApplication.DragSourcePanel
+                    ' The source as the drag over saw it: Mono's DoDragDrop returns when it has sent the
+                    ' drop, so DragSourcePanel is mostly cleared before the drop arrives here.
+                    Dim dragSourcePanel As Control = querySourcePanel
                     Dim contentLocation As ContentLocation = Settings.ContentLocation
                     Dim isRetagArtworkDrag As Boolean = (Settings.ListType = MediaListType.LargeAlbumAndTracks AndAlso hitInfo.ColumnIndex = 0 AndAlso hitInfo.ItemIndex <> -1 AndAlso Not Equals(backingRowList(hitInfo.ItemIndex).PictureTopRowIndex, -1))
                     Dim continuationHandler As New FileContinuatonHandler(
@@ -273,7 +276,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                         If isRetagArtworkDrag Then
                             RetagFilesToAlbum(files.ToArray, hitInfo.ItemIndex)
                         Else
-                            OnExternalFilesDropped(e, files, lastUnderline, dragUpdateVersion, contentLocation)
+                            OnExternalFilesDropped(e, files, lastUnderline, dragUpdateVersion, dragSourcePanel, contentLocation)
                         End If
                     End Sub)
                     Media.FileHelper.ProcessFilesFromDataObject(e.Data, False, continuationHandler)
@@ -308,12 +311,13 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
         End Sub
 
         ''' <summary>
-        ''' Files dropped from outside the panel. Now Playing and a writable playlist take them
-        ''' in at the underlined row (at the end when there is no underline, or when the rows
-        ''' were rebuilt since the drag began); other content passes them to the list's owner
-        ''' (OnGridFileDragDrop), which adds them to the library, a folder or a playlist.
+        ''' Files dropped from outside the panel, or rows dragged within it (these move). Now
+        ''' Playing and a writable playlist take them in at the underlined row (at the end when
+        ''' there is no underline, or when the rows were rebuilt since the drag began); other
+        ''' content passes them to the list's owner (OnGridFileDragDrop), which adds them to the
+        ''' library, a folder or a playlist.
         ''' </summary>
-        Private Sub OnExternalFilesDropped(ByVal e As DragEventArgs, ByVal files As List(Of MediaFile), ByVal lastUnderline As Integer, ByVal dragUpdateVersion As Integer, ByVal contentLocation As ContentLocation)
+        Private Sub OnExternalFilesDropped(ByVal e As DragEventArgs, ByVal files As List(Of MediaFile), ByVal lastUnderline As Integer, ByVal dragUpdateVersion As Integer, ByVal dragSourcePanel As Control, ByVal contentLocation As ContentLocation)
             If files.Count = 0 Then Return
             Dim playlist As PlaylistInfo = TryCast(Settings.ContentSourceFolder, PlaylistInfo)
             Dim isNowPlaying As Boolean = (contentLocation.Type = ContentType.NowPlaying OrElse contentLocation.Type = ContentType.PlayQueue)
@@ -334,7 +338,12 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                 End If
                 If insertIndex < 0 OrElse insertIndex > listFiles.Count Then insertIndex = listFiles.Count
             End If
-            listFiles.InsertRange(insertIndex, files)
+            If dragSourcePanel Is Me Then
+                ' Rows dragged within the panel move: the selected rows' files go to the drop point.
+                listFiles = PlaylistHelper.MoveFiles(listFiles, SelectedIndices.ToArray().Select(Function(j As Integer) backingFileList(j).SourceIndex).ToArray(), insertIndex, -1)
+            Else
+                listFiles.InsertRange(insertIndex, files)
+            End If
 
             If isNowPlaying Then
                 ' The playing track keeps playing at its new position.
@@ -347,7 +356,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                 PlayManager.SetPlaylist(listFiles, trackIndex, New ContentLocation)
             Else
                 playlist.Save(listFiles)
-                parent.ReloadPanel()
+                MusicBeeMain.OnNotifyContentInvalidated(contentLocation)
             End If
         End Sub
 

@@ -212,6 +212,7 @@ Partial Friend Class MediaListView
 
         Protected searchFor As String
         Protected inPanelDragDrop As Boolean = False
+        Protected querySourcePanel As Control
         Protected lastKeyPressTime As Long
 
 #Region "Highlighting"
