@@ -620,9 +620,9 @@ Partial Friend NotInheritable Class TagInspectorPanel
 
             SetChanged()
             Dim id = newTagEditor.TagId
-            ' ID3 custom tags are stored as TXXX frames, except names already in COMM/ or USLT/
-            ' form.
-            If sourceTagFormat = FileTagFormats.Id3 AndAlso newTagEditor.TagCode = TagCode.OtherTags AndAlso Not newTagEditor.TagName.StartsWith("COMM/", StringComparison.OrdinalIgnoreCase) AndAlso Not newTagEditor.TagName.StartsWith("USLT/", StringComparison.OrdinalIgnoreCase) Then id = "TXXX/" & id
+            ' ID3 custom tags (also those of the ID3 chunk of a Wave or Aiff file) are stored as
+            ' TXXX frames, except names already in COMM/ or USLT/ form.
+            If (sourceTagFormat = FileTagFormats.Id3 OrElse sourceTagFormat = FileTagFormats.Wave OrElse sourceTagFormat = FileTagFormats.Aiff) AndAlso newTagEditor.TagCode = TagCode.OtherTags AndAlso Not newTagEditor.TagName.StartsWith("COMM/", StringComparison.OrdinalIgnoreCase) AndAlso Not newTagEditor.TagName.StartsWith("USLT/", StringComparison.OrdinalIgnoreCase) Then id = "TXXX/" & id
 
             ' Column 5 is set to the new value, so in multi-file mode the row usually matches no
             ' file tag and is appended to each file.

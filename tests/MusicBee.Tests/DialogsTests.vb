@@ -121,12 +121,12 @@ Public Class DialogsTests
     End Function
 
     ''' <summary>The tag names the file holds in its own format, once the background save has written them.</summary>
-    Private Shared Function WaitForFileTags(ByVal url As Url, ByVal done As Func(Of List(Of String), Boolean)) As List(Of String)
+    Private Shared Function WaitForFileTags(ByVal url As Url, ByVal done As Func(Of List(Of String), Boolean), Optional ByVal format As TagFormat = TagFormat.None) As List(Of String)
         Dim names As List(Of String) = Nothing
         For i As Integer = 1 To 100
             ' A read that meets a write still in progress is tried again.
             Try
-                names = Media.File.GetFileTags(url, TagFormat.None, False).ConvertAll(Function(pair) pair.Name)
+                names = Media.File.GetFileTags(url, format, False).ConvertAll(Function(pair) pair.Name)
                 If done(names) Then Exit For
             Catch ex As IO.IOException
             End Try
@@ -176,6 +176,36 @@ Public Class DialogsTests
             Assert.Equal(2, tagGrid.ItemCount)
             Assert.True(tagGrid.Controls(0).Height >= tagGrid.ItemCount * tagGrid.ItemHeight, "rows area " & tagGrid.Controls(0).Height)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A tag added in the tag inspector (+, name MOOD, value calm, Save) to a Wave file, whose tags
+    ''' are an ID3 chunk, is written to the file as the ID3 user frame TXXX/MOOD.
+    ''' </summary>
+    <Fact>
+    Public Sub ATagAddedInTheTagInspectorIsWrittenToAWaveFile()
+        Dim song As MediaFile = ImportSong("added")
+        Fonts.Initialise()
+        ' The names the settings file holds (TagCustomTagNames), which the add dialog offers first.
+        MusicBee.Settings.TaggingSettings.MetaData.CustomTagInspectorNames = New List(Of String)
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using user As New Timer With {.Interval = 100}, dialog As New TagInspectorDialog()
+            dialog.Load(song)
+            Dim panel As Object = GetType(TagInspectorDialog).GetField("mainPanel", flags).GetValue(dialog)
+            AddHandler user.Tick, Sub()
+                                      For Each editor In Application.OpenForms.OfType(Of Form)().Where(Function(f) f.GetType().Name = "NewTagEditPanel").ToList()
+                                          user.Stop()
+                                          DirectCast(editor.GetType().GetField("nameSelector", flags).GetValue(editor), Control).Text = "MOOD"
+                                          DirectCast(editor.GetType().GetField("value", flags).GetValue(editor), Control).Text = "calm"
+                                          DirectCast(editor.GetType().GetField("actionButton", flags).GetValue(editor), MusicBee.Controls.Button).PerformClick()
+                                      Next
+                                  End Sub
+            user.Start()
+            GetType(TagInspectorPanel).GetMethod("addButton_Click", flags).Invoke(panel, {Nothing, EventArgs.Empty})
+            Assert.True(CBool(GetType(TagInspectorPanel).GetMethod("SaveFiles", flags).Invoke(panel, Nothing)))
+        End Using
+        FileManager.WaitForFileSave(song)
+        Assert.Contains("TXXX/MOOD", WaitForFileTags(song.Url, Function(names) names.Contains("TXXX/MOOD"), TagFormat.Id3V2))
     End Sub
 
     ''' <summary>
