@@ -419,6 +419,7 @@ Partial Friend Class ListView
                         ' determine if we need to raise the indexchanged event
                         ' and build a selection based on the shift key
                         Dim selectionChanged As Boolean = False
+                        Dim anchorIndex As Integer = AnchorSelectedIndex
                         ' With no anchor, a Shift range starts at row 0.
                         Dim rowStartIndex As Integer = If(AnchorSelectedIndex = -1, 0, AnchorSelectedIndex)
                         Dim rowEndIndex As Integer
@@ -443,6 +444,8 @@ Partial Friend Class ListView
                                 SelectedIndices.Remove(i)
                                 InvalidateSelection(i)
                             Next
+                            ' Remove moves the anchor to the lowest row left; the Shift range keeps it.
+                            AnchorSelectedIndex = anchorIndex
                         End If
 
                         ' add a range of items into the selection
