@@ -101,21 +101,6 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
-    ''' Ctrl+A in a track list selects every row (Track Details and the Now Playing panel).
-    ''' </summary>
-    <Fact>
-    Public Sub CtrlASelectsEveryRowOfAList()
-        Fonts.Initialise()
-        Using list As New MusicBee.Controls.ListView With {.SelectionMode = SelectionMode.MultiExtended}
-            list.AddItems(6)
-            list.SelectedIndices.Add(0)
-            Dim grid As Control = list.Controls(0)
-            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid, {New KeyEventArgs(Keys.Control Or Keys.A)})
-            Assert.Equal(6, list.SelectedIndices.ToArray().Length)
-        End Using
-    End Sub
-
-    ''' <summary>
     ''' A Shift+click range runs from the last row clicked without Shift, also after a Shift+click
     ''' that shrank the range: click row 5, Shift+click rows 2, 3 and 6 gives rows 5-6.
     ''' </summary>

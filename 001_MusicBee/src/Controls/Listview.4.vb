@@ -796,9 +796,6 @@ Partial Friend Class ListView
                             e.Handled = True
                             Me.ToggleCheckBox(Me.SelectedIndex)
                             Return
-                        Case Keys.A
-                            ' Ctrl+A selects every row.
-                            If e.Modifiers = Keys.Control AndAlso Me.SelectionMode <> System.Windows.Forms.SelectionMode.One Then adg.SelectAll(True)
                         Case Else
                             adg.OnGridKeyDown(e)
                             Return
