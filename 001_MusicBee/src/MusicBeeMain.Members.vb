@@ -905,7 +905,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                     playlist.Save()
                 End If
             Case ContentType.NowPlaying
-                ' The now playing list removes its own rows.
+                ' The files go off the now playing list; a forced permanent delete (Shift) deletes them too.
+                PlayManager.RemoveFiles(files)
+                If forcePermanentDelete Then
+                    For Each file As MediaFile In files
+                        FileManager.DeleteFile(file)
+                    Next
+                End If
             Case Else
                 For Each file As MediaFile In files
                     If forcePermanentDelete Then FileManager.DeleteFile(file) Else FileManager.RemoveLink(file)

@@ -207,6 +207,17 @@ Public Class PlayerTests
         Assert.Equal(1, PlayManager.GetQueueIndexOf(2))
     End Sub
 
+    ''' <summary>Delete in the main window's Now Playing tab takes the selected tracks off the now playing list.</summary>
+    <Fact>
+    Public Sub DeleteInTheNowPlayingTabTakesTheTracksOffTheList()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        Dim files As MediaFile() = NewList("a", "b", "c")
+        PlayManager.SetPlaylist(files, 0, ContentLocation.Empty)
+        MusicBeeMain.RemoveSelectedFiles(New ContentLocation(ContentType.NowPlaying), {files(1)}, False)
+        Assert.Equal(New String() {"a", "c"}, UpcomingNames())
+    End Sub
+
     <Fact>
     Public Sub PassesOverSkippedTracksAndStopsAtTheEndUnlessRepeating()
         PlayManager.ShuffleEnabled = False
