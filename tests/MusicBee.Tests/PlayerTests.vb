@@ -643,6 +643,23 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    ''' <summary>Customise Now Playing Notification: a popup width set with the height left blank is the popup's width.</summary>
+    <Fact>
+    Public Sub ThePopupKeepsTheWidthSetWithABlankHeight()
+        Dim guiThread As Integer = MusicBeeApplication.GuiThreadId
+        MusicBeeApplication.GuiThreadId = Thread.CurrentThread.ManagedThreadId
+        PanelConfiguration.PopupNotification.Bounds = New System.Drawing.Rectangle(0, 0, 500, 0)
+        Try
+            PlayManager.Notification.ShowPopup(Player.GetFileInformation(WriteWav("popup", 1000)), True)
+            Dim popup = CType(GetType(PlayManager.Notification).GetField("popup", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), System.Windows.Forms.Form)
+            Assert.Equal(500, popup.Width)
+        Finally
+            PlayManager.Notification.ResetConfiguration()
+            PanelConfiguration.PopupNotification.Bounds = System.Drawing.Rectangle.Empty
+            MusicBeeApplication.GuiThreadId = guiThread
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>The player and its settings are shared by the whole process: its tests run on their own.</summary>

@@ -169,6 +169,14 @@ Public Class PreferencesTests
         End Using
     End Sub
 
+    ''' <summary>Preferences > Now Playing at a first start: 'show popup for' gives the 4 seconds the page saves when the box holds no number.</summary>
+    <Fact>
+    Public Sub TheNowPlayingPageShowsTheFirstStartPopupDuration()
+        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty), page As New SystemConfigurationPanel6(dialog)
+            Assert.Equal(4.0, Double.Parse(CType(GetField(page, "popupDuration"), Controls.TextBox).Text))
+        End Using
+    End Sub
+
     ''' <summary>Preferences > Player > on startup 'resume playback': the track playing at the last exit plays on at the next start.</summary>
     <Fact>
     Public Sub ResumePlaybackOnStartupPlaysTheTrackLeftPlaying()

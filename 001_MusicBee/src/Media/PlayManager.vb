@@ -1151,7 +1151,8 @@ Namespace Media
             Private Shared Sub Show(ByVal file As MediaFile)
                 ClosePopup()
                 Dim layout As Rectangle = Settings.PanelConfiguration.PopupNotification.Bounds
-                If layout.Width <= 0 OrElse layout.Height <= 0 Then layout.Size = New Size(320, 96)
+                If layout.Width <= 0 Then layout.Width = Display.GetDpiScaledWidth(300)
+                If layout.Height <= 0 Then layout.Height = 96
                 If layout.X = 0 AndAlso layout.Y = 0 Then
                     Dim area As Rectangle = Screen.PrimaryScreen.WorkingArea
                     layout.Location = New Point(area.Right - layout.Width - 8, area.Bottom - layout.Height - 8)
