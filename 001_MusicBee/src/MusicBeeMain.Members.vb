@@ -893,10 +893,13 @@ Partial Friend NotInheritable Class MusicBeeMain
 
     ''' <summary>
     ''' Removes files from location: from a playlist or the now playing list they are taken out
-    ''' of the list, from the library they are removed (and deleted when forcePermanentDelete).
+    ''' of the list, from the library they are removed (and deleted when forcePermanentDelete, after
+    ''' a confirmation when the user asked for one).
     ''' </summary>
     Public Shared Sub RemoveSelectedFiles(location As ContentLocation, files As IList(Of MediaFile), forcePermanentDelete As Boolean)
         If files Is Nothing OrElse files.Count = 0 Then Return
+        ' Preferences > General: "confirm permanent file deletion (using SHIFT delete)".
+        If forcePermanentDelete AndAlso GuiSettings.ConfirmationOptions.PromptPermanentDelete AndAlso MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Question, Localisation.GetTranslation("Main.msg.Pdtsf", "Permanently delete the selected files from the computer?"), MessageBoxButtons.YesNo, DialogResult.No) <> DialogResult.Yes Then Return
         Select Case location.Type
             Case ContentType.Playlist
                 Dim playlist As PlaylistInfo = Library.Playlists.GetPlaylist(location.Url)

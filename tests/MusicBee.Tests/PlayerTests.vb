@@ -218,6 +218,34 @@ Public Class PlayerTests
         Assert.Equal(New String() {"a", "c"}, UpcomingNames())
     End Sub
 
+    ''' <summary>With "confirm permanent file deletion" on, Shift+Delete asks first, and No deletes nothing.</summary>
+    <Fact>
+    Public Sub APermanentDeleteAsksFirstWhenTheConfirmationIsOn()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        Dim files As MediaFile() = NewList("a", "b", "c")
+        PlayManager.SetPlaylist(files, 0, ContentLocation.Empty)
+        Settings.GuiSettings.ConfirmationOptions.PromptPermanentDelete = True
+        Dim asked As Boolean = False
+        Using answerer As New System.Windows.Forms.Timer With {.Interval = 100}
+            AddHandler answerer.Tick, Sub()
+                                          For Each prompt As Form In Application.OpenForms.OfType(Of MusicBee.Controls.ConfirmationDialog)().ToArray()
+                                              asked = True
+                                              prompt.DialogResult = DialogResult.No
+                                          Next
+                                      End Sub
+            answerer.Start()
+            Try
+                MusicBeeMain.RemoveSelectedFiles(New ContentLocation(ContentType.NowPlaying), {files(1)}, True)
+            Finally
+                answerer.Stop()
+                Settings.GuiSettings.ConfirmationOptions.PromptPermanentDelete = False
+            End Try
+        End Using
+        Assert.True(asked)
+        Assert.Equal(New String() {"a", "b", "c"}, UpcomingNames())
+    End Sub
+
     <Fact>
     Public Sub PassesOverSkippedTracksAndStopsAtTheEndUnlessRepeating()
         PlayManager.ShuffleEnabled = False
