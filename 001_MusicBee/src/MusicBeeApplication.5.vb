@@ -88,10 +88,12 @@ Partial Friend Class MusicBeeApplication
                   PlayManager.AutoDj.Activate(DirectCast(parameters, MediaFile))
                End If
             Case ApplicationCommand.PlaybackJumpToRandom : PlayManager.PlayNextRandom()
-            ' Small skips move by 5000 and large skips by 60000 Duration units, twelve times as
-            ' far.
+            ' Small skips move by 5000, medium skips by 20000 and large skips by 60000 Duration
+            ' units.
             Case ApplicationCommand.PlaybackSkipBack : Player.SkipBack(CType(5000, Duration))
             Case ApplicationCommand.PlaybackSkipForward : Player.SkipForward(CType(5000, Duration))
+            Case ApplicationCommand.PlaybackMediumSkipBack : Player.SkipBack(CType(20000, Duration))
+            Case ApplicationCommand.PlaybackMediumSkipForward : Player.SkipForward(CType(20000, Duration))
             Case ApplicationCommand.PlaybackLargeSkipBack : Player.SkipBack(CType(60000, Duration))
             Case ApplicationCommand.PlaybackLargeSkipForward : Player.SkipForward(CType(60000, Duration))
             ' The tempo moves in steps of 10% within the tempo control's range of -50% to +100%;
@@ -178,6 +180,7 @@ Partial Friend Class MusicBeeApplication
             '  SEND TO
             '
             Case ApplicationCommand.SendToClipboardNowPlaying : If Player.CurrentMedia IsNot Nothing Then SendToClipboard({Player.CurrentMedia})
+            Case ApplicationCommand.SendPlayingToActivePlaylist : If Player.CurrentMedia IsNot Nothing Then MusicBeeMain.SendSelectedFilesToActivePlaylist({Player.CurrentMedia})
 
             Case ApplicationCommand.LibraryCreatePodcastSubscription : DialogWindows.EditPodcastSubscription(Nothing)
             Case ApplicationCommand.WebSearchPodcasts : DialogWindows.ShowPodcastDirectory()

@@ -343,6 +343,22 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    ''' <summary>Skip Forward 20 seconds (a hotkey command) moves the playing track on by 20 seconds.</summary>
+    <Fact>
+    Public Sub MediumSkipForwardMovesTwentySecondsOn()
+        Dim file As MediaFile = Player.GetFileInformation(WriteWav("mediumskip", 40000))
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.PlayFiles(New MediaFile() {file}, New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        Try
+            MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaybackMediumSkipForward)
+            Assert.InRange(Player.Position.MilliSeconds, 20000, 25000)
+        Finally
+            PlayManager.Stop(0)
+        End Try
+    End Sub
+
     ''' <summary>Play Album Now on a track plays that track's album from its first track, in album order.</summary>
     <Fact>
     Public Sub PlayAlbumNowPlaysTheAlbumOfTheTrackInOrder()
