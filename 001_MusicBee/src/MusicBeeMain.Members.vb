@@ -909,7 +909,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                 End If
             Case ContentType.NowPlaying
                 ' The files go off the now playing list; a forced permanent delete (Shift) deletes them too.
-                PlayManager.RemoveFiles(files)
+                ' When the playing track went, playback moves on as the Now Playing panel's Delete does.
+                If PlayManager.RemoveFiles(files) AndAlso PlayManager.NowPlayingListCount > 0 AndAlso Player.PlayHasStarted Then
+                    If PlayManager.IsAnyFollowingSongs Then PlayManager.PlayNextTrack() Else PlayManager.Stop(-1)
+                End If
                 If forcePermanentDelete Then
                     For Each file As MediaFile In files
                         FileManager.DeleteFile(file)
@@ -920,7 +923,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                     If forcePermanentDelete Then FileManager.DeleteFile(file) Else FileManager.RemoveLink(file)
                 Next
         End Select
-        OnNotifyFilesRemoved(location, files, True)
+        ' A permanent delete takes the files out of the library too: the view shown reloads whatever its location.
+        OnNotifyFilesRemoved(If(forcePermanentDelete, ContentLocation.Empty, location), files, True)
     End Sub
 #End Region
 

@@ -218,6 +218,39 @@ Public Class PlayerTests
         Assert.Equal(New String() {"a", "c"}, UpcomingNames())
     End Sub
 
+    ''' <summary>Delete of the playing track in the Now Playing tab moves playback on, as the Now Playing panel's Delete does.</summary>
+    <Fact>
+    Public Sub DeletingThePlayingTrackInTheNowPlayingTabPlaysTheNextOne()
+        Dim firstFile As MediaFile = Player.GetFileInformation(WriteWav("tabdel1", 3000))
+        Dim secondFile As MediaFile = Player.GetFileInformation(WriteWav("tabdel2", 3000))
+        StartPlayer()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.RepeatMode = RepeatMode.None
+        PlayManager.PlayFiles(New MediaFile() {firstFile, secondFile}, New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        MusicBeeMain.RemoveSelectedFiles(New ContentLocation(ContentType.NowPlaying), {firstFile}, False)
+        Thread.Sleep(600)
+        Assert.Equal(secondFile.Url, Player.CurrentMedia.Url)
+        PlayManager.Stop(0)
+    End Sub
+
+    ''' <summary>Shift+Delete in Now Playing deletes the file from the library too: a Music tab shown reads its files again.</summary>
+    <Fact>
+    Public Sub APermanentDeleteInNowPlayingReloadsTheMusicTabShown()
+        Dim file As New MediaFile(New Url(WriteWav("permdel", 100)))
+        PlayManager.SetPlaylist({file}, 0, ContentLocation.Empty)
+        Dim currentTab As Reflection.FieldInfo = GetType(MusicBeeMain).GetField("currentTab", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim tab As Object = Activator.CreateInstance(GetType(MusicBeeMain).GetNestedType("MainContentTab", Reflection.BindingFlags.NonPublic), New InitialTabConfiguration With {.ContentLocation = New ContentLocation(ContentType.Music)})
+        tab.GetType().GetField("SourceFiles").SetValue(tab, New MediaFile() {file})
+        currentTab.SetValue(Nothing, tab)
+        Try
+            MusicBeeMain.RemoveSelectedFiles(New ContentLocation(ContentType.NowPlaying), {file}, True)
+        Finally
+            currentTab.SetValue(Nothing, Nothing)
+        End Try
+        Assert.DoesNotContain(file, DirectCast(tab.GetType().GetField("SourceFiles").GetValue(tab), MediaFile()))
+    End Sub
+
     ''' <summary>With "confirm permanent file deletion" on, Shift+Delete asks first, and No deletes nothing.</summary>
     <Fact>
     Public Sub APermanentDeleteAsksFirstWhenTheConfirmationIsOn()

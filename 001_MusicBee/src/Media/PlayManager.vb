@@ -950,13 +950,14 @@ Namespace Media
             RemoveIndices(New Integer() {index})
         End Sub
 
-        Public Shared Sub RemoveFiles(ByVal removedFiles As IEnumerable(Of MediaFile))
+        ''' <summary>Returns True when the current track was removed.</summary>
+        Public Shared Function RemoveFiles(ByVal removedFiles As IEnumerable(Of MediaFile)) As Boolean
             Dim indices As List(Of Integer)
             SyncLock listLock
                 indices = removedFiles.Select(Function(f) files.IndexOf(f)).Where(Function(i) i <> -1).ToList()
             End SyncLock
-            RemoveIndices(indices)
-        End Sub
+            Return RemoveIndices(indices)
+        End Function
 
         ''' <summary>Removes list entries; the current track stays current when it is kept. Returns True when it was removed.</summary>
         Private Shared Function RemoveIndices(ByVal indices As IEnumerable(Of Integer)) As Boolean
