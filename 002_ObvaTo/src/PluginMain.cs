@@ -940,6 +940,9 @@ namespace ObvaTo
         {
             if (embededPanel != null)
             {
+                if (isTheatreModeActive && activePanel != null && activePanel != embededPanel)
+                    CloseTheatreMode(false);
+
                 activePanel      = null;
 
                 embededPanel.Dispose();

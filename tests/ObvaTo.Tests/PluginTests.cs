@@ -222,6 +222,25 @@ namespace ObvaTo.Tests
         }
 
         [Fact]
+        public void EmbeddedPanel_ClosedUnderAnOpenTheatreView_ClosesTheView()
+        {
+            using (FakeHost host = new FakeHost())
+            {
+                host.WriteStateFile(false, 0);
+                host.Initialise();
+                host.Plugin.ReceiveNotification(null, Plugin.NotificationType.PluginStartup);
+                host.Plugin.CreatePanel(new Rectangle(0, 0, 300, 200), "Rdio Style");
+                host.MenuItems[StartItem].PerformClick();
+                Control view = host.AddedPanel;
+
+                host.Plugin.ClosePanel();
+
+                Assert.DoesNotContain(view, host.Window.Controls.Cast<Control>());
+                Assert.False((bool)FakeHost.GetStatic("isTheatreModeActive"));
+            }
+        }
+
+        [Fact]
         public void StateFile_IsReadBack_AndWrittenInTheSameLayout()
         {
             using (FakeHost host = new FakeHost())
