@@ -87,6 +87,7 @@ namespace ObvaTo
                     element.FillColor = ParseColor(item.GetAttribute("fillColor"), Color.Empty);
                     element.Gamma = ParseDouble(item.GetAttribute("gamma"), 0);
                     element.GammaCorrected = ParseBool(item.GetAttribute("gammaCorrected"), false);
+                    element.Flagged = ParseBool(item.GetAttribute("flagged"), false);
                     element.MinSize = ParseInt(item.GetAttribute("minSize"), 0);
                     element.MaxSize = ParseInt(item.GetAttribute("maxSize"), 0);
                     element.AspectRatio = ParseEnum(item.GetAttribute("aspect"), AspectStyle.Stretch);

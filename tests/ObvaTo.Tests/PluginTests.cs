@@ -140,6 +140,29 @@ namespace ObvaTo.Tests
         }
 
         [Fact]
+        public void ClickOnTheLoveHeart_LovesThePlayingTrack()
+        {
+            using (FakeHost host = new FakeHost())
+            {
+                List<string> loves = new List<string>();
+                host.Api.Library_SetFileTag = (url, field, value) => { loves.Add(url + " " + field + " " + value); return true; };
+                host.Api.Library_CommitTagsToFile = url => true;
+                host.WriteStateFile(false, 0);
+                host.Initialise();
+                host.Plugin.ReceiveNotification(null, Plugin.NotificationType.PluginStartup);
+                host.MenuItems[StartItem].PerformClick();
+
+                Control panel = host.AddedPanel;
+                using (Bitmap bitmap = new Bitmap(panel.Width, panel.Height))
+                    panel.DrawToBitmap(bitmap, new Rectangle(Point.Empty, panel.Size));
+                Rectangle heart = (Rectangle)FakeHost.Field(panel, "loveRatingBounds");
+                FakeHost.Call(panel, "OnMouseDown", new MouseEventArgs(MouseButtons.Left, 1, heart.X + heart.Width / 2, heart.Y + heart.Height / 2, 0));
+
+                Assert.Equal(new[] { "/music/song.mp3 RatingLove Llfm" }, loves);
+            }
+        }
+
+        [Fact]
         public void ScrobbleNotification_RedrawsTheElementsTiedToScrobbling()
         {
             using (FakeHost host = new FakeHost())
