@@ -285,6 +285,7 @@ namespace ObvaTo
                     break;
                 }
 
+                case NotificationType.TagsChanged:
                 case NotificationType.RatingChanged:
                 {
                     if (isTheatreModeActive)

@@ -145,6 +145,8 @@ namespace ObvaTo.Tests
             using (FakeHost host = new FakeHost())
             {
                 List<string> loves = new List<string>();
+                string love = "";
+                host.Api.NowPlaying_GetFileTag = field => (field == Plugin.MetaDataType.RatingLove ? love : "");
                 host.Api.Library_SetFileTag = (url, field, value) => { loves.Add(url + " " + field + " " + value); return true; };
                 host.Api.Library_CommitTagsToFile = url => true;
                 host.WriteStateFile(false, 0);
@@ -159,6 +161,11 @@ namespace ObvaTo.Tests
                 FakeHost.Call(panel, "OnMouseDown", new MouseEventArgs(MouseButtons.Left, 1, heart.X + heart.Width / 2, heart.Y + heart.Height / 2, 0));
 
                 Assert.Equal(new[] { "/music/song.mp3 RatingLove Llfm" }, loves);
+
+                // the player loves it and tells of the changed tags: the heart is drawn anew
+                love = "L";
+                host.Plugin.ReceiveNotification("/music/song.mp3", Plugin.NotificationType.TagsChanged);
+                Assert.Equal("L", FakeHost.Call(panel, "GetTag", Plugin.MetaDataType.RatingLove));
             }
         }
 
