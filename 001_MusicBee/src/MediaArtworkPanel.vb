@@ -375,7 +375,7 @@ NextTagValue:
             Dim splitterOffset As Integer
             If showTracksLocation >= AlbumTracksDisplayLocation.Right Then
                 ' WM_MOUSEMOVE or WM_LBUTTONDOWN
-                If m.Msg = &H200 OrElse m.Msg = &H201 Then
+                If m.Msg = Win32.WM_MOUSEMOVE OrElse m.Msg = &H201 Then
                     ' Splitter.Active is checked so that a drag already in progress is not
                     ' restarted from inside the filter.
                     If Win32.IsChildWindow(Handle, m.HWnd) AndAlso Not MusicBee.Controls.Splitter.Active Then

@@ -121,7 +121,7 @@ Namespace Controls
       MyBase.WndProc(m)
 
       '//border is drawn outside of client or non-client paint region due to system theme defaults
-      If m.Msg = 133 AndAlso BorderStyle = Windows.Forms.BorderStyle.FixedSingle Then 'WM_NCPAINT
+      If m.Msg = Win32.WM_NCPAINT AndAlso BorderStyle = Windows.Forms.BorderStyle.FixedSingle Then
         Win32.DrawBorder(m, Me, Not clientPaintStarted)
       End If
 

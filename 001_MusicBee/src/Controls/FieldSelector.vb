@@ -351,12 +351,12 @@ Friend Class FieldSelector
             Return True
          End If
 
-      ElseIf m.Msg = &H202 AndAlso Me.Capture Then
+      ElseIf m.Msg = Win32.WM_LBUTTONUP AndAlso Me.Capture Then
 
          ' WM_LBUTTONUP
          Me.Capture = False
 
-      ElseIf m.Msg = &H200 AndAlso Me.Capture Then
+      ElseIf m.Msg = Win32.WM_MOUSEMOVE AndAlso Me.Capture Then
 
          ' WM_MOUSEMOVE
          Dim pt As Point = MousePosition
@@ -364,14 +364,14 @@ Friend Class FieldSelector
          Me.Location = New Point(Me.Left + pt.X - lastMousePos.X, Me.Top + pt.Y - lastMousePos.Y)
          lastMousePos = pt
          Return True
-      ElseIf m.Msg = 522 Then
-         ' 522 is WM_MOUSEWHEEL. A wheel turn over the other-fields list, when the message is
+      ElseIf m.Msg = Win32.WM_MOUSEWHEEL Then
+         ' A wheel turn over the other-fields list, when the message is
          ' addressed elsewhere, is resent to that list's grid so it scrolls without having focus.
          If otherItemList.ClientRectangle.Contains(otherItemList.PointToClient(MousePosition)) AndAlso Not m.HWnd.Equals(otherItemList.Handle) Then
-            Win32.SendMessage(otherItemList.GridHandle, 522, m.WParam.ToInt32(), m.LParam.ToInt32)
+            Win32.SendMessage(otherItemList.GridHandle, Win32.WM_MOUSEWHEEL, m.WParam.ToInt32(), m.LParam.ToInt32)
             Return True
          End If
-      ElseIf m.Msg = &H100 Then
+      ElseIf m.Msg = Win32.WM_KEYDOWN Then
 
          ' WM_KEYDOWN
          Dim key As Integer = CInt(ModifierKeys) Or (m.WParam.ToInt32 And 65535)

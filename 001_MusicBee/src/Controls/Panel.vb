@@ -1053,14 +1053,14 @@ Namespace Controls
                     SetScrollBarPosition(BarOrientation.Vertical, CType(m.WParam.ToInt32 And &HFFFF, ScrollEventType), 0, ScrollSourceType.Application)
                     Return
 
-                Case &H85     'WM_NCPAINT
+                Case Win32.WM_NCPAINT
                     MyBase.WndProc(m)
                     ' The border is painted after default non-client painting. The flag passed
                     ' depends on whether client painting has begun.
                     If ShowBorders Then Win32.DrawBorder(m, Me, Not clientPaintStarted)
                     Return
 
-                Case &H20A    'WM_MOUSEWHEEL
+                Case Win32.WM_MOUSEWHEEL
                     If Not verticalScrollBarAllowed OrElse Not scrollBarState(BarOrientation.Vertical) = BarState.Enabled Then
                         MyBase.WndProc(m)
                         Return
@@ -1072,7 +1072,7 @@ Namespace Controls
                     OnMouseWheel(New MouseEventArgs(MouseButtons.None, 0, point.X, point.Y, m.WParam.ToInt32 >> 16))
                     Return
 
-                Case &HF      'WM_PAINT
+                Case Win32.WM_PAINT
                     clientPaintStarted = True
                     ' A WM_PAINT clears invalidatePending, which allows OnScroll to shift pixels
                     ' again.

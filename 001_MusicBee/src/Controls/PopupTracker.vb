@@ -101,7 +101,7 @@ Namespace Controls
         Private Function PreFilterMessage(ByRef m As Message) As Boolean Implements System.Windows.Forms.IMessageFilter.PreFilterMessage
             ' Wheel messages for any window are redirected to the tracker and consumed, so nothing
             ' else scrolls while the popup is up.
-            If m.Msg = &H20A Then ' WM_MOUSEWHEEL
+            If m.Msg = Win32.WM_MOUSEWHEEL Then
                 Win32.SendMessage(tracker.Handle, m.Msg, m.WParam.ToInt32(), m.LParam.ToInt32())
                 Return True
             End If

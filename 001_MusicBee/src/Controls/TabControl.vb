@@ -283,7 +283,7 @@ Namespace Controls
 
         Protected Overrides Sub WndProc(ByRef m As Windows.Forms.Message)
             Select Case m.Msg
-                Case &HF ' WM_PAINT
+                Case Win32.WM_PAINT
                     ' The base class paints first, and the headers are drawn over its result.
                     MyBase.WndProc(m)
                     If Not OwnerDraw Then
@@ -292,7 +292,7 @@ Namespace Controls
                         End Using
                     End If
                 ' Mouse moves are never passed to the base class.
-                Case &H200 ' WM_MOUSEMOVE
+                Case Win32.WM_MOUSEMOVE
                 Case &H201
                     ' 0x201 is the left-button-down message.
                     Dim mp As Point = DataHelper.GetPointFromMessageParam(m.LParam)

@@ -300,9 +300,9 @@ Class TemplateBuilderTextBox : Inherits TextBox
         End If
       End If
       ' Release ends the drag but is not consumed, so other controls still receive it.
-      If m.Msg = 514 AndAlso Capture Then 'WM_LBUTTONUP
+      If m.Msg = Win32.WM_LBUTTONUP AndAlso Capture Then
         Capture = False
-      ElseIf m.Msg = 512 AndAlso Capture Then 'WM_MOUSEMOVE
+      ElseIf m.Msg = Win32.WM_MOUSEMOVE AndAlso Capture Then
         Dim currentMousePos As Point = MousePosition
         ' Moves by the change since the last move, so the grab point stays under the cursor.
         Me.Location = New Point(Me.Left + currentMousePos.X - lastMousePos.X, Me.Top + currentMousePos.Y - lastMousePos.Y)
@@ -311,7 +311,7 @@ Class TemplateBuilderTextBox : Inherits TextBox
       End If
 
       'select next
-      If m.Msg = 522 Then 'WM_MOUSEWHEEL
+      If m.Msg = Win32.WM_MOUSEWHEEL Then
         ' Wheel over the field list is posted to its inner grid so it scrolls without focus. The
         ' handle check stops the message being re-posted forever.
         If fieldsControl.ClientRectangle.Contains(fieldsControl.PointToClient(MousePosition)) AndAlso m.HWnd <> fieldsControl.GridHandle Then
@@ -321,7 +321,7 @@ Class TemplateBuilderTextBox : Inherits TextBox
       End If
 
       'esc
-      If m.Msg = 256 AndAlso m.WParam.ToInt32 = 27 Then Me.Dispose() : Return True 'WM_KEYDOWN
+      If m.Msg = Win32.WM_KEYDOWN AndAlso m.WParam.ToInt32 = Keys.Escape Then Me.Dispose() : Return True
 
       Return False
     End Function

@@ -829,7 +829,7 @@ Namespace Controls
 
       Protected NotOverridable Overrides Sub WndProc(ByRef m As Message)
          ' Forwarded whenever a popup exists, even if this box is not its owner.
-         If m.Msg = 522 AndAlso TextBox.autoComplete IsNot Nothing Then
+         If m.Msg = Win32.WM_MOUSEWHEEL AndAlso TextBox.autoComplete IsNot Nothing Then
             TextBox.autoComplete.InvokeMouseWheel(m)
          Else
             MyBase.WndProc(m)
@@ -1043,7 +1043,7 @@ Namespace Controls
          ''' </summary>
          Private Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
             Try
-               If m.Msg = 522 Then
+               If m.Msg = Win32.WM_MOUSEWHEEL Then
                   If Not Me.itemList.Visible Then
                      Return False
                   End If
