@@ -215,7 +215,7 @@ Partial Friend Class MediaListView
         ''' Callers truncate it and compare the fraction against partialLineGap.
         ''' </summary>
         Private Function GetMinRowsPerPicture() As Double
-            Dim num As Double
+            Dim minRows As Double
             Select Case Settings.ListType
                 Case MediaListType.SmallAlbumAndTracks, MediaListType.LargeAlbumAndTracks
                     If Settings.ListType = MediaListType.SmallAlbumAndTracks OrElse Settings.AlbumAndTracksLayout.TextOnRight Then
@@ -262,14 +262,14 @@ Partial Friend Class MediaListView
                             ' is raised to 4 rows.
                             Dim minimumHeight As Integer = CInt(minPictureRows) * ItemHeight - Display.DpiScaledPx(4)
                             If minPictureRows <= 3 AndAlso minimumHeight / Width < 0.2 Then minPictureRows = 4
-                            num = minPictureRows
+                            minRows = minPictureRows
                         Else
                             ' The divide is floating point, so for example textHeight 45 and
                             ' ItemHeight 20 give 64 / 20 = 3.2 rows. The larger of the text
                             ' height and the artwork height is used.
                             Dim minTextHeight = (textHeight + ItemHeight - 1) / ItemHeight
                             Dim minArtworkHeight = (If(showGroupingHeader, 0, Display.DpiScaledPx(2)) + parent.Columns(0).Width - Display.DpiScaledPx(18) + ItemHeight - Display.DpiScaledPx(If(showGroupingHeader, 8, 2)) + Display.DpiScaledPx(2)) / ItemHeight
-                            num = If(minTextHeight > minArtworkHeight, minTextHeight, minArtworkHeight)
+                            minRows = If(minTextHeight > minArtworkHeight, minTextHeight, minArtworkHeight)
                         End If
                     Else
                         Dim totalTextHeight As Integer
@@ -289,14 +289,14 @@ Partial Friend Class MediaListView
                         ' then partialLineGap of a row. With a column width of 118, ItemHeight
                         ' 20, a grouping header, text 40 and DpiScaledPx(n) = n, this is (100
                         ' + 6 + 40 + 18 + 2) / 20 = 8.3.
-                        num = (If(showGroupingHeader, 0, Display.DpiScaledPx(2)) + (parent.Columns(0).Width - Display.DpiScaledPx(18)) + Display.DpiScaledPx(6) + totalTextHeight + ItemHeight * partialLineGap + Display.DpiScaledPx(2)) / ItemHeight
+                        minRows = (If(showGroupingHeader, 0, Display.DpiScaledPx(2)) + (parent.Columns(0).Width - Display.DpiScaledPx(18)) + Display.DpiScaledPx(6) + totalTextHeight + ItemHeight * partialLineGap + Display.DpiScaledPx(2)) / ItemHeight
                     End If
                 Case Else
                     ' Other list types use fixed heights: radio 2 rows, small main panel
                     ' pictures 1 row, otherwise 3.
-                    num = If(Settings.ContentLocation.Type = ContentType.Radio, 2.0, If(MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Small, 1.0, 3.0))
+                    minRows = If(Settings.ContentLocation.Type = ContentType.Radio, 2.0, If(MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Small, 1.0, 3.0))
             End Select
-            Return num
+            Return minRows
         End Function
 
         Public Sub OnColumnWidthChanged(e As ColumnWidthChangedEventArgs)

@@ -456,13 +456,13 @@ Partial Friend Class MediaListView
         ''' 0, skipping header and spacer rows that have no file.
         ''' </summary>
         Private Sub ResetRankingToDisplayOrder()
-            Dim i2 As Integer = 0
+            Dim rank As Integer = 0
             For i = 0 To backingFileList.Length - 1
                 Dim file As Media.MediaFile = backingFileList(i).File
                 If file IsNot Nothing Then
-                    SourceFiles(i2) = file
-                    backingFileList(i).SourceIndex = i2
-                    i2 += 1
+                    SourceFiles(rank) = file
+                    backingFileList(i).SourceIndex = rank
+                    rank += 1
                 End If
             Next
         End Sub

@@ -24,17 +24,16 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Me.lastClickedHeaderIndex = Me.GetHeaderIndexAt(Me.clickedMousePosition)
                 Dim fileIndex As Integer = (If(Me.lastClickedHeaderIndex <> -1, -1, Me.GetFileIndex(Me.clickedMousePosition, PicturesDisplayPanel.AlbumSection.All)))
                 Me.lastMouseDownTicks = DateTime.UtcNow.Ticks
-                Dim flag As Boolean
+                Dim isFreshClick As Boolean
                 ' Ticks are 100 ns units, so dividing by 10000 gives milliseconds. For example,
                 ' 4,000,000 ticks is 400 ms. The press counts as fresh when it is outside
                 ' DoubleClickTime or outside the DoubleClickSize box around the previous press.
                 ' The previous press is stamped at the end of this method.
                 If (DateTime.UtcNow.Ticks - Me.lastMouseDoubleClickTicks) \ 10000 <= SystemInformation.DoubleClickTime AndAlso Math.Abs(Me.clickedMousePosition.X - Me.lastMouseDoubleClickPos.X) <= SystemInformation.DoubleClickSize.Width Then
-                    flag = Math.Abs(Me.clickedMousePosition.Y - Me.lastMouseDoubleClickPos.Y) > SystemInformation.DoubleClickSize.Height
+                    isFreshClick = Math.Abs(Me.clickedMousePosition.Y - Me.lastMouseDoubleClickPos.Y) > SystemInformation.DoubleClickSize.Height
                 Else
-                    flag = True
+                    isFreshClick = True
                 End If
-                Dim isFreshClick As Boolean = flag
                 ' With the expanded panel allowed, only a fresh press resets the clicked state.
                 ' The second press of a double-click keeps clickedFileIndex and
                 ' clickedExpandedAlbumArea from the first press, and OnMouseDoubleClick reads
@@ -68,7 +67,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' The width is measured with the same fallback text used for an empty header.
                     ' This places the 18 px play glyph hit box right after the header text. The
                     ' box is widened 4 px on each side.
-                    Dim num As Integer = TextRendering.MeasureText(If(clickedHeader.Text.Length = 0, StringHelper.GetUnknownText(Me.albumContentGroupBy), clickedHeader.Text), Fonts.Big5Bold).Width
+                    Dim headerTextWidth As Integer = TextRendering.MeasureText(If(clickedHeader.Text.Length = 0, StringHelper.GetUnknownText(Me.albumContentGroupBy), clickedHeader.Text), Fonts.Big5Bold).Width
                     Dim headerBounds As Rectangle = clickedHeader.Bounds
                     ' Header bounds are stored unscrolled. Headers at or below the expanded panel
                     ' are pushed down by its height.
@@ -76,34 +75,34 @@ Partial Friend NotInheritable Class MusicBeeMain
                     If headerBounds.Y >= Me.expandedPanel.Area.Y Then
                         headerBounds.Y += Me.expandedPanel.Area.Height
                     End If
-                    headerBounds.X += num
+                    headerBounds.X += headerTextWidth
                     headerBounds.Width = Display.DpiScaledPx(18)
-                    Dim flag2 As Boolean = Rectangle.Inflate(headerBounds, Display.DpiScaledPx(4), 0).Contains(Me.clickedMousePosition)
+                    Dim onPlayGlyph As Boolean = Rectangle.Inflate(headerBounds, Display.DpiScaledPx(4), 0).Contains(Me.clickedMousePosition)
                     ' In a one-item group, a press off the play glyph acts like a press on the
                     ' item itself.
-                    If clickedHeader.StartIndex = clickedHeader.EndIndex AndAlso Not flag2 Then
+                    If clickedHeader.StartIndex = clickedHeader.EndIndex AndAlso Not onPlayGlyph Then
                         Me.ExecutePanelMouseClick(Me.clickedMousePosition)
                     Else
                         If Me.expandedPanel.Active Then
-                            If Not flag2 OrElse Me.SelectedItemIndex < clickedHeader.StartIndex OrElse Me.SelectedItemIndex > clickedHeader.EndIndex Then
+                            If Not onPlayGlyph OrElse Me.SelectedItemIndex < clickedHeader.StartIndex OrElse Me.SelectedItemIndex > clickedHeader.EndIndex Then
                                 Me.SelectPicture(Me.SelectedItemIndex, False, PicturesDisplayPanel.SelectionType.One, False)
                             End If
                         End If
-                        ' flag3 is True when any item in the group is unselected. Every real mouse
+                        ' anyUnselected is True when any item in the group is unselected. Every real mouse
                         ' press reports a button, so the group is reselected. A press with no
                         ' button on a fully selected group leaves the selection empty.
-                        Dim flag3 As Boolean = False
+                        Dim anyUnselected As Boolean = False
                         Dim i As Integer = clickedHeader.StartIndex
                         While i <= clickedHeader.EndIndex
                             If Not Me.selectedIndexLookup.Contains(i) Then
-                                flag3 = True
+                                anyUnselected = True
                                 Exit While
                             End If
                             i += 1
                         End While
                         Me.SelectedIndices.Clear()
                         Me.selectedIndexLookup.Clear()
-                        If flag3 OrElse e.Button <> 0 Then
+                        If anyUnselected OrElse e.Button <> 0 Then
                             Dim j As Integer = clickedHeader.StartIndex
                             While j <= clickedHeader.EndIndex
                                 Me.SelectedIndices.Add(j)
@@ -114,7 +113,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Me.EnsureVisible(clickedHeader.StartIndex, AnchorStyles.None, 0)
                         ' Playing from the glyph clears the selection afterwards, so the group is
                         ' not left selected.
-                        If flag2 Then
+                        If onPlayGlyph Then
                             Me.PlaySelectedFilesNow()
                             Me.SelectedIndices.Clear()
                             Me.selectedIndexLookup.Clear()
@@ -272,19 +271,19 @@ Partial Friend NotInheritable Class MusicBeeMain
                             Me.expandedPanel.OnMouseDown(e)
                         End If
                     Case MouseButtons.Right
-                        ' flag4 means the menu is shown with its items enabled. flag5 marks a
+                        ' menuEnabled means the menu is shown with its items enabled. onEmptyArtistSpace marks a
                         ' press on empty artist-panel space.
-                        Dim flag4 As Boolean = False
-                        Dim flag5 As Boolean = False
+                        Dim menuEnabled As Boolean = False
+                        Dim onEmptyArtistSpace As Boolean = False
                         ' Selecting can scroll the panel, so the position is captured before the
                         ' press is handled.
                         Dim oldScrollPosition As Integer = Me.VerticalScrollPosition
                         If Me.lastClickedHeaderIndex <> -1 Then
-                            flag4 = True
+                            menuEnabled = True
                         ElseIf Me.clickedExpandedAlbumArea Then
                             Me.expandedPanel.OnMouseDown(e)
-                            flag4 = True
-                            flag5 = Me.expandedPanel.ArtistPanelShown AndAlso Me.expandedPanel.ArtistPanelClickedAlbumIndex = -1 AndAlso Me.rightClickedFiles Is Nothing
+                            menuEnabled = True
+                            onEmptyArtistSpace = Me.expandedPanel.ArtistPanelShown AndAlso Me.expandedPanel.ArtistPanelClickedAlbumIndex = -1 AndAlso Me.rightClickedFiles Is Nothing
                         ElseIf Me.expandedPanel.Allowed Then
                             If fileIndex = -1 Then
                                 If Me.Settings.ExternalContextMenu IsNot Nothing Then
@@ -294,7 +293,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                     Exit Select
                                 End If
                             Else
-                                flag4 = True
+                                menuEnabled = True
                                 ' Right-clicking an unselected item leaves the selection alone.
                                 ' The clicked item's files are recorded separately and sorted by
                                 ' album unless grouping is None or File.
@@ -324,12 +323,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 If Me.lastActiveIndex = -1 OrElse Not Me.selectedIndexLookup.Contains(fileIndex) Then
                                     Me.ExecutePanelMouseClick(Me.clickedMousePosition)
                                 End If
-                                flag4 = True
+                                menuEnabled = True
                             End If
                         End If
                         Dim position As Point = New Point()
                         Dim currentFile As MediaFile = Me.SelectedFile
-                        If flag4 OrElse MusicBee.Settings.PanelConfiguration.MainForm.HideHeaderBar Then
+                        If menuEnabled OrElse MusicBee.Settings.PanelConfiguration.MainForm.HideHeaderBar Then
                             Dim menuFiles As List(Of MediaFile) = Me.SelectedFiles
                             If Me.albumContextMenu Is Nothing Then
                                 Me.albumContextMenu = New PicturesDisplayPanel.AlbumMediaContextMenu(Me, Me.Settings.ContentLocation.Type)
@@ -347,7 +346,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 End If
                                 System.Windows.Forms.Cursor.Position = Me.PointToScreen(position)
                             End If
-                            If flag5 OrElse Not flag4 Then
+                            If onEmptyArtistSpace OrElse Not menuEnabled Then
                                 ' Every item except the last is disabled. This happens when the
                                 ' menu opened only because the header bar is hidden, or on empty
                                 ' artist-panel space.
@@ -520,29 +519,29 @@ Partial Friend NotInheritable Class MusicBeeMain
                         DirectCast(Me, Control).Invalidate(Me.albumPlayButtonBounds)
                         Me.albumPlayButtonBounds = Rectangle.Empty
                     End If
-                    Dim num As Integer = If(Control.ModifierKeys = Keys.Alt, Me.RowHeight \ 6, Me.RowHeight)
+                    Dim scrollStep As Integer = If(Control.ModifierKeys = Keys.Alt, Me.RowHeight \ 6, Me.RowHeight)
                     Dim mouseWheelVerticalScrollPosition As Integer = Me.GetMouseWheelVerticalScrollPosition()
                     Dim newScrollPosition As Integer
                     If e.Delta > 0 Then
                         ' The position is snapped down to a row boundary, then moved one row.
                         ' Example: row 120 and position 250 give 120 scrolling up, or 360
                         ' scrolling down. Holding Alt uses a sixth of a row.
-                        newScrollPosition = (mouseWheelVerticalScrollPosition \ num - 1) * num
+                        newScrollPosition = (mouseWheelVerticalScrollPosition \ scrollStep - 1) * scrollStep
                     Else
-                        newScrollPosition = (mouseWheelVerticalScrollPosition \ num + 1) * num
+                        newScrollPosition = (mouseWheelVerticalScrollPosition \ scrollStep + 1) * scrollStep
                         ' Scrolling down is clamped so the view's bottom never passes
                         ' AutoScrollHeight.
                         If newScrollPosition + DirectCast(Me, MusicBee.Controls.Panel).Height > Me.AutoScrollHeight Then
                             newScrollPosition = Me.AutoScrollHeight - DirectCast(Me, MusicBee.Controls.Panel).Height
                         End If
                     End If
-                    ' num2 is where the expanded panel's top would land after scrolling. The panel
+                    ' expandedPanelTop is where the expanded panel's top would land after scrolling. The panel
                     ' height is not a multiple of the row height. Once the panel scrolls above the
                     ' view, the remainder is added so rows below it stay aligned. Example: row
                     ' 120, panel 300, so 300 Mod 120 adds 60.
-                    Dim num2 As Integer = Me.expandedPanel.Area.Y + mouseWheelVerticalScrollPosition - newScrollPosition
-                    If Me.expandedPanel.Active AndAlso num2 < 0 Then
-                        newScrollPosition += Me.expandedPanel.Area.Height Mod num
+                    Dim expandedPanelTop As Integer = Me.expandedPanel.Area.Y + mouseWheelVerticalScrollPosition - newScrollPosition
+                    If Me.expandedPanel.Active AndAlso expandedPanelTop < 0 Then
+                        newScrollPosition += Me.expandedPanel.Area.Height Mod scrollStep
                     End If
                     Me.SetVerticalScrollPosition(newScrollPosition, ScrollSourceType.UserMouseWheel)
                 End If

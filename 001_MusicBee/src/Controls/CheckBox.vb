@@ -150,9 +150,9 @@ Namespace Controls
                 If value <> Me.checkStateValue Then
                     ' CBool maps Unchecked to False and both Checked and Indeterminate to True.
                     ' Setting Indeterminate therefore makes Checked True.
-                    Dim flag = CBool(value)
-                    If flag <> Me.checkedValue Then
-                        Me.checkedValue = flag
+                    Dim isChecked = CBool(value)
+                    If isChecked <> Me.checkedValue Then
+                        Me.checkedValue = isChecked
                         RaiseEvent CheckedChanged(Me, EventArgs.Empty)
                     End If
 
@@ -290,11 +290,11 @@ Namespace Controls
             Dim gHandler = New Win32.BitmapGraphicHandler(Sub(g As Graphics)
                                                               g.Clear(Me.Colors.[Default].BackColor)
                                                               Dim clientRectangle = Me.ClientRectangle
-                                                              Dim num = Me.CheckBoxWidth
+                                                              Dim boxSize = Me.CheckBoxWidth
                                                               ' Centres the box vertically, then nudges it down 1
                                                               ' pixel. For example, height 20 and box 13 give 3 +
                                                               ' 1 = 4.
-                                                              Dim y = clientRectangle.Top + (clientRectangle.Height - num) \ 2 + 1
+                                                              Dim y = clientRectangle.Top + (clientRectangle.Height - boxSize) \ 2 + 1
                                                               If Display.IsHighDpi Then
                                                                   y += Display.DpiScaledPx(1)
                                                               End If
@@ -303,9 +303,9 @@ Namespace Controls
                                                                   ' The border covers the full square. The state fill
                                                                   ' is inset by 1 pixel on every side so the border
                                                                   ' stays visible.
-                                                                  Me.CheckBoxColors.[Default].DrawBorder(g, New Rectangle(clientRectangle.X, y, num, num))
+                                                                  Me.CheckBoxColors.[Default].DrawBorder(g, New Rectangle(clientRectangle.X, y, boxSize, boxSize))
                                                                   Dim colorElement = Me.CheckBoxColors(Me.elementState)
-                                                                  colorElement.FillRectangle(g, New Rectangle(clientRectangle.X + 1, y + 1, num - 2, num - 2))
+                                                                  colorElement.FillRectangle(g, New Rectangle(clientRectangle.X + 1, y + 1, boxSize - 2, boxSize - 2))
                                                                   Dim location = New Point(clientRectangle.X + 3, y + 3)
                                                                   If Me.Checked Then
                                                                       g.DrawImage(If(Me.Enabled, ImageGallery.SmallCheckTick, ImageGallery.SmallCheckTickDisabled), location)
@@ -313,9 +313,9 @@ Namespace Controls
 
                                                                   ' Moves the label area past the box and the label
                                                                   ' margin.
-                                                                  num += Me.LabelMargin
-                                                                  clientRectangle.X += num
-                                                                  clientRectangle.Width -= num
+                                                                  boxSize += Me.LabelMargin
+                                                                  clientRectangle.X += boxSize
+                                                                  clientRectangle.Width -= boxSize
                                                               End If
 
                                                               If Not Me.AutoSize Then

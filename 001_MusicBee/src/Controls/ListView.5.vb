@@ -863,27 +863,27 @@ Partial Friend Class ListView
                 ' start at the lowest index and work up to the highest index
                 For index As Integer = 0 To sortingColumns.Length - 1
                     Dim sortColumn As ColumnSortOrder = sortingColumns(index)
-                    Dim num As Integer
+                    Dim result As Integer
                     If sortColumn.SortMethod = SortMethod.Default Then
                         ' Logical comparison puts "2" before "10".
-                        num = Win32.StrCmpLogicalW(DirectCast(item1(0), String())(sortColumn.ColumnIndex), DirectCast(item2(0), String())(sortColumn.ColumnIndex))
+                        result = Win32.StrCmpLogicalW(DirectCast(item1(0), String())(sortColumn.ColumnIndex), DirectCast(item2(0), String())(sortColumn.ColumnIndex))
                     Else
-                        Dim i1 As Integer
+                        Dim number1 As Integer
                         ' A failed parse counts as 0. AllowThousands with the current culture
                         ' reads "1,200" as 1200 where the comma is the group separator.
-                        Integer.TryParse(DirectCast(item1(0), String())(sortColumn.ColumnIndex), NumberStyles.AllowThousands, Nothing, i1)
-                        Dim i2 As Integer
-                        Integer.TryParse(DirectCast(item2(0), String())(sortColumn.ColumnIndex), NumberStyles.AllowThousands, Nothing, i2)
-                        num = i1 - i2
+                        Integer.TryParse(DirectCast(item1(0), String())(sortColumn.ColumnIndex), NumberStyles.AllowThousands, Nothing, number1)
+                        Dim number2 As Integer
+                        Integer.TryParse(DirectCast(item2(0), String())(sortColumn.ColumnIndex), NumberStyles.AllowThousands, Nothing, number2)
+                        result = number1 - number2
                     End If
-                    If num <> 0 Then
+                    If result <> 0 Then
                         ' this is for when the sort order is of descending type
                         If sortColumn.SortOrder <> SortOrder.Descending Then
-                            Return num
+                            Return result
                         Else
                             ' Descending order only flips the sign of the column that decided the
                             ' result.
-                            Return num * -1
+                            Return result * -1
                         End If
                     End If
                 Next
