@@ -100,8 +100,8 @@ Friend NotInheritable Class RatingMenuItem
             ' Odd i is a whole star with key "Main.menu.<n>st". Even i is a half star with
             ' "Main.menu.<n>.st". For example, i = 0 gives "Main.menu.0.st" and "0.5 stars", and i
             ' = 1 gives "Main.menu.1st" and "1 stars".
-            Dim zzz = "Main.menu." & CStr((i + 1) \ 2) & If(i Mod 2 = 1, "st", ".st")
-            Dim starMenuItem As New ToolStripCommandItem(Localisation.GetTranslation(zzz, ((CDbl(i + 1)) / 2).ToString(If(i Mod 2 = 1, "0", "0.0")) & " stars"), commands(i + 1), False, field) With {.AutoSize = False, .Image = stars(i), .ImageScaling = ToolStripItemImageScaling.None, .Size = sz}
+            Dim translationKey = "Main.menu." & CStr((i + 1) \ 2) & If(i Mod 2 = 1, "st", ".st")
+            Dim starMenuItem As New ToolStripCommandItem(Localisation.GetTranslation(translationKey, ((CDbl(i + 1)) / 2).ToString(If(i Mod 2 = 1, "0", "0.0")) & " stars"), commands(i + 1), False, field) With {.AutoSize = False, .Image = stars(i), .ImageScaling = ToolStripItemImageScaling.None, .Size = sz}
             ' Half-star items stay in the list but are hidden, so the indexes used by SetMenu
             ' still hold.
             starMenuItem.Visible = ((i Mod 2 = 1) OrElse (Not Settings.TaggingSettings.MetaData.DisableHalfRatings))
@@ -121,8 +121,8 @@ Friend NotInheritable Class RatingMenuItem
     Public Sub SetMenu(ByVal files As IList(Of Media.MediaFile))
         ' Empty input leaves the ticks as they are; files(0) below needs at least one file.
         If files.Count <= 0 Then Return
-        Dim zb = DropDownItems
-        Dim field = CType(CType(zb(3), Controls.CustomToolStripMenuItem).Tag, Media.TagCode)
+        Dim menuItems = DropDownItems
+        Dim field = CType(CType(menuItems(3), Controls.CustomToolStripMenuItem).Tag, Media.TagCode)
         Dim rating As Integer
         If field = Media.TagCode.Rating Then
             rating = files(0).Rating
@@ -146,11 +146,11 @@ Friend NotInheritable Class RatingMenuItem
             ' Integer.MinValue marks mixed ratings, and then no rating item is ticked.
             If rate <> rating Then rating = Integer.MinValue
         Next
-        CType(zb(0), Controls.CustomToolStripMenuItem).Checked = israteLoved
-        CType(zb(1), Controls.CustomToolStripMenuItem).Checked = israteBanned
+        CType(menuItems(0), Controls.CustomToolStripMenuItem).Checked = israteLoved
+        CType(menuItems(1), Controls.CustomToolStripMenuItem).Checked = israteBanned
         ' Starts at 3 because index 2 is a separator and would fail the cast.
-        For i = 3 To zb.Count - 1
-            CType(zb(i), Controls.CustomToolStripMenuItem).Checked = False
+        For i = 3 To menuItems.Count - 1
+            CType(menuItems(i), Controls.CustomToolStripMenuItem).Checked = False
         Next
         Select Case rating
             ' Ratings run 0 to 100, and each 10 moves one item, so 70 ticks item 10 (3.5 stars).
@@ -161,11 +161,11 @@ Friend NotInheritable Class RatingMenuItem
                     rating \= 20
                     rating *= 20
                 End If
-                CType(zb(3 + (rating \ 10)), Controls.CustomToolStripMenuItem).Checked = True
+                CType(menuItems(3 + (rating \ 10)), Controls.CustomToolStripMenuItem).Checked = True
             Case Integer.MinValue
             ' Anything outside 0 to 100, including -1 for unparsable values, ticks Not Rated.
             Case Else
-                CType(zb(zb.Count - 1), Controls.CustomToolStripMenuItem).Checked = True
+                CType(menuItems(menuItems.Count - 1), Controls.CustomToolStripMenuItem).Checked = True
         End Select
     End Sub
 

@@ -128,30 +128,30 @@ Partial Friend NotInheritable Class MusicBeeMain
                         If Me.lastClickedHeaderIndex = -1 Then
                             ' Rating bounds are kept in content coordinates and are shifted to
                             ' client coordinates here.
-                            Dim rectangle2 As New Rectangle(Me.snappedAlbumRatingBounds.X, Me.snappedAlbumRatingBounds.Y - Me.VerticalScrollPosition, Me.snappedAlbumRatingBounds.Width, Me.snappedAlbumRatingBounds.Height)
+                            Dim albumRatingBounds As New Rectangle(Me.snappedAlbumRatingBounds.X, Me.snappedAlbumRatingBounds.Y - Me.VerticalScrollPosition, Me.snappedAlbumRatingBounds.Width, Me.snappedAlbumRatingBounds.Height)
                             If Me.albumPlayButtonBounds.Contains(Me.clickedMousePosition) Then
-                                Dim fileIndex2 As Integer = Me.GetFileIndex(Me.clickedMousePosition, PicturesDisplayPanel.AlbumSection.All)
+                                Dim playButtonFileIndex As Integer = Me.GetFileIndex(Me.clickedMousePosition, PicturesDisplayPanel.AlbumSection.All)
                                 If Me.expandedPanel.Active Then
                                     If Not Me.expandedPanel.Area.Contains(Me.clickedMousePosition) Then
                                         ' Invalidating and emptying the hover button bounds before
                                         ' reselecting stops a stale play button from staying
                                         ' drawn.
-                                        If Me.SelectedIndices.Count > 1 OrElse Not Me.SelectedIndices.Contains(fileIndex2) Then
+                                        If Me.SelectedIndices.Count > 1 OrElse Not Me.SelectedIndices.Contains(playButtonFileIndex) Then
                                             If Not Me.albumPlayButtonBounds.IsEmpty Then
                                                 DirectCast(Me, Control).Invalidate(Me.albumPlayButtonBounds)
                                                 Me.albumPlayButtonBounds = Rectangle.Empty
                                             End If
-                                            Me.SelectPicture(fileIndex2, True, PicturesDisplayPanel.SelectionType.One, False)
+                                            Me.SelectPicture(playButtonFileIndex, True, PicturesDisplayPanel.SelectionType.One, False)
                                         End If
                                     Else
                                         Me.expandedPanel.SelectAlbumAtPoint(Me.clickedMousePosition)
                                     End If
-                                ElseIf Me.SelectedIndices.Count > 1 OrElse Not Me.SelectedIndices.Contains(fileIndex2) Then
+                                ElseIf Me.SelectedIndices.Count > 1 OrElse Not Me.SelectedIndices.Contains(playButtonFileIndex) Then
                                     If Not Me.albumPlayButtonBounds.IsEmpty Then
                                         DirectCast(Me, Control).Invalidate(Me.albumPlayButtonBounds)
                                         Me.albumPlayButtonBounds = Rectangle.Empty
                                     End If
-                                    Me.SelectPicture(fileIndex2, True, PicturesDisplayPanel.SelectionType.One, False)
+                                    Me.SelectPicture(playButtonFileIndex, True, PicturesDisplayPanel.SelectionType.One, False)
                                 End If
                                 ' On the current album, the button cycles: stop when the stop
                                 ' button is shown, pause while playing, resume while paused, and
@@ -209,18 +209,18 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 ' artist and returns. This skips rating handling and the
                                 ' double-click stamp at the end of the method.
                                 If Me.Settings.LinkArtistText AndAlso (Not Me.expandedPanel.Active OrElse Not Me.expandedPanel.Area.Contains(Me.clickedMousePosition)) Then
-                                    Dim fileIndex3 As Integer = Me.GetFileIndex(Me.clickedMousePosition, PicturesDisplayPanel.AlbumSection.PictureAndText)
-                                    If fileIndex3 <> -1 Then
-                                        Me.parent.OnArtistLinkClicked(Me.headerFiles(fileIndex3).GroupId)
+                                    Dim artistFileIndex As Integer = Me.GetFileIndex(Me.clickedMousePosition, PicturesDisplayPanel.AlbumSection.PictureAndText)
+                                    If artistFileIndex <> -1 Then
+                                        Me.parent.OnArtistLinkClicked(Me.headerFiles(artistFileIndex).GroupId)
                                         Return
                                     End If
-                                ElseIf Not Me.selectedIndexLookup.Contains(fileIndex) OrElse (Control.ModifierKeys = Keys.None AndAlso Me.SelectedIndices.Count > 1 OrElse Control.ModifierKeys <> Keys.None AndAlso Not rectangle2.Contains(Me.clickedMousePosition) AndAlso Not Me.albumPlayButtonBounds.Contains(Me.clickedMousePosition)) Then
+                                ElseIf Not Me.selectedIndexLookup.Contains(fileIndex) OrElse (Control.ModifierKeys = Keys.None AndAlso Me.SelectedIndices.Count > 1 OrElse Control.ModifierKeys <> Keys.None AndAlso Not albumRatingBounds.Contains(Me.clickedMousePosition) AndAlso Not Me.albumPlayButtonBounds.Contains(Me.clickedMousePosition)) Then
                                     Me.ExecutePanelMouseClick(Me.clickedMousePosition)
                                 End If
                             End If
                             ' The rating is editable only when album ratings are not
                             ' auto-calculated or the field is not the album rating tag.
-                            If rectangle2.Contains(Me.clickedMousePosition) AndAlso (Not MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings OrElse Me.albumRatingField <> TagCode.RatingAlbum) Then
+                            If albumRatingBounds.Contains(Me.clickedMousePosition) AndAlso (Not MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings OrElse Me.albumRatingField <> TagCode.RatingAlbum) Then
                                 Dim ratingFiles As List(Of MediaFile) = Me.SelectedFiles
                                 If ratingFiles.Count > 0 Then
                                     ' Setting isDoubleClick makes any pending delay timer do
@@ -230,9 +230,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                                         ' Centred text draws the stars centred, so the origin
                                         ' moves by half the spare width. Example: bounds 120 and
                                         ' stars 80 give +20.
-                                        rectangle2.X += (Me.snappedAlbumRatingBounds.Width - StarRating.FixedSize.Width) \ 2
+                                        albumRatingBounds.X += (Me.snappedAlbumRatingBounds.Width - StarRating.FixedSize.Width) \ 2
                                     End If
-                                    Dim ratingAtPoint As Double = StarRating.GetRatingAtPoint(rectangle2.Location, Me.clickedMousePosition, ratingFiles(0)(Me.albumRatingField).Length > 0)
+                                    Dim ratingAtPoint As Double = StarRating.GetRatingAtPoint(albumRatingBounds.Location, Me.clickedMousePosition, ratingFiles(0)(Me.albumRatingField).Length > 0)
                                     ' A negative rating clears the field. Otherwise the rating is
                                     ' stored times 20, so 3.5 becomes 70.
                                     Me.snappedAlbumRating = If(ratingAtPoint < 0.0, -1, CInt(ratingAtPoint * 20))
@@ -258,13 +258,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                         End If
                     Case MouseButtons.Middle
                         If Not Me.expandedPanel.Active OrElse Not Me.expandedPanel.Area.Contains(Me.clickedMousePosition) Then
-                            Dim fileIndex4 As Integer = Me.GetFileIndex(Me.clickedMousePosition, PicturesDisplayPanel.AlbumSection.TextAndRating)
-                            If fileIndex4 <> -1 Then
-                                Dim mediaFile2 As MediaFile = Me.headerFiles(fileIndex4).File
+                            Dim middleClickFileIndex As Integer = Me.GetFileIndex(Me.clickedMousePosition, PicturesDisplayPanel.AlbumSection.TextAndRating)
+                            If middleClickFileIndex <> -1 Then
+                                Dim middleClickedFile As MediaFile = Me.headerFiles(middleClickFileIndex).File
                                 Dim fieldAtPoint As TagCode = Me.GetFieldAtPoint(Me.clickedMousePosition)
                                 ' Zero means no field lies under the pointer, so no filter is set.
                                 If fieldAtPoint <> 0 Then
-                                    MusicBeeApplication.Commands.Invoke(ApplicationCommand.GeneralSetFilter, New Object() {fieldAtPoint, mediaFile2.FilterValue(fieldAtPoint)}, Nothing)
+                                    MusicBeeApplication.Commands.Invoke(ApplicationCommand.GeneralSetFilter, New Object() {fieldAtPoint, middleClickedFile.FilterValue(fieldAtPoint)}, Nothing)
                                 End If
                             End If
                         ElseIf Me.clickedExpandedAlbumArea Then

@@ -17,15 +17,15 @@ Friend NotInheritable Class SkinsMenuItem
         Me.DropDown.SuspendLayout()
         ' Rebuilds everything, so it can run again after a delete.
         Me.DropDownItems.Clear()
-        Dim tsmi2 As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.SkWiBo", "Skin Window Borders"), ApplicationCommand.ViewSkinsToggleBorder)
+        Dim bordersMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.SkWiBo", "Skin Window Borders"), ApplicationCommand.ViewSkinsToggleBorder)
         ' Disabled for the Windows Theme skin or when the skin keeps the native borders.
         ' Checked means the skin draws the borders.
-        tsmi2.Enabled = (Settings.GuiSettings.SkinFilename <> "Windows Theme") AndAlso Not Settings.CurrentTheme.Settings.ForceUseNativeWindow
-        tsmi2.Checked = Not Settings.GuiSettings.EffectiveUseNativeWindowBorders
-        Dim tsmi3 As Controls.CustomToolStripMenuItem
+        bordersMenuItem.Enabled = (Settings.GuiSettings.SkinFilename <> "Windows Theme") AndAlso Not Settings.CurrentTheme.Settings.ForceUseNativeWindow
+        bordersMenuItem.Checked = Not Settings.GuiSettings.EffectiveUseNativeWindowBorders
+        Dim skinMenuItem As Controls.CustomToolStripMenuItem
         Dim index As Integer
-        Dim toolStripItem2 As ToolStripItem
-        Me.DropDownItems.AddRange(New ToolStripItem() {tsmi2, New ToolStripSeparator()})
+        Dim menuItem As ToolStripItem
+        Me.DropDownItems.AddRange(New ToolStripItem() {bordersMenuItem, New ToolStripSeparator()})
         Me.DropDownItems.AddRange(SkinsMenuItem.GetToDateSkinMenuItems())
         Me.DropDownItems.AddRange(New ToolStripItem() {New ToolStripSeparator(), New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.RandomSkin", "Random Skin"), ApplicationCommand.ViewSkinsSelect, FileAutoSelectMode.None, "#Random#"), New ToolStripSeparator(), New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.AddSkin", "Add Skin..."), AddressOf Me.OnAddSkin), New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.FiMoSk", "Find More Skins..."), Sub(ByVal sender As Object, ByVal e As EventArgs)
                                                                                                                                                                                                                                                                                                                                                                                                                                         Net.WebClient.OpenLinkWithErrorHandling(New Url("https://addons.example/s/?type=1"))
@@ -35,18 +35,18 @@ Friend NotInheritable Class SkinsMenuItem
         ' fixed items are appended after the skin list, so changing those items shifts which items
         ' this loop checks.
         For index = 2 To Me.DropDownItems.Count - 4
-            toolStripItem2 = Me.DropDownItems(index)
-            If TypeOf toolStripItem2 Is Controls.CustomToolStripMenuItem Then
-                tsmi3 = DirectCast(toolStripItem2, Controls.CustomToolStripMenuItem)
-                If tsmi3.DropDownItems.Count = 0 Then
+            menuItem = Me.DropDownItems(index)
+            If TypeOf menuItem Is Controls.CustomToolStripMenuItem Then
+                skinMenuItem = DirectCast(menuItem, Controls.CustomToolStripMenuItem)
+                If skinMenuItem.DropDownItems.Count = 0 Then
                     ' Checked only when the tag equals the current skin.
-                    tsmi3.CheckState = If(CStr(tsmi3.Tag) <> Settings.GuiSettings.SkinFilename, CheckState.Unchecked, CheckState.Checked)
+                    skinMenuItem.CheckState = If(CStr(skinMenuItem.Tag) <> Settings.GuiSettings.SkinFilename, CheckState.Unchecked, CheckState.Checked)
                 Else
-                    For Each tsmi As Controls.CustomToolStripMenuItem In tsmi3.DropDownItems
+                    For Each tsmi As Controls.CustomToolStripMenuItem In skinMenuItem.DropDownItems
                         tsmi.CheckState = If(CStr(tsmi.Tag) <> Settings.GuiSettings.SkinFilename, CheckState.Unchecked, CheckState.Checked)
                     Next
                     ' Lets Delete work on skins inside a folder submenu.
-                    AddHandler tsmi3.DropDown.KeyDown, AddressOf Me.OnClearRecentSkins
+                    AddHandler skinMenuItem.DropDown.KeyDown, AddressOf Me.OnClearRecentSkins
                 End If
             End If
         Next
