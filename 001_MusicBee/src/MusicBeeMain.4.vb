@@ -613,7 +613,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 				' build runs once per process for each kind and location.
 				PicturesDisplayPanel.buildCacheDone = New Boolean(1, 26) {}
 				PicturesDisplayPanel.headerFontHeight = Display.GetFontHeight(Fonts.Big5Bold)
-				PicturesDisplayPanel.selectedPrompt = CStr(Localisation.GetTranslation("Main.msg.selected:", "selected: "))
+				PicturesDisplayPanel.selectedPrompt = Localisation.GetTranslation("Main.msg.selected:", "selected: ")
 			End Sub
 		End Class
 #End Region
