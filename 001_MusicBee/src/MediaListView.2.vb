@@ -50,8 +50,8 @@ Partial Friend Class MediaListView
   Public Sub RefreshFiles(ByVal files As IList(Of MediaFile), ByVal updatedField As TagCode) Implements IMediaFileGrid.RefreshFiles
     ' A field code of 0 means every field may have changed, so both the grid and the pictures
     ' refresh.
-    Dim refreshGrid As Boolean = (updatedField = 0 OrElse Me.GetColumnIndex(updatedField) <> -1)
-    Dim redrawPicture As Boolean = (updatedField = 0 OrElse updatedField = TagCode.Artwork)
+    Dim refreshGrid As Boolean = (updatedField = TagCode.None OrElse Me.GetColumnIndex(updatedField) <> -1)
+    Dim redrawPicture As Boolean = (updatedField = TagCode.None OrElse updatedField = TagCode.Artwork)
 
     If Me.Settings.ListType = MediaListType.TrackDetail Then
       ' In a plain list, artwork is redrawn only when an Artwork column is shown.

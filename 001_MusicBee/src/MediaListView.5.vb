@@ -227,7 +227,7 @@ Partial Friend Class MediaListView
                             If Fields.GetDataType(code) = DataType.Rating Then
                                 'different font size for ratings, and using actual height instead of height in lines
                                 textHeight += Display.DefaultFontHeight + Display.DpiScaledPx(1)
-                            ElseIf code <> 0 Then
+                            ElseIf code <> TagCode.None Then
                                 Dim fieldFont As Font = GetPictureFieldFont(i)
                                 Dim fontHeight As Integer
                                 If fieldFont Is Nothing Then
@@ -275,7 +275,7 @@ Partial Friend Class MediaListView
                         Dim totalTextHeight As Integer
                         For i As Integer = 0 To 6
                             Dim code = GetPictureFieldCode(i)
-                            If code = 0 Then Continue For
+                            If code = TagCode.None Then Continue For
                             If Fields.GetDataType(code) = DataType.Rating Then
                                 totalTextHeight += ItemHeight
                             Else

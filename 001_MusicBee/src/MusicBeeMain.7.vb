@@ -102,7 +102,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         End While
                         Me.SelectedIndices.Clear()
                         Me.selectedIndexLookup.Clear()
-                        If anyUnselected OrElse e.Button <> 0 Then
+                        If anyUnselected OrElse e.Button <> MouseButtons.None Then
                             Dim j As Integer = clickedHeader.StartIndex
                             While j <= clickedHeader.EndIndex
                                 Me.SelectedIndices.Add(j)
@@ -263,7 +263,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 Dim middleClickedFile As MediaFile = Me.headerFiles(middleClickFileIndex).File
                                 Dim fieldAtPoint As TagCode = Me.GetFieldAtPoint(Me.clickedMousePosition)
                                 ' Zero means no field lies under the pointer, so no filter is set.
-                                If fieldAtPoint <> 0 Then
+                                If fieldAtPoint <> TagCode.None Then
                                     MusicBeeApplication.Commands.Invoke(ApplicationCommand.GeneralSetFilter, New Object() {fieldAtPoint, middleClickedFile.FilterValue(fieldAtPoint)}, Nothing)
                                 End If
                             End If

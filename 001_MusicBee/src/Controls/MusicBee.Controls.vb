@@ -866,11 +866,11 @@ Namespace Controls
             ' A plain click sorts by this column alone, or flips it if it is already the only key.
             ' Ctrl-click flips an existing key or appends this column as a new ascending key.
             ' Other modifiers do nothing.
-            If Control.ModifierKeys = 0 OrElse Control.ModifierKeys = Keys.Control Then
+            If Control.ModifierKeys = Keys.None OrElse Control.ModifierKeys = Keys.Control Then
               ' The copy restores the previous order if a handler cancels.
               Dim value As ColumnSortOrder() = New ColumnSortOrder(SortColumns.Length - 1) {}
               Array.Copy(SortColumns, value, SortColumns.Length)
-              If Control.ModifierKeys = 0 Then
+              If Control.ModifierKeys = Keys.None Then
                 If SortColumns IsNot Nothing AndAlso SortColumns.Length = 1 AndAlso SortColumns(0).ColumnIndex = columnIndex Then
                   SortColumns(0).SortOrder = If(SortColumns(0).SortOrder = SortOrder.Descending, SortOrder.Ascending, SortOrder.Descending)
                 Else

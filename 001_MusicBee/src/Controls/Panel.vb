@@ -1930,7 +1930,7 @@ Namespace Controls
             End Sub
 
             Protected Overrides Sub OnMouseMove(e As System.Windows.Forms.MouseEventArgs)
-                If e.Button = 0 Then
+                If e.Button = MouseButtons.None Then
                     ' The hover area covers the bar's full thickness, along the slider or along
                     ' the whole bar when ScrollBarHighlightMouseOverPanel is set. The bar is
                     ' redrawn only when lowlight colours exist.
