@@ -149,8 +149,8 @@ Partial Friend NotInheritable Class AutoNumberDialog
 		Dim lastAlbum As String = ""
 
 		'split the files into corresponding discs (based on album)
-		For i2 As Integer = 0 To trackList.ItemCount - 1
-			Dim file As Media.MediaFile = DirectCast(trackList(i2).Tag, Media.MediaFile)
+		For i As Integer = 0 To trackList.ItemCount - 1
+			Dim file As Media.MediaFile = DirectCast(trackList(i).Tag, Media.MediaFile)
 			' Album names compare case-insensitively, and only against the previous row, so an
 			' album that comes back after another one starts a new group.
 			If String.Compare(file(Media.TagCode.Album), lastAlbum, StringComparison.OrdinalIgnoreCase) <> 0 Then

@@ -689,7 +689,7 @@ Partial Friend Class MusicBeeApplication
                 ' message window exists, so the window is polled up to 50 times, 20 ms apart,
                 ' about one second in all.
                 If args.Length > 0 Then
-                    Dim num As Integer = 1
+                    Dim attempt As Integer = 1
                     Do
                         Dim hWnd As IntPtr = FindWindowEx(IntPtr.Zero, IntPtr.Zero, musicBeeClassId, Nothing)
                         If hWnd <> IntPtr.Zero Then
@@ -704,8 +704,8 @@ Partial Friend Class MusicBeeApplication
                             Exit Do
                         End If
                         Threading.Thread.Sleep(20)
-                        num += 1
-                    Loop While num <= 50
+                        attempt += 1
+                    Loop While attempt <= 50
                 End If
                 Return False
             End If

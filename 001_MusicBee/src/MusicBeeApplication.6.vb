@@ -200,8 +200,8 @@ Partial Friend Class MusicBeeApplication
                 If shuffle Then
                     ' Builds a random, track-level shuffle of the Now Playing list just to read
                     ' back the shuffled order. The playing track stays current at its new place.
-                    Dim nlm = New PlayingListManager(PlayManager.NowPlayingList, True, ShuffleMode.Random, 0.0, ShuffleByMode.Track, RepeatMode.None)
-                    Dim files = nlm.GetAllFiles
+                    Dim shuffledList = New PlayingListManager(PlayManager.NowPlayingList, True, ShuffleMode.Random, 0.0, ShuffleByMode.Track, RepeatMode.None)
+                    Dim files = shuffledList.GetAllFiles
                     SetNowPlayingList(files)
                 End If
             End If

@@ -137,14 +137,14 @@ Friend NotInheritable Class SystemConfigurationPanel1
 		Me.fileTypesShellContextMenus.Checked = Settings.EnvironmentConfiguration.EnableShellContextMenu
 		Me.fileTypesList.Enabled = Settings.EnvironmentConfiguration.EnableShellContextMenu
 		Me.fileTypesList.FitHeight(4)
-		Dim str As String
-		For Each str In extensions
+		Dim extension As String
+		For Each extension In extensions
 			' Supported extensions carry a leading dot, for example ".mp3" becomes "MP3".
 			' Saving stores the item text, so AssociatedFileTypes is read and written in this
 			' same upper-case form.
-			str = str.Substring(1).ToUpper
-			Me.fileTypesList.AddItem(str)
-			If Settings.EnvironmentConfiguration.AssociatedFileTypes.Contains(str) Then
+			extension = extension.Substring(1).ToUpper
+			Me.fileTypesList.AddItem(extension)
+			If Settings.EnvironmentConfiguration.AssociatedFileTypes.Contains(extension) Then
 				' ItemCount - 1 is the item just added.
 				Me.fileTypesList.ItemChecked(Me.fileTypesList.ItemCount - 1) = True
 			End If

@@ -563,12 +563,12 @@ Partial Friend NotInheritable Class TagEditorPanel
                 ' Two text-box rows are moved at once. For example, with a DefaultHeight of 20 in
                 ' the content pane the step is (20 + 2) * 2 = 44 px: down when the work and
                 ' movement rows appear, up by 44 when they hide.
-                Dim num As Integer = ((TextBox.DefaultHeight + If((Me.dock = WindowDock.ContentPane), 2, 3)) * 2)
+                Dim offset As Integer = ((TextBox.DefaultHeight + If((Me.dock = WindowDock.ContentPane), 2, 3)) * 2)
                 If (Not Me.showClassicialTags) Then
-                    num = -num
+                    offset = -offset
                 End If
                 For Each shiftControl As Win32Control In Me.classicalShiftControls
-                    shiftControl.Top += num
+                    shiftControl.Top += offset
                 Next
                 Me.tags1Tab.Invalidate()
             End If

@@ -283,11 +283,11 @@ Partial Class WebServices
             ' If at least one kept release is similar to albumName, the result holds only those
             ' similar releases, in their existing order. The others are dropped, not moved down.
             If orderedIndexList.Count > 0 AndAlso orderedIndexList.Count < list.Count Then
-                Dim list2 As New List(Of RequestResponse)()
+                Dim similarReleases As New List(Of RequestResponse)()
                 For Each i In orderedIndexList
-                    list2.Add(filteredList(i))
+                    similarReleases.Add(filteredList(i))
                 Next
-                filteredList = list2
+                filteredList = similarReleases
             End If
             Return filteredList
         End Function
