@@ -91,9 +91,7 @@ Friend NotInheritable Class ArtworkPriorityDialog
 			items.Add(New CheckedItem(True, strEmbeddedInFile))
 		End If
 		
-		Dim array() As CheckedItem = items.ToArray()
-		
-		Me.Load(Localisation.GetTranslation("Art.msg.ARF", "Album Artwork Retrieval Filter"), Localisation.GetTranslation("Art.msg.srfaop", "set retrieval filters and order the priority for the primary displayed album cover"), array)
+		Me.Load(Localisation.GetTranslation("Art.msg.ARF", "Album Artwork Retrieval Filter"), Localisation.GetTranslation("Art.msg.srfaop", "set retrieval filters and order the priority for the primary displayed album cover"), items.ToArray())
 		
 		AddHandler Me.executeButton.Click, AddressOf executeButton_Click
 	End Sub

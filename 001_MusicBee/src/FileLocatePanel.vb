@@ -293,7 +293,7 @@ Partial Friend Class FileLocatePanel
         If missingFileItems.Count > 0 Then
 
             ' The matching phase moves the taskbar from 66 to 100; with 17 items each one adds 2.
-            Dim maxProgress As Double = CDbl(34) / missingFileItems.Count
+            Dim maxProgress As Double = 34 / missingFileItems.Count
             Dim progress As Double = 66
 
             Dim candidateFileUrl As Url

@@ -204,7 +204,7 @@ Friend NotInheritable Class PanelLayoutEditor
         Me.fixedView = fixedView
         Me.disableViewOverride = disableViewOverride
         Me.Text = Localisation.GetTranslation("PLE.frm.20E26BC8", "Views Configuration")
-        DirectCast(Me, Form).BackColor = Settings.CurrentTheme.Colors.InputPanel.Default.BackColor
+        Me.BackColor = Settings.CurrentTheme.Colors.InputPanel.Default.BackColor
 
         Dim workingArea As Rectangle = Screen.GetWorkingArea(location)
         Dim formSize As Size = Display.GetFontScaledSize(New Size(574, 584))

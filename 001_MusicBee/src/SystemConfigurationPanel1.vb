@@ -81,7 +81,7 @@ Friend NotInheritable Class SystemConfigurationPanel1
 			Me.errorProvider.SetIconAlignment(Me.generalIcon, ErrorIconAlignment.MiddleLeft)
 			Me.errorProvider.SetError(Me.generalIcon, "The selected icon file is corrupt")
 		End Try
-		DirectCast(Me.generalIconButton, Win32Control).Font = Fonts.Small
+		Me.generalIconButton.Font = Fonts.Small
 		Me.generalCheckForUpdates.Checked = Settings.EnvironmentConfiguration.CheckForUpdates
 		Me.generalShowSplashScreen.Checked = Settings.GuiSettings.ShowSplashScreen
 		Me.generalStartMinimised.Checked = Settings.GuiSettings.StartMinimised
@@ -149,8 +149,8 @@ Friend NotInheritable Class SystemConfigurationPanel1
 				Me.fileTypesList.ItemChecked(Me.fileTypesList.ItemCount - 1) = True
 			End If
 		Next
-		DirectCast(Me.fileTypesSelectAllButton, Win32Control).Font = Fonts.Small
-		DirectCast(Me.fileTypesSelectNoneButton, Win32Control).Font = Fonts.Small
+		Me.fileTypesSelectAllButton.Font = Fonts.Small
+		Me.fileTypesSelectNoneButton.Font = Fonts.Small
 		Me.confirmationsWarnDuplicatesInPlaylistCheck.Checked = Settings.GuiSettings.ConfirmationOptions.CheckDuplicatesInPlaylist
 		Me.confirmationsWarnMissingTags.Checked = Settings.GuiSettings.ConfirmationOptions.PromptWarnMissingTags
 		Me.confirmationsPasteTags.Checked = Settings.GuiSettings.ConfirmationOptions.PromptPasteTags

@@ -24,10 +24,10 @@ Inherits Controls.SettingsPanel
     Me.devicesConfigureButton.Text = Localisation.GetTranslation("Sys.btn.376F95FE", "Configure")
     Me.devicesDeleteButton.Text = Localisation.GetTranslation("Main.menu.Delete", "Delete")
 
-    DirectCast(Me.devicesCreateButton, Win32Control).Font = Fonts.Small
-    DirectCast(Me.devicesConfigureButton, Win32Control).Font = Fonts.Small
-    DirectCast(Me.devicesDeleteButton, Win32Control).Font = Fonts.Small
-    DirectCast(Me.devicesActivateButton, Win32Control).Font = Fonts.Small
+    Me.devicesCreateButton.Font = Fonts.Small
+    Me.devicesConfigureButton.Font = Fonts.Small
+    Me.devicesDeleteButton.Font = Fonts.Small
+    Me.devicesActivateButton.Font = Fonts.Small
 
     AddHandler Me.devicesCreateButton.Click, AddressOf devicesCreateButton_Click
     AddHandler Me.devicesConfigureButton.Click, AddressOf devicesConfigureButton_Click

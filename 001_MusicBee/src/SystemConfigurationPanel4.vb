@@ -246,7 +246,7 @@ Friend NotInheritable Class SystemConfigurationPanel4
         If KeyboardHandler.ReservedKeys.Contains(key) Then
             Me.hotkeysKey.Text = ""
             Me.hotkeysKey.Tag = Keys.None
-            Me.errorProvider.SetError(Me.hotkeysKey, String.Format(Localisation.GetTranslation("Sys.msg.iarkacbu", "'{0}' is a reserved key and cannot be used"), CObj(KeyCommandPair.KeyLabel(key))))
+            Me.errorProvider.SetError(Me.hotkeysKey, String.Format(Localisation.GetTranslation("Sys.msg.iarkacbu", "'{0}' is a reserved key and cannot be used"), KeyCommandPair.KeyLabel(key)))
         Else
             Me.hotkeysKey.Tag = key
             Me.hotkeysKey.Text = KeyCommandPair.KeyLabel(key)
@@ -260,7 +260,7 @@ Friend NotInheritable Class SystemConfigurationPanel4
                 If command = ApplicationCommand.None Then
                     Me.errorProvider.SetError(Me.hotkeysKey, "")
                 Else
-                    Me.errorProvider.SetError(Me.hotkeysKey, String.Format(Localisation.GetTranslation("Sys.msg.Tkicuf", "This key is currently used for '{0}'"), CObj(CommandLabelPair.GetCommandLabel(command))))
+                    Me.errorProvider.SetError(Me.hotkeysKey, String.Format(Localisation.GetTranslation("Sys.msg.Tkicuf", "This key is currently used for '{0}'"), CommandLabelPair.GetCommandLabel(command)))
                 End If
             End If
         End If
@@ -321,7 +321,7 @@ Friend NotInheritable Class SystemConfigurationPanel4
         ' another one. Answering No leaves every assignment unchanged.
         If keyPair Is Nothing OrElse key <> keyPair.Key Then
             Dim currenctCommand As ApplicationCommand = KeyboardHandler.GetCommand(key)
-            If currenctCommand <> ApplicationCommand.None AndAlso MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Exclamation, String.Format(Localisation.GetTranslation("Sys.msg.iuf-dywt", "{0} is used for '{1}' - do you want to reassign it to '{2}'?"), CObj(Me.hotkeysKey.Text), CObj(CommandLabelPair.GetCommandLabel(currenctCommand)), CObj(Me.hotKeysText.Text)), MessageBoxButtons.YesNo, DialogResult.Yes) = DialogResult.No Then Return
+            If currenctCommand <> ApplicationCommand.None AndAlso MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Exclamation, String.Format(Localisation.GetTranslation("Sys.msg.iuf-dywt", "{0} is used for '{1}' - do you want to reassign it to '{2}'?"), Me.hotkeysKey.Text, CommandLabelPair.GetCommandLabel(currenctCommand), Me.hotKeysText.Text), MessageBoxButtons.YesNo, DialogResult.Yes) = DialogResult.No Then Return
         End If
         ' This removes the command's old key and the new key's previous owner, so each command and
         ' each key ends up with a single pairing.

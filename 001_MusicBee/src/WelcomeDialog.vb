@@ -87,8 +87,8 @@ Friend NotInheritable Class WelcomeDialogLanguage
         Me.MinimizeBox = False
         Me.Text = "MusicBee"
         Me.Icon = ImageGallery.ApplicationIconLarge
-        Me.BackColor = Color.FromArgb(CType(CType(240, Byte), Integer), CType(CType(240, Byte), Integer), CType(CType(240, Byte), Integer))
-        Me.ForeColor = Color.FromArgb(CType(CType(15, Byte), Integer), CType(CType(15, Byte), Integer), CType(CType(15, Byte), Integer))
+        Me.BackColor = Color.FromArgb(240, 240, 240)
+        Me.ForeColor = Color.FromArgb(15, 15, 15)
         ' The layout is built for a font height of 13 and a label width of 153 px. Both factors
         ' are 1 at those sizes; a font height of 26 makes the first factor 2.
         Me.Scale(New System.Drawing.SizeF(Me.FontHeight / 13.0F, System.Windows.Forms.TextRenderer.MeasureText(Me.languageLabel.Text, Me.Font).Width / 153.0F))
@@ -117,7 +117,7 @@ Friend NotInheritable Class WelcomeDialogLanguage
     Private Sub nextButton_Click(sender As Object, e As EventArgs)
         ' The button's DialogResult closes a modal dialog, but this handler still runs first, so
         ' SelectedLanguage is set by the time ShowDialog returns.
-        Me.SelectedLanguage = CType(Me.language.Text, String)
+        Me.SelectedLanguage = Me.language.Text
     End Sub
 
 End Class
