@@ -39,7 +39,7 @@ Partial Friend NotInheritable Class CdRipSettingsDialog
 	End Sub
 
 	Private Sub ripSettingsPanel_EncoderSettingsRequested(ByVal sender As Object, ByVal e As EventArgs)
-		Using dialog As SystemConfigurationDialog = New SystemConfigurationDialog(New Point(Me.Left + &H14, Me.Top + &H1E), 13, -1)
+		Using dialog As SystemConfigurationDialog = New SystemConfigurationDialog(New Point(Me.Left + &H14, Me.Top + &H1E), SystemConfigurationDialog.FileConvertersTab, -1)
 			dialog.ShowDialog(Me)
 		End Using
 	End Sub

@@ -801,11 +801,11 @@ Partial Friend NotInheritable Class TagInspectorPanel
         End Sub
 
         Protected Overrides Sub WndProc(ByRef m As Message)
-            ' 15 is WM_PAINT and 133 is WM_NCPAINT. The border is drawn after default non-client
-            ' painting and is told whether client painting has begun yet.
-            If m.Msg = 15 Then clientPaintStarted = True
+            ' The border is drawn after default non-client painting and is told whether client
+            ' painting has begun yet.
+            If m.Msg = Win32.WM_PAINT Then clientPaintStarted = True
             MyBase.WndProc(m)
-            If m.Msg = 133 Then Win32.DrawBorder(m, Me, Not clientPaintStarted)
+            If m.Msg = Win32.WM_NCPAINT Then Win32.DrawBorder(m, Me, Not clientPaintStarted)
         End Sub
 
         Public Sub Load(ByVal loadedTags As HashSet(Of TagLookup), ByVal tagFormat As FileTagFormats)

@@ -737,9 +737,9 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
         customMapping.AddItem(Fields.GetDisplayTitle(TagCode.Custom14))
         customMapping.AddItem(Fields.GetDisplayTitle(TagCode.Custom15))
         customMapping.AddItem(Fields.GetDisplayTitle(TagCode.Custom16))
-        ' A field of 0 means no saved mapping. The index then stays -1 and the caller picks a
+        ' A field of None means no saved mapping. The index then stays -1 and the caller picks a
         ' default.
-        If field <> CType(0, TagCode) Then customMapping.SelectedIndex = Media.File.Tagging.CustomTags.GetTagIndex(field)
+        If field <> TagCode.None Then customMapping.SelectedIndex = Media.File.Tagging.CustomTags.GetTagIndex(field)
         customMapping.EndUpdate()
         customLabel.Location = New Point(customMapping.Right, y)
         customLabel.Text = Localisation.GetTranslation("tTag.msg.wttccao", " where the tag cloud contains any of")

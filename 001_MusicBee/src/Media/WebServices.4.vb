@@ -71,7 +71,7 @@ Partial Class WebServices
                                 ' album wins.
                                 If isTrackOriented Then
                                     album.Tags(TagCode.Title) = title
-                                    album.Tags(CType(32, TagCode)) = If(String.IsNullOrEmpty(artistDesc), album.Tags(TagCode.AlbumArtist), artistDesc)
+                                    album.Tags(TagCode.Artist) = If(String.IsNullOrEmpty(artistDesc), album.Tags(TagCode.AlbumArtist), artistDesc)
                                     album.Tags(TagCode.TrackNo) = trackNo
                                 Else
                                     ' Each track adds four NUL-terminated fields: artist text,
