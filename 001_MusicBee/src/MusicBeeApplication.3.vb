@@ -467,7 +467,7 @@ Partial Friend Class MusicBeeApplication
 						Dim args As String = Win32.GetCopyDataFromPtr(lParam, musicBeeMessageId)
 						If Not String.IsNullOrEmpty(args) Then ProcessStartupParameters(args.Split("|"c))
 						Return IntPtr.Zero
-					Case &H400
+					Case Win32.WM_USER
 						' Only this exact wParam/lParam pair re-initialises CdArtDisplay. Every
 						' other WM_USER message is forwarded to it.
 						If lParam.ToInt32() = &H78 AndAlso wParam.ToInt32() <> 0 Then
