@@ -136,7 +136,7 @@ Public Class DevicesTests
     End Sub
 
     ''' <summary>
-    ''' A folder device's summary, as the main window shows it for a device (job 98): a playlist
+    ''' A folder device's summary, as the main window shows it for a device: a playlist
     ''' ticked there is in the device's settings at once, and the synchronisation that its
     ''' Synchronise starts copies the playlist's songs and writes the playlist, not the rest of the
     ''' library.

@@ -51,7 +51,7 @@ Public Class PathsTests
 
     ''' <summary>
     ''' Importing an .m3u whose entries are full system paths (as a playlist written on this system
-    ''' has them) keeps its tracks in the file's order, a missing one as a dead entry (jobs 6, 58).
+    ''' has them) keeps its tracks in the file's order, a missing one as a dead entry.
     ''' </summary>
     <Fact>
     Public Sub APlaylistOfSystemPathsIsImportedWithItsTracks()
@@ -68,7 +68,7 @@ Public Class PathsTests
 
     ''' <summary>
     ''' Send To an external tool whose parameters take all the files ("&lt;urls&gt;") starts the
-    ''' tool once with the system paths of the selected files (job 38).
+    ''' tool once with the system paths of the selected files.
     ''' </summary>
     <Fact>
     Public Sub AnExternalToolGetsTheSystemPathsOfTheSelectedFiles()
@@ -92,7 +92,7 @@ Public Class PathsTests
 
     ''' <summary>
     ''' Add to Playlist > External Playlist... writes the selected files as system paths, which the
-    ''' programs here can open (job 35).
+    ''' programs here can open.
     ''' </summary>
     <Fact>
     Public Sub AnExportedPlaylistHoldsTheSystemPathsOfItsFiles()
@@ -105,7 +105,7 @@ Public Class PathsTests
 
     ''' <summary>
     ''' Locate in Windows Explorer hands the folder of the file to the desktop's opener (the
-    ''' shell stand-in runs xdg-open, here a script earlier on the PATH) (job 40).
+    ''' shell stand-in runs xdg-open, here a script earlier on the PATH).
     ''' </summary>
     <Fact>
     Public Sub LocateInTheFileManagerOpensTheFilesFolder()
@@ -125,7 +125,7 @@ Public Class PathsTests
 
     ''' <summary>
     ''' A library (not portable) moved with its music to another folder: at the next start the
-    ''' remap dialog offers the new folder for the old one (job 3).
+    ''' remap dialog offers the new folder for the old one.
     ''' </summary>
     <Fact>
     Public Sub TheRemapDialogOffersTheNewFolderOfAMovedLibrary()
@@ -151,7 +151,7 @@ Public Class PathsTests
     ''' <summary>
     ''' After Update in the remap dialog at start, the saved Now Playing list (not yet brought back)
     ''' is kept with its entries in the library's new folder, and that folder is the library's
-    ''' original one, so the next start does not offer the remap again (job 3).
+    ''' original one, so the next start does not offer the remap again.
     ''' </summary>
     <Fact>
     Public Sub TheRemapAtStartKeepsTheNowPlayingListAndIsNotOfferedAgain()
@@ -189,7 +189,7 @@ Public Class PathsTests
 
     ''' <summary>
     ''' A language file in the Localisation folder beside the program, as the language list shows
-    ''' it, is the one that is loaded (job 4).
+    ''' it, is the one that is loaded.
     ''' </summary>
     <Fact>
     Public Sub ALanguageOfTheLocalisationFolderIsLoaded()
@@ -208,7 +208,7 @@ Public Class PathsTests
 
     ''' <summary>
     ''' A folder search (Locate Missing Files searches the drive of the missing file) does not go
-    ''' into a linked folder: a link to a folder above it, as /proc has, never ended (job 48).
+    ''' into a linked folder: a link to a folder above it, as /proc has, never ended.
     ''' </summary>
     <Fact>
     Public Sub AFolderSearchDoesNotGoIntoALinkedFolder()

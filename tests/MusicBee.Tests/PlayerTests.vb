@@ -622,7 +622,7 @@ Public Class PlayerTests
         MusicBeeApplication.Commands.Invoke(ApplicationCommand.PlaylistUpdateOrder)
     End Sub
 
-    ''' <summary>List > Shuffle of the Now Playing list keeps the playing track current, at its new place (job 57).</summary>
+    ''' <summary>List > Shuffle of the Now Playing list keeps the playing track current, at its new place.</summary>
     <Fact>
     Public Sub ShuffleOfTheNowPlayingListKeepsThePlayingTrackCurrent()
         Dim files As MediaFile() = Enumerable.Range(1, 6).Select(Function(i) Player.GetFileInformation(WriteWav("shuffled" & i, 3000))).ToArray()
@@ -641,7 +641,7 @@ Public Class PlayerTests
 
     ''' <summary>
     ''' Now Playing List: Save from a key saves the Now Playing list, in its order, as a new playlist
-    ''' that the current tab then shows (job 24).
+    ''' that the current tab then shows.
     ''' </summary>
     <Fact>
     Public Sub SaveFromAKeySavesTheNowPlayingListAsANewPlaylist()

@@ -381,7 +381,7 @@ Public Class RatingTests
 End Class
 
 ''' <summary>
-''' The mini player (job 92): Clear List Before Selected from a key while its playing-tracks list is
+''' The mini player: Clear List Before Selected from a key while its playing-tracks list is
 ''' closed, with the window as it stands before that list is first opened, leaves the list whole.
 ''' </summary>
 <Collection("Player")>
