@@ -118,9 +118,9 @@ Partial Friend NotInheritable Class AutoNumberDialog
 
 		' Only the first two columns move with the file. The new-number columns stay with the row.
 		For subItem As Integer = 0 To 1
-			Dim Text As String = trackList(index1)(subItem).Text
+			Dim swappedText As String = trackList(index1)(subItem).Text
 			trackList(index1)(subItem).Text = trackList(index2)(subItem).Text
-			trackList(index2)(subItem).Text = Text
+			trackList(index2)(subItem).Text = swappedText
 		Next
 	End Sub
 

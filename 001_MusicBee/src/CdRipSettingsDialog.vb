@@ -22,9 +22,9 @@ Partial Friend NotInheritable Class CdRipSettingsDialog
 		Me.CancelButton = Me.closeButton
 		' Stays Cancel unless Save completes, so closing by any other route reports Cancel.
 		Me.DialogResult = DialogResult.Cancel
-		Dim Bounds As Rectangle = MusicBee.Settings.DialogStateSettings.GetValue(Of Rectangle)("RipS.Bounds")
+		Dim savedBounds As Rectangle = MusicBee.Settings.DialogStateSettings.GetValue(Of Rectangle)("RipS.Bounds")
 		' Empty bounds mean nothing was remembered yet, so the caller's location is used.
-		MusicBee.Controls.Form.SetBoundedLocation(Me, If(Bounds.IsEmpty, location, Bounds.Location), True)
+		MusicBee.Controls.Form.SetBoundedLocation(Me, If(savedBounds.IsEmpty, location, savedBounds.Location), True)
 		MyBase.ResumeLayout
 		AddHandler Me.ripSettingsPanel.EncoderSettingsRequested, New EventHandler(AddressOf Me.ripSettingsPanel_EncoderSettingsRequested)
 		AddHandler Me.actionButton.Click, New EventHandler(AddressOf Me.actionButton_Click)
