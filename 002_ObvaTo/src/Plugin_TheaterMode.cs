@@ -55,7 +55,7 @@ namespace ObvaTo
                 // Working elements are clones of the defaults, so changing them at run time leaves
                 // the defaults as they were.
                 elements = new Element[defaultElements.Length];
-                for (int elementCtr = elements.Length - 1; elementCtr >= 0; elementCtr += -1)
+                for (int elementCtr = elements.Length - 1; elementCtr >= 0; elementCtr--)
                 {
                     elements[elementCtr] = defaultElements[elementCtr].Clone();
                 }
@@ -188,7 +188,7 @@ namespace ObvaTo
                                                 // The search goes backwards, so if more than one
                                                 // entry has this element id, the last one wins. If
                                                 // the image is null, the size stays Empty.
-                                                for (int ctr = albumCoverList.Count - 1; ctr >= 0; ctr += -1)
+                                                for (int ctr = albumCoverList.Count - 1; ctr >= 0; ctr--)
                                                 {
                                                     if (albumCoverList[ctr].ElementId == element.Id)
                                                     {
@@ -788,9 +788,9 @@ namespace ObvaTo
                     alpha += 0x100;
                 }
                 int a;
-                for (int x = imageSize.Width - 1; x >= 0; x += -1)
+                for (int x = imageSize.Width - 1; x >= 0; x--)
                 {
-                    for (int y = imageSize.Height - 1; y >= 0; y += -1)
+                    for (int y = imageSize.Height - 1; y >= 0; y--)
                     {
                         Color pixel = image.GetPixel(x, y);
                         // Pixels whose ARGB value is exactly 0x00FFFFFF keep their value. Every

@@ -35,7 +35,7 @@ namespace ObvaTo
 					// below reads as "no auto-hide trigger hit".
 					FunctionDefinition autoHideFunction = new FunctionDefinition();
 					// Scans from the end, so a later trigger wins where bounds overlap.
-					for(int i = autoHideClickToOpen.Count - 1; i >= 0; i += -1)
+					for(int i = autoHideClickToOpen.Count - 1; i >= 0; i--)
 					{
 						BoundedClickFunction boundedClickFunction = autoHideClickToOpen[i];
 						if(boundedClickFunction.Bounds.Contains(e.Location))
@@ -240,7 +240,7 @@ namespace ObvaTo
 							bool wasActive = autoSwitchActive;
 							
 							autoSwitchActive = false;
-							for(int i = autoHideClickToOpen.Count - 1; i >= 0; i += -1)
+							for(int i = autoHideClickToOpen.Count - 1; i >= 0; i--)
 							{
 								if(autoHideClickToOpen[i].OnClick.AutoSwitchActive)
 								{
@@ -662,7 +662,7 @@ namespace ObvaTo
 						}
 					case FunctionId.StopAutoSwitch:
 						{
-							for(int i = autoSwitchFunctions.Count - 1; i >= 0; i += -1)
+							for(int i = autoSwitchFunctions.Count - 1; i >= 0; i--)
 							{
 								if(autoSwitchFunctions[i].AutoSwitchActive)
 								{
@@ -693,7 +693,7 @@ namespace ObvaTo
 				if(!isPluginClosing && !isPanelClosing)
 				{
 					Element[] elements = activeElements;
-					for(int i = elements.Length - 1; i >= 0; i += -1)
+					for(int i = elements.Length - 1; i >= 0; i--)
 					{
 						Element element = elements[i];
 						ScrollablePanel textMultiLinePanel = element.TextMultiLinePanel;
@@ -795,7 +795,7 @@ namespace ObvaTo
 			{
 				Element[] elements = activeElements;
 				// Scans from the end, so the last matching element takes the double-click.
-				for(int i = elements.Length - 1; i >= 0; i += -1)
+				for(int i = elements.Length - 1; i >= 0; i--)
 				{
 					Element element = elements[i];
 					if(element.OnDoubleClick.Action != 0 && element.Bounds.Contains(e.Location))

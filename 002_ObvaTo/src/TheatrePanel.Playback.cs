@@ -260,7 +260,7 @@ namespace ObvaTo
 
                         // Whole stars; a remaining fraction is shown as a half star after them.
                         fillStars = (int)Math.Round(Math.Truncate(rating));
-                        for (i = fillStars; i >= 1; i += -1)
+                        for (i = fillStars; i >= 1; i--)
                         {
                             g.DrawImageUnscaled(GetStar(size, foreColor), location);
                             newWidth += size;
@@ -532,7 +532,7 @@ namespace ObvaTo
                     try
                     {
                         // Functions are walked from the last to the first.
-                        for (int i = autoSwitchFunctions.Count - 1; i >= 0; i += -1)
+                        for (int i = autoSwitchFunctions.Count - 1; i >= 0; i--)
                         {
                             FunctionDefinition function = autoSwitchFunctions[i];
 
@@ -781,7 +781,7 @@ namespace ObvaTo
                     mbApiInterface.NowPlaying_GetSpectrumData(fftData);
                 else if (mbApiInterface.Player_GetPlayState() == PlayState.Paused)
                 {
-                    for (i = fftData.Length - 1; i >= 0; i += -1)
+                    for (i = fftData.Length - 1; i >= 0; i--)
                         fftData[i] = fftData[i] * 0.6f;
                 }
                 else
