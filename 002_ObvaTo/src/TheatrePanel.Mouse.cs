@@ -70,17 +70,17 @@ namespace ObvaTo
 						ScrollablePanel panel = element.TextMultiLinePanel;
 						if(panel != null && panel.SliderBounds.Contains(e.Location))
 						{
-							if(e.Y < panel.SliderBounds.Y + 0)
+							if(e.Y < panel.SliderBounds.Y)
 							{
 								SetTextPanelOffset(element, -panel.AutoScrollHeight);
 							}
-							else if(e.Y >= panel.SliderBounds.Bottom - 0)
+							else if(e.Y >= panel.SliderBounds.Bottom)
 							{
 								SetTextPanelOffset(element, panel.AutoScrollHeight);
 							}
-							else if(e.Y >= panel.SliderBounds.Y + 0 + panel.SliderY)
+							else if(e.Y >= panel.SliderBounds.Y + panel.SliderY)
 							{
-								if(e.Y <= panel.SliderBounds.Y + 0 + panel.SliderY + panel.SliderHeight)
+								if(e.Y <= panel.SliderBounds.Y + panel.SliderY + panel.SliderHeight)
 								{
 									panel.ScrollbarJump = true;
 									panel.ScrollMousePos = e.Location;
@@ -137,17 +137,17 @@ namespace ObvaTo
 					}
 					else if(lyricsPanel.SliderBounds.Contains(e.Location) && IsLyricsPanelVisible)
 					{
-						if(e.Y < lyricsPanel.SliderBounds.Y + 0)
+						if(e.Y < lyricsPanel.SliderBounds.Y)
 						{
 							SetLyricsOffset(-lyricsPanel.AutoScrollHeight);
 						}
-						else if(e.Y >= lyricsPanel.SliderBounds.Bottom - 0)
+						else if(e.Y >= lyricsPanel.SliderBounds.Bottom)
 						{
 							SetLyricsOffset(lyricsPanel.AutoScrollHeight);
 						}
-						else if(e.Y >= lyricsPanel.SliderBounds.Y + 0 + lyricsPanel.SliderY)
+						else if(e.Y >= lyricsPanel.SliderBounds.Y + lyricsPanel.SliderY)
 						{
-							if(e.Y <= lyricsPanel.SliderBounds.Y + 0 + lyricsPanel.SliderY + lyricsPanel.SliderHeight)
+							if(e.Y <= lyricsPanel.SliderBounds.Y + lyricsPanel.SliderY + lyricsPanel.SliderHeight)
 							{
 								lyricsPanel.ScrollbarJump = true;
 								lyricsPanel.ScrollMousePos = e.Location;
@@ -156,17 +156,17 @@ namespace ObvaTo
 					}
 					else if(artistInfoPanel.SliderBounds.Contains(e.Location) && IsArtistInfoPanelVisible)
 					{
-						if(e.Y < artistInfoPanel.SliderBounds.Y + 0)
+						if(e.Y < artistInfoPanel.SliderBounds.Y)
 						{
 							SetArtistInfoOffset(-artistInfoPanel.AutoScrollHeight);
 						}
-						else if(e.Y >= artistInfoPanel.SliderBounds.Bottom - 0)
+						else if(e.Y >= artistInfoPanel.SliderBounds.Bottom)
 						{
 							SetArtistInfoOffset(artistInfoPanel.AutoScrollHeight);
 						}
-						else if(e.Y >= artistInfoPanel.SliderBounds.Y + 0 + artistInfoPanel.SliderY)
+						else if(e.Y >= artistInfoPanel.SliderBounds.Y + artistInfoPanel.SliderY)
 						{
-							if(e.Y <= artistInfoPanel.SliderBounds.Y + 0 + artistInfoPanel.SliderY + artistInfoPanel.SliderHeight)
+							if(e.Y <= artistInfoPanel.SliderBounds.Y + artistInfoPanel.SliderY + artistInfoPanel.SliderHeight)
 							{
 								artistInfoPanel.ScrollbarJump = true;
 								artistInfoPanel.ScrollMousePos = e.Location;
@@ -175,17 +175,17 @@ namespace ObvaTo
 					}
 					else if(sliderBounds.Contains(e.Location) && IsTracksListPanelVisible)
 					{
-						if(e.Y < tracksPanel.SliderBounds.Y + 0)
+						if(e.Y < tracksPanel.SliderBounds.Y)
 						{
 							SetTracksListOffset(-tracksPanel.AutoScrollHeight);
 						}
-						else if(e.Y >= tracksPanel.SliderBounds.Bottom - 0)
+						else if(e.Y >= tracksPanel.SliderBounds.Bottom)
 						{
 							SetTracksListOffset(tracksPanel.AutoScrollHeight);
 						}
-						else if(e.Y >= tracksPanel.SliderBounds.Y + 0 + tracksPanel.SliderY)
+						else if(e.Y >= tracksPanel.SliderBounds.Y + tracksPanel.SliderY)
 						{
-							if(e.Y <= tracksPanel.SliderBounds.Y + 0 + tracksPanel.SliderY + tracksPanel.SliderHeight)
+							if(e.Y <= tracksPanel.SliderBounds.Y + tracksPanel.SliderY + tracksPanel.SliderHeight)
 							{
 								tracksPanel.ScrollbarJump = true;
 								tracksPanel.ScrollMousePos = e.Location;
