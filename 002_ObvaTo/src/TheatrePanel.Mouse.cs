@@ -268,8 +268,7 @@ namespace ObvaTo
 							}
 							else
 							{
-								int actionIndex = autoHideFunction.ActionIndex;
-								autoHideFunction.ActionIndex = actionIndex + 1;
+								autoHideFunction.ActionIndex++;
 							}
 							ToggleAutoHidePanel(autoHideFunction);
 						}
@@ -392,8 +391,7 @@ namespace ObvaTo
 										}
 										// If the URL was not found after reloading, highlightIndex
 										// keeps its old value.
-										string text = playlistTracks[highlightIndex][0];
-										mbApiInterface.NowPlayingList_PlayNow.Invoke(text);
+										mbApiInterface.NowPlayingList_PlayNow.Invoke(playlistTracks[highlightIndex][0]);
 									}
 								}
 							}
@@ -468,8 +466,7 @@ namespace ObvaTo
 											
 											if(element2.AutoHide.Active && element2.AutoHide.Floating)
 											{
-												Rectangle rectangle = Rectangle.Inflate(element2.Bounds, 1, 1);
-												if(rectangle.IntersectsWith(Rectangle.Inflate(element.Bounds, 1, 1)))
+												if(Rectangle.Inflate(element2.Bounds, 1, 1).IntersectsWith(Rectangle.Inflate(element.Bounds, 1, 1)))
 												{
 													element2.AutoHide.Floating = false;
 													element2.AutoHide.Pinned = false;
@@ -800,8 +797,7 @@ namespace ObvaTo
 					Element element = elements[i];
 					if(element.OnDoubleClick.Action != 0 && element.Bounds.Contains(e.Location))
 					{
-						FunctionId action = element.OnDoubleClick.Action;
-						if(action == FunctionId.OpenNowPlayingAssistant)
+						if(element.OnDoubleClick.Action == FunctionId.OpenNowPlayingAssistant)
 						{
 							mbApiInterface.MB_ShowNowPlayingAssistant.Invoke();
 							return;

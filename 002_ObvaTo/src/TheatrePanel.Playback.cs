@@ -372,7 +372,6 @@ namespace ObvaTo
                     // For an incremental redraw, resume from the column of the sample just before
                     // startIndex so the first new column is joined to the existing graph.
                     lastEndPos = startIndex == 0 ? 0 : (int)Math.Round(((double)(startIndex - 1) / (soundGraphData.Length - 1)) * (soundGraphSize.Width - 1));
-                    int endIndex2;
                     float lastHeight;
                     lastHeight = startIndex == 0 ? 0 : soundGraphData[startIndex - 1] * soundGraphSize.Height;
 
@@ -387,12 +386,9 @@ namespace ObvaTo
                     using (var penSoundGraphOutsideFg = new Pen(soundGraphBg2))
                     using (var penDefaultSoundGraphOutsideBdr = new Pen(defaultSoundGraphBdr))
                     {
-                        endIndex2 = endIndex + 0;
-                        for (i2 = startIndex; i2 <= endIndex2; i2++)
+                        for (i2 = startIndex; i2 <= endIndex; i2++)
                         {
-                            int roundPosition;
-                            roundPosition = (int)Math.Round((i2 / (double)(soundGraphData.Length - 1)) * (soundGraphSize.Width - 1), MidpointRounding.AwayFromZero);
-                            endPos = roundPosition;
+                            endPos = (int)Math.Round((i2 / (double)(soundGraphData.Length - 1)) * (soundGraphSize.Width - 1), MidpointRounding.AwayFromZero);
                             // Several samples can round to the same column; only the first one in
                             // a column is drawn, unless it is the first sample of the range.
                             if (endPos > lastEndPos || i2 == startIndex)
@@ -406,11 +402,7 @@ namespace ObvaTo
                                 // it.
                                 if (height1 == 0)
                                     height1 = 0.1F;
-                                int roundPosition1;
-                                roundPosition1 = endPos;
-                                int roundPosition0;
-                                roundPosition0 = (int)Math.Round(Math.Ceiling(roundPosition1 + 0.0));
-                                for (i3 = lastEndPos; i3 <= roundPosition0; i3++)
+                                for (i3 = lastEndPos; i3 <= endPos; i3++)
                                 {
                                     {
                                         // At the column shared with the previous run, clear and
@@ -449,7 +441,7 @@ namespace ObvaTo
                                         percent = 1;
                                     height = (float)(soundGraphSize.Height * (1 - percent) / 2);
                                     height1 = (float)((percent) * soundGraphSize.Height);
-                                    for (i3 = lastEndPos; i3 <= roundPosition0; i3++)
+                                    for (i3 = lastEndPos; i3 <= endPos; i3++)
                                     {
                                         {
                                             Pen pen = (i3 <= soundGraphX) ? penSoundGraphInsideFg : penSoundGraphOutsideFg;
