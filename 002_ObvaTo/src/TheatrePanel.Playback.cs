@@ -396,8 +396,8 @@ namespace ObvaTo
                                 float percent = soundGraphData[i2];
                                 float percent2 = peakSoundGraphData[i2];
 
-                                height = (float)(soundGraphSize.Height * (1 - percent) / 2);
-                                height1 = (float)((percent) * soundGraphSize.Height);
+                                height = soundGraphSize.Height * (1 - percent) / 2;
+                                height1 = percent * soundGraphSize.Height;
                                 // Keep a zero sample non-empty so a hairline is still drawn for
                                 // it.
                                 if (height1 == 0)
@@ -439,8 +439,8 @@ namespace ObvaTo
                                     percent = percent * percent / percent2;
                                     if (percent > 1)
                                         percent = 1;
-                                    height = (float)(soundGraphSize.Height * (1 - percent) / 2);
-                                    height1 = (float)((percent) * soundGraphSize.Height);
+                                    height = soundGraphSize.Height * (1 - percent) / 2;
+                                    height1 = percent * soundGraphSize.Height;
                                     for (i3 = lastEndPos; i3 <= endPos; i3++)
                                     {
                                         {
