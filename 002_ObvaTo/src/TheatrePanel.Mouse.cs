@@ -462,16 +462,16 @@ namespace ObvaTo
 									{
 										if(j != i)
 										{
-											Element element2 = autoHideElements[j];
+											Element otherElement = autoHideElements[j];
 											
-											if(element2.AutoHide.Active && element2.AutoHide.Floating)
+											if(otherElement.AutoHide.Active && otherElement.AutoHide.Floating)
 											{
-												if(Rectangle.Inflate(element2.Bounds, 1, 1).IntersectsWith(Rectangle.Inflate(element.Bounds, 1, 1)))
+												if(Rectangle.Inflate(otherElement.Bounds, 1, 1).IntersectsWith(Rectangle.Inflate(element.Bounds, 1, 1)))
 												{
-													element2.AutoHide.Floating = false;
-													element2.AutoHide.Pinned = false;
-													element2.AutoHide.Active = false;
-													element2.AutoHide.UserPinned = false;
+													otherElement.AutoHide.Floating = false;
+													otherElement.AutoHide.Pinned = false;
+													otherElement.AutoHide.Active = false;
+													otherElement.AutoHide.UserPinned = false;
 												}
 											}
 										}
@@ -480,13 +480,13 @@ namespace ObvaTo
 								else
 								{
 									// A docked panel replaces any other open panel.
-									Element otherOpenedAutoHideElement2 = GetOtherOpenedAutoHideElement(element, true);
-									if(otherOpenedAutoHideElement2 != null)
+									Element otherOpenedAutoHideElement = GetOtherOpenedAutoHideElement(element, true);
+									if(otherOpenedAutoHideElement != null)
 									{
-										otherOpenedAutoHideElement2.AutoHide.Floating = false;
-										otherOpenedAutoHideElement2.AutoHide.Pinned = false;
-										otherOpenedAutoHideElement2.AutoHide.Active = false;
-										otherOpenedAutoHideElement2.AutoHide.UserPinned = false;
+										otherOpenedAutoHideElement.AutoHide.Floating = false;
+										otherOpenedAutoHideElement.AutoHide.Pinned = false;
+										otherOpenedAutoHideElement.AutoHide.Active = false;
+										otherOpenedAutoHideElement.AutoHide.UserPinned = false;
 									}
 								}
 								element.AutoHide.Floating = (autoHideFunction.Action == FunctionId.ToggleFloatingPanel);
@@ -771,13 +771,13 @@ namespace ObvaTo
 						// from scratch.
 						int position = mbApiInterface.Player_GetPosition.Invoke();
 						mbApiInterface.Player_SetPosition.Invoke((int)Math.Round((e.X - soundGraphBounds.X) / (double)soundGraphBounds.Width * durationMs));
-						int position2 = mbApiInterface.Player_GetPosition.Invoke();
-						if(position2 < position)
+						int newPosition = mbApiInterface.Player_GetPosition.Invoke();
+						if(newPosition < position)
 						{
 							DrawInitialSoundGraph(soundGraph);
 							Invalidate(soundGraphBounds);
 						}
-						SetProgressPosition(position2, position2 / (double)durationMs);
+						SetProgressPosition(newPosition, newPosition / (double)durationMs);
 					}
 					lastMouseMoveTime = DateTime.UtcNow.Ticks;
 				}

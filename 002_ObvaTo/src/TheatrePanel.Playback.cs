@@ -214,8 +214,8 @@ namespace ObvaTo
                 double rating;
                 int newWidth;
                 int i;
-                Point location2;
-                int i2;
+                Point fillEndLocation;
+                int emptyStar;
 
                 // Text that does not parse, and negative values, become -0.05. That counts as no
                 // rating, so nothing is drawn unless foreColor2 asks for empty stars.
@@ -271,15 +271,15 @@ namespace ObvaTo
                         {
                             // Empty stars are drawn after the filled ones, then the position is
                             // reset so a half star overlays the first empty slot.
-                            location2 = location;
-                            for (i2 = fillStars + 1; i2 <= 5; i2++)
+                            fillEndLocation = location;
+                            for (emptyStar = fillStars + 1; emptyStar <= 5; emptyStar++)
                             {
                                 g.DrawImageUnscaled(GetStar(size, foreColor2), location);
                                 newWidth += size;
                                 location.X = location.X + size;
                             }
 
-                            location = location2;
+                            location = fillEndLocation;
                         }
 
                         if (rating > fillStars)
@@ -361,9 +361,9 @@ namespace ObvaTo
                 int lastEndPos;
                 int endPos;
                 float height;
-                float height1;
-                int i2;
-                int i3;
+                float barHeight;
+                int sampleIndex;
+                int column;
 
                 try
                 {
@@ -386,29 +386,29 @@ namespace ObvaTo
                     using (var penSoundGraphOutsideFg = new Pen(soundGraphBg2))
                     using (var penDefaultSoundGraphOutsideBdr = new Pen(defaultSoundGraphBdr))
                     {
-                        for (i2 = startIndex; i2 <= endIndex; i2++)
+                        for (sampleIndex = startIndex; sampleIndex <= endIndex; sampleIndex++)
                         {
-                            endPos = (int)Math.Round((i2 / (double)(soundGraphData.Length - 1)) * (soundGraphSize.Width - 1), MidpointRounding.AwayFromZero);
+                            endPos = (int)Math.Round((sampleIndex / (double)(soundGraphData.Length - 1)) * (soundGraphSize.Width - 1), MidpointRounding.AwayFromZero);
                             // Several samples can round to the same column; only the first one in
                             // a column is drawn, unless it is the first sample of the range.
-                            if (endPos > lastEndPos || i2 == startIndex)
+                            if (endPos > lastEndPos || sampleIndex == startIndex)
                             {
-                                float percent = soundGraphData[i2];
-                                float percent2 = peakSoundGraphData[i2];
+                                float percent = soundGraphData[sampleIndex];
+                                float peakPercent = peakSoundGraphData[sampleIndex];
 
                                 height = soundGraphSize.Height * (1 - percent) / 2;
-                                height1 = percent * soundGraphSize.Height;
+                                barHeight = percent * soundGraphSize.Height;
                                 // Keep a zero sample non-empty so a hairline is still drawn for
                                 // it.
-                                if (height1 == 0)
-                                    height1 = 0.1F;
-                                for (i3 = lastEndPos; i3 <= endPos; i3++)
+                                if (barHeight == 0)
+                                    barHeight = 0.1F;
+                                for (column = lastEndPos; column <= endPos; column++)
                                 {
                                     {
                                         // At the column shared with the previous run, clear and
                                         // redraw only if this sample is taller, so an already
                                         // drawn taller bar is not overwritten.
-                                        if (height1 > lastHeight || i3 > lastEndPos)
+                                        if (barHeight > lastHeight || column > lastEndPos)
                                         {
                                             {
                                                 // SourceCopy with a transparent pen erases the
@@ -416,40 +416,40 @@ namespace ObvaTo
                                                 // blended on top with SourceOver.
                                                 g.CompositingMode = CompositingMode.SourceCopy;
                                                 using (var pen = new Pen(Color.Transparent))
-                                                    g.DrawLine(pen, i3, 0, i3, soundGraphSize.Height);
+                                                    g.DrawLine(pen, column, 0, column, soundGraphSize.Height);
                                                 g.CompositingMode = CompositingMode.SourceOver;
                                             }
                                             {
                                                 // Columns at or left of soundGraphX use the played
                                                 // colours, the rest the unplayed colours. An x of -1
                                                 // (stopped) marks nothing as played.
-                                                Pen pen = (i3 <= soundGraphX) ? penSoundGraphInsideBg : penSoundGraphOutsideBg;
-                                                g.DrawLine(pen, i3, height, i3, height + height1);
+                                                Pen pen = (column <= soundGraphX) ? penSoundGraphInsideBg : penSoundGraphOutsideBg;
+                                                g.DrawLine(pen, column, height, column, height + barHeight);
                                             }
                                         }
                                     }
                                 }
 
-                                if (percent2 > 0)
+                                if (peakPercent > 0)
                                 {
                                     // Dividing by the peak twice pulls quieter samples down hard
                                     // compared with their peak; e.g. 0.5 with a peak of 0.8 gives
                                     // 0.3125, then about 0.122. The result is capped at 1.
-                                    percent = percent * percent / percent2;
-                                    percent = percent * percent / percent2;
+                                    percent = percent * percent / peakPercent;
+                                    percent = percent * percent / peakPercent;
                                     if (percent > 1)
                                         percent = 1;
                                     height = soundGraphSize.Height * (1 - percent) / 2;
-                                    height1 = percent * soundGraphSize.Height;
-                                    for (i3 = lastEndPos; i3 <= endPos; i3++)
+                                    barHeight = percent * soundGraphSize.Height;
+                                    for (column = lastEndPos; column <= endPos; column++)
                                     {
                                         {
-                                            Pen pen = (i3 <= soundGraphX) ? penSoundGraphInsideFg : penSoundGraphOutsideFg;
-                                            g.DrawLine(pen, i3, height, i3, height + height1);
+                                            Pen pen = (column <= soundGraphX) ? penSoundGraphInsideFg : penSoundGraphOutsideFg;
+                                            g.DrawLine(pen, column, height, column, height + barHeight);
                                         }
                                     }
 
-                                    lastHeight = height1;
+                                    lastHeight = barHeight;
                                 }
                             }
                             lastEndPos = endPos;
@@ -762,11 +762,11 @@ namespace ObvaTo
                 int index;
                 double fftInc;
                 int count;
-                double temp;
+                double sampleValue;
                 double total;
                 double lastTotal;
                 int n;
-                int i2;
+                int fftIndex;
 
                 // When paused, the spectrum decays by 0.6 per tick; when stopped it is cleared.
                 if (mbApiInterface.Player_GetPlayState() == PlayState.Playing)
@@ -789,14 +789,14 @@ namespace ObvaTo
                 range = fftData.Length - (start * 2);
                 fftInc = range / (double)fftDataLength;
                 n = range - 1;
-                for (i2 = 0; i2 <= n; i2++)
+                for (fftIndex = 0; fftIndex <= n; fftIndex++)
                 {
                     //Multiply by 4.5 to get easily recognizable values, after taking the square root to balance between very low and very high values
-                    temp = Math.Sqrt(fftData[start + i2]) * 4.5 * 100;
+                    sampleValue = Math.Sqrt(fftData[start + fftIndex]) * 4.5 * 100;
                     //total will store highest fftData value of each scaledFftData packet
-                    if (temp > total)
+                    if (sampleValue > total)
                     {
-                        total = temp;
+                        total = sampleValue;
                         // Capped just under 100, the top of the 0..100 scale used for drawing.
                         if (total > 99.99)
                             total = 99.99;
@@ -829,7 +829,7 @@ namespace ObvaTo
                         if (fftDataLength == 0)
                             fftInc = 1;
                         else
-                            fftInc = (range - i2) / (double)fftDataLength;
+                            fftInc = (range - fftIndex) / (double)fftDataLength;
 
                         //Increment and check if we've reached the end of our scaledFftData packet array and break if so
                         index = index + 1;
