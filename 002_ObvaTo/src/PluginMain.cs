@@ -515,21 +515,21 @@ namespace ObvaTo
                     startupFullscreenMenuItem = new ToolStripMenuItem(mbApiInterface.MB_GetLocalisation("Vis.menu.FullScr",     "Fullscreen"), null, new EventHandler(startupModeMenuItem_Click));
                 }
 
-                ToolStripLabel ln = new ToolStripLabel(mbApiInterface.MB_GetLocalisation("Main.menu.NormMode", "Normal Mode Settings:"));
+                ToolStripLabel normalModeLabel = new ToolStripLabel(mbApiInterface.MB_GetLocalisation("Main.menu.NormMode", "Normal Mode Settings:"));
                 {
-                    ln.Enabled           = false;
+                    normalModeLabel.Enabled           = false;
                 }
 
-                ToolStripMenuItem    is_     = new ToolStripMenuItem(mbApiInterface.MB_GetLocalisation("Main.menu.VisSItFW", "Show In the MusicBee Window"));
+                ToolStripMenuItem    showInWindowMenuItem     = new ToolStripMenuItem(mbApiInterface.MB_GetLocalisation("Main.menu.VisSItFW", "Show In the MusicBee Window"));
                 {
                     // Indeterminate is used as a fixed marker and is never toggled by a click
                     // handler.
-                    is_.CheckState       = CheckState.Indeterminate;
+                    showInWindowMenuItem.CheckState       = CheckState.Indeterminate;
                 }
 
-                ToolStripLabel lf = new ToolStripLabel(mbApiInterface.MB_GetLocalisation("Main.menu.FullsMode", "Fullscreen Mode Settings:"));
+                ToolStripLabel fullScreenModeLabel = new ToolStripLabel(mbApiInterface.MB_GetLocalisation("Main.menu.FullsMode", "Fullscreen Mode Settings:"));
                 {
-                    lf.Enabled           = false;
+                    fullScreenModeLabel.Enabled           = false;
 
                     // Item 0 follows the main window's screen. Items 1 and 2 are labelled with
                     // their own index and map to the primary and secondary screens in
@@ -541,8 +541,8 @@ namespace ObvaTo
 
                 dockMenu.DropDownItems.AddRange(new ToolStripItem[] {
                     label, startupNormalMenuItem, startupFullscreenMenuItem, new ToolStripSeparator(),
-                    ln, is_, new ToolStripSeparator(),
-                    lf, fullScreenDockMenuItem[0], fullScreenDockMenuItem[1], fullScreenDockMenuItem[2]});
+                    normalModeLabel, showInWindowMenuItem, new ToolStripSeparator(),
+                    fullScreenModeLabel, fullScreenDockMenuItem[0], fullScreenDockMenuItem[1], fullScreenDockMenuItem[2]});
 
                 theatreModeMenuItem.DropDownItems.AddRange(new ToolStripItem[] { dockMenu, new ToolStripSeparator() });
 
