@@ -210,7 +210,7 @@ namespace ObvaTo
 
             private int DrawStarRating(Graphics g, Point location, int widthLimit, string value, int size, Color foreColor, Color foreColor2)
             {
-                int x;
+                int drawnWidth;
                 double rating;
                 int newWidth;
                 int i;
@@ -236,14 +236,14 @@ namespace ObvaTo
                         {
                             if (2 + Math.Round(rating, 0, MidpointRounding.AwayFromZero) * size > widthLimit)
                             {
-                                x = 0;
-                                return x;
+                                drawnWidth = 0;
+                                return drawnWidth;
                             }
                         }
                         else if (2 + (5 * size) > widthLimit)
                         {
-                            x = 0;
-                            return x;
+                            drawnWidth = 0;
+                            return drawnWidth;
                         }
                     }
 
@@ -251,7 +251,7 @@ namespace ObvaTo
                     if (rating == 0)
                     {
                         g.DrawImageUnscaled(GetZeroRating(size, foreColor), location);
-                        x = size + 5;
+                        drawnWidth = size + 5;
                     }
                     else
                     {
@@ -292,12 +292,12 @@ namespace ObvaTo
 
                         // The returned width includes 5 pixels of padding; 0 means nothing was
                         // drawn.
-                        x = 5 + newWidth;
+                        drawnWidth = 5 + newWidth;
                     }
                 }
                 else
-                    x = 0;
-                return x;
+                    drawnWidth = 0;
+                return drawnWidth;
             }
 
             private void ExecuteLoadSoundGraph()
