@@ -129,7 +129,7 @@ Partial Friend Class Plugin
                         If Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings Then ratingInvalidated = True
                     Else
                         ' Stored as the text of the 0-100 value, or "-1" when unrated.
-                        mediaFile(CType(104, TagCode)) = CInt(ratingValue).ToString()
+                        mediaFile(TagCode.RatingAlbum) = CInt(ratingValue).ToString()
                     End If
                 Case 63
                     mediaFile.IsLyricsSearchDisabled = String.Compare(value, "MarkNoLyrics", StringComparison.OrdinalIgnoreCase) = 0
@@ -341,17 +341,17 @@ Partial Friend Class Plugin
                 Case 0
                     If file.Category <> MediaCategory.Music Then
                         forceReload = True
-                        file = FileManager.MoveToLibrary(CType(1, MediaCategory), file, False, Nothing)
+                        file = FileManager.MoveToLibrary(MediaCategory.Music, file, False, Nothing)
                     End If
                 Case 1
                     If file.Category <> MediaCategory.AudioBook Then
                         forceReload = True
-                        file = FileManager.MoveToLibrary(CType(4, MediaCategory), file, False, Nothing)
+                        file = FileManager.MoveToLibrary(MediaCategory.AudioBook, file, False, Nothing)
                     End If
                 Case 4
                     If file.Category <> MediaCategory.Inbox Then
                         forceReload = True
-                        file = FileManager.MoveToLibrary(CType(2, MediaCategory), file, False, Nothing)
+                        file = FileManager.MoveToLibrary(MediaCategory.Inbox, file, False, Nothing)
                     End If
             End Select
 
@@ -366,11 +366,11 @@ Partial Friend Class Plugin
         ' Uses the same category codes as Library_AddFileToLibrary, and 5 covers every section.
         Select Case categories
             Case 0
-                files = Library.GetFiles(CType(1, MediaCategory), False)
+                files = Library.GetFiles(MediaCategory.Music, False)
             Case 1
-                files = Library.GetFiles(CType(4, MediaCategory), False)
+                files = Library.GetFiles(MediaCategory.AudioBook, False)
             Case 4
-                files = Library.GetFiles(CType(2, MediaCategory), False)
+                files = Library.GetFiles(MediaCategory.Inbox, False)
             Case 5
                 files = Library.GetFiles(False)
         End Select
@@ -584,7 +584,7 @@ Partial Friend Class Plugin
                             End If
                         Else
                             ' A new picture gets category 3 and is also recorded in file.Artwork.
-                            picture = New Picture(CType(3, PictureCategory), New BufferedData(imageData))
+                            picture = New Picture(PictureCategory.AlbumCover, New BufferedData(imageData))
                             ArtworkHelper.SetSaveArtworkToInformation(file, picture)
                             pictures.Add(picture)
                             file.Artwork.Add(picture.Properties)

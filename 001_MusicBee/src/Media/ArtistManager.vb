@@ -889,7 +889,7 @@ Friend Class ArtistManager
                     Dim availablePicturesUrlList As New List(Of NamedPictureUrl)()
                     Dim randomizer As New Random()
                     Dim combinedArtistName As String = Nothing
-                    file.GetTagValues(CType(59, TagCode))
+                    file.GetTagValues(TagCode.Genre)
                     Dim defaultSoundTrackPictureList As List(Of NamedPictureUrl) = Nothing
                     Dim soundTrackKey As String = Nothing
                     Dim hasLocalPicturesForSoundTrack As Boolean = False

@@ -196,7 +196,7 @@ Namespace Media
             Dim canHaveFolderThumb As Boolean = file.Url.Scheme = UrlScheme.File AndAlso Not hasFolderThumb
             ' AndAlso binds tighter than OrElse. Defaults are chosen for a new picture, or for a
             ' sole picture that has no locations.
-            If pictureIndex = -1 OrElse file.Artwork.Count = 1 AndAlso file.Artwork(0).Locations = CType(0, PictureLocations) Then
+            If pictureIndex = -1 OrElse file.Artwork.Count = 1 AndAlso file.Artwork(0).Locations = PictureLocations.None Then
                 ' Web files can only link to the source, or store nothing when there is no source.
                 If file.Url.Scheme = UrlScheme.Web Then
                     If sourcePictureUrl.IsEmpty Then
@@ -250,7 +250,7 @@ Namespace Media
 
                     ' A picture is never left with no location: it is embedded, or linked when a
                     ' source exists.
-                    If picture.Properties.Locations = CType(0, PictureLocations) Then
+                    If picture.Properties.Locations = PictureLocations.None Then
                         If sourcePictureUrl.IsEmpty Then
                             picture.Properties.Locations = PictureLocations.EmbedInFile
                         Else

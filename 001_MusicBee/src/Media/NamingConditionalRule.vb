@@ -408,7 +408,7 @@ Friend Class NamingConditionalRule
       Me.textValue.Length = 0
       Dim index As Integer = 0
       ' Comparison operands are formatted without file naming rules.
-      NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, CType(-2, NamingFieldFormat), False, Me.textValue, index)
+      NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index)
       ' A nested logical function counts as true only when its output starts with "T", matching
       ' the "T"/"F" results returned by Contains, IsMatch, And and Or.
       Return Me.textValue.Length > 0 AndAlso Me.textValue.Chars(0) = "T"c
@@ -418,7 +418,7 @@ Friend Class NamingConditionalRule
       If Me.compareFromDataType <> (DataType.Number Or DataType.LiteralString) Then
         Me.textValue.Length = 0
         index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, CType(-2, NamingFieldFormat), False, Me.textValue, index2)
+        NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
         ' A failed TryParse leaves 0, so an empty or non-numeric value compares as 0 rather than
         ' failing the condition.
         Double.TryParse(Me.textValue.ToString, Me.compareNumberValue1)
@@ -426,7 +426,7 @@ Friend Class NamingConditionalRule
       If Me.compareToDataType <> (DataType.Number Or DataType.LiteralString) Then
         Me.textValue.Length = 0
         index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, CType(-2, NamingFieldFormat), False, Me.textValue, index2)
+        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
         Double.TryParse(Me.textValue.ToString, Me.compareNumberValue2)
       End If
       Select Case Me.ComparisonType
@@ -447,7 +447,7 @@ Friend Class NamingConditionalRule
       If Me.compareFromDataType <> (DataType.Date Or DataType.LiteralString) Then
         Me.textValue.Length = 0
         index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, CType(-2, NamingFieldFormat), False, Me.textValue, index2)
+        NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
         ' A failed parse leaves DateTime.MinValue, so an empty or unparsable date sorts before
         ' every real date.
         DateTime.TryParse(Me.textValue.ToString, Me.compareDateValue1)
@@ -455,7 +455,7 @@ Friend Class NamingConditionalRule
       If Me.compareToDataType <> (DataType.Date Or DataType.LiteralString) Then
         Me.textValue.Length = 0
         index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, CType(-2, NamingFieldFormat), False, Me.textValue, index2)
+        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
         DateTime.TryParse(Me.textValue.ToString, Me.compareDateValue2)
       End If
       Select Case Me.ComparisonType
@@ -481,7 +481,7 @@ Friend Class NamingConditionalRule
         Else
           Me.textValue.Length = 0
           index2 = 0
-          NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, CType(-2, NamingFieldFormat), False, Me.textValue, index2)
+          NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
           Me.compareTextValue1 = Me.textValue.ToString
         End If
       End If
@@ -489,7 +489,7 @@ Friend Class NamingConditionalRule
       If Me.CompareToRules IsNot Nothing AndAlso Me.compareToDataType <> (DataType.String Or DataType.LiteralString) Then
         Me.textValue.Length = 0
         index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, CType(-2, NamingFieldFormat), False, Me.textValue, index2)
+        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
         Me.compareTextValue2 = Me.textValue.ToString
       End If
       Select Case Me.ComparisonType

@@ -93,7 +93,7 @@ Friend Class NamingConvention
     Dim parsedRules As New List(Of NamingRule)
     If NamingConvention.ParseElements(template, parsedRules) <> -1 Then
       ' A template that fails to parse becomes one literal text rule with no field.
-      Return {New NamingRule(CType(0, TagCode), template)}
+      Return {New NamingRule(TagCode.None, template)}
     End If
     Return parsedRules.ToArray
 
@@ -226,7 +226,7 @@ Friend Class NamingConvention
       noTextLength = False
 
       'generate a new rule object
-      Dim rule As New NamingRule(CType(0, TagCode))
+      Dim rule As New NamingRule(TagCode.None)
       Dim startChar As Char = template.Chars(charIndex)
 
       Select Case startChar

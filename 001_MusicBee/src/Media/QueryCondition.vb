@@ -404,8 +404,8 @@ Namespace Media
                     ' whole text by StringFieldCompare. Any other target is tested per value.
                     Case TagCode.ArtistPeople, TagCode.ArtistsWithPerformerRole, TagCode.ComposerPeople, TagCode.GenreSplits, _
                             TagCode.GenreCategory, TagCode.Occasion, TagCode.Mood, TagCode.Grouping, TagCode.Keywords, _
-                            CType(46, TagCode) To CType(50, TagCode), CType(96, TagCode) To CType(99, TagCode), _
-                            CType(128, TagCode) To CType(134, TagCode)
+                            TagCode.Custom1 To TagCode.Custom5, TagCode.Custom6 To TagCode.Custom9, _
+                            TagCode.Custom10 To TagCode.Custom16
                         If Field = TagCode.Keywords AndAlso (ComparisonType = QueryComparisonType.Contains OrElse ComparisonType = QueryComparisonType.Is) Then
                             Compare = New CompareDelegate(AddressOf StringKeywordsValueCompare)
                         ElseIf Not String.IsNullOrEmpty(CompareTo1) AndAlso StringHelper.GetSplitValues(CompareTo1).Length > 1 Then

@@ -391,7 +391,7 @@ Friend Class TaggingSettings
             NamingRules.SetRules(appSettings.GetNamingRules("TagArtworkNamingRules.NamingRule"), True)
             If NamingRules.Rules.Length = 0 Then
                 ' With no stored rules, a single rule naming "Cover.jpg" is used.
-                NamingRules.Rules = New Media.NamingRule() {New Media.NamingRule(CType(0, Media.TagCode), "Cover.jpg")}
+                NamingRules.Rules = New Media.NamingRule() {New Media.NamingRule(Media.TagCode.None, "Cover.jpg")}
             End If
 
             ' Goes through the ScanFilter setter, so stored values are normalised as well.
@@ -557,10 +557,10 @@ Friend Class TaggingSettings
             ' With no stored template, a four-rule default is used, separated by "\", "\" and " -
             ' ".
             If TagsFromFilenameTemplate.Rules.Length = 0 Then
-                TagsFromFilenameTemplate.Rules = New Media.NamingRule() {New Media.NamingRule(CType(31, Media.TagCode), "\"),
-                                                                         New Media.NamingRule(CType(30, Media.TagCode), "\"),
-                                                                         New Media.NamingRule(CType(86, Media.TagCode), " - "),
-                                                                         New Media.NamingRule(CType(65, Media.TagCode))}
+                TagsFromFilenameTemplate.Rules = New Media.NamingRule() {New Media.NamingRule(Media.TagCode.AlbumArtist, "\"),
+                                                                         New Media.NamingRule(Media.TagCode.Album, "\"),
+                                                                         New Media.NamingRule(Media.TagCode.TrackNo, " - "),
+                                                                         New Media.NamingRule(Media.TagCode.Title)}
             End If
 
             RetrieveTags = appSettings.GetBoolean("AutoTagRetrieveTags")
