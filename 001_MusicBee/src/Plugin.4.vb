@@ -251,7 +251,7 @@ Partial Friend Class Plugin
 								If notification = CallbackType.StorageEject Then
 									' Eject of a virtual device only requests safe removal; no
 									' Callback event is raised.
-									InvokeCommand(ApplicationCommand.DeviceSafelyRemove, CObj(deviceId))
+									InvokeCommand(ApplicationCommand.DeviceSafelyRemove, deviceId)
 									Exit Sub
 								ElseIf notification = CallbackType.StorageReady Then
 									' The plugin fills an unmanaged buffer that is copied into the

@@ -184,7 +184,7 @@ Partial Class SystemConfigurationPanel16
 		Else
 			' Tag keeps the full height so enabling can restore it. The constructor seeds it
 			' before the first call.
-			lastFmPanel.Tag = CInt(lastFmPanel.Height)
+			lastFmPanel.Tag = lastFmPanel.Height
 			lastFmPanel.Height = lastFmScrobbleDevice.Top - 1
 			lastFmHeader.Font = Fonts.Default
 			lastFmHeader.Text &= disabledText

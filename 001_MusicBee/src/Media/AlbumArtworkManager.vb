@@ -419,7 +419,7 @@ NoPicture:
         ' an id shared by every track using that file. Embedded pictures are per track. Without
         ' artwork, tracks share an id by folder or album.
         If file.IsRadioStation OrElse file.IsContinuousStream Then
-            Return CStr(CStr(file(TagCode.Artist)) & file(TagCode.Title)) & file.Url
+            Return file(TagCode.Artist) & file(TagCode.Title) & file.Url
         ElseIf file.Artwork.Count > 0 Then
             Dim pictureInfo As PictureInformation = file.Artwork(0)
             If pictureInfo.LinkToFile Then
@@ -1259,8 +1259,8 @@ NoPicture:
                             Using bw As New IO.BinaryWriter(artworkInfoFile)
                                 ' The reader reads this version but does not act on it, so field
                                 ' order alone ties the two methods together.
-                                bw.Write(CInt(1)) 'version
-                                bw.Write(CInt(artworkLookup.Count))
+                                bw.Write(1) 'version
+                                bw.Write(artworkLookup.Count)
                                 For Each item As KeyValuePair(Of Url, ArtworkPropertiesData) In artworkLookup
                                     bw.Write(CStr(item.Key))
                                     bw.Write(item.Value.Hash)

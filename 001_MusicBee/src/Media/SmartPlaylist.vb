@@ -1188,7 +1188,7 @@ Friend Class SmartPlaylist
 
 		Finally
 			Using fs As IO.FileStream = MassStorage.OpenFileWriteStream(snapUrl, IO.FileMode.Create)
-				Using bw As New IO.BinaryWriter(CType(fs, IO.Stream))
+				Using bw As New IO.BinaryWriter(fs)
 					bw.Write(snappedFileUrls.Length)
 					For i As Integer = 0 To snappedFileUrls.Length - 1
 						bw.Write(snappedFileUrls(i))
@@ -1215,7 +1215,7 @@ Friend Class SmartPlaylist
 				Dim newContents As String()
 				Using fs As IO.FileStream = Win32.NativeIO.File.OpenReadStream(snapUrl, IO.FileShare.Read, IO.FileOptions.SequentialScan, True)
 					If fs Is Nothing Then Continue For
-					Using br As New IO.BinaryReader(CType(fs, IO.Stream))
+					Using br As New IO.BinaryReader(fs)
 						Dim count As Integer = br.ReadInt32()
 						newContents = New String(count - 1) {}
 						For i As Integer = 0 To count - 1
@@ -1239,7 +1239,7 @@ Friend Class SmartPlaylist
 
 					Finally
 						Using fs As IO.FileStream = MassStorage.OpenFileWriteStream(snapUrl, IO.FileMode.Create)
-							Using bw As New IO.BinaryWriter(CType(fs, IO.Stream))
+							Using bw As New IO.BinaryWriter(fs)
 								bw.Write(newContents.Length)
 								For i As Integer = 0 To newContents.Length - 1
 									bw.Write(newContents(i))
