@@ -2444,8 +2444,7 @@ Friend Class MediaFile
 
     Public Function GetTagValue(ByVal key As TagCode) As String
         If (Me.tagCodeAndValues IsNot Nothing) Then
-            Dim num As Integer = (Me.tagCodeAndValues.Length - 1)
-            Dim i As Integer = num
+            Dim i As Integer = Me.tagCodeAndValues.Length - 1
             Do While (i >= 0)
                 If (Me.tagCodeAndValues(i).Code = key) Then
                     Return Me.tagCodeAndValues(i).Value
@@ -3384,8 +3383,7 @@ Friend Class MediaFile
 
     Private Function IndexOf(ByVal code As TagCode) As Integer
         If (Me.tagCodeAndValues IsNot Nothing) Then
-            Dim num As Integer = (Me.tagCodeAndValues.Length - 1)
-            Dim i As Integer = num
+            Dim i As Integer = Me.tagCodeAndValues.Length - 1
             Do While (i >= 0)
                 If (Me.tagCodeAndValues(i).Code = code) Then
                     ' An empty value counts as not found, so IndexOf and TagHasValue agree with

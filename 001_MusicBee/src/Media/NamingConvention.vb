@@ -1020,8 +1020,7 @@ Friend Class NamingConvention
 
     Dim convention As New NamingConvention
     convention.Parse(template)
-    Dim result = convention.GetFormatedValue(file, fillBlanks)
-    Return result
+    Return convention.GetFormatedValue(file, fillBlanks)
 
   End Function
 
