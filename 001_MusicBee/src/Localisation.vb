@@ -198,18 +198,18 @@ Friend Class Localisation
                                 ' starts after any tabs. For example, "#Main.btn.Save#\tSave"
                                 ' gives key "Main.btn.Save" (the '#' is at index 14) and value
                                 ' "Save".
-                                Dim i0 = line.IndexOf("#"c, 1)
-                                Dim i1 = i0 + 1
-                                Do While i1 < line.Length AndAlso line(i1) = ControlChars.Tab
-                                    i1 += 1
+                                Dim keyEnd = line.IndexOf("#"c, 1)
+                                Dim valueStart = keyEnd + 1
+                                Do While valueStart < line.Length AndAlso line(valueStart) = ControlChars.Tab
+                                    valueStart += 1
                                 Loop
                                 Try
-                                    key = line.Substring(1, i0 - 1)
+                                    key = line.Substring(1, keyEnd - 1)
                                 Catch ex As Exception
                                     Stop
                                 End Try
                                 If key.StartsWith("Image.", StringComparison.Ordinal) Then
-                                    Dim ln = line.Substring(i1)
+                                    Dim ln = line.Substring(valueStart)
                                     If ln.Length = 0 Then
                                         sb.Length = 0
                                     Else
@@ -222,7 +222,7 @@ Friend Class Localisation
                                 Else
                                     ' A later line with the same key overwrites the earlier
                                     ' one.
-                                    lookup(key) = line.Substring(i1)
+                                    lookup(key) = line.Substring(valueStart)
                                 End If
                             Loop
                         End Using

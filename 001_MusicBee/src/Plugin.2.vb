@@ -206,11 +206,11 @@ Partial Friend Class Plugin
                     managedInterface.Sync_FileDeleteEnd = AddressOf Sync_FileDeleteEnd
 
                     'initialise plugin
-                    Dim obj As [Assembly] = [Assembly].LoadFrom(Win32.NativeIO.ToSystemPath(Url))
+                    Dim pluginAssembly As [Assembly] = [Assembly].LoadFrom(Win32.NativeIO.ToSystemPath(Url))
                     ' The class must be named ObvaTo.Plugin, matched ignoring case.
                     ' CreateInstance returns Nothing when no such type exists, and that is
                     ' recorded as the load error.
-                    managedPlugin = obj.CreateInstance("ObvaTo.Plugin", True)
+                    managedPlugin = pluginAssembly.CreateInstance("ObvaTo.Plugin", True)
                     If managedPlugin Is Nothing Then
                         [Error] = New System.EntryPointNotFoundException("ObvaTo.Plugin")
                         Exit Sub
@@ -221,7 +221,7 @@ Partial Friend Class Plugin
                     ' Every type in the assembly whose simple name is "Plugin" is searched, in any
                     ' namespace and ignoring case, not only the type created above. When several
                     ' methods share a name, each later match replaces the earlier one.
-                    Dim allClasses As System.Type() = obj.GetTypes
+                    Dim allClasses As System.Type() = pluginAssembly.GetTypes
                     Dim searchClass As System.Type
                     For Each searchClass In allClasses
                         If String.Compare(searchClass.Name, "Plugin", StringComparison.OrdinalIgnoreCase) = 0 Then

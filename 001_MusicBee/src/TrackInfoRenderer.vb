@@ -167,13 +167,13 @@ Friend Class TrackInfoRenderer
         albumTextBounds = Rectangle.Empty
 
         If Me.file Is Nothing OrElse Me.file Is TrackInfoRenderer.emptyFile Then
-            Dim str As String
+            Dim noTrackText As String
             If Me.Settings.DetailsSource <> TrackDisplaySource.SelectedTracks Then
-                str = Localisation.GetTranslation("Main.msg.Notrpl", "No track playing")
+                noTrackText = Localisation.GetTranslation("Main.msg.Notrpl", "No track playing")
             Else
-                str = Localisation.GetTranslation("Main.msg.Notrse", "No track selected")
+                noTrackText = Localisation.GetTranslation("Main.msg.Notrse", "No track selected")
             End If
-            TextRendering.DrawTextWithShadow(e.Graphics, str, Fonts.Default, New Rectangle(Bounds.X + Display.DpiScaledPx(5), Bounds.Y + Display.DpiScaledPx(12), Bounds.Width, Display.DefaultFontHeight), Colors.ForeColor, Colors.BackColor, ContentAlignment.MiddleLeft, TextTrimStyle.Clip, TextPaddingStyle.Standard, Settings.TextShadowWeight, Settings.OverlayOpacity, 100)
+            TextRendering.DrawTextWithShadow(e.Graphics, noTrackText, Fonts.Default, New Rectangle(Bounds.X + Display.DpiScaledPx(5), Bounds.Y + Display.DpiScaledPx(12), Bounds.Width, Display.DefaultFontHeight), Colors.ForeColor, Colors.BackColor, ContentAlignment.MiddleLeft, TextTrimStyle.Clip, TextPaddingStyle.Standard, Settings.TextShadowWeight, Settings.OverlayOpacity, 100)
         Else
             MeasureAndDrawTrackInformation(TrackInfoRendererAction.Draw, drawingArea, e.Graphics, verticalScrollPosition, e.ClipRectangle)
         End If
@@ -639,9 +639,9 @@ Friend Class TrackInfoRenderer
                             ' default translation, "FLAC 44.1 kHz" at 24 bits becomes "FLAC 24 bit
                             ' 44.1 kHz". Without a space, nothing is inserted.
                             If bps > 0 AndAlso bps <> 16 Then
-                                Dim x2 As Integer = boundProperty.IndexOf(" "c)
-                                If x2 <> -1 Then
-                                    boundProperty = boundProperty.Substring(0, x2) & " " & String.Format(Localisation.GetTranslation("Main.msg.bit", "{0} bit"), bps) & boundProperty.Substring(x2)
+                                Dim spaceIndex As Integer = boundProperty.IndexOf(" "c)
+                                If spaceIndex <> -1 Then
+                                    boundProperty = boundProperty.Substring(0, spaceIndex) & " " & String.Format(Localisation.GetTranslation("Main.msg.bit", "{0} bit"), bps) & boundProperty.Substring(spaceIndex)
                                 End If
                             End If
                         End If

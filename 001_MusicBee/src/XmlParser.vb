@@ -161,13 +161,13 @@ Friend Class XmlParser
                 value = value.Substring(0, pos) & "'" & value.Substring(endPos + 1)
                 pos = value.IndexOf("&"c, pos + 1)
             ElseIf subStr.Length > 3 AndAlso subStr.Chars(1) = "#"c Then
-                Dim num As Integer
+                Dim charCode As Integer
                 If subStr.Chars(2) = "x"c Then
-                    If Integer.TryParse(subStr.Substring(3, subStr.Length - 4), Globalization.NumberStyles.HexNumber, Nothing, num) Then
-                        value = value.Substring(0, pos) & ChrW(num) & value.Substring(endPos + 1)
+                    If Integer.TryParse(subStr.Substring(3, subStr.Length - 4), Globalization.NumberStyles.HexNumber, Nothing, charCode) Then
+                        value = value.Substring(0, pos) & ChrW(charCode) & value.Substring(endPos + 1)
                     End If
-                ElseIf Integer.TryParse(subStr.Substring(2, subStr.Length - 3), num) Then
-                    value = value.Substring(0, pos) & ChrW(num) & value.Substring(endPos + 1)
+                ElseIf Integer.TryParse(subStr.Substring(2, subStr.Length - 3), charCode) Then
+                    value = value.Substring(0, pos) & ChrW(charCode) & value.Substring(endPos + 1)
                 End If
                 pos = value.IndexOf("&"c, pos + 1)
             Else

@@ -190,8 +190,8 @@ Friend Class ArtistManager
                             Dim results As ItemMetadata = Nothing
                             Dim searchArtist As String = file.GetSearchArtist
 
-                            Dim file2 As Url = FileLocation.BuildUrl(ResourceCacheManager.ArtistDataCachePath, FileLocation.GetLocalFilename(searchArtist) & ".bio.dat")
-                            Dim bytes As Byte() = NativeIO.File.ReadAllBytes(file2)
+                            Dim bioFileUrl As Url = FileLocation.BuildUrl(ResourceCacheManager.ArtistDataCachePath, FileLocation.GetLocalFilename(searchArtist) & ".bio.dat")
+                            Dim bytes As Byte() = NativeIO.File.ReadAllBytes(bioFileUrl)
 
                             ' A cache hit leaves ResultsFromWeb False.
                             If Not bytes Is Nothing Then
@@ -213,7 +213,7 @@ Friend Class ArtistManager
                                         ' is not left half-written.
                                         Try
                                         Finally
-                                            Using stream As FileStream = NativeIO.File.OpenWriteStream(file2, System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None, 4096, False)
+                                            Using stream As FileStream = NativeIO.File.OpenWriteStream(bioFileUrl, System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None, 4096, False)
                                                 Using writer As New StreamWriter(stream)
                                                     writer.Write(results.WikiText)
                                                 End Using

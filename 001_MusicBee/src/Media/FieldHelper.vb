@@ -18,17 +18,17 @@ Namespace Media
             control.Clear()
             control.AddItem(Fields.GetValue(TagCode.None))
             Dim selectedIndex As Integer = 0
-            For Each dbc As Field In Fields.GetValues(FieldOperations.Display, True)
-                If restrictedFields Is Nothing OrElse Array.IndexOf(restrictedFields, dbc.Code) <> -1 Then
-                    If excludeFields Is Nothing OrElse Array.IndexOf(excludeFields, dbc.Code) = -1 Then
-                        If dbc.Code = defaultField Then selectedIndex = control.ItemCount
-                        Select Case dbc.Code
+            For Each displayField As Field In Fields.GetValues(FieldOperations.Display, True)
+                If restrictedFields Is Nothing OrElse Array.IndexOf(restrictedFields, displayField.Code) <> -1 Then
+                    If excludeFields Is Nothing OrElse Array.IndexOf(excludeFields, displayField.Code) = -1 Then
+                        If displayField.Code = defaultField Then selectedIndex = control.ItemCount
+                        Select Case displayField.Code
                             Case TagCode.Artwork
                                 ' do nothing
                             Case TagCode.DiscAndTrackNo, TagCode.TrackNo
-                                If allowDiscAndTrackNo Then control.AddItem(dbc)
+                                If allowDiscAndTrackNo Then control.AddItem(displayField)
                             Case Else
-                                control.AddItem(dbc)
+                                control.AddItem(displayField)
                         End Select
                     End If
                 End If

@@ -256,8 +256,8 @@ Partial Class FileManager
 
           For listIndex As Integer = 0 To pendingUnsavedFiles.Length - 1
             For i As Integer = pendingUnsavedFiles(listIndex).Count - 1 To 0 Step -1
-              Dim tmp As FileSaveInformation = pendingUnsavedFiles(listIndex)(i)
-              If tmp.File.Url = targetFile.Url Then
+              Dim pendingSave As FileSaveInformation = pendingUnsavedFiles(listIndex)(i)
+              If pendingSave.File.Url = targetFile.Url Then
                 ' The new edit replaces the existing pending entry in place, so it keeps that
                 ' entry's list and position. OriginalFile carries over, so a rollback restores the
                 ' state from before the first edit. Earlier pictures are kept when this edit has
@@ -266,12 +266,12 @@ Partial Class FileManager
                 placeOnBackgroundSaveList = False
 
                 'merge info with other already pending unsaved file
-                info.OriginalFile = tmp.OriginalFile
-                If info.Pictures Is Nothing Then info.Pictures = tmp.Pictures
+                info.OriginalFile = pendingSave.OriginalFile
+                If info.Pictures Is Nothing Then info.Pictures = pendingSave.Pictures
                 ' The new UpdatedFields survive only when the earlier entry was a rating-only
                 ' save. Otherwise they are set to Nothing, which forces a full save covering both
                 ' edits.
-                If tmp.UpdatedFields Is Nothing OrElse tmp.UpdatedFields.Length <> 1 OrElse tmp.UpdatedFields(0) <> TagCode.Rating Then
+                If pendingSave.UpdatedFields Is Nothing OrElse pendingSave.UpdatedFields.Length <> 1 OrElse pendingSave.UpdatedFields(0) <> TagCode.Rating Then
                   info.UpdatedFields = Nothing
                 End If
                 pendingUnsavedFiles(listIndex)(i) = info

@@ -1115,9 +1115,9 @@ Friend Class MediaFile
             End If
             Me.tagCodeAndValues = New TagCodeValuePair() {New TagCodeValuePair(key, value)}
         Else
-            Dim num As Integer = (Me.tagCodeAndValues.Length - 1)
+            Dim lastIndex As Integer = (Me.tagCodeAndValues.Length - 1)
             Dim i As Integer = 0
-            Do While (i <= num)
+            Do While (i <= lastIndex)
                 If (Me.tagCodeAndValues(i).Code = key) Then
                     Me.tagCodeAndValues(i).Value = If((value Is Nothing), "", value)
                     Return
@@ -2282,9 +2282,9 @@ Friend Class MediaFile
 
     Public Sub RemoveLyrics()
         If (Me.tagCodeAndValues IsNot Nothing) Then
-            Dim num As Integer = (Me.tagCodeAndValues.Length - 1)
+            Dim lastIndex As Integer = (Me.tagCodeAndValues.Length - 1)
             Dim i As Integer = 0
-            Do While (i <= num)
+            Do While (i <= lastIndex)
                 If ((Me.tagCodeAndValues(i).Code = TagCode.Lyrics) OrElse (Me.tagCodeAndValues(i).Code = TagCode.SynchronisedLyrics)) Then
                     Me.tagCodeAndValues(i).Value = ""
                 End If
@@ -2399,13 +2399,13 @@ Friend Class MediaFile
     End Property
 
     Private Function TryGetTagValue(ByVal code As TagCode, ByRef value As String) As Boolean
-        Dim num As Integer
+        Dim lastIndex As Integer
         If (Me.tagCodeAndValues Is Nothing) Then
             Return False
         End If
-        num = (Me.tagCodeAndValues.Length - 1)
+        lastIndex = (Me.tagCodeAndValues.Length - 1)
         Dim i As Integer = 0
-        Do While (i <= num)
+        Do While (i <= lastIndex)
             If (Me.tagCodeAndValues(i).Code = code) Then
                 value = Me.tagCodeAndValues(i).Value
                 ' An empty stored value counts as no value.
@@ -2682,14 +2682,14 @@ Friend Class MediaFile
         If (artists.Count = 1) Then
             Return artists.Item(0)
         End If
-        Dim str As String = artists.Item(0)
-        Dim num As Integer = (artists.Count - 1)
+        Dim joinedArtists As String = artists.Item(0)
+        Dim lastIndex As Integer = (artists.Count - 1)
         Dim i As Integer = 1
-        Do While (i <= num)
-            str = (str & "; " & artists.Item(i))
+        Do While (i <= lastIndex)
+            joinedArtists = (joinedArtists & "; " & artists.Item(i))
             i += 1
         Loop
-        Return str
+        Return joinedArtists
     End Function
 
     Public Function GetFirstArtist() As String
@@ -2700,9 +2700,9 @@ Friend Class MediaFile
         End If
         If Me.TryGetTagValue(TagCode.ArtistPeople, artistPeople) Then
             people = artistPeople.Split(nullSplitterChars, StringSplitOptions.RemoveEmptyEntries)
-            Dim num As Integer = (people.Length - 1)
+            Dim lastIndex As Integer = (people.Length - 1)
             Dim i As Integer = 0
-            Do While (i <= num)
+            Do While (i <= lastIndex)
                 ' Skips role-marked entries, so the first plain artist name is returned.
                 If (people(i).Chars(0) >= " "c) Then
                     Return people(i)
@@ -2732,9 +2732,9 @@ Friend Class MediaFile
         Dim artistPeopleAndRoles As PersonAndRole()
         If (String.Compare(artist, Me.AlbumArtist, StringComparison.OrdinalIgnoreCase) <> 0) Then
             artistPeopleAndRoles = Me.GetPeopleAndRoles(TagCode.Artist)
-            Dim num As Integer = (artistPeopleAndRoles.Length - 1)
+            Dim lastIndex As Integer = (artistPeopleAndRoles.Length - 1)
             Dim i As Integer = 0
-            Do While (i <= num)
+            Do While (i <= lastIndex)
                 If (String.Compare(artistPeopleAndRoles(i).Name, artist, StringComparison.OrdinalIgnoreCase) = 0) Then
                     artistsWithRole = (artist & " (")
                     Select Case artistPeopleAndRoles(i).Role

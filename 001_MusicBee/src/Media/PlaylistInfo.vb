@@ -1362,24 +1362,24 @@ Friend Class PlaylistInfo
                                         ElseIf String.Compare(className, "WM/BeatsPerMinute", StringComparison.OrdinalIgnoreCase) = 0 Then
                                             track(TagCode.BeatsPerMin) = propertyVal
                                         ElseIf String.Compare(className, "WM/TrackNumber", StringComparison.OrdinalIgnoreCase) = 0 Then
-                                            Dim value1, value2 As Integer
-                                            StringHelper.ParseNumberOfTotalString(propertyVal, value1, value2)
+                                            Dim trackNumber, trackCount As Integer
+                                            StringHelper.ParseNumberOfTotalString(propertyVal, trackNumber, trackCount)
                                             ' "3/12" sets track 3 of 12. When either parsed number
                                             ' is 0, the text is stored unchanged.
-                                            If value1 = 0 OrElse value2 = 0 Then
+                                            If trackNumber = 0 OrElse trackCount = 0 Then
                                                 track(TagCode.TrackNo) = propertyVal
                                             Else
-                                                track(TagCode.TrackNo) = value1.ToString()
-                                                track(TagCode.TrackCount) = value2.ToString()
+                                                track(TagCode.TrackNo) = trackNumber.ToString()
+                                                track(TagCode.TrackCount) = trackCount.ToString()
                                             End If
                                         ElseIf String.Compare(className, "WM/PartOfSet", StringComparison.OrdinalIgnoreCase) = 0 Then
-                                            Dim value1, value2 As Integer
-                                            StringHelper.ParseNumberOfTotalString(propertyVal, value1, value2)
-                                            If value1 = 0 OrElse value2 = 0 Then
+                                            Dim discNumber, discCount As Integer
+                                            StringHelper.ParseNumberOfTotalString(propertyVal, discNumber, discCount)
+                                            If discNumber = 0 OrElse discCount = 0 Then
                                                 track(TagCode.DiscNo) = propertyVal
                                             Else
-                                                track(TagCode.DiscNo) = value1.ToString()
-                                                track(TagCode.DiscCount) = value2.ToString()
+                                                track(TagCode.DiscNo) = discNumber.ToString()
+                                                track(TagCode.DiscCount) = discCount.ToString()
                                             End If
                                         ElseIf String.Compare(className, "WM/Year", StringComparison.OrdinalIgnoreCase) = 0 Then
                                             track(TagCode.Year) = propertyVal
