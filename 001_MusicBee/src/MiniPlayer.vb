@@ -326,7 +326,7 @@ Friend NotInheritable Class MiniPlayer
 		' Both message ids restart the 750 ms timer, so it fires only after the mouse has gone
 		' quiet. Only the first id can reveal the controls, and only when it is addressed to the
 		' panel's own handle.
-		If m.Msg = &H200 Then
+		If m.Msg = Win32.WM_MOUSEMOVE Then
 			If Not mainPanel.ShowControls AndAlso m.HWnd = mainPanel.Handle Then mainPanel.SetControlsVisibility(True)
 			mouseLeaveTimer.Stop()
 			mouseLeaveTimer.Start()

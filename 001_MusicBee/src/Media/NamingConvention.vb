@@ -1035,7 +1035,7 @@ Friend Class NamingConvention
   Protected Sub GetFormatedValue(ByVal file As MediaFile, ByVal fillBlanks As Boolean, ByVal applyFileNamingRules As Boolean, ByVal formatedValue As StringBuilder, ByRef rootPathLength As Integer)
 
     ' fillBlanks maps to format 0 (fill unknown values) and otherwise to -1 (leave them empty).
-    Me.GetFormatedValue(Me.Rules, file, -1, CType(If(fillBlanks, 0, -1), NamingFieldFormat), applyFileNamingRules, formatedValue, rootPathLength)
+    Me.GetFormatedValue(Me.Rules, file, -1, If(fillBlanks, NamingFieldFormat.FormatFill, NamingFieldFormat.FormatNoFill), applyFileNamingRules, formatedValue, rootPathLength)
 
   End Sub
 
