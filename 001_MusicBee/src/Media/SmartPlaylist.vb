@@ -985,7 +985,7 @@ Friend Class SmartPlaylist
 				' A random limit already picks tracks in random order, so a further shuffle
 				' happens only when grouping by album.
 				If Not limitByRandom OrElse byAlbum Then
-					Dim shuffledList As New PlayingListManager(result, True, Shuffle, ShuffleSameArtistBias, CType(If(byAlbum, ShuffleByMode.Album, ShuffleByMode.Track), ShuffleByMode), RepeatMode.None)
+					Dim shuffledList As New PlayingListManager(result, True, Shuffle, ShuffleSameArtistBias, If(byAlbum, ShuffleByMode.Album, ShuffleByMode.Track), RepeatMode.None)
 					result = shuffledList.GetAllFiles()
 				End If
 			ElseIf sortingOrder = SortOrder.None OrElse limitByRandom Then

@@ -403,7 +403,7 @@ Friend Class DefinedSorting
 			' Only fields running against the base direction are marked. With reversed, the
 			' ascending fields are marked instead. Two fields with the second descending give "A/
 			' B (Desc)", using the default translation.
-			If sortSet(n).SortOrder = CType(If(reversed, SortOrder.Ascending, SortOrder.Descending), SortOrder) Then
+			If sortSet(n).SortOrder = If(reversed, SortOrder.Ascending, SortOrder.Descending) Then
 				sb.Append(" (")
 				sb.Append(Localisation.GetTranslation("Sort.msg.Desc1", "Desc"))
 				sb.Append(")")
