@@ -47,7 +47,7 @@ Partial Friend Class MediaListView
             Columns(i).UnconstrainedWidth = Columns(i).Width
         Next
         ' The grid is notified before the base handler raises the event.
-        Me.sc.OnColumnWidthChanged(e)
+        Me.mediaGrid.OnColumnWidthChanged(e)
         MyBase.OnColumnWidthChanged(e)
     End Sub
     Protected Overrides Sub OnColumnsReordered(ByVal e As Controls.ColumnsReorderedEventArgs)
@@ -112,7 +112,7 @@ Partial Friend Class MediaListView
     ''' </summary>
     Protected Overrides Sub OnLayoutSizeChanged()
         MyBase.OnLayoutSizeChanged()
-        If Me.IsHandleCreated AndAlso Me.Settings.ListType = MediaListType.LargeAlbumAndTracks Then Me.sc.RefitAlbumAndTracksArtwork()
+        If Me.IsHandleCreated AndAlso Me.Settings.ListType = MediaListType.LargeAlbumAndTracks Then Me.mediaGrid.RefitAlbumAndTracksArtwork()
     End Sub
 #End Region
 

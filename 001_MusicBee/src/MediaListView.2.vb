@@ -24,7 +24,7 @@ Partial Friend Class MediaListView
     Me.panelLoadThread.Start()
   End Sub
   Public Sub ResetSourceFiles(ByVal sourceFiles As List(Of MediaFile))
-    sc.SetSourceFiles(sourceFiles.ToArray, False)
+    mediaGrid.SetSourceFiles(sourceFiles.ToArray, False)
   End Sub
   Public Sub ReloadPanel(Optional ByVal completionHandler As MethodInvoker = Nothing)
     Me.CancelCurrentPanelLoad()
@@ -45,7 +45,7 @@ Partial Friend Class MediaListView
   End Sub
   Public Sub UpdateFile(ByVal sourceFile As MediaFile, Optional ByVal replacementFile As MediaFile = Nothing)
     ' Without a replacement, the file is updated in place with itself.
-    sc.UpdateFile(sourceFile, If(replacementFile Is Nothing, sourceFile, replacementFile))
+    mediaGrid.UpdateFile(sourceFile, If(replacementFile Is Nothing, sourceFile, replacementFile))
   End Sub
   Public Sub RefreshFiles(ByVal files As IList(Of MediaFile), ByVal updatedField As TagCode) Implements IMediaFileGrid.RefreshFiles
     ' A field code of 0 means every field may have changed, so both the grid and the pictures
@@ -88,23 +88,23 @@ Partial Friend Class MediaListView
     End If
 
     If redrawPicture Then
-      sc.RedrawPictures(files, True)
+      mediaGrid.RedrawPictures(files, True)
     Else
       If updatedField = TagCode.Rating AndAlso MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings AndAlso _
       Me.GetColumnIndex(TagCode.RatingAlbum) <> -1 Then
         Library.Stats.ResetAlbumRatings()
-        sc.Invalidate()
+        mediaGrid.Invalidate()
 
       ElseIf refreshGrid Then
-        sc.Invalidate()
+        mediaGrid.Invalidate()
 
       ElseIf updatedField = TagCode.TrackNo AndAlso Me.GetColumnIndex(TagCode.DiscAndTrackNo) <> -1 Then
-        sc.Invalidate()
+        mediaGrid.Invalidate()
       End If
     End If
   End Sub
   Public Sub EditClickedFileField()
-    sc.EditClickedFileField()
+    mediaGrid.EditClickedFileField()
   End Sub
   Public Sub ApplyTextSearchFilter(ByVal value As String)
     Me.CancelCurrentPanelLoad()
@@ -120,13 +120,13 @@ Partial Friend Class MediaListView
   Private Sub LoadFilesThread(ByVal sourceFiles As List(Of MediaFile), ByVal state As PanelState, ByVal completionHandler As MethodInvoker, ByVal sourceFilesFiltered As Boolean, ByVal synchronousArtworkRetrieval As Boolean)
     Me.WaitPreviousPanelLoadCompletion()
     Me.synchronousArtworkRetrieval = synchronousArtworkRetrieval
-    sc.SetSourceFiles(If(sourceFiles Is Nothing, New MediaFile() {}, sourceFiles.ToArray()), sourceFilesFiltered)
+    mediaGrid.SetSourceFiles(If(sourceFiles Is Nothing, New MediaFile() {}, sourceFiles.ToArray()), sourceFilesFiltered)
     Me.BuildAndShowPanel(True, state, completionHandler)
   End Sub
 
   Private Sub ReloadPanelThread(ByVal completionHandler As MethodInvoker)
     Me.WaitPreviousPanelLoadCompletion()
-    Me.BuildAndShowPanel(True, sc.GetState(), completionHandler)
+    Me.BuildAndShowPanel(True, mediaGrid.GetState(), completionHandler)
   End Sub
 
   Private Sub ApplyTextSearchFilterThread(ByVal value As String)
@@ -143,9 +143,9 @@ Partial Friend Class MediaListView
   ''' </summary>
   Private Sub BuildAndShowPanel(ByVal sort As Boolean, ByVal state As PanelState, ByVal completionHandler As MethodInvoker)
     Dim show As MethodInvoker = Sub()
-                                  If sort Then sc.ApplySorting()
-                                  sc.BuildTextFilteredPanel(Me.textSearchFilter)
-                                  sc.ShowPanel(state)
+                                  If sort Then mediaGrid.ApplySorting()
+                                  mediaGrid.BuildTextFilteredPanel(Me.textSearchFilter)
+                                  mediaGrid.ShowPanel(state)
                                   If completionHandler IsNot Nothing Then completionHandler.Invoke()
                                 End Sub
     If Me.IsHandleCreated AndAlso Me.InvokeRequired Then
@@ -156,10 +156,10 @@ Partial Friend Class MediaListView
   End Sub
 
   Public Function GetFileSummary() As String
-    Return sc.GetFileSummary(True)
+    Return mediaGrid.GetFileSummary(True)
   End Function
   Public Overridable Function Find(ByVal text As String, Optional ByVal startFromSelected As Boolean = False, Optional ByVal searchType As DataType = DataType.String) As Boolean Implements IMediaFileGrid.Find
-    Return sc.Find(text, startFromSelected, searchType)
+    Return mediaGrid.Find(text, startFromSelected, searchType)
   End Function
 
   Protected Overrides Sub OnQueryEditAllowed(ByVal e As Controls.CancelListViewSubItemEventArgs)
@@ -170,11 +170,11 @@ Partial Friend Class MediaListView
     e.EditWithComboxBox = (fieldCode = TagCode.Mood OrElse fieldCode = TagCode.Occasion)
   End Sub
   Protected Overrides Sub OnBeforeEdit(ByVal e As Controls.EditEventArgs)
-    Dim files As List(Of MediaFile) = sc.SelectedFiles
+    Dim files As List(Of MediaFile) = mediaGrid.SelectedFiles
     Dim fieldCode As TagCode = Me.GetFieldCode(e.ColumnIndex)
 
     ' In-place editing needs exactly one selected, selectable row.
-    If MusicBee.Settings.EnvironmentSettings.ApplicationLocked OrElse Not files.Count = 1 OrElse Not sc.IsRowSelectable(e.ItemIndex) Then
+    If MusicBee.Settings.EnvironmentSettings.ApplicationLocked OrElse Not files.Count = 1 OrElse Not mediaGrid.IsRowSelectable(e.ItemIndex) Then
       e.Cancel = True
       Return
     End If
@@ -229,7 +229,7 @@ Partial Friend Class MediaListView
     MyBase.OnAfterEdit(e)
 
     Try
-      Dim file As MediaFile = sc.SelectedFile
+      Dim file As MediaFile = mediaGrid.SelectedFile
 
       If e.Cancel OrElse Not e.IsChanged OrElse file Is Nothing Then Return
       Dim fieldCode As TagCode = Me.GetFieldCode(e.ColumnIndex)
@@ -285,10 +285,10 @@ Partial Friend Class MediaListView
     End Try
   End Sub
   Public Sub RemoveSelectedFilesFromQueue()
-    sc.RemoveSelectedFilesFromQueue()
+    mediaGrid.RemoveSelectedFilesFromQueue()
   End Sub
   Public Sub ToggleSelectedFilesSkip()
-    sc.ToggleSelectedFilesSkip()
+    mediaGrid.ToggleSelectedFilesSkip()
   End Sub
 
   Public Function GetColumnIndex(ByVal field As TagCode) As Integer
@@ -386,7 +386,7 @@ Partial Friend Class MediaListView
       End If
     Next
 
-    sc.AutoSizeToWidth(Me.Settings.Fields)
+    mediaGrid.AutoSizeToWidth(Me.Settings.Fields)
 
     If fp IsNot Nothing Then
       fp.MinimumWidth = Display.DpiScaledPx(7)
@@ -401,7 +401,7 @@ Partial Friend Class MediaListView
       Me.Columns(i).UnconstrainedWidth = fieldWidth
     Next
 
-    If Me.Settings.ListType = MediaListType.LargeAlbumAndTracks Then sc.RefitAlbumAndTracksArtwork()
+    If Me.Settings.ListType = MediaListType.LargeAlbumAndTracks Then mediaGrid.RefitAlbumAndTracksArtwork()
 
     If Not MusicBee.Settings.GuiSettings.AutoFitColumns Then
       Me.RefitHorizontalScrollBar()
@@ -553,7 +553,7 @@ Partial Friend Class MediaListView
     If Not Me.AutoFit Then
       Me.Invalidate(True)
     ElseIf Me.Settings.ListType = MediaListType.LargeAlbumAndTracks Then
-      sc.RefitAlbumAndTracksArtwork()
+      mediaGrid.RefitAlbumAndTracksArtwork()
     End If
 
     Return Me.GetTickedFields()
@@ -607,7 +607,7 @@ Partial Friend Class MediaListView
     If Not Me.AutoFit Then
       Me.Invalidate(True)
     ElseIf Me.Settings.ListType = MediaListType.LargeAlbumAndTracks Then
-      sc.RefitAlbumAndTracksArtwork()
+      mediaGrid.RefitAlbumAndTracksArtwork()
     End If
 
     Return Me.GetTickedFields()

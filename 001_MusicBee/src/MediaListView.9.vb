@@ -17,7 +17,7 @@ Partial Class MediaListView
         Protected MustInherit Class MediaContextMenu
             Inherits Controls.CustomContextMenuStrip
 
-            Protected bva As MediaListViewGrid
+            Protected ownerGrid As MediaListViewGrid
             Protected ReadOnly playMenuItem As PlayContextMenu
             Protected ReadOnly listSectionSeparator As New ToolStripSeparator
             Protected ReadOnly listMenuItem As New ListMenuItem
@@ -67,7 +67,7 @@ Partial Class MediaListView
             ''' To submenu is filled once here.
             ''' </summary>
             Public Sub New(ByVal parent As MediaListViewGrid, ByVal parentContentType As ContentType)
-                Me.bva = parent
+                Me.ownerGrid = parent
 
                 Me.downloadToMenuItem.DropDownItems.AddRange(New ToolStripItem() {Me.downloadToLibraryMenuItem, _
                                                                                    Me.downloadToInboxMenuItem, New ToolStripSeparator, _
@@ -86,7 +86,7 @@ Partial Class MediaListView
             ''' disposed here before the base disposal.
             ''' </summary>
             Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-                Me.bva = Nothing
+                Me.ownerGrid = Nothing
                 Me.pluginsMenuSeparator.Dispose()
                 Me.playMenuItem.Dispose()
                 MyBase.Dispose(disposing)
@@ -97,8 +97,8 @@ Partial Class MediaListView
             ''' whatever state was reached. The Finally always resumes layout.
             ''' </summary>
             Protected Overrides Sub OnOpening(ByVal e As CancelEventArgs)
-                Dim settings As MediaListViewSettings = Me.bva.Settings
-                Dim selectedFiles As List(Of MediaFile) = Me.bva.SelectedFiles
+                Dim settings As MediaListViewSettings = Me.ownerGrid.Settings
+                Dim selectedFiles As List(Of MediaFile) = Me.ownerGrid.SelectedFiles
                 Dim hasSelectedItems As Boolean = selectedFiles.Count > 0
 
                 Me.SuspendLayout()
@@ -108,7 +108,7 @@ Partial Class MediaListView
                 Try
                     Dim contentType As ContentType = Me.ParentContentType
 
-                    Dim hitInfo As FieldHitInfo = Me.bva.GetHitField
+                    Dim hitInfo As FieldHitInfo = Me.ownerGrid.GetHitField
                     ' With nothing selected, a blank MediaFile stands in so the rating, cuesheet
                     ' and search setup below still have a file to read. The artist is then empty.
                     If selectedFiles.Count = 0 Then
@@ -138,15 +138,15 @@ Partial Class MediaListView
                         Me.listSectionSeparator.Visible = True
                         Me.listMenuItem.Visible = True
                     End If
-                    Me.playMenuItem.Initialise(selectedFiles, artist, Me.bva.GetHitField)
+                    Me.playMenuItem.Initialise(selectedFiles, artist, Me.ownerGrid.GetHitField)
                     Me.locateMenuItem.Visible = selectedFiles.Count = 1 AndAlso Not selectedFile.Exists
                     editMenuItem.Text = If(EnvironmentSettings.ApplicationLocked, Localisation.GetTranslation("Main.menu.ViPr", "View Properties"), Localisation.GetTranslation("Main.menu.Edit.2", "Edit"))
 
                     Me.ratingTrackMenuItem.Visible = True
                     Me.ratingTrackMenuItem.SetMenu(selectedFile)
-                    Me.sendToMenuItem.SetPortableDeviceId(bva.Settings.ContentLocation.DeviceId)
+                    Me.sendToMenuItem.SetPortableDeviceId(ownerGrid.Settings.ContentLocation.DeviceId)
                     Me.sendToMenuItem.SetSendToItems(selectedFiles)
-                    Me.addToPlaylistMenuItem.SetPortableDeviceId(bva.Settings.ContentLocation.DeviceId)
+                    Me.addToPlaylistMenuItem.SetPortableDeviceId(ownerGrid.Settings.ContentLocation.DeviceId)
                     ' Editing, removing and rating need a selection and are refused for track
                     ' search results.
                     Dim canAlter As Boolean = hasSelectedItems AndAlso Not contentType = ContentType.TrackSearch
@@ -196,7 +196,7 @@ Partial Class MediaListView
 
                     ' Radio content offers New Station and no rating, and skips the web download
                     ' check.
-                    If bva.Settings.ContentLocation.Type = ContentType.Radio Then
+                    If ownerGrid.Settings.ContentLocation.Type = ContentType.Radio Then
                         downloadSectionSeparator.Visible = True
                         Me.addStationMenuItem.Visible = True
                         Me.ratingTrackMenuItem.Visible = False
@@ -257,11 +257,11 @@ Partial Class MediaListView
                         Next
                         Me.playMenuItem.PlayMenuItem.Visible = True
                         Me.playMenuItem.PlayNextMenuItem.Visible = True
-                        If bva.Settings.ContentLocation.Type <> ContentType.NowPlaying Then Me.playMenuItem.PlayLastMenuItem.Visible = True
+                        If ownerGrid.Settings.ContentLocation.Type <> ContentType.NowPlaying Then Me.playMenuItem.PlayLastMenuItem.Visible = True
                         Me.playMenuItem.PlayMoreMenuItem.Visible = True
                     Else
                         ' tick / untick menu
-                        If Not bva.Settings.FieldsContains(TagCode.FileTickedFlag) OrElse bva.Settings.ConsolidateAlbums Then
+                        If Not ownerGrid.Settings.FieldsContains(TagCode.FileTickedFlag) OrElse ownerGrid.Settings.ConsolidateAlbums Then
                             tickedItemsMenuSeparator.Visible = False
                             tickSelectionMenuItem.Visible = False
                             selectUntickedMenuItem.Visible = False
@@ -300,18 +300,18 @@ Partial Class MediaListView
             ''' </summary>
             Protected ReadOnly Property ParentContentType() As ContentType
                 Get
-                    If bva.Settings.ContentLocation.Type = ContentType.Podcast AndAlso bva.Settings.ContentLocation.DeviceId IsNot Nothing Then
+                    If ownerGrid.Settings.ContentLocation.Type = ContentType.Podcast AndAlso ownerGrid.Settings.ContentLocation.DeviceId IsNot Nothing Then
                         Return ContentType.ComputerFiles
                     Else
-                        Return bva.Settings.ContentLocation.Type
+                        Return ownerGrid.Settings.ContentLocation.Type
                     End If
                 End Get
             End Property
 
 
             Private Sub locateMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-                FileHelper.CheckFileExistsAndLocate(bva.SelectedFile, False)
-                bva.Invalidate()
+                FileHelper.CheckFileExistsAndLocate(ownerGrid.SelectedFile, False)
+                ownerGrid.Invalidate()
             End Sub
 
             ''' <summary>
@@ -322,7 +322,7 @@ Partial Class MediaListView
             ''' </summary>
             Private Sub removeCuesheetMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
                 Dim filesToEdit As New List(Of MediaFile)
-                For Each selectedFile As MediaFile In bva.SelectedFiles
+                For Each selectedFile As MediaFile In ownerGrid.SelectedFiles
                     If selectedFile.IsVirtualFile Then
                         Dim editFile As MediaFile = FileManager.GetFile(selectedFile.Url)
                         If Not filesToEdit.Contains(editFile) Then filesToEdit.Add(editFile)
@@ -339,11 +339,11 @@ Partial Class MediaListView
             End Sub
 
             Private Sub removeMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-                bva.RemoveSelectedFiles(bva.SelectedFiles, False)
+                ownerGrid.RemoveSelectedFiles(ownerGrid.SelectedFiles, False)
             End Sub
 
             Private Sub listMenuItem_DropDownOpening(ByVal sender As Object, ByVal e As EventArgs)
-                Dim isNowPlayingList As Boolean = bva.Settings.ContentLocation.Type = ContentType.NowPlaying
+                Dim isNowPlayingList As Boolean = ownerGrid.Settings.ContentLocation.Type = ContentType.NowPlaying
                 listMenuItem.UndoPlaylistMenuItem.Visible = isNowPlayingList
                 listMenuItem.UndoRedoToolSeparator.Visible = isNowPlayingList
 
@@ -354,10 +354,10 @@ Partial Class MediaListView
                     PlaylistHelper.SetNowPlayingListMenuItems(listMenuItem.UndoPlaylistMenuItem)
                     playlist = New StaticPlaylist()
                 Else
-                    playlist = bva.Settings.ContentSourceFolder
+                    playlist = ownerGrid.Settings.ContentSourceFolder
                 End If
 
-                Dim fileCount As Integer = bva.SourceFiles.Length
+                Dim fileCount As Integer = ownerGrid.SourceFiles.Length
 
                 listMenuItem.ClearMenuItem.Tag = playlist
                 listMenuItem.RemoveDeadLinksMenuItem.Tag = playlist
@@ -366,14 +366,14 @@ Partial Class MediaListView
                 listMenuItem.RestoreOrderMenuItem.Tag = playlist
                 listMenuItem.UpdateOrderMenuItem.Tag = playlist
 
-                Dim isSmartPlaylist As Boolean = Not isNowPlayingList AndAlso File.IsSmartPlaylist(bva.Settings.ContentLocation.Url)
+                Dim isSmartPlaylist As Boolean = Not isNowPlayingList AndAlso File.IsSmartPlaylist(ownerGrid.Settings.ContentLocation.Url)
                 listMenuItem.RestoreOrderMenuItem.Enabled = Not isSmartPlaylist AndAlso Not isNowPlayingList
 
                 ' The flag is widened here to include radio playlists, so those block editing.
                 ' Restore Order above ignored radio playlists, and Shuffle only needs a non-empty
                 ' list.
-                isSmartPlaylist = Not isNowPlayingList AndAlso (File.IsSmartPlaylist(bva.Settings.ContentLocation.Url) OrElse _
-                                          File.IsRadioPlaylist(bva.Settings.ContentLocation.Url))
+                isSmartPlaylist = Not isNowPlayingList AndAlso (File.IsSmartPlaylist(ownerGrid.Settings.ContentLocation.Url) OrElse _
+                                          File.IsRadioPlaylist(ownerGrid.Settings.ContentLocation.Url))
                 Dim canAlterList As Boolean = fileCount > 0 AndAlso Not isSmartPlaylist
                 listMenuItem.RemoveDeadLinksMenuItem.Enabled = canAlterList AndAlso Not isNowPlayingList
                 listMenuItem.RemoveDuplicatesMenuItem.Enabled = canAlterList
@@ -388,29 +388,29 @@ Partial Class MediaListView
             ''' are written back. The grid is then repainted.
             ''' </summary>
             Private Sub tickSelectionMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-                For Each file As MediaFile In bva.SelectedFiles
+                For Each file As MediaFile In ownerGrid.SelectedFiles
                     FileManager.RefreshFile(file)
                     If Not file.IsTicked Then
                         file.IsTicked = True
                         FileManager.UpdateCachedAttributes(file, True)
                     End If
                 Next
-                bva.Invalidate()
+                ownerGrid.Invalidate()
             End Sub
 
             Private Sub untickSelectionMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-                For Each file As MediaFile In bva.SelectedFiles
+                For Each file As MediaFile In ownerGrid.SelectedFiles
                     FileManager.RefreshFile(file)
                     If file.IsTicked Then
                         file.IsTicked = False
                         FileManager.UpdateCachedAttributes(file, True)
                     End If
                 Next
-                bva.Invalidate()
+                ownerGrid.Invalidate()
             End Sub
 
             Private Sub selectUntickedMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-                bva.SelectUntickedFiles()
+                ownerGrid.SelectUntickedFiles()
                 ' The menu is shown again once the unticked files are selected.
                 Me.Show()
             End Sub
@@ -437,7 +437,7 @@ Partial Class MediaListView
             End Sub
 
             Private Sub openWebPageContextMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-                Net.WebClient.OpenLink(Me.bva.SelectedFile(TagCode.Origin), False)
+                Net.WebClient.OpenLink(Me.ownerGrid.SelectedFile(TagCode.Origin), False)
             End Sub
         End Class
 

@@ -27,7 +27,7 @@ Partial Friend Class MediaListView
 	Private linkedPlaylistsLoaded As Boolean = False, linkedPlaylistsInvalidate As Boolean = False
 	
 	Protected ReadOnly containerId As PanelContainer
-	Protected ReadOnly sc As MediaListViewGrid
+	Protected ReadOnly mediaGrid As MediaListViewGrid
 	Protected columnSortHandler As ColumnSortHandlerDelegate = AddressOf OnColumnSortChanging
 	Protected synchronousArtworkRetrieval As Boolean
 	Protected fileCount As Integer
@@ -66,7 +66,7 @@ Partial Friend Class MediaListView
 		MyBase.New(GetType(MediaListViewGrid), classId)
 		
 		Me.containerId = containerId
-		Me.sc = DirectCast(Me.grid, MediaListViewGrid)
+		Me.mediaGrid = DirectCast(Me.grid, MediaListViewGrid)
 		CompleteNewInitialisation()
 	End Sub
 	
@@ -74,7 +74,7 @@ Partial Friend Class MediaListView
 		MyBase.New(gridType, classId)
 		
 		Me.containerId = containerId
-		Me.sc = DirectCast(Me.grid, MediaListViewGrid)
+		Me.mediaGrid = DirectCast(Me.grid, MediaListViewGrid)
 		CompleteNewInitialisation()
 	End Sub
 
@@ -225,7 +225,7 @@ Partial Friend Class MediaListView
 			AllowColumnSorting = False
 			Settings.SortOverride = DefinedSortOrder.None
 			Settings.SortColumns = New ColumnSortOrder(-1) {}
-		ElseIf Settings.NowPlayingShowUpcoming <> sc.Settings.NowPlayingShowUpcoming Then
+		ElseIf Settings.NowPlayingShowUpcoming <> mediaGrid.Settings.NowPlayingShowUpcoming Then
 			AllowColumnSorting = True
 		End If
 		
@@ -238,9 +238,9 @@ Partial Friend Class MediaListView
 		End If
 		lastAutoFitValue = AutoFit
 		
-		sc.RowColors = RowColors
-		sc.Colors = RowColors
-		sc.ResetScrollBarColors(ScrollBarColors)
+		mediaGrid.RowColors = RowColors
+		mediaGrid.Colors = RowColors
+		mediaGrid.ResetScrollBarColors(ScrollBarColors)
 		' Rating colours come from the theme only while unset. A missing second colour is
 		' taken from the row colours at 0.1.
 		If RatingsColors.Default.ForeColor.IsEmpty Then
@@ -251,13 +251,13 @@ Partial Friend Class MediaListView
 				RatingsColors.Lowlight.ForeColor2 = RowColors.Lowlight(0.1)
 			End If
 		End If
-		sc.RatingsColors = RatingsColors
+		mediaGrid.RatingsColors = RatingsColors
 		Settings.ExternalFileDragDropEffect = FileHelper.GetAllowedFileOperations(Settings.ContentLocation.Type, False)
 		
 		If Not Me.AutoFit Then RefitHorizontalScrollBar()
 		
-		sc.Settings = Settings
-		sc.UpdateConfiguration(False)
+		mediaGrid.Settings = Settings
+		mediaGrid.UpdateConfiguration(False)
 	End Sub
 	
 	Public Shared Function GetCalculatedThumbItemHeight(compressVerticalSpacing As Boolean) As Integer
@@ -311,7 +311,7 @@ Partial Friend Class MediaListView
 		' Repaints only when sort columns were set, so stale sort markers disappear.
 		If SortColumns.Length > 0 Then SortColumns = New ColumnSortOrder(-1) {} : Invalidate()
 		fileCount = 0
-		sc.SetSourceFiles(Nothing, False)
+		mediaGrid.SetSourceFiles(Nothing, False)
 	End Sub
 			
 	<DefaultValue(True)>
@@ -338,7 +338,7 @@ Partial Friend Class MediaListView
 				' Fitted widths are copied back so they are kept with the field settings.
 				Settings.Fields(i).Width = Me.Columns(i).Width
 			Next
-			If sc.Settings.ListType = MediaListType.LargeAlbumAndTracks Then sc.UpdatePictureSize()
+			If mediaGrid.Settings.ListType = MediaListType.LargeAlbumAndTracks Then mediaGrid.UpdatePictureSize()
 		End If
 	End Sub		
 	
@@ -371,7 +371,7 @@ Partial Friend Class MediaListView
 	
 	Public ReadOnly Property IsRankSorted() As Boolean
 		Get
-			Return sc.IsRankSortedAscending
+			Return mediaGrid.IsRankSortedAscending
 		End Get
 	End Property
 	
@@ -443,7 +443,7 @@ Partial Friend Class MediaListView
 	
 	Public Overrides ReadOnly Property Focused() As Boolean
 		Get
-			Return MyBase.Focused OrElse sc.Focused
+			Return MyBase.Focused OrElse mediaGrid.Focused
 		End Get
 	End Property
 	
@@ -454,7 +454,7 @@ Partial Friend Class MediaListView
 		Set(value As Boolean)
 			MyBase.Visible = value
 			' Showing the list puts focus on the inner grid.
-			If value Then sc.Focus()
+			If value Then mediaGrid.Focus()
 		End Set
 	End Property
 	
@@ -489,54 +489,54 @@ Partial Friend Class MediaListView
 	
 	Public ReadOnly Property DisplayedFileCount() As Integer
 		Get
-			Return sc.DisplayedFileCount
+			Return mediaGrid.DisplayedFileCount
 		End Get
 	End Property
 	
 	Private Function GetDisplayedFiles() As ItemList(Of MediaFile) Implements IMediaFileGrid.GetDisplayedFiles
-		Return sc.DisplayedFiles
+		Return mediaGrid.DisplayedFiles
 	End Function
 	
 	Public Function GetSelectedFiles() As ItemList(Of MediaFile) Implements IMediaFileGrid.GetSelectedFiles
-		Return sc.SelectedFiles
+		Return mediaGrid.SelectedFiles
 	End Function
 	
 	Private Function GetSelectedFilesForEditing() As ItemList(Of MediaFile) Implements IMediaFileGrid.GetSelectedFilesForEditing
-		Return sc.GetSelectedFilesForEditing()
+		Return mediaGrid.GetSelectedFilesForEditing()
 	End Function
 	
 	Public Function GetSelectedFilesForPlayback(action As PlayAction) As ItemList(Of MediaFile) Implements IMediaFileGrid.GetSelectedFilesForPlayback
-		Return sc.GetSelectedFilesForPlayback(action)
+		Return mediaGrid.GetSelectedFilesForPlayback(action)
 	End Function
 	
 	Public Function GetSelectedIndices(indexType As SelectedIndexType) As Integer() Implements IMediaFileGrid.GetSelectedIndices
-		Return sc.GetSelectedIndices(indexType)
+		Return mediaGrid.GetSelectedIndices(indexType)
 	End Function				
 	
 	Public Function GetSelectedFileCount() As Integer Implements IMediaFileGrid.GetSelectedFileCount
-		Return sc.SelectedIndices.Count
+		Return mediaGrid.SelectedIndices.Count
 	End Function
 	
 	Public Sub SelectAll(Optional [set] As Boolean = True) Implements IMediaFileGrid.SelectAll
-		sc.SelectAll([set])
+		mediaGrid.SelectAll([set])
 		' The selection change event is raised here so listeners see the new selection.
 		OnGridSelectedIndexChanged(New Global.MusicBee.Controls.SelectedIndexChangedEventArgs())
 	End Sub
 	
 	Public Sub GotoTop()
-		sc.VerticalScrollPosition = 0
+		mediaGrid.VerticalScrollPosition = 0
 	End Sub
 	
 	Public Function GotoFile(file As MediaFile) As Boolean
-		Return sc.GotoFile(file)
+		Return mediaGrid.GotoFile(file)
 	End Function		
 	
 	Public Function GotoNextFile(delta As Integer) As Boolean Implements IMediaFileGrid.GotoNextFile
-		Return sc.GotoNextFile(delta)
+		Return mediaGrid.GotoNextFile(delta)
 	End Function
 	
 	Public Sub GotoPlayingTrack()
-		sc.GotoPlayingTrack()
+		mediaGrid.GotoPlayingTrack()
 	End Sub
 	
 	Public Sub EnsureSelectedItemVisible() Implements IMediaFileGrid.EnsureSelectedItemVisible
@@ -544,11 +544,11 @@ Partial Friend Class MediaListView
 	End Sub
 	
 	Public Function GetState() As PanelState
-		Return sc.GetState(False)
+		Return mediaGrid.GetState(False)
 	End Function
 	
 	Public Sub AddFile(file As MediaFile)
-		sc.AddFile(file)
+		mediaGrid.AddFile(file)
 	End Sub
 	
 End Class

@@ -593,12 +593,12 @@ Partial Friend NotInheritable Class MusicBeeMain
             End Sub
 
             ''' <summary>
-            ''' Settings must be saved before they are handed to sc, and the panel reloads only
+            ''' Settings must be saved before they are handed to mediaGrid, and the panel reloads only
             ''' afterwards so it uses the new sort.
             ''' </summary>
             Private Sub OnColumnSortOrderChanging()
                 UpdateDefaultSettings()
-                sc.Settings = Me.Settings
+                mediaGrid.Settings = Me.Settings
                 ReloadPanel(Nothing)
             End Sub
 

@@ -96,7 +96,7 @@ Friend Class PlayingTracksPanel
                 tracks = PlayManager.GetUpcomingFiles()
                 state.GotoIndex = 0
             Else
-                state.GotoIndex = sc.GetListIndexBySourceIndex(PlayManager.CurrentIndex)
+                state.GotoIndex = mediaGrid.GetListIndexBySourceIndex(PlayManager.CurrentIndex)
                 tracks = PlayManager.NowPlayingList
             End If
             LoadFiles(tracks, False, False, state, Nothing)
@@ -107,7 +107,7 @@ Friend Class PlayingTracksPanel
         ''' </summary>
         Private Sub PlayManager_PlaylistChanged(ByVal disableGotoPlayingTrack As Boolean)
             SortColumns = New ColumnSortOrder() {}
-            Dim state As PanelState = sc.GetState(True)
+            Dim state As PanelState = mediaGrid.GetState(True)
             state.DisableGotoPlayingTrack = disableGotoPlayingTrack
             LoadFiles(If(Not Settings.NowPlayingShowUpcoming, PlayManager.NowPlayingList, PlayManager.GetUpcomingFiles()), False, synchronousArtworkRetrieval, state, Nothing)
         End Sub
@@ -127,7 +127,7 @@ Friend Class PlayingTracksPanel
         End Function
 
         Protected Overrides Function ShowDragToLeftSidebarPopup() As Boolean
-            Return sc.ShowDragToLeftSidebarPopup()
+            Return mediaGrid.ShowDragToLeftSidebarPopup()
         End Function
 
         ''' <summary>
@@ -135,7 +135,7 @@ Friend Class PlayingTracksPanel
         ''' </summary>
         Protected Overrides Sub OnGridSelectedIndexChanged(ByVal e As SelectedIndexChangedEventArgs)
             MyBase.OnGridSelectedIndexChanged(e)
-            sc.SetFileSummary()
+            mediaGrid.SetFileSummary()
         End Sub
 
         Private NotInheritable Class PlayingTracksListViewGrid : Inherits MediaListViewGrid
@@ -325,20 +325,20 @@ Friend Class PlayingTracksPanel
 
                 Protected Overrides Sub OnOpening(ByVal e As System.ComponentModel.CancelEventArgs)
                     MyBase.OnOpening(e)
-                    toggleShowUpcomingMenuItem.Text = If(bva.Settings.NowPlayingShowUpcoming, Localisation.GetTranslation("Main.msg.ShPlyTracks", "Show Playing Tracks"), Localisation.GetTranslation("Main.msg.ShUpcTracks", "Show Upcoming Tracks"))
+                    toggleShowUpcomingMenuItem.Text = If(ownerGrid.Settings.NowPlayingShowUpcoming, Localisation.GetTranslation("Main.msg.ShPlyTracks", "Show Playing Tracks"), Localisation.GetTranslation("Main.msg.ShUpcTracks", "Show Upcoming Tracks"))
                     playMenuItem.RemoveFromQueueMenuItem.Visible = False
                     playMenuItem.SkipTrackMenuItem.Checked = False
                     ' In the upcoming view, the rows are the upcoming-file indices (the playing
                     ' track is the first of them).
                     Dim firstIndex As Boolean = True
-                    For Each i As Integer In bva.SelectedIndices
+                    For Each i As Integer In ownerGrid.SelectedIndices
                         Dim index As Integer
-                        If bva.Settings.NowPlayingShowUpcoming Then
+                        If ownerGrid.Settings.NowPlayingShowUpcoming Then
                             index = PlayManager.GetUpcomingSourceFileIndex(i)
-                        ElseIf Not bva.Settings.ArtworkOrientedListType Then
-                            index = bva.GetListIndexBySourceIndex(i)
+                        ElseIf Not ownerGrid.Settings.ArtworkOrientedListType Then
+                            index = ownerGrid.GetListIndexBySourceIndex(i)
                         Else
-                            index = bva.GetSourceIndexByListIndex(i)
+                            index = ownerGrid.GetSourceIndexByListIndex(i)
                         End If
                         ' Remove-from-queue is shown if any selected track is queued.
                         If PlayManager.GetQueueIndexOf(index) <> -1 Then playMenuItem.RemoveFromQueueMenuItem.Visible = True
@@ -349,7 +349,7 @@ Friend Class PlayingTracksPanel
                         End If
                     Next
                     listMenuItem.ClearBeforeMenuItem.Visible = True
-                    listMenuItem.ClearBeforeMenuItem.Enabled = (bva.SelectedIndex <> -1)
+                    listMenuItem.ClearBeforeMenuItem.Enabled = (ownerGrid.SelectedIndex <> -1)
                     ' Plugin items are fetched again on each opening. OnClosing removes the
                     ' same arrays that were added here.
                     nowPlayingMenuItems = PluginManager.GetContextMenuItems("NowPlaying")

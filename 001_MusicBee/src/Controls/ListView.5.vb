@@ -67,7 +67,7 @@ Partial Friend Class ListView
             Dim rowIndex As Integer = GetRowAtPoint(e.Location)
             ' With hot tracking, the selection follows the pointer, and one row at most is
             ' selected.
-            If adg.hotTracking Then
+            If parentListView.hotTracking Then
                 If rowIndex <> lastMouseOverIndex Then
                     Dim previousIndex As Integer = SelectedIndex
                     If previousIndex <> -1 Then
@@ -119,10 +119,10 @@ Partial Friend Class ListView
 
                     ' The change event is raised only when rows were actually added or removed.
                     If deleteList.Count > 0 OrElse addedCount > 0 Then
-                        adg.OnGridSelectedIndexChanged(New SelectedIndexChangedEventArgs)
+                        parentListView.OnGridSelectedIndexChanged(New SelectedIndexChangedEventArgs)
                     End If
                 End If
-            ElseIf e.Button = MouseButtons.Left AndAlso lastMouseOverIndex <> -1 AndAlso lastMouseDownIndex <> -1 AndAlso clickAndSelectAllowed AndAlso GetColumnAtPoint(e.Location) < adg.dragColumnStartIndex Then
+            ElseIf e.Button = MouseButtons.Left AndAlso lastMouseOverIndex <> -1 AndAlso lastMouseDownIndex <> -1 AndAlso clickAndSelectAllowed AndAlso GetColumnAtPoint(e.Location) < parentListView.dragColumnStartIndex Then
                 If Not SelectedIndices(rowIndex) Then
                     If SelectionMode = SelectionMode.MultiExtended Then
                         SelectedIndices.Add(rowIndex)
@@ -145,13 +145,13 @@ Partial Friend Class ListView
             End If
             ' The branches above compare against the previous row, so this update must come last.
             lastMouseOverIndex = rowIndex
-            adg.OnGridMouseMove(e)
+            parentListView.OnGridMouseMove(e)
         End Sub
 
         Protected Function GetHitInformation(pt As Point) As ListViewHitInfo
             ' Grid coordinates do not include the header, but the owner's hit test does, so the
             ' header height is added here.
-            Return adg.GetHitInformation(New Point(pt.X, pt.Y + adg.EffectiveHeaderHeight))
+            Return parentListView.GetHitInformation(New Point(pt.X, pt.Y + parentListView.EffectiveHeaderHeight))
         End Function
 
         Protected Overrides Sub OnMouseHover(e As MouseEventArgs)
@@ -159,8 +159,8 @@ Partial Friend Class ListView
             If hitInfo.SubItem IsNot Nothing Then
                 ' A custom handler takes priority. If it returns empty text, no tooltip is shown
                 ' at all, not even for cut-off text.
-                If adg.CustomHoverTextHandler IsNot Nothing Then
-                    Dim hoverText As String = adg.CustomHoverTextHandler.Invoke(hitInfo.ItemIndex, hitInfo.ColumnIndex)
+                If parentListView.CustomHoverTextHandler IsNot Nothing Then
+                    Dim hoverText As String = parentListView.CustomHoverTextHandler.Invoke(hitInfo.ItemIndex, hitInfo.ColumnIndex)
                     If Not String.IsNullOrEmpty(hoverText) Then
                         ShowToolTip(hoverText)
                         Return
@@ -178,12 +178,12 @@ Partial Friend Class ListView
 
         Protected Overrides Sub OnMouseLeave(e As EventArgs)
             MyBase.OnMouseLeave(e)
-            If adg.hotTracking AndAlso lastMouseOverIndex <> -1 Then
+            If parentListView.hotTracking AndAlso lastMouseOverIndex <> -1 Then
                 SelectedIndices.Remove(lastMouseOverIndex)
                 InvalidateSelection(lastMouseOverIndex)
             End If
             lastMouseOverIndex = -1
-            adg.OnGridMouseLeave(e)
+            parentListView.OnGridMouseLeave(e)
         End Sub
 
         Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
@@ -196,7 +196,7 @@ Partial Friend Class ListView
             mouseClickDelayTimer.Stop()
             lastMouseDownIndex = GetRowAtPoint(e.Location)
             ' Hot-tracking grids do not take focus on a press.
-            If Not adg.hotTracking Then
+            If Not parentListView.hotTracking Then
                 Focus()
             End If
             lastMouseDownItemSelected = False
@@ -216,7 +216,7 @@ Partial Friend Class ListView
                     SetSelectedIndexUsingKeyModifier(-1, Control.ModifierKeys)
                 End If
             End If
-            adg.OnGridMouseDown(e)
+            parentListView.OnGridMouseDown(e)
         End Sub
 
         Protected Overridable Function PreProcessMouseDown(e As MouseEventArgs) As Boolean
@@ -227,7 +227,7 @@ Partial Friend Class ListView
             dragAndSelectStarted = False
             dragAndSelectAnchorIndex = -1
             MyBase.OnMouseUp(e)
-            adg.OnGridMouseUp(e)
+            parentListView.OnGridMouseUp(e)
         End Sub
 
         Protected Overrides Sub OnMouseCaptureChanged(e As EventArgs)
@@ -249,11 +249,11 @@ Partial Friend Class ListView
                 Dim previousRowIndex As Integer = lastClickedRowIndex
                 Dim previousColIndex As Integer = lastClickedColIndex
                 lastClickedRowIndex = GetRowAtPoint(e.Location)
-                lastClickedColIndex = adg.GetColumnAtPoint(e.Location, False)
+                lastClickedColIndex = parentListView.GetColumnAtPoint(e.Location, False)
                 ' When CheckBoxes is on, column 0 is the checkbox column. Any button toggles it.
-                If adg.CheckBoxes AndAlso lastClickedColIndex = 0 Then
+                If parentListView.CheckBoxes AndAlso lastClickedColIndex = 0 Then
                     ToggleCheckBox(lastClickedRowIndex)
-                ElseIf e.Button = MouseButtons.Left AndAlso Not adg.[ReadOnly] AndAlso lastClickedRowIndex <> -1 AndAlso lastClickedColIndex <> -1 AndAlso lastClickedRowIndex = previousRowIndex AndAlso selectedCount = 1 AndAlso lastClickedColIndex = previousColIndex Then
+                ElseIf e.Button = MouseButtons.Left AndAlso Not parentListView.[ReadOnly] AndAlso lastClickedRowIndex <> -1 AndAlso lastClickedColIndex <> -1 AndAlso lastClickedRowIndex = previousRowIndex AndAlso selectedCount = 1 AndAlso lastClickedColIndex = previousColIndex Then
                     If Math.Abs(e.X - lastMouseDownPos.X) < SystemInformation.MouseHoverSize.Width Then
                         If Math.Abs(e.Y - lastMouseDownPos.Y) < SystemInformation.MouseHoverSize.Height AndAlso isFocusedBeforeClick Then
                             mouseClickDelayTimer.Start()
@@ -261,7 +261,7 @@ Partial Friend Class ListView
                     End If
                 End If
             End If
-            adg.OnGridMouseClick(e)
+            parentListView.OnGridMouseClick(e)
         End Sub
 
         Private Sub ToggleCheckBox(index As Integer)
@@ -274,22 +274,22 @@ Partial Friend Class ListView
                 Else
                     args = New ItemCheckEventArgs(index, CheckState.Checked, CheckState.Unchecked)
                 End If
-                adg.OnGridItemCheck(args)
+                parentListView.OnGridItemCheck(args)
                 ' The stored state follows the handler's NewValue. Indeterminate counts as
                 ' checked. ItemChecked is raised only when the value actually changed.
                 ItemChecked(index) = args.NewValue <> CheckState.Unchecked
                 Dim rc As Rectangle = ItemBounds(index)
-                rc.Width = adg.Columns(0).Width
+                rc.Width = parentListView.Columns(0).Width
                 Invalidate(rc)
                 If args.NewValue <> args.CurrentValue Then
-                    adg.OnGridItemChecked(New ItemEventArgs(index))
+                    parentListView.OnGridItemChecked(New ItemEventArgs(index))
                 End If
             End If
         End Sub
 
         Protected Overrides Sub OnMouseDoubleClick(e As MouseEventArgs)
             MyBase.OnDoubleClick(e)
-            adg.OnGridMouseDoubleClick(e)
+            parentListView.OnGridMouseDoubleClick(e)
         End Sub
 
         Private Sub mouseClickTimer_Tick(sender As Object, e As EventArgs)
@@ -411,7 +411,7 @@ Partial Friend Class ListView
                             End If
                         End If
                         InvalidateSelection(index)
-                        adg.OnGridSelectedIndexChanged(New SelectedIndexChangedEventArgs)
+                        parentListView.OnGridSelectedIndexChanged(New SelectedIndexChangedEventArgs)
                         ' Ctrl-click moves the anchor for later Shift ranges. Shift-click never
                         ' moves it.
                         AnchorSelectedIndex = index
@@ -458,7 +458,7 @@ Partial Friend Class ListView
                         Next
 
                         If selectionChanged Then
-                            adg.OnGridSelectedIndexChanged(New SelectedIndexChangedEventArgs)
+                            parentListView.OnGridSelectedIndexChanged(New SelectedIndexChangedEventArgs)
                         Else
                             OnSelectedIndexClicked()
                         End If
@@ -479,7 +479,7 @@ Partial Friend Class ListView
             ' if the number of items is more than one then clear
             ' or if the item is not selected
             If SelectedIndices.Count <> 1 OrElse Not SelectedIndices(index) Then
-                If adg.grid.AllItemsSelected Then
+                If parentListView.grid.AllItemsSelected Then
                     AllItemsSelected = False
                     InvalidateAllItems()
                 Else
@@ -502,7 +502,7 @@ Partial Friend Class ListView
                 End If
 
                 If raiseNotification Then
-                    adg.OnGridSelectedIndexChanged(New SelectedIndexChangedEventArgs(userInitiated))
+                    parentListView.OnGridSelectedIndexChanged(New SelectedIndexChangedEventArgs(userInitiated))
                     Return True
                 End If
             End If
@@ -539,7 +539,7 @@ Partial Friend Class ListView
             ' begin dragging operation
             If _
                 hitInfo.ItemIndex = -1 OrElse
-                (Not Settings.GuiSettings.DisableRowAutoSelect AndAlso (hitInfo.ColumnIndex = -1 OrElse If((Not lastMouseDownItemSelected AndAlso adg.SelectionMode = SelectionMode.MultiExtended) AndAlso Not IsMouseOverText(e.Location), Not IsMouseOverArtwork(e.Location), False))) Then
+                (Not Settings.GuiSettings.DisableRowAutoSelect AndAlso (hitInfo.ColumnIndex = -1 OrElse If((Not lastMouseDownItemSelected AndAlso parentListView.SelectionMode = SelectionMode.MultiExtended) AndAlso Not IsMouseOverText(e.Location), Not IsMouseOverArtwork(e.Location), False))) Then
 
                 lastMouseOverIndex = -1
                 lastMouseDownIndex = -1
@@ -547,8 +547,8 @@ Partial Friend Class ListView
                 ' allow for a drag and select operation
                 dragAndSelectStarted = True
             ElseIf lastMouseDownItemSelected OrElse
-                hitInfo.ColumnIndex >= adg.dragColumnStartIndex OrElse
-                (hitInfo.ColumnIndex = 0 AndAlso adg.dragColumnStartIndex = 2) Then
+                hitInfo.ColumnIndex >= parentListView.dragColumnStartIndex OrElse
+                (hitInfo.ColumnIndex = 0 AndAlso parentListView.dragColumnStartIndex = 2) Then
 
                 ' Obtain the data to drag.  Only begin a drag if we actually have
                 ' data to drag.
@@ -593,7 +593,7 @@ Partial Friend Class ListView
         ''' <param name="effects"></param>
         Protected Overridable Sub GetDragObject(rowIndex As Integer, columnIndex As Integer, ByRef dragObject As Object, ByRef effects As DragDropEffects)
             Dim args As New DragStartingEventArgs(rowIndex, columnIndex)
-            adg.OnGridDragStarting(args)
+            parentListView.OnGridDragStarting(args)
             effects = args.Effects
             dragObject = args.DragObject
         End Sub
@@ -616,7 +616,7 @@ Partial Friend Class ListView
             Dim args As New ListViewQueryDragOverEventArgs(e, GetHitInformation(PointToClient(New Point(e.X, e.Y))))
             OnQueryDragOver(args)
             e.Effect = args.Effect
-            adg.OnGridDragEnter(e)
+            parentListView.OnGridDragEnter(e)
         End Sub
 
         Protected Overrides Sub OnQueryContinueDrag(e As QueryContinueDragEventArgs)
@@ -681,7 +681,7 @@ Partial Friend Class ListView
                 End If
             End If
 
-            adg.OnGridDragOver(e)
+            parentListView.OnGridDragOver(e)
         End Sub
 
         ''' <summary>
@@ -743,7 +743,7 @@ Partial Friend Class ListView
             End If
 
             e.Effect = DragDropEffects.Move
-            adg.OnGridQueryDragOver(e)
+            parentListView.OnGridQueryDragOver(e)
         End Sub
 
         Protected Overrides Sub OnDragLeave(e As EventArgs)
@@ -753,12 +753,12 @@ Partial Friend Class ListView
             If lastUnderlinedRow <> Integer.MinValue Then
                 PaintUnderlinedNode(lastUnderlinedRow, False)
             End If
-            adg.OnGridDragLeave(e)
+            parentListView.OnGridDragLeave(e)
         End Sub
 
         Protected Overrides Sub OnDragDrop(e As DragEventArgs)
             MyBase.OnDragDrop(e)
-            adg.OnGridDragDrop(e)
+            parentListView.OnGridDragDrop(e)
 
             ' erase any underlining
             If lastUnderlinedRow <> Integer.MinValue Then
@@ -813,7 +813,7 @@ Partial Friend Class ListView
                 '	Draw or erase the underline
                 If [set] Then
                     Dim leftX = GetUnderlineRowX(index)
-                    Using p As New Pen(adg.RowColors.Default(0.33))
+                    Using p As New Pen(parentListView.RowColors.Default(0.33))
                         g.DrawLine(p, leftX + 2, y, rightX, y)
                         ' A short vertical tick, 5 px tall at leftX and 3 px at leftX + 1, marks
                         ' the left end of the line.
@@ -830,7 +830,7 @@ Partial Friend Class ListView
                         ' repaints at once, so the erase finishes before the next underline is
                         ' drawn.
                         rc.Inflate(0, 2)
-                        rc.Width += adg.GridMargin.Right
+                        rc.Width += parentListView.GridMargin.Right
 
                         Invalidate(rc)
                         Update()

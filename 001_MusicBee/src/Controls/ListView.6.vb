@@ -244,7 +244,7 @@ Namespace Controls
 							' While a column width change is in progress, pictures are fetched on
 							' the calling thread before painting ends. The nested SyncLock in
 							' RetrievePictures re-enters the lock this thread already holds.
-							If Me.adg.ColumnWidthChangeInProgress Then
+							If Me.parentListView.ColumnWidthChangeInProgress Then
 								Me.RetrievePictures()
 							Else
 								System.Threading.Tasks.Task.Factory.StartNew(AddressOf Me.RetrievePictures)

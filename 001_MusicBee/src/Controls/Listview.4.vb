@@ -196,9 +196,9 @@ Partial Friend Class ListView
             ' The query receives the current cell text and can veto the edit before any editor is
             ' created.
             Dim e As New CancelListViewSubItemEventArgs(rowIndex, columnIndex, SubItemText(rowIndex, columnIndex))
-            adg.OnQueryEditAllowed(e)
+            parentListView.OnQueryEditAllowed(e)
             If e.Cancel = False AndAlso rowIndex < ItemCount Then
-                Dim colBounds As System.Drawing.Rectangle = adg.GetColumnBounds(columnIndex)
+                Dim colBounds As System.Drawing.Rectangle = parentListView.GetColumnBounds(columnIndex)
                 If columnIndex = 0 Then
                     ' Column 0 is clipped to the client width so the editor does not extend past
                     ' the visible panel.
@@ -216,8 +216,8 @@ Partial Friend Class ListView
                     ' only on Leave.
                     If userComboBoxControl Is Nothing Then
                         userComboBoxControl = New ComboBox()
-                        userComboBoxControl.BackColor = adg.RowColors.Default(0.25)
-                        userComboBoxControl.ForeColor = adg.RowColors.Default.ForeColor
+                        userComboBoxControl.BackColor = parentListView.RowColors.Default(0.25)
+                        userComboBoxControl.ForeColor = parentListView.RowColors.Default.ForeColor
                         userComboBoxControl.AutoCompleteMultiValue = True
                         userComboBoxControl.AutoCompleteMode = AutoCompleteMode.Append
                         userComboBoxControl.CheckBoxes = True
@@ -229,8 +229,8 @@ Partial Friend Class ListView
                     If userTextBoxControl Is Nothing Then
                         userTextBoxControl = New TextBox()
                         userTextBoxControl.Padding = New Padding(4, 1, 4, 1)
-                        userTextBoxControl.BackColor = adg.RowColors.Default(0.25)
-                        userTextBoxControl.ForeColor = adg.RowColors.Default.ForeColor
+                        userTextBoxControl.BackColor = parentListView.RowColors.Default(0.25)
+                        userTextBoxControl.ForeColor = parentListView.RowColors.Default.ForeColor
                         AddHandler userTextBoxControl.KeyDown, AddressOf userTextBoxControl_KeyDown
                         AddHandler userTextBoxControl.Leave, AddressOf userInputControl_Leave
                     End If
@@ -240,12 +240,12 @@ Partial Friend Class ListView
                 userInputControl.Text = e.Text
                 Dim eee As New EditEventArgs()
                 eee.ItemIndex = rowIndex
-                eee.Item = New ListViewItem(adg, rowIndex)
+                eee.Item = New ListViewItem(parentListView, rowIndex)
                 eee.ColumnIndex = columnIndex
-                eee.SubItem = New ListViewSubItem(adg, rowIndex, columnIndex)
+                eee.SubItem = New ListViewSubItem(parentListView, rowIndex, columnIndex)
                 eee.InputControl = userInputControl
                 ' Handlers can cancel here, after the editor is configured but before it is shown.
-                adg.OnBeforeEdit(eee)
+                parentListView.OnBeforeEdit(eee)
                 If Not eee.Cancel Then
                     userInputControl.Initialise()
                     Controls.Add(userInputControl)
@@ -265,8 +265,8 @@ Partial Friend Class ListView
             ' Cancel reports a discarded edit to OnAfterEdit. It does not stop the cleanup below.
             args.Cancel = Not saveData
             args.ItemIndex = userInputRowIndex
-            args.Item = New ListViewItem(adg, userInputRowIndex)
-            args.SubItem = New ListViewSubItem(adg, userInputRowIndex, userInputColIndex)
+            args.Item = New ListViewItem(parentListView, userInputRowIndex)
+            args.SubItem = New ListViewSubItem(parentListView, userInputRowIndex, userInputColIndex)
             args.ColumnIndex = userInputColIndex
             Try
                 ' The text is written back only when it differs, and only when item data exists.
@@ -290,7 +290,7 @@ Partial Friend Class ListView
             ' Repaints the cells the editor covered.
             [Invalidate](userInputControl.Bounds)
             args.InputControl = userInputControl
-            adg.OnAfterEdit(args)
+            parentListView.OnAfterEdit(args)
         End Sub
 
         Private Sub userTextBoxControl_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
@@ -387,7 +387,7 @@ Partial Friend Class ListView
                 Dim rowStartIndex As Integer = Me.TopIndex + Math.Max(0, clipRect.Top) \ rowHeight
                 Dim rowEndIndex As Integer = Me.TopIndex + Math.Max(0, clipRect.Bottom - 1) \ rowHeight
                 ' The columns that cross the clip, laid out from the horizontal scroll offset.
-                Dim cols As ColumnHeader() = adg.Columns
+                Dim cols As ColumnHeader() = parentListView.Columns
                 Dim columnStartIndex As Integer = -1, columnEndIndex As Integer = -1
                 Dim columnsLeft As Integer = 0
                 Dim x As Integer = -Me.AutoScrollPosition.X
@@ -404,7 +404,7 @@ Partial Friend Class ListView
                 Dim columnsRight As Integer = If(columnEndIndex = -1, Math.Max(x, clipRect.Left), x)
                 If columnStartIndex = -1 Then columnsLeft = columnsRight
                 OnDrawGridStarting(rowStartIndex, rowEndIndex)
-                Using fillBrush As New SolidBrush(adg.RowColors.Default.BackColor)
+                Using fillBrush As New SolidBrush(parentListView.RowColors.Default.BackColor)
                     For rowIndex As Integer = rowStartIndex To rowEndIndex
                         Dim y As Integer = (rowIndex - Me.TopIndex) * rowHeight
                         Dim rightPaddingBounds As New Rectangle(Math.Max(columnsRight, clipRect.Left), y, Math.Max(0, clipRect.Right - Math.Max(columnsRight, clipRect.Left)), rowHeight)
@@ -446,31 +446,31 @@ Partial Friend Class ListView
                     ' overrides do not change them. A disabled style with no fore color falls back
                     ' to the whole default style. One with no back color borrows only the default
                     ' background.
-                    rowStyle = If(rowIndex Mod 2 = 0, adg.RowColors.Disabled, adg.AlternateRowColors.Disabled)
+                    rowStyle = If(rowIndex Mod 2 = 0, parentListView.RowColors.Disabled, parentListView.AlternateRowColors.Disabled)
                     If rowStyle.ForeColor.IsEmpty Then
-                        rowStyle = If(rowIndex Mod 2 = 0, adg.RowColors.Default, adg.AlternateRowColors.Default)
+                        rowStyle = If(rowIndex Mod 2 = 0, parentListView.RowColors.Default, parentListView.AlternateRowColors.Default)
                     ElseIf rowStyle.BackColor.IsEmpty Then
-                        rowStyle.BackColor = If(rowIndex Mod 2 <> 0, adg.AlternateRowColors.Default, adg.RowColors.Default).BackColor
+                        rowStyle.BackColor = If(rowIndex Mod 2 <> 0, parentListView.AlternateRowColors.Default, parentListView.RowColors.Default).BackColor
                         rowStyle.BackColor2 = rowStyle.BackColor
                     End If
                 Case ControlElementState.LowLight
                     ' Highlight and lowlight rows are flat. They ignore row alternation and get
                     ' border lines below.
                     isFlat = True
-                    rowStyle = adg.RowColors.Lowlight
+                    rowStyle = parentListView.RowColors.Lowlight
                 Case ControlElementState.Highlight
                     isFlat = True
-                    rowStyle = adg.RowColors.Highlight
+                    rowStyle = parentListView.RowColors.Highlight
                 Case Else
-                    rowStyle = If(IsAlternateRow(rowIndex), adg.AlternateRowColors.Default, adg.RowColors.Default)
+                    rowStyle = If(IsAlternateRow(rowIndex), parentListView.AlternateRowColors.Default, parentListView.RowColors.Default)
             End Select
-            If adg.OwnerDraw Then
+            If parentListView.OwnerDraw Then
                 ' Rows past the last item are only filled, so owner drawing is called for real
                 ' items only.
                 If rowIndex >= Me.ItemCount Then
                     rowStyle.FillRectangle(g, columnsBounds)
                 Else
-                    adg.OnGridDrawItem(New ListViewDrawItemEventArgs(g, rowIndex, columnsBounds, state, rowStyle))
+                    parentListView.OnGridDrawItem(New ListViewDrawItemEventArgs(g, rowIndex, columnsBounds, state, rowStyle))
                 End If
             Else
 
@@ -486,9 +486,9 @@ Partial Friend Class ListView
                             Dim itemFillBounds As Rectangle = columnsBounds
                             itemFillBounds.Width = 0
                             For i As Integer = columnStartIndex To fillStartColIndex - 1
-                                itemFillBounds.Width += adg.Columns(i).Width
+                                itemFillBounds.Width += parentListView.Columns(i).Width
                             Next
-                            adg.RowColors.Default.FillRectangle(g, itemFillBounds)
+                            parentListView.RowColors.Default.FillRectangle(g, itemFillBounds)
                             dataBounds.X += itemFillBounds.Width
                             dataBounds.Width -= itemFillBounds.Width
                         End If
@@ -501,7 +501,7 @@ Partial Friend Class ListView
                             ' of RowHighlightTopMargin pixels in the normal background. A run of
                             ' selected rows therefore reads as one block.
                             If isFlat AndAlso Me.SelectedIndices(rowIndex - 1) = False Then
-                                fillBrush.Color = If(IsAlternateRow(rowIndex), adg.AlternateRowColors.Default, adg.RowColors.Default).BackColor
+                                fillBrush.Color = If(IsAlternateRow(rowIndex), parentListView.AlternateRowColors.Default, parentListView.RowColors.Default).BackColor
                                 g.FillRectangle(fillBrush, New Rectangle(dataBounds.X, dataBounds.Top, dataBounds.Width, Me.RowHighlightTopMargin))
                                 dataBounds.Y += Me.RowHighlightTopMargin
                                 dataBounds.Height -= Me.RowHighlightTopMargin
@@ -522,14 +522,14 @@ Partial Friend Class ListView
                     End If
 
                     ' subitems
-                    Dim cols As ColumnHeader() = adg.Columns
+                    Dim cols As ColumnHeader() = parentListView.Columns
                     Dim xPos As Integer = columnsBounds.X
                     For colIndex As Integer = columnStartIndex To columnEndIndex
                         Dim colWidth As Integer = cols(colIndex).Width
-                        If adg.CheckBoxes AndAlso colIndex = 0 Then
+                        If parentListView.CheckBoxes AndAlso colIndex = 0 Then
                             ' The check box takes space from column 0, and the text starts after
                             ' it.
-                            Dim cbwidth As Integer = adg.DrawCheckBox(g, columnsBounds, rowIndex)
+                            Dim cbwidth As Integer = parentListView.DrawCheckBox(g, columnsBounds, rowIndex)
                             xPos += cbwidth
                             colWidth -= cbwidth
                         End If
@@ -550,13 +550,13 @@ Partial Friend Class ListView
 
             ' Padding right of the last column is filled even when owner drawing is on.
             If rightPaddingBounds.Width > 0 AndAlso fillBrush IsNot Nothing Then
-                fillBrush.Color = adg.RowColors.Default.BackColor
+                fillBrush.Color = parentListView.RowColors.Default.BackColor
                 g.FillRectangle(fillBrush, rightPaddingBounds)
             End If
         End Sub
 
         Protected Sub DrawBackground(ByVal g As Graphics, ByVal bounds As Rectangle, ByVal state As ControlElementState, ByVal adjustForRowMargin As Boolean)
-            Dim surface As ColorElement = adg.RowColors(state)
+            Dim surface As ColorElement = parentListView.RowColors(state)
             If adjustForRowMargin Then
                 bounds.Y += Me.RowHighlightTopMargin
                 bounds.Height -= Me.RowHighlightTopMargin
@@ -573,7 +573,7 @@ Partial Friend Class ListView
             If userInputControl IsNot Nothing AndAlso userInputControl.Visible Then
                 EndEdit(False)
             End If
-            adg.OnGridScroll(e)
+            parentListView.OnGridScroll(e)
             ' These cases repaint the whole client area instead of shifting pixels.
             ' forceScrollInvalidate applies to one scroll only.
             If Me.backgroundImage IsNot Nothing OrElse Me.invalidatePending OrElse forceScrollInvalidate Then
@@ -644,7 +644,7 @@ Partial Friend Class ListView
 
         Public Overridable Function IsRowSelectable(ByVal rowIndex As Integer) As Boolean
             Dim e As New ListViewBeforeRowSelectEventArgs(rowIndex)
-            adg.OnGridIsRowSelectable(e)
+            parentListView.OnGridIsRowSelectable(e)
             Return Not e.Cancel
         End Function
 
@@ -661,7 +661,7 @@ Partial Friend Class ListView
             Dim rowIndex As Integer = Me.TopIndex + pt.Y \ Me.ItemHeight
             ' Returns -1 above, below or beside the panel, right of the last column, or past the
             ' last item.
-            If rowIndex >= Me.ItemCount OrElse pt.X < 0 OrElse pt.X >= Me.Width OrElse pt.X >= -Me.AutoScrollPosition.X + adg.calculatedColumnsWidth OrElse pt.Y < 0 OrElse pt.Y >= Me.Height Then
+            If rowIndex >= Me.ItemCount OrElse pt.X < 0 OrElse pt.X >= Me.Width OrElse pt.X >= -Me.AutoScrollPosition.X + parentListView.calculatedColumnsWidth OrElse pt.Y < 0 OrElse pt.Y >= Me.Height Then
                 Return -1
             End If
             Return rowIndex
@@ -684,8 +684,8 @@ Partial Friend Class ListView
             If pt.X >= scrollX Then
                 ' Column widths are summed from the scrolled origin. Example: widths 100 and 50
                 ' with no scroll put x = 120 in column 1.
-                For i As Integer = 0 To adg.Columns.Length - 1
-                    scrollX += adg.Columns(i).Width
+                For i As Integer = 0 To parentListView.Columns.Length - 1
+                    scrollX += parentListView.Columns(i).Width
                     If scrollX > pt.X Then
                         Return i
                     End If
@@ -719,16 +719,16 @@ Partial Friend Class ListView
             End Try
         End Sub
         Protected Overrides Sub OnEnter(ByVal e As EventArgs)
-            adg.OnGridEnter(e)
+            parentListView.OnGridEnter(e)
         End Sub
         Protected Overrides Sub OnLeave(ByVal e As EventArgs)
-            adg.OnGridLeave(e)
+            parentListView.OnGridLeave(e)
         End Sub
         Protected Overrides Sub OnClick(ByVal e As EventArgs)
-            adg.OnGridClick(e)
+            parentListView.OnGridClick(e)
         End Sub
         Protected Overrides Sub OnDoubleClick(ByVal e As EventArgs)
-            adg.OnGridDoubleClick(e)
+            parentListView.OnGridDoubleClick(e)
         End Sub
         Protected Overrides Sub OnAppsKeyDown()
             MyBase.OnAppsKeyDown()
@@ -789,7 +789,7 @@ Partial Friend Class ListView
                         Case Keys.Space
                             ' Without check boxes, Space falls through with delta 0 and reaches
                             ' OnGridKeyDown.
-                            If adg.CheckBoxes = False Then
+                            If parentListView.CheckBoxes = False Then
                                 Exit Select
                             End If
                             e.SuppressKeyPress = True
@@ -797,7 +797,7 @@ Partial Friend Class ListView
                             Me.ToggleCheckBox(Me.SelectedIndex)
                             Return
                         Case Else
-                            adg.OnGridKeyDown(e)
+                            parentListView.OnGridKeyDown(e)
                             Return
                     End Select
                     If delta <> 0 Then
@@ -807,7 +807,7 @@ Partial Friend Class ListView
                     End If
                 End If
             End If
-            adg.OnGridKeyDown(e)
+            parentListView.OnGridKeyDown(e)
         End Sub
 
         Protected Function GotoNextItem(ByVal delta As Integer, Optional ByVal keyCode As Keys = Keys.None, Optional ByVal modifierKey As Keys = Keys.None) As Boolean
@@ -857,16 +857,16 @@ Partial Friend Class ListView
         End Function
 
         Protected Overrides Sub OnKeyPress(ByVal e As KeyPressEventArgs)
-            adg.OnGridKeyPress(e)
+            parentListView.OnGridKeyPress(e)
         End Sub
 
         Protected Overrides Sub OnKeyUp(ByVal e As KeyEventArgs)
-            adg.OnGridKeyUp(e)
+            parentListView.OnGridKeyUp(e)
         End Sub
 
         Protected Overrides Sub OnMouseEnter(ByVal e As EventArgs)
             MyBase.OnMouseEnter(e)
-            adg.OnGridMouseEnter(e)
+            parentListView.OnGridMouseEnter(e)
         End Sub
 
 #End Region
