@@ -14,20 +14,20 @@ Namespace Media
 
     Partial Friend Class Player
 
-        Partial Friend NotInheritable Class ej
-            Public aou As Double
-            Public aov() As Double
-            Public aow() As Player.SoundStream
-            Public aox() As Double
-            Public aoy() As ManualResetEvent
-            Public aoz As Player.ek
+        Partial Friend NotInheritable Class StreamLevelReader
+            Public samplesPerColumn As Double
+            Public columnLevels() As Double
+            Public streams() As Player.SoundStream
+            Public streamPeaks() As Double
+            Public streamDone() As ManualResetEvent
+            Public peaks As Player.ColumnPeaks
 
             ''' <summary>
             ''' Measures one stream over a range of columns. Parameters must be an Object array of
             ''' three Integers: stream index, first column and last column. A bad cast throws before
             ''' the Try, so the event is then never set.
             ''' </summary>
-            Friend Sub apa(ByVal parameters As Object)
+            Friend Sub ReadColumns(ByVal parameters As Object)
                 Dim values() As Object = DirectCast(parameters, Object())
                 Dim streamIndex As Integer = DirectCast(values(0), Integer)
                 Dim fromIndex As Integer = DirectCast(values(1), Integer)
@@ -41,20 +41,20 @@ Namespace Media
                     filePos = 0
                     Dim value As Double
                     For drawPos As Integer = fromIndex To toIndex
-                        ' Samples per column (aou) may be fractional. Truncating against the
-                        ' running total carries the remainder forward: with aou = 2.5 the columns
+                        ' samplesPerColumn may be fractional. Truncating against the
+                        ' running total carries the remainder forward: with samplesPerColumn = 2.5 the columns
                         ' take 2, 3, 2, 3 samples, so the total stays within one sample of columns
-                        ' × aou.
-                        Dim numSamples As Integer = CInt(Math.Truncate(aou + samplePos - filePos))
+                        ' × samplesPerColumn.
+                        Dim numSamples As Integer = CInt(Math.Truncate(samplesPerColumn + samplePos - filePos))
                         Dim peak As Double = 0
                         If numSamples = 0 Then
                             ' A column with no samples repeats the previous column's level, or 0
                             ' for the first column, so the waveform has no gaps.
-                            aov(drawPos) = If(drawPos = 0, 0, aov(drawPos - 1))
+                            columnLevels(drawPos) = If(drawPos = 0, 0, columnLevels(drawPos - 1))
                         Else
                             Dim sum As Double = 0
                             For sampleIndex As Integer = 0 To numSamples - 1
-                                level = Bass.BASS_ChannelGetLevel(aow(streamIndex).Handle)
+                                level = Bass.BASS_ChannelGetLevel(streams(streamIndex).Handle)
                                 ' -1 means no level could be read, for example at the end of the
                                 ' stream. The partial column is still stored, and the outer loop
                                 ' then stops.
@@ -70,37 +70,37 @@ Namespace Media
                                 sum += value
                             Next
 
-                            ' aox keeps the highest peak seen for each stream.
-                            If peak > aox(streamIndex) Then aox(streamIndex) = peak
-                            aov(drawPos) = sum / (numSamples * 2)
-                            If aoz.apb IsNot Nothing Then aoz.apb(drawPos) = CSng(peak)
+                            ' streamPeaks keeps the highest peak seen for each stream.
+                            If peak > streamPeaks(streamIndex) Then streamPeaks(streamIndex) = peak
+                            columnLevels(drawPos) = sum / (numSamples * 2)
+                            If peaks.Values IsNot Nothing Then peaks.Values(drawPos) = CSng(peak)
                             If level = -1 Then Exit For
                         End If
                         filePos += numSamples
-                        samplePos += aou
+                        samplePos += samplesPerColumn
                     Next
                     Return
 
                 Catch
                 Finally
                     ' The event is set on every exit, including after an exception swallowed
-                    ' above, so a thread waiting on aoy(streamIndex) is released.
+                    ' above, so a thread waiting on streamDone(streamIndex) is released.
                     Try
-                        aoy(streamIndex).[Set]()
+                        streamDone(streamIndex).[Set]()
                     Catch
                     End Try
                 End Try
             End Sub
         End Class
 
-        Friend NotInheritable Class ek
-            Public apb() As Single
+        Friend NotInheritable Class ColumnPeaks
+            Public Values() As Single
 
-            Public Sub New(ByVal other As Player.ek)
+            Public Sub New(ByVal other As Player.ColumnPeaks)
                 If other IsNot Nothing Then
                     ' The peak array is shared, not copied, so both instances write into the same
                     ' array.
-                    apb = other.apb
+                    Values = other.Values
                 End If
             End Sub
         End Class
