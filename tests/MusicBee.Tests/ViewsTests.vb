@@ -473,6 +473,20 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' Waits while the tab's list loads on its own thread, as a command or an earlier test started it.
+    ''' </summary>
+    Private Shared Sub WaitForTheTabsListToLoad()
+        Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim list = TryCast(tab?.GetType().GetField("MainPanel").GetValue(tab), MediaListView)
+        Dim loadThread As Reflection.FieldInfo = GetType(MediaListView).GetField("panelLoadThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim deadline As Date = Date.UtcNow.AddSeconds(10)
+        While list IsNot Nothing AndAlso DirectCast(loadThread.GetValue(list), Thread)?.IsAlive AndAlso Date.UtcNow < deadline
+            Application.DoEvents()
+            Thread.Sleep(10)
+        End While
+    End Sub
+
+    ''' <summary>
     ''' A tab's search (a custom search's conditions) and the search box's text are kept in the
     ''' tabs the settings write on exit, so they come back at the next start.
     ''' </summary>
@@ -481,7 +495,9 @@ Public Class MainWindowViewsTests
         Dim search As New Query(New QueryCondition(TagCode.Artist, "Beta Band"))
         Dim searchBox = DirectCast(GetType(MusicBeeMain).GetField("searchBox", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(window), ToolStripTextBox)
         searchBox.Text = "Beta Band"
+        WaitForTheTabsListToLoad()
         window.InvokeCommand(ApplicationCommand.GeneralSetFilter, search)
+        WaitForTheTabsListToLoad()
         Try
             MusicBeeMain.OnApplicationClosing()
             Dim initialTabs = Settings.PanelConfiguration.MainForm.InitialTabs
