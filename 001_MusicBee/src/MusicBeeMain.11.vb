@@ -69,10 +69,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Me.fileArtworkArrowRight = Rectangle.Empty
                 End Sub
                 Public Function LoadSelectedFiles(ByVal resetImages As Boolean, Optional ByVal ignoreArtistPanel As Boolean = False, Optional ByVal preserveAlbumPanel As Boolean = False) As Rectangle
-                    Dim cc As Single
-                    cc = Display.DpiScale
-                    Dim cd As Integer
-                    cd = CType(parent, Controls.Panel).Width - MusicBee.Settings.GuiSettings.VerticalScrollBarWidth
+                    Dim dpiScale As Single
+                    dpiScale = Display.DpiScale
+                    Dim availableWidth As Integer
+                    availableWidth = CType(parent, Controls.Panel).Width - MusicBee.Settings.GuiSettings.VerticalScrollBarWidth
                     ' lastFocusedTicks is stamped only when the parent gains focus between calls.
                     If parent.Focused AndAlso Not MyClass.isFocused Then
                         MyClass.lastFocusedTicks = DateTime.UtcNow.Ticks
@@ -82,14 +82,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                     MyClass.albumFile = parent.headerFiles(index).File
                     MyClass.albumArtist = MyClass.albumFile(Media.TagCode.AlbumArtist)
                     MyClass.ArtistPanelShown = parent.Settings.PictureGroupBy <> PictureFileGrouping.Album
-                    Dim cg As Boolean
-                    ' cg means "lay out the album panel". It starts true only when no artist strip
+                    Dim layOutAlbumPanel As Boolean
+                    ' layOutAlbumPanel starts true only when no artist strip
                     ' is used.
-                    cg = Not MyClass.ArtistPanelShown
+                    layOutAlbumPanel = Not MyClass.ArtistPanelShown
                     Media.Library.Stats.SynchroniseCounters()
                     ' A fixed picture gap also disables album artwork.
                     MyClass.disableAlbumArtwork = MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork OrElse parent.Settings.Layout.FixedPictureGap <> 0
-                    Me.SetTracks(parent.SelectedPanelFiles, cg)
+                    Me.SetTracks(parent.SelectedPanelFiles, layOutAlbumPanel)
                     ' Hit rectangles are cleared so that areas not laid out this time cannot
                     ' respond.
                     MyClass.artistPanelScrollLeftRect = Rectangle.Empty
@@ -103,55 +103,55 @@ Partial Friend NotInheritable Class MusicBeeMain
                     MyClass.albumPictureBounds = Rectangle.Empty
                     MyClass.arrowPointerMirrored = False
                     Dim imageHandler As New Win32.BitmapGraphicHandler(AddressOf Me.DrawAlbumsPanel)
-                    Dim pce As Integer
-                    Dim cb As List(Of Media.MediaFile) = Nothing
+                    Dim trackListBottom As Integer
+                    Dim selectedAlbumFiles As List(Of Media.MediaFile) = Nothing
                     If MyClass.ArtistPanelShown Then
-                        Me.GetAlbumSelectedFiles(MyClass.ArtistPanelSelectedIndex, Me.Files, MyClass.artistPanelHeaderFiles, cb)
+                        Me.GetAlbumSelectedFiles(MyClass.ArtistPanelSelectedIndex, Me.Files, MyClass.artistPanelHeaderFiles, selectedAlbumFiles)
                         ' If the selected strip index is past the end, for example after albums
                         ' were removed, it is clamped to the last album and the tracks are fetched
                         ' again.
                         If MyClass.ArtistPanelSelectedIndex >= MyClass.artistPanelHeaderFiles.Count Then
                             MyClass.ArtistPanelSelectedIndex = MyClass.artistPanelHeaderFiles.Count - 1
-                            Me.GetAlbumSelectedFiles(MyClass.ArtistPanelSelectedIndex, Me.Files, MyClass.artistPanelHeaderFiles, cb)
+                            Me.GetAlbumSelectedFiles(MyClass.ArtistPanelSelectedIndex, Me.Files, MyClass.artistPanelHeaderFiles, selectedAlbumFiles)
                         End If
                         ' An artist with a single album gets no strip; the album panel is shown
                         ' directly.
-                        cg = MyClass.artistPanelHeaderFiles.Count = 1
-                        If cg Then
+                        layOutAlbumPanel = MyClass.artistPanelHeaderFiles.Count = 1
+                        If layOutAlbumPanel Then
                             MyClass.ArtistPanelShown = False
-                            cg = True
+                            layOutAlbumPanel = True
                             ' preserveAlbumPanel keeps the cached strip state and the file
                             ' artwork.
                             If Not preserveAlbumPanel Then Me.ResetArtistAlbumPanel()
                             Me.SetTracks(parent.SelectedPanelFiles, True)
                         Else
-                            Dim bi, cr As Font
-                            bi = Fonts.Default
-                            cr = Fonts.Small
-                            Dim cx As Integer
-                            cx = Display.DefaultFontHeight
+                            Dim stripFont, stripSmallFont As Font
+                            stripFont = Fonts.Default
+                            stripSmallFont = Fonts.Small
+                            Dim stripFontHeight As Integer
+                            stripFontHeight = Display.DefaultFontHeight
                             ' If the default font is taller than the grid's first line font, step
                             ' down to smaller fonts, so strip text is never larger than grid text.
-                            If cx > Display.GetFontHeight(parent.lineFont(0)) Then
-                                cr = Fonts.Tiny
-                                bi = Fonts.Small
-                                cx = Display.SmallFontHeight
-                                If cx > Display.GetFontHeight(parent.lineFont(0)) Then
-                                    cr = Fonts.Tiny
-                                    bi = Fonts.Tiny
-                                    cx = Display.GetFontHeight(bi)
+                            If stripFontHeight > Display.GetFontHeight(parent.lineFont(0)) Then
+                                stripSmallFont = Fonts.Tiny
+                                stripFont = Fonts.Small
+                                stripFontHeight = Display.SmallFontHeight
+                                If stripFontHeight > Display.GetFontHeight(parent.lineFont(0)) Then
+                                    stripSmallFont = Fonts.Tiny
+                                    stripFont = Fonts.Tiny
+                                    stripFontHeight = Display.GetFontHeight(stripFont)
                                 End If
                             End If
-                            cx = cx + 1
-                            Dim bu As Integer
-                            bu = MyClass.artistPanelPictureSize
+                            stripFontHeight = stripFontHeight + 1
+                            Dim previousPictureSize As Integer
+                            previousPictureSize = MyClass.artistPanelPictureSize
                             ' Strip pictures follow the grid size but are capped at 150 scaled
                             ' pixels, which is 225 at 150% scale.
                             MyClass.artistPanelPictureSize = parent.pictureSizePx
-                            If MyClass.artistPanelPictureSize > CInt(150.0F * cc) Then MyClass.artistPanelPictureSize = CInt(150.0F * cc)
+                            If MyClass.artistPanelPictureSize > CInt(150.0F * dpiScale) Then MyClass.artistPanelPictureSize = CInt(150.0F * dpiScale)
                             ' Cached strip pictures match the old size. They are disposed and the
                             ' scroll is reset whenever the size changes.
-                            If MyClass.artistPanelPictureSize <> bu Then
+                            If MyClass.artistPanelPictureSize <> previousPictureSize Then
                                 For i As Integer = 0 To MyClass.artistPanelCachedPictures.Count - 1
                                     MyClass.artistPanelCachedPictures(i).Dispose()
                                 Next
@@ -161,15 +161,15 @@ Partial Friend NotInheritable Class MusicBeeMain
                             End If
                             MyClass.artistPanelColumnSpacing = Display.DpiScaledPx(10)
                             MyClass.artistPanelLeftMargin = Display.DpiScaledPx(15)
-                            Dim bc As Integer
-                            bc = Display.GetFontHeight(Fonts.Big5Bold)
-                            MyClass.artistPanelTopMargin = MyClass.topGap + Display.DpiScaledPx(7) + bc + Display.DpiScaledPx(5)
-                            MyClass.closeRect = New Rectangle(cd - Display.DpiScaledPx(28), MyClass.topGap + Display.DpiScaledPx(6) + (bc - Display.DpiScaledPx(20)) \ 2, Display.DpiScaledPx(20), Display.DpiScaledPx(20))
-                            MyClass.lineHeight = MyClass.artistPanelTopMargin + MyClass.artistPanelPictureSize + Display.DpiScaledPx(4) + cx + Display.GetFontHeight(cr) + Display.DpiScaledPx(8) + MyClass.bottomMargin
+                            Dim titleFontHeight As Integer
+                            titleFontHeight = Display.GetFontHeight(Fonts.Big5Bold)
+                            MyClass.artistPanelTopMargin = MyClass.topGap + Display.DpiScaledPx(7) + titleFontHeight + Display.DpiScaledPx(5)
+                            MyClass.closeRect = New Rectangle(availableWidth - Display.DpiScaledPx(28), MyClass.topGap + Display.DpiScaledPx(6) + (titleFontHeight - Display.DpiScaledPx(20)) \ 2, Display.DpiScaledPx(20), Display.DpiScaledPx(20))
+                            MyClass.lineHeight = MyClass.artistPanelTopMargin + MyClass.artistPanelPictureSize + Display.DpiScaledPx(4) + stripFontHeight + Display.GetFontHeight(stripSmallFont) + Display.DpiScaledPx(8) + MyClass.bottomMargin
                             ' The picture size minus 1 in the numerator rounds up, so a partly
-                            ' visible picture still counts. For example, with cd 1000, margin 15,
+                            ' visible picture still counts. For example, with availableWidth 1000, margin 15,
                             ' spacing 10 and size 150, the result is 1144 / 160 = 7.15.
-                            MyClass.artistPanelMaxPictures = CDbl(cd - MyClass.artistPanelLeftMargin + MyClass.artistPanelColumnSpacing + MyClass.artistPanelPictureSize - 1) / CDbl(MyClass.artistPanelPictureSize + MyClass.artistPanelColumnSpacing)
+                            MyClass.artistPanelMaxPictures = CDbl(availableWidth - MyClass.artistPanelLeftMargin + MyClass.artistPanelColumnSpacing + MyClass.artistPanelPictureSize - 1) / CDbl(MyClass.artistPanelPictureSize + MyClass.artistPanelColumnSpacing)
                             ' Scroll buttons appear once the album count reaches the truncated
                             ' capacity. In the example above that is 7 albums.
                             If MyClass.artistPanelHeaderFiles.Count >= Math.Truncate(MyClass.artistPanelMaxPictures) Then
@@ -201,7 +201,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 MyClass.arrowPointerMirrored = False
                                 MyClass.artistPointer.SetImage(imageHandler)
                             End If
-                            MyClass.artistPanel.SetDisplayArea(New Size(cd, MyClass.lineHeight))
+                            MyClass.artistPanel.SetDisplayArea(New Size(availableWidth, MyClass.lineHeight))
                             MyClass.artistPanelHeight = MyClass.lineHeight
                             ' ignoreArtistPanel keeps the strip's current image.
                             If Not ignoreArtistPanel Then
@@ -209,41 +209,41 @@ Partial Friend NotInheritable Class MusicBeeMain
                             End If
                             ' Below the strip, the album panel is laid out only when an album in
                             ' the strip has been opened.
-                            cg = MyClass.artistPanelShowAlbum
-                            If cg Then
+                            layOutAlbumPanel = MyClass.artistPanelShowAlbum
+                            If layOutAlbumPanel Then
                                 ' This subtracts bottomMargin + (topGap - bottomMargin) + 2, which
                                 ' is topGap plus 2 scaled pixels, so the album panel overlaps the
                                 ' bottom of the strip.
                                 MyClass.artistPanelHeight -= (MyClass.bottomMargin + (MyClass.topGap - MyClass.bottomMargin) + Display.DpiScaledPx(2))
                                 MyClass.albumFile = MyClass.artistPanelHeaderFiles(MyClass.ArtistPanelSelectedIndex)
                                 ' With no tracks for that album, the tracks set earlier remain.
-                                If cb.Count > 0 Then Me.SetTracks(cb, True)
+                                If selectedAlbumFiles.Count > 0 Then Me.SetTracks(selectedAlbumFiles, True)
                             End If
                         End If
                     End If
-                    If cg Then
-                        Dim ck As Bitmap
+                    If layOutAlbumPanel Then
+                        Dim coverBitmap As Bitmap
                         SetPlayingTrackIndex(Media.Player.CurrentMedia)
                         RefreshConditionalHighlightParameters()
                         ' Artwork is only needed for the cover or for auto colours, so it is
                         ' skipped when both are off.
                         If MyClass.disableAlbumArtwork AndAlso Not MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor AndAlso MyClass.ArtistPanelShown Then
-                            ck = Nothing
+                            coverBitmap = Nothing
                         ElseIf Me.fileArtworkSelectedIndex = 0 Then
-                            ck = Media.AlbumArtworkManager.ThumbCache.GetPicture(Me.albumFile, PictureSize.Large)
+                            coverBitmap = Media.AlbumArtworkManager.ThumbCache.GetPicture(Me.albumFile, PictureSize.Large)
                         Else
-                            Dim ci As List(Of Media.Picture)
-                            ci = Me.albumFile.GetPictures()
-                            ck = If(Me.fileArtworkSelectedIndex >= ci.Count, Nothing, ImagingHelper.GetBitmap(ci(Me.fileArtworkSelectedIndex).Data))
+                            Dim pictures As List(Of Media.Picture)
+                            pictures = Me.albumFile.GetPictures()
+                            coverBitmap = If(Me.fileArtworkSelectedIndex >= pictures.Count, Nothing, ImagingHelper.GetBitmap(pictures(Me.fileArtworkSelectedIndex).Data))
                         End If
-                        Using artwork As Bitmap = ck
-                            Dim cp As Integer
+                        Using artwork As Bitmap = coverBitmap
+                            Dim maxCoverSize As Integer
                             ' The cover may be up to 225 scaled pixels, shrunk in proportion on
-                            ' panels narrower than 850. For example, at 100% scale and cd 680 this
+                            ' panels narrower than 850. For example, at 100% scale and availableWidth 680 this
                             ' gives 225 * 680 / 850 = 180.
-                            cp = CInt(225.0F * cc)
-                            If cd < 850.0F * cc Then
-                                cp = CInt(cp * cd / (850.0F * cc))
+                            maxCoverSize = CInt(225.0F * dpiScale)
+                            If availableWidth < 850.0F * dpiScale Then
+                                maxCoverSize = CInt(maxCoverSize * availableWidth / (850.0F * dpiScale))
                             End If
                             ' A solid background is used without artwork or auto colour, when
                             ' gradients are disabled, or before Vista.
@@ -253,12 +253,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                             If artwork Is Nothing OrElse MyClass.disableAlbumArtwork Then
                                 MyClass.albumCoverWidth = 0
                                 MyClass.lineHeight = 0
-                                MyClass.minimalAlbumTracksHeight = cp
+                                MyClass.minimalAlbumTracksHeight = maxCoverSize
                                 MyClass.albumCoverHeight = 0
-                                cp = 0
+                                maxCoverSize = 0
                             ElseIf artwork.Height >= artwork.Width Then
-                                If artwork.Height * 2 >= cp Then
-                                    MyClass.lineHeight = cp
+                                If artwork.Height * 2 >= maxCoverSize Then
+                                    MyClass.lineHeight = maxCoverSize
                                 Else
                                     MyClass.lineHeight = artwork.Height * 2
                                 End If
@@ -266,8 +266,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 MyClass.albumCoverHeight = MyClass.lineHeight
                                 MyClass.minimalAlbumTracksHeight = MyClass.albumCoverHeight
                             Else
-                                If artwork.Width * 2 >= cp Then
-                                    MyClass.albumCoverWidth = cp
+                                If artwork.Width * 2 >= maxCoverSize Then
+                                    MyClass.albumCoverWidth = maxCoverSize
                                 Else
                                     MyClass.albumCoverWidth = artwork.Width * 2
                                 End If
@@ -275,55 +275,55 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 MyClass.albumCoverHeight = MyClass.lineHeight
                                 MyClass.minimalAlbumTracksHeight = MyClass.albumCoverHeight
                             End If
-                            Dim cz As Font
-                            cz = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont Is Nothing, Fonts.Big5Bold, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont)
-                            Dim cy As Font
-                            cy = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont Is Nothing, Fonts.Big3, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont)
+                            Dim albumTextFont As Font
+                            albumTextFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont Is Nothing, Fonts.Big5Bold, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont)
+                            Dim albumArtistTextFont As Font
+                            albumArtistTextFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont Is Nothing, Fonts.Big3, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont)
                             MyClass.subHeaderFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont Is Nothing, Fonts.BigItalicBold, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont)
                             MyClass.line1Font = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont Is Nothing, Fonts.Big, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont)
                             MyClass.line1FontHeight = Display.GetFontHeight(MyClass.line1Font)
                             MyClass.line2Font = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line2TextFont Is Nothing, Fonts.Small2, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line2TextFont)
                             MyClass.line2FontHeight = Display.GetFontHeight(MyClass.line2Font)
-                            Dim da As Integer
-                            da = If(MyClass.useSolidBg, 6, 10)
-                            MyClass.albumCoverRect = New Rectangle(Display.DpiScaledPx(If(MyClass.useSolidBg, 6, 8)) + 1, MyClass.topGap + Display.DpiScaledPx(da) - 1, MyClass.albumCoverWidth, MyClass.lineHeight)
-                            ' Text starts after cp, the largest cover width, rather than the real
+                            Dim coverMargin As Integer
+                            coverMargin = If(MyClass.useSolidBg, 6, 10)
+                            MyClass.albumCoverRect = New Rectangle(Display.DpiScaledPx(If(MyClass.useSolidBg, 6, 8)) + 1, MyClass.topGap + Display.DpiScaledPx(coverMargin) - 1, MyClass.albumCoverWidth, MyClass.lineHeight)
+                            ' Text starts after maxCoverSize, the largest cover width, rather than the real
                             ' cover width. The track column then lines up whatever the cover's
                             ' aspect.
-                            MyClass.albumTextRectX = If(MyClass.albumCoverWidth = 0, Display.DpiScaledPx(12), MyClass.albumCoverRect.X + cp + Display.DpiScaledPx(30))
-                            Dim cu As Integer
-                            cu = MyClass.albumCoverRect.Bottom
-                            ' A cover shorter than cp still reserves cp pixels. The track list may
+                            MyClass.albumTextRectX = If(MyClass.albumCoverWidth = 0, Display.DpiScaledPx(12), MyClass.albumCoverRect.X + maxCoverSize + Display.DpiScaledPx(30))
+                            Dim coverBottom As Integer
+                            coverBottom = MyClass.albumCoverRect.Bottom
+                            ' A cover shorter than maxCoverSize still reserves maxCoverSize pixels. The track list may
                             ' then use that full height before another column is tried.
-                            If MyClass.lineHeight > 0 AndAlso MyClass.lineHeight < cp Then
-                                cu += cp - MyClass.lineHeight
-                                MyClass.lineHeight = cp
+                            If MyClass.lineHeight > 0 AndAlso MyClass.lineHeight < maxCoverSize Then
+                                coverBottom += maxCoverSize - MyClass.lineHeight
+                                MyClass.lineHeight = maxCoverSize
                             End If
                             MyClass.lineHeight += MyClass.topGap + MyClass.bottomMargin - Display.DpiScaledPx(2)
-                            If MyClass.albumCoverHeight > 0 Then MyClass.lineHeight += Display.DpiScaledPx(da) * 2
-                            Dim cv As Integer
-                            cv = If(MyClass.albumCoverWidth = 0, cd, cd - cp - Display.DpiScaledPx(32))
-                            MyClass.albumTrackListY = MyClass.topGap + Display.DpiScaledPx(14) + Display.GetFontHeight(cz) + 2 + Display.GetFontHeight(cy) + Display.DpiScaledPx(12)
+                            If MyClass.albumCoverHeight > 0 Then MyClass.lineHeight += Display.DpiScaledPx(coverMargin) * 2
+                            Dim trackListWidth As Integer
+                            trackListWidth = If(MyClass.albumCoverWidth = 0, availableWidth, availableWidth - maxCoverSize - Display.DpiScaledPx(32))
+                            MyClass.albumTrackListY = MyClass.topGap + Display.DpiScaledPx(14) + Display.GetFontHeight(albumTextFont) + 2 + Display.GetFontHeight(albumArtistTextFont) + Display.DpiScaledPx(12)
                             MyClass.trackListColumns = 1
-                            Dim dc As Integer
-                            Dim ceb As Integer
-                            ' ceb is the minimum track column width. It adds 23 for love or
+                            Dim rowCount As Integer
+                            Dim minTrackColumnWidth As Integer
+                            ' minTrackColumnWidth adds 23 for love or
                             ' rating, 30 more for rating, and 20 when artwork is disabled.
-                            ceb = Display.GetFontScaledWidth(310)
+                            minTrackColumnWidth = Display.GetFontScaledWidth(310)
                             If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove OrElse MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then
-                                ceb += Display.DpiScaledPx(23)
+                                minTrackColumnWidth += Display.DpiScaledPx(23)
                             End If
                             If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then
-                                ceb += Display.DpiScaledPx(30)
+                                minTrackColumnWidth += Display.DpiScaledPx(30)
                             End If
                             If MyClass.disableAlbumArtwork Then
-                                ceb += Display.GetFontScaledWidth(20)
+                                minTrackColumnWidth += Display.GetFontScaledWidth(20)
                             End If
-                            Dim cr2 As Boolean
-                            cr2 = False
+                            Dim anyTrackShowsArtist As Boolean
+                            anyTrackShowsArtist = False
                             For i As Integer = 0 To MyClass.cells.Length - 1
                                 If MyClass.cells(i).ShowArtist Then
-                                    cr2 = True
+                                    anyTrackShowsArtist = True
                                     Exit For
                                 End If
                             Next
@@ -333,53 +333,53 @@ Partial Friend NotInheritable Class MusicBeeMain
                             MyClass.smallLineHeight = MyClass.line1FontHeight + Display.DpiScaledPx(6)
                             Dim largeLineHeight As Integer
                             largeLineHeight = MyClass.line1FontHeight + Display.DpiScaledPx(8) + MyClass.line2FontHeight
-                            Dim cn As Boolean
-                            cn = False
+                            Dim groupUsesTwoLines As Boolean
+                            groupUsesTwoLines = False
                             ' Cells are split into groups of tracks between non-track cells. A
                             ' group uses the two-line height if any of its tracks shows the artist
                             ' or extra fields.
                             For i As Integer = 0 To MyClass.cells.Length - 1
                                 If MyClass.cells(i).CellType = ExpandedCellType.Track Then
                                     MyClass.trackListColumnLineCount += 1
-                                    If cr2 OrElse MyClass.cells(i).ShowExtraFields Then cn = True
+                                    If anyTrackShowsArtist OrElse MyClass.cells(i).ShowExtraFields Then groupUsesTwoLines = True
                                 Else
                                     If MyClass.trackListColumnLineCount > 0 Then
-                                        MyClass.trackListColumnHasSubHeader.Add(cn)
-                                        MyClass.trackListColumnHeights.Add(If(Not cn, MyClass.smallLineHeight, largeLineHeight))
+                                        MyClass.trackListColumnHasSubHeader.Add(groupUsesTwoLines)
+                                        MyClass.trackListColumnHeights.Add(If(Not groupUsesTwoLines, MyClass.smallLineHeight, largeLineHeight))
                                     End If
                                     MyClass.trackListColumnLineCount = 0
-                                    cn = False
+                                    groupUsesTwoLines = False
                                 End If
                             Next
                             If MyClass.trackListColumnLineCount > 0 Then
-                                MyClass.trackListColumnHasSubHeader.Add(cn)
-                                MyClass.trackListColumnHeights.Add(If(Not cn, MyClass.smallLineHeight, largeLineHeight))
+                                MyClass.trackListColumnHasSubHeader.Add(groupUsesTwoLines)
+                                MyClass.trackListColumnHeights.Add(If(Not groupUsesTwoLines, MyClass.smallLineHeight, largeLineHeight))
                             End If
                             MyClass.trackListColumnLineCounts = New List(Of Integer)()
                             ' Try 1, 2, 3… columns until the track list ends above the cover
                             ' bottom, less padding. Stop earlier if one more column of at least
-                            ' ceb pixels would not fit in cv.
+                            ' minTrackColumnWidth pixels would not fit in trackListWidth.
                             Do
                                 MyClass.trackListColumnLineCounts.Clear()
                                 MyClass.trackListColumnLineCount = 0
-                                dc = 0
-                                pce = MyClass.albumTrackListY
-                                Dim cr1 As Integer
+                                rowCount = 0
+                                trackListBottom = MyClass.albumTrackListY
+                                Dim trackRowHeight As Integer
                                 For i As Integer = 0 To MyClass.cells.Length - 1
                                     If MyClass.cells(i).CellType = ExpandedCellType.Track Then
                                         If MyClass.trackListColumnLineCount Mod MyClass.trackListColumns = 0 Then
-                                            dc += 1
+                                            rowCount += 1
                                             ' trackListColumnLineCounts gains one entry per
                                             ' finished group, so its Count is the index of the
                                             ' current group in trackListColumnHeights. Both lists
                                             ' skip empty groups the same way, which keeps the
                                             ' indices aligned.
-                                            cr1 = MyClass.trackListColumnHeights(MyClass.trackListColumnLineCounts.Count)
+                                            trackRowHeight = MyClass.trackListColumnHeights(MyClass.trackListColumnLineCounts.Count)
                                             ' With a single column, each track row takes only its
                                             ' own height. Tracks without artist or extra fields
                                             ' drop back to the small line height.
-                                            If MyClass.trackListColumns = 1 AndAlso Not MyClass.cells(i).ShowArtistOrExtraFields Then cr1 = MyClass.smallLineHeight
-                                            pce += cr1
+                                            If MyClass.trackListColumns = 1 AndAlso Not MyClass.cells(i).ShowArtistOrExtraFields Then trackRowHeight = MyClass.smallLineHeight
+                                            trackListBottom += trackRowHeight
                                         End If
                                         MyClass.trackListColumnLineCount += 1
                                     Else
@@ -390,32 +390,32 @@ Partial Friend NotInheritable Class MusicBeeMain
                                         ' other non-track cell takes 10/9.
                                         If MyClass.cells(i).CellType = ExpandedCellType.DiscSeparator Then
                                             If MyClass.cells(i + 1).CellType = ExpandedCellType.SubHeader Then
-                                                pce += MyClass.smallLineHeight \ 9
+                                                trackListBottom += MyClass.smallLineHeight \ 9
                                             Else
-                                                pce += MyClass.smallLineHeight * 8 \ 10
+                                                trackListBottom += MyClass.smallLineHeight * 8 \ 10
                                             End If
                                         Else
-                                            pce += MyClass.smallLineHeight * 10 \ 9
+                                            trackListBottom += MyClass.smallLineHeight * 10 \ 9
                                         End If
                                         If MyClass.trackListColumnLineCount > 0 Then
                                             ' Rows per column is the ceiling of tracks over
                                             ' columns. For example, 11 tracks in 3 columns take 4
                                             ' rows.
                                             MyClass.trackListColumnLineCounts.Add((MyClass.trackListColumnLineCount + MyClass.trackListColumns - 1) \ MyClass.trackListColumns)
-                                            dc += 1
+                                            rowCount += 1
                                         End If
                                         MyClass.trackListColumnLineCount = 0
                                     End If
                                 Next
                                 If MyClass.trackListColumnLineCount > 0 Then MyClass.trackListColumnLineCounts.Add((MyClass.trackListColumnLineCount + MyClass.trackListColumns - 1) \ MyClass.trackListColumns)
-                                If pce <= cu - MyClass.trackListBottomPadding OrElse (MyClass.trackListColumns + 1) * ceb > cv Then Exit Do
+                                If trackListBottom <= coverBottom - MyClass.trackListBottomPadding OrElse (MyClass.trackListColumns + 1) * minTrackColumnWidth > trackListWidth Then Exit Do
                                 MyClass.trackListColumns += 1
                             Loop
                             ' With several columns, rows use their group's height. If any track
                             ' shows the artist, every track shows it, so the row contents match
                             ' that height.
                             If Not MyClass.trackListColumns = 1 Then
-                                If cr2 Then
+                                If anyTrackShowsArtist Then
                                     For i As Integer = 0 To MyClass.cells.Length - 1
                                         MyClass.cells(i).ShowArtist = True
                                     Next
@@ -425,20 +425,20 @@ Partial Friend NotInheritable Class MusicBeeMain
                             ' down to the cover bottom. For example, 90 spare pixels with 30 pixel
                             ' rows adds 3.
                             If MyClass.trackListColumnLineCounts.Count = 1 Then
-                                Dim cs As Integer
-                                cs = cu - MyClass.trackListBottomPadding - pce
-                                If cs >= MyClass.trackListColumnHeights(0) Then MyClass.trackListColumnLineCounts(0) = dc + cs \ MyClass.trackListColumnHeights(0)
+                                Dim spareHeight As Integer
+                                spareHeight = coverBottom - MyClass.trackListBottomPadding - trackListBottom
+                                If spareHeight >= MyClass.trackListColumnHeights(0) Then MyClass.trackListColumnLineCounts(0) = rowCount + spareHeight \ MyClass.trackListColumnHeights(0)
                             End If
-                            ' Columns share cv equally but are capped at 450 font-scaled pixels.
+                            ' Columns share trackListWidth equally but are capped at 450 font-scaled pixels.
                             ' The cap is wider by 20 for love and 40 for rating.
-                            MyClass.trackColumnWidth = cv \ MyClass.trackListColumns
-                            Dim cbd As Integer
-                            cbd = Display.GetFontScaledWidth(450)
-                            If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove Then cbd += Display.DpiScaledPx(20)
-                            If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then cbd += Display.DpiScaledPx(40)
-                            If MyClass.trackColumnWidth > cbd Then MyClass.trackColumnWidth = cbd
+                            MyClass.trackColumnWidth = trackListWidth \ MyClass.trackListColumns
+                            Dim maxTrackColumnWidth As Integer
+                            maxTrackColumnWidth = Display.GetFontScaledWidth(450)
+                            If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackLove Then maxTrackColumnWidth += Display.DpiScaledPx(20)
+                            If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowTrackRating Then maxTrackColumnWidth += Display.DpiScaledPx(40)
+                            If MyClass.trackColumnWidth > maxTrackColumnWidth Then MyClass.trackColumnWidth = maxTrackColumnWidth
                             ' The panel grows to hold the track list plus padding.
-                            If pce + MyClass.trackListBottomPadding + MyClass.bottomMargin > MyClass.lineHeight Then MyClass.lineHeight = pce + MyClass.trackListBottomPadding + MyClass.bottomMargin
+                            If trackListBottom + MyClass.trackListBottomPadding + MyClass.bottomMargin > MyClass.lineHeight Then MyClass.lineHeight = trackListBottom + MyClass.trackListBottomPadding + MyClass.bottomMargin
                             ' Panels taller than 60 small lines always use a solid background.
                             If MyClass.lineHeight > 60 * MyClass.smallLineHeight Then MyClass.useSolidBg = True
                             MyClass.albumCover = Win32.SynchronisedBitmap.CreateFromImage(If(artwork Is Nothing, parent.UnknownAlbumImage, artwork))
@@ -450,18 +450,18 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 ' larger of the old and the needed size, so 1200x300 needing
                                 ' 1000x400 becomes 1200x400.
                                 If MyClass.backgroundBuffer Is Nothing Then
-                                    MyClass.backgroundBuffer = New Bitmap(cd, MyClass.lineHeight, Imaging.PixelFormat.Format32bppPArgb)
-                                ElseIf MyClass.backgroundBuffer.Width < cd OrElse MyClass.backgroundBuffer.Height < MyClass.lineHeight Then
-                                    Dim ce As Size
-                                    ce = MyClass.backgroundBuffer.Size
+                                    MyClass.backgroundBuffer = New Bitmap(availableWidth, MyClass.lineHeight, Imaging.PixelFormat.Format32bppPArgb)
+                                ElseIf MyClass.backgroundBuffer.Width < availableWidth OrElse MyClass.backgroundBuffer.Height < MyClass.lineHeight Then
+                                    Dim oldBufferSize As Size
+                                    oldBufferSize = MyClass.backgroundBuffer.Size
                                     MyClass.backgroundBuffer.Dispose()
-                                    MyClass.backgroundBuffer = New Bitmap(If(ce.Width >= cd, ce.Width, cd), If(ce.Height >= MyClass.lineHeight, ce.Height, MyClass.lineHeight), Imaging.PixelFormat.Format32bppPArgb)
+                                    MyClass.backgroundBuffer = New Bitmap(If(oldBufferSize.Width >= availableWidth, oldBufferSize.Width, availableWidth), If(oldBufferSize.Height >= MyClass.lineHeight, oldBufferSize.Height, MyClass.lineHeight), Imaging.PixelFormat.Format32bppPArgb)
                                 End If
                                 Using g As Graphics = Graphics.FromImage(MyClass.backgroundBuffer)
                                     ' The cover is stretched over the whole panel, then blurred
                                     ' under a gradient of bg at alpha 180.
-                                    g.DrawImage(artwork, New Rectangle(0, 0, cd, MyClass.lineHeight), New Rectangle(0, 0, artwork.Width, artwork.Height), GraphicsUnit.Pixel)
-                                    ImagingHelper.DrawLinearGradientBlurredImage(g, MyClass.backgroundBlurBuffer, MyClass.backgroundBuffer, New Size(cd, MyClass.lineHeight), New Size(cd + 2, MyClass.lineHeight), 130, Color.FromArgb(180, bg), False)
+                                    g.DrawImage(artwork, New Rectangle(0, 0, availableWidth, MyClass.lineHeight), New Rectangle(0, 0, artwork.Width, artwork.Height), GraphicsUnit.Pixel)
+                                    ImagingHelper.DrawLinearGradientBlurredImage(g, MyClass.backgroundBlurBuffer, MyClass.backgroundBuffer, New Size(availableWidth, MyClass.lineHeight), New Size(availableWidth + 2, MyClass.lineHeight), 130, Color.FromArgb(180, bg), False)
                                 End Using
                             End If
                             If resetImages Then
@@ -495,15 +495,15 @@ Partial Friend NotInheritable Class MusicBeeMain
                                         ' allowing for the strip scroll offset. It is clamped to
                                         ' the panel width.
                                         sampleX = MyClass.artistPanelLeftMargin + (MyClass.ArtistPanelSelectedIndex - MyClass.artistPanelScrollOffset) * (MyClass.artistPanelPictureSize + MyClass.artistPanelColumnSpacing) + MyClass.artistPanelPictureSize \ 2 + Display.DpiScaledPx(6)
-                                        MyClass.arrowPointer.ForeColor = MyClass.backgroundBuffer.GetPixel(If(sampleX >= MyClass.backgroundBuffer.Width, 0, If(sampleX < cd, sampleX, cd - 1)), 0)
+                                        MyClass.arrowPointer.ForeColor = MyClass.backgroundBuffer.GetPixel(If(sampleX >= MyClass.backgroundBuffer.Width, 0, If(sampleX < availableWidth, sampleX, availableWidth - 1)), 0)
                                     End If
                                     MyClass.arrowPointer.BackColor = MyClass.artistPanelBg
                                     MyClass.arrowPointerMirrored = MyClass.ArtistPanelShown
                                     MyClass.artistAlbumPointer.SetImage(imageHandler)
                                 End If
                             End If
-                            MyClass.albumPanelArea = New Rectangle(0, MyClass.artistPanelHeight, cd, MyClass.lineHeight)
-                            MyClass.albumPanel.SetDisplayArea(New Size(cd, MyClass.lineHeight))
+                            MyClass.albumPanelArea = New Rectangle(0, MyClass.artistPanelHeight, availableWidth, MyClass.lineHeight)
+                            MyClass.albumPanel.SetDisplayArea(New Size(availableWidth, MyClass.lineHeight))
                             MyClass.albumPanel.SetImage(New Win32.BitmapGraphicHandler(AddressOf Me.DrawExpandedAlbum))
                         End Using
                         ' The background loader runs only when all artwork is shown, the cover was
@@ -519,13 +519,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' The panel's top is the last pixel row of the selected item's grid row, less
                     ' scroll. Without FitPicturesToPanel it moves up by the text padding minus 6
                     ' pixels.
-                    Dim pcc As Integer = index \ parent.columnCount
-                    Dim cca As Integer = parent.GetHeaderRowPadding(pcc) + pcc * parent.RowHeight - parent.paintAutoScrollPosition
-                    cca += parent.RowHeight - 1
-                    If Not parent.Settings.Layout.FitPicturesToPanel Then cca -= parent.textBottomPadding - Display.DpiScaledPx(6)
+                    Dim selectedRow As Integer = index \ parent.columnCount
+                    Dim panelTop As Integer = parent.GetHeaderRowPadding(selectedRow) + selectedRow * parent.RowHeight - parent.paintAutoScrollPosition
+                    panelTop += parent.RowHeight - 1
+                    If Not parent.Settings.Layout.FitPicturesToPanel Then panelTop -= parent.textBottomPadding - Display.DpiScaledPx(6)
                     ' The height is the album panel alone, the strip plus the album panel, or the
                     ' strip alone when no album is opened.
-                    Return New Rectangle(0, cca, cd, If(cg, If(Not MyClass.ArtistPanelShown, MyClass.lineHeight, MyClass.artistPanelHeight + MyClass.lineHeight), MyClass.artistPanelHeight))
+                    Return New Rectangle(0, panelTop, availableWidth, If(layOutAlbumPanel, If(Not MyClass.ArtistPanelShown, MyClass.lineHeight, MyClass.artistPanelHeight + MyClass.lineHeight), MyClass.artistPanelHeight))
                 End Function
 
 
