@@ -534,17 +534,17 @@ Friend Class TextRendering
     ''' </summary>
     Private Shared Sub DrawShadow(ByVal g As Graphics, ByVal buffer As Bitmap, ByVal bounds As Rectangle, ByVal shadowWeight As Double, ByVal overlayOpacity As Double, Optional ByVal textContrast As Integer = 100)
         Dim bmpData As BitmapData = buffer.LockBits(New Rectangle(0, 0, buffer.Width, buffer.Height), ImageLockMode.ReadWrite, PixelFormat.Format32bppArgb)
-        Dim ao As Integer = 255
+        Dim seedAlpha As Integer = 255
         ' Starting alpha for the first ring. With overlayOpacity 0.5, shadowWeight 1 and
         ' textContrast 100 it is 50 + 0.35 * 92 = 82.2, rounded to 82. A textContrast of 80
         ' multiplies that by 1.1, giving 90. CByte throws an OverflowException if the product
         ' rounds outside 0 to 255; shadowWeight 4 with the first settings gives 329.
-        Dim ai As Byte = CByte(Math.Round((50.0 + (0.85 - overlayOpacity) * 92) * shadowWeight * (1 + (100 - textContrast) * 0.005)))
+        Dim ringAlpha As Byte = CByte(Math.Round((50.0 + (0.85 - overlayOpacity) * 92) * shadowWeight * (1 + (100 - textContrast) * 0.005)))
         Dim width As Integer = bounds.Width * 4
         Dim rows As Byte()() = New Byte()() {New Byte(width - 1) {}, New Byte(width - 1) {}, New Byte(width - 1) {}}
-        ' Each ring seeds from pixels whose alpha equals ao. In ring 0 these are glyph pixels
+        ' Each ring seeds from pixels whose alpha equals seedAlpha. In ring 0 these are glyph pixels
         ' at 255; later they are the pixels the previous ring set. Every seed raises its 3 by
-        ' 3 neighbourhood to at least ai, so each ring grows the shadow by one pixel.
+        ' 3 neighbourhood to at least ringAlpha, so each ring grows the shadow by one pixel.
         For ring As Integer = 0 To 2
             Array.Clear(rows(1), 0, width)
             Array.Clear(rows(2), 0, width)
@@ -566,15 +566,15 @@ Friend Class TextRendering
                 For j As Integer = 4 To width - 4 Step 4
                     ' Only alpha bytes are examined and changed, at offset 3 in each B, G, R,
                     ' A pixel. Colour bytes stay as drawn.
-                    If rows(1)(j + 3) <> ao Then Continue For
-                    ' In ring 0 the glyph pixel itself drops from 255 to ai, so ring 1 finds
+                    If rows(1)(j + 3) <> seedAlpha Then Continue For
+                    ' In ring 0 the glyph pixel itself drops from 255 to ringAlpha, so ring 1 finds
                     ' it as a seed along with its new neighbours. Neighbours still at 255 are
-                    ' left alone, since 255 is not below ai, and become seeds when their row
+                    ' left alone, since 255 is not below ringAlpha, and become seeds when their row
                     ' reaches the middle.
-                    If ring = 0 Then rows(1)(j + 3) = ai
+                    If ring = 0 Then rows(1)(j + 3) = ringAlpha
                     For k As Integer = j - 4 To j + 4 Step 4
                         For p As Integer = 0 To 2
-                            If rows(p)(k + 3) < ai Then rows(p)(k + 3) = ai
+                            If rows(p)(k + 3) < ringAlpha Then rows(p)(k + 3) = ringAlpha
                         Next
                     Next
                 Next
@@ -588,10 +588,10 @@ Friend Class TextRendering
             Marshal.Copy(rows(1), 0, IntPtr.Add(bmpData.Scan0, (row - 2) * bmpData.Stride), width)
             Marshal.Copy(rows(2), 0, IntPtr.Add(bmpData.Scan0, (row - 1) * bmpData.Stride), width)
 
-            ao = ai
+            seedAlpha = ringAlpha
             ' Each later ring is fainter: 82 becomes 54 for ring 1 (times 0.66) and 22 for
             ' ring 2 (times 0.4).
-            ai = CByte(Math.Round(ai * If(ring = 0, 0.66, 0.4)))
+            ringAlpha = CByte(Math.Round(ringAlpha * If(ring = 0, 0.66, 0.4)))
         Next ring
 
         buffer.UnlockBits(bmpData)
