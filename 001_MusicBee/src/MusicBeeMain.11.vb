@@ -275,10 +275,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 MyClass.albumCoverHeight = MyClass.lineHeight
                                 MyClass.minimalAlbumTracksHeight = MyClass.albumCoverHeight
                             End If
-                            Dim albumTextFont As Font
-                            albumTextFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont Is Nothing, Fonts.Big5Bold, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont)
-                            Dim albumArtistTextFont As Font
-                            albumArtistTextFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont Is Nothing, Fonts.Big3, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont)
+                            MyClass.albumNameFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont Is Nothing, Fonts.Big5Bold, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont)
+                            MyClass.albumArtistFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont Is Nothing, Fonts.Big3, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont)
                             MyClass.subHeaderFont = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont Is Nothing, Fonts.BigItalicBold, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont)
                             MyClass.line1Font = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont Is Nothing, Fonts.Big, MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont)
                             MyClass.line1FontHeight = Display.GetFontHeight(MyClass.line1Font)
@@ -303,7 +301,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             If MyClass.albumCoverHeight > 0 Then MyClass.lineHeight += Display.DpiScaledPx(coverMargin) * 2
                             Dim trackListWidth As Integer
                             trackListWidth = If(MyClass.albumCoverWidth = 0, availableWidth, availableWidth - maxCoverSize - Display.DpiScaledPx(32))
-                            MyClass.albumTrackListY = MyClass.topGap + Display.DpiScaledPx(14) + Display.GetFontHeight(albumTextFont) + 2 + Display.GetFontHeight(albumArtistTextFont) + Display.DpiScaledPx(12)
+                            MyClass.albumTrackListY = MyClass.topGap + Display.DpiScaledPx(14) + Display.GetFontHeight(MyClass.albumNameFont) + 2 + Display.GetFontHeight(MyClass.albumArtistFont) + Display.DpiScaledPx(12)
                             MyClass.trackListColumns = 1
                             Dim rowCount As Integer
                             Dim minTrackColumnWidth As Integer
