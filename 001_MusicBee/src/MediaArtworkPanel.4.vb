@@ -248,17 +248,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private bottomMargin As Integer
                 Private lineHeight As Integer
                 Private smallLineHeight As Integer
-                Private rowHeight As Integer
                 Private scaleFactor As Double = 1
                 Private minimalAlbumTracksHeight As Integer
                 Private tracksArea As Rectangle
-                Private tracksLeft As Integer
-                Private tracksTop As Integer
-                Private columnCount As Integer = 1
-                Private columnWidth As Integer
-                Private columnExtraRows As Boolean() = {}
-                Private columnRowCounts As Integer() = {}
-                Private columnTrackHeights As Integer() = {}
                 Private trackRowIndex As Integer
                 Private trackColumnWidth As Integer
                 Private trackListColumns As Integer = 1

@@ -164,8 +164,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Me.DrawClosePanelButton(g, Me.fg, Me.bg)
                     End If
                     Dim rect As Rectangle
-                    Dim location As Point = New Point(Me.tracksLeft + Display.DpiScaledPx(9), Me.topGap + Display.DpiScaledPx(14))
-                    Dim textLeft As Integer = Me.tracksLeft
+                    Dim location As Point = New Point(Me.albumTextRectX + Display.DpiScaledPx(9), Me.topGap + Display.DpiScaledPx(14))
+                    Dim textLeft As Integer = Me.albumTextRectX
                     If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork AndAlso Me.parent.Settings.Layout.FixedPictureGap = 0 AndAlso Me.parent.pictureGroupBy <> PictureFileGrouping.Album AndAlso Not Me.ArtistPanelShown AndAlso Not Me.parent.Settings.Layout.AlwaysShowAlbums AndAlso Me.albumPicture IsNot Nothing Then
                         rect = New Rectangle(location.X, location.Y, Display.DpiScaledPx(48), Display.DpiScaledPx(48))
                         ' Fits the cover into the 48 px square by aspect ratio, using integer
@@ -221,8 +221,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Me.albumRatingRect = New Rectangle(rect.X + artistWidth + Display.DpiScaledPx(10), rect.Y + (rect.Height - StarRating.FixedSize.Height) \ 2, StarRating.FixedSize.Width, StarRating.FixedSize.Height)
                         Me.DrawAlbumRating(g, Me.albumFile, Me.albumRatingRect, False)
                     End If
-                    location.Y = Me.tracksTop
-                    location.X = Me.tracksLeft + Display.DpiScaledPx(11)
+                    location.Y = Me.albumTrackListY
+                    location.X = Me.albumTextRectX + Display.DpiScaledPx(11)
                     Dim columnLeft As Integer = location.X
                     Dim columnTop As Integer = location.Y
                     Dim column As Integer = 0
@@ -234,7 +234,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             location.X = columnLeft
                             ' A header cell after tracks closes the current group. It starts below
                             ' the deepest sub-column and moves on to the next entry of
-                            ' columnRowCounts, columnExtraRows and columnTrackHeights.
+                            ' trackListColumnLineCounts, trackListColumnHasSubHeader and trackListColumnHeights.
                             If Me.trackRowIndex > 0 Then
                                 Me.trackRowIndex = 0
                                 location.Y = columnBottom
@@ -244,36 +244,36 @@ Partial Friend NotInheritable Class MusicBeeMain
                             Dim cellHeight As Integer
                             If Me.Cells(n).CellType = ExpandedCellType.DiscSeparator Then
                                 ' This reads the next cell, so a disc separator must never be the
-                                ' last cell. With rowHeight 27, a separator before a sub-header is
+                                ' last cell. With smallLineHeight 27, a separator before a sub-header is
                                 ' 3 px, other separators are 21 px, and other header cells are 30
                                 ' px.
                                 If Me.Cells(n + 1).CellType = ExpandedCellType.SubHeader Then
-                                    cellHeight = Me.rowHeight \ 9
+                                    cellHeight = Me.smallLineHeight \ 9
                                 Else
-                                    cellHeight = Me.rowHeight * 8 \ 10
+                                    cellHeight = Me.smallLineHeight * 8 \ 10
                                 End If
                             Else
-                                cellHeight = Me.rowHeight * 10 \ 9
+                                cellHeight = Me.smallLineHeight * 10 \ 9
                             End If
-                            Me.Cells(n).Bounds = New Rectangle(location, New Size(Me.columnWidth, cellHeight))
+                            Me.Cells(n).Bounds = New Rectangle(location, New Size(Me.trackColumnWidth, cellHeight))
                             location.Y = location.Y + cellHeight
                         Else
                             If Me.trackRowIndex = 0 Then
                                 columnTop = location.Y
-                            ElseIf Me.trackRowIndex Mod Me.columnRowCounts(column) = 0 Then
+                            ElseIf Me.trackRowIndex Mod Me.trackListColumnLineCounts(column) = 0 Then
                                 location.Y = columnTop
-                                location.X = location.X + Me.columnWidth
+                                location.X = location.X + Me.trackColumnWidth
                             End If
                             Me.trackRowIndex += 1
-                            Dim extraRow As Boolean = Me.columnExtraRows(column)
-                            Dim trackHeight As Integer = Me.columnTrackHeights(column)
+                            Dim extraRow As Boolean = Me.trackListColumnHasSubHeader(column)
+                            Dim trackHeight As Integer = Me.trackListColumnHeights(column)
                             ' In a single-column layout, a row with no artist or extra fields uses
-                            ' the plain rowHeight and no extra row.
-                            If Me.columnCount = 1 AndAlso Not Me.Cells(n).ShowArtistOrExtraFields Then
+                            ' the plain smallLineHeight and no extra row.
+                            If Me.trackListColumns = 1 AndAlso Not Me.Cells(n).ShowArtistOrExtraFields Then
                                 extraRow = False
-                                trackHeight = Me.rowHeight
+                                trackHeight = Me.smallLineHeight
                             End If
-                            Me.Cells(n).Bounds = New Rectangle(location, New Size(Me.columnWidth, trackHeight))
+                            Me.Cells(n).Bounds = New Rectangle(location, New Size(Me.trackColumnWidth, trackHeight))
                             location.Y = location.Y + trackHeight
                             ' columnBottom keeps the lowest y across all sub-columns, so the next
                             ' header clears the tallest one.
@@ -289,9 +289,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                             tracksBottom = location.Y
                         End If
                     Next
-                    ' The track hit area reaches 3 px above tracksTop and 6 px below the lowest
+                    ' The track hit area reaches 3 px above albumTrackListY and 6 px below the lowest
                     ' row. Its width is all columns plus 3.25 scaled pixels.
-                    Me.tracksArea = New Rectangle(Me.tracksLeft, Me.tracksTop - Display.DpiScaledPx(3), Me.columnWidth * Me.columnCount + CInt(3.25 * Me.scaleFactor), tracksBottom - (Me.tracksTop - Display.DpiScaledPx(3)) + Display.DpiScaledPx(6))
+                    Me.tracksArea = New Rectangle(Me.albumTextRectX, Me.albumTrackListY - Display.DpiScaledPx(3), Me.trackColumnWidth * Me.trackListColumns + CInt(3.25 * Me.scaleFactor), tracksBottom - (Me.albumTrackListY - Display.DpiScaledPx(3)) + Display.DpiScaledPx(6))
                     If Me.albumPicture IsNot Nothing Then
                         Try
                             ' The source rectangle drops a 3 px border on every side of the cover.
