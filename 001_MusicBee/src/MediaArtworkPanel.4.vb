@@ -243,7 +243,6 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private disableAlbumArtwork As Boolean
                 ' layout
                 Private windowWidth As Integer
-                Private windowHeight As Integer
                 Private topGap As Integer
                 Private bottomMargin As Integer
                 Private lineHeight As Integer

@@ -73,6 +73,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     dpiScale = Display.DpiScale
                     Dim availableWidth As Integer
                     availableWidth = CType(parent, Controls.Panel).Width - MusicBee.Settings.GuiSettings.VerticalScrollBarWidth
+                    MyClass.windowWidth = availableWidth
                     ' lastFocusedTicks is stamped only when the parent gains focus between calls.
                     If parent.Focused AndAlso Not MyClass.isFocused Then
                         MyClass.lastFocusedTicks = DateTime.UtcNow.Ticks

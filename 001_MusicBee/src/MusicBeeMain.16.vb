@@ -138,11 +138,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' there shows, then draws faint lines at their edges.
                     Using br As SolidBrush = New SolidBrush(Me.parent.Colors.Default.BackColor)
                         g.FillRectangle(br, New Rectangle(0, 0, Me.windowWidth, Me.topGap))
-                        g.FillRectangle(br, New Rectangle(0, Me.windowHeight - Me.bottomMargin, Me.windowWidth, Me.bottomMargin))
+                        g.FillRectangle(br, New Rectangle(0, Me.lineHeight - Me.bottomMargin, Me.windowWidth, Me.bottomMargin))
                     End Using
                     Using pen As Pen = New Pen(Color.FromArgb(35, Me.parent.Colors.Default.ForeColor))
                         g.DrawLine(pen, 0, Me.topGap, Me.windowWidth, Me.topGap)
-                        g.DrawLine(pen, 0, Me.windowHeight - Me.bottomMargin - 1, Me.windowWidth, Me.windowHeight - Me.bottomMargin - 1)
+                        g.DrawLine(pen, 0, Me.lineHeight - Me.bottomMargin - 1, Me.windowWidth, Me.lineHeight - Me.bottomMargin - 1)
                     End Using
                 End Sub
 
@@ -151,7 +151,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         g.Clear(Me.bg)
                     Else
                         ' Copies the cached background 1:1 in pixels.
-                        g.DrawImage(Me.backgroundBuffer, New Rectangle(0, 0, Me.windowWidth, Me.windowHeight), New Rectangle(0, 0, Me.windowWidth, Me.windowHeight), GraphicsUnit.Pixel)
+                        g.DrawImage(Me.backgroundBuffer, New Rectangle(0, 0, Me.windowWidth, Me.lineHeight), New Rectangle(0, 0, Me.windowWidth, Me.lineHeight), GraphicsUnit.Pixel)
                     End If
                     g.InterpolationMode = InterpolationMode.HighQualityBicubic
                     g.PixelOffsetMode = PixelOffsetMode.Half
@@ -302,7 +302,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         End Try
                         ' Reflection space runs from 2 px above the cover bottom to 5 px above the
                         ' window bottom, capped at the cover height minus 4.
-                        Dim reflectionHeight As Integer = Me.windowHeight - (Me.albumPictureRect.Bottom - Display.DpiScaledPx(2)) - Display.DpiScaledPx(5)
+                        Dim reflectionHeight As Integer = Me.lineHeight - (Me.albumPictureRect.Bottom - Display.DpiScaledPx(2)) - Display.DpiScaledPx(5)
                         If reflectionHeight > Me.albumPictureRect.Height - Display.DpiScaledPx(4) Then
                             reflectionHeight = Me.albumPictureRect.Height - Display.DpiScaledPx(4)
                         End If
@@ -330,11 +330,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                             ' From here reflectionHeight is the number of rows to process. The
                             ' earlier value only decided whether a reflection is drawn at all.
                             reflectionHeight = flipImage.Height - 1
-                            If pictureBottom + reflectionHeight > Me.windowHeight Then
+                            If pictureBottom + reflectionHeight > Me.lineHeight Then
                                 ' If the whole buffer would pass the window bottom, keep the rows
                                 ' that fit plus a third of the overflow. Example: pictureBottom
-                                ' 500, 299 rows, windowHeight 700 gives 200 + 99 \ 3 = 233.
-                                reflectionHeight = Me.windowHeight - pictureBottom + (pictureBottom + reflectionHeight - Me.windowHeight) \ 3
+                                ' 500, 299 rows, lineHeight 700 gives 200 + 99 \ 3 = 233.
+                                reflectionHeight = Me.lineHeight - pictureBottom + (pictureBottom + reflectionHeight - Me.lineHeight) \ 3
                             End If
                             For y As Integer = 0 To reflectionHeight
                                 ' Each row goes through a managed buffer of Stride bytes, so any
@@ -387,11 +387,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Using br As SolidBrush = New SolidBrush(If(Me.artistPanelHeight > 0, Me.artistPanelBg, Me.parent.Colors.Default.BackColor))
                         g.FillRectangle(br, New Rectangle(0, 0, Me.windowWidth, Me.topGap))
                         br.Color = Me.parent.Colors.Default.BackColor
-                        g.FillRectangle(br, New Rectangle(0, Me.windowHeight - Me.bottomMargin, Me.windowWidth, Me.bottomMargin))
+                        g.FillRectangle(br, New Rectangle(0, Me.lineHeight - Me.bottomMargin, Me.windowWidth, Me.bottomMargin))
                     End Using
                     Using pen As Pen = New Pen(Color.FromArgb(If(Me.ArtistPanelShown, 50, 35), Me.parent.Colors.Default.ForeColor))
                         g.DrawLine(pen, 0, Me.topGap, Me.windowWidth, Me.topGap)
-                        g.DrawLine(pen, 0, Me.windowHeight - Me.bottomMargin - 1, Me.windowWidth, Me.windowHeight - Me.bottomMargin - 1)
+                        g.DrawLine(pen, 0, Me.lineHeight - Me.bottomMargin - 1, Me.windowWidth, Me.lineHeight - Me.bottomMargin - 1)
                     End Using
                 End Sub
 
