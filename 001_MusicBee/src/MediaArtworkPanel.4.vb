@@ -262,13 +262,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private albumTextRectX As Integer
                 Private albumPanelArea As Rectangle
                 Private albumCover As Win32.SynchronisedBitmap
-                Private albumCoverRect As Rectangle
                 Private albumCoverWidth As Integer
                 Private albumCoverHeight As Integer
                 Private albumPicture As Bitmap
                 Private albumPictureRect As Rectangle
                 Private albumPictureBounds As Rectangle
-                Private albumPictureSize As Size
                 Private albumNameRect As Rectangle
                 Private albumArtistRect As Rectangle
                 Private artistNameRect As Rectangle

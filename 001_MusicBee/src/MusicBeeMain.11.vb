@@ -238,6 +238,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             coverBitmap = If(Me.fileArtworkSelectedIndex >= pictures.Count, Nothing, ImagingHelper.GetBitmap(pictures(Me.fileArtworkSelectedIndex).Data))
                         End If
                         Using artwork As Bitmap = coverBitmap
+                            MyClass.albumPicture = artwork
                             Dim maxCoverSize As Integer
                             ' The cover may be up to 225 scaled pixels, shrunk in proportion on
                             ' panels narrower than 850. For example, at 100% scale and availableWidth 680 this
@@ -285,13 +286,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                             MyClass.line2FontHeight = Display.GetFontHeight(MyClass.line2Font)
                             Dim coverMargin As Integer
                             coverMargin = If(MyClass.useSolidBg, 6, 10)
-                            MyClass.albumCoverRect = New Rectangle(Display.DpiScaledPx(If(MyClass.useSolidBg, 6, 8)) + 1, MyClass.topGap + Display.DpiScaledPx(coverMargin) - 1, MyClass.albumCoverWidth, MyClass.lineHeight)
+                            MyClass.albumPictureRect = New Rectangle(Display.DpiScaledPx(If(MyClass.useSolidBg, 6, 8)) + 1, MyClass.topGap + Display.DpiScaledPx(coverMargin) - 1, MyClass.albumCoverWidth, MyClass.lineHeight)
+                            MyClass.flipImageSize = maxCoverSize
                             ' Text starts after maxCoverSize, the largest cover width, rather than the real
                             ' cover width. The track column then lines up whatever the cover's
                             ' aspect.
-                            MyClass.albumTextRectX = If(MyClass.albumCoverWidth = 0, Display.DpiScaledPx(12), MyClass.albumCoverRect.X + maxCoverSize + Display.DpiScaledPx(30))
+                            MyClass.albumTextRectX = If(MyClass.albumCoverWidth = 0, Display.DpiScaledPx(12), MyClass.albumPictureRect.X + maxCoverSize + Display.DpiScaledPx(30))
                             Dim coverBottom As Integer
-                            coverBottom = MyClass.albumCoverRect.Bottom
+                            coverBottom = MyClass.albumPictureRect.Bottom
                             ' A cover shorter than maxCoverSize still reserves maxCoverSize pixels. The track list may
                             ' then use that full height before another column is tried.
                             If MyClass.lineHeight > 0 AndAlso MyClass.lineHeight < maxCoverSize Then

@@ -171,9 +171,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' Fits the cover into the 48 px square by aspect ratio, using integer
                         ' division. A 600x400 cover gives 48x32.
                         If Me.albumPicture.Width >= Me.albumPicture.Height Then
-                            rect.Size = New Size(rect.Width, Me.albumPictureSize.Height * rect.Width \ Me.albumPictureSize.Width)
+                            rect.Size = New Size(rect.Width, Me.albumPicture.Height * rect.Width \ Me.albumPicture.Width)
                         Else
-                            rect.Size = New Size(Me.albumPictureSize.Width * rect.Height \ Me.albumPictureSize.Height, rect.Height)
+                            rect.Size = New Size(Me.albumPicture.Width * rect.Height \ Me.albumPicture.Height, rect.Height)
                         End If
                         g.DrawImage(Me.albumPicture, rect)
                         If MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor Then
