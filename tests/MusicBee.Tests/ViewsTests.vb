@@ -540,6 +540,33 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' With the tracks shown in place, a click on an album cover opens the expanded album panel
+    ''' under its row, with the album's tracks laid out in it (one row each).
+    ''' </summary>
+    <Fact>
+    Public Sub AlbumCoverClickShowsItsTracksInPlace()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim location As AlbumTracksDisplayLocation = Settings.PanelConfiguration.ArtworkPanel.TracksList.PanelLocation
+        Settings.PanelConfiguration.ArtworkPanel.TracksList.PanelLocation = AlbumTracksDisplayLocation.InPlace
+        Try
+            Dim tracks As List(Of MediaFile) = NewTracks("Alpha", "Bravo")
+            tracks.ForEach(Sub(track) track(TagCode.Album) = "Dusk")
+            GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {New ContentLocation(ContentType.Music), False, Nothing, Nothing, False, New ContentView(ContentLayout.Artwork), tracks.ToArray(), False})
+            Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", flags).GetValue(Nothing)
+            Dim pictures As Control = DirectCast(tab.GetType().GetField("MainPanel").GetValue(tab), Control).Controls(0)
+            Dim selectionOne As Object = [Enum].ToObject(pictures.GetType().GetNestedType("SelectionType", flags), 0)
+            pictures.GetType().GetMethod("SelectPicture", flags).Invoke(pictures, {0, True, selectionOne, False})
+            Dim expanded As Object = pictures.GetType().GetField("expandedPanel", flags).GetValue(pictures)
+            Dim cells = DirectCast(expanded.GetType().GetField("Cells").GetValue(expanded), Array).Cast(Of Object)()
+            Dim rows = cells.Where(Function(cell) cell.GetType().GetField("File").GetValue(cell) IsNot Nothing).Select(Function(cell) DirectCast(cell.GetType().GetField("Bounds").GetValue(cell), Rectangle)).ToList()
+            Assert.Equal(2, rows.Count)
+            Assert.True(rows(0).Height > 0 AndAlso rows(1).Top >= rows(0).Bottom)
+        Finally
+            Settings.PanelConfiguration.ArtworkPanel.TracksList.PanelLocation = location
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A left panel hidden with View > Left Panel is kept hidden, at the index the settings read
     ''' it from, in the tabs the settings write on exit, so it stays hidden at the next start.
     ''' </summary>
