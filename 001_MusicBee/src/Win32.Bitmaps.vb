@@ -248,11 +248,12 @@ Partial Friend Module Win32
         End Property
 
         ''' <summary>
-        ''' Clears the surface and lets handler paint it.
+        ''' Clears the surface (unless keep is set: then what handler leaves unpainted stays) and
+        ''' lets handler paint it.
         ''' </summary>
-        Public Sub SetImage(handler As BitmapGraphicHandler)
+        Public Sub SetImage(handler As BitmapGraphicHandler, Optional keep As Boolean = False)
             Using g As Graphics = Graphics.FromImage(holder.Bitmap)
-                g.Clear(Color.Transparent)
+                If Not keep Then g.Clear(Color.Transparent)
                 handler(g)
             End Using
         End Sub
@@ -474,9 +475,13 @@ Partial Friend Module Win32
             End If
         End Sub
 
+        ''' <summary>
+        ''' Paints handler over what the buffer holds, so a painter can redraw a part of what it
+        ''' painted before (the expanded album's track rows).
+        ''' </summary>
         Public Sub SetImage(handler As BitmapGraphicHandler)
             If buffer.IsNothing Then SetDisplayArea(New Size(1, 1))
-            buffer.SetImage(handler)
+            buffer.SetImage(handler, True)
         End Sub
 
         ''' <summary>
