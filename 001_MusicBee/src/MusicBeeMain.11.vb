@@ -144,6 +144,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 End If
                             End If
                             stripFontHeight = stripFontHeight + 1
+                            ' The strip's album titles and years are drawn with these (ExpandedCreate).
+                            MyClass.artistPanelTrackFont = stripFont
+                            MyClass.artistPanelTrackFontHeight = stripFontHeight
+                            MyClass.artistPanelAlbumYearFont = stripSmallFont
                             Dim previousPictureSize As Integer
                             previousPictureSize = MyClass.artistPanelPictureSize
                             ' Strip pictures follow the grid size but are capped at 150 scaled
@@ -164,6 +168,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             MyClass.artistPanelLeftMargin = Display.DpiScaledPx(15)
                             Dim titleFontHeight As Integer
                             titleFontHeight = Display.GetFontHeight(Fonts.Big5Bold)
+                            MyClass.artistNameSize = titleFontHeight
                             MyClass.artistPanelTopMargin = MyClass.topGap + Display.DpiScaledPx(7) + titleFontHeight + Display.DpiScaledPx(5)
                             MyClass.closeRect = New Rectangle(availableWidth - Display.DpiScaledPx(28), MyClass.topGap + Display.DpiScaledPx(6) + (titleFontHeight - Display.DpiScaledPx(20)) \ 2, Display.DpiScaledPx(20), Display.DpiScaledPx(20))
                             MyClass.lineHeight = MyClass.artistPanelTopMargin + MyClass.artistPanelPictureSize + Display.DpiScaledPx(4) + stripFontHeight + Display.GetFontHeight(stripSmallFont) + Display.DpiScaledPx(8) + MyClass.bottomMargin
