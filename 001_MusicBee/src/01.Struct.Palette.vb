@@ -182,8 +182,8 @@ Friend Structure ColorScheme
         ' Channels up to 223 are raised and channels above 223 are lowered, so the result stays
         ' within 76–242. Examples: 0 gives 76, 100 gives 138, 223 gives 242, 224 gives 205, 255
         ' gives 236.
-        If channel > 223 Then Return channel - (76 - ((channel + &H20) \ &H40 * 19)) - 19
-        Return channel + 76 - ((channel + &H20) \ &H40 * 19)
+        If channel > 223 Then Return channel - (76 - (((channel + &H20) \ &H40) * 19)) - 19
+        Return channel + 76 - (((channel + &H20) \ &H40) * 19)
     End Function
     Public Shared Function ToDarkTone(ByVal color As Color) As Color
         Dim v As Color
