@@ -216,12 +216,12 @@ Friend NotInheritable Partial Class ActivityLog
             Dim i% = 0
             Dim source As FilePath2
             Dim result As LogEntry() = Nothing
-            result = ActivityLog.ReadEntries()
             Dim exclude As Boolean
             Dim idx%
             SyncLock ActivityLog.SyncRoot
+                result = ActivityLog.ReadEntries()
                 ' FileMode.Create truncates the file, so every entry to keep must already be in
-                ' result. Any failure is swallowed by the outer Catch.
+                ' result. Any failure is logged by the outer Catch.
                 Using fs As IO.FileStream = FileServices.FileServices.FileService.OpenWriteStream(ActivityLog.DataFile, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 65536, False)
                     Using r As New IO.BinaryWriter(fs)
                         ' The header and the closing zero byte must match what ReadEntries
@@ -231,7 +231,7 @@ Friend NotInheritable Partial Class ActivityLog
                             exclude = False
                             If ss IsNot Nothing Then
                                 source = result(i).Key
-                                If Array.BinarySearch(Of FilePath2)(ss, source) >= 0 Then
+                                If Array.BinarySearch(Of FilePath2)(ss, source, PathComparer2.Instance) >= 0 Then
                                     exclude = True
                                 ElseIf source.GetRaw().Length > 3 Then
                                     ' A cue track key ends in Chr(0) plus its track number, and
@@ -242,7 +242,7 @@ Friend NotInheritable Partial Class ActivityLog
                                     idx = source.GetRaw().IndexOf(Chr(0), source.GetRaw().Length - 3)
                                     If idx <> -1 Then
                                         source = CType(source.GetRaw().Substring(0, idx), FilePath2)
-                                        If Array.BinarySearch(Of FilePath2)(ss, source) >= 0 Then exclude = True
+                                        If Array.BinarySearch(Of FilePath2)(ss, source, PathComparer2.Instance) >= 0 Then exclude = True
                                     End If
                                 End If
                             End If
@@ -262,7 +262,8 @@ Friend NotInheritable Partial Class ActivityLog
                     End Using
                 End Using
             End SyncLock
-        Catch
+        Catch ex As Exception
+            ErrorLog.WriteExceptionToLog(ex)
         End Try
     End Sub
 
