@@ -68,9 +68,12 @@ Friend NotInheritable Class AlbumAutoTagger
 
     Protected Overrides Sub OnLayoutSizeChanged(invalidatedHorizontalArea As Rectangle, invalidatedVerticalArea As Rectangle)
         If Me.isInitialised Then
-            ' Every resize after construction refits the panel and saves the new bounds.
+            ' Every resize after construction refits the panel and, unless minimised, saves the
+            ' new bounds.
             Me.mainPanel.Bounds = DefaultPanelBounds
-            Settings.DialogStateSettings.SetValue("aTag.Bounds", Bounds)
+            If WindowState <> FormWindowState.Minimized Then
+                Settings.DialogStateSettings.SetValue("aTag.Bounds", Bounds)
+            End If
             Invalidate()
         End If
     End Sub
