@@ -147,7 +147,7 @@ Partial Class AlbumAutoTaggerPanel
         genre.AutoCompleteMode = AutoCompleteMode.Suggest
         matches.FitHeight(5, artwork)
         trackList.FitHeight(10)
-        trackNoColumn.MaximumWidth = Display.GetFontScaledWidth(23)
+        trackNoColumn.MaximumWidth = Display.GetFontScaledWidth(33)
         timeColumn.MaximumWidth = Display.GetFontScaledWidth(40)
         origTimeColumn.MaximumWidth = Display.GetFontScaledWidth(40)
         trackList.ReadOnly = False
@@ -262,6 +262,7 @@ Partial Class AlbumAutoTaggerPanel
             workingFile.JoinTags(sourceFile, joinedTags)
             If sourceFile.Artwork.Count = 0 Then
                 workingPictures.Clear()
+                firstPicture = False
             Else
                 Dim filePicture As New Picture(sourceFile.Artwork(0), sourceFile.GetPrimaryPictureData())
                 If firstPicture Then
@@ -744,7 +745,7 @@ Partial Class AlbumAutoTaggerPanel
                         While fileIndex < fileCount
                             ' With a single file, a title typed into the search box overrides the
                             ' file's own title.
-                            Dim title As String = If(fileCount = 1 AndAlso searchForTrackTitle.Text.Length > 0, searchForTrackTitle.Text, unmatchedFiles(fileIndex)(TagCode.Title))
+                            Dim title As String = If(sourceFiles.Count = 1 AndAlso searchForTrackTitle.Text.Length > 0, searchForTrackTitle.Text, unmatchedFiles(fileIndex)(TagCode.Title))
                             Dim matchIndex As Integer = -1
                             ' A blank title never matches and leaves the file for the slot filling
                             ' below.

@@ -776,4 +776,28 @@ Public Class DialogsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Auto-Tag by Album on two files of which only the second has a cover: the cover is not
+    ''' taken as the picture the files share, so saving doesn't give it to the first file.
+    ''' </summary>
+    <Fact>
+    Public Sub AutoTagByAlbumSharesNoCoverThatOnlyTheSecondFileHas()
+        Dim song As MediaFile = ImportSong("nocover")
+        Dim cover As String = Path.Combine(root, "music", "cover.jpg")
+        Using image As New Bitmap(4, 4)
+            image.Save(cover, Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim covered As MediaFile = song.Clone()
+        covered.Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, "", PictureLocations.LinkToSource, New Url(cover), Nothing))
+        Fonts.Initialise()
+        Dim albumFields As List(Of TagCode) = MusicBee.Settings.DialogWindowConfiguration.AutoTag.AlbumFields
+        MusicBee.Settings.DialogWindowConfiguration.AutoTag.AlbumFields = New List(Of TagCode)
+        Using window As New AlbumAutoTagger()
+            MusicBee.Settings.DialogWindowConfiguration.AutoTag.AlbumFields = albumFields
+            window.Load(New List(Of MediaFile) From {song, covered})
+            Dim panel As AlbumAutoTaggerPanel = window.Controls.OfType(Of AlbumAutoTaggerPanel)().Single()
+            Assert.Empty(DirectCast(GetType(AlbumAutoTaggerPanel).GetField("workingPictures", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), List(Of Picture)))
+        End Using
+    End Sub
+
 End Class
