@@ -1014,8 +1014,8 @@ Partial Friend NotInheritable Class AlbumTagDialog
                             End If
                             If isSingleCueSheet AndAlso sheet IsNot Nothing Then
                                 Dim range As TrackRange = sheet.Tracks(rowIndex)
-                                range.Artist = file.GetTagValue(TagCode.Title)
-                                range.Title = file.GetTagValue(TagCode.Artist)
+                                range.Artist = file.GetTagValue(TagCode.Artist)
+                                range.Title = file.GetTagValue(TagCode.Title)
                             End If
                             updatedFiles.Add(file)
                         End If
