@@ -197,7 +197,7 @@ Partial Friend Class TrackListView
                         Dim firstT As Boolean
 
                         Dim grpCode = Context.Theme.GroupTagCodes(0)
-                        Dim grpCode2 = Context.Theme.HeaderTagCodes(1)
+                        Dim grpCode2 = Context.Theme.GroupTagCodes(1)
                         Dim recCode = Context.Theme.RecordingTag
                         Dim hasRec = recCode <> 0 AndAlso Not CollapseLongAlbums
                         Dim addSpacer As Boolean = True
@@ -632,13 +632,13 @@ Partial Friend Class TrackListView
         ''' contiguous index starting at 0. The number of track rows must not exceed Tracks.Length.
         ''' </summary>
         Private Sub RenumberTracks()
-            If Items Is Nothing Then Exit Sub
+            If FixedColumns Is Nothing Then Exit Sub
             Dim j As Integer = 0
-            For i = 0 To Items.Length - 1
-                Dim r = Items(i).Track
+            For i = 0 To FixedColumns.Length - 1
+                Dim r = FixedColumns(i).Track
                 If r Is Nothing Then Continue For
                 Tracks(j) = r
-                Items(i).Index = j
+                FixedColumns(i).Index = j
                 j += 1
             Next
         End Sub
