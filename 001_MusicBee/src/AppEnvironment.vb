@@ -127,9 +127,13 @@ Friend NotInheritable Class AppEnvironment
 
             ' A missing key or a non-integer value throws and is swallowed, leaving
             ' LightWindowsFlag False.
-            Dim setting As Object = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Themes\Personalize", False).GetValue("SystemUsesLightTheme")
+            Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Themes\Personalize", False)
 
-            If setting IsNot Nothing Then LightWindowsFlag = DirectCast(setting, Integer) = 1
+                Dim setting As Object = key.GetValue("SystemUsesLightTheme")
+
+                If setting IsNot Nothing Then LightWindowsFlag = DirectCast(setting, Integer) = 1
+
+            End Using
 
         Catch
 
