@@ -33,7 +33,10 @@ Friend NotInheritable Class ArtistData
         End Function
 
         Public Shared Function HasSimilarData(artist As String) As Boolean
-            Return s_cache.ContainsKey(artist) OrElse FileServices.FileServices.FileService.Exists(GetCacheFile(artist))
+            SyncLock s_cache
+                If s_cache.ContainsKey(artist) Then Return True
+            End SyncLock
+            Return FileServices.FileServices.FileService.Exists(GetCacheFile(artist))
         End Function
 
         Public Shared Function GetSimilarArtists(artist As String, threshold As Double) As String()
@@ -90,8 +93,8 @@ Friend NotInheritable Class ArtistData
                                                       ' in s_cache, so the refreshed file is read only
                                                       ' when the entry is next rebuilt from disk.
                                                       Try
-                                                          entries = ArtSearchService.MetadataLookup.GetSimilarArtists(artist)
-                                                          SaveSimilar(artist, entries)
+                                                          Dim refreshed As List(Of StringIntPair) = ArtSearchService.MetadataLookup.GetSimilarArtists(artist)
+                                                          SaveSimilar(artist, refreshed)
                                                       Catch
                                                       End Try
                                                   End Sub)
@@ -433,6 +436,7 @@ Friend NotInheritable Class ArtistData
                     Dim source As FileSnapshot = kvp.Value
                     Try
                         If forceUpdate Then
+                            hasNewArtistThumb = True
                             ResizeAndStore(kvp.Key, ImageLoader.LoadImageData(source.Location), AppSettings2.ArtworkSmallSize)
                         Else
                             Dim thumbFile As FilePath2 = GetThumbFile(kvp.Key)
