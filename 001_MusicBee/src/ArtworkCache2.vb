@@ -15,6 +15,7 @@ Friend NotInheritable Class ArtworkCache2
     ''' </summary>
     Private ReadOnly mappings As Dictionary(Of FilePath2, WindowSizeRecord) = New Dictionary(Of FilePath2, WindowSizeRecord)(521, PathComparer2.Instance)
     Private ReadOnly StorageFile As FilePath2
+    Private ReadOnly SaveLock As New Object()
 
     ' -------------------------------------------------------------------------------------------------------------
     Public Sub New(ByVal fileName As FilePath2)
@@ -46,6 +47,7 @@ Friend NotInheritable Class ArtworkCache2
                             Dim lenHdrSize As Short = bw.ReadInt16()
                             Do Until lenHdrSize <= 0
                                 bw.ReadByte()
+                                lenHdrSize -= 1S
                             Loop
                         Next
 
@@ -65,6 +67,7 @@ Friend NotInheritable Class ArtworkCache2
             Task.Factory.StartNew(Sub()
 
                                       Try
+                                          SyncLock SaveLock
                                           ' Drops entries whose path is not the first artwork of
                                           ' any audio track. Embedded artwork is keyed as the
                                           ' track path followed by "#0#".
@@ -137,6 +140,7 @@ Friend NotInheritable Class ArtworkCache2
                                           ' exception IsDirty stays True, so the next Save tries
                                           ' again.
                                           Me.IsDirty = False
+                                          End SyncLock
                                       Catch ex As Exception
 
                                       End Try
@@ -207,16 +211,20 @@ Friend NotInheritable Class ArtworkCache2
         End If
 
         ' Replaces any earlier record for the same path.
-        mappings(file) = bm
-        Me.IsDirty = True
+        SyncLock SaveLock
+            mappings(file) = bm
+            Me.IsDirty = True
+        End SyncLock
     End Sub
 
     ' -------------------------------------------------------------------------------------------------------------
     Public Sub Remove(ByVal path As FilePath2)
         ' Only a path that was present marks the cache dirty.
-        If mappings.Remove(path) Then
-            Me.IsDirty = True
-        End If
+        SyncLock SaveLock
+            If mappings.Remove(path) Then
+                Me.IsDirty = True
+            End If
+        End SyncLock
     End Sub
 
 End Class
