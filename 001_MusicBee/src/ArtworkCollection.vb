@@ -112,7 +112,7 @@ Friend Structure ArtworkCollection
         Links(Index) = NewLink
     End Sub
     ''' <summary>
-    ''' Items shift up only when TargetLinkIndex is below SourceLinkIndex. Example: source 3, target
+    ''' Items shift up when TargetLinkIndex is below SourceLinkIndex and down when above. Example: source 3, target
     ''' 1: items 1 and 2 move to 2 and 3, and old item 3 lands at 1.
     ''' </summary>
     Public Sub Move(ByVal SourceLinkIndex As Integer, ByVal TargetLinkIndex As Integer)
@@ -122,6 +122,10 @@ Friend Structure ArtworkCollection
         While i >= TargetLinkIndex + 1
             Links(i) = Links(i - 1)
             i += -1
+        End While
+        While i < TargetLinkIndex
+            Links(i) = Links(i + 1)
+            i += 1
         End While
         Links(TargetLinkIndex) = tmp
     End Sub
