@@ -633,12 +633,12 @@ Partial Friend NotInheritable Class ArtworkDownloadForm
         Dim total = 0
         ' The total is counted beforehand only so progress can read "n of total".
         For i = 0 To _entries.Length - 1
-            If _selectedIndex(i) <> -1 Then total += 1
+            If _selectedIndex(i) <> -1 AndAlso _entries(i).Selected Then total += 1
         Next
         Dim processed = 0
         UpdatedCount = 0
         For i = 0 To resultsList.qth() - 1
-            If _selectedIndex(i) <> -1 Then
+            If _selectedIndex(i) <> -1 AndAlso _entries(i).Selected Then
                 Try
                     processed += 1
                     StatusReporter.ikk(String.Format(Localiser.GetText("ArtA.msg.Proc0of1", "Processing {0} of {1}..."), processed, total))
@@ -692,7 +692,7 @@ Partial Friend NotInheritable Class ArtworkDownloadForm
     Private Sub SearchEntry(state As Object) ' thread method
         Dim index = DirectCast(state, Integer)
         Try
-            If Not _searchedIndexes.Contains(index) Then
+            If _results(index) Is Nothing Then
                 QueryEntry(index, False)
                 ' Images are refreshed only if the user is still on that row.
                 Program.InvokeOnUi(Sub() If index = resultsList.aohb Then ShowImages(index))
@@ -1067,7 +1067,7 @@ Partial Friend NotInheritable Class ArtworkDownloadForm
         AbortDownloads()
         UpdatedCount = 0
         For i = 0 To resultsList.qth() - 1
-            If _selectedIndex(i) <> -1 Then SaveArtistImage(i)
+            If _selectedIndex(i) <> -1 AndAlso _entries(i).Selected Then SaveArtistImage(i)
         Next
         ReportArtistsUpdated(UpdatedCount)
     End Sub
@@ -1094,7 +1094,7 @@ Partial Friend NotInheritable Class ArtworkDownloadForm
         AbortDownloads()
         UpdatedCount = 0
         For i = 0 To resultsList.qth() - 1
-            If _selectedIndex(i) <> -1 Then SaveAlbumImage(i)
+            If _selectedIndex(i) <> -1 AndAlso _entries(i).Selected Then SaveAlbumImage(i)
         Next
         ReportAlbumsUpdated(UpdatedCount)
     End Sub
