@@ -1129,7 +1129,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                 End If
                 Dim hasExisting As Boolean
                 If Me.DownloadCategory = ArtworkDownloadCategory.ArtistThumb Then
-                    hasExisting = Media.ArtistManager.ThumbCache.IsUserPictureSaved(downloadInfo.Name) OrElse Media.ArtistManager.ThumbCache.PictureExists(downloadInfo.Name)
+                    hasExisting = Media.ArtistManager.ThumbCache.IsUserPictureSaved(downloadInfo.Name) OrElse (Me.isPreviewMode AndAlso Media.ArtistManager.ThumbCache.PictureExists(downloadInfo.Name))
                 ElseIf Me.DownloadCategory = ArtworkDownloadCategory.AlbumCover Then
                     Dim fileList As List(Of Media.MediaFile) = Nothing
                     hasExisting = Me.albumFiles.TryGetValue(downloadInfo.Name, fileList) AndAlso Media.AlbumArtworkManager.LocalArtworkExists(fileList.Item(0))
@@ -1252,7 +1252,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
         Me.IsActive = False
         ' Flashes the taskbar when the dialog isn't in front; non-preview runs work with the
         ' dialog hidden.
-        If Win32.GetForegroundWindow() <> Me.Handle Then
+        If Win32.GetForegroundWindow() <> Me.parentDialog.Handle Then
             Win32.FlashTaskBar(MusicBeeApplication.ActiveWindow.Handle)
         End If
         ' In preview mode the run only fills the link lists. Saving waits for Save or Save
