@@ -1261,9 +1261,9 @@ Friend NotInheritable Class ArtworkIcons
 
     ''' <summary>
     ''' Returns one shared instance per key. Callers only draw it and must not dispose it, because
-    ''' ClearImageCache disposes every cached instance. The key is the decimal width, height and
-    ''' ARGB of so, then prime's ARGB when prime is set and differs. For example, 100x100 in opaque
-    ''' black with no prime gives "100100255000".
+    ''' ClearImageCache disposes every cached instance. The key is the comma-separated decimal
+    ''' width, height and ARGB of so, then prime's ARGB when prime is set and differs. For example,
+    ''' 100x100 in opaque black with no prime gives "100,100,255,0,0,0".
     ''' </summary>
     Private Shared Function GetRoundMask(sz As Size, so As Color, prime As Color) As FileServices.ImageCodec
         ' keyBuilder is ThreadStatic, so each thread builds its key in its own builder outside the
@@ -1273,9 +1273,9 @@ Friend NotInheritable Class ArtworkIcons
         If sb Is Nothing Then keyBuilder = New Text.StringBuilder(32) : sb = keyBuilder
         sb.Length = 0
         With sb
-            .Append(sz.Width.ToString()) : .Append(sz.Height.ToString()) : .Append(so.A.ToString()) : .Append(so.R.ToString()) : .Append(so.G.ToString()) : .Append(so.B.ToString())
+            .Append(sz.Width.ToString()) : .Append(","c) : .Append(sz.Height.ToString()) : .Append(","c) : .Append(so.A.ToString()) : .Append(","c) : .Append(so.R.ToString()) : .Append(","c) : .Append(so.G.ToString()) : .Append(","c) : .Append(so.B.ToString())
             If prime <> so AndAlso Not prime.IsEmpty Then
-                .Append(prime.A.ToString()) : .Append(prime.R.ToString()) : .Append(prime.G.ToString()) : .Append(prime.B.ToString())
+                .Append(","c) : .Append(prime.A.ToString()) : .Append(","c) : .Append(prime.R.ToString()) : .Append(","c) : .Append(prime.G.ToString()) : .Append(","c) : .Append(prime.B.ToString())
             End If
         End With
         ' The lookup and the build happen under one lock, so two threads cannot both add the same
