@@ -1853,7 +1853,6 @@ Partial Friend Class ArtworkPanel
 							brush.Color = Color.FromArgb(185, _infoColors.BackColor)
 						Else
 							brush.Color = Color.FromArgb(150, 0, 0, 0)
-							g.FillRectangle(brush, _trackInfoRect)
 						End If
 						g.FillRectangle(brush, _trackInfoRect)
 					End Using
@@ -2108,7 +2107,7 @@ Partial Friend Class ArtworkPanel
 	Private Sub ApplyBiographyColors()
 		If _biographyPanel IsNot Nothing Then
 			_biographyPanel.Track.xnp = 0.0
-			If _viewMode <> ViewMode3.ArtistPicture AndAlso _viewKind <> ViewKind.CompactPlayer AndAlso Config.almt.aikn = PanelKind.ArtistBiography Then
+			If _viewMode = 0 AndAlso _viewKind <> ViewKind.CompactPlayer AndAlso Config.almt.aikn = PanelKind.ArtistBiography Then
 				_biographyPanel._themeSet.hac = _themeColors
 				Return
 			End If
