@@ -66,7 +66,7 @@ Partial Class ArtworkPickerForm
                                                    Try
                                                        Dim thumbnail As Bitmap
                                                        Dim entry As PanelLayout
-                                                       entry = results(count)
+                                                       entry = results(index)
                                                        _entries(count) = entry
                                                        thumbnail = ImageLoader.ezo(DownloadManager.FetchData(_entries(count)._rightPanel), New Size(_thumbnailSize, _thumbnailSize))
                                                        ' A result whose thumbnail fails to load uses up no
@@ -92,14 +92,11 @@ Partial Class ArtworkPickerForm
                                                                                             End Sub))
                                                    Catch loadEx As Exception
                                                    End Try
-                                                   x = x + _columnWidth
-                                                   ' The grid wraps after five columns: after index 4,
-                                                   ' x returns to the left margin and y moves down one
-                                                   ' row.
-                                                   If index Mod 5 = 4 Then
-                                                       x = DisplayScale.ScaleTable(6)
-                                                       y = y + _rowHeight
-                                                   End If
+                                                   ' The grid wraps after five columns: x and y follow
+                                                   ' the next free slot, so a full row sends x back to
+                                                   ' the left margin and y down one row.
+                                                   x = DisplayScale.ScaleTable(6) + (count Mod 5) * _columnWidth
+                                                   y = DisplayScale.ScaleTable(6) + (count \ 5) * _rowHeight
                                                Next
                                            Catch ex As Exception
                                            End Try
@@ -139,7 +136,7 @@ Partial Class ArtworkPickerForm
         Private Function GetIndexAt(location As Point) As Integer
             ' Points in the left margin of a cell or outside its vertical band are gaps and give
             ' -1.
-            If location.X Mod _columnWidth >= DisplayScale.ScaleTable(6) AndAlso location.Y Mod _rowHeight >= 6 AndAlso location.Y Mod _rowHeight <= _columnWidth Then
+            If location.X Mod _columnWidth >= DisplayScale.ScaleTable(6) AndAlso location.Y Mod _rowHeight >= DisplayScale.ScaleTable(6) AndAlso location.Y Mod _rowHeight <= _columnWidth Then
                 ' Row-major index: the third cell of the second row is 1*5 + 2 = 7. Anything from
                 ' 15 up is rejected.
                 Dim index As Integer = ((location.Y - DisplayScale.ScaleTable(6)) \ _rowHeight) * 5 + (location.X - DisplayScale.ScaleTable(6)) \ _columnWidth
