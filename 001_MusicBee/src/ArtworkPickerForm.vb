@@ -180,10 +180,11 @@ Friend NotInheritable Class ArtworkPickerForm
     End Sub
 
     Private Sub EmbedCheck_MouseClick(sender As Object, e As MouseEventArgs)
-        ' When the file has a path and is in the library, embedding is refused and the box is
-        ' cleared again.
+        ' When the file has a path and its device reports it write-protected (IsInLibrary asks
+        ' the device), embedding is refused, the box is cleared again and save-to-file is checked.
         If Not _mediaFile.Path.IsEmpty() AndAlso _mediaFile.IsInLibrary() Then
             embedCheck.Checked = False
+            saveFileCheck.Checked = True
             MessageDialog.ShowInformation(Localiser.GetText("Art.msg.Ttfcbwt(tf", "The target file cannot be written to (check the file read-only, system settings)"))
             Return
         End If
