@@ -105,8 +105,21 @@ Friend NotInheritable Class ArtworkPriorityForm
                                                  End Sub))
 
         Catch ex As Exception
-            ' A failure is logged, and the dialog is then neither closed nor re-enabled.
+            ' A failure is logged, and the dialog inputs are then re-enabled.
             ErrorLog.ShowStartupError(ex, Nothing)
+            Program.InvokeOnUi(New MethodInvoker(Sub()
+                                                     If IsDisposed Then Return
+                                                     NameBox.EnabledFlag = True
+                                                     ItemList.EnabledFlag = True
+                                                     xml.Enabled = True
+                                                     scanFoldersCheck.EnabledFlag = True
+                                                     For index As Integer = 0 To 2
+                                                         folderBoxes(index).EnabledFlag = True
+                                                     Next
+                                                     TitleLabel.EnabledFlag = True
+                                                     linkButton.SetEnabled(True)
+                                                     Cursor = Cursors.Default
+                                                 End Sub))
         End Try
 
     End Sub
@@ -114,7 +127,7 @@ Friend NotInheritable Class ArtworkPriorityForm
     Private Sub ReportProgress(ByVal theIndex As Integer)
         ' The label is updated every 20th track and at the end, to limit UI invokes. The index is
         ' zero-based, e.g. index 40 of 1,234 shows "41 of 1,234".
-        If theIndex Mod 20 = 0 OrElse theIndex >= trackCount Then
+        If theIndex Mod 20 = 0 OrElse theIndex >= trackCount - 1 Then
             Program.InvokeOnUi(New MethodInvoker(Sub()
                                                      progressLabel.Text = String.Format(progressFormat, (theIndex + 1).ToString("#,##0"), trackCountText)
                                                  End Sub))
