@@ -437,7 +437,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
       If dialog.ShowDialog(Me) <> DialogResult.OK OrElse dialog.ClickedImage Is Nothing Then Return
       Try
         Dim imageData As New Picture(PictureCategory.AlbumCover, ImagingHelper.GetData(dialog.ClickedImage))
-        DirectCast(Me.artworkSelectorPanel.Controls.Item("GoogleArtworkPicture"), PictureBox).Load(imageData)
+        Me.SetPicture(WebHost.GoogleArtwork, imageData)
         ' The size is read before the Finally block disposes ClickedImage.
         DirectCast(Me.artworkSelectorPanel.Controls.Item("GoogleArtworkSizeLabel"), Label).Text = dialog.ClickedImage.Width & "x" & dialog.ClickedImage.Height
         If Me.lastHighlightPicture <> WebHost.GoogleArtwork Then Me.HighlightPicture(WebHost.GoogleArtwork)
@@ -678,7 +678,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
           For i As Integer = 0 To .Count - 1
             If j > 14 Then Exit For
             Try
-              Dim link As ArtworkLink = .Item(j)
+              Dim link As ArtworkLink = .Item(i)
               Me.pictureLinks(j) = link
               Dim thumbnail As Bitmap = ImagingHelper.GetBitmap(DownloadManager.DownloadData(Me.pictureLinks(j).ThumbUrl), New Drawing.Size(Me.px130, Me.px130))
               ' A thumbnail that can't be decoded leaves its slot free for the next result.
@@ -695,11 +695,8 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
             Catch
             End Try
 
-            thumbLeft += Me.px136
-            If i Mod 5 = 4 Then
-              thumbLeft = Display.DpiScaledPx(6)
-              thumbTop += Me.px150
-            End If
+            thumbLeft = Display.DpiScaledPx(6) + (j Mod 5) * Me.px136
+            thumbTop = Display.DpiScaledPx(6) + (j \ 5) * Me.px150
           Next
         End With
       Catch
@@ -737,7 +734,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
     ''' row 1, column 2, which is slot 7.
     ''' </summary>
     Private Function GetPictureIndex(pt As System.Drawing.Point) As Integer
-      If pt.X Mod Me.px136 >= Display.DpiScaledPx(6) AndAlso pt.Y Mod Me.px150 >= 6 AndAlso pt.Y Mod Me.px150 <= Me.px136 Then
+      If pt.X Mod Me.px136 >= Display.DpiScaledPx(6) AndAlso pt.Y Mod Me.px150 >= Display.DpiScaledPx(6) AndAlso pt.Y Mod Me.px150 <= Me.px136 Then
         Dim i As Integer = ((pt.Y - Display.DpiScaledPx(6)) \ Me.px150) * 5 + (pt.X - Display.DpiScaledPx(6)) \ Me.px136
         If i < 15 Then Return i
       End If
