@@ -1005,7 +1005,7 @@ Friend NotInheritable Class ArtworkService2
 					' Unsaved pending pictures win over the cached original and the track's tags.
 					If Not TrackLibrary.TryGetPendingPictures(_track, _imageFiles) Then
 						If Not IsCached(_file) Then
-							_image = _track.GetLastArtworkInfo()
+							_image = _track.GetFirstArtworkInfo()
 						Else
 							_image = ImageLoader.fab(_file)
 						End If
@@ -1550,9 +1550,9 @@ Friend NotInheritable Class ArtworkService2
 						End Try
 
 						' A web search is tried only when no local image was found, or always for
-						' radio. It also requires the AutoDownloadDisabled setting, a non-empty
+						' radio. It also requires auto-download to be enabled, a non-empty
 						' album artist, and an album or a title.
-						_info._isBusy = If(_overlay Is Nothing OrElse _track.IsRadio(), TagSettings.ArtworkSettings.AutoDownloadDisabled AndAlso _track.GetTagValue(MusicBee.Media.TagCode.AlbumArtist).Length > 0 AndAlso (_track.HasAlbum() OrElse _track.HasTagValue(MusicBee.Media.TagCode.Title)), False)
+						_info._isBusy = If(_overlay Is Nothing OrElse _track.IsRadio(), Not TagSettings.ArtworkSettings.AutoDownloadDisabled AndAlso _track.GetTagValue(MusicBee.Media.TagCode.AlbumArtist).Length > 0 AndAlso (_track.HasAlbum() OrElse _track.HasTagValue(MusicBee.Media.TagCode.Title)), False)
 
 						If _info._isBusy Then
 							Try
@@ -1805,6 +1805,7 @@ Friend NotInheritable Class ArtworkService2
 		''' count, then for each entry the encoded key and eight Int32 values.
 		''' </summary>
 		Public Shared Sub Save()
+			SyncLock _lock
 			If _changed Then
 				_changed = False
 				Try
@@ -1821,6 +1822,7 @@ Friend NotInheritable Class ArtworkService2
 					End Using
 				End Try
 			End If
+			End SyncLock
 		End Sub
 
 		Private Shared Sub Load()
