@@ -108,9 +108,10 @@ Friend NotInheritable Class ArtworkSourcesPanel
                 If shownCount = 7 Then
                     nextPosition.X = nextPosition.X + DisplayScale.ScaleHorizontal(165)
                     nextPosition.Y = LinksLabel.BottomEdge + DisplayScale.ScaleTable(5)
+                Else
+                    nextPosition.Y = nextPosition.Y + (DisplayScale.LineHeight + DisplayScale.ScaleTable(3))
                 End If
                 shownCount += 1
-                nextPosition.Y = nextPosition.Y + (DisplayScale.LineHeight + DisplayScale.ScaleTable(3))
             End If
         Next
     End Sub
