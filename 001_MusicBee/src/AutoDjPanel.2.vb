@@ -42,13 +42,13 @@ Friend NotInheritable Class AutoDjPanel
     ''' start and again after every completed preview.
     ''' </summary>
     Private Sub controlsPanel_PreviewFileAdded(ByVal file As MediaFile)
-        If resetFileList Then
-            fileList.Clear(True)
-            resetFileList = False
-            fileList.InvalidateGrid()
-        End If
         ' The new row is the last one, so only that row is redrawn instead of the whole grid.
         MusicBeeApplication.Invoke(Sub()
+                                       If resetFileList Then
+                                           fileList.Clear(True)
+                                           resetFileList = False
+                                           fileList.InvalidateGrid()
+                                       End If
                                        fileList.AddFile(file)
                                        fileList.InvalidateGridItem(fileList.ItemCount - 1)
                                    End Sub)
