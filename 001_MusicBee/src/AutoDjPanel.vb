@@ -337,7 +337,7 @@ Friend NotInheritable Class AutoDjPanel
             Case optRecentlyAdded.Checked
                 AppSettings.AutoDjSettings.ShuffleMode = PlaybackOrder.RecentAdded
             Case optSimilarArtist.Checked
-                AppSettings.AutoDjSettings.ShuffleMode = If(tbArtistBias.Value >= 0.5, PlaybackOrder.SameArtist, PlaybackOrder.DifferentArtist)
+                AppSettings.AutoDjSettings.ShuffleMode = If(tbArtistBias.Value < 0.5, PlaybackOrder.SameArtist, PlaybackOrder.DifferentArtist)
         End Select
 
         AppSettings.AutoDjSettings.SimilarityEnabled = chkSimilarity.Checked
@@ -450,7 +450,7 @@ Friend NotInheritable Class AutoDjPanel
         cboPlaylist.EnabledFlag = optPlaylist.Checked
         ' Picks the first playlist when none is selected, so the playlist source has a value to
         ' save.
-        If optPlaylist.Checked AndAlso cboPlaylist.SelectedIndex = -1 Then
+        If optPlaylist.Checked AndAlso cboPlaylist.SelectedIndex = -1 AndAlso cboPlaylist.GetItemCount() > 0 Then
             cboPlaylist.SelectedIndex = 0
         End If
     End Sub
