@@ -5,7 +5,9 @@ Partial Class AutoPlaylistEditor
 #Region "Windows Form Designer generated code"
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        Me.components.Dispose()
+        If disposing AndAlso Me.components IsNot Nothing Then
+            Me.components.Dispose()
+        End If
         MyBase.Dispose(disposing)
     End Sub
 
