@@ -1604,13 +1604,15 @@ Friend NotInheritable Class AutoPlaylistEditor
     ''' form, because the ninth line never grew it. Going from 8 to 7 shrinks it again.
     ''' </summary>
     Private Sub AdjustHeight(ByVal lines As Integer)
+        Dim shownBefore As Integer = Math.Min(Me.lineCount, 8)
         Me.lineCount += lines
         If Me.lineCount > 8 Then
             Me.rulesPanel.VerticalScrollHeight = Me.lineCount * Me.rowHeight
-            Return
+        Else
+            Me.rulesPanel.VerticalScrollHeight = 0
         End If
-        Me.rulesPanel.VerticalScrollHeight = 0
-        If Me.lineCount < 8 OrElse lines > 0 Then
+        lines = Math.Min(Me.lineCount, 8) - shownBefore
+        If lines <> 0 Then
             lines *= Me.rowHeight
             Me.hostForm.Height += lines
             Me.Height += lines
@@ -1662,16 +1664,28 @@ Friend NotInheritable Class AutoPlaylistEditor
     ''' <summary>
     ''' ItemCheck fires before the check state changes, so assigning e.NewValue changes the result.
     ''' Library filters and the fixed sources exclude each other. Unchecking the last fixed source
-    ''' is refused, so at least one source always stays checked.
+    ''' or of the last library filter is refused, so at least one source always stays checked.
     ''' </summary>
     Private Sub cboLibraries_ItemCheck(ByVal sender As Object, ByVal e As ItemCheckEventArgs)
         If Me.isLoaded Then
             If e.Index > 0 AndAlso e.Index <= Me.filterCount Then
-                ' a library filter excludes every other source
-                Me.cboLibraries.SetItemChecked(0, False)
-                For index As Integer = Me.filterCount + 1 To Me.cboLibraries.GetItemCount() - 1
-                    Me.cboLibraries.SetItemChecked(index, False)
-                Next
+                If e.NewValue = CheckState.Checked Then
+                    ' a library filter excludes every other source
+                    Me.cboLibraries.SetItemChecked(0, False)
+                    For index As Integer = Me.filterCount + 1 To Me.cboLibraries.GetItemCount() - 1
+                        Me.cboLibraries.SetItemChecked(index, False)
+                    Next
+                Else
+                    Dim otherFilterChecked As Boolean = False
+                    For index As Integer = 1 To Me.filterCount
+                        If index <> e.Index AndAlso Me.cboLibraries.GetItemChecked(index) Then
+                            otherFilterChecked = True
+                        End If
+                    Next
+                    If Not otherFilterChecked Then
+                        e.NewValue = CheckState.Checked
+                    End If
+                End If
             Else
                 For index As Integer = 1 To Me.filterCount
                     Me.cboLibraries.SetItemChecked(index, False)
@@ -1695,7 +1709,7 @@ Friend NotInheritable Class AutoPlaylistEditor
 
     Private Sub chkPlaylists_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs)
         Me.cboPlaylists.EnabledFlag = Me.chkPlaylists.Checked
-        If Me.chkPlaylists.Checked AndAlso Me.cboPlaylists.SelectedIndex = -1 Then
+        If Me.chkPlaylists.Checked AndAlso Me.cboPlaylists.SelectedIndex = -1 AndAlso Me.cboPlaylists.GetItemCount() > 0 Then
             Me.cboPlaylists.SelectedIndex = 0
         End If
     End Sub
