@@ -120,15 +120,18 @@ Friend NotInheritable Class AutoPlaylistStore
 
     Public Shared Sub SaveFilters(ByVal filters As List(Of SmartPlaylist2))
         Dim locationXautopf As FolderPath = GetFilterFolder()
-        ' Only root files are candidates for deletion. Files in subfolders are neither reused nor
-        ' deleted.
+        ' Only root files are candidates for deletion. Files in subfolders are not deleted.
         Dim filesToDelete As List(Of FilePath2) = FileServices.FileServices.FileSearch.yrf(locationXautopf, "*.xautopf", FileServices.SearchOption.TopDirectoryOnly)
 
         For Each filter As SmartPlaylist2 In filters
             filter.SetKeepBackup(False)
-            ' Each filter is saved at its sanitised display name, so renamed filters move. Root
-            ' files that no filter claims are deleted below.
-            filter.Location.Source = TempFiles.ResolveFile(locationXautopf, TempFiles.SanitizeFileName(filter.GetDisplayName()) & ".xautopf")
+            ' Each filter is saved at its sanitised display name, in the subfolder when it is
+            ' scoped, so renamed filters move. Root files that no filter claims are deleted below.
+            If filter.IsDirty2 Then
+                filter.Location.Source = TempFiles.ResolveFile(locationXautopf, AppState.hrf.GetFileName(), TempFiles.SanitizeFileName(filter.GetDisplayName()) & ".xautopf")
+            Else
+                filter.Location.Source = TempFiles.ResolveFile(locationXautopf, TempFiles.SanitizeFileName(filter.GetDisplayName()) & ".xautopf")
+            End If
             filesToDelete.Remove(filter.Location.Source)
             filter.Save()
         Next
