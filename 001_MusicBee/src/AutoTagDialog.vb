@@ -484,6 +484,7 @@ Partial Friend NotInheritable Class AutoTagDialog
                         Catch ex As Exception
                             ErrorLog.WriteExceptionToLog(ex)
                             _hadErrors = True
+                            searchResult = New ArtSearchService.AlbumSearchResult()
                             If _singleTrackMode Then
                                 errorText = String.Format(Localiser.GetText("tTag.msg.Utidssbotf", "Unable to identify digital sound signature because of the following error:{0}"), Environment.NewLine & ex.Message)
                             Else
@@ -643,7 +644,7 @@ Partial Friend NotInheritable Class AutoTagDialog
                                                     ' Artwork is fetched for a single track, for a track
                                                     ' with no artwork, or when missing-only is off and
                                                     ' the album artist or album tag was just changed.
-                                                    If _singleTrackMode OrElse track.Artwork.Count = 0 OrElse (Not SettingsStore.AutoTagSettings.MissingOnly AndAlso (_changedTags.Contains(TagCode.AlbumArtistTagged) OrElse _changedTags.Contains(TagCode.Album))) Then
+                                                    If _singleTrackMode OrElse track.Artwork.Count = 0 OrElse (Not SettingsStore.AutoTagSettings.MissingOnly AndAlso (HasChangedTag(TagCode.AlbumArtistTagged) OrElse HasChangedTag(TagCode.Album))) Then
                                                         ' The cache is keyed by album key, so every track of
                                                         ' one album shares one artwork lookup. A cached
                                                         ' entry holding no picture means an earlier lookup
@@ -651,7 +652,7 @@ Partial Friend NotInheritable Class AutoTagDialog
                                                         If _lookupCache.TryGetValue(albumKey, cached) Then
                                                             picture = cached.RestoreResult()
                                                             If picture IsNot Nothing Then
-                                                                _changedTags.Add(TagCode.Artwork)
+                                                                AddChangedTag(TagCode.Artwork)
                                                             Else
                                                                 _artworkNotFound = True
                                                             End If
@@ -681,7 +682,7 @@ Partial Friend NotInheritable Class AutoTagDialog
                                                                             foundPicture.Descriptor.SetPath(currentPicture.Descriptor.GetPath())
                                                                         End If
                                                                         picture = foundPicture
-                                                                        _changedTags.Add(TagCode.Artwork)
+                                                                        AddChangedTag(TagCode.Artwork)
                                                                     End If
                                                                 End If
                                                                 ' Tracks without an album are never cached, so each
@@ -989,23 +990,25 @@ Partial Friend NotInheritable Class AutoTagDialog
             Dim lyrics As LyricsDocument = If(LyricsService.LoadStoredLyrics(track, True), ArtSearchService.OnlineLyricsProvider.FetchLyrics(track))
             If lyrics IsNot Nothing Then
                 Dim isSynchronised As Boolean = LrcParser.IsLrc(lyrics.GetRawText())
-                Select Case TagSettings.LyricsSettings.Location
-                    Case TagStorage.EmbedInFile
-                        _changedTags.Add(TagCode.HasLyrics)
-                        ' Synchronised (LRC) lyrics go to the synchronised field only for MP3
-                        ' files. Other formats get them in the plain lyrics field.
-                        If Not isSynchronised OrElse TagReader.GetFileType(track.Path) <> FileType.Mp3 Then
-                            track.SetTagValue(TagCode.Lyrics, lyrics.GetRawText())
-                        Else
-                            track.SetTagValue(TagCode.SynchronisedLyrics, lyrics.GetRawText())
-                        End If
-                    ' Other storage locations record no tag change, but the lyrics flags below are
-                    ' still set.
-                    Case TagStorage.FolderFile
-                        _changedTags.Add(TagCode.HasLyrics)
-                        LyricsService.SaveAutoLyrics(track, lyrics.GetRawText())
-                End Select
-                track.SetLyricsFlags(Not isSynchronised, isSynchronised)
+                SyncLock _changedTags
+                    Select Case TagSettings.LyricsSettings.Location
+                        Case TagStorage.EmbedInFile
+                            _changedTags.Add(TagCode.HasLyrics)
+                            ' Synchronised (LRC) lyrics go to the synchronised field only for MP3
+                            ' files. Other formats get them in the plain lyrics field.
+                            If Not isSynchronised OrElse TagReader.GetFileType(track.Path) <> FileType.Mp3 Then
+                                track.SetTagValue(TagCode.Lyrics, lyrics.GetRawText())
+                            Else
+                                track.SetTagValue(TagCode.SynchronisedLyrics, lyrics.GetRawText())
+                            End If
+                        ' Other storage locations record no tag change, but the lyrics flags below are
+                        ' still set.
+                        Case TagStorage.FolderFile
+                            _changedTags.Add(TagCode.HasLyrics)
+                            LyricsService.SaveAutoLyrics(track, lyrics.GetRawText())
+                    End Select
+                    track.SetLyricsFlags(Not isSynchronised, isSynchronised)
+                End SyncLock
             End If
         Catch ex As Exception
             ' Any failure, including one while saving, counts as lyrics not found.
@@ -1015,6 +1018,18 @@ Partial Friend NotInheritable Class AutoTagDialog
 
     Private Sub ApplyFilenameTemplate(ByVal track As MediaFile)
         _changedTags.AddRange(TagSettings.AutoTagSettings.FilenameTemplate.ApplyTo(track))
+    End Sub
+
+    Private Function HasChangedTag(ByVal tag As TagCode) As Boolean
+        SyncLock _changedTags
+            Return _changedTags.Contains(tag)
+        End SyncLock
+    End Function
+
+    Private Sub AddChangedTag(ByVal tag As TagCode)
+        SyncLock _changedTags
+            _changedTags.Add(tag)
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -1045,14 +1060,16 @@ Partial Friend NotInheritable Class AutoTagDialog
                 Case Else
                     fieldTag = tag
             End Select
-            If SettingsStore.AutoTagSettings.UpdateFields.Contains(fieldTag) AndAlso String.Compare(track.GetTagValue(tag), value, StringComparison.Ordinal) <> 0 Then
-                ' In missing-only mode a tag is written only when it is currently empty and the
-                ' new value is not empty, so existing values are never overwritten or cleared.
-                If Not SettingsStore.AutoTagSettings.MissingOnly OrElse (track.GetTagValue(tag).Length = 0 AndAlso value.Length > 0) Then
-                    _changedTags.Add(tag)
-                    track.SetTagValue(tag, value)
+            SyncLock _changedTags
+                If SettingsStore.AutoTagSettings.UpdateFields.Contains(fieldTag) AndAlso String.Compare(track.GetTagValue(tag), value, StringComparison.Ordinal) <> 0 Then
+                    ' In missing-only mode a tag is written only when it is currently empty and the
+                    ' new value is not empty, so existing values are never overwritten or cleared.
+                    If Not SettingsStore.AutoTagSettings.MissingOnly OrElse (track.GetTagValue(tag).Length = 0 AndAlso value.Length > 0) Then
+                        _changedTags.Add(tag)
+                        track.SetTagValue(tag, value)
+                    End If
                 End If
-            End If
+            End SyncLock
         End If
     End Sub
 
@@ -1118,8 +1135,8 @@ Partial Friend NotInheritable Class AutoTagDialog
     End Class
 
     ''' <summary>
-    ''' Cached picture bytes are kept only in a temp file. The in-memory clone has its data removed,
-    ''' and DeleteTempFile is called for every entry on Dispose.
+    ''' Cached picture bytes are kept in a temp file. The in-memory clone has its data removed once
+    ''' the save succeeds, and DeleteTempFile is called for every entry on Dispose.
     ''' </summary>
     Private NotInheritable Class CachedLookup
         Public Query As QueryContext
@@ -1134,15 +1151,15 @@ Partial Friend NotInheritable Class AutoTagDialog
                 _tempFile = TempFiles.CreateTempFile(".tmp")
                 Try
                     ImageLoader.SaveToFile(_picture.Data, _tempFile)
+                    _picture.Data = Nothing
                 Catch ex As Exception
                 End Try
-                _picture.Data = Nothing
             End If
         End Sub
 
         ''' <summary>
-        ''' Each call returns a fresh clone with the data reloaded. If the save or load failed, the
-        ''' clone comes back without data.
+        ''' Each call returns a fresh clone with the data reloaded. If the save failed, the clone keeps
+        ''' the data held in memory. If the load failed, the clone comes back without data.
         ''' </summary>
         Public Function RestoreResult() As PictureInfo
             Dim result As PictureInfo
@@ -1150,7 +1167,7 @@ Partial Friend NotInheritable Class AutoTagDialog
                 result = Nothing
             Else
                 Dim restored As PictureInfo = _picture.Clone()
-                If Not _tempFile.IsEmpty() Then
+                If Not restored.Data.HasData() AndAlso Not _tempFile.IsEmpty() Then
                     Try
                         restored.Data = ImageLoader.LoadFromFile(_tempFile)
                     Catch ex As Exception
