@@ -10,8 +10,8 @@ Friend Class BalloonForm
     Protected ReadOnly _arrowSide As AnchorStyles
     Protected ReadOnly _shadowSize As Integer = DisplayScale.ScaleTable(5)
     ''' <summary>
-    ''' Shared by all instances and replaced only when the size changes, so each new balloon draws
-    ''' over the same pixels.
+    ''' Shared by all instances and replaced only when the size changes; each new balloon clears it
+    ''' before drawing.
     ''' </summary>
     Private Shared _layerBitmap As Bitmap
 
@@ -27,7 +27,10 @@ Friend Class BalloonForm
         ' with shadow 5 and arrow 10 gives 212x70.
         Dim docSize As New Size(Rect.Width + _shadowSize * 2 + 2, Rect.Height + (_shadowSize - 1) + _shadowSize + 2 - 1 + _arrowSize)
         ' Premultiplied ARGB is the pixel format UpdateLayeredWindow expects for per-pixel alpha.
-        If _layerBitmap Is Nothing OrElse docSize <> _layerBitmap.Size Then _layerBitmap = New Bitmap(docSize.Width, docSize.Height, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
+        If _layerBitmap Is Nothing OrElse docSize <> _layerBitmap.Size Then
+            If _layerBitmap IsNot Nothing Then _layerBitmap.Dispose()
+            _layerBitmap = New Bitmap(docSize.Width, docSize.Height, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
+        End If
 
         Dim WorkingArea As Rectangle = Screen.GetWorkingArea(Rect)
         ' Centres the bitmap on the anchor X, minus 8 scaled pixels, so the middle arrow lines up
@@ -52,6 +55,7 @@ Friend Class BalloonForm
         Location = Rect.Location
 
         Using gr As Graphics = Graphics.FromImage(_layerBitmap)
+            gr.Clear(Color.Transparent)
             gr.PixelOffsetMode = PixelOffsetMode.None
             gr.SmoothingMode = SmoothingMode.AntiAlias
             ' Draws the shadow as nested outlines from the outermost inward, with alpha 36 -
