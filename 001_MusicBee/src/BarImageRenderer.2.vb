@@ -361,9 +361,9 @@ Partial Friend NotInheritable Class BarImageRenderer
                         Dim backBm = If(IconResources.IsDarkLayout, ImageLoader.CopyImage(IconResources.LastFmNotLoveAlias), ImageLoader.CopyImage(IconResources.LastFmNotLoveAlias, If(Not SkinColors.PanelStyle.Title.AccentColor.IsEmpty, SkinColors.PanelStyle.Title.AccentColor, SkinColors.PanelStyle.TextStates.Active.AccentColor)))   'Title color
                         Dim headlineBetweenBackPic = ImageLoader.CopyImage(IconResources.LastFmLoveIcon)
                         Dim headlineHighlightBackPic = ImageLoader.CopyImage(headlineBetweenBackPic)
-                        ImageLoader.CopyImage(IconResources.LastFmNotBanIcon, SkinColors.PanelStyle.ButtonStates.Hover.AccentColor)
+                        ImageLoader.CopyImage(IconResources.LastFmNotBanIcon, SkinColors.PanelStyle.ButtonStates.Hover.AccentColor).Dispose()
                         Dim headlineTextHoverBackPic = ImageLoader.CopyImage(IconResources.LastFmBanIcon)
-                        ImageLoader.CopyImage(headlineTextHoverBackPic)
+                        ImageLoader.CopyImage(headlineTextHoverBackPic).Dispose()
                         ' In frame 0, slot 1 holds the highlight copy and slots 0 and 2 the base
                         ' image.
                         LayoutPanels(i).SetFrames(New Bitmap()() {New Bitmap() {backBm, headlineHighlightBackPic, backBm},
