@@ -66,7 +66,7 @@ Partial Friend NotInheritable Class BarImageRenderer
             ' 0.
             Dim image = panel._scaledFrames(If(i >= panel._scaledFrames.Length, 0, i))(0)
             If DisplayScale.ScaleFactor > 1 AndAlso image IsNot Nothing Then
-                image = ImageLoader.ResizeImage(image, New Size())
+                image = ImageLoader.ResizeImage(image, New Size(CInt(image.Width * DisplayScale.ScaleFactor / panel._scaleFactor), CInt(image.Height * DisplayScale.ScaleFactor / panel._scaleFactor)))
             End If
             panel.SetImageAt(i, ImageSlot.Normal, image)
         Next
