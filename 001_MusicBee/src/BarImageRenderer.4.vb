@@ -677,11 +677,12 @@ Partial Friend NotInheritable Class BarImageRenderer
                                 Case 2071347177
                                     IconResources.SpareBitmapRu = state.reader.ReadScaledImage()
                                 Case 660877551
-                                    ' The current image is disposed before the new one is read, so
-                                    ' no other holder may keep using it. The same applies to every
-                                    ' entry here that calls Dispose.
+                                    ' The current image is disposed once the new one has been read,
+                                    ' so no other holder may keep using it. The same applies to
+                                    ' every entry here that calls Dispose.
+                                    Dim newDragIcon As Bitmap = state.reader.ReadImage()
                                     IconResources.DragIcon.Dispose()
-                                    IconResources.DragIcon = state.reader.ReadImage()
+                                    IconResources.DragIcon = newDragIcon
                                 Case 2091136701
                                     IconResources.FolderIconsImage = state.reader.ReadScaledImage()
                                     ' IsFolderIconsLoaded is set only after the read returns, so a
@@ -765,10 +766,14 @@ Partial Friend NotInheritable Class BarImageRenderer
                                     ' A tile outside the sheet makes Clone throw. The element
                                     ' catch logs it, and ExtraIcons keeps the tiles cut so far,
                                     ' with Nothing in the remaining slots.
-                                    For tileIndex As Integer = 0 To tileSize - 1
-                                        IconResources.ExtraIcons(tileIndex) = ImageLoader.Optimize(iconSheet.Clone(tileBounds, System.Drawing.Imaging.PixelFormat.Format32bppPArgb))
-                                        tileBounds.X = tileBounds.Right
-                                    Next
+                                    Try
+                                        For tileIndex As Integer = 0 To tileSize - 1
+                                            IconResources.ExtraIcons(tileIndex) = ImageLoader.Optimize(iconSheet.Clone(tileBounds, System.Drawing.Imaging.PixelFormat.Format32bppPArgb))
+                                            tileBounds.X = tileBounds.Right
+                                        Next
+                                    Finally
+                                        iconSheet.Dispose()
+                                    End Try
                                 Case 1646998749
                                     IconResources.RatingStarsImage = state.reader.ReadScaledImage()
                                 Case 294702731
