@@ -340,7 +340,7 @@ Partial Friend NotInheritable Class BarImageRenderer
                 For Each file As FilePath2 In FileServices.FileServices.FileSearch.FindFiles(AppEnvironment.SkinsFolder, "*.*", FileServices.SearchOption.AllDirectories, False)
                     ' An extension counts when it occurs inside the text ".xml.xmlc", so both .xml
                     ' and .xmlc files qualify.
-                    If ".xml.xmlc".IndexOf(file.GetExtension(), StringComparison.OrdinalIgnoreCase) <> -1 Then
+                    If file.GetExtension().Length > 0 AndAlso ".xml.xmlc".IndexOf(file.GetExtension(), StringComparison.OrdinalIgnoreCase) <> -1 Then
                         candidates.Add(file)
                     End If
                 Next
@@ -487,13 +487,13 @@ Partial Friend NotInheritable Class BarImageRenderer
         ImageLoader.Tint(IconResources.DeviceBusyIcons(0), ColorScheme.ShiftBrightness(iconColor, -0.075F))
         ImageLoader.Tint(IconResources.DeviceReadyIcons(0), iconColor)
         Dim hoverColor As Color
+        If Not SkinColors.ControlStyles.IconColors.Hovered.AccentColor.IsEmpty Then
+            hoverColor = SkinColors.ControlStyles.IconColors.Hovered.AccentColor
+        Else
+            hoverColor = ColorScheme.Blend(Color.FromArgb(200, 200, 200), SkinColors.ControlStyles.ButtonColors.Normal.BackColor, 0.85)
+        End If
         ' Hover icons are built only when the skin has not already supplied them.
         If IconResources.ShuffleHoverIcons(0) Is Nothing Then
-            If Not SkinColors.ControlStyles.IconColors.Hovered.AccentColor.IsEmpty Then
-                hoverColor = SkinColors.ControlStyles.IconColors.Hovered.AccentColor
-            Else
-                hoverColor = ColorScheme.Blend(Color.FromArgb(200, 200, 200), SkinColors.ControlStyles.ButtonColors.Normal.BackColor, 0.85)
-            End If
             IconResources.ShuffleHoverIcons(0) = ImageLoader.CreateTinted(IconResources.ShuffleIcons(0), hoverColor)
             IconResources.RepeatHoverIcons(0) = ImageLoader.CreateTinted(IconResources.RepeatIcons(0), hoverColor)
             IconResources.DeviceHoverIcons(0) = ImageLoader.CreateTinted(IconResources.DeviceIcons(0), hoverColor)
@@ -623,8 +623,7 @@ Partial Friend NotInheritable Class BarImageRenderer
     ''' </summary>
     Public Shared Sub ReloadPanels(barWidth As Integer, barHeight As Integer, redraw As Boolean)
         For index As Integer = 0 To LayoutPanels.Length - 1
-            Dim kind As ControlId = LayoutPanels(index).Kind
-            If kind <> ControlId.ScrobbleButton Then
+            If LayoutPanels(index) IsNot Nothing AndAlso LayoutPanels(index).Kind <> ControlId.ScrobbleButton Then
                 LayoutPanels(index).DisposeFrames()
                 LayoutPanels(index) = Nothing
             End If
