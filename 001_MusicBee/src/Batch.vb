@@ -75,6 +75,7 @@ Friend NotInheritable Class PaintHostControl
     Protected Overrides Sub OnVisibleChanged(ByVal e As EventArgs)
         ' The animation runs only while the control is visible.
         _animator.SetRunning(Visible)
+        MyBase.OnVisibleChanged(e)
     End Sub
 
     Public Sub SetColors(ByVal foreColor As Color, ByVal backColor As Color)
