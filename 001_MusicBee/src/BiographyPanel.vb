@@ -374,7 +374,16 @@ Friend Class BiographyPanel
                     SetDisplayState(LyricsState.NoData)
                     ApplyResult(file, Nothing)
                 Else
-                    Task.Factory.StartNew(Sub() ApplyResult(file, ArtistData.ArtistBios.GetBiography(LookupName)))
+                    Dim name As String = LookupName
+                    Task.Factory.StartNew(Sub()
+                                              Dim bioText As String = ArtistData.ArtistBios.GetBiography(name)
+                                              Program.InvokeOnUi(New MethodInvoker(Sub()
+                                                                                       If file Is _currentBiography AndAlso name = LookupName Then
+                                                                                           KillScrollThread()
+                                                                                           ApplyResult(file, bioText)
+                                                                                       End If
+                                                                                   End Sub))
+                                          End Sub)
                 End If
             End If
             Invalidate()
@@ -522,7 +531,7 @@ Friend Class BiographyPanel
     End Sub
 
     Protected Overrides Sub OnMouseClick(ByVal e As MouseEventArgs)
-        MyBase.OnMouseDown(e)
+        MyBase.OnMouseClick(e)
         If e.Button = MouseButtons.Right Then
             ' The menu is built once. The enabled states are refreshed on every right click: paste
             ' needs a current file and text on the clipboard, and copy needs a found biography.
@@ -531,7 +540,9 @@ Friend Class BiographyPanel
                 goToGoogleMenuItem = New ScreenAwareMenuItem(Localiser.GetText("Main.menu.GoSe", "Google Search"), New EventHandler(Sub(s, args)
                                                                                                                                        ' Searches the quoted, URL-escaped primary artist
                                                                                                                                        ' key, even in composer mode.
-                                                                                                                                       Browser.pyy(New FilePath2("http://www.google.com/search?q=%22" & Uri.EscapeDataString(_currentBiography.GetPrimaryArtistKey()) & "%22+biography"), False)
+                                                                                                                                       If _currentBiography IsNot Nothing Then
+                                                                                                                                           Browser.pyy(New FilePath2("http://www.google.com/search?q=%22" & Uri.EscapeDataString(_currentBiography.GetPrimaryArtistKey()) & "%22+biography"), False)
+                                                                                                                                       End If
                                                                                                                                    End Sub))
                 edit = New ScreenAwareMenuItem(Localiser.GetText("Main.menu.EdDiBio", "Edit Biography"), New EventHandler(AddressOf edit_Click))
                 copy = New ScreenAwareMenuItem(Localiser.GetText("Main.menu.CoDiBio", "Copy Biography"), New EventHandler(AddressOf copy_Click))
@@ -593,7 +604,7 @@ Friend Class BiographyPanel
         Parent.Controls.Add(_commentForm)
         ' CRLF becomes LF first, then LF becomes NewLine, so mixed endings do not double:
         ' "a\r\nb\nc" becomes "a\r\nb\r\nc".
-        _commentForm.Text = _bioData.Replace(vbCrLf, vbLf).Replace(vbLf, Environment.NewLine)
+        _commentForm.Text = If(_bioData, "").Replace(vbCrLf, vbLf).Replace(vbLf, Environment.NewLine)
         _commentForm.ajzt(0, 0)
         _commentForm.BringForward()
         _commentForm.FocusControl()
