@@ -53,6 +53,7 @@ Friend NotInheritable Class BitmapPool
                 item = _free(i)
                 If item.Ready Then
                     _free.RemoveAt(i)
+                    _inUse.Add(item)
                     Return item
                 End If
             Next
@@ -65,6 +66,7 @@ Friend NotInheritable Class BitmapPool
 
     Public Sub Release(ByVal item As Win32.SynchronisedGdiBitmap)
         SyncLock _inUse
+            _inUse.Remove(item)
             _free.Add(item)
         End SyncLock
     End Sub
