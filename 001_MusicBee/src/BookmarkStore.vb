@@ -45,7 +45,13 @@ Friend NotInheritable Class BookmarkStore
 
                     ' ToDictionary runs before Add, so the id it stores from bookmarks.Count is
                     ' the index this entry takes.
-                    bookmarks.Add(ToDictionary(track))
+                    Dim file As MediaFile = Nothing
+                    Try
+                        file = ToDictionary(track)
+                    Catch
+                        ' The entry is kept so it is saved again, but it is not listed.
+                    End Try
+                    bookmarks.Add(file)
 
                     tracks(i) = track
 
@@ -114,7 +120,7 @@ Friend NotInheritable Class BookmarkStore
             If tracks Is Nothing Then LoadImpl()
             Dim ret As New List(Of MediaFile)(bookmarks.Count)
             For Each bookmark As MediaFile In bookmarks
-                If Not bookmark.Path.IsEmpty Then ret.Add(bookmark)
+                If bookmark IsNot Nothing AndAlso Not bookmark.Path.IsEmpty Then ret.Add(bookmark)
             Next
             Return ret
         End SyncLock
@@ -199,6 +205,7 @@ Friend NotInheritable Class BookmarkStore
                 If Not Integer.TryParse(bookmark.GetRawTag(TagCode.PlaybackEndTime), track.EndPos) Then track.EndPos = PlaybackTime.Zero
                 Dim audioFile As MediaFile = bookmarks(url)
                 audioFile.SetTagValue(TagCode.Comment, bookmark.GetTagValue(TagCode.Comment))
+                audioFile.SetTagValue(CType(70, TagCode), If(track.StartPos <= 0, "", track.StartPos._milliseconds.ToString))
                 audioFile.SetTagValue(CType(71, TagCode), If(track.EndPos <= 0, "", track.EndPos._milliseconds.ToString))
                 SaveImpl()
             End If
@@ -225,7 +232,7 @@ Friend NotInheritable Class BookmarkStore
 
                         changed = True
                         tracks(i).Path = pair.Value
-                        bookmarks(i).Path = pair.Value
+                        If bookmarks(i) IsNot Nothing Then bookmarks(i).Path = pair.Value
 
                     End If
 
