@@ -46,8 +46,8 @@ Friend NotInheritable Class ButtonImages
                     _frames(i)(2) = _frames(i)(0)
                 End If
             Next
+            CopyFrames()
         End If
-        CopyFrames()
         _isFrozen = isFrozen
         _columns = columns
         _rows = rows
@@ -241,11 +241,18 @@ Friend NotInheritable Class ButtonImages
     Public Sub AddFrame(ByVal frame As Bitmap())
         If _frames Is Nothing Then
             _frames = New Bitmap()() {frame}
+            CopyFrames()
             Return
         End If
         ' Grows by exactly one entry per call.
         Array.Resize(_frames, _frames.Length + 1)
         _frames(_frames.Length - 1) = frame
+        If _scaledFrames Is Nothing Then
+            CopyFrames()
+        Else
+            Array.Resize(_scaledFrames, _frames.Length)
+            _scaledFrames(_frames.Length - 1) = If(frame Is Nothing, Nothing, CType(frame.Clone(), Bitmap()))
+        End If
     End Sub
 
     Public Sub SetFrame(ByVal index As Integer, ByVal frame As Bitmap())
