@@ -359,6 +359,8 @@ Partial Class CdBurnerPanel
         If ((Not Me.sizeEstimatorThread Is Nothing)  _
                     AndAlso Me.sizeEstimatorThread.IsAlive) Then
             Me.sizeEstimatorThread.Abort
+            ' the aborted estimate may not have finished its own items, so estimate the whole list
+            items = New List(Of BurnInfo)(Me.burnList)
         End If
         
         Me.SetNamingTemplate
@@ -1166,6 +1168,10 @@ Partial Class CdBurnerPanel
             
             ' The item is moved by adjacent swaps until it sits at insertIndex. Moving from 5 to 2
             ' swaps 5-4, 4-3 and 3-2.
+            If (insertIndex = -1) Then
+                insertIndex = (Me.fileList.ItemCount - 1)
+            End If
+            
             If (oldIndex < insertIndex) Then
                 
                 For i As Integer = oldIndex To (insertIndex - 1)
@@ -1488,6 +1494,7 @@ Partial Class CdBurnerPanel
                 
                 If burnItem.ValidForBurn Then
                     Dim fileSize As Long = If(convertToMp3, totalTempFileSize(i), burnItem.FileSizeOnDisc)
+                    Dim addedArtwork As Boolean = False
                     ' Artwork is written once per target folder as a JPEG temp file. The folder is
                     ' recorded even without artwork, with an empty Url, so it is not read again
                     ' for this disc.
@@ -1512,11 +1519,19 @@ Partial Class CdBurnerPanel
                         End If
                         
                         artwork.Add(burnItem.TargetUrl.FolderPath, artworkDestination)
+                        addedArtwork = True
                     End If
                     
                     ' When the next item does not fit, the items gathered so far are burnt and
                     ' this item opens the next disc.
                     If ((discUsed + fileSize) > discCapacity) Then
+                        
+                        ' This item's folder artwork belongs on the next disc.
+                        Dim itemArtwork As Url = Url.Empty
+                        If addedArtwork Then
+                            itemArtwork = artwork(burnItem.TargetUrl.FolderPath)
+                            artwork.Remove(burnItem.TargetUrl.FolderPath)
+                        End If
                         
                         If CdBurnerPanel.BurnParameters.IsAudioCd Then
                             Me.ExecuteBurnAudioCd(discItemList)
@@ -1541,6 +1556,14 @@ Partial Class CdBurnerPanel
                         MusicBeeApplication.Invoke(New MethodInvoker(AddressOf Me.ExecuteBurnPrompt))
                         
                         If Me.cancelButtonClicked Then
+                            For j As Integer = i To (Me.burnList.Count - 1)
+                                If (Me.burnList.Item(j).ValidForBurn AndAlso Not Me.burnList.Item(j).Mp3TempUrl.IsEmpty) Then
+                                    StorageManager.DeleteFile(Me.burnList.Item(j).Mp3TempUrl, True, True)
+                                End If
+                            Next
+                            If Not itemArtwork.IsEmpty Then
+                                StorageManager.DeleteFile(itemArtwork, True, True)
+                            End If
                             threadParams.Task.LogTaskException(taskId, Nothing)
                             Return
                         End If
@@ -1550,6 +1573,9 @@ Partial Class CdBurnerPanel
                         ' Clearing the artwork map makes the next disc write its own folder.jpg
                         ' files.
                         artwork.Clear
+                        If addedArtwork Then
+                            artwork.Add(burnItem.TargetUrl.FolderPath, itemArtwork)
+                        End If
                         Me.burnDiscNo = (Me.burnDiscNo + 1)
                         discUsed = 0
                     End If
@@ -1906,7 +1932,7 @@ Partial Class CdBurnerPanel
                 
                 For Each item As CdBurnerPanel.BurnInfo In Me.burnList
                     
-                    If item.Checked Then
+                    If item.ValidForBurn Then
                         StorageManager.DeleteFile(item.File.Url, False, True)
                     End If
                     
