@@ -342,7 +342,7 @@ Partial Friend NotInheritable Class CdDrive
             If (Not Integer.TryParse(track.Path.GetNameWithoutExtension().ToString().Substring(5), cd_track)) Then Throw New FileNotFoundException(CStr(track.Path))
 
             ' Integer.MaxValue is used as the session key for single-track rips through this path.
-            ReadTrack(Integer.MaxValue, cd_track, file_location)
+            ReadTrack(Integer.MaxValue, cd_track - 1, file_location)
             Return track.CloneForPlayback(file_location, False)
         Else
             Return _fileSource.CreateItem(selection, track, file_location, convertToLossless, Nothing)
@@ -488,7 +488,7 @@ Partial Friend NotInheritable Class CdDrive
                     ' Trailing digits on the key give the track number. For example, "TITLE12"
                     ' gives 12 and key "TITLE". The loop stops at index 0, so a key is never all
                     ' digits, and 0 is not accepted as a track.
-                    Dim cbound As Integer = i - 1
+                    Dim cbound As Integer = k.Length - 1
                     Do While cbound > 0 AndAlso Char.IsDigit(k.Chars(cbound))
                         cbound -= 1
                     Loop
@@ -937,7 +937,7 @@ Partial Friend NotInheritable Class CdDrive
                                     ' measured from dataStart. When the position falls inside the
                                     ' header, the first j bytes of the sector are left zero and
                                     ' only 2352 - j bytes are read.
-                                    Dim e4 As Integer = 44 - ReadOffset * 4 + record.Sector * 2352 - dataStart
+                                    Dim e4 As Integer = 44 - pregap_offset * 4 + record.Sector * 2352 - dataStart
                                     Dim j As Integer
                                     If (e4 >= 44) Then
                                         j = 0
@@ -987,6 +987,7 @@ Partial Friend NotInheritable Class CdDrive
                                     If (record.Status <> SectorStatus.Suspect) Then Continue For
 
                                     handle.ReadSectors(record.Sector, sectorData)
+                                    fs2.Seek(writePos, SeekOrigin.Begin)
                                     fs2.Write(sectorData, 0, 2352)
                                     record.Offsets.Add(writePos)
 
@@ -1296,7 +1297,7 @@ Partial Friend NotInheritable Class CdDrive
                                      ByVal index As Integer)
         ' Uses the same position formula as the copy taken before correction. Writes are clipped
         ' to the header end and to the current file length, so the file never grows.
-        Dim offset As Integer = 44 - ReadOffset * 4 + track.Sector * 2352 - index
+        Dim offset As Integer = 44 - If(ReadOffset = Integer.MinValue, 0, ReadOffset) * 4 + track.Sector * 2352 - index
         Dim startBytes As Integer
         If (offset >= 44) Then
             startBytes = 0
