@@ -118,7 +118,7 @@ Friend NotInheritable Class ListSelector
             ' pixels above the buttons, then 6 pixels are added back. Taking the scaled values
             ' as 14 and 6, a 13px line, button top 167 and box top 40 give (167-40-14)\13 = 8
             ' lines, so 8*13+6 = 110.
-            Me.editBox.Height = Display.DefaultFontHeight * (Me.closeButton.Top - Me.editBox.Top - Display.DpiScaledPx(6 + 8)) \ Display.DefaultFontHeight + Display.DpiScaledPx(6)
+            Me.editBox.Height = Display.DefaultFontHeight * ((Me.closeButton.Top - Me.editBox.Top - Display.DpiScaledPx(6 + 8)) \ Display.DefaultFontHeight) + Display.DpiScaledPx(6)
         Else
             Me.selectionList.BeginUpdate()
             For Each o As Object In items
@@ -409,9 +409,9 @@ Friend Class ListSortDialog
     End Sub
 
     Private Sub selectionList_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
-        If Me.selectionList.SelectedIndex = 0 Then
+        If Me.selectionList.SelectedIndex <= 0 Then
             Me.moveUpButton.Enabled = False
-            Me.moveDownButton.Enabled = True
+            Me.moveDownButton.Enabled = Me.selectionList.SelectedIndex = 0 AndAlso Me.selectionList.ItemCount > 1
         ElseIf Me.selectionList.SelectedIndex = Me.selectionList.ItemCount - 1 Then
             Me.moveUpButton.Enabled = True
             Me.moveDownButton.Enabled = False
