@@ -295,6 +295,7 @@ Friend NotInheritable Class CheckTree
                     If _Tags IsNot Nothing Then _Tags(childNodeIndex) = Nothing
                     If _Images IsNot Nothing Then _Images(childNodeIndex) = Nothing
                     _EmptyNodeIndex.Add(childNodeIndex)
+                    _SelectedNodeIndexes.RemoveAll(Function(x) x = childNodeIndex)
                 Next
             End SyncLock
         End If
@@ -672,10 +673,18 @@ Friend NotInheritable Class CheckTree
                 _ParentStack(0) = 0
                 _PositionStack(0) = 0
                 _Level = 0
-                ' The first step takes id 1 as the root's first child, so this relies on slot 1
-                ' holding that child. A disabled first node is passed over with a plain step.
-                _Current.SetIndex(1)
-                If Not Current().IsEnabled Then MoveNext2(TreeFlags.None)
+                ' The first step takes the root's first child from its child list. Disabled nodes
+                ' are passed over unless IncludeDisabled is set.
+                Dim rootChildren() As Int32 = Tree._Nodes(0)._childIndices
+                Dim includeFirstDisabled As Boolean = (flags And TreeFlags.IncludeDisabled) = TreeFlags.IncludeDisabled
+                While _PositionStack(0) < rootChildren.Length AndAlso Not (includeFirstDisabled OrElse Tree._Nodes(rootChildren(_PositionStack(0))).IsEnabled)
+                    _PositionStack(0) += 1
+                End While
+                If _PositionStack(0) >= rootChildren.Length Then
+                    _Level = -1
+                    Return False
+                End If
+                _Current.SetIndex(rootChildren(_PositionStack(0)))
             Else
                 Dim currentId As Int32, position As Int32
                 Dim includeDisabled As Boolean = (flags And TreeFlags.IncludeDisabled) = TreeFlags.IncludeDisabled
