@@ -558,7 +558,7 @@ Friend NotInheritable Class AccurateRipClient
 
                 ' At column 0 the weight is previousLength + Position - 2938, the sample's place
                 ' in the previous track. Each column to the right adds one more Sample.
-                Dim Sum As UInteger = Sample * CUInt(previousLength + 1 - SplitStart)
+                Dim Sum As UInteger = Sample * CUInt(CLng(previousLength) + 1 - SplitStart)
                 If Me._OffsetKnown Then
                     If SplitStart - 1 >= 2939 Then
                         For Counter As Integer = 0 To 2939
