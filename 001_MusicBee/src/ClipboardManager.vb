@@ -26,9 +26,9 @@ Class ClipboardManager
     Private Shared Sub SetClipboardInformation(ByVal folderCategory As ContentType, ByVal files As List(Of MediaFile))
         SourceCategory = folderCategory
         SourceFiles = files
-        ' Only a Copy action publishes file paths to the system clipboard. Any other action
-        ' empties the system clipboard, and the files stay only in SourceFiles.
-        If Action <> ClipboardAction.Copy Then
+        ' Copy and move actions publish file paths to the system clipboard. With no action the
+        ' system clipboard is emptied, and the files stay only in SourceFiles.
+        If Action = ClipboardAction.None Then
             Clipboard.Clear()
             Return
         End If
