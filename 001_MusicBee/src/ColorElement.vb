@@ -85,11 +85,11 @@ Sub SetAlphaBlendedColors(bg As Color)
     ' Each translucent colour is blended into bg, weighted by its own alpha. BackColor2 is handled
     ' only when BackColor is translucent.
     If BackColor.A < 255 Then
-        BackColor = GetMidColor(BackColor, bg, BackColor.A / 255)
-        BackColor2 = GetMidColor(BackColor2, bg, BackColor2.A / 255)
+        BackColor = Color.FromArgb(255, GetMidColor(BackColor, bg, BackColor.A / 255))
+        BackColor2 = Color.FromArgb(255, GetMidColor(BackColor2, bg, BackColor2.A / 255))
     End If
     If BorderColor.A < 255 Then
-        BorderColor = GetMidColor(BorderColor, bg, BorderColor.A / 255)
+        BorderColor = Color.FromArgb(255, GetMidColor(BorderColor, bg, BorderColor.A / 255))
     End If
 End Sub
 
@@ -267,7 +267,7 @@ Shared Function GetContrastRatio(percievedBrightness1 As Double, percievedBright
 End Function
 
 Shared Function GetContrastRatio(color1 As Color, color2 As Color) As Double
-    Return GetContrastRatio(GetPercievedBrightness(color1), GetPercievedBrightness(color2))
+    Return GetContrastRatio(GetPercievedBrightness(color1) / 255.0, GetPercievedBrightness(color2) / 255.0)
 End Function
 
 Shared Function GetPercievedBrightness(color As Color) As Double
