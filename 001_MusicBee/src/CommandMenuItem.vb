@@ -8,6 +8,7 @@ Friend Class CommandMenuItem
     Public SelectionSource As MenuCommandFlags = MenuCommandFlags.None
     Public CustomItems As IList(Of MediaFile)
     Private currentCommand As MusicBee.ApplicationCommand
+    Private suppressShortcut As Boolean
 
     Public Sub New()
     End Sub
@@ -36,6 +37,7 @@ Friend Class CommandMenuItem
         MyBase.New(caption)
         currentCommand = command
         Me.Tag = tagValue
+        suppressShortcut = noShortcut
         ShortcutKeyDisplayString = Nothing
     End Sub
 
@@ -45,7 +47,7 @@ Friend Class CommandMenuItem
     End Sub
 
     Public Sub RefreshShortcutText()
-        If Me.Tag IsNot Nothing Then
+        If Me.Tag IsNot Nothing OrElse suppressShortcut Then
             ShortcutKeyDisplayString = Nothing
             Return
         End If
