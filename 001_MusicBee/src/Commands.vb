@@ -322,9 +322,8 @@ Partial Friend Class MusicBeeApplication
                     Dim newValue As String
 
                     If isLove Then    ' a love/unlove
-                        ' Love clears any existing value, including a ban, so "B" becomes ""
-                        ' rather than "L". Only an empty value becomes "L".
-                        newValue = If(file(TagCode.RatingLoveBan) <> "", "", "L")
+                        ' Love replaces a ban ("B" becomes "L"), and an existing "L" is cleared.
+                        newValue = If(file(TagCode.RatingLoveBan) = "L", "", "L")
                     Else    ' a ban/unban
                         ' Ban replaces a love ("L" becomes "B"), and an existing "B" is cleared.
                         newValue = If(file(TagCode.RatingLoveBan) = "B", "", "B")
@@ -341,8 +340,8 @@ Partial Friend Class MusicBeeApplication
                     ' update last.fm
 
                     If file.TagHasValue(TagCode.Artist) AndAlso file.TagHasValue(TagCode.Title) AndAlso Not String.IsNullOrEmpty(WebServices.LastFm.Username) Then
-                        ' Only a ban over a love reaches this, because love never turns "B" into
-                        ' "L". The love is withdrawn on Last.fm before the ban is sent.
+                        ' A switch between love and ban first withdraws the previous rating on
+                        ' Last.fm before the new one is sent.
                         If (newValue = "B" AndAlso currValue = "L") OrElse (newValue = "L" AndAlso currValue = "B") Then
                             WebServices.LastFm.SetRating(file(TagCode.Artist), file(TagCode.Title), If(isLove, LastFmRating.Ban, LastFmRating.Love), True)
                         End If
@@ -354,9 +353,9 @@ Partial Friend Class MusicBeeApplication
 
                     ' skip operation
 
-                    If Not isLove Then  ' a ban/unban
-                        ' Only bans touch the skip list: a ban adds the URL and an unban removes
-                        ' it.
+                    If Not isLove OrElse currValue = "B" Then  ' a ban/unban, or a love over a ban
+                        ' A ban adds the URL to the skip list, and an unban or a love over a ban
+                        ' removes it.
                         MusicBeeApplication.Invoke(New MethodInvoker(Sub()
                                                      If newValue = "B" Then
                                                          PlayManager.SkipAdd(New Url() {file.Url})

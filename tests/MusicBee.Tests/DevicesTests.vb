@@ -464,6 +464,30 @@ Public Class WebServicesTests
         FileManager.FlushCache()
     End Sub
 
+    ''' <summary>Love on a banned track loves it: the flag becomes "L", and Last.fm has the love and no longer the ban.</summary>
+    <Fact>
+    Public Sub LovingABannedTrackLovesIt()
+        Dim banned As MediaFile = OpenLibraryOf({"Tomas Reyes", "Dust", "B"})(0)
+        WebServices.LastFm.SaveConnectionDetails(user, password)
+        WebServices.LastFm.SetRating("Tomas Reyes", "Dust", LastFmRating.Ban, False)
+        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath, guiThread As Integer = MusicBeeApplication.GuiThreadId
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(Path.GetTempPath())
+        MusicBeeApplication.GuiThreadId = Threading.Thread.CurrentThread.ManagedThreadId
+        Try
+            MusicBeeApplication.Commands.SetLoveBanStatus({banned}, True)
+
+            Assert.Equal("L", banned(TagCode.RatingLoveBan))
+            Assert.Contains(standIn.Kept("loved"), Function(line) line.EndsWith(vbTab & "Tomas Reyes" & vbTab & "Dust"))
+            Assert.DoesNotContain(standIn.Kept("banned"), Function(line) line.EndsWith(vbTab & "Tomas Reyes" & vbTab & "Dust"))
+        Finally
+            ' A second love takes it back, off the library and off Last.fm.
+            MusicBeeApplication.Commands.SetLoveBanStatus({banned}, True)
+            Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+            MusicBeeApplication.GuiThreadId = guiThread
+            FileManager.FlushCache()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LyricsComeFromTheFirstProviderThatHasThem()
         Dim providers As New List(Of WebHost) From {WebHost.LyricWiki, WebHost.ChartLyrics}
