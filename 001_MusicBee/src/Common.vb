@@ -390,8 +390,8 @@ Friend NotInheritable Class PlaylistCommands
             If withCopy Then
                 For Each other As PlaylistFile In allPlaylists
                     If sourceFolder.IsUnderPathString(other.GetPath()) Then
-                        Dim newPath As FilePath2 = TempFiles.ResolveFile(targetFolder, CStr(pl.GetPath().GetRelativeTo(sourceParent)))
-                        Dim created As New PlaylistFile(newPath, TagReader.GetPlaylistFormat(path), pl.GetTracks3(TriState.UseDefault))
+                        Dim newPath As FilePath2 = TempFiles.ResolveFile(targetFolder, CStr(other.GetPath().GetRelativeTo(sourceParent)))
+                        Dim created As New PlaylistFile(newPath, TagReader.GetPlaylistFormat(other.GetPath()), other.GetTracks3(TriState.UseDefault))
                         AppHost.OnPlaylistsChanged()
                     End If
                 Next
@@ -413,7 +413,7 @@ Friend NotInheritable Class PlaylistCommands
                 Else
                     FileServices.FileServices.FileSearch.MoveFolder(sourceFolder, newFolder, False)
                 End If
-                StatusReporter.ReportPathChanged(CType(sourceFolder, FilePath2), CType(targetFolder, FilePath2))
+                StatusReporter.ReportPathChanged(CType(sourceFolder, FilePath2), CType(newFolder, FilePath2))
             End If
         ElseIf withCopy Then
             If AutoPlaylistStore.GetFilterFolder().IsUnderPathString(path) Then
