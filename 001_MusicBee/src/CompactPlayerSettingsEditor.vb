@@ -49,6 +49,7 @@ Friend NotInheritable Class CompactPlayerSettingsEditor
         ' Saving is skipped until the window handle exists, so positioning during construction
         ' does not overwrite the stored bounds.
         If IsHandleCreated Then DialogStateSettings.SetValue(Of Rectangle)("CPL.Bounds", Bounds)
+        MyBase.OnLocationChanged(e)
     End Sub
 #End Region
 End Class
