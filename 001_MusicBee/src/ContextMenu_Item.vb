@@ -244,7 +244,7 @@ Friend NotInheritable Class SendToMenuItem
                     ' category.
                     Dim Job As Media.DownloadJob = Media.DownloadManager.GetJobFromFile(mediaFile)
                     If Job IsNot Nothing AndAlso Job.Category = Media.DownloadCategory.Subscription Then
-                        Me.sendToFolderCopyMenu.Enabled = False
+                        Me.sendToFolderMoveMenu.Enabled = False
                         Me.sendToLibraryMenuItem.Enabled = False
                         Me.sendToInboxMenuItem.Enabled = False
                         Me.sendToAudioBooksMenuItem.Enabled = False
