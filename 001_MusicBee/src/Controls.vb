@@ -358,6 +358,7 @@ Partial Friend Class SeekBar : Inherits TooltipControl
                                 changedHandler.Invoke(Me, e)
                             End If
                         End If
+                    Finally
                         ' A drag starts even after a jump, so the pointer can keep sliding from
                         ' the clicked spot.
                         Me._dragging = True
@@ -365,7 +366,6 @@ Partial Friend Class SeekBar : Inherits TooltipControl
                         ' Capture keeps move and up messages coming while the pointer is outside
                         ' the control.
                         Me.Capture = True
-                    Catch ex As Exception
                     End Try
                 End If
         End Select
