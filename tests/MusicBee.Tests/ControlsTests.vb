@@ -119,4 +119,27 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Delete on an open list's row (File Organiser's presets) takes the item off the list, so
+    ''' the list opened again shows the rows that are left.
+    ''' </summary>
+    <Fact>
+    Public Sub DeletingARowOfAnOpenListTakesTheItemOff()
+        Fonts.Initialise()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Using host As New System.Windows.Forms.Form()
+            Dim combo As New MusicBee.Controls.ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+            host.Controls.Add(combo)
+            combo.Initialise()
+            host.Show()
+            combo.AddItems("first", "second", "<New>")
+            combo.SelectedIndex = 1
+            AddHandler combo.ItemDelete, Sub(sender, e) e.Cancel = False
+            GetType(MusicBee.Controls.ComboBox).GetMethod("OpenPopupListBox", flags).Invoke(combo, Nothing)
+            GetType(MusicBee.Controls.ComboBox).GetMethod("ProcessCmdKey", flags).Invoke(combo, {New Message(), Keys.Delete})
+            GetType(MusicBee.Controls.ComboBox).GetMethod("ClosePopupListBox", flags, Nothing, {GetType(Boolean)}, Nothing).Invoke(combo, {False})
+            Assert.Equal({"first", "<New>"}, Enumerable.Range(0, combo.ItemCount).Select(Function(i) combo(i).ToString()).ToArray())
+        End Using
+    End Sub
+
 End Class

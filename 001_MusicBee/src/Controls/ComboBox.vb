@@ -306,13 +306,15 @@ Namespace Controls
                 For i As Integer = 0 To itemList.Count - 1
                     AutoCompleteItems(i) = itemList(i).ToString
                 Next
+                textBoxControl.AutoCompleteItems = AutoCompleteItems
             End If
         End Sub
 
         Public Sub Clear()
             MyBase.Text = ""
             itemList.Clear()
-
+            checkedList.Clear()
+            selectedItemIndex = -1
         End Sub
 
         Public Sub AddItem(ByVal item As Object)
@@ -482,7 +484,7 @@ Namespace Controls
                     ' arithmetic shift keeps downward (negative) deltas negative. When the wheel
                     ' must be focused and this combo isn't, the message goes to base handling
                     ' instead.
-                    OnMouseWheel(New MouseEventArgs(MouseButtons.None, 0, location.X, location.Y, m.WParam.ToInt32 >> 16))
+                    OnMouseWheel(New MouseEventArgs(MouseButtons.None, 0, location.X, location.Y, CInt((m.WParam.ToInt64 << 32) >> 48)))
                     Return
                 End If
             End If
@@ -937,6 +939,7 @@ Namespace Controls
                 GotoFirstItem()
                 panel.InvalidateGrid()
                 MyBase.Show(parentCombo.FindForm)
+                Application.RemoveMessageFilter(Me)
                 Application.AddMessageFilter(Me)
             End Sub
 
@@ -1014,8 +1017,12 @@ Namespace Controls
             Public Sub RemoveSelectedItem()
                 Dim i As Integer = SelectedIndex
                 panel.RemoveAt(i)
+                Parent.itemList.RemoveAt(i)
+                Dim remaining As New List(Of String)(items)
+                remaining.RemoveAt(i)
+                items = remaining.ToArray()
                 ' After a row is removed, the same index selects the row that moved up into its
-                ' place. itemList is not changed here.
+                ' place.
                 popupList.SelectedIndex = i
             End Sub
 
