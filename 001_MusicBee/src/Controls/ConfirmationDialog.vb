@@ -99,7 +99,7 @@ Namespace Controls
 		End Sub
 
 		Public Shared Sub ShowInformation(ByVal text As String)
-			ShowPrompt(MusicBeeApplication.ActiveWindow, InformationHeaderText, MessageBoxIcon.Exclamation, text, MessageBoxButtons.OK, DialogResult.OK, Nothing, True)
+			ShowPrompt(MusicBeeApplication.ActiveWindow, InformationHeaderText, MessageBoxIcon.Information, text, MessageBoxButtons.OK, DialogResult.OK, Nothing, True)
 		End Sub
 
 		''' <summary>
