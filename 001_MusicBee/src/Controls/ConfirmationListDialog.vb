@@ -293,6 +293,7 @@ Friend NotInheritable Class ConfirmationListDialog
             applyButtonClickHandler.Invoke(Me, ee)
             ' The handler can set Cancel to keep the dialog open after Yes.
             If ee.Cancel Then
+                DialogResult = DialogResult.None
                 Return
             End If
         End If
