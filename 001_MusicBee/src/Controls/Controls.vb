@@ -413,6 +413,8 @@ Namespace Controls
         ''' </summary>
         Protected Overrides Sub OnMouseClick(e As MouseEventArgs)
 
+            If Enabled = False Then Return
+
             SetFont()
 
         End Sub
