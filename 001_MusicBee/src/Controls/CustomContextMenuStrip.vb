@@ -27,8 +27,10 @@ Namespace Controls
 
 		Protected Overrides Sub Dispose(ByVal disposing As Boolean)
 
-			' Cleared here as well, because a menu disposed while open raises no Closed event.
-			IsVisible = False
+			' Cleared here as well when this menu is still open, because a menu disposed while open raises no Closed event.
+			If Me.Visible Then
+				IsVisible = False
+			End If
 			MyBase.Dispose(disposing)
 
 		End Sub
