@@ -93,7 +93,7 @@ Namespace Controls
 			End Set
 		End Property
 
-		<DefaultValue(GetType(ToolStripRenderMode), "True")> _
+		<DefaultValue(True)> _
 		Public Property ShowBorders() As Boolean
 			Get
 				Return Me._ShowBorders
