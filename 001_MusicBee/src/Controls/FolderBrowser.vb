@@ -124,7 +124,7 @@ Friend NotInheritable Class FolderBrowser
 
         Try
             browseInfo = New NativeMethods.Shell32.BROWSEINFO
-            Dim buffer As IntPtr = Marshal.AllocHGlobal(260)
+            Dim buffer As IntPtr = Marshal.AllocHGlobal(260 * Marshal.SystemDefaultCharSize)
 
             Try
                 browseInfo.pidlRoot = pidlRoot
