@@ -120,6 +120,21 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
+    ''' Rows added after Clear start unchecked: a check list that was cleared and filled again
+    ''' showed the new rows with the old rows' ticks.
+    ''' </summary>
+    <Fact>
+    Public Sub RowsAddedAfterClearStartUnchecked()
+        Fonts.Initialise()
+        Using list As New MusicBee.Controls.ListView With {.CheckBoxes = True}
+            list.AddItems({New MusicBee.Controls.ListViewItemData({"old"}, Nothing, True)})
+            list.Clear()
+            list.AddItems({"new"})
+            Assert.False(list.ItemChecked(0))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Delete on an open list's row (File Organiser's presets) takes the item off the list, so
     ''' the list opened again shows the rows that are left.
     ''' </summary>

@@ -147,14 +147,15 @@ Namespace Controls
                 End If
                 If reordered Then
                     Me.Columns = reorderedColumns.ToArray
+                    Dim newColumnIndex As Integer = If(dropBeforeColumnIndex > dragColumnIndex, dropBeforeColumnIndex - 1, dropBeforeColumnIndex)
                     For i As Integer = 0 To SortColumns.Length - 1
                         If SortColumns(i).ColumnIndex = dragColumnIndex Then
-                            SortColumns(i).ColumnIndex = dropBeforeColumnIndex
+                            SortColumns(i).ColumnIndex = newColumnIndex
                         Else
                             If SortColumns(i).ColumnIndex > dragColumnIndex Then
                                 SortColumns(i).ColumnIndex -= 1
                             End If
-                            If SortColumns(i).ColumnIndex >= dropBeforeColumnIndex Then
+                            If SortColumns(i).ColumnIndex >= newColumnIndex Then
                                 SortColumns(i).ColumnIndex += 1
                             End If
                         End If
@@ -784,13 +785,15 @@ Namespace Controls
 
             ''' <summary>
             ''' Any open editor is closed first, while the row data it edits still exists. tags and
-            ''' itemsChecked are kept, and the next AddItems resizes them to the new count.
+            ''' itemsChecked are released, so rows added later start with no tag and unchecked.
             ''' </summary>
             Public Overridable Sub Clear(Optional ByVal resetTopIndex As Boolean = True)
                 If Not userInputControl Is Nothing AndAlso Controls.Contains(userInputControl) Then
                     EndEdit(False)
                 End If
                 itemData = Nothing
+                tags = Nothing
+                itemsChecked = Nothing
                 ClearSelectedIndices()
                 ItemCount = 0
                 If resetTopIndex Then
