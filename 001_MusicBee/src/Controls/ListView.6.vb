@@ -20,6 +20,8 @@ Namespace Controls
 			Private pictureList As ImageList
 			Private retrievePicturesAliveCount As Integer = 0
 			Private ReadOnly retrievePicturesList As New List(Of ListView.VirtualListViewGrid.PictureRowMapping)
+			Private ReadOnly retrievingPictures As New HashSet(Of ListView.VirtualListViewGrid.CachedPicture)
+			Private ReadOnly evictedRetrievingPictures As New HashSet(Of ListView.VirtualListViewGrid.CachedPicture)
 
 			Public Sub New(ByVal parent As ListView)
 				MyBase.New(parent)
@@ -185,7 +187,11 @@ Namespace Controls
 								Dim key As Integer = current.Key
 								If Not drawRows.ContainsKey(key) Then
 									Dim value As ListView.VirtualListViewGrid.CachedPicture = current.Value
-									Me.pictureList.Release(value.Image)
+									If Me.retrievingPictures.Contains(value) Then
+										Me.evictedRetrievingPictures.Add(value)
+									Else
+										Me.pictureList.Release(value.Image)
+									End If
 									removedKeys.Add(key)
 								End If
 							Next
@@ -297,6 +303,9 @@ Namespace Controls
 											End If
 										Next
 									End If
+									If Not cacheAlreadyRetrieved Then
+										Me.retrievingPictures.Add(cachePicture)
+									End If
 								End SyncLock
 							End If
 						End SyncLock
@@ -310,7 +319,17 @@ Namespace Controls
 						' Retrieval runs outside both locks, so a slow load does not block
 						' painting or the queue.
 						If Not cacheAlreadyRetrieved Then
-							changed = Me.OnRetrievePicture(mapping.TopRowIndex, cachePicture)
+							Try
+								changed = Me.OnRetrievePicture(mapping.TopRowIndex, cachePicture)
+							Finally
+								SyncLock Me.pictureCacheLock
+									Me.retrievingPictures.Remove(cachePicture)
+									If Me.evictedRetrievingPictures.Remove(cachePicture) Then
+										Me.pictureList.Release(cachePicture.Image)
+										changed = False
+									End If
+								End SyncLock
+							End Try
 						End If
 						If changed Then
 							MusicBeeApplication.Invoke(Sub()
