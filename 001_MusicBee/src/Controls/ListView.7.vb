@@ -21,10 +21,13 @@ Namespace Controls
 
           If listGrid.AllItemsSelected Then
             selectedIndices.Clear()
+            firstIndex = Integer.MaxValue
             For rowIndex As Integer = parent.ItemCount - 1 To 0 Step -1
-              If listGrid.IsRowSelectable(rowIndex) Then selectedIndices.Add(rowIndex)
+              If listGrid.IsRowSelectable(rowIndex) Then
+                selectedIndices.Add(rowIndex)
+                firstIndex = rowIndex
+              End If
             Next rowIndex
-            firstIndex = 0
             listGrid.AllItemsSelected = False
           End If
 
