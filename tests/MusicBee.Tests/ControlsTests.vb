@@ -135,6 +135,24 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
+    ''' An arrow key in a list with no selectable row (an album layout showing only headers)
+    ''' returns: the search for the next row bounced between the ends for ever and hung the player.
+    ''' </summary>
+    <Fact>
+    Public Sub ArrowKeyInAListWithoutSelectableRowsReturns()
+        Fonts.Initialise()
+        Using list As New MusicBee.Controls.ListView()
+            AddHandler list.BeforeRowSelect, Sub(sender, e) e.Cancel = True
+            list.AddItems(3)
+            Dim grid As Control = list.Controls(0)
+            Dim gotoNextItem = grid.GetType().GetMethod("GotoNextItem", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            Dim moved = Threading.Tasks.Task.Run(Function() gotoNextItem.Invoke(grid, {1, Keys.Down, Keys.None}))
+            Assert.True(moved.Wait(10000))
+            Assert.False(CBool(moved.Result))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Delete on an open list's row (File Organiser's presets) takes the item off the list, so
     ''' the list opened again shows the rows that are left.
     ''' </summary>

@@ -167,8 +167,8 @@ Partial Friend Class ListView
                 ' Each row is packed with its check byte and tag so the comparer reorders all
                 ' three parallel arrays together. Missing arrays are filled with 0 or Nothing,
                 ' which are never written back.
-                Dim sortedItemIndices(itemData.Length - 1)() As Object
-                For n As Integer = 0 To itemData.Length - 1
+                Dim sortedItemIndices(ItemCount - 1)() As Object
+                For n As Integer = 0 To ItemCount - 1
                     sortedItemIndices(n) = {itemData(n), If(itemsChecked Is Nothing, CByte(0), itemsChecked(n)), If(tags Is Nothing, Nothing, tags(n))}
                 Next n
                 ' Array.Sort is not stable, so rows equal on every sorting column can change their
@@ -817,9 +817,14 @@ Partial Friend Class ListView
             End If
 
             Dim index As Integer = Me.LastSelectedIndex
+            Dim steps As Integer = 0
             ' Unselectable rows are skipped. On overshoot the direction reverses, so the search
             ' moves back inward from the end.
             Do
+                steps += 1
+                If steps > 2 * Me.ItemCount + 2 Then
+                    Return False
+                End If
                 index += delta
                 If index < 0 Then
                     delta = 1  ' so that next index will end up at 0
