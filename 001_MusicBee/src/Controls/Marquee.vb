@@ -96,7 +96,8 @@ Namespace Controls
 
 
         Public Sub SetConfiguration(ByVal backColor As Color, ByVal foreColor As Color, ByVal font As Font)
-            ' Any earlier brush is not disposed here.
+            ' Any earlier brush is disposed first.
+            If backgroundBrush IsNot Nothing Then backgroundBrush.Dispose()
             backgroundBrush = New SolidBrush(backColor)
             BackgroundType = MarqueeBackgroundType.Brush
             Me.foreColor = foreColor
@@ -388,7 +389,7 @@ Namespace Controls
                     ' textWidth. With width 150, textWidth 300 and tick 200, x is 350, which wraps
                     ' to 50.
                     Dim x = tickCount + bounds.Width
-                    If x > textWidth Then x -= textWidth
+                    If x >= textWidth Then x -= textWidth
 
                     ' The strip's pixels move left by one, so only the new rightmost column has to
                     ' be painted.
