@@ -457,8 +457,8 @@ Namespace Controls
                 If newWidth > column.MaximumWidth Then
                   newWidth = column.MaximumWidth
                 End If
-                If column.Width <> newWidth Then column.Width = newWidth
                 If newWidth > targetWidth Then newWidth = targetWidth
+                If column.Width <> newWidth Then column.Width = newWidth
                 targetWidth -= newWidth
               End If
             Next
@@ -654,7 +654,7 @@ Namespace Controls
             'draw sort icon
             g.PixelOffsetMode = PixelOffsetMode.HighQuality
             g.SmoothingMode = SmoothingMode.AntiAlias
-            If SortIconAlignment = HorizontalAlignment.Right Then sortIconX = availTextWidth
+            If SortIconAlignment = HorizontalAlignment.Right Then sortIconX = pt.X + availTextWidth
             If sortDirection = SortOrder.Ascending Then
               If showAscendingSortIcon Then
                 Header.Colors.Default.FillPolygon(g, ColorComponent.Foreground, New PointF() {New PointF(sortIconX + 2 * Display.DpiScale, iconY + 5 * Display.DpiScale),
@@ -868,8 +868,11 @@ Namespace Controls
             ' Other modifiers do nothing.
             If Control.ModifierKeys = Keys.None OrElse Control.ModifierKeys = Keys.Control Then
               ' The copy restores the previous order if a handler cancels.
-              Dim value As ColumnSortOrder() = New ColumnSortOrder(SortColumns.Length - 1) {}
-              Array.Copy(SortColumns, value, SortColumns.Length)
+              Dim value As ColumnSortOrder() = Nothing
+              If SortColumns IsNot Nothing Then
+                value = New ColumnSortOrder(SortColumns.Length - 1) {}
+                Array.Copy(SortColumns, value, SortColumns.Length)
+              End If
               If Control.ModifierKeys = Keys.None Then
                 If SortColumns IsNot Nothing AndAlso SortColumns.Length = 1 AndAlso SortColumns(0).ColumnIndex = columnIndex Then
                   SortColumns(0).SortOrder = If(SortColumns(0).SortOrder = SortOrder.Descending, SortOrder.Ascending, SortOrder.Descending)
@@ -892,7 +895,7 @@ Namespace Controls
                   Next
                 End If
                 If Not changed Then
-                  Array.Resize(SortColumns, SortColumns.Length + 1)
+                  Array.Resize(SortColumns, If(SortColumns Is Nothing, 0, SortColumns.Length) + 1)
                   SortColumns(SortColumns.Length - 1) = New ColumnSortOrder(columnIndex, SortOrder.Ascending)
                 End If
               End If
