@@ -772,7 +772,7 @@ Namespace Controls
             If scrollBarPosition(orientation) + scrollBarPageSize(orientation) > scrollBarMaxValue(orientation) + 1 Then
                 Dim oldValue As Integer = scrollBarPosition(orientation)
                 scrollBarPosition(orientation) = If(scrollBarMaxValue(orientation) < scrollBarPageSize(orientation), 0, scrollBarMaxValue(orientation) + 1 - scrollBarPageSize(orientation))
-                If scrollBarPosition(orientation) <> oldValue Then OnScroll(New PanelScrollEventArgs(ScrollEventType.ThumbPosition, oldValue, scrollBarPosition(orientation), ScrollOrientation.VerticalScroll, ScrollSourceType.Application))
+                If scrollBarPosition(orientation) <> oldValue Then OnScroll(New PanelScrollEventArgs(ScrollEventType.ThumbPosition, oldValue, scrollBarPosition(orientation), CType(orientation, ScrollOrientation), ScrollSourceType.Application))
             End If
 
             ' AndAlso binds tighter than OrElse. The bar is hidden when suppressed, or when the
@@ -1036,7 +1036,7 @@ Namespace Controls
         End Sub
 
         Protected Overrides Sub OnInvalidated(e As InvalidateEventArgs)
-            If Bounds.IntersectsWith(e.InvalidRect) Then invalidatePending = True
+            If New Rectangle(Point.Empty, Bounds.Size).IntersectsWith(e.InvalidRect) Then invalidatePending = True
             MyBase.OnInvalidated(e)
         End Sub
 
@@ -1177,6 +1177,7 @@ Namespace Controls
                                                               ' pending, the task ends and scrollLoopAlive drops
                                                               ' to False.
                                                               loopFinished = scrollLoopTargetPos = Integer.MinValue
+                                                              If loopFinished Then scrollLoopAlive = False
                                                               If Not loopFinished Then
                                                                   currentPos = scrollLoopStartPos
                                                                   ' While a run is in progress
@@ -1190,7 +1191,6 @@ Namespace Controls
                                                               End If
                                                           End SyncLock
                                                           If loopFinished Then
-                                                              scrollLoopAlive = False
                                                               ' On this path OnMouseWheelCompleted runs on the
                                                               ' worker thread. On the direct path further down it
                                                               ' runs on the calling thread, so overrides must cope
