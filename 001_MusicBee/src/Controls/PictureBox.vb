@@ -43,6 +43,7 @@ Namespace Controls
         End Sub
 
         Protected NotOverridable Overrides Sub Dispose(disposing As Boolean)
+            If disposing Then cachedImage.Dispose()
             MyBase.Dispose(disposing)
         End Sub
 
@@ -133,6 +134,7 @@ Namespace Controls
 
         Protected Overrides Sub OnLayoutSizeChanged()
             If isInitialised Then
+                cachedImage.Dispose()
                 InitialiseCachedPicture()
                 Me.Invalidate()
             End If
@@ -184,7 +186,16 @@ Namespace Controls
         End Sub
 
         Public Sub Load(sourceArtwork As Media.ArtworkInformation, triggerPictureChange As Boolean)
-            Load(sourceArtwork, Url.Empty, DragDropEffects.None)
+            If triggerPictureChange Then
+                Load(sourceArtwork, Url.Empty, DragDropEffects.None)
+            Else
+                ClearPicture()
+                If sourceArtwork IsNot Nothing Then
+                    pictureData = sourceArtwork.ImageData
+                    InitialiseCachedPicture()
+                End If
+                Refresh()
+            End If
         End Sub
 
         ''' <summary>
@@ -464,7 +475,7 @@ Namespace Controls
         End Sub
 
         Protected Overrides Sub OnDragOver(e As DragEventArgs)
-            MyBase.OnDragEnter(e)
+            MyBase.OnDragOver(e)
             ' Only file drops already accepted on entry get their effect updated as modifier keys
             ' change.
             If e.Effect <> DragDropEffects.None AndAlso e.Data.GetDataPresent(DataFormats.FileDrop) Then
