@@ -345,7 +345,7 @@ Friend Class RadioButton
         ' Space never unchecks the button.
         If e.KeyCode = Keys.Space Then
             If Me.Enabled AndAlso (Not Me.Checked) Then
-                Me.Checked = True
+                Me.checkedValue = True
                 Me.ResetCheckOnControlsWithSameParent()
                 Me.Invalidate()
                 RaiseEvent CheckedChanged(Me, e)
@@ -569,6 +569,7 @@ Friend Class StarRatingSelector
                 e.Handled = True
             Case Keys.Up, Keys.Right
                 newValue += 0.5
+                If newValue < 0 Then newValue = 0
                 If newValue > 5 Then newValue = 5
                 e.Handled = True
             Case Keys.NumPad0, Keys.D0
