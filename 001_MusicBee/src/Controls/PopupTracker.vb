@@ -102,7 +102,7 @@ Namespace Controls
             ' Wheel messages for any window are redirected to the tracker and consumed, so nothing
             ' else scrolls while the popup is up.
             If m.Msg = Win32.WM_MOUSEWHEEL Then
-                Win32.SendMessage(tracker.Handle, m.Msg, m.WParam.ToInt32(), m.LParam.ToInt32())
+                Win32.SendMessage(tracker.Handle, m.Msg, BitConverter.ToInt32(BitConverter.GetBytes(m.WParam.ToInt64()), 0), BitConverter.ToInt32(BitConverter.GetBytes(m.LParam.ToInt64()), 0))
                 Return True
             End If
             Return False
