@@ -162,6 +162,7 @@ Namespace Controls
         End Sub
 
         Protected Overrides Sub OnMouseClick(e As MouseEventArgs)
+            If Not ShowButtons Then Return
             ' These rectangles must match the geometry in OnPaint.
             Dim bounds As New Rectangle(tracker.Right + 5, (Height - 13) \ 2, 13, 13)
             If bounds.Contains(e.Location) Then
