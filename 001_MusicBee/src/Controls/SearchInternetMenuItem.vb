@@ -98,7 +98,7 @@ Friend NotInheritable Class SearchInternetMenuItem
                                        MusicBeeMain.StatusActivityText = StringHelper.GetFilesUpdatedCount(SourceFiles.Count)
                                    End If
                                End If
-                               saveCompleteHandler.Invoke(Me, eventArgs)
+                               If saveCompleteHandler IsNot Nothing Then saveCompleteHandler.Invoke(Me, eventArgs)
                            End If
                        Catch ex As Exception
                            ErrorHandler.ReportError(ex, Nothing)
