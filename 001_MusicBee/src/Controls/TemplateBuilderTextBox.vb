@@ -83,6 +83,7 @@ Class TemplateBuilderTextBox : Inherits TextBox
     Public Shared Sub Edit(ByVal owner As System.Windows.Forms.Form, ByVal textField As TextBox, ByVal includeTags As NamingTemplateFlags, Optional ByVal defaultValue As String = Nothing,
                            Optional exampleFile As MediaFile = Nothing)
       textField.Focus()
+      If dialog IsNot Nothing Then dialog.Dispose()
       ' Opens below the text box and shifted 200 pixels to its left. SetBoundedLocation later
       ' keeps it within bounds.
       dialog = New TemplateBuilderDialog(textField.PointToScreen(New Point(-200, Display.DefaultFontHeight + Display.DpiScaledPx(5))),
@@ -292,7 +293,8 @@ Class TemplateBuilderTextBox : Inherits TextBox
       If m.Msg = 513 Then 'WM_LBUTTONDOWN
         ' A press in the header strip, above the text box and left of the close button area,
         ' starts dragging. Other presses pass through.
-        If Me.PointToClient(MousePosition).X < textBoxControl.Right - Display.IconSize - Display.DpiScaledPx(10) AndAlso Me.PointToClient(MousePosition).Y < textBoxControl.Top Then
+        Dim clientPos As Point = Me.PointToClient(MousePosition)
+        If clientPos.X >= 0 AndAlso clientPos.Y >= 0 AndAlso clientPos.X < textBoxControl.Right - Display.IconSize - Display.DpiScaledPx(10) AndAlso clientPos.Y < textBoxControl.Top Then
           lastMousePos = MousePosition
           Capture = True
           Return True
