@@ -61,6 +61,20 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A disabled text box stays closed to typing when it is made writeable.
+    ''' </summary>
+    <Fact>
+    Public Sub ADisabledTextBoxMadeWriteableStaysReadOnly()
+        Fonts.Initialise()
+        Using box As New MusicBee.Controls.TextBox With {.ReadOnly = True}
+            box.Initialise()
+            box.Enabled = False
+            box.ReadOnly = False
+            Assert.True(DirectCast(box.Controls(0), System.Windows.Forms.TextBox).ReadOnly)
+        End Using
+    End Sub
+
     Private Shared Function CountDarkPixels(ByVal shot As Bitmap, ByVal area As Rectangle) As Integer
         Dim count As Integer = 0
         For x As Integer = area.Left To area.Right - 1

@@ -304,7 +304,7 @@ Namespace Controls
          Set(ByVal value As Boolean)
             If value <> Me.isReadOnly Then
                Me.isReadOnly = value
-               textBoxControl.ReadOnly = value
+               textBoxControl.ReadOnly = value OrElse Not Me.isActive
                MyBase.OnEnabledChanged(EventArgs.Empty)
             End If
          End Set
@@ -770,7 +770,7 @@ Namespace Controls
                      ' Append mode completes only when the caret is at the end and the last key
                      ' was printable. KeyDown resets lastKeyCharPressed, so Backspace, Delete and
                      ' arrows never re-append.
-                     If selStart = textBoxControl.TextLength AndAlso Me.lastKeyCharPressed <> ControlChars.NullChar Then
+                     If selStart = textBoxControl.TextLength AndAlso Me.lastKeyCharPressed <> ControlChars.NullChar AndAlso matches(0).StartsWith(value, StringComparison.OrdinalIgnoreCase) Then
                         ' strings may differ in case, e.g. "male singer" <-> "Male Singer"
                         RemoveHandler textBoxControl.TextChanged, AddressOf textBoxControl_TextChanged
 
@@ -934,9 +934,9 @@ Namespace Controls
 
             ' append word completion if possible
             If parentTextBox.AutoCompleteMode = System.Windows.Forms.AutoCompleteMode.SuggestAppend AndAlso Not disableAutoAppend Then
-               ' With name matching, text is appended only when the first item literally starts
-               ' with the search text, not just its comparable value.
-               If Not autoCompleteNames OrElse Me.items(0).StartsWith(searchFor, StringComparison.OrdinalIgnoreCase) Then
+               ' Text is appended only when the first item literally starts with the search text,
+               ' not just its comparable value or a later word.
+               If Me.items(0).StartsWith(searchFor, StringComparison.OrdinalIgnoreCase) Then
                   Dim itemIndexToAppend As Integer = 0
                   Dim prefix As String = parentTextBox.Text.Substring(0, selectionStart)
                   ' Appends item 1 and uppercases the typed letter. In the example, "r" becomes
@@ -967,12 +967,12 @@ Namespace Controls
          Public Shadows Sub OnKeyDown(ByVal e As KeyEventArgs)
             Select Case e.KeyCode
                Case Keys.Up
-                  ' Up from the first row, or with no row selected, restores the text and
-                  ' selection saved by the first Down.
-                  If Me.itemList.SelectedIndex <= 0 Then
+                  ' Up from the first row restores the text and selection saved by the first
+                  ' Down. With no row selected, Up does nothing.
+                  If Me.itemList.SelectedIndex = 0 Then
                      currentTextBox.SetAutoCompleteText(savedValue)
                      currentTextBox.Select(savedSelectionStart, savedSelectionLength)
-                  Else
+                  ElseIf Me.itemList.SelectedIndex > 0 Then
                      Me.itemList.SelectedIndex -= 1
                      Me.itemList.EnsureVisible(Me.itemList.SelectedIndex)
                      Me.SetTextBoxToSelectedItem()
