@@ -17,7 +17,9 @@ Namespace Controls
 			' Ctrl+Shift+Right selects up to the next word boundary, and Backspace then deletes
 			' that selection. Returning True stops the base from also handling the key.
 			If keyData = (Keys.Delete Or Keys.Control) Then
-				SendKeys.SendWait("^+{RIGHT}{BACKSPACE}")
+				If Me.SelectionLength > 0 OrElse Me.SelectionStart < Me.TextLength Then
+					SendKeys.SendWait("^+{RIGHT}{BACKSPACE}")
+				End If
 
 				Return True
 			ElseIf keyData = Keys.Space Then
