@@ -153,6 +153,8 @@ Namespace Controls
     End Sub
     Protected Overrides Sub OnLayoutSizeChanged()
       RefitControls()
+      lastButtonOffset = CInt(AvailableWidth * barValue)
+      SetBarImage(lastButtonOffset)
       Invalidate()
     End Sub
 
@@ -311,7 +313,7 @@ Namespace Controls
       ' The step is one fortieth of AvailableWidth, and at least 1 pixel. With AvailableWidth 200,
       ' each notch moves 5 pixels; below 40 it moves 1. A negative delta moves left. Unlike
       ' clicks, this runs in every mode.
-      MoveBarPosition(Point.Empty, If(AvailableWidth < 40, 40, AvailableWidth) \ If(e.Delta < 0, -40, 40))
+      MoveBarPosition(lastDragMousePos, If(AvailableWidth < 40, 40, AvailableWidth) \ If(e.Delta < 0, -40, 40))
     End Sub
   End Class
 
