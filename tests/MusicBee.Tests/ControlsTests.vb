@@ -62,6 +62,18 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
+    ''' Ticking every child of a folder ticks the folder too: it showed partly ticked.
+    ''' </summary>
+    <Fact>
+    Public Sub TickingEveryChildTicksTheParent()
+        Dim tree As New MusicBee.Controls.Tree
+        Dim music As MusicBee.Controls.Tree.TreeNode = tree.Root.AddNode("Music")
+        music.AddNode("Jazz").Checked = True
+        music.AddNode("Rock").Checked = True
+        Assert.Equal(CheckState.Checked, music.CheckState)
+    End Sub
+
+    ''' <summary>
     ''' A disabled text box stays closed to typing when it is made writeable.
     ''' </summary>
     <Fact>

@@ -226,11 +226,24 @@ Namespace Controls
                 Set(value As System.Boolean)
                     SetChecked(nodeDataIndex, value)
                     If value Then
+                        Dim allChildrenChecked = True
                         Dim parentIndex = root.nodeCoreData(nodeDataIndex).ParentIndex
                         While parentIndex <> 0
-                            ' Every ancestor becomes Indeterminate, even when all of its children
-                            ' are now checked.
-                            root.nodeCoreData(parentIndex).CheckState = System.Windows.Forms.CheckState.Indeterminate
+                            ' An ancestor becomes Checked while all of its children are checked;
+                            ' otherwise it and every one above it become Indeterminate.
+                            If allChildrenChecked Then
+                                For Each sib In root.nodeCoreData(parentIndex).Indices
+                                    If root.nodeCoreData(sib).CheckState <> System.Windows.Forms.CheckState.Checked Then
+                                        allChildrenChecked = False
+                                        Exit For
+                                    End If
+                                Next
+                            End If
+                            If allChildrenChecked Then
+                                root.nodeCoreData(parentIndex).CheckState = System.Windows.Forms.CheckState.Checked
+                            Else
+                                root.nodeCoreData(parentIndex).CheckState = System.Windows.Forms.CheckState.Indeterminate
+                            End If
                             parentIndex = root.nodeCoreData(parentIndex).ParentIndex
                         End While
                     Else
@@ -446,12 +459,12 @@ Namespace Controls
             ''' </summary>
             Public Function MoveNext(Optional includeHiddenNodes As Boolean = False) As Boolean
                 If depth = -1 Then
-                    If root.nodeCoreData(0).Indices Is Nothing Then Return False
+                    If root.nodeCoreData(0).Indices Is Nothing OrElse root.nodeCoreData(0).Indices.Length = 0 Then Return False
                     dataIndex(0) = 0
                     childOffset(0) = 0
                     depth = 0
-                    currentNode.Id = 1
-                    If Not Current.Visible Then MoveNext()
+                    currentNode.Id = root.nodeCoreData(0).Indices(0)
+                    If Not includeHiddenNodes AndAlso Not Current.Visible Then Return MoveNext()
                 Else
                     Dim nodeDataIndex = dataIndex(depth)
                     Dim childNodeDataIndex = root.nodeCoreData(nodeDataIndex).Indices(childOffset(depth))
@@ -462,6 +475,7 @@ Namespace Controls
                         depth += 1
                         ' The walk stops when a seventeenth level would be needed.
                         If depth >= dataIndex.Length Then
+                            depth = -1
                             Return False
                         End If
                         dataIndex(depth) = childNodeDataIndex
