@@ -99,6 +99,7 @@ Namespace Controls
                                                             If Not walker.MoveNext Then
                                                                 ' No more nodes available.
                                                                 expanderIndex = values.Count
+                                                                Exit Do
                                                             ElseIf walker.Current.Level = 0 Then
                                                                 Exit Do
                                                             End If
@@ -212,6 +213,7 @@ Namespace Controls
             If SelectedNodes.Count > 0 Then
                 Dim id = SelectedNodes(0).Id
                 Do While walker.MoveNext()
+                    index += 1
                     If walker.Current.Id = id Then Exit Do
                 Loop
             End If
@@ -244,9 +246,11 @@ Namespace Controls
                     If Not walker.GoTo(backupNode) Then
                         Exit Do ' exit with failure, cannot find back up node
                     End If
+                    index = GetNodeOrdinalIndex(backupNode.Id) + 1
                 Else
                     ' Resets the walker so the retry scans from the first node.
                     walker.GoTo(0)
+                    index = 0
                 End If
             Loop
 
