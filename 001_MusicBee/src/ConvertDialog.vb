@@ -633,9 +633,9 @@ Partial Friend NotInheritable Class ConvertDialog
 					End SyncLock
 				End If
 			End SyncLock
-			Me.completedCount += 1
+			Dim doneCount As Integer = Threading.Interlocked.Increment(Me.completedCount)
 			' Integer percentage rounded down, for example 3 of 8 done gives 37.
-			TaskbarIntegration.SetProgressValue(Me.completedCount * 100 \ Me.totalCount)
+			TaskbarIntegration.SetProgressValue(doneCount * 100 \ Me.totalCount)
 			Me.SetItemStatus(item._index, Localiser.GetText("Cvt.msg.Done", "Done"), False)
 			Return True
 		Catch ex As Threading.ThreadAbortException
@@ -682,6 +682,21 @@ Partial Friend NotInheritable Class ConvertDialog
 			Me.RaiseDialogResult(DialogResult.OK)
 		ElseIf Not Me.listForm.Disposing Then
 			Me.ResetConvertState()
+			Me.codecComboBox.EnabledFlag = True
+			Me.settingsComboBox.EnabledFlag = True
+			Me.outputPanel.EnabledFlag = True
+			Me.replayGainCheckBox.EnabledFlag = True
+			Me.replayGainPanel.EnabledFlag = True
+			Me.updateTagsCheckBox.EnabledFlag = True
+			Me.minimiseCheckBox.EnabledFlag = True
+			Me.addToInboxCheckBox.EnabledFlag = Not Me.replaceSourceOption.aoju
+			Me.useTemplateCheckBox.EnabledFlag = Not Me.replaceSourceOption.aoju
+			CType(Me.namingTemplateBox, TextBoxControl).EnabledFlag = Me.useTemplateCheckBox.Checked
+			Me.namingTemplateBox.ajxr.EnabledFlag = Me.useTemplateCheckBox.Checked
+			Me.destinationTextBox.EnabledFlag = Me.customFolderOption.aoju
+			Me.destinationTextBox.ajxr.EnabledFlag = Me.customFolderOption.aoju
+			Me.convertButton.SetEnabled(True)
+			Me.convertButton.EnabledFlag = True
 			Me.listForm.aokw = False
 			Me.listForm.Visible = True
 			Me.listForm.WindowState = FormWindowState.Normal
