@@ -260,6 +260,10 @@ Friend NotInheritable Class CueSheet
             End If
         Next
 
+        For Each doneTrack As TrackRange In Tracks
+            If doneTrack.MediaItem IsNot Nothing Then doneTrack.MediaItem.SetTagValue(TagCode.TrackCount, TrackTotal.ToString())
+        Next
+
         Return (ParseError Is Nothing)
     End Function
 
@@ -358,9 +362,10 @@ Friend NotInheritable Class CueSheet
                             currentTrack = New TrackRange()
                             ' A TRACK number that cannot be read becomes the previous number plus
                             ' one.
-                            If Not Integer.TryParse(parts(1), trackNumber) Then trackNumber += 1
+                            Dim parsedNumber As Integer
+                            If Integer.TryParse(parts(1), parsedNumber) Then trackNumber = parsedNumber Else trackNumber += 1
                             currentTrack.Position = trackNumber
-                            If parts.Count > 1 AndAlso String.Compare(parts(2), "AUDIO", StringComparison.OrdinalIgnoreCase) = 0 Then
+                            If parts.Count > 2 AndAlso String.Compare(parts(2), "AUDIO", StringComparison.OrdinalIgnoreCase) = 0 Then
                                 TrackTotal += 1
                                 currentTrack.Codec = TrackKind.Audio
                             Else
