@@ -228,6 +228,8 @@ Friend NotInheritable Class CustomTagEditor
             Me.virtualId(index).Text = Settings.TaggingSettings.MetaData.VirtualTagId(index)
             Me.virtualValue(index).Text = Media.File.Tagging.VirtualTags.TagMappingTemplate(index).ToString()
         Next
+
+        isLoadCompleted = True
     End Sub
 
     Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
@@ -487,12 +489,12 @@ Friend NotInheritable Class CustomTagEditor
         Dim index As Integer
         If adjustment = -1 Then
             topAdjustment = -rowHeight
-            adjustTabIndex = -1
+            adjustTabIndex = -10
             index = customRow.RowNumber - 1
 
         Else
             topAdjustment = rowHeight
-            adjustTabIndex = 1
+            adjustTabIndex = 10
             index = customRow.RowNumber + 1
         End If
 
