@@ -105,7 +105,7 @@ Friend Class DataHelper
     <StructLayout(LayoutKind.Explicit)>
     Private Structure HiWordLowWord
         Public Sub New(value As IntPtr)
-            Me.value = value.ToInt32()
+            Me.value = CInt((value.ToInt64() << 32) >> 32)
         End Sub
         <FieldOffset(0)> Private value As Int32
         <FieldOffset(0)> Private lowWord As Short
