@@ -33,7 +33,7 @@ Friend Class DateTimeHelper
         ' non-digits return False without a date parse.
         If s.Length = 4 Then
             Dim year As Integer
-            If Not Integer.TryParse(s, year) Then Return False
+            If Not Integer.TryParse(s, year) OrElse year < 1 Then Return False
             value = New DateTime(year, 1, 1)
             Return True
         End If
