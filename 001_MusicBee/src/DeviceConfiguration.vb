@@ -113,7 +113,7 @@ Friend NotInheritable Class DeviceConfiguration
             ' For MTP entries without the PrefixUpgraded mark, the backslashes in the track path
             ' prefix become forward slashes, for example "Music\" becomes "Music/". Save always
             ' writes the mark, so this conversion runs once per stored device.
-            If TypeOf device Is MtpDeviceSource AndAlso Not configReader.znu("Devices.DeviceSettings.PrefixUpgraded", deviceSettingsEntries) Then
+            If TypeOf device Is MtpDeviceSource AndAlso properties.PathSeparator IsNot Nothing AndAlso Not configReader.znu("Devices.DeviceSettings.PrefixUpgraded", deviceSettingsEntries) Then
                 properties.PathSeparator = properties.PathSeparator.Replace("\"c, "/"c)
             End If
 
