@@ -581,7 +581,7 @@ Friend NotInheritable Class DeviceRegistry
             ' return the same instance.
             If file.GetRaw().StartsWith("\\", StringComparison.Ordinal) Then
                 db = New DirectoryItem(file.GetNormalized())
-                SyncLock _byPath
+                SyncLock _lock
                     _byPath(CType(file.GetNormalized(), FolderPath)) = db
                 End SyncLock
             Else
@@ -601,7 +601,7 @@ Friend NotInheritable Class DeviceRegistry
         If Not _byPath.TryGetValue(CType(file.GetCanonicalPath(), FolderPath), db) Then
             If file.Path.StartsWith("\\", StringComparison.Ordinal) Then
                 db = New DirectoryItem(file.GetCanonicalPath())
-                SyncLock _byPath
+                SyncLock _lock
                     _byPath(CType(file.GetCanonicalPath(), FolderPath)) = db
                 End SyncLock
             Else
