@@ -1389,7 +1389,7 @@ Partial Class DeviceSyncPanel
         ' required this reads about "300 MB   (-200 MB)". A negative requirement frees space and
         ' shows "+".
         TextRenderer.DrawText(e.Graphics, If(_requiredBytes = Long.MinValue, Localiser.UnknownText, If(_transferBytes = 0, "0 " & Localiser.GetText("Main.msg.MB", "MB"), TextUtilities.FormatFileSize(_transferBytes))), Fonts.BaseFont, New Point(FileSizeLabel.RightEdge + 3, FileSizeLabel.TopEdge + 1), textColor)
-        Dim spaceDifference As Long = _freeSpace - _requiredBytes
+        Dim spaceDifference As Long = If(_requiredBytes = Long.MinValue, 0, _freeSpace - _requiredBytes)
         TextRenderer.DrawText(e.Graphics, If(_requiredBytes = Long.MinValue, Localiser.UnknownText, If(spaceDifference = 0, "0 " & Localiser.GetText("Main.msg.MB", "MB"), If(spaceDifference > 0, "", "-") & TextUtilities.FormatFileSize(Math.Abs(spaceDifference))) & "   (" & If(_requiredBytes = 0, Localiser.GetText("Dev.msg.nochange", "no change") & ")", If(_requiredBytes > 0, "-", "+") & TextUtilities.FormatFileSize(Math.Abs(_requiredBytes)) & ")")), Fonts.BaseFont, New Point(SpaceAfterSyncLabel.RightEdge + 3, SpaceAfterSyncLabel.TopEdge + 1), textColor)
     End Sub
 
