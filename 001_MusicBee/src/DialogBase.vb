@@ -116,7 +116,7 @@ Partial Friend NotInheritable Class DialogBase
             UpdateScrollHeight()
         End If
         If _scrollHost.VerticalScrollPosition + 5 * _rowHeight >= _rows.Count * _rowHeight Then
-            _scrollHost.VerticalScrollHeight = (_rows.Count - 5) * _rowHeight
+            _scrollHost.VerticalScrollPosition = Math.Max(0, (_rows.Count - 5) * _rowHeight)
         End If
         _scrollHost.ResumeLayout()
         Invalidate(True)
