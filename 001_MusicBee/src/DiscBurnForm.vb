@@ -321,6 +321,7 @@ Friend NotInheritable Class DiscBurnForm
         If Not BurnSettings._audioCdMode AndAlso BurnSettings._includeArtwork Then
             artworkFolders = New HashSet(Of FolderPath)(PathComparer.Default)
         End If
+        SyncLock Me._items
         Me._totalDuration = Duration.Zero()
         Me._totalBytes = 0L
         ' Capacity is 0 when no media is known. Then no split happens and every checked item goes
@@ -354,6 +355,7 @@ Friend NotInheritable Class DiscBurnForm
             End If
         Next
         Me._discCount = discNumber
+        End SyncLock
         ' The overburn option is offered only once a split is needed. This code never disables it
         ' again.
         If Me._discCount > 1 Then
@@ -737,7 +739,7 @@ Friend NotInheritable Class DiscBurnForm
     ''' would leave the list, which MoveUpClicked and MoveDownClicked rely on.
     ''' </summary>
     Private Sub UpdateMoveButtons()
-        If Me._trackList.GetSelection().ItemCount() > 1 Then
+        If Me._trackList.GetSelection().ItemCount() > 1 OrElse Me._trackList.SelectedIndex < 0 Then
             Me._moveUpButton.Enabled = False
             Me._moveDownButton.Enabled = False
         ElseIf Me._trackList.SelectedIndex = 0 Then
@@ -871,6 +873,9 @@ Friend NotInheritable Class DiscBurnForm
         Dim sourceIndex As Integer
         Dim dropInfo As GridRowInfo = Me._trackList.GetDropInfo(e)
         Dim insertIndex As Integer = dropInfo.RowIndex
+        If insertIndex = -1 Then
+            insertIndex = Me._trackList.RowCount() - 1
+        End If
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             Dim playlist As PlaylistFile = Nothing
             droppedPaths = DragDropHelper.ReadDroppedPaths(e.Data)
@@ -1034,10 +1039,12 @@ Friend NotInheritable Class DiscBurnForm
                 If MessageDialog.ShowMessageBox(Localiser.GetText("Burn.msg.DiscBurn", "Disc Burner"), MessageBoxIcon.Exclamation, Localiser.GetText("Burn.msg.TidisaCD", "The inserted disc is not a CD and cannot be burnt as an Audio CD - insert another disc and then click OK to proceed"), MessageBoxButtons.OKCancel, DialogResult.Yes) <> DialogResult.Yes Then
                     Return False
                 End If
+                Me._media = DiscBurner.GetCurrentMedia(Me._recorder)
             ElseIf Not Me._media.IsWriteable Then
                 If MessageDialog.ShowMessageBox(Localiser.GetText("Burn.msg.DiscBurn", "Disc Burner"), MessageBoxIcon.Exclamation, Localiser.GetText("Burn.msg.Tidinwr", "The inserted disc is not writeable - insert another disc and then click OK to proceed"), MessageBoxButtons.OKCancel, DialogResult.Yes) <> DialogResult.Yes Then
                     Return False
                 End If
+                Me._media = DiscBurner.GetCurrentMedia(Me._recorder)
             Else
                 Exit Do
             End If
@@ -1098,6 +1105,7 @@ Friend NotInheritable Class DiscBurnForm
             Dim track As MediaFile
             Dim folder As FolderPath
             Dim discCapacity As Long
+            Dim newFolder As Boolean
             If transcode Then
                 Dim selection As New TrackSelection()
                 Dim encoder As AlbumTrack = TagReader.GetEncoderSettings(AudioFormat.Mp3).WithPreset(EncodingPreset.Portable)
@@ -1146,6 +1154,7 @@ Friend NotInheritable Class DiscBurnForm
                 ' Only checked rows without path flags are burned.
                 If item.IsPlainTrack() Then
                     itemBytes = If(transcode, encodedSizes(burnIndex), item.GetSectorBytes())
+                    newFolder = False
                     If BurnSettings._includeArtwork AndAlso Not BurnSettings._audioCdMode Then
                         folder = item._destinationPath.GetDirectory()
                         If Not folderArtwork.ContainsKey(folder) Then
@@ -1165,7 +1174,7 @@ Friend NotInheritable Class DiscBurnForm
                             End If
                             ' An empty value records that this folder has no artwork, so the track
                             ' is not read again.
-                            folderArtwork.Add(folder, artworkFile)
+                            newFolder = True
                         End If
                     End If
                     If discBytes + itemBytes > discCapacity AndAlso Not Me._overburn Then
@@ -1205,6 +1214,14 @@ Friend NotInheritable Class DiscBurnForm
                                                                  End If
                                                              End Sub))
                         If Me._cancelled Then
+                            For clearIndex = burnIndex To Me._items.Count - 1
+                                If Me._items(clearIndex).IsPlainTrack() AndAlso Not Me._items(clearIndex)._encodedFile.IsEmpty() Then
+                                    FileServices.FileServices.FileService.DeleteFile(Me._items(clearIndex)._encodedFile, True)
+                                End If
+                            Next
+                            If newFolder AndAlso Not artworkFile.IsEmpty() Then
+                                FileServices.FileServices.FileService.DeleteFile(artworkFile, True)
+                            End If
                             Return False
                         End If
                         Me.SetStatus(Localiser.GetText("Burn.msg.Init", "Burn: Initialising"))
@@ -1214,6 +1231,9 @@ Friend NotInheritable Class DiscBurnForm
                         folderArtwork.Clear()
                         Me._currentDisc += 1
                         discBytes = 0L
+                    End If
+                    If newFolder Then
+                        folderArtwork.Add(folder, artworkFile)
                     End If
                     discItems.Add(item)
                     discBytes += itemBytes
@@ -1306,7 +1326,7 @@ Friend NotInheritable Class DiscBurnForm
         Dim gains As ReplayGainList
         Dim wavFile As FilePath2
         Dim gain As Double
-        Dim wavFiles As List(Of String)
+        Dim wavFiles As List(Of String) = Nothing
         Dim fileLength As Long
         Dim attempt As Integer, byteIndex As Integer
         Dim needsErase As Boolean
@@ -1327,6 +1347,7 @@ Friend NotInheritable Class DiscBurnForm
             For Each item As BurnItem In items
                 track = item._sourceTrack
                 wavFile = TempFiles.CreateTempFile(".wav")
+                wavFiles.Add(CStr(wavFile))
                 gain = 1.0
                 ' Album gain is used only in album mode when the track has it. Otherwise track
                 ' gain is used if present, and without either the level stays at 1.0.
@@ -1365,7 +1386,6 @@ Friend NotInheritable Class DiscBurnForm
                         Thread.Sleep(100)
                     Next
                 End If
-                wavFiles.Add(CStr(wavFile))
             Next
             If needsErase Then
                 Me._eraseDone.WaitOne()
@@ -1382,10 +1402,16 @@ Friend NotInheritable Class DiscBurnForm
                 For Each wavPath As String In wavFiles
                     FileServices.FileServices.FileService.DeleteFile(CType(wavPath, FilePath2), True)
                 Next
+                wavFiles.Clear()
             End Try
         Finally
             If eraseThread IsNot Nothing AndAlso eraseThread.IsAlive Then
                 eraseThread.Abort()
+            End If
+            If wavFiles IsNot Nothing Then
+                For Each wavPath As String In wavFiles
+                    FileServices.FileServices.FileService.DeleteFile(CType(wavPath, FilePath2), True)
+                Next
             End If
         End Try
     End Sub
@@ -1462,10 +1488,10 @@ Friend NotInheritable Class DiscBurnForm
         End If
         If succeeded OrElse Me._cancelled Then
             ' Source files are recycled only after a successful, uncancelled burn, and only for
-            ' checked rows.
+            ' checked rows that were burned.
             If Me._removeFilesCheckBox.Checked AndAlso Not Me._cancelled Then
                 For Each item As BurnItem In Me._items
-                    If item.IsChecked() Then
+                    If item.IsPlainTrack() Then
                         FileServices.FileServices.FileService.RecycleFile(item._sourceTrack.Path, True)
                     End If
                 Next
