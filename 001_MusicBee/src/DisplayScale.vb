@@ -272,7 +272,7 @@ Friend NotInheritable Class DisplayScale
                 Do
                     Marshal.Copy(IntPtr.Add(data.Scan0, firstBaseline * data.Stride), rowBytes, 0, rowBytes.Length)
                     For x As Integer = 0 To rowBytes.Length - 4 Step 4
-                        If rowBytes(x + 3) <> 0 Then
+                        If rowBytes(x) <> 0 Then
                             Exit Do
                         End If
                     Next
