@@ -48,11 +48,11 @@ Friend Class Display
         Display.SmallFontHeight = TextRenderer.MeasureText(" ", Fonts.Small).Height
         Display.Small2FontHeight = TextRenderer.MeasureText(" ", Fonts.Small2).Height
         Display.BigFontHeight = TextRenderer.MeasureText(" ", Fonts.Big).Height
-        Display.fontHeightLookup(Fonts.Default.ToString) = Display.DefaultFontHeight
+        Display.fontHeightLookup(Fonts.Default.Name & Fonts.Default.Size.ToString & Fonts.Default.Style.ToString) = Display.DefaultFontHeight
         ' Bold gets the default font's height, not a measured one.
-        Display.fontHeightLookup(Fonts.Bold.ToString) = Display.DefaultFontHeight
-        Display.fontHeightLookup(Fonts.Big.ToString) = Display.BigFontHeight
-        Display.fontHeightLookup(Fonts.Small2.ToString) = Display.Small2FontHeight
+        Display.fontHeightLookup(Fonts.Bold.Name & Fonts.Bold.Size.ToString & Fonts.Bold.Style.ToString) = Display.DefaultFontHeight
+        Display.fontHeightLookup(Fonts.Big.Name & Fonts.Big.Size.ToString & Fonts.Big.Style.ToString) = Display.BigFontHeight
+        Display.fontHeightLookup(Fonts.Small2.Name & Fonts.Small2.Size.ToString & Fonts.Small2.Style.ToString) = Display.Small2FontHeight
     End Sub
     Shared Sub New()
         ' The DPI is read only when the vertical scroll bar is wider than 17 pixels. Otherwise
@@ -181,9 +181,9 @@ Friend Class Display
             Loop While lastFilledRow >= 0
             baseLineTest.UnlockBits(bmpData)
             Dim retVal As Integer() = New Integer() {firstFilledRow, lastFilledRow, fontHeight}
-            ' Any result for Fonts.Default becomes the cached value, whichever letters were
-            ' drawn.
-            If font Is Fonts.Default Then Display.cachedDefaultValues = retVal
+            ' Only the top-and-base result for Fonts.Default, drawn with "Z" and "h", becomes
+            ' the cached value.
+            If font Is Fonts.Default AndAlso letters.Length = 2 AndAlso letters(0) = "Z"c AndAlso letters(1) = "h"c Then Display.cachedDefaultValues = retVal
             Return retVal
         End Using
     End Function
