@@ -236,11 +236,13 @@ Friend NotInheritable Class DownloadManager
 	''' only items that are downloading or paused count.
 	''' </summary>
 	Public Shared Function HasPendingDownloads(ByVal incomplete As Boolean) As Boolean
-		For Each item As DownloadItem In items.Values
-			If item.GetStatus() <> DownloadState.Completed AndAlso item.GetStatus() <> DownloadState.Deleted AndAlso (Not incomplete OrElse item.GetStatus() = DownloadState.Download OrElse item._isPaused) Then
-				Return True
-			End If
-		Next
+		SyncLock items
+			For Each item As DownloadItem In items.Values
+				If item.GetStatus() <> DownloadState.Completed AndAlso item.GetStatus() <> DownloadState.Deleted AndAlso (Not incomplete OrElse item.GetStatus() = DownloadState.Download OrElse item._isPaused) Then
+					Return True
+				End If
+			Next
+		End SyncLock
 
 		Return False
 	End Function
@@ -610,7 +612,7 @@ Friend NotInheritable Class DownloadManager
 			' If the target is a folder, a year-month-day and hour-minute-second stamp is added to
 			' the name.
 			If DeviceRegistry.IsDirectory(item._fallbackJob) Then
-				item._fallbackJob.SetFileName(item._fallbackJob.GetNameWithoutExtension() & "_" & Now.Year.ToString("0000") & Now.Month.ToString("00") & Now.Day.ToString("00") & "_" & Now.Hour.ToString("00") & Now.Minute.ToString("00") & Now.Second.ToString() & item._fallbackJob.GetExtension())
+				item._fallbackJob.SetFileName(item._fallbackJob.GetNameWithoutExtension() & "_" & Now.ToString("yyyyMMdd_HHmmss", Globalization.CultureInfo.InvariantCulture) & item._fallbackJob.GetExtension())
 			End If
 
 			Select Case item._source
@@ -771,7 +773,7 @@ Friend NotInheritable Class DownloadManager
 					Dim match As Text.RegularExpressions.Match = UriPattern.Match(target.OriginalString)
 					Dim path As String = match.Groups("path")?.Value
 					Dim query As String = match.Groups("query")?.Value
-					If query Is Nothing Then
+					If Not match.Groups("query").Success Then
 						result = path
 					Else
 						result = path & "?" & query
