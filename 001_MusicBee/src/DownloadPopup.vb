@@ -324,9 +324,12 @@ Friend NotInheritable Class DownloadPopup
             End If
             item._track.SetTag(TagCode.StatusDownload, item.GetStatusText())
         End If
-        If UpdateActiveState() Then
-            Invalidate()
-        End If
+        Program.InvokeOnUi(New MethodInvoker(
+            Sub()
+                If UpdateActiveState() Then
+                    Invalidate()
+                End If
+            End Sub))
         SyncLock _dirtyRows
             ' Retries holds the row index set in AttachDownloads.
             _dirtyRows.Add(item.Retries)
@@ -340,9 +343,12 @@ Friend NotInheritable Class DownloadPopup
     End Sub
 
     Private Sub Download_Stopped(ByVal item As DownloadItem)
-        If UpdateActiveState() Then
-            Invalidate()
-        End If
+        Program.InvokeOnUi(New MethodInvoker(
+            Sub()
+                If UpdateActiveState() Then
+                    Invalidate()
+                End If
+            End Sub))
         SyncLock _dirtyRows
             _dirtyRows.Add(item.Retries)
         End SyncLock
@@ -397,10 +403,11 @@ Friend NotInheritable Class DownloadPopup
         If _hotButton = 0 Then
             ' Cancelling runs on a worker task; only the repaint is marshalled back to the UI
             ' thread. Completed and aborted items are skipped, failed ones are cancelled too.
+            Dim snapshot As DownloadItem() = _downloads.ToArray()
             Task.Factory.StartNew(
                 Sub()
-                    For index As Integer = 0 To _downloads.Count - 1
-                        Dim item As DownloadItem = _downloads(index)
+                    For index As Integer = 0 To snapshot.Length - 1
+                        Dim item As DownloadItem = snapshot(index)
                         Select Case item.GetStatus()
                             Case DownloadState.Completed, DownloadState.Deleted
                             Case Else
@@ -476,7 +483,7 @@ Friend NotInheritable Class DownloadPopup
 
     Private Sub MainWindow_LocationChanged(ByVal sender As Object, ByVal e As EventArgs)
         ' Reapplies the offset recorded in OnCreateControl so the popup keeps its place.
-        Location = Program.GetActiveForm().PointToScreen(_offsetFromMain)
+        Location = Program.MainWindow.PointToScreen(_offsetFromMain)
     End Sub
 
 End Class
