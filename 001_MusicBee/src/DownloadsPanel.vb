@@ -163,7 +163,7 @@ Friend NotInheritable Class DownloadsPanel
     ''' <summary>
     ''' The button shows if any job is Requesting, Sending or Paused. allPaused stays True unless
     ''' some job is Requesting or Sending. For an empty list the button is hidden and allPaused is
-    ''' True. Returns True when neither flag changed.
+    ''' True. Returns True when either flag changed.
     ''' </summary>
     Private Function SetPauseResumeStatus() As Boolean
         Dim oldVisibility As Boolean = Me.pauseResumeButtonVisible
@@ -183,7 +183,7 @@ Friend NotInheritable Class DownloadsPanel
             End Select
         Next
 
-        Return Me.pauseResumeButtonVisible = oldVisibility AndAlso Me.allPaused = oldAllPaused
+        Return Me.pauseResumeButtonVisible <> oldVisibility OrElse Me.allPaused <> oldAllPaused
     End Function
 
 
@@ -536,6 +536,6 @@ Friend NotInheritable Class DownloadsPanel
 
     ' keep the popup at its place relative to the window when the window moves
     Private Sub parent_LocationChanged(sender As Object, e As EventArgs)
-        Me.Location = MusicBeeApplication.ActiveWindow.PointToScreen(Me.locationInParent)
+        Me.Location = MusicBeeApplication.MainWindow.PointToScreen(Me.locationInParent)
     End Sub
 End Class
