@@ -145,12 +145,13 @@ Friend NotInheritable Class DriveFileSource
 		' throw OverflowException. With no result, the previously stored dsl is returned.
 		Dim res As Long() = _host.dcs()
 		If res Is Nothing Then
-			_bytesFree = _host._resultKind.dsm
+			If afps Then _bytesFree = _host._resultKind.dsm
 		Else
 			_bytesFree = CULng(res(0))
+			If Not afps Then Return CULng(res(1))
 			_host._resultKind.dsl = CULng(res(1))
 		End If
-		Return _host._resultKind.dsl
+		Return If(afps, _host._resultKind.dsl, 0UL)
 	End Function
 	Public Overrides Function IsFolderUsable(ByVal path As FolderPath) As Boolean
 		Return _host.dcg(ToDeviceFolder(path))
@@ -306,17 +307,17 @@ Friend NotInheritable Class DriveFileSource
 			Dim kind As TrackClass
 			' A category gets its own class only when its settings flag is on. Otherwise it is
 			' sent as class 0.
-			If di.Category = MediaKind.Podcast AndAlso _host._resultKind.dsp Then
+			If di.Category = MediaKind.Podcast AndAlso afps AndAlso _host._resultKind.dsp Then
 				kind = CType(2, TrackClass)
-			ElseIf di.Category = MediaKind.AudioBook AndAlso _host._resultKind.dso Then
+			ElseIf di.Category = MediaKind.AudioBook AndAlso afps AndAlso _host._resultKind.dso Then
 				kind = CType(1, TrackClass)
-			ElseIf di.Category = MediaKind.Video AndAlso _host._resultKind.dsq Then
+			ElseIf di.Category = MediaKind.Video AndAlso afps AndAlso _host._resultKind.dsq Then
 				kind = CType(3, TrackClass)
 			Else
 				kind = CType(0, TrackClass)
 			End If
 			Dim mt As AudioFormat = GetTargetFormat(di)
-			Dim mh As String = If(_host._resultKind.dsr, CStr(GetTargetPath(di)), Nothing)
+			Dim mh As String = If(afps AndAlso _host._resultKind.dsr, CStr(GetTargetPath(di)), Nothing)
 			' Entry layout: source path, extension (the source's when the target format is
 			' Unknown), target path only when dsr is set, and modification ticks.
 			items(c2) = New KeyValuePair(Of Integer, String())(CInt(kind), New String() {
