@@ -328,7 +328,7 @@ Friend Class DriveMediaSource
 			MoveFileWithAttributes(sourceFile, targetFile)
 
 			If TagReader.IsMediaFile(sourceFile) Then
-				Dim track = ScanService.GetTrackForFile(sourceFile)
+				Dim track = ScanService.GetTrackForFile(targetFile)
 
 				file = New MediaFile
 
