@@ -375,7 +375,7 @@ Friend NotInheritable Class DuplicateFilesForm
                 listedPath = DragDropUtil.GetTrackPath(listedFile)
                 cellTexts(4) = listedPath.ToString()
                 cellTexts(5) = GetAttributes(listedFile)
-                rows.Add(New LabelSet(cellTexts, rows.Count, True))
+                rows.Add(New LabelSet(cellTexts, rows.Count - rowIndex + 1, True))
                 listedPaths.Add(listedPath)
             Next
             ' Every group ends with a tagless separator row. The drop handler and the group walks
