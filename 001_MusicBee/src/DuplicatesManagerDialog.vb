@@ -93,6 +93,7 @@ Friend NotInheritable Class DuplicatesManagerDialog : Inherits MusicBee.Controls
 
 
 	Protected Overrides Sub OnLocationChanged(ByVal e As System.EventArgs)
+		MyBase.OnLocationChanged(e)
 		' Bounds are not saved while minimized, so a minimized rectangle is never restored.
 		If Me.IsHandleCreated AndAlso MyBase.WindowState <> System.Windows.Forms.FormWindowState.Minimized Then
 			Settings.DialogStateSettings.SetValue(Of Rectangle)("Dup.Bounds", MyBase.Bounds)
