@@ -160,6 +160,7 @@ Partial Friend Class DuplicatesManagerPanel
     Dim duplicates As New List(Of List(Of MediaFile))
     Dim oldTagValues(sortingFields.Length - 1) As String
     Dim duplicateCount As Integer = 0
+    Dim runStartIndex As Integer = 0
     For fileIndex As Integer = 0 To files.Count - 1
       Dim currentFile As MediaFile = files(fileIndex)
       ' Virtual files and .asx files are skipped. The .asx reference files that the substitute
@@ -200,10 +201,10 @@ Partial Friend Class DuplicatesManagerPanel
       If Not areEqual Then
         If duplicateCount > 0 Then
           Dim comparierubleTracks As New List(Of MediaFile)
-          ' The group is the run's first file plus the duplicateCount files that matched it, all
-          ' just before fileIndex. With a run starting at 7 and two matches, fileIndex is 10 and
-          ' the range is 7 to 9.
-          For index As Integer = fileIndex - duplicateCount - 1 To fileIndex - 1
+          ' The group is the run's first file plus the duplicateCount files that matched it, from
+          ' runStartIndex up to fileIndex. Skipped files in that range are left out.
+          For index As Integer = runStartIndex To fileIndex - 1
+            If files(index).IsVirtualFile OrElse String.Compare(files(index).Url.FilenameExtension, ".asx", StringComparison.OrdinalIgnoreCase) = 0 Then Continue For
             comparierubleTracks.Add(files(index))
           Next
           ' After this sort, entry 0 becomes the proposed file to keep.
@@ -211,6 +212,7 @@ Partial Friend Class DuplicatesManagerPanel
           duplicates.Add(comparierubleTracks)
         End If
         duplicateCount = 0
+        runStartIndex = fileIndex
         ' A non-matching file starts a new run, so its values become the reference for the files
         ' after it.
         For i As Integer = 0 To tags.Length - 1
@@ -232,7 +234,8 @@ Partial Friend Class DuplicatesManagerPanel
     ' Its range ends at the last file.
     If duplicateCount > 0 Then
       Dim comparierubleTracks As New List(Of MediaFile)
-      For index As Integer = files.Count - duplicateCount - 1 To files.Count - 1
+      For index As Integer = runStartIndex To files.Count - 1
+        If files(index).IsVirtualFile OrElse String.Compare(files(index).Url.FilenameExtension, ".asx", StringComparison.OrdinalIgnoreCase) = 0 Then Continue For
         comparierubleTracks.Add(files(index))
       Next
       comparierubleTracks.Sort(fileComparer)

@@ -777,6 +777,42 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' A run of duplicates (same artist and title) with an .asx reference file inside it is offered
+    ''' as its own two files: the first of them is shown and the .asx, which the manager skips, is not.
+    ''' </summary>
+    <Fact>
+    Public Sub TheDuplicatesManagerOffersARunsFilesAndNotTheAsxInsideIt()
+        Fonts.Initialise()
+        Dim files As New List(Of MediaFile)
+        For Each name As String In New String() {"first.wav", "reference.asx", "second.wav", "other.wav"}
+            Dim file As New MediaFile(New Url(Path.Combine(root, "duplicates", name)))
+            file(TagCode.Artist) = If(name = "other.wav", "The Lanterns", "Nora Field")
+            file(TagCode.Title) = "Morning Light"
+            files.Add(file)
+        Next
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Dim fields As List(Of TagCode) = MusicBee.Settings.DialogWindowConfiguration.DuplicatesManager.Fields
+        MusicBee.Settings.DialogWindowConfiguration.DuplicatesManager.Fields = New List(Of TagCode)
+        Try
+            Using dialog As New DuplicatesManagerDialog()
+                Dim panel = DirectCast(GetType(DuplicatesManagerDialog).GetField("mainPanel", flags).GetValue(dialog), DuplicatesManagerPanel)
+                panel.Load(New List(Of MediaFile)(files))
+                Dim trackList = DirectCast(GetType(DuplicatesManagerPanel).GetField("trackList", flags).GetValue(panel), MusicBee.Controls.ListView)
+                Dim shown As New List(Of String)
+                For i As Integer = 0 To trackList.ItemCount - 1
+                    shown.Add(trackList(i)(2).Text)
+                    shown.Add(trackList(i)(4).Text)
+                Next
+                Assert.Contains(files(0).Url.ToString(), shown)
+                Assert.Contains(files(2).Url.ToString(), shown)
+                Assert.DoesNotContain(files(1).Url.ToString(), shown)
+            End Using
+        Finally
+            MusicBee.Settings.DialogWindowConfiguration.DuplicatesManager.Fields = fields
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Auto-Tag by Album on two files of which only the second has a cover: the cover is not
     ''' taken as the picture the files share, so saving doesn't give it to the first file.
     ''' </summary>
