@@ -163,7 +163,7 @@ Friend Class EncodedBitConverter
                 If len < 0 Then len = maxLength
                 Return IsoEncoder.GetString(bytes, offset, len)
             Case BitConverterEncoding.Utf16
-                len = maxLength - offset - 2
+                len = maxLength - 2
                 ' The first two bytes at offset are taken to be a byte-order mark and never
                 ' decoded.
                 For i = offset + 2 To offset + maxLength - 2 Step 2
@@ -176,7 +176,7 @@ Friend Class EncodedBitConverter
                 If bytes(offset) = &HFE Then Return System.Text.Encoding.BigEndianUnicode.GetString(bytes, offset + 2, len)
                 Return System.Text.Encoding.Unicode.GetString(bytes, offset + 2, len)
             Case BitConverterEncoding.Utf16be
-                len = maxLength - offset
+                len = maxLength
                 For i = offset To offset + maxLength - 2 Step 2
                     If bytes(i) = 0 AndAlso bytes(i + 1) = 0 Then
                         len = i - offset
@@ -293,7 +293,7 @@ Friend Class EncodedBitConverter
                 Return bytes
             Case BitConverterEncoding.Utf16be
                 Dim bytes() As Byte = System.Text.Encoding.BigEndianUnicode.GetBytes(value)
-                Array.Resize(bytes, bytes.Length + 1)
+                Array.Resize(bytes, bytes.Length + 2)
                 Return bytes
             Case BitConverterEncoding.Utf8
                 Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(value)
