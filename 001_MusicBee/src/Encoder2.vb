@@ -213,6 +213,7 @@ Friend NotInheritable Class Encoder2
         End If
 
         If preset.Format <> AudioFormat.Wma Then
+            PlaybackService.CloseStream(stream)
             Throw New NotSupportedException(CStr(source.Path))
         End If
 
@@ -245,6 +246,7 @@ Friend NotInheritable Class Encoder2
                 DiscApi.Mixer.EnsureLoaded()
                 Dim sourceHandle As Integer = stream.Handle
                 stream.Handle = DiscApi.Mixer.StreamCreate(formatInfo.SampleRate, info.Channels, DiscApi.OpenFlags.Decode Or DiscApi.OpenFlags.Float)
+                flags = flags Or DiscApi.Wma.WmaFlags.Float
                 DiscApi.Mixer.StreamAddChannel(stream.Handle, sourceHandle, DiscApi.OpenFlags.NoRampIn Or DiscApi.OpenFlags.AutoFree)
             End If
 
