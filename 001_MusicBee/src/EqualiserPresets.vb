@@ -147,6 +147,7 @@ Friend NotInheritable Class EqualiserPresets
             End Using
 
         Catch
+            ret = Nothing
         End Try
 
         Return ret
