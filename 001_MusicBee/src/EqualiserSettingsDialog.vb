@@ -32,6 +32,7 @@ Partial Friend NotInheritable Class EqualiserSettingsDialog
     ''' </summary>
     Protected Overrides Sub OnLocationChanged(ByVal e As System.EventArgs)
         Settings.DialogStateSettings.SetValue("EQ.Bounds", Bounds)
+        MyBase.OnLocationChanged(e)
     End Sub
 
 #End Region
