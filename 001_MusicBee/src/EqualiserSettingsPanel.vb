@@ -724,7 +724,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
 
     Private Sub moveDownButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim index As Integer = Me.dspList.SelectedIndex
-        If (index < (Me.dspList.ItemCount - 1)) Then
+        If (index >= 0 AndAlso index < (Me.dspList.ItemCount - 1)) Then
             Dim source As ListViewItemData = Me.dspList.SelectedItem.ToItemData
             Dim dsp As Dsp = CType(source.Tag, Dsp)
             Dim dsp2 As Dsp = CType(Me.dspList.Items(index + 1).Tag, Dsp)
