@@ -9,6 +9,7 @@ Friend NotInheritable Class EqualizerDialog
     ''' DialogStateStore.SaveStates runs.
     ''' </summary>
     Protected Overrides Sub OnLocationChanged(ByVal e As EventArgs)
+        MyBase.OnLocationChanged(e)
         DialogStateStore.SetState(Of Rectangle)("EQ.Bounds", amne())
     End Sub
 
