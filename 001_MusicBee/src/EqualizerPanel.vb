@@ -171,7 +171,7 @@ Friend NotInheritable Class EqualizerPanel
 
     Private Sub OnAudioSettingsChanged(ByVal sender As Object)
         ' Notifications raised by this panel are skipped, since ApplyValue passes Me to ajkr.
-        If Not sender Is Me Then
+        If Not sender Is Me AndAlso Not _valueBoxes Is Nothing Then
             ' This stops the writes below from reaching ApplyValue and writing the settings back.
             ' Finally clears it even if an update throws.
             _suppressUpdates = True
