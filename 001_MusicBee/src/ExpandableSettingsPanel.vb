@@ -98,7 +98,7 @@ Friend NotInheritable Class ExpandableSettingsPanel
             Else
                 ' The font is cloned so the saved settings never hold the picker's own Font
                 ' instance.
-                settings.Fonts(i) = CType(Me.fontPickers(i).Font.Clone, Font)
+                settings.Fonts(i) = If(Me.fontPickers(i).Font Is Nothing, Nothing, CType(Me.fontPickers(i).Font.Clone, Font))
             End If
             settings.ColumnWidths(i) = GroupingTags.GetPercentFromRating(Me.widthCombos(i))
         Next
