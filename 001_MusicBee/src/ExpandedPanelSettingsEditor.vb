@@ -129,9 +129,12 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
 
         overrideFonts.Location = New Point(rightCtrlCol, nextLocation)
         overrideFonts.Text = Localisation.GetTranslation("NPL.ctl.E325DF3C", "use custom font")
-        ' Custom fonts count as on when the album font is set. The other four fonts are not
-        ' checked here.
-        overrideFonts.Checked = (PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont IsNot Nothing)
+        ' Custom fonts count as on when any of the five fonts is set.
+        overrideFonts.Checked = (PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont IsNot Nothing) OrElse
+            (PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont IsNot Nothing) OrElse
+            (PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont IsNot Nothing) OrElse
+            (PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont IsNot Nothing) OrElse
+            (PanelConfiguration.ArtworkPanel.ExpandedPanel.Line2TextFont IsNot Nothing)
 
         nextLocation += Display.DefaultFontHeight + Display.DpiScaledPx(3)
 
@@ -391,7 +394,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
         PanelConfiguration.ArtworkPanel.ExpandedPanel.DisableArtwork = Not showArtwork.Checked
         PanelConfiguration.ArtworkPanel.ExpandedPanel.ShowAllArtwork = showAllArtwork.Checked
 
-        ' Clearing AlbumTextFont is what leaves "use custom font" unchecked the next time the
+        ' Clearing all five fonts is what leaves "use custom font" unchecked the next time the
         ' dialog opens.
         If Not overrideFonts.Checked Then
             PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont = Nothing

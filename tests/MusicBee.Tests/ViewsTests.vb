@@ -567,6 +567,24 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' The expanded album panel's settings with only a custom line 1 font: saved unchanged, the
+    ''' font is kept.
+    ''' </summary>
+    <Fact>
+    Public Sub ExpandedPanelSettingsSavedKeepACustomLineFont()
+        Dim line1Font As Font = Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont
+        Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont = New Font(FontFamily.GenericSansSerif, 11)
+        Try
+            Using editor As New ExpandedPanelSettingsEditor()
+                editor.GetType().GetMethod("ApplySettings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(editor, Nothing)
+            End Using
+            Assert.NotNull(Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont)
+        Finally
+            Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont = line1Font
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A left panel hidden with View > Left Panel is kept hidden, at the index the settings read
     ''' it from, in the tabs the settings write on exit, so it stays hidden at the next start.
     ''' </summary>
