@@ -113,9 +113,9 @@ Partial Friend NotInheritable Class ExportPanel
 	Public Overrides Function __n65d06add8a1d88026296d23c() As Boolean
 		Me.Cursor = Cursors.WaitCursor
 		Try
-			' When every field is at its default and the file is not native, nothing is written,
-			' the name is not applied, and success is reported.
-			If Me.chkDetailsExport.aoju OrElse (Me.cboDisplayView.aoie <> 0) OrElse (Me.txtDescription.Text.Length > 0) OrElse Me.chkAutoExport.Checked OrElse (Me.playlist.Format = PlaylistFormat.Native) Then
+			' When every field is at its default, the file is not native and it holds no stored
+			' settings, nothing is written.
+			If Me.chkDetailsExport.aoju OrElse (Me.cboDisplayView.aoie <> 0) OrElse (Me.txtDescription.Text.Length > 0) OrElse Me.chkAutoExport.Checked OrElse (Me.playlist.Format = PlaylistFormat.Native) OrElse Me.playlist.GetKeepBackup() OrElse (Not String.IsNullOrEmpty(Me.playlist.GetTitle())) OrElse Me.playlist.HasGroupedTracks() OrElse (Me.playlist.GetLayout().adia <> MusicBee.ContentLayout.None) OrElse (Me.playlist.GetLayout().adib IsNot Nothing) Then
 				' The static copy is written only when auto export is first switched on, so this
 				' is checked before the flag is overwritten below.
 				If Me.chkAutoExport.Checked AndAlso (Not Me.playlist.GetKeepBackup()) Then
@@ -163,10 +163,10 @@ Partial Friend NotInheritable Class ExportPanel
 				' Settings are saved before the rename is checked, so a rejected name leaves them
 				' saved while the panel stays open.
 				Me.playlist.Save()
-				If Not PlaylistCommands.ValidatePlaylistRename(Me.playlist, Me.txtName.Text) Then
-					Me.txtName.FocusControl()
-					Return False
-				End If
+			End If
+			If Not PlaylistCommands.ValidatePlaylistRename(Me.playlist, Me.txtName.Text) Then
+				Me.txtName.FocusControl()
+				Return False
 			End If
 			Me.SetDirty(False)
 			Return True
