@@ -238,9 +238,11 @@ Partial Friend NotInheritable Class ExternalLibraryImportDialog
         ' The text equals CancelValue only after Proceed was clicked.
         If closeButton.Text = Localisation.CancelValue Then
             If MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Exclamation, Localisation.GetTranslation("IMP.msg.Fasbi-dywt", "Files are still being imported - do you want to abort the import process?"), MessageBoxButtons.YesNo, DialogResult.No) <> DialogResult.Yes Then
-                ' Clears the button's automatic result so the click does not close the modal
-                ' form. The explicit DialogResult below covers the cases that do close.
+                ' Clears the button's automatic result and the form's result already set by the
+                ' click, so the modal form stays open. The explicit DialogResult below covers
+                ' the cases that do close.
                 closeButton.DialogResult = DialogResult.None
+                DialogResult = DialogResult.None
                 Exit Sub
             End If
             Abort()
