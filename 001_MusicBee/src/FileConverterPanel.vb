@@ -776,9 +776,9 @@ Partial Friend Class FileConverterPanel
                     End If
                 End SyncLock
 
-                tracksToConvertCount += 1
+                Dim convertedCount As Integer = Interlocked.Increment(tracksToConvertCount)
                 ' Integer percentage. For example, 3 of 8 done gives 300 \ 8 = 37.
-                TaskBar.SetActivityProgress(tracksToConvertCount * 100 \ tracksToConvertTotal)
+                TaskBar.SetActivityProgress(convertedCount * 100 \ tracksToConvertTotal)
                 ShowMessage(item.Index, Localisation.GetTranslation("Cvt.msg.Done", "Done"), False)
                 task.LogTaskStatus(tiId, TaskManager.TaskItemStatus.Completed, True)
             Finally
@@ -814,6 +814,8 @@ Partial Friend Class FileConverterPanel
 
         'Delete source files
         For Each mfile As MediaFile In deleteFiles.Values
+            ' After a cancel, a cue source may still have tracks that were never converted, so it is kept.
+            If Not normalCompletion AndAlso mfile.IsVirtualFile Then Continue For
             Try
                 FileManager.DeleteFile(mfile)
             Catch
