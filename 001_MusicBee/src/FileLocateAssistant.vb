@@ -135,9 +135,10 @@ Friend NotInheritable Class FileLocateAssistant
                                                              End Using
                                                          End Sub))
         Catch ex As Exception
-            ' On failure the status text is cleared and the taskbar activity is marked as
-            ' failed instead of completed.
-            MusicBeeMain.StatusActivityText = ""
+            ' On failure the error is logged, the status text shows its message and the
+            ' taskbar activity is marked as failed instead of completed.
+            ErrorHandler.LogError(ex)
+            MusicBeeMain.StatusActivityText = ex.Message
             TaskBar.SetActivityCompleted(False, True)
         Finally
             ' Always cleared, so a later request can start a new scan after success or
