@@ -133,6 +133,8 @@ Partial Friend Class FileLocatePanel
             If scannerThread IsNot Nothing AndAlso scannerThread.IsAlive Then
                 scannerThread.Abort()
             End If
+            searchingDiscMessage.Text = ""
+            TaskBar.SetActivityCompleted(True, False)
             fileList.Cursor = Cursors.Default
             startStopSearchButton.Text = startSearchMessage
         End If
@@ -218,8 +220,16 @@ Partial Friend Class FileLocatePanel
                                                                                OnPanelClosing(DialogResult.Cancel)
                                                                            End If
                                                                        End Sub))
-        Catch ex As Exception
+        Catch ex As Threading.ThreadAbortException
 
+        Catch ex As Exception
+            MusicBeeApplication.Invoke(New Windows.Forms.MethodInvoker(Sub()
+                                                                           startStopSearchButton.Text = startSearchMessage
+                                                                           fileList.Cursor = Cursors.Default
+                                                                           searchingDiscMessage.Text = ""
+                                                                           TaskBar.SetActivityCompleted(False, True)
+                                                                           ConfirmationDialog.ShowInformation(ex.Message)
+                                                                       End Sub))
         End Try
     End Sub
     Protected Overrides Sub OnLayoutSizeChanged()
