@@ -98,6 +98,7 @@ End Property
 
 #Region "Protected Methods"
 Protected Overrides Sub OnShown(e As EventArgs)
+  MyBase.OnShown(e)
   mainPanel.CompleteInitialisation()
 End Sub
 
