@@ -754,6 +754,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
 
 #Region "Report"
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
+        If Not (separatorLineVisible) Then Exit Sub
         Using pen As New Pen(ColorElement.GetMidColor(Settings.CurrentTheme.Colors.Controls.InputControl.Default.BorderColor, Settings.CurrentTheme.Colors.InputPanel.Default.BackColor, 0.5))
             e.Graphics.DrawLine(pen, Display.DpiScaledPx(5), Me.actionButton.Top - 15, Me.Width - Display.DpiScaledPx(10), Me.actionButton.Top - 15)
         End Using
@@ -1354,14 +1355,14 @@ Friend NotInheritable Partial Class FileOrganiserPanel
 
                 ' Rows are re-sorted after each assessment so excluded and problem files come
                 ' first.
-                Array.Sort(fileAssessments, New FileAssessmentComparer)
+                Array.Sort(fileAssessments, fileReorganisationActions, New FileAssessmentComparer)
                 assessmentRequired = False
-                If (synchronous) Then
-                    ' The list and buttons belong to the UI thread, so the end of a background run
-                    ' is marshalled there.
-                    MusicBeeApplication.Invoke(New EndAssessReorganisationDelegate(AddressOf EndAssessReorganisation), runId)
-                End If
             End SyncLock
+            If (synchronous) Then
+                ' The list and buttons belong to the UI thread, so the end of a background run
+                ' is marshalled there.
+                MusicBeeApplication.Invoke(New EndAssessReorganisationDelegate(AddressOf EndAssessReorganisation), runId)
+            End If
         Catch ex As Threading.ThreadAbortException
             ' AssessReorganisation aborts a still running assessment before starting a new one.
             ' The aborted run ends here quietly and leaves the newer run to refresh the view.

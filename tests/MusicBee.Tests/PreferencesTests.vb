@@ -126,6 +126,27 @@ Public Class PreferencesTests
     End Sub
 
     ''' <summary>
+    ''' The organiser's rows are sorted after an assessment: each row keeps its own file's action,
+    ''' so what the organiser moves is what its row shows.
+    ''' </summary>
+    <Fact>
+    Public Sub OrganiserRowsKeepTheirActionsWhenSorted()
+        Media.Library.Organisation.MusicOrganisation = {New Media.FileOrganisation With {.Enabled = True, .FromRootFolderPath = New FolderLocation("\"), .FileNaming = New Media.FileNamingConvention("<Artist>\<Title>", True) With {.RootFolderPath = New FolderLocation(Path.Combine(dataFolder, "Music"))}}}
+        Media.Library.Settings.Save()
+        Media.Library.Settings.Load(Media.Library.RootFolderPath)
+        Dim files As New List(Of Media.MediaFile) From {New Media.MediaFile(New Url(Path.Combine(dataFolder, "b.wav"))), New Media.MediaFile(New Url(Path.Combine(dataFolder, "a.wav")))}
+        Using dialog As New FileOrganiserDialog(New System.Drawing.Point(Integer.MinValue, 0), FileOrganisationType.LibraryAutoOrganise)
+            dialog.Load(files, False)
+            Dim panel As Object = GetField(dialog, "mainPanel")
+            Assert.True(CType(GetField(panel, "assessmentThread"), Threading.Thread).Join(10000))
+            Dim rows = CType(GetField(panel, "fileAssessments"), Array).Cast(Of Object)().Select(Function(row) row.GetType().GetField("File").GetValue(row))
+            Dim actions = CType(GetField(panel, "fileReorganisationActions"), Array).Cast(Of Object)().Select(Function(action) action.GetType().GetField("File").GetValue(action))
+            Assert.Equal(Path.Combine(dataFolder, "a.wav"), CType(rows.First(), Media.MediaFile).Url.ToString())
+            Assert.Equal(rows, actions)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A library rule's naming exception ("except when Genre is Jazz") and the auto-sweep folder
     ''' that the organiser sets come back when the library's settings are read again.
     ''' </summary>
