@@ -171,7 +171,7 @@ Friend Structure FilePath2
             result = ""
         Else
             Dim index As Integer = _value.LastIndexOf("."c)
-            result = If(index = -1, "", _value.Substring(index))
+            result = If(index = -1 OrElse index < _value.LastIndexOfAny(New Char() {"\"c, "/"c}), "", _value.Substring(index))
         End If
         Return result
     End Function
@@ -269,6 +269,7 @@ Friend Structure FilePath2
         Do While count <= 0
             Dim index As Integer = _value.LastIndexOf("\"c, position)
             If index = -1 Then
+                position = -2
                 Exit Do
             End If
             count += 1
@@ -282,14 +283,15 @@ Friend Structure FilePath2
     End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean
-        Return _value.Equals(obj)
+        If TypeOf obj Is FilePath2 Then Return EqualsPath(DirectCast(obj, FilePath2))
+        Return TypeOf obj Is String AndAlso Me = DirectCast(obj, String)
     End Function
 
     ''' <summary>
     ''' The hash ignores case, matching = and IEquatable.
     ''' </summary>
     Public Overrides Function GetHashCode() As Integer
-        Return StringComparer.OrdinalIgnoreCase.GetHashCode(_value)
+        Return StringComparer.OrdinalIgnoreCase.GetHashCode(If(_value, ""))
     End Function
 
     Public Function ToUri() As Uri
