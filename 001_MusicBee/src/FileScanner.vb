@@ -204,7 +204,7 @@ Friend NotInheritable Class ScanService
                     ' 1024 rounds down, so 2047 bytes counts as 1.
                     If Not AppState.ServiceHub.wh.hwl OrElse file.GetRaw().EndsWith(".asx", StringComparison.OrdinalIgnoreCase) OrElse (snapshot.Size \ 1024L >= AppState.ServiceHub.wh.hwm) Then
 
-                        If excludedExtensions Is Nothing OrElse Array.BinarySearch(excludedExtensions, file.GetExtension(), StringComparer.OrdinalIgnoreCase) < 0 Then
+                        If (excludedExtensions Is Nothing OrElse Array.BinarySearch(excludedExtensions, file.GetExtension(), StringComparer.OrdinalIgnoreCase) < 0) AndAlso Not TrackLibrary.IsAvailable(file) Then
 
                             filesToScan.Add(file)
                             addedFiles.Add(file)
@@ -279,7 +279,15 @@ Friend NotInheritable Class ScanService
                         For Each folder As FolderPath In folders
                             If folder.IsUnderPathString(file) Then
                                 inScannedFolder = True
-                                Exit For
+                                If excludedFolders IsNot Nothing Then
+                                    For Each excludedFolder As FolderPath In excludedFolders
+                                        If folder.IsUnderPathString(CType(excludedFolder, FilePath2)) AndAlso excludedFolder.IsUnderPathString(file) Then
+                                            inScannedFolder = False
+                                            Exit For
+                                        End If
+                                    Next
+                                End If
+                                If inScannedFolder Then Exit For
                             End If
                         Next
 
@@ -766,11 +774,11 @@ Friend NotInheritable Class ScanService
                         If expandCueSheets Then
                             If cueChanged OrElse track.IsCueBacked() Then
                                 If cueIndex = -1 Then
-                                    ' index was already incremented, so index - 1 is this file's
-                                    ' 0-based position in files. The position is recorded only for
+                                    ' tracks.Count is the 0-based position this track takes in
+                                    ' tracks once it is added below. The position is recorded only for
                                     ' plain files (cueIndex -1) that are, or are about to become,
                                     ' cue-backed.
-                                    cueIndexes.Add(index - 1)
+                                    cueIndexes.Add(tracks.Count)
                                 End If
                             End If
                         End If
