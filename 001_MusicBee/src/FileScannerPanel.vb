@@ -270,15 +270,26 @@ Partial Friend NotInheritable Class FileScannerPanel
             Settings.OrganisationSettings.ExcludeFileTypes.Clear()
         End If
 
-        ' Rebuilt from the ticked rows, and this list is saved as LastScannedFolders.
+        ' Rebuilt from the ticked rows with shell libraries expanded. The ticked rows themselves are
+        ' saved as LastScannedFolders.
         sourceFolders.Clear()
+        Dim checkedLocations As New List(Of FolderLocation)
         For i As Integer = 0 To folderList.ItemCount - 1
             Dim item As Controls.ListView.ListViewItem = folderList(i)
             If item.Checked Then
-                sourceFolders.Add(CType(item.Tag, FolderLocation))
+                Dim location As FolderLocation = CType(item.Tag, FolderLocation)
+                checkedLocations.Add(location)
+                If Not location.Location.StartsWith("::") Then
+                    sourceFolders.Add(location)
+                Else
+                    Dim libraryPaths As List(Of FolderLocation) = FolderManager.GetShellLibraryFolderPaths(location)
+                    If libraryPaths IsNot Nothing Then
+                        sourceFolders.AddRange(libraryPaths)
+                    End If
+                End If
             End If
         Next
-        Library.Settings.LastScannedFolders = sourceFolders
+        Library.Settings.LastScannedFolders = checkedLocations
 
         Settings.GuiSettings.AutoMinimiseDialogWindow = Me.autoMinimise.Checked
 
