@@ -114,16 +114,20 @@ Friend NotInheritable Class FileTypesDialog
     End Sub
 
     Private Sub actionButton_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim tickedCount As Integer = 0
+        For c As Integer = 0 To fileTypesList.ItemCount - 1
+            If fileTypesList.ItemChecked(c) Then tickedCount += 1
+        Next
+        ' With nothing ticked the error is shown and the dialog stays open.
+        If tickedCount = 0 Then
+            ConfirmationDialog.ShowError(Localisation.GetTranslation("RFT.msg.Ynttaloft", "You need to tick at least one file type"))
+            Return
+        End If
         ' The exclude list is rebuilt from scratch, putting back the dot removed for display.
         Settings.OrganisationSettings.ExcludeFileTypes.Clear()
         For c As Integer = 0 To fileTypesList.ItemCount - 1
             If Not fileTypesList.ItemChecked(c) Then Settings.OrganisationSettings.ExcludeFileTypes.Add(String.Concat(".", fileTypesList(c).ToString()))
         Next
-        ' With nothing ticked the error is shown and the dialog stays open.
-        If Settings.OrganisationSettings.ExcludeFileTypes.Count = fileTypesList.ItemCount Then
-            ConfirmationDialog.ShowError(Localisation.GetTranslation("RFT.msg.Ynttaloft", "You need to tick at least one file type"))
-            Return
-        End If
         DialogResult = DialogResult.OK
         Close()
     End Sub
