@@ -28,6 +28,7 @@ Friend NotInheritable Class FileUpdateChecker
     Public Sub StopWorker()
         If _worker IsNot Nothing Then
             _worker.Abort()
+            _worker.Join()
             _worker = Nothing
         End If
     End Sub
@@ -140,6 +141,7 @@ Friend NotInheritable Class FileUpdateChecker
         ' The previous scan is aborted before the shared lists are cleared for this one.
         If _worker IsNot Nothing Then
             _worker.Abort()
+            _worker.Join()
         End If
         _totalCount = files.Count
         _limit = limit
