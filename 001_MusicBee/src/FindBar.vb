@@ -196,6 +196,12 @@ Friend NotInheritable Class FindBar
         _searchBox.Text = ""
         _searchBox.AddTextChangedHandler(New TextBoxControl.CellEditHandler(AddressOf OnSearchBoxTextChanged))
 
+        If _findString2 <> _findString Then
+            _findString2 = _findString
+            _lib.Invalidate(GetMagnifyingGlassBounds())
+            _lib.Invalidate(GetMagnifyingGlassImageBounds())
+        End If
+
         _searchBox.FocusControl()
     End Sub
 
