@@ -248,6 +248,12 @@ Friend NotInheritable Class FolderSelector
     Private Sub networkDriveButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim networkDrive As FolderLocation = AddNetworkShare(Me)
         If Not networkDrive.IsEmpty Then
+            ' The current ticks are carried into the selection so the rebuilt tree keeps them.
+            selectedFolders.Clear()
+            Dim root As TreeNode = foldersTree.Tree.Root
+            For c As Integer = 0 To root.NodesCount - 1
+                BuildSelectedFolders(root.Nodes(c))
+            Next
             selectedFolders.Add(networkDrive)
             Load(selectedFolders, driveTypes)
         End If
