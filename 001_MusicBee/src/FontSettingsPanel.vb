@@ -34,7 +34,7 @@ Partial NotInheritable Class FontSettingsPanel
     Public Sub SaveSettings(ByVal Options As RowStyle)
         ' Clones the picker's font so the stored settings don't share its Font instance; unchecked
         ' stores Nothing, meaning no custom font.
-        Options.Font = If(Me.itOnlyTheseFields.Checked, DirectCast(Me.title.Font.Clone(), Font), Nothing)
+        Options.Font = If(Me.itOnlyTheseFields.Checked AndAlso Me.title.Font IsNot Nothing, DirectCast(Me.title.Font.Clone(), Font), Nothing)
 
         Options.Indent = GroupingTags.GetPercentFromRating(Me.clhTextView)
 
