@@ -6,6 +6,7 @@ Partial Friend NotInheritable Class FontSettingsPanel2
     Private ReadOnly sizeCombos As ComboBoxControl()
 
     Public Sub ApplySettings(ByVal settings As TagViewSettings)
+        Dim wasLoaded As Boolean = Me.settingsLoaded
         Me.settingsLoaded = False
         ' The three tag rows map to indexes 0 to 2, so every settings array and control array here
         ' needs at least three entries.
@@ -14,7 +15,7 @@ Partial Friend NotInheritable Class FontSettingsPanel2
             Me.fontPickers(i).Font = settings.Fonts(i)
             GroupingTags.SetRatingFromPercent(Me.sizeCombos(i), settings.FontSizes(i))
         Next
-        If Not Me.settingsLoaded Then
+        If Not wasLoaded Then
             Me.chkCustomFonts.AddCheckedChanged(New EventHandler(AddressOf Me.CustomFonts_CheckedChanged))
         End If
         ' Custom fonts count as on only when the first slot holds a font. The other two slots are
