@@ -41,7 +41,7 @@ Public NotInheritable Class OpmlFile
                         textWriter.WriteStartElement("body")
                         ' Each station is written as a flat outline element with type "link",
                         ' which is what ImportOpml requires before it accepts an outline.
-                        For Each station As MediaFile In AppState.GetFilesOfKind(MediaKind.RadioStation, False)
+                        For Each station As MediaFile In AppState.GetFilesOfKind(MediaKind.Radio, False)
                             textWriter.WriteStartElement("outline")
                             textWriter.WriteAttributeString("text", station.GetTagValue(TagCode.Title))
                             textWriter.WriteAttributeString("description", station.GetTagValue(TagCode.Comment))
@@ -111,6 +111,7 @@ Public NotInheritable Class OpmlFile
         Dim station As MediaFile
         Dim parseSucceeded As Boolean = False
         ' This constructor treats the string as the XML content itself, not as a file name or URL.
+        Try
         Using reader As New XmlTextReader(opml, XmlNodeType.Document, Nothing)
             reader.XmlResolver = Nothing ' we dont support hitting the web
             reader.WhitespaceHandling = WhitespaceHandling.None ' ignore formatting
@@ -160,6 +161,9 @@ Public NotInheritable Class OpmlFile
                 End If
             End While
         End Using
+        Catch ex As XmlException
+            Return False
+        End Try
         Return parseSucceeded
     End Function
 End Class
