@@ -275,9 +275,9 @@ Partial Friend NotInheritable Class HighlightRulesForm
     Private Sub EditCriteria(ByVal index As Integer)
         Dim row As RuleRow = _rows(index)
         If row._item Is Nothing Then
-            ' The item is created on the first criteria edit, copying the row's active state, name
-            ' and colour. Rows without one are dropped on save.
-            row._item = New SidebarItem With {.abeo = Not row._activeCheck.Checked, .abej = row._nameBox.Text, .abem = row._colorLabel.BackColor}
+            ' The item is created on the first criteria edit, copying the row's active state, name,
+            ' colour, exclusive setting and icon. Rows without one are dropped on save.
+            row._item = New SidebarItem With {.abeo = Not row._activeCheck.Checked, .abej = row._nameBox.Text, .abem = row._colorLabel.BackColor, .aben = row._exclusiveCheck.Checked, .abel = row._iconPicker.Text}
         End If
         Dim criteria As PlaylistCriteria = row._item.abek
         Using dialog As New SearchDialog(Program.DefaultLocation)
