@@ -563,24 +563,24 @@ Friend NotInheritable Class HighlightingRulesEditor
         For row = highlightingControls.Count - 1 To index Step -1
             With highlightingControls(row)
                 .Active.Top += rowHeight
-                .Active.Tag = row
+                .Active.Tag = row + 1
                 .Rank.Top += rowHeight
-                .Rank.Text = (row + 1).ToString
-                .Rank.Tag = row
+                .Rank.Text = (row + 2).ToString
+                .Rank.Tag = row + 1
                 .Name.Top += rowHeight
-                .Name.Tag = row
+                .Name.Tag = row + 1
                 .RulesDescription.Top += rowHeight
-                .RulesDescription.Selector.Tag = row
+                .RulesDescription.Selector.Tag = row + 1
                 .Icon.Top += rowHeight
-                .Icon.Tag = row
+                .Icon.Tag = row + 1
                 .Color.Top += rowHeight
-                .Color.Tag = row
+                .Color.Tag = row + 1
                 .IncludeText.Top += rowHeight
-                .IncludeText.Tag = row
+                .IncludeText.Tag = row + 1
                 .DeleteButton.Top += rowHeight
-                .DeleteButton.Tag = row
+                .DeleteButton.Tag = row + 1
                 .AddButton.Top += rowHeight
-                .AddButton.Tag = row
+                .AddButton.Tag = row + 1
             End With
         Next
         CreateNewHighlightingRule(index)

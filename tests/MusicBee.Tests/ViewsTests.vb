@@ -245,6 +245,43 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' After a row is added below the first rule, the "-" of the rule that moved down deletes that
+    ''' rule, not the new row.
+    ''' </summary>
+    <Fact>
+    Public Sub HighlightingRulesEditorDeletesTheRuleThatMovedDown()
+        Fonts.Initialise()
+        Dim savedFileRules As HighlightingRule() = HighlightingRulesManager.FileRules
+        Dim savedActiveRules As HighlightingRule() = HighlightingRulesManager.ActiveFileRules
+        HighlightingRulesManager.FileRules = {
+            New HighlightingRule("Nina", New Query(New QueryCondition(TagCode.Artist, "Nina Simone")), Nothing, Color.Red, False, False),
+            New HighlightingRule("Beatles", New Query(New QueryCondition(TagCode.Artist, "The Beatles")), Nothing, Color.Blue, False, False)}
+        Try
+            Using editor As New HighlightingRulesEditor(Point.Empty, True)
+                Dim click = Sub(button As Control) GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(button, {EventArgs.Empty})
+                Dim buttons = Function(text As String)
+                                  Dim found As New List(Of MusicBee.Controls.Button)
+                                  Dim pending As New Stack(Of Control)({editor})
+                                  While pending.Count > 0
+                                      For Each child As Control In pending.Pop().Controls
+                                          If TypeOf child Is MusicBee.Controls.Button AndAlso child.Text = text Then found.Add(DirectCast(child, MusicBee.Controls.Button))
+                                          pending.Push(child)
+                                      Next
+                                  End While
+                                  Return found.OrderBy(Function(b) b.Top).ToList()
+                              End Function
+                click(buttons("+")(0))
+                click(buttons("-")(2))
+                click(buttons(Localisation.SaveValue)(0))
+                Assert.Equal({"Nina"}, HighlightingRulesManager.FileRules.Select(Function(rule) rule.Name).ToArray())
+            End Using
+        Finally
+            HighlightingRulesManager.FileRules = savedFileRules
+            HighlightingRulesManager.ActiveFileRules = savedActiveRules
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A refresh of the files (a rating set by a hotkey) empties the album view's picture cache,
     ''' which only a paint fills again: the pictures are redrawn.
     ''' </summary>
