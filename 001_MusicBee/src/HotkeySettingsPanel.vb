@@ -323,7 +323,7 @@ Friend NotInheritable Class HotkeySettingsPanel
 		' While FileServices.yfc is true for a Windows key, bit &H80000 is added beside the
 		' Control, Alt and Shift bits so the combination differs from the bare key.
 		If FileServices.yfc(Keys.LWin) AndAlso (hotkey And Keys.LWin) <> Keys.LWin _
-					OrElse FileServices.yfc(Keys.RWin) AndAlso (hotkey And Keys.LWin) <> Keys.RWin Then
+					OrElse FileServices.yfc(Keys.RWin) AndAlso (hotkey And Keys.RWin) <> Keys.RWin Then
 
 			hotkey = hotkey Or CType(&H80000, Keys)
 		End If
@@ -372,6 +372,7 @@ Friend NotInheritable Class HotkeySettingsPanel
 		' Releasing a lone modifier blanks its name, so a bare modifier is never left shown. Tag
 		' keeps its value.
 		If Me.textBoxKeys.Text = "Ctrl" OrElse Me.textBoxKeys.Text = "Alt" OrElse Me.textBoxKeys.Text = "Shift" OrElse Me.textBoxKeys.Text = "WinKey" Then Me.textBoxKeys.Text = ""
+		Me.UpdateAddRemoveButtonVisibility()
 	End Sub
 
 	Private Sub HandleCheckBoxHotkeysGlobalClick(ByVal sender As Object, ByVal e As EventArgs)
