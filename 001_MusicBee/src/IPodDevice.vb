@@ -489,10 +489,10 @@ Friend NotInheritable Class IPodDevice
         Else
             lPodcast = New PlaylistEntry()
             lPodcast.SetTagValue(TagCode.EpisodeDescription, pSongInfo.DescriptionText)
-            If pSongInfo.PlayCount = 0 Then
+            If pSongInfo.PlayCount > 0 Then
                 lPodcast.IsNew = False
             End If
-            lPodcast.FilePath = CStr(lPodcast.Path)
+            lPodcast.FilePath = CStr(TempFiles.ResolveFile(_targetFolder, pSongInfo.FilePath))
             lFile = lPodcast
         End If
         ' A negative InstanceId marks an item as an iPod track: Id 42 is stored as -42, and
@@ -615,7 +615,7 @@ Friend NotInheritable Class IPodDevice
             Catch
             End Try
         Else
-            Dim lLinks As ArtworkCollection
+            Dim lLinks As New ArtworkCollection(pFile.Path)
             If pSongInfo.Artwork.Count > 0 Then
                 lSongId = pSongInfo.Id
                 lLinks.Add(New ArtworkLink(PictureType.FrontCover, "", ArtworkSource2.LinkToOrganisedCopy, TempFiles.ResolveFile(_targetFolder, lSongId.ToString())))
