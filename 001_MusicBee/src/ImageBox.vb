@@ -312,7 +312,7 @@ Partial Friend NotInheritable Class ImageBox
             Select Case Me.DisplayMode
                 Case PictureBoxSizeMode.Normal, PictureBoxSizeMode.CenterImage, PictureBoxSizeMode.Zoom
 
-                    If m_Renderer.IsRendered() Then
+                    If Not m_Renderer.IsRendered() Then
                         m_Renderer.Clear()
                         ' Byte data takes precedence; the bitmap is used only when no bytes are
                         ' held.
