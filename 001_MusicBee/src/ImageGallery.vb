@@ -400,15 +400,15 @@ Friend Class ImageGallery
     End Sub
 
     ''' <summary>
-    ''' The getter loads the image on demand when the constructor skipped it. It stores a new
-    ''' manager in the shared resourceManager field and releases it straight after the load.
+    ''' The getter loads the image on demand when the constructor skipped it. It uses its own
+    ''' manager and releases it straight after the load.
     ''' </summary>
     Public Shared Property SplashScreenBackground() As Bitmap
         Get
             If splashScreenBackgroundValue Is Nothing Then
-                resourceManager = New ImageResourceManager
-                splashScreenBackgroundValue = resourceManager.GetScaledImage("SplashScreen")
-                resourceManager.ReleaseAllResources()
+                Dim resource As New ImageResourceManager()
+                splashScreenBackgroundValue = resource.GetScaledImage("SplashScreen")
+                resource.ReleaseAllResources()
             End If
             Return splashScreenBackgroundValue
         End Get
