@@ -1060,22 +1060,26 @@ Friend Class ImageGenerator
         ' Reuses the thread's builder. The key is the decimal values of size, colours and bar
         ' height, appended in a fixed order.
         sbNew.Length = 0
-        sbNew.Append(targetSize.Width.ToString())
-        sbNew.Append(targetSize.Height.ToString())
-        sbNew.Append(bg1.A.ToString())
-        sbNew.Append(bg1.R.ToString())
-        sbNew.Append(bg1.G.ToString())
-        sbNew.Append(bg1.B.ToString())
+        sbNew.Append(targetSize.Width.ToString()).Append(","c)
+        sbNew.Append(targetSize.Height.ToString()).Append(","c)
+        sbNew.Append(bg1.A.ToString()).Append(","c)
+        sbNew.Append(bg1.R.ToString()).Append(","c)
+        sbNew.Append(bg1.G.ToString()).Append(","c)
+        sbNew.Append(bg1.B.ToString()).Append(","c)
         ' bg2 enters the key under the same condition that selects the gradient branch, so an
         ' empty or equal bg2 shares the entry of the plain mask.
         If bg2 <> bg1 AndAlso Not bg2.IsEmpty Then
-            sbNew.Append(bg2.A.ToString())
-            sbNew.Append(bg2.R.ToString())
-            sbNew.Append(bg2.G.ToString())
-            sbNew.Append(bg2.B.ToString())
+            sbNew.Append(bg2.A.ToString()).Append(","c)
+            sbNew.Append(bg2.R.ToString()).Append(","c)
+            sbNew.Append(bg2.G.ToString()).Append(","c)
+            sbNew.Append(bg2.B.ToString()).Append(","c)
         End If
         If bg3Height > 0 Then
-            sbNew.Append(bg3Height.ToString())
+            sbNew.Append(bg3Height.ToString()).Append(","c)
+            sbNew.Append(bg3.A.ToString()).Append(","c)
+            sbNew.Append(bg3.R.ToString()).Append(","c)
+            sbNew.Append(bg3.G.ToString()).Append(","c)
+            sbNew.Append(bg3.B.ToString()).Append(","c)
         End If
 
         ' Lookup and creation happen under one lock, so two threads asking for the same key cannot
@@ -1142,7 +1146,7 @@ Friend Class ImageGenerator
 
 #Region "Album Cover Drawing Method"
     Public Shared Function DrawAlbumCover(g As Graphics, image As Win32.SynchronisedBitmap, maxPictureSize As Integer, Optional pt As Point = Nothing, Optional containerSize As Size = Nothing, Optional disableNoCoverText As Boolean = False, Optional fitToSize As Boolean = False) As Rectangle
-        Dim bounds = DrawPicture(g, image, New Size(maxPictureSize, maxPictureSize), pt, containerSize, fitToSize, False)
+        Dim bounds = DrawPicture(g, image, New Size(maxPictureSize, maxPictureSize), pt, containerSize, disableNoCoverText, fitToSize)
         If image Is Nothing Then
             DrawUnknownAlbumImage(g, bounds, False, 0, disableNoCoverText)
         End If
