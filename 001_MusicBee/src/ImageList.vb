@@ -51,6 +51,7 @@ Class ImageList
                 picture = freeList(i)
                 If Not picture.Ready Then Continue For
                 freeList.RemoveAt(i)
+                allocatedList.Add(picture)
                 Return picture
             Next
             picture = New Win32.SynchronisedGdiBitmap(pictureSizeValue)
@@ -60,6 +61,7 @@ Class ImageList
     End Function
     Sub Release(ByVal picture As Win32.SynchronisedGdiBitmap)
         SyncLock allocatedList
+            allocatedList.Remove(picture)
             freeList.Add(picture)
         End SyncLock
     End Sub
