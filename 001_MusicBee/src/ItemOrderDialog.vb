@@ -22,8 +22,11 @@ Partial Friend Class ItemOrderDialog
     End Sub
 
     Private Sub DoListPicturesCheck(ByVal sender As Object, ByVal e As ItemCheckEventArgs)
-        ' A check change is kept only when the mouse is within 20 pixels of the list's left edge.
+        ' Outside of loading, a check change is kept only when the mouse is within 20 pixels of the list's left edge.
         ' A click elsewhere on a row restores the old value, so selecting a row never toggles it.
+        If Not IsReady Then
+            Return
+        End If
         If Me.ItemList.PointToClient(MousePosition).X > 20 Then
             e.NewValue = e.CurrentValue
         Else
