@@ -245,6 +245,7 @@ Friend Class JsonParser
         If text.Chars(charIndex) = "["c Then
             'start of array: read until end or until something else than "" or ,
             charIndex += 1
+            SkipWhitespace()
             If text.Chars(charIndex) = "]"c Then Return result
             Do
                 Dim arrayValue As String = ReadStringFromCurrent()
