@@ -83,7 +83,9 @@ Friend NotInheritable Class JsonReader
                 Case """"c
                     _position += 1
                     Do While _position < _json.Length
-                        If _json(_position) = """"c AndAlso _json(_position - 1) <> "\"c Then
+                        If _json(_position) = "\"c Then
+                            _position += 1
+                        ElseIf _json(_position) = """"c Then
                             Exit Do
                         End If
                         _position += 1
@@ -132,6 +134,10 @@ Friend NotInheritable Class JsonReader
                         Name = _nameStack(_depth)
                         _nameStack.RemoveAt(_depth)
                         _position += 1
+                        If _isChild AndAlso _closingChar = "}"c AndAlso _depth = 0 Then
+                            _parent._position = _position
+                            Return False
+                        End If
                         Return True
                     End If
                 Case "n"c
@@ -198,7 +204,9 @@ Friend NotInheritable Class JsonReader
                 _position += 1
                 Dim start As Integer = _position
                 Do While _position < _json.Length
-                    If _json(_position) = """" AndAlso _json(_position - 1) <> "\"c Then
+                    If _json(_position) = "\"c Then
+                        _position += 1
+                    ElseIf _json(_position) = """" Then
                         Exit Do
                     End If
                     _position += 1
@@ -216,14 +224,20 @@ Friend NotInheritable Class JsonReader
                             Exit Do
                         End If
                         If Integer.TryParse(value.Substring(index + 2, 4), NumberStyles.AllowHexSpecifier, Nothing, hexCode) Then
-                            value = value.Replace(value.Substring(index, 6), CStr(ChrW(hexCode)))
+                            value = value.Substring(0, index) & CStr(ChrW(hexCode)) & value.Substring(index + 6)
                         End If
                     ElseIf value(index + 1) = "r"c Then
-                        value = value.Replace("\r", vbCr)
+                        value = value.Substring(0, index) & vbCr & value.Substring(index + 2)
                     ElseIf value(index + 1) = "n"c Then
-                        value = value.Replace("\n", vbLf)
+                        value = value.Substring(0, index) & vbLf & value.Substring(index + 2)
+                    ElseIf value(index + 1) = "t"c Then
+                        value = value.Substring(0, index) & vbTab & value.Substring(index + 2)
+                    ElseIf value(index + 1) = "b"c Then
+                        value = value.Substring(0, index) & vbBack & value.Substring(index + 2)
+                    ElseIf value(index + 1) = "f"c Then
+                        value = value.Substring(0, index) & vbFormFeed & value.Substring(index + 2)
                     Else
-                        value = value.Replace(value.Substring(index, 2), CStr(value(index + 1)))
+                        value = value.Substring(0, index) & CStr(value(index + 1)) & value.Substring(index + 2)
                     End If
                     index += 1
                 Loop While index < value.Length - 1
@@ -232,11 +246,11 @@ Friend NotInheritable Class JsonReader
                 Dim start As Integer = _position
                 Do While _position < _json.Length
                     Select Case _json(_position)
-                        ' A closing bracket ends a bare value but is not consumed. A tab, space or
-                        ' comma is consumed.
-                        Case "]"c, "}"c
+                        ' A closing bracket or comma ends a bare value but is not consumed. A tab
+                        ' or space is consumed.
+                        Case "]"c, "}"c, ","c
                             Return _json.Substring(start, _position - start)
-                        Case ControlChars.Tab, " "c, ","c
+                        Case ControlChars.Tab, " "c
                             _position += 1
                             Return _json.Substring(start, _position - start - 1)
                     End Select
