@@ -122,7 +122,7 @@ Friend NotInheritable Class LevelMeter
                 ' The height is snapped to whole cells plus one trailing gap and aligned to the
                 ' bottom. With inner height 100 and 2-pixel cells, (99 \ 2) * 2 + 1 = 99.
                 Dim tempInt As Integer = ((_innerRect.Height - DisplayScale.ScaleTable(1)) \ _barTotalHeight) * _barTotalHeight + DisplayScale.ScaleTable(1)
-                _barsRect = New Rectangle(_innerRect.Left, _innerRect.Bottom - tempInt, (_innerRect.Width \ _barTotalHeight) * _barTotalHeight, tempInt)
+                _barsRect = New Rectangle(_innerRect.Left, _innerRect.Bottom - tempInt, (_innerRect.Width \ _barTotalWidth) * _barTotalWidth, tempInt)
                 ' The bitmap only grows. A larger one is reused, and PaintBuffer copies just its
                 ' _bounds-sized corner.
                 If _spectrumAnalyzerBarBmp Is Nothing OrElse _bounds.Width > _spectrumAnalyzerBarBmp.Width OrElse _bounds.Height > _spectrumAnalyzerBarBmp.Height Then
@@ -163,11 +163,13 @@ Friend NotInheritable Class LevelMeter
     End Sub
 
     Friend Sub BuildSurface()
-        If _background Is Nothing _
-            Then _background = New FileServices.ImageCodec(_bounds.Width, _bounds.Height)
-        _background.ykr(Sub(g As Graphics) Scheme.FillBackground(g, New Rectangle(0, 0, _bounds.Width, _bounds.Height)))
-        ' Marks the background as scheme-drawn so SetBounds rebuilds it after a resize.
-        _schemeBackground = True
+        SyncLock _syncLock
+            If _background Is Nothing _
+                Then _background = New FileServices.ImageCodec(_bounds.Width, _bounds.Height)
+            _background.ykr(Sub(g As Graphics) Scheme.FillBackground(g, New Rectangle(0, 0, _bounds.Width, _bounds.Height)))
+            ' Marks the background as scheme-drawn so SetBounds rebuilds it after a resize.
+            _schemeBackground = True
+        End SyncLock
         If GetEnabled() Then UpdateBuffer(False)
     End Sub
 
