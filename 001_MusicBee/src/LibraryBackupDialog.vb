@@ -55,6 +55,7 @@ Friend NotInheritable Class LibraryBackupDialog
                 End If
             End If
         End If
+        MyBase.OnFormClosing(e)
     End Sub
 #End Region
 
