@@ -353,7 +353,7 @@ Partial Friend NotInheritable Class LibraryBackupPanel
         If hasMappedFolders = False Then
             ' Raised when only row 0 exists and it has no backup folder, meaning nothing would
             ' be copied.
-            MusicBee.Controls.ConfirmationDialog.ShowError(Localisation.GetTranslation("LBck.msg.TbfcbLSf", "A backup folder needs to be selected"))
+            MusicBee.Controls.ConfirmationDialog.ShowError(Localisation.GetTranslation("LBck.msg.Tbfnts", "A backup folder needs to be selected"))
             Return
         End If
 
@@ -581,6 +581,7 @@ Partial Friend NotInheritable Class LibraryBackupPanel
             ErrorHandler.LogError(ex)
             ' Kept for the error summary shown in OnBackupCompleted.
             Me.lastException = ex
+            Me.errorCount += 1
             message = ex.Message
             MusicBeeApplication.Invoke(previousMessageMethod)
             taskParameters.Task.LogTaskException(backupTaskItem, ex)
