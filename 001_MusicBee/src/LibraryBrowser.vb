@@ -1051,8 +1051,8 @@ Partial Friend NotInheritable Class LibraryBrowser
                     _tagBrowser.aohb = -1
             End Select
             If String.IsNullOrEmpty(_searchText) Then
-                _displayedFiles = _allFiles
-                _searchResults = _allFiles
+                _displayedFiles = If(_sourceFiles, _allFiles)
+                _searchResults = If(_sourceFiles, _allFiles)
             Else
                 Dim query As String = _searchText
                 Dim tagCodes As TagCode() = Nothing
