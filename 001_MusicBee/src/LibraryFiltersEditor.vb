@@ -247,7 +247,7 @@ Friend NotInheritable Class LibraryFiltersEditor
             RefitFiltersPanelScrollBar()
         End If
         If filtersPanel.VerticalScrollPosition + maxRows * rowHeight >= filterControls.Count * rowHeight Then
-            filtersPanel.AutoScrollHeight = (filterControls.Count - maxRows) * rowHeight
+            filtersPanel.VerticalScrollPosition = Math.Max(0, (filterControls.Count - maxRows) * rowHeight)
         End If
         filtersPanel.ResumeLayout()
         Invalidate(True)
