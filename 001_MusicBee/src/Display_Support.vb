@@ -205,7 +205,7 @@ Friend Class Display
                 Do
                     Marshal.Copy(IntPtr.Add(bmpData.Scan0, lastFilledRow1 * bmpData.Stride), byteBuffer, 0, byteBuffer.Length)
                     For j As Integer = 0 To byteBuffer.Length - 4 Step 4
-                        If byteBuffer(j + 3) <> 0 Then Exit Do
+                        If byteBuffer(j) <> 0 Then Exit Do
                     Next
                     lastFilledRow1 = lastFilledRow1 - 1
                 Loop While lastFilledRow1 >= 0
