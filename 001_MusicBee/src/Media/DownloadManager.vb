@@ -206,12 +206,14 @@ Friend Class DownloadManager
 
    Public Shared Function GetNumberOfJobsInProgress(ByVal activeJobsOnly As Boolean) As Integer
       Dim jobCount As Integer
-      For Each job As DownloadJob In jobsInQueue.Values
-         If job.DownloadStatus = DownloadState.Completed OrElse job.DownloadStatus = DownloadState.Deleted Then Continue For
-         ' With activeJobsOnly, only jobs in the Download state and paused jobs are counted.
-         If activeJobsOnly AndAlso job.DownloadStatus <> DownloadState.Download AndAlso Not job.Paused Then Continue For
-         jobCount += 1
-      Next
+      SyncLock jobsInQueue
+         For Each job As DownloadJob In jobsInQueue.Values
+            If job.DownloadStatus = DownloadState.Completed OrElse job.DownloadStatus = DownloadState.Deleted Then Continue For
+            ' With activeJobsOnly, only jobs in the Download state and paused jobs are counted.
+            If activeJobsOnly AndAlso job.DownloadStatus <> DownloadState.Download AndAlso Not job.Paused Then Continue For
+            jobCount += 1
+         Next
+      End SyncLock
       Return jobCount
    End Function
 
@@ -496,7 +498,7 @@ Friend Class DownloadManager
          If job.TargetFile(TagCode.FileDownloadUrl).Length > 0 Then job.TargetFile.Artwork.Clear() : FileManager.Synchronise(job.TargetFile, True)
          job.TargetFile.Status = MediaFileStatus.Opened
          ' If the target already exists, a date and time suffix is added before the extension.
-         If StorageManager.FileExists(job.TargetUrl) Then job.TargetUrl.Filename = job.TargetUrl.FilenameWithoutExtension & "_" & Now.Year.ToString("0000") & Now.Month.ToString("00") & Now.Day.ToString("00") & "_" & Now.Hour.ToString("00") & Now.Minute.ToString("00") & Now.Second.ToString & job.TargetUrl.FilenameExtension
+         If StorageManager.FileExists(job.TargetUrl) Then job.TargetUrl.Filename = job.TargetUrl.FilenameWithoutExtension & "_" & Now.ToString("yyyyMMdd_HHmmss", Globalization.CultureInfo.InvariantCulture) & job.TargetUrl.FilenameExtension
          Select Case job.Target
             Case DownloadTargetContentType.Library
                If Not Library.KeepOrganised Then FileManager.MoveFile(job.TargetFile, job.TargetUrl)
