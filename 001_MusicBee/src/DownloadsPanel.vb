@@ -371,7 +371,7 @@ Friend NotInheritable Class DownloadsPanel
             job.SourceFile(Media.TagCode.StatusDownload) = job.StatusDescription
         End If
 
-        If Me.SetPauseResumeStatus() Then Me.Invalidate(Me.pauseResumeButtonBounds)
+        MusicBeeApplication.Invoke(Sub() If Me.SetPauseResumeStatus() Then Me.Invalidate(Me.pauseResumeButtonBounds))
         SyncLock Me.invalidateRows
             Me.invalidateRows.Add(job.ClientId)
         End SyncLock
@@ -385,7 +385,7 @@ Friend NotInheritable Class DownloadsPanel
     End Sub
 
     Private Sub progressBar_DownloadCompleted(sender As Object, job As Media.DownloadJob)
-        If Me.SetPauseResumeStatus() Then Me.Invalidate(Me.pauseResumeButtonBounds)
+        MusicBeeApplication.Invoke(Sub() If Me.SetPauseResumeStatus() Then Me.Invalidate(Me.pauseResumeButtonBounds))
         SyncLock Me.invalidateRows
             Me.invalidateRows.Add(job.ClientId)
         End SyncLock
