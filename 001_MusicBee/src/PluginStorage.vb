@@ -177,11 +177,13 @@ Friend Class PluginStorage
         ' Refreshes totalStorage as a side effect of reading free space.
         Dim deviceInfo As Int64() = plugin.StorageGetSpaceUsed()
         If deviceInfo Is Nothing Then
+            If Not IsRemoveableDevice Then Return 0UL
             totalStorage = plugin.VirtualDevice.TotalSpace
         Else
             ' Index 0 is total space and index 1 is free space. When the plugin returns Nothing,
             ' free space keeps its last stored value.
             totalStorage = CULng(deviceInfo(0))
+            If Not IsRemoveableDevice Then Return CULng(deviceInfo(1))
             plugin.VirtualDevice.FreeSpace = CULng(deviceInfo(1))
         End If
         Return plugin.VirtualDevice.FreeSpace
@@ -389,18 +391,18 @@ Friend Class PluginStorage
             Dim file = assignment.Value
             Dim category As PluginSynchronisationCategory
             ' Categories the device does not support fall back to Music.
-            If file.Category = MediaCategory.Podcast AndAlso plugin.VirtualDevice.PodcastsSupported Then
+            If file.Category = MediaCategory.Podcast AndAlso IsRemoveableDevice AndAlso plugin.VirtualDevice.PodcastsSupported Then
                 category = PluginSynchronisationCategory.Podcast
-            ElseIf file.Category = MediaCategory.AudioBook AndAlso plugin.VirtualDevice.AudiobooksSupported Then
+            ElseIf file.Category = MediaCategory.AudioBook AndAlso IsRemoveableDevice AndAlso plugin.VirtualDevice.AudiobooksSupported Then
                 category = PluginSynchronisationCategory.Audiobook
-            ElseIf file.Category = MediaCategory.Video AndAlso plugin.VirtualDevice.VideoSupported Then
+            ElseIf file.Category = MediaCategory.Video AndAlso IsRemoveableDevice AndAlso plugin.VirtualDevice.VideoSupported Then
                 category = PluginSynchronisationCategory.Video
             Else
                 category = PluginSynchronisationCategory.Music
             End If
 
             Dim targetCodec = GetTargetCodec(file)
-            Dim targetFolderPath As String = If(plugin.VirtualDevice.OrganisedFoldersSupported, GetTargetUrl(file, -1), Nothing)
+            Dim targetFolderPath As String = If(IsRemoveableDevice AndAlso plugin.VirtualDevice.OrganisedFoldersSupported, GetTargetUrl(file, -1), Nothing)
             ' Each file entry holds four strings: source URL, target extension, target folder
             ' (Nothing without organised folders) and modified ticks. The extension is the
             ' source's own when the target codec is Unknown, otherwise the codec's default
