@@ -157,7 +157,7 @@ Friend NotInheritable Class TextDecoder
                 If index < 0 Then index = endIndexOfData
                 Return TextDecoder.DefaultEncoding.GetString(data, offset, index)
             Case BitConverterEncoding.UTF16
-                Dim iBytes As Integer = endIndexOfData - offset - 2
+                Dim iBytes As Integer = endIndexOfData - 2
                 For i = offset + 2 To offset + endIndexOfData - 2 Step 2
                     If data(i) = 0 AndAlso data(i + 1) = 0 Then iBytes = i - offset - 2 : Exit For
                 Next i
@@ -169,7 +169,7 @@ Friend NotInheritable Class TextDecoder
                     Return System.Text.Encoding.Unicode.GetString(data, offset + 2, iBytes)
                 End If
             Case BitConverterEncoding.Utf16be
-                Dim iBytes As Integer = endIndexOfData - offset
+                Dim iBytes As Integer = endIndexOfData
                 For i = offset To offset + endIndexOfData - 2 Step 2
                     If data(i) = 0 AndAlso data(i + 1) = 0 Then iBytes = i - offset : Exit For
                 Next i
@@ -280,7 +280,7 @@ Friend NotInheritable Class TextDecoder
                     Return newArray
                 Case BitConverterEncoding.Utf16be
                     Dim newArray As Byte() = System.Text.Encoding.BigEndianUnicode.GetBytes(text)
-                    ReDim Preserve newArray(newArray.Length)
+                    ReDim Preserve newArray(newArray.Length + 1)
                     Return newArray
                 Case BitConverterEncoding.UTF8
                     Dim newArray As Byte() = System.Text.Encoding.UTF8.GetBytes(text)
