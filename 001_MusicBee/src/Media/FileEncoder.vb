@@ -229,7 +229,7 @@ Namespace Media
                 Throw New FileDecoderException("Unable to open file")
             End If
 
-            If encodingProfile.Codec <> FileCodec.Wma Then Throw New NotSupportedException(CStr(file.Url))
+            If encodingProfile.Codec <> FileCodec.Wma Then Player.FreeStream(stream) : Throw New NotSupportedException(CStr(file.Url))
 
             Try
                 ' apply amplification
@@ -254,6 +254,7 @@ Namespace Media
                     Bass.BassMix.Load()
                     Dim originalHandle As Integer = stream.Handle
                     stream.Handle = Bass.BassMix.BASS_Mixer_StreamCreate(encodingProfileToUse.SampleRate, info.chans, Bass.BASSFlag.BASS_SAMPLE_FLOAT Or Bass.BASSFlag.BASS_STREAM_DECODE)
+                    encodeFlags = encodeFlags Or Bass.BassWma.BASSWMAEncode.BASS_SAMPLE_FLOAT
                     Bass.BassMix.BASS_Mixer_StreamAddChannel(stream.Handle, originalHandle, Bass.BASSFlag.BASS_MIXER_NORAMPIN Or Bass.BASSFlag.BASS_STREAM_AUTOFREE)
                 End If
 
