@@ -453,8 +453,7 @@ Namespace Media
 
             Try
 
-                ' Any exception while opening or reading is swallowed. The result is then Nothing
-                ' or whatever was read up to that point.
+                ' Any exception while opening or reading is swallowed. The result is then Nothing.
                 Using file As FileStream = NativeIO.File.OpenReadStream(url, FileShare.[Read], FileOptions.SequentialScan, True)
 
                     If file IsNot Nothing Then
@@ -550,7 +549,7 @@ Namespace Media
                 End Using
 
             Catch ex As Exception
-
+                eqSettings = Nothing
             End Try
 
             Return eqSettings
