@@ -28,7 +28,9 @@ Friend NotInheritable Class SmartTextBox
         ' Deletion is done by sending select-to-word-boundary plus Backspace. SendWait delivers
         ' these to whichever window has focus.
         If keyData = (Keys.Control Or Keys.Delete) Then
-            SendKeys.SendWait("^+{RIGHT}{BACKSPACE}")
+            If SelectionLength > 0 OrElse SelectionStart < TextLength Then
+                SendKeys.SendWait("^+{RIGHT}{BACKSPACE}")
+            End If
             result = True
         ElseIf keyData = (Keys.Control Or Keys.Back) Then
             SendKeys.SendWait("^+{LEFT}{BACKSPACE}")
