@@ -50,7 +50,7 @@ Friend NotInheritable Class WebBrowserFocusFilter
          If frm Is Nothing Then Return False
 
          'send mouse wheel msgs to the control under the cursor
-         Dim newTarget As Control = FindControlAtPoint(frm, New Point(m.LParam.ToInt32()))
+         Dim newTarget As Control = FindControlAtPoint(frm, DataHelper.GetPointFromMessageParam(m.LParam))
          If newTarget IsNot Nothing Then
             ' Returning False lets the message be dispatched as usual.
             If m.HWnd = newTarget.Handle AndAlso newTarget.Focused Then Return False ' already targetted
