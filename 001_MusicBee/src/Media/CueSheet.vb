@@ -580,7 +580,10 @@ Namespace Media
 								track = New CueSheetTrack()
 								' A track number that cannot be parsed continues from the previous
 								' number plus one.
-								If Not Int32.TryParse(words(1), trackNumber) Then
+								Dim parsedTrackNo As Integer
+								If Int32.TryParse(words(1), parsedTrackNo) Then
+									trackNumber = parsedTrackNo
+								Else
 									trackNumber += 1
 								End If
 								track.TrackNo = trackNumber
