@@ -513,9 +513,9 @@ Partial Friend NotInheritable Class AlbumTagDialog
                                 ' match. Files with an empty title never match. An entry with an
                                 ' empty title matches any file through the prefix test.
                                 While fileIndex < remainingCount
-                                    ' With one file left and a title typed in, the typed title is
+                                    ' With a single file and a title typed in, the typed title is
                                     ' used instead of the file's tag.
-                                    title = If(remainingCount = 1 AndAlso titleBox.Text.Length > 0, titleBox.Text, remaining(fileIndex).GetTagValue(TagCode.Title))
+                                    title = If(sourceFiles.Count = 1 AndAlso titleBox.Text.Length > 0, titleBox.Text, remaining(fileIndex).GetTagValue(TagCode.Title))
                                     matchIndex = -1
                                     If title.Length > 0 Then
                                         For Each candidate In unmatchedEntries
