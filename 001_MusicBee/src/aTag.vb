@@ -47,7 +47,7 @@ Friend NotInheritable Class ArtworkForm
         ' resizes share the "aTag.Bounds" key.
         If Me.layoutReady Then
             tagDialog.Bounds = GetClientArea()
-            DialogStateStore.SetState("aTag.Bounds", GetWindowBounds())
+            If Me.WindowState <> FormWindowState.Minimized Then DialogStateStore.SetState("aTag.Bounds", GetWindowBounds())
             Invalidate()
         End If
     End Sub
