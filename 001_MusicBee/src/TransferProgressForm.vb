@@ -41,7 +41,7 @@ Partial Friend NotInheritable Class TransferProgressForm
             panel.Bounds = amnc()
             Invalidate(True)
         End If
-        DialogStateStore.SetState("Tfr.Bounds", amne())
+        If WindowState <> FormWindowState.Minimized Then DialogStateStore.SetState("Tfr.Bounds", amne())
     End Sub
 
     Protected Overrides Sub OnHandleCreated(e As EventArgs)
