@@ -58,7 +58,7 @@ Friend NotInheritable Class FileConverterDialog
 	Protected Overrides Sub OnLayoutSizeChanged(ByVal invalidatedHorizontalArea As Rectangle, ByVal invalidatedVerticalArea As Rectangle)
 		If isInitialised Then
 			mainPanel.Bounds = DefaultPanelBounds
-			Settings.DialogStateSettings.SetValue("Cvt.Bounds", Bounds)
+			If WindowState <> FormWindowState.Minimized Then Settings.DialogStateSettings.SetValue("Cvt.Bounds", Bounds)
 			Invalidate()
 		End If
 	End Sub
