@@ -134,7 +134,7 @@ Friend NotInheritable Class TransferFileDialog
     Protected Overrides Sub OnLayoutSizeChanged(ByVal invalidatedHorizontalArea As Rectangle, ByVal invalidatedVerticalArea As Rectangle)
         mainPanel.Bounds = DefaultPanelBounds
         Invalidate(True)
-        Settings.DialogStateSettings.SetValue("Tfr.Bounds", Bounds)
+        If WindowState <> System.Windows.Forms.FormWindowState.Minimized Then Settings.DialogStateSettings.SetValue("Tfr.Bounds", Bounds)
     End Sub
 
     Private Shared Sub CreateTransferDialog(ByVal task As TaskManager.TaskThread)
