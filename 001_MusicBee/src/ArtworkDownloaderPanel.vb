@@ -778,14 +778,14 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
         Dim totalUpdated As Integer = 0
         ' The total is counted first so the status text can show "n of total".
         For i As Integer = 0 To Me.backingItems.Length - 1
-            If Me.selectedPictureIndices(i) <> -1 Then
+            If Me.selectedPictureIndices(i) <> -1 AndAlso Me.backingItems(i).Checked Then
                 totalUpdated += 1
             End If
         Next
         Dim completedCount As Integer = 0
         Me.TotalImagesSaved = 0
         For i As Integer = 0 To Me.fileList.ItemCount - 1
-            If Me.selectedPictureIndices(i) = -1 Then
+            If Me.selectedPictureIndices(i) = -1 OrElse Not Me.backingItems(i).Checked Then
                 Continue For
             End If
             ' A failing row is skipped and the rest are still saved.
@@ -1516,7 +1516,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
         Me.AbortPreviewDownloader()
         Me.TotalImagesSaved = 0
         For i As Integer = 0 To Me.fileList.ItemCount - 1
-            If Me.selectedPictureIndices(i) = -1 Then
+            If Me.selectedPictureIndices(i) = -1 OrElse Not Me.backingItems(i).Checked Then
                 Continue For
             End If
             Me.SaveArtistThumb(i)
@@ -1564,7 +1564,7 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
         Me.AbortPreviewDownloader()
         Me.TotalImagesSaved = 0
         For i As Integer = 0 To Me.fileList.ItemCount - 1
-            If Me.selectedPictureIndices(i) = -1 Then
+            If Me.selectedPictureIndices(i) = -1 OrElse Not Me.backingItems(i).Checked Then
                 Continue For
             End If
             Me.SaveAlbumPicture(i)
