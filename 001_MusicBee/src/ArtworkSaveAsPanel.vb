@@ -476,6 +476,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
   Private Sub embedInFileCheck_MouseClick(sender As Object, e As MouseEventArgs)
     If Not Me.targetFile.Url.IsEmpty AndAlso Me.targetFile.IsFileWriteProtected Then
       Me.embedInFileCheck.Checked = False
+      Me.linkPictureCheck.Checked = True
       ConfirmationDialog.ShowInformation(Localisation.GetTranslation("Art.msg.Ttfcbwt(tf", "The target file cannot be written to (check the file read-only, system settings)"))
     Else
       If Not Me.embedInFileCheck.Checked Then Me.linkPictureCheck.Checked = True
