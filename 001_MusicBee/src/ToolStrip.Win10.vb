@@ -61,7 +61,7 @@ Friend NotInheritable Class ThemedToolStrip
         End Set
     End Property
 
-    <DefaultValue(GetType(ToolStripRenderMode), "True")>
+    <DefaultValue(True)>
     Public Property UseSystemPaint As Boolean
         Get
             Return m_UseSystemPaint
