@@ -27,7 +27,7 @@ Friend NotInheritable Class MessageDialog
         ShowCustomMessageBox(Program.GetActiveForm(), sError, MessageBoxIcon.Exclamation, sMessage, MessageBoxButtons.OK, DialogResult.Yes, Nothing, True)
     End Sub
     Public Shared Sub ShowInformation(ByVal sMessage As String)
-        ShowCustomMessageBox(Program.GetActiveForm(), InformationTitle, MessageBoxIcon.Exclamation, sMessage, MessageBoxButtons.OK, DialogResult.Yes, Nothing, True)
+        ShowCustomMessageBox(Program.GetActiveForm(), InformationTitle, MessageBoxIcon.Information, sMessage, MessageBoxButtons.OK, DialogResult.Yes, Nothing, True)
     End Sub
     Public Shared Function ShowConfirmation(ByVal iconType As MessageBoxIcon, ByVal sMessage As String, ByVal button As MessageBoxButtons, ByVal [default] As DialogResult) As DialogResult
         Return ShowCustomMessageBox(Program.GetActiveForm(), ConfirmationTitle, iconType, sMessage, button, [default], Nothing, True)
