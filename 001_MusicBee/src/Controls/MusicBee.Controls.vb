@@ -344,7 +344,7 @@ Namespace Controls
     End Sub
 
     Public Sub InvokeMouseWheel(ByVal m As Message)
-      Win32.SendMessage(grid.Handle, m.Msg, m.WParam.ToInt32(), m.LParam.ToInt32())
+      Win32.SendMessage(grid.Handle, m.Msg, BitConverter.ToInt32(BitConverter.GetBytes(m.WParam.ToInt64()), 0), BitConverter.ToInt32(BitConverter.GetBytes(m.LParam.ToInt64()), 0))
     End Sub
 
     Private Sub ISelectablePanel_ActivatePanel() Implements ISelectablePanel.ActivatePanel
