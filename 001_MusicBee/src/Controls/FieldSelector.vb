@@ -368,7 +368,7 @@ Friend Class FieldSelector
          ' A wheel turn over the other-fields list, when the message is
          ' addressed elsewhere, is resent to that list's grid so it scrolls without having focus.
          If otherItemList.ClientRectangle.Contains(otherItemList.PointToClient(MousePosition)) AndAlso Not m.HWnd.Equals(otherItemList.Handle) Then
-            Win32.SendMessage(otherItemList.GridHandle, Win32.WM_MOUSEWHEEL, m.WParam.ToInt32(), m.LParam.ToInt32)
+            Win32.SendMessage(otherItemList.GridHandle, Win32.WM_MOUSEWHEEL, BitConverter.ToInt32(BitConverter.GetBytes(m.WParam.ToInt64()), 0), BitConverter.ToInt32(BitConverter.GetBytes(m.LParam.ToInt64()), 0))
             Return True
          End If
       ElseIf m.Msg = Win32.WM_KEYDOWN Then
