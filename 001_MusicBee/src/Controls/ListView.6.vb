@@ -62,7 +62,11 @@ Namespace Controls
 					If Not (Me.pictureCache Is Nothing) Then
 						Dim picture As ListView.VirtualListViewGrid.CachedPicture
 						For Each picture In Me.pictureCache.Values
-							Me.pictureList.Release(picture.Image)
+							If Me.retrievingPictures.Contains(picture) Then
+								Me.evictedRetrievingPictures.Add(picture)
+							Else
+								Me.pictureList.Release(picture.Image)
+							End If
 						Next
 						Me.pictureCache.Clear()
 					End If
@@ -81,7 +85,11 @@ Namespace Controls
 							If Me.pictureCache.TryGetValue(current, picture) Then
 								removedIds.Add(current)
 								Me.pictureCache.Remove(current)
-								Me.pictureList.Release(picture.Image)
+								If Me.retrievingPictures.Contains(picture) Then
+									Me.evictedRetrievingPictures.Add(picture)
+								Else
+									Me.pictureList.Release(picture.Image)
+								End If
 							End If
 						Next
 					End If
