@@ -416,17 +416,29 @@ Friend NotInheritable Class AutoDjPanel
 
     ''' <summary>
     ''' Auto-playlist items and the plain sources (music library, inbox, podcasts) exclude each
-    ''' other. Checking or unchecking an auto-playlist clears every plain source, and touching a
-    ''' plain source clears every auto-playlist. The _initialised guard keeps the constructor's own
-    ''' SetItemChecked calls out of this logic.
+    ''' other. Checking an auto-playlist clears every plain source, unchecking the last one is
+    ''' refused, and touching a plain source clears every auto-playlist. The _initialised guard
+    ''' keeps the constructor's own SetItemChecked calls out of this logic.
     ''' </summary>
     Private Sub cboLibraries_ItemCheck(ByVal sender As Object, ByVal e As ItemCheckEventArgs)
         If _initialised Then
             If e.Index > 0 AndAlso e.Index <= _libraryCount Then
-                cboLibraries.SetItemChecked(0, False)
-                For index As Integer = _libraryCount + 1 To cboLibraries.GetItemCount() - 1
-                    cboLibraries.SetItemChecked(index, False)
-                Next
+                If e.NewValue = CheckState.Checked Then
+                    cboLibraries.SetItemChecked(0, False)
+                    For index As Integer = _libraryCount + 1 To cboLibraries.GetItemCount() - 1
+                        cboLibraries.SetItemChecked(index, False)
+                    Next
+                Else
+                    Dim otherAutoPlaylistChecked As Boolean = False
+                    For index As Integer = 1 To _libraryCount
+                        If index <> e.Index AndAlso cboLibraries.GetItemChecked(index) Then
+                            otherAutoPlaylistChecked = True
+                        End If
+                    Next
+                    If Not otherAutoPlaylistChecked Then
+                        e.NewValue = CheckState.Checked
+                    End If
+                End If
             Else
                 For index As Integer = 1 To _libraryCount
                     cboLibraries.SetItemChecked(index, False)
