@@ -9,7 +9,7 @@ Partial Class OrganiserForm2
             BackgroundRunner.EndTask(taskIDReportProgress)
         End If
         refreshTimer.Dispose()
-        components.Dispose()
+        If disposing AndAlso components IsNot Nothing Then components.Dispose()
         MyBase.Dispose(disposing)
     End Sub
 
