@@ -3,7 +3,7 @@ Partial Class RipSettingsForm
     Inherits ThemedUserControl
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        components.Dispose()
+        If disposing AndAlso components IsNot Nothing Then components.Dispose()
         MyBase.Dispose(disposing)
     End Sub
 
