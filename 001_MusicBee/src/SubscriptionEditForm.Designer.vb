@@ -7,7 +7,7 @@ Partial Friend NotInheritable Class SubscriptionEditForm
             Me.runningAnalysis.Abort()
             Me.runningAnalysis = Nothing
         End If
-        Me.components.Dispose()
+        If disposing AndAlso Me.components IsNot Nothing Then Me.components.Dispose()
         MyBase.Dispose(disposing)
     End Sub
 
