@@ -9,7 +9,7 @@ Partial Friend NotInheritable Class VolumeAnalysisDialog
             TaskbarIntegration.ScheduleProgressReset(False, False)
             BackgroundRunner.ajwj(_taskId)
         End If
-        _components.Dispose()
+        If disposing AndAlso _components IsNot Nothing Then _components.Dispose()
         MyBase.Dispose(disposing)
     End Sub
 
