@@ -16,7 +16,7 @@ Partial NotInheritable Class PodcastBrowserForm
 
             ClearResults()
 
-            components.Dispose()
+            If disposing AndAlso components IsNot Nothing Then components.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try
