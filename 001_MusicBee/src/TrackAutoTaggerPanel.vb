@@ -1417,7 +1417,9 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
                                                 ' again.
                                                 If Me.cachedAlbumPictures.TryGetValue(uniqueId, albumPicture) Then
                                                     singleArtwork = albumPicture.Picture
-                                                    If singleArtwork Is Nothing Then Me.albumPictureFailed = True Else Me.tagsUpdated.Add(TagCode.Artwork)
+                                                    SyncLock Me.tagsUpdated
+                                                        If singleArtwork Is Nothing Then Me.albumPictureFailed = True Else Me.tagsUpdated.Add(TagCode.Artwork)
+                                                    End SyncLock
                                                     Me.SourceArtwork = albumPicture.SourceArtwork
                                                 Else
                                                     Dim downloadedArtwork As Picture = Nothing
@@ -1445,7 +1447,9 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
                                                                     downloadedArtwork.Properties.LinkedFileUrl = existingPicture.Properties.LinkedFileUrl
                                                                 End If
                                                                 singleArtwork = downloadedArtwork
-                                                                Me.tagsUpdated.Add(TagCode.Artwork)
+                                                                SyncLock Me.tagsUpdated
+                                                                    Me.tagsUpdated.Add(TagCode.Artwork)
+                                                                End SyncLock
                                                             End If
                                                         End If
 
@@ -1855,15 +1859,18 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
 
             If info IsNot Nothing Then
                 Dim isSynchronisedLyrics As Boolean = Lyrics.IsSynchronisedLyrics(info.Text)
-                Select Case Settings.TaggingSettings.Lyrics.SaveToLocation
-                    Case LyricsLocations.EmbedInFile
-                        Me.tagsUpdated.Add(TagCode.HasLyrics)
-                        If isSynchronisedLyrics AndAlso Media.File.GetTagFormatFromUrl(file.Url) = FileTagFormats.Id3 Then file(TagCode.SynchronisedLyrics) = info.Text Else file(TagCode.Lyrics) = info.Text
-                    Case LyricsLocations.FolderFile
-                        Me.tagsUpdated.Add(TagCode.HasLyrics)
-                        LyricsManager.SaveLyricsToFolderFile(file, info.Text)
-                End Select
-                file.SetHasLyrics(Not isSynchronisedLyrics, isSynchronisedLyrics)
+                ' The other tags are written to the same file and list meanwhile, under the same lock.
+                SyncLock Me.tagsUpdated
+                    Select Case Settings.TaggingSettings.Lyrics.SaveToLocation
+                        Case LyricsLocations.EmbedInFile
+                            Me.tagsUpdated.Add(TagCode.HasLyrics)
+                            If isSynchronisedLyrics AndAlso Media.File.GetTagFormatFromUrl(file.Url) = FileTagFormats.Id3 Then file(TagCode.SynchronisedLyrics) = info.Text Else file(TagCode.Lyrics) = info.Text
+                        Case LyricsLocations.FolderFile
+                            Me.tagsUpdated.Add(TagCode.HasLyrics)
+                            LyricsManager.SaveLyricsToFolderFile(file, info.Text)
+                    End Select
+                    file.SetHasLyrics(Not isSynchronisedLyrics, isSynchronisedLyrics)
+                End SyncLock
             End If
         Catch
             Me.lyricsFailed = True
@@ -2043,20 +2050,23 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
         End If
 
         If Me.mode = AutoTagMode.UpdateTags AndAlso Not Settings.DialogWindowConfiguration.AutoTag.UpdateFields.Contains(mergeField) Then Return False
-        ' Ordinal compare, so a change in letter case alone still counts as an update.
-        If String.Compare(file(tag), value, StringComparison.Ordinal) = 0 Then Return False
-        If Me.mode = AutoTagMode.UpdateTags AndAlso Settings.DialogWindowConfiguration.AutoTag.MissingFieldsOnly Then
-            If file(tag).Length = 0 AndAlso value.Length > 0 Then
-                tagsUpdated.Add(tag)
-                file(tag) = value
-                Return True
+        ' The lyrics thread writes to the same file and list meanwhile, under the same lock.
+        SyncLock tagsUpdated
+            ' Ordinal compare, so a change in letter case alone still counts as an update.
+            If String.Compare(file(tag), value, StringComparison.Ordinal) = 0 Then Return False
+            If Me.mode = AutoTagMode.UpdateTags AndAlso Settings.DialogWindowConfiguration.AutoTag.MissingFieldsOnly Then
+                If file(tag).Length = 0 AndAlso value.Length > 0 Then
+                    tagsUpdated.Add(tag)
+                    file(tag) = value
+                    Return True
+                End If
+                Return False
             End If
-            Return False
-        End If
-        If Me.mode = AutoTagMode.UpdateTags AndAlso Not Settings.DialogWindowConfiguration.AutoTag.UpdateFields.Contains(mergeField) Then Return False
-        tagsUpdated.Add(tag)
-        file(tag) = value
-        Return True
+            If Me.mode = AutoTagMode.UpdateTags AndAlso Not Settings.DialogWindowConfiguration.AutoTag.UpdateFields.Contains(mergeField) Then Return False
+            tagsUpdated.Add(tag)
+            file(tag) = value
+            Return True
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -2129,7 +2139,8 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
 
     ''' <summary>
     ''' Cache entry for one album's picture. It keeps a copy of the picture without its bytes, while
-    ''' the bytes live in a temp file that is read again on every access. A Nothing or empty source
+    ''' the bytes live in a temp file that is read again on every access (if the file can't be
+    ''' written, the copy keeps its bytes). A Nothing or empty source
     ''' is stored as no picture, which callers read as "the lookup already failed for this album".
     ''' The temp file belongs to the entry and is removed by Dispose, which the panel calls for
     ''' every cached entry when it is disposed.
@@ -2149,12 +2160,12 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
                 Me.tempPictureUrl = FileLocation.GetTempUrl(".tmp")
                 Try
                     ImagingHelper.Save(Me.tempPicture.Data, Me.tempPictureUrl)
+                    ' Cleared after writing, so the cache holds no image bytes in memory during the
+                    ' run.
+                    Me.tempPicture.Data = Nothing
                 Catch
                     ' ignore
                 End Try
-                ' Cleared after writing, so the cache holds no image bytes in memory during the
-                ' run.
-                Me.tempPicture.Data = Nothing
             End If
         End Sub
 
@@ -2171,7 +2182,7 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
 
                 ' do not process on original picture - instead clone and load from temp
                 Dim result As Picture = Me.tempPicture.Clone()
-                If Not Me.tempPictureUrl.IsEmpty Then
+                If result.Data.IsNothing AndAlso Not Me.tempPictureUrl.IsEmpty Then
                     Try
                         result.Data = ImagingHelper.GetData(Me.tempPictureUrl)
                     Catch
