@@ -161,6 +161,7 @@ Friend Class TrackInfoPanel
         ' Loads are deferred while hidden: setters only clear cachedTrackInfoValid, and the
         ' load happens here once the panel is shown.
         If isInitialised AndAlso Visible AndAlso Not cachedTrackInfoValid Then LoadTrackInformation()
+        MyBase.OnVisibleChanged(e)
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As Windows.Forms.PaintEventArgs)

@@ -57,6 +57,33 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' Hiding the track information panel hides its scroll bar, which stands beside it in the
+    ''' parent: the panel's OnVisibleChanged never called the base, so the bar stayed on screen.
+    ''' </summary>
+    <Fact>
+    Public Sub HidingTheTrackInformationPanelHidesItsScrollBar()
+        Fonts.Initialise()
+        ' Under Mono the start draws the program's own scroll bars (Settings.CurrentTheme.Initialise).
+        Dim nativeScrollBars As Boolean = Settings.CurrentTheme.Settings.UseNativeScrollBars
+        Settings.CurrentTheme.Settings.UseNativeScrollBars = False
+        Try
+            Using host As New System.Windows.Forms.Form()
+                Dim panel As New TrackInfoPanel(PanelContainer.None) With {.Size = New Size(300, 150)}
+                panel.Initialise()
+                host.Controls.Add(panel)
+                host.Show()
+                panel.AutoScrollHeight = 600
+                Dim bar As Control = host.Controls.Cast(Of Control)().First(Function(c) c.GetType().Name = "SkinnedScrollBar")
+                Assert.True(bar.Visible)
+                panel.Visible = False
+                Assert.False(bar.Visible)
+            End Using
+        Finally
+            Settings.CurrentTheme.Settings.UseNativeScrollBars = nativeScrollBars
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A podcast list sorted by Title shows its episodes in title order, whatever order the
     ''' library gives them in.
     ''' </summary>
