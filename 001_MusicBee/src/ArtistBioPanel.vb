@@ -293,11 +293,17 @@ Class ArtistBioPanel
             LoadBiographyCompleted(activeFile, Nothing, False)
 
         Else
-            ' The lookup runs off the UI thread; the completion marshals its UI updates itself.
+            ' The lookup runs off the UI thread; its result is applied on the UI thread, only while
+            ' its file is still the active one.
             Task.Factory.StartNew(Sub()
                                       Dim bioInfo As New Media.ItemMetadata
                                       bioInfo.WikiText = Media.ArtistManager.Biography.RetrieveText(activeFile.GetSearchArtist(), False)
-                                      LoadBiographyCompleted(activeFile, bioInfo, False)
+                                      MusicBeeApplication.Invoke(New MethodInvoker(Sub()
+                                                                                       If activeFile Is Me.activeFile Then
+                                                                                           Abort()
+                                                                                           LoadBiographyCompleted(activeFile, bioInfo, False)
+                                                                                       End If
+                                                                                   End Sub))
                                   End Sub)
         End If
 
