@@ -162,11 +162,16 @@ Friend Class TextFinderPanel
     End Sub
     Public Sub Focus()
         If Me.textInputControl Is Nothing Then Return
-        ' Clearing runs with TextChanged detached, so it raises no FindText and leaves the button
-        ' caption as it was.
+        ' Clearing runs with TextChanged detached, so it raises no FindText; the caption is reset
+        ' to Find here.
         RemoveHandler Me.textInputControl.TextChanged, AddressOf Me.textInputControl_TextChanged
         Me.textInputControl.Text = ""
         AddHandler Me.textInputControl.TextChanged, AddressOf Me.textInputControl_TextChanged
+        If Me.buttonText <> findLocalisation Then
+            Me.buttonText = findLocalisation
+            Me.parent.Invalidate(Me.SearchButtonBounds)
+            Me.parent.Invalidate(Me.CloseButtonBounds)
+        End If
         Me.textInputControl.Focus()
     End Sub
 #End Region
