@@ -589,8 +589,8 @@ Friend NotInheritable Class HighlightingRulesEditor
     End Sub
 
     ''' <summary>
-    ''' Creates the rule on first use and copies the row's current active, name and color values
-    ''' into it. The criteria editor works on the rule's own Query, and the description is refreshed
+    ''' Creates the rule on first use and copies the row's current active, name, color, icon and
+    ''' text values into it. The criteria editor works on the rule's own Query, and the description is refreshed
     ''' only when the user saves in that editor.
     ''' </summary>
     Private Sub EditHighlightingRule(index As Integer)
@@ -600,6 +600,8 @@ Friend NotInheritable Class HighlightingRulesEditor
                 .HighlightRule.Disabled = Not .Active.Checked
                 .HighlightRule.Name = .Name.Text
                 .HighlightRule.Color = .Color.BackColor
+                .HighlightRule.IconFilename = .Icon.Text
+                .HighlightRule.IncludeText = .IncludeText.Checked
             End If
             Dim filter As Query = .HighlightRule.Filter
             Using criteriaEditor As New SmartPlaylistEditor(MusicBeeApplication.DefaultWindowLocation)
