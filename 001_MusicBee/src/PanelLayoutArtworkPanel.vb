@@ -66,6 +66,9 @@ Partial Friend NotInheritable Class PanelLayoutArtworkPanel : Inherits MusicBee.
     Private albumCoversContrast(3) As MusicBee.Controls.ComboBox
 
     Public Sub InitialisePanelSettings(ByVal config As Settings.ArtworkLayoutOptions)
+        ' Each handler is attached before its control is set, so the enable and visibility side
+        ' effects run for the loaded values.
+        If Not isLoadCompleted Then AddHandler albumCoversFontOverride.CheckedChanged, AddressOf albumCoversFontOverride_CheckedChanged
         Me.isLoadCompleted = False
 
         For i As Integer = 0 To 3
@@ -75,9 +78,6 @@ Partial Friend NotInheritable Class PanelLayoutArtworkPanel : Inherits MusicBee.
         Next
         Me.includeHighlight.Checked = config.IncludeHighlighting
 
-        ' Each handler is attached before its control is set, so the enable and visibility side
-        ' effects run for the loaded values.
-        If Not isLoadCompleted Then AddHandler albumCoversFontOverride.CheckedChanged, AddressOf albumCoversFontOverride_CheckedChanged
         ' A Nothing first font means no override. Buttons start disabled, so leaving this
         ' unchecked keeps them disabled.
         Me.albumCoversFontOverride.Checked = (Not config.Font(0) Is Nothing)
