@@ -89,6 +89,7 @@ Namespace Media
 
         Private Shared Function TryParse(ByVal xmlString As String, ByVal stations As List(Of MediaFile)) As Boolean
             Dim opmlFound As Boolean = False
+            Try
             Using reader As New Xml.XmlTextReader(xmlString, Xml.XmlNodeType.Document, Nothing)
                 ' With no resolver, external DTDs and entities are not fetched while parsing.
                 reader.XmlResolver = Nothing
@@ -144,8 +145,11 @@ Namespace Media
                     End If
                 End While
             End Using
+            Catch ex As Xml.XmlException
+                Return False
+            End Try
             ' True whenever an opml element was seen, even with no usable outlines. Malformed XML
-            ' raises an XmlException from Read instead.
+            ' returns False.
             Return opmlFound
         End Function
     End Class
