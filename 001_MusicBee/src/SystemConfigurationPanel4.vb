@@ -236,7 +236,7 @@ Friend NotInheritable Class SystemConfigurationPanel4
 
     Private Sub hotkeysKey_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
         Dim key As Keys = e.KeyCode
-        If (Win32.IsKeyDown(Keys.LWin) AndAlso (key And Keys.LWin) <> Keys.LWin) OrElse (Win32.IsKeyDown(Keys.RWin) AndAlso (key And Keys.LWin) <> Keys.RWin) Then key = (key Or CType(&H80000, Keys))
+        If (Win32.IsKeyDown(Keys.LWin) AndAlso (key And Keys.LWin) <> Keys.LWin) OrElse (Win32.IsKeyDown(Keys.RWin) AndAlso (key And Keys.RWin) <> Keys.RWin) Then key = (key Or CType(&H80000, Keys))
         ' Modifiers are added as flags, so a combination is stored as one Keys value, e.g. Keys.P
         ' Or Keys.Control.
         If e.Control Then key = (key Or Keys.Control)
@@ -275,6 +275,7 @@ Friend NotInheritable Class SystemConfigurationPanel4
         ' A lone modifier shows its name in the box. Clearing it on release means a bare modifier
         ' can never be assigned. This relies on these exact label strings.
         If Me.hotkeysKey.Text = "Ctrl" OrElse Me.hotkeysKey.Text = "Alt" OrElse Me.hotkeysKey.Text = "Shift" OrElse Me.hotkeysKey.Text = "WinKey" Then Me.hotkeysKey.Text = ""
+        Me.SetHotkeyCommandsEnabled()
     End Sub
 
     Private Sub hotkeysIsGlobal_Click(ByVal sender As Object, ByVal e As EventArgs)
