@@ -507,7 +507,7 @@ Namespace Media
         If iPodTrack.PlayCount = 0 Then
           podcast.HasBeenPlayed = False
         End If
-        podcast.Guid = CStr(podcast.Url)
+        podcast.Guid = CStr(FileLocation.BuildUrl(Me.RootFolderPath, iPodTrack.FilePath))
         result = podcast
       Else
         result = New MediaFile
