@@ -252,16 +252,15 @@ Friend NotInheritable Class IconResources
 
 #Region "Private access helpers"
     ''' <summary>
-    ''' This assigns a new loader to the shared ResourceLoader field and releases it straight away,
-    ''' so the field keeps pointing at that released instance afterwards. The splash is tinted here,
+    ''' This uses its own loader and releases it straight away. The splash is tinted here,
     ''' while the constructor stores the preferred untinted bitmap when the splash is shown at
     ''' startup.
     ''' </summary>
     Public Shared Function GetSplashScreen() As Bitmap
         If SplashScreenImage Is Nothing Then
-            ResourceLoader = New ImageResources
-            SplashScreenImage = ResourceLoader.GetTintedBitmap("SplashScreen")
-            ResourceLoader.ReleaseAllResources()
+            Dim loader As New ImageResources()
+            SplashScreenImage = loader.GetTintedBitmap("SplashScreen")
+            loader.ReleaseAllResources()
         End If
         Return SplashScreenImage
     End Function
