@@ -92,7 +92,8 @@ Friend Class JsonParser
                 Case """"c
                     'string value: skip to end of string
                     charIndex += 1
-                    While charIndex < text.Length AndAlso (text.Chars(charIndex) <> """"c OrElse text.Chars(charIndex - 1) = "\"c)
+                    While charIndex < text.Length AndAlso text.Chars(charIndex) <> """"c
+                        If text.Chars(charIndex) = "\"c Then charIndex += 1
                         charIndex += 1
                     End While
                     charIndex += 1
@@ -136,6 +137,10 @@ Friend Class JsonParser
                         Name = names(level)
                         names.RemoveAt(level)
                         charIndex += 1
+                        If isSubTree AndAlso subTreeClosingChar = "}"c AndAlso level = 0 Then
+                            parent.charIndex = charIndex
+                            Return False
+                        End If
                         Return True
                     End If
                 Case "n"c
@@ -189,7 +194,8 @@ Friend Class JsonParser
         If c = """"c Then
             charIndex += 1
             Dim stringStart As Integer = charIndex
-            While charIndex < text.Length AndAlso (text.Chars(charIndex) <> """" OrElse text.Chars(charIndex - 1) = "\"c)
+            While charIndex < text.Length AndAlso text.Chars(charIndex) <> """"
+                If text.Chars(charIndex) = "\"c Then charIndex += 1
                 charIndex += 1
             End While
             charIndex += 1
@@ -203,27 +209,28 @@ Friend Class JsonParser
                     If ix > result.Length - 6 Then Exit While
                     Dim escValue As Integer
                     If Int32.TryParse(result.Substring(ix + 2, 4), Globalization.NumberStyles.AllowHexSpecifier, Nothing, escValue) Then
-                        result = result.Replace(result.Substring(ix, 6), ChrW(escValue))
+                        result = result.Substring(0, ix) & ChrW(escValue) & result.Substring(ix + 6)
                     End If
                     ix += 1
                 Else
-                    result = result.Replace(result.Substring(ix, 2), result.Chars(ix + 1))
+                    Dim escape As Integer = "nrtbf".IndexOf(result.Chars(ix + 1))
+                    result = result.Substring(0, ix) & If(escape = -1, result.Chars(ix + 1), (vbLf & vbCr & vbTab & vbBack & vbFormFeed).Chars(escape)) & result.Substring(ix + 2)
                     ix += 1
                 End If
                 If ix >= result.Length - 1 Then Exit While
             End While
             Return result
         Else
-            ' Unquoted literals end at "]" or "}", which are left unread, or at a space, tab or
-            ' comma, which is consumed.
+            ' Unquoted literals end at "]", "}" or a comma, which are left unread, or at a space or
+            ' tab, which is consumed.
             Dim valueStart As Integer = charIndex
             While charIndex < text.Length
                 c = text.Chars(charIndex)
                 Select Case c
-                    Case "]"c, "}"c
+                    Case "]"c, "}"c, ","c
                         'end of literal value
                         Return text.Substring(valueStart, charIndex - valueStart)
-                    Case " "c, ChrW(9), ","c
+                    Case " "c, ChrW(9)
                         charIndex += 1
                         Return text.Substring(valueStart, charIndex - valueStart - 1)
                 End Select

@@ -18,4 +18,15 @@ Public Class JsonParserTests
         Assert.Equal({"wrapperType", "artistName"}, names.ToArray())
         Assert.Equal({"artist", "A ""B"""}, values.ToArray())
     End Sub
+
+    <Fact>
+    Public Sub DecodesEscapedBackslashesAndLineFeeds()
+        Dim values As New List(Of String)
+        Using reader As New MusicBee.JsonParser("{""path"":""C:\\new\\"",""text"":""a\nb""}")
+            While reader.Read()
+                If reader.NodeType = XmlNodeType.Element Then values.Add(reader.Name & "=" & reader.ReadString())
+            End While
+        End Using
+        Assert.Equal({"path=C:\new\", "text=a" & vbLf & "b"}, values.ToArray())
+    End Sub
 End Class
