@@ -85,11 +85,11 @@ Friend Class SpectrumVisualiserRenderer
 
 					containerBounds = New Rectangle(visibleBounds.X + Margin.Left, visibleBounds.Y + Margin.Top, visibleBounds.Width - Margin.Horizontal, visibleBounds.Height - Margin.Vertical)
 
-					' Both graph dimensions are rounded down to a multiple of
-					' blockVerticalSpan, so whole blocks fit. For example, height 51 with span
-					' 2 gives 50.
+					' The graph height is rounded down to a multiple of blockVerticalSpan and its
+					' width to a multiple of blockHortizontalSpan, so whole blocks fit. For
+					' example, height 51 with span 2 gives 50.
 					Dim graphHeight As Integer = (containerBounds.Height \ Me.blockVerticalSpan) * Me.blockVerticalSpan
-					graphBounds = New Rectangle(containerBounds.Left, containerBounds.Bottom - graphHeight, (containerBounds.Width \ Me.blockVerticalSpan) * Me.blockVerticalSpan, graphHeight)
+					graphBounds = New Rectangle(containerBounds.Left, containerBounds.Bottom - graphHeight, (containerBounds.Width \ Me.blockHortizontalSpan) * Me.blockHortizontalSpan, graphHeight)
 
 					'set up the image used for double buffering
 					If Me.drawingBuffer Is Nothing OrElse visibleBounds.Width > Me.drawingBuffer.Width OrElse visibleBounds.Height > Me.drawingBuffer.Height Then
@@ -135,12 +135,14 @@ Friend Class SpectrumVisualiserRenderer
 	End Sub
 
 	Public Sub SetFillBackground()
-		If backgroundImage Is Nothing Then backgroundImage = New SynchronisedBitmap(visibleBounds.Width, visibleBounds.Height)
-		backgroundImage.SetImage(
-				Sub(g As Drawing.Graphics)
-					Me.BackgroundColors.FillRectangle(g, New Rectangle(0, 0, visibleBounds.Width, visibleBounds.Height))
-				End Sub)
-		backgroundIsSolidColor = True
+		SyncLock fftResourceLock
+			If backgroundImage Is Nothing Then backgroundImage = New SynchronisedBitmap(visibleBounds.Width, visibleBounds.Height)
+			backgroundImage.SetImage(
+					Sub(g As Drawing.Graphics)
+						Me.BackgroundColors.FillRectangle(g, New Rectangle(0, 0, visibleBounds.Width, visibleBounds.Height))
+					End Sub)
+			backgroundIsSolidColor = True
+		End SyncLock
 		If Me.Visible Then DrawSpectrum(False)
 	End Sub
 
