@@ -1326,8 +1326,8 @@ Friend NotInheritable Class SearchNavigationPanel
 
 
             If String.IsNullOrEmpty(Me.searchText) Then
-                Me.finalFilteredFiles = Me.sourceFiles
-                Me.textSearchFilteredFiles = Me.sourceFiles
+                Me.finalFilteredFiles = If(Me.nodeSpecificSourceFiles, Me.sourceFiles)
+                Me.textSearchFilteredFiles = If(Me.nodeSpecificSourceFiles, Me.sourceFiles)
             Else
                 Dim values() As String = Nothing
                 Dim valueLengths() As Integer = Nothing
