@@ -175,7 +175,7 @@ End Function
 Private Shared Function GetLowEmphasisColor(color As Integer) As Integer
     ' Pulls a channel toward the middle. 0 becomes 76, 100 becomes 138, 200 becomes 219, and 255
     ' becomes 236. Integer division steps the lift down by 19 for each 64.
-    If color > 255 - 32 Then Return color - (76 - (color + 32) \ 64 * 19) - 19
+    If color > 255 - 32 Then Return color - (76 - ((color + 32) \ 64) * 19) - 19
     Return color + 76 - ((color + 32) \ 64) * 19
 End Function
 
