@@ -1195,7 +1195,7 @@ Friend Class ScrollHost
                 Dim pt As Point = PointToClient(DragDropHelper.PointFromLParam(m.LParam))
                 ' The high word of WParam is the signed wheel delta, and the arithmetic shift
                 ' keeps its sign. The screen point in LParam is converted to client coordinates.
-                OnMouseWheel(New MouseEventArgs(MouseButtons.None, 0, pt.X, pt.Y, m.WParam.ToInt32() >> 16))
+                OnMouseWheel(New MouseEventArgs(MouseButtons.None, 0, pt.X, pt.Y, CInt((m.WParam.ToInt64() << 32) >> 48)))
             Case 15 'WM_PAINT
                 _hasPainted = True
                 NeedsRepaint = False
