@@ -236,7 +236,7 @@ Friend NotInheritable Class TagValueDropdown
             Catch
             End Try
         ElseIf m.Msg = 522 AndAlso m.HWnd <> _valuesGrid.Handle AndAlso _valuesGrid.ClientRectangle().Contains(_valuesGrid.PointToClient(MousePosition)) Then
-            FileServices.ycv(_valuesGrid.aogv, 522, m.WParam.ToInt32(), m.LParam.ToInt32())
+            FileServices.ycv(_valuesGrid.aogv, 522, CInt((m.WParam.ToInt64() << 32) >> 32), m.LParam.ToInt32())
             Return True
         End If
         Return False
