@@ -303,13 +303,12 @@ Friend Structure ColorScheme
         Return Color.FromArgb(v, v, v)
     End Function
     Public Shared Function GetContrastRatio(ByVal color1 As Double, ByVal color2 As Double) As Double
-        ' GetLuma gives 0–255 rather than 0–1, so the 0.05 offset hardly matters. Black against
-        ' white gives 255.05 / 0.05 = 5101.
+        ' Takes luma on the 0–1 scale. Black against white gives 1.05 / 0.05 = 21.
         If color1 > color2 Then Return (color1 + 0.05) / (color2 + 0.05)
         Return (color2 + 0.05) / (color1 + 0.05)
     End Function
     Public Shared Function GetContrastRatioOfColors(ByVal color1 As Color, ByVal color2 As Color) As Double
-        Dim b1 As Double = GetLuma(color1), b2 As Double = GetLuma(color2)
+        Dim b1 As Double = GetLuma(color1) / 255, b2 As Double = GetLuma(color2) / 255
         Return GetContrastRatio(b1, b2)
     End Function
     Public Shared Function GetLuma(ByVal color As Color) As Double
