@@ -1069,7 +1069,7 @@ Namespace Controls
                     Dim point As Point = DataHelper.GetPointFromMessageParam(m.LParam)
                     ' The high word of wParam is the signed wheel delta. The arithmetic shift
                     ' keeps the sign for downward turns.
-                    OnMouseWheel(New MouseEventArgs(MouseButtons.None, 0, point.X, point.Y, m.WParam.ToInt32 >> 16))
+                    OnMouseWheel(New MouseEventArgs(MouseButtons.None, 0, point.X, point.Y, CInt((m.WParam.ToInt64 << 32) >> 48)))
                     Return
 
                 Case Win32.WM_PAINT
