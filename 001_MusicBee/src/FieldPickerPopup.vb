@@ -322,10 +322,10 @@ Partial Friend NotInheritable Class FieldPickerPopup
 
         ElseIf m.Msg = 522 AndAlso m.HWnd <> otherList.Handle Then 'WM_MOUSEWHEEL
             If otherList.__n73e2476d9280936d506dce0a().Contains(otherList.PointToClient(Control.MousePosition)) Then
-                FileServices.ycv(otherList.aogv, 522, m.WParam.ToInt32(), m.LParam.ToInt32())
+                FileServices.ycv(otherList.aogv, 522, CInt((m.WParam.ToInt64() << 32) >> 32), m.LParam.ToInt32())
                 Return True
             ElseIf tickedList.__n73e2476d9280936d506dce0a().Contains(tickedList.PointToClient(Control.MousePosition)) Then
-                FileServices.ycv(tickedList.aogv, 522, m.WParam.ToInt32(), m.LParam.ToInt32())
+                FileServices.ycv(tickedList.aogv, 522, CInt((m.WParam.ToInt64() << 32) >> 32), m.LParam.ToInt32())
                 Return True
             End If
         ElseIf m.Msg = 256 AndAlso m.WParam.ToInt32() = 27 Then 'WM_KEYDOWN, VK_ESCAPE
