@@ -85,7 +85,7 @@ Partial Friend NotInheritable Class HoverPopup
         ' as well.
         If (m.Msg = &H20A) Then
             ' Forward mouse wheel messages to the slider
-            Win32.SendMessage(valueSlider.Handle, m.Msg, m.WParam.ToInt32(), m.LParam.ToInt32())
+            Win32.SendMessage(valueSlider.Handle, m.Msg, BitConverter.ToInt32(BitConverter.GetBytes(m.WParam.ToInt64()), 0), BitConverter.ToInt32(BitConverter.GetBytes(m.LParam.ToInt64()), 0))
             Return True
         End If
         Return False
