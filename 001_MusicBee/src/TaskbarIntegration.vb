@@ -198,7 +198,7 @@ Partial Friend NotInheritable Class TaskbarIntegration
                         ' lowers the volume.
                         If Not workingArea.Contains(pos) Then
                             Dim wparam = msg.WParam
-                            If wparam.ToInt32() < 0 Then
+                            If CInt((wparam.ToInt64() << 32) >> 48) < 0 Then
                                 Program.CommandRouter.ExecuteCommand(MusicBee.ApplicationCommand.PlaybackVolumeDown, Nothing, Nothing)
                             Else
                                 Program.CommandRouter.ExecuteCommand(MusicBee.ApplicationCommand.PlaybackVolumeUp, Nothing, Nothing)
