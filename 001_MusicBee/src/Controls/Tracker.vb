@@ -284,12 +284,12 @@ Namespace Controls
                 Invalidate()
                 RaiseEvent ValueChanged(Me, e)
               End If
+            Finally
               dragStarted = True
               lastDragMousePos = e.Location
               ' Capturing keeps mouse moves and the mouse-up coming in when the pointer leaves the
               ' control.
               Capture = True
-            Catch ex As Exception
             End Try
           End If
       End Select
