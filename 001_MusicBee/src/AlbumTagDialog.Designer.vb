@@ -6,7 +6,7 @@ Partial Friend NotInheritable Class AlbumTagDialog
     Protected Overrides Sub Dispose(disposing As Boolean)
         updateChecker.StopWorker()
         StopThreads(True)
-        components.Dispose()
+        If disposing AndAlso components IsNot Nothing Then components.Dispose()
         MyBase.Dispose(disposing)
     End Sub
 
