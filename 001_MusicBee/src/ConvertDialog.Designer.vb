@@ -10,7 +10,7 @@ Partial Friend NotInheritable Class ConvertDialog
 			BackgroundRunner.ajwj(Me.taskId)
 		End If
 		Me.RestoreDestination()
-		Me.components.Dispose()
+		If disposing AndAlso Me.components IsNot Nothing Then Me.components.Dispose()
 		MyBase.Dispose(disposing)
 	End Sub
 
