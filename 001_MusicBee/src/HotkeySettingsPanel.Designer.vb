@@ -5,7 +5,7 @@ Partial Class HotkeySettingsPanel
 	Protected Overrides Sub Dispose(ByVal disposing As Boolean)
 		KeyBindings.afyk(New KeyBindings.cbg(AddressOf sendHotkeyPressed))
 
-		Me.components.Dispose()
+		If disposing AndAlso Me.components IsNot Nothing Then Me.components.Dispose()
 
 		MyBase.Dispose(disposing)
 	End Sub
