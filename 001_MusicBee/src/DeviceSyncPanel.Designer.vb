@@ -9,7 +9,7 @@ Partial Friend NotInheritable Class DeviceSyncPanel
         If _previewThread IsNot Nothing AndAlso _previewThread.IsAlive Then
             _previewThread.Abort()
         End If
-        components.Dispose()
+        If disposing AndAlso components IsNot Nothing Then components.Dispose()
         MyBase.Dispose(disposing)
     End Sub
 
