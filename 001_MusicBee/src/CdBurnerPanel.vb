@@ -464,6 +464,7 @@ Partial Class CdBurnerPanel
             countedFolderLocations = New HashSet(Of FolderLocation)(FolderLocationComparer.OrdinalIgnoreCase)
         End If
         
+        SyncLock Me.burnList
         Me.totalDuration = Duration.Zero
         Me.totalSize = 0
         
@@ -508,6 +509,7 @@ Partial Class CdBurnerPanel
         Next
         
         Me.totalDiscs = totalDisc
+        End SyncLock
     End Sub
     
     Private Sub EstimatePlaybackSizeCompleted()
@@ -1352,6 +1354,7 @@ Partial Class CdBurnerPanel
             If (Me.burnModeAudio.Checked AndAlso Me.currentMedia.IsDataDisc) Then
                 
                 If (ConfirmationDialog.ShowPrompt(Localisation.GetTranslation("Burn.msg.DiscBurn", "Disc Burner"), MessageBoxIcon.Exclamation, Localisation.GetTranslation("Burn.msg.TidisaCD", "The inserted disc is not a CD and cannot be burnt as an Audio CD - insert another disc and then click OK to proceed"), MessageBoxButtons.OKCancel, DialogResult.Yes) = DialogResult.Yes) Then
+                    Me.currentMedia = GetCurrentMedia(Me.currentRecorder)
                     Continue Do
                 End If
                 
@@ -1361,6 +1364,7 @@ Partial Class CdBurnerPanel
             If (Not Me.currentMedia.IsWriteable) Then
                 
                 If (ConfirmationDialog.ShowPrompt(Localisation.GetTranslation("Burn.msg.DiscBurn", "Disc Burner"), MessageBoxIcon.Exclamation, Localisation.GetTranslation("Burn.msg.Tidinwr", "The inserted disc is not writeable - insert another disc and then click OK to proceed"), MessageBoxButtons.OKCancel, DialogResult.Yes) = DialogResult.Yes) Then
+                    Me.currentMedia = GetCurrentMedia(Me.currentRecorder)
                     Continue Do
                 End If
                 
@@ -1696,6 +1700,7 @@ Partial Class CdBurnerPanel
     Private Sub ExecuteBurnAudioCd(ByVal discItems As List(Of CdBurnerPanel.BurnInfo))
         
         Dim eraseThread As Threading.Thread = Nothing
+        Dim fileList As New List(Of String)
         
         Try
             
@@ -1711,11 +1716,10 @@ Partial Class CdBurnerPanel
                 Me.ShowStatus(Localisation.GetTranslation("Burn.msg.Prep", "Burn: Preparing Files"))
             End If
             
-            Dim fileList As New List(Of String)
-            
             For Each burnItem As CdBurnerPanel.BurnInfo In discItems
                 Dim sourceFile As MediaFile = burnItem.File
                 Dim tempUrl As Url = FileLocation.GetTempUrl(".wav")
+                fileList.Add(CType(tempUrl, String))
                 Dim levelVolumeLevel As Double = 1
                 
                 If CdBurnerPanel.BurnParameters.LevelVolume Then
@@ -1772,8 +1776,6 @@ Partial Class CdBurnerPanel
                     Loop
                     
                 End If
-                
-                fileList.Add(CType(tempUrl, String))
             Next
             
             If eraseDisc Then
@@ -1788,18 +1790,13 @@ Partial Class CdBurnerPanel
             End If
             
             Me.ShowStatus(Localisation.GetTranslation("Burn.msg.Write", "Burn: Writing"))
-            
-            Try
-                DiscBurner.BurnAudioCd(Me.currentRecorder, fileList, CdBurnerPanel.BurnParameters.WriteSpeed, CdBurnerPanel.BurnParameters.Gap, CdBurnerPanel.BurnParameters.EjectMedia)
-            Finally
-                
-                For Each tempFile As String In fileList
-                    StorageManager.DeleteFile(CType(tempFile, Url), True, True)
-                Next
-                
-            End Try
+            DiscBurner.BurnAudioCd(Me.currentRecorder, fileList, CdBurnerPanel.BurnParameters.WriteSpeed, CdBurnerPanel.BurnParameters.Gap, CdBurnerPanel.BurnParameters.EjectMedia)
             
         Finally
+            
+            For Each tempFile As String In fileList
+                StorageManager.DeleteFile(CType(tempFile, Url), True, True)
+            Next
             
             If ((Not eraseThread Is Nothing)  _
                         AndAlso eraseThread.IsAlive) Then
