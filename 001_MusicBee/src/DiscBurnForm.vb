@@ -225,6 +225,8 @@ Friend NotInheritable Class DiscBurnForm
         Me._trackList.AddRowCount(tracks.Count)
         If Me._measureThread IsNot Nothing AndAlso Me._measureThread.IsAlive Then
             Me._measureThread.Abort()
+            ' The aborted measure may not have finished its own items, so the whole list is measured.
+            newItems = New List(Of BurnItem)(Me._items)
         End If
         ' The template is parsed before the thread starts, because UpdatePaths reads _pathPattern.
         Me.ParseTemplate()
