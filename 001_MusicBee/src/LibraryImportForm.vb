@@ -97,6 +97,9 @@ Partial Friend NotInheritable Class LibraryImportForm
         ' switches the import to folders.
         If iTunesCheckBox.Checked AndAlso Not FileServices.FileServices.FileService.FileExists(iTunesLibraryPath) Then
             BrowseITunesLibrary(sender, e)
+            If Not FileServices.FileServices.FileService.FileExists(iTunesLibraryPath) Then
+                iTunesCheckBox.Checked = False
+            End If
         End If
         importITunes = iTunesCheckBox.Checked
         UpdateImportButton()
@@ -228,8 +231,11 @@ Partial Friend NotInheritable Class LibraryImportForm
                                                              ' CompleteImport touches controls, so it is
                                                              ' marshalled to the UI thread.
                                                              Program.InvokeOnUi(New ScanCompletedHandler(AddressOf CompleteImport), New Object() {TrackLibrary.CountUnsorted() - startCount})
+                                                         Catch ex As ThreadAbortException
+                                                             ' Stopped from ConfirmStopScan; the abort is raised again after this block.
                                                          Catch ex As Exception
                                                              ErrorLog.WriteExceptionToLog(ex)
+                                                             Program.InvokeOnUi(New ScanCompletedHandler(AddressOf CompleteImport), New Object() {TrackLibrary.CountUnsorted() - startCount})
                                                          End Try
                                                      End Sub)) With {.IsBackground = True}
             scanThread.Start()
