@@ -78,6 +78,7 @@ Friend NotInheritable Class LibraryOps
                                               ' The upper bound is fixed at the start, so entries
                                               ' appended by Add are not visited again.
                                               Dim expanded As List(Of FolderPath) = SettingsHub.NavigatorSettings.ExpandedFolders(4)
+                                              SyncLock _treeLock
                                               For index As Integer = expanded.Count - 1 To 0 Step -1
                                                   Dim expandedFolder As FolderPath = expanded(index)
                                                   If folder.IsUnderPathString(expandedFolder) Then
@@ -89,6 +90,7 @@ Friend NotInheritable Class LibraryOps
                                                       expanded.Add(FolderPath.acpw(newFolder, CStr(expandedFolder.GetRelativeTo(folder))))
                                                   End If
                                               Next
+                                              End SyncLock
                                               TrackLibrary.MoveFolder(folder, newFolder)
                                               Program.InvokeOnUi(Sub()
                                                                      StatusReporter.iqq(folder, newFolder)
@@ -329,7 +331,7 @@ Friend NotInheritable Class LibraryOps
                     LoadChildren(child)
                     child.SetMarked(True)
                     Return child
-                ElseIf item.Location.Source.GetRaw.StartsWith(normalized, StringComparison.OrdinalIgnoreCase) = False Then
+                ElseIf normalized.StartsWith(item.Location.Source.GetRaw, StringComparison.OrdinalIgnoreCase) = False Then
                     Continue For
                 Else
                     Dim match As CheckTree.NodeHandle = FindInSubtree(child, path)
