@@ -75,7 +75,7 @@ Partial Friend Class LibrarySelectForm
             ' Cancel moves down to make room only when some library is missing and Remove can be
             ' used.
             btnCancel.TopEdge = btnRemove.TopEdge + MessageButton.ButtonSpacing + 2
-            btnRemove.SetEnabled(True)
+            btnRemove.SetEnabled(libraryList.SelectedIndex <> -1 AndAlso libraryList.GetSelectedRow().GetCell(2).GetText() = "not located")
             Return
         End If
         btnCancel.TopEdge = btnRemove.TopEdge
