@@ -136,6 +136,7 @@ Partial Friend NotInheritable Class LibrarySelectorPanel
     ''' shows an error and the panel stays open.
     ''' </summary>
     Private Sub SelectLibrary()
+        If fileList.SelectedIndex = -1 Then Exit Sub
         LibraryConfiguration.LibraryPath = DirectCast(fileList.SelectedItem.Tag, FolderLocation)
         LibraryConfiguration.CreateNew = False
         If Not IO.File.Exists(FileLocation.BuildUrl(LibraryConfiguration.LibraryPath, "MusicBeeLibrary.mbl")) Then
