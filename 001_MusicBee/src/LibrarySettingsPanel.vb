@@ -283,6 +283,7 @@ Friend NotInheritable Class LibrarySettingsPanel
                 Select Case organiser.ShowModal(Me)
                     Case DialogOutcome.Cancel
                         _ownerForm.OrganiseCancelled = True
+                        If uncheckOnCancel Then AutoOrganiseCheckBox.Checked = False
                         Exit Sub
                     Case DialogOutcome.Cancel
                         If uncheckOnCancel Then
