@@ -90,6 +90,7 @@ Friend NotInheritable Class Localiser
   ''' </summary>
   Public Shared Sub LoadLanguage(ByVal language As String)
     Dim line As String = Nothing
+    AllowLowerCase = True
     If language Is Nothing OrElse String.Compare(language, "English", StringComparison.OrdinalIgnoreCase) = 0 Then
       translations = Nothing
     Else
@@ -138,8 +139,8 @@ Friend NotInheritable Class Localiser
                 Dim value As String = reader.ReadString
                 If key.StartsWith("Image.", StringComparison.Ordinal) Then Continue For
                 If key.StartsWith("Setting.", StringComparison.Ordinal) Then
-                  ' AllowLowerCase is only ever set to False here and below. Loading another
-                  ' language never sets it back to True.
+                  ' AllowLowerCase is set to False only here and below. Every load starts by
+                  ' setting it back to True.
                   If key = "Setting.AllowLowerCase" Then AllowLowerCase = False
                   Continue For
                 End If
