@@ -250,7 +250,7 @@ Friend NotInheritable Class LrcParser
                         If i >= completionText.Length Then
                             Exit Do
                         End If
-                        If completionText(i) = ControlChars.Lf Then
+                        If completionText(nextLineEnd) = ControlChars.Cr AndAlso completionText(i) = ControlChars.Lf Then
                             i += 1
                             If i = completionText.Length Then
                                 Exit Do
@@ -312,7 +312,7 @@ Friend NotInheritable Class LrcParser
 
             Dim startIndex As Integer
             If existingText(cursorPosition) = ControlChars.Cr Then
-                startIndex = cursorPosition
+                startIndex = If(cursorPosition = 0, 0, existingText.LastIndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf}, cursorPosition - 1) + 1)
             Else
                 ' LastIndexOfAny searches backward starting at the caret itself.
                 startIndex = existingText.LastIndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf}, cursorPosition) + 1
