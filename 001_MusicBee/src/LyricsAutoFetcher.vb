@@ -125,7 +125,7 @@ Friend NotInheritable Class LyricsAutoFetcher
                                 ' rather than unsynchronised.
                                 If LrcParser.IsLrc(f.GetTagValue(TagCode.Lyrics)) Then
                                     slyrics = True
-                                Else
+                                ElseIf f.HasTagValue(TagCode.Lyrics) Then
                                     ulyrics = True
                                 End If
                                 track.SetLyricsFlags(ulyrics, slyrics)
