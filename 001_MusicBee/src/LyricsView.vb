@@ -406,12 +406,17 @@ Friend Class LyricsView
 											  LyricsService.FetchLyricsAsync(track, New TrackPlacementHandler(AddressOf Me.OnLyricsLoaded), providers)
 										  Else
 											  Dim document As LyricsDocument = LyricsService.LoadLyrics(track)
-											  Me.OnLyricsLoaded(track, document, False)
-											  ' Runs after OnLyricsLoaded, which resets
-											  ' _isDownloaded to False. It marks the lyrics as
-											  ' downloaded when the document has a non-zero source
-											  ' other than Local.
-											  Me._isDownloaded = document IsNot Nothing AndAlso document.acas <> 0 AndAlso Not (document.acas = ArtworkSourceKind.Local)
+											  Program.InvokeOnUi(New MethodInvoker(Sub()
+																					   If track IsNot Me._currentTrack Then
+																						   Return
+																					   End If
+																					   Me.OnLyricsLoaded(track, document, False)
+																					   ' Runs after OnLyricsLoaded, which resets
+																					   ' _isDownloaded to False. It marks the lyrics as
+																					   ' downloaded when the document has a non-zero source
+																					   ' other than Local.
+																					   Me._isDownloaded = document IsNot Nothing AndAlso document.acas <> 0 AndAlso Not (document.acas = ArtworkSourceKind.Local)
+																				   End Sub))
 										  End If
 									  Catch ex As Exception
 									  End Try
