@@ -56,7 +56,7 @@ Friend NotInheritable Class MarkupTokenizer
             End If
             If Me._encoding IsNot Encoding.UTF8 Then
                 Dim count As Integer = Me._stream.Read(Me._convertBuffer, 0, (65536 - Me._position) * 2)
-                Dim bytes As Byte() = Encoding.Convert(Me._encoding, Encoding.UTF8, Me._convertBuffer, 0, count * 2)
+                Dim bytes As Byte() = Encoding.Convert(Me._encoding, Encoding.UTF8, Me._convertBuffer, 0, count)
                 Array.Copy(bytes, 0, Me._buffer, Me._position, bytes.Length)
                 Me._length = Me._position + bytes.Length
             End If
