@@ -55,11 +55,11 @@ Friend NotInheritable Class MarqueeText
         _textBuffer.ylq()
         If _backgroundBrush IsNot Nothing Then _backgroundBrush.Dispose()
         ' In VirtualSurface mode _backingTexture is the caller's buffer, so only Surface mode
-        ' releases these.
+        ' releases it.
         If _mode = RenderMode2.Surface Then
             _backingTexture.ylq()
-            _composeBuffer.ylq()
         End If
+        _composeBuffer.ylq()
     End Sub
 
     Public Sub Configure(foreColor As Color, mode As RenderMode2, font As Font, drawer As TextDrawer)
@@ -142,6 +142,7 @@ Friend NotInheritable Class MarqueeText
     End Sub
 
     Public Sub Configure(backColor As Color, foreColor As Color, font As Font)
+        If _backgroundBrush IsNot Nothing Then _backgroundBrush.Dispose()
         _backgroundBrush = New SolidBrush(backColor)
         _mode = RenderMode2.Background
         _foreColor = foreColor
@@ -426,6 +427,7 @@ Friend NotInheritable Class MarqueeText
                         If shiftTextLength < clipRegion.Width Then
                             _textBuffer.ymd(g, New Rectangle(clipRegion.Left + shiftTextLength, clipRegion.Top, clipRegion.Width - shiftTextLength, clipRegion.Height), New Point(0, 0))
                         End If
+                        _paddingBuffer.ymd(g, New Rectangle(clipRegion.Location, _paddingBuffer.ylw()), New Point())
                     End Using
                 End If
 
