@@ -104,7 +104,7 @@ Namespace Media
             End Property
 
             Public Overloads Sub Process(ByVal cueSheet As CueSheet, ByVal isDriveOffsetKnown As Boolean)
-                Process(cueSheet, 1, isDriveOffsetKnown)
+                Process(cueSheet, -1, isDriveOffsetKnown)
             End Sub
 
             ''' <summary>
