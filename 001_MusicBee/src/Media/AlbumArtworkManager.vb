@@ -263,7 +263,7 @@ NoPicture:
         ' Subfolders are scanned only when ScanFolders is on and the folder is not a drive root.
         For Each fileUrl As Url In Win32.NativeIO.Directory.EnumerateUrls(parentPath, "*.*", If(MusicBee.Settings.TaggingSettings.Artwork.ScanFolders AndAlso Not parentPath.IsRootFolder, Win32.DirectorySearchOption.AllDirectories, Win32.DirectorySearchOption.TopDirectoryOnly), False)
             ' Files named "AlbumArt_{..." and "AlbumArtSmall.jpg" are never offered as cover art.
-            If ".jpg;.jpeg;.png;.bmp;.gif;".IndexOf(fileUrl.FilenameExtension, StringComparison.OrdinalIgnoreCase) >= 0 AndAlso Not fileUrl.Filename.StartsWith("AlbumArt_{", StringComparison.Ordinal) AndAlso String.Compare(fileUrl.Filename, "AlbumArtSmall.jpg", StringComparison.OrdinalIgnoreCase) <> 0 Then
+            If ";.jpg;.jpeg;.png;.bmp;.gif;".IndexOf(";" & fileUrl.FilenameExtension & ";", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso Not fileUrl.Filename.StartsWith("AlbumArt_{", StringComparison.Ordinal) AndAlso String.Compare(fileUrl.Filename, "AlbumArtSmall.jpg", StringComparison.OrdinalIgnoreCase) <> 0 Then
                 pictures.Add(fileUrl)
             End If
         Next
@@ -1010,6 +1010,24 @@ NoPicture:
                 End Try
             End Sub
 
+            Private Shared Function IsProcessed(ByVal url As Url) As Boolean
+                SyncLock artworkLookup
+                    Return artworkProcessedUrls.Contains(url)
+                End SyncLock
+            End Function
+
+            Private Shared Function TryGetLookup(ByVal url As Url, ByRef info As ArtworkPropertiesData) As Boolean
+                SyncLock artworkLookup
+                    Return artworkLookup.TryGetValue(url, info)
+                End SyncLock
+            End Function
+
+            Private Shared Sub MarkProcessed(ByVal url As Url)
+                SyncLock artworkLookup
+                    artworkProcessedUrls.Add(url)
+                End SyncLock
+            End Sub
+
             Public Shared Sub CheckForUpdates(ByVal files As MediaFile())
                 Dim pictureData As BufferedData
                 Dim info As ArtworkPropertiesData
@@ -1101,9 +1119,9 @@ NoPicture:
                                 ' Each picture URL is checked at most once per session. A cover
                                 ' shared by a whole album is therefore read only for its first
                                 ' track.
-                                If Not artworkProcessedUrls.Contains(url) Then
+                                If Not IsProcessed(url) Then
                                     Dim lookupFile As FileInfo = Win32.NativeIO.File.GetFileInformation(url)
-                                    If Not artworkLookup.TryGetValue(url, info) Then
+                                    If Not TryGetLookup(url, info) Then
                                         Try
                                             modifyDate = lookupFile.DateModified
                                             pictureData = ImagingHelper.GetData(url)
@@ -1132,7 +1150,7 @@ NoPicture:
                                                 End SyncLock
                                             End Try
                                         Else
-                                            artworkProcessedUrls.Add(url)
+                                            MarkProcessed(url)
                                         End If
                                     End If
                                 End If
@@ -1142,7 +1160,7 @@ NoPicture:
                                 ' GetPrimaryArtworkLinkedFileUrl builds the same "#0#" form.
                                 Dim lookupKey As String = CStr(file.Url & "#"c & j & "#"c)
                                 lookupUrl = lookupKey
-                                If Not artworkLookup.TryGetValue(lookupKey, info) Then
+                                If Not TryGetLookup(lookupKey, info) Then
                                     If existingPictures Is Nothing Then
                                         Try
                                             existingPictures = file.GetPictures
@@ -1163,7 +1181,7 @@ NoPicture:
                                     Else
                                         ' A slot past the pictures actually read gets no entry but
                                         ' is marked processed, so it is not retried this session.
-                                        artworkProcessedUrls.Add(lookupKey)
+                                        MarkProcessed(lookupKey)
                                     End If
                                 Else
                                     If file.DateModified > info.DateModified Then
@@ -1199,7 +1217,7 @@ NoPicture:
                                             End Try
                                         End If
                                     Else
-                                        artworkProcessedUrls.Add(lookupKey)
+                                        MarkProcessed(lookupKey)
                                     End If
                                 End If
                             End If
@@ -1220,7 +1238,7 @@ NoPicture:
                                                                       artworkLookupCleaned = True
                                                                       For i As Integer = 0 To existing.Length - 1
                                                                           Dim artworkUrl As String = existing(i)
-                                                                          If Not artworkProcessedUrls.Contains(artworkUrl) Then
+                                                                          If Not IsProcessed(artworkUrl) Then
                                                                               If artworkUrl.EndsWith("#") Then
                                                                                   ' Embedded keys end in "#index#".
                                                                                   ' "C:\Music\a.mp3#2#" searches back from the "2" to
@@ -1232,7 +1250,7 @@ NoPicture:
                                                                               If Not Win32.NativeIO.File.Exists(artworkUrl) Then
                                                                                   artworkLookupSaveRequired = True
                                                                                   SyncLock artworkLookup
-                                                                                      artworkLookup.Remove(artworkUrl)
+                                                                                      artworkLookup.Remove(existing(i))
                                                                                   End SyncLock
                                                                               End If
                                                                           End If
@@ -1250,6 +1268,7 @@ NoPicture:
                 If Not artworkLookupSaveRequired Then Return
                 Try
                 Finally
+                    SyncLock artworkLookup
                     ' The flag is cleared before writing, so any change made while the file is
                     ' being written sets it again and is saved next time. FileMode.Create replaces
                     ' the whole file.
@@ -1277,6 +1296,7 @@ NoPicture:
                             End Using
                         End If
                     End Using
+                    End SyncLock
                 End Try
             End Sub
 
