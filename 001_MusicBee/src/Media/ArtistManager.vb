@@ -297,6 +297,7 @@ Friend Class ArtistManager
                     ' cachedMinWeight holds the threshold of the most recent rebuild. A different
                     ' threshold forces the requested artist to be rebuilt from the file or the
                     ' web.
+                    If newMin <> cachedMinWeight Then cachedSimilarArtists.Clear()
                     If newMin <> cachedMinWeight OrElse (Not cachedSimilarArtists.TryGetValue(seedArtist, result)) Then
                         cachedMinWeight = newMin
 
@@ -488,6 +489,7 @@ Friend Class ArtistManager
         Private Shared bannedPictureUrls As List(Of Url)
 
         Private Shared ReadOnly artistPictureLock As New Object()
+        Private Shared ReadOnly bannedPictureLock As New Object()
 
         ''' <summary>
         ''' The order is: saved primary picture, cached backdrop, then the first web picture (unless
@@ -680,6 +682,7 @@ Friend Class ArtistManager
         Private Shared Function IsBanned(ByVal url As Url) As Boolean
             ' The ban list is loaded once from one URL per line. A missing or unreadable file
             ' gives an empty list.
+            SyncLock bannedPictureLock
             If bannedPictureUrls Is Nothing Then
                 bannedPictureUrls = New List(Of Url)()
                 Dim file As Url = FileLocation.BuildUrl(Settings.EnvironmentSettings.ApplicationDataPath, "Banned Pictures.dat")
@@ -698,6 +701,7 @@ Friend Class ArtistManager
                 End Try
             End If
             Return bannedPictureUrls.Contains(url)
+            End SyncLock
         End Function
 
         Public Shared Sub BanPicture(ByVal url As Url)
@@ -710,7 +714,9 @@ Friend Class ArtistManager
                     writer.WriteLine(url.ToString())
                 End Using
             End Using
-            bannedPictureUrls.Add(url)
+            SyncLock bannedPictureLock
+                bannedPictureUrls.Add(url)
+            End SyncLock
         End Sub
 
 #Region "Now Playing Backdrop Cache"
@@ -1207,7 +1213,7 @@ LoadArtistPictures:
                                 ' ends on its own. This thread stops only when a track change or
                                 ' DisposeStream aborts it.
                                 If availablePicturesUrlList.Count > 1 Then
-                                    availablePicturesUrlList.RemoveAt(pictureIndex)
+                                    If Not effectivePicturesUrl.IsEmpty Then availablePicturesUrlList.RemoveAt(pictureIndex)
                                 Else
                                     availablePicturesUrlList.Clear()
                                     availablePicturesUrlList.AddRange(defaultSoundTrackPictureList)
