@@ -39,7 +39,9 @@ Namespace Media
                 Dim saveFileInfo As New FileSaveInformation(file, toPictures, batchId, promptFailure)
                 ' An index past the end appends instead of failing. For example, pictureIndex 3 on
                 ' a file with one picture ends up at index 1, not 3.
+                Dim targetIndex As Integer = pictureIndex
                 If pictureIndex >= toPictures.Count Then
+                    targetIndex = toPictures.Count
                     toPictures.Add(picture)
                 Else
                     toPictures(pictureIndex) = picture
@@ -47,15 +49,15 @@ Namespace Media
                 ' Radio stations are never rewritten. Other files are rewritten only when some
                 ' picture lives inside the file.
                 Dim updateFile As Boolean = (picture.Properties.EmbedInFile OrElse embedArtwork) AndAlso Not file.IsRadioStation
-                If pictureIndex = 0 Then
+                If targetIndex = 0 Then
                     file.Artwork.SetPrimaryPicture(picture.Properties)
                 Else
-                    file.Artwork.Update(pictureIndex, picture.Properties)
+                    file.Artwork.Update(targetIndex, picture.Properties)
                 End If
                 saveFileInfo.DisableFileUpdate = Not updateFile
                 saveFileInfos.Add(saveFileInfo)
                 ' Only a new primary picture invalidates the cached thumbnail for the file.
-                If pictureIndex = 0 Then AlbumArtworkManager.ThumbCache.DeletePicture(file, False)
+                If targetIndex = 0 Then AlbumArtworkManager.ThumbCache.DeletePicture(file, False)
             Next
             FileManager.SaveFiles(saveFileInfos, backgroundSave)
         End Sub
