@@ -41,6 +41,7 @@ Namespace Media
 
             ' A negative source means library filters are the source. GetSourceFiles treats any
             ' source that is not positive this way.
+            Me.sourceLibraryFilters.Clear()
             If PlayerSettings.AutoDj.FileSource < 0 Then
                 Me.sourceLibraryFilters.AddRange(PlayerSettings.AutoDj.SourceLibraryFilters)
             End If
@@ -248,19 +249,13 @@ Namespace Media
                     ' re-evaluates the playlist against the changed tag values.
                     Library.Playlists.InvalidateLookupCache()
                     Dim sourceFiles = Me.GetSourceFiles()
-                    If Me.sourceFileArtistHashValue IsNot Nothing Then
-                        Me.sourceFileArtistHashValue = New List(Of Integer)()
-                        For Each file In sourceFiles
-                            Me.sourceFileArtistHashValue.Add(StringComparer.Ordinal.GetHashCode(StringHelper.GetSimilarComparableString(file(TagCode.Artist))))
-                        Next
-                    End If
 
                     ' When nothing has been played yet, the new list is passed on in its original
                     ' order.
+                    Me.remainingFileCount = sourceFiles.Count
                     If playedFileIds.Count = 0 Then
                         Me.playingListManager.ResetAutoDjSourceFiles(sourceFiles)
                     Else
-                        Me.remainingFileCount = sourceFiles.Count
                         ' The rebuilt pool keeps the layout that FindLocalFileWithSimilarArtist
                         ' relies on: indices below remainingFileCount are unplayed and the rest
                         ' are played. Unplayed files are filled from the front and already played
@@ -277,7 +272,15 @@ Namespace Media
                                 playedFileIndex += 1
                             End If
                         Next
+                        sourceFiles = New List(Of MediaFile)(remainingFiles)
                         Me.playingListManager.ResetAutoDjSourceFiles(remainingFiles)
+                    End If
+
+                    If Me.sourceFileArtistHashValue IsNot Nothing Then
+                        Me.sourceFileArtistHashValue = New List(Of Integer)()
+                        For Each file In sourceFiles
+                            Me.sourceFileArtistHashValue.Add(StringComparer.Ordinal.GetHashCode(StringHelper.GetSimilarComparableString(file(TagCode.Artist))))
+                        Next
                     End If
                 Catch
                 End Try
@@ -301,7 +304,7 @@ Namespace Media
             Dim threadCacheVersion = Me.cacheVersion
             Dim threadCachedSimilarArtistSeed = Me.cachedSimilarArtistSeed
             Dim threadCachedSimilarArtists = Me.cachedSimilarArtists
-            Dim threadRecentArtistHistory = Me.recentArtistHistory
+            Dim threadRecentArtistHistory = New List(Of String)(Me.recentArtistHistory)
             Dim threadRecentArtistHistoryTail = threadRecentArtistHistory.Count - 1
             Dim threadCachedSimilarTrackSeed = Me.cachedSimilarTrackSeed
             Dim threadRecentTrackHistory = Me.recentTrackHistory
@@ -425,13 +428,14 @@ Namespace Media
                     If errorCount = 3 Then
                         Return Nothing
                     End If
+                    sameArtistFile = True
                     Continue Do
                 Finally
                     'thread safety
                     If threadCacheVersion = Me.cacheVersion Then
                         Me.cachedSimilarArtistSeed = threadCachedSimilarArtistSeed
                         Me.cachedSimilarArtists = threadCachedSimilarArtists
-                        Me.recentArtistHistory = threadRecentArtistHistory
+                        Me.recentArtistHistory = New List(Of String)(threadRecentArtistHistory)
                         Me.cachedSimilarTracks = threadCachedSimilarTracks
                         Me.cachedSimilarTrackSeed = threadCachedSimilarTrackSeed
                         Me.recentTrackHistory = threadRecentTrackHistory
