@@ -75,6 +75,7 @@ Namespace Media
             Select Case storeType
                 Case StorageType.MassStorage, StorageType.PluginStorage
                     currentFileIsSeekSupported = True
+                    Try
                     If storeType = StorageType.PluginStorage Then
                         Dim pluginStream As System.IO.Stream = storage.GetStream(fileUrl)
                         If pluginStream Is Nothing Then
@@ -149,10 +150,17 @@ Namespace Media
                             stream.StreamCreate(fileUrl, flags Or Bass.BASSFlag.BASS_ASYNCFILE, False)
                         End If
                     End If
+                    Catch ex As Exception When isTempCopy
+                        StorageManager.DeleteFile(fileUrl, True, True)
+                        Throw
+                    End Try
                     ' A failed open is recorded in ExceptionInfo rather than thrown; callers must
                     ' check it.
                     If Not stream.IsStreamOpened Then
                         stream.ExceptionInfo = New PlayerException("Unable to open file", sourceFile)
+                        If isTempCopy Then
+                            StorageManager.DeleteFile(fileUrl, True, True)
+                        End If
                     Else
                         ' The temp copy is registered under the stream handle only once the stream
                         ' opens, so a failed open leaves it unregistered.
