@@ -174,6 +174,7 @@ Friend Class FileSupportProfile
             ' The result is computed once and cached until Reset. Wma and Wave count as encodable
             ' without an external encoder; other codecs need their encoder file to be found.
             If Not Me.capabilitiesLoaded Then
+                Me.encodingSupported = False
                 If Me.Enabled Then
                     If Me.Codec = FileCodec.Wma OrElse Me.Codec = FileCodec.Wave Then
                         Me.encodingSupported = True
@@ -248,8 +249,9 @@ Friend Class FileSupportProfile
     End Sub
 
     Public Sub SetEncodingParameters(category As FileEncodingCategory, codecProfile As FileCodecProfile, bitrateType As BitrateType, bitrateValue As Int32, sampleRate As Int32, channelMode As ChannelMode)
-        For Each profile As CustomEncodingProfile In Me.EncodingProfiles
-            If profile.Category = category Then
+        For Each item As EncodingProfile In Me.EncodingProfiles
+            Dim profile As CustomEncodingProfile = TryCast(item, CustomEncodingProfile)
+            If profile IsNot Nothing AndAlso profile.Category = category Then
                 profile.CodecProfile = codecProfile
                 profile.BitrateType = bitrateType
                 profile.BitrateValue = bitrateValue
@@ -415,7 +417,9 @@ Friend Class CustomEncodingProfile
 #Region " Overrides "
 
     Public NotOverridable Overrides Function Clone() As EncodingProfile
-        Return New CustomEncodingProfile(Me.Codec, Me.CodecProfile, Me.Category, Me.BitrateType, Me.BitrateValue, Me.SampleRate, Me.ChannelMode)
+        Dim copy As New CustomEncodingProfile(Me.Codec, Me.CodecProfile, Me.Category, Me.BitrateType, Me.BitrateValue, Me.SampleRate, Me.ChannelMode)
+        copy.EnforceIsoCompliance = Me.EnforceIsoCompliance
+        Return copy
     End Function
 
     Public NotOverridable Overrides Function ToString() As String
@@ -476,8 +480,10 @@ Friend Class CustomEncodingProfile
         End Select
 
         Select Case Me.BitrateType
-            Case BitrateType.Constant, BitrateType.Average
+            Case BitrateType.Constant
                 Return output & " CBR"
+            Case BitrateType.Average
+                Return output & " ABR"
             Case BitrateType.Variable
                 Return output & " VBR"
             Case Else
