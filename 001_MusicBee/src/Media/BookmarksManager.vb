@@ -63,6 +63,7 @@ Namespace Media
           End Using
         End Using
       Catch
+        If bookmarks Is Nothing Then bookmarks = {} Else bookmarks = Array.FindAll(bookmarks, Function(b) b IsNot Nothing)
       End Try
     End Sub
 
