@@ -59,7 +59,8 @@ Friend Class CdHelper
                 ' The track number comes from the characters after the first five of names like
                 ' "Track03.wav": 3 maps to index 2. Files not named this way keep their tags.
                 If mFile.Url.Filename.StartsWith("Track", StringComparison.OrdinalIgnoreCase) _
-                AndAlso Integer.TryParse(mFile.Url.FilenameWithoutExtension.Substring(5), trackNumber) Then
+                AndAlso Integer.TryParse(mFile.Url.FilenameWithoutExtension.Substring(5), trackNumber) _
+                AndAlso trackNumber <= album.Tracks.Count Then
                     AssignCdText(mFile, album, trackNumber - 1)
                 End If
             Next i
@@ -139,7 +140,7 @@ Friend Class CdHelper
                 End Select
             Next host
             ' With no match the completion handler is never called.
-            If matches.Count = 0 Then
+            If matches Is Nothing OrElse matches.Count = 0 Then
                 queryFiles = Nothing
                 queryCompletionHandler = Nothing
                 Exit Sub
