@@ -303,7 +303,7 @@ Friend NotInheritable Class CdStorage
             toUrl.FilenameExtension = ".wav"
             Dim trackNumber As Integer
             If Not Integer.TryParse(file.Url.FilenameWithoutExtension.ToString().Substring(5), trackNumber) Then Throw New IO.FileNotFoundException(file.Url)
-            CopyAudioTrack(Integer.MaxValue, trackNumber, toUrl)
+            CopyAudioTrack(Integer.MaxValue, trackNumber - 1, toUrl)
             Return file.CloneAs(toUrl, False)
         Else
             Return massStorage.CopyFile(file, toUrl, preservePlayCounters, Nothing)
@@ -897,7 +897,7 @@ Friend NotInheritable Class CdStorage
                                             ' so trackSectorOffset is a byte offset. Example:
                                             ' offset +6, sector 100 and a file starting at byte 0
                                             ' give 44 - 24 + 235200 = 235220.
-                                            Dim filePosition As Integer = 44 - DriveReadOffset * 4 + badSector.Sector * 2352 - trackSectorOffset
+                                            Dim filePosition As Integer = 44 - readOffset * 4 + badSector.Sector * 2352 - trackSectorOffset
                                             Dim bufferOffset As Integer
                                             If filePosition >= 44 Then
                                                 bufferOffset = 0
@@ -1235,7 +1235,7 @@ Friend NotInheritable Class CdStorage
     Private Sub UpdateSourceFile(ByVal outputUrl As Url, ByVal badSector As BadSectorInformation, ByVal buffer As Byte(), ByVal trackSectorOffset As Integer)
         ' Same mapping as in CopyAudioTracks. Bytes before the audio start are skipped, and the
         ' write is cut at the end of the file.
-        Dim filePosition As Integer = 44 - DriveReadOffset * 4 + badSector.Sector * 2352 - trackSectorOffset
+        Dim filePosition As Integer = 44 - If(DriveReadOffset = Integer.MinValue, 0, DriveReadOffset) * 4 + badSector.Sector * 2352 - trackSectorOffset
         Dim bufferOffset As Integer
         If filePosition >= 44 Then
             bufferOffset = 0
