@@ -348,16 +348,27 @@ Namespace Media
     Return files
    End Function
 
+   Private Shared ReadOnly randomArtistPicker As New Random()
+
    Public Function GetRandomArtistFiles(firstFileOnly As Boolean) As List(Of MediaFile)
     Dim files As New List(Of MediaFile)()
     Dim artist As String = Nothing
     Dim album As String = Nothing
     SyncLock cacheLock
+     Dim candidates As New List(Of MediaFile)()
+     For Each file As MediaFile In Cache.Values
+      If file.Category = MediaCategory.Music AndAlso file.AlbumHasValue AndAlso Not file.IsVirtualFile AndAlso file(TagCode.AlbumArtist).Length > 0 Then candidates.Add(file)
+     Next file
+     If candidates.Count > 0 Then
+      Dim picked = candidates(randomArtistPicker.Next(candidates.Count))
+      artist = picked(TagCode.AlbumArtist)
+      album = picked(TagCode.Album)
+     End If
      For Each file As MediaFile In Cache.Values
       If file.Category <> MediaCategory.Music OrElse Not file.AlbumHasValue OrElse file.IsVirtualFile OrElse file(TagCode.AlbumArtist).Length <= 0 Then
        Continue For
       End If
-      ' The first qualifying file in cache enumeration order fixes the artist and album. All
+      ' A randomly chosen qualifying file fixes the artist and album. All
       ' matches are compared ignoring case.
       If artist Is Nothing Then
        artist = file(TagCode.AlbumArtist)
