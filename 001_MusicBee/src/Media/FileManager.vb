@@ -149,7 +149,7 @@ Partial Friend Class FileManager
         ' A save still waiting in the queue is newer than the cache, so it takes precedence.
         If TryGetPendingUnsavedFile(file.Url, file) Then Return
 
-        If Not cacheManager.TryGetFile(file.Url, file) Then
+        If Not cacheManager.TryGetFile(cachedFile.Url, file) Then
             file = cachedFile
         ElseIf cachedFile.IsVirtualFile AndAlso cachedFile.TrackNo > 0 Then
             ' A cue sheet track is rebuilt from the refreshed container file. The index passed is
@@ -195,9 +195,9 @@ Partial Friend Class FileManager
             Return GetFile(CType(url, Url))
         End If
 
-        ' For "a.flac#3", the base URL "a.flac" is resolved first and 3 is passed on as the track
-        ' argument.
-        Return CueSheetManager.GetFile(GetFile(CType(url.Substring(0, offset), Url)), i)
+        ' For "a.flac#3", the base URL "a.flac" is resolved first and 3 is passed on as the
+        ' zero-based track index 2.
+        Return CueSheetManager.GetFile(GetFile(CType(url.Substring(0, offset), Url)), i - 1)
     End Function
 
     Public Shared Function GetFiles(ByVal query As Query, ByVal files As IList(Of MediaFile)) As List(Of MediaFile)
@@ -261,7 +261,7 @@ Partial Friend Class FileManager
             sortedAllFiles = New List(Of MediaFile)(filteredFiles.Count)
             Dim rnd As New Random
             For i As Integer = filteredFiles.Count - 1 To 0 Step -1
-                Dim index As Integer = rnd.Next(i)
+                Dim index As Integer = rnd.Next(i + 1)
                 sortedAllFiles.Add(filteredFiles(index))
                 filteredFiles.RemoveAt(index)
             Next
@@ -298,8 +298,8 @@ Partial Friend Class FileManager
                 Case QueryLimitType.Items
                     totalCount += 1
                 Case QueryLimitType.Albums
-                    ' The album id stays in the set even when its file is refused, and the count
-                    ' is then restored to lastCount.
+                    ' The album id is removed from the set again when its file is refused, and the
+                    ' count is then restored to lastCount.
                     totalAlbumIds.Add(file.AlbumUniqueId)
                     totalCount = totalAlbumIds.Count
                 Case QueryLimitType.Minutes
@@ -323,6 +323,7 @@ Partial Friend Class FileManager
                     Case QueryLimitType.Megabytes, QueryLimitType.Gigabytes
                         Exit For
                     Case Else
+                        If query.LimitType = QueryLimitType.Albums Then totalAlbumIds.Remove(file.AlbumUniqueId)
                         totalCount = lastCount : Continue For
                 End Select
             Else
