@@ -18,6 +18,7 @@ Friend Class FileNamingConvention
     Public Sub New(ByVal folderPath As FolderLocation, ByVal rules() As NamingRule, ByVal keepVirtualFilename As Boolean)
         Me.RootFolderPath = folderPath
         Me.Rules = rules
+        Me.KeepVirtualFilename = keepVirtualFilename
     End Sub
 
     Public Sub New(ByVal usePathNaming As Boolean, ByVal path As String, ByVal useFileNaming As Boolean, ByVal fileNaming() As NamingRule, ByVal keepVirtualFilename As Boolean)
