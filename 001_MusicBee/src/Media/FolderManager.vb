@@ -209,7 +209,9 @@ Partial Friend Class FolderManager
                     RemoveHandler watcher.Deleted, AddressOf OnChangeDetected
                     watcher.Dispose()
                 Next
-                pendingEvents.Clear()
+                SyncLock pendingEvents
+                    pendingEvents.Clear()
+                End SyncLock
                 folderWatch.Clear()
             Catch
             End Try
@@ -552,7 +554,8 @@ Partial Friend Class FolderManager
                                                           End If
 
                                                           If addedFiles.Count > 0 OrElse changedFiles.Count > 0 OrElse deletedMediaFiles.Count > 0 OrElse playlistDeleted Then RaiseEvent FileChangesDetected(addedFiles, changedFiles, deletedMediaFiles, episodesChanged, playlistDeleted)
-                                                      Catch
+                                                      Catch ex As Exception
+                                                          ErrorHandler.LogError(ex)
                                                       End Try
                                                   End While
                                               End Sub)
@@ -661,7 +664,7 @@ Partial Friend Class FolderManager
                             Dim file As MediaFile = files(i)
                             If Not file.IsInAnyLibrary AndAlso Not file.IsDuplicate Then
                                 If Library.Settings.FolderMonitor.AutoSweep Then MoveAutoSweepFile(file)
-                                FileManager.MoveToLibrary(MediaCategory.Inbox, file, renamedFiles, False, Nothing)
+                                files(i) = FileManager.MoveToLibrary(MediaCategory.Inbox, file, renamedFiles, False, Nothing)
                             End If
                         Next
                     Case FileMonitorTarget.NowPlaying
@@ -919,7 +922,9 @@ Partial Friend Class FolderManager
                     If hresult <> 0 OrElse fetched < 1 Then Exit While
 
                     Dim shellItem As IShellItem
-                    If SHCreateShellItem(IntPtr.Zero, folderHandler, childPidl, shellItem) = 0 Then
+                    Dim childCreated As Boolean = SHCreateShellItem(IntPtr.Zero, folderHandler, childPidl, shellItem) = 0
+                    Runtime.InteropServices.Marshal.FreeCoTaskMem(childPidl)
+                    If childCreated Then
                         Try
                             Dim item2 As IShellItem2 = CType(shellItem, IShellItem2)
                             Dim buffer As IntPtr = IntPtr.Zero
@@ -942,7 +947,7 @@ Partial Friend Class FolderManager
                             If hresult = 0 Then
                                 Dim enumFolders As IEnumIDList = Nothing
                                 hresult = foldersHandler.EnumObjects(IntPtr.Zero, SHCONTF_FOLDERS Or SHCONTF_NONFOLDERS, enumFolders)
-                                If hresult <> 0 Then Continue While
+                                If hresult = 0 Then
 
                                 Dim iPidl As IntPtr
                                 Dim iFetched As UInt32
@@ -954,7 +959,9 @@ Partial Friend Class FolderManager
                                     If hresult <> 0 OrElse iFetched < 1 Then Exit While
 
                                     Dim iShellItem As IShellItem
-                                    If SHCreateShellItem(IntPtr.Zero, foldersHandler, iPidl, iShellItem) = 0 Then
+                                    Dim iCreated As Boolean = SHCreateShellItem(IntPtr.Zero, foldersHandler, iPidl, iShellItem) = 0
+                                    Runtime.InteropServices.Marshal.FreeCoTaskMem(iPidl)
+                                    If iCreated Then
                                         Dim iItem2 As IShellItem2 = CType(iShellItem, IShellItem2)
                                         Dim bufferPath As IntPtr = IntPtr.Zero
                                         ' Members with no file system path are skipped.
@@ -967,6 +974,7 @@ Partial Friend Class FolderManager
                                 End While
                                 shellLibrary.FolderPaths.AddRange(_sortedItems)
                                 Runtime.InteropServices.Marshal.ReleaseComObject(enumFolders)
+                                End If
 
                                 shellLibrary.FolderPaths.Sort(New FolderLocationComparer)
                             End If
