@@ -40,6 +40,7 @@ Partial Friend Class WebServices
 
         Public Shared Function RetrieveDiscInformation(cookie As RequestResponse) As AlbumInformation
             Dim queryResponse As QueryResponse = ExecuteQuery("cmd=cddb+read+" & cookie.Tags(TagCode.Category) & "+" & cookie.Id)
+            If queryResponse.ResponseCode <> "210" Then Return New AlbumInformation()
             ' Drops the status line so that only body lines remain.
             queryResponse.Results.RemoveAt(0)
 
@@ -132,7 +133,7 @@ Partial Friend Class WebServices
         Private Shared Function GetEncoding(buffer As Byte()) As Encoding
             ' Picks UTF-8 for a BOM or for valid multibyte sequences, ASCII for 7-bit data, and
             ' Latin-1 as soon as a byte breaks the UTF-8 pattern.
-            Dim l As Integer = buffer.Length - 1
+            Dim l As Integer = buffer.Length
 
             ' Fast check for utf-8 BOM
             If l >= 3 AndAlso buffer(0) = &HEF AndAlso buffer(1) = &HBB AndAlso buffer(2) = &HBF Then
