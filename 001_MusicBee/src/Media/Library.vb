@@ -301,6 +301,8 @@ restart:
                 ' recorded in renamedFiles.
                 Return True
             Catch ex As Exception
+                Settings.FolderMonitor.MonitoredFolders.Clear()
+                Settings.FolderMonitor.MonitoredFolders.AddRange(monitoredFolders)
                 ErrorHandler.LogError(ex)
                 ConfirmationDialog.ShowError(String.Format(Localisation.GetTranslation("Main.msg.Untomolib", "Unable to move the library to: {0}"), toPath))
             End Try
