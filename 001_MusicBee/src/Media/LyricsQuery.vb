@@ -38,6 +38,7 @@ Partial Friend Class WebServices
 
             Dim albumName As String = [file](TagCode.Album)
 
+            If hosts.Count = 0 Then Return Nothing
             Dim threads As Thread() = New Thread(hosts.Count - 1) {}
             Dim events As ManualResetEvent() = New ManualResetEvent(hosts.Count - 1) {}
             Dim lyrics As LyricsInformation() = New LyricsInformation(hosts.Count - 1) {}
