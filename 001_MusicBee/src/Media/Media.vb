@@ -98,6 +98,9 @@ Namespace Media
                     End Select
 
                     newField.Type = DataType.String
+                    For Each formatAttribute In tagInfo.Attributes
+                        If TypeOf formatAttribute Is DataFormatAttribute Then newField.Type = CType(formatAttribute, DataFormatAttribute).Value
+                    Next
 
                     Select Case tagValue
                         Case TagCode.FileDuration, TagCode.FileSize,
