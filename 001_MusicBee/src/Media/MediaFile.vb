@@ -307,7 +307,7 @@ Friend Class MediaFile
             If Not IsVirtualFile Then
                 Return FileId
             End If
-            Return CLng(FileId) + CLng(trackNumber) << 32
+            Return CLng(FileId) + (CLng(trackNumber) << 32)
         End Get
     End Property
 
@@ -1585,7 +1585,7 @@ Friend Class MediaFile
             If value < -1 OrElse value > 10 Then
                 value = -1
             End If
-            Me.data = (Me.data And 16777215UI) Or CUInt(((value + 1) And 15) << 24)
+            Me.data = (Me.data And 4043309055UI) Or CUInt(((value + 1) And 15) << 24)
         End Set
     End Property
 
