@@ -189,10 +189,10 @@ Loop1:
         Dim tmpDate2 As DateTime
 
         ' A four-character value is read as a year, so "1999" becomes 1999-01-01. Four characters
-        ' that are not an integer give MinValue. New DateTime throws for years outside 1 to 9999.
+        ' that are not an integer, or a year below 1, give MinValue. New DateTime throws for years outside 1 to 9999.
         If value1.Length = 4 Then
             Dim tmpYear As Int32
-            If Not Int32.TryParse(value1, tmpYear) Then
+            If Not Int32.TryParse(value1, tmpYear) OrElse tmpYear < 1 Then
                 tmpDate1 = DateTime.MinValue
             Else
                 tmpDate1 = New DateTime(tmpYear, 1, 1)
@@ -205,7 +205,7 @@ Loop1:
 
         If value2.Length = 4 Then
             Dim tmpYear As Int32
-            If Not Int32.TryParse(value2, tmpYear) Then
+            If Not Int32.TryParse(value2, tmpYear) OrElse tmpYear < 1 Then
                 tmpDate2 = DateTime.MinValue
             Else
                 tmpDate2 = New DateTime(tmpYear, 1, 1)
