@@ -406,10 +406,12 @@ Partial Class FileManager
 
                         If Not Me.metadataOnly Then
                             Dim dataLength As Integer = reader.ReadInt32()
-                            ' A length of 0 or less adds no Picture, though the link information
-                            ' is still added.
+                            ' A length of 0 or less adds a Picture with no data, so pictures stays
+                            ' aligned with the artwork list.
                             If dataLength > 0 Then
                                 pictures.Add(New Picture(info, New BufferedData(reader.ReadBytes(dataLength))))
+                            Else
+                                pictures.Add(New Picture(info, New BufferedData(CType(Nothing, Byte()))))
                             End If
                         End If
                         file.Artwork.Add(info)
