@@ -59,8 +59,8 @@ Partial Class FileManager
             LibraryCacheManager.Lyrics.IsDirty = False : LibraryCacheManager.Lyrics.CacheLoaded = False
 
             ' Attempt 1 reads the cache. If it is corrupt, it is set aside and the backup is moved
-            ' into its place, then attempt 2 reads that. The flush timer starts only after a
-            ' successful read.
+            ' into its place, then attempt 2 reads that. The flush timer starts after a
+            ' successful read, or when neither cache nor backup exists.
             For attempt As Integer = 1 To 2
                 Me.Cache.Clear()
                 Try
@@ -82,7 +82,10 @@ Partial Class FileManager
                     ' abort, so it never reaches this recovery. A missing cache with no backup
                     ' loads as an empty library.
                     If Not Win32.NativeIO.File.Exists(cacheFileUrl) Then
-                        If Not Win32.NativeIO.File.Exists(backupFileUrl) Then Return LibraryInitialiseStatus.Normal
+                        If Not Win32.NativeIO.File.Exists(backupFileUrl) Then
+                            Me.flushDatabaseTimer.Start()
+                            Return LibraryInitialiseStatus.Normal
+                        End If
                     Else
                         ErrorHandler.LogError(ex2)
 
