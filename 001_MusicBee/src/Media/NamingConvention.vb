@@ -1172,7 +1172,10 @@ Friend Class NamingConvention
           Case TagCode.Random
             ' Next's upper bound is exclusive, so values run 1 to 999999, always six digits; 42
             ' gives "000042".
-            Dim randomNumber As Integer = NamingConvention.randomGenerator.Next(1, 1000000)
+            Dim randomNumber As Integer
+            SyncLock NamingConvention.randomGenerator
+              randomNumber = NamingConvention.randomGenerator.Next(1, 1000000)
+            End SyncLock
             tagValue = randomNumber.ToString("000000")
 
           Case TagCode.Highlight, TagCode.None
