@@ -96,7 +96,9 @@ Class PlayHistoryManager
     End Sub
 
     Private Shared Sub LogActivity(category As PlayHistoryAction, artist As String, title As String, originWebsite As Url, fileUrl As Url)
-        cache.Add(New PlayHistoryItem(Date.UtcNow, category, artist, title, originWebsite, fileUrl))
+        SyncLock resourceLock
+            cache.Add(New PlayHistoryItem(Date.UtcNow, category, artist, title, originWebsite, fileUrl))
+        End SyncLock
     End Sub
 
     Public Shared Function GetFiles() As List(Of MediaFile)
@@ -292,11 +294,11 @@ Class PlayHistoryManager
         Try
             ' BinarySearch below requires a sorted array.
             If removeUrls IsNot Nothing Then Array.Sort(removeUrls, UrlComparer.OrdinalIgnoreCase)
-            Dim items As PlayHistoryItem() = GetHistory()
-            ' Newest first, so the MaximumItems cap drops the oldest plays.
-            Array.Sort(items, PlayHistoryItemComparer.ReverseOrder)
 
             SyncLock resourceLock
+                Dim items As PlayHistoryItem() = GetHistory()
+                ' Newest first, so the MaximumItems cap drops the oldest plays.
+                Array.Sort(items, PlayHistoryItemComparer.ReverseOrder)
                 ' Writing inside Finally keeps a thread abort from stopping the rewrite halfway.
                 Try
                 Finally
@@ -316,7 +318,7 @@ Class PlayHistoryManager
                                 Dim remove As Boolean = False
                                 If removeUrls IsNot Nothing Then
                                     Dim itemUrl As Url = items(i).FileUrl
-                                    If Array.BinarySearch(removeUrls, itemUrl) >= 0 Then
+                                    If Array.BinarySearch(removeUrls, itemUrl, UrlComparer.OrdinalIgnoreCase) >= 0 Then
                                         remove = True
                                     Else
                                         ' This looks for a NUL in the last three characters, which
@@ -327,7 +329,7 @@ Class PlayHistoryManager
                                             Dim CharPos As Integer = itemUrl.Location.IndexOf(Chr(0), itemUrl.Location.Length - 3)
                                             If CharPos <> -1 Then
                                                 itemUrl = CType(itemUrl.Location.Substring(0, CharPos), Url)
-                                                If Array.BinarySearch(removeUrls, itemUrl) >= 0 Then
+                                                If Array.BinarySearch(removeUrls, itemUrl, UrlComparer.OrdinalIgnoreCase) >= 0 Then
                                                     remove = True
                                                 End If
                                             End If
