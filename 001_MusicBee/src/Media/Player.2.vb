@@ -405,7 +405,7 @@ Partial Friend Class Player
             Select Case PlayerSettings.Output.Api
                 Case DeviceOutputApi.Asio : Bass.BassAsio.BASS_ASIO_ChannelSetVolume(False, -1, CSng(playerVolume))
                 Case DeviceOutputApi.Wasapi : ApplyAmplification(currentStream)
-                Case DeviceOutputApi.WinampPlugin : WinampOutputPlugin.SetVolume(value)
+                Case DeviceOutputApi.WinampPlugin : WinampOutputPlugin.SetVolume(playerVolume)
             End Select
 
             PlayerSettings.Volume = Bass.BASS_GetConfig(Bass.BASSConfig.BASS_CONFIG_GVOL_STREAM) / 10000.0
@@ -496,6 +496,7 @@ Partial Friend Class Player
             If currentStream Is Nothing Then Return Duration.Zero
 
             Dim bytesPerSec = currentStream.SampleRate * (currentStream.ChannelCount * (currentStream.OutputBitsPerSample \ 8))
+            If bytesPerSec = 0 Then Return Duration.Zero
             Return New Duration(CInt((lastTrackBytePosition - currentStream.StartTimeBytePosition) * 1000 \ bytesPerSec))
         End Get
     End Property
