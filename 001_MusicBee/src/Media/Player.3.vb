@@ -372,10 +372,12 @@ Namespace Media
             ' The proxy string has the form user:password@host:port, or is empty if there is no
             ' address. Credentials must be a NetworkCredential or Nothing, or DirectCast throws.
             If (credentials IsNot Nothing) AndAlso (credentials.UserName.Length > 0) Then addr = credentials.UserName + ":" + credentials.Password + "@" + addr
-            ' The unmanaged ANSI buffer stays in httpProxy after the call and is freed only when
-            ' the proxy is set to Nothing.
+            ' The unmanaged ANSI buffer stays in httpProxy after the call and is freed when
+            ' the proxy is set to Nothing or replaced.
+            Dim previousProxy As IntPtr = httpProxy
             httpProxy = Marshal.StringToHGlobalAnsi(addr)
             Bass.BASS_SetConfigPtr(Bass.BASSConfig.BASS_CONFIG_NET_PROXY, httpProxy)
+            If previousProxy <> IntPtr.Zero Then Marshal.FreeHGlobal(previousProxy)
         End Sub
 
         Public Shared Sub UpdateReplayGain()
