@@ -74,7 +74,7 @@ Namespace Media
                             End If
                             ' If the preload path already triggered the next track, only the
                             ' waiting player thread is released here.
-                            If Not fadeoutStream.IsNextSongTriggerFired Then
+                            If Not currentStream.IsNextSongTriggerFired Then
                                 If currentStreamedPlaylist Is Nothing Then
                                     IsNextTrackLoading = True
                                     TriggerNextTrack(False, IsTimeListenedCountable)
