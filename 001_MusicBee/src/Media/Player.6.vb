@@ -311,6 +311,9 @@ Partial Friend Class Player
                 partialFileStreams(threadIndex) = OpenStream(audioFile, False, True) 'openForStorageRead
                 If Not partialFileStreams(threadIndex).IsStreamOpened Then
                     openError = True
+                    For Each startedThread In workerThreads
+                        If startedThread IsNot Nothing Then startedThread.Join()
+                    Next
                     ' Exit Try still runs Finally, which closes the streams and disposes the
                     ' signals before openError returns False.
                     Exit Try
