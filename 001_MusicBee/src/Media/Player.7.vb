@@ -555,6 +555,9 @@ Partial Friend Class Player
          If Me.PreloadSyncHandle <> 0 Then
             Me.RemoveSync(Me.PreloadSyncHandle) 'remove existing sync handlers
          End If
+         If Me.EndStreamAdjustedSyncHandle <> 0 Then
+            Me.RemoveSync(Me.EndStreamAdjustedSyncHandle)
+         End If
          ' IntPtr values 1 and 7 tell playPositionCallback which trigger fired.
          Me.PreloadSyncHandle = Me.SetSync(Bass.BASSSync.BASS_SYNC_POS, Me.PreloadTriggerPos, playPositionCallback, New IntPtr(1))
          ' Length - 1 puts the sync on the last byte inside the stream.
