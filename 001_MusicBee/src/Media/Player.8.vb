@@ -60,9 +60,9 @@ Namespace Media
                                 ' then stops.
                                 If level = -1 Then Exit For
                                 ' The low 16 bits hold the left level and the high 16 bits the
-                                ' right, each 0 to 32767. Both are scaled to 0..1, which is why
+                                ' right, each 0 to 32768. Both are scaled to 0..1, which is why
                                 ' the column average divides by numSamples * 2.
-                                value = (level And &H7FFF) / &H7FFF
+                                value = (level And &HFFFF) / &H7FFF
                                 If value > peak Then peak = value
                                 sum += value
                                 value = Math.Abs(level >> 16) / &H7FFF
@@ -820,6 +820,8 @@ Namespace Media
                 Case DspCategory.Plugin
 
                     dspPlugin.StopDspPlugin(Id)
+
+                    pluginStarted = False
 
                 Case DspCategory.StereoEnhancer
 
