@@ -671,7 +671,7 @@ Friend Class PlaylistInfo
             Dim mbpVersion As Byte = 4
             writer.Write(mbpVersion)
             writer.Write(CByte(groupingFieldValue))
-            writer.Write(CByte(0))
+            writer.Write(CByte(If(consolidateAlbumsValue, 1, 0)))
             writer.Write(CByte(0)) 'field type
             ' Four parts joined by NUL characters: description, custom view name, current library
             ' root and artwork grouping number. In portable mode the reader uses the root to
@@ -1117,7 +1117,7 @@ Friend Class PlaylistInfo
         Do While (reader.Read())
             If reader.NodeType = XmlNodeType.Element AndAlso String.Compare(reader.Name, "media", StringComparison.OrdinalIgnoreCase) = 0 Then
                 strPath = reader.GetAttribute("src")
-                If strPath.Length > 2083 Then Continue Do
+                If strPath Is Nothing OrElse strPath.Length > 2083 Then Continue Do
                 ' Unresolvable paths are skipped, and unknown files are created through
                 ' InitialiseNewFile.
                 If urlResolver.TryGetAbsolutePath(strPath, absoluteUrl) Then
@@ -1331,7 +1331,7 @@ Friend Class PlaylistInfo
                                 start += 1
                                 [end] = GetClosingQuoteIndexOf(line, start)
                                 If [end] <> -1 Then
-                                    Dim propertyVal As String = GetText(line, start, [end] - start, utf8, encoding)
+                                    Dim propertyVal As String = GetText(line, start, [end] - start, utf8, encoding).Replace("""""", """")
                                     If String.Compare(className, "Encoding", StringComparison.OrdinalIgnoreCase) = 0 Then
                                         Try
                                             Dim testEncoding As Encoding = System.Text.Encoding.GetEncoding(propertyVal)
@@ -1569,8 +1569,8 @@ Friend Class PlaylistInfo
                 WriteAsxParam(stream, "FileSize", file.FileSizeInBytes.ToString)
                 WriteAsxParam(stream, "Sample Rate", file.SampleRate.ToString())
                 WriteAsxParam(stream, "Channels", (file.ChannelCount - 1).ToString())
-                WriteAsxParam(stream, "Added", file.DateAdded.ToString("yyyy-MM-dd hh:mm:ss"))
-                WriteAsxParam(stream, "Timestamp", file.DateModified.ToString("yyyy-MM-dd hh:mm:ss"))
+                WriteAsxParam(stream, "Added", file.DateAdded.ToString("yyyy-MM-dd HH:mm:ss"))
+                WriteAsxParam(stream, "Timestamp", file.DateModified.ToString("yyyy-MM-dd HH:mm:ss"))
                 For Each pic As PictureInformation In file.Artwork
                     ' Folder thumbnails are written as folder.jpg. The reader maps that name back
                     ' only when it sits in the track's folder.
@@ -1599,7 +1599,7 @@ Friend Class PlaylistInfo
     ''' Empty values are left out.
     ''' </summary>
     Private Sub WriteAsxParam(stream As StreamWriter, tagName As String, value As String)
-        If value.Length > 0 Then stream.WriteLine("    <param name = """ + tagName + """ value = """ + value + """ />")
+        If value.Length > 0 Then stream.WriteLine("    <param name = """ + tagName + """ value = """ + value.Replace("""", """""") + """ />")
     End Sub
 
 #Region "Helpers"
@@ -1977,7 +1977,7 @@ Friend Class PlaylistInfo
     ''' </summary>
     Public Sub SaveAs(saveAsFormat As PlaylistFormat, Optional files As List(Of MediaFile) = Nothing, Optional deleteSourcePlaylist As Boolean = True)
         If files Is Nothing Then
-            If Format = PlaylistFormat.Mbp OrElse Format = PlaylistFormat.Xspf Then
+            If saveAsFormat = PlaylistFormat.Mbp OrElse saveAsFormat = PlaylistFormat.Xspf Then
                 files = GetFiles(SortOrder.None)
             Else
                 files = New List(Of MediaFile)
