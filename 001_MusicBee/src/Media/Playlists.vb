@@ -250,9 +250,13 @@ Partial Class Library
         Try
           For Each currentFile As Url In Win32.NativeIO.Directory.GetUrls(RootFolderPath, "*.*", Win32.DirectorySearchOption.AllDirectories, True)
             If File.IsPlaylistFile(currentFile) Then
-              ' Keeps each file's path relative to the root under the new root. An exception stops
-              ' the remaining moves, but the root still switches below.
-              Win32.NativeIO.File.Move(currentFile, FileLocation.BuildUrl(path, currentFile(RootFolderPath)), False)
+              ' Keeps each file's path relative to the root under the new root. A failed move is
+              ' logged and the remaining files are still moved.
+              Try
+                Win32.NativeIO.File.Move(currentFile, FileLocation.BuildUrl(path, currentFile(RootFolderPath)), False)
+              Catch ex As Exception
+                ErrorHandler.LogError(ex)
+              End Try
             End If
           Next
         Catch ex As Exception
@@ -376,9 +380,11 @@ Partial Class Library
     Public Shared Sub UpdateCache(playlist As PlaylistInfo)
       ' Without a built cache there is nothing to patch. The next GetRootFolder builds the cache
       ' fresh.
-      If playlistFolderCache IsNot Nothing Then
-        UpdateCache(playlistFolderCache, playlist)
-      End If
+      SyncLock playlistFolderCacheLock
+        If playlistFolderCache IsNot Nothing Then
+          UpdateCache(playlistFolderCache, playlist)
+        End If
+      End SyncLock
     End Sub
 
     Private Shared Sub UpdateCache(folder As PlaylistFolderInfo, playlist As PlaylistInfo)
@@ -410,7 +416,16 @@ Partial Class Library
       If filePlaylistLink IsNot Nothing Then
         Playlists.Cache.AddLinks(playlist, playlist.GetFiles(SortOrder.None), False)
       End If
-      GetRootFolder().Playlists.Add(playlist)
+      Dim parentFolder As PlaylistFolderInfo = GetRootFolder()
+      If Not targetFolder.IsEmpty Then
+        For Each folder In GetPlaylistFolders()
+          If folder.Path = targetFolder Then
+            parentFolder = folder
+            Exit For
+          End If
+        Next
+      End If
+      parentFolder.Playlists.Add(playlist)
     End Sub
 
     Private Shared Sub DeleteLinkagesCacheFile(Optional resetCache As Boolean = True)
@@ -495,9 +510,10 @@ Partial Class Library
       For Each pl In affectedPlaylists
         Try
           ' Each playlist gets the full list of affected files. An error in one playlist is
-          ' ignored so the others are still updated.
+          ' logged so the others are still updated.
           pl.RemoveFiles(affectedFiles.ToArray())
-        Catch
+        Catch ex As Exception
+          ErrorHandler.LogError(ex)
         End Try
       Next
       playlistCachedLookup.Clear()
