@@ -338,7 +338,7 @@ Namespace Media
                 Case QueryComparisonType.MatchesRegExIgnoreCase
                     text = String.Format(Localisation.GetTranslation("Main.msg.mR.2", "{0} matches RegEx/i:  {1}"), f, v)
                 Case QueryComparisonType.Similar
-                    text = String.Format(Localisation.GetTranslation("Main.msg.0is{", "{0} similar to '{1}'"), f, v)
+                    text = String.Format("{0} similar to '{1}'", f, v)
             End Select
             ' The nest is always joined with the translated "and", whatever NestType holds. A
             ' comparison type with no case above leaves text as Nothing, so only this suffix is
@@ -696,7 +696,8 @@ Namespace Media
                         End If
                     Case Else : Me.numberCompareTo1 = 0
                 End Select
-            ElseIf CompareTo2 IsNot Nothing AndAlso
+            End If
+            If CompareTo2 IsNot Nothing AndAlso
                     Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, CompareTo2, CompareTo2.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), Me.numberCompareTo2) Then
                 Select Case Field
                     Case TagCode.FileBitrate
