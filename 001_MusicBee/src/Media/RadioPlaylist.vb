@@ -183,9 +183,11 @@ Friend NotInheritable Class RadioPlaylist
 
     Public Overrides Property ArtworkGrouping As PictureFileGrouping
         Get
+            LoadCriteria()
             Return viewGrouping
         End Get
         Set(value As PictureFileGrouping)
+            LoadCriteria()
             viewGrouping = value
         End Set
     End Property
@@ -284,7 +286,7 @@ Friend NotInheritable Class RadioPlaylist
                                 End If
                             Next
                         End If
-                        If isValid Then Exit For
+                        If isValid OrElse j = 1 Then Exit For
                         availableFilesIndex += 1
                     Next
                     Dim availableFilesUrl As Url = FileManager.GetFileUrl(availableFile)
@@ -313,8 +315,8 @@ Friend NotInheritable Class RadioPlaylist
                                 If criteriaFiles(k).AlbumUniqueId = availableFilesAlbumId Then
                                     artistHistory.Add(criteriaFiles(k)(TagCode.Artist))
                                     files.Add(criteriaFiles(k))
-                                    retrievedFiles.Add(availableFilesUrl)
-                                    allRetrievedFiles.Add(availableFilesUrl)
+                                    retrievedFiles.Add(FileManager.GetFileUrl(criteriaFiles(k)))
+                                    allRetrievedFiles.Add(FileManager.GetFileUrl(criteriaFiles(k)))
                                     limitCount -= 1
                                 End If
                             Next
