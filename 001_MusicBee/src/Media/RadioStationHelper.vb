@@ -28,7 +28,7 @@ Namespace Media
                             writer.WriteString("MusicBee Radio Station List")
                             writer.WriteEndElement()
                             writer.WriteStartElement("dateCreated")
-                            writer.WriteString(DateTime.Now.ToString("r"))
+                            writer.WriteString(DateTime.UtcNow.ToString("r"))
                             writer.WriteEndElement()
                             writer.WriteEndElement()
                             writer.WriteStartElement("body")
@@ -133,8 +133,8 @@ Namespace Media
                                 If categoryComponents.Length >= 9 Then
                                     mf(TagCode.Encoder) = categoryComponents(4)
                                     mf(TagCode.RememberPlaybackPosition) = categoryComponents(5)
-                                    mf(TagCode.Category) = categoryComponents(6)
-                                    mf(TagCode.Origin) = categoryComponents(7)
+                                    mf(TagCode.Category) = categoryComponents(6).Replace("\"c, "/"c)
+                                    mf(TagCode.Origin) = categoryComponents(7).Replace("\"c, "/"c)
                                     ' An unparseable rating sets Rating to 0.
                                     Int32.TryParse(categoryComponents(8), mf.Rating)
                                 End If
