@@ -266,13 +266,13 @@ Friend Class SmartPlaylist
 	Private Sub Parse(ByVal reader As XmlStreamReader)
 		Dim isMusicLibrary As Boolean
 		Dim musicLibraryResolver As RelativeUrlResolver = Nothing
-		Dim currentLibraryResolver As New RelativeUrlResolver(CStr(FolderPath), Nothing)
+		Dim currentLibraryResolver As New RelativeUrlResolver(CStr(Library.RootFolderPath), Nothing)
 		Dim GetFileUrl As New GetFileUrlDelegate(Function(fileUrl As String)
 															Dim absoluteMusicLibraryPath As Url = Nothing
 															If isMusicLibrary Then
 																' The path is made relative to the stored library
-																' root, then resolved against this playlist's
-																' FolderPath. If resolution fails, the original path
+																' root, then resolved against the current library
+																' root. If resolution fails, the original path
 																' is kept.
 																Dim relativeUrl As Url = CType(musicLibraryResolver.GetRelativePath(fileUrl), Url)
 																If currentLibraryResolver.TryGetAbsolutePath(relativeUrl, absoluteMusicLibraryPath) Then Return CStr(absoluteMusicLibraryPath)
