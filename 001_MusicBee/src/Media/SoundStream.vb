@@ -107,7 +107,7 @@ Partial Class Player
                                 Case SpeakerLocation.LeftRearCenter
                                     matrix(index, If(inputChannelCount <= 6, 4, 6)) = 1.0F
                                 Case SpeakerLocation.RightRearCenter
-                                    matrix(index, If(inputChannelCount <= 7, 5, 7)) = 1.0F
+                                    matrix(index, If(inputChannelCount <= 5, 1, If(inputChannelCount <= 7, 5, 7))) = 1.0F
                             End Select
                         Next index
                     End If
@@ -671,7 +671,7 @@ Partial Class Player
                 'error condition.
                 If offset < 0 Then
                     If Me.readerPosition + offset < 0 Then
-                        Me.reader.Seek(0, SeekOrigin.Begin)
+                        Me.readerPosition = Me.reader.Seek(0, SeekOrigin.Begin)
                         Return False
                     End If
                     Me.readerPosition = reader.Seek(readerPosition + offset, SeekOrigin.Begin)
