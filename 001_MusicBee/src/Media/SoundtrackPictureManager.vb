@@ -159,7 +159,7 @@ Namespace Media
 			If SoundtrackPictureManager.titleToMovieMapping.TryGetValue(movieTitle, mapping) Then
 				' Slot 0 holds codes starting with "tt" and slot 1 any other code. The array stays
 				' Nothing when there is no code.
-				Dim imdbCode As String = If(mapping.ImdbCode = "null", Nothing, mapping.ImdbCode)
+				Dim imdbCode As String = If(String.IsNullOrEmpty(mapping.ImdbCode) OrElse mapping.ImdbCode = "null", Nothing, mapping.ImdbCode)
 				If imdbCode IsNot Nothing Then
 					imdbCodes = New String(1) {}
 					If Not imdbCode.StartsWith("tt", StringComparison.Ordinal) Then
@@ -381,7 +381,7 @@ Namespace Media
 						If rightBracketIndex = -1 OrElse lyrics(rightBracketIndex) <> "]"c Then
 							Return Nothing
 						End If
-						' "[offset:N]" sets a millisecond offset that is subtracted from the first
+						' "[offset:N]" sets a millisecond offset that is subtracted from every
 						' time tag of each later line. Text that is not a number sets it to 0.
 						' With offset 500, a tag of 10000 ms becomes 9500 ms.
 						If rightBracketIndex - i > 8 AndAlso String.Compare(lyrics.Substring(i, 8), "[offset:", StringComparison.OrdinalIgnoreCase) = 0 Then
@@ -419,6 +419,7 @@ Namespace Media
 								Dim timeTemp As TimePoint
 								If nextIndex = -1 OrElse lyrics(nextIndex) <> "]"c OrElse Not TimePoint.TryParse(lyrics.Substring(j + 1, nextIndex - j - 1), timeTemp) Then Exit While
 								time = timeTemp
+								time.MilliSeconds -= offset
 								j = nextIndex + 1
 							End While
 							' The earliest time is used for this segment. The other times become
@@ -489,7 +490,7 @@ Namespace Media
 							End If
 							i = lineEndIndex + 1
 							If i >= lyrics.Length Then Exit While
-							If lyrics(i) = ChrW(10) Then
+							If lyrics(lineEndIndex) = ChrW(13) AndAlso lyrics(i) = ChrW(10) Then
 								i += 1
 								If i = lyrics.Length Then Exit While
 							End If
@@ -513,7 +514,7 @@ Namespace Media
 					End If
 					i = lineEndIndex + 1
 					If i >= lyrics.Length Then Exit While
-					If lyrics(i) = ChrW(10) Then
+					If lyrics(lineEndIndex) = ChrW(13) AndAlso lyrics(i) = ChrW(10) Then
 						i += 1
 						If i = lyrics.Length Then Exit While
 					End If
