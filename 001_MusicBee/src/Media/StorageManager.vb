@@ -767,7 +767,7 @@ Namespace Media
         Public Shared Sub DeleteFile(ByVal url As Url, ByVal permanentErase As Boolean, ByVal suppressErrors As Boolean)
             Try
                 GetStorage(url).DeleteFile(url, permanentErase)
-            Catch
+            Catch When suppressErrors
             End Try
         End Sub
 
