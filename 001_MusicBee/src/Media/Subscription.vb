@@ -493,6 +493,7 @@ Friend Class Subscription
 
                                                             If episode.Url.IsEmpty AndAlso File.IsAudioFile(enclosureUrl) Then
                                                                 episode.Url = enclosureUrl
+                                                                episode.OriginUrl = enclosureUrl
                                                                 validEpisodeUrl = Not ImagingHelper.IsPictureUrl(enclosureUrl)
                                                             End If
                                                         End Using
