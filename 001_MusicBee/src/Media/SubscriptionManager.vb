@@ -531,6 +531,7 @@ Namespace Media
 			Finally
 				' This is raised in Finally, so listeners hear of completion even after an error
 				' or an abort.
+				UpdateInProgress = False
 				RaiseEvent SubscriptionsUpdateCompleted()
 			End Try
 		End Sub
@@ -744,6 +745,54 @@ Namespace Media
 				Return
 			End If
 			Dim subscriptionsList As New List(Of Subscription)(subscriptions)
+			' The content is built in memory first, so an error while reading the lists leaves
+			' the file as it was.
+			Dim content As String
+			Using writer As StringWriter = New StringWriter()
+				writer.WriteLine(CInt(Library.Settings.Subscriptions.RefreshInterval))
+				writer.WriteLine(DateTime.UtcNow.Ticks)
+				' Zero legacy entries are written, so the loader skips nothing.
+				writer.WriteLine(0)
+
+				For Each subscription As Subscription In subscriptionsList
+					writer.WriteLine(subscription.Url.ToString())
+					writer.WriteLine(GetEscapedString(subscription.Name))
+					writer.WriteLine(GetEscapedString(subscription.Description))
+					writer.WriteLine(GetEscapedString(subscription.Genre))
+					writer.WriteLine(subscription.ArtworkUrl.ToString())
+					writer.WriteLine(subscription.SaveToFolder.ToString()) ' do not escape not local urls
+					' This must stay one line joined by "|" to match the split in
+					' LoadSubscriptions.
+					writer.WriteLine(GetEscapedString(subscription.HomePage.ToString() & "|" & subscription.FolderGrouping))
+					writer.WriteLine(subscription.LastChecked.Ticks)
+					writer.WriteLine(CStr(subscription.IsCustomisedPolicy))
+					writer.WriteLine(subscription.NewDownloadPolicy)
+					writer.WriteLine(CInt(subscription.Keep))
+					' For example, with OverrideEpisodeAuthor set, author "A" and no
+					' username, the line is "|YA". Credentials are appended only when
+					' Username is not Nothing.
+					writer.WriteLine("|" & CStr(If(subscription.OverrideEpisodeAuthor, "Y", "N")) & GetEscapedString(subscription.Author & If(subscription.Username Is Nothing, "", "|~^" & subscription.Username & "|~^" & subscription.Password & "|~^")))
+					' The loader reads exactly this many episode blocks, so the count must
+					' match the blocks written below.
+					writer.WriteLine(subscription.Episodes.Count)
+
+					For Each episode As PodcastEpisode In subscription.Episodes
+						writer.WriteLine(GetEscapedString(episode.Guid))
+						writer.WriteLine(episode.Url.ToString())
+						writer.WriteLine(episode.OriginUrl.ToString())
+						' Booleans are written as "True" or "False", which the loader
+						' compares ignoring case.
+						writer.WriteLine(episode.HasBeenPlayed)
+						writer.WriteLine(episode.DoNotDelete)
+						writer.WriteLine(episode.DownloadInitiated)
+						writer.WriteLine(episode.DownloadUrl.ToString())
+						writer.WriteLine(episode.DownloadDeleted)
+						writer.WriteLine(episode.EpisodeDate.Ticks)
+						writer.WriteLine(GetEscapedString(episode(TagCode.EpisodeDescription)))
+					Next
+				Next subscription
+				content = writer.ToString()
+			End Using
 			Try
 			Finally
 				' The file is written inside a Finally block because the runtime delays
@@ -752,48 +801,7 @@ Namespace Media
 				' behind. FileMode.Create empties the old content before writing starts.
 				Using stream As FileStream = MassStorage.OpenFileWriteStream(subscriptionsFileUrl, FileMode.Create)
 					Using writer As StreamWriter = New StreamWriter(stream)
-						writer.WriteLine(CInt(Library.Settings.Subscriptions.RefreshInterval))
-						writer.WriteLine(DateTime.UtcNow.Ticks)
-						' Zero legacy entries are written, so the loader skips nothing.
-						writer.WriteLine(0)
-
-						For Each subscription As Subscription In subscriptionsList
-							writer.WriteLine(subscription.Url.ToString())
-							writer.WriteLine(GetEscapedString(subscription.Name))
-							writer.WriteLine(GetEscapedString(subscription.Description))
-							writer.WriteLine(GetEscapedString(subscription.Genre))
-							writer.WriteLine(subscription.ArtworkUrl.ToString())
-							writer.WriteLine(subscription.SaveToFolder.ToString()) ' do not escape not local urls
-							' This must stay one line joined by "|" to match the split in
-							' LoadSubscriptions.
-							writer.WriteLine(GetEscapedString(subscription.HomePage.ToString() & "|" & subscription.FolderGrouping))
-							writer.WriteLine(subscription.LastChecked.Ticks)
-							writer.WriteLine(CStr(subscription.IsCustomisedPolicy))
-							writer.WriteLine(subscription.NewDownloadPolicy)
-							writer.WriteLine(CInt(subscription.Keep))
-							' For example, with OverrideEpisodeAuthor set, author "A" and no
-							' username, the line is "|YA". Credentials are appended only when
-							' Username is not Nothing.
-							writer.WriteLine("|" & CStr(If(subscription.OverrideEpisodeAuthor, "Y", "N")) & GetEscapedString(subscription.Author & If(subscription.Username Is Nothing, "", "|~^" & subscription.Username & "|~^" & subscription.Password & "|~^")))
-							' The loader reads exactly this many episode blocks, so the count must
-							' match the blocks written below.
-							writer.WriteLine(subscription.Episodes.Count)
-
-							For Each episode As PodcastEpisode In subscription.Episodes
-								writer.WriteLine(GetEscapedString(episode.Guid))
-								writer.WriteLine(episode.Url.ToString())
-								writer.WriteLine(episode.OriginUrl.ToString())
-								' Booleans are written as "True" or "False", which the loader
-								' compares ignoring case.
-								writer.WriteLine(episode.HasBeenPlayed)
-								writer.WriteLine(episode.DoNotDelete)
-								writer.WriteLine(episode.DownloadInitiated)
-								writer.WriteLine(episode.DownloadUrl.ToString())
-								writer.WriteLine(episode.DownloadDeleted)
-								writer.WriteLine(episode.EpisodeDate.Ticks)
-								writer.WriteLine(GetEscapedString(episode(TagCode.EpisodeDescription)))
-							Next
-						Next subscription
+						writer.Write(content)
 						stream.FlushToDisc()
 					End Using
 				End Using
@@ -886,7 +894,11 @@ Namespace Media
 						SetSubscriptionsPath(subscription, FolderLocation.BuildPath(Library.Settings.Subscriptions.RootFolderPath, CStr(subscription.SaveToFolder(oldPath))), deleteUrls)
 					End If
 				Next subscription
+				SaveSubscriptionsFile()
 			End SyncLock
+			For Each deleteUrl As Url In deleteUrls
+				StorageManager.DeleteFile(deleteUrl, True, True)
+			Next deleteUrl
 		End Sub
 
 		Public Shared Sub SetSubscriptionsRootPath(ByVal path As FolderLocation)
@@ -1170,7 +1182,8 @@ Namespace Media
 			Dim originalExtension As String = originalFileUrl.FilenameExtension
 			Dim queryStartIndex As Integer = originalExtension.IndexOfAny(New Char() {"?"c, "#"c})
 			If queryStartIndex <> (-1) Then
-				originalFileUrl.Filename = originalFileUrl.FilenameWithoutExtension & originalExtension.Substring(0, queryStartIndex)
+				originalExtension = originalExtension.Substring(0, queryStartIndex)
+				originalFileUrl.Filename = originalFileUrl.FilenameWithoutExtension & originalExtension
 			End If
 			' A missing or non-media extension is replaced using the MIME type: MP3 gives ".mp3"
 			' and AAC gives ".m4a". Otherwise a missing extension defaults to ".mp3" and an
