@@ -52,7 +52,7 @@ Namespace Media
 
                 ' Spaces become '+' as in form encoding. The search covers the artist and title
                 ' fields in all categories.
-                Dim searchRelease = httpRequest.RequestString(New Url("http://www.freedb.org/freedb_search.php"), "page=1&words=" & [String].Concat(artistName, "+", albumName).Replace(" "c, "+"c) & "&allfields=NO&fields%5B%5D=artist&fields%5B%5D=title&allcats=YES&grouping=none")
+                Dim searchRelease = httpRequest.RequestString(New Url("http://www.freedb.org/freedb_search.php"), "page=1&words=" & [String].Concat(WebUtility.UrlEncode(artistName), "+", WebUtility.UrlEncode(albumName)) & "&allfields=NO&fields%5B%5D=artist&fields%5B%5D=title&allcats=YES&grouping=none")
 
                 ' Results are located by the "artist / album" text, matched ignoring case.
                 Dim reference As String = [String].Concat(artistName, " / ", albumName)
