@@ -49,7 +49,7 @@ Partial Class WebServices
                                         If trackReader.NodeType = XmlNodeType.Element Then
                                             Select Case trackReader.Name
                                                 Case "TRACK_NUM"
-                                                    trackNo = reader.ReadString()
+                                                    trackNo = trackReader.ReadString()
                                                 Case "ARTIST"
                                                     artistDesc = trackReader.ReadString()
                                                 Case "ARTIST_TYPE"
@@ -204,7 +204,7 @@ Partial Class WebServices
                                             While mediaReader.Read()
                                                 If mediaReader.NodeType = XmlNodeType.Element Then
                                                     If mediaReader.Name = "position" Then
-                                                        Integer.TryParse(reader.ReadString(), position)
+                                                        Integer.TryParse(mediaReader.ReadString(), position)
                                                     ElseIf mediaReader.Name = "disc" AndAlso String.Compare(mediaReader.GetAttribute("id"), discId, StringComparison.Ordinal) = 0 AndAlso Not validatedDiscNoByReleaseId.ContainsKey(id) Then
                                                         discNo = position
                                                         validatedDiscNoByReleaseId.Add(id, discNo)
