@@ -190,7 +190,20 @@ Partial Friend Class WebServices
                 End While
                 ' The last result has no following "wrapperType", so it is flushed here.
                 If album.Count > 0 AndAlso resultKind = "collection" Then
-                    albums.Add(album.ToArray())
+                    Dim name = ""
+                    For i = 0 To album.Count - 1
+                        Select Case album(i).Key
+                            Case Meta.Album
+                                name &= album(i).Value
+                            Case Meta.YearReleased
+                                Dim releaseDate As Date
+                                Date.TryParse(album(i).Value, releaseDate)
+                                name &= releaseDate.Year.ToString()
+                        End Select
+                    Next
+                    If lookup.Add(name) Then
+                        albums.Add(album.ToArray())
+                    End If
                 End If
             End Using
             Dim albumsArray = albums.ToArray()
@@ -366,9 +379,9 @@ Partial Friend Class WebServices
                                     Return New Url(artworkUrl1200)
                                 End If
                             End If
-                            ' With a minimum set and a maximum above 600, the smaller 600 version
-                            ' is not offered. Nothing is returned instead.
-                            If Settings.TaggingSettings.Artwork.MinPictureSize <> 0 AndAlso Settings.TaggingSettings.Artwork.MaxPictureSize > 600 Then
+                            ' With a minimum above 600 and a maximum above 600, the smaller 600
+                            ' version is not offered. Nothing is returned instead.
+                            If Settings.TaggingSettings.Artwork.MinPictureSize > 600 AndAlso Settings.TaggingSettings.Artwork.MaxPictureSize > 600 Then
                                 Exit While
                             End If
                             Dim artworkUrl600 = artworkUrl.Substring(0, artworkUrl.Length - 13) & "600x600.jpg"
