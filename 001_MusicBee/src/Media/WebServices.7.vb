@@ -287,6 +287,8 @@ Namespace Media
                     Catch
                         cacheExists = False
                         newestTimestamp = 0
+                        totalPlays = 0
+                        recentTracks.Clear()
                         newItems.Clear()
                     End Try
                 End If
@@ -355,7 +357,7 @@ Namespace Media
                                     ' Plays are deduplicated by their Unix timestamp alone, so a
                                     ' server entry whose timestamp is already cached is skipped
                                     ' even if its artist or title differs.
-                                    If Not newItems.Contains(currentTimestamp)
+                                    If newItems.Add(currentTimestamp)
                                         recentTracks.Add(newItem)
                                         totalChecked += 1
                                         If totalChecked = totalNewItems
