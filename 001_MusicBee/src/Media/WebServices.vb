@@ -286,7 +286,7 @@ Partial Friend Class WebServices
 
             ' Any failure or missing match, including a null artist, falls back to a search page
             ' for the title.
-            Return New Url("http://www.songfacts.com/search.php?" + Uri.EscapeDataString(trackTitle))
+            Return New Url("http://www.songfacts.com/search.php?" + Uri.EscapeDataString(If(trackTitle, "")))
         End Function
 
     End Class
@@ -605,14 +605,22 @@ Partial Friend Class WebServices
                 Return eventList
             End If
 
-            ' Raising the flag makes RefreshCache return early while this direct fetch runs.
-            isCacheRebuilding = True
+            SyncLock resourceLock
+                ' Another caller may have written today's cache while this one waited.
+                If NativeIO.File.Exists(castUrl) AndAlso
+                   NativeIO.File.GetLastWriteTimeUtc(castUrl).Date = Date.UtcNow.Date Then
+                    Return GetEvents()
+                End If
 
-            Try
-                Return SongKickWebApi.GetEvents(ServicesConfiguration.Concerts.Location)
-            Finally
-                isCacheRebuilding = False
-            End Try
+                ' Raising the flag makes RefreshCache return early while this direct fetch runs.
+                isCacheRebuilding = True
+
+                Try
+                    Return SongKickWebApi.GetEvents(ServicesConfiguration.Concerts.Location)
+                Finally
+                    isCacheRebuilding = False
+                End Try
+            End SyncLock
         End Function
 
         Private Shared Sub OnProgressChanged(ByVal index As Integer, ByVal total As Integer,
