@@ -260,12 +260,13 @@ Partial Class WebServices
 																	Dim nameFound = False
 																	Dim artistFound = False
 																	Dim joinPhrase As String = Nothing
+																	Dim pendingPhrase As String = Nothing
 																	Using creditReader = mediumReader.ReadSubtree()
 																		While creditReader.Read()
 																			If creditReader.NodeType = XmlNodeType.Element Then
 																				If creditReader.Name = "name-credit" Then
-																					Dim phrase = creditReader.GetAttribute("joinphrase")
-																					If phrase IsNot Nothing Then joinPhrase = phrase
+																					If pendingPhrase IsNot Nothing Then joinPhrase = pendingPhrase
+																					pendingPhrase = creditReader.GetAttribute("joinphrase")
 																					nameFound = False
 																					artistFound = False
 																				ElseIf creditReader.Name = "artist" Then
@@ -281,8 +282,8 @@ Partial Class WebServices
 																						If trackArtist.Length = 0 Then
 																							trackArtist = name
 																						Else
-																							' joinPhrase is replaced only when a name-credit
-																							' carries the attribute, so an earlier phrase
+																							' joinPhrase is replaced only when the preceding
+																							' name-credit carries the attribute, so an earlier phrase
 																							' carries over to later names. For credits "A"
 																							' (joinphrase " & ") and then "B", the result is "A
 																							' & B".
