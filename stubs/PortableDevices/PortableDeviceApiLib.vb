@@ -100,6 +100,7 @@ Namespace PortableDeviceApiLib
     Sub Capabilities(ByRef ppCapabilities As IPortableDeviceCapabilities)
     Sub Advise(ByVal dwFlags As UInteger, ByVal pCallback As IPortableDeviceEventCallback, ByVal pParameters As IPortableDeviceValues, ByRef ppszCookie As String)
     Sub Unadvise(ByVal pszCookie As String)
+    Sub Close()
   End Interface
 
   Public Interface IPortableDeviceManager
@@ -150,6 +151,9 @@ Namespace PortableDeviceApiLib
     End Sub
 
     Public Sub Unadvise(ByVal pszCookie As String) Implements IPortableDevice.Unadvise
+    End Sub
+
+    Public Sub Close() Implements IPortableDevice.Close
     End Sub
   End Class
 

@@ -340,6 +340,7 @@ Namespace Media
                     ' becomes the root.
                     If objectIdDefault.Length = 3 AndAlso Char.IsLetter(objectIdDefault.Chars(0)) AndAlso (objectIdDefault.Substring(1, 2) = ":\") Then
                         'device represents a removable drive
+                        deviceInterface.Close()
                         deviceInterface = Nothing
                         IsMassStorageDevice = True
                         RootFolderPath = objectIdDefault
