@@ -255,9 +255,9 @@ Namespace Media
         deviceContent.EnumObjects(0, parentFolderId, Nothing, objectEnumerator)
 
         Do While (True)
+          Dim fetched As UInteger = 0
           Try
             Dim folderId As String
-            Dim fetched As UInteger
             ' Objects are fetched one at a time, and fetched = 0 marks the end of the enumeration.
             objectEnumerator.Next(1, folderId, fetched)
 
@@ -283,9 +283,9 @@ Namespace Media
 
                 Dim folderPath As FolderLocation = FolderLocation.BuildPath(parentPath, folderName)
 
-                ' The guards let a folder be rediscovered without duplicate-key errors. An entry
-                ' that is already cached wins over the new one.
-                If Not folderObjectIdCache.ContainsKey(folderId) Then folderObjectIdCache.Add(folderId, folderPath)
+                ' The guards let a folder be rediscovered without duplicate-key errors. A folder id
+                ' takes the path just enumerated, while a path that is already cached keeps its id.
+                folderObjectIdCache(folderId) = folderPath
                 If Not folderLocationCache.ContainsKey(folderPath) Then folderLocationCache.Add(folderPath, folderId)
 
               ' Storage objects with a VT_UI4 storage type are listed so the caller can show them,
@@ -302,6 +302,8 @@ Namespace Media
           Catch deviceEx As COMException
             If deviceEx.ErrorCode = deviceBusyErrorCode Then
               Throw
+            ElseIf fetched = 0 Then
+              Exit Do
             End If
           End Try
         Loop
@@ -426,8 +428,9 @@ Namespace Media
         deviceContent.EnumObjects(0, folderObjectId, Nothing, objectEnumerator)
 
         Do While (True)
+          Dim fetched As UInteger = 0
           Try
-            Dim contentId As String, fetched As UInteger
+            Dim contentId As String
             objectEnumerator.Next(1, contentId, fetched)
 
             If fetched = 0 Then
@@ -545,6 +548,8 @@ Namespace Media
           Catch deviceEx As COMException
             If deviceEx.ErrorCode = deviceBusyErrorCode Then
               Throw
+            ElseIf fetched = 0 Then
+              Exit Do
             End If
           End Try
         Loop
