@@ -113,7 +113,7 @@ Partial Friend Class WindowsPortableDevice
                                 AndAlso String.Compare(file.FilenameExtension, ".m3u", StringComparison.OrdinalIgnoreCase) = 0) Then
                         ' The first object id seen for a Url stays in the cache.
                         If Not playlistLocationCache.ContainsKey(file) Then playlistLocationCache.Add(file, fileObjectId)
-                        playlists.Add(file, New PlaylistInfo(New ContentLocation(ContentType.Playlist, file, Id), PlaylistFormat.NativeDevice))
+                        If Not playlists.ContainsKey(file) Then playlists.Add(file, New PlaylistInfo(New ContentLocation(ContentType.Playlist, file, Id), PlaylistFormat.NativeDevice))
                     End If
                 Catch ex As Runtime.InteropServices.COMException
                     ' A COM error on one object skips that object. Only the device-busy code is
@@ -299,17 +299,17 @@ Partial Friend Class WindowsPortableDevice
         Dim results As PortableDeviceApiLib.IPortableDeviceValues
         deviceContentProperties.SetValues(fileObjectId, playlistFilePropertyValues, results)
 
-        If existingFileObjectId IsNot Nothing Then
-            Try
-                DeleteObject(existingFileObjectId)
-            Catch : End Try
-        End If
-
         Dim hr As Integer
         ' Only the result for the file name property is checked. A non-zero HRESULT becomes an
         ' IOException.
         results.GetErrorValue(PortableDeviceKeys.WPD_OBJECT_ORIGINAL_FILE_NAME, hr)
         If hr <> 0 Then Throw New IOException(String.Format("Error renaming file: {0} to: {1}", playlist.Url.ToString(), toUrl.ToString()), hr)
+
+        If existingFileObjectId IsNot Nothing AndAlso existingFileObjectId <> fileObjectId Then
+            Try
+                DeleteObject(existingFileObjectId)
+            Catch : End Try
+        End If
         Marshal.ReleaseComObject(results)
 
         ' The entry is removed under the old Url and added under playlist.Url as it stands after
