@@ -56,15 +56,18 @@ Namespace Media
                     Else
                         Dim resourceStream As PortableDeviceApiLib.IStream
                         resources.GetStream(objectId, PortableDeviceKeys.WPD_RESOURCE_ALBUM_ART, 0, 0, resourceStream)
-                        Do
-                            Dim bytesRead As UInt32
-                            resourceStream.RemoteRead(buffer(0), CUInt(buffer.Length), bytesRead)
-                            If bytesRead = 0 Then Exit Do
-                            pictureData.Write(buffer, 0, CInt(bytesRead))
-                        Loop
-                        ' Released only on the success path. If reading throws, the catch below
-                        ' swallows the error and the method returns Nothing.
-                        Runtime.InteropServices.Marshal.ReleaseComObject(resourceStream)
+                        Try
+                            Do
+                                Dim bytesRead As UInt32
+                                resourceStream.RemoteRead(buffer(0), CUInt(buffer.Length), bytesRead)
+                                If bytesRead = 0 Then Exit Do
+                                pictureData.Write(buffer, 0, CInt(bytesRead))
+                            Loop
+                        Finally
+                            ' Released whether reading succeeds or throws. If reading throws, the
+                            ' catch below swallows the error and the method returns Nothing.
+                            Runtime.InteropServices.Marshal.ReleaseComObject(resourceStream)
+                        End Try
                     End If
                     Return New BufferedData(pictureData)
                 End Using
@@ -454,8 +457,8 @@ Namespace Media
                         resources.GetCount(resourceCount)
                         Dim resourceKey As PortableDeviceApiLib._tagpropertykey
                         Dim artExists As Boolean = False
-                        For resourceIndex As UInt32 = 0UI To resourceCount - 1UI
-                            resources.GetAt(resourceIndex, resourceKey)
+                        For resourceIndex As Long = 0L To CLng(resourceCount) - 1L
+                            resources.GetAt(CUInt(resourceIndex), resourceKey)
                             ' A resource matches only when both fmtid and pid equal the album art
                             ' key.
                             If resourceKey.fmtid = PortableDeviceKeys.WPD_RESOURCE_ALBUM_ART.fmtid AndAlso
