@@ -178,6 +178,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' is added when more than 3 indices wait, and both take items from the
                     ' same list under the lock, so each index is handled once.
                     If retrievePicturesAlive = False AndAlso retrievePicturesList.Count > 0 Then
+                        retrievePicturesAlive = True
                         Task.Factory.StartNew(AddressOf RetrievePictures)
                         If retrievePicturesList.Count > 3 Then Task.Factory.StartNew(AddressOf RetrievePictures)
                     End If
@@ -241,6 +242,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         End Try
                     Loop
                 Catch ex As Exception
+                    retrievePicturesAlive = False
                 End Try
             End Sub
 
@@ -521,7 +523,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 For i As Integer = index + 1 To lastActiveIndex
                                     unselectedIndices.Add(i)
                                 Next
-                            ElseIf index < anchorIndex Then
+                            ElseIf index < anchorIndex AndAlso index <> -1 Then
                                 For i As Integer = lastActiveIndex To anchorIndex + 1 Step -1
                                     unselectedIndices.Add(i)
                                 Next
@@ -532,7 +534,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                     unselectedIndices.Add(i)
                                 Next
                             End If
-                            lastActiveIndex = index
+                            If index <> -1 Then lastActiveIndex = index
                             Exit Select
                         Case SelectionType.MultiSelectToggle
                             If index <> -1 Then
