@@ -135,8 +135,7 @@ Partial Friend Class MediaFile
     ''' Ids are handed out in sequence from 1 by a shared counter.
     ''' </summary>
     Sub New()
-        _instanceCounter += 1
-        InstanceId = _instanceCounter
+        InstanceId = System.Threading.Interlocked.Increment(_instanceCounter)
         _title = ""
         Path = Nothing
         LoadState = LoadState.Opened
@@ -1652,7 +1651,7 @@ Partial Friend Class MediaFile
                         Try
                             For Each cueFile As FilePath2 In FileServices.FileServices.FileSearch.yrh(Me.Path.GetDirectory(), "*.cue", FileServices.SearchOption.TopDirectoryOnly, False)
                                 Dim candidate As CueSheet = CueSheetCache.ReadCueFile(cueFile)
-                                If candidate.TrackFile = sheet.TrackFile Then
+                                If candidate IsNot Nothing AndAlso candidate.TrackFile = sheet.TrackFile Then
                                     cue = candidate.ToString
                                     Exit For
                                 End If
@@ -2484,8 +2483,10 @@ SkipAdd:
                         ' A prefix containing "{" is formatted as a template, with default
                         ' contrast, colour and font codes appended, before it is joined to the
                         ' value.
-                        PrefixTemplate.Parse(pre + "{contrast:default}{color:default}{font:default}")
-                        pre = PrefixTemplate.Format(Me, mode)
+                        SyncLock PrefixTemplate
+                            PrefixTemplate.Parse(pre + "{contrast:default}{color:default}{font:default}")
+                            pre = PrefixTemplate.Format(Me, mode)
+                        End SyncLock
                     End If
                     cc(i) = pre + " " + cc(i)
                 End If
