@@ -282,6 +282,7 @@ Partial Friend Class MediaListView
       Me.Focus()
 
     Catch ex As Exception
+      ConfirmationDialog.ShowInformation(ex.Message)
     End Try
   End Sub
   Public Sub RemoveSelectedFilesFromQueue()
