@@ -17,7 +17,7 @@ Partial Friend Class MediaListView
             If Not Me.IsTransparentBackground Then
                 ' The override colour is applied first so the playing-track colour below can
                 ' replace it. A colour whose ARGB value is 0 leaves the current colour.
-                If Not Me.textColorHighlighting.IsEmpty Then colors.ForeColor = Me.textColorHighlighting
+                If Not Me.textColorHighlighting.IsEmpty AndAlso Me.textColorHighlighting.ToArgb <> 0 Then colors.ForeColor = Me.textColorHighlighting
                 'highlight playing track field color
                 If rowIndex = currentPlayingTrackIndex AndAlso Media.Player.PlayHasStarted AndAlso Not isHighlightedOrSelected Then
                     If Settings.ContentLocation.Type = ContentType.NowPlaying Then
