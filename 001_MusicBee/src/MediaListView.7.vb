@@ -88,16 +88,18 @@ Partial Class MediaListView
                 Dim ifile As IndexedMediaFile = backingFileList(i)
                 If ifile.IsFileDisplayed AndAlso Not ifile.File.IsTicked Then display.Add(i)
             Next
-            If display.Count = 1 Then
-                SetSelectedIndices(display)
+            If display.Count = 0 Then
                 Return False
             Else
                 If display.Count = SelectedIndices.Count Then
+                    Dim sameSelection As Boolean = True
                     For Each sel In SelectedIndices
                         If Not display.Contains(sel) Then
+                            sameSelection = False
                             Exit For
                         End If
                     Next
+                    If sameSelection Then Return False
                 End If
                 SetSelectedIndices(display)
                 Return True
