@@ -140,7 +140,7 @@ Friend Partial Class MediaListView : Inherits Controls.ListView : Implements IMe
                             e.Effect = DragDropEffects.Link
 
                             'enable in-panel drag for Now Playing drops of playlists, but not for album/track group layouts
-                            inPanelDragDrop = ((Settings.ListType <> MediaListType.LargeAlbumAndTracks OrElse Settings.ContentLocation.Type = ContentType.NowPlaying) AndAlso Settings.GroupingField = TagCode.None AndAlso Not Settings.ConsolidateAlbums)
+                            inPanelDragDrop = (Settings.ListType <> MediaListType.LargeAlbumAndTracks AndAlso Settings.GroupingField = TagCode.None AndAlso Not Settings.ConsolidateAlbums)
                         End If
                     End If
                 Else
@@ -552,7 +552,7 @@ NoLink:
                     For Each index As Integer In SelectedIndices
                         If backingRowList(index).GroupId = groupId Then totalSelected += 1
                     Next
-                    If totalSelected >= minRowsPerPicture - 1 Then hiddenSelectedIndices.Add(groupId)
+                    If totalSelected >= minRowsPerPicture - 1 Then hiddenSelectedIndices.Insert(Not hiddenSelectedIndices.BinarySearch(groupId), groupId)
                 End If
                 For i As Integer = expandedAlbums.Count - 1 To 0 Step -1
                     If expandedAlbums(i) >= groupId Then expandedAlbums(i) += count
