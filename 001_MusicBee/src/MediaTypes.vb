@@ -10,7 +10,7 @@ Friend Structure FolderLocation
     ''' </summary>
     Public Location As String
 
-    <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath")>
+    <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath", CharSet:=CharSet.Unicode)>
     <Security.SuppressUnmanagedCodeSecurity>
     Private Shared Function SHGetFolderPath(hwndOwner As IntPtr, nFolder As Integer, hToken As IntPtr, dwFlags As Integer, pszPath As Text.StringBuilder) As Integer
     End Function
@@ -116,7 +116,7 @@ Friend Structure FolderLocation
                 Location = value
                 Exit Property
             End If
-            Dim index As Integer = Location.LastIndexOf("\"c)
+            Dim index As Integer = Location.LastIndexOf("\"c, Math.Max(0, Location.Length - 2))
             If index = -1 Then
                 Location = value
             Else
@@ -151,7 +151,7 @@ Friend Structure FolderLocation
             If relativeTo.IsEmpty Then Return New FolderLocation(Location)
             ' The prefix test ignores case. "C:\Music\Rock\" relative to "C:\Music\" gives
             ' "Rock\", and the same folder gives Empty.
-            If Location.StartsWith(relativeTo.Location, StringComparison.OrdinalIgnoreCase) Then
+            If Location.StartsWith(relativeTo.Location, StringComparison.OrdinalIgnoreCase) AndAlso (relativeTo.Location.EndsWith("\"c) OrElse relativeTo.Location.Length = Location.Length OrElse Location.Chars(relativeTo.Location.Length) = "\"c) Then
                 If relativeTo.Location.Length = Location.Length Then Return Empty
                 If relativeTo.Location.EndsWith("\"c) Then
                     Return New FolderLocation(Location.Substring(relativeTo.Location.Length))
@@ -321,7 +321,7 @@ Friend Structure FolderLocation
             s += 1
         End While
         Dim e As Integer = builder.Length - 1
-        While e > 0 AndAlso (builder.Chars(e) = " "c OrElse builder.Chars(e) = "."c)
+        While e >= s AndAlso (builder.Chars(e) = " "c OrElse builder.Chars(e) = "."c)
             e -= 1
         End While
         Return builder.ToString(s, e + 1 - s)
@@ -542,7 +542,8 @@ Friend Class FolderLocationCollection
 
     ''' <summary>
     ''' With distinctPathsOnly, a path inside an existing entry, or equal to it ignoring case, is
-    ''' dropped. A path that contains an existing entry replaces the first such entry. Otherwise the
+    ''' dropped. A path that contains existing entries replaces the first such entry, and the others
+    ''' are removed. Otherwise the
     ''' path is inserted before the first entry that sorts lower by ordinal ignore-case comparison,
     ''' or appended at the end.
     ''' </summary>
@@ -560,6 +561,9 @@ Friend Class FolderLocationCollection
             ElseIf path.IsParentOf(list(i)) Then
                 added = True
                 list(i) = path
+                For j As Integer = list.Count - 1 To i + 1 Step -1
+                    If path.IsParentOf(list(j)) Then list.RemoveAt(j)
+                Next
                 Exit For
             ElseIf path.CompareTo(list(i)) > 0 Then
                 added = True
@@ -809,7 +813,7 @@ Friend Structure Url
         Get
             If Location Is Nothing Then Return ""
             Dim index As Integer = Location.LastIndexOf("."c)
-            If index = -1 Then Return ""
+            If index = -1 OrElse index < Location.LastIndexOfAny(New Char() {"\"c, "/"c}) Then Return ""
             Return Location.Substring(index)
         End Get
         Set(value As String)
@@ -906,6 +910,7 @@ Friend Structure Url
                 level += 1
                 index = nextIndex - 1
             Loop
+            If index = Location.Length - 1 Then Return New Url(Location)
             Return CType(Location.Substring(index + 2, Location.Length - index - 2), Url)
         End Get
     End Property
