@@ -999,7 +999,7 @@ Partial Friend NotInheritable Class MiniPlayerForm
             If _isCompact Then
                 Dim available As Integer = ItemWidth
                 If SettingsHub.MiniPlayerSettings.ShowRatings Then
-                    available -= RatingControl.StarSize.Width - DisplayScale.ScaleTable(6)
+                    available -= RatingControl.StarSize.Width + DisplayScale.ScaleTable(6)
                 End If
                 If SettingsHub.MiniPlayerSettings.ShowLastFmLove Then
                     available -= DisplayScale.ScaleTable(22)
