@@ -106,7 +106,7 @@ Friend NotInheritable Class MissingFilesForm
                     End If
                 End Sub))
         Catch ex As Exception
-            StatusReporter.SetStatus("")
+            StatusReporter.SetStatus(ex.Message)
             TaskbarIntegration.ScheduleProgressReset(False, True)
         Finally
             ' Cleared here even when the scan throws, so a later StartScan can start again.
@@ -146,6 +146,7 @@ Friend NotInheritable Class MissingFilesForm
     End Sub
 
     Protected Overrides Sub OnLocationChanged(e As EventArgs)
+        MyBase.OnLocationChanged(e)
         ' Bounds are not saved while minimized or before the handle exists.
         If Me.IsHandleCreated AndAlso Me.WindowState <> FormWindowState.Minimized Then
             DialogStateStore.SetState(Of Rectangle)("Floc.Bounds", GetRestoreBounds())
