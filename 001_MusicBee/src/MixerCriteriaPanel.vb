@@ -83,7 +83,7 @@ Partial Friend NotInheritable Class MixerCriteriaPanel
                 selectedLayout = MusicBee.ContentLayout.None
             Case 1
                 selectedLayout = MusicBee.ContentLayout.Artwork
-                currentPlaylist.SetGroupBy(AlbumSortKey.Album)
+                currentPlaylist.SetGroupBy(AlbumSortKey.None)
             Case 2
                 selectedLayout = MusicBee.ContentLayout.AlbumAndTracks
             Case 3
