@@ -165,7 +165,9 @@ Partial Friend NotInheritable Class MissingFileLocatorDialog
 
             StartMatching(in_possibleMatches, out_songList, True)
             Program.InvokeOnUi(New MethodInvoker(AddressOf AutoLocateFiles_Finished))
+        Catch ex As ThreadAbortException
         Catch
+            Program.InvokeOnUi(New MethodInvoker(AddressOf AutoLocateFiles_Finished))
         End Try
     End Sub
 
