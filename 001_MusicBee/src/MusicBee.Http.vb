@@ -46,6 +46,8 @@ Friend NotInheritable Class HttpRequester
 
     Private Shared ReadOnly _defaultEncoding As Encoding
 
+    Private _redirectHops As Integer
+
     Shared Sub New()
         ' Fallback text encoding when the response names no charset.
         _defaultEncoding = Encoding.GetEncoding("ISO-8859-1")
@@ -175,6 +177,8 @@ Friend NotInheritable Class HttpRequester
                 ' normally.
                 If Not request.AllowAutoRedirect AndAlso (response.StatusCode = HttpStatusCode.MovedPermanently OrElse response.StatusCode = HttpStatusCode.Found OrElse response.StatusCode = HttpStatusCode.SeeOther OrElse response.StatusCode = HttpStatusCode.TemporaryRedirect) Then
                     url = New FilePath2(response.Headers("Location"))
+                    ' A 303 answer is followed with GET and no body.
+                    If response.StatusCode = HttpStatusCode.SeeOther Then requestContent = Nothing
                 Else
                     ' Progress 0 marks the point where the headers have arrived.
                     If Me.ProgressHandler IsNot Nothing Then Me.ProgressHandler.Invoke(0, Me._progressState)
@@ -186,8 +190,14 @@ Friend NotInheritable Class HttpRequester
                 End If
             End Using
             ' Reached only after a redirect; the method and body are sent again to the Location
-            ' URL.
-            Return Me.SendRequest(kind, url, requestContent)
+            ' URL, except after a 303. Hops are limited as for automatic redirects.
+            If Me._redirectHops >= request.MaximumAutomaticRedirections Then Throw New WebException("Too many automatic redirections were attempted.", WebExceptionStatus.ProtocolError)
+            Me._redirectHops += 1
+            Try
+                Return Me.SendRequest(kind, url, requestContent)
+            Finally
+                Me._redirectHops -= 1
+            End Try
         Catch ex As WebException
             ' Rethrows unless the caller asked for error bodies and the exception carries a
             ' response.
@@ -206,8 +216,8 @@ Friend NotInheritable Class HttpRequester
         Me._contentLength = response.ContentLength
         Using responseStream As Stream = response.GetResponseStream()
             Dim textEncoding As Encoding
-            If Not String.IsNullOrEmpty(response.ContentEncoding) AndAlso response.ContentEncoding <> "gzip" Then
-                textEncoding = Encoding.GetEncoding(response.ContentEncoding)
+            If Not String.IsNullOrEmpty(response.ContentEncoding) AndAlso String.Compare(response.ContentEncoding, "gzip", StringComparison.OrdinalIgnoreCase) <> 0 AndAlso TryGetEncoding(response.ContentEncoding) IsNot Nothing Then
+                textEncoding = TryGetEncoding(response.ContentEncoding)
             ElseIf kind = RequestKind.Xml OrElse Not String.IsNullOrEmpty(Me.ContentType) AndAlso (Me.ContentType.StartsWith("text/xml", StringComparison.OrdinalIgnoreCase) OrElse Me.ContentType.StartsWith("application/xml", StringComparison.OrdinalIgnoreCase) OrElse Me.ContentType.StartsWith("application/json", StringComparison.OrdinalIgnoreCase)) Then
                 textEncoding = Encoding.UTF8
             ElseIf Not String.IsNullOrEmpty(response.CharacterSet) Then
@@ -320,6 +330,14 @@ Friend NotInheritable Class HttpRequester
             End Select
         End Using
         Return Nothing
+    End Function
+
+    Private Shared Function TryGetEncoding(ByVal name As String) As Encoding
+        Try
+            Return Encoding.GetEncoding(name)
+        Catch ex As ArgumentException
+            Return Nothing
+        End Try
     End Function
 
     Private Shared Function ValidateRemoteCertificate(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal errors As SslPolicyErrors) As Boolean
