@@ -19,6 +19,8 @@ Friend NotInheritable Class MoveLog
             ' Closing the BinaryWriter also closes the underlying stream.
             _logWriter.Close()
             _logWriter = Nothing
+            _logStream = Nothing
+            _entries.Clear()
         End If
     End Sub
 
@@ -90,6 +92,10 @@ Friend NotInheritable Class MoveLog
                                       Dim prefix As String = Localiser.GetText("Tfr.msg.MoFi", "Moving Files...") & "  "
                                       StatusReporter.ShowStatus(prefix)
                                       Dim moves As List(Of FileRecord) = ReadLog()
+                                      If moves.Count = 0 Then
+                                          StatusReporter.ShowStatus(String.Format(Localiser.GetText("Main.msg.0mo", "{0} moved"), TextUtilities.FormatCount(CountKind.Files, 0)))
+                                          Return
+                                      End If
                                       Dim suffix As String = "  " & Localiser.GetText("Tag.ctl.of", "of") & "  " & TextUtilities.FormatCount(CountKind.Files, moves.Count)
                                       Dim version As Integer = moves(0)._version
                                       Dim failed As New List(Of FileRecord)()
