@@ -146,7 +146,8 @@ Partial Friend Class MusicBeeApplication
                 End Try
                 Try
                     Media.PlayHistoryManager.Save()
-                Catch
+                Catch ex As Exception
+                    ErrorHandler.LogError(ex)
                 End Try
                 Try
                     Media.FileManager.WebHistory.Flush()
