@@ -34,9 +34,9 @@ Partial Friend Class MusicBeeApplication
             ' so that a double click can be detected first.
             If clickDelayTimer Is Nothing Then
                 clickDelayTimer = New Timer
-                ' Each left click restarts a 150 ms delay. A double click arriving within it sets
-                ' the flag, so the tick skips the single-click action.
-                clickDelayTimer.Interval = 150
+                ' Each left click starts a delay as long as the system double-click time. A double
+                ' click arriving within it sets the flag, so the tick skips the single-click action.
+                clickDelayTimer.Interval = SystemInformation.DoubleClickTime
                 AddHandler clickDelayTimer.Tick, AddressOf clickDelayTimer_Tick
             End If
             clickDelayTimer.Start()
@@ -354,9 +354,9 @@ Partial Friend Class MusicBeeApplication
             ' later openings return here.
             If Not (item.DropDownItems.Count = 1 AndAlso TypeOf (item.DropDownItems(0)) Is ToolStripSeparator) Then Return
             Dim artistTracks As List(Of MediaFile)
-            ' Artist items built under the tray's genre menu carry album artist values, so they
+            ' Artist items built under a genre item carry album artist values, so they
             ' are matched on AlbumArtist. All other artist items are matched on ArtistPeople.
-            If item.OwnerItem.OwnerItem Is quickTrackByGenreMenuItem Then
+            If TypeOf item.OwnerItem.Tag Is String Then
                 artistTracks = FileManager.GetFiles(New Query(New QueryCondition(TagCode.AlbumArtist, CStr(item.Tag))), _
                                                     Library.GetMusicFiles(MusicBeeMain.GetActiveLibraryFilter(), True))
             Else
@@ -584,6 +584,7 @@ Partial Friend Class MusicBeeApplication
                 Dim genre As String = allGenres(n)
                 Dim item As New CustomToolStripMenuItem(genre.Replace("&", "&&"))
                 item.ShowShortcutKeys = False
+                item.Tag = genre
                 item.DropDownItems.Add(New ToolStripSeparator())
                 AddHandler item.DropDownOpening, AddressOf quickTrackByGenreItemMenuItem_DropDownOpening
                 AddHandler item.MouseHover, AddressOf quickTrackMenuItem_MouseHover
