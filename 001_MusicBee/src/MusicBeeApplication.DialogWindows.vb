@@ -63,8 +63,9 @@ Partial Friend Class MusicBeeApplication
         End Sub
 
         Public Shared Sub EditSave(gotoNext As Boolean)
-            ' Routed the same way as EditTags, so a save reaches whichever editor is showing.
-            If PanelConfiguration.MainForm.TagEditorDock <> WindowDock.ContentPane OrElse ActiveWindow IsNot MainWindow Then
+            ' A save reaches whichever editor is showing: the embedded one while it covers the main
+            ' panel, else an open floating one.
+            If PanelConfiguration.MainForm.TagEditorDock <> WindowDock.ContentPane OrElse ActiveWindow IsNot MainWindow OrElse (tagEditor IsNot Nothing AndAlso Not MusicBeeMain.IsMainPanelCovered) Then
                 If tagEditor IsNot Nothing Then
                     If Not gotoNext Then tagEditor.Save() Else tagEditor.GotoNextTrack(1)
                 End If
