@@ -34,19 +34,6 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Array.Sort(Files, New AlbumTrackComparer(DirectCast(Files, IList(Of MediaFile)), New TagCode() {}))
                     End If
 
-                    ' The clamp uses the Cells array as it stands now, because the new cells are
-                    ' assigned only at the end. Indices that clamp to the same value are kept
-                    ' once.
-                    If Me.SelectedIndices.Count > 0 Then
-                        Dim newSelectedIndices As New List(Of Integer)
-                        For Each selectedIndex As Integer In Me.SelectedIndices
-                            If selectedIndex >= Me.Cells.Length Then selectedIndex = Me.Cells.Length - 1
-                            If Not newSelectedIndices.Contains(selectedIndex) Then _
-                                newSelectedIndices.Add(selectedIndex)
-                        Next
-                        Me.SelectedIndices = newSelectedIndices
-                    End If
-
                     Dim newCells As New List(Of ExpandedPanelCell)
                     Dim previousDiscGroupFile As MediaFile = Nothing
                     Dim previousSubHeaderValue As String = Nothing
@@ -85,6 +72,19 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Next
 
                     Me.Cells = newCells.ToArray
+
+                    ' The clamp uses the Cells array as it stands now, after the new cells have
+                    ' been assigned. Indices that clamp to the same value are kept
+                    ' once.
+                    If Me.SelectedIndices.Count > 0 Then
+                        Dim newSelectedIndices As New List(Of Integer)
+                        For Each selectedIndex As Integer In Me.SelectedIndices
+                            If selectedIndex >= Me.Cells.Length Then selectedIndex = Me.Cells.Length - 1
+                            If Not newSelectedIndices.Contains(selectedIndex) Then _
+                                newSelectedIndices.Add(selectedIndex)
+                        Next
+                        Me.SelectedIndices = newSelectedIndices
+                    End If
                 End Sub
 
                 ''' <summary>
