@@ -572,7 +572,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             trackFile = trackFile.Clone()
                             Dim saveInfo = New FileSaveInformation(trackFile, TagUndoManager.GetNextBatchId("Edit"), True)
                             trackFile(TagCode.Title) = newText
-                            FileManager.SaveFile(New FileSaveInformation(trackFile, -1, False), True)
+                            FileManager.SaveFile(saveInfo, True)
                             MusicBeeApplication.OnNotifyFilesUpdated(New MediaFile() {trackFile}, TagCode.Title, False)
                         End If
                     End If
