@@ -47,7 +47,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 For i As Integer = Me.LastActiveIndex To anchorIndex + 1 Step -1
                                     listToRemove.Add(i)
                                 Next
-                                For i As Integer = anchorIndex - 1 To trackIndex Step -1
+                                For i As Integer = anchorIndex - 1 To Math.Max(trackIndex, 0) Step -1
                                     If Me.Cells(i).File IsNot Nothing Then listToAdd.Add(i)
                                 Next
                                 ' Mirror of the forward case. It runs only while the previous
