@@ -349,6 +349,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Sub
 
         Private Sub groupByMenu_ItemClick(sender As Object, e As EventArgs)
+            Dim previousVideoGrouping = currentTab.ArtworkPanelGroupBy(CInt(ContentType.Video))
             pictureGroupBy = CType(CType(sender, CustomToolStripMenuItem).Tag, PictureFileGrouping)
 
             ' Both arrays are indexed by the integer value of the content type. The default
@@ -401,9 +402,9 @@ Partial Friend NotInheritable Class MusicBeeMain
             ' Moving into or out of File grouping swaps the sort between Title and Album, so
             ' the order suits the new item type.
             If Settings.ContentLocation.Type = ContentType.Video Then
-                If currentTab.ArtworkPanelGroupBy(3) = PictureFileGrouping.File AndAlso pictureGroupBy <> PictureFileGrouping.File Then
+                If previousVideoGrouping = PictureFileGrouping.File AndAlso pictureGroupBy <> PictureFileGrouping.File Then
                     SortingOrder = DefinedSortOrder.Album
-                ElseIf currentTab.ArtworkPanelGroupBy(3) <> PictureFileGrouping.File AndAlso pictureGroupBy = PictureFileGrouping.File Then
+                ElseIf previousVideoGrouping <> PictureFileGrouping.File AndAlso pictureGroupBy = PictureFileGrouping.File Then
                     SortingOrder = DefinedSortOrder.Title
                 End If
 
