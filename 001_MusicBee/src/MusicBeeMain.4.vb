@@ -51,6 +51,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 			Private pictureCacheManager As New PicturesCacheManager(Me)
 			Private templateLines(3) As Media.NamingConvention
 			Private lineFont(3) As Font
+			Private lineFontScaled As Boolean = False
 			Private renderer As New TemplateRenderer()
 			Private components As New System.ComponentModel.Container()
 			Private playButtonHoverTimer As New Timer(components)
@@ -240,7 +241,9 @@ Partial Friend NotInheritable Class MusicBeeMain
 						Me.lineFont(1) = Fonts.Default
 						Me.lineFont(2) = Fonts.Default
 						Me.lineFont(3) = Fonts.Default
+						Me.lineFontScaled = False
 						If MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale < 0.33 Then
+							Me.lineFontScaled = True
 							' Small scales shrink the text. Scale 0.2 gives a factor of 0.75 + 0.1
 							' = 0.85, so a 9 pt font becomes 7.65 pt.
 							Me.lineFont(0) = New Font(Fonts.Bold.FontFamily, CSng(Fonts.Bold.SizeInPoints * (0.75 + CDbl(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureScale) / 2)), FontStyle.Bold, GraphicsUnit.Point, Fonts.Bold.GdiCharSet)
@@ -250,6 +253,12 @@ Partial Friend NotInheritable Class MusicBeeMain
 						End If
 					End If
 				Else
+					If Me.lineFontScaled Then
+						For i As Integer = 0 To 3
+							Me.lineFont(i).Dispose()
+						Next
+						Me.lineFontScaled = False
+					End If
 					For i As Integer = 0 To 3
 						Me.lineFont(i) = Me.Settings.Layout.Font(i)
 					Next
