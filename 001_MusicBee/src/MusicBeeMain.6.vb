@@ -54,6 +54,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 If expandedPanel.Cells(index).File IsNot Nothing Then Exit Do
                             Loop
                         Case Keys.Left
+                            If index < 0 Then Exit Select
                             Dim y As Integer = expandedPanel.Cells(index).Bounds.Y
                             ' Same row means the same Bounds.Y. Scanning back from index gives the
                             ' nearest cell on the row, and index is unchanged at the row start.
@@ -61,6 +62,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 If expandedPanel.Cells(i).Bounds.Y = y Then index = i : Exit For
                             Next
                         Case Keys.Right
+                            If index < 0 Then Exit Select
                             Dim y As Integer = expandedPanel.Cells(index).Bounds.Y
                             For i As Integer = index + 1 To expandedPanel.Cells.Length - 1
                                 If expandedPanel.Cells(i).Bounds.Y = y Then index = i : Exit For
@@ -354,7 +356,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     albumPlayButtonBounds = Rectangle.Empty
                 End If
                 If snappedAlbumRatingInvalidated Then
-                    Invalidate(snappedAlbumRatingBounds)
+                    Invalidate(New Rectangle(snappedAlbumRatingBounds.X, snappedAlbumRatingBounds.Y - VerticalScrollPosition, snappedAlbumRatingBounds.Width, snappedAlbumRatingBounds.Height))
                     snappedAlbumRatingInvalidated = False
                 End If
                 If lastMouseOverArtistIndex <> -1 Then
