@@ -632,7 +632,9 @@ Partial Friend NotInheritable Class MusicBeeMain
             Public Overrides Function SelectUntickedFiles() As Boolean
                 If MyBase.SelectUntickedFiles() Then
                     SetFileSummary()
+                    Return True
                 End If
+                Return False
             End Function
 
             Public Overrides Sub SetFileSummary()
