@@ -554,14 +554,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 bounds.Width -= (text2Width + Display.DpiScaledPx(6))
                                 TextRendering.DrawText(g, text1, font1, TextColors.ContrastColor(textContrast1 / 100), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, textOverflowTrimStyle)
                                 textOverflowTrimStyle = TextTrimStyle.Clip
-                                bounds.X = bounds.Width + Display.DpiScaledPx(6)
+                                bounds.X += bounds.Width + Display.DpiScaledPx(6)
                                 bounds.Width = text2Width
                                 bounds.Y += Me.itemCountYAdj
                                 bounds.Height = Display.SmallFontHeight
                             Else
                                 ' The colon is added only when text follows on the same row.
                                 TextRendering.DrawText(g, If(text2.Length = 0, text1, text1 + ":"), font1, TextColors.ContrastColor(textContrast1 / 100), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, textOverflowTrimStyle)
-                                bounds.X = text1Width
+                                bounds.X += text1Width
                                 bounds.Width -= text1Width
                             End If
                         End If
