@@ -398,7 +398,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Function
 
         Private Function IMediaFileGrid_GetSelectedFileCount() As Integer Implements IMediaFileGrid.GetSelectedFileCount
-            Return If(tracksPanel IsNot Nothing, tracksPanel.GetSelectedFileCount(), picturesPanel.SelectedFiles.Count)
+            Return If(tracksPanel Is Nothing OrElse tracksPanel.SelectedIndex = -1, picturesPanel.SelectedFiles.Count, tracksPanel.GetSelectedFileCount())
         End Function
 
 #End Region
@@ -494,7 +494,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' The grouping field becomes the ascending primary sort unless it is already
                     ' first. Decade is checked against YearOnly, because ordering by year already
                     ' orders by decade.
-                    If contentGroupBy <> TagCode.None AndAlso sortFields(0).Field <> If(contentGroupBy = TagCode.Decade, TagCode.YearOnly, contentGroupBy) Then
+                    If contentGroupBy <> TagCode.None AndAlso (sortFields.Count = 0 OrElse sortFields(0).Field <> If(contentGroupBy = TagCode.Decade, TagCode.YearOnly, contentGroupBy)) Then
                         sortFields.Insert(0, New FieldSortOrder(contentGroupBy, SortOrder.Ascending))
                     End If
                     ' Without year grouping, a leading date, YearOnly or Decade sort still sets
