@@ -467,6 +467,10 @@ Partial Friend NotInheritable Class MusicBeePanelSettings
         Me.statusBarShowFlipButtons.Checked = PanelConfiguration.StatusBar.ShowPanelFlipButtons
         Me.statusBarShowStats.Checked = PanelConfiguration.StatusBar.ShowSummaryStatistics
 
+        RemoveHandler mainPlayerWaveBar.Click, AddressOf mainPlayerProgressBar_Click
+        RemoveHandler mainPlayerProgressBarAbove.Click, AddressOf mainPlayerProgressBar_Click
+        RemoveHandler mainPlayerProgressBarMiddle.Click, AddressOf mainPlayerProgressBar_Click
+        RemoveHandler mainPlayerProgressBarBelow.Click, AddressOf mainPlayerProgressBar_Click
         AddHandler mainPlayerWaveBar.Click, AddressOf mainPlayerProgressBar_Click
         AddHandler mainPlayerProgressBarAbove.Click, AddressOf mainPlayerProgressBar_Click
         AddHandler mainPlayerProgressBarMiddle.Click, AddressOf mainPlayerProgressBar_Click
