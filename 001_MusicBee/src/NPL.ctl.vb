@@ -388,7 +388,9 @@ Partial Friend NotInheritable Class PanelLayoutOptions
             Case Else
                 SettingsHub.PlayerControlSettings.ProgressBarType = VisualiserStyle.SlimMiddle
         End Select
-        SettingsHub.PlayerControlSettings.ShowVisualiser = Me.visualiserCheckBox.Checked
+        If Me.visualiserCheckBox.EnabledFlag Then
+            SettingsHub.PlayerControlSettings.ShowVisualiser = Me.visualiserCheckBox.Checked
+        End If
         SettingsHub.StatusBarSettings.ShowFlipButtons = Me.showFlipButtonsCheckBox.Checked
         SettingsHub.StatusBarSettings.ShowStats = Me.showStatsCheckBox.Checked
     End Sub
@@ -648,7 +650,9 @@ Partial Friend NotInheritable Class PanelLayoutOptions
         ' Themed scroll bars cannot be narrow, so the box is turned back off and no restart notice
         ' is set.
         If (BarImageRenderer.DisplayConfig.ThemedScrollBars) Then
-            MessageDialog.ShowError(Localiser.GetText("Sys.msg.Nscansfwt", "Narrow scrollbars are not supported for windows themed scrollbars"))
+            If Me.narrowScrollBarCheckBox.Checked Then
+                MessageDialog.ShowError(Localiser.GetText("Sys.msg.Nscansfwt", "Narrow scrollbars are not supported for windows themed scrollbars"))
+            End If
             Me.narrowScrollBarCheckBox.Checked = False
             Return
         End If
@@ -722,7 +726,9 @@ Partial Friend NotInheritable Class PanelLayoutOptions
         ' The sort of the current category, or ArtistAlbum if it has none, is read before any
         ' removal and is given to a newly inserted tag.
         Dim sort As SortMode = SortMode.ArtistAlbum
-        SettingsHub.LibraryExplorerSettings.CategorySorts.TryGetValue(currentCategory, sort)
+        If Not SettingsHub.LibraryExplorerSettings.CategorySorts.TryGetValue(currentCategory, sort) Then
+            sort = SortMode.ArtistAlbum
+        End If
         If remove Then
             Dim index As Integer = SettingsHub.LibraryExplorerSettings.Categories.IndexOf(tag)
             If index <> -1 Then
