@@ -51,7 +51,7 @@ Friend NotInheritable Class NameSortMappingDialog
                     ' A key such as "composer:Bach" matches on the text after its ninth
                     ' character, here "Bach".
                     If restrictedArtists.Contains(pair.Key) _
-                        OrElse (pair.Key.StartsWith("composer", StringComparison.OrdinalIgnoreCase) AndAlso restrictedArtists.Contains(pair.Key.Substring(9))) Then
+                        OrElse (pair.Key.StartsWith("composer:", StringComparison.OrdinalIgnoreCase) AndAlso restrictedArtists.Contains(pair.Key.Substring(9))) Then
                         newSortMapping.Add(pair)
                         newSortMappingArtists.Add(pair.Key)
                     End If
@@ -194,7 +194,8 @@ Friend NotInheritable Class NameSortMappingDialog
             For Each pair In currentMapping
                 ' Entries for the file's names are dropped here because the grid rows take
                 ' their place.
-                If Not restrictedArtists.Contains(pair.Key) Then
+                If Not restrictedArtists.Contains(pair.Key) _
+                    AndAlso Not (pair.Key.StartsWith("composer:", StringComparison.OrdinalIgnoreCase) AndAlso restrictedArtists.Contains(pair.Key.Substring(9))) Then
                     newSortMapping.Add(pair)
                 End If
             Next
