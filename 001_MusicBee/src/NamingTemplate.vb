@@ -1128,7 +1128,10 @@ Friend Class NamingTemplate
                         value = If(rank <= 0, "", rank.ToString())
                     Case MusicBee.Media.TagCode.Random
                         ' Gives 1 to 999999, always six digits. For example, 42 becomes "000042".
-                        Dim randomNumber As Integer = RandomGenerator.Next(1, 1000000)
+                        Dim randomNumber As Integer
+                        SyncLock RandomGenerator
+                            randomNumber = RandomGenerator.Next(1, 1000000)
+                        End SyncLock
                         value = randomNumber.ToString("000000")
                     Case MusicBee.Media.TagCode.None, MusicBee.Media.TagCode.Highlight
                         isFunction = True
