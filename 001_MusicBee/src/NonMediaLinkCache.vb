@@ -44,7 +44,6 @@ Friend NotInheritable Class NonMediaLinkCache
     Public Shared Sub SaveIfDirty()
         If Not CacheWriterScheduled Then Return
         SaveCache()
-        CacheWriterScheduled = False
     End Sub
 
     Private Shared Sub LoadCache()
@@ -256,21 +255,23 @@ Friend NotInheritable Class NonMediaLinkCache
         Next
         If Changes.Count > 0 Then
             Dim ViewTracks = TrackLibrary.GetAllTracks()
-            For Each item In Changes
-                Dim key = item.Key, value = item.Value, v As CacheEntry
-                If Cache.TryGetValue(key, v) = False Then Continue For
-                CacheWriterScheduled = True
-                Dim HasMatch As Boolean = False
-                For index As Integer = 0 To ViewTracks.Length - 1
-                    Dim ViewTrack = ViewTracks(index)
-                    If ViewTrack.Path.GetDirectory() = key AndAlso ViewTrack.IsReadable() Then
-                        HasMatch = True
-                        Exit For
-                    End If
+            SyncLock Cache
+                For Each item In Changes
+                    Dim key = item.Key, value = item.Value, v As CacheEntry
+                    If Cache.TryGetValue(key, v) = False Then Continue For
+                    CacheWriterScheduled = True
+                    Dim HasMatch As Boolean = False
+                    For index As Integer = 0 To ViewTracks.Length - 1
+                        Dim ViewTrack = ViewTracks(index)
+                        If ViewTrack.Path.GetDirectory() = key AndAlso ViewTrack.IsReadable() Then
+                            HasMatch = True
+                            Exit For
+                        End If
+                    Next
+                    If HasMatch = False Then Cache.Remove(key)
+                    Cache(value) = v
                 Next
-                If HasMatch = False Then Cache.Remove(key)
-                Cache(value) = v
-            Next
+            End SyncLock
         End If
     End Sub
 
