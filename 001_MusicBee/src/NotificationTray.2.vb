@@ -15,7 +15,9 @@ Partial Friend Class MusicBeeApplication
             ' showing the main window, inset by DPI-scaled margins of 10 and 3 px.
             Dim workingArea As Rectangle = Screen.GetWorkingArea(MusicBeeApplication.MainWindow)
             playingTracksWindow.Location = New Point(workingArea.Right - playingTracksWindow.Width - Display.DpiScaledPx(10), workingArea.Bottom - playingTracksWindow.Height - Display.DpiScaledPx(3))
-            playingTracksWindow.ShowDialog()
+            Dim shownWindow As Form = playingTracksWindow
+            shownWindow.ShowDialog()
+            shownWindow.Dispose()
         End Sub
 
         Private Shared Sub playingTracksWindow_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs)
