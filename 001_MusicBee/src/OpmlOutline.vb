@@ -38,6 +38,7 @@ Friend NotInheritable Class OpmlOutline
    Dim isOpml As Boolean = False
    Dim stack As New List(Of OpmlOutline) From {root}
    Dim current As OpmlOutline = root
+   Dim pushedFlags As New List(Of Boolean)
    Using tr As New XmlTextReader(xml, XmlNodeType.Document, Nothing)
     ' A Nothing resolver means external resources named in the document are not fetched.
     tr.XmlResolver = Nothing
@@ -63,6 +64,7 @@ Friend NotInheritable Class OpmlOutline
         Using xmlSubtree As XmlReader = tr.ReadSubtree
          While xmlSubtree.Read
           If xmlSubtree.NodeType = XmlNodeType.Element AndAlso String.Compare(xmlSubtree.Name, "outline", StringComparison.OrdinalIgnoreCase) = 0 Then
+           Dim didPush As Boolean = False
            Dim outlineText As String = xmlSubtree.GetAttribute("text")
            If outlineText IsNot Nothing Then
             outlineText = outlineText.Trim()
@@ -97,16 +99,26 @@ Friend NotInheritable Class OpmlOutline
            ElseIf outlineType = Nothing AndAlso Not feedsOnly AndAlso Not String.IsNullOrEmpty(outlineText) Then
             Dim child As New OpmlOutline() With {.Title = WebUtility.HtmlDecode(outlineText)}
             current.Children.Add(child)
-            current = child
-            stack.Add(current)
+            If Not xmlSubtree.IsEmptyElement Then
+             current = child
+             stack.Add(current)
+             didPush = True
+            End If
+           End If
+           If Not xmlSubtree.IsEmptyElement Then
+            pushedFlags.Add(didPush)
            End If
           ElseIf xmlSubtree.NodeType = XmlNodeType.EndElement AndAlso String.Compare(xmlSubtree.Name, "outline", StringComparison.OrdinalIgnoreCase) = 0 Then
-           ' An outline end tag at root level ends the body scan.
-           If stack.Count = 1 Then
-            Exit While
+           Dim wasPushed As Boolean = pushedFlags(pushedFlags.Count - 1)
+           pushedFlags.RemoveAt(pushedFlags.Count - 1)
+           If wasPushed Then
+            ' An outline end tag at root level ends the body scan.
+            If stack.Count = 1 Then
+             Exit While
+            End If
+            stack.RemoveAt(stack.Count - 1)
+            current = stack.Item(stack.Count - 1)
            End If
-           stack.RemoveAt(stack.Count - 1)
-           current = stack.Item(stack.Count - 1)
           End If
          End While
         End Using
