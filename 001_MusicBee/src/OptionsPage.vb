@@ -44,6 +44,7 @@ Friend NotInheritable Class OptionsPage
         _loveCheckBox.AddCheckedChanged(AddressOf ButtonCheckedChanged)
         _shuffleCheckBox.AddCheckedChanged(AddressOf ButtonCheckedChanged)
         _volumeCheckBox.AddCheckedChanged(AddressOf ButtonCheckedChanged)
+        _muteCheckBox.AddCheckedChanged(AddressOf ButtonCheckedChanged)
     End Sub
 
     Public Overrides Sub Execute()
