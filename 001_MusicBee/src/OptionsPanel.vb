@@ -347,16 +347,19 @@ Friend NotInheritable Class OptionsPanel
             ' The old preview image is disposed before it is replaced. The new path takes effect
             ' only when Execute runs.
             If dialog.ShowDialog(ownerForm) = DialogResult.OK Then
-                iconChanged = True
+                Dim pickedPath As FilePath2 = CType(dialog.FileName, FilePath2)
+                Dim pickedImage As Image
+                ' The Icon constructor picks the image nearest 32x32 from the file. The bitmap
+                ' copy outlives the disposed Icon.
+                Using icon As New Icon(CStr(pickedPath), New Size(32, 32))
+                    pickedImage = icon.ToBitmap()
+                End Using
                 If appIconPictureBox.Image IsNot Nothing Then
                     appIconPictureBox.Image.Dispose()
                 End If
-                newIconPath = CType(dialog.FileName, FilePath2)
-                ' The Icon constructor picks the image nearest 32x32 from the file. The bitmap
-                ' copy outlives the disposed Icon.
-                Using icon As New Icon(CStr(newIconPath), New Size(32, 32))
-                    appIconPictureBox.Image = icon.ToBitmap()
-                End Using
+                appIconPictureBox.Image = pickedImage
+                newIconPath = pickedPath
+                iconChanged = True
                 ownerForm.alym = True
             End If
 
