@@ -173,7 +173,7 @@ Friend NotInheritable Class OrganiserForm2
                                                  End If
                                                  ' A status change moves rows within the sort, so the
                                                  ' array is re-sorted.
-                                                 Array.Sort(actualFileIndices, New FileEntryComparer())
+                                                 Array.Sort(actualFileIndices, results, New FileEntryComparer())
                                                  FilesGridView.Refresh()
                                              End Sub
         AddHandler btnYes.Click, AddressOf btnYes_Click
@@ -862,7 +862,7 @@ Friend NotInheritable Class OrganiserForm2
                         Next
                         ' Rows are re-sorted by status and then by path, so a row's index can
                         ' change after every run.
-                        ParallelSort.SortArray(actualFileIndices, New FileEntryComparer())
+                        Array.Sort(actualFileIndices, results, New FileEntryComparer())
                         needsRefresh = False
                     End SyncLock
                     ' The generation is passed along so OnOrganisationReady can ignore results
@@ -1224,7 +1224,7 @@ Friend NotInheritable Class OrganiserForm2
         ' other counts as a clash.
         For i As Integer = 0 To groupBoxFiles.Count - 1
             If i <> index AndAlso groupBoxFiles(i)._categoryCombo.SelectedIndex = category Then
-                If groupBoxFiles(i)._sourceBox.Text.StartsWith(CType(drive, String), StringComparison.OrdinalIgnoreCase) OrElse drive.Path.StartsWith(groupBoxFiles(i)._sourceBox.Text, StringComparison.OrdinalIgnoreCase) Then
+                If groupBoxFiles(i)._sourceBox.Text.Length > 0 AndAlso (groupBoxFiles(i)._sourceBox.Text.StartsWith(CType(drive, String), StringComparison.OrdinalIgnoreCase) OrElse drive.Path.StartsWith(groupBoxFiles(i)._sourceBox.Text, StringComparison.OrdinalIgnoreCase)) Then
                     btnOk.EnabledFlag = False
                     MessageDialog.ShowError(Localiser.GetText("Org.msg.Tpcbsaoaso", "A mapping rule is already defined for drive " & drive))
                     Return
