@@ -426,7 +426,7 @@ Friend NotInheritable Class OutputSettingsPanel
                     selectedDevice = 0
                 End If
             End If
-            lastOutputTypeIndex = 0
+            lastOutputTypeIndex = typeIndex
             outputDeviceCombo.SelectedIndex = selectedDevice
         ElseIf typeIndex = 2 Then
             wasapiDevices = PlaybackService.GetWasapiDevices()
@@ -488,7 +488,7 @@ Friend NotInheritable Class OutputSettingsPanel
                     outputDeviceCombo.SelectedIndex = asioIndex
                     outputErrorProvider.SetError(outputDeviceCombo, String.Format(exclusiveWarning, "ASIO"))
                 End If
-                lastOutputTypeIndex = 1
+                lastOutputTypeIndex = 3
             End If
         ElseIf typeIndex = outputTypeCombo.ItemCount() - 1 Then
             outputTypeCombo.RemoveSelectedIndexChanged(New EventHandler(AddressOf OutputTypeCombo_SelectedIndexChanged))
@@ -626,7 +626,7 @@ Friend NotInheritable Class OutputSettingsPanel
             bufferSlider.Value = 0.0
             UpdateBufferLabel()
         End If
-        bufferSlider.EnabledFlag = Not bufferOptionCheckBox.Checked
+        bufferSlider.EnabledFlag = bufferCheckBox.Checked AndAlso Not bufferOptionCheckBox.Checked
     End Sub
 
     Private Sub BufferSlider_Changed(sender As Object, e As EventArgs)
