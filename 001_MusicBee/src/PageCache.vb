@@ -40,7 +40,7 @@ Friend NotInheritable Class PageCache
         TransferPanel.RemoveJobEnded(AddressOf Me.JobEnded)
 
         If Me._device IsNot Nothing Then Me._device.RemoveSizeChanged(AddressOf Me.OnDeviceSizeChanged)
-        Me._artwork.ylq()
+        If Me._artwork IsNot Nothing Then Me._artwork.ylq()
         MyBase.Dispose(disposing)
     End Sub
 
@@ -91,7 +91,7 @@ Friend NotInheritable Class PageCache
     End Sub
 
     Private Sub CreateArtwork(size As Size)
-        Me._artwork.ylq()
+        If Me._artwork IsNot Nothing Then Me._artwork.ylq()
         Me._artwork = New FileServices.AlbumArtRenderer(size)
         Me._artwork.yme(FileServices.ImageCodec.yko(Me._device.GetDefaultIcon()), size, BarImageRenderer.SkinColors.xrd.yaz.hac.gyq, Color.Empty, ContentAlignment.TopLeft)
     End Sub
