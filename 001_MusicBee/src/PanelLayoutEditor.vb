@@ -190,7 +190,7 @@ Friend NotInheritable Class PanelLayoutEditor
             If showOverrides Then
                 ' Icons are centred vertically in the header row. Example: a font height of 15 and
                 ' an icon height of 9 give (15 - 9) \ 2 = 3, plus a 2 px nudge, so y = 5.
-                e.Graphics.DrawImage(collapseIcon, New Point(xmargin - Display.DpiScaledPx(12), Display.DpiScaledPx(2) + (Display.DefaultFontHeight - expandIcon.Height) \ 2))
+                e.Graphics.DrawImage(collapseIcon, New Point(xmargin - Display.DpiScaledPx(12), Display.DpiScaledPx(2) + (Display.DefaultFontHeight - collapseIcon.Height) \ 2))
             Else
                 e.Graphics.DrawImage(expandIcon, New Point(xmargin - Display.DpiScaledPx(9), Display.DpiScaledPx(1) + (Display.DefaultFontHeight - expandIcon.Height) \ 2))
             End If
@@ -773,7 +773,9 @@ Friend NotInheritable Class PanelLayoutEditor
     End Sub
 
     Private Sub actionButton_Click(ByVal sender As Object, ByVal e As EventArgs)
-        SaveSettings()
+        If Not SaveSettings() Then
+            Return
+        End If
 
         Me.DialogResult = DialogResult.OK
         Me.Close()
