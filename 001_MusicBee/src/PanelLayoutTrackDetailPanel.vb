@@ -78,7 +78,7 @@ Partial Friend NotInheritable Class PanelLayoutTrackDetailPanel
     End Sub
 
     Private Sub trackDetailFontOverride_CheckedChanged(sender As Object, e As EventArgs)
-        Me.IsDirty = True
+        If Me.isLoadCompleted Then Me.IsDirty = True
         Me.trackDetailHeaderFont.Enabled = Me.trackDetailFontOverride.Checked
         ' Unchecking clears the chosen font, so it is not kept for a later save.
         If Not Me.trackDetailFontOverride.Checked Then Me.trackDetailHeaderFont.Font = Nothing
