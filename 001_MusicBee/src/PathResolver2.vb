@@ -88,7 +88,7 @@ Friend NotInheritable Class PathResolver2
         End If
         ' The input comes back unchanged unless adim is set and the value lies under the folder,
         ' and also when expansion fails.
-        If Not AppEnvironment.adim OrElse Not value.StartsWith(Me._folder, StringComparison.OrdinalIgnoreCase) Then
+        If Not AppEnvironment.adim OrElse Me._folder Is Nothing OrElse Not value.StartsWith(Me._folder, StringComparison.OrdinalIgnoreCase) Then
             Return value
         End If
         If Not FileServices.yel(Me._buffer, Me._file, 16, value, 0) Then
