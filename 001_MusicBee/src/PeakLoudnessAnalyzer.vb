@@ -136,9 +136,11 @@ Friend NotInheritable Class PeakLoudnessAnalyzer
                                               Loop
                                               ' Gain toward -18: a track at -14 LUFS gets -4 dB.
                                               results(trackIndex) = New Decibels(-18 - bs1770_ctx_track_lufs_r128(context, threadIdx), peak)
-                                              If peak > maxPeak Then
-                                                  maxPeak = peak
-                                              End If
+                                              SyncLock results
+                                                  If peak > maxPeak Then
+                                                      maxPeak = peak
+                                                  End If
+                                              End SyncLock
                                           Catch ex As Exception
                                           Finally
                                               source.ajsy(0)
