@@ -114,8 +114,8 @@ Friend MustInherit Class PictureMenuBase
             dialog.OverwritePrompt = True
             dialog.Title = Localiser.GetText("Main.menu.SaPiTo", "Save Picture To...")
             dialog.InitialDirectory = CType(Me.GetCurrentFolder(), String)
-            dialog.FileName = "Cover" & dialog.DefaultExt
             dialog.DefaultExt = ".jpg"
+            dialog.FileName = "Cover." & dialog.DefaultExt
             dialog.Filter = "All image files|*.bmp;*.gif;*.jpg;*.jpeg;*.jpe;*.jfif;*.jif;*.png"
             dialog.FilterIndex = 0
             If dialog.ShowDialog(Program.GetActiveForm()) = DialogResult.OK Then
