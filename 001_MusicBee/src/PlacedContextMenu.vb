@@ -7,6 +7,7 @@ Friend Class PlacedContextMenu
     ''' </summary>
     Public Shared IsOpen As Boolean = False
     Public Shared RecentlyClosed As Date
+    Private openedHere As Boolean = False
 
     Public Sub New()
         MyBase.New()
@@ -16,7 +17,10 @@ Friend Class PlacedContextMenu
     End Sub
     Protected Overrides Sub Dispose(disposing As Boolean)
         ' Cleared here too, so that disposing a menu while it is open does not leave the flag set.
-        IsOpen = False
+        If openedHere Then
+            openedHere = False
+            IsOpen = False
+        End If
         MyBase.Dispose(disposing)
     End Sub
     Protected Overrides Sub SetBoundsCore(x As Integer, y As Integer, boundsWidth As Integer, boundsHeight As Integer, specified As BoundsSpecified)
@@ -61,10 +65,12 @@ Friend Class PlacedContextMenu
     End Sub
     Protected Overrides Sub OnOpened(e As System.EventArgs)
         IsOpen = True
+        openedHere = True
         MyBase.OnOpened(e)
     End Sub
     Protected Overrides Sub OnClosed(e As System.Windows.Forms.ToolStripDropDownClosedEventArgs)
         IsOpen = False
+        openedHere = False
         RecentlyClosed = System.DateTime.UtcNow
         MyBase.OnClosed(e)
     End Sub
