@@ -91,7 +91,7 @@ Friend NotInheritable Class PlaybackContextMenu
         End If
         Me.Items.Add(Me._trackItem)
         Dim shuffleMenu As ScreenAwareMenuItem = New ScreenAwareMenuItem(Localiser.GetText("Main.menu.ShSe", "Shuffle Settings"))
-        shuffleMenu.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me._shuffleRandomItem, Me._shuffleHigherRatedItem, Me._shuffleSameArtistItem, Me._shuffleDifferentArtistItem, New System.Windows.Forms.ToolStripSeparator(), Me._shuffleTracksItem, Me._shuffleAlbumsItem})
+        shuffleMenu.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me._shuffleRandomItem, Me._shuffleHigherRatedItem, Me._shuffleRecentItem, Me._shuffleSameArtistItem, Me._shuffleDifferentArtistItem, New System.Windows.Forms.ToolStripSeparator(), Me._shuffleTracksItem, Me._shuffleAlbumsItem})
         Me._chaptersSeparator = New System.Windows.Forms.ToolStripSeparator()
         Me._chaptersItem = New ScreenAwareMenuItem(Localiser.GetText("Main.menu.Chapters", "Chapters"))
         ' In the compact form, send-to, playlist and edit are created but never added. OnOpening
@@ -110,7 +110,10 @@ Friend NotInheritable Class PlaybackContextMenu
         If (track Is Nothing) Then
             ' An array declared with upper bound -1 is empty, so the track menu is cleared.
             Me._trackMenu.UpdateForTracks(New MediaFile(-1) {}, "", Nothing)
-            If (Me._locateItem IsNot Nothing) Then Me._locateItem.Enabled = False
+            If (Me._locateItem IsNot Nothing) Then
+                Me._locateItem.Enabled = False
+                Me._searchItem.Enabled = False
+            End If
             Me._stopAfterCurrentItem.Enabled = False
         Else
             Dim text As String = track.GetTagValue(TagCode.Artist)
