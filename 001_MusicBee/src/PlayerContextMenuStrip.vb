@@ -97,7 +97,7 @@ Friend NotInheritable Class PlayerContextMenuStrip : Inherits Controls.CustomCon
         Me.Items.Add(PlayMoreMenuItem)
 
         Dim ShuffleSubMenu As Controls.CustomToolStripMenuItem = New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.ShSe", "Shuffle Settings"))
-        ShuffleSubMenu.DropDownItems.AddRange(New ToolStripItem() {ShuffleRandomlyMenuItem, ShuffleRatingBiasMenuItem,
+        ShuffleSubMenu.DropDownItems.AddRange(New ToolStripItem() {ShuffleRandomlyMenuItem, ShuffleRatingBiasMenuItem, ShuffleRecentAddedBiasMenuItem,
                                                            ShuffleSameArtistBiasMenuItem, ShuffleDifferentArtistBiasMenuItem,
                                                            New ToolStripSeparator(), ShuffleByTrackMenuItem, ShuffleByAlbumMenuItem})
 
@@ -164,7 +164,11 @@ Friend NotInheritable Class PlayerContextMenuStrip : Inherits Controls.CustomCon
         playMenu.Initialise(playingFiles, songArtist, Nothing)
 
         If playingFile Is Nothing Then
-            If enableSearchItems Then SearchLocateAtSourceMenuItem.Enabled = False
+            If enableSearchItems Then
+                SearchLocateAtSourceMenuItem.Enabled = False
+                SearchMenuItem.Enabled = False
+            End If
+            PlayMoreMenuItem.Enabled = False
             StopAfterCurrentMenuItem.Enabled = False
         Else
             If enableSearchItems Then
