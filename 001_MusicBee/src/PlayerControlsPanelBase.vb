@@ -120,7 +120,7 @@ Friend MustInherit Class PlayerControlsPanelBase
     Protected waveBar As WaveBarRenderer
 
     ' Ffft visualisation
-    Protected ReadOnly fftResourceLock As New Object
+    Protected Shared ReadOnly fftResourceLock As New Object
     ''' <summary>
     ''' Shared by every panel instance.
     ''' </summary>
