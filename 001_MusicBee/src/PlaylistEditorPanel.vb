@@ -70,13 +70,13 @@ Partial Friend NotInheritable Class PlaylistEditorPanel
 			Next
 		End If
 
-		' With no custom match, the layout maps to a built-in item. Artwork with no grouping
-		' is Albums and grouped Artwork is Artists. These indices must match the cases in
+		' With no custom match, the layout maps to a built-in item. Artwork grouped by album
+		' is Albums and any other grouping is Artists. These indices must match the cases in
 		' Save.
 		If Me.view.SelectedIndex = -1 Then
 			Select Case playlist.View.Layout
 				Case ContentLayout.Artwork
-					If playlist.ArtworkGrouping = PictureFileGrouping.None Then
+					If playlist.ArtworkGrouping = PictureFileGrouping.Album Then
 						Me.view.SelectedIndex = 1
 					Else
 						Me.view.SelectedIndex = 3
@@ -98,9 +98,10 @@ Partial Friend NotInheritable Class PlaylistEditorPanel
 
 		Me.Cursor = Cursors.WaitCursor
 		Try
-			' When every option is at its default and the format is not Mbp, nothing is
-			' written, yet True is still returned.
-			If Me.displayedFieldsCustom.Checked OrElse Me.view.SelectedIndex <> 0 OrElse Me.description.Text.Length > 0 OrElse Me.saveStaticCopy.Checked OrElse Me.playlist.Format = Media.PlaylistFormat.Mbp Then
+			' When every option is at its default, none was stored before and the format is
+			' not Mbp, nothing is written, yet True is still returned.
+			If Me.displayedFieldsCustom.Checked OrElse Me.view.SelectedIndex <> 0 OrElse Me.description.Text.Length > 0 OrElse Me.saveStaticCopy.Checked OrElse Me.playlist.Format = Media.PlaylistFormat.Mbp _
+				OrElse Me.playlist.AllowCustomFields OrElse Not String.IsNullOrEmpty(Me.playlist.Description) OrElse Me.playlist.SaveStaticCopy OrElse Me.playlist.View.Layout <> ContentLayout.None OrElse Me.playlist.View.CustomViewName IsNot Nothing Then
 
 				' Exports only when the option is being switched on. This runs before the flag
 				' is overwritten, because it compares against the stored value.
@@ -121,9 +122,8 @@ Partial Friend NotInheritable Class PlaylistEditorPanel
 						layout = ContentLayout.AlbumAndTracks
 					Case 3
 						layout = ContentLayout.Artwork
-						' Keeps any existing grouping and only sets AlbumArtist when there is
-						' none.
-						If Me.playlist.ArtworkGrouping = PictureFileGrouping.None Then Me.playlist.ArtworkGrouping = PictureFileGrouping.AlbumArtist
+						' Keeps any other grouping and only switches Album to AlbumArtist.
+						If Me.playlist.ArtworkGrouping = PictureFileGrouping.Album Then Me.playlist.ArtworkGrouping = PictureFileGrouping.AlbumArtist
 					Case 4
 						layout = ContentLayout.TrackDetail
 					Case Else
