@@ -933,7 +933,7 @@ Partial Friend Class PlaylistFile
             ' CByte throws OverflowException for a tag code above 255. The same applies to the
             ' column codes and sort fields below.
             writer.Write(CByte(MainTag))
-            writer.Write(CByte(0))
+            writer.Write(CByte(If(IsHidden, 1, 0)))
             writer.Write(CByte(0))
             ' No field may contain ChrW(0), or ReadBinary's split would shift every later field.
             ' The third field is the current library folder, which ReadBinary compares with its
@@ -1212,6 +1212,15 @@ Partial Friend Class PlaylistFile
                             If String.IsNullOrEmpty(extInfTitle) Then
                                 paths.Add(resolvedPath)
                             Else
+                                ' Entries gathered so far go in first, so the stream keeps its place in the list.
+                                If Not isDevice Then
+                                    AddTracks(tracks, paths, loadMode)
+                                Else
+                                    For Each pendingPath As FilePath2 In paths
+                                        tracks.Add(device.GetExistingItem(pendingPath))
+                                    Next
+                                End If
+                                paths.Clear()
                                 Dim streamTrack As New MediaFile() With {.Path = resolvedPath, .Duration = CType(-1, Duration)}
                                 streamTrack.SetTagValue(TagCode.Title, extInfTitle)
                                 tracks.Add(streamTrack)
@@ -1293,12 +1302,12 @@ Partial Friend Class PlaylistFile
                     If node.aieq = ItemKind.Element Then
                         Dim locationUri As Uri = Nothing
                         ' Both location and identifier elements count. Relative URIs resolve
-                        ' against the playlist folder, and slashes become backslashes.
+                        ' against the playlist folder, and file URIs become local paths.
                         If (String.Compare(node.aieo, "location", StringComparison.OrdinalIgnoreCase) = 0 OrElse String.Compare(node.aieo, "identifier", StringComparison.OrdinalIgnoreCase) = 0) AndAlso Uri.TryCreate(node.aier, UriKind.RelativeOrAbsolute, locationUri) Then
                             If Not locationUri.IsAbsoluteUri Then
                                 Uri.TryCreate(baseUri, locationUri, locationUri)
                             End If
-                            paths.Add(New FilePath2(locationUri.OriginalString.Replace("/"c, "\"c)))
+                            paths.Add(New FilePath2(If(locationUri.IsAbsoluteUri AndAlso locationUri.IsFile, locationUri.LocalPath, locationUri.OriginalString)))
                         End If
                     ElseIf node.aieq = ItemKind.EndElement AndAlso String.Compare(node.aieo, "track", StringComparison.OrdinalIgnoreCase) = 0 Then
                         Exit Do
@@ -1489,6 +1498,7 @@ Partial Friend Class PlaylistFile
                 ' Gains are reset for each entry. At </entry> only the gains set within it are
                 ' stored.
                 entry = New MediaFile()
+                tags = New List(Of SelectionItem)
                 trackGain = New Decibels()
                 albumGain = New Decibels()
             Else
@@ -1532,7 +1542,7 @@ Partial Friend Class PlaylistFile
                                                 ' is a linked file.
                                                 If bannerPath = Location.Source Then
                                                     artwork.EmbedMode = ArtworkSource2.EmbedInFile
-                                                ElseIf String.Compare(bannerPath.GetFileName(), "folder.jpg", StringComparison.OrdinalIgnoreCase) = 0 AndAlso bannerPath.GetDirectory() = entry.Path.GetDirectory() Then
+                                                ElseIf String.Compare(bannerText, "folder.jpg", StringComparison.OrdinalIgnoreCase) = 0 OrElse String.Compare(bannerPath.GetFileName(), "folder.jpg", StringComparison.OrdinalIgnoreCase) = 0 AndAlso bannerPath.GetDirectory() = entry.Path.GetDirectory() Then
                                                     artwork.EmbedMode = ArtworkSource2.FolderThumb
                                                 Else
                                                     artwork.EmbedMode = ArtworkSource2.LinkToSource
@@ -1570,7 +1580,7 @@ Partial Friend Class PlaylistFile
                                 index += 1
                                 closeIndex = FindClosingQuote(line, index)
                                 If closeIndex <> -1 Then
-                                    paramValue = ConvertEncoding(line, index, closeIndex - index, sourceEncoding, targetEncoding)
+                                    paramValue = ConvertEncoding(line, index, closeIndex - index, sourceEncoding, targetEncoding).Replace("""""", """")
                                     If String.Compare(paramName, "Timestamp", StringComparison.OrdinalIgnoreCase) = 0 Then
                                         DateTime.TryParse(paramValue, entry.DateModified)
                                     ElseIf String.Compare(paramName, "Added", StringComparison.OrdinalIgnoreCase) = 0 Then
@@ -1739,7 +1749,7 @@ Partial Friend Class PlaylistFile
     Private Sub WriteAsxParam(ByVal writer As StreamWriter, ByVal paramName As String, ByVal value As String)
         ' Empty values are omitted.
         If value.Length > 0 Then
-            writer.WriteLine("    <param name = """ & paramName & """ value = """ & value & """ />")
+            writer.WriteLine("    <param name = """ & paramName & """ value = """ & value.Replace("""", """""") & """ />")
         End If
     End Sub
 
