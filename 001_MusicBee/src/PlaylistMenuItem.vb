@@ -64,7 +64,7 @@ Friend NotInheritable Class PlaylistMenuItem
         Me.DropDown.SuspendLayout()
         ' With only the loading item present, this starts below 2 and nothing is disposed.
         Dim i As Integer = Me.DropDownItems.Count - 3
-        Do While (i >= 2)
+        Do While (i >= 4)
             Me.DropDownItems(i).Dispose()
             i += -1
         Loop
