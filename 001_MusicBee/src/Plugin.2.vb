@@ -324,10 +324,8 @@ Partial Friend Class Plugin
                                         '  controlled by Player
                                     ElseIf String.Compare(searchMethod.Name, "InitialiseStream", StringComparison.OrdinalIgnoreCase) = 0 Then
                                         managedInitialiseStreamProc = searchMethod
-                                        ' Input plugins hook the player's pending-play event as
-                                        ' soon as InitialiseStream is found, before the checks
-                                        ' further down have run.
-                                        AddHandler Media.Player.PlayPending, AddressOf MediaPlayManager_PlayPending
+                                        ' Input plugins hook the player's pending-play event only
+                                        ' after every check further down has passed.
 
                                         '-- dsp plugin specific functionality ----
                                     ElseIf String.Compare(searchMethod.Name, "GetDspPlugins", StringComparison.OrdinalIgnoreCase) = 0 Then
@@ -722,6 +720,10 @@ Partial Friend Class Plugin
                 ' reads bit 8.
                 If receiveDownloadNotifications Then
                     AddHandler MusicBee.Media.DownloadManager.DownloadStatusChanged, AddressOf DownloadManager_DownloadStatusChanged
+                End If
+
+                If managedInitialiseStreamProc IsNot Nothing Then
+                    AddHandler Media.Player.PlayPending, AddressOf MediaPlayManager_PlayPending
                 End If
 
                 ' This is reached only when every check above passed without setting Error.
