@@ -374,10 +374,11 @@ Partial Friend Class Plugin
                     ElseIf (unmanagedGetProvidersFunc IsNot Nothing) Then
                         Dim stringPointers As IntPtr = unmanagedGetProvidersFunc.Invoke()
                         Dim strings As New System.Collections.Generic.List(Of String)
+                        Dim offset As Integer = 0
 
-                        While (stringPointers <> IntPtr.Zero)
-                            strings.Add(Marshal.PtrToStringUni(stringPointers))
-                            stringPointers = New IntPtr((stringPointers.ToInt32 + 4))
+                        While (stringPointers <> IntPtr.Zero) AndAlso (Marshal.ReadIntPtr(stringPointers, offset) <> IntPtr.Zero)
+                            strings.Add(Marshal.PtrToStringUni(Marshal.ReadIntPtr(stringPointers, offset)))
+                            offset += IntPtr.Size
                         End While
                         Return strings.ToArray()
                     End If
