@@ -326,6 +326,7 @@ Partial Friend Class Plugin
 			libraryCount = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
 			Dim artistName As String = query.Substring(7)
 			libraryCount.Add(artistName, Library.Stats.ArtistTrackCount(artistName))
+			libraryLookup = Nothing
 			Return True
 		ElseIf Not Library_QueryFiles(query) OrElse libraryFiles.Count = 0 Then
 			' libraryFiles is cleared on failure as well as on success.
@@ -335,8 +336,10 @@ Partial Friend Class Plugin
 
 			If valueTagCodes.Length = 0 Then
 				libraryCount = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+				libraryLookup = Nothing
 			Else
 				libraryLookup = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+				libraryCount = Nothing
 			End If
 
 			Dim sb As New StringBuilder(256)
@@ -632,8 +635,8 @@ Partial Friend Class Plugin
 		Return PlayManager.RepeatMode
 	End Function
 	Private Function Player_SetRepeat(mode As RepeatMode) As Boolean
-		' The command is sent only when the requested mode differs from the current one.
-		If mode <> PlayManager.RepeatMode Then Return InvokeCommand(ApplicationCommand.GeneralToggleRepeatMode)
+		' The toggle command only switches between None and All, so the mode is set on the UI thread.
+		MusicBeeApplication.Invoke(New MethodInvoker(Sub() PlayManager.RepeatMode = mode))
 		Return True
 	End Function
 
