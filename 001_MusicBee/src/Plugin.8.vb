@@ -18,6 +18,7 @@ Partial Friend Class Plugin
     Private Function Playlist_IsInList(playlistUrl As String, fileUrl As String) As Boolean
         If Not String.IsNullOrEmpty(playlistUrl) AndAlso Not String.IsNullOrEmpty(fileUrl) Then
             Dim playlist As PlaylistInfo = Library.Playlists.GetPlaylist(playlistUrl)
+            If playlist Is Nothing Then Return False
             Select Case playlist.Format
                 ' Nothing converts to False for a Boolean return.
                 Case PlaylistFormat.Radio : Return Nothing 'Not Supported
@@ -80,7 +81,7 @@ Partial Friend Class Plugin
             ' end return Nothing.
             Me.playlistFileIndex += 1
             If Me.playlistFileIndex >= Me.playlistFiles.Count Then
-                Me.nowPlayingFiles = Nothing
+                Me.playlistFiles = Nothing
             Else
                 Return Me.playlistFiles(Me.playlistFileIndex).Url.ToString()
             End If
