@@ -373,6 +373,8 @@ Partial Friend Class Plugin
                 files = Library.GetFiles(MediaCategory.Inbox, False)
             Case 5
                 files = Library.GetFiles(False)
+            Case Else
+                Return False
         End Select
 
         Dim added = New List(Of String)()
