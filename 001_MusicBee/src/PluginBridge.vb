@@ -343,13 +343,13 @@ Friend NotInheritable Class PluginBridge
     End Sub
 
     Private Shared Sub OnTrackChanged(ByVal track As MediaFile)
+        ' After this reset, the companion must request track info again before artwork paths
+        ' are pushed.
+        trackInfoRequested = False
+        lyricsRequested = False
+        lyricsText = Nothing
+        artworkPath = FilePath2.Empty
         If windowHandle <> IntPtr.Zero Then
-            ' After this reset, the companion must request track info again before artwork paths
-            ' are pushed.
-            trackInfoRequested = False
-            lyricsRequested = False
-            lyricsText = Nothing
-            artworkPath = FilePath2.Empty
             FileServices.ycv(windowHandle, 1024, 0, 123)
         End If
     End Sub
