@@ -83,6 +83,9 @@ Friend NotInheritable Class PluginHost
     If Me._pluginControl IsNot Nothing Then
       Try
         Me._plugin.DestroyPanelControl()
+      Catch
+      End Try
+      Try
         Me._pluginControl.Dispose()
       Catch
       End Try
@@ -163,9 +166,13 @@ Friend NotInheritable Class PluginHost
         ' Failures while tearing down are ignored so that recreation still runs.
         Try
           Me._plugin.DestroyPanelControl()
+        Catch
+        End Try
+        Try
           Me._pluginControl.Dispose()
         Catch
         End Try
+        Me._pluginControl = Nothing
       End If
       Try
         'recreate MMC control
