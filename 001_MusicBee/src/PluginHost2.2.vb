@@ -378,11 +378,11 @@ Partial Friend NotInheritable Class PluginHost2
                             Dim pointer As IntPtr = _bitrateTracker.Invoke()
                             Dim names As New List(Of String)
                             ' Native provider names arrive as a pointer walk, and the loop runs
-                            ' until the pointer itself is zero. Any exception leaves _pathList as
-                            ' Nothing, so a later call tries again.
-                            Do While pointer <> IntPtr.Zero
-                                names.Add(Marshal.PtrToStringUni(pointer))
-                                pointer = New IntPtr(pointer.ToInt32() + 4)
+                            ' until the string pointer read from the array is zero. Any exception
+                            ' leaves _pathList as Nothing, so a later call tries again.
+                            Do While pointer <> IntPtr.Zero AndAlso Marshal.ReadIntPtr(pointer) <> IntPtr.Zero
+                                names.Add(Marshal.PtrToStringUni(Marshal.ReadIntPtr(pointer)))
+                                pointer = New IntPtr(pointer.ToInt64() + IntPtr.Size)
                             Loop
                             _pathList = names.ToArray()
                         End If
