@@ -53,7 +53,7 @@ Partial Friend NotInheritable Class PluginHost2
                                     Dim trackInfo As New MediaFile
                                     rawFilenamePath = syncListMSCs(fileIdx)
                                     rawFilenamePath = rawFilenamePath.Substring(rawFilenamePath.LastIndexOf("\"c) + 1)
-                                    trackInfo.SetTagValue(MusicBee.Media.TagCode.Title, rawFilenamePath.Substring(0, rawFilenamePath.LastIndexOf("."c)))
+                                    trackInfo.SetTagValue(MusicBee.Media.TagCode.Title, If(rawFilenamePath.LastIndexOf("."c) < 0, rawFilenamePath, rawFilenamePath.Substring(0, rawFilenamePath.LastIndexOf("."c))))
                                     newFiles.Add(trackInfo)
                                 Next
                                 ' A False from the callback cancels the whole sync before the
