@@ -114,6 +114,7 @@ Partial Friend NotInheritable Class PluginHost2
             Case 1 : tracks = AppState.GetTracks(MediaKind.AudioBook, False)
             Case 4 : tracks = AppState.GetTracks(MediaKind.Inbox, False)
             Case 5 : tracks = AppState.GetTracks(False)
+            Case Else : Return False
         End Select
         Dim missing As New List(Of String)
         Dim changed As New List(Of String)
@@ -676,7 +677,7 @@ Partial Friend NotInheritable Class PluginHost2
 
             ' Shortcut for a single Artist key, count mode and an "artist=" filter: only the named
             ' artist is counted, and the track list is never loaded.
-            If filterTagCodes.Length = 1 AndAlso filterTagCodes(0) = RenriLix.Media.TagCode.Artist AndAlso avgTagCodes.Length = 0 AndAlso filter IsNot Nothing AndAlso filter.StartsWith("artist=", StringComparison.OrdinalIgnoreCase) Then
+            If filterTagCodes.Length = 1 AndAlso filterTagCodes(0) = RenriLix.Media.TagCode.Artist AndAlso avgTagCodes.Length = 0 AndAlso filter IsNot Nothing AndAlso filter.StartsWith("artist=", StringComparison.OrdinalIgnoreCase) AndAlso filter.IndexOf(ChrW(0)) = -1 Then
                 ' common case: filter on artist and no secondary filters; do the filtering ourselves since much faster
                 _indexMap = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
                 Dim value = filter.Substring(7)
