@@ -997,7 +997,7 @@ Partial Friend NotInheritable Class PluginHost2
         Else
             Dim relativeName As String = CStr(field.GetRelativeTo(AppState.AppHost.PlaylistsFolder))
             Dim num2 As Integer = relativeName.LastIndexOf("."c)
-            Return (relativeName.Substring(0, num2))
+            Return (If(num2 < 0, relativeName, relativeName.Substring(0, num2)))
         End If
     End Function
 #End Region
