@@ -612,6 +612,7 @@ Partial Friend NotInheritable Class PluginHost2
                 End If
 
                 Dim initialiseMethod As Reflection.MethodInfo = Nothing
+                Dim devicePropertiesMethod As Reflection.MethodInfo = Nothing
                 ' Every type whose simple name is Plugin, in any namespace and any case, is
                 ' scanned, and the methods found are invoked on the instance created above.
                 ' GetTypes can throw when a type fails to load; the outer handler then records
@@ -738,8 +739,8 @@ Partial Friend NotInheritable Class PluginHost2
                             ' device names further down, while most other names match in any case.
                             ' The header stored under _pathHash is _genre as it stands at this
                             ' point of the scan. It holds TargetApplication only if Initialise was
-                            ' already handled, and the fallback to the plugin name further down
-                            ' does not update the stored header.
+                            ' already handled; the stored header is written again after the
+                            ' fallback to the plugin name further down.
                             If String.Compare(methodName, "OnDockablePanelCreated", StringComparison.Ordinal) = 0 Then
                                 _isStreamed = True
                                 SyncLock AppSettings2.PluginPanelHeaders
@@ -928,13 +929,10 @@ Partial Friend NotInheritable Class PluginHost2
                             End If
 
                             ' This entry point is kept only for Storage plugins. _sourceInfo is
-                            ' set by Initialise, so this depends on Initialise having been handled
-                            ' earlier in the same scan; otherwise the method is skipped.
+                            ' set by Initialise, so the method is recorded here and bound after
+                            ' the scan, once the plugin type is known.
                             If String.Compare(methodName, "GetDeviceProperties", StringComparison.Ordinal) = 0 Then
-                                If _sourceInfo = SourceInfo.Storage Then
-                                    _resultKind = New ResultKind()
-                                    _reflectedMethod39 = method
-                                End If
+                                devicePropertiesMethod = method
                                 Continue For
                             End If
 
@@ -1101,6 +1099,10 @@ Partial Friend NotInheritable Class PluginHost2
                 If initialiseMethod Is Nothing Then
                     _lastException = New EntryPointNotFoundException("Initialise")
                     Return
+                End If
+                If devicePropertiesMethod IsNot Nothing AndAlso _sourceInfo = SourceInfo.Storage Then
+                    _resultKind = New ResultKind()
+                    _reflectedMethod39 = devicePropertiesMethod
                 End If
 
             Else
@@ -1302,6 +1304,11 @@ Partial Friend NotInheritable Class PluginHost2
             ' TargetApplication "" with Name "Lyrics Tool" leaves _genre = "Lyrics Tool".
             If String.IsNullOrEmpty(_genre) Then
                 _genre = _filePath
+            End If
+            If _reflectedMethod08 IsNot Nothing Then
+                SyncLock AppSettings2.PluginPanelHeaders
+                    AppSettings2.PluginPanelHeaders(_pathHash) = _genre
+                End SyncLock
             End If
 
             ' Name, Description and Author, held in _filePath, _displayName and _album, must be
