@@ -240,6 +240,7 @@ Friend Class PluginManager
                     message = newPlugin.Error.Message
                 End If
                 ConfirmationDialog.ShowError(Localisation.GetTranslation("Main.msg.Utitp", "Unable to initialise this plugin:") + Environment.NewLine + message)
+                newPlugin.Unload()
                 Return Nothing
             Else
                 Dim exists As Boolean = False
@@ -270,9 +271,11 @@ Friend Class PluginManager
 
                 ' Array.Resize allocates a new array, so loops already running over ActivePlugins
                 ' are unaffected.
-                Array.Resize(ActivePlugins, ActivePlugins.Length + 1)
+                Dim newActivePlugins As Plugin() = ActivePlugins
+                Array.Resize(newActivePlugins, newActivePlugins.Length + 1)
                 newPlugin.Enabled = True
-                ActivePlugins(ActivePlugins.Length - 1) = newPlugin
+                newActivePlugins(newActivePlugins.Length - 1) = newPlugin
+                ActivePlugins = newActivePlugins
                 ' Enabled is set before Startup, and settings are initialised only after Startup
                 ' has been called.
                 newPlugin.Startup(AddressOf plugin_StartupCompleted)
@@ -293,8 +296,8 @@ Friend Class PluginManager
     End Sub
     ''' <summary>
     ''' Order: the saved state is disabled, settings are removed, the add-on is closed with the
-    ''' reason, then it is uninstalled or unloaded. It stays in allPlugins; only ActivePlugins drops
-    ''' it, matched by Url.
+    ''' reason, then it is uninstalled or unloaded. It stays in allPlugins; only ActivePlugins and
+    ''' the started list drop it, matched by Url.
     ''' </summary>
     Private Shared Sub Unload(ByVal plugin As Plugin, ByVal uninstalling As Boolean)
         For i As Integer = EnvironmentConfiguration.PluginState.Count - 1 To 0 Step -1
@@ -310,6 +313,9 @@ Friend Class PluginManager
         Else
             plugin.Unload()
         End If
+        SyncLock startedPluginsLock
+            startedPlugins.RemoveAll(Function(p) p.Url = plugin.Url)
+        End SyncLock
         Dim plugins As New List(Of Plugin)
         For i As Integer = 0 To ActivePlugins.Length - 1
             If ActivePlugins(i).Url <> plugin.Url Then
