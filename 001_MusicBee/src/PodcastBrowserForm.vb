@@ -136,7 +136,7 @@ Partial NotInheritable Class PodcastBrowserForm
                                                     ' qgw and a qgx string for each feed. LoadCategory
                                                     ' reads the same fields in the same order, so both
                                                     ' sides must change together.
-                                                    bw.Write(pdIndex.Children.Count - 1)
+                                                    bw.Write(pdIndex.Children.Count)
                                                     For i As Integer = 0 To pdIndex.Children.Count - 1
                                                         Dim current As OpmlOutline = pdIndex.Children(i)
                                                         bw.Write(current.Title)
@@ -191,7 +191,15 @@ Partial NotInheritable Class PodcastBrowserForm
                                         SearchTextBox.FocusControl()
                                         ResultsGrid.Cursor = Cursors.Default
                                     End Sub))
-                        Catch
+                        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
+                            Try
+                                Program.InvokeOnUi(New MethodInvoker(
+                                    Sub()
+                                        ResultsGrid.Cursor = Cursors.Default
+                                        StatusLabel.Text = "Web service failed - try again later"
+                                    End Sub))
+                            Catch
+                            End Try
                         End Try
                     End Sub) With {.IsBackground = True}
 
@@ -370,9 +378,9 @@ Partial NotInheritable Class PodcastBrowserForm
             StatusLabel.SetEnabled(False)
             Dim items(_displayedResults.Count - 1) As LabelSet
             For i As Integer = 0 To _displayedResults.Count - 1
-                ' Every shown entry starts on the shared default icon, which is what makes
-                ' DrawResultRow queue its thumbnail.
-                _displayedResults(i).ThumbnailImage = s_defaultIcon
+                ' Every shown entry without a thumbnail starts on the shared default icon, which
+                ' is what makes DrawResultRow queue its thumbnail.
+                If _displayedResults(i).ThumbnailImage Is Nothing Then _displayedResults(i).ThumbnailImage = s_defaultIcon
                 items(i) = New LabelSet(New String() {"", _displayedResults(i).Title}, _displayedResults(i))
             Next
             ResultsGrid.qus(items)
@@ -482,14 +490,14 @@ Partial NotInheritable Class PodcastBrowserForm
         ' OnSubscribeClick uses this text to choose between subscribing and unsubscribing.
         SubscribeButton.Text = If(SubscriptionManager.FindByUrl(entry.FeedUrl) Is Nothing, _subscribeText, _unsubscribeText)
 
+        If _artwork IsNot Nothing Then
+            _artwork.Dispose()
+            _artwork = Nothing
+        End If
+
         _searchThread = New Threading.Thread(
             Sub()
                 Try
-                    If _artwork IsNot Nothing Then
-                        _artwork.Dispose()
-                        _artwork = Nothing
-                    End If
-
                     Using g As Graphics = DetailsPanel.CreateGraphics
                         ' The previous details are covered with a translucent fill (alpha 200)
                         ' until the new ones are painted.
@@ -520,7 +528,17 @@ Partial NotInheritable Class PodcastBrowserForm
                                 Try
                                     ' 220 matches the placeholder square drawn by PaintDetails. A
                                     ' failed cover download leaves the empty frame.
-                                    _artwork = ImageLoader.ezo(Browser.pyx(entry.ArtworkUrl), New Size(220, 220))
+                                    Dim art As Bitmap = ImageLoader.ezo(Browser.pyx(entry.ArtworkUrl), New Size(220, 220))
+                                    Program.InvokeOnUi(New MethodInvoker(
+                                        Sub()
+                                            If ResultsGrid.aohb <> -1 AndAlso ResultsGrid.qtu().qyc() Is entry Then
+                                                If _artwork IsNot Nothing Then _artwork.Dispose()
+                                                _artwork = art
+                                                DetailsPanel.Invalidate()
+                                            Else
+                                                art.Dispose()
+                                            End If
+                                        End Sub))
                                 Catch
                                 End Try
                             End If
@@ -828,7 +846,7 @@ Partial NotInheritable Class PodcastBrowserForm
         Public Sub ReleaseThumbnail()
             ' s_defaultIcon is shared by all entries and must outlive them, so only thumbnails
             ' loaded for this entry are released.
-            If ThumbnailImage.ylm <> s_defaultIcon.ylm Then
+            If ThumbnailImage IsNot Nothing AndAlso ThumbnailImage.ylm <> s_defaultIcon.ylm Then
                 ThumbnailImage.ylq()
             End If
         End Sub
