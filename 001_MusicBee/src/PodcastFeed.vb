@@ -186,6 +186,7 @@ Friend NotInheritable Class PodcastFeed
                     ' file.
                     If ImageUrl.IsEmpty() OrElse Not FileServices.FileServices.FileService.Exists(ImageUrl) Then
                         freshFeed.ResolveCoverImage()
+                        DisposeImages()
                         ImageUrl = freshFeed.ImageUrl
                     End If
                 End If
