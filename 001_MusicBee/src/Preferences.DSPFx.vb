@@ -153,7 +153,13 @@ Friend NotInheritable Class EqualiserForm
             ' is put back afterwards.
             selectedIndex = DspPreset.SelectedIndex
             settings = EqualiserPresets.Get(GetDspPresetTypeName())
+            ' The band handler is detached so the loaded gains are not interpolated; only the
+            ' layout follows a change in band count.
+            Dim wasTenBands As Boolean = chk10Bands.Checked
+            RemoveHandler chk10Bands.CheckedChanged, AddressOf chk10Bands_CheckedChanged
             ApplyDspFxSettingsToControls(settings)
+            AddHandler chk10Bands.CheckedChanged, AddressOf chk10Bands_CheckedChanged
+            If chk10Bands.Checked <> wasTenBands Then SetDspFxFormItems(False)
             DspPreset.SelectedIndex = selectedIndex
             PlaybackService.SetEqualiser(settings, chkEqualiser.Checked)
         End If
@@ -479,7 +485,12 @@ Friend NotInheritable Class EqualiserForm
     Private Sub lstDspFxList_DragDrop(sender As Object, e As DragEventArgs)
         Dim insertionIndex As Integer, i As Integer, dragItem As Integer
         If e.Data.GetDataPresent(DataFormats.Text) AndAlso Integer.TryParse(e.Data.GetData(DataFormats.Text).ToString(), dragItem) Then
-            insertionIndex = gbDspFxList.GetDropInfo(e).Index
+            Dim dropInfo As GridRowInfo = gbDspFxList.GetDropInfo(e)
+            insertionIndex = dropInfo.Index
+            ' An item drop with index -1 means the last row.
+            If dropInfo.Location = GridRowInfo.DropPosition.OnItem AndAlso insertionIndex = -1 Then
+                insertionIndex = gbDspFxList.ItemCount - 1
+            End If
             Dim list As List(Of DspSlot)
             Dim dspFx As DspSlot
             ' The row moves by adjacent swaps. Dragging 1 to 4 swaps (1,2), (2,3), (3,4). Dragging
@@ -550,7 +561,7 @@ Friend NotInheritable Class EqualiserForm
 
     Private Sub btnDspFxDown_Click(sender As Object, e As EventArgs)
         Dim listIndex As Integer = gbDspFxList.SelectedIndex
-        If listIndex < gbDspFxList.ItemCount - 1 Then
+        If listIndex <> -1 AndAlso listIndex < gbDspFxList.ItemCount - 1 Then
             Dim dspFxTag1 As DspSlot, dspFxTag2 As DspSlot
             Dim item As LabelSet = gbDspFxList.GetSelectedRow().GetLabelSet()
             dspFxTag1 = DirectCast(item.Tag, DspSlot)
