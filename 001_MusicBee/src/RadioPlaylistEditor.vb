@@ -21,6 +21,7 @@ Partial Friend NotInheritable Class RadioPlaylistEditor
     Protected Overrides Sub OnLocationChanged(e As EventArgs)
         ' Every move is stored, including the placement made in the constructor.
         Settings.DialogStateSettings.SetValue("RPL.Bounds", Bounds)
+        MyBase.OnLocationChanged(e)
     End Sub
 
     Public Sub Load(playlist As Media.RadioPlaylist)
@@ -31,6 +32,7 @@ Partial Friend NotInheritable Class RadioPlaylistEditor
     Protected Overrides Sub OnShown(e As EventArgs)
         ' Runs once the form is visible and hosts the panel, as CompleteInitialisation needs.
         mainPanel.CompleteInitialisation()
+        MyBase.OnShown(e)
     End Sub
 
     Private Sub mainPanel_PanelClosing(result As DialogResult, state As Object)
