@@ -184,7 +184,7 @@ Partial Friend NotInheritable Class RadioStationEditor
         ' case-sensitive, so a change of case alone still rewrites the tag.
         If String.Compare(oldCategory, newCategory, StringComparison.Ordinal) <> 0 Then
             ' The set ignores case, so "Jazz" and "jazz" are kept as one folder.
-            Dim categories As New HashSet(Of String)(SettingsHub.RadioPanelSettings.Folders.Split(New Char(0) {}, StringSplitOptions.RemoveEmptyEntries), StringComparer.OrdinalIgnoreCase)
+            Dim categories As New HashSet(Of String)(If(SettingsHub.RadioPanelSettings.Folders, "").Split(New Char(0) {}, StringSplitOptions.RemoveEmptyEntries), StringComparer.OrdinalIgnoreCase)
 
             'Remove old or keep
             If oldCategory.Length > 0 Then
@@ -192,7 +192,7 @@ Partial Friend NotInheritable Class RadioStationEditor
                 ' The old folder is kept if any other station still uses it. The edited station is
                 ' skipped by path because it is about to move.
                 For Each otherStation As MediaFile In AppState.hsm(MediaKind.AllRadio, False)
-                    If String.Compare(otherStation.GetTagValue(TagCode.Category), oldCategory, StringComparison.OrdinalIgnoreCase) = 0 AndAlso otherStation.Path <> station.Path Then
+                    If String.Compare(otherStation.GetTagValue(TagCode.Category), oldCategory, StringComparison.OrdinalIgnoreCase) = 0 AndAlso otherStation.Path <> station.Path AndAlso (originalStation Is Nothing OrElse otherStation.Path <> originalStation.Path) Then
                         'Old category in use by other stations, keep it
                         inUse = True
                         Exit For
