@@ -13,9 +13,11 @@ Partial Friend NotInheritable Class RadioStationEditorPanel
 
     'UserControl overrides dispose to clean up the component list.
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
-        Abort()
+        If disposing Then
+            Abort()
 
-        components.Dispose()
+            If components IsNot Nothing Then components.Dispose()
+        End If
         MyBase.Dispose(disposing)
     End Sub
 
