@@ -299,11 +299,11 @@ Partial Friend NotInheritable Class RadioStationEditorPanel
                 Dim pic As Media.Picture
                 If workingPicture Is Nothing Then
                     data = New BufferedData
-                    pic = New Media.Picture(Media.PictureCategory.Special, e.SourceArtwork.ImageData)
+                    pic = New Media.Picture(Media.PictureCategory.Special, If(e.SourceArtwork Is Nothing, New BufferedData, e.SourceArtwork.ImageData))
                 Else
                     pic = workingPicture
                     data = pic.Data
-                    pic.Data = e.SourceArtwork.ImageData
+                    pic.Data = If(e.SourceArtwork Is Nothing, New BufferedData, e.SourceArtwork.ImageData)
                 End If
 
                 If Not ArtworkHelper.GetSaveArtworkToInformation(Me, workingStation, pic, e.SourceUrl, e.SourceArtwork, -1) Then
