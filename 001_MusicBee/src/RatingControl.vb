@@ -162,15 +162,19 @@ Friend NotInheritable Class RatingControl
 
     Public Shared Sub Draw(ByVal g As Graphics, ByVal position As Point, ByVal colors As ColorScheme, ByVal value As Double, ByVal showEmpty As Boolean)
         ' Moves and re-themes the shared instance on every call.
-        sharedInstance.SetLocation(position)
-        sharedInstance.Theme = colors
-        sharedInstance.Draw(g, value, -1.0, showEmpty)
+        SyncLock drawLock
+            sharedInstance.SetLocation(position)
+            sharedInstance.Theme = colors
+            sharedInstance.Draw(g, value, -1.0, showEmpty)
+        End SyncLock
     End Sub
 
     Public Shared Sub Draw(ByVal g As Graphics, ByVal position As Point, ByVal colors As ColorScheme, ByVal value As Double, ByVal hoverValue As Double, ByVal showEmpty As Boolean)
-        sharedInstance.SetLocation(position)
-        sharedInstance.Theme = colors
-        sharedInstance.Draw(g, value, hoverValue, showEmpty)
+        SyncLock drawLock
+            sharedInstance.SetLocation(position)
+            sharedInstance.Theme = colors
+            sharedInstance.Draw(g, value, hoverValue, showEmpty)
+        End SyncLock
     End Sub
 
     Public Sub Draw(ByVal g As Graphics, ByVal showEmpty As Boolean)
@@ -248,8 +252,10 @@ Friend NotInheritable Class RatingControl
 
     Public Shared Function GetRatingAt(ByVal location As Point, ByVal position As Point, ByVal allowNone As Boolean) As Double
         ' Uses the shared instance, whose size is StarSize.
-        sharedInstance.SetLocation(location)
-        Return sharedInstance.GetRatingAt(position, allowNone)
+        SyncLock drawLock
+            sharedInstance.SetLocation(location)
+            Return sharedInstance.GetRatingAt(position, allowNone)
+        End SyncLock
     End Function
 
     Public Function GetRatingAt(ByVal position As Point, ByVal allowNone As Boolean) As Double
