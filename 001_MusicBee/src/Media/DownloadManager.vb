@@ -209,8 +209,8 @@ Friend Class DownloadManager
       SyncLock jobsInQueue
          For Each job As DownloadJob In jobsInQueue.Values
             If job.DownloadStatus = DownloadState.Completed OrElse job.DownloadStatus = DownloadState.Deleted Then Continue For
-            ' With activeJobsOnly, only jobs in the Download state and paused jobs are counted.
-            If activeJobsOnly AndAlso job.DownloadStatus <> DownloadState.Download AndAlso Not job.Paused Then Continue For
+            ' With activeJobsOnly, only unpaused jobs in the Download state are counted.
+            If activeJobsOnly AndAlso (job.DownloadStatus <> DownloadState.Download OrElse job.Paused) Then Continue For
             jobCount += 1
          Next
       End SyncLock
@@ -427,7 +427,7 @@ Friend Class DownloadManager
                      ' URL, and the loop builds a fresh request, sending credentials only if it is
                      ' still the same origin.
                      If Not request.AllowAutoRedirect AndAlso (response.StatusCode = HttpStatusCode.MovedPermanently OrElse response.StatusCode = HttpStatusCode.Found OrElse response.StatusCode = HttpStatusCode.SeeOther OrElse response.StatusCode = HttpStatusCode.TemporaryRedirect) Then
-                        url = New Url(response.Headers("Location"))
+                        url = New Url(New Uri(New Uri(CStr(url)), response.Headers("Location")).AbsoluteUri)
                         Continue Do
                      End If
 
