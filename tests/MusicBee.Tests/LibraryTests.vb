@@ -284,6 +284,40 @@ Public Class LibraryTests
         Assert.False(IO.File.Exists(Path.Combine(musicFolder, "song.wav")))
     End Sub
 
+    ''' <summary>
+    ''' A cue sheet track's encoded URL ("live.wav#2", as the duplicates manager keeps it) gives
+    ''' that track back.
+    ''' </summary>
+    <Fact>
+    Public Sub ACueSheetTracksEncodedUrlGivesThatTrack()
+        LoadSupportedFiles()
+        Dim musicFolder As String = NewFolder("cueurl")
+        WriteWav(musicFolder, "live")
+        IO.File.WriteAllText(Path.Combine(musicFolder, "live.cue"), "FILE ""live.wav"" WAVE" & vbCrLf & "  TRACK 01 AUDIO" & vbCrLf & "    TITLE ""One""" & vbCrLf & "    INDEX 01 00:00:00" & vbCrLf & "  TRACK 02 AUDIO" & vbCrLf & "    TITLE ""Two""" & vbCrLf & "    INDEX 01 00:00:50")
+        Library.OpenLibrary(New FolderLocation(NewFolder("cueurllibrary")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        For Each track As MediaFile In FileManager.GetLibraryFiles(MediaCategory.Music, True)
+            Assert.Equal(track(TagCode.Title), FileManager.GetFileFromEncodedUrl(FileManager.GetFileUrl(track))(TagCode.Title))
+        Next
+        FileManager.FlushCache()
+    End Sub
+
+    ''' <summary>
+    ''' An auto playlist limited to one album keeps every track of the album it takes, also those
+    ''' that come after a track of a refused album.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAlbumLimitKeepsTheWholeAlbumItTakes()
+        Dim files As New List(Of MediaFile)
+        For Each name As String In {"A\1", "B\1", "A\2"}
+            Dim file As New MediaFile With {.Url = New Url("C:\Music\" & name & ".wav"), .PlayCount = CUShort(3 - files.Count)}
+            file(TagCode.Album) = name.Substring(0, 1)
+            files.Add(file)
+        Next
+        Dim query As New Query With {.LimitEnabled = True, .LimitType = QueryLimitType.Albums, .LimitCount = 1, .LimitSelectedBy = QueryLimitBy.MostOftenPlayed}
+        Assert.Equal({"C:\Music\A\1.wav", "C:\Music\A\2.wav"}, FileManager.GetFiles(query, files).Select(Function(file) file.Url.Location))
+    End Sub
+
 End Class
 
 ' The library, its settings and the settings file are shared by the whole test process: the tests
