@@ -676,7 +676,9 @@ Namespace Media
 								End Select
 							Case "CDTEXTFILE", "FLAGS", "ISRC", "POSTGAP", "SONGWRITER"
 							Case Else
-								firstDifferentLine = line
+								If firstDifferentLine Is Nothing Then
+									firstDifferentLine = line
+								End If
 						End Select
 					End If
 				Catch ex As Exception
