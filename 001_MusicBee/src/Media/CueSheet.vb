@@ -739,7 +739,7 @@ Namespace Media
 				frameCountProperty = value
 				' A frame is 588 samples at 44100 Hz. For example, 75 frames is 44100 samples,
 				' which is 1000 ms.
-				Me.Duration.MilliSeconds = value * 588 * 1000 \ 44100
+				Me.Duration.MilliSeconds = CInt(value * 588L * 1000L \ 44100L)
 			End Set
 		End Property
 
