@@ -102,6 +102,7 @@ Friend Class Localisation
     Public Shared Sub Load(ByVal language As String)
         Dim line As String
         Dim key As String, value As String
+        AllowLowerCase = True
         ' Nothing or English clears the table, so every GetTranslation call returns its
         ' default.
         If language Is Nothing OrElse String.Compare(language, "English", StringComparison.OrdinalIgnoreCase) = 0 Then
@@ -166,8 +167,7 @@ Friend Class Localisation
                                 If Not key.StartsWith("Image.", StringComparison.Ordinal) Then
                                     If key.StartsWith("Setting.", StringComparison.Ordinal) Then
                                         ' Only the key's presence counts; its value is
-                                        ' ignored. Nothing in Load sets AllowLowerCase back to
-                                        ' True.
+                                        ' ignored.
                                         If key = "Setting.AllowLowerCase" Then
                                             AllowLowerCase = False
                                         End If
