@@ -76,7 +76,7 @@ Friend Class XmlStreamReader
         End If
         If Not sourceEncoding Is Encoding.UTF8 Then
             Dim length As Integer = stream.Read(unicodeData, 0, (65536 - bufferPosition) * 2)
-            Dim utfData() As Byte = Encoding.Convert(sourceEncoding, Encoding.UTF8, unicodeData, 0, length * 2)
+            Dim utfData() As Byte = Encoding.Convert(sourceEncoding, Encoding.UTF8, unicodeData, 0, length)
             Array.Copy(utfData, 0, buffer, bufferPosition, utfData.Length)
             bufferLength = bufferPosition + utfData.Length
             eof = (bufferLength = bufferPosition)
