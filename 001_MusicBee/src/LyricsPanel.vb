@@ -1519,7 +1519,7 @@ Friend Class LyricsPanel
                     e.Handled = True
 
                     ' find the beginning of the current line
-                    Dim beginningOfLine As Integer = If(newLyrics.Chars(currentIndex) = ControlChars.Cr, currentIndex, newLyrics.LastIndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf}, currentIndex) + 1)
+                    Dim beginningOfLine As Integer = If(newLyrics.Chars(currentIndex) = ControlChars.Cr, If(currentIndex = 0, 0, newLyrics.LastIndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf}, currentIndex - 1) + 1), newLyrics.LastIndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf}, currentIndex) + 1)
 
                     If beginningOfLine < newLyrics.Length Then
 
