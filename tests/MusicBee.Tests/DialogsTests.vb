@@ -397,6 +397,12 @@ Public Class DialogsTests
         Assert.Equal(sheet.Replace("Two", "Second"), IO.File.ReadAllText(Path.Combine(folder, "album.cue")))
     End Sub
 
+    ''' <summary>The cue sheet editor's warning names the first line it can't read, not a later one.</summary>
+    <Fact>
+    Public Sub TheCueSheetParserReportsTheFirstUnreadableLine()
+        Assert.Equal("FOO one", New CueSheet().Parse("FOO one" & vbLf & "BAR two", New FolderLocation(root)))
+    End Sub
+
     ''' <summary>
     ''' The genre mapping saved by the genre mapping editor (GenreCategories.Save) is read back by
     ''' the start's reading of Configuration.xml, so it lasts past a restart.
