@@ -403,6 +403,18 @@ Public Class DialogsTests
         Assert.Equal("FOO one", New CueSheet().Parse("FOO one" & vbLf & "BAR two", New FolderLocation(root)))
     End Sub
 
+    ''' <summary>A double-click on the start's library list with no library selected leaves the selector open.</summary>
+    <Fact>
+    Public Sub TheLibrarySelectorIgnoresADoubleClickWithNothingSelected()
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using dialog As New LibrarySelectorDialog()
+            Dim panel As Object = GetType(LibrarySelectorDialog).GetField("mainPanel", flags).GetValue(dialog)
+            DirectCast(GetType(LibrarySelectorPanel).GetField("fileList", flags).GetValue(panel), MusicBee.Controls.ListView).SelectedIndex = -1
+            GetType(LibrarySelectorPanel).GetMethod("fileList_DoubleClick", flags).Invoke(panel, New Object() {Nothing, EventArgs.Empty})
+            Assert.Equal(DialogResult.None, dialog.DialogResult)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' The genre mapping saved by the genre mapping editor (GenreCategories.Save) is read back by
     ''' the start's reading of Configuration.xml, so it lasts past a restart.
