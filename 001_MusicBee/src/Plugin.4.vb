@@ -129,7 +129,7 @@ Partial Friend Class Plugin
 								' The confirmation list shows the file name without folder and
 								' extension, e.g. "D:\Music\a.b.mp3" becomes the title "a.b".
 								fileUrl = fileUrl.Substring(fileUrl.LastIndexOf("\"c) + 1)
-								file(TagCode.Title) = fileUrl.Substring(0, fileUrl.LastIndexOf("."c))
+								file(TagCode.Title) = If(fileUrl.LastIndexOf("."c) < 0, fileUrl, fileUrl.Substring(0, fileUrl.LastIndexOf("."c)))
 								filesDeleteConfirm.Add(file)
 							Next
 							If promptDelete(filesDeleteConfirm) = False Then Return False
