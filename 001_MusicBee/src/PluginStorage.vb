@@ -500,7 +500,7 @@ Friend Class PluginStorage
         Dim file As New MediaFile()
         Dim shortFilename = filename.Substring(filename.LastIndexOf("\"c) + 1)
         ' The title is the filename without folder and extension: "C:\a\Song.mp3" gives "Song".
-        file(TagCode.Title) = shortFilename.Substring(0, shortFilename.LastIndexOf("."c))
+        file(TagCode.Title) = If(shortFilename.LastIndexOf("."c) < 0, shortFilename, shortFilename.Substring(0, shortFilename.LastIndexOf("."c)))
         OnFileDeleteStarted(syncCallerParameters, CType(filename, Url), file)
         Return Nothing
     End Function
