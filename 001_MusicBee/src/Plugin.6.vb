@@ -322,7 +322,7 @@ Partial Friend Class Plugin
 
 		' Shortcut for counting the tracks of one artist: the count is read from library stats
 		' without scanning files. Substring(7) drops "artist=".
-		If keyTagCodes.Length = 1 AndAlso keyTagCodes(0) = TagCode.Artist AndAlso valueTagCodes.Length = 0 AndAlso query IsNot Nothing AndAlso query.StartsWith("artist=", StringComparison.OrdinalIgnoreCase) Then
+		If keyTagCodes.Length = 1 AndAlso keyTagCodes(0) = TagCode.Artist AndAlso valueTagCodes.Length = 0 AndAlso query IsNot Nothing AndAlso query.StartsWith("artist=", StringComparison.OrdinalIgnoreCase) AndAlso query.IndexOf(ChrW(0)) = -1 Then
 			libraryCount = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
 			Dim artistName As String = query.Substring(7)
 			libraryCount.Add(artistName, Library.Stats.ArtistTrackCount(artistName))
