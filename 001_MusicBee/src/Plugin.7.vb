@@ -701,7 +701,7 @@ Partial Friend Class Plugin
         If Not location.FolderPath.IsChildOf(Library.Playlists.RootFolderPath) Then Return location.FilenameWithoutExtension
         Dim name As String = location(Library.Playlists.RootFolderPath)
         Dim ind As Integer = name.LastIndexOf("."c)
-        Return name.Substring(0, ind)
+        Return If(ind < 0, name, name.Substring(0, ind))
     End Function
 
     ''' <summary>
