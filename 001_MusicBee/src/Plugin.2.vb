@@ -402,11 +402,8 @@ Partial Friend Class Plugin
                                             managedAutoTagArtworkProc = searchMethod
 
                                         ElseIf String.Compare(searchMethod.Name, "GetDeviceProperties", StringComparison.Ordinal) = 0 Then
-                                            'storage device specific functionality
-                                            If Type = PluginType.Storage Then
-                                                VirtualDevice = New DeviceProperties
-                                                managedDevicePropertiesProc = searchMethod
-                                            End If
+                                            'storage device specific functionality, kept after the scan for a storage plugin
+                                            managedDevicePropertiesProc = searchMethod
                                         ElseIf String.Compare(searchMethod.Name, "GetDriveSpaceUsed", StringComparison.Ordinal) = 0 Then
                                             managedDeviceSpaceUsed = searchMethod
                                         ElseIf String.Compare(searchMethod.Name, "SetSynchronisationParameters", StringComparison.Ordinal) = 0 Then
@@ -468,6 +465,7 @@ Partial Friend Class Plugin
                         [Error] = New System.EntryPointNotFoundException("Initialise")
                         Exit Sub
                     End If
+                    If Type = PluginType.Storage AndAlso managedDevicePropertiesProc IsNot Nothing Then VirtualDevice = New DeviceProperties
                     ' Artwork and lyrics retrieval plugins must also export GetProviders plus the
                     ' matching Retrieve method, or loading stops with the missing name in Error.
                     If Type = PluginType.ArtworkRetrieval OrElse Type = PluginType.LyricsRetrieval Then
