@@ -178,6 +178,7 @@ Friend Class Subscription
             ' rather than the web address.
             If isAvailable AndAlso ArtworkUrl.IsEmpty AndAlso Not subscription.ArtworkUrl.IsEmpty Then
                 subscription.SynchroniseArtwork()
+                Dispose()
                 ArtworkUrl = subscription.ArtworkUrl
             End If
 
