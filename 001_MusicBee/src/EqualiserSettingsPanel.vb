@@ -241,8 +241,8 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
 
         Next
 
-        ' Outside LoadEqualisers the bandCount10 handler is attached. If this changes
-        ' bandCount10, it re-lays out the panel and re-interpolates the bands.
+        ' Outside LoadEqualisers and a preset pick the bandCount10 handler is attached. If
+        ' this changes bandCount10, it re-lays out the panel and re-interpolates the bands.
         Me.bandCount15.Checked = (settings.GainDb.Length = 15)
         Me.bandCount10.Checked = Not Me.bandCount15.Checked
     End Sub
@@ -298,7 +298,13 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         If (Me.isLoadCompleted) Then
             Dim selectedIndex As Integer = Me.equaliserName.SelectedIndex
             Dim selected As EqualiserSettings = EqualiserManager.GetSettings(Me.SelectedEqualiserName)
+            ' The band handler is detached so the loaded gains are not interpolated; only the layout
+            ' follows a change in band count.
+            Dim wasTenBands As Boolean = Me.bandCount10.Checked
+            RemoveHandler Me.bandCount10.CheckedChanged, AddressOf Me.bandCount_CheckedChanged
             Me.LoadEqualiserSettings(selected)
+            AddHandler Me.bandCount10.CheckedChanged, AddressOf Me.bandCount_CheckedChanged
+            If Me.bandCount10.Checked <> wasTenBands Then Me.SetBandCountLabels(False)
             ' LoadEqualiserSettings can change the selection, so the index the user picked is
             ' restored.
             Me.equaliserName.SelectedIndex = selectedIndex
