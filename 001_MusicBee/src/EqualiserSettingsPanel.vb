@@ -654,10 +654,11 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
     Private Sub dspList_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs)
         Dim draggedItemIndex As Integer
         If e.Data.GetDataPresent(DataFormats.Text) AndAlso Integer.TryParse(e.Data.GetData(DataFormats.Text).ToString, draggedItemIndex) Then
-            Dim dropItemIndex As Integer = Me.dspList.GetHitInformation(e).ItemIndex
+            Dim hitInfo As ListViewHitInfo = Me.dspList.GetHitInformation(e)
+            Dim dropItemIndex As Integer = If(hitInfo.Region = ListViewHitInfo.Regions.Grid AndAlso hitInfo.ItemIndex = -1, Me.dspList.ItemCount - 1, hitInfo.ItemIndex)
 
-            ' The dragged row is moved by adjacent swaps towards the drop row. A drop with no
-            ' row under it (-1) leaves the order unchanged.
+            ' The dragged row is moved by adjacent swaps towards the drop row. A drop below the
+            ' last row means the last row; one outside the rows (-1) leaves the order unchanged.
             If (draggedItemIndex < dropItemIndex) Then
                 For index As Integer = draggedItemIndex To dropItemIndex - 1
 
