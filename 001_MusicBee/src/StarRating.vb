@@ -142,16 +142,20 @@ Class StarRating
     ''' Draws with no hover (-1) and by default hides empty stars, unlike the overload below.
     ''' </summary>
     Public Shared Sub DrawStars(ByVal g As Graphics, ByVal anchor As Point, ByVal starColors As ColorElement, ByVal rating As Double, Optional ByVal showAllStars As Boolean = False)
-        drawingSurface.Location = anchor
-        drawingSurface.Colors = starColors
-        drawingSurface.DrawStars(g, rating, -1, showAllStars)
+        SyncLock cacheLock
+            drawingSurface.Location = anchor
+            drawingSurface.Colors = starColors
+            drawingSurface.DrawStars(g, rating, -1, showAllStars)
+        End SyncLock
     End Sub
 
     Public Shared Sub DrawStars(ByVal g As Graphics, ByVal anchor As Point, ByVal starColors As ColorElement,
                                 ByVal rating As Double, ByVal hotRating As Double, Optional ByVal showAllStars As Boolean = True)
-        drawingSurface.Location = anchor
-        drawingSurface.Colors = starColors
-        drawingSurface.DrawStars(g, rating, hotRating, showAllStars)
+        SyncLock cacheLock
+            drawingSurface.Location = anchor
+            drawingSurface.Colors = starColors
+            drawingSurface.DrawStars(g, rating, hotRating, showAllStars)
+        End SyncLock
     End Sub
 
 
@@ -238,8 +242,10 @@ Class StarRating
     End Sub
 
     Public Shared Function GetRatingAtPoint(ByVal anchor As Point, ByVal offset As Point, ByVal isRated As Boolean) As Double
-        drawingSurface.Location = anchor
-        Return drawingSurface.GetRatingAtPoint(offset, isRated)
+        SyncLock cacheLock
+            drawingSurface.Location = anchor
+            Return drawingSurface.GetRatingAtPoint(offset, isRated)
+        End SyncLock
     End Function
 
     Public Function GetRatingAtPoint(ByVal pt As Point, ByVal isRated As Boolean) As Double
