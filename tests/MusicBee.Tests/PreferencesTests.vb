@@ -112,6 +112,27 @@ Public Class PreferencesTests
     End Sub
 
     ''' <summary>
+    ''' A 15-band preset chosen while the equaliser shows 10 bands leaves Manual's stored bands as
+    ''' they were.
+    ''' </summary>
+    <Fact>
+    Public Sub APresetWithAnotherBandCountLeavesManualAsItWas()
+        Directory.CreateDirectory(Media.EqualiserManager.SettingsFolderPath.ToString())
+        Dim preset As String = Path.Combine(Media.EqualiserManager.SettingsFolderPath.ToString(), "Wide.sde")
+        File.WriteAllText(preset, "[Equalizer]" & Environment.NewLine & "Left15=3.0")
+        Try
+            Using owner As New Controls.Form(), panel As New EqualiserSettingsPanel(owner)
+                Dim manual = CType(PlayerSettings.Dsp.ManualEqualiser.GainDb.Clone(), Single())
+                Dim names = CType(GetField(panel, "equaliserName"), Controls.ComboBox)
+                names.SelectedIndex = 2 + Media.EqualiserManager.GetEqualiserNames().IndexOf("Wide")
+                Assert.Equal(manual, PlayerSettings.Dsp.ManualEqualiser.GainDb)
+            End Using
+        Finally
+            File.Delete(preset)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Preferences > Library > auto-organise: a music rule with a naming template, saved with the
     ''' library and read again at the next start, opens in the library organiser.
     ''' </summary>
