@@ -98,8 +98,8 @@ Friend MustInherit Class PictureBaseContextMenu
                 ' This shares the Choose Picture folder, so both dialogs open in the same place.
                 ' For PictureContextMenu that is the master track's folder.
                 dialog.InitialDirectory = CStr(DefaultPicturePath)
-                dialog.FileName = "Cover" & dialog.DefaultExt
                 dialog.DefaultExt = ".jpg"
+                dialog.FileName = "Cover." & dialog.DefaultExt
                 dialog.Filter = "All image files (*.jpg, *.jpeg, *.jpe, *.png)|*.jpg;*.jpeg;*.jpe;*.png"
                 dialog.FilterIndex = 0
                 If dialog.ShowDialog(ActiveWindow) = DialogResult.OK Then ImagingHelper.Save(image, dialog.FileName)
