@@ -130,6 +130,23 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub SetRepeatSetsRepeatOne()
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Dim repeat As RepeatMode = PlayManager.RepeatMode
+        Dim guiThreadId As Integer = MusicBee.MusicBeeApplication.GuiThreadId
+        MusicBee.MusicBeeApplication.GuiThreadId = Thread.CurrentThread.ManagedThreadId
+        Try
+            PlayManager.RepeatMode = RepeatMode.None
+            Assert.True(Api(plugin).Player_SetRepeat(RepeatMode.One))
+            Assert.Equal(RepeatMode.One, PlayManager.RepeatMode)
+        Finally
+            PlayManager.RepeatMode = repeat
+            MusicBee.MusicBeeApplication.GuiThreadId = guiThreadId
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TraceIsWrittenToTheErrorLog()
         Dim plugin As New MusicBee.Plugin(pluginPath)
         Dim errorLog As MusicBee.Url = MusicBee.ErrorHandler.ErrorLogUrl
