@@ -147,6 +147,17 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub IsInListOfAPlaylistThatIsNotThereIsFalse()
+        Library.OpenLibrary(New FolderLocation(IO.Path.Combine(IO.Path.GetTempPath(), "PluginTests_library")))
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Try
+            Assert.False(Api(plugin).Playlist_IsInList(IO.Path.Combine(IO.Path.GetTempPath(), "NoSuchPlaylist.mbp"), IO.Path.Combine(IO.Path.GetTempPath(), "song.wav")))
+        Finally
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TraceIsWrittenToTheErrorLog()
         Dim plugin As New MusicBee.Plugin(pluginPath)
         Dim errorLog As MusicBee.Url = MusicBee.ErrorHandler.ErrorLogUrl
