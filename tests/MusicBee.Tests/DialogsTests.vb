@@ -342,6 +342,19 @@ Public Class DialogsTests
         Assert.Equal(2, New PlaylistInfo(playlist.Url).GetFiles(SortOrder.None).Count)
     End Sub
 
+    ''' <summary>A playlist shown as album covers (its artwork grouped by album) opens in its editor with the view Albums.</summary>
+    <Fact>
+    Public Sub APlaylistShownAsAlbumCoversOpensInItsEditorAsAlbums()
+        OpenLibraryOf("Alpha Band")
+        Dim playlist As PlaylistInfo = MusicBeeMain.CreateNewPlaylist(PlaylistFormat.Mbp, Nothing, FileManager.GetLibraryFiles(MediaCategory.Music, False), False)
+        playlist.View = New ContentView(ContentLayout.Artwork, Nothing)
+        playlist.Save()
+        Using panel As New PlaylistEditorPanel()
+            panel.Load(New PlaylistInfo(playlist.Url), ContentLayout.None, {})
+            Assert.Equal(1, DirectCast(GetType(PlaylistEditorPanel).GetField("view", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(panel), MusicBee.Controls.ComboBox).SelectedIndex)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Scan Folders with "include playlists" (the scanner's assessment and import, as its Proceed
     ''' runs them) turns an .m3u found in the folder into a library playlist with its tracks in the
