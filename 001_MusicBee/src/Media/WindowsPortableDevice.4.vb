@@ -96,6 +96,7 @@ Partial Friend Class WindowsPortableDevice
             Dim fileObjectId As String : Dim returnedCount As UInt32
             Do
                 Try
+                    returnedCount = 0
                     fileObjectIdsEnumerator.Next(1, fileObjectId, returnedCount)
                     If returnedCount = 0 Then Exit Do
 
@@ -116,9 +117,9 @@ Partial Friend Class WindowsPortableDevice
                         If Not playlists.ContainsKey(file) Then playlists.Add(file, New PlaylistInfo(New ContentLocation(ContentType.Playlist, file, Id), PlaylistFormat.NativeDevice))
                     End If
                 Catch ex As Runtime.InteropServices.COMException
-                    ' A COM error on one object skips that object. Only the device-busy code is
-                    ' passed up.
-                    If ex.ErrorCode = deviceBusyErrorCode Then Throw
+                    ' A COM error on one object skips that object. Only the device-busy code and
+                    ' an error of Next itself (nothing fetched) are passed up.
+                    If ex.ErrorCode = deviceBusyErrorCode OrElse returnedCount = 0 Then Throw
                 End Try
             Loop
         Catch ex As Runtime.InteropServices.COMException
@@ -433,6 +434,7 @@ Partial Friend Class WindowsPortableDevice
             Dim fileObjectId As String : Dim returnedCount As UInt32
             Do
                 Try
+                    returnedCount = 0
                     fileObjectIdsEnumerator.Next(1, fileObjectId, returnedCount)
                     If returnedCount = 0 Then Exit Do
                     Dim fileObjectIdPropertyValues As PortableDeviceApiLib.IPortableDeviceValues
@@ -443,7 +445,7 @@ Partial Friend Class WindowsPortableDevice
                     fileObjectIdPropertyValues.GetStringValue(PortableDeviceKeys.WPD_OBJECT_ORIGINAL_FILE_NAME, existingFilename)
                     If String.Compare(existingFilename, filename, StringComparison.OrdinalIgnoreCase) = 0 Then Return fileObjectId
                 Catch ex As COMException
-                    If ex.ErrorCode = deviceBusyErrorCode Then Throw
+                    If ex.ErrorCode = deviceBusyErrorCode OrElse returnedCount = 0 Then Throw
                 End Try
             Loop
         Catch ex As COMException
