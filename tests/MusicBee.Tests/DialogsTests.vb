@@ -514,6 +514,16 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' Synchronised lyrics with an offset and a line under two time tags (a chorus, as the lyrics
+    ''' panel reads them) give the line at both times, each moved by the offset.
+    ''' </summary>
+    <Fact>
+    Public Sub AnOffsetMovesEveryTimeOfARepeatedLyricsLine()
+        Dim segments As LyricsSegment() = Lyrics.ParseLyrics("[offset:500]" & vbCrLf & "[00:10.00][00:20.00]chorus")
+        Assert.Equal({9500, 19500}, segments.Select(Function(segment) segment.StartTime.MilliSeconds))
+    End Sub
+
+    ''' <summary>
     ''' The original album and the encoder, as the tag editor's Tags (2) and Properties pages set
     ''' them, are saved to the file and read back from it.
     ''' </summary>
