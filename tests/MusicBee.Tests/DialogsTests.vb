@@ -524,6 +524,23 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' The duplicates manager's ASX redirection file keeps the track's date added, an afternoon
+    ''' time too, when it is read back.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAsxRedirectionFileKeepsAnAfternoonDateAdded()
+        OpenLibraryOf("Alpha Band")
+        Dim song As MediaFile = FileManager.GetLibraryFiles(MediaCategory.Music, False).Single()
+        song.DateAdded = New Date(2024, 1, 2, 15, 30, 0)
+        Dim asxUrl As Url = song.Url
+        asxUrl.FilenameExtension = ".asx"
+        Dim playlist As New PlaylistInfo(asxUrl, True, PlaylistFormat.Asx)
+        playlist.Format = PlaylistFormat.AsxFile
+        playlist.Save(New List(Of MediaFile) From {song})
+        Assert.Equal(song.DateAdded, playlist.GetFiles().Single().DateAdded)
+    End Sub
+
+    ''' <summary>
     ''' The original album and the encoder, as the tag editor's Tags (2) and Properties pages set
     ''' them, are saved to the file and read back from it.
     ''' </summary>
