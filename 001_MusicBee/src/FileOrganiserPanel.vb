@@ -1949,7 +1949,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
                 If (index <> rowIndex AndAlso ruleRows(index).MoveControl.SelectedIndex = rowMoveIndex) Then
                     ' Two rules of the same category may not cover overlapping locations. A prefix
                     ' match in either direction is refused, including the same drive twice.
-                    If (ruleRows(index).FromControl.Text.StartsWith(fromFolder, StringComparison.OrdinalIgnoreCase) OrElse fromFolder.Location.StartsWith(ruleRows(index).FromControl.Text, StringComparison.OrdinalIgnoreCase)) Then
+                    If (ruleRows(index).FromControl.Text.Length > 0 AndAlso (ruleRows(index).FromControl.Text.StartsWith(fromFolder, StringComparison.OrdinalIgnoreCase) OrElse fromFolder.Location.StartsWith(ruleRows(index).FromControl.Text, StringComparison.OrdinalIgnoreCase))) Then
                         Me.actionButton.Enabled = False
                         ConfirmationDialog.ShowError(Localisation.GetTranslation("Org.msg.Tpcbsaoaso", "The path cannot be the same as/ or a sub-folder of one of the other rules"))
                         Exit Sub
