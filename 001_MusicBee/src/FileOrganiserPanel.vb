@@ -2391,7 +2391,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
             Next
         End If
 
-        Array.Sort(fileAssessments, New FileAssessmentComparer)
+        Array.Sort(fileAssessments, fileReorganisationActions, New FileAssessmentComparer)
         fileList.Refresh()
     End Sub
 
