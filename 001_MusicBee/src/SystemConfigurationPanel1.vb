@@ -271,17 +271,19 @@ Friend NotInheritable Class SystemConfigurationPanel1
 			dialog.Multiselect = False
 			dialog.InitialDirectory = CStr(FolderLocation.BuildPath(Settings.EnvironmentSettings.StartupPath, "Skins"))
 			If (dialog.ShowDialog(Me.parentDialog) = DialogResult.OK) Then
+				' The chosen icon is read at 32x32 and copied to a bitmap, so the Icon itself
+				' can be disposed right away.
+				Dim newImage As Image
+				Using appIcon As New Icon(dialog.FileName, New Size(32, 32))
+					newImage = appIcon.ToBitmap
+				End Using
 				Me.iconChanged = True
 				If Me.generalIcon.Image IsNot Nothing Then
 					' The previous image is disposed before it is replaced.
 					Me.generalIcon.Image.Dispose
 				End If
+				Me.generalIcon.Image = newImage
 				Me.newIconPath = CType(dialog.FileName, Url)
-				' The chosen icon is read at 32x32 and copied to a bitmap, so the Icon itself
-				' can be disposed right away.
-				Using appIcon As New Icon(CType(Me.newIconPath, String), New Size(32, 32))
-					Me.generalIcon.Image = appIcon.ToBitmap
-				End Using
 				Me.parentDialog.IsIconChanged = True
 			End If
 		End Using
