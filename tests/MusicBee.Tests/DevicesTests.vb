@@ -95,6 +95,19 @@ Public Class DevicesTests
     End Sub
 
     ''' <summary>
+    ''' An OPML import reads the feeds of every category outline, not only of the first.
+    ''' </summary>
+    <Fact>
+    Public Sub OpmlImportReadsTheFeedsOfEveryCategory()
+        Dim outline As OpmlOutline = Nothing
+        Dim xml As String = "<opml><body><outline text=""News""><outline text=""A"" type=""rss"" xmlUrl=""http://a.example/"" /></outline>" &
+                            "<outline text=""Music""><outline text=""B"" type=""rss"" xmlUrl=""http://b.example/"" /></outline></body></opml>"
+
+        Assert.True(OpmlOutline.ParseOpml(xml, True, outline))
+        Assert.Equal({"A", "B"}, outline.Feeds.Select(Function(f) f.Key))
+    End Sub
+
+    ''' <summary>
     ''' A folder device (Preferences > Devices > Add Virtual Device) is offered in Send To by its
     ''' folder's name.
     ''' </summary>
