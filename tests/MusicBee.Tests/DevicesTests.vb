@@ -669,6 +669,12 @@ Public Class WebServicesTests
         Assert.Equal({"Morning Light", "Neon Rain"}, found.Select(Function(f) f(TagCode.Title)).OrderBy(Function(t) t).ToArray())
     End Sub
 
+    ''' <summary>An artist named "..." has no name left for its similar-artists cache file once the dots are stripped: none is cached, and the look-up does not fail.</summary>
+    <Fact>
+    Public Sub AnArtistNamedOnlyWithDotsHasNoSimilarArtistsCached()
+        Assert.False(ArtistManager.Recommendations.IsSimilarArtistsCached("..."))
+    End Sub
+
     ''' <summary>Turning scrobbling on with no Last.fm account asks for the user name and password (answered here), logs in and keeps them.</summary>
     <Fact>
     Public Sub TurningScrobblingOnWithNoAccountAsksForItAndLogsIn()
