@@ -1,3 +1,5 @@
+Imports System.Globalization
+
 ''' <summary>
 ''' An ordered list of (kind, gain) pairs. Duplicates are allowed, and lookups return the first
 ''' match.
@@ -70,11 +72,11 @@ Friend NotInheritable Class ReplayGainList
                 If tag.StartsWith("replaygain_track_gain=", StringComparison.OrdinalIgnoreCase) Then
                     trackGain.TryParseDecibels(tag.Substring(22))
                 ElseIf tag.StartsWith("replaygain_track_peak=", StringComparison.OrdinalIgnoreCase) Then
-                    Double.TryParse(tag.Substring(22), trackGain.aitn)
+                    Double.TryParse(tag.Substring(22), NumberStyles.Float, CultureInfo.InvariantCulture, trackGain.aitn)
                 ElseIf tag.StartsWith("replaygain_album_gain=", StringComparison.OrdinalIgnoreCase) Then
                     albumGain.TryParseDecibels(tag.Substring(22))
                 ElseIf tag.StartsWith("replaygain_album_peak=", StringComparison.OrdinalIgnoreCase) Then
-                    Double.TryParse(tag.Substring(22), albumGain.aitn)
+                    Double.TryParse(tag.Substring(22), NumberStyles.Float, CultureInfo.InvariantCulture, albumGain.aitn)
                 End If
             End If
         Next
@@ -108,12 +110,12 @@ Friend NotInheritable Class ReplayGainList
             Next
         Else
             ' Without a reference, ReplayGain gain and peak pairs are written using
-            ' current-culture number formatting.
+            ' invariant-culture number formatting.
             For Each pair As KeyValuePair(Of SourceKind, Decibels) In Me
                 If pair.Key = SourceKind.Track Then
-                    result = result & "replaygain_track_gain=" & pair.Value.GetDecibels().ToString() & vbNullChar & "replaygain_track_peak=" & pair.Value.aitn.ToString() & vbNullChar
+                    result = result & "replaygain_track_gain=" & pair.Value.GetDecibels().ToString(CultureInfo.InvariantCulture) & vbNullChar & "replaygain_track_peak=" & pair.Value.aitn.ToString(CultureInfo.InvariantCulture) & vbNullChar
                 ElseIf pair.Key = SourceKind.Album Then
-                    result = result & "replaygain_album_gain=" & pair.Value.GetDecibels().ToString() & vbNullChar & "replaygain_album_peak=" & pair.Value.aitn.ToString() & vbNullChar
+                    result = result & "replaygain_album_gain=" & pair.Value.GetDecibels().ToString(CultureInfo.InvariantCulture) & vbNullChar & "replaygain_album_peak=" & pair.Value.aitn.ToString(CultureInfo.InvariantCulture) & vbNullChar
                 End If
             Next
         End If
