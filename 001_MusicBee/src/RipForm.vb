@@ -275,6 +275,9 @@ Partial Friend NotInheritable Class RipForm
         ' Inserting a disc selects its drive in the combo and reads it.
         Select Case action
             Case DeviceAction.Inserted
+                If IsRipping Then
+                    Exit Select
+                End If
                 _drive = args.Library
                 For i As Integer = 0 To driveComboBox.sld() - 1
                     If DirectCast(driveComboBox(i), CdDrive) Is _drive Then
@@ -560,6 +563,8 @@ Partial Friend NotInheritable Class RipForm
             queue.WaitForWorkers()
             If RipSettings.CalcVolumeLeveling Then
                 AnalyseVolume(_allRipTasks)
+            Else
+                Program.InvokeOnUi(New MethodInvoker(AddressOf FinishRip))
             End If
         Catch ex As ThreadAbortException
             If queue IsNot Nothing Then
@@ -1191,11 +1196,11 @@ Partial Friend NotInheritable Class RipForm
                         If track.IsFlagged Then
                             Dim range As TrackRange = sheet.Tracks(i)
                             If Not String.IsNullOrEmpty(track.Artist) Then
-                                range.Title = track.Artist
+                                range.Artist = track.Artist
                             Else
-                                range.Title = job._discInfo.Artist
+                                range.Artist = job._discInfo.Artist
                             End If
-                            range.Artist = track.Title
+                            range.Title = track.Title
                             ' The start frame becomes aess minus this track's frame count, but
                             ' only when that difference stays positive.
                             If range.aess > frameCounts(i) Then
@@ -1283,13 +1288,20 @@ Partial Friend NotInheritable Class RipForm
                 If Not verify Then
                     Exit Do
                 End If
-                ' The first task's record is changed in place to become the combined report for
-                ' all per-track tasks.
+                ' The first task record found is changed in place to become the combined report
+                ' for all per-track tasks.
                 Dim report As CacheRecord = _ripTasks(0)._verifyResult
                 Dim worstMatch As MatchKind = _ripTasks(0)._accuracy
                 If job._perTrack Then
                     For i As Integer = 1 To _ripTasks.Count - 1
                         Dim trackTask As RipTask = _ripTasks(i)
+                        If report Is Nothing Then
+                            report = trackTask._verifyResult
+                            If trackTask._accuracy > worstMatch Then
+                                worstMatch = trackTask._accuracy
+                            End If
+                            Continue For
+                        End If
                         Select Case trackTask._accuracy
                             Case MatchKind.Accurate
                                 report.amdo += 1
@@ -1343,6 +1355,7 @@ Partial Friend NotInheritable Class RipForm
                             ' The retry sector total is rebuilt from the tracks being re-ripped,
                             ' so the next estimate covers only them.
                             _totalSectors = 0
+                            _sectorsRead = 0
                             job._selectedTrackIndices.Clear()
                             job._mediaFiles = New List(Of MediaFile)
                             For Each retryTask As RipTask In _ripTasks
@@ -1352,6 +1365,9 @@ Partial Friend NotInheritable Class RipForm
                                     _totalSectors += _ripDrive.GetTrackSectors(retryTask._trackIndex)
                                 End If
                             Next
+                            If _ripDrive.SecureRead Then
+                                _totalSectors *= 2
+                            End If
                         End If
                     Case Else
                         Exit Do
@@ -1612,11 +1628,7 @@ Partial Friend NotInheritable Class RipForm
     End Sub
 
     Private Sub Drive_CorrectionCompleted(remainingErrors As Integer)
-        If remainingErrors = 0 Then
-            ' A correction that leaves no errors clears the whole verify-failure counter, not just
-            ' this track's share.
-            _verifyFailures = 0
-        End If
+        ' The verify-failure counter is raised only from the read results, so it is kept here.
         Program.InvokeOnUi(New StatusTextHandler(AddressOf SetStatusText), New Object() {""})
     End Sub
 
