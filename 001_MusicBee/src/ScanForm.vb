@@ -299,16 +299,26 @@ Partial Friend NotInheritable Class ScanForm
             OrganisationSettings.RestrictedTypes.Clear()
         End If
 
-        ' Replaces the list built by ScanControlResetItems with exactly the checked rows, so "::"
-        ' entries are passed as they stand here.
+        ' Replaces the list built by ScanControlResetItems with the checked rows, expanding "::"
+        ' entries through ShellFolders.GetFolderContents; the saved list keeps the rows as shown.
         Me.scanFolders.Clear()
+        Dim checkedFolders As List(Of FolderPath) = New List(Of FolderPath)()
         For index As Integer = 0 To Me.lvFolders.qth() - 1
             Dim row As GridControlBase.GridRow = Me.lvFolders.qtg(index)
             If row.qxz() Then
-                Me.scanFolders.Add(DirectCast(row.qyc(), FolderPath))
+                Dim folder As FolderPath = DirectCast(row.qyc(), FolderPath)
+                checkedFolders.Add(folder)
+                If Not folder.Path.StartsWith("::") Then
+                    Me.scanFolders.Add(folder)
+                Else
+                    Dim folders As List(Of FolderPath) = ShellFolders.GetFolderContents(folder)
+                    If folders IsNot Nothing Then
+                        Me.scanFolders.AddRange(folders)
+                    End If
+                End If
             End If
         Next
-        AppState.ServiceHub.hvj = Me.scanFolders
+        AppState.ServiceHub.hvj = checkedFolders
         Settings.AutoMinimiseForm = Me.chkMinimise.Checked
 
         ' The options are locked before the run so they cannot change while RunScan is using the
