@@ -233,11 +233,13 @@ Partial Friend NotInheritable Class SearchReplaceForm
         Program.UpdateTracks(updatedFiles, TagCode.None, False)
 
         'Update file number label
+        Me.RestoreDefaultState()
         Me.fileNumberLabel.Text = TextUtilities.FilesUpdatedMessage(updatedFiles.Count, 0)
+      Else
+        Me.RestoreDefaultState()
       End If
 
       'Apply selection in search box
-      Me.RestoreDefaultState()
       Me.SearchBox.FocusControl()
       Me.SearchBox.SelectText(0, Me.SearchBox.Text.Length)
       Return
