@@ -188,6 +188,7 @@ Friend NotInheritable Class SendToMenuItem
         fileRescanItem.Enabled = True
         formatConverterItem.Enabled = True
         volumeAnalysisItem.Enabled = True
+        copyToDeviceItem.Enabled = True
 
         ' A null source counts as the library. Any other source that differs from the canonical
         ' library path, ignoring case, is treated as a device source, where folder operations are
@@ -216,7 +217,9 @@ Friend NotInheritable Class SendToMenuItem
             folderReplaceItem.Enabled = True
 
             ' Inside this loop, Enabled only moves to True for category items and only to False
-            ' for folder items. The final state therefore does not depend on file order.
+            ' for folder items; category items blocked by a library-bound download are disabled
+            ' again after the loop. The final state therefore does not depend on file order.
+            Dim libraryBoundDownload As Boolean = False
             For Each f2 As MediaFile In files
                 If Not f2.Category = MediaKind.Music Then
                     libraryItem.Enabled = True
@@ -258,6 +261,7 @@ Friend NotInheritable Class SendToMenuItem
                 Else
                     Dim download As DownloadItem = DownloadManager.GetDownloadForTrack(f2)
                     If download IsNot Nothing AndAlso download._target = Destination.Library Then
+                        libraryBoundDownload = True
                         folderCopyItem.Enabled = False
                         libraryItem.Enabled = False
                         inboxItem.Enabled = False
@@ -272,6 +276,12 @@ Friend NotInheritable Class SendToMenuItem
                     folderCopyItem.Enabled = False
                 End If
             Next
+
+            If libraryBoundDownload Then
+                libraryItem.Enabled = False
+                inboxItem.Enabled = False
+                audiobooksItem.Enabled = False
+            End If
         End If
     End Sub
 
