@@ -106,7 +106,7 @@ Friend Class CdArtDisplay
                 ' The key's default value holds the program path. Any failure while reading it or
                 ' starting the program is swallowed, and the handle check below then returns
                 ' False.
-                Dim cdArtDisplayRegistry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\CD Art Display", False)
+                Using cdArtDisplayRegistry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\CD Art Display", False)
                 If cdArtDisplayRegistry IsNot Nothing Then
                     Dim cdArtDisplayPath As New Url(DirectCast(cdArtDisplayRegistry.GetValue(Nothing), String))
 
@@ -123,6 +123,7 @@ Friend Class CdArtDisplay
 
                     cdArtDisplayHandle = FindWindowEx(IntPtr.Zero, IntPtr.Zero, Nothing, "CD Art Display 1.x Class")
                 End If
+                End Using
             Catch
             End Try
         End If
@@ -237,6 +238,7 @@ Friend Class CdArtDisplay
                 Case MB_DISCONNECT
                     ' With the handle zero, this method and all notifiers become no-ops until
                     ' Initialise connects again.
+                    Dispose()
                     cdArtDisplayHandle = IntPtr.Zero
                     Enabled = False
                 Case MB_GETREPEAT
@@ -562,7 +564,7 @@ Friend Class MiniLyricsHelperPlugin
                                 ' plain.
                                 If Media.Lyrics.IsSynchronisedLyrics(ID3File(Media.TagCode.Lyrics)) Then
                                     hasSyncLyrics = True
-                                Else
+                                ElseIf ID3File(Media.TagCode.Lyrics).Length > 0 Then
                                     hasLyrics = True
                                 End If
                                 file.SetHasLyrics(hasLyrics, hasSyncLyrics)
