@@ -341,7 +341,7 @@ Namespace Settings
                                 ImagingHelper.RemapColors(ImageGallery.PlayerLastFmNotLove, If(Colors.Player.LoveRating.ForeColor.IsEmpty, Colors.Player.StarRating.Lowlight.ForeColor, Colors.Player.LoveRating.ForeColor), False))
                             Dim loveDefault = ImagingHelper.Clone(ImageGallery.PlayerLastFmLove)
                             Dim iconDisabled = ImagingHelper.Clone(loveDefault)
-                            ImagingHelper.RemapColors(ImageGallery.LastFmNotBan, Colors.Player.Control.Disabled.ForeColor, False)
+                            ImagingHelper.RemapColors(ImageGallery.LastFmNotBan, Colors.Player.Control.Disabled.ForeColor, False).Dispose()
                             Dim iconDeActive = ImagingHelper.Clone(ImageGallery.LastFmBan)
                             Dim iconActiveDisabled = ImagingHelper.Clone(iconDeActive)
                             ' Sets in order: not loved, loved, banned.
