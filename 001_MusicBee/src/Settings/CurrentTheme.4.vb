@@ -33,15 +33,21 @@ Partial Friend Class CurrentTheme
             ' Only the .xmlc extension, in any letter case, selects the binary reader.
             Me.isBinary = String.Compare(skinUrl.FilenameExtension, ".xmlc", StringComparison.OrdinalIgnoreCase) = 0
             stream = Win32.NativeIO.File.OpenReadStream(skinUrl, IO.FileShare.Read, IO.FileOptions.SequentialScan, False)
-            If Me.isBinary Then
-                reader = New IO.BinaryReader(stream)
-                ' Skips the leading 32-bit header of a binary skin.
-                reader.ReadInt32()
-            Else
-                xmlReader = New Xml.XmlTextReader(stream)
-                ' With no resolver, external resources referenced by the XML are not fetched.
-                xmlReader.XmlResolver = Nothing
-            End If
+            Try
+                If Me.isBinary Then
+                    reader = New IO.BinaryReader(stream)
+                    ' Skips the leading 32-bit header of a binary skin.
+                    reader.ReadInt32()
+                Else
+                    xmlReader = New Xml.XmlTextReader(stream)
+                    ' With no resolver, external resources referenced by the XML are not fetched.
+                    xmlReader.XmlResolver = Nothing
+                End If
+            Catch
+                stream.Dispose()
+                stream = Nothing
+                Throw
+            End Try
 
             Me.SpectrumReplacement = New SkinElementLocationRule(SkinElementAnchor.Left, -Display.DpiScaledPx(7), SkinElementType.TrackInfoPanel)
             Me.TrackLoveReplacement = New SkinElementLocationRule(SkinElementAnchor.Left, 0, SkinElementType.TrackRating)
@@ -414,16 +420,16 @@ Partial Friend Class CurrentTheme
                             y += playerOriginalHeight
                         Loop While y < playerBmp.Height
                     Else
-                        ' The top and bottom bands are copied from pixel column 0 across the whole
-                        ' width, so each band row comes out a single colour.
+                        ' The top and bottom bands are copied pixel by pixel across the whole
+                        ' width.
                         For i = 0 To playerOriginalBmp.Width - 1
                             ' copy top
                             For j = 0 To stretchY1 - 1
-                                playerBmp.SetPixel(i, j, playerOriginalBmp.GetPixel(0, j))
+                                playerBmp.SetPixel(i, j, playerOriginalBmp.GetPixel(i, j))
                             Next
                             ' copy bottom
                             For j = playerOriginalBmp.Height - 1 - stretchY2 To playerOriginalBmp.Height - 1
-                                playerBmp.SetPixel(i, j + heightAdj, playerOriginalBmp.GetPixel(0, j))
+                                playerBmp.SetPixel(i, j + heightAdj, playerOriginalBmp.GetPixel(i, j))
                             Next
                         Next
                         ' The middle band is drawn after the pixel copies, so it wins on the one
