@@ -331,7 +331,7 @@ Namespace Settings
                 Try
                     Dim skins As New List(Of Url)
                     For Each f In Win32.NativeIO.Directory.EnumerateUrls(FolderLocation.BuildPath(EnvironmentSettings.StartupPath, "Skins"), "*.*", Win32.DirectorySearchOption.ImmediateDirectory, False)
-                        If ".xml.xmlc".IndexOf(f.FilenameExtension, StringComparison.OrdinalIgnoreCase) <> -1 Then
+                        If Not String.IsNullOrEmpty(f.FilenameExtension) AndAlso ".xml.xmlc".IndexOf(f.FilenameExtension, StringComparison.OrdinalIgnoreCase) <> -1 Then
                             skins.Add(f)
                         End If
                     Next
@@ -429,12 +429,12 @@ Namespace Settings
                         ImageGallery.FormTopRightBorder = ImagingHelper.Clone(ImageGallery.FormTopRightBorder)
                         Dim cornerRadius = 3
                         ' Filled pixels per row: row 0 gets x 0 to 3, row 1 gets x 0 to 1, rows 2
-                        ' and 3 get x 0 only. The right corner mirrors this at x = 4 - col, so it
-                        ' needs to be at least 5 px wide.
+                        ' and 3 get x 0 only. The right corner mirrors this from its own right
+                        ' edge, at x = width - 1 - col.
                         For row = 0 To 3
                             For col = cornerRadius To 0 Step -1
                                 ImageGallery.FormTopLeftBorder.SetPixel(col, row, fillColor)
-                                ImageGallery.FormTopRightBorder.SetPixel(4 - col, row, fillColor)
+                                ImageGallery.FormTopRightBorder.SetPixel(ImageGallery.FormTopRightBorder.Width - 1 - col, row, fillColor)
                             Next
                             If cornerRadius = 3 Then
                                 cornerRadius = 1
