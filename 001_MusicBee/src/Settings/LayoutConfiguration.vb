@@ -338,7 +338,7 @@ Namespace Settings
                 ContentView(CInt(ContentType.Inbox), 0).Fields =
                     FieldHelper.GetFields(TagCode.StatusAlert, TagCode.FileName, TagCode.Artist, TagCode.Title,
                                           TagCode.Album, TagCode.Genre, TagCode.FileDateAdded, TagCode.FileDuration)
-                ContentView(CInt(ContentType.Inbox), 0).SortColumns = {New ColumnSortOrder(7, SortOrder.Descending)}
+                ContentView(CInt(ContentType.Inbox), 0).SortColumns = {New ColumnSortOrder(6, SortOrder.Descending)}
             End If
 
             If albumHiddenFields.Length = 0 Then
