@@ -566,7 +566,7 @@ Namespace Settings
                     Dim tab As InitialTabConfiguration = InitialTabs(i)
                     ' A pinned tab is written even when hidden.
                     If tab.TabHidden AndAlso tab.TabPin = Nothing Then
-                        If i < newInitialTabIndex Then newInitialTabIndex -= 1
+                        If i < InitialTabIndex Then newInitialTabIndex -= 1
                         Continue For
                     End If
                     writer.WriteStartElement("NavigationLocation")
@@ -619,12 +619,12 @@ Namespace Settings
                 writer.WriteEndElement()
                 writer.WriteValue("NavigatorInitialTabIndex", newInitialTabIndex)
 
-                If newInitialTabIndex < InitialTabs.Count Then
+                If InitialTabIndex < InitialTabs.Count Then
                     For i As Integer = 0 To 5
                         ' Column browser selections are written only for columns holding fewer
                         ' than 16 values.
-                        If InitialTabs(newInitialTabIndex).ColumnBrowserValues(i) IsNot Nothing AndAlso InitialTabs(newInitialTabIndex).ColumnBrowserValues(i).Length < 16 Then
-                            writer.WriteValue("InitialColumnBrowser" & i, InitialTabs(newInitialTabIndex).ColumnBrowserValues(i))
+                        If InitialTabs(InitialTabIndex).ColumnBrowserValues(i) IsNot Nothing AndAlso InitialTabs(InitialTabIndex).ColumnBrowserValues(i).Length < 16 Then
+                            writer.WriteValue("InitialColumnBrowser" & i, InitialTabs(InitialTabIndex).ColumnBrowserValues(i))
                         End If
                     Next
                 End If
@@ -1042,10 +1042,10 @@ Namespace Settings
                     sortOverrides.Add(sortInteger)
                 Next
                 For i As Integer = 0 To AvailableGroupings.Count - 1
-                    If i >= sortOverrides.Count Then
+                    If i + 1 >= sortOverrides.Count Then
                         Sorting(AvailableGroupings(i)) = sort
                     Else
-                        Sorting(AvailableGroupings(i)) = sortOverrides(i)
+                        Sorting(AvailableGroupings(i)) = sortOverrides(i + 1)
                     End If
                 Next
                 Sorting(TagCode.Rank) = DefinedSortOrder.None 'Bug where sort got set to none
