@@ -105,6 +105,10 @@ Friend Class SkinElement
 	''' entries in imageList and still rescale from the unscaled originals.
 	''' </summary>
 	Private Sub AssignSourceImages()
+		If imageList Is Nothing Then
+			SourceImages = Nothing
+			Return
+		End If
 		ReDim SourceImages(imageList.Length - 1)
 
 		For i = 0 To imageList.Length - 1
@@ -274,6 +278,15 @@ Friend Class SkinElement
 				Me.imageList(x)(y) = Nothing
 			Next
 		Next
+		If Me.SourceImages IsNot Nothing Then
+			For Each bitmaps As Bitmap() In Me.SourceImages
+				If bitmaps Is Nothing Then Continue For
+				For Each b As Bitmap In bitmaps
+					If b IsNot Nothing Then b.Dispose()
+				Next
+			Next
+			Me.SourceImages = Nothing
+		End If
 		Me.imageList = Nothing
 	End Sub
 
@@ -290,19 +303,24 @@ Friend Class SkinElement
 
 	Public Sub SetImages(value As Bitmap()())
 		Me.imageList = value
+		AssignSourceImages()
 	End Sub
 
 	Public Sub AddImages(value As Bitmap())
 		If Me.imageList Is Nothing Then
 			Me.imageList = New Bitmap()() {value}
+			AssignSourceImages()
 		Else
 			ReDim Preserve Me.imageList(Me.imageList.Length)
 			Me.imageList(Me.imageList.Length - 1) = value
+			ReDim Preserve Me.SourceImages(Me.imageList.Length - 1)
+			Me.SourceImages(Me.imageList.Length - 1) = If(value Is Nothing, Nothing, DirectCast(value.Clone(), Bitmap()))
 		End If
 	End Sub
 
 	Public Sub SetImages(index As Integer, value As Bitmap())
 		Me.imageList(index) = value
+		Me.SourceImages(index) = If(value Is Nothing, Nothing, DirectCast(value.Clone(), Bitmap()))
 	End Sub
 
 	Public Sub CreateImages(imageSetCount As Integer, size As Size)
@@ -364,8 +382,10 @@ Friend Class SkinElement
 					' Scaling always starts from SourceImages, so repeated calls do not compound.
 					' A 40-pixel source with DpiScale 1.5 and PreScaledFactor 2 becomes 30 pixels
 					' wide.
+					Dim previous As Bitmap = iset(imgIdx)
 					iset(imgIdx) = ImagingHelper.GetScaledImage(original, New Size(CInt(original.Width * Display.DpiScale / Me.PreScaledFactor), _
 					  CInt(original.Height * Display.DpiScale / Me.PreScaledFactor)))
+					If Array.IndexOf(originalIset, previous) < 0 Then previous.Dispose()
 				Next
 			End If
 		Next
