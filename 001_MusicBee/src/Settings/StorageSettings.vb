@@ -25,7 +25,7 @@ Class StorageSettings
     Dim virtualDevices As New List(Of KeyValuePair(Of FolderLocation, String))
     VirtualDeviceFolders.Clear()
     For Each d As Char In appSettings.GetCharList("VirtualDevices.char")
-      Dim devicePath As New FolderLocation(d & ": \")
+      Dim devicePath As New FolderLocation(d & ":\")
       StorageSettings.VirtualDeviceFolders.Add(devicePath)
       Dim deviceId As String = Win32.NativeIO.Drive.GetVolumeName(CStr(devicePath))
       ' Used when the volume has no label: the translated "Virtual Device" text plus the
