@@ -86,7 +86,7 @@ Namespace Settings
 						Try
 							' Renaming is best effort; the backup copy below overwrites the file
 							' either way.
-							Win32.NativeIO.File.Move(settingsUrl, FileLocation.BuildUrl(EnvironmentSettings.ApplicationDataPath, "MusicBee3Settings_corrupted_" & Date.UtcNow.ToString("yyyyMMddhhmmss") & ".ini"), False)
+							Win32.NativeIO.File.Move(settingsUrl, FileLocation.BuildUrl(EnvironmentSettings.ApplicationDataPath, "MusicBee3Settings_corrupted_" & Date.UtcNow.ToString("yyyyMMddHHmmss") & ".ini"), False)
 						Catch
 						End Try
 
@@ -122,6 +122,7 @@ Namespace Settings
 				End Try
 
 			Catch ex As Exception
+				ErrorHandler.LogError(ex)
 			Finally
 				' Set on every exit path, including the early returns above.
 				SettingsInitialisationCompleted = True
