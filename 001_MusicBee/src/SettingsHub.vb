@@ -2429,17 +2429,17 @@ Partial Friend NotInheritable Class SettingsHub
             Next
             writer.WriteEndElement()
             writer.WriteElement("NavigatorInitialTabIndex", index)
-            If index < InitialTabs.Count Then
+            If InitialTabIndex < InitialTabs.Count Then
                 For i = 0 To 7
                     ' Lists of 1024 entries or more are not written.
-                    If InitialTabs(index).agpd(i) IsNot Nothing AndAlso InitialTabs(index).agpd(i).Length < 1024 Then
-                        writer.WriteElement("InitialColumnBrowser" & i, InitialTabs(index).agpd(i))
+                    If InitialTabs(InitialTabIndex).agpd(i) IsNot Nothing AndAlso InitialTabs(InitialTabIndex).agpd(i).Length < 1024 Then
+                        writer.WriteElement("InitialColumnBrowser" & i, InitialTabs(InitialTabIndex).agpd(i))
                     End If
                 Next
                 For i = 0 To 15
-                    writer.WriteElement("PF_All" & i, InitialTabs(index).agpk(i))
-                    If InitialTabs(index).agpl(i) IsNot Nothing AndAlso InitialTabs(index).agpl(i).Length < 1024 Then
-                        writer.WriteElement("PF_Values" & i, InitialTabs(index).agpl(i))
+                    writer.WriteElement("PF_All" & i, InitialTabs(InitialTabIndex).agpk(i))
+                    If InitialTabs(InitialTabIndex).agpl(i) IsNot Nothing AndAlso InitialTabs(InitialTabIndex).agpl(i).Length < 1024 Then
+                        writer.WriteElement("PF_Values" & i, InitialTabs(InitialTabIndex).agpl(i))
                     End If
                 Next
             End If
