@@ -100,7 +100,7 @@ Friend NotInheritable Class SettingsLoader
 					Try
 						' The unreadable file is renamed aside, freeing the path for the backup. A
 						' failed rename is ignored so recovery still goes ahead.
-						FileService.RenameFile(settingsFilePath, TempFiles.ResolveFile(AppEnvironment.SettingsFolder, "MusicBee3Settings_corrupted_" & DateTime.UtcNow.ToString("yyyyMMddhhmmss") & ".ini"), False)
+						FileService.RenameFile(settingsFilePath, TempFiles.ResolveFile(AppEnvironment.SettingsFolder, "MusicBee3Settings_corrupted_" & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".ini"), False)
 					Catch
 					End Try
 
