@@ -209,12 +209,12 @@ Friend Class ShareTree
                 value = 0
             End If
             If value <> VerticalScrollPosition Then
-                ' Extra height is remeasured for the new top row before scrolling, so the extent
-                ' matches.
-                If _autoScrollEnabled Then
-                    UpdateExtraHeight()
-                End If
                 ScrollPosition = New Point(ScrollPosition.X, value)
+                ' Extra height is remeasured from the new top row after scrolling, and the bars
+                ' refresh when it changed, so the extent matches.
+                If _autoScrollEnabled AndAlso UpdateExtraHeight() Then
+                    UpdateBars()
+                End If
             End If
         End Set
     End Property
@@ -1259,7 +1259,9 @@ Friend Class ShareTree
         node.Remove()
         SetSingleSelection(newSelectedNode)
         UpdateScrollBars()
-        EnsureVisible(GetSelectedNode(), 1)
+        If GetSelectedNode() IsNot Nothing Then
+            EnsureVisible(GetSelectedNode(), 1)
+        End If
         Me.Invalidate()
         Return newSelectedNode
     End Function
@@ -1653,7 +1655,7 @@ Friend Class ShareTree
                     index += 1
                 End While
                 _extraHeight = 0
-                If _autoScrollEnabled Then
+                If _autoScrollEnabled AndAlso totalHeight > count * _rowHeight Then
                     ' Excess height of rows taller than _rowHeight, from the top row to the end,
                     ' is rounded up to whole rows. With 20 px rows, three rows totalling 70 px
                     ' give (9 \ 20 + 1) * 20 = 20 extra pixels.
