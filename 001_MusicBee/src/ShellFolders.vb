@@ -204,7 +204,9 @@ Friend NotInheritable Class ShellFolders
                 If libraryFolder.EnumObjects(IntPtr.Zero, 96, enumerator) <> 0 Then Return folderList
                 Do
                     If enumerator.NextItems(1, pidl, fetched) <> 0 OrElse fetched < 1 Then Exit Do
-                    If CreateShellItem(IntPtr.Zero, libraryFolder, pidl, shellItem) = 0 Then
+                    Dim created As Boolean = CreateShellItem(IntPtr.Zero, libraryFolder, pidl, shellItem) = 0
+                    Marshal.FreeCoTaskMem(pidl)
+                    If created Then
                         Try
                             volumeFolder = CType(shellItem, IShellItemExtended)
                             pszName = IntPtr.Zero
@@ -224,7 +226,9 @@ Friend NotInheritable Class ShellFolders
                                 tempHashTable = New HashSet(Of FolderPath)(PathComparer.Instance)
                                 Do
                                     If subEnumerator.NextItems(1, subPidl, subFetched) <> 0 OrElse subFetched < 1 Then Exit Do
-                                    If CreateShellItem(IntPtr.Zero, subFolder, subPidl, subShellItem) = 0 Then
+                                    Dim subCreated As Boolean = CreateShellItem(IntPtr.Zero, subFolder, subPidl, subShellItem) = 0
+                                    Marshal.FreeCoTaskMem(subPidl)
+                                    If subCreated Then
                                         Dim subElement As IShellItemExtended = CType(subShellItem, IShellItemExtended)
                                         pszPath = IntPtr.Zero
                                         If subElement.GetDisplayName(&H80058000UI, pszPath) = 0 Then
@@ -548,7 +552,9 @@ Friend NotInheritable Class ShellFolders
                 End Try
             Next
             ' Changes queued but not yet drained are dropped.
-            pendingChanges.Clear()
+            SyncLock pendingChanges
+                pendingChanges.Clear()
+            End SyncLock
             watchers.Clear()
             watchedFolders.Clear()
         End Sub
@@ -626,6 +632,7 @@ Friend NotInheritable Class ShellFolders
             Dim renamedFiles As List(Of KeyValuePair(Of FilePath2, FilePath2))
             Dim updatedTracks As List(Of MediaFile)
             Dim changes As List(Of ChangeRecord)
+            Dim drained As List(Of ChangeRecord)
             Dim removedFolders As List(Of FolderPath)
             Dim playlistsChanged As Boolean
             Dim movedFiles As List(Of KeyValuePair(Of FilePath2, FilePath2))
@@ -668,15 +675,16 @@ Friend NotInheritable Class ShellFolders
                                         If changes.Count > 0 Then Exit Do
                                         Return
                                     End If
+                                    drained = New List(Of ChangeRecord)(pendingChanges)
                                     changes.AddRange(pendingChanges)
                                     pendingChanges.Clear()
                                 End SyncLock
-                                For Each change As ChangeRecord In changes
+                                For Each change As ChangeRecord In drained
                                     kind = change.ChangeType
                                     filePath = change.Source
                                     For excludedIndex As Integer = AppState.ServiceHub.Settings.ExcludedFolders.Count - 1 To 0 Step -1
                                         folder = AppState.ServiceHub.Settings.ExcludedFolders(excludedIndex)
-                                        folder.IsUnderPathString(filePath)
+                                        If folder.IsUnderPathString(filePath) Then filePath = FilePath2.Empty : Exit For
                                     Next
                                     newPath = change.Destination
                                     If Not filePath.IsEmpty() AndAlso Not TempFiles.IsTempFile(filePath) Then
