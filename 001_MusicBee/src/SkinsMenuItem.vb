@@ -73,7 +73,7 @@ Friend NotInheritable Class SkinsMenuItem
             If stmi Is Nothing AndAlso tsddm.OwnerItem.Selected AndAlso tsddm.OwnerItem IsNot Me Then
                 stmi = DirectCast(tsddm.OwnerItem, ToolStripMenuItem)
             End If
-            If stmi IsNot Nothing Then
+            If stmi IsNot Nothing AndAlso stmi.Tag IsNot Nothing Then
                 text = stmi.Tag.ToString()
                 If Not stmi.HasDropDownItems Then
                     warning = Localisation.GetTranslation("Main.msg.DelSkin", "Delete skin '{0}' ?")
