@@ -193,8 +193,8 @@ Friend NotInheritable Class SliderState
         End If
 
         If Me.doAnimate Then
-            If Me.Overlay.ylu() OrElse Me.Bounds.Width + 6 > Me.Overlay.yly() Then
-                Me.Overlay.ylq()
+            If Me.Overlay Is Nothing OrElse Me.Overlay.ylu() OrElse Me.Bounds.Width + 6 > Me.Overlay.yly() Then
+                Me.Overlay?.ylq()
                 Me.Overlay = New FileServices.AlbumArtRenderer(New Size(Me.Bounds.Width + 6, Me.Bounds.Height - Me.ChannelPadding.Vertical))
             End If
             Me.Overlay.yme(New FileServices.PaintCallback(AddressOf DrawOverlay))
