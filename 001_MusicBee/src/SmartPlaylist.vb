@@ -146,10 +146,12 @@ Friend NotInheritable Class SmartPlaylist
     End Sub
 
     Public Overrides Function GetGroupBy() As AlbumSortKey
+        EnsureLoaded()
         Return GroupBy
     End Function
 
     Public Overrides Sub SetGroupBy(ByVal value As AlbumSortKey)
+        EnsureLoaded()
         GroupBy = value
     End Sub
 
@@ -320,16 +322,15 @@ Friend NotInheritable Class SmartPlaylist
                                     pending.RemoveAt(index)
                                     addedPaths.Add(path)
                                 Else
-                                    ' Every candidate with this album key is added and counted, so
+                                    ' Every candidate with this album key not yet handed out is added and counted, so
                                     ' remaining can drop below zero and a limit can be overshot by
                                     ' an album.
                                     albumKey = track.GetAlbumKey()
                                     For i As Integer = 0 To candidates.Count - 1
                                         track = candidates(i)
-                                        If track.GetAlbumKey() = albumKey Then
+                                        If track.GetAlbumKey() = albumKey AndAlso addedPaths.Add(DragDropUtil.alns(track)) Then
                                             result.Add(track)
                                             remaining -= 1
-                                            addedPaths.Add(DragDropUtil.alns(track))
                                         End If
                                     Next
                                     ' Drop the album's other tracks from pending so they are not
