@@ -97,6 +97,7 @@ Friend Class SmartPlaylist2
     Public Overrides Sub SetRefreshSetting(ByVal value As TriState)
         ' Only this setter and SetExportPath save on their own, and only when the value changes.
         ' The other setters need an explicit Save.
+        EnsureLoaded()
         If value <> RefreshSetting Then
             RefreshSetting = value
             Save()
