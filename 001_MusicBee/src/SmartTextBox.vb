@@ -34,6 +34,7 @@ Friend NotInheritable Class SmartTextBox
             result = True
         ElseIf keyData = (Keys.Control Or Keys.Back) Then
             SendKeys.SendWait("^+{LEFT}{BACKSPACE}")
+            result = True
         ElseIf keyData = Keys.Space Then
             result = False
         Else
