@@ -119,7 +119,7 @@ Partial Friend NotInheritable Class SortAsForm
     Private Sub LoadTransactionalTempList()
         mainControl.ApplyMode(False)
         Dim tempList As New List(Of KeyValuePair(Of String, String))
-        If Me.artistsInvolved IsNot Nothing Then
+        If currTag = TagCode.Artist AndAlso Me.artistsInvolved IsNot Nothing Then
             'merge not used overrides
             For Each pair In Me.customArtistSorts
                 ' The grid only shows overrides for the selected artists. The others are carried
@@ -152,7 +152,7 @@ Partial Friend NotInheritable Class SortAsForm
                 tempList.Add(pair)
             End If
         Next
-        If Me.customArtistSorts IsNot Nothing Then
+        If currTag = TagCode.Artist AndAlso Me.customArtistSorts IsNot Nothing Then
             Me.customArtistSorts.Clear()
             For Each pair In tempList
                 ' Grid pairs come after the carried-over overrides in tempList, so on a duplicate
