@@ -180,7 +180,7 @@ Friend NotInheritable Class SoundtrackMappings
             ' The literal "null" means no id. Ids starting with "tt" go in slot 0 and all others
             ' in slot 1; with no id the array stays Nothing.
             Dim imbdId As String = If(matchInfo.SecondaryText = "null", Nothing, matchInfo.SecondaryText)
-            If imbdId IsNot Nothing Then
+            If Not String.IsNullOrEmpty(imbdId) Then
                 id = New String(1) {}
                 If Not imbdId.StartsWith("tt", StringComparison.Ordinal) Then
                     id(1) = imbdId
