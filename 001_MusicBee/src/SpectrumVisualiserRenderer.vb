@@ -246,7 +246,7 @@ Friend Class SpectrumVisualiserRenderer
 							End If
 							yPos += yOffset
 
-							If contrastBrush IsNot Nothing Then g.FillRectangle(contrastBrush, New Rectangle(xPos, yPos, Me.blockSize.Width, maxHeight - yPos))
+							If contrastBrush IsNot Nothing Then g.FillRectangle(contrastBrush, New Rectangle(xPos, yPos, Me.blockSize.Width, maxHeight - (yPos - yOffset)))
 
 							' The gradient brush is rebuilt only when the bar top changes.
 							' Neighbouring bars of equal height share it.
