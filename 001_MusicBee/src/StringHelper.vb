@@ -940,7 +940,7 @@ Rescan:
          If i = -1 Then Exit While
 
          Dim entityCharCode As Integer
-         If Not Integer.TryParse(text.Substring(i + 2, 4), Globalization.NumberStyles.HexNumber, Nothing, entityCharCode) Then
+         If i + 6 > text.Length OrElse Not Integer.TryParse(text.Substring(i + 2, 4), Globalization.NumberStyles.HexNumber, Nothing, entityCharCode) Then
             i += 2
             Continue While
          End If
