@@ -518,7 +518,7 @@ Friend NotInheritable Class Decibels
 		If _isUnset Then Return ""
 		Dim str As String = _gain.ToString("#0.0")
 		' Small non-zero gains that round to "0.0" get two decimals, so 0.04 shows as "0.04".
-		If (str = "0.0") AndAlso (_gain <> 0) Then str = _gain.ToString("#0.00")
+		If (_gain.ToString("#0.0", Globalization.CultureInfo.InvariantCulture) = "0.0") AndAlso (_gain <> 0) Then str = _gain.ToString("#0.00")
 		Return (str & " " & Localiser.GetText("Main.msg.dB", "dB"))
 	End Function
 End Class
