@@ -4,7 +4,9 @@ Partial Friend NotInheritable Class SubscriptionEditorPanel
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Me.Abort()
-        components.Dispose()
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
         MyBase.Dispose(disposing)
     End Sub
 
