@@ -300,7 +300,8 @@ Friend NotInheritable Class SubscriptionEditorPanel
       End If
    End Sub
    ''' <summary>
-   ''' Abort any running check and wait for it, then clear the episodes. Clearing keeps Save
+   ''' Abort any running check and wait for it, then start from an empty working subscription
+   ''' without touching the original's episodes. Having no episodes keeps Save
    ''' disabled until the new check succeeds, and makes ProcessUrl do a full feed parse instead of
    ''' only the artwork retry.
    ''' </summary>
@@ -309,7 +310,7 @@ Friend NotInheritable Class SubscriptionEditorPanel
          workerThread.Abort()
          workerThread.Join()
       End If
-      workingSubscription.Episodes.Clear()
+      workingSubscription = New Subscription
       workerThread = New Thread(AddressOf ProcessUrl)
       workerThread.IsBackground = True
       workerThread.Start(New String() _
