@@ -387,7 +387,7 @@ Friend NotInheritable Class SubscriptionManager
                             ErrorLog.WriteExceptionToLog(ex)
                             ' Keeps the unreadable store for inspection, with the current UTC time
                             ' in the name, overwriting any file of the same name.
-                            FileService.CopyFile(_storePath, TempFiles.ResolveFile(AppState.ServiceHub.LibraryService.LibraryFolder, "Subscriptions_corrupted_" & DateTime.UtcNow.ToString("yyyyMMddhhmmss") & ".dat"), True)
+                            FileService.CopyFile(_storePath, TempFiles.ResolveFile(AppState.ServiceHub.LibraryService.LibraryFolder, "Subscriptions_corrupted_" & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".dat"), True)
                             ' With no backup there is no second pass. Feeds parsed before the
                             ' failure stay in _feeds, but hasFeeds stays False, so ApplyChanges
                             ' does no backup rotation.
@@ -469,6 +469,7 @@ Friend NotInheritable Class SubscriptionManager
                             Next
                         Next
                         ' Flushes to disk before the stream closes.
+                        writer.Flush()
                         NativeClipHelpers.FlushFileStream(stream)
                     End Using
                 End Using
@@ -690,6 +691,7 @@ Friend NotInheritable Class SubscriptionManager
                     Catch ex As Exception
                         ErrorLog.LogWithTimestamp("refresh subscriptions failed:" & ex.Message)
                     Finally
+                        IsRefreshing = False
                         Dim finished As RefreshFinishedHandler = _refreshFinishedHandlers
                         If finished IsNot Nothing Then
                             finished.Invoke()
@@ -847,7 +849,9 @@ Friend NotInheritable Class SubscriptionManager
                                 If entry.IsInLibrary Then
                                     TrackLibrary.SaveMetadata(entry)
                                 Else
-                                    feed.Episodes.RemoveAt(i)
+                                    SyncLock _lock
+                                        feed.Episodes.RemoveAt(i)
+                                    End SyncLock
                                     TrackLibrary.DisconnectTrack(CType(entry, MediaFile))
                                 End If
                                 result = result Or FeedUpdateResult.EpisodesRemoved
@@ -957,7 +961,9 @@ Friend NotInheritable Class SubscriptionManager
                 If feed.FeedKind.IsEmpty() Then
                     RelocateEpisodes(feed, movedFiles)
                 ElseIf feed.FeedKind.IsUnder(oldFolder) Then
-                    MoveEpisodesTo(feed, FolderPath.Combine(AppState.ServiceHub.LibraryService.LibraryFolder, CStr(feed.FeedKind.GetRelativeTo(oldFolder))), movedFiles, Nothing)
+                    Dim newFolder As FolderPath = FolderPath.Combine(AppState.ServiceHub.LibraryService.LibraryFolder, CStr(feed.FeedKind.GetRelativeTo(oldFolder)))
+                    MoveEpisodesTo(feed, newFolder, movedFiles, Nothing)
+                    feed.FeedKind = newFolder
                 End If
             Next
         End SyncLock
@@ -1627,7 +1633,9 @@ Friend NotInheritable Class SubscriptionManager
                             .Description = Localiser.GetText("Main.msg.Epnatosub", "Episodes not assigned to a subscription"),
                             .Categories = "Various"
                         }
-                        _feeds.Add(feed)
+                        SyncLock _lock
+                            _feeds.Add(feed)
+                        End SyncLock
                     End If
                     feed.FetchTime = DateTime.Now
                 Else
@@ -1635,7 +1643,9 @@ Friend NotInheritable Class SubscriptionManager
                         .FeedUrl = feedUrl,
                         .Title = If(Not file.HasAlbum(), feedUrl.GetHost(), file.GetTagValue(TagCode.Album))
                     }
-                    _feeds.Add(feed)
+                    SyncLock _lock
+                        _feeds.Add(feed)
+                    End SyncLock
                 End If
                 ' Paused feeds keep their own settings across Load, so these stay DoNothing and
                 ' AllEpisodes.
