@@ -122,6 +122,11 @@ Friend NotInheritable Class DateParser
                 ' The last three characters are dropped whatever they are, so "2002-06" becomes
                 ' "2002".
                 If text.Length < 4 Then Return False
+                If _englishCulture Is Nothing Then _englishCulture = New CultureInfo("en-us")
+                If DateTime.TryParse(text, _englishCulture, DateTimeStyles.None, d) Then
+                    result = d
+                    Return True
+                End If
                 'check for 2002-06 style format by stripping off the month
                 text = text.Substring(0, text.Length - 3)
 
