@@ -620,6 +620,7 @@ Friend MustInherit Class SyncDevice
             Catch ex As Exception
                 encodeQueue.AbortAll()
                 copyQueue.AbortAll()
+                Throw
             Finally
                 OnSyncEnd(False)
             End Try
@@ -1442,7 +1443,7 @@ Friend MustInherit Class SyncDevice
         Else
             Thread.CurrentThread.Priority = AppSettings2.EncodingPriority
             Try
-                Dim encodedPath As FilePath2 = TagReader.EncodeFile(session, item, If(_syncOptions.CreateStorage(), TagReader.GetEncoderSettings(TagReader.GetFormatFromPath(item.Path), EncodingPreset.Portable)), 0, _syncOptions.ApplyReplayGain, _syncOptions.ReplayGainMode, False, False).Path
+                Dim encodedPath As FilePath2 = TagReader.EncodeFile(session, item, If(_syncOptions.CreateStorage(), TagReader.GetEncoderSettings(GetTargetFormat(item), EncodingPreset.Portable)), 0, _syncOptions.ApplyReplayGain, _syncOptions.ReplayGainMode, False, False).Path
                 Return CopyToDevice(session, item, encodedPath, FilePath2.Empty, False, state)
             Finally
                 Thread.CurrentThread.Priority = ThreadPriority.Normal
@@ -2348,7 +2349,7 @@ Friend MustInherit Class SyncDevice
     End Sub
 
     Public Overrides Function GetHashCode() As Integer
-        Return StringComparer.OrdinalIgnoreCase.GetHashCode(_deviceId)
+        Return StringComparer.OrdinalIgnoreCase.GetHashCode(If(CStr(_rootFolder), ""))
     End Function
 
     Public Overrides Function ToString() As String
