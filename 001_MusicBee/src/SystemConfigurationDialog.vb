@@ -163,6 +163,7 @@ Friend NotInheritable Class SystemConfigurationDialog
             'adjust buttons to new height
             Me.actionButton.Top = Me.DefaultPanelBounds.Top + Me.ClientSize.Height - MusicBee.Controls.Button.DefaultHeight
             Me.closeButton.Top = Me.actionButton.Top
+            Me.applyButton.Top = Me.actionButton.Top
         End If
 
         ' The list stops 4 scaled pixels above the separator line drawn in OnPaint.
