@@ -247,12 +247,13 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
         converterWmaArchivingParam.MouseWheelMustBeFocused = True
 
         AddHandler converterWmaEnabled.CheckedChanged, AddressOf converterWmaEnabled_CheckedChanged
+        AddHandler converterWmaResetButton.Click, AddressOf converterWmaResetButton_Click
         AddHandler converterWmaSmallSizeType.SelectedIndexChanged, AddressOf converterWmaType_SelectedIndexChanged
         AddHandler converterWmaPortableType.SelectedIndexChanged, AddressOf converterWmaType_SelectedIndexChanged
         AddHandler converterWmaHighQualityType.SelectedIndexChanged, AddressOf converterWmaType_SelectedIndexChanged
         AddHandler converterWmaArchivingType.SelectedIndexChanged, AddressOf converterWmaType_SelectedIndexChanged
 
-        InitialiseWmaConverterControls(8, y)
+        InitialiseWmaConverterControls(baseTabIndex \ 10, y)
         ' Scaling runs after every row, including WMA, has been added, so the scroll height below
         ' uses scaled positions.
         MusicBee.Controls.Panel.ScaleControlsToFont(convertersPanel.Controls)
@@ -411,7 +412,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
         Dim codecControls() As Win32Control = converterSettingControls(codec)
         Dim enabled As Boolean = DirectCast(codecControls(0), Controls.CheckBox).Checked
 
-        If enabled Then
+        If enabled AndAlso lossyWavCheckBox.Checked Then
             ' Without lossyWAV.exe in the startup folder the option is forced off and an error is
             ' shown.
             If Not Win32.NativeIO.File.Exists(FileLocation.BuildUrl(CType(Settings.EnvironmentSettings.StartupPath, FolderLocation), "lossyWAV.exe")) Then
@@ -643,6 +644,27 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
         Else
             bitrateTypeControl.SelectedIndex = 1
         End If
+    End Sub
+
+    Private Sub converterWmaResetButton_Click(sender As Object, e As EventArgs)
+        IsDirty = True
+        Dim factoryProfile As Media.FileSupportProfile = Media.File.GetFactoryProfile(Media.FileCodec.Wma)
+        ResetWmaConverterParameters(converterWmaSmallSizeType, converterWmaSmallSizeParam, factoryProfile, Media.FileEncodingCategory.SmallSize)
+        ResetWmaConverterParameters(converterWmaPortableType, converterWmaPortableParam, factoryProfile, Media.FileEncodingCategory.Portable)
+        ResetWmaConverterParameters(converterWmaHighQualityType, converterWmaHighQualityParam, factoryProfile, Media.FileEncodingCategory.HighQuality)
+        ResetWmaConverterParameters(converterWmaArchivingType, converterWmaArchivingParam, factoryProfile, Media.FileEncodingCategory.Archiving)
+    End Sub
+
+    Private Sub ResetWmaConverterParameters(bitrateTypeControl As Controls.ComboBox, bitrateParamControl As Controls.ComboBox, profile As Media.FileSupportProfile, encodingCategory As Media.FileEncodingCategory)
+        Dim encodingProfile As Media.CustomEncodingProfile = TryCast(profile.GetEncodingProfile(encodingCategory), Media.CustomEncodingProfile)
+        If encodingProfile Is Nothing Then Return
+        bitrateParamControl.Tag = encodingProfile
+        If encodingProfile.BitrateType = Media.BitrateType.Constant Then
+            bitrateTypeControl.SelectedIndex = 0
+        Else
+            bitrateTypeControl.SelectedIndex = 1
+        End If
+        converterWmaType_SelectedIndexChanged(bitrateTypeControl, EventArgs.Empty)
     End Sub
 
     Private Sub SaveWmaConverterParameters(profile As Media.FileSupportProfile, category As Media.FileEncodingCategory, customProfile As Media.CustomEncodingProfile)
