@@ -72,13 +72,13 @@ Inherits Controls.SettingsPanel
 
     Me.IsDirty = True
     If Me.devicesMtpDetect.Checked Then
-      Me.Cursor = Cursors.WaitCursor
       ' Written now rather than waiting for UpdateConfiguration, so the refresh runs with MTP
       ' detection on.
       Settings.StorageSettings.EnableMtpDevice = True
       If Me.deviceRefreshThread Is Nothing Then
         ' The thread is started at most once per panel and the field is never reset, so checking
         ' the box again later does not refresh again.
+        Me.Cursor = Cursors.WaitCursor
         Me.deviceRefreshThread = New Thread(AddressOf RefreshDevices) With {.IsBackground = True} : Me.deviceRefreshThread.Start()
       End If
     End If
@@ -97,6 +97,12 @@ Inherits Controls.SettingsPanel
         End Sub))
     Catch ex As Exception
       ErrorHandler.LogError(ex)
+      MusicBeeApplication.Invoke(New MethodInvoker(
+        Sub()
+          If Not Me.IsDisposed Then
+            Me.Cursor = Cursors.Default
+          End If
+        End Sub))
     End Try
   End Sub
   Private Sub devicesCreateButton_Click(sender As Object, e As EventArgs)
@@ -124,7 +130,7 @@ Inherits Controls.SettingsPanel
       ' The new device is found by its root folder. If nothing matches, no editor opens.
       If device.RootFolderPath = newFolder Then
         Me.devicesAvailable.SelectedIndex = d
-        Using deviceConfigurationEditor = New DeviceConfigurationEditor(New Point(Left + 20, Top + 30))
+        Using deviceConfigurationEditor = New DeviceConfigurationEditor(New Point(Me.ParentForm.Left + 20, Me.ParentForm.Top + 30))
           deviceConfigurationEditor.Load(device)
           deviceConfigurationEditor.ShowDialog(Me)
         End Using
