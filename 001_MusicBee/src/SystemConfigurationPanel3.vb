@@ -41,8 +41,8 @@ Partial Friend NotInheritable Class SystemConfigurationPanel3
         Me.miniPlayerSettings.Location = New Point(Display.GetFontScaledWidth(20), Me.layoutMiniPlayerHeader.Bottom)
         If Display.IsHighDpi Then
             Dim headerTop As Integer = Me.layoutTaskbarPlayerHeader.Top
-            ' E.g. at DpiScale 1.5, CInt(15.0) = 15 is passed to DpiScaledPx.
-            Dim offset As Integer = Display.DpiScaledPx(CInt(10.0F * Display.DpiScale))
+            ' DpiScaledPx applies the DPI scale once to the 10-pixel offset.
+            Dim offset As Integer = Display.DpiScaledPx(10)
             ' Every child must be a Win32Control, or this loop throws InvalidCastException.
             ' Only the taskbar section moves down. The mini player settings are added after
             ' the loop, so they are never shifted.
