@@ -176,6 +176,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel5
     Private selectedDirectSoundIndex As Integer
     Private selectedAsioOutputIndex As Integer
     Private selectedWasapiOutputIndex As Integer
+    Private pluginFileCopied As Boolean
     Private ReadOnly nameCol As New Controls.ListView.ColumnHeader
     Private ReadOnly exclusiveMessage As String = Localisation.GetTranslation("Sys.msg.OutputExc", "WARNING: {0} is exclusive and no other applications will be able to access the sound output device while MusicBee plays a track. To release the device, you need to stop (not pause) playback.")
     Private ReadOnly restartMessage As String = Localisation.GetTranslation("Sys.msg.Rartte", "Requires a restart to take effect")
@@ -362,11 +363,11 @@ Partial Friend NotInheritable Class SystemConfigurationPanel5
 
         Select Case playerOutputApi.SelectedIndex
             Case 0
-                ' Before the device list is replaced, the selected row of the API being left is
+                ' Before the device list is replaced, the selection of the API being left is
                 ' remembered, so switching back restores it. This is skipped during construction.
                 If IsHandleCreated Then
                     If previousOutputApi = Media.DeviceOutputApi.Wasapi Then
-                        selectedWasapiOutputIndex = playerSoundDevice.SelectedIndex
+                        selectedWasapiOutputIndex = DirectCast(playerSoundDevice.SelectedItem, Media.OutputDevice).DeviceNumber
                     ElseIf previousOutputApi = Media.DeviceOutputApi.Asio Then
                         selectedAsioOutputIndex = playerSoundDevice.SelectedIndex
                     End If
@@ -410,7 +411,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel5
                             If previousOutputApi = Media.DeviceOutputApi.DirectSound Then
                                 selectedDirectSoundIndex = playerSoundDevice.SelectedIndex
                             ElseIf previousOutputApi = Media.DeviceOutputApi.Wasapi Then
-                                selectedWasapiOutputIndex = playerSoundDevice.SelectedIndex
+                                selectedWasapiOutputIndex = DirectCast(playerSoundDevice.SelectedItem, Media.OutputDevice).DeviceNumber
                             End If
 
                             previousOutputApi = Media.DeviceOutputApi.Asio
@@ -561,7 +562,8 @@ Partial Friend NotInheritable Class SystemConfigurationPanel5
             Dim pluginUrl As Url = FileLocation.BuildUrl(pluginFolder, selectedPlugin.Filename)
             ' A file of the same name already in the Plugins folder is kept, not overwritten, and
             ' its URL is returned.
-            If Not Win32.NativeIO.File.Exists(pluginUrl) Then Win32.NativeIO.File.Copy(selectedPlugin, pluginUrl, False, False)
+            pluginFileCopied = False
+            If Not Win32.NativeIO.File.Exists(pluginUrl) Then Win32.NativeIO.File.Copy(selectedPlugin, pluginUrl, False, False) : pluginFileCopied = True
             Return pluginUrl
         Catch ex As Exception
             MusicBee.Controls.ConfirmationDialog.ShowError(String.Format(Localisation.GetTranslation("EQ.msg.UtitWp", "Unable to import the Winamp plugin:{0}"), Environment.NewLine & ex.Message))
@@ -642,7 +644,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel5
             Me.SetPlayerBufferInfo()
         End If
 
-        playerBuffer.Enabled = Not playerLoadFile.Checked
+        playerBuffer.Enabled = playerMinimiseStutter.Checked AndAlso Not playerLoadFile.Checked
     End Sub
 
     Private Sub playerBuffer_ValueChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -712,8 +714,8 @@ Partial Friend NotInheritable Class SystemConfigurationPanel5
         If pluginUrl.IsEmpty Then Return
 
         If Not Bass.BassWinamp.AddPlugin(pluginUrl) Then
-            ' If the plugin cannot be loaded, the file at the returned plugin path is deleted.
-            Media.StorageManager.DeleteFile(pluginUrl, True, True)
+            ' If the plugin cannot be loaded, the copy made by this import is deleted.
+            If pluginFileCopied Then Media.StorageManager.DeleteFile(pluginUrl, True, True)
             MusicBee.Controls.ConfirmationDialog.ShowError(Localisation.GetTranslation("Sys.msg.Tspinsup", "The selected file is not a supported input plugin"))
             Return
         End If
