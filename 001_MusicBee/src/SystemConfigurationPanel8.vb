@@ -258,14 +258,18 @@ Partial Friend NotInheritable Class SystemConfigurationPanel8
 
         If String.Compare(Me.artworkArtistPictureLocation.Text, CStr(Settings.TaggingSettings.Artwork.ArtistPicturesLocation), StringComparison.OrdinalIgnoreCase) <> 0 Then
             ' The contents are moved and the cached thumb links reset before the new location is
-            ' stored.
+            ' stored, which happens only once the old folder is gone.
             Me.MoveFolder(Settings.TaggingSettings.Artwork.ArtistPicturesLocation, Me.artworkArtistPictureLocation.Text)
             Media.ArtistManager.ThumbCache.ResetUserThumbLinks()
-            Settings.TaggingSettings.Artwork.ArtistPicturesLocation = New FolderLocation(Me.artworkArtistPictureLocation.Text)
+            If Not Win32.NativeIO.Directory.Exists(Settings.TaggingSettings.Artwork.ArtistPicturesLocation) Then
+                Settings.TaggingSettings.Artwork.ArtistPicturesLocation = New FolderLocation(Me.artworkArtistPictureLocation.Text)
+            End If
         End If
         If Me.artworkSoundtrackPictureLocation.Text <> Settings.TaggingSettings.Artwork.SoundtrackPicturesLocation Then
             Me.MoveFolder(Settings.TaggingSettings.Artwork.SoundtrackPicturesLocation, Me.artworkSoundtrackPictureLocation.Text)
-            Settings.TaggingSettings.Artwork.SoundtrackPicturesLocation = New FolderLocation(Me.artworkSoundtrackPictureLocation.Text)
+            If Not Win32.NativeIO.Directory.Exists(Settings.TaggingSettings.Artwork.SoundtrackPicturesLocation) Then
+                Settings.TaggingSettings.Artwork.SoundtrackPicturesLocation = New FolderLocation(Me.artworkSoundtrackPictureLocation.Text)
+            End If
         End If
 
         ' saveLyricsInTag is always True here, so this branch follows lyricsExternal.Checked
@@ -310,7 +314,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel8
     ''' <summary>
     ''' Only the top level of the source is walked: files first, then whole subfolders, then the
     ''' source folder is removed. If the source does not exist, only the target is created. Any
-    ''' exception is discarded, and the caller stores the new path either way.
+    ''' exception is discarded, and the caller stores the new path only if the source is gone.
     ''' </summary>
     Private Sub MoveFolder(fromPath As FolderLocation, toPath As FolderLocation)
         Try
