@@ -1219,8 +1219,8 @@ Friend Class TagBrowser
 									' count under the same lock that shows the queue empty, so a
 									' request added later starts a new worker.
 									If _workerCount < 2 Then
+										Interlocked.Increment(_workerCount)
 										Task.Factory.StartNew(Sub()
-																  Interlocked.Increment(_workerCount)
 																  ' Taken once per worker. A rebuild during its run
 																  ' stops it from painting results.
 																  Dim generation As Integer = _generation
@@ -1518,7 +1518,7 @@ Friend Class TagBrowser
 							textBounds.Width -= DisplayScale.ScaleTable(4)
 						End If
 						feed = SubscriptionManager.FindById(CInt(_files(index).GetTagValue(TagCode.PodcastSubscription)))
-						downloaded = If(feed.InstanceId = -1, 0, feed.CountDownloaded())
+						downloaded = If(feed Is Nothing OrElse feed.InstanceId = -1, 0, feed.CountDownloaded())
 						textBounds.Y += 1 + DisplayScale.ScaleTable(2)
 						' Badge width grows with digits. Below 100 it is line height plus 6 scaled
 						' pixels. For 250, floor(log10) = 2, so 2 x 6 scaled pixels are added.
@@ -1535,14 +1535,14 @@ Friend Class TagBrowser
 							badge.FillBackground(g, countBounds)
 							badge.DrawAlignedText(g, downloaded.ToString(), Fonts.BoldFont, countBounds, ContentAlignment.MiddleCenter, TextFlags.SingleLine, TextTrimming.None, 1.0)
 						End If
-						If feed.IsHidden Then
+						If feed IsNot Nothing AndAlso feed.IsHidden Then
 							g.DrawImage(IconResources.WarningIcon, New Point(textArea.X, textArea.Y + (textArea.Height - DisplayScale.BaseUnit) \ 2))
 							textArea.X += DisplayScale.BaseUnit
 							textArea.Width -= DisplayScale.BaseUnit
 						End If
-						scheme.DrawAlignedText(g, feed.Title, Fonts.BaseFont, textArea, ContentAlignment.MiddleLeft, TextFlags.SingleLine, TextTrimming.Ellipsis, 1.0)
+						scheme.DrawAlignedText(g, If(feed Is Nothing, _files(index).GetTagValue(TagCode.Title), feed.Title), Fonts.BaseFont, textArea, ContentAlignment.MiddleLeft, TextFlags.SingleLine, TextTrimming.Ellipsis, 1.0)
 						If SettingsHub.SubscriptionsPanelSettings.ShowSubscriptionArtwork Then
-							If feed.IsHidden Then
+							If feed IsNot Nothing AndAlso feed.IsHidden Then
 								textArea.X -= DisplayScale.BaseUnit
 								textArea.Width += DisplayScale.BaseUnit
 							End If
@@ -1550,7 +1550,7 @@ Friend Class TagBrowser
 							textArea.Width = CType(Me, ScrollHost).ClientSize().Width - textBounds.X
 							textArea.Y += DisplayScale.LineHeight
 							textArea.Height = DisplayScale.SmallLineHeight * 2
-							TextRenderHelper.DrawText(g, feed.Description, Fonts.SmallFont, If(scheme.HoverColor.IsEmpty, scheme.BlendWithBack(If(Not scheme.IsDarkRole(ColorRole.Foreground), 0.45, 0.85)), scheme.HoverColor), textArea, ContentAlignment.TopLeft, TextFlags.SingleLine, TextTrimming.WordWrap)
+							TextRenderHelper.DrawText(g, If(feed Is Nothing, "", feed.Description), Fonts.SmallFont, If(scheme.HoverColor.IsEmpty, scheme.BlendWithBack(If(Not scheme.IsDarkRole(ColorRole.Foreground), 0.45, 0.85)), scheme.HoverColor), textArea, ContentAlignment.TopLeft, TextFlags.SingleLine, TextTrimming.WordWrap)
 						End If
 					Case Else
 						' Mirrors GetItemLocation. Sizes up to 3 put text beside the thumbnail,
@@ -1699,7 +1699,7 @@ Friend Class TagBrowser
 				' Typing the letter the current row starts with steps to the next row, so one key
 				' cycles through matches.
 				If current > 0 AndAlso _typedText.Length = 1 AndAlso GetRowValue(current).StartsWith(_typedText, StringComparison.OrdinalIgnoreCase) Then
-					If current < rowTotal Then
+					If current < rowTotal - 1 Then
 						target = current + 1
 						SetSelectedIndex(current + 1)
 					End If
