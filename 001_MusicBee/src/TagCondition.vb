@@ -131,15 +131,28 @@ Friend NotInheritable Class TagCondition
     End Sub
 
     ''' <summary>
-    ''' Only date and numeric targets are re-derived here, and SetDate and SetNumeric both reassign
-    ''' TrackFilter. String matchers read Value at match time.
+    ''' Date, numeric and string targets are re-derived here, and SetDate, SetNumeric and
+    ''' SetALLTags all reassign TrackFilter. Any nested criteria is wrapped around it again.
     ''' </summary>
     Public Sub UpdateValue(ByVal newValue As String)
         Me.Value = newValue
-        Select Case TagCache.GetDataType(Me.Tag)
-            Case DataType.Date : SetDate()
-            Case DataType.Number, DataType.Rating : SetNumeric()
-        End Select
+        If Me.NestedCondition IsNot Nothing Then Me.TrackFilter = Me.originalIsMatchingFunction
+        If Me.Tag = TagCode.None Then
+            SetALLTags()
+        Else
+            Select Case TagCache.GetDataType(Me.Tag)
+                Case DataType.Date : SetDate()
+                Case DataType.Number, DataType.Rating : SetNumeric()
+                Case DataType.String, DataType.Enum, DataType.Url : SetALLTags()
+            End Select
+        End If
+        ReapplyNest()
+    End Sub
+
+    Private Sub ReapplyNest()
+        If Me.NestedCondition Is Nothing Then Return
+        Me.originalIsMatchingFunction = Me.TrackFilter
+        Me.TrackFilter = AddressOf IsMatchingNested
     End Sub
 
     ''' <summary>
@@ -273,7 +286,10 @@ Friend NotInheritable Class TagCondition
         End If
         ' This runs whether or not refreshDatesOnly is set, so the library filter key set is
         ' rebuilt from the current filter contents on every refresh.
-        If Me.Tag = TagCode.LibraryFilterName Then SetALLTags()
+        If Me.Tag = TagCode.LibraryFilterName Then
+            SetALLTags()
+            ReapplyNest()
+        End If
     End Sub
 
 #End Region
@@ -359,7 +375,7 @@ Friend NotInheritable Class TagCondition
             Case QueryComparisonType.InTagHierarchy : text = String.Format(Localiser.GetText("Main.msg.childof", "{0} in tag hierarchy '{1}'"), fieldName, valueText)
             Case QueryComparisonType.MatchesRegEx : text = String.Format(Localiser.GetText("Main.msg.mR", "{0} matches RegEx:  {1}"), fieldName, valueText)
             Case QueryComparisonType.MatchesRegExIgnoreCase : text = String.Format(Localiser.GetText("Main.msg.mR.2", "{0} matches RegEx/i:  {1}"), fieldName, valueText)
-            Case QueryComparisonType.Similar : text = String.Format(Localiser.GetText("Main.msg.0is{", "{0} similar to '{1}'"), fieldName, valueText)
+            Case QueryComparisonType.Similar : text = String.Format("{0} similar to '{1}'", fieldName, valueText)
         End Select
         ' A nested condition is appended in parentheses, joined with the localised "or" or "and".
         If Me.NestedCondition IsNot Nothing Then text &= String.Format(" {0} ({1})", If(Me.NestType = QueryNestType.Or, Localiser.GetText("Main.msg.or", "or"), Localiser.GetText("AP.msg.and:", "and")), Me.NestedCondition.ToString())
@@ -708,8 +724,8 @@ Friend NotInheritable Class TagCondition
         ' skip parsing because they have no target.
         If Me.Comparison <> QueryComparisonType.IsNull AndAlso Me.Comparison <> QueryComparisonType.IsNotNull AndAlso Not Double.TryParse(If(AppEnvironment.DecimalSeparatorIsPeriod, Me.Value, Me.Value.Replace("."c, AppEnvironment.DecimalSeparatorChar)), Me.targetTagCodeValue) Then
             ' An unparseable target becomes 0, except for FileBitrate, which gets a second try
-            ' through Bitrate.TryParse. Because of the ElseIf, SecondValue is only parsed when the
-            ' first value parsed or the comparison is IsNull or IsNotNull.
+            ' through Bitrate.TryParse. SecondValue is parsed the same way, whatever the first
+            ' value gave.
             If Me.Tag <> TagCode.FileBitrate Then
                 Me.targetTagCodeValue = 0
             Else
@@ -720,7 +736,8 @@ Friend NotInheritable Class TagCondition
                     Me.targetTagCodeValue = parsedRate.Value
                 End If
             End If
-        ElseIf Me.SecondValue IsNot Nothing AndAlso Not Double.TryParse(If(AppEnvironment.DecimalSeparatorIsPeriod, Me.SecondValue, Me.SecondValue.Replace("."c, AppEnvironment.DecimalSeparatorChar)), Me.target2TagCodeValue) Then
+        End If
+        If Me.SecondValue IsNot Nothing AndAlso Not Double.TryParse(If(AppEnvironment.DecimalSeparatorIsPeriod, Me.SecondValue, Me.SecondValue.Replace("."c, AppEnvironment.DecimalSeparatorChar)), Me.target2TagCodeValue) Then
             If Me.Tag <> TagCode.FileBitrate Then
                 Me.target2TagCodeValue = 0
             Else
