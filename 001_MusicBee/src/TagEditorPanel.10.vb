@@ -534,7 +534,7 @@ Friend Partial NotInheritable Class TagEditorPanel
                 Me.originalYearField.Size = New Size(If(columnWidth < Display.GetDpiScaledWidth(160), Display.DpiScaledPx(75), Display.GetDpiScaledWidth(160)), TextBox.DefaultHeight)
                 Me.beatsPerMinField.Bounds = New Rectangle(Me.originalArtistField.Right - Display.DpiScaledPx(35), Me.originalYearField.Top, Display.DpiScaledPx(35), TextBox.DefaultHeight)
                 Me.beatsPerMinLabel.Location = New Point(Me.beatsPerMinField.Left - beatsPerMinLabel.Width - Display.DpiScaledPx(2), originalYearLabel.Top)
-                Me.beatsPerMinLabel.Visible = Me.beatsPerMinLabel.Left >= Me.tempoField.Right
+                Me.beatsPerMinLabel.Visible = Me.beatsPerMinLabel.Left >= Me.originalYearField.Right
                 Me.tagListField.Padding = New Padding(Display.DpiScaledPx(2), Display.DpiScaledPx(2), Display.DpiScaledPx(20), Display.DpiScaledPx(2))
 
                 r.Width = r.Width - (Settings.GuiSettings.VerticalScrollBarWidth - Display.DpiScaledPx(6))
