@@ -31,7 +31,7 @@ Partial Friend NotInheritable Class TagEditorPanel
             Select Case key
                 Case TagCode.Title
                     updateFieldDelegate(titleLabel, titleField)
-                    updateFieldDelegate(titleOriginalLabel, titleField)
+                    updateFieldDelegate(titleOriginalLabel, titleOriginalField)
                 Case TagCode.SortTitle
                     updateFieldDelegate(titleSortAsLabel, titleSortAsField)
                 Case TagCode.Work
@@ -564,7 +564,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                                    String.Format(Localisation.GetTranslation("Tag.msg.Fae",
                                                                              "File '{0}' already exists"),
                                                  urlField.Text))
-            urlField.Text = originalFile.Url
+            urlField.Text = workingFile.Url
         ElseIf Not File.IsSupportedMediaFile(newUrl) Then
             e.Cancel = True
             errorProvider.SetError(urlField, Localisation.GetTranslation("Tag.msg.Tfednraraf",
