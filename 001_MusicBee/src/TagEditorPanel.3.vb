@@ -453,6 +453,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         Me.composerField.Selector.ResetState(enabled)
         Me.composerField.Selector.ResetState(enabled)
         Me.conductorField.ResetState(enabled)
+        Me.conductorField.Selector.ResetState(enabled)
         Me.albumField.ResetState(enabled)
         Me.seasonField.ResetState(enabled)
         Me.episodeField.ResetState(enabled)
@@ -548,9 +549,10 @@ Partial Friend NotInheritable Class TagEditorPanel
     ''' </summary>
     Private Sub SetTrackTitleLabel()
         If (Not Me.workingFile Is Nothing) Then
+            Dim showClassical As Boolean = Me.workingFile.ShowClassicialTags
             ' A video file turns the classical rows off and keeps the current title label text.
             If File.IsVideoFile(Me.workingFile, True) Then
-                Me.showClassicialTags = False
+                showClassical = False
             ElseIf Me.IsSingleVirtualFile Then
                 Me.titleLabel.Text = Localisation.GetTranslation("Tag.ctl.fiti", "file title:")
             Else
@@ -558,8 +560,8 @@ Partial Friend NotInheritable Class TagEditorPanel
             End If
             ' Controls are moved only when the flag changes, so loading several files of the same
             ' kind does not move them again.
-            If (Me.workingFile.ShowClassicialTags <> Me.showClassicialTags) Then
-                Me.showClassicialTags = Me.workingFile.ShowClassicialTags
+            If (showClassical <> Me.showClassicialTags) Then
+                Me.showClassicialTags = showClassical
                 ' Two text-box rows are moved at once. For example, with a DefaultHeight of 20 in
                 ' the content pane the step is (20 + 2) * 2 = 44 px: down when the work and
                 ' movement rows appear, up by 44 when they hide.
