@@ -127,7 +127,7 @@ Partial Friend NotInheritable Class TagEditorPanel
 		Me.languageLabel.Tag = TagCode.Language
 
 		Me.languageField.AutoCompleteMode = AutoCompleteMode.Suggest
-		Me.languageField.Tag = TagCode.Keywords
+		Me.languageField.Tag = TagCode.Language
 		Me.languageField.TabIndex = 9
 
 		If Me.dock = WindowDock.ContentPane Then
