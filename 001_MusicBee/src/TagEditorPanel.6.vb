@@ -282,12 +282,12 @@ Partial Friend NotInheritable Class TagEditorPanel
                     Dim sortAs As String = sortAsTextControl.Text
 
                     ' An alert is set only when the sort-as box is empty, the original has
-                    ' text, and IsMapped returns True. Every other case clears the alert, so
+                    ' text, and IsMapped returns False. Every other case clears the alert, so
                     ' repeated calls never leave a stale icon.
                     If sortAs.Length = 0 AndAlso Not String.IsNullOrEmpty(originalTextControl.Text) Then
                         ' Artists and composers share one mapping. Composer names are looked
                         ' up under the "composer:" prefix.
-                        If Media.MediaFileComparer.IsMapped(If(field = Media.TagCode.Composer, "composer:" + originalTextControl.Text, originalTextControl.Text), artistSortMapping) Then
+                        If Not Media.MediaFileComparer.IsMapped(If(field = Media.TagCode.Composer, "composer:" + originalTextControl.Text, originalTextControl.Text), artistSortMapping) Then
                             alertProvider.SetError(sortAsTextControl, artistSortNotMapped)
                             Return
                         End If
@@ -599,11 +599,12 @@ Partial Friend NotInheritable Class TagEditorPanel
                 updateSortField.Invoke(albumArtistOriginalField, Media.TagCode.AlbumArtist, albumArtistSortAsField, Media.TagCode.SortAlbumArtist)
                 updateSortField.Invoke(composerOriginalField, Media.TagCode.Composer, composerSortAsField, Media.TagCode.SortComposer)
                 SetSortingTabSortValues(MusicBee.Controls.TextChangeSource.User)
-                ' These calls clear errorProvider icons. The "not mapped" alerts set by
-                ' SetSortingFieldAlerts belong to alertProvider.
+                ' These calls clear errorProvider icons. The "not mapped" alerts of
+                ' alertProvider are set again from the edited mapping.
                 errorProvider.SetError(artistSortAsField, "")
                 errorProvider.SetError(albumArtistSortAsField, "")
                 errorProvider.SetError(composerSortAsField, "")
+                SetSortingFieldAlerts()
             End If
         End Using
 
