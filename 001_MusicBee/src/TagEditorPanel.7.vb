@@ -369,6 +369,11 @@ Partial Friend NotInheritable Class TagEditorPanel
 
    Private Sub picturePrimaryCheck_Click(sender As Object, e As EventArgs)
       Dim cb As CheckBox = DirectCast(sender, CheckBox)
+      ' With no pictures the empty Add tab is already the primary one: nothing changes.
+      If CInt(cb.Parent.Tag) >= Me.workingPictures.Count Then
+         cb.Checked = True
+         Return
+      End If
       Me.IsDirty = True
 
       Me.primaryPicturePanel = cb.Parent
