@@ -221,6 +221,9 @@ Partial Friend NotInheritable Class TagEditorPanel
 
                         MusicBeeApplication.Invoke(
                                 Sub()
+                                    lyricsSearchButton.Cursor = Cursors.Default
+                                    lyricsSearchButton.Enabled = True
+
                                     ' With no result, the lyrics label is unflagged only if
                                     ' the field is still empty.
                                     If lyricsResult Is Nothing Then
