@@ -84,7 +84,7 @@ Partial Friend NotInheritable Class TagEditorPanel
 		If oldValueDisplay.Length = 0 Then
 			Me.errorProvider.SetError(control, "")
 		Else
-			Me.errorProvider.SetError(control, "Changed from '" & oldValueDisplay.Replace("&", "&&&") & "'")
+			Me.errorProvider.SetError(control, "Changed from '" & oldValueDisplay.Replace("&", "&&") & "'")
 		End If
 
 		Return True
