@@ -154,7 +154,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                 ' throws.
                 Me.Cursor = Cursors.WaitCursor
                 Try
-                    Me._editor.CloseChildPanels()
+                    If Not Me._editor.CloseChildPanels() Then Return
                     Me._editor.SaveTags(True, False)
                     Me.ApplyChanges()
                     DirectCast(Me.GridSource, TooltipControl).FocusControl()
