@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class TagEditorPanel2
                 _hasReplayGain = _mergedTrack.GetReplayGainSet().Count > 0
                 ' Cleared for mixed selections and restored only for album files.
                 _mergedTrack.DateModified = Date.MinValue
-                _totalFileSize = _mergedTrack.GetFileSizeValue()
+                _totalFileSize = _mergedTrack.GetScaledFileSize()
                 _totalDuration = CInt(_mergedTrack.GetDurationValue())
                 _accumulatedPlays = _mergedTrack.PlayCount
                 _accumulatedSkips = _mergedTrack.SkipCount
@@ -207,6 +207,10 @@ Partial Friend NotInheritable Class TagEditorPanel2
         context._expectedVersion = DirectCast(args(0), Integer)
         Dim skipCheck As Boolean = DirectCast(args(1), Boolean)
         Try
+            ' Only one load at a time fills the artwork list. A load that starts after the list is
+            ' final leaves it as it is.
+            SyncLock _artworkLoaded
+            If Not _artworkLoaded.WaitOne(0) Then
             ' A single selection always loads its artwork, even when the identity is cancelled.
             If Not _firstFormat._isCancelled OrElse _selectedTracks.Count = 1 Then _loadedNodes.AddRange(_firstTrack.GetArtworkList())
             ' Only the artwork prefix that every track shares survives. For example, if the first
@@ -257,6 +261,8 @@ Partial Friend NotInheritable Class TagEditorPanel2
             ' The event is set before the UI callback, so RunLoad waits return as soon as the
             ' lists are final.
             _artworkLoaded.Set()
+            End If
+            End SyncLock
             Program.InvokeOnUi(New MethodInvoker(AddressOf context.CompleteIfCurrent))
             If Not skipCheck Then LoadTracksInBackground()
         Catch
@@ -337,6 +343,7 @@ Partial Friend NotInheritable Class TagEditorPanel2
         ' happens only when a path overlaps the selection.
         If Not HasChanges() Then
             If tracks Is Nothing Then CommitChanges() : Return 'flush changes 
+            If _selectedTracks Is Nothing Then Return
             Dim paths As HashSet(Of FilePath2) = New HashSet(Of FilePath2)(_selectedTracks.Count, PathComparer2.Instance)
             For Each track As MediaFile In _selectedTracks
                 paths.Add(track.Path)
