@@ -699,6 +699,7 @@ Partial Friend NotInheritable Class TagEditorPanel2
     Me._lastPlayedValue.Text = ""
 
     Me._playCountBox.Text = ""
+    Me._skipCountBox.Text = ""
     Me._locationBox.Text = ""
     Me._originBox.Text = ""
 
