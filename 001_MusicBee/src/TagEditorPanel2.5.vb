@@ -42,7 +42,7 @@ Partial Friend NotInheritable Class TagEditorPanel2
             If DeviceRegistry.IsDirectory(newPath) Then
                 e.Cancel = True
                 Me._errorProvider.SetError(Me._pathBox, String.Format(Localiser.GetText("Tag.msg.Fae", "File '{0}' already exists"), Me._pathBox.Text))
-                Me._pathBox.Text = CStr(Me._firstTrack.Path)
+                Me._pathBox.Text = CStr(Me._editTrack.Path)
                 Return
             End If
             If Not TagReader.IsSupportedFile(newPath) Then
@@ -493,7 +493,7 @@ Partial Friend NotInheritable Class TagEditorPanel2
         Me.LoadField(Me._conductorBox, TagCode.Conductor)
         Me.LoadField(Me._publisherBox, TagCode.Publisher)
         Me.LoadField(Me._albumArtistEdit, TagCode.AlbumArtistTagged)
-        Me.LoadField(Me._genreEdit, TagCode.Genre, TextUtilities.JoinSemicolon(Me._editTrack.GetTagValues(TagCode.Key)))
+        Me.LoadField(Me._genreEdit, TagCode.Genre, TextUtilities.JoinSemicolon(Me._editTrack.GetTagValues(TagCode.Genre)))
         Me.LoadField(Me._yearBox, TagCode.Year)
         Me.LoadField(Me._trackNoBox, TagCode.TrackNo)
         Me.LoadField(Me._trackCountBox, TagCode.TrackCount)
@@ -520,7 +520,10 @@ Partial Friend NotInheritable Class TagEditorPanel2
         If Not Me._editTrack Is Nothing Then
             ' Video files never take the file or track title label text set in the branches below.
             If TagReader.IsVideoFile(Me._editTrack) Then
-                Me._showMovement = False
+                If Me._showMovement Then
+                    Me._showMovement = False
+                    Me.ShiftControlPositions()
+                End If
             ElseIf Me._isAlbumFile Then
                 Me._titleLabel.Text = Localiser.GetText("Tag.ctl.fiti", "file title:")
             Else
