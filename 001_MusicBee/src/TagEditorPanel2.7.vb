@@ -75,7 +75,8 @@ Partial Friend NotInheritable Class TagEditorPanel2
         ' the sub-genre list depends on the genre text.
         If fieldCode <> AppSettings2.SubGenreTag Then
             If box.sjf Is Nothing Then
-                box.slu(AppState.hsq(fieldCode))
+                box.sjf = AppState.hsq(fieldCode)
+                box.slu(box.sjf)
                 box.aohx = AutoCompleteMode.Append
                 box.sko()
                 Return
