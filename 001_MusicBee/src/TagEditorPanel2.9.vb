@@ -133,7 +133,7 @@ Friend NotInheritable Partial Class TagEditorPanel2
         Dim files As IList(Of MediaFile)
         SyncLock _playbackTimes
             If _playbackTimes.Count = 0 Then
-                Me.UseWaitCursor = True
+                Program.InvokeOnUi(Sub() Me.UseWaitCursor = True)
                 Try
                     ' With no selection list, only the first track is read.
                     files = If(_selectedTracks, New MediaFile() {_firstTrack})
@@ -142,7 +142,7 @@ Friend NotInheritable Partial Class TagEditorPanel2
                     Next
                 Finally
                     ' The wait cursor is cleared even when a read throws.
-                    Me.UseWaitCursor = False
+                    Program.InvokeOnUi(Sub() Me.UseWaitCursor = False)
                 End Try
             End If
         End SyncLock
@@ -183,7 +183,7 @@ Friend NotInheritable Partial Class TagEditorPanel2
         UpdateTagValue(code, dest)
         ' The old text becomes the marker's tooltip, so replacing "Rock" with "Pop" shows "Changed
         ' from 'Rock'". An empty old value shows no marker.
-        _errorProvider.SetError(control, If(source.Length = 0, "", "Changed from '" & source.Replace("&", "&&&") & "'"))
+        _errorProvider.SetError(control, If(source.Length = 0, "", "Changed from '" & source.Replace("&", "&&") & "'"))
         Return True
     End Function
 
