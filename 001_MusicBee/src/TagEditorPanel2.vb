@@ -601,7 +601,10 @@ Partial Friend NotInheritable Class TagEditorPanel2
                 SetDirty(False)
                 Return DialogResult.No
             End If
-            SaveTags(True, False)
+            ' A failed save returns No and leaves the dirty flag set.
+            If Not SaveTags(True, False) Then
+                Return DialogResult.No
+            End If
             SetDirty(False)
             Return DialogResult.Yes
         End If
