@@ -324,9 +324,10 @@ Friend NotInheritable Class TagEditorSidebar
 
         ' The Finally block restores the cursor even when saving throws.
         Try
-            tagEditPanel.PrepareForSave()
-            tagEditPanel.Save(True, False)
-            ' Reloads after saving whatever Save returned, so the panel shows what is now
+            If Not tagEditPanel.PrepareForSave() OrElse Not tagEditPanel.Save(True, False) Then
+                Return
+            End If
+            ' Reloads only after a successful save, so the panel shows what is now
             ' stored.
             Reload()
             DirectCast(parentControl, Win32Control).Focus()
