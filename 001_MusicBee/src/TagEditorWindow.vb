@@ -480,7 +480,7 @@ Friend Class TagEditorWindow
 
         Me.Cursor = Cursors.WaitCursor
         Try
-            Me.tagEditPanel.PrepareForSave()
+            If Not Me.tagEditPanel.PrepareForSave() Then Return
             ' On success the window closes. If saving fails it stays open and reloads from the
             ' files.
             If Me.tagEditPanel.Save(True, False) Then
