@@ -234,7 +234,7 @@ Friend NotInheritable Class TagHierarchyManager
         If nodes IsNot Nothing Then
             For index As Integer = 0 To nodes.Count - 1
                 Dim node As TagNode = nodes(index)
-                If parent.Tag <> RenriLix.Media.TagCode.Genre Then
+                If parent.Tag <> RenriLix.Media.TagCode.GenreSplits Then
                     Dim result As String = GetGenreParent(node, value)
                     If result IsNot Nothing Then
                         Return result
