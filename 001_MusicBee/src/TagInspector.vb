@@ -252,7 +252,7 @@ Partial Friend NotInheritable Class TagInspector
         currentTagFormat = format
 
         Me.Cursor = Cursors.WaitCursor
-        addButton.EnabledFlag = True
+        addButton.EnabledFlag = (selectedFiles IsNot Nothing OrElse (singleFile IsNot Nothing AndAlso singleFile.IsReadable()))
         editButton.EnabledFlag = False
         removeButton.EnabledFlag = False
 
@@ -324,6 +324,8 @@ Partial Friend NotInheritable Class TagInspector
             Else
                 ErrorLog.ShowStartupError(ex, Nothing)
             End If
+            tagGrid.ResumeRowPainting()
+            Me.Cursor = Cursors.Default
             Throw
         End Try
 
@@ -477,7 +479,7 @@ Partial Friend NotInheritable Class TagInspector
                         Dim found As Boolean = False
 
                         ' look up tag
-                        Dim key As String = fileTag.Header.ToUpper() & vbNullChar & text
+                        Dim key As String = fileTag.Header.ToUpper() & vbNullChar & If(fileTag.Identifier = TagCode.MusicianCredits OrElse IsCreditsField(fileTag.Header), TagReader.MediaCatalog.DecodeCredits(text), text)
                         ' Each edited key is removed once it matches, so it replaces only one
                         ' field in this file. A second identical field keeps the file's own tag.
                         For n = remainingKeys.Count - 1 To 0 Step -1
