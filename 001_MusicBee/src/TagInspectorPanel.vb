@@ -452,7 +452,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
         items.Sort(New ItemSorter())
         tagGrid.AddItems(items.ToArray())
 
-        addButton.Enabled = True
+        addButton.Enabled = files IsNot Nothing OrElse (file IsNot Nothing AndAlso file.Exists)
         tagGrid.EndUpdate()
         editButton.Enabled = False
         deleteButton.Enabled = False
@@ -518,7 +518,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
 #Region "Event handlers: Panel"
     Private Sub format1_Click(ByVal sender As Object, ByVal e As EventArgs)
         ' When the filter is None, the tab just reloads with no filter.
-        If formatFilter <> TagFormat.None Then
+        If formatFilter <> TagFormat.None AndAlso format2.Visible Then
             formatFilter = TagFormat.Id3v1
             sourceTagFormat = FileTagFormats.Id3
         End If
@@ -707,7 +707,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
     End Sub
     Private Sub moveDownButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim selectedIndex = tagGrid.SelectedIndex
-        If selectedIndex >= tagGrid.ItemCount - 1 Then Exit Sub
+        If selectedIndex = -1 OrElse selectedIndex >= tagGrid.ItemCount - 1 Then Exit Sub
         SetChanged()
         Dim temp = tagGrid(selectedIndex).ToItemData()
         tagGrid.RemoveAt(selectedIndex)
