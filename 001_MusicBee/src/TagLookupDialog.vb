@@ -254,7 +254,9 @@ Partial Friend NotInheritable Class TagLookupDialog
     Private Sub OnSaveClick(sender As Object, e As EventArgs)
         Me.Cursor = Cursors.WaitCursor
         Try
-            editorPanel.CloseChildPanels()
+            If Not editorPanel.CloseChildPanels() Then
+                Return
+            End If
             ' On a successful save the dialog closes. Otherwise it stays open and ResetTags runs.
             If editorPanel.SaveTags(True, False) Then
                 Close()
