@@ -3,6 +3,7 @@ Friend NotInheritable Class TagOptionsPanel
     Private ReadOnly OwnerEditor As TagEditorForm
     Private ReadOnly IsReady As Boolean
     Private Id3v24WarningShown As Boolean
+    Private MoveFailed As Boolean
     Private ReadOnly SaveRequired As Boolean
     Private ReadOnly NamingPattern As PathPattern
     Private ReadOnly ScrollPanel As ScrollHost
@@ -94,11 +95,15 @@ Friend NotInheritable Class TagOptionsPanel
             ' then is the new path saved.
             MoveFolderContents(TagSettings.ArtworkSettings.GetArtistPictures(), CType(ArtistPicturesFolderTextBox.Text, FolderPath))
             ArtistData.ArtistThumbs.ResetCache()
-            TagSettings.ArtworkSettings.SetArtistPictures(New FolderPath(ArtistPicturesFolderTextBox.Text))
+            If Not MoveFailed Then
+                TagSettings.ArtworkSettings.SetArtistPictures(New FolderPath(ArtistPicturesFolderTextBox.Text))
+            End If
         End If
         If SoundtrackFolderTextBox.Text <> TagSettings.ArtworkSettings.GetSoundtrackPictures() Then
             MoveFolderContents(TagSettings.ArtworkSettings.GetSoundtrackPictures(), CType(SoundtrackFolderTextBox.Text, FolderPath))
-            TagSettings.ArtworkSettings.SetSoundtrackPictures(New FolderPath(SoundtrackFolderTextBox.Text))
+            If Not MoveFailed Then
+                TagSettings.ArtworkSettings.SetSoundtrackPictures(New FolderPath(SoundtrackFolderTextBox.Text))
+            End If
         End If
         ' Any choice other than the folder option stores lyrics embedded in the file.
         Select Case True
@@ -140,9 +145,10 @@ Friend NotInheritable Class TagOptionsPanel
     ''' <summary>
     ''' Moves top-level files and whole subfolders from source into destination, creating
     ''' destination first. If source does not exist, only the destination is created. Any exception
-    ''' ends the move without being reported, and callers still store the new folder.
+    ''' ends the move, is reported, and sets MoveFailed so callers keep the old folder.
     ''' </summary>
     Private Sub MoveFolderContents(source As FolderPath, destination As FolderPath)
+        MoveFailed = False
         Try
             If Not FileServices.FileServices.FileSearch.DirectoryExists(destination) Then
                 FileServices.FileServices.FileSearch.CreateDirectory(destination, False)
@@ -156,6 +162,8 @@ Friend NotInheritable Class TagOptionsPanel
                 Next
             End If
         Catch ex As Exception
+            MoveFailed = True
+            MessageDialog.ShowError(ex.Message)
         End Try
     End Sub
 
