@@ -262,6 +262,7 @@ Friend NotInheritable Class TagRemoverDialog
             Dim batchId As Integer = Media.TagUndoManager.GetNextBatchId(Localisation.GetTranslation("Main.menu.ReTa", "Remove Tags"))
             Dim updateList As New List(Of Media.FileSaveInformation)
             Dim hasCueSheetChanges As Boolean = False
+            Dim queuedFileCount As Integer = 0
 
             For Each updateFile As Media.MediaFile In Me.files
                 updateFile = updateFile.Clone()
@@ -372,6 +373,10 @@ Friend NotInheritable Class TagRemoverDialog
                         End If
                     End If
 
+                    If tagChanges Then
+                        queuedFileCount += 1
+                    End If
+
                     Continue For
                 End If
 
@@ -406,6 +411,7 @@ Friend NotInheritable Class TagRemoverDialog
                 Next
 
                 If tagChanges Then
+                    queuedFileCount += 1
                     saveInformation.UpdatedTags = tagPairs
                     saveInformation.UpdatedTagsFormat = Media.TagFormat.None
                     updateList.Add(saveInformation)
@@ -420,7 +426,7 @@ Friend NotInheritable Class TagRemoverDialog
                 MusicBeeMain.OnNotifyContentInvalidated(Nothing)
             End If
 
-            UpdatedFileCount = updateList.Count
+            UpdatedFileCount = queuedFileCount
         End If
 
         Me.DialogResult = Windows.Forms.DialogResult.OK
