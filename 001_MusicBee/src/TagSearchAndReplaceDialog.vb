@@ -250,7 +250,15 @@ Friend NotInheritable Class TagSearchAndReplaceDialog
 
     Protected Overrides Sub OnLocationChanged(e As System.EventArgs)
         ' Bounds are not saved while minimised.
-        If Me.IsHandleCreated AndAlso WindowState <> FormWindowState.Minimized Then DialogStateSettings.SetValue("sRpl.Bounds", Bounds)
+        If Me.IsHandleCreated AndAlso WindowState <> FormWindowState.Minimized Then
+            ' While collapsed, only the location is taken from the window; the size stays the
+            ' expanded size.
+            If showResults Then
+                DialogStateSettings.SetValue("sRpl.Bounds", Bounds)
+            Else
+                DialogStateSettings.SetValue("sRpl.Bounds", New Rectangle(Location, expandedBounds.Size))
+            End If
+        End If
     End Sub
 
     Protected Overrides Sub OnLayoutSizeChanged(invalidatedHorizontalArea As Rectangle, invalidatedVerticalArea As Rectangle)
@@ -340,6 +348,9 @@ Friend NotInheritable Class TagSearchAndReplaceDialog
                             If change.Key = TagCode.Genre AndAlso vFile.TagHasValue(TagCode.GenreSplits) Then
                                 vFile(TagCode.GenreSplits) = change.Value
                                 vFile(TagCode.Genre) = vFile.GetTagValues(TagCode.Genre)(0)
+                            ElseIf change.Key = TagCode.Composer AndAlso vFile.TagHasValue(TagCode.ComposerPeople) Then
+                                vFile(TagCode.ComposerPeople) = change.Value
+                                vFile(TagCode.Composer) = vFile.GetTagValues(TagCode.Composer)(0)
                             Else
                                 vFile(change.Key) = change.Value
                             End If
