@@ -88,11 +88,13 @@ Friend Class TaskManager
 
             ' Only the first job of a task waits for earlier queued work and for the previous
             ' group to finish. Later jobs are placed at once if a slot is free.
-            TaskManager.threadPool.Enqueue(start, New TaskParameters(Me, parameter), Me.ClientId, Me.firstQueuedTask)
             If Me.firstQueuedTask Then
-                TaskManager.activeTasks.Add(Me)
-                Me.firstQueuedTask = False
+                SyncLock TaskManager.activeTasks
+                    TaskManager.activeTasks.Add(Me)
+                End SyncLock
             End If
+            TaskManager.threadPool.Enqueue(start, New TaskParameters(Me, parameter), Me.ClientId, Me.firstQueuedTask)
+            Me.firstQueuedTask = False
         End Sub
 
         Public Function Join(ByVal timeout As Integer) As Boolean
@@ -111,13 +113,17 @@ Friend Class TaskManager
         Private Sub RemoveTask()
             ' Goes backwards and stops at the first match. Close calls this again after
             ' completion, and the second call finds nothing.
-            For i As Integer = TaskManager.activeTasks.Count - 1 To 0 Step -1
-                If TaskManager.activeTasks(i).ClientId = ClientId Then
-                    TaskManager.activeTasks.RemoveAt(i)
-                    Exit For
-                End If
-            Next
-            If TaskManager.activeTasks.Count = 0 Then
+            Dim noneLeft As Boolean
+            SyncLock TaskManager.activeTasks
+                For i As Integer = TaskManager.activeTasks.Count - 1 To 0 Step -1
+                    If TaskManager.activeTasks(i).ClientId = ClientId Then
+                        TaskManager.activeTasks.RemoveAt(i)
+                        Exit For
+                    End If
+                Next
+                noneLeft = (TaskManager.activeTasks.Count = 0)
+            End SyncLock
+            If noneLeft Then
                 TaskManager.ActiveTask = Nothing
             End If
         End Sub
@@ -179,7 +185,7 @@ Friend Class TaskManager
             MusicBeeMain.SetStatusActivityText(If(message Is Nothing, Nothing, message + "..."))
         End Sub
         Public Sub SetStatusMessage(ByVal message As String, ByVal endEllipis As Boolean)
-            MusicBeeMain.SetStatusActivityText(message)
+            MusicBeeMain.SetStatusActivityText(If(endEllipis AndAlso message IsNot Nothing, message + "...", message))
         End Sub
 
         Private ReadOnly completionHandler As TaskCompletionHandler
@@ -202,9 +208,13 @@ Friend Class TaskManager
             End SyncLock
         End Function
         Public Sub LogTaskStatus(ByVal index As Integer, ByVal status As TaskItemStatus, Optional ByVal resetStatusBar As Boolean = True)
-            log(index) = status
+            Dim completed As Boolean
+            SyncLock Me.log
+                log(index) = status
+                completed = Me.IsCompleted
+            End SyncLock
             ' Completion runs once every item up to totalTaskItems has a status past Started.
-            If Me.IsCompleted Then
+            If completed Then
                 If resetStatusBar Then MusicBeeMain.SetStatusActivityText("")
                 Me.RemoveTask()
                 If Me.completionHandler IsNot Nothing Then MusicBeeApplication.Invoke(New MethodInvoker(AddressOf Me.InvokeCompletionHandler))
@@ -212,8 +222,12 @@ Friend Class TaskManager
             End If
         End Sub
         Public Sub LogTaskException(ByVal index As Integer, ByVal ex As Exception)
-            log(index) = TaskItemStatus.Failed
-            If Me.IsCompleted Then
+            Dim completed As Boolean
+            SyncLock Me.log
+                log(index) = TaskItemStatus.Failed
+                completed = Me.IsCompleted
+            End SyncLock
+            If completed Then
                 MusicBeeMain.SetStatusActivityText("")
                 Me.RemoveTask()
                 If Me.completionHandler IsNot Nothing Then MusicBeeApplication.Invoke(New MethodInvoker(AddressOf Me.InvokeCompletionHandler))
@@ -276,9 +290,13 @@ Friend Class TaskManager
     End Function
 
     Public Shared Sub Abort()
-        ' Goes backwards because each Abort closes its task and removes it from activeTasks.
-        For i As Integer = activeTasks.Count - 1 To 0 Step -1
-            activeTasks(i).Abort()
+        ' Works on a copy because each Abort closes its task and removes it from activeTasks.
+        Dim tasks As TaskThread()
+        SyncLock activeTasks
+            tasks = activeTasks.ToArray()
+        End SyncLock
+        For i As Integer = tasks.Length - 1 To 0 Step -1
+            tasks(i).Abort()
         Next
 
     End Sub
