@@ -111,13 +111,13 @@ Friend NotInheritable Class TaskQueue
     End Function
 
     ''' <summary>
-    ''' Scans from the newest entry; the first TaskItem or TaskEnd with this id decides. If none is
+    ''' Scans from the oldest entry; the first TaskItem or TaskEnd with this id decides. If none is
     ''' found, the task is busy only if it is the current one and a worker is alive.
     ''' </summary>
     Public Function IsBusy(ByVal requestedTaskId As Integer) As Boolean
         SyncLock Me.queue
             Dim i As Integer
-            For i = (Me.queue.Count - 1) To 0 Step -1
+            For i = 0 To (Me.queue.Count - 1)
                 Dim queuedTask As TaskItem = TryCast(Me.queue.Item(i), TaskItem)
                 If (queuedTask IsNot Nothing) Then
                     If (queuedTask.TaskId <> requestedTaskId) Then
@@ -277,7 +277,7 @@ Friend NotInheritable Class TaskQueue
                     End If
                 End If
             Next
-            If (Me.trackProgress AndAlso Me.executingTask IsNot Nothing) Then
+            If (Me.trackProgress AndAlso Me.executingTask IsNot Nothing AndAlso Me.executingTask.TaskId = taskId) Then
                 taskAborted = Me.executingTask.Cancelable
                 callback = Me.executingTask.Callback
                 callbackState = Me.executingTask.State
@@ -356,6 +356,7 @@ Friend NotInheritable Class TaskQueue
 
     Private Sub RunWorker(ByVal threadIndexObj As Object)
         Dim currentHeader As TaskHeader = Nothing
+        Dim endSucceeded As Boolean = False
         Dim isQueueExecutionStarted As Boolean
         Dim executingQueuedTask As TaskItem
         Dim queuedEndConfirmation As TaskEnd
@@ -397,6 +398,9 @@ Friend NotInheritable Class TaskQueue
                             Me.executingTask = currentHeader
                             Me.executingTaskId = currentHeader.TaskId
                             Me.FailureCount = 0
+                        Else
+                            currentHeader = Me.executingTask
+                            endSucceeded = (Me.FailureCount = 0)
                         End If
                     End If
                     Me.queue.RemoveAt(0)
@@ -424,11 +428,13 @@ Friend NotInheritable Class TaskQueue
                         End If
                     End If
                     Me.executingTaskId = 0
-                    If (currentHeader.Callback IsNot Nothing) Then
+                    Dim endHeader As TaskHeader = currentHeader
+                    Dim succeeded As Boolean = endSucceeded
+                    If (endHeader IsNot Nothing AndAlso endHeader.Callback IsNot Nothing) Then
                         Try
                             ' Marshalled to the UI thread; success means no failures since the
                             ' header. Exceptions from the invocation are swallowed.
-                            Program.InvokeOnUi(New MethodInvoker(Sub() currentHeader.Callback.Invoke(currentHeader.State, Me.FailureCount = 0)))
+                            Program.InvokeOnUi(New MethodInvoker(Sub() endHeader.Callback.Invoke(endHeader.State, succeeded)))
                         Catch
                         End Try
                     End If
