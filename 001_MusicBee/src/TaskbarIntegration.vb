@@ -57,6 +57,7 @@ Partial Friend NotInheritable Class TaskbarIntegration
     Private Shared _progressTextFont As Font
     Private Shared _titleFont As Font
     Private Shared _progFlashTimer As System.Threading.Timer
+    Private Shared _progFlashContext As System.Threading.SynchronizationContext
     Private Shared ReadOnly _taskbarList3 As ITaskbarThumbnailHost
     Private Shared ReadOnly _destinationList As ICustomDestinationList
     Private Shared ReadOnly _cmdPrevious As New ThumbButton(IconResources.PlayPrevTrackIcon, Localiser.GetText("Main.help.Previous", "Previous"), AddressOf PreviousTrack)
@@ -270,6 +271,7 @@ Partial Friend NotInheritable Class TaskbarIntegration
                     ' The timer is created once and reused. Change restarts the countdown, so
                     ' repeated calls push the reset back rather than stacking several resets. The
                     ' callback runs on a thread-pool thread.
+                    _progFlashContext = System.Threading.SynchronizationContext.Current
                     If _progFlashTimer Is Nothing Then
                         _progFlashTimer = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf StopTaskbarProgressFlash), Nothing, stopFlashMs, System.Threading.Timeout.Infinite)
                     Else
@@ -282,7 +284,12 @@ Partial Friend NotInheritable Class TaskbarIntegration
     End Sub
 
     Private Shared Sub StopTaskbarProgressFlash(state As Object)
-        SetProgressValue(-1)
+        Dim context As System.Threading.SynchronizationContext = _progFlashContext
+        If context IsNot Nothing Then
+            context.Post(Sub(s As Object) SetProgressValue(-1), Nothing)
+        Else
+            SetProgressValue(-1)
+        End If
     End Sub
 
     Private Shared Sub SetProgressState(state As TaskbarProgressState)
