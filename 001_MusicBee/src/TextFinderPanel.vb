@@ -78,7 +78,7 @@ Friend Class TextFinderPanel
                 AddHandler Me.textInputControl.KeyDown, AddressOf Me.textInputControl_KeyDown
                 AddHandler Me.textInputControl.TextChanged, AddressOf Me.textInputControl_TextChanged
                 Me.textInputControl.Initialise()
-                Me.parent.Controls.Add(Me.textInputControl)
+                If Me.visibleValue Then Me.parent.Controls.Add(Me.textInputControl)
             Else
                 Me.SetFindButtonBounds()
             End If
