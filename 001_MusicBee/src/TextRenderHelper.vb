@@ -191,7 +191,7 @@ Friend NotInheritable Class TextRenderHelper
             Case TextTrimming.EllipsisPath
                 flags = TextFormatFlags.PathEllipsis Or TextFormatFlags.SingleLine
             Case TextTrimming.EllipsisCharacter
-                flags = TextFormatFlags.SingleLine Or TextFormatFlags.WordEllipsis
+                flags = TextFormatFlags.SingleLine Or TextFormatFlags.EndEllipsis
             Case TextTrimming.Word
                 flags = TextFormatFlags.WordBreak
             Case TextTrimming.EllipsisWord
@@ -288,7 +288,7 @@ Friend NotInheritable Class TextRenderHelper
                     ' segment is drawn separately at an advancing X. Keeping centre or right would
                     ' align every segment within the remaining space on its own.
                     Select Case align
-                        Case ContentAlignment.TopCenter, ContentAlignment.TopRight, ContentAlignment.MiddleCenter, ContentAlignment.MiddleRight, ContentAlignment.BottomRight
+                        Case ContentAlignment.TopCenter, ContentAlignment.TopRight, ContentAlignment.MiddleCenter, ContentAlignment.MiddleRight, ContentAlignment.BottomCenter, ContentAlignment.BottomRight
                             mayOverflow = False
                             Dim textSize As System.Drawing.Size = MeasureFormattedText(graphics, text, font, System.Drawing.Size.Empty, TextFlags.None)
                             Dim iw As Integer = textSize.Width
@@ -334,17 +334,19 @@ Friend NotInheritable Class TextRenderHelper
                     Dim columnWidths As New List(Of Integer)()
                     Dim column As Integer = 0
                     Dim tabX As Integer = 0
+                    Dim prevTabX As Integer = 0
                     For i As Integer = 0 To lines.Length - 1
                         Dim ln As String = lines(i)
                         If ln.Length > 0 AndAlso ln(0) < " "c Then
                             Dim tag As StyleTag = StyleTag.FromControlCode(ln)
                             If tag.Kind = FormatTagKind.TabStop Then
+                                prevTabX = tabX
                                 tabX = tag.TabStop
                                 If columnWidths.Count = 0 Then
                                     hasTabStops = True
                                     columnWidths.Add(If(tabX <= bounds.Width, tabX, bounds.Width))
                                 Else
-                                    Dim rclip As Integer = (If(tabX <= bounds.Width, tabX, bounds.Width)) - columnWidths(columnWidths.Count - 1)
+                                    Dim rclip As Integer = (If(tabX <= bounds.Width, tabX, bounds.Width)) - (If(prevTabX <= bounds.Width, prevTabX, bounds.Width))
                                     If rclip > 0 Then
                                         columnWidths.Add(rclip)
                                     End If
@@ -380,10 +382,12 @@ Friend NotInheritable Class TextRenderHelper
                                             ' that key. The base font always gets 0.
                                             Dim alignFlags As TextFormatFlags = flags And (TextFormatFlags.Bottom Or TextFormatFlags.VerticalCenter)
                                             Dim offsetKey As String = baseFont.ToString() & font.ToString() & CInt(alignFlags)
-                                            If Not fontOffsetCache.TryGetValue(offsetKey, yOffset) Then
-                                                yOffset = DisplayScale.MeasureTextHeight(baseFont, font, bounds.Height, alignFlags)
-                                                fontOffsetCache(offsetKey) = yOffset
-                                            End If
+                                            SyncLock fontOffsetCache
+                                                If Not fontOffsetCache.TryGetValue(offsetKey, yOffset) Then
+                                                    yOffset = DisplayScale.MeasureTextHeight(baseFont, font, bounds.Height, alignFlags)
+                                                    fontOffsetCache(offsetKey) = yOffset
+                                                End If
+                                            End SyncLock
                                         End If
                                     Case FormatTagKind.DefaultFont
                                         font = baseFont
