@@ -1259,9 +1259,9 @@ stepAgain:
             If j = -1 Then Exit Do
             varcode = encodedStr.Substring(i, j - i + 1)
 
-            ' No entity in the table or decimal form is longer than 7 characters, counting "&" and
+            ' No entity in the table or decimal form is longer than 8 characters, counting "&" and
             ' ";", so longer spans are skipped one character at a time.
-            If varcode.Length > 7 Then
+            If varcode.Length > 8 Then
                 i += 1
             ElseIf htmlEntities.TryGetValue(varcode, nextChar) Then
                 i = 0
@@ -1271,6 +1271,7 @@ stepAgain:
                 Try
                     encodedStr = encodedStr.Replace(varcode, ChrW(code))
                 Catch
+                    i = j
                 End Try
             Else
                 i += 1
@@ -1514,7 +1515,7 @@ stepAgain:
                 (b(i + 1) < &HC0) Then
                 i += 2
                 issue_found = True
-            ElseIf (b(i) >= &HE0) AndAlso (b(i) <= &HF0) AndAlso (b(i + 1) >= &H80) AndAlso
+            ElseIf (b(i) >= &HE0) AndAlso (b(i) <= &HEF) AndAlso (b(i + 1) >= &H80) AndAlso
                 (b(i + 1) < &HC0) AndAlso (b(i + 2) >= &H80) AndAlso (b(i + 2) < &HC0) Then
                 i += 3
                 issue_found = True
