@@ -78,6 +78,8 @@ Friend Class ThreadQueue
         Public GroupId As Integer
         Public Thread As Threading.Thread
         Public ClientId As Integer
+        ' Set under the queue lock once the thread has left its loop and takes no more work.
+        Public Exited As Boolean
         ' This event is only used when aborting a thread.
         Public AbortComplete As New Threading.ManualResetEvent(True)
     End Class
@@ -167,11 +169,12 @@ Friend Class ThreadQueue
             End If
 
             If immediate Then
-                ' A dead slot is reused before the list grows, so indices of live slots never
-                ' shift.
+                ' A dead slot, or one whose thread has left its loop, is reused before the list
+                ' grows, so indices of live slots never shift.
                 For i As Integer = 0 To Me.threadSlots.Count - 1
                     Dim slot As ThreadSlot = Me.threadSlots(i)
-                    If slot.Thread Is Nothing OrElse Not slot.Thread.IsAlive Then
+                    If slot.Thread Is Nothing OrElse Not slot.Thread.IsAlive OrElse slot.Exited Then
+                        slot.Exited = False
                         slot.ClientId = clientId
                         slot.Thread = New Threading.Thread(New Threading.ParameterizedThreadStart(AddressOf Me.ExecuteThread))
                         slot.Thread.IsBackground = True
@@ -223,14 +226,16 @@ Friend Class ThreadQueue
                         ' Dequeue next StartInfo 
                         startInfo = Me.queuedItems.Dequeue
                         ' Parked, not run, while earlier members of its group still execute.
-                        ' startInfo stays set, so the loop goes straight to taking more work.
+                        ' startInfo is cleared, so the loop goes straight to taking more work.
                         If startInfo.MustBeLastInGroup AndAlso Me.NumberOfActiveSlots(startInfo.GroupId) > 0 Then
                             ' Group members are still executing - so wait until last thread from group finishes
                             Me.lastInGroupItems.Enqueue(startInfo)
+                            startInfo = Nothing
                             Continue Do
                         End If
                     Else
                         ' Both queues are empty, so the thread ends here.
+                        Me.threadSlots(myIndex).Exited = True
                         Exit Do
                     End If
                 End SyncLock
@@ -353,13 +358,17 @@ Friend Class ThreadQueue
     End Function
 
     Public Sub Join()
-        ' The empty lock only waits for any Enqueue or dequeue in progress to finish.
+        ' The lock waits for any Enqueue or dequeue in progress to finish, then copies the slots.
+        Dim slots() As ThreadSlot
         SyncLock Me.queuedItems
+            slots = Me.threadSlots.ToArray()
         End SyncLock
-        For Each slot As ThreadSlot In Me.threadSlots
+        For Each slot As ThreadSlot In slots
             If slot.Thread IsNot Nothing AndAlso slot.Thread.IsAlive Then slot.Thread.Join()
         Next
-        Me.threadSlots.Clear()
+        SyncLock Me.queuedItems
+            If Not Me.threadSlots.Exists(Function(s) s.Thread IsNot Nothing AndAlso s.Thread.IsAlive) Then Me.threadSlots.Clear()
+        End SyncLock
     End Sub
 
     Public Function Join(ByVal clientId As Integer, ByVal timeout As Integer) As Boolean
