@@ -441,9 +441,10 @@ Class ThumbBrowserPanel
                 Dim isComposer As Boolean = (Settings.DisplayField = TagCode.Composer)
 
                 Dim comparableValue As String =
-                    If(Settings.DisplayField = TagCode.Album, MediaFileComparer.GetComparableAlbumName(value),
-                       If(isComposer, MediaFileComparer.GetComparableComposerName(value),
-                          MediaFileComparer.GetComparableArtistName(value)))
+                    If(Not nameSorted, value,
+                       If(Settings.DisplayField = TagCode.Album, MediaFileComparer.GetComparableAlbumName(value),
+                          If(isComposer, MediaFileComparer.GetComparableComposerName(value),
+                             MediaFileComparer.GetComparableArtistName(value))))
 
                 ' The search starts past the all-items row.
                 Dim index As Integer = If(Settings.DisableAllItemsRow, 0, 1)
@@ -487,7 +488,7 @@ Class ThumbBrowserPanel
         End Sub
 
         Public Function IsSourceFilesChanged(ByVal sourceFiles As MediaFile()) As Boolean
-            Return (Me.sourceFiles Is Nothing OrElse sourceFiles.Length = Me.sourceFiles.Length)
+            Return (Me.sourceFiles Is Nothing OrElse sourceFiles.Length <> Me.sourceFiles.Length)
         End Function
 
         ''' <summary>
@@ -529,9 +530,9 @@ Class ThumbBrowserPanel
                     ' fields have no all-items row and no sections.
                     Case TagCode.Playlists, TagCode.PodcastSubscription
                         SyncLock drawingLock
-                            listItems = New FilterListValue(sourceFiles.Length - 1) {}
-
                             If sourceFiles IsNot Nothing Then
+                                listItems = New FilterListValue(sourceFiles.Length - 1) {}
+
                                 For i As Integer = 0 To sourceFiles.Length - 1
                                     listItems(i) = New FilterListValue(sourceFiles(i)(TagCode.Title), 1)
                                 Next
@@ -1228,6 +1229,7 @@ Class ThumbBrowserPanel
                                                                         pictureTopRowIndex, displayValue))
 
                                                 If retrieveArtistsThreadCount < MaxArtistThreads Then
+                                                    Interlocked.Increment(retrieveArtistsThreadCount)
                                                     Task.Factory.StartNew(
                                                         New Action(AddressOf RetrieveArtistPictures))
                                                 End If
@@ -1728,7 +1730,6 @@ Class ThumbBrowserPanel
         ''' while work remains.
         ''' </summary>
         Private Sub RetrieveArtistPictures()
-            Interlocked.Increment(retrieveArtistsThreadCount)
             ' Captured to detect a rebuild that happens while this worker is downloading.
             Dim startVersion As Integer = buildPanelVersion
 
@@ -1810,9 +1811,9 @@ Class ThumbBrowserPanel
                 If selIndex > 0 AndAlso searchFor.Length = 1 AndAlso
                         GetComparableDisplayValue(selIndex).StartsWith(searchFor, StringComparison.OrdinalIgnoreCase) Then
                     ' go to next item starting with the same letter
-                    If selIndex < count AndAlso
-                            GetComparableDisplayValue(selIndex).StartsWith(searchFor,
-                                                                           StringComparison.OrdinalIgnoreCase) Then
+                    If selIndex + 1 < count AndAlso
+                            GetComparableDisplayValue(selIndex + 1).StartsWith(searchFor,
+                                                                               StringComparison.OrdinalIgnoreCase) Then
                         prevIndex = selIndex + 1
                         SelectedIndex = selIndex + 1
                     End If
