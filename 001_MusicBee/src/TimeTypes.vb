@@ -49,6 +49,7 @@ Friend Structure Duration
         If index = -1 Then
             Dim x As Integer
             If Not Integer.TryParse(value, x) Then Return False
+            If x > Integer.MaxValue \ 1000 OrElse x < Integer.MinValue \ 1000 Then Return False
             result.MilliSeconds = x * 1000
             Return True
         End If
