@@ -193,11 +193,11 @@ Partial Friend Class TooltipControl
 
 #Region "Placement and Sizes"
     Public Function GetMaximumSize() As Size Implements IPanelHost.GetMaximumSize
-        Return MyBase.MinimumSize
+        Return MyBase.MaximumSize
     End Function
 
     Public Sub SetMaximumSize(value As Size) Implements IPanelHost.SetMaximumSize
-        MyBase.MinimumSize = value
+        MyBase.MaximumSize = value
     End Sub
 
     Public Function GetBaseSize() As Size Implements IPanelHost.GetBaseSize
