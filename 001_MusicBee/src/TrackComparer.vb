@@ -185,7 +185,8 @@ Friend NotInheritable Class TrackComparer
     ''' </summary>
     Public Shared Function CompareSortValues(x As String, y As String, tag As TagCode) As Integer
         Dim result As Integer
-        If Settings.SortMappingSettings.DisableSortAsTags OrElse TagSortMappings(tag) Is Nothing Then
+        Dim mappings As Dictionary(Of String, String) = TagSortMappings(tag)
+        If Settings.SortMappingSettings.DisableSortAsTags OrElse mappings Is Nothing Then
             If Not IgnoreWordsForTag(tag) Then
                 result = FileServices.yem(x, y)
             Else
@@ -193,7 +194,7 @@ Friend NotInheritable Class TrackComparer
             End If
         Else
             Dim sortX As String = Nothing
-            If Not TagSortMappings(tag).TryGetValue(x, sortX) Then
+            If Not mappings.TryGetValue(x, sortX) Then
                 If Not IgnoreWordsForTag(tag) Then
                     sortX = x
                 Else
@@ -201,7 +202,7 @@ Friend NotInheritable Class TrackComparer
                 End If
             End If
             Dim sortY As String = Nothing
-            If Not TagSortMappings(tag).TryGetValue(y, sortY) Then
+            If Not mappings.TryGetValue(y, sortY) Then
                 If Not IgnoreWordsForTag(tag) Then
                     sortY = y
                 Else
@@ -332,7 +333,7 @@ Friend NotInheritable Class TrackComparer
                     xDate = DirectCast(x, PlaylistEntry).amgl
                 Else
                     Dim xYear As Integer
-                    If Not DateTime.TryParse(x.GetTagValue(TagCode.EpisodeDate), xDate) AndAlso Integer.TryParse(x.GetTagValue(TagCode.EpisodeDate), xYear) Then
+                    If Not DateTime.TryParse(x.GetTagValue(TagCode.EpisodeDate), xDate) AndAlso Integer.TryParse(x.GetTagValue(TagCode.EpisodeDate), xYear) AndAlso xYear > 0 AndAlso xYear <= 9999 Then
                         xDate = New DateTime(xYear, 1, 1)
                     End If
                 End If
@@ -340,7 +341,7 @@ Friend NotInheritable Class TrackComparer
                     yDate = DirectCast(y, PlaylistEntry).amgl
                 Else
                     Dim yYear As Integer
-                    If Not DateTime.TryParse(y.GetTagValue(TagCode.EpisodeDate), yDate) AndAlso Integer.TryParse(y.GetTagValue(TagCode.EpisodeDate), yYear) Then
+                    If Not DateTime.TryParse(y.GetTagValue(TagCode.EpisodeDate), yDate) AndAlso Integer.TryParse(y.GetTagValue(TagCode.EpisodeDate), yYear) AndAlso yYear > 0 AndAlso yYear <= 9999 Then
                         yDate = New DateTime(yYear, 1, 1)
                     End If
                 End If
