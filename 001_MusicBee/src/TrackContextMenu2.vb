@@ -48,7 +48,7 @@ Friend NotInheritable Class TrackContextMenu2
             End If
             Select Case listKind
                 Case PlaylistKind.Library, PlaylistKind.Playlist
-                    PlayMoreMenu.Visible = False
+                    PlayMoreMenu.Visible = True
             End Select
         End If
         AutoDjItem = New CommandMenuItem("", MusicBee.ApplicationCommand.PlaybackStartAutoDj)
