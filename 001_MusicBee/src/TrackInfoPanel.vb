@@ -135,7 +135,7 @@ Friend NotInheritable Class TrackInfoPanel
             Me.trackData = EmptyTrack
         End If
 
-        If Me.trackData Is Nothing AndAlso pass = LayoutPass.Measure Then
+        If Me.trackData Is EmptyTrack AndAlso pass = LayoutPass.Measure Then
             Me.infoBoxSize = New Size(Me.GetBounds().Width, 0)
         Else
             ' Measuring passes no Graphics. One is created from the panel when text has to be
@@ -230,8 +230,8 @@ Friend NotInheritable Class TrackInfoPanel
                         ' A new renderer is allocated only when the size grows past its capacity.
                         ' Shrinking reuses the larger buffer, and a new buffer always forces a
                         ' redraw.
-                        If Me.artBufferSize.Width > Me.artRenderer.GetCapacity() Then
-                            Me.artRenderer.ReleaseBuffer()
+                        If Me.artRenderer Is Nothing OrElse Me.artBufferSize.Width > Me.artRenderer.GetCapacity() Then
+                            If Me.artRenderer IsNot Nothing Then Me.artRenderer.ReleaseBuffer()
                             redraw = True
                             Me.artRenderer = New FileServices.AlbumArtRenderer(Me.artBufferSize)
                         End If
@@ -267,16 +267,16 @@ Friend NotInheritable Class TrackInfoPanel
                                         Dim loaded As FileServices.ImageCodec = Nothing
                                         Try
                                             loaded = ArtworkService2.GetArtworkData(Me.trackData)
+                                            ' This blocks until the synchronous art pass has
+                                            ' signalled in its Finally. The loaded image
+                                            ' therefore never renders into the buffer while that
+                                            ' pass is still drawing from it.
+                                            Me.renderingComplete.WaitOne()
                                             ' The barrier makes the task read the latest id
                                             ' written by the UI thread, not a stale copy, before
                                             ' it decides whether its result is still current.
                                             Thread.MemoryBarrier()
                                             If Me.renderUniqueId = uniqueId Then
-                                                ' This blocks until the synchronous art pass has
-                                                ' signalled in its Finally. The loaded image
-                                                ' therefore never renders into the buffer while that
-                                                ' pass is still drawing from it.
-                                                Me.renderingComplete.WaitOne()
                                                 Me.artworkDrawn = True
                                                 Me.OnArtworkLoaded(Me.trackData, loaded, False)
                                             End If
@@ -307,9 +307,10 @@ Friend NotInheritable Class TrackInfoPanel
                                         End If
                                         Me.artImageBounds = Me.artRenderer.RenderImage(artwork, Me.artBufferSize, Me.Theme.BackColor, background, artAlignment)
                                     Finally
-                                        ' The codec is disposed here only in Selection mode. In
-                                        ' the other branches it is left alone after rendering.
-                                        If Me.Options.Mode = ViewMode.Selection Then
+                                        ' The codec is disposed here in Selection mode or when
+                                        ' it came from a non-zero artwork index. Otherwise it is
+                                        ' left alone after rendering.
+                                        If Me.Options.Mode = ViewMode.Selection OrElse Me.artworkIndex > 0 Then
                                             artwork.Dispose()
                                         End If
                                     End Try
@@ -1073,7 +1074,10 @@ Friend NotInheritable Class TrackInfoPanel
     End Function
 
     Private Sub LinkedFileMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Process.Start(CStr(CType(CType(sender, ScreenAwareMenuItem).Tag, FilePath2)))
+        Try
+            Process.Start(CStr(CType(CType(sender, ScreenAwareMenuItem).Tag, FilePath2)))
+        Catch
+        End Try
     End Sub
 
     Private Structure TooltipRegion
