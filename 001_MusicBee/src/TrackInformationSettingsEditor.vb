@@ -53,6 +53,8 @@ Friend NotInheritable Class TrackInformationSettingsEditor
         If Me.IsHandleCreated AndAlso Me.WindowState <> FormWindowState.Minimized Then
             Settings.DialogStateSettings.SetValue(Of Rectangle)("TrIn.Bounds", Me.Bounds)
         End If
+
+        MyBase.OnLocationChanged(e)
     End Sub
 #End Region
 End Class
