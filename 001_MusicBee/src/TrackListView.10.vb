@@ -270,7 +270,7 @@ Partial Friend Class TrackListView
 
                                 Case PlaylistKind.NowPlaying
 
-                                    If Context.Checkable AndAlso PlaybackService.GetActiveQueue() IsNot Nothing AndAlso (itemLine < startOfSource OrElse (itemLine = startOfSource AndAlso panelEntry.Location.Y < DisplayScale.ScaleTable(6))) Then
+                                    If Context.Checkable AndAlso PlaybackService.GetActiveQueue() IsNot Nothing AndAlso itemLine <> -1 AndAlso (itemLine < startOfSource OrElse (itemLine = startOfSource AndAlso panelEntry.Location.Y < DisplayScale.ScaleTable(6))) Then
                                     Else
                                         IsDragging = True
                                         e.Effect = DragDropEffects.Move
@@ -1105,7 +1105,7 @@ Partial Friend Class TrackListView
 
                     ' The album is also marked expanded when at least AlbumMinRows - 1 of its rows
                     ' are selected.
-                    If fsc >= AlbumMinRows - 1 Then ExpandedAlbums.Add(fs)
+                    If fsc >= AlbumMinRows - 1 Then ExpandedAlbums.Insert(Not ExpandedAlbums.BinarySearch(fs), fs)
 
                 End If
 
@@ -1213,9 +1213,9 @@ Partial Friend Class TrackListView
         Private Sub OnFocusedItemChanged(ByVal ntodPrev As PlayState, ByVal ntodNew As PlayState)
 
             If PlayingIndex <> -1 Then
-                ' Unlike CommitFocusSelection, this keeps PlayingIndex and passes it on as a flat
-                ' cell index.
-                SelectRowAt(PlayingIndex)
+                ' Unlike CommitFocusSelection, this keeps PlayingIndex and passes it on converted
+                ' to a flat cell index.
+                SelectRowAt(PlayingIndex * ColumnCount)
             End If
 
         End Sub
