@@ -49,13 +49,13 @@ Partial Friend Class TrackListView
                     ' on every tick.
                     If percent <> LastPlaybackPercent Then
                         LastPlaybackPercent = percent
+                        ' A position of 0 is never stored, so starting from the beginning does
+                        ' not overwrite the saved resume point.
+                        If position > 0 Then
+                            TrackLibrary.TryGetTrack(track.Path, track)
+                            track.SetTagValue(TagCode.RememberPlaybackPosition, position.ToString())
+                        End If
                         If PlayingIndex >= FirstVisibleIndex() AndAlso PlayingIndex < FirstVisibleIndex() + VisibleItemCount() Then
-                            ' A position of 0 is never stored, so starting from the beginning does
-                            ' not overwrite the saved resume point.
-                            If position > 0 Then
-                                TrackLibrary.TryGetTrack(track.Path, track)
-                                track.SetTagValue(TagCode.RememberPlaybackPosition, position.ToString())
-                            End If
                             Invalidate(GetItemBounds(PlayingIndex))
                         End If
                     End If
