@@ -300,6 +300,7 @@ Partial Friend Class TrackListView
 
                     ContextItems = PluginManager.GetContextMenuItems("Main")
                 Catch ex As Exception
+                    ErrorLog.WriteExceptionToLog(ex)
                 Finally
                     Me.ResumeLayout(False)
                 End Try
