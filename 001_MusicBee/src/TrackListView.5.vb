@@ -41,9 +41,9 @@ Partial Friend Class TrackListView
    If Owner.HasCustomPaint Then
     Dim paintArgs As New ArtworkPaintEventArgs(state.Graphics, state.ItemIndex, state.Level, state.TextBounds, state.DisplayMode, state.TextStyle)
     Owner.OnCellPaint(paintArgs)
-    ' Default painting continues only when the handler sets Handled, so an unhandled custom-paint
-    ' event leaves the cell to the handler alone.
-    If Not paintArgs.Handled Then
+    ' Default painting continues only when the handler leaves Handled unset, so a handled
+    ' custom-paint event leaves the cell to the handler alone.
+    If paintArgs.Handled Then
      Return
     End If
    End If
