@@ -301,8 +301,9 @@ Partial Class TrackListView
           ' X is the negative scroll offset, so the tag text scrolls horizontally with the grid
           ' while the clip keeps it inside the item.
           DrawItemTags(g, Theme.Normal, Items(itemIndex).Track, size, New Point(-ScrollPosition.X, location.Y))
-          NativeClipHelpers.SetClipRegion(g, Rectangle.Empty)
         Catch
+        Finally
+          NativeClipHelpers.SetClipRegion(g, Rectangle.Empty)
         End Try
       End If
     End Sub
