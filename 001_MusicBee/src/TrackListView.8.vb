@@ -371,7 +371,7 @@ Partial Class TrackListView
                 ' any other index becomes the new position.
                 For itemIndex As Integer = row + 1 + count To Me.Items.Length - 1
                   Dim movedItem As TrackRow = Me.Items(itemIndex)
-                  Me.Items(itemIndex - count) = New TrackRow(If(movedItem.Index = -1, -1, itemIndex), movedItem.Track)
+                  Me.Items(itemIndex - count) = New TrackRow(If(movedItem.Index = -1, -1, itemIndex - count), movedItem.Track)
                 Next
                 Array.Resize(Me.Items, Me.Items.Length - count)
                 Me.RemoveRows(count)
