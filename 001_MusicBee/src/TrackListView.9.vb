@@ -110,6 +110,7 @@ Partial Friend Class TrackListView
         If (AppSettings.NowPlayingSettings.DefaultPlayAction = PlayAction.PlayNow) OrElse ((AppSettings.NowPlayingSettings.DefaultPlayAction = PlayAction.ClearListAndPlaySelected) AndAlso (DirectCast(files(0), PlaylistEntry).FilePath Is Nothing)) Then
           Dim file As MediaFile = files(0)
           Dim feed As PodcastFeed = SubscriptionManager.FindById(DirectCast(file, PlaylistEntry).TrackNumber)
+          If feed Is Nothing Then Return NowPlayingQueue.FilterPlayable(files)
           Dim entries As New List(Of PlaylistEntry)(feed.Episodes)
           entries.Reverse()
           Dim startIndex As Integer = -1
@@ -565,9 +566,10 @@ Partial Friend Class TrackListView
         End If
       Loop
       If Me.ViewMode = ThumbnailMode.GridAlbumAndTracks Then
-        ' Selects column 0 of the row after the matched row. Scrolling starts 2 + pageHistoryIndex
+        ' Selects column 0 of the track row that was tested: the matched row itself, or the row
+        ' after a matched ArtistTile row. Scrolling starts 2 + pageHistoryIndex
         ' rows above the match.
-        Dim row As Integer = start + 1
+        Dim row As Integer = If(Me.groupBoxAtLeft, start + 1, start)
         Dim column As Integer = 0
         Me.SetSelection(row * Me.GridColumns + column)
         Me.ScrollToEnsureVisible(start - (2 + Me.pageHistoryIndex), Integer.MaxValue)
