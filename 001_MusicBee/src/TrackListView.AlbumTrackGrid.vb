@@ -537,7 +537,7 @@ Partial Friend Class TrackListView
                                 list.AddRange(Me.Groups(i).Tracks)
                                 Continue For
                             End If
-                        ElseIf Me.ShowChildTracks AndAlso Me.Rows(i).RowIndex <> groupId Then
+                        ElseIf Me.ShowChildTracks AndAlso i < Me.Rows.Length AndAlso Me.Rows(i).RowIndex <> groupId Then
                             ' Child tracks are added only for expanded albums, unlike
                             ' GetVisibleTracks, which adds them regardless.
                             If Me.IsAlbumExpanded(groupId) Then
