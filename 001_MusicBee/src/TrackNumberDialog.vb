@@ -65,7 +65,7 @@ Partial Friend NotInheritable Class TrackNumberDialog
         Dim value As Integer
         ' The format is that many zeros, e.g. 3 gives "000", so the example reads "001, 002". 0
         ' gives an empty format, which prints plain numbers.
-        If Integer.TryParse(_leadingZeros.Text, value) Then _lblLeadingZeros2.Text &= String.Format(Localiser.GetText("aNum.msg.ee", " eg. {0}, {1} etc."), (1).ToString("000000000".Substring(0, value)), (2).ToString("000000000".Substring(0, value)))
+        If Integer.TryParse(_leadingZeros.Text, value) AndAlso value >= 0 AndAlso value <= 9 Then _lblLeadingZeros2.Text &= String.Format(Localiser.GetText("aNum.msg.ee", " eg. {0}, {1} etc."), (1).ToString("000000000".Substring(0, value)), (2).ToString("000000000".Substring(0, value)))
     End Sub
 
     Private Sub OnListItemCheckChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -146,7 +146,7 @@ Partial Friend NotInheritable Class TrackNumberDialog
         Dim leadingZerosSpecifier As String = "0"
         If _autoPickLeadingZeros.Checked Then
             Dim leadingZeros As Integer
-            If Integer.TryParse(_leadingZeros.Text, leadingZeros) Then leadingZerosSpecifier = "000000000".Substring(0, leadingZeros)
+            If Integer.TryParse(_leadingZeros.Text, leadingZeros) AndAlso leadingZeros >= 0 AndAlso leadingZeros <= 9 Then leadingZerosSpecifier = "000000000".Substring(0, leadingZeros)
         End If
 
         _trkOfceNo.ajyy()
