@@ -203,7 +203,7 @@ Friend NotInheritable Class TrackQueue
                             ' because it is emitted up front. Members of that group at or before
                             ' the current index are dropped below and do not appear in this order
                             ' at all.
-                            If String.Compare(linkKey, shufflePositionLinkKey, StringComparison.OrdinalIgnoreCase) <> 0 Then
+                            If String.Compare(linkKey, shufflePositionLinkKey, StringComparison.Ordinal) <> 0 Then
                                 candidates.Add(index)
                             End If
                         End If
@@ -586,7 +586,7 @@ Friend NotInheritable Class TrackQueue
             Else
                 Dim pos As Integer = _history.Count - 1 - _shufflePosition
                 If pos > 0 Then
-                    If steps < pos Then
+                    If steps <= pos Then
                         Return _history(_shufflePosition + steps)
                     End If
                     steps -= pos
@@ -673,6 +673,7 @@ Friend NotInheritable Class TrackQueue
     ''' unplayed order so they do not play twice.
     ''' </summary>
     Public Sub AddToUpNext(range As List(Of Integer))
+        Dim firstNew As Integer = UpNext.Count
         For Each item As Integer In range
             If item < Tracks.Count Then
                 UpNext.Add(item)
@@ -685,7 +686,7 @@ Friend NotInheritable Class TrackQueue
                     _shuffleOrder.RemoveAt(i)
                 End If
             Next
-            _history.AddRange(UpNext)
+            _history.AddRange(UpNext.GetRange(firstNew, UpNext.Count - firstNew))
         End If
     End Sub
 
@@ -1036,7 +1037,7 @@ Friend NotInheritable Class TrackQueue
         ' Linear playback reads UpNext and then walks Tracks from the current position; it never
         ' reads NextIndices. Preview entries up to and including the moved rows are therefore
         ' promoted into UpNext so that the shown order is the one played.
-        If Not tmp_h OrElse Not tmp_b Then
+        If Not tmp_h Then
             For n As Integer = 0 To playorder + tmp_n.Length - 1
                 UpNext.Add(NextIndices(n))
             Next
@@ -1290,8 +1291,8 @@ Friend NotInheritable Class TrackQueue
         Else
             Dim indexLost As New HashSet(Of Integer)(indices)
             RemoveFromShuffleSequence(indexLost)
-            If _history.Count = playlog AndAlso _shufflePosition < _history.Count - 1 - BannedIndices.Count Then
-                _history.RemoveRange(_shufflePosition + 1, _history.Count - _shufflePosition - 1 - BannedIndices.Count)
+            If _history.Count = playlog AndAlso _shufflePosition < _history.Count - 1 - UpNext.Count Then
+                _history.RemoveRange(_shufflePosition + 1, _history.Count - _shufflePosition - 1 - UpNext.Count)
             End If
         End If
         BannedIndices.AddRange(indices)
@@ -1808,6 +1809,7 @@ Friend NotInheritable Class TrackQueue
                 restarted = True
                 SetCurrentIndex(-1, Nothing, preview)
                 If preview Then
+                    _history.Clear()
                     _history.AddRange(savedHistory)
                     _shufflePosition = savedPosition
                 End If
