@@ -855,7 +855,15 @@ Friend NotInheritable Class TransferFileManager
             Case FileTransferType.DeleteFiles
                 task.SetStatusMessage(StringHelper.GetCountPrompt(ItemType.File, currentCount) & " deleted", False)
             Case FileTransferType.SynchronisedPlaylistCopy
-                task.SetStatusMessage(Localisation.GetTranslation("Tfr.msg.Sysuco", "Synchronisation successfully completed"), False)
+                If Not normalCompletion Then
+                    If failureCount = 0 Then
+                        task.SetStatusMessage(Localisation.GetTranslation("Tfr.msg.Synoco", "Synchronisation not completed"), False)
+                    Else
+                        task.SetStatusMessage(Localisation.GetTranslation("Tfr.msg.Syfa", "Synchronisation failed"), False)
+                    End If
+                Else
+                    task.SetStatusMessage(Localisation.GetTranslation("Tfr.msg.Sysuco", "Synchronisation successfully completed"), False)
+                End If
         End Select
 
 
@@ -948,12 +956,12 @@ Friend NotInheritable Class TransferFileManager
 
         SyncLock params.TransferedFiles
             Dim files As List(Of TransferedFile) = params.TransferedFiles
-            Dim file As TransferedFile = files(params.TransferedFiles.Count - 1)
-            file.TransferStatus = FileTransferStatus.Failed
-            file.Exception = ex
 
             For i As Integer = files.Count - 1 To 0 Step -1
                 If files(i).SourceUrl = sourceUrl Then
+                    Dim file As TransferedFile = files(i)
+                    file.TransferStatus = FileTransferStatus.Failed
+                    file.Exception = ex
                     files(i) = file
 
                     RaiseEvent FileTransferFailed(tpm.Task, file.TransferType, i, ex)
@@ -1288,9 +1296,10 @@ Friend NotInheritable Class TransferFileManager
                                 ' With replacement off, a numbered suffix is added until no
                                 ' file exists at the name. Count starts at 1, so the first
                                 ' alternative ends in " (2)".
+                                Dim baseName As String = targetUrl.FilenameWithoutExtension
                                 While Media.StorageManager.FileExists(targetUrl)
                                     count += 1
-                                    targetUrl.Filename = targetUrl.FilenameWithoutExtension & " (" & CStr(count) & ")" & targetUrl.FilenameExtension
+                                    targetUrl.Filename = baseName & " (" & CStr(count) & ")" & targetUrl.FilenameExtension
                                 End While
                             ElseIf Media.Library.IsInLibrary(targetUrl) Then
                                 existingFile = Media.FileManager.GetFile(targetUrl)
@@ -1310,7 +1319,7 @@ Friend NotInheritable Class TransferFileManager
                                     ' The target takes the extension produced by the encoding
                                     ' profile, not the source's.
                                     targetUrl.FilenameExtension = sourceFile.Url.FilenameExtension
-                                    OnFileTransferCompleted(data.DestinationDevice, taskParameters, sourceUrl, targetFile)
+                                    OnFileTransferCompleted(data.DestinationDevice, taskParameters, sourceUrl, Nothing)
                                     OnFileTransferStarted(data.DestinationDevice, taskParameters, sourceUrl, sourceFile, data.TransferType)
                                     targetFile = Media.FileManager.CopyFile(sourceFile, targetUrl, Media.MediaCategory.None, Nothing)
                                 Finally
