@@ -502,7 +502,7 @@ Partial Friend NotInheritable Class TransferPanel
         TaskbarIntegration.ScheduleProgressReset(succeeded, True)
         ' Failed runs bring the progress UI back. When no progress form exists,
         ' RestoreProgressWindow falls back to the runner's restore callback.
-        If Not succeeded AndAlso BackgroundRunner.GetProgressForm() Is Nothing Then
+        If Not succeeded Then
             Program.InvokeOnUi(New MethodInvoker(AddressOf RestoreProgressWindow))
         End If
         handled = False
@@ -536,7 +536,7 @@ Partial Friend NotInheritable Class TransferPanel
                 Case SyncAction.DeleteFiles
                     BackgroundRunner.ShowStatus(TextUtilities.FormatCount(CountKind.Files, done) & " deleted")
                 Case SyncAction.SynchronisedPlaylistCopy
-                    BackgroundRunner.ShowStatus(Localiser.GetText("Tfr.msg.Sysuco", "Synchronisation successfully completed"))
+                    BackgroundRunner.ShowStatus(If(succeeded, Localiser.GetText("Tfr.msg.Sysuco", "Synchronisation successfully completed"), If(failed = 0, Localiser.GetText("Tfr.msg.Synoco", "Synchronisation not completed"), Localiser.GetText("Tfr.msg.Syfa", "Synchronisation failed"))))
             End Select
         End If
     End Sub
@@ -623,16 +623,13 @@ Partial Friend NotInheritable Class TransferPanel
         Dim job As TrackEditRequest = DirectCast(state, TrackEditRequest)
         SyncLock job._changes
             changes = job._changes
-            ' The entry marked failed is always the most recently added change, not one looked up
-            ' by path. That change is then stored at the newest index whose Folder equals
-            ' sourcePath. Expects at least one change already recorded, which ReportItemStarting
-            ' provides. If no entry matches, the change is still updated but ItemFailed is not
-            ' raised.
-            Dim change As ConvertJob = changes(job._changes.Count - 1)
-            change.State = ItemState.Failed
-            change.Error = ex
+            ' The entry marked failed is the newest pending change whose Folder equals
+            ' sourcePath. If no entry matches, nothing is updated and ItemFailed is not raised.
             For index = changes.Count - 1 To 0 Step -1
-                If changes(index).Folder = sourcePath Then
+                If changes(index).Folder = sourcePath AndAlso changes(index).State = ItemState.Pending Then
+                    Dim change As ConvertJob = changes(index)
+                    change.State = ItemState.Failed
+                    change.Error = ex
                     changes(index) = change
                     RaiseEvent ItemFailed(change.Format, index, ex)
                     Exit For
@@ -925,7 +922,7 @@ Partial Friend NotInheritable Class TransferPanel
                                 targetPath.SetExtension(track.Path.GetExtension())
                                 ' The encode row is completed before the copy row is started, so
                                 ' the converted file gets its own copy row.
-                                ReportItemSucceeded(device, job, sourcePath, newTrack)
+                                ReportItemSucceeded(device, job, sourcePath, Nothing)
                                 ReportItemStarting(device, job, sourcePath, track, job._context)
                                 newTrack = TrackLibrary.ResolveTrackTarget(track, targetPath, MediaKind.None, Nothing)
                             Finally
