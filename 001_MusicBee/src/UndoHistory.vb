@@ -140,6 +140,7 @@ Friend NotInheritable Class UndoHistory
                     End Using
                     _undoGroups.RemoveRange(groupIndex, _undoGroups.Count - groupIndex)
                 Catch ex As Exception
+                    restoredTracks.Clear()
                     ErrorLog.ShowStartupError(ex, Nothing)
                 End Try
             End If
