@@ -99,7 +99,7 @@ Friend NotInheritable Class DragDropHelper
         <Runtime.InteropServices.FieldOffset(0)> Public X As Short
         <Runtime.InteropServices.FieldOffset(2)> Public Y As Short
         Public Sub New(ptr As IntPtr)
-            Combined = ptr.ToInt32
+            Combined = CInt((ptr.ToInt64 << 32) >> 32)
         End Sub
         Public Function ToPoint() As Point
             Return New Point(X, Y)
