@@ -298,8 +298,8 @@ Partial Class VolumeAnalysisDialog
                 ' the warning at the end of the run, which only appears above 0.05 dB.
                 If SettingsStore.ReplayGainSettings.AlertClipping AndAlso gain > 1 Then
                     ' possibility of clipping
+                    _maxClipDb = If(_clipping, Math.Max(_maxClipDb, WavHeader.ToDecibels(gain)), WavHeader.ToDecibels(gain))
                     _clipping = True
-                    _maxClipDb = WavHeader.ToDecibels(gain)
                 End If
 
                 For index As Integer = 0 To tracks.Count - 1
