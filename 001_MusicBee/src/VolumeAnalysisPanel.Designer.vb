@@ -22,8 +22,10 @@ Partial Class VolumeAnalysisPanel
   Private clippingMessage As Controls.Label
 
   Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-    Abort()
-    components.Dispose()
+    If disposing Then
+      Abort()
+      components.Dispose()
+    End If
     MyBase.Dispose(disposing)
   End Sub
 
