@@ -297,7 +297,9 @@ Friend Partial Class VolumeAnalysisPanel
 
   Private Sub actionButton_Click(sender As Object, e As EventArgs)
     Dim selectedFileReadOnly As Boolean = False
-    For Each mediaFile As MediaFile In Me.files
+    For i As Integer = 0 To Me.files.Count - 1
+      Dim mediaFile As MediaFile = Me.files(i)
+      If filesChecked(i) = False OrElse disabledIndices.ContainsKey(i) OrElse mediaFile.IsMissing Then Continue For
       Dim attributes As IO.FileAttributes = Win32.NativeIO.File.GetAttributes(mediaFile.Url, False)
       If (attributes And IO.FileAttributes.ReadOnly) = IO.FileAttributes.ReadOnly Then
         ' The prompt appears only for the first read-only file. Declining returns before any
