@@ -158,6 +158,17 @@ Friend MustInherit Class WaveformSeekBar2
         KeyBindings.afym(AddressOf OnLoadingChanged)
         '-- Disposal
         _animationTimer.Dispose()
+        SyncLock _spectrumLock
+            If _spectrumBitmap IsNot Nothing Then
+                _spectrumBitmap.Dispose()
+                _spectrumBitmap = Nothing
+                _brushPeak.Dispose()
+                _brushMid.Dispose()
+                _brushLowIdle.Dispose()
+                _brushLowActive.Dispose()
+                _brushBackground.Dispose()
+            End If
+        End SyncLock
         If _waveform IsNot Nothing Then
             _waveform.Release()
         End If
