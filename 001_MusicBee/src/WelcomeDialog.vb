@@ -90,8 +90,8 @@ Friend NotInheritable Class WelcomeDialogLanguage
         Me.BackColor = Color.FromArgb(240, 240, 240)
         Me.ForeColor = Color.FromArgb(15, 15, 15)
         ' The layout is built for a font height of 13 and a label width of 153 px. Both factors
-        ' are 1 at those sizes; a font height of 26 makes the first factor 2.
-        Me.Scale(New System.Drawing.SizeF(Me.FontHeight / 13.0F, System.Windows.Forms.TextRenderer.MeasureText(Me.languageLabel.Text, Me.Font).Width / 153.0F))
+        ' are 1 at those sizes; a font height of 26 makes the second factor 2.
+        Me.Scale(New System.Drawing.SizeF(System.Windows.Forms.TextRenderer.MeasureText(Me.languageLabel.Text, Me.Font).Width / 153.0F, Me.FontHeight / 13.0F))
 
         ' After scaling, the right and bottom margins are set equal to the panel's scaled left and
         ' top offsets.
