@@ -333,9 +333,10 @@ Partial Friend Class WelcomeDialogPanel
                 MusicBeeApplication.Invoke(New MethodInvoker(AddressOf ExecuteImport))
             End If
 
-            MusicBeeApplication.Invoke(New ImportCompleteDelegate(AddressOf ImportComplete), numFilesBegin - Media.Library.GetFiles(False).Count)
+            MusicBeeApplication.Invoke(New ImportCompleteDelegate(AddressOf ImportComplete), Media.Library.GetFiles(False).Count - numFilesBegin)
         Catch ex As Exception
             ErrorHandler.LogError(ex)
+            If Not terminate Then MusicBeeApplication.Invoke(New ImportCompleteDelegate(AddressOf ImportComplete), 0)
         End Try
     End Sub
 
