@@ -76,16 +76,17 @@ Partial Friend NotInheritable Class WifiSyncServer
     Private Shared Sub RunListener()
 
         Try
-            WiFiSyncServerTcpListener = New TcpListener(IPAddress.Any, 27304)
-            WiFiSyncServerTcpListener.Start()
+            Dim listener As New TcpListener(IPAddress.Any, 27304)
+            WiFiSyncServerTcpListener = listener
+            listener.Start()
             Dim syncServerImplementation As New WifiSyncServer()
             Do
                 Try
                     ' Check to see if thread has been cancelled
                     Threading.Thread.MemoryBarrier()
-                    If WiFiSyncServerThread Is Nothing Then Return
-                    WiFiSyncServerThread.Priority = Threading.ThreadPriority.Lowest
-                    Using connectedClient As TcpClient = WiFiSyncServerTcpListener.AcceptTcpClient()
+                    If WiFiSyncServerThread IsNot Threading.Thread.CurrentThread Then Return
+                    Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.Lowest
+                    Using connectedClient As TcpClient = listener.AcceptTcpClient()
                         Dim remoteIPAddress As IPAddress = DirectCast(connectedClient.Client.RemoteEndPoint, IPEndPoint).Address
                         Dim addressBytes As Byte() = remoteIPAddress.GetAddressBytes()
                         Select Case addressBytes(0)
@@ -106,7 +107,7 @@ Partial Friend NotInheritable Class WifiSyncServer
                                 Continue Do
                         End Select
                         ' reset the priority of the thread to normal
-                        WiFiSyncServerThread.Priority = Threading.ThreadPriority.Normal
+                        Threading.Thread.CurrentThread.Priority = Threading.ThreadPriority.Normal
                         syncServerImplementation.HandleSession(connectedClient)
                     End Using
                 Catch
@@ -720,6 +721,8 @@ Partial Friend NotInheritable Class WifiSyncServer
             If ReceiveString() <> "OK" Then
                 fileList.Clear()
             End If
+        Catch ex As WifiSyncAbortException
+            Throw
         Catch
         End Try
         Return fileList
@@ -805,7 +808,7 @@ Partial Friend NotInheritable Class WifiSyncServer
                 If bytesToReceive < 65536 Then
                     lenToRead = CInt(bytesToReceive)
                 End If
-                tmpAmount = ClientNetworkStream.Read(rxTxBuffer, 0, lenToRead)
+                tmpAmount = ClientBufferedStream.Read(rxTxBuffer, 0, lenToRead)
                 If tmpAmount <= 0 Then
                     Throw New InvalidDataException()
                 End If
@@ -1086,7 +1089,7 @@ Partial Friend NotInheritable Class WifiSyncServer
         Dim length, lengthReceived, readLength As Integer
         Dim result As String = Nothing
         Try
-            ClientBufferedStream.Read(ClientRxTxBuffer, 0, 2)
+            ReadFully(2)
         Catch e As Exception
             AbortWithError(e)
         End Try
@@ -1126,7 +1129,7 @@ Partial Friend NotInheritable Class WifiSyncServer
 
     Private Function ReceiveUInt32() As Integer
         Try
-            ClientBufferedStream.Read(ClientRxTxBuffer, 0, 4)
+            ReadFully(4)
         Catch e As Exception
             AbortWithError(e)
         End Try
@@ -1135,13 +1138,24 @@ Partial Friend NotInheritable Class WifiSyncServer
 
     Private Function ReceiveLong() As Long
         Try
-            ClientBufferedStream.Read(ClientRxTxBuffer, 0, 8)
+            ReadFully(8)
         Catch e As Exception
             AbortWithError(e)
         End Try
         Return (CLng(ClientRxTxBuffer(0)) << 56) + (CLng(ClientRxTxBuffer(1)) << 48) + (CLng(ClientRxTxBuffer(2)) << 40) + (CLng(ClientRxTxBuffer(3)) << 32) + (CLng(ClientRxTxBuffer(4)) << 24) + (CLng(ClientRxTxBuffer(5)) << 16) +
                (CLng(ClientRxTxBuffer(6)) << 8) + CLng(ClientRxTxBuffer(7))
     End Function
+
+    Private Sub ReadFully(count As Integer)
+        Dim received As Integer = 0
+        While received < count
+            Dim n As Integer = ClientBufferedStream.Read(ClientRxTxBuffer, received, count - received)
+            If n <= 0 Then
+                Throw New EndOfStreamException()
+            End If
+            received += n
+        End While
+    End Sub
 
     Private Sub FlushStream()
         Try
