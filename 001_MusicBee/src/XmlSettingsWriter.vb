@@ -17,6 +17,7 @@ Friend NotInheritable Class XmlSettingsWriter
 #End Region
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
+        Me.m_Writer.Flush()
         NativeClipHelpers.FlushFileStream(Me.m_Stream)
         ' Disposing the writer also closes m_Stream.
         Me.m_Writer.Dispose()
