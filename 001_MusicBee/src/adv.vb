@@ -378,7 +378,7 @@ Partial Friend NotInheritable Class LayoutEditorForm
         Else
             If Me.nowEditingLayout IsNot Nothing Then
                 Me.SaveEditedView()
-            Else
+            ElseIf Not Me.isConverted Then
                 Select Case Me.selectedTabIndex
                     Case 0
                         pageContent = SettingsHub.ContentLayoutSettings.ArtworkSettings.amib
