@@ -189,7 +189,7 @@ Friend NotInheritable Class XmlScanner
           End While
           Dim name As String
           If depth = 1 Then
-            name = System.Text.Encoding.UTF8.GetString(data, pos, tagEnd - pos - 1)
+            name = System.Text.Encoding.UTF8.GetString(data, pos, tagEnd - pos)
           Else
             name = path & "." & System.Text.Encoding.UTF8.GetString(data, pos, tagEnd - pos)
           End If
