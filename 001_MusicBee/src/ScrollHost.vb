@@ -55,6 +55,7 @@ Friend Class ScrollHost
     ''' </summary>
     Private _targetPosition As Integer = Integer.MinValue
     Private _animatedPosition As Integer
+    Private _animationOrientation As Integer
     ''' <summary>
     ''' This lock guards the start, the target, the animated position and the interrupt flag shared
     ''' with the animation task.
@@ -652,10 +653,10 @@ Friend Class ScrollHost
     Protected Overrides Sub OnLocationChanged(ByVal e As EventArgs)
         MyBase.OnLocationChanged(e)
         If _bars(1) IsNot Nothing Then
-            _bars(1).Location = New Point(LeftEdge + _contentBounds.Width + If(IsLocked, 1, 0), TopEdge + If(IsLocked, 1, 0))
+            _bars(1).Location = New Point(LeftEdge + If(BarAlignment = BarAlignment.Left, 0, _contentBounds.Width) + If(IsLocked, 1, 0), TopEdge + If(IsLocked, 1, 0))
         End If
         If _bars(0) IsNot Nothing Then
-            _bars(0).Location = New Point(LeftEdge, TopEdge + _contentBounds.Height)
+            _bars(0).Location = New Point(LeftEdge + If(IsLocked, 1, 0), TopEdge + _contentBounds.Height + If(IsLocked, 1, 0))
         End If
     End Sub
 
@@ -813,7 +814,7 @@ Friend Class ScrollHost
         End Get
         Set(ByVal value As Integer)
             If value <> VerticalScrollHeight Then
-                ScrollableSize = New Size(_maximums(0) + 1, value)
+                ScrollableSize = New Size(ScrollableSize.Width, value)
             End If
         End Set
     End Property
@@ -913,7 +914,7 @@ Friend Class ScrollHost
                             Try
                                 ' The bar is placed one index before the host so it is drawn in
                                 ' front of it. If reordering throws, BringToFront is used instead.
-                                Parent.Controls.SetChildIndex(_bars(index), Parent.Controls.GetChildIndex(Me) - 1)
+                                Parent.Controls.SetChildIndex(_bars(index), Math.Max(0, Parent.Controls.GetChildIndex(Me) - 1))
                             Catch ex As Exception
                                 _bars(index).BringToFront()
                             End Try
@@ -1166,7 +1167,7 @@ Friend Class ScrollHost
     ''' instead of shifting pixels.
     ''' </summary>
     Protected Overrides Sub OnInvalidated(ByVal e As InvalidateEventArgs)
-        If AreaBounds.IntersectsWith(e.InvalidRect) Then
+        If New Rectangle(Point.Empty, AreaBounds.Size).IntersectsWith(e.InvalidRect) Then
             NeedsRepaint = True
         End If
         MyBase.OnInvalidated(e)
@@ -1232,6 +1233,7 @@ Friend Class ScrollHost
             ' last frame applied, so a new request continues from what is on screen.
             _startPosition = info.Position
             _targetPosition = _startPosition
+            _animationOrientation = orientation
             If eventType <> ScrollEventType.EndScroll Then
                 ' ThumbPosition adds value as a signed step, which is how the wheel and
                 ' Shift+wheel pass their amounts. First treats value as an absolute position.
@@ -1284,12 +1286,13 @@ Friend Class ScrollHost
                     IsAnimating = True
                     ' The animation runs on a thread-pool task. Each frame is pushed to the UI
                     ' thread with Invoke, which blocks, so a frame has been applied before the
-                    ' task waits for the next one. The orientation, event type and source are
-                    ' captured from the call that started the task, and later requests that join a
-                    ' running animation reuse them.
+                    ' task waits for the next one. The event type and source are captured from the
+                    ' call that started the task, and later requests that join a running animation
+                    ' reuse them. The orientation is taken with each target.
                     Task.Factory.StartNew(
                         Sub()
                             Dim target As Integer
+                            Dim animationOrientation As Integer
                             Try
                                 While True
                                     Dim current As Integer
@@ -1306,11 +1309,13 @@ Friend Class ScrollHost
                                             current = _startPosition
                                             _animatedPosition = _targetPosition
                                             target = _targetPosition
+                                            animationOrientation = _animationOrientation
                                             _targetPosition = Integer.MinValue
+                                        Else
+                                            IsAnimating = False
                                         End If
                                     End SyncLock
                                     If done Then
-                                        IsAnimating = False
                                         If source = PictureSource.Wheel Then
                                             OnScrollCompleted()
                                         End If
@@ -1348,7 +1353,7 @@ Friend Class ScrollHost
                                                         ' interrupting request or disposal can happen while
                                                         ' the frame waits to be marshalled.
                                                         If Not IsDisposed AndAlso Not _interrupt Then
-                                                            ApplyScroll(orientation, eventType, current, source)
+                                                            ApplyScroll(animationOrientation, eventType, current, source)
                                                         End If
                                                     End Sub))
                                                 If _interrupt Then
@@ -1875,7 +1880,7 @@ Friend Class ScrollHost
                                             End Using
                                         End If
                                     Else
-                                        Using thumbBrush As New LinearGradientBrush(New Rectangle(_thumb.X, _thumb.Y, 1, _thumb.Height), scheme.BackColor, scheme.GradientEndColor, LinearGradientMode.Horizontal)
+                                        Using thumbBrush As New LinearGradientBrush(New Rectangle(_thumb.X, _thumb.Y, 1, _thumb.Height), scheme.BackColor, scheme.GradientEndColor, LinearGradientMode.Vertical)
                                             Dim cap As Integer = If(isFlat, 0, If(_thumb.Height < 8, 1, 2))
                                             Dim body As New Rectangle(_thumb.X + cap, _thumb.Y, _thumb.Width - cap * 2, _thumb.Height)
                                             If isFlat Then
@@ -2123,7 +2128,7 @@ Friend Class ScrollHost
                         ' The horizontal drag moves the thumb by the mouse movement since
                         ' _lastMouse, not by the absolute mouse position.
                         Dim newLeft As Integer = _thumb.Left + (mouse.X - _lastMouse.X)
-                        If newLeft <> _thumb.Top Then
+                        If newLeft <> _thumb.Left Then
                             If newLeft >= _track.Left AndAlso newLeft <= _track.Right - _thumb.Width OrElse _dragging Then
                                 _dragging = True
                                 If newLeft < _track.Left Then
