@@ -666,6 +666,8 @@ Partial Friend NotInheritable Class CdRipperPanel
     Private Sub StorageManager_CdMediaStatusChange(ByVal e As CdMediaStatusChangeEventArgs)
         Select Case e.EventType
             Case CdMediaStatusChangeType.CdInserted
+                ' A disc inserted while a rip runs leaves the running rip's drive and list alone.
+                If IsActive Then Exit Select
                 selectedCdDrive = e.Drive
                 'Select newly inserted cd drive
                 For i As Integer = 0 To driveSelector.ItemCount - 1
@@ -1013,6 +1015,8 @@ Partial Friend NotInheritable Class CdRipperPanel
         End If
 
         encoderThreadPool.Join()
+        ' Without volume levelling nothing else restores the controls after an encode-only pass.
+        If Not Settings.RipSettings.CalcVolumeLevelingValues Then MusicBeeApplication.Invoke(New MethodInvoker(AddressOf ShowRipFinished))
         taskParams.Task.LogTaskStatus(index, TaskManager.TaskItemStatus.Completed, True)
     End Sub
 
@@ -1865,15 +1869,20 @@ Partial Friend NotInheritable Class CdRipperPanel
                 End If
 
                 If Not validateAccurateRip Then Exit Do
-                ' In per-track mode the first entry's result collects the others. Match counts are
-                ' added and each entry's first track result is appended, so the dialog shows one
+                ' In per-track mode the first entry result found collects the others. Match counts
+                ' are added and each entry's first track result is appended, so the dialog shows one
                 ' combined list. The status kept is the numerically highest of all entries. This
-                ' changes the first entry's own result object.
+                ' changes that entry's own result object.
                 Dim accurateRipResults As AccurateRipResult = encodeList.Item(0).AccurateRipResults
                 Dim accurateRipResultStatus As AccurateRipMatchStatus = encodeList.Item(0).AccurateRipStatus
                 If ripInfo.SingleFilePerTrack Then
                     For i As Integer = 1 To encodeList.Count - 1
                         Dim encodeInfo As EncodeInformation = encodeList.Item(i)
+                        If accurateRipResults Is Nothing Then
+                            accurateRipResults = encodeInfo.AccurateRipResults
+                            If encodeInfo.AccurateRipStatus > accurateRipResultStatus Then accurateRipResultStatus = encodeInfo.AccurateRipStatus
+                            Continue For
+                        End If
                         Select Case encodeInfo.AccurateRipStatus
                             Case AccurateRipMatchStatus.Accurate
                                 accurateRipResults.MatchCount += 1
@@ -1920,6 +1929,7 @@ Partial Friend NotInheritable Class CdRipperPanel
                         ' tracks.
                         If ripInfo.SingleFilePerTrack Then
                             totalAudioByteCount = 0
+                            totalAudioBytesRead = 0
                             ripInfo.Tracks.Clear()
                             ripInfo.Files = New List(Of MediaFile)
                             For Each encodeInfo As EncodeInformation In encodeList
@@ -1928,6 +1938,7 @@ Partial Friend NotInheritable Class CdRipperPanel
                                 ripInfo.Tracks.Add(encodeInfo.TrackIndex)
                                 totalAudioByteCount += activeRipDrive.GetTrackLength(encodeInfo.TrackIndex)
                             Next
+                            If activeRipDrive.VerifyRip Then totalAudioByteCount *= 2
                         End If
                     Case Else
                         Exit Do
@@ -2210,9 +2221,7 @@ Partial Friend NotInheritable Class CdRipperPanel
     End Sub
 
     Private Sub activeCdDrive_RecoveryCompleted(ByVal badSectorCount As Integer)
-        ' A recovery that leaves no bad sectors sets numFailedRip to 0 for the whole rip, not only
-        ' for the recovered track.
-        If badSectorCount = 0 Then numFailedRip = 0
+        ' numFailedRip is raised only from the read results, so it is kept here.
         MusicBeeApplication.Invoke(New ShowActionMessageDelegate(AddressOf ShowActionMessage), "")
     End Sub
 
