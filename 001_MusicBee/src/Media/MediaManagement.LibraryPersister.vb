@@ -98,7 +98,7 @@ Partial Class FileManager
                         Win32.NativeIO.File.Move(cacheFileUrl, _
                                                  FileLocation.BuildUrl(cacheFileUrl.FolderPath, _
                                                                        cacheFileUrl.FilenameWithoutExtension & "_corrupted_" & _
-                                                                       Date.UtcNow.ToString("yyyyMMddhhmmss") & ".mbl"), False)
+                                                                       Date.UtcNow.ToString("yyyyMMddHHmmss") & ".mbl"), False)
                     End If
                 End Try
                 Win32.NativeIO.File.Move(backupFileUrl, cacheFileUrl, False)

@@ -279,7 +279,7 @@ Namespace Media
 								' restores the backup.
 								ErrorHandler.LogError(ex)
 								Try
-									Win32.NativeIO.File.Move(subscriptionsFileUrl, FileLocation.BuildUrl(Library.Settings.Subscriptions.RootFolderPath, "Subscriptions_corrupted_" & DateTime.UtcNow.ToString("yyyyMMddhhmmss") & ".dat"), False)
+									Win32.NativeIO.File.Move(subscriptionsFileUrl, FileLocation.BuildUrl(Library.Settings.Subscriptions.RootFolderPath, "Subscriptions_corrupted_" & DateTime.UtcNow.ToString("yyyyMMddHHmmss") & ".dat"), False)
 								Catch
 								End Try
 								' Without a backup the loop ends here and keeps whatever
