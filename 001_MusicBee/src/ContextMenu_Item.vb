@@ -188,6 +188,7 @@ Friend NotInheritable Class SendToMenuItem
         Me.sendToFileScannerMenuItem.Enabled = True
         Me.sendToFileConvertMenuItem.Enabled = True
         Me.sendToVolumeAnalysisMenuItem.Enabled = True
+        Me.sendToDeviceMenu.Enabled = True
 
         ' Nothing, or the library root path compared without case, means the files come from
         ' the library. Any other id is a portable device, where folder operations are turned
@@ -213,6 +214,7 @@ Friend NotInheritable Class SendToMenuItem
             Me.sendToFolderCopyMenu.Enabled = True
             Me.sendToFolderReplaceMenu.Enabled = True
 
+            Dim categoryLocked As Boolean = False
             For Each mediaFile As Media.MediaFile In files
                 ' This single-line If nests a second If in its Else. A non-Music file enables
                 ' Library. A Music file disables Move, but only when the library is kept
@@ -232,6 +234,7 @@ Friend NotInheritable Class SendToMenuItem
                 ' Podcast files cannot be recategorised or moved, copied or replaced into
                 ' folders.
                 If mediaFile.Category = Media.MediaCategory.Podcast Then
+                    categoryLocked = True
                     Me.sendToLibraryMenuItem.Enabled = False
                     Me.sendToInboxMenuItem.Enabled = False
                     Me.sendToAudioBooksMenuItem.Enabled = False
@@ -244,6 +247,7 @@ Friend NotInheritable Class SendToMenuItem
                     ' category.
                     Dim Job As Media.DownloadJob = Media.DownloadManager.GetJobFromFile(mediaFile)
                     If Job IsNot Nothing AndAlso Job.Category = Media.DownloadCategory.Subscription Then
+                        categoryLocked = True
                         Me.sendToFolderMoveMenu.Enabled = False
                         Me.sendToLibraryMenuItem.Enabled = False
                         Me.sendToInboxMenuItem.Enabled = False
@@ -256,6 +260,12 @@ Friend NotInheritable Class SendToMenuItem
                     Me.sendToFolderCopyMenu.Enabled = False
                 End If
             Next
+            ' A later file must not enable again what a podcast or subscription file disabled.
+            If categoryLocked Then
+                Me.sendToLibraryMenuItem.Enabled = False
+                Me.sendToInboxMenuItem.Enabled = False
+                Me.sendToAudioBooksMenuItem.Enabled = False
+            End If
         End If
     End Sub
 
