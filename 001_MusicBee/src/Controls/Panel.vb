@@ -630,7 +630,7 @@ Namespace Controls
 
         Protected Overrides Sub OnLocationChanged(e As EventArgs)
             If skinnedScrollBars(BarOrientation.Vertical) IsNot Nothing Then skinnedScrollBars(BarOrientation.Vertical).Location = New Point(Left + clientRect.Width + If(Not ShowBorders, 0, 1), Top + If(Not ShowBorders, 0, 1))
-            If skinnedScrollBars(BarOrientation.Horizontal) IsNot Nothing Then skinnedScrollBars(BarOrientation.Horizontal).Location = New Point(Left, Top + clientRect.Height)
+            If skinnedScrollBars(BarOrientation.Horizontal) IsNot Nothing Then skinnedScrollBars(BarOrientation.Horizontal).Location = New Point(Left + If(Not ShowBorders, 0, 1), Top + clientRect.Height + If(Not ShowBorders, 0, 1))
         End Sub
 
         Protected Sub ConfigureLayout()
@@ -748,7 +748,7 @@ Namespace Controls
                 Return scrollBarMaxValue(1) + 1
             End Get
             Set(ByVal Value As Integer)
-                If Value <> AutoScrollHeight Then AutoScrollSize = New Size(scrollBarMaxValue(0) + 1, Value)
+                If Value <> AutoScrollHeight Then AutoScrollSize = New Size(AutoScrollSize.Width, Value)
             End Set
         End Property
 
@@ -824,9 +824,9 @@ Namespace Controls
                             Try
                                 ' Child index 0 is the front of the z-order, so index - 1 puts the
                                 ' bar just in front of this panel. When the panel is already at
-                                ' index 0 that index is invalid, and the bar is brought to the
-                                ' very front instead.
-                                Parent.Controls.SetChildIndex(skinnedScrollBars(orientation), Parent.Controls.GetChildIndex(Me) - 1)
+                                ' index 0 the bar takes index 0, the very front (-1 would send it to
+                                ' the back).
+                                Parent.Controls.SetChildIndex(skinnedScrollBars(orientation), Math.Max(0, Parent.Controls.GetChildIndex(Me) - 1))
                             Catch ex As Exception
                                 skinnedScrollBars(orientation).BringToFront()
                             End Try
@@ -1759,7 +1759,7 @@ Namespace Controls
                                         End If
 
                                     Else
-                                        Using brush As New Drawing2D.LinearGradientBrush(New Rectangle(sliderBounds.X, sliderBounds.Y, 1, sliderBounds.Height), sliderColors.BackColor, sliderColors.BackColor2, Drawing2D.LinearGradientMode.Horizontal)
+                                        Using brush As New Drawing2D.LinearGradientBrush(New Rectangle(sliderBounds.X, sliderBounds.Y, 1, sliderBounds.Height), sliderColors.BackColor, sliderColors.BackColor2, Drawing2D.LinearGradientMode.Vertical)
                                             Dim endCapWidth As Integer = If(CurrentTheme.Settings.ScrollBarEffectiveNoArrows, 0, If(sliderBounds.Height < 8, 1, 2))
                                             Dim sliderRect As Rectangle = New Rectangle(sliderBounds.X + endCapWidth, sliderBounds.Y, sliderBounds.Width - (endCapWidth * 2), sliderBounds.Height)
 
