@@ -37,14 +37,14 @@ Partial Friend NotInheritable Class BarImageRenderer
                                 y += frame.Height
                             Loop While y < resized.Height
                         Else
-                            ' Only column 0 of the source is read, so the copied top and bottom
-                            ' rows are one flat colour per row across the full width.
+                            ' The top and bottom rows are copied pixel by pixel across the full
+                            ' width.
                             For x As Integer = 0 To frame.Width - 1
                                 For row As Integer = 0 To topRows - 1
-                                    resized.SetPixel(x, row, frame.GetPixel(0, row))
+                                    resized.SetPixel(x, row, frame.GetPixel(x, row))
                                 Next
                                 For row As Integer = 0 To bottomRows - 1
-                                    resized.SetPixel(x, resized.Height - row - 1, frame.GetPixel(0, frame.Height - row - 1))
+                                    resized.SetPixel(x, resized.Height - row - 1, frame.GetPixel(x, frame.Height - row - 1))
                                 Next
                             Next
 
