@@ -712,7 +712,7 @@ Friend Class GainInformation
         ' Values that round to "0.0" but are not zero get a second decimal. For example, 0.04
         ' prints "0.04 dB" and 1.26 prints "1.3 dB".
         Dim db As String = Me.adjustmentDbValue.ToString("#0.0")
-        If db = "0.0" AndAlso Me.adjustmentDbValue <> 0 Then db = Me.adjustmentDbValue.ToString("#0.00")
+        If Me.adjustmentDbValue.ToString("#0.0", Globalization.CultureInfo.InvariantCulture) = "0.0" AndAlso Me.adjustmentDbValue <> 0 Then db = Me.adjustmentDbValue.ToString("#0.00")
         Return db & " " & Localisation.GetTranslation("Main.msg.dB", "dB")
     End Function
 
