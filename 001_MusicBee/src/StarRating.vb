@@ -213,7 +213,7 @@ Class StarRating
                         If rating > starOffset Then
                             ' The hover reaches past this half star, so both halves use the
                             ' rated image and it draws whole.
-                            DrawHalfStar(g, New Point(Me.Location.X + starOffsets(starOffset), starTop), ratedStar, ratedStar, showAllStars)
+                            DrawHalfStar(g, New Point(Me.Location.X + starOffsets(starOffset), starTop), ratedStar, ratedStar, True)
                             starOffset += 1
                         End If
                         For i As Integer = starOffset To hotStarOffset - 1
