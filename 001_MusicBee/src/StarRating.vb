@@ -311,8 +311,8 @@ Class StarRating
             newHotRating = GetRatingAtPoint(pt, (currentRating >= 0))
         End If
         If newHotRating <> lastHotRating Then
+            If parent IsNot Nothing AndAlso (newHotRating >= Me.Value OrElse newHotRating = -1 OrElse lastHotRating > Me.Value) Then parent.Invalidate(Bounds)
             lastHotRating = newHotRating
-            If parent IsNot Nothing AndAlso (newHotRating >= Me.Value OrElse newHotRating = -1) Then parent.Invalidate(Bounds)
         End If
     End Sub
 
