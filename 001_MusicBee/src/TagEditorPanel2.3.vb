@@ -522,14 +522,14 @@ Partial Friend NotInheritable Class TagEditorPanel2
                 If _loveBanSelector.SelectedOption = 0 Then
                     loveBan = "B"
                 End If
-                trackFile.SetTagValue(TagCode.SkipTrack, If(_loveBanSelector.SelectedOption = 1, "1", ""))
+                trackFile.SetTagValue(TagCode.SkipWhenShuffling, If(_loveBanSelector.SelectedOption = 1, "1", ""))
             End If
         Else
             ' Multiple files: option 1 bans the track and option 2 sets skip.
             If _loveBanSelector.SelectedOption = 1 Then
                 loveBan = "B"
             End If
-            trackFile.SetTagValue(TagCode.SkipTrack, If(_loveBanSelector.SelectedOption = 2, "1", ""))
+            trackFile.SetTagValue(TagCode.SkipWhenShuffling, If(_loveBanSelector.SelectedOption = 2, "1", ""))
         End If
         trackFile.SetTagValue(TagCode.RatingLoveBan, loveBan)
         If loveBan <> previous Then
