@@ -381,6 +381,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         fileDateModified.Text = ""
         lastPlayed.Text = ""
         playCount.Text = ""
+        skippedCount.Text = ""
         urlField.Text = ""
         originWebsiteField.Text = ""
         fileBitrate.Text = ""
