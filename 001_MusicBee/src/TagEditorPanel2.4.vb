@@ -306,7 +306,7 @@ Partial Friend NotInheritable Class TagEditorPanel2
         Case TagCode.Title
           updateMetadataControl(Me._titleLabel, Me._storedTitle)
 
-          updateMetadataControl(Me._trackTitleLabel, Me._storedTitle)
+          updateMetadataControl(Me._trackTitleLabel, Me._titleBox)
 
         Case TagCode.SortTitle
           updateMetadataControl(Me._titleSortLabel, Me._titleSortBox)
