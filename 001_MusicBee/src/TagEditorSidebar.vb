@@ -256,9 +256,10 @@ Friend NotInheritable Class TagEditorSidebar
     ''' without moving. Requires Show to have set parentControl first.
     ''' </summary>
     Public Sub GotoNextTrack(direction As Integer)
-        tagEditPanel.PrepareForSave()
         Dim saved As Boolean
-        If Not Me.IsDirty Then
+        If Not tagEditPanel.PrepareForSave() Then
+            saved = False
+        ElseIf Not Me.IsDirty Then
             saved = True
         Else
             saved = tagEditPanel.Save(False, False)
