@@ -548,7 +548,7 @@ Partial Friend NotInheritable Class TagInspector
 
 #Region "Control Buttons"
     Private Sub PrimaryTagOption_Click(ByVal sender As Object, ByVal e As EventArgs)
-        If currentTagFormat <> 0 Then
+        If currentTagFormat <> 0 AndAlso id3v2Option.Visible Then
             currentTagFormat = TagFormats.Id3v1
             currentFileType = FileType.Id3V2
         End If
