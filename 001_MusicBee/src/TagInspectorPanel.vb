@@ -435,9 +435,11 @@ Partial Friend NotInheritable Class TagInspectorPanel
             End If
         Catch fne As Exception When TypeOf fne Is FileNotFoundException OrElse TypeOf fne Is DirectoryNotFoundException
             ConfirmationDialog.ShowError(Localisation.GetTranslation("Main.msg.Fnfael", "File not found at expected location"))
+            Cursor = Cursors.Default
             Throw
         Catch ex As Exception
             ErrorHandler.ReportError(ex, Nothing)
+            Cursor = Cursors.Default
             Throw
         End Try
         ratingMessage.Visible = hasRatingField
