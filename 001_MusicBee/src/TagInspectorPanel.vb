@@ -324,7 +324,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
                 For Each tag As TagValuePair In Media.File.GetFileTags(currentFile.Url, formatFilter, False)
                     If Not TypeOf tag.Value Is String Then Continue For
                     Dim found = False
-                    Dim compareFieldValue = tag.Name.ToUpper() & ChrW(0) & CStr(tag.Value)
+                    Dim compareFieldValue = tag.Name.ToUpper() & ChrW(0) & If(tag.Code = TagCode.MusicianCredits OrElse IsCreditList(tag.Name), Media.File.Tagging.GetNormalisedArtistCreditList(CStr(tag.Value)), CStr(tag.Value))
                     ' Searches backwards, so when two checked rows share a name and original
                     ' value, the later row is used first. Each row replaces at most one file tag
                     ' and is then removed, so a file holding the same value twice has only its
