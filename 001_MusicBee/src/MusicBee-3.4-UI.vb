@@ -573,12 +573,13 @@ Friend Structure Duration
     Public Shared Function TryParse(ByVal s As String, ByRef time As Duration) As Boolean
         Dim k = s.IndexOf(":"c)
         ' With no colon, the text is whole seconds, so "90" gives 90000. More than 2147483 seconds
-        ' overflows.
+        ' fails.
         If k = -1 Then
             Dim z As Integer
             If Not Integer.TryParse(s, z) Then
                 Return False
             End If
+            If z > Integer.MaxValue \ 1000 OrElse z < Integer.MinValue \ 1000 Then Return False
             time.Milliseconds = z * 1000
             Return True
         End If
