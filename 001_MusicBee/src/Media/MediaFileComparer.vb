@@ -162,9 +162,9 @@ Loop1:
                 If Not TypeOf file1 Is PodcastEpisode Then
                     Dim tmpDate As DateTime
                     Dim tmpYear As Int32
-                    ' If a full date does not parse, a bare integer is taken as January 1 of that
-                    ' year. If neither parses, the value stays DateTime.MinValue and sorts first.
-                    If Not DateTime.TryParse(file1(TagCode.EpisodeDate), tmpDate) AndAlso Int32.TryParse(file1(TagCode.EpisodeDate), tmpYear) Then tmpDate = New DateTime(tmpYear, 1, 1)
+                    ' If a full date does not parse, a bare integer from 1 to 9999 is taken as January
+                    ' 1 of that year. Otherwise the value stays DateTime.MinValue and sorts first.
+                    If Not DateTime.TryParse(file1(TagCode.EpisodeDate), tmpDate) AndAlso Int32.TryParse(file1(TagCode.EpisodeDate), tmpYear) AndAlso tmpYear > 0 AndAlso tmpYear <= 9999 Then tmpDate = New DateTime(tmpYear, 1, 1)
                     date1 = tmpDate
                 Else
                     date1 = DirectCast(file1, PodcastEpisode).EpisodeDate
@@ -173,7 +173,7 @@ Loop1:
                 If Not TypeOf file2 Is PodcastEpisode Then
                     Dim tmpDate As DateTime
                     Dim tmpYear As Int32
-                    If Not DateTime.TryParse(file2(TagCode.EpisodeDate), tmpDate) AndAlso Int32.TryParse(file2(TagCode.EpisodeDate), tmpYear) Then tmpDate = New DateTime(tmpYear, 1, 1)
+                    If Not DateTime.TryParse(file2(TagCode.EpisodeDate), tmpDate) AndAlso Int32.TryParse(file2(TagCode.EpisodeDate), tmpYear) AndAlso tmpYear > 0 AndAlso tmpYear <= 9999 Then tmpDate = New DateTime(tmpYear, 1, 1)
                     date2 = tmpDate
                 Else
                     date2 = DirectCast(file2, PodcastEpisode).EpisodeDate
