@@ -147,7 +147,7 @@ Friend Class TrackInfoRenderer
         ElseIf Me.file Is Nothing Then
             Me.file = emptyFile
         End If
-        If Me.file Is Nothing AndAlso action = TrackInfoRendererAction.CalculateRequiredHeight Then
+        If Me.file Is emptyFile AndAlso action = TrackInfoRendererAction.CalculateRequiredHeight Then
             Me.drawingArea = New Size(Bounds.Width, 0)
         Else
             Me.drawingArea = MeasureAndDrawTrackInformation(action, Bounds.Size, Nothing, 0, Nothing)
