@@ -370,6 +370,7 @@ Friend NotInheritable Class RemoveTagsForm
                             undoChangedFiles.Add(item)
                         End If
                     End If
+                    If undoFileChanged Then Me.ProcessedCount += 1
                 Next
 
                 ' All records are handed over in one call, and only files where a name matched get
@@ -377,10 +378,6 @@ Friend NotInheritable Class RemoveTagsForm
                 TrackLibrary.QueueTagWrites(undoChangedFiles)
 
                 If showErrorMessage Then StatusReporter.ioi(Nothing)
-
-                ' With named tags, the count is the number of records queued rather than the
-                ' number of tracks.
-                Me.ProcessedCount = undoChangedFiles.Count
             End If
         End If
 
