@@ -1368,9 +1368,10 @@ Friend NotInheritable Class TransferFileManager
 
                             If data.ReplaceTarget = FileTransferReplaceFile.No Then
                                 Dim count As Integer = 1
+                                Dim baseName As String = targetUrl.FilenameWithoutExtension
                                 While Media.StorageManager.FileExists(targetUrl)
                                     count += 1
-                                    targetUrl.Filename = targetUrl.FilenameWithoutExtension & " (" & CStr(count) & ")" & targetUrl.FilenameExtension
+                                    targetUrl.Filename = baseName & " (" & CStr(count) & ")" & targetUrl.FilenameExtension
                                 End While
                             ElseIf Media.StorageManager.FileExists(targetUrl) Then
                                 ' When overwriting a cached target, its category and date
