@@ -904,11 +904,12 @@ Partial Friend NotInheritable Class TransferPanel
                         Dim libraryTrack As MediaFile = Nothing
                         If job._mode = TransferMode.KeepBoth Then
                             Dim copyNumber As Integer = 1
-                            ' Each pass adds a suffix to the name already suffixed. "song.mp3"
-                            ' becomes "song (2).mp3", and if that also exists, "song (2) (3).mp3".
+                            ' Each pass numbers the original name. "song.mp3" becomes
+                            ' "song (2).mp3", and if that also exists, "song (3).mp3".
+                            Dim baseName As String = targetPath.GetNameWithoutExtension()
                             While DeviceRegistry.IsDirectory(targetPath)
                                 copyNumber += 1
-                                targetPath.SetFileName(targetPath.GetNameWithoutExtension() & " (" & CStr(copyNumber) & ")" & targetPath.GetExtension())
+                                targetPath.SetFileName(baseName & " (" & CStr(copyNumber) & ")" & targetPath.GetExtension())
                             End While
                         ElseIf AppState.IsInLibrary(targetPath) Then
                             libraryTrack = TrackLibrary.GetTrack(targetPath)
@@ -955,9 +956,10 @@ Partial Friend NotInheritable Class TransferPanel
                         movePath.SetDirectory(job._jobHandle.GetParentPath())
                         If job._mode = TransferMode.KeepBoth Then
                             Dim copyNumber As Integer = 1
+                            Dim baseName As String = movePath.GetNameWithoutExtension()
                             While DeviceRegistry.IsDirectory(movePath)
                                 copyNumber += 1
-                                movePath.SetFileName(movePath.GetNameWithoutExtension() & " (" & CStr(copyNumber) & ")" & movePath.GetExtension())
+                                movePath.SetFileName(baseName & " (" & CStr(copyNumber) & ")" & movePath.GetExtension())
                             End While
                         ElseIf DeviceRegistry.IsDirectory(movePath) Then
                             ' A moved track without a category takes the category and added date
