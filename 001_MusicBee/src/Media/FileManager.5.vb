@@ -432,11 +432,12 @@ Namespace Media
                   ' truncate the list
                   UndoList.RemoveRange(batchId, UndoList.Count - batchId)
                Catch ex As Exception
+                  files.Clear()
                   ErrorHandler.ReportError(ex, Nothing)
                End Try
             End If
          End SyncLock
-         ' Runs even after a failure or an empty batch, reporting whichever files were collected.
+         ' Runs even after a failure or an empty batch, which report no files.
          MusicBeeApplication.OnNotifyFilesUpdated(files, TagCode.None, False)
          ' display activity
          MusicBeeMain.StatusActivityText = StringHelper.GetFilesUpdatedCount(files.Count)
