@@ -183,6 +183,7 @@ Partial Class MediaListView
                     'get the complete episode collection of the corresponding podcast and add the selected one if not existing
                     Dim selectedEpisode As Media.MediaFile = files(0)
                     Dim subscription As Media.Subscription = Media.SubscriptionManager.GetSubscription(DirectCast(selectedEpisode, Media.PodcastEpisode).SubscriptionId)
+                    If subscription Is Nothing Then Return Media.PlayManager.GetPlayableList(files)
                     Dim allEpisodes As New List(Of Media.PodcastEpisode)(subscription.Episodes)
 
                     allEpisodes.Reverse()
