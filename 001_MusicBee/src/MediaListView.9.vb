@@ -289,6 +289,7 @@ Partial Class MediaListView
                     ' plugin menu items
                     Me.mainPluginMenuItems = PluginManager.GetContextMenuItems("Main")
                 Catch ex As Exception
+                    ErrorHandler.LogError(ex)
                 Finally
                     Me.ResumeLayout(False)
                 End Try
