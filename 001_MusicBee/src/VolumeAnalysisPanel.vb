@@ -454,11 +454,11 @@ Friend Partial Class VolumeAnalysisPanel
         Next
 
         Dim amplitude As Double = File.ReplayGain.CalculateReplayGainValues(nonMissingFiles, group.GainType, Settings.DialogWindowConfiguration.VolumeAnalysis.LastReplayGainAdjustment, AddressOf Me.ReplayGainProgressHandler)
-        ' An amplitude above 1 means the gained peak passes full scale. Only the value from the
-        ' most recent clipping group is kept in nonClipAdjustmentDb.
+        ' An amplitude above 1 means the gained peak passes full scale. The largest value of the
+        ' clipping groups is kept in nonClipAdjustmentDb.
         If Settings.DialogWindowConfiguration.VolumeAnalysis.AlertReplayGainClipping AndAlso amplitude > 1 Then
+          nonClipAdjustmentDb = If(soundWillBeClipped, Math.Max(nonClipAdjustmentDb, WaveForm.AmplificationToDecibel(amplitude)), WaveForm.AmplificationToDecibel(amplitude))
           soundWillBeClipped = True
-          nonClipAdjustmentDb = WaveForm.AmplificationToDecibel(amplitude)
         End If
 
         For i As Integer = 0 To nonMissingFiles.Count - 1
