@@ -43,10 +43,10 @@ Partial Friend NotInheritable Class LanguageSelectionForm
         Me.BackColor = System.Drawing.Color.FromArgb(CType(CType(240, Byte), Integer), CType(CType(240, Byte), Integer), CType(CType(240, Byte), Integer))
         Me.ForeColor = System.Drawing.Color.FromArgb(CType(CType(15, Byte), Integer), CType(CType(15, Byte), Integer), CType(CType(15, Byte), Integer))
 
-        ' The X factor is font height over 13 and the Y factor is label width over 153. Both are 1
-        ' when the font is 13 high and the label measures 153 pixels. A 16-high font gives X = 16
+        ' The X factor is label width over 153 and the Y factor is font height over 13. Both are 1
+        ' when the font is 13 high and the label measures 153 pixels. A 16-high font gives Y = 16
         ' / 13 ≈ 1.23.
-        Me.Scale(New SizeF(Me.FontHeight / 13.0F, TextRenderer.MeasureText(Me.lblSelectLang.Text, Me.Font).Width / 153.0F))
+        Me.Scale(New SizeF(TextRenderer.MeasureText(Me.lblSelectLang.Text, Me.Font).Width / 153.0F, Me.FontHeight / 13.0F))
         ' The panel is refitted after scaling so the margin matches its scaled left and top on
         ' every side.
         Me.background.Size = New Size(Me.ClientSize.Width - Me.background.Left * 2, Me.ClientSize.Height - Me.background.Top * 2)
