@@ -32,6 +32,7 @@ Friend Class XmlStreamWriter
     Public Sub Dispose() Implements IDisposable.Dispose
         ' The writer is cleared, so a second Dispose does nothing.
         If Not writer Is Nothing Then
+            writer.Flush()
             If stream IsNot Nothing Then stream.FlushToDisc()
             writer.Dispose()
             writer = Nothing
