@@ -3,11 +3,13 @@ Partial Friend NotInheritable Class VolumeAnalysisDialog
     Inherits ThemedUserControl
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        _fileChecker.StopWorker()
-        If _isRunning Then
-            _isRunning = False
-            TaskbarIntegration.ScheduleProgressReset(False, False)
-            BackgroundRunner.ajwj(_taskId)
+        If disposing Then
+            _fileChecker.StopWorker()
+            If _isRunning Then
+                _isRunning = False
+                TaskbarIntegration.ScheduleProgressReset(False, False)
+                BackgroundRunner.ajwj(_taskId)
+            End If
         End If
         If disposing AndAlso _components IsNot Nothing Then _components.Dispose()
         MyBase.Dispose(disposing)
