@@ -75,7 +75,7 @@ Friend Class XmlStreamReader
             End If
         End If
         If Not sourceEncoding Is Encoding.UTF8 Then
-            Dim length As Integer = stream.Read(unicodeData, 0, (65536 - bufferPosition) * 2)
+            Dim length As Integer = stream.Read(unicodeData, 0, ((65536 - bufferPosition) \ 3) * 2)
             Dim utfData() As Byte = Encoding.Convert(sourceEncoding, Encoding.UTF8, unicodeData, 0, length)
             Array.Copy(utfData, 0, buffer, bufferPosition, utfData.Length)
             bufferLength = bufferPosition + utfData.Length
@@ -116,7 +116,7 @@ Skip:
                 ' CDATA section. The section is skipped through its "-->" or "]]>" and up to the
                 ' next '<', and is reported as a Comment.
                 Select Case bufferPosition - sectionStart
-                    Case 4
+                    Case 3
                         If buffer(sectionStart + 1) = exclaimChar AndAlso buffer(sectionStart + 2) = minusChar AndAlso buffer(bufferPosition) = minusChar Then
                             Do
                                 bufferPosition += 1
@@ -134,7 +134,7 @@ Skip:
                             Loop While buffer(bufferPosition) <> leftBracketChar
                             Return New XmlElement(XmlElementType.Comment)
                         End If
-                    Case 9
+                    Case 8
                         If buffer(sectionStart + 1) = exclaimChar AndAlso buffer(sectionStart + 2) = leftSquareBracketChar AndAlso buffer(bufferPosition) = leftSquareBracketChar Then
                             Do
                                 bufferPosition += 1
