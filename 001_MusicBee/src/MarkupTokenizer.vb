@@ -55,7 +55,7 @@ Friend NotInheritable Class MarkupTokenizer
                 End If
             End If
             If Me._encoding IsNot Encoding.UTF8 Then
-                Dim count As Integer = Me._stream.Read(Me._convertBuffer, 0, (65536 - Me._position) * 2)
+                Dim count As Integer = Me._stream.Read(Me._convertBuffer, 0, ((65536 - Me._position) \ 3) * 2)
                 Dim bytes As Byte() = Encoding.Convert(Me._encoding, Encoding.UTF8, Me._convertBuffer, 0, count)
                 Array.Copy(bytes, 0, Me._buffer, Me._position, bytes.Length)
                 Me._length = Me._position + bytes.Length
@@ -103,11 +103,11 @@ Friend NotInheritable Class MarkupTokenizer
                     Exit While
                 End If
                 ' Comment and CDATA openings are detected by testing bytes 1, 2 and the current
-                ' offset once the scan is 4 or 9 bytes past '<'. Each is skipped through its
+                ' offset once the scan is 3 or 8 bytes past '<'. Each is skipped through its
                 ' closing "-->" or "]]>" and on to the next '<', and is reported as a Comment node
                 ' with no name.
                 Select Case Me._position - Me._tokenStart
-                    Case 4
+                    Case 3
                         If Me._buffer(Me._tokenStart + 1) = 33 AndAlso Me._buffer(Me._tokenStart + 2) = 45 AndAlso Me._buffer(Me._position) = 45 Then
                             Do
                                 Me._position += 1
@@ -130,7 +130,7 @@ Friend NotInheritable Class MarkupTokenizer
                             Return New LookupRecord(ItemKind.Comment)
                         End If
                         Continue While
-                    Case 9
+                    Case 8
                         If Me._buffer(Me._tokenStart + 1) = 33 AndAlso Me._buffer(Me._tokenStart + 2) = 91 AndAlso Me._buffer(Me._position) = 91 Then
                             Do
                                 Me._position += 1
