@@ -316,7 +316,7 @@ Friend NotInheritable Class SystemConfigurationPanel1
 		Else
 			' A non-admin click is undone. The list's enabled state then follows whatever the
 			' checkbox ends up as.
-			Me.fileTypesShellContextMenus.Checked = False
+			Me.fileTypesShellContextMenus.Checked = Not Me.fileTypesShellContextMenus.Checked
 		End If
 		Me.fileTypesList.Enabled = Me.fileTypesShellContextMenus.Checked
 	End Sub
