@@ -352,8 +352,8 @@ Friend NotInheritable Class SystemConfigurationPanel1
 		' admin prompt.
 		If Me.IsHandleCreated Then
 			If (Me.VerifyUserIsAdmin = False) Then
-				' Flipping NewValue cancels the user's check change.
-				e.NewValue = Not e.NewValue
+				' Restoring the current value cancels the user's check change.
+				e.NewValue = e.CurrentValue
 			Else
 				Me.IsDirty = True
 				Me.isFileAssociatonsChanged = True
