@@ -46,12 +46,15 @@ Friend Class DateTimeHelper
             End If
             If Not DateTime.TryParse(s, parsed) Then
                 If s.Length < 4 Then Return False
+                ' US rules are tried on the whole text first, for English month names when the
+                ' current culture is another. The culture object is built once and kept.
+                If americanSettings Is Nothing Then americanSettings = New System.Globalization.CultureInfo("en-us")
+                If DateTime.TryParse(s, americanSettings, Globalization.DateTimeStyles.None, parsed) Then value = parsed : Return True
                 ' Drops the last three characters and tries again.
                 s = s.Substring(0, s.Length - 3)
                 If Not DateTime.TryParse(s, parsed) Then
                     ' The last attempt uses month-first US rules, for when the current culture
-                    ' reads day first. The culture object is built once and kept.
-                    If americanSettings Is Nothing Then americanSettings = New System.Globalization.CultureInfo("en-us")
+                    ' reads day first.
                     If Not DateTime.TryParse(s, americanSettings, Globalization.DateTimeStyles.None, parsed) Then Return False
                 End If
             End If
