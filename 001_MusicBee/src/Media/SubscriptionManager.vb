@@ -802,6 +802,7 @@ Namespace Media
 				Using stream As FileStream = MassStorage.OpenFileWriteStream(subscriptionsFileUrl, FileMode.Create)
 					Using writer As StreamWriter = New StreamWriter(stream)
 						writer.Write(content)
+						writer.Flush()
 						stream.FlushToDisc()
 					End Using
 				End Using
