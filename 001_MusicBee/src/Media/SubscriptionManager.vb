@@ -892,7 +892,8 @@ Namespace Media
 						Dim rootPath As FolderLocation = If(Library.Settings.Subscriptions.NamingTemplate.Length > 0, FolderLocation.Empty, GetSubscriptionNonTemplatedFolder(subscription, Library.Settings.Subscriptions.RootFolderPath, False))
 						SetSubscriptionsPath(subscription, rootPath, deleteUrls)
 					ElseIf subscription.SaveToFolder.IsChildOf(oldPath) Then
-						SetSubscriptionsPath(subscription, FolderLocation.BuildPath(Library.Settings.Subscriptions.RootFolderPath, CStr(subscription.SaveToFolder(oldPath))), deleteUrls)
+						subscription.SaveToFolder = FolderLocation.BuildPath(Library.Settings.Subscriptions.RootFolderPath, CStr(subscription.SaveToFolder(oldPath)))
+						SetSubscriptionsPath(subscription, subscription.SaveToFolder, deleteUrls)
 					End If
 				Next subscription
 				SaveSubscriptionsFile()
