@@ -688,7 +688,9 @@ Namespace Media
 								If episode.ExistsOnWebsite Then
 									FileManager.UpdateCache(episode)
 								Else
-									subscription.Episodes.RemoveAt(i)
+									SyncLock resourceLock
+										subscription.Episodes.RemoveAt(i)
+									End SyncLock
 									FileManager.RemoveFromCache(episode)
 								End If
 								anyEpisodesChanged = anyEpisodesChanged Or SubscriptionEpisodeChanges.DeletedEpisodes
