@@ -103,9 +103,9 @@ Friend Class Localisation
         Dim line As String
         Dim key As String, value As String
         AllowLowerCase = True
-        ' Nothing or English clears the table, so every GetTranslation call returns its
-        ' default.
-        If language Is Nothing OrElse String.Compare(language, "English", StringComparison.OrdinalIgnoreCase) = 0 Then
+        ' Nothing, "" (English chosen in Preferences) or English clears the table, so every
+        ' GetTranslation call returns its default.
+        If String.IsNullOrEmpty(language) OrElse String.Compare(language, "English", StringComparison.OrdinalIgnoreCase) = 0 Then
             lookup = Nothing
         Else
             Try

@@ -67,7 +67,7 @@ Friend Class XmlParser
                     End While
                     Dim key As String
                     If depth = 1 Then
-                        key = Encoding.UTF8.GetString(data, pos, start - pos - 1)
+                        key = Encoding.UTF8.GetString(data, pos, start - pos)
                     Else
                         key = elementMarker & "." & Encoding.UTF8.GetString(data, pos, start - pos)
                     End If
