@@ -910,10 +910,10 @@ Rescan:
          If semicolonIndex = -1 Then Exit While
 
          Dim entityValue As String = text.Substring(i, semicolonIndex - i + 1)
-         ' Candidates over 7 characters, "&" and ";" included, are skipped. This leaves room
-         ' for at most four digits in a numeric entity, so only codes up to 9999 are decoded
-         ' that way.
-         If entityValue.Length > 7 Then
+         ' Candidates over 8 characters, "&" and ";" included, are skipped. This leaves room
+         ' for at most five digits in a numeric entity; a code ChrW can't take (over 65535) is
+         ' passed over.
+         If entityValue.Length > 8 Then
             i += 1
             Continue While
          End If
@@ -928,6 +928,7 @@ Rescan:
             Try
                text = text.Replace(entityValue, ChrW(entityCharCode))
             Catch
+               i = semicolonIndex
             End Try
          Else
             i += 1
