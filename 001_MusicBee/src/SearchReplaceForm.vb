@@ -63,8 +63,8 @@ Partial Friend NotInheritable Class SearchReplaceForm
   ''' </summary>
   Protected Overrides Sub OnLocationChanged(ByVal e As EventArgs)
 
-    'Save window position
-    If Me.IsHandleCreated AndAlso (Me.WindowState <> FormWindowState.Minimized) Then DialogStateStore.SetState(Of Rectangle)("sRpl.Bounds", Me.WindowBounds())
+    'Save window position (while collapsed, with the expanded size)
+    If Me.IsHandleCreated AndAlso (Me.WindowState <> FormWindowState.Minimized) Then DialogStateStore.SetState(Of Rectangle)("sRpl.Bounds", If(Me.expanded, Me.WindowBounds(), New Rectangle(Me.Location, Me.prevOptions.Size)))
 
   End Sub
 
