@@ -426,7 +426,7 @@ Partial Friend NotInheritable Class SettingsHub
             readNavigatorPanel.Invoke(PlaylistKind.Inbox, "NavigatorInbox", True)
             If lastFields.Length = 0 Then
                 NavigatorViews(7, 0).Columns = GroupingTags.CreateTagItems(New TagCode() {TagCode.StatusAlert, TagCode.FileName, TagCode.Artist, TagCode.Title, TagCode.Album, TagCode.Genre, TagCode.FileDateAdded, TagCode.FileDuration})
-                NavigatorViews(7, 0).SortKeys = New ColumnSort() {New ColumnSort(7, SortOrder.Descending)}
+                NavigatorViews(7, 0).SortKeys = New ColumnSort() {New ColumnSort(6, SortOrder.Descending)}
             End If
             If lastAlbumFields.Length = 0 Then
                 NavigatorViews(7, 1).Columns = GroupingTags.CreateTagItems(New TagCode() {TagCode.Artwork, TagCode.StatusAlert, TagCode.DiscAndTrackNo, TagCode.Artist, TagCode.Title, TagCode.FileDateAdded, TagCode.FileDuration})
