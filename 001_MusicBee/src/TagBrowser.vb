@@ -1699,7 +1699,7 @@ Friend Class TagBrowser
 				' Typing the letter the current row starts with steps to the next row, so one key
 				' cycles through matches.
 				If current > 0 AndAlso _typedText.Length = 1 AndAlso GetRowValue(current).StartsWith(_typedText, StringComparison.OrdinalIgnoreCase) Then
-					If current < rowTotal - 1 Then
+					If current < rowTotal - 1 AndAlso GetRowValue(current + 1).StartsWith(_typedText, StringComparison.OrdinalIgnoreCase) Then
 						target = current + 1
 						SetSelectedIndex(current + 1)
 					End If
