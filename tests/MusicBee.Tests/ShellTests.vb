@@ -310,4 +310,20 @@ Public Class ShellTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Delete in the Skins menu with an item that is no skin highlighted (Add Skin...) leaves the
+    ''' menu as it is.
+    ''' </summary>
+    <Fact>
+    Public Sub DeleteOnASkinsMenuItemThatIsNoSkinLeavesTheMenu()
+        Using menu As New SkinsMenuItem("Skins")
+            Dim count As Integer = menu.DropDownItems.Count
+            Dim addSkin As ToolStripItem = menu.DropDownItems(count - 2)
+            addSkin.Select()
+            Assert.True(addSkin.Selected)
+            GetType(SkinsMenuItem).GetMethod("OnClearRecentSkins", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(menu, {menu.DropDown, New KeyEventArgs(Keys.Delete)})
+            Assert.Equal(count, menu.DropDownItems.Count)
+        End Using
+    End Sub
+
 End Class
