@@ -326,4 +326,19 @@ Public Class ShellTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' With a podcast episode among the selected files, Send To offers no library category, whatever
+    ''' files follow it.
+    ''' </summary>
+    <Fact>
+    Public Sub SendToOffersNoCategoryWhenAPodcastIsSelectedFirst()
+        Dim episode As New MediaFile(New Url(Path.Combine(root, "episode.mp3"))) With {.Category = MediaCategory.Podcast}
+        Dim book As New MediaFile(New Url(Path.Combine(root, "book.mp3"))) With {.Category = MediaCategory.AudioBook}
+        Using menu As New SendToMenuItem()
+            menu.SetSendToItems({episode, book})
+            Dim library = DirectCast(GetType(SendToMenuItem).GetField("sendToLibraryMenuItem", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(menu), ToolStripItem)
+            Assert.False(library.Enabled)
+        End Using
+    End Sub
+
 End Class
