@@ -117,6 +117,30 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
+    ''' A bordered panel with narrow bars scrolls through an inner panel; giving it a new height
+    ''' keeps the width it scrolls across.
+    ''' </summary>
+    <Fact>
+    Public Sub BorderedPanelKeepsItsScrollWidthWhenItsHeightIsSet()
+        Fonts.Initialise()
+        Dim narrow As Boolean = MusicBee.Settings.GuiSettings.EffectiveNarrowScrollBars
+        MusicBee.Settings.GuiSettings.EffectiveNarrowScrollBars = True
+        Try
+            Using host As New System.Windows.Forms.Form()
+                Dim panel As New MusicBee.Controls.Panel With {.ScrollBars = ScrollBars.Both, .ShowBorders = True, .Size = New Size(300, 150)}
+                panel.Initialise()
+                host.Controls.Add(panel)
+                host.CreateControl()
+                panel.AutoScrollSize = New Size(900, 600)
+                panel.AutoScrollHeight = 800
+                Assert.Equal(New Size(900, 800), panel.AutoScrollSize)
+            End Using
+        Finally
+            MusicBee.Settings.GuiSettings.EffectiveNarrowScrollBars = narrow
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A drag over a track list reports the pointer to the shell's drag image helper; where the
     ''' system has none, creating it aborted the whole player (Mono has no COM).
     ''' </summary>
