@@ -143,4 +143,33 @@ Public Class SettingsTests
         Assert.Equal(ApplicationCommand.GeneralShowMainPanel, DirectCast(shipped.GetEnum("SystemTrayDoubleClickAction", GetType(ApplicationCommand)), ApplicationCommand))
     End Sub
 
+    <Fact>
+    Public Sub LibraryExplorerKeepsEachGroupingsSortAsSaved()
+        ' Each grouping of the library explorer is sorted its own way, and keeps it at the next start.
+        Dim groupings As List(Of Media.TagCode) = PanelConfiguration.LibraryExplorer.AvailableGroupings
+        Dim primary As Media.TagCode = PanelConfiguration.LibraryExplorer.PrimaryGrouping
+        Dim sorts As New Dictionary(Of Media.TagCode, Media.DefinedSortOrder)(PanelConfiguration.LibraryExplorer.Sorting)
+        Try
+            PanelConfiguration.LibraryExplorer.PrimaryGrouping = Media.TagCode.AlbumArtist
+            PanelConfiguration.LibraryExplorer.AvailableGroupings = New List(Of Media.TagCode) From {Media.TagCode.AlbumArtist, Media.TagCode.Genre, Media.TagCode.Mood}
+            PanelConfiguration.LibraryExplorer.Sorting.Clear()
+            PanelConfiguration.LibraryExplorer.Sorting(Media.TagCode.AlbumArtist) = Media.DefinedSortOrder.ArtistAlbum
+            PanelConfiguration.LibraryExplorer.Sorting(Media.TagCode.Genre) = Media.DefinedSortOrder.GenreArtistAlbum
+            PanelConfiguration.LibraryExplorer.Sorting(Media.TagCode.Mood) = Media.DefinedSortOrder.YearAlbum
+            SaveSection(AddressOf PanelConfiguration.LibraryExplorer.Save)
+            PanelConfiguration.LibraryExplorer.Sorting.Clear()
+            PanelConfiguration.LibraryExplorer.Load(New ApplicationSettings(settingsFile, False, Nothing))
+            Assert.Equal(Media.DefinedSortOrder.ArtistAlbum, PanelConfiguration.LibraryExplorer.Sorting(Media.TagCode.AlbumArtist))
+            Assert.Equal(Media.DefinedSortOrder.GenreArtistAlbum, PanelConfiguration.LibraryExplorer.Sorting(Media.TagCode.Genre))
+            Assert.Equal(Media.DefinedSortOrder.YearAlbum, PanelConfiguration.LibraryExplorer.Sorting(Media.TagCode.Mood))
+        Finally
+            PanelConfiguration.LibraryExplorer.AvailableGroupings = groupings
+            PanelConfiguration.LibraryExplorer.PrimaryGrouping = primary
+            PanelConfiguration.LibraryExplorer.Sorting.Clear()
+            For Each pair In sorts
+                PanelConfiguration.LibraryExplorer.Sorting(pair.Key) = pair.Value
+            Next
+        End Try
+    End Sub
+
 End Class
