@@ -172,4 +172,13 @@ Public Class SettingsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TheInboxIsSortedNewestFirstOnAFirstStart()
+        ' With no stored Inbox columns, the Inbox lists the files added last first.
+        LayoutConfiguration.Load(New ApplicationSettings("", False, Nothing))
+        Dim inbox As ContentViewConfiguration = LayoutConfiguration.ContentView(CInt(ContentType.Inbox), 0)
+        Assert.Equal(Media.TagCode.FileDateAdded, inbox.Fields(inbox.SortColumns(0).ColumnIndex).Code)
+        Assert.Equal(SortOrder.Descending, inbox.SortColumns(0).SortOrder)
+    End Sub
+
 End Class
