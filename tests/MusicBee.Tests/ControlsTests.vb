@@ -225,4 +225,28 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A 3.5 rating hovered at five stars, with empty stars hidden: the half-rated fourth star is
+    ''' drawn whole under the hover, its right half too.
+    ''' </summary>
+    <Fact>
+    Public Sub AHalfStarUnderAHigherHoverIsDrawnWhole()
+        Dim rating As New StarRating With {.Colors = New ColorElement With {.ForeColor = Color.Black, .ForeColor2 = Color.Gray}}
+        rating.Bounds = New Rectangle(Point.Empty, StarRating.FixedSize)
+        Using shot As New Bitmap(StarRating.FixedSize.Width, StarRating.FixedSize.Height)
+            Using g As Graphics = Graphics.FromImage(shot)
+                rating.DrawStars(g, 3.5, 5, False)
+            End Using
+            ' The fourth star takes the fourth fifth of the width; its right half is the second half of that.
+            Dim fifth As Integer = StarRating.FixedSize.Width \ 5
+            Dim drawn As Integer = 0
+            For x As Integer = 3 * fifth + fifth \ 2 + 1 To 4 * fifth - 1
+                For y As Integer = 0 To shot.Height - 1
+                    If shot.GetPixel(x, y).A > 0 Then drawn += 1
+                Next
+            Next
+            Assert.True(drawn > 3, "pixels drawn in the fourth star's right half: " & drawn)
+        End Using
+    End Sub
+
 End Class
