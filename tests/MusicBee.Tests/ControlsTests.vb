@@ -249,4 +249,24 @@ Public Class ControlsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The mouse moving from a hover above the rating to a point below it repaints the stars, so
+    ''' the rating shows again in place of the hover.
+    ''' </summary>
+    <Fact>
+    Public Sub MovingTheMouseBelowTheRatingRepaintsTheStars()
+        Using host As New Control With {.Size = New Size(200, 40)}
+            host.CreateControl()
+            Dim rating As New StarRating(host)
+            rating.Bounds = New Rectangle(Point.Empty, StarRating.FixedSize)
+            rating.Value = 3
+            Dim repaints As Integer = 0
+            AddHandler host.Invalidated, Sub() repaints += 1
+            rating.OnMouseMove(New Point(StarRating.FixedSize.Width - 2, 5))
+            Assert.Equal(1, repaints)
+            rating.OnMouseMove(New Point(StarRating.FixedSize.Width \ 5 - 2, 5))
+            Assert.Equal(2, repaints)
+        End Using
+    End Sub
+
 End Class
