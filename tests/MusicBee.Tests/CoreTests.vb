@@ -55,4 +55,11 @@ Public Class CoreTests
         Assert.True(Win32.PathCombine(result, folder, fileName))
         Assert.Equal(expected, result.ToString())
     End Sub
+
+    ''' <summary>Downloaded lyrics ending in a cut-off \u escape are decoded, the escape kept as it is.</summary>
+    <Fact>
+    Public Sub TextEndingInACutOffUnicodeEscapeIsDecoded()
+        Assert.Equal("Tide & " & ChrW(&HE9) & " \u12", MusicBee.StringHelper.DecodeHtmlEntities("Tide &amp; \u00e9 \u12"))
+    End Sub
+
 End Class
