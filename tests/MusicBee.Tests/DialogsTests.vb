@@ -244,6 +244,21 @@ Public Class DialogsTests
         Assert.Equal(0.1, trackGain.PeakAmplitude, 2)
     End Sub
 
+    ''' <summary>
+    ''' Where the decimal mark is a comma, a small track gain still shows its two decimals, as the
+    ''' tag editor and volume analysis show it.
+    ''' </summary>
+    <Fact>
+    Public Sub ASmallGainShowsTwoDecimalsWhereTheDecimalMarkIsAComma()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Assert.StartsWith("0,04 ", New GainInformation(0.04, 0.1).ToString())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
     ''' <summary>A library of one tagged WAV per artist, the title being the artist's first word.</summary>
     Private Shared Sub OpenLibraryOf(ParamArray artists As String())
         LoadSupportedFiles()
