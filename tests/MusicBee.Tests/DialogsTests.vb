@@ -909,4 +909,29 @@ Public Class DialogsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' On the Artwork page of a track without pictures, the only panel (the empty Add panel) shows
+    ''' its primary picture box: a click on it leaves the box ticked and changes nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub ThePrimaryPictureBoxOfATrackWithoutPicturesCanBeClicked()
+        Dim song As MediaFile = ImportSong("nopicture")
+        Fonts.Initialise()
+        Directory.CreateDirectory(EqualiserManager.SettingsFolderPath.ToString())
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using form As New Form()
+            Dim panel As New TagEditorPanel(WindowDock.Floating) With {.Dock = DockStyle.Fill}
+            form.Controls.Add(panel)
+            form.Show()
+            panel.Load(New List(Of MediaFile) From {song}, True)
+            Dim tabs As Object = GetType(TagEditorPanel).GetField("mainTabs", flags).GetValue(panel)
+            tabs.SelectedTab = GetType(TagEditorPanel).GetField("artworkTab", flags).GetValue(panel)
+            Dim addPanel As Control = DirectCast(GetType(TagEditorPanel).GetField("artworkPanel", flags).GetValue(panel), Control).Controls(0)
+            Dim primaryBox As Control = addPanel.Controls("primaryCheckBox")
+            Assert.True(primaryBox.Visible)
+            GetType(TagEditorPanel).GetMethod("picturePrimaryCheck_Click", flags).Invoke(panel, {primaryBox, EventArgs.Empty})
+            Assert.False(panel.IsDirty)
+        End Using
+    End Sub
+
 End Class
