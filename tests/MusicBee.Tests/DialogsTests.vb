@@ -934,4 +934,22 @@ Public Class DialogsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The tag inspector on a file that is not found offers no + (add): there is no file to add a
+    ''' tag to.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTagInspectorOffersNoAddForAMissingFile()
+        LoadSupportedFiles()
+        Dim song As New MediaFile(New Url(Path.Combine(root, "gone.wav")))
+        Assert.False(song.Exists)
+        Fonts.Initialise()
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using dialog As New TagInspectorDialog()
+            dialog.Load(song)
+            Dim panel As Object = GetType(TagInspectorDialog).GetField("mainPanel", flags).GetValue(dialog)
+            Assert.False(DirectCast(GetType(TagInspectorPanel).GetField("addButton", flags).GetValue(panel), Control).Enabled)
+        End Using
+    End Sub
+
 End Class
