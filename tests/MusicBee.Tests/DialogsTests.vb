@@ -952,4 +952,25 @@ Public Class DialogsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Move down in the tag inspector with no row selected (as after a format switch) moves
+    ''' nothing: the rows stay as listed.
+    ''' </summary>
+    <Fact>
+    Public Sub MoveDownInTheTagInspectorWithNoRowSelectedMovesNothing()
+        Dim song As MediaFile = ImportSong("unselected")
+        Fonts.Initialise()
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using dialog As New TagInspectorDialog()
+            dialog.Load(song)
+            Dim panel As Object = GetType(TagInspectorDialog).GetField("mainPanel", flags).GetValue(dialog)
+            Dim tagGrid = DirectCast(GetType(TagInspectorPanel).GetField("tagGrid", flags).GetValue(panel), MusicBee.Controls.ListView)
+            Assert.Equal(-1, tagGrid.SelectedIndex)
+            Dim first As String = tagGrid(0)(2).Text
+            GetType(TagInspectorPanel).GetMethod("moveDownButton_Click", flags).Invoke(panel, {Nothing, EventArgs.Empty})
+            Assert.Equal(2, tagGrid.ItemCount)
+            Assert.Equal(first, tagGrid(0)(2).Text)
+        End Using
+    End Sub
+
 End Class
