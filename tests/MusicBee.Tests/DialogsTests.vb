@@ -973,4 +973,27 @@ Public Class DialogsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The tag editor's Sorting page marks an empty sort-as box of an artist that has no custom sort
+    ''' value with "no custom sort value is defined for this name".
+    ''' </summary>
+    <Fact>
+    Public Sub TheSortingPageMarksAnArtistWithoutACustomSortValue()
+        Dim song As MediaFile = ImportSong("unsorted")
+        song(TagCode.Artist) = "Tomas Reyes"
+        Fonts.Initialise()
+        Directory.CreateDirectory(EqualiserManager.SettingsFolderPath.ToString())
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using form As New Form()
+            Dim panel As New TagEditorPanel(WindowDock.Floating) With {.Dock = DockStyle.Fill}
+            form.Controls.Add(panel)
+            form.Show()
+            panel.Load(New List(Of MediaFile) From {song}, True)
+            Dim tabs As Object = GetType(TagEditorPanel).GetField("mainTabs", flags).GetValue(panel)
+            tabs.SelectedTab = GetType(TagEditorPanel).GetField("sortingTab", flags).GetValue(panel)
+            Dim alerts As Object = GetType(TagEditorPanel).GetField("alertProvider", flags).GetValue(panel)
+            Assert.Equal("no custom sort value is defined for this name", alerts.GetError(GetType(TagEditorPanel).GetField("artistSortAsField", flags).GetValue(panel)))
+        End Using
+    End Sub
+
 End Class
