@@ -62,4 +62,31 @@ Public Class CoreTests
         Assert.Equal("Tide & " & ChrW(&HE9) & " \u12", MusicBee.StringHelper.DecodeHtmlEntities("Tide &amp; \u00e9 \u12"))
     End Sub
 
+    ''' <summary>
+    ''' A job queued to wait for the jobs before it (a task's first job) runs once, after them,
+    ''' also when a thread that comes free first takes it from the queue while one of them runs.
+    ''' </summary>
+    <Fact>
+    Public Sub AJobQueuedLastInItsGroupRunsOnceAfterTheGroup()
+        Dim queue As New MusicBee.ThreadQueue(2, Threading.ThreadPriority.Normal)
+        Dim releaseFirst As New Threading.ManualResetEvent(False)
+        Dim releaseSecond As New Threading.ManualResetEvent(False)
+        Dim runs As New List(Of String)
+        queue.Enqueue(Sub(p As Object)
+                          releaseFirst.WaitOne()
+                          SyncLock runs : runs.Add("first") : End SyncLock
+                      End Sub, Nothing, 1)
+        queue.Enqueue(Sub(p As Object)
+                          releaseSecond.WaitOne()
+                          SyncLock runs : runs.Add("second") : End SyncLock
+                      End Sub, Nothing, 2)
+        queue.Enqueue(Sub(p As Object)
+                          SyncLock runs : runs.Add("last") : End SyncLock
+                      End Sub, Nothing, 3, True)
+        releaseSecond.Set()
+        Threading.Thread.Sleep(300)
+        releaseFirst.Set()
+        queue.Join()
+        Assert.Equal({"second", "first", "last"}, runs)
+    End Sub
 End Class
