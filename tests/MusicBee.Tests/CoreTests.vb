@@ -89,4 +89,15 @@ Public Class CoreTests
         queue.Join()
         Assert.Equal({"second", "first", "last"}, runs)
     End Sub
+
+    ''' <summary>
+    ''' A duration in whole seconds too long for its milliseconds (as a feed's itunes:duration
+    ''' may give) is refused and leaves the duration as it was.
+    ''' </summary>
+    <Fact>
+    Public Sub ADurationOfTooManyWholeSecondsIsRefused()
+        Dim result As New MusicBee.Duration(5000)
+        Assert.False(MusicBee.Duration.TryParse("3000000", result))
+        Assert.Equal(5000, result.MilliSeconds)
+    End Sub
 End Class
