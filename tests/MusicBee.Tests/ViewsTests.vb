@@ -344,6 +344,21 @@ Public Class ViewsTests
         Assert.Equal("Nina Simone", title(New ContentLocation(ContentType.MusicExplorer, New Url("Nina Simone"))))
     End Sub
 
+    ''' <summary>
+    ''' Sorting by Episode Date a track whose episode date is a whole number that is no year (a
+    ''' compact date) sorts it first, as an unreadable date, instead of failing the sort.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEpisodeDateSortTakesAWholeNumberThatIsNoYear()
+        Dim compact As MediaFile = NewTrack("Cast", "Compact")
+        compact(TagCode.EpisodeDate) = "20231105"
+        Dim dated As MediaFile = NewTrack("Cast", "Dated")
+        dated(TagCode.EpisodeDate) = "2023"
+        Dim files As New List(Of MediaFile) From {dated, compact}
+        files.Sort(New MediaFileComparer(TagCode.EpisodeDate))
+        Assert.Equal({"Compact", "Dated"}, files.Select(Function(f) f(TagCode.Title)))
+    End Sub
+
 End Class
 
 ''' <summary>
