@@ -359,6 +359,42 @@ Public Class ViewsTests
         Assert.Equal({"Compact", "Dated"}, files.Select(Function(f) f(TagCode.Title)))
     End Sub
 
+    Private Shared Function GenreBrowser(ParamArray genres As String()) As ThumbBrowserPanel
+        Fonts.Initialise()
+        Dim browser As New ThumbBrowserPanel(PanelContainer.None)
+        browser.Settings.DisplayField = TagCode.Genre
+        browser.UpdateConfiguration()
+        browser.SetSourceFiles(genres.Select(Function(genre)
+                                                 Dim file As New MediaFile()
+                                                 file(TagCode.Genre) = genre
+                                                 Return file
+                                             End Function).ToArray())
+        browser.BuildPanel(Nothing)
+        Return browser
+    End Function
+
+    ''' <summary>
+    ''' With "The " ignored in artist names (Preferences), the thumbnail browser listing genres
+    ''' still selects a genre that starts with it by its name (as a reload restores the
+    ''' selection), not the row that the artist-style name would reach.
+    ''' </summary>
+    <Fact>
+    Public Sub TheThumbnailBrowserSelectsAGenreByItsName()
+        Dim ignorePrefixes As Boolean = MusicBee.Settings.GuiSettings.Sort.IgnoreNamePrefixes
+        Dim prefixList As List(Of String) = MusicBee.Settings.GuiSettings.Sort.IgnoreNamePrefixList
+        MusicBee.Settings.GuiSettings.Sort.IgnoreNamePrefixes = True
+        MusicBee.Settings.GuiSettings.Sort.IgnoreNamePrefixList = New List(Of String) From {"The "}
+        Try
+            Using browser As ThumbBrowserPanel = GenreBrowser("Blues Rock", "The Blues")
+                browser.SetSelectedValue("The Blues", False)
+                Assert.Equal("The Blues", browser.SelectedValue)
+            End Using
+        Finally
+            MusicBee.Settings.GuiSettings.Sort.IgnoreNamePrefixes = ignorePrefixes
+            MusicBee.Settings.GuiSettings.Sort.IgnoreNamePrefixList = If(prefixList, New List(Of String))
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>
