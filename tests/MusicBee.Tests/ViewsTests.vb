@@ -395,6 +395,20 @@ Public Class ViewsTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Typing the letter of the selected last row again in the thumbnail browser keeps it
+    ''' selected: there is no next row with that letter.
+    ''' </summary>
+    <Fact>
+    Public Sub TypingTheLetterOfTheLastRowAgainKeepsItSelected()
+        Using browser As ThumbBrowserPanel = GenreBrowser("Ambient", "Blues")
+            browser.SetSelectedValue("Blues", False)
+            Dim grid As Object = GetType(ThumbBrowserPanel).GetField("thumbGrid", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(browser)
+            grid.GetType().GetMethod("OnKeyPress", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid, {New System.Windows.Forms.KeyPressEventArgs("b"c)})
+            Assert.Equal("Blues", browser.SelectedValue)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>
