@@ -590,6 +590,25 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' Moving Search and Replace while it shows no results keeps the size saved for its results
+    ''' view, so that view opens as tall as it was left, not as short as the search fields.
+    ''' </summary>
+    <Fact>
+    Public Sub SearchAndReplaceMovedWithoutResultsKeepsTheResultsViewSize()
+        Dim saved As Rectangle = MusicBee.Settings.DialogStateSettings.GetValue(Of Rectangle)("sRpl.Bounds")
+        MusicBee.Settings.DialogStateSettings.SetValue("sRpl.Bounds", New Rectangle(100, 100, 700, 500))
+        Try
+            Using dialog As New TagSearchAndReplaceDialog()
+                dialog.Show()
+                dialog.Location = New Point(150, 120)
+                Assert.Equal(New Size(700, 500), MusicBee.Settings.DialogStateSettings.GetValue(Of Rectangle)("sRpl.Bounds").Size)
+            End Using
+        Finally
+            MusicBee.Settings.DialogStateSettings.SetValue("sRpl.Bounds", saved)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Edit Clicked Column on a key: the control that holds the focus (under Xvfb no form is
     ''' active) is the track list's grid, and the list is found from it.
     ''' </summary>
