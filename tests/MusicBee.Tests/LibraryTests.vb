@@ -318,6 +318,48 @@ Public Class LibraryTests
         Assert.Equal({"C:\Music\A\1.wav", "C:\Music\A\2.wav"}, FileManager.GetFiles(query, files).Select(Function(file) file.Url.Location))
     End Sub
 
+    ''' <summary>
+    ''' Runs a copy or move job of one song into a folder with replacement off, on the test's
+    ''' thread, taken as the window's thread, since the test has no main window.
+    ''' </summary>
+    Private Shared Sub TransferBesideNamesakes(ByVal target As String, ByVal transferType As FileTransferType)
+        LoadSupportedFiles()
+        IO.File.WriteAllText(Path.Combine(target, "song.wav"), "kept")
+        IO.File.WriteAllText(Path.Combine(target, "song (2).wav"), "kept")
+        Dim song As New MediaFile(New Url(Win32.NativeIO.FromSystemPath(WriteWav(NewFolder("transfersource"), "song"))))
+        Dim task As TaskManager.TaskThread = TaskManager.CreateTaskThread(Nothing, Nothing)
+        task.Parameters = Activator.CreateInstance(GetType(TransferFileManager).GetNestedType("FileTransferParameters", Reflection.BindingFlags.NonPublic), New List(Of MediaFile) From {song}, New FolderInfo(New FolderLocation(Win32.NativeIO.FromSystemPath(target))), transferType, FileTransferReplaceFile.No, Nothing, Nothing)
+        Dim guiThread As Integer = MusicBeeApplication.GuiThreadId
+        MusicBeeApplication.GuiThreadId = Threading.Thread.CurrentThread.ManagedThreadId
+        Try
+            GetType(TransferFileManager).GetMethod("ExecuteTask", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {New TaskManager.TaskParameters(task, task.Parameters)})
+        Finally
+            MusicBeeApplication.GuiThreadId = guiThread
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A copy with replacement off into a folder that holds the name and its first numbered
+    ''' alternative takes the next number of the original name.
+    ''' </summary>
+    <Fact>
+    Public Sub ACopyBesideTwoNamesakesTakesTheNextNumber()
+        Dim target As String = NewFolder("copytarget")
+        TransferBesideNamesakes(target, FileTransferType.CopyFiles)
+        Assert.True(IO.File.Exists(Path.Combine(target, "song (3).wav")))
+    End Sub
+
+    ''' <summary>
+    ''' A move with replacement off beside the name and its first numbered alternative takes the
+    ''' next number of the original name too.
+    ''' </summary>
+    <Fact>
+    Public Sub AMoveBesideTwoNamesakesTakesTheNextNumber()
+        Dim target As String = NewFolder("movetarget")
+        TransferBesideNamesakes(target, FileTransferType.MoveFiles)
+        Assert.True(IO.File.Exists(Path.Combine(target, "song (3).wav")))
+    End Sub
+
 End Class
 
 ' The library, its settings and the settings file are shared by the whole test process: the tests
