@@ -259,6 +259,40 @@ Public Class DialogsTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Volume Analysis with a read-only file unticked: Proceed neither asks about that file nor
+    ''' makes it writable.
+    ''' </summary>
+    <Fact>
+    Public Sub VolumeAnalysisLeavesAnUntickedReadOnlyFileAlone()
+        LoadSupportedFiles()
+        Dim folder As String = Path.Combine(root, "readonly")
+        Dim filePath As String = Path.Combine(folder, "song.wav")
+        If IO.File.Exists(filePath) Then IO.File.SetAttributes(filePath, FileAttributes.Normal)
+        WriteWav(folder, "song")
+        IO.File.SetAttributes(filePath, FileAttributes.ReadOnly)
+        Fonts.Initialise()
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Dim prompted As Boolean = False
+        Using user As New Timer With {.Interval = 100}, dialog As New VolumeAnalysisDialog()
+            AddHandler user.Tick, Sub()
+                                      For Each prompt As Form In Application.OpenForms.OfType(Of MusicBee.Controls.ConfirmationDialog)().ToArray()
+                                          prompted = True
+                                          prompt.Close()
+                                      Next
+                                  End Sub
+            user.Start()
+            dialog.Load(New List(Of MediaFile) From {New MediaFile(New Url(filePath))}, VolumeAdjustmentMode.None)
+            dialog.Show()
+            Dim panel As VolumeAnalysisPanel = dialog.Controls.OfType(Of VolumeAnalysisPanel)().Single()
+            DirectCast(GetType(VolumeAnalysisPanel).GetField("filesChecked", flags).GetValue(panel), Boolean())(0) = False
+            DirectCast(GetType(VolumeAnalysisPanel).GetField("actionButton", flags).GetValue(panel), MusicBee.Controls.Button).PerformClick()
+        End Using
+        Assert.False(prompted)
+        Assert.Equal(FileAttributes.ReadOnly, IO.File.GetAttributes(filePath) And FileAttributes.ReadOnly)
+        IO.File.SetAttributes(filePath, FileAttributes.Normal)
+    End Sub
+
     ''' <summary>A library of one tagged WAV per artist, the title being the artist's first word.</summary>
     Private Shared Sub OpenLibraryOf(ParamArray artists As String())
         LoadSupportedFiles()
