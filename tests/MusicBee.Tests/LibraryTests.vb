@@ -360,6 +360,23 @@ Public Class LibraryTests
         Assert.True(IO.File.Exists(Path.Combine(target, "song (3).wav")))
     End Sub
 
+    ''' <summary>
+    ''' An XSPF playlist with a track commented out lists only the track outside the comment.
+    ''' </summary>
+    <Fact>
+    Public Sub AnXspfPlaylistLeavesOutACommentedOutTrack()
+        Dim folder As String = NewFolder("xspf")
+        Dim xspf As String = "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbLf &
+            "<playlist version=""1"" xmlns=""http://xspf.org/ns/0/"">" & vbLf &
+            "<trackList>" & vbLf &
+            "<!-- <track><location>" & Path.Combine(folder, "old.wav") & "</location></track> -->" & vbLf &
+            "<track><location>" & Path.Combine(folder, "new.wav") & "</location></track>" & vbLf &
+            "</trackList>" & vbLf &
+            "</playlist>"
+        Dim playlist As New StaticPlaylist(New MemoryStream(Text.Encoding.UTF8.GetBytes(xspf)), New FolderLocation(folder))
+        Assert.Equal({"new.wav"}, playlist.GetFiles().Select(Function(file) file.Url.Filename))
+    End Sub
+
 End Class
 
 ' The library, its settings and the settings file are shared by the whole test process: the tests
