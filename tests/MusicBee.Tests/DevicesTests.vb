@@ -701,6 +701,31 @@ Public Class WebServicesTests
         Assert.Equal(password, WebServices.LastFm.Password)
     End Sub
 
+    ''' <summary>Editing a subscription, changing its username and password starts a new check; closing the editor unsaved (disposing it, as its Close button's caller does) leaves the subscription's episodes as they were.</summary>
+    <Fact>
+    Public Sub CancellingASubscriptionEditAfterACredentialsChangeKeepsItsEpisodes()
+        Dim feed As New Subscription With {.Name = "Field Recordings Weekly", .Url = New Url("http://podcasts.example/field-recordings.xml")}
+        feed.Episodes.Add(New PodcastEpisode(feed))
+        ' The editor's checks go to a proxy that never answers, so they are still waiting when the
+        ' editor aborts them, and no connection of the stand-in is left behind.
+        Dim silent As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0), proxy As System.Net.WebProxy = MusicBee.Net.ConnectionManager.Proxy
+        silent.Start()
+        MusicBee.Net.ConnectionManager.Proxy = New System.Net.WebProxy("http://127.0.0.1:" & DirectCast(silent.LocalEndpoint, System.Net.IPEndPoint).Port)
+        Try
+            Using panel As New SubscriptionEditorPanel()
+                panel.Load(feed)
+                Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+                DirectCast(GetType(SubscriptionEditorPanel).GetField("username", flags).GetValue(panel), MusicBee.Controls.TextBox).Text = user
+                DirectCast(GetType(SubscriptionEditorPanel).GetField("password", flags).GetValue(panel), MusicBee.Controls.TextBox).Text = password
+                GetType(SubscriptionEditorPanel).GetMethod("InitiateUrlValidation", flags).Invoke(panel, Nothing)
+            End Using
+        Finally
+            MusicBee.Net.ConnectionManager.Proxy = proxy
+            silent.Stop()
+        End Try
+        Assert.Equal(1, feed.Episodes.Count)
+    End Sub
+
     ''' <summary>The radio station editor's connect test of a WAV url: the engine opens it and gives the station's details.</summary>
     <Fact>
     Public Sub TheStationEditorConnectsToAWavUrl()
