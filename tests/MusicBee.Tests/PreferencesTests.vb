@@ -219,6 +219,28 @@ Public Class PreferencesTests
         End Using
     End Sub
 
+    ''' <summary>Preferences > File Converters: unticking FLAC's lossyWAV box leaves its encoding parameters as they are (ticking it adds the 512 block size).</summary>
+    <Fact>
+    Public Sub UntickingLossyWavLeavesTheFlacParametersAlone()
+        Dim lossyWav As String = Path.Combine(Win32.NativeIO.ToSystemPath(EnvironmentSettings.StartupPath), "lossyWAV.exe")
+        File.WriteAllText(lossyWav, "")
+        Try
+            Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty), page As New SystemConfigurationPanel14(dialog)
+                Dim flac As Win32Control() = CType(GetField(page, "converterSettingControls"), Dictionary(Of Media.FileCodec, Win32Control()))(Media.FileCodec.Flac)
+                CType(flac(0), Controls.CheckBox).Checked = True
+                CType(flac(8), Controls.CheckBox).Checked = True
+                flac(5).Text = "-8"
+
+                CType(flac(8), Controls.CheckBox).Checked = False
+                GetType(SystemConfigurationPanel14).GetMethod("converterLossyWav_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(page, {flac(8), EventArgs.Empty})
+
+                Assert.Equal("-8", flac(5).Text)
+            End Using
+        Finally
+            File.Delete(lossyWav)
+        End Try
+    End Sub
+
     ''' <summary>Preferences > Player > on startup 'resume playback': the track playing at the last exit plays on at the next start.</summary>
     <Fact>
     Public Sub ResumePlaybackOnStartupPlaysTheTrackLeftPlaying()
