@@ -219,6 +219,19 @@ Public Class PreferencesTests
         End Using
     End Sub
 
+    ''' <summary>Preferences > Player: unticking 'minimise stutter' while 'load entire file' is ticked leaves the buffer slider disabled.</summary>
+    <Fact>
+    Public Sub UntickingMinimiseStutterDisablesTheBufferSlider()
+        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty), page As New SystemConfigurationPanel5(dialog)
+            CType(GetField(page, "playerMinimiseStutter"), Controls.CheckBox).Checked = True
+            CType(GetField(page, "playerLoadFile"), Controls.CheckBox).Checked = True
+
+            CType(GetField(page, "playerMinimiseStutter"), Controls.CheckBox).Checked = False
+
+            Assert.False(CType(GetField(page, "playerBuffer"), Controls.Tracker).Enabled)
+        End Using
+    End Sub
+
     ''' <summary>Preferences > File Converters: unticking FLAC's lossyWAV box leaves its encoding parameters as they are (ticking it adds the 512 block size).</summary>
     <Fact>
     Public Sub UntickingLossyWavLeavesTheFlacParametersAlone()
