@@ -94,6 +94,20 @@ Public Class DevicesTests
         Assert.Equal("http://feeds.example/news", outline.Feeds.Single().Value.Location)
     End Sub
 
+    ''' <summary>A feed's English pubDate keeps its year on a machine whose own culture reads no English month names.</summary>
+    <Fact>
+    Public Sub AFeedsEnglishEpisodeDateKeepsItsYearUnderAnotherCulture()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Dim feed As Subscription = Nothing
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ar-SA")
+        Try
+            Assert.True(Subscription.TryParse("<rss><channel><title>Field Recordings Weekly</title><item><title>Tide</title><pubDate>Sat, 02 January 2010</pubDate><enclosure url=""http://podcasts.example/tide.mp3"" type=""audio/mpeg"" /></item></channel></rss>", feed))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(2010, feed.Episodes.Single().EpisodeDate.Year)
+    End Sub
+
     ''' <summary>
     ''' An OPML import reads the feeds of every category outline, not only of the first.
     ''' </summary>
