@@ -188,6 +188,25 @@ Public Class PathsTests
     End Sub
 
     ''' <summary>
+    ''' When the subscriptions' paths are reset from an old folder (as the remap at start does), a
+    ''' subscription whose own download folder lies under it gets the new folder for its next
+    ''' downloads, where its episodes were moved.
+    ''' </summary>
+    <Fact>
+    Public Sub ASubscriptionsOwnFolderFollowsItsEpisodesWhenThePathsAreReset()
+        Library.OpenLibrary(New FolderLocation(NativeIO.FromSystemPath(NewFolder("podcast-library"))))
+        SubscriptionManager.LoadSubscriptions()
+        Dim oldFolder As New FolderLocation(NativeIO.FromSystemPath(NewFolder("podcasts-before")))
+        Library.Settings.Subscriptions.RootFolderPath = New FolderLocation(NativeIO.FromSystemPath(NewFolder("podcasts-after")))
+        Dim feed As New Subscription With {.Name = "Field Recordings Weekly", .Url = New Url("http://podcasts.example/field-recordings.xml"), .SaveToFolder = FolderLocation.BuildPath(oldFolder, "Walks")}
+        SubscriptionManager.Save(feed, False)
+
+        SubscriptionManager.ResetSubscriptionsPath(oldFolder)
+
+        Assert.Equal(FolderLocation.BuildPath(Library.Settings.Subscriptions.RootFolderPath, "Walks"), SubscriptionManager.GetSubscriptionNonTemplatedFolder(feed))
+    End Sub
+
+    ''' <summary>
     ''' A language file in the Localisation folder beside the program, as the language list shows
     ''' it, is the one that is loaded.
     ''' </summary>
