@@ -72,6 +72,17 @@ Public Class SettingsTests
         Assert.Contains("<TagVirtual25Id>" & Media.Fields.GetDisplayTitle(Media.TagCode.Virtual25) & "</TagVirtual25Id>", saved)
     End Sub
 
+    <Fact>
+    Public Sub AnEmptySortMappingSavedIsNotBuiltAgainAtTheNextStart()
+        ' A first start; with no sort-as tags the mappings are saved as empty elements, not left out.
+        GuiSettings.Sort.Load(New ApplicationSettings("", False, Nothing))
+        Media.MediaFileComparer.SetArtistSortMapping({})
+        Media.MediaFileComparer.SetAlbumSortMapping({})
+        SaveSection(AddressOf GuiSettings.Sort.Save)
+        GuiSettings.Sort.Load(New ApplicationSettings(settingsFile, False, Nothing))
+        Assert.False(EnvironmentSettings.InitialiseCustomSortMapping)
+    End Sub
+
     ''' <summary>
     ''' The shipped first-start settings show the navigator's Inbox, Audiobooks, Video, Podcasts,
     ''' Radio and Computer nodes.
