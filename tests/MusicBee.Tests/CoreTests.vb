@@ -100,4 +100,10 @@ Public Class CoreTests
         Assert.False(MusicBee.Duration.TryParse("3000000", result))
         Assert.Equal(5000, result.MilliSeconds)
     End Sub
+
+    <Fact>
+    Public Sub EightCharacterHtmlEntitiesAreDecoded()
+        ' Lyrics from the web are decoded: "&Agrave;" and "&middot;" are in the table.
+        Assert.Equal(ChrW(&HC0) & " " & ChrW(&HB7), StringHelper.DecodeHtmlEntities("&Agrave; &middot;"))
+    End Sub
 End Class
