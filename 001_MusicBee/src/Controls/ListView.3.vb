@@ -575,7 +575,6 @@ Namespace Controls
                 Me.verticalScrollItemHeight = Display.DefaultFontHeight + Display.DpiScaledPx(4)
                 Me.HoverTimeout = CType(500, Duration)
                 Me.parentListView = parent
-                Me.adg = parent
                 SelectedIndices = New ListView.SelectedIndexCollection(parent)
                 ' The timer waits the system double-click time, so a single click can be told
                 ' apart from the first half of a double click.

@@ -19,7 +19,6 @@ Partial Friend Class ListView
 
         ' all items selected indicator
 
-        Protected ReadOnly adg As ListView
 
 
         '***************************************************************************
