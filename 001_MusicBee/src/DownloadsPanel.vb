@@ -188,7 +188,7 @@ Friend NotInheritable Class DownloadsPanel
 
 
     Private Function IMessageFilter_PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
-        ' &H201 is WM_LBUTTONDOWN and &H102 is WM_CHAR; 27 is the Esc character.
+        ' &H201 is WM_LBUTTONDOWN and &H102 is WM_CHAR.
         If m.Msg = &H201 Then
             Try
                 ' if the click is on a control that is not the current popup or a child of it then dismiss
@@ -202,7 +202,7 @@ Friend NotInheritable Class DownloadsPanel
             Catch ex As Exception
             End Try
         ElseIf m.Msg = &H102 Then
-            If m.WParam.ToInt32 = 27 Then
+            If m.WParam.ToInt32 = Keys.Escape Then
                 ' close popups on ESC
                 MyBase.Dispose()
                 IMessageFilter_PreFilterMessage = True

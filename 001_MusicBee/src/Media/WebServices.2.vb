@@ -508,7 +508,7 @@ Partial Class WebServices
                     Case Else
                         ' Host values from 1000 up belong to plugins, and the plugin is called
                         ' only with a non-Nothing artist name.
-                        If CInt(host) >= 1000 AndAlso GetArtworkPlugin IsNot Nothing AndAlso artistName IsNot Nothing Then
+                        If host >= WebHost.PluginBase AndAlso GetArtworkPlugin IsNot Nothing AndAlso artistName IsNot Nothing Then
                             Return GetArtworkPlugin.Invoke(artistName, albumName, MetadataProvider.ToString(host))
                         End If
                 End Select

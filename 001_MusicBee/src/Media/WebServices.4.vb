@@ -100,7 +100,7 @@ Partial Class WebServices
                         If uniqueGenres.Length > 1 Then album.Tags(TagCode.GenreSplits) = StringHelper.GetCombinedValue(uniqueGenres, ChrW(0))
                     End If
                 End If
-                album.Tags(CType(46, TagCode)) = If(isTrackOriented, " ", trackArtists.ToString())
+                album.Tags(TagCode.Custom1) = If(isTrackOriented, " ", trackArtists.ToString())
             End Using
             Return album
         End Function
