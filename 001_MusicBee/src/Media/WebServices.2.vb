@@ -19,7 +19,7 @@ Partial Class WebServices
                 ' Headline flag from the latest performance element. It applies to the artist
                 ' elements that follow it, so a performance must come before its artist in the
                 ' XML.
-                Dim hb As Boolean
+                Dim isHeadline As Boolean
                 Dim session As New HttpSession(30000)
                 Dim result As New List(Of ConcertEvent)
                 Dim currentPage As Integer = 1
@@ -74,11 +74,11 @@ Partial Class WebServices
                                                     ' Date.MinValue.
                                                     Date.TryParse(subreader.GetAttribute("date"), conc.Date)
                                                 ElseIf String.Compare(subreader.Name, "performance", StringComparison.OrdinalIgnoreCase) = 0 Then
-                                                    hb = String.Compare(subreader.GetAttribute("billing"), "Headline", StringComparison.OrdinalIgnoreCase) = 0
+                                                    isHeadline = String.Compare(subreader.GetAttribute("billing"), "Headline", StringComparison.OrdinalIgnoreCase) = 0
                                                 ElseIf String.Compare(subreader.Name, "artist", StringComparison.OrdinalIgnoreCase) = 0 Then
                                                     Dim perf As New ConcertPerformance
                                                     perf.ArtistName = subreader.GetAttribute("displayName")
-                                                    perf.IsHeadlineBilling = hb
+                                                    perf.IsHeadlineBilling = isHeadline
                                                     perf.WebsiteUrl = New Url(subreader.GetAttribute("uri"))
                                                     ' Relative artist URIs are made absolute against the
                                                     ' site root.
@@ -588,9 +588,9 @@ Partial Class WebServices
                 threads(0).Abort()
                 threads(1).Abort()
             End Try
-            Dim res As List(Of Url) = results(0)
-            res.AddRange(results(1))
-            Return res
+            Dim pictureUrls As List(Of Url) = results(0)
+            pictureUrls.AddRange(results(1))
+            Return pictureUrls
         End Function
 
         Private Shared Sub ExecuteGetSoundTrackPictureUrls(ByVal parameters As Object)
@@ -598,18 +598,18 @@ Partial Class WebServices
                 Dim host As WebHost = DirectCast(.GetValue(0), WebHost)
                 Dim title As String = DirectCast(.GetValue(1), String)
                 Dim codes As String() = DirectCast(.GetValue(2), String())
-                Dim res As List(Of Url) = DirectCast(.GetValue(3), List(Of Url))
+                Dim pictureUrls As List(Of Url) = DirectCast(.GetValue(3), List(Of Url))
                 Try
                     Select Case host
                         Case WebHost.TheMovieDb
                             Dim optionalTMDbReference As String = If(codes Is Nothing, Nothing, codes(1))
                             ' A missing code is looked up from the cleaned title.
                             If optionalTMDbReference Is Nothing Then optionalTMDbReference = WebServices.TheMovieDb.GetMovieCode(title)
-                            If optionalTMDbReference IsNot Nothing Then res.AddRange(WebServices.TheMovieDb.GetSoundTrackPictureUrls(optionalTMDbReference))
+                            If optionalTMDbReference IsNot Nothing Then pictureUrls.AddRange(WebServices.TheMovieDb.GetSoundTrackPictureUrls(optionalTMDbReference))
                         Case WebHost.FanArt
                             Dim optionalImdbReference As String = If(codes Is Nothing, Nothing, codes(0))
                             If optionalImdbReference Is Nothing Then optionalImdbReference = WebServices.TheMovieDb.GetImdbCode(title)
-                            res.AddRange(WebServices.FanArtWebApi.GetSoundTrackPictureUrls(optionalImdbReference))
+                            pictureUrls.AddRange(WebServices.FanArtWebApi.GetSoundTrackPictureUrls(optionalImdbReference))
                     End Select
                 Catch
                 End Try

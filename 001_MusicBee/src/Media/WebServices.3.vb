@@ -138,8 +138,8 @@ Namespace Media
                             If yearNo > 0 Then .Tags(TagCode.Year) = yearNo.ToString()
                             If Not String.IsNullOrEmpty(genreName) Then .Tags(TagCode.Genre) = StringHelper.Capitalise(genreName)
 
-                            For z As Int32 = 1 To trackCnt
-                                i = prefetchInfo.IndexOf([String].Concat(">", z, ".<"))
+                            For trackNo As Int32 = 1 To trackCnt
+                                i = prefetchInfo.IndexOf([String].Concat(">", trackNo, ".<"))
                                 If i = -1 Then Exit For
 
                                 i = prefetchInfo.IndexOf("%"">", i)
@@ -564,7 +564,7 @@ Namespace Media
 
                     reader.WhitespaceHandling = WhitespaceHandling.None
                     Dim trackArtist As String = Nothing
-                    Dim trackTitle2 As String = Nothing
+                    Dim responseTrackTitle As String = Nothing
 
                     ' Reading stops at the first LINE element, so the id, artist and title are
                     ' those seen before any lyric text.
@@ -584,7 +584,7 @@ Namespace Media
                                 trackArtist = reader.ReadString()
 
                             Case "TITLE"
-                                trackTitle2 = reader.ReadString()
+                                responseTrackTitle = reader.ReadString()
 
                             Case "LINE"
                                 Exit While
@@ -596,7 +596,7 @@ Namespace Media
                     ' COUNT, is taken as is.
                     If resultCount > 1 _
                         AndAlso (Not StringHelper.IsSimilar(trackArtist, artistName) _
-                                OrElse Not StringHelper.IsSimilar(trackTitle2, trackTitle)) Then
+                                OrElse Not StringHelper.IsSimilar(responseTrackTitle, trackTitle)) Then
 
                         Return Nothing
                     End If

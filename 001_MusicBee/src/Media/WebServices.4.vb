@@ -251,11 +251,11 @@ Partial Class WebServices
             Dim filteredList As New List(Of RequestResponse)(), orderedIndexList As New List(Of Integer)()
             For k = 0 To list.Count - 1
                 Dim release = list(k)
-                Dim tc As Integer
+                Dim releaseTrackCount As Integer
                 ' A trackCount of zero or less turns the track count check off. A release whose
                 ' track count does not parse also passes. With trackCount 12, a release reporting
                 ' 10 tracks is dropped.
-                If trackCount <= 0 OrElse Not Integer.TryParse(release.Tags(TagCode.TrackCount), tc) OrElse tc = trackCount Then
+                If trackCount <= 0 OrElse Not Integer.TryParse(release.Tags(TagCode.TrackCount), releaseTrackCount) OrElse releaseTrackCount = trackCount Then
                     Dim found = False
                     ' Only later entries are compared, so of a group of duplicates only the last
                     ' one in the list survives. For entries 0, 3 and 5 that match, only entry 5 is

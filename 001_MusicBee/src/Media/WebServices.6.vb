@@ -211,18 +211,18 @@ Partial Friend Class WebServices
             If sort = QuerySort.Recent Then
                 Dim releaseDate(albumsArray.Length - 1) As Date
                 For y = 0 To albumsArray.Length - 1
-                    Dim a = albumsArray(y)
-                    Dim d As Date = Nothing
-                    For i = 0 To a.Length - 1
-                        If a(i).Key = Meta.YearReleased Then
-                            Date.TryParse(a(i).Value, d)
+                    Dim albumFields = albumsArray(y)
+                    Dim yearReleased As Date = Nothing
+                    For i = 0 To albumFields.Length - 1
+                        If albumFields(i).Key = Meta.YearReleased Then
+                            Date.TryParse(albumFields(i).Value, yearReleased)
                             Exit For
                         End If
                     Next
                     ' Inverts the date so an ascending sort puts the newest first: a later release
                     ' has more ticks and therefore a smaller key. A missing or unparsable date
                     ' keeps ticks 0, becomes Date.MaxValue, and sorts last.
-                    releaseDate(y) = New Date(Date.MaxValue.Ticks - d.Ticks)
+                    releaseDate(y) = New Date(Date.MaxValue.Ticks - yearReleased.Ticks)
                 Next
                 ' Sorts the albums in step with their keys.
                 Array.Sort(releaseDate, albumsArray)
@@ -411,32 +411,32 @@ Partial Friend Class WebServices
         Public Shared Function GetMovieCodes(title As String) As String()
             Dim imdbCode As String = Nothing
             Dim movieCode As String = Nothing
-            Dim t1 As New ThreadStart(Sub()
+            Dim imdbLookup As New ThreadStart(Sub()
                                           imdbCode = GetImdbCode(title)
                                       End Sub)
-            Dim t2 As New ThreadStart(Sub()
+            Dim movieCodeLookup As New ThreadStart(Sub()
                                           movieCode = GetMovieCode(title)
                                       End Sub)
-            Dim t() As ThreadStart = New ThreadStart() {t1, t2}
+            Dim lookups() As ThreadStart = New ThreadStart() {imdbLookup, movieCodeLookup}
             ' Both lookups run in parallel on low-priority background threads, so they do not keep
             ' the process alive.
-            Dim tt(1) As Thread
+            Dim lookupThreads(1) As Thread
             For i As Integer = 0 To 1
-                tt(i) = New Thread(t(i))
-                tt(i).IsBackground = True
-                tt(i).Priority = ThreadPriority.Lowest
-                tt(i).Start()
+                lookupThreads(i) = New Thread(lookups(i))
+                lookupThreads(i).IsBackground = True
+                lookupThreads(i).Priority = ThreadPriority.Lowest
+                lookupThreads(i).Start()
             Next
             Try
                 ' Both joins must finish before the results are read, because the codes are
                 ' written by the threads.
-                tt(0).Join()
-                tt(1).Join()
+                lookupThreads(0).Join()
+                lookupThreads(1).Join()
             Catch
                 ' Reached only when the wait itself is interrupted. The result is then built from
                 ' whatever was written.
-                tt(0).Abort()
-                tt(1).Abort()
+                lookupThreads(0).Abort()
+                lookupThreads(1).Abort()
             End Try
             If imdbCode Is Nothing AndAlso movieCode Is Nothing Then Return Nothing
             Return {imdbCode, movieCode}

@@ -487,11 +487,11 @@ Namespace Media
                 Catch ex As WebException
                     xml = Nothing
                 End Try
-                Dim url1 = GetImageUrlFromXml(xml)
+                Dim imageUrl = GetImageUrlFromXml(xml)
                 ' The artist picture is tried only when the track has none and the caller allows
                 ' it.
-                If Not url1.IsEmpty OrElse Not allowArtistPicture
-                    Return url1
+                If Not imageUrl.IsEmpty OrElse Not allowArtistPicture
+                    Return imageUrl
                 Else
                     Try
                         xml = httpSession.RequestXml("https://ws.audioscrobbler.com/2.0/?method=artist.getInfo&artist=" & Uri.EscapeDataString(artistName) & "&api_key=" & apiKey)
@@ -503,7 +503,7 @@ Namespace Media
             End Function
 
             Private Shared Function GetImageUrlFromXml(xml As String) As Url
-                Dim url1 = Url.Empty
+                Dim imageUrl = Url.Empty
                 ' Null or empty XML gives Url.Empty.
                 If Not String.IsNullOrEmpty(xml) Then
                     Using xtr = New XmlTextReader(xml, XmlNodeType.Document, Nothing)
@@ -514,13 +514,13 @@ Namespace Media
                             If xtr.NodeType = XmlNodeType.Element AndAlso String.Compare(xtr.Name, "image", StringComparison.OrdinalIgnoreCase) = 0
                                 size = xtr.GetAttribute("size").ToLower()
                                 If size = "large" OrElse size = "extralarge" OrElse size = "mega"
-                                    url1 = New Url(xtr.ReadString())
+                                    imageUrl = New Url(xtr.ReadString())
                                 End If
                             End If
                         End While
                     End Using
                 End If
-                Return url1
+                Return imageUrl
             End Function
 
             Private Shared Sub ThrottleRequest()
