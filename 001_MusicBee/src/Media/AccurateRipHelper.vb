@@ -557,12 +557,12 @@ Namespace Media
             Dim firstResult As List(Of AccurateRipTrackResult) = Nothing
 
             Dim maxTracksDone As Integer = 0
-            Dim maxTracksDone2 As Integer = 0
+            Dim maxPartialTracksDone As Integer = 0
 
             For p = 0 To expectedAccurateRip.Count - 1
                 Dim item As AccurateRipInformation = expectedAccurateRip(p)
                 Dim tracksDone As Integer = 0
-                Dim tracksDone2 As Integer = 0
+                Dim partialTracksDone As Integer = 0
 
                 Dim trackResults As New List(Of AccurateRipTrackResult)
                 For n = 0 To calculatedResults.AudioTracks.Count - 1
@@ -574,16 +574,16 @@ Namespace Media
                         tracksDone += 1
                         trackResults.Add(New AccurateRipTrackResult(arTrack + 1, calculatedResults(n, driveReadOffset), AccurateRipMatchStatus.Accurate, item.Tracks(arTrack).MatchingSubmissionsCount))
                     ElseIf calculatedResults.Frame450Crc(n, driveReadOffset) = item.Tracks(arTrack).Frame450Crc Then
-                        tracksDone2 += 1
+                        partialTracksDone += 1
                         trackResults.Add(New AccurateRipTrackResult(arTrack + 1, calculatedResults(n, driveReadOffset), AccurateRipMatchStatus.Partial, item.Tracks(arTrack).MatchingSubmissionsCount))
                     Else
                         trackResults.Add(New AccurateRipTrackResult(arTrack + 1, calculatedResults(n, driveReadOffset), AccurateRipMatchStatus.NoMatch, 0))
                     End If
                 Next
 
-                If tracksDone > maxTracksDone OrElse (tracksDone = maxTracksDone AndAlso tracksDone2 > maxTracksDone2) Then
+                If tracksDone > maxTracksDone OrElse (tracksDone = maxTracksDone AndAlso partialTracksDone > maxPartialTracksDone) Then
                     maxTracksDone = tracksDone
-                    maxTracksDone2 = tracksDone2
+                    maxPartialTracksDone = partialTracksDone
                     bestResult = trackResults
                     If tracksDone = calculatedResults.AudioTracks.Count Then Exit For
                     Continue For
@@ -595,7 +595,7 @@ Namespace Media
             Next
 
             result.MatchCount = maxTracksDone
-            result.PartialMatchCount = maxTracksDone2
+            result.PartialMatchCount = maxPartialTracksDone
 
             If bestResult Is Nothing Then
                 result.Tracks = firstResult

@@ -15,18 +15,18 @@ Class ConcertsHelper
         Dim artistsCacheUrl As Url = GetArtistsCacheUrl()
         If Settings.ServicesConfiguration.Concerts.RefreshCache AndAlso Win32.NativeIO.File.Exists(artistsCacheUrl) Then
             Try
-                Dim c As New Dictionary(Of String, Url)(StringComparer.OrdinalIgnoreCase)
+                Dim cachedArtists As New Dictionary(Of String, Url)(StringComparer.OrdinalIgnoreCase)
                 Using fs As IO.FileStream = Win32.NativeIO.File.OpenReadStream(artistsCacheUrl, IO.FileShare.Read, IO.FileOptions.SequentialScan, False)
                     Using br As IO.BinaryReader = New IO.BinaryReader(fs)
                         Do
                             Dim artistName As String = br.ReadString
                             If String.IsNullOrEmpty(artistName) Then Exit Do
                             ' A duplicate name makes Add throw, which abandons the whole load.
-                            c.Add(artistName, New Url(br.ReadString))
+                            cachedArtists.Add(artistName, New Url(br.ReadString))
                         Loop
                     End Using
                 End Using
-                artists = c
+                artists = cachedArtists
             Catch
             End Try
         End If

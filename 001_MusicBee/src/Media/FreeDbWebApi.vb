@@ -133,10 +133,10 @@ Partial Friend Class WebServices
         Private Shared Function GetEncoding(buffer As Byte()) As Encoding
             ' Picks UTF-8 for a BOM or for valid multibyte sequences, ASCII for 7-bit data, and
             ' Latin-1 as soon as a byte breaks the UTF-8 pattern.
-            Dim l As Integer = buffer.Length
+            Dim byteCount As Integer = buffer.Length
 
             ' Fast check for utf-8 BOM
-            If l >= 3 AndAlso buffer(0) = &HEF AndAlso buffer(1) = &HBB AndAlso buffer(2) = &HBF Then
+            If byteCount >= 3 AndAlso buffer(0) = &HEF AndAlso buffer(1) = &HBB AndAlso buffer(2) = &HBF Then
                 Return Encoding.UTF8
             End If
 
@@ -146,7 +146,7 @@ Partial Friend Class WebServices
             ' The mask tests give the number of continuation bytes each lead byte announces, e.g.
             ' a byte from 0xE0 to 0xEF announces two. Lead patterns announcing up to five are
             ' accepted.
-            For i As Integer = 0 To l - 1
+            For i As Integer = 0 To byteCount - 1
                 Dim b As Byte = buffer(i)
 
                 ' Only certain byte values are allowable as a leading byte for a sequence
@@ -174,7 +174,7 @@ Partial Friend Class WebServices
                     While sequenceLength > 0
                         i += 1
                         ' A sequence cut off by the end of the scanned range is not rejected.
-                        If i >= l Then Exit While
+                        If i >= byteCount Then Exit While
                         If (buffer(i) And &HC0) <> &H80 Then Return latin1Encoding
                         sequenceLength -= 1
                     End While
@@ -208,10 +208,10 @@ Partial Friend Class WebServices
                 ' The first line is "code text". The code goes to ResponseCode and the text
                 ' becomes Results(0). Without a space, ResponseCode stays empty and Results holds
                 ' nothing.
-                Dim l As Integer = lines(0).IndexOf(" "c)
-                If l = -1 Then Return result
-                result.ResponseCode = lines(0).Substring(0, l)
-                result.Results.Add(lines(0).Substring(l + 1))
+                Dim spaceIndex As Integer = lines(0).IndexOf(" "c)
+                If spaceIndex = -1 Then Return result
+                result.ResponseCode = lines(0).Substring(0, spaceIndex)
+                result.Results.Add(lines(0).Substring(spaceIndex + 1))
 
                 For i As Integer = 1 To lines.Length - 1
                     Dim line As String = lines(i)
@@ -230,23 +230,23 @@ Partial Friend Class WebServices
             Dim offset As Integer = 0
             ' Expects "category discid artist / album". A line missing these separators makes
             ' Substring throw.
-            Dim ofs As Integer = result.IndexOf(" "c)
+            Dim separatorIndex As Integer = result.IndexOf(" "c)
 
             ' CATEGORY
-            cookie.Tags(TagCode.Category) = result.Substring(0, ofs)
-            offset = ofs + 1
+            cookie.Tags(TagCode.Category) = result.Substring(0, separatorIndex)
+            offset = separatorIndex + 1
 
             ' DISCID
-            ofs = result.IndexOf(" "c, offset)
-            cookie.Id = result.Substring(offset, ofs - offset)
-            offset = ofs + 1
+            separatorIndex = result.IndexOf(" "c, offset)
+            cookie.Id = result.Substring(offset, separatorIndex - offset)
+            offset = separatorIndex + 1
 
             ' ARTIST NAME
-            ofs = result.IndexOf("/"c, offset)
+            separatorIndex = result.IndexOf("/"c, offset)
             ' The minus 1 drops the space before "/", and the plus 2 skips "/ ". For example,
             ' "rock d1 A / B" gives artist A and album B.
-            cookie.Tags(TagCode.Artist) = result.Substring(offset, ofs - offset - 1)
-            offset = ofs + 2
+            cookie.Tags(TagCode.Artist) = result.Substring(offset, separatorIndex - offset - 1)
+            offset = separatorIndex + 2
 
             ' ALBUM NAME
             cookie.Tags(TagCode.Album) = result.Substring(offset)

@@ -879,14 +879,14 @@ Namespace Media
     End Sub
 
     Public Overrides Function CopyFile(file As MediaFile, toUrl As Url, preservePlayCounters As Boolean, Optional pictures As List(Of Picture) = Nothing) As MediaFile
-      Dim stor As Storage = StorageManager.GetStorage(toUrl)
+      Dim targetStorage As Storage = StorageManager.GetStorage(toUrl)
       ' Copies go either onto this iPod or from the iPod to a mass storage folder. Any other
       ' direction throws.
-      If stor.PortableDeviceType = PortableDeviceType.Ipod Then
+      If targetStorage.PortableDeviceType = PortableDeviceType.Ipod Then
         ' copy to the ipod
         Return Me.CopyFileToIpod(file, toUrl, preservePlayCounters, pictures)
 
-      ElseIf file.Storage.PortableDeviceType = PortableDeviceType.Ipod AndAlso stor.IsMassStorageDevice Then
+      ElseIf file.Storage.PortableDeviceType = PortableDeviceType.Ipod AndAlso targetStorage.IsMassStorageDevice Then
         ' copy from the ipod to a mass storage folder
         Dim newFile As MediaFile = file.CloneAs(toUrl, preservePlayCounters)
         Me.ExecuteFileCopy(file.Url, toUrl)
