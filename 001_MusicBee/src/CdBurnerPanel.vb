@@ -858,19 +858,19 @@ Partial Class CdBurnerPanel
                         
                         Dim splitElements() As String = burnItem.TargetUrl.Location.Split(New Char() {"\"c})
                         
-                        For f As Integer = 0 To (splitElements.Length - 1)
+                        For elementIndex As Integer = 0 To (splitElements.Length - 1)
                             ' too long only if folder or file is long
                             
-                            If (splitElements(f).Length > 64) Then
+                            If (splitElements(elementIndex).Length > 64) Then
                                 
-                                If (f < (splitElements.Length - 1)) Then
+                                If (elementIndex < (splitElements.Length - 1)) Then
                                     burnItem.TooLong = True
                                     Me.anyNotValidForBurn = True
                                     Exit For
                                 End If
                                 
                                 ' checking file - acceptable if filename without extension is < 65 chars
-                                Dim extensionIndex As Integer = splitElements(f).LastIndexOf("."c)
+                                Dim extensionIndex As Integer = splitElements(elementIndex).LastIndexOf("."c)
                                 
                                 If ((extensionIndex <> -1)  _
                                             AndAlso (extensionIndex < 64)) Then

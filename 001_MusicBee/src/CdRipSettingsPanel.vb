@@ -134,15 +134,15 @@ Friend NotInheritable Class CdRipSettingsPanel
     Me.convertToFormat.BeginUpdate()
     Me.convertToFormat.Clear()
 
-    Dim since As Integer = 0
+    Dim listedIndex As Integer = 0
     Dim selectedIndex As Integer = 0
     For Each profile As Media.FileSupportProfile In Media.File.Profiles
       ' MP3 is listed even without an encoder so that choosing it can explain what is missing. It
       ' is only preselected when encoding is supported.
       If (profile.IsEncodingSupported OrElse profile.Codec = Media.FileCodec.Mp3) Then
         Me.convertToFormat.AddItem(profile)
-        If (profile.IsEncodingSupported AndAlso profile.Codec = Settings.RipSettings.TargetCodec) Then selectedIndex = since
-        since += 1
+        If (profile.IsEncodingSupported AndAlso profile.Codec = Settings.RipSettings.TargetCodec) Then selectedIndex = listedIndex
+        listedIndex += 1
       End If
     Next
 
@@ -344,14 +344,14 @@ Friend NotInheritable Class CdRipSettingsPanel
       Dim ripSpeedFactor As Integer = possibleRipSpeeds(x)
       ' One CD-audio speed unit is 176.4 KB/s (44100 Hz × 2 channels × 2 bytes). For example, x 8
       ' becomes CInt(1411.2) = 1411, the unit stored in maximumRipSpeeds.
-      Dim ripSpeedTC As Integer = CInt(ripSpeedFactor * 176.4)
+      Dim ripRate As Integer = CInt(ripSpeedFactor * 176.4)
       ' Factors whose rate reaches the drive's own maximum speed (less one) are not offered, and
       ' nor are any higher factors.
-      If (ripSpeedTC >= (drive.MaximumDriveSpeed - 1)) Then Exit While
+      If (ripRate >= (drive.MaximumDriveSpeed - 1)) Then Exit While
       ' This picks the last listed factor whose rate does not exceed the stored limit. With a
       ' stored 1411, x 1 (176), x 4 (706) and x 8 (1411) qualify, so "x 8" is selected. A stored 0
       ' matches nothing and leaves "maximum" selected.
-      If (ripSpeedTC <= Me.maximumRipSpeeds.Item(driveIndex)) Then ripSpeedIndex = Me.ripSpeed.ItemCount
+      If (ripRate <= Me.maximumRipSpeeds.Item(driveIndex)) Then ripSpeedIndex = Me.ripSpeed.ItemCount
       Me.ripSpeed.AddItem("x " & ripSpeedFactor)
       x += 1
     End While

@@ -629,11 +629,11 @@ Partial Friend NotInheritable Class CdRipperPanel
 
         settingsButton.Left = fileList.Right - settingsButton.Width
 
-        Dim labeLeft As Integer = fileList.Right - albumArtist.Left
-        albumArtist.Width = labeLeft
-        album.Width = labeLeft
-        composer.Width = labeLeft
-        genre.Width = labeLeft
+        Dim fieldWidth As Integer = fileList.Right - albumArtist.Left
+        albumArtist.Width = fieldWidth
+        album.Width = fieldWidth
+        composer.Width = fieldWidth
+        genre.Width = fieldWidth
         year.Width = fileList.Right - year.Left
 
         Dim separatorLineTop As Integer = onCompletionLabel.Top
@@ -2128,11 +2128,11 @@ Partial Friend NotInheritable Class CdRipperPanel
     ''' Speed is a multiple of 1x CD speed, and bytesRead counts only the current track.
     ''' </summary>
     Private Sub ShowProgressChange(ByVal trackNo As Integer, ByVal progress As Integer, ByVal speed As Double, ByVal bytesRead As Integer, ByVal message As String, ByVal showSpeed As Boolean)
-        Dim speedText As Integer = CInt(speed)
-        If speedText = 0 OrElse Not showSpeed Then
+        Dim roundedSpeed As Integer = CInt(speed)
+        If roundedSpeed = 0 OrElse Not showSpeed Then
             message &= "... "
         Else
-            message &= " " & CStr(speedText) & "X... "
+            message &= " " & CStr(roundedSpeed) & "X... "
         End If
         message &= CStr(progress) & "%"
         Dim estimatedDurationRemaining As Integer
