@@ -168,18 +168,18 @@ Namespace Settings
 
 			Dim appDataUrl As FolderLocation
 			Dim startupSettingsUrl As Url
-			Dim depecatedSettingsUrl As Url
+			Dim deprecatedSettingsUrl As Url
 
 			If EnvironmentSettings.PortableMode Then
 				startupSettingsUrl = FileLocation.BuildUrl(EnvironmentSettings.ApplicationDataPath, "StartupSettings.ini")
-				depecatedSettingsUrl = FileLocation.BuildUrl(EnvironmentSettings.ApplicationDataPath, "MusicBeeSettings.ini")
+				deprecatedSettingsUrl = FileLocation.BuildUrl(EnvironmentSettings.ApplicationDataPath, "MusicBeeSettings.ini")
 			Else
 				appDataUrl = FolderLocation.BuildPath(FolderLocation.GetSpecialFolder(Environment.SpecialFolder.ApplicationData), "MusicBee")
 				startupSettingsUrl = FileLocation.BuildUrl(appDataUrl, "StartupSettings.ini")
-				depecatedSettingsUrl = FileLocation.BuildUrl(appDataUrl, "MusicBeeSettings.ini")
+				deprecatedSettingsUrl = FileLocation.BuildUrl(appDataUrl, "MusicBeeSettings.ini")
 			End If
 
-			If Win32.NativeIO.File.Exists(startupSettingsUrl) AndAlso Win32.NativeIO.File.Exists(depecatedSettingsUrl) Then
+			If Win32.NativeIO.File.Exists(startupSettingsUrl) AndAlso Win32.NativeIO.File.Exists(deprecatedSettingsUrl) Then
 				Try
 					' This is the separator the current culture does not use. With a "," culture,
 					' "10.5" becomes "10,5" before parsing.
@@ -216,8 +216,8 @@ Namespace Settings
 							Case "DefaultFontStyle"
 								EnumHelper.TryParse(GetType(FontStyle), field.Value, fontStyleValue)
 							Case "ProgressBarLocation"
-								Dim [enum] As Integer
-								If Integer.TryParse(field.Value, [enum]) Then PanelConfiguration.MainPlayer.ProgressType = CType([enum], ProgressBarType)
+								Dim progressTypeValue As Integer
+								If Integer.TryParse(field.Value, progressTypeValue) Then PanelConfiguration.MainPlayer.ProgressType = CType(progressTypeValue, ProgressBarType)
 							Case "UseNativeWindow"
 								GuiSettings.UseNativeWindowBorders = String.Compare(field.Value, "True", StringComparison.OrdinalIgnoreCase) = 0
 						End Select
@@ -235,7 +235,7 @@ Namespace Settings
 						End Try
 					End If
 
-					settingsUrl = depecatedSettingsUrl
+					settingsUrl = deprecatedSettingsUrl
 					Return True
 
 				Catch ex As Exception
