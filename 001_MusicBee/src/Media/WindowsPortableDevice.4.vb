@@ -208,17 +208,17 @@ Partial Friend Class WindowsPortableDevice
             Case PlaylistFormat.M3u, PlaylistFormat.M3u8, PlaylistFormat.Wpl
                 ' The whole playlist is built in memory first because OpenWriteStream is given the
                 ' final length up front.
-                Using M3uData As New MemoryStream
+                Using playlistData As New MemoryStream
                     If SyncSettings.PlaylistFormat = PlaylistFormat.Wpl Then ''wpl hack
-                        Using XmlWriter As New XmlTextWriter(M3uData, Encoding.UTF8)
-                            playlist.WriteWplPlaylist(XmlWriter, files)
-                            ' Flush before reading M3uData.Length, so the length used as the write
+                        Using wplWriter As New XmlTextWriter(playlistData, Encoding.UTF8)
+                            playlist.WriteWplPlaylist(wplWriter, files)
+                            ' Flush before reading playlistData.Length, so the length used as the write
                             ' size counts all of the XML.
-                            XmlWriter.Flush()
-                            Using wplFileStream As Stream = OpenWriteStream(playlist.Url, FileMode.Create, CInt(M3uData.Length))
+                            wplWriter.Flush()
+                            Using wplFileStream As Stream = OpenWriteStream(playlist.Url, FileMode.Create, CInt(playlistData.Length))
                                 ' GetBuffer can be longer than the data written, so only Length
                                 ' bytes are copied.
-                                wplFileStream.Write(M3uData.GetBuffer, 0, CInt(M3uData.Length))
+                                wplFileStream.Write(playlistData.GetBuffer, 0, CInt(playlistData.Length))
                             End Using
                         End Using
                     Else
@@ -243,10 +243,10 @@ Partial Friend Class WindowsPortableDevice
                             ' Entries are UTF-8 without a byte-order mark for both M3u and M3u8,
                             ' one per line, ended with the platform newline.
                             Dim b() As Byte = Encoding.UTF8.GetBytes(relativePath & Environment.NewLine)
-                            M3uData.Write(b, 0, b.Length)
+                            playlistData.Write(b, 0, b.Length)
                         Next
-                        Using plsFileStream As Stream = OpenWriteStream(playlist.Url, FileMode.Create, CInt(M3uData.Length))
-                            plsFileStream.Write(M3uData.GetBuffer, 0, CInt(M3uData.Length))
+                        Using m3uFileStream As Stream = OpenWriteStream(playlist.Url, FileMode.Create, CInt(playlistData.Length))
+                            m3uFileStream.Write(playlistData.GetBuffer, 0, CInt(playlistData.Length))
                         End Using
                     End If
                 End Using

@@ -446,12 +446,12 @@ Namespace Media
                 End If
                 ' Add the picture to the album object with the .jpg file as resource.
                 If newArtworkData.HasValue Then
-                    Dim resourcesObj As PortableDeviceApiLib.IPortableDeviceResources
-                    deviceContent.Transfer(resourcesObj)
+                    Dim deviceResources As PortableDeviceApiLib.IPortableDeviceResources
+                    deviceContent.Transfer(deviceResources)
                     Try
                         ' Get the supported resources for the object.
                         Dim resources As PortableDeviceApiLib.IPortableDeviceKeyCollection = New PortableDeviceTypesLib.PortableDeviceKeyCollectionClass
-                        resourcesObj.GetSupportedResources(destinationAlbumObjectId, resources)
+                        deviceResources.GetSupportedResources(destinationAlbumObjectId, resources)
                         ' Check if the album art is already configured with the same content.
                         Dim resourceCount As UInt32
                         resources.GetCount(resourceCount)
@@ -485,7 +485,7 @@ Namespace Media
                             Dim albumBufferStream As PortableDeviceApiLib.IStream
                             Dim ccOptimalTransferSizeBytes As UInt32
                             Dim objectCookie As String = Nothing
-                            resourcesObj.CreateResource(resourceProperties, albumBufferStream, ccOptimalTransferSizeBytes, objectCookie)
+                            deviceResources.CreateResource(resourceProperties, albumBufferStream, ccOptimalTransferSizeBytes, objectCookie)
                             Try
                                 Dim writePtr As UInt32
                                 albumBufferStream.RemoteWrite(newArtworkData.Value(0), CUInt(newArtworkData.Length), writePtr)
@@ -498,7 +498,7 @@ Namespace Media
                             End Try
                         End If
                     Finally
-                        Runtime.InteropServices.Marshal.ReleaseComObject(resourcesObj)
+                        Runtime.InteropServices.Marshal.ReleaseComObject(deviceResources)
                     End Try
                 End If
                 ' Update the albums list to contain or not the new track file.
@@ -536,10 +536,10 @@ Namespace Media
                     End If
                     ' If the files present in the album has changed, update the album objects.
                     If albumFilesUpdated IsNot Nothing Then
-                        Dim albumOItemProperties As PortableDeviceApiLib.IPortableDeviceValues = New PortableDeviceTypesLib.PortableDeviceValuesClass
-                        albumOItemProperties.SetIPortableDevicePropVariantCollectionValue(PortableDeviceKeys.WPD_OBJECT_REFERENCES, albumFilesUpdated)
+                        Dim newAlbumProperties As PortableDeviceApiLib.IPortableDeviceValues = New PortableDeviceTypesLib.PortableDeviceValuesClass
+                        newAlbumProperties.SetIPortableDevicePropVariantCollectionValue(PortableDeviceKeys.WPD_OBJECT_REFERENCES, albumFilesUpdated)
                         Dim notUsed As PortableDeviceApiLib.IPortableDeviceValues
-                        deviceContentProperties.SetValues(album.Key, albumOItemProperties, notUsed)
+                        deviceContentProperties.SetValues(album.Key, newAlbumProperties, notUsed)
                         newObjectCreated = True
                         Runtime.InteropServices.Marshal.ReleaseComObject(notUsed)
                     End If
