@@ -61,8 +61,8 @@ Namespace Settings
             ' with no tag whose condition applies Pad to the disc number with parameter 3, then
             ' the artist followed by "-", then the track title.
             If Rules.Length = 0 Then
-                Dim ArtistRule = New Media.NamingRule(Nothing, "-")
-                ArtistRule.ConditionalRules = New Media.NamingConditionalRule() With {
+                Dim discNoRule = New Media.NamingRule(Nothing, "-")
+                discNoRule.ConditionalRules = New Media.NamingConditionalRule() With {
                         .CompareToRules = New Media.NamingRule() {New Media.NamingRule(Media.TagCode.DiscNo)},
                         .FunctionCode = Media.NamingFunctionCode.Pad,
                         .Parameter0 = New Media.NamingRule() {New Media.NamingRule(Media.TagCode.DiscNo)},
@@ -70,7 +70,7 @@ Namespace Settings
                     }
                 Rules = New Media.NamingRule() {
                     New Media.NamingRule(Nothing, "Music\"),
-                    ArtistRule,
+                    discNoRule,
                     New Media.NamingRule(Media.TagCode.Artist, "-"),
                     New Media.NamingRule(Media.TagCode.Title)
                 }

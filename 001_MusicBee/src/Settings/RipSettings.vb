@@ -58,17 +58,17 @@ Class RipSettings
 
     ' Cleared first so a reload replaces the drive list instead of appending to it.
     Drives.Clear()
-    For Each settings As List(Of XmlField) In appSettings.GetFilteredGroup("RipDrives.RipDriveOptions")
+    For Each driveFields As List(Of XmlField) In appSettings.GetFilteredGroup("RipDrives.RipDriveOptions")
       ' The arguments are positional and must follow the constructor's order: index, offset, max
       ' speed, jitter correction, verify, AccurateRip validation, always-show results, C2 check.
-      Drives.Add(New CdStorageDriveSettings(appSettings.GetInteger("RipDrives.RipDriveOptions.DriveIndex", settings), _
-                                             appSettings.GetInteger("RipDrives.RipDriveOptions.Offset", settings), _
-                                             appSettings.GetInteger("RipDrives.RipDriveOptions.MaxRipSpeed", settings), _
-                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.ApplyJitterCorrection", settings), _
-                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.VerifyRip", settings), _
-                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.ValidateAgainstAccurateRip", settings), _
-                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.AlwaysShowAccurateRipResults", settings), _
-                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.VerifyC2Errors", settings)))
+      Drives.Add(New CdStorageDriveSettings(appSettings.GetInteger("RipDrives.RipDriveOptions.DriveIndex", driveFields), _
+                                             appSettings.GetInteger("RipDrives.RipDriveOptions.Offset", driveFields), _
+                                             appSettings.GetInteger("RipDrives.RipDriveOptions.MaxRipSpeed", driveFields), _
+                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.ApplyJitterCorrection", driveFields), _
+                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.VerifyRip", driveFields), _
+                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.ValidateAgainstAccurateRip", driveFields), _
+                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.AlwaysShowAccurateRipResults", driveFields), _
+                                             appSettings.GetBoolean("RipDrives.RipDriveOptions.VerifyC2Errors", driveFields)))
     Next
   End Sub
 
