@@ -25,7 +25,7 @@ Partial Friend Class MusicBeeApplication
 				' afterwards.
 				SyncLock StartupReady
 					If Not MusicBeeApplication.StartupInitialised Then
-						pendingStartupArgs.Add(CType(startupArgs, IList(Of String)))
+						pendingStartupArgs.Add(startupArgs)
 						If pendingStartupArgs.Count = 1 Then
 							Task.Factory.StartNew(Sub()
 													  StartupReady.WaitOne()

@@ -612,7 +612,7 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
             Case AutoTagMode.InferTags
                 Me.inferNamingLabel = New Controls.Label
                 Me.inferNamingLabel.Text = Localisation.GetTranslation("tTag.msg.fite", "filename template:")
-                Me.inferNaming = New Controls.TemplateBuilderTextBox With {.Text = CType(Settings.TaggingSettings.AutoTag.TagsFromFilenameTemplate, NamingConvention).ToString}
+                Me.inferNaming = New Controls.TemplateBuilderTextBox With {.Text = Settings.TaggingSettings.AutoTag.TagsFromFilenameTemplate.ToString}
                 Me.inferNaming.Initialise(MusicBee.Controls.NamingTemplateFlags.StandardTags)
                 Me.seperatorLine = New Controls.Line()
                 Me.seperatorLine.Initialise()

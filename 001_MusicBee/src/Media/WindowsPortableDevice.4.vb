@@ -48,7 +48,7 @@ Partial Friend Class WindowsPortableDevice
             Me.deviceContentProperties.GetValues(fileObjectId, contentFilePropertyKeys, fileObjectIdPropertyValues)
 
             Dim fileObjectContent As Guid
-            CType(fileObjectIdPropertyValues, PortableDeviceApiLib.IPortableDeviceValues).GetGuidValue(PortableDeviceKeys.WPD_OBJECT_CONTENT_TYPE, fileObjectContent)
+            fileObjectIdPropertyValues.GetGuidValue(PortableDeviceKeys.WPD_OBJECT_CONTENT_TYPE, fileObjectContent)
             If fileObjectContent <> PortableDeviceGuids.WPD_CONTENT_TYPE_AUDIO_ALBUM _
                     AndAlso fileObjectContent <> PortableDeviceGuids.WPD_CONTENT_TYPE_IMAGE _
                     AndAlso fileObjectContent <> PortableDeviceGuids.WPD_CONTENT_TYPE_UNSPECIFIED Then Exit Do
@@ -104,7 +104,7 @@ Partial Friend Class WindowsPortableDevice
                     Me.deviceContentProperties.GetValues(fileObjectId, contentPlaylistPropertyKeys, fileObjectIdPropertyValues)
 
                     Dim fileObjectContent As Guid
-                    CType(fileObjectIdPropertyValues, PortableDeviceApiLib.IPortableDeviceValues).GetGuidValue(PortableDeviceKeys.WPD_OBJECT_CONTENT_TYPE, fileObjectContent)
+                    fileObjectIdPropertyValues.GetGuidValue(PortableDeviceKeys.WPD_OBJECT_CONTENT_TYPE, fileObjectContent)
                     Dim file As Url = BuildUrl(folderLocation, GetPropertyString(fileObjectIdPropertyValues, PortableDeviceKeys.WPD_OBJECT_ORIGINAL_FILE_NAME))
 
                     ' A .m3u file counts only when the device reports its type as unspecified. Any
