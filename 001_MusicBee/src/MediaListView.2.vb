@@ -244,9 +244,9 @@ Partial Friend Class MediaListView
             If e.TextAfter.Length = 0 Then
               file(fieldCode) = ""
             Else
-              Dim tP As New TimePoint
-              If TimePoint.TryParse(e.TextAfter, tP) Then
-                file(fieldCode) = CStr(tP.MilliSeconds)
+              Dim parsedTime As New TimePoint
+              If TimePoint.TryParse(e.TextAfter, parsedTime) Then
+                file(fieldCode) = CStr(parsedTime.MilliSeconds)
               End If
             End If
         End Select
@@ -356,7 +356,7 @@ Partial Friend Class MediaListView
     RaiseEvent ContextMenuInitialising(contextMenu)
   End Sub
   Private Sub autoSizeContextMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-    Dim fp As Field = Nothing
+    Dim highlightField As Field = Nothing
 
     For Each f As Field In Me.Settings.Fields
 
@@ -368,7 +368,7 @@ Partial Friend Class MediaListView
         f.MaximumWidth = Integer.MaxValue
 
       ElseIf f.Code = TagCode.Highlight Then
-        fp = f
+        highlightField = f
         ' The Highlight minimum is raised to fit an icon only while auto-sizing. It drops back to
         ' 7 scaled pixels afterwards, so a manual resize can still go narrower.
         f.MinimumWidth = Display.DpiScaledPx(12)
@@ -389,8 +389,8 @@ Partial Friend Class MediaListView
 
     mediaGrid.AutoSizeToWidth(Me.Settings.Fields)
 
-    If fp IsNot Nothing Then
-      fp.MinimumWidth = Display.DpiScaledPx(7)
+    If highlightField IsNot Nothing Then
+      highlightField.MinimumWidth = Display.DpiScaledPx(7)
     End If
 
     ' Columns(i) is assumed to match Settings.Fields(i) one-to-one. Width is set only when it

@@ -427,25 +427,25 @@ Partial Friend Class MediaListView
                         Dim i As Integer = 0
                         While i < sourceIndexedFiles.Length
                             Dim albumId As Long = sourceIndexedFiles(i).File.AlbumUniqueId
-                            Dim te As Integer = i + 1
-                            While te < sourceIndexedFiles.Length AndAlso sourceIndexedFiles(te).File.AlbumUniqueId = albumId
-                                te += 1
+                            Dim albumEnd As Integer = i + 1
+                            While albumEnd < sourceIndexedFiles.Length AndAlso sourceIndexedFiles(albumEnd).File.AlbumUniqueId = albumId
+                                albumEnd += 1
                             End While
-                            Dim arr(te - i - 1) As IndexedMediaFile
+                            Dim arr(albumEnd - i - 1) As IndexedMediaFile
                             Array.Copy(sourceIndexedFiles, i, arr, 0, arr.Length)
                             albumList.Add(arr)
-                            i = te
+                            i = albumEnd
                         End While
                         ' Albums are drawn in random order but each album's tracks keep their
                         ' sorted order. For albums A (3 tracks) and B (2 tracks) the result is A1
                         ' A2 A3 B1 B2 or B1 B2 A1 A2 A3.
-                        Dim te2 As Integer = 0
+                        Dim nextSlot As Integer = 0
                         For r As Integer = albumList.Count To 1 Step -1
                             Dim j As Integer = gen.Next(r)
                             Dim arr As IndexedMediaFile() = albumList(j)
                             For k As Integer = 0 To arr.Length - 1
-                                sourceIndexedFiles(te2) = arr(k)
-                                te2 += 1
+                                sourceIndexedFiles(nextSlot) = arr(k)
+                                nextSlot += 1
                             Next
                             albumList.RemoveAt(j)
                         Next

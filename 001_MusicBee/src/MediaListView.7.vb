@@ -640,10 +640,10 @@ Partial Class MediaListView
             Dim bookmarkId As Integer
             If Integer.TryParse([file](Media.TagCode.FileTempId), bookmarkId) Then
                 For i As Integer = 0 To backingFileList.Length - 1
-                    Dim bookmarkId2 As Integer
+                    Dim rowBookmarkId As Integer
                     ' A match needs both the same Url and the same integer FileTempId. A
                     ' non-integer id on the searched file returns -1 at once.
-                    If backingFileList(i).File.Url = [file].Url AndAlso Integer.TryParse(backingFileList(i).File(Media.TagCode.FileTempId), bookmarkId2) AndAlso bookmarkId2 = bookmarkId Then
+                    If backingFileList(i).File.Url = [file].Url AndAlso Integer.TryParse(backingFileList(i).File(Media.TagCode.FileTempId), rowBookmarkId) AndAlso rowBookmarkId = bookmarkId Then
                         Return i
                     End If
                 Next
