@@ -368,20 +368,20 @@ Friend Class LyricsPanel
         If forceReload OrElse Not SuppressLoadFile Then
             cachedLyricsValid = True
 
-            Dim load = activeFile
+            Dim fileToLoad = activeFile
 
             ' blank display if no load required
-            If load Is Nothing Then
+            If fileToLoad Is Nothing Then
                 SetStatus(PanelLoadStatus.NoFile)
                 LoadLyricsCompleted(Nothing, Nothing, False)
                 Invalidate()
                 Return
-            ElseIf (load.IsLyricsSearchDisabled) Then
+            ElseIf (fileToLoad.IsLyricsSearchDisabled) Then
                 SetStatus(PanelLoadStatus.Disabled)
                 Invalidate()
                 Return
             ElseIf Me.TrackDisplaySource = MusicBee.TrackDisplaySource.PlayingTracks Then
-                If TypeOf load Is Media.PodcastEpisode Then
+                If TypeOf fileToLoad Is Media.PodcastEpisode Then
                     SetStatus(PanelLoadStatus.Disabled)
                 Else
                     SetStatus(PanelLoadStatus.Loading)
@@ -400,10 +400,10 @@ Friend Class LyricsPanel
                                                                                  Me.SetStatus(PanelLoadStatus.Loading)
                                                                                  Me.Invalidate()
                                                                              End Sub)
-                                                  Media.LyricsManager.RetrieveLyrics(load, AddressOf LoadLyricsCompleted, providers)
+                                                  Media.LyricsManager.RetrieveLyrics(fileToLoad, AddressOf LoadLyricsCompleted, providers)
                                               Else
-                                                  Dim retrievedLyrics As Media.LyricsInformation = Media.LyricsManager.FindLyrics(load)
-                                                  LoadLyricsCompleted(load, retrievedLyrics, False)
+                                                  Dim retrievedLyrics As Media.LyricsInformation = Media.LyricsManager.FindLyrics(fileToLoad)
+                                                  LoadLyricsCompleted(fileToLoad, retrievedLyrics, False)
                                                   ' This overwrites the False just passed to
                                                   ' LoadLyricsCompleted.
                                                   lyricsDownloadedFromWeb = retrievedLyrics IsNot Nothing AndAlso Not (retrievedLyrics.Host = Media.WebHost.Local)
@@ -1239,13 +1239,13 @@ Friend Class LyricsPanel
         If Not String.IsNullOrEmpty(newLyrics) Then
             ' if lyrics are very long, truncate when displaying for pasting
             Dim displayLyrics = newLyrics
-            Dim x As Integer = 0
+            Dim lineEnd As Integer = 0
             ' The preview keeps the first 10 lines and adds "..." when there are more. The
             ' search starts at index 1, so an LF at index 0 is skipped.
             For i As Integer = 1 To 10
-                x = newLyrics.IndexOf(ControlChars.Lf, x + 1)
-                If x = -1 Then Exit For
-                If i = 10 Then displayLyrics = newLyrics.Substring(0, x) & "..."
+                lineEnd = newLyrics.IndexOf(ControlChars.Lf, lineEnd + 1)
+                If lineEnd = -1 Then Exit For
+                If i = 10 Then displayLyrics = newLyrics.Substring(0, lineEnd) & "..."
             Next
             If MessageBox.Show(Me, displayLyrics, Localisation.GetTranslation("Main.msg.SLfC", "Save Lyrics from Clipboard"), MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.OK Then
                 lyrics = newLyrics

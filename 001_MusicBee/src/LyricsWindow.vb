@@ -111,25 +111,25 @@ Partial Friend NotInheritable Class LyricsWindow
     lyricsPanel.Bounds = bounds
 
     bounds.Y = bounds.Bottom
-    Dim bounds2 As Rectangle
-    bounds2.Width = Display.DpiScaledPx(60)
-    ' bounds2 starts as all zeros, so Save Lyrics sits at the left client edge. Cancel Edit
+    Dim buttonBounds As Rectangle
+    buttonBounds.Width = Display.DpiScaledPx(60)
+    ' buttonBounds starts as all zeros, so Save Lyrics sits at the left client edge. Cancel Edit
     ' follows 1 px to its right.
-    bounds2.X += Me.ClientRectangle.Left
-    bounds2.Y = bounds.Y
-    bounds2.Height = Display.DpiScaledPx(3) + Display.DefaultFontHeight
-    saveLyrics.Bounds = bounds2
-    bounds2.X = bounds2.Right + Display.DpiScaledPx(1)
-    cancelEdit.Bounds = bounds2
+    buttonBounds.X += Me.ClientRectangle.Left
+    buttonBounds.Y = bounds.Y
+    buttonBounds.Height = Display.DpiScaledPx(3) + Display.DefaultFontHeight
+    saveLyrics.Bounds = buttonBounds
+    buttonBounds.X = buttonBounds.Right + Display.DpiScaledPx(1)
+    cancelEdit.Bounds = buttonBounds
 
-    bounds2.Width = Display.DpiScaledPx(18)
-    bounds2.X = Me.ClientRectangle.Right - bounds2.Width
+    buttonBounds.Width = Display.DpiScaledPx(18)
+    buttonBounds.X = Me.ClientRectangle.Right - buttonBounds.Width
     ' minusFont is only moved when plusFont's bounds change, so the pair keeps its spacing: minus
     ' sits 19 px left of plus, which is its 18 px width plus a 1 px gap.
-    If plusFont.Bounds <> bounds2 Then
-      plusFont.Bounds = bounds2
-      bounds2.X -= Display.DpiScaledPx(19)
-      minusFont.Bounds = bounds2
+    If plusFont.Bounds <> buttonBounds Then
+      plusFont.Bounds = buttonBounds
+      buttonBounds.X -= Display.DpiScaledPx(19)
+      minusFont.Bounds = buttonBounds
     End If
   End Sub
 
