@@ -409,71 +409,71 @@ Friend NotInheritable Class SearchNavigationPanel
         ' Columns 1 and 2 start with a maximum width of 0, which keeps them collapsed unless a
         ' case below raises MaximumWidth again. Artists and Albums leave both collapsed,
         ' Genres opens only column 2, and Podcasts only column 1.
-        Dim col As MusicBee.Controls.ListView.ColumnHeader = Me.fileList.Columns(1)
-        col.MinimumWidth = 0
-        col.MaximumWidth = 0
+        Dim column1 As MusicBee.Controls.ListView.ColumnHeader = Me.fileList.Columns(1)
+        column1.MinimumWidth = 0
+        column1.MaximumWidth = 0
 
-        Dim column As MusicBee.Controls.ListView.ColumnHeader = Me.fileList.Columns(2)
-        column.MinimumWidth = 0
-        column.MaximumWidth = 0
+        Dim column2 As MusicBee.Controls.ListView.ColumnHeader = Me.fileList.Columns(2)
+        column2.MinimumWidth = 0
+        column2.MaximumWidth = 0
 
-        Dim column4 As MusicBee.Controls.ListView.ColumnHeader = Me.fileList.Columns(3)
-        column4.MaximumWidth = Integer.MaxValue
-        column4.Width = 120
-        column4.UnconstrainedWidth = 120
+        Dim column3 As MusicBee.Controls.ListView.ColumnHeader = Me.fileList.Columns(3)
+        column3.MaximumWidth = Integer.MaxValue
+        column3.Width = 120
+        column3.UnconstrainedWidth = 120
 
-        Dim col5 As MusicBee.Controls.ListView.ColumnHeader = Me.fileList.Columns(4)
-        col5.Width = 34
-        col5.UnconstrainedWidth = 34
+        Dim column4 As MusicBee.Controls.ListView.ColumnHeader = Me.fileList.Columns(4)
+        column4.Width = 34
+        column4.UnconstrainedWidth = 34
 
         Select Case activeGroupingIndex
             Case GroupingType.Genres
-                col.UnconstrainedWidth = 0
-                column.MaximumWidth = Integer.MaxValue
-                column.UnconstrainedWidth = 60
-                column.Width = 60
+                column1.UnconstrainedWidth = 0
+                column2.MaximumWidth = Integer.MaxValue
+                column2.UnconstrainedWidth = 60
+                column2.Width = 60
 
             Case GroupingType.Podcasts
-                col.MaximumWidth = Integer.MaxValue
-                col.UnconstrainedWidth = 35
-                col.MinimumWidth = 50
-                col.Width = 35
+                column1.MaximumWidth = Integer.MaxValue
+                column1.UnconstrainedWidth = 35
+                column1.MinimumWidth = 50
+                column1.Width = 35
 
             Case GroupingType.Radio
-                col.MaximumWidth = Integer.MaxValue
-                col.UnconstrainedWidth = 150
-                col.Width = 150
+                column1.MaximumWidth = Integer.MaxValue
+                column1.UnconstrainedWidth = 150
+                column1.Width = 150
 
-                column.MaximumWidth = Integer.MaxValue
-                column.UnconstrainedWidth = 70
-                column.Width = 70
+                column2.MaximumWidth = Integer.MaxValue
+                column2.UnconstrainedWidth = 70
+                column2.Width = 70
+
+                column3.UnconstrainedWidth = 30
+                column3.Width = 30
+
+            Case GroupingType.Playlists, GroupingType.Tracks
+                column1.MaximumWidth = Integer.MaxValue
+                column1.UnconstrainedWidth = 100
+                column1.Width = 100
+
+                column2.MaximumWidth = Integer.MaxValue
+                column2.UnconstrainedWidth = 80
+                column2.Width = 80
+
+                column3.UnconstrainedWidth = 100
+                column3.Width = 100
+
+            Case GroupingType.NowPlaying, GroupingType.PlayQueue
+                column2.MaximumWidth = Integer.MaxValue
+                column2.UnconstrainedWidth = 120
+                column2.Width = 120
+
+                column3.MaximumWidth = Integer.MaxValue
+                column3.UnconstrainedWidth = 100
+                column3.Width = 100
 
                 column4.UnconstrainedWidth = 30
                 column4.Width = 30
-
-            Case GroupingType.Playlists, GroupingType.Tracks
-                col.MaximumWidth = Integer.MaxValue
-                col.UnconstrainedWidth = 100
-                col.Width = 100
-
-                column.MaximumWidth = Integer.MaxValue
-                column.UnconstrainedWidth = 80
-                column.Width = 80
-
-                column4.UnconstrainedWidth = 100
-                column4.Width = 100
-
-            Case GroupingType.NowPlaying, GroupingType.PlayQueue
-                column.MaximumWidth = Integer.MaxValue
-                column.UnconstrainedWidth = 120
-                column.Width = 120
-
-                column4.MaximumWidth = Integer.MaxValue
-                column4.UnconstrainedWidth = 100
-                column4.Width = 100
-
-                col5.UnconstrainedWidth = 30
-                col5.Width = 30
 
                 ' In Now Playing, rank comes from list position, so the rank column is sized
                 ' from the current sourceFiles count.
@@ -727,9 +727,9 @@ Friend NotInheritable Class SearchNavigationPanel
                 Case FileSelectMode.SelectedFilesPlayNow : files = .GetSelectedFilesForPlayback(PlayAction.PlayNow)
                 Case FileSelectMode.DisplayedFiles : files = .GetDisplayedFiles()
                 Case FileSelectMode.SelectedOrDisplayedFiles
-                    Dim tmp As ItemList(Of MediaFile) = .GetSelectedFiles()
-                    If tmp.Count > 0 Then
-                        files = tmp
+                    Dim selectedFiles As ItemList(Of MediaFile) = .GetSelectedFiles()
+                    If selectedFiles.Count > 0 Then
+                        files = selectedFiles
                     Else
                         files = .GetDisplayedFiles()
                     End If
@@ -824,7 +824,7 @@ Friend NotInheritable Class SearchNavigationPanel
                                                                g.FillRectangle(headerBgBrush, New Rectangle(0, 0, Me.Width, Me.searchBox.Bottom + Display.DpiScaledPx(8) + Display.DefaultFontHeight + Display.DpiScaledPx(5)))
                                                            End Using
 
-                                                           Dim tmp As Point
+                                                           Dim drawPoint As Point
 
                                                            Me.buttonBounds(10) = Rectangle.Empty
                                                            If Me.containerId <> PanelContainer.CompactPlayer OrElse (Not Settings.PanelConfiguration.CompactPlayer.EffectiveHideCaptionBar) Then
@@ -832,16 +832,16 @@ Friend NotInheritable Class SearchNavigationPanel
                                                                Me.buttonBounds(8) = Rectangle.Empty
                                                                Me.buttonBounds(9) = Rectangle.Empty
                                                            Else
-                                                               tmp = New Point(Me.Width - ImageGallery.CompactControlsBox.Width - Display.DpiScaledPx(8), Display.DpiScaledPx(4))
+                                                               drawPoint = New Point(Me.Width - ImageGallery.CompactControlsBox.Width - Display.DpiScaledPx(8), Display.DpiScaledPx(4))
 
-                                                               g.DrawImage(ImageGallery.CompactControlsBox, tmp)
+                                                               g.DrawImage(ImageGallery.CompactControlsBox, drawPoint)
 
                                                                Dim widthx As Integer = Display.DpiScaledPx(12)
-                                                               Me.buttonBounds(7) = New Rectangle(tmp, New Size(widthx - 1, widthx))
-                                                               tmp.X = tmp.X + Display.DpiScaledPx(17)
-                                                               Me.buttonBounds(8) = New Rectangle(tmp, New Size(widthx + 1, widthx))
-                                                               tmp.X = tmp.X + Display.DpiScaledPx(20)
-                                                               Me.buttonBounds(9) = New Rectangle(tmp, New Size(widthx - 2, widthx))
+                                                               Me.buttonBounds(7) = New Rectangle(drawPoint, New Size(widthx - 1, widthx))
+                                                               drawPoint.X = drawPoint.X + Display.DpiScaledPx(17)
+                                                               Me.buttonBounds(8) = New Rectangle(drawPoint, New Size(widthx + 1, widthx))
+                                                               drawPoint.X = drawPoint.X + Display.DpiScaledPx(20)
+                                                               Me.buttonBounds(9) = New Rectangle(drawPoint, New Size(widthx - 2, widthx))
 
                                                                If Me.buttonBounds(7).Contains(Me.lastMousePos) Then
                                                                    g.DrawImage(minimiseHighlightImage, Me.buttonBounds(7).Location)
@@ -904,21 +904,21 @@ Friend NotInheritable Class SearchNavigationPanel
                                                            Me.buttonBounds(4) = Rectangle.Empty
                                                            Me.buttonBounds(5) = Rectangle.Empty
                                                            Me.buttonBounds(6) = Rectangle.Empty
-                                                           tmp = New Point(Display.DpiScaledPx(8), Me.searchBox.Bottom + Display.DpiScaledPx(8))
+                                                           drawPoint = New Point(Display.DpiScaledPx(8), Me.searchBox.Bottom + Display.DpiScaledPx(8))
                                                            ' Grouping buttons are drawn only outside the 20 to
                                                            ' 24 range. In those views their bounds stay Empty,
                                                            ' so clicks cannot hit them.
                                                            If activeGroupingIndex < GroupingType.Playlists OrElse activeGroupingIndex > GroupingType.PlayQueue Then
 
                                                                For x As Integer = 3 To 6
-                                                                   Me.buttonBounds(x) = New Rectangle(tmp, Me.buttonSize(x))
-                                                                   TextRenderer.DrawText(g, Me.buttonText(x), If(x = CInt(activeGroupingIndex), Fonts.Bold, Fonts.Default), New Rectangle(tmp, Me.buttonSize(x)), If(x = CInt(activeGroupingIndex), Me.ForeColor, If(Me.buttonBounds(x).Contains(Me.lastMousePos), Me.headerHighlightFg, Me.headerLowlightFg)), TextFormatFlags.VerticalCenter Or TextFormatFlags.HidePrefix)
-                                                                   tmp.X += Me.buttonSize(x).Width + Display.DpiScaledPx(6)
+                                                                   Me.buttonBounds(x) = New Rectangle(drawPoint, Me.buttonSize(x))
+                                                                   TextRenderer.DrawText(g, Me.buttonText(x), If(x = CInt(activeGroupingIndex), Fonts.Bold, Fonts.Default), New Rectangle(drawPoint, Me.buttonSize(x)), If(x = CInt(activeGroupingIndex), Me.ForeColor, If(Me.buttonBounds(x).Contains(Me.lastMousePos), Me.headerHighlightFg, Me.headerLowlightFg)), TextFormatFlags.VerticalCenter Or TextFormatFlags.HidePrefix)
+                                                                   drawPoint.X += Me.buttonSize(x).Width + Display.DpiScaledPx(6)
                                                                Next
                                                            End If
 
                                                            Dim trackCountBounds As Rectangle = Me.TrackCountBounds
-                                                           tmp = trackCountBounds.Location
+                                                           drawPoint = trackCountBounds.Location
 
                                                            Dim filterText As String = ""
                                                            ' Only a Music source shows the active library
@@ -948,20 +948,20 @@ Friend NotInheritable Class SearchNavigationPanel
                                                                                      If(filterText.Length = 0 OrElse Me.filter.ItemCount = 0, "", filterText & ": ") & _
                                                                                      StringHelper.GetCountPrompt(activeGroupItemType, (Me.filter.ItemCount - 1)) & _
                                                                                      If(subText.Length = 0, "", "  [" & subText & "]"), _
-                                                                         Fonts.Default, tmp, Me.headerLowlightFg)
+                                                                         Fonts.Default, drawPoint, Me.headerLowlightFg)
 
-                                                               tmp.X = Me.fileList.Left
+                                                               drawPoint.X = Me.fileList.Left
 
                                                            ElseIf filterText.Length > 0 Then
                                                                ' playlist name shown instead of track count
                                                                filterText = filterText & ":"
-                                                               TextRenderer.DrawText(g, filterText, Fonts.Default, tmp, Me.headerLowlightFg)
-                                                               tmp.X += TextRenderer.MeasureText(filterText, Fonts.Default).Width
+                                                               TextRenderer.DrawText(g, filterText, Fonts.Default, drawPoint, Me.headerLowlightFg)
+                                                               drawPoint.X += TextRenderer.MeasureText(filterText, Fonts.Default).Width
                                                            End If
 
                                                            ' The count is of finalFilteredFiles, after both the
                                                            ' text search and the filter selection.
-                                                           TextRenderer.DrawText(g, StringHelper.GetCountPrompt(If(activeGroupingIndex = GroupingType.Radio, ItemType.Item, ItemType.Track), Me.finalFilteredFiles.Count), Fonts.Default, tmp, Me.headerLowlightFg)
+                                                           TextRenderer.DrawText(g, StringHelper.GetCountPrompt(If(activeGroupingIndex = GroupingType.Radio, ItemType.Item, ItemType.Track), Me.finalFilteredFiles.Count), Fonts.Default, drawPoint, Me.headerLowlightFg)
                                                        End Sub)
 
         Win32.drawingBuffer.Render(e.Graphics, renderer, Me.ClientRectangle, e.ClipRectangle)

@@ -58,7 +58,7 @@ Friend NotInheritable Class SkinsMenuItem
             e.SuppressKeyPress = True
             e.Handled = True
             Dim stmi As ToolStripMenuItem
-            Dim text As String
+            Dim skinPath As String
             Dim tsddm As ToolStripDropDownMenu = DirectCast(sender, ToolStripDropDownMenu)
             stmi = Nothing
             Dim warning As String
@@ -74,16 +74,16 @@ Friend NotInheritable Class SkinsMenuItem
                 stmi = DirectCast(tsddm.OwnerItem, ToolStripMenuItem)
             End If
             If stmi IsNot Nothing AndAlso stmi.Tag IsNot Nothing Then
-                text = stmi.Tag.ToString()
+                skinPath = stmi.Tag.ToString()
                 If Not stmi.HasDropDownItems Then
                     warning = Localisation.GetTranslation("Main.msg.DelSkin", "Delete skin '{0}' ?")
                     ' A leading "\" marks a skin under the user-data Skins folder (see
                     ' AddSkinItems). Other skin tags are relative to the program skins folder.
                     ' Folder tags already hold the full path.
-                    If Not text.StartsWith("\") Then
-                        text = FileLocation.BuildUrl(Settings.EnvironmentSettings.StartupPath, "Skins", text)
+                    If Not skinPath.StartsWith("\") Then
+                        skinPath = FileLocation.BuildUrl(Settings.EnvironmentSettings.StartupPath, "Skins", skinPath)
                     Else
-                        text = FileLocation.BuildUrl(Settings.EnvironmentSettings.ApplicationDataPath, "Skins", text.Substring(1))
+                        skinPath = FileLocation.BuildUrl(Settings.EnvironmentSettings.ApplicationDataPath, "Skins", skinPath.Substring(1))
                     End If
                 Else
                     warning = Localisation.GetTranslation("Main.msg.DelSkinFd", "Delete skin folder '{0}' and all it's contained skins ?")
@@ -92,9 +92,9 @@ Friend NotInheritable Class SkinsMenuItem
                 If Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Question, warning, MessageBoxButtons.OKCancel, DialogResult.Cancel) = DialogResult.Yes Then
                     Dim deleted As Boolean
                     If Not stmi.HasDropDownItems Then
-                        deleted = Win32.NativeIO.File.Delete(New Url(text), True)
+                        deleted = Win32.NativeIO.File.Delete(New Url(skinPath), True)
                     Else
-                        deleted = Win32.NativeIO.Directory.Delete(New FolderLocation(text), True, True)
+                        deleted = Win32.NativeIO.Directory.Delete(New FolderLocation(skinPath), True, True)
                     End If
                     ' On failure the menu is left as it was.
                     If Not deleted Then
@@ -196,15 +196,15 @@ Friend NotInheritable Class SkinsMenuItem
             ofd.InitialDirectory = CStr(FolderLocation.BuildPath(FolderLocation.GetSpecialFolder(Environment.SpecialFolder.UserProfile), "Downloads"))
             If ofd.ShowDialog(Me.Owner) <> DialogResult.Cancel Then
                 ' An empty result means nothing was installed, so nothing is selected.
-                Dim qfn As Url = Media.FileHelper.CopyFilesToCustomisationFolder("Skins", New Url(ofd.FileName), New String() {".xml", ".xmlc"})
-                If Not qfn.IsEmpty Then
+                Dim installedSkinUrl As Url = Media.FileHelper.CopyFilesToCustomisationFolder("Skins", New Url(ofd.FileName), New String() {".xml", ".xmlc"})
+                If Not installedSkinUrl.IsEmpty Then
                     ' The file is copied into the application data Skins folder, which the "\" tag
                     ' names (as AddSkinItems does for non-portable installs).
-                    MusicBeeApplication.Commands.Invoke(ApplicationCommand.ViewSkinsSelect, "\" & qfn.Filename)
+                    MusicBeeApplication.Commands.Invoke(ApplicationCommand.ViewSkinsSelect, "\" & installedSkinUrl.Filename)
                 End If
             End If
         Finally
-            DirectCast(ofd, IDisposable).Dispose()
+            ofd.Dispose()
         End Try
     End Sub
 
