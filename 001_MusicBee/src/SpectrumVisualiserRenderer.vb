@@ -366,7 +366,7 @@ Friend Class SpectrumVisualiserRenderer
 					Array.Clear(fftData, 0, fftData.Length)
 			End Select
 
-			Dim col As Integer = scaledFftData.Length
+			Dim columnsLeft As Integer = scaledFftData.Length
 			Dim startIndex As Integer
 			Dim endIndex As Integer
 			Dim delta As Double
@@ -377,7 +377,7 @@ Friend Class SpectrumVisualiserRenderer
 					' bins.
 					startIndex = fftData.Length \ 7
 					endIndex = fftData.Length - startIndex * 2
-					delta = CDbl(endIndex) / CDbl(col)
+					delta = CDbl(endIndex) / CDbl(columnsLeft)
 				Case Else
 					startIndex = 0
 					' Full uses the first two thirds (2730 bins). Dividing delta by 3.5 gives
@@ -385,52 +385,52 @@ Friend Class SpectrumVisualiserRenderer
 					' (1820).
 					endIndex = fftData.Length * 2 \ 3
 					bottomThirdIndex = endIndex * 2 \ 3
-					delta = CDbl(endIndex) / CDbl(col) / 3.5
+					delta = CDbl(endIndex) / CDbl(columnsLeft) / 3.5
 			End Select
 
 			Dim scaledFftIndex As Integer = 0
-			Dim iter As Integer = 0
-			Dim cumOt As Double = 0.0
-			Dim cumWaSc As Double = 0.0
+			Dim binsInColumn As Integer = 0
+			Dim previousColumnValue As Double = 0.0
+			Dim columnValue As Double = 0.0
 			For i As Integer = 0 To endIndex - 1
 				' Each column takes the largest value among its bins, scaled by 450 and capped
 				' at 99.99.
-				Dim waSc As Double = Math.Sqrt(fftData(startIndex + i)) * 4.5 * 100.0
-				If waSc > cumWaSc Then
-					cumWaSc = waSc
-					If cumWaSc > 99.99 Then cumWaSc = 99.99
+				Dim binValue As Double = Math.Sqrt(fftData(startIndex + i)) * 4.5 * 100.0
+				If binValue > columnValue Then
+					columnValue = binValue
+					If columnValue > 99.99 Then columnValue = 99.99
 				End If
-				iter = iter + 1
-				If iter >= delta Then
+				binsInColumn = binsInColumn + 1
+				If binsInColumn >= delta Then
 					' Averaging with the previous column smooths neighbouring bars.
-					cumWaSc = (cumWaSc + cumOt) / 2.0
+					columnValue = (columnValue + previousColumnValue) / 2.0
 					If peakScaledFftData IsNot Nothing Then
-						If cumWaSc >= scaledFftData(scaledFftIndex) Then
-							peakScaledFftData(scaledFftIndex) = cumWaSc
+						If columnValue >= scaledFftData(scaledFftIndex) Then
+							peakScaledFftData(scaledFftIndex) = columnValue
 						Else
 							' When the bar falls, the peak is set 20% above the bar's previous
 							' value.
 							peakScaledFftData(scaledFftIndex) = scaledFftData(scaledFftIndex) * 1.2
 						End If
 					End If
-					cumOt = cumWaSc
-					scaledFftData(scaledFftIndex) = cumWaSc
-					col -= 1
-					If col = 0 Then
+					previousColumnValue = columnValue
+					scaledFftData(scaledFftIndex) = columnValue
+					columnsLeft -= 1
+					If columnsLeft = 0 Then
 						delta = 1.0
 					ElseIf Me.SpectrumType = SpectrumVisualiserType.Centered Then
 						' delta is recomputed from the bins and columns left, so the remaining
 						' columns fit the remaining range.
-						delta = (endIndex - i) / CDbl(col)
+						delta = (endIndex - i) / CDbl(columnsLeft)
 					ElseIf i > bottomThirdIndex Then
-						delta = (endIndex - i) / CDbl(col)
+						delta = (endIndex - i) / CDbl(columnsLeft)
 					Else
-						delta = (endIndex - i) / 3.5 / col
+						delta = (endIndex - i) / 3.5 / columnsLeft
 					End If
 					scaledFftIndex = scaledFftIndex + 1
 					If scaledFftIndex >= scaledFftData.Length Then Exit For
-					iter = 0
-					cumWaSc = 0.0
+					binsInColumn = 0
+					columnValue = 0.0
 				End If
 			Next
 			' If the bins run out first, the next column gets 66% of the previous one. Any
