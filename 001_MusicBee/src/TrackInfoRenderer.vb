@@ -483,29 +483,29 @@ Friend Class TrackInfoRenderer
             If Me.Settings.Details.ShowTrackRating OrElse Me.Settings.Details.ShowLastFmLove Then
                 point.Y += Display.DpiScaledPx(3)
                 If action = TrackInfoRendererAction.Draw Then
-                    Dim contrast2 As Integer = Me.Settings.Details.Contrast(7)
-                    If contrast2 = 0 Then contrast2 = 100
-                    Dim loc2 As Integer = point.X - Display.DpiScaledPx(2)
+                    Dim ratingContrast As Integer = Me.Settings.Details.Contrast(7)
+                    If ratingContrast = 0 Then ratingContrast = 100
+                    Dim ratingRowX As Integer = point.X - Display.DpiScaledPx(2)
                     If Me.TextAlignment = HorizontalAlignment.Center Then
-                        Dim width3 As Integer = 0
-                        If Me.Settings.Details.ShowLastFmLove Then width3 = Display.IconSize + Display.DpiScaledPx(4)
-                        If Me.Settings.Details.ShowTrackRating Then width3 += StarRating.FixedSize.Width
+                        Dim ratingRowWidth As Integer = 0
+                        If Me.Settings.Details.ShowLastFmLove Then ratingRowWidth = Display.IconSize + Display.DpiScaledPx(4)
+                        If Me.Settings.Details.ShowTrackRating Then ratingRowWidth += StarRating.FixedSize.Width
                         ' The row is the love icon, 4 px, then the stars. With a 16 px icon and 80
                         ' px of stars in a 300 px panel: (300 - 100) \ 2 = 100.
-                        loc2 = (panelSize.Width - width3) \ 2
+                        ratingRowX = (panelSize.Width - ratingRowWidth) \ 2
                     End If
                     If Me.Settings.Details.ShowLastFmLove Then
                         ' lastFmNoLoveGap is shared across instances and computed once, with
                         ' Int32.MinValue meaning not yet computed. Placing the icon at point.Y
-                        ' minus this gap puts row miny(1) of the icon on the last row of the star
-                        ' strip. If the stars are more than 2 px taller than the icon's miny(0) to
-                        ' miny(1) span, the icon moves up 1 px more.
+                        ' minus this gap puts row iconRowSpan(1) of the icon on the last row of the star
+                        ' strip. If the stars are more than 2 px taller than the icon's iconRowSpan(0) to
+                        ' iconRowSpan(1) span, the icon moves up 1 px more.
                         If lastFmNoLoveGap = Int32.MinValue Then
-                            Dim miny As Integer() = ImagingHelper.GetVerticalGap(ImageGallery.LastFmNotLove)
-                            lastFmNoLoveGap = miny(1) + 1 - StarRating.FixedSize.Height
-                            If (StarRating.FixedSize.Height - (miny(1) + 1 - miny(0))) > Display.DpiScaledPx(2) Then lastFmNoLoveGap += Display.DpiScaledPx(1)
+                            Dim iconRowSpan As Integer() = ImagingHelper.GetVerticalGap(ImageGallery.LastFmNotLove)
+                            lastFmNoLoveGap = iconRowSpan(1) + 1 - StarRating.FixedSize.Height
+                            If (StarRating.FixedSize.Height - (iconRowSpan(1) + 1 - iconRowSpan(0))) > Display.DpiScaledPx(2) Then lastFmNoLoveGap += Display.DpiScaledPx(1)
                         End If
-                        lastFmLoveBounds = New Rectangle(loc2, point.Y - lastFmNoLoveGap, Display.IconSize, Display.IconSize)
+                        lastFmLoveBounds = New Rectangle(ratingRowX, point.Y - lastFmNoLoveGap, Display.IconSize, Display.IconSize)
                         If lastFmLoveBounds.IntersectsWith(clipRect) Then
                             Dim img As Bitmap
                             ' "L" and "B" show love and ban. Otherwise, holding Shift in
@@ -522,9 +522,9 @@ Friend Class TrackInfoRenderer
                                     Else
                                         Dim buttonColor As Color
                                         If Me.Settings.OverlayOnPicture Then
-                                            buttonColor = Color.FromArgb(80, ColorElement.GetMidColor(Colors.ContrastColor(contrast2 / 100), ColorElement.GetContrastColor(Colors.ContrastColor(contrast2 / 100)), 0.4))
+                                            buttonColor = Color.FromArgb(80, ColorElement.GetMidColor(Colors.ContrastColor(ratingContrast / 100), ColorElement.GetContrastColor(Colors.ContrastColor(ratingContrast / 100)), 0.4))
                                         Else
-                                            buttonColor = Colors.ContrastColor(contrast2 / 200)
+                                            buttonColor = Colors.ContrastColor(ratingContrast / 200)
                                         End If
                                         ' The recoloured icon is cached and rebuilt only when its
                                         ' centre pixel no longer matches the wanted colour, for
@@ -539,18 +539,18 @@ Friend Class TrackInfoRenderer
                             End Select
                             g.DrawImage(img, lastFmLoveBounds.Location)
                         End If
-                        loc2 += Display.IconSize + Display.DpiScaledPx(4)
+                        ratingRowX += Display.IconSize + Display.DpiScaledPx(4)
                     End If
                     If Me.Settings.Details.ShowTrackRating Then
-                        trackRatingBounds = New Rectangle(New Point(loc2, point.Y), StarRating.FixedSize)
+                        trackRatingBounds = New Rectangle(New Point(ratingRowX, point.Y), StarRating.FixedSize)
                         If trackRatingBounds.IntersectsWith(clipRect) Then
                             ratingColour.BackColor = Color.Transparent
                             If Me.Settings.OverlayOnPicture Then
-                                ratingColour.ForeColor = Colors.ContrastColor(contrast2 / 130)
-                                ratingColour.ForeColor2 = Color.FromArgb(80, Colors((0.75 * contrast2) / 100))
+                                ratingColour.ForeColor = Colors.ContrastColor(ratingContrast / 130)
+                                ratingColour.ForeColor2 = Color.FromArgb(80, Colors((0.75 * ratingContrast) / 100))
                             Else
-                                ratingColour.ForeColor = Colors.ContrastColor(contrast2 / 100)
-                                ratingColour.ForeColor2 = Colors((0.25 * contrast2) / 100)
+                                ratingColour.ForeColor = Colors.ContrastColor(ratingContrast / 100)
+                                ratingColour.ForeColor2 = Colors((0.25 * ratingContrast) / 100)
                             End If
                             StarRating.DrawStars(g, trackRatingBounds.Location, ratingColour, Me.file.Rating / 20, -1, True)
                         End If
@@ -628,11 +628,11 @@ Friend Class TrackInfoRenderer
                         ' The second-to-last summary entry is the file properties line.
                         Dim boundProperty As String = text(text.Length - 2)
                         If Me.Settings.DetailsSource = TrackDisplaySource.PlayingTracks Then
-                            Dim d1 As Integer = Media.Player.CurrentMediaDsdRate
+                            Dim dsdRate As Integer = Media.Player.CurrentMediaDsdRate
                             ' With a DSD rate, "DSD" and the rate replace the first three
                             ' characters of the properties text.
-                            If d1 > 0 Then
-                                boundProperty = "DSD" & d1 & boundProperty.Substring(3)
+                            If dsdRate > 0 Then
+                                boundProperty = "DSD" & dsdRate & boundProperty.Substring(3)
                             End If
                             Dim bps As Integer = Media.Player.CurrentMediaBitsPerSample
                             ' A bit depth other than 16 is inserted after the first word. With the
@@ -647,9 +647,9 @@ Friend Class TrackInfoRenderer
                         End If
                         If TextRendering.MeasureText(boundProperty, smallFont, measureBounds.Size).Width > measureBounds.Width Then truncatedTextList.Add(New TextInfo(measureBounds, boundProperty, True))
                         If measureBounds.IntersectsWith(clipRect) Then
-                            Dim contrast2 As Integer = Me.Settings.Details.Contrast(9)
-                            If contrast2 = 0 Then contrast2 = 100
-                            TextRendering.DrawTextWithShadow(g, boundProperty, smallFont, measureBounds, Colors.ForeColor, Colors.BackColor, If(Me.TextAlignment = HorizontalAlignment.Left, ContentAlignment.MiddleLeft, ContentAlignment.MiddleCenter), TextTrimStyle.EndEllipsis, TextPaddingStyle.None, Settings.TextShadowWeight, Settings.OverlayOpacity, contrast2)
+                            Dim propertiesContrast As Integer = Me.Settings.Details.Contrast(9)
+                            If propertiesContrast = 0 Then propertiesContrast = 100
+                            TextRendering.DrawTextWithShadow(g, boundProperty, smallFont, measureBounds, Colors.ForeColor, Colors.BackColor, If(Me.TextAlignment = HorizontalAlignment.Left, ContentAlignment.MiddleLeft, ContentAlignment.MiddleCenter), TextTrimStyle.EndEllipsis, TextPaddingStyle.None, Settings.TextShadowWeight, Settings.OverlayOpacity, propertiesContrast)
                         End If
                     End If
                     point.Y += smallLineHeight + Display.DpiScaledPx(1)
@@ -707,18 +707,18 @@ Friend Class TrackInfoRenderer
                             Dim maxWidth As Integer = TextRendering.MeasureText(Me.WebLinkNames(i), Me.Settings.Details.EffectiveDefaultFont, textSize).Width
                             If maxWidth > textSize.Width Then maxWidth = textSize.Width
                             Me.webLinkBounds(i) = New Rectangle(point.X + Display.DpiScaledPx(20), point.Y + iconAlign, maxWidth, webLinkGap)
-                            Dim f2 As Font = Me.Settings.Details.EffectiveDefaultFont
-                            Dim c2 As Color = Colors.ForeColor
+                            Dim linkFont As Font = Me.Settings.Details.EffectiveDefaultFont
+                            Dim linkColor As Color = Colors.ForeColor
                             ' A link that resolves to an empty string is drawn dimmed and never
                             ' underlined, and OnMouseMove gives it no hand cursor.
                             If Me.GetWebLink(i).Length = 0 Then
-                                c2 = Colors(0.4)
+                                linkColor = Colors(0.4)
                             ElseIf Me.webLinkBounds(i).Contains(mousePos) Then
                                 lastUnderlineArea = Me.webLinkBounds(i)
-                                f2 = Me.Settings.Details.EffectiveUnderlineFont
+                                linkFont = Me.Settings.Details.EffectiveUnderlineFont
                             End If
                             If Me.webLinkBounds(i).IntersectsWith(clipRect) Then
-                                TextRendering.DrawTextWithShadow(g, Me.WebLinkNames(i), f2, Me.webLinkBounds(i), c2, Colors.BackColor, ContentAlignment.MiddleLeft, TextTrimStyle.EndEllipsis, TextPaddingStyle.None, Settings.TextShadowWeight, Settings.OverlayOpacity, 100)
+                                TextRendering.DrawTextWithShadow(g, Me.WebLinkNames(i), linkFont, Me.webLinkBounds(i), linkColor, Colors.BackColor, ContentAlignment.MiddleLeft, TextTrimStyle.EndEllipsis, TextPaddingStyle.None, Settings.TextShadowWeight, Settings.OverlayOpacity, 100)
                             End If
                         End If
                         ' Links advance Y in both passes, so the measured height includes them.
