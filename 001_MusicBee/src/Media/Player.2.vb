@@ -456,8 +456,8 @@ Partial Friend Class Player
         Dim played = ((state = PlayState.Playing OrElse state = PlayState.Paused) AndAlso currentFile IsNot Nothing AndAlso currentFile.Url = url) OrElse (IsNextTrackLoading AndAlso nextUpFile IsNot Nothing AndAlso nextUpFile.Url = url)
         If played OrElse Not includeCrossfadeFile Then Return played
 
-        Dim fadeoutStream2 = fadeoutStream
-        Return fadeoutStream2 IsNot Nothing AndAlso fadeoutStream2.Url = url
+        Dim fadingStream = fadeoutStream
+        Return fadingStream IsNot Nothing AndAlso fadingStream.Url = url
     End Function
 
     Public Shared ReadOnly Property Position() As TimePoint
@@ -604,7 +604,7 @@ Partial Friend Class Player
         Else
             If startTimeOffset < 0 Then startTimeOffset = TimePoint.Zero
             ' Ticks here are 100 ns units, so one millisecond is 10000 ticks.
-            autoShutdownFadeT1 = DateTime.UtcNow.Ticks + startTimeOffset.MilliSeconds * 10000L
+            autoShutdownFadeStartTicks = DateTime.UtcNow.Ticks + startTimeOffset.MilliSeconds * 10000L
             ' Fades shorter than 1 s are stretched to 1 s.
             autoShutdownFadePeriod = (If(fadeDuration.MilliSeconds < 1000, 1000, fadeDuration.MilliSeconds)) * 10000L
 
@@ -618,7 +618,7 @@ Partial Friend Class Player
     Private Shared Sub autoFadeTimer_Tick(ByVal state As Object)
         ' Volume falls linearly from 1 to a floor of 0.03, so the fade never reaches silence. For
         ' example, halfway through the period gives 1 - 0.5 × 0.97 = 0.515.
-        autoFadeVolume = 1.0F - CSng((DateTime.UtcNow.Ticks - autoShutdownFadeT1) / autoShutdownFadePeriod) * 0.97F
+        autoFadeVolume = 1.0F - CSng((DateTime.UtcNow.Ticks - autoShutdownFadeStartTicks) / autoShutdownFadePeriod) * 0.97F
         If autoFadeVolume < 0.03 Then autoFadeVolume = 0.03F
 
         If PlayerSettings.Output.Api = DeviceOutputApi.DirectSound Then

@@ -45,7 +45,7 @@ Partial Friend Class Player
 
     Public Shared StopPosition As TimePoint
     Private Shared supportedFileExtensionValues, supportedPluginExtensionValues As String()
-    Private Shared autoShutdownFadeT1 As Long
+    Private Shared autoShutdownFadeStartTicks As Long
     ''' <summary>
     ''' A System.Threading.Timer runs its callback on a thread-pool thread, not the UI thread. The
     ''' timer must stay referenced, as this Shared field does, or it can be collected and stop
