@@ -188,11 +188,11 @@ Partial Class MediaListView
                     Return False
                 End If
                 ' Needs at least one file; a single file is always the same as itself.
-                Dim val As String = Me.Files(0)(key)
+                Dim firstValue As String = Me.Files(0)(key)
                 For i As Integer = 1 To Me.Files.Count - 1
                     ' Values are compared with ordinal ignore-case, so "Rock" and "ROCK" count as
                     ' the same.
-                    If [String].Compare(Me.Files(i)(key), val, StringComparison.OrdinalIgnoreCase) <> 0 Then
+                    If [String].Compare(Me.Files(i)(key), firstValue, StringComparison.OrdinalIgnoreCase) <> 0 Then
                         Return False
                     End If
                 Next

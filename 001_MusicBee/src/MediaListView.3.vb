@@ -525,15 +525,15 @@ Partial Friend Class MediaListView
             buildPanelVersion += 1
             ClearBackingList()
         End Sub
-        Public Sub UpdateFile(sourceFile As MediaFile, replacenentFile As MediaFile)
+        Public Sub UpdateFile(sourceFile As MediaFile, replacementFile As MediaFile)
             ' A local reference keeps the loop on one array even if backingFileList is replaced
             ' meanwhile; every displayed row with the same identifier is replaced, not just the
             ' first.
-            Dim bfl As IndexedMediaFile() = backingFileList
+            Dim fileRows As IndexedMediaFile() = backingFileList
             Dim uid As Long = sourceFile.UniqueIdentifier
-            For i As Integer = bfl.Length - 1 To 0 Step -1
-                If bfl(i).IsFileDisplayed AndAlso bfl(i).File.UniqueIdentifier = uid Then
-                    bfl(i).File = replacenentFile
+            For i As Integer = fileRows.Length - 1 To 0 Step -1
+                If fileRows(i).IsFileDisplayed AndAlso fileRows(i).File.UniqueIdentifier = uid Then
+                    fileRows(i).File = replacementFile
                     Invalidate(ItemBounds(i))
                 End If
             Next

@@ -496,8 +496,8 @@ Partial Friend Class MediaListView
                                 ' This shifts every entry after the removed tracks down by
                                 ' filesLast. A SourceIndex of -1 stays -1.
                                 For i As Int32 = itemIndex + 1 + filesLast To Me.backingFileList.Length - 1
-                                    Dim file1 As IndexedMediaFile = Me.backingFileList(i)
-                                    Me.backingFileList(i - filesLast) = New IndexedMediaFile(If(file1.SourceIndex = -1, -1, i), file1.File)
+                                    Dim movedEntry As IndexedMediaFile = Me.backingFileList(i)
+                                    Me.backingFileList(i - filesLast) = New IndexedMediaFile(If(movedEntry.SourceIndex = -1, -1, i), movedEntry.File)
                                 Next
                                 ' The array is shrunk only after the shift, so the tail
                                 ' entries are read before they are cut off.
@@ -522,8 +522,8 @@ Partial Friend Class MediaListView
                                 ' before its old slot is overwritten. Walking upward would
                                 ' copy the same entry over and over.
                                 For i As Int32 = Me.backingFileList.Length - 1 To itemIndex + 1 + filesLast Step -1
-                                    Dim file1 As IndexedMediaFile = Me.backingFileList(i - filesLast)
-                                    Me.backingFileList(i) = New IndexedMediaFile(If(file1.SourceIndex = -1, -1, i), file1.File)
+                                    Dim movedEntry As IndexedMediaFile = Me.backingFileList(i - filesLast)
+                                    Me.backingFileList(i) = New IndexedMediaFile(If(movedEntry.SourceIndex = -1, -1, i), movedEntry.File)
                                 Next
                                 For i As Int32 = 1 To filesLast
                                     ' files.Files(0) already sits at itemIndex as the album

@@ -470,10 +470,10 @@ Partial Class MediaListView
                                         found = String.Compare(s, searchText, StringComparison.CurrentCultureIgnoreCase) * direction >= 0
                                     End If
                                 Else
-                                    Dim ds As Date
-                                    If Date.TryParse(s, ds) Then
-                                        If ds.Year > 999 AndAlso ds.Year < 2100 Then
-                                            s = ds.Year.ToString
+                                    Dim parsedDate As Date
+                                    If Date.TryParse(s, parsedDate) Then
+                                        If parsedDate.Year > 999 AndAlso parsedDate.Year < 2100 Then
+                                            s = parsedDate.Year.ToString
                                             found = String.Compare(s, searchText, StringComparison.CurrentCultureIgnoreCase) * direction >= 0
                                         End If
                                     End If

@@ -253,27 +253,27 @@ Friend Class PlayingTracksPanel
                         ' Selected row numbers are therefore turned into file-only positions
                         ' before being passed on.
                         If Settings.ListType = MediaListType.SmallAlbumAndTracks AndAlso selectedIndices.Length > 0 Then
-                            Dim si As New List(Of Integer)(selectedIndices.Length)
+                            Dim displayedSelection As New List(Of Integer)(selectedIndices.Length)
                             For i As Integer = 0 To selectedIndices.Length - 1
                                 ' Rows beyond the list or rows that show no file are dropped
                                 ' from the selection first.
-                                If selectedIndices(i) < backingFileList.Length AndAlso backingFileList(selectedIndices(i)).IsFileDisplayed Then si.Add(selectedIndices(i))
+                                If selectedIndices(i) < backingFileList.Length AndAlso backingFileList(selectedIndices(i)).IsFileDisplayed Then displayedSelection.Add(selectedIndices(i))
                             Next
-                            selectedIndices = si.ToArray()
-                            ' diff counts the rows without a file seen so far, and each
+                            selectedIndices = displayedSelection.ToArray()
+                            ' hiddenRowsSeen counts the rows without a file seen so far, and each
                             ' selected row moves back by that count. For example, rows {0 no
                             ' file, 1, 2, 3 no file, 4} with 2 and 4 selected become 1 and 2.
                             ' The walk matches rows in ascending order, so it relies on
                             ' selectedIndices being sorted that way.
                             Dim indexTracked As Integer = 0
-                            Dim diff As Integer = 0
+                            Dim hiddenRowsSeen As Integer = 0
                             For i As Integer = 0 To backingFileList.Length - 1
                                 If i = selectedIndices(indexTracked) Then
-                                    selectedIndices(indexTracked) -= diff
+                                    selectedIndices(indexTracked) -= hiddenRowsSeen
                                     indexTracked += 1
                                     If indexTracked = selectedIndices.Length Then Exit For
                                 ElseIf Not backingFileList(i).IsFileDisplayed Then
-                                    diff += 1
+                                    hiddenRowsSeen += 1
                                 End If
                             Next
                         End If
