@@ -1464,17 +1464,17 @@ Friend NotInheritable Class SearchNavigationPanel
         Me.SetSourceFiles()
     End Sub
     Private Sub ContextMenuStrip_Opening(ByVal sender As Object, ByVal e As CancelEventArgs)
-        Dim vis As Boolean
+        Dim showItems As Boolean
         Select Case activeContentType
             Case ContentType.Podcast, ContentType.Radio, ContentType.NowPlaying, ContentType.Playlist
-                vis = False
+                showItems = False
                 e.Cancel = True
             Case Else
-                vis = True
+                showItems = True
         End Select
 
         For i As Integer = 0 To 2
-            Me.ContextMenuStrip.Items(i).Visible = vis
+            Me.ContextMenuStrip.Items(i).Visible = showItems
         Next
     End Sub
     Private Sub artistTypeContextMenu_Opening(ByVal sender As Object, ByVal e As CancelEventArgs)
