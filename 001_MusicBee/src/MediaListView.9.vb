@@ -537,8 +537,7 @@ Partial Class MediaListView
                                 Dim tagKeys As New Dictionary(Of Integer, String)(files.Length)
                                 virtualTagKeys(CByte(code)) = tagKeys
                                 Dim tagIndex As Integer = Media.File.Tagging.VirtualTags.GetTagIndex(code)
-                                Dim Length As Integer = files.Length - 1
-                                For j As Integer = 0 To Length
+                                For j As Integer = 0 To files.Length - 1
                                     tagKeys(files(j).FileId) = files(j).VirtualTags(tagIndex, -1)
                                 Next
                                 Select Case Fields.GetDataType(code)

@@ -917,8 +917,7 @@ Friend NotInheritable Class SearchNavigationPanel
                                                                Next
                                                            End If
 
-                                                           Dim trackCountBounds As Rectangle = Me.TrackCountBounds
-                                                           drawPoint = trackCountBounds.Location
+                                                           drawPoint = Me.TrackCountBounds.Location
 
                                                            Dim filterText As String = ""
                                                            ' Only a Music source shows the active library
@@ -1335,8 +1334,7 @@ Friend NotInheritable Class SearchNavigationPanel
                 Dim searchFields() As TagCode = Nothing
                 Dim searchName() As String = Nothing
 
-                Dim text As String = Me.searchText
-                StringHelper.ParseSearchText(text, values, valueLengths, searchFields, searchName)
+                StringHelper.ParseSearchText(Me.searchText, values, valueLengths, searchFields, searchName)
                 Me.textSearchFilteredFiles = New List(Of MediaFile)
 
                 ' Once a subscription or playlist is picked, the search covers its files;

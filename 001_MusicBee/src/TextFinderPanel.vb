@@ -152,9 +152,8 @@ Friend Class TextFinderPanel
                                                            fColor = ColorElement.GetMidColor(Settings.CurrentTheme.Colors.Controls.Button.Default.ForeColor, bColor, If(bColor.GetBrightness() < 0.3, 0.35, 0.6))
                                                        End If
 
-                                                       Dim searchButtonBoundsCopy As Rectangle = Me.SearchButtonBounds
                                                        Using myBackBrush As New SolidBrush(bColor)
-                                                           g.FillRectangle(myBackBrush, searchButtonBoundsCopy)
+                                                           g.FillRectangle(myBackBrush, Me.SearchButtonBounds)
                                                        End Using
                                                        TextRendering.DrawText(g, Me.buttonText, Fonts.Default, fColor, Me.SearchButtonBounds, ContentAlignment.MiddleCenter, TextPaddingStyle.Standard, TextTrimStyle.Clip)
                                                    End Sub)
