@@ -33,7 +33,7 @@ Namespace Media
                         If Not StopAtEndOfTrack Then
                             Dim loadingFile As MediaFile = Nothing
                             SyncLock pendingMusicFileLock
-                                If pendingMusicFile IsNot Nothing AndAlso pendingMusicFile.Status = 0 Then
+                                If pendingMusicFile IsNot Nothing AndAlso pendingMusicFile.Status = MediaFileStatus.Pending Then
                                     loadingFile = pendingMusicFile
                                 End If
                             End SyncLock
