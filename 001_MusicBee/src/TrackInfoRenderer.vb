@@ -190,7 +190,7 @@ Friend Class TrackInfoRenderer
                                                     Optional ByVal clipRect As Rectangle = Nothing,
                                                     Optional ByVal sizeIsAdjustedForScrollBar As Boolean = False) As Size
 
-        Dim MeasureColor As ColorElement = Nothing
+        Dim lineRatingColors As ColorElement = Nothing
         Dim ratingColour As ColorElement
 
         Try
@@ -291,7 +291,7 @@ Friend Class TrackInfoRenderer
             End Select
 
             Dim offset As Integer = 0
-            Dim createdGObj As Boolean = False
+            Dim createdGraphics As Boolean = False
             Dim measureFont As Font = Nothing
             Dim lineHeight As Integer
             Dim lineGap As Integer
@@ -381,8 +381,8 @@ Friend Class TrackInfoRenderer
                             Else
                                 measureTextFont = measureFont
                             End If
-                            Dim Contrast As Integer = Me.Settings.Details.Contrast(i)
-                            If Contrast = 0 Then Contrast = 100
+                            Dim lineContrast As Integer = Me.Settings.Details.Contrast(i)
+                            If lineContrast = 0 Then lineContrast = 100
                             ' Shrinks the row count to the rows the wrapped text actually needs,
                             ' capped at LineSpan. Integer division truncates, so a wrapped height
                             ' of 40 with a line height of 13 gives 3 rows. TextRenderer needs a
@@ -391,7 +391,7 @@ Friend Class TrackInfoRenderer
                             If rowSpan > 1 Then
                                 If g Is Nothing Then
                                     g = parent.CreateGraphics()
-                                    createdGObj = True
+                                    createdGraphics = True
                                 End If
                                 rowSpan = TextRenderer.MeasureText(g, measureText, measureTextFont, measureBounds.Size, TextFormatFlags.HidePrefix Or TextFormatFlags.WordBreak Or TextFormatFlags.NoPadding).Height \ lineHeight
                                 If rowSpan > Me.Settings.Details.LineSpan(i) Then rowSpan = Me.Settings.Details.LineSpan(i)
@@ -418,7 +418,7 @@ Friend Class TrackInfoRenderer
                                 Dim valueX As Integer = measureBounds.X - 3
                                 If Not String.IsNullOrEmpty(prompts(i)) Then
                                     If action = TrackInfoRendererAction.Draw Then
-                                        TextRendering.DrawTextWithShadow(g, prompts(i), measureTextFont, measureBounds, Colors.ForeColor, Colors.BackColor, ContentAlignment.TopLeft, trimStyle, TextPaddingStyle.None, Settings.TextShadowWeight, Settings.OverlayOpacity, Contrast)
+                                        TextRendering.DrawTextWithShadow(g, prompts(i), measureTextFont, measureBounds, Colors.ForeColor, Colors.BackColor, ContentAlignment.TopLeft, trimStyle, TextPaddingStyle.None, Settings.TextShadowWeight, Settings.OverlayOpacity, lineContrast)
                                     End If
                                     valueX += TextRenderer.MeasureText(prompts(i), measureTextFont).Width - Display.DpiScaledPx(4)
                                 End If
@@ -429,13 +429,13 @@ Friend Class TrackInfoRenderer
                                     If Me.TextAlignment = HorizontalAlignment.Center Then
                                         ratingLoc.X += ((measureBounds.Width - StarRating.FixedSize.Width) \ 2)
                                     End If
-                                    MeasureColor.BackColor = Color.Transparent
+                                    lineRatingColors.BackColor = Color.Transparent
                                     If Me.Settings.OverlayOnPicture Then
-                                        MeasureColor.ForeColor = Colors.ContrastColor(Contrast / 130)
-                                        MeasureColor.ForeColor2 = Color.FromArgb(80, Colors(0.75 * Contrast / 100))
+                                        lineRatingColors.ForeColor = Colors.ContrastColor(lineContrast / 130)
+                                        lineRatingColors.ForeColor2 = Color.FromArgb(80, Colors(0.75 * lineContrast / 100))
                                     Else
-                                        MeasureColor.ForeColor = Colors.ContrastColor(Contrast / 100)
-                                        MeasureColor.ForeColor2 = Colors(0.15 * Contrast / 100)
+                                        lineRatingColors.ForeColor = Colors.ContrastColor(lineContrast / 100)
+                                        lineRatingColors.ForeColor2 = Colors(0.15 * lineContrast / 100)
                                     End If
                                     Dim rating As Double
                                     ' Ratings that don't parse become -1. Auto-calculated album
@@ -451,10 +451,10 @@ Friend Class TrackInfoRenderer
                                     ElseIf rating > 0 AndAlso rating <= 5 Then
                                         rating *= 20
                                     End If
-                                    StarRating.DrawStars(g, ratingLoc, MeasureColor, rating / 20, -1, True)
+                                    StarRating.DrawStars(g, ratingLoc, lineRatingColors, rating / 20, -1, True)
                                 End If
                             ElseIf measureBounds.IntersectsWith(clipRect) Then
-                                TextRendering.DrawTextWithShadow(g, measureText, measureTextFont, measureBounds, Colors.ForeColor, Colors.BackColor, If(Me.TextAlignment = HorizontalAlignment.Left, ContentAlignment.TopLeft, ContentAlignment.TopCenter), trimStyle, TextPaddingStyle.None, Settings.TextShadowWeight, Settings.OverlayOpacity, Contrast)
+                                TextRendering.DrawTextWithShadow(g, measureText, measureTextFont, measureBounds, Colors.ForeColor, Colors.BackColor, If(Me.TextAlignment = HorizontalAlignment.Left, ContentAlignment.TopLeft, ContentAlignment.TopCenter), trimStyle, TextPaddingStyle.None, Settings.TextShadowWeight, Settings.OverlayOpacity, lineContrast)
                             End If
                             ' The next value starts at the bottom of this box; the padding inside
                             ' lineGap forms the space between lines.
@@ -470,7 +470,7 @@ Friend Class TrackInfoRenderer
             measureFont = Me.Settings.Details.EffectiveDefaultFont
             setFonts()
             ' Only a Graphics created here is disposed; a caller's g is left alone.
-            If createdGObj Then
+            If createdGraphics Then
                 g.Dispose()
                 g = Nothing
             End If
