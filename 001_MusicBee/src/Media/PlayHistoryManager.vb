@@ -202,7 +202,7 @@ Class PlayHistoryManager
     Private Shared Function GetHistory() As PlayHistoryItem()
         ' Keys are compared ignoring case. The first record read for a URL wins, and since the log
         ' is newest first, that is the latest play.
-        Dim returnVal As New Dictionary(Of Url, PlayHistoryItem)(UrlComparer.OrdinalIgnoreCase)
+        Dim latestItems As New Dictionary(Of Url, PlayHistoryItem)(UrlComparer.OrdinalIgnoreCase)
         Dim urlKey As Url
         SyncLock resourceLock
             If Win32.NativeIO.File.Exists(activityLogUrl) Then
@@ -259,7 +259,7 @@ Class PlayHistoryManager
 
                                 ' If the log is ever read from an unknown code, this reuses the
                                 ' previous urlKey.
-                                If Not returnVal.ContainsKey(urlKey) Then returnVal.Add(urlKey, item)
+                                If Not latestItems.ContainsKey(urlKey) Then latestItems.Add(urlKey, item)
                             Loop
 
                             reader.Close()
@@ -273,13 +273,13 @@ Class PlayHistoryManager
             ' Items not yet saved are newer than anything on disk, so they replace the stored
             ' entry for the same URL.
             For Each item As PlayHistoryItem In cache
-                returnVal(item.FileUrl) = item
+                latestItems(item.FileUrl) = item
             Next
         End SyncLock
 
         ' With no entries this declares a bound of -1, which gives an empty array.
-        Dim returnArray(returnVal.Count - 1) As PlayHistoryItem
-        returnVal.Values.CopyTo(returnArray, 0)
+        Dim returnArray(latestItems.Count - 1) As PlayHistoryItem
+        latestItems.Values.CopyTo(returnArray, 0)
         Return returnArray
     End Function
 
@@ -326,9 +326,9 @@ Class PlayHistoryManager
                                         ' digits. Removing the container URL then removes all of
                                         ' its tracks.
                                         If itemUrl.Location.Length > 3 Then
-                                            Dim CharPos As Integer = itemUrl.Location.IndexOf(Chr(0), itemUrl.Location.Length - 3)
-                                            If CharPos <> -1 Then
-                                                itemUrl = CType(itemUrl.Location.Substring(0, CharPos), Url)
+                                            Dim separatorIndex As Integer = itemUrl.Location.IndexOf(Chr(0), itemUrl.Location.Length - 3)
+                                            If separatorIndex <> -1 Then
+                                                itemUrl = CType(itemUrl.Location.Substring(0, separatorIndex), Url)
                                                 If Array.BinarySearch(removeUrls, itemUrl, UrlComparer.OrdinalIgnoreCase) >= 0 Then
                                                     remove = True
                                                 End If

@@ -285,13 +285,13 @@ Namespace Media
                         If Not pendingStreamValue.IsStreamOpened Then
                             currentMusicFile = pendingMusicFile
                             currentStream = Nothing
-                            Dim error_ As PlayerException = pendingStreamValue.ExceptionInfo
-                            If error_ Is Nothing Then
+                            Dim loadError As PlayerException = pendingStreamValue.ExceptionInfo
+                            If loadError Is Nothing Then
                                 OnPlayError(pendingStreamValue, errorHandler, New Exception("Unable to load file: " & currentMusicFile.Url), False)
-                            ElseIf error_.ErrorCode = Bass.BASSError.BASS_ERROR_FILEOPEN Then
-                                OnPlayError(pendingStreamValue, errorHandler, New IO.FileNotFoundException(error_.Message, error_), False)
+                            ElseIf loadError.ErrorCode = Bass.BASSError.BASS_ERROR_FILEOPEN Then
+                                OnPlayError(pendingStreamValue, errorHandler, New IO.FileNotFoundException(loadError.Message, loadError), False)
                             Else
-                                OnPlayError(pendingStreamValue, errorHandler, error_, False)
+                                OnPlayError(pendingStreamValue, errorHandler, loadError, False)
                             End If
                             Exit Try
                         Else

@@ -702,7 +702,7 @@ Partial Friend Class Player
         Dim totalFftDataCount As Integer = channelCount * 2048
         ' The buffer only ever grows and is reused across calls.
         If fftBuffer Is Nothing OrElse fftBuffer.Length < totalFftDataCount Then ReDim fftBuffer(totalFftDataCount - 1)
-        Dim ret As Integer = stream.GetChannelFftData(fftBuffer, Bass.BASSData.BASS_LEVEL_RMS Or Bass.BASSData.BASS_DATA_FFT_INDIVIDUAL Or Bass.BASSData.BASS_DATA_FFT256)
+        Dim bytesRead As Integer = stream.GetChannelFftData(fftBuffer, Bass.BASSData.BASS_LEVEL_RMS Or Bass.BASSData.BASS_DATA_FFT_INDIVIDUAL Or Bass.BASSData.BASS_DATA_FFT256)
 
         Dim fftBufferIndex As Integer
         If channelCount = 1 Then
@@ -719,7 +719,7 @@ Partial Friend Class Player
             Next
         End If
 
-        Return ret
+        Return bytesRead
     End Function
 
 #End Region
