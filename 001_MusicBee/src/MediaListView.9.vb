@@ -204,7 +204,7 @@ Partial Class MediaListView
                         If hasSelectedItems Then
                             Me.openWebPageMenuItem.Visible = contentType = ContentType.TrackSearch
                             Dim webFileCount As Integer = 0
-                            Dim scCount As Integer = 0
+                            Dim soundCloudCount As Integer = 0
                             ' This loop reuses selectedFile as its variable, so after it
                             ' selectedFile no longer holds the first selected file.
                             For Each selectedFile In selectedFiles
@@ -216,15 +216,15 @@ Partial Class MediaListView
 
                                 ' Any SoundCloud-flagged file with no download URL disables both
                                 ' download items while leaving them visible.
-                                If selectedFile.Alert = MediaFileAlert.SoundCloudIndicator AndAlso selectedFile(TagCode.FileDownloadUrl).Length = 0 Then scCount += 1
+                                If selectedFile.Alert = MediaFileAlert.SoundCloudIndicator AndAlso selectedFile(TagCode.FileDownloadUrl).Length = 0 Then soundCloudCount += 1
 
                                 webFileCount += 1
                             Next
                             If webFileCount = selectedFiles.Count Then
                                 Me.downloadSectionSeparator.Visible = True
-                                Me.downloadMenuItem.Enabled = scCount = 0
+                                Me.downloadMenuItem.Enabled = soundCloudCount = 0
                                 Me.downloadMenuItem.Visible = True
-                                Me.downloadToMenuItem.Enabled = scCount = 0
+                                Me.downloadToMenuItem.Enabled = soundCloudCount = 0
                                 Me.downloadToMenuItem.Visible = True
 
                                 downloadToLibraryMenuItem.Checked = False

@@ -836,12 +836,12 @@ Friend NotInheritable Class SearchNavigationPanel
 
                                                                g.DrawImage(ImageGallery.CompactControlsBox, drawPoint)
 
-                                                               Dim widthx As Integer = Display.DpiScaledPx(12)
-                                                               Me.buttonBounds(7) = New Rectangle(drawPoint, New Size(widthx - 1, widthx))
+                                                               Dim boxButtonWidth As Integer = Display.DpiScaledPx(12)
+                                                               Me.buttonBounds(7) = New Rectangle(drawPoint, New Size(boxButtonWidth - 1, boxButtonWidth))
                                                                drawPoint.X = drawPoint.X + Display.DpiScaledPx(17)
-                                                               Me.buttonBounds(8) = New Rectangle(drawPoint, New Size(widthx + 1, widthx))
+                                                               Me.buttonBounds(8) = New Rectangle(drawPoint, New Size(boxButtonWidth + 1, boxButtonWidth))
                                                                drawPoint.X = drawPoint.X + Display.DpiScaledPx(20)
-                                                               Me.buttonBounds(9) = New Rectangle(drawPoint, New Size(widthx - 2, widthx))
+                                                               Me.buttonBounds(9) = New Rectangle(drawPoint, New Size(boxButtonWidth - 2, boxButtonWidth))
 
                                                                If Me.buttonBounds(7).Contains(Me.lastMousePos) Then
                                                                    g.DrawImage(minimiseHighlightImage, Me.buttonBounds(7).Location)
