@@ -137,7 +137,7 @@ Class NowPlayingPluginRenderer
     Private Sub LoadTheatreModePanel()
         ' This does nothing until the plugin is known; the startup event calls it again later.
         If theatreModePlugin Is Nothing Then Exit Sub
-        Dim PanelBounds As Rectangle = Me.PanelBounds
+        Dim newPanelBounds As Rectangle = Me.PanelBounds
         ' Reloading replaces the panel, so the old one is closed and disposed before a new one is
         ' created.
         If theatreModePanel IsNot Nothing Then
@@ -149,7 +149,7 @@ Class NowPlayingPluginRenderer
             End Try
         End If
         Try
-            theatreModePanel = theatreModePlugin.CreatePanel(PanelBounds, theatreSkin)
+            theatreModePanel = theatreModePlugin.CreatePanel(newPanelBounds, theatreSkin)
             parent.Controls.Add(theatreModePanel)
             theatreModePanel.BringToFront()
         Catch ex As Exception

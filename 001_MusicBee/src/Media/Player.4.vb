@@ -120,7 +120,7 @@ Namespace Media
             Dim rescueUrl As Url
             Dim parameterValues As Object() = DirectCast(parameters, Object())
 
-            Dim MusicFileToPlay As Object = parameterValues(0)
+            Dim fileToPlay As Object = parameterValues(0)
             Dim errorHandler As MusicPlayerErrorHandler = DirectCast(parameterValues(1), MusicPlayerErrorHandler)
             ' playStartLock makes load requests run one at a time, and each waits until the
             ' application signals PlayerReady.
@@ -146,7 +146,7 @@ Namespace Media
 
                     ' Nothing as the file means "stop after the current track with nothing
                     ' following" rather than an immediate stop.
-                    If MusicFileToPlay Is Nothing Then
+                    If fileToPlay Is Nothing Then
                         If currentStream IsNot Nothing Then
                             currentStream.StopAtEndOfTrack = True
                             currentStream.StoppingWithNothingFollowing = True
@@ -154,7 +154,7 @@ Namespace Media
                     Else
                         'to pre-empt race conditions on the pending music file
                         SyncLock pendingMusicFileLock
-                            originalMusicFile = DirectCast(MusicFileToPlay, MediaFile)
+                            originalMusicFile = DirectCast(fileToPlay, MediaFile)
                             ' A clone is queued so the status changes and URL swap below never
                             ' touch the caller's object.
                             pendingMusicFile = originalMusicFile.Clone
