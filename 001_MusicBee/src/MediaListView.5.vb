@@ -134,7 +134,7 @@ Partial Friend Class MediaListView
                 g.DrawImage(ImageGallery.FileInfoAlert, offset)
             ElseIf file.Alert = MediaFileAlert.Downloading Then
                 g.DrawImage(ImageGallery.Downloading, offset)
-            ElseIf file.Alert <> 0 AndAlso (Settings.ContentLocation.Type = ContentType.Podcast OrElse file.Alert = MediaFileAlert.Information) Then
+            ElseIf file.Alert <> MediaFileAlert.None AndAlso (Settings.ContentLocation.Type = ContentType.Podcast OrElse file.Alert = MediaFileAlert.Information) Then
                 Dim bg As Bitmap
                 Select Case file.Alert
                     Case MediaFileAlert.DownloadNewReady

@@ -406,7 +406,7 @@ Partial Class MediaListView
                 Next
                 If Settings.ThumbListAllowGrouping Then
                     list.Add(30)    ' group field
-                    If Settings.GroupingField <> 0 AndAlso Not list.Contains(Settings.GroupingField) Then
+                    If Settings.GroupingField <> Media.TagCode.None AndAlso Not list.Contains(Settings.GroupingField) Then
                         list.Add(Settings.GroupingField)
                     End If
                 End If
