@@ -135,20 +135,20 @@ Partial Friend Class MediaListView
             ElseIf file.Alert = MediaFileAlert.Downloading Then
                 g.DrawImage(ImageGallery.Downloading, offset)
             ElseIf file.Alert <> MediaFileAlert.None AndAlso (Settings.ContentLocation.Type = ContentType.Podcast OrElse file.Alert = MediaFileAlert.Information) Then
-                Dim bg As Bitmap
+                Dim alertImage As Bitmap
                 Select Case file.Alert
                     Case MediaFileAlert.DownloadNewReady
-                        bg = ImageGallery.DownloadNewReady
+                        alertImage = ImageGallery.DownloadNewReady
 
                     Case MediaFileAlert.WebIndicator
                         offset.X += 1
                         offset.Y += 2
-                        bg = ImageGallery.Website12x12
+                        alertImage = ImageGallery.Website12x12
 
                     Case Else
-                        bg = ImageGallery.FileInfoAlert
+                        alertImage = ImageGallery.FileInfoAlert
                 End Select
-                g.DrawImage(bg, offset)
+                g.DrawImage(alertImage, offset)
             ElseIf file.Url.Scheme = UrlScheme.Web AndAlso Not file.IsPodcast AndAlso Not file.IsContinuousStream Then
                 offset.X += 1
                 offset.Y += 2

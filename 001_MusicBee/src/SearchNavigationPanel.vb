@@ -895,9 +895,9 @@ Friend NotInheritable Class SearchNavigationPanel
                                                                location.X -= If(activeNowPlayingType = ContentType.NowPlaying, Display.DpiScaledPx(18), Display.DpiScaledPx(26))
                                                            Next
 
-                                                           Dim tbY As Integer = Me.buttonBounds(0).Y + Me.buttonBounds(0).Height \ 2 - 1, tbX As Integer = Me.buttonBounds(0).Right
+                                                           Dim arrowY As Integer = Me.buttonBounds(0).Y + Me.buttonBounds(0).Height \ 2 - 1, arrowX As Integer = Me.buttonBounds(0).Right
                                                            Using arrowBrush As New SolidBrush(Me.ForeColor)
-                                                               g.FillPolygon(arrowBrush, New Point() {New Point(tbX, tbY), New Point(tbX + Display.DpiScaledPx(8), tbY), New Point(tbX + Display.DpiScaledPx(4), tbY + Display.DpiScaledPx(4))})
+                                                               g.FillPolygon(arrowBrush, New Point() {New Point(arrowX, arrowY), New Point(arrowX + Display.DpiScaledPx(8), arrowY), New Point(arrowX + Display.DpiScaledPx(4), arrowY + Display.DpiScaledPx(4))})
                                                            End Using
 
                                                            Me.buttonBounds(3) = Rectangle.Empty
