@@ -16,7 +16,7 @@ Partial Friend Class Plugin
             ' Web streams are never written to. Their changes stay cache-only.
             If url.StartsWith("http://", StringComparison.OrdinalIgnoreCase) OrElse url.StartsWith("https://", StringComparison.OrdinalIgnoreCase) Then
                 tagAvailable = False
-            ElseIf field = 14 OrElse field = 15 OrElse field = 13 OrElse field = 76 OrElse field = 27 Then
+            ElseIf field = TagCode.FilePlayCount OrElse field = TagCode.FileSkipCount OrElse field = TagCode.FileLastPlayed OrElse field = TagCode.RatingLoveBan OrElse field = TagCode.FilePersistentId Then
                 tagAvailable = pendingFileUpdates.ContainsKey(url)
             Else
                 Dim customTagIndex = File.Tagging.CustomTags.GetTagIndex(CType(field, TagCode))
@@ -43,28 +43,28 @@ Partial Friend Class Plugin
             End If
 
             Select Case field
-                Case 32
+                Case TagCode.Artist
                     mediaFile.RemoveTag(TagCode.ArtistPeople)
                     mediaFile(TagCode.Artist) = value
-                Case 33
+                Case TagCode.ArtistPeople
                     ' A value equal to the artist plus a trailing null char holds only the artist,
-                    ' so the separate people tag is dropped. Setting field 32 always drops it.
+                    ' so the separate people tag is dropped. Setting the artist always drops it.
                     If String.IsNullOrEmpty(value) OrElse String.Compare(value, mediaFile(TagCode.Artist) & vbNullChar, StringComparison.Ordinal) = 0 Then
                         mediaFile.RemoveTag(TagCode.ArtistPeople)
                     Else
                         mediaFile(TagCode.ArtistPeople) = value
                     End If
-                Case 43
+                Case TagCode.Composer
                     mediaFile.RemoveTag(TagCode.ComposerPeople)
                     mediaFile(TagCode.Composer) = value
-                Case 89
-                    ' Same rule as field 33, checked against the composer.
+                Case TagCode.ComposerPeople
+                    ' Same rule as for ArtistPeople, checked against the composer.
                     If String.IsNullOrEmpty(value) OrElse String.Compare(value, mediaFile(TagCode.Composer) & vbNullChar, StringComparison.Ordinal) = 0 Then
                         mediaFile.RemoveTag(TagCode.ComposerPeople)
                     Else
                         mediaFile(TagCode.ComposerPeople) = value
                     End If
-                Case 59
+                Case TagCode.Genre
                     'set primary genre
                     Dim genres As String() = StringHelper.GetSplitValues(value)
                     If genres.Length <= 1 Then
@@ -75,7 +75,7 @@ Partial Friend Class Plugin
                         mediaFile(TagCode.Genre) = genres(0)
                         mediaFile(TagCode.GenreSplits) = StringHelper.GetCombinedValue(genres, ChrW(0))
                     End If
-                Case 76
+                Case TagCode.RatingLoveBan
                     Select Case value
                         Case "l", "L"
                             mediaFile(TagCode.RatingLoveBan) = "L"
@@ -107,7 +107,7 @@ Partial Friend Class Plugin
                 ' Values 0-5 are scaled by 20, so 3.5 gives 70. Values above 5 and up to 100 are
                 ' taken as already on the 0-100 scale. Empty means unrated and becomes -1. Parsing
                 ' follows the current culture's decimal separator.
-                Case 75, 104
+                Case TagCode.Rating, TagCode.RatingAlbum
                     'convert from 1-5 scale to 0-100 scale
                     Dim ratingValue As Double
                     If String.IsNullOrEmpty(value) Then
@@ -124,16 +124,16 @@ Partial Friend Class Plugin
                     ' and 69 becomes 60. The -1 for unrated is left alone.
                     If ratingValue <> -1 AndAlso Settings.TaggingSettings.MetaData.DisableHalfRatings Then ratingValue = Math.Truncate((ratingValue + 10) / 20) * 20
 
-                    If field = 75 Then
+                    If field = TagCode.Rating Then
                         mediaFile.Rating = CInt(ratingValue)
                         If Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings Then ratingInvalidated = True
                     Else
                         ' Stored as the text of the 0-100 value, or "-1" when unrated.
                         mediaFile(TagCode.RatingAlbum) = CInt(ratingValue).ToString()
                     End If
-                Case 63
+                Case TagCode.HasLyrics
                     mediaFile.IsLyricsSearchDisabled = String.Compare(value, "MarkNoLyrics", StringComparison.OrdinalIgnoreCase) = 0
-                Case 114
+                Case TagCode.Lyrics
                     Dim hasUnsyncLyrics = mediaFile.HasUnsynchedLyrics
                     Dim hasSyncLyrics = mediaFile.HasSynchedLyrics
 
@@ -153,19 +153,19 @@ Partial Friend Class Plugin
                         mediaFile(If(valueContainsSyncedLyrics, TagCode.SynchronisedLyrics, TagCode.Lyrics)) = value
                     End If
                     mediaFile.SetHasLyrics(hasUnsyncLyrics, hasSyncLyrics)
-                Case 14
+                Case TagCode.FilePlayCount
                     ' TryParse writes 0 when the value is not a whole number from 0 to 65535, and
                     ' the call still returns True.
                     UShort.TryParse(value, mediaFile.PlayCount)
-                Case 15
+                Case TagCode.FileSkipCount
                     UShort.TryParse(value, mediaFile.SkipCount)
-                Case 13
+                Case TagCode.FileLastPlayed
                     ' Returns the parse result. On failure the field has already been set to
                     ' Date.MinValue.
                     Return Date.TryParse(value, mediaFile.DateLastPlayed)
-                Case 12
+                Case TagCode.FileDateAdded
                     Return Date.TryParse(value, mediaFile.DateAdded)
-                Case 56
+                Case TagCode.EpisodeDate
                     ' The raw text is always stored. Only podcast episodes also get a parsed date,
                     ' and that parse result is ignored.
                     mediaFile(TagCode.EpisodeDate) = value
@@ -208,7 +208,7 @@ Partial Friend Class Plugin
                 End If
             End SyncLock
         ElseIf 0 < idType AndAlso idType <= 16 Then
-            Dim persistentId = Library_GetFileTag_Managed(url, 27)
+            Dim persistentId = Library_GetFileTag_Managed(url, TagCode.FilePersistentId)
             If Not String.IsNullOrEmpty(persistentId) Then
                 For Each id As String In persistentId.Split(ChrW(0))
                     If id.StartsWith(ChrW(idType)) Then Return id.Substring(1)
@@ -223,7 +223,7 @@ Partial Friend Class Plugin
         If idType >= 1 AndAlso idType <= 16 Then
             ' Goes through Library_SetFileTag, so the id is only staged and needs a commit. It
             ' stays cache-only unless a file write is already pending.
-            Return Library_SetFileTag(url, 27, GetPersistentIdTagValue(Library_GetFileTag_Managed(url, 27), idType, idValue))
+            Return Library_SetFileTag(url, TagCode.FilePersistentId, GetPersistentIdTagValue(Library_GetFileTag_Managed(url, TagCode.FilePersistentId), idType, idValue))
         Else
             Return False
         End If
