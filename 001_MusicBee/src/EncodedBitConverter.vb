@@ -33,7 +33,7 @@ Friend Class EncodedBitConverter
         End If
         ' The test uses absolute positions 1, 2 and 4, not positions relative to offset, and
         ' decoding restarts at 5 whatever offset was passed.
-        If CInt(textEncoding) = 0 AndAlso bytes.Length > 4 AndAlso bytes(1) = 0 AndAlso bytes(2) = 0 AndAlso bytes(4) = 1 Then
+        If textEncoding = BitConverterEncoding.Iso AndAlso bytes.Length > 4 AndAlso bytes(1) = 0 AndAlso bytes(2) = 0 AndAlso bytes(4) = 1 Then
             'this is some ID3v2 mistake
             offset = 5
             textEncoding = BitConverterEncoding.Utf16
