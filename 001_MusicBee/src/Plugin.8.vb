@@ -130,7 +130,7 @@ Partial Friend Class Plugin
             ' the URL is captured from it.
             MusicBeeApplication.Invoke(
                 Sub()
-                    Dim playlist As PlaylistInfo = Library.Playlists.CreatePlaylist(PlaylistFormat.Mbp, CStr(folderName), playlistName, files)
+                    Dim playlist As PlaylistInfo = Library.Playlists.CreatePlaylist(PlaylistFormat.Mbp, folderName, playlistName, files)
                     url = playlist.Url
                     Library.Playlists.SetNowPlaying(playlist)
                     MusicBeeMain.OnNotifyPlaylistsAdded()
