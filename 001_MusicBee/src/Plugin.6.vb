@@ -88,13 +88,13 @@ Partial Friend Class Plugin
 
 					If queryconds.Count > 0 Then
 						files = New List(Of MediaFile)
-						Dim queryconds2 As QueryCondition() = queryconds.ToArray()
+						Dim conditions As QueryCondition() = queryconds.ToArray()
 
 						If libraryLookupIsSimilar Then
 							FileManager.ProcessCachedFiles(Sub(cachedFiles)
 								For Each f As MediaFile In cachedFiles
 									Dim matched As Boolean = True
-									For Each cond In queryconds2
+									For Each cond In conditions
 										' A file is skipped as soon as any condition is not contained
 										' in its tag, compared the same normalised way.
 										If Not StringHelper.GetSimilarComparableString(f(cond.Field)).Contains(cond.CompareTo1) Then matched = False : Exit For
@@ -103,8 +103,8 @@ Partial Friend Class Plugin
 								Next
 							End Sub)
 						Else
-							Dim query3 As New Query(queryconds2)
-							For Each f As MediaFile In FileManager.GetFiles(query3, FileManager.GetCachedFiles())
+							Dim libraryQuery As New Query(conditions)
+							For Each f As MediaFile In FileManager.GetFiles(libraryQuery, FileManager.GetCachedFiles())
 								' Keeps only media files that belong to a library.
 								If f.IsMediaFile AndAlso f.IsInAnyLibrary Then files.Add(f)
 							Next
@@ -343,7 +343,7 @@ Partial Friend Class Plugin
 			End If
 
 			Dim sb As New StringBuilder(256)
-			Dim sb2 As New StringBuilder(256)
+			Dim valueBuilder As New StringBuilder(256)
 
 			For Each file As MediaFile In libraryFiles
 
@@ -367,20 +367,20 @@ Partial Friend Class Plugin
 
 				Else
 
-					sb2.Length = 0
+					valueBuilder.Length = 0
 					For j As Integer = 0 To valueTagCodes.Length - 1
-						If j > 0 Then sb2.Append(Chr(0))
-						sb2.Append(file(valueTagCodes(j)))
+						If j > 0 Then valueBuilder.Append(Chr(0))
+						valueBuilder.Append(file(valueTagCodes(j)))
 					Next
 
 					Dim val As String = Nothing
 					If Not libraryLookup.TryGetValue(key, val) Then
-						libraryLookup.Add(key, sb2.ToString())
+						libraryLookup.Add(key, valueBuilder.ToString())
 					Else
 						' When several files share a key, their values are joined with a double
 						' NUL, while the tags inside one value use a single NUL. For example, two
 						' files with values "A" and "B" give "A" & Chr(0) & Chr(0) & "B".
-						libraryLookup(key) = val & Chr(0) & Chr(0) & sb2.ToString()
+						libraryLookup(key) = val & Chr(0) & Chr(0) & valueBuilder.ToString()
 					End If
 
 				End If
