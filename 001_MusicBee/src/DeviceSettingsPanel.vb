@@ -31,8 +31,8 @@ Friend NotInheritable Class DeviceSettingsPanel
         Me.playlistList.CheckOnClick = True
         Me.playlistList.IntegralHeight = False
         Me.syncAllPlaylists.AutoSize = True
-        For Each option1 As CheckBox In {Me.syncAllPlaylists, Me.deleteUnmatched, Me.syncPlayCounts, Me.syncRatings}
-            AddHandler option1.CheckedChanged, Sub() If Me.settings IsNot Nothing Then Me.Save()
+        For Each optionBox As CheckBox In {Me.syncAllPlaylists, Me.deleteUnmatched, Me.syncPlayCounts, Me.syncRatings}
+            AddHandler optionBox.CheckedChanged, Sub() If Me.settings IsNot Nothing Then Me.Save()
         Next
         Me.statusLabel.AutoSize = False
         Me.Controls.AddRange(New Control() {Me.syncAllPlaylists, Me.playlistList, Me.deleteUnmatched, Me.syncPlayCounts, Me.syncRatings, Me.statusLabel})
@@ -74,9 +74,9 @@ Friend NotInheritable Class DeviceSettingsPanel
         Me.playlistList.Bounds = New Rectangle(optionsWidth, 32, Math.Max(0, Me.Width - optionsWidth - 8), Math.Max(0, Me.Height - 64))
         ' The options fill the column one under another, their text wrapped to its width.
         Dim top As Integer = 32
-        For Each option1 As CheckBox In {Me.deleteUnmatched, Me.syncPlayCounts, Me.syncRatings}
-            option1.Bounds = New Rectangle(8, top, Math.Max(0, optionsWidth - 16), TextRenderer.MeasureText(option1.Text, option1.Font, New Size(Math.Max(1, optionsWidth - 40), 0), TextFormatFlags.WordBreak).Height + 6)
-            top = option1.Bottom + 4
+        For Each optionBox As CheckBox In {Me.deleteUnmatched, Me.syncPlayCounts, Me.syncRatings}
+            optionBox.Bounds = New Rectangle(8, top, Math.Max(0, optionsWidth - 16), TextRenderer.MeasureText(optionBox.Text, optionBox.Font, New Size(Math.Max(1, optionsWidth - 40), 0), TextFormatFlags.WordBreak).Height + 6)
+            top = optionBox.Bottom + 4
         Next
         Me.statusLabel.Bounds = New Rectangle(optionsWidth, Me.playlistList.Bottom + 8, Math.Max(0, Me.Width - optionsWidth - 8), 20)
     End Sub

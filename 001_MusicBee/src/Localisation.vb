@@ -57,14 +57,14 @@ Friend Class Localisation
     End Sub
 
     Public Shared Function GetLanguages() As String()
-        Dim di = FolderLocation.BuildPath(EnvironmentSettings.StartupPath, "Localisation")
+        Dim localisationFolder = FolderLocation.BuildPath(EnvironmentSettings.StartupPath, "Localisation")
         ' Without a Localisation folder, English is the only choice.
-        If Not Win32.NativeIO.Directory.Exists(di) Then Return New String() {"English"}
-        Dim l = New List(Of String)
-        l.Add("English")
+        If Not Win32.NativeIO.Directory.Exists(localisationFolder) Then Return New String() {"English"}
+        Dim languages = New List(Of String)
+        languages.Add("English")
 
         'find all localisation files in the localisation folder
-        For Each fp In Win32.NativeIO.Directory.EnumerateUrls(di, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, False)
+        For Each fp In Win32.NativeIO.Directory.EnumerateUrls(localisationFolder, Nothing, Win32.DirectorySearchOption.TopDirectoryOnly, False)
             ' Any extension starting with .lng is accepted, which covers both .lng and .lngc.
             If Not fp.FilenameExtension.StartsWith(".lng", StringComparison.OrdinalIgnoreCase) Then Continue For
             Dim f = fp.FilenameWithoutExtension
@@ -93,10 +93,10 @@ Friend Class Localisation
             End If
             ' Only the most recently added name is compared. A duplicate is dropped only when
             ' it comes straight after its twin in enumeration order.
-            If l.Count = 0 OrElse String.Compare(f, l(l.Count - 1), StringComparison.OrdinalIgnoreCase) <> 0 Then l.Add(f)
+            If languages.Count = 0 OrElse String.Compare(f, languages(languages.Count - 1), StringComparison.OrdinalIgnoreCase) <> 0 Then languages.Add(f)
         Next
-        l.Sort(EnvironmentSettings.StringComparerCaseInsensitive)
-        Return l.ToArray
+        languages.Sort(EnvironmentSettings.StringComparerCaseInsensitive)
+        Return languages.ToArray
     End Function
 
     Public Shared Sub Load(ByVal language As String)

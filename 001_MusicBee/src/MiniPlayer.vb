@@ -1816,9 +1816,9 @@ Friend NotInheritable Class MiniPlayer
 		Private Function SelectFieldsRemove(removedField As Media.TagCode) As Media.TagCode()
 			' The loop runs backwards so RemoveAt does not skip the next item, and every copy of
 			' the field is removed.
-			For loop1 As Integer = Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields.Count - 1 To 0 Step -1
-				If Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields(loop1).Code = removedField Then
-					Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields.RemoveAt(loop1)
+			For i As Integer = Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields.Count - 1 To 0 Step -1
+				If Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields(i).Code = removedField Then
+					Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields.RemoveAt(i)
 				End If
 			Next
 			ResetPlaylistLayout()

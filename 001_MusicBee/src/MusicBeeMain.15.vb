@@ -317,9 +317,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private Sub homeMenuItem_Click(sender As Object, e As EventArgs)
                     ' The selected file is cast to PodcastEpisode. The item is only visible in
                     ' podcast lists and only enabled with a selection.
-                    Dim sub_ As Subscription = SubscriptionManager.GetSubscription(DirectCast(parent.SelectedFile, PodcastEpisode).SubscriptionId)
-                    If sub_ IsNot Nothing AndAlso Not sub_.HomePage.IsEmpty Then
-                        Net.WebClient.OpenLink(sub_.HomePage, False)
+                    Dim subscription As Subscription = SubscriptionManager.GetSubscription(DirectCast(parent.SelectedFile, PodcastEpisode).SubscriptionId)
+                    If subscription IsNot Nothing AndAlso Not subscription.HomePage.IsEmpty Then
+                        Net.WebClient.OpenLink(subscription.HomePage, False)
                     Else
                         Global.MusicBee.Controls.ConfirmationDialog.ShowInformation(Localisation.GetTranslation("Main.msg.Tshnhpdef", "This subscription has no home page defined - you can set the home page in the subscription definition (right click/ Edit Subscription)."))
                     End If

@@ -548,14 +548,14 @@ Rescan:
       Dim i, n As Integer
       ' Each row stands for one decimal digit, from thousands down. 1994 becomes "M" + "CM" +
       ' "XC" + "IV" = "MCMXCIV". A zero digit is skipped because value is then below n.
-      For z As Integer = romanNumerals.Length - 1 To 0 Step -1
-         n = CInt(10 ^ z)
+      For digitPlace As Integer = romanNumerals.Length - 1 To 0 Step -1
+         n = CInt(10 ^ digitPlace)
          If value >= n Then
             i = value \ n
             value -= i * n
-            sb.Append(romanNumerals(z)(i))
+            sb.Append(romanNumerals(digitPlace)(i))
          End If
-      Next z
+      Next digitPlace
 
       Return sb.ToString
    End Function

@@ -66,17 +66,17 @@ Friend NotInheritable Class TextDecoder
                 ' pieces are joined with vbNullChar. Each piece may carry its own byte order mark,
                 ' and a piece without one is read little-endian even after a big-endian piece.
                 If ignoreTerminator Then
-                    Dim str As String = ""
+                    Dim joined As String = ""
                     Dim index As Integer
                     For index = textStart To data.Length - 2 Step 2
                         If data(index) = 0 AndAlso data(index + 1) = 0 Then
-                            If str.Length > 0 Then str &= vbNullChar
+                            If joined.Length > 0 Then joined &= vbNullChar
                             textByteCount = index - textStart
                             If textByteCount Mod 2 <> 0 Then textByteCount -= 1
-                            str &= encodingToUse.GetString(data, textStart, textByteCount)
+                            joined &= encodingToUse.GetString(data, textStart, textByteCount)
                             textStart = index + 2
                             If textStart + 1 >= data.Length Then
-                                Return str
+                                Return joined
                             Else
                                 If data(textStart) = &HFE AndAlso data(textStart + 1) = &HFF Then
                                     textStart += 2
@@ -93,14 +93,14 @@ Friend NotInheritable Class TextDecoder
                     ' Text after the last terminator is appended as a final piece. A trailing odd
                     ' byte is dropped so GetString gets whole UTF-16 units.
                     If textStart + 1 < data.Length Then
-                        If str.Length > 0 Then str &= vbNullChar
+                        If joined.Length > 0 Then joined &= vbNullChar
                         textByteCount = data.Length - textStart
                         If textByteCount Mod 2 <> 0 Then
                             textByteCount -= 1
                         End If
-                        str &= encodingToUse.GetString(data, textStart, textByteCount)
+                        joined &= encodingToUse.GetString(data, textStart, textByteCount)
                     End If
-                    Return str
+                    Return joined
                 Else
                     ' With no terminator the rest of the buffer is the text, and endIndex lands
                     ' past data.Length.

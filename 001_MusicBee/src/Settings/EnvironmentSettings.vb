@@ -80,12 +80,12 @@ Friend Class EnvironmentSettings
     Public Shared WindowsMusicFolder As FolderLocation = New FolderLocation(Environment.SpecialFolder.MyMusic)
 
     Shared Sub New()
-        Dim startupPath2 = System.Reflection.Assembly.GetExecutingAssembly().Location
-        Dim lastSlashPos = startupPath2.LastIndexOf(IO.Path.DirectorySeparatorChar)
+        Dim executablePath = System.Reflection.Assembly.GetExecutingAssembly().Location
+        Dim lastSlashPos = executablePath.LastIndexOf(IO.Path.DirectorySeparatorChar)
 
         ' Drops the file name and its separator, e.g. "C:\Apps\MusicBee.exe" gives "C:\Apps".
         ' Kept in the program's own form of paths (backslashes), as every path it builds on it is.
-        StartupPath = Win32.NativeIO.FromSystemPath(startupPath2.Substring(0, lastSlashPos))
+        StartupPath = Win32.NativeIO.FromSystemPath(executablePath.Substring(0, lastSlashPos))
         PortableUrlResolver = New PartialUrlResolver(StartupPath + "\AppData")
         PortableAppDataPath = FolderLocation.BuildPath(StartupPath, "AppData")
 
