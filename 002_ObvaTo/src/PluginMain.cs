@@ -560,9 +560,9 @@ namespace ObvaTo
                         // and stops further changes.
                         bool isDefaultSet = (defaultSettingsUrl != null);
 
-                        for (int t=0; t<=theatreViewFileNames.Length - 1; t++)
+                        for (int i=0; i<=theatreViewFileNames.Length - 1; i++)
                         {
-                            string theatreViewName = Path.GetFileNameWithoutExtension((theatreViewFileNames[t]));
+                            string theatreViewName = Path.GetFileNameWithoutExtension((theatreViewFileNames[i]));
                             {
                                 // A single & in menu text is a mnemonic prefix, so it is doubled
                                 // to show literally. OnViewTheatreMode reverses this to recover
@@ -685,9 +685,9 @@ namespace ObvaTo
                     // More Views, separator, a closing separator or Activate Screen Saver, so the
                     // last four are skipped. Any item added to either end shifts these bounds.
                     // Every item in the range is cast to ToolStripMenuItem.
-                    for (int t=2; t<= theatreModeMenuItem.DropDownItems.Count-5; t++)
+                    for (int i=2; i<= theatreModeMenuItem.DropDownItems.Count-5; i++)
                     {
-                        ToolStripMenuItem item = (ToolStripMenuItem)theatreModeMenuItem.DropDownItems[t];
+                        ToolStripMenuItem item = (ToolStripMenuItem)theatreModeMenuItem.DropDownItems[i];
                         item.CheckState = string.Compare(item.Text, activeName, StringComparison.Ordinal) == 0 ? CheckState.Checked : CheckState.Unchecked;
                     }
                 }
@@ -737,9 +737,9 @@ namespace ObvaTo
                     {
                         string[] files = Directory.GetFiles(Application.StartupPath + @"\Plugins\TheaterMode.List", "*.xml");
 
-                        for (int s=0; s<=files.Length-1; s++)
+                        for (int i=0; i<=files.Length-1; i++)
                         {
-                            theatreModeMenu.Items.Add(Path.GetFileNameWithoutExtension(files[s]).Replace("&", "&&"), null, new EventHandler(OnViewTheatreMode));
+                            theatreModeMenu.Items.Add(Path.GetFileNameWithoutExtension(files[i]).Replace("&", "&&"), null, new EventHandler(OnViewTheatreMode));
                         }
                     }
                 }

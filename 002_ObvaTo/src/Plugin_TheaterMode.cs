@@ -787,7 +787,7 @@ namespace ObvaTo
                     // range 0 to 255.
                     alpha += 0x100;
                 }
-                int a;
+                int pixelAlpha;
                 for (int x = imageSize.Width - 1; x >= 0; x--)
                 {
                     for (int y = imageSize.Height - 1; y >= 0; y--)
@@ -797,17 +797,17 @@ namespace ObvaTo
                         // other pixel, including a fully transparent black one, gets rewritten.
                         if (pixel.ToArgb() != 0x00FFFFFF)
                         {
-                            a = pixel.ToArgb() >> 24;
-                            if (a < 0)
+                            pixelAlpha = pixel.ToArgb() >> 24;
+                            if (pixelAlpha < 0)
                             {
-                                a += 0x100;
+                                pixelAlpha += 0x100;
                             }
                             // The colour keeps its RGB, and the new alpha is the pixel's own alpha
                             // scaled by the colour's alpha. For example, a pixel alpha of 255 with
                             // a colour alpha of 128 gives 128, and 100 with 128 gives round(50.2),
                             // which is 50. The result never goes above 255 because both factors
                             // are at most 255.
-                            image.SetPixel(x, y, Color.FromArgb((int)Math.Round((double)a * alpha / 0xff), colour));
+                            image.SetPixel(x, y, Color.FromArgb((int)Math.Round((double)pixelAlpha * alpha / 0xff), colour));
                         }
                     }
                 }

@@ -32,7 +32,7 @@ namespace ObvaTo
                 int peakValue;
                 bool playing;
                 bool pausedSilence;
-                int n;
+                int lastIndex;
                 int i;
                 location = spectrumVisualiserBounds.Location;
                 g.SmoothingMode = SmoothingMode.None;
@@ -52,8 +52,8 @@ namespace ObvaTo
                     if (mbApiInterface.Player_GetPlayState() == PlayState.Paused)
                     {
                         pausedSilence = true;
-                        n = scaledFftData.Length - 1;
-                        for (i = 0; i <= n; i++)
+                        lastIndex = scaledFftData.Length - 1;
+                        for (i = 0; i <= lastIndex; i++)
                         {
                             if (scaledFftData[i] > 3.5d)
                             {
@@ -65,8 +65,8 @@ namespace ObvaTo
                     // Start below any reachable height so the first visible bar always creates its
                     // gradient brush.
                     lastValue = int.MinValue;
-                    n = scaledFftData.Length - 1;
-                    for (i = 0; i <= n; i++)
+                    lastIndex = scaledFftData.Length - 1;
+                    for (i = 0; i <= lastIndex; i++)
                     {
                         // Band values are on a 0..100 scale, so 50 with a height of 80 gives a
                         // 40-pixel bar.
@@ -765,7 +765,7 @@ namespace ObvaTo
                 double sampleValue;
                 double total;
                 double lastTotal;
-                int n;
+                int lastIndex;
                 int fftIndex;
 
                 // When paused, the spectrum decays by 0.6 per tick; when stopped it is cleared.
@@ -788,8 +788,8 @@ namespace ObvaTo
                 start = fftData.Length / 7;
                 range = fftData.Length - (start * 2);
                 fftInc = range / (double)fftDataLength;
-                n = range - 1;
-                for (fftIndex = 0; fftIndex <= n; fftIndex++)
+                lastIndex = range - 1;
+                for (fftIndex = 0; fftIndex <= lastIndex; fftIndex++)
                 {
                     //Multiply by 4.5 to get easily recognizable values, after taking the square root to balance between very low and very high values
                     sampleValue = Math.Sqrt(fftData[start + fftIndex]) * 4.5 * 100;
