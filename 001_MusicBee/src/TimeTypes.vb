@@ -209,13 +209,13 @@ Friend Structure TimePoint
             If index = -1 Then h = 0 Else If Not Integer.TryParse(value.Substring(0, index), h) Then Return False
             ' When there is no colon, index is -1, so the search starts at 0 and the seconds field
             ' is the text before the dot.
-            Dim index2 = value.IndexOf("."c, index + 1)  'index2 is index of seconds
-            If index2 = -1 Then index2 = value.Length   'all in value after index is seconds
+            Dim dotIndex = value.IndexOf("."c, index + 1)  'the dot ends the seconds
+            If dotIndex = -1 Then dotIndex = value.Length   'all in value after index is seconds
             Dim s As Integer
-            If Not Integer.TryParse(value.Substring(index + 1, index2 - index - 1), s) Then Return False
+            If Not Integer.TryParse(value.Substring(index + 1, dotIndex - index - 1), s) Then Return False
             Dim fraction As Integer = 0
             ' A dot as the last character is allowed and leaves fraction at 0.
-            If index2 < value.Length - 1 AndAlso Not Integer.TryParse(value.Substring(index2 + 1), fraction) Then Return False
+            If dotIndex < value.Length - 1 AndAlso Not Integer.TryParse(value.Substring(dotIndex + 1), fraction) Then Return False
             result = New TimePoint(h * 60000 + s * 1000 + fraction)
             Return True
         Catch
