@@ -468,14 +468,14 @@ Rescan:
          Case Else
             ' "#,##0" adds the current culture's group separators, so 12345 shows as "12,345".
             If Not Localisation.IsLocalised Then Return String.Format(itemTypeDescriptionMany(itemType), count.ToString("#,##0"))
-            Dim b As Integer
+            Dim pluralDigit As Integer
             Dim n As Integer = count Mod 100
             ' The plural form follows the last two digits. Endings 11 to 14 and last digits 0
             ' or 5 to 9 use key "9:059", last digit 1 uses "9:1", and 2 to 4 use "9:24". For
             ' example, 21 takes "9:1", 22 takes "9:24", and 25 and 112 take "9:059".
-            If n >= 11 AndAlso n <= 14 Then b = 0 Else b = count Mod 10
+            If n >= 11 AndAlso n <= 14 Then pluralDigit = 0 Else pluralDigit = count Mod 10
             Dim sourceStr As String = itemTypeDescriptionMany(itemType)
-            Select Case b
+            Select Case pluralDigit
                ' Each form falls back to itemTypeDescriptionMany when the translation lacks the
                ' key.
                Case 0, 5, 6, 7, 8, 9 : sourceStr = Localisation.GetTranslation(itemTypeKeyMany(itemType) & "9:059", sourceStr)
@@ -889,17 +889,17 @@ Rescan:
       If htmlEntities Is Nothing Then
          htmlEntities = New Dictionary(Of String, Char)(StringComparer.Ordinal)
          Dim c As Char
-         Dim b As Boolean = False
-         ' The list alternates a character and its entity. b flips on every item, so each
+         Dim isEntity As Boolean = False
+         ' The list alternates a character and its entity. isEntity flips on every item, so each
          ' entity is stored under the character read just before it. Keys are case-sensitive.
-         For Each str As String In {"'", "&apos;", """", "&quot;", ">", "&gt;", "<", "&lt;", "&", "&amp;", "«", "&laquo;", "»", "&raquo;", " ", "&nbsp;", "·", "&middot;", "À", "&Agrave;", "Á", "&Aacute;", "Â", "&Acirc;", "Ã", "&Atilde;", "Ä", "&Auml;", "Å", "&Aring;", "Æ", "&AElig;", "Ç", "&Ccedil;", "È", "&Egrave;", "É", "&Eacute;", "Ê", "&Ecirc;", "Ë", "&Euml;", "Ì", "&Igrave;", "Í", "&Iacute;", "Î", "&Icirc;", "Ï", "&Iuml;", "Ð", "&ETH;", "Ñ", "&Ntilde;", "Ò", "&Ograve;", "Ó", "&Oacute;", "Ô", "&Ocirc;", "Õ", "&Otilde;", "Ö", "&Ouml;", "Ø", "&Oslash;", "Ù", "&Ugrave;", "Ú", "&Uacute;", "Û", "&Ucirc;", "Ü", "&Uuml;", "Ý", "&Yacute;", "Þ", "&THORN;", "ß", "&szlig;", "à", "&agrave;", "á", "&aacute;", "â", "&acirc;", "ã", "&atilde;", "ä", "&auml;", "å", "&aring;", "æ", "&aelig;", "ç", "&ccedil;", "è", "&egrave;", "é", "&eacute;", "ê", "&ecirc;", "ë", "&euml;", "ì", "&igrave;", "í", "&iacute;", "î", "&icirc;", "ï", "&iuml;", "ð", "&eth;", "ñ", "&ntilde;", "ò", "&ograve;", "ó", "&oacute;", "ô", "&ocirc;", "õ", "&otilde;", "ö", "&ouml;", "ø", "&oslash;", "ù", "&ugrave;", "ú", "&uacute;", "û", "&ucirc;", "ü", "&uuml;", "ý", "&yacute;", "þ", "&thorn;", "ÿ", "&yuml;", "-", "&#8211;", "-", "&#8212;", "'", "&#x27;", "'", "&#8217;", """", "&#x22;", """", "&#8220;", """", "&#8221;"}
-            If b Then
-               htmlEntities.Add(str, c)
+         For Each entry As String In {"'", "&apos;", """", "&quot;", ">", "&gt;", "<", "&lt;", "&", "&amp;", "«", "&laquo;", "»", "&raquo;", " ", "&nbsp;", "·", "&middot;", "À", "&Agrave;", "Á", "&Aacute;", "Â", "&Acirc;", "Ã", "&Atilde;", "Ä", "&Auml;", "Å", "&Aring;", "Æ", "&AElig;", "Ç", "&Ccedil;", "È", "&Egrave;", "É", "&Eacute;", "Ê", "&Ecirc;", "Ë", "&Euml;", "Ì", "&Igrave;", "Í", "&Iacute;", "Î", "&Icirc;", "Ï", "&Iuml;", "Ð", "&ETH;", "Ñ", "&Ntilde;", "Ò", "&Ograve;", "Ó", "&Oacute;", "Ô", "&Ocirc;", "Õ", "&Otilde;", "Ö", "&Ouml;", "Ø", "&Oslash;", "Ù", "&Ugrave;", "Ú", "&Uacute;", "Û", "&Ucirc;", "Ü", "&Uuml;", "Ý", "&Yacute;", "Þ", "&THORN;", "ß", "&szlig;", "à", "&agrave;", "á", "&aacute;", "â", "&acirc;", "ã", "&atilde;", "ä", "&auml;", "å", "&aring;", "æ", "&aelig;", "ç", "&ccedil;", "è", "&egrave;", "é", "&eacute;", "ê", "&ecirc;", "ë", "&euml;", "ì", "&igrave;", "í", "&iacute;", "î", "&icirc;", "ï", "&iuml;", "ð", "&eth;", "ñ", "&ntilde;", "ò", "&ograve;", "ó", "&oacute;", "ô", "&ocirc;", "õ", "&otilde;", "ö", "&ouml;", "ø", "&oslash;", "ù", "&ugrave;", "ú", "&uacute;", "û", "&ucirc;", "ü", "&uuml;", "ý", "&yacute;", "þ", "&thorn;", "ÿ", "&yuml;", "-", "&#8211;", "-", "&#8212;", "'", "&#x27;", "'", "&#8217;", """", "&#x22;", """", "&#8220;", """", "&#8221;"}
+            If isEntity Then
+               htmlEntities.Add(entry, c)
             Else
-               c = str(0)
+               c = entry(0)
             End If
-            b = Not b
-         Next str
+            isEntity = Not isEntity
+         Next entry
       End If
 
       Dim i As Integer = 0
