@@ -322,8 +322,8 @@ Partial Friend Class Plugin
         ' even when no URL was found, with urls set to an empty array.
         If picUrls.Count = 0 AndAlso localOnly Then Return False
         If Not localOnly Then
-            Dim picUrlsDet As List(Of NamedPictureUrl) = SoundtrackPictureManager.GetPictureUrls(SoundtrackPictureManager.GetSoundTrackMovieKey(file))
-            If picUrlsDet IsNot Nothing Then picUrls.AddRange(picUrlsDet)
+            Dim moviePicUrls As List(Of NamedPictureUrl) = SoundtrackPictureManager.GetPictureUrls(SoundtrackPictureManager.GetSoundTrackMovieKey(file))
+            If moviePicUrls IsNot Nothing Then picUrls.AddRange(moviePicUrls)
         End If
         ReDim urls(picUrls.Count - 1)
         For i As Integer = 0 To picUrls.Count - 1
@@ -452,7 +452,7 @@ Partial Friend Class Plugin
     ''' unknown field returns False.
     ''' </summary>
     Private Function NowPlayingList_QueryFiles(query As String) As Boolean
-        Dim fvField As TagCode
+        Dim conditionField As TagCode
         Try
             ' The cursor is reset before parsing, so QueryGetNextFile restarts at the first
             ' match even when this call fails.
@@ -470,13 +470,13 @@ Partial Friend Class Plugin
                 For Each condition As String In query.Split({ChrW(0)})
                     ' The split is at the first '=', so a value may itself contain '='.
                     Dim ind As Integer = condition.IndexOf("="c)
-                    If ind = -1 OrElse Not Fields.TryParse(condition.Substring(0, ind), fvField) Then Return False
+                    If ind = -1 OrElse Not Fields.TryParse(condition.Substring(0, ind), conditionField) Then Return False
                     ' Artist, Composer and Genre conditions are searched through ArtistPeople,
                     ' ComposerPeople and GenreSplits instead.
-                    If fvField = TagCode.Artist Then fvField = TagCode.ArtistPeople
-                    If fvField = TagCode.Composer Then fvField = TagCode.ComposerPeople
-                    If fvField = TagCode.Genre Then fvField = TagCode.GenreSplits
-                    conditionList.Add(New QueryCondition(fvField, condition.Substring(ind + 1)))
+                    If conditionField = TagCode.Artist Then conditionField = TagCode.ArtistPeople
+                    If conditionField = TagCode.Composer Then conditionField = TagCode.ComposerPeople
+                    If conditionField = TagCode.Genre Then conditionField = TagCode.GenreSplits
+                    conditionList.Add(New QueryCondition(conditionField, condition.Substring(ind + 1)))
                 Next
                 nowPlayingFiles = FileManager.GetFiles(New Query(conditionList), PlayManager.NowPlayingList())
             End If
