@@ -486,7 +486,7 @@ Partial Friend Class MediaListView
                     End If
                 Next
             End Using
-            Dim totalIdealWith As Integer = 0
+            Dim totalIdealWidth As Integer = 0
             Dim anyFixedOverrides As Boolean = False
             For i As Integer = 0 To fields.Length - 1
                 Dim field As Media.Field = fields(i)
@@ -494,26 +494,26 @@ Partial Friend Class MediaListView
                 ' is set to 0 in the last loop.
                 If field.Width = Int32.MinValue Then Continue For
                 field.Width = idealFieldWidths(i)
-                totalIdealWith += field.Width
+                totalIdealWidth += field.Width
                 If minFieldWidths(i) > 0 Then anyFixedOverrides = True
             Next
             ' Guards both divisions below: with nothing measured there is nothing to scale.
-            If totalIdealWith <= 0 Then Return
+            If totalIdealWidth <= 0 Then Return
             ' Leave the ideal widths as they are unless auto-fit is on and they differ from the
             ' viewport, or they are narrower than the viewport. A list narrower than the view is
             ' always stretched.
-            If Not ((Global.MusicBee.Settings.GuiSettings.AutoFitColumns AndAlso totalIdealWith <> viewPortWidth) OrElse totalIdealWith < viewPortWidth) Then Return
+            If Not ((Global.MusicBee.Settings.GuiSettings.AutoFitColumns AndAlso totalIdealWidth <> viewPortWidth) OrElse totalIdealWidth < viewPortWidth) Then Return
             ' First pass: fields with a positive minimum are scaled by viewport / ideal total and
             ' clamped to their minimum and maximum. An artwork field may only shrink here, never
             ' grow. Each fitted width is removed from both running totals so the second pass
             ' shares only the remainder. Example: viewport 800, total 1000, scale 0.8, so a 200 px
             ' field becomes 160.
             If anyFixedOverrides Then
-                Dim scale As Double = CDbl(viewPortWidth) / CDbl(totalIdealWith)
+                Dim scale As Double = CDbl(viewPortWidth) / CDbl(totalIdealWidth)
                 For i As Integer = 0 To fields.Length - 1
                     Dim field As Media.Field = fields(i)
                     If minFieldWidths(i) <= 0 OrElse field.Width = Int32.MinValue Then Continue For
-                    totalIdealWith -= field.Width
+                    totalIdealWidth -= field.Width
                     Dim newWidth As Double = field.Width * scale
                     If newWidth < minFieldWidths(i) Then
                         field.Width = minFieldWidths(i)
@@ -536,9 +536,9 @@ Partial Friend Class MediaListView
                 If field.Width = Int32.MinValue Then
                     field.Width = 0
                 ElseIf minFieldWidths(i) = 0 Then
-                    Dim scale As Double = CDbl(viewPortWidth) / CDbl(totalIdealWith)
-                    totalIdealWith -= field.Width
-                    If totalIdealWith = 0 Then
+                    Dim scale As Double = CDbl(viewPortWidth) / CDbl(totalIdealWidth)
+                    totalIdealWidth -= field.Width
+                    If totalIdealWidth = 0 Then
                         field.Width = viewPortWidth
                     Else
                         field.Width *= scale

@@ -68,8 +68,8 @@ Class Parallel
 						k += 1
 						' After k is advanced, Count - k items remain. With 10 items and k = 7,
 						' positions 9 down to 7 are filled.
-						For reminder As Integer = values.Count - 1 - k To 0 Step -1
-							values(k + reminder) = halves(1)(j + reminder)
+						For offset As Integer = values.Count - 1 - k To 0 Step -1
+							values(k + offset) = halves(1)(j + offset)
 						Next
 						Return
 					End If
@@ -79,8 +79,8 @@ Class Parallel
 					If j = halves(1).Length Then
 						'halves(0) is the rest
 						k += 1
-						For reminder As Integer = values.Count - 1 - k To 0 Step -1
-							values(k + reminder) = halves(0)(i + reminder)
+						For offset As Integer = values.Count - 1 - k To 0 Step -1
+							values(k + offset) = halves(0)(i + offset)
 						Next
 						Return
 					End If

@@ -329,11 +329,11 @@ Friend Class PluginStorage
     ' FILE OPERATIONS (copy & delete)
 
     Public Overrides Function CopyFile(ByVal file As MediaFile, ByVal toUrl As Url, ByVal preservePlayCounters As Boolean, Optional ByVal pictures As List(Of Picture) = Nothing) As MediaFile
-        Dim tmpUrl As Url
+        Dim tempFileUrl As Url
         Using sourceStream = GetStream(file.Url)
             ' Data is copied to a temp file first, and the clone below reads its properties from
             ' that complete copy before it is moved to toUrl.
-            Using destinationStream = FileLocation.GetTempStream(toUrl.FilenameExtension, FileAccess.Write, FileShare.None, 65535, tmpUrl)
+            Using destinationStream = FileLocation.GetTempStream(toUrl.FilenameExtension, FileAccess.Write, FileShare.None, 65535, tempFileUrl)
                 ' New Byte(65535) allocates 65536 bytes.
                 Dim buffer As Byte() = New Byte(65535) {}
                 Do
@@ -345,7 +345,7 @@ Friend Class PluginStorage
         End Using
         ' The clone points at the temp file, not the source, so the refreshed properties describe
         ' the copied data.
-        Dim sourceFile = file.CloneAs(tmpUrl, preservePlayCounters)
+        Dim sourceFile = file.CloneAs(tempFileUrl, preservePlayCounters)
         sourceFile.RefreshFileProperties(False, True)
         sourceFile.Storage.MoveFile(sourceFile, toUrl)
         Return sourceFile
