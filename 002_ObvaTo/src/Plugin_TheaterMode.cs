@@ -622,7 +622,6 @@ namespace ObvaTo
                 using (var brush = new SolidBrush(playerBarElement.ForeColor))
                 using (var pen = new Pen(brush))
                 using (var brush2 = new SolidBrush(playerBarElement.ForeColor2))
-                using (var pen2 = new Pen(brush2))
                 using (var brush3 = new SolidBrush(mutedColor))
                 {
                     for (int ctr = 0; ctr <= 2; ctr++)
