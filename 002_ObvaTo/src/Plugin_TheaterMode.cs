@@ -622,23 +622,23 @@ namespace ObvaTo
                 using (var brush = new SolidBrush(playerBarElement.ForeColor))
                 using (var pen = new Pen(brush))
                 using (var brush2 = new SolidBrush(playerBarElement.ForeColor2))
-                using (var brush3 = new SolidBrush(mutedColor))
+                using (var mutedBrush = new SolidBrush(mutedColor))
                 {
                     for (int ctr = 0; ctr <= 2; ctr++)
                     {
-                        SolidBrush color;
+                        SolidBrush stateBrush;
                         // Index 0 uses ForeColor, index 1 uses ForeColor2 and index 2 uses the
                         // muted colour. Every image array is filled in that order.
                         switch (ctr)
                         {
                             case 1:
-                                color = brush2;
+                                stateBrush = brush2;
                                 break;
                             case 2:
-                                color = brush3;
+                                stateBrush = mutedBrush;
                                 break;
                             default:
-                                color = brush;
+                                stateBrush = brush;
                                 break;
                         };
 
@@ -649,9 +649,9 @@ namespace ObvaTo
                             // The negative X moves the arrows left inside the 20-pixel image so
                             // there is room for the bar at X 4.
                             Rectangle bounds = new Rectangle(-3, 0, 20, 22);
-                            DrawArrow(graphics, bounds, 5, 0, false, color);
-                            DrawArrow(graphics, bounds, 5, 5, false, color);
-                            graphics.FillRectangle(color, new Rectangle(4, 6, 2, 10));
+                            DrawArrow(graphics, bounds, 5, 0, false, stateBrush);
+                            DrawArrow(graphics, bounds, 5, 5, false, stateBrush);
+                            graphics.FillRectangle(stateBrush, new Rectangle(4, 6, 2, 10));
                         }
 
                         // play/pause
@@ -668,7 +668,7 @@ namespace ObvaTo
                             playImage[ctr] = new Bitmap(20, 22, System.Drawing.Imaging.PixelFormat.Format32bppPArgb);
                             using (var graphics = Graphics.FromImage(playImage[ctr]))
                             {
-                                DrawArrow(graphics, new Rectangle(-2, 0, 20, 22), 8, 0, true, color);
+                                DrawArrow(graphics, new Rectangle(-2, 0, 20, 22), 8, 0, true, stateBrush);
                             }
 
                             pauseImage[ctr] = new Bitmap(20, 22, System.Drawing.Imaging.PixelFormat.Format32bppPArgb);
@@ -677,9 +677,9 @@ namespace ObvaTo
                                 graphics.PixelOffsetMode = PixelOffsetMode.None;
                                 graphics.SmoothingMode = SmoothingMode.None;
                                 var bounds = new Rectangle(6, 6, 4, 10);
-                                graphics.FillRectangle(color, bounds);
+                                graphics.FillRectangle(stateBrush, bounds);
                                 bounds.X += 5;
-                                graphics.FillRectangle(color, bounds);
+                                graphics.FillRectangle(stateBrush, bounds);
                             }
                         }
 
@@ -690,9 +690,9 @@ namespace ObvaTo
                             // The arrows are shifted left so the bar at X 15 sits just to the
                             // right of them.
                             Rectangle bounds = new Rectangle(-4, 0, 20, 22);
-                            DrawArrow(graphics, bounds, 5, 0, true, color);
-                            DrawArrow(graphics, bounds, 5, 5, true, color);
-                            graphics.FillRectangle(color, new Rectangle(15, 6, 2, 10));
+                            DrawArrow(graphics, bounds, 5, 0, true, stateBrush);
+                            DrawArrow(graphics, bounds, 5, 5, true, stateBrush);
+                            graphics.FillRectangle(stateBrush, new Rectangle(15, 6, 2, 10));
                         }
 
                         // settings button
@@ -708,7 +708,7 @@ namespace ObvaTo
                             // copied. On the second pass it is recoloured again from the already
                             // tinted pixels, so the order of the passes affects the alpha that
                             // results.
-                            RemapColors(playerSettingsImage, color.Color);
+                            RemapColors(playerSettingsImage, stateBrush.Color);
                             playerMenuButtonImage[ctr] = new Bitmap(18, 22, System.Drawing.Imaging.PixelFormat.Format32bppPArgb);
                             using (var graphics = Graphics.FromImage(playerMenuButtonImage[ctr]))
                             {
