@@ -19,7 +19,6 @@ namespace ObvaTo
             private void DrawSpectrumVisualiser(Graphics g, Element element)
             {
                 Point location;
-                Size size;
                 Pen pen;
                 LinearGradientBrush brush;
                 SolidBrush gradientBrush;
