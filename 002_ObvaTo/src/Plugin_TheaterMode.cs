@@ -571,7 +571,7 @@ namespace ObvaTo
                                         // The rotated square is two thirds of the button width.
                                         // For example, 12 gives a side of 8. After the 45° turn
                                         // its diagonal is about 11.3.
-                                        float width = (float)buttonSize.Width * 2 / (float)3;   // keep 3:4 ratio
+                                        float width = (float)buttonSize.Width * 2 / 3;   // keep 3:4 ratio
                                         // draw the diamond larger to smooth out the border then resize down
                                         using (var bmp = new Bitmap(buttonSize.Width, buttonSize.Width, graphics))
                                         {
@@ -583,7 +583,7 @@ namespace ObvaTo
                                                 // quarter of the width, places the rotated square so
                                                 // it stays inside the square bitmap, which is as
                                                 // wide as the button.
-                                                innerGraphics.TranslateTransform((float)buttonSize.Width / 2, (float)0.5 - (float)buttonSize.Width / 4);   // this rotates around the top middle
+                                                innerGraphics.TranslateTransform((float)buttonSize.Width / 2, 0.5f - (float)buttonSize.Width / 4);   // this rotates around the top middle
                                                 innerGraphics.RotateTransform(45);
                                                 innerGraphics.FillRectangle(brush, new RectangleF((buttonSize.Width - width) / 2, (buttonSize.Width - width) / 2, width, width));
                                             }
