@@ -65,10 +65,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                     MyBase.OnOpening(e)
                     Dim listContentType As ContentType = Me.ParentContentType
                     Dim files As List(Of MediaFile) = parent.SelectedFiles
-                    Dim numFils As Integer = files.Count
-                    Dim hasSelection As Boolean = numFils > 0
+                    Dim fileCount As Integer = files.Count
+                    Dim hasSelection As Boolean = fileCount > 0
                     Dim file As MediaFile
-                    If numFils = 0 Then
+                    If fileCount = 0 Then
                         ' A blank MediaFile stands in when nothing is selected, so the tag reads
                         ' below need no null checks.
                         file = New MediaFile
@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' The album rating is only offered in the large album layout, when album
                         ' ratings are not calculated automatically, and when more than one track
                         ' is selected.
-                        ratingAlbumMenuItem.Visible = parent.Settings.ListType = MediaListType.LargeAlbumAndTracks AndAlso Not MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings AndAlso numFils > 1
+                        ratingAlbumMenuItem.Visible = parent.Settings.ListType = MediaListType.LargeAlbumAndTracks AndAlso Not MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings AndAlso fileCount > 1
                         ratingAlbumMenuItem.Enabled = hasSelection
                         podcastsSectionSeparator.Visible = False
                         homeMenuItem.Visible = False
@@ -106,8 +106,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                         searchMenuItem.Visible = True
                         searchMenuItem.Enabled = hasSelection
                         ' Locating in playlists is only offered for exactly one file.
-                        searchMenuItem.LocateInPlaylistsMenuItem.Visible = (numFils = 1)
-                        searchMenuItem.LocateInPlaylistsSeparator.Visible = (numFils = 1)
+                        searchMenuItem.LocateInPlaylistsMenuItem.Visible = (fileCount = 1)
+                        searchMenuItem.LocateInPlaylistsSeparator.Visible = (fileCount = 1)
                         searchMenuItem.LocateInLibraryMenuItem.Enabled = False
                         autoTagByAlbumMenuItem.Visible = False
                         autoTagByTrackMenuItem.Visible = False
@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 ' An empty selection, or one episode with no Guid, counts as a
                                 ' placeholder row, so the send, playlist and rating items are
                                 ' hidden for it.
-                                Dim isDummyFile As Boolean = (numFils = 0 OrElse (numFils = 1 AndAlso TypeOf file Is PodcastEpisode AndAlso DirectCast(file, PodcastEpisode).Guid Is Nothing))
+                                Dim isDummyFile As Boolean = (fileCount = 0 OrElse (fileCount = 1 AndAlso TypeOf file Is PodcastEpisode AndAlso DirectCast(file, PodcastEpisode).Guid Is Nothing))
                                 sendToMenuItem.Visible = Not isDummyFile
                                 addToPlaylistMenuItem.Visible = Not isDummyFile
                                 ratingTrackMenuItem.Visible = Not isDummyFile
@@ -164,8 +164,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 If TypeOf file Is PodcastEpisode AndAlso DirectCast(file, PodcastEpisode).Guid IsNot Nothing Then
                                     allLeft = False
                                     hasNonLeft = False
-                                    For Each _file As PodcastEpisode In files
-                                        If _file.Guid Is Nothing Then
+                                    For Each episode As PodcastEpisode In files
+                                        If episode.Guid Is Nothing Then
                                             ' One episode without a Guid disables these items for
                                             ' the whole selection, and nothing in the loop turns
                                             ' them back on.
@@ -174,14 +174,14 @@ Partial Friend NotInheritable Class MusicBeeMain
                                             editMenuItem.Enabled = False
                                             downloadMenuItem.Enabled = False
                                         Else
-                                            If _file.IsDownloaded Then
+                                            If episode.IsDownloaded Then
                                                 downloadMenuItem.Enabled = False
                                                 dontDeleteMenuItem.Enabled = True
                                                 ' allLeft records that at least one downloaded
                                                 ' episode is kept, and hasNonLeft that at least one
                                                 ' is not. With 3 downloaded and 2 kept, both are
                                                 ' True.
-                                                If _file.DoNotDelete Then
+                                                If episode.DoNotDelete Then
                                                     allLeft = True
                                                 Else
                                                     hasNonLeft = True
@@ -190,7 +190,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                                 ' One played downloaded episode is enough to switch
                                                 ' the item to "Mark as Not Listened" with Tag False,
                                                 ' so the click then applies to the whole selection.
-                                                If _file.HasBeenPlayed Then
+                                                If episode.HasBeenPlayed Then
                                                     toggleListenedMenuItem.Text = Localisation.GetTranslation("Main.menu.MaNL", "Mark as Not Listened")
                                                     toggleListenedMenuItem.Tag = False
                                                 End If
@@ -220,8 +220,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                                     ' Placeholder or non-episode first file: Remove and Edit are
                                     ' only allowed for a single row.
                                     ratingTrackMenuItem.Enabled = False
-                                    removeMenuItem.Enabled = (numFils = 1)
-                                    editMenuItem.Enabled = (numFils = 1)
+                                    removeMenuItem.Enabled = (fileCount = 1)
+                                    editMenuItem.Enabled = (fileCount = 1)
                                 End If
                                 Dim isInMassStorage As Boolean = (file IsNot Nothing AndAlso file.Storage.IsMassStorageDevice)
                                 searchMenuItem.LocateInWindowsExplorerMenuItem.Enabled = If(hasSelection, isInMassStorage, False)
@@ -232,8 +232,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 fileListMenuSeparator6.Visible = If(isDummyFile, False, isInMassStorage)
                                 searchMenuItem.Visible = If(isDummyFile, False, isInMassStorage)
                             Case Global.MusicBee.ContentType.Radio
-                                removeMenuItem.Enabled = (numFils = 1)
-                                editMenuItem.Enabled = (numFils = 1)
+                                removeMenuItem.Enabled = (fileCount = 1)
+                                editMenuItem.Enabled = (fileCount = 1)
                                 sendToMenuItem.Visible = False
                                 addToPlaylistMenuItem.Visible = False
                                 searchMenuItem.Visible = False
@@ -345,16 +345,16 @@ Partial Friend NotInheritable Class MusicBeeMain
                     For n = moveEpisodeMenuItem.DropDownItems.Count - 1 To 0 Step -1
                         moveEpisodeMenuItem.DropDownItems(n).Dispose()
                     Next
-                    For Each _subscription As Subscription In SubscriptionManager.GetSubscriptions
+                    For Each subscription As Subscription In SubscriptionManager.GetSubscriptions
                         ' A single "&" would be read as a mnemonic marker and hidden, so it is
                         ' doubled to show literally, e.g. "Rock & Roll" stays "Rock & Roll".
-                        Dim submenuItem As New Controls.CustomToolStripMenuItem(_subscription.Name.Replace("&", "&&"), AddressOf moveEpisodeMenuItem_Click)
-                        submenuItem.Tag = _subscription.SubscriptionId
+                        Dim submenuItem As New Controls.CustomToolStripMenuItem(subscription.Name.Replace("&", "&&"), AddressOf moveEpisodeMenuItem_Click)
+                        submenuItem.Tag = subscription.SubscriptionId
                         ' A subscription is disabled when any downloaded selected episode already
                         ' belongs to it. Every selected item is cast to PodcastEpisode, so the
                         ' selection must hold only episodes.
                         For Each file As PodcastEpisode In files
-                            If file.Guid IsNot Nothing AndAlso file.IsDownloaded AndAlso file.SubscriptionId = _subscription.SubscriptionId Then
+                            If file.Guid IsNot Nothing AndAlso file.IsDownloaded AndAlso file.SubscriptionId = subscription.SubscriptionId Then
                                 submenuItem.Enabled = False
                             End If
                         Next
