@@ -17,7 +17,7 @@ Friend NotInheritable Class StyleTag
     End Sub
 
     Sub New(ByVal textColor As Color)
-        Kind = CType(2, FormatTagKind)
+        Kind = FormatTagKind.ForeColor
         paramargb = textColor.ToArgb()
     End Sub
 
@@ -26,7 +26,7 @@ Friend NotInheritable Class StyleTag
     ''' within this process.
     ''' </summary>
     Sub New(ByVal fontName As String, ByVal fontStyles As FontStyle, ByVal fontSize As Single)
-        Kind = CType(4, FormatTagKind)
+        Kind = FormatTagKind.ChangeFont
         fontName = fontName.Trim()
         ' Key is name, style as one character and size text; lookup ignores case.
         Dim key As String = fontName & ChrW(CInt(fontStyles)) & fontSize.ToString()
@@ -49,7 +49,7 @@ Friend NotInheritable Class StyleTag
     End Sub
 
     Sub New(ByVal contrastValue As Integer)
-        Kind = CType(6, FormatTagKind)
+        Kind = FormatTagKind.Contrast
         Contrast = contrastValue
     End Sub
 
@@ -84,27 +84,27 @@ Friend NotInheritable Class StyleTag
 
         Select Case Kind
 
-            Case CType(2, FormatTagKind)
+            Case FormatTagKind.ForeColor
                 ' Alpha is not written; Parse rebuilds the colour as opaque.
                 result = "{color: " & GetColor().R & "," & GetColor().G & "," & GetColor().B & "}"
 
-            Case CType(3, FormatTagKind)
+            Case FormatTagKind.DefaultColor
                 result = "{color: default}"
 
-            Case CType(4, FormatTagKind)
+            Case FormatTagKind.ChangeFont
                 Dim styleFont As Font = fonts(paramint2)
                 result = "{font: " & styleFont.FontFamily.Name & ";" & styleFont.Style.ToString() & ";" & styleFont.SizeInPoints.ToString() & "}"
 
-            Case CType(5, FormatTagKind)
+            Case FormatTagKind.DefaultFont
                 result = "{font: default}"
 
-            Case CType(6, FormatTagKind)
+            Case FormatTagKind.Contrast
                 result = "{contrast: " & Contrast & "}"
 
-            Case CType(7, FormatTagKind)
+            Case FormatTagKind.DefaultContrast
                 result = "{contrast: default}"
 
-            Case CType(8, FormatTagKind)
+            Case FormatTagKind.TabStop
                 result = "{tab: " & TabStop & "}"
         End Select
 
@@ -122,7 +122,7 @@ Friend NotInheritable Class StyleTag
             index = 7
             StyleTag.SkipWhitespace(text, index)
             ' "default" must be the whole rest of the text, so trailing spaces make it fail.
-            If String.Compare(text.Substring(index), "default}", StringComparison.OrdinalIgnoreCase) = 0 Then Return New StyleTag(CType(3, FormatTagKind))
+            If String.Compare(text.Substring(index), "default}", StringComparison.OrdinalIgnoreCase) = 0 Then Return New StyleTag(FormatTagKind.DefaultColor)
             Dim argb As Byte() = New Byte(2) {}
             For component = 0 To 2
                 StyleTag.SkipWhitespace(text, index)
@@ -137,7 +137,7 @@ Friend NotInheritable Class StyleTag
         If text.StartsWith("{font:", StringComparison.OrdinalIgnoreCase) Then
             index = 6
             StyleTag.SkipWhitespace(text, index)
-            If String.Compare(text.Substring(index), "default}", StringComparison.OrdinalIgnoreCase) = 0 Then Return New StyleTag(CType(5, FormatTagKind))
+            If String.Compare(text.Substring(index), "default}", StringComparison.OrdinalIgnoreCase) = 0 Then Return New StyleTag(FormatTagKind.DefaultFont)
             Dim fontStyles As FontStyle = FontStyle.Regular
             indexEnd = text.IndexOf(";"c, index)
             If indexEnd = -1 Then Return Nothing
@@ -177,7 +177,7 @@ Friend NotInheritable Class StyleTag
         If text.StartsWith("{contrast:", StringComparison.OrdinalIgnoreCase) Then
             index = 10
             StyleTag.SkipWhitespace(text, index)
-            If String.Compare(text.Substring(index), "default}", StringComparison.OrdinalIgnoreCase) = 0 Then Return New StyleTag(CType(7, FormatTagKind))
+            If String.Compare(text.Substring(index), "default}", StringComparison.OrdinalIgnoreCase) = 0 Then Return New StyleTag(FormatTagKind.DefaultContrast)
             Dim contrast2 As Byte
             ' Contrast is limited to 0 to 255.
             If Not Byte.TryParse(text.Substring(index, text.Length - index - 1), contrast2) Then Return Nothing
@@ -190,7 +190,7 @@ Friend NotInheritable Class StyleTag
             Dim ti As UShort
             ' Tab stops have no default form and must fit 0 to 65535.
             If UShort.TryParse(text.Substring(index, text.Length - index - 1), ti) Then
-                Dim c As New StyleTag(CType(8, FormatTagKind))
+                Dim c As New StyleTag(FormatTagKind.TabStop)
                 c.TabStop = CInt(ti)
                 Return c
             End If
