@@ -54,7 +54,7 @@ Public ForeColor2 As Color
 
 ReadOnly Property IsBlendedColors As Boolean
     Get
-        Return CInt(BackColorBlendStyle) <> 0
+        Return BackColorBlendStyle <> ColorBlendStyle.None
     End Get
 End Property
 
@@ -95,7 +95,7 @@ End Sub
 
 Sub FillRectangle(g As Graphics, bounds As Rectangle)
     ' Equal colours get a solid brush, so no gradient is built.
-    If CInt(BackColorBlendStyle) = 0 OrElse BackColor.Equals(BackColor2) Then
+    If BackColorBlendStyle = ColorBlendStyle.None OrElse BackColor.Equals(BackColor2) Then
         Using brush As New SolidBrush(BackColor)
             g.FillRectangle(brush, bounds)
         End Using

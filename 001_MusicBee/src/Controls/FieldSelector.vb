@@ -156,9 +156,9 @@ Friend Class FieldSelector
       ' Row 0 is a placeholder for the "Selected Fields" header. In two-column mode a trailing
       ' placeholder becomes the "Drag fields here" row. startFieldIndex 1 keeps the header out of
       ' clicks and drags.
-      tickedFieldList.Add(CType(0, TagCode))
+      tickedFieldList.Add(TagCode.None)
       tickedFieldList.AddRange(tickedFields)
-      If Not singleColumn Then tickedFieldList.Add(CType(0, TagCode))
+      If Not singleColumn Then tickedFieldList.Add(TagCode.None)
 
       ' The ticked list sits in the right column in two-column mode, below the title bar, and is
       ' sized to show every row without scrolling.

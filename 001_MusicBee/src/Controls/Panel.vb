@@ -171,8 +171,8 @@ Namespace Controls
 
             SetClientRectangle()
 
-            Dim bothBarsDisplayed As Boolean = scrollBarState(BarOrientation.Vertical) > 1 AndAlso
-                                          scrollBarState(BarOrientation.Horizontal) > 1
+            Dim bothBarsDisplayed As Boolean = scrollBarState(BarOrientation.Vertical) > BarState.Hidden AndAlso
+                                          scrollBarState(BarOrientation.Horizontal) > BarState.Hidden
 
             For i As Integer = 0 To 1
                 If scrollAllowed(i) Then ConfigureScrollBar(i, bothBarsDisplayed)
@@ -494,9 +494,9 @@ Namespace Controls
         End Sub
 
         Private Sub SetScrollBars()
-            ' ScrollBars is None 0, Horizontal 1, Vertical 2, Both 3, so 2 or more means vertical.
+            ' ScrollBars is None 0, Horizontal 1, Vertical 2, Both 3, so Vertical or more means vertical.
             ' A horizontal bar is allowed only with Both. Horizontal alone gives no bars.
-            verticalScrollBarAllowed = CInt(ScrollBars) >= 2
+            verticalScrollBarAllowed = ScrollBars >= System.Windows.Forms.ScrollBars.Vertical
             scrollAllowed(BarOrientation.Vertical) = verticalScrollBarAllowed
 
             horizontalScrollBarAllowed = ScrollBars = System.Windows.Forms.ScrollBars.Both
@@ -885,10 +885,10 @@ Namespace Controls
 
                     Dim newState As BarState = If(scrollBarMaxValue(orientation) < scrollBarPageSize(orientation), BarState.NotEnabled, BarState.Enabled)
                     If newState <> scrollBarState(orientation) Then
-                        ' BarState values of 1 or below count as not shown, so ShowScrollBar is
+                        ' BarState values of Hidden or below count as not shown, so ShowScrollBar is
                         ' called only when coming out of such a state. A change between shown
                         ' states only updates scrollBarState.
-                        If CInt(scrollBarState(orientation)) <= 1 Then
+                        If scrollBarState(orientation) <= BarState.Hidden Then
                             If skinnedScrollBars(orientation) IsNot Nothing Then skinnedScrollBars(orientation).Visible = True
                             ShowScrollBar(Handle, orientation, True)
                         End If

@@ -25,8 +25,8 @@ Namespace Settings
 
         ''' <summary>
         ''' Indexed by CInt(ContentType), with 27 slots. The second index of ContentView is 0 for
-        ''' the default layout and 1 for the by-album layout, built with CType(0, ContentLayout) and
-        ''' CType(1, ContentLayout).
+        ''' the default layout and 1 for the by-album layout, built with ContentLayout.TrackDetail and
+        ''' ContentLayout.AlbumAndTracks.
         ''' </summary>
         Public Shared DefaultView(26) As ContentView
         Public Shared ContentView(26, 1) As ContentViewConfiguration
@@ -220,7 +220,7 @@ Namespace Settings
             ' overwrites them. albumHiddenFields changes only on calls with includeAlbumLayout.
             Dim setContentView =
                     Sub(contenType As ContentType, prefix As String, includeAlbumLayout As Boolean)
-                        ContentView(contenType, 0) = New ContentViewConfiguration(CType(0, ContentLayout))
+                        ContentView(contenType, 0) = New ContentViewConfiguration(ContentLayout.TrackDetail)
 
                         ' Rank is hidden only for playlists, and only when NavigatorShowRank is
                         ' stored as False.
@@ -241,7 +241,7 @@ Namespace Settings
                             ContentView(contenType, 0).SortOverride =
                                 CType(appSettings.GetInteger(prefix + "SortOverride"), DefinedSortOrder)
 
-                            ContentView(contenType, 1) = New ContentViewConfiguration(CType(1, ContentLayout))
+                            ContentView(contenType, 1) = New ContentViewConfiguration(ContentLayout.AlbumAndTracks)
 
                             albumHiddenFields =
                                 appSettings.GetFields(prefix + "ByAlbumFields.MediaField",
@@ -349,7 +349,7 @@ Namespace Settings
 
             ' Index 18 is not read from settings and Save writes nothing for it, so it gets these
             ' columns and sort on every Load.
-            ContentView(18, 0) = New ContentViewConfiguration(CType(0, ContentLayout))
+            ContentView(18, 0) = New ContentViewConfiguration(ContentLayout.TrackDetail)
             ContentView(18, 0).Fields = FieldHelper.GetFields(TagCode.StatusAlert, TagCode.Rank,
                                                               TagCode.ArtistAndTitle,
                                                               TagCode.Comment,
