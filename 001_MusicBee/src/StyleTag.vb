@@ -32,8 +32,8 @@ Friend NotInheritable Class StyleTag
         Dim key As String = fontName & ChrW(CInt(fontStyles)) & fontSize.ToString()
         SyncLock fontKeyToIndex
             ' The new index equals the count before adding, so it points at the font added below.
-            If Not fontKeyToIndex.TryGetValue(key, paramint2) Then
-                paramint2 = fonts.Count
+            If Not fontKeyToIndex.TryGetValue(key, fontIndex) Then
+                fontIndex = fonts.Count
                 Dim loadedFont As Font
                 Try
                     loadedFont = New Font(New FontFamily(fontName), fontSize, fontStyles)
@@ -43,7 +43,7 @@ Friend NotInheritable Class StyleTag
                     loadedFont = SystemFonts.MessageBoxFont
                 End Try
                 fonts.Add(loadedFont)
-                fontKeyToIndex(key) = paramint2
+                fontKeyToIndex(key) = fontIndex
             End If
         End SyncLock
     End Sub
@@ -66,7 +66,7 @@ Friend NotInheritable Class StyleTag
     End Function
 
     Public Function GetFont() As Font
-        Return fonts(paramint2)
+        Return fonts(fontIndex)
     End Function
 
     ''' <summary>
@@ -92,7 +92,7 @@ Friend NotInheritable Class StyleTag
                 result = "{color: default}"
 
             Case FormatTagKind.ChangeFont
-                Dim styleFont As Font = fonts(paramint2)
+                Dim styleFont As Font = fonts(fontIndex)
                 result = "{font: " & styleFont.FontFamily.Name & ";" & styleFont.Style.ToString() & ";" & styleFont.SizeInPoints.ToString() & "}"
 
             Case FormatTagKind.DefaultFont
@@ -178,20 +178,20 @@ Friend NotInheritable Class StyleTag
             index = 10
             StyleTag.SkipWhitespace(text, index)
             If String.Compare(text.Substring(index), "default}", StringComparison.OrdinalIgnoreCase) = 0 Then Return New StyleTag(FormatTagKind.DefaultContrast)
-            Dim contrast2 As Byte
+            Dim parsedContrast As Byte
             ' Contrast is limited to 0 to 255.
-            If Not Byte.TryParse(text.Substring(index, text.Length - index - 1), contrast2) Then Return Nothing
-            Return New StyleTag(CInt(contrast2))
+            If Not Byte.TryParse(text.Substring(index, text.Length - index - 1), parsedContrast) Then Return Nothing
+            Return New StyleTag(CInt(parsedContrast))
         End If
 
         If text.StartsWith("{tab:", StringComparison.OrdinalIgnoreCase) Then
             index = 5
             StyleTag.SkipWhitespace(text, index)
-            Dim ti As UShort
+            Dim tabStopValue As UShort
             ' Tab stops have no default form and must fit 0 to 65535.
-            If UShort.TryParse(text.Substring(index, text.Length - index - 1), ti) Then
+            If UShort.TryParse(text.Substring(index, text.Length - index - 1), tabStopValue) Then
                 Dim c As New StyleTag(FormatTagKind.TabStop)
-                c.TabStop = CInt(ti)
+                c.TabStop = CInt(tabStopValue)
                 Return c
             End If
         End If
@@ -225,7 +225,7 @@ Friend NotInheritable Class StyleTag
     <FieldOffset(4)>
     Public ReadOnly Contrast As Integer
     <FieldOffset(4)>
-    Private ReadOnly paramint2 As Integer
+    Private ReadOnly fontIndex As Integer
     <FieldOffset(4)>
     Public TabStop As Integer
     ''' <summary>
