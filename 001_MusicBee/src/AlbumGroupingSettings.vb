@@ -26,11 +26,11 @@ Friend NotInheritable Class AlbumGroupingSettings
             }
         Dim i As Integer = 0
         Do While (i < defaultTags.Length)
-            Dim es As MusicBee.Media.TagCode = defaultTags(i)
-            If (GroupingField1 = es) Then
+            Dim excludedTag As MusicBee.Media.TagCode = defaultTags(i)
+            If (GroupingField1 = excludedTag) Then
                 GroupingField1 = MusicBee.Media.TagCode.None
             End If
-            If (GroupingField2 = es) Then
+            If (GroupingField2 = excludedTag) Then
                 GroupingField2 = MusicBee.Media.TagCode.None
             End If
             i += 1

@@ -471,9 +471,9 @@ Friend Class ImageGenerator
                     ' Line spacing and descent come from the family metrics, in pixels at the
                     ' current scale. Their difference is subtracted from the base offset to place
                     ' the bold name against the icon.
-                    Dim objRealHeight As Single = Fonts.Bold.Size * Display.DpiScale * fontFamily.GetLineSpacing(FontStyle.Bold) / fontFamily.GetEmHeight(FontStyle.Bold)
+                    Dim lineSpacing As Single = Fonts.Bold.Size * Display.DpiScale * fontFamily.GetLineSpacing(FontStyle.Bold) / fontFamily.GetEmHeight(FontStyle.Bold)
                     Dim descent As Single = Fonts.Bold.Size * Display.DpiScale * fontFamily.GetCellDescent(FontStyle.Bold) / fontFamily.GetEmHeight(FontStyle.Bold)
-                    g.DrawString("MusicBee", Fonts.Bold, fb, New Rectangle(menuTextX, pt.Y - If(Display.DpiScale <= 1.2, 1, Display.DpiScaledPx(2)) + fontOffset(1) - CInt(Math.Ceiling(objRealHeight - descent)), size.Width, Fonts.Bold.Height), sf)
+                    g.DrawString("MusicBee", Fonts.Bold, fb, New Rectangle(menuTextX, pt.Y - If(Display.DpiScale <= 1.2, 1, Display.DpiScaledPx(2)) + fontOffset(1) - CInt(Math.Ceiling(lineSpacing - descent)), size.Width, Fonts.Bold.Height), sf)
                 End Using
             End Using
 

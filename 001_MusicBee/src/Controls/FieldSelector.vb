@@ -658,11 +658,11 @@ Friend Class FieldSelector
 
          End If
 
-         Dim rowIndex2 As Integer = MyBase.grid.GetRowAtPoint(PointToClient(MousePosition))
-         If rowIndex2 < startFieldIndex OrElse (isTargetList AndAlso rowIndex2 >= Fields.Count - 1) Then
-            rowIndex2 = -1
+         Dim hotRowIndex As Integer = MyBase.grid.GetRowAtPoint(PointToClient(MousePosition))
+         If hotRowIndex < startFieldIndex OrElse (isTargetList AndAlso hotRowIndex >= Fields.Count - 1) Then
+            hotRowIndex = -1
          End If
-         SetHighlightRow(rowIndex2)
+         SetHighlightRow(hotRowIndex)
       End Sub
 
       Protected Overrides Sub OnGridMouseLeave(e As EventArgs)

@@ -238,15 +238,15 @@ Partial Friend Class ListView
                 End If
                 userInputControl.Bounds = colBounds
                 userInputControl.Text = e.Text
-                Dim eee As New EditEventArgs()
-                eee.ItemIndex = rowIndex
-                eee.Item = New ListViewItem(parentListView, rowIndex)
-                eee.ColumnIndex = columnIndex
-                eee.SubItem = New ListViewSubItem(parentListView, rowIndex, columnIndex)
-                eee.InputControl = userInputControl
+                Dim editArgs As New EditEventArgs()
+                editArgs.ItemIndex = rowIndex
+                editArgs.Item = New ListViewItem(parentListView, rowIndex)
+                editArgs.ColumnIndex = columnIndex
+                editArgs.SubItem = New ListViewSubItem(parentListView, rowIndex, columnIndex)
+                editArgs.InputControl = userInputControl
                 ' Handlers can cancel here, after the editor is configured but before it is shown.
-                parentListView.OnBeforeEdit(eee)
-                If Not eee.Cancel Then
+                parentListView.OnBeforeEdit(editArgs)
+                If Not editArgs.Cancel Then
                     userInputControl.Initialise()
                     Controls.Add(userInputControl)
                     userInputControl.Visible = True

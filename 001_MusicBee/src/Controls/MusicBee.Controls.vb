@@ -366,11 +366,11 @@ Namespace Controls
     Public Sub FitHeight(ByVal roundUp As Boolean)
       ' Rounds the rows area to whole rows. Example: ItemHeight 20, header 24, no borders, Height
       ' 100: rounding down gives 3 rows = 84, rounding up gives 4 rows = 104.
-      Dim adjustDivident As Integer = If(Not roundUp, 0, ItemHeight - 1)
+      Dim roundUpAdjustment As Integer = If(Not roundUp, 0, ItemHeight - 1)
       If Not ShowBorders Then
-        Height = ((Height - EffectiveHeaderHeight + adjustDivident) \ ItemHeight) * ItemHeight + EffectiveHeaderHeight
+        Height = ((Height - EffectiveHeaderHeight + roundUpAdjustment) \ ItemHeight) * ItemHeight + EffectiveHeaderHeight
       Else
-        Height = ((Height - EffectiveHeaderHeight - 2 + adjustDivident) \ ItemHeight) * ItemHeight + EffectiveHeaderHeight + 2
+        Height = ((Height - EffectiveHeaderHeight - 2 + roundUpAdjustment) \ ItemHeight) * ItemHeight + EffectiveHeaderHeight + 2
       End If
     End Sub
 

@@ -782,11 +782,11 @@ Namespace Controls
             Dim temporarilyRemove As Boolean = False
 
             Dim thumbBounds As Rectangle
-            Dim bothBarsDisplayed2 As Boolean
+            Dim showOverlapBox As Boolean
             If Not customPanelHide AndAlso (Not CurrentTheme.Settings.UseNativeScrollBars OrElse ScrollBarDrawOnPicture) Then
 
                 If orientation = BarOrientation.Vertical Then
-                    bothBarsDisplayed2 = bothBarsDisplayed
+                    showOverlapBox = bothBarsDisplayed
                     If ScrollBarAlignment = Side.Left Then
                         thumbBounds = New Rectangle(Left, Top, scrollBarVerticalWidth, clientRect.Height)
                     Else
@@ -794,7 +794,7 @@ Namespace Controls
                     End If
                     If ShowBorders Then thumbBounds.Offset(1, 1)
                 Else
-                    bothBarsDisplayed2 = False
+                    showOverlapBox = False
                     thumbBounds = New Rectangle(Left, Top + clientRect.Height, clientRect.Width, GuiSettings.HorizontalScrollBarHeight)
                     If ShowBorders Then thumbBounds.Offset(1, 1)
                 End If
@@ -803,7 +803,7 @@ Namespace Controls
                     If Not CurrentTheme.Settings.UseNativeScrollBars OrElse ScrollBarDrawOnPicture Then
 
                         skinnedScrollBars(orientation) = New SkinnedScrollBar(Me, orientation, Margin, ScrollBarColors)
-                        skinnedScrollBars(orientation).SetConfiguration(thumbBounds, scrollBarPageSize(orientation), scrollBarMaxValue(orientation), bothBarsDisplayed2, scrollBarPosition(orientation))
+                        skinnedScrollBars(orientation).SetConfiguration(thumbBounds, scrollBarPageSize(orientation), scrollBarMaxValue(orientation), showOverlapBox, scrollBarPosition(orientation))
 
                         If Parent IsNot Nothing Then
                             Parent.Controls.Add(skinnedScrollBars(orientation))
@@ -879,7 +879,7 @@ Namespace Controls
                     End If
                 Else
                     If Not CurrentTheme.Settings.UseNativeScrollBars Then
-                        skinnedScrollBars(orientation).SetConfiguration(thumbBounds, scrollBarPageSize(orientation), scrollBarMaxValue(orientation), bothBarsDisplayed2, scrollBarPosition(orientation))
+                        skinnedScrollBars(orientation).SetConfiguration(thumbBounds, scrollBarPageSize(orientation), scrollBarMaxValue(orientation), showOverlapBox, scrollBarPosition(orientation))
                         skinnedScrollBars(orientation).Invalidate()
                     End If
 

@@ -379,10 +379,10 @@ Friend Class RadioButton
                 If TypeOf childControl Is RadioButton AndAlso (childControl IsNot Me) Then
                     ' A sibling with GroupId -1 is left alone when this button has its own group.
                     If Me.GroupId = -1 OrElse DirectCast(childControl, RadioButton).GroupId = Me.GroupId Then
-                        Dim pButtonC As RadioButton = DirectCast(childControl, RadioButton)
+                        Dim siblingButton As RadioButton = DirectCast(childControl, RadioButton)
                         ' Going through the setter raises CheckedChanged on each sibling that gets
                         ' unchecked.
-                        If pButtonC.Checked Then pButtonC.Checked = False
+                        If siblingButton.Checked Then siblingButton.Checked = False
                     End If
                 End If
             Next

@@ -143,9 +143,9 @@ Class StorageSettings
       ds.FileSource = CType(appSettings.GetInteger("Devices.DeviceSettings.MusicSources", settings), FileSources)
       ' The filter is one pipe-separated string; "a|b" adds "a" and "b". Empty pieces are kept.
       ' The value is Nothing when Save found no filters.
-      Dim fm = appSettings.GetString("Devices.DeviceSettings.MusicFilter", settings)
-      If fm IsNot Nothing Then
-        For Each f As String In fm.Split(New Char() {"|"c})
+      Dim musicFilter = appSettings.GetString("Devices.DeviceSettings.MusicFilter", settings)
+      If musicFilter IsNot Nothing Then
+        For Each f As String In musicFilter.Split(New Char() {"|"c})
           ds.SourceLibraryFilters.Add(f)
         Next
       End If
@@ -230,12 +230,12 @@ Class StorageSettings
 
       ' The key is omitted when there are no filters. Load then gets Nothing and adds none.
       If ds.SourceLibraryFilters.Count > 0 Then
-        Dim fm As String = ""
+        Dim musicFilter As String = ""
         For Each f As String In ds.SourceLibraryFilters
-          fm &= ("|" & f)
+          musicFilter &= ("|" & f)
         Next
         ' Drops the leading separator: "a" and "b" build "|a|b", which is written as "a|b".
-        writer.WriteValue("MusicFilter", fm.Substring(1))
+        writer.WriteValue("MusicFilter", musicFilter.Substring(1))
       End If
 
       writer.WriteFolderLocationList("MusicSourceFolders", ds.SourceFolders.GetValues())
