@@ -694,8 +694,7 @@ Namespace Controls
                     Dim clientBounds As Rectangle = ClientRectangle
                     ' Under AutoFit the rows fill the client area. Otherwise they end at the last
                     ' column or at the client edge, whichever comes first.
-                    Dim result As Integer = If(parentListView.AutoFit, clientBounds.Width, Math.Min(parentListView.calculatedColumnsWidth, clientBounds.Width))
-                    Return result
+                    Return If(parentListView.AutoFit, clientBounds.Width, Math.Min(parentListView.calculatedColumnsWidth, clientBounds.Width))
                 End Get
             End Property
 

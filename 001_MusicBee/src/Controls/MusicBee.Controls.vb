@@ -135,8 +135,7 @@ Namespace Controls
     'returns cell hit information
     Public Function GetHitInformation(ByVal e As DragEventArgs) As ListViewHitInfo
       ' DragEventArgs carries screen coordinates.
-      Dim p As Point = PointToClient(New Point(e.X, e.Y))
-      Return GetHitInformation(p)
+      Return GetHitInformation(PointToClient(New Point(e.X, e.Y)))
     End Function
 
     'returns cell hit information
