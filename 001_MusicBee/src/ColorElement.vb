@@ -102,7 +102,7 @@ Sub FillRectangle(g As Graphics, bounds As Rectangle)
     Else
         Dim prevPixelOffsetMode As PixelOffsetMode = g.PixelOffsetMode
         ' The previous mode is restored below, so the caller's Graphics comes back unchanged.
-        g.PixelOffsetMode = CType(If(bounds.Y = 0, PixelOffsetMode.None, PixelOffsetMode.Half), PixelOffsetMode)
+        g.PixelOffsetMode = If(bounds.Y = 0, PixelOffsetMode.None, PixelOffsetMode.Half)
 
         ' LinearGradientBrush throws for a rectangle with zero width or height.
         Using linearBrush As New LinearGradientBrush(bounds, BackColor, BackColor2, BackColorOrientation)

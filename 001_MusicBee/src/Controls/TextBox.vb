@@ -517,7 +517,7 @@ Namespace Controls
       End Sub
 
       Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
-         e.Graphics.Clear(DirectCast(textBoxControl, Control).BackColor)
+         e.Graphics.Clear(textBoxControl.BackColor)
          If Me.hasMixedValues Then
             ' Drawn into the bounds of the hidden inner box. Below a font-scaled width of 60 only
             ' "-" is shown.
