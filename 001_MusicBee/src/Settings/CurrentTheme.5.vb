@@ -183,36 +183,36 @@ Partial Class CurrentTheme
 	End Class
 
 	Partial Friend NotInheritable Class OptionsClosure
-		Public Flag1 As Boolean
-		Public Flag2 As Boolean
-		Public Flag3 As Boolean
-		Public Flag4 As Boolean
+		Public InLineMenuItemRead As Boolean
+		Public StarRatingRead As Boolean
+		Public NowPlayingTabsBarRead As Boolean
+		Public ProgressButtonRead As Boolean
 		Public ThemeColor As Color
-		Public Flag5 As Boolean
-		Public Flag6 As Boolean
-		Public Flag7 As Boolean
-		Public Flag8 As Boolean
-		Public Flag9 As Boolean
+		Public SliderButtonRead As Boolean
+		Public MusicExplorerNodeRead As Boolean
+		Public PlaylistNodeRead As Boolean
+		Public DeviceReadyRead As Boolean
+		Public LoadingDependency As Boolean
 		''' <summary>
 		''' Loads a file the skin depends on into this same closure.
 		''' </summary>
-		Public Flag10 As ReadSkinDelegate
-		Public Flag11 As Boolean
+		Public LoadDependency As ReadSkinDelegate
+		Public ReplacementsCopied As Boolean
 
 		Public Sub New(other As OptionsClosure)
 			If other IsNot Nothing Then
-				Flag1 = other.Flag1
-				Flag2 = other.Flag2
-				Flag3 = other.Flag3
-				Flag4 = other.Flag4
+				InLineMenuItemRead = other.InLineMenuItemRead
+				StarRatingRead = other.StarRatingRead
+				NowPlayingTabsBarRead = other.NowPlayingTabsBarRead
+				ProgressButtonRead = other.ProgressButtonRead
 				ThemeColor = other.ThemeColor
-				Flag5 = other.Flag5
-				Flag6 = other.Flag6
-				Flag7 = other.Flag7
-				Flag8 = other.Flag8
-				Flag9 = other.Flag9
-				Flag10 = other.Flag10
-				Flag11 = other.Flag11
+				SliderButtonRead = other.SliderButtonRead
+				MusicExplorerNodeRead = other.MusicExplorerNodeRead
+				PlaylistNodeRead = other.PlaylistNodeRead
+				DeviceReadyRead = other.DeviceReadyRead
+				LoadingDependency = other.LoadingDependency
+				LoadDependency = other.LoadDependency
+				ReplacementsCopied = other.ReplacementsCopied
 			End If
 		End Sub
 	End Class

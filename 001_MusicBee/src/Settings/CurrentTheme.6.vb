@@ -77,8 +77,8 @@ Namespace Settings
                   Case 415729634
                     Colors.Menubar.MenuItem = readerScope.SkinReaderInstance.GetColorElement
                   Case 1489013162
-                    ' Flag1 is set before the read, so it stays True even if GetColorElement throws.
-                    Flag1 = True
+                    ' InLineMenuItemRead is set before the read, so it stays True even if GetColorElement throws.
+                    InLineMenuItemRead = True
                     Colors.InLineMenubar.MenuItem = readerScope.SkinReaderInstance.GetColorElement
                   Case -1233618
                     Colors.MenuBarSeparator = readerScope.SkinReaderInstance.GetColorElement
@@ -194,9 +194,9 @@ Namespace Settings
                   Case 1800360169
                     Colors.StatusBarStandalone = readerScope.SkinReaderInstance.GetColorElement
                   Case 1289952621
-                    ' Flag2 is set before the read, so it stays True even if GetColorElement throws.
+                    ' StarRatingRead is set before the read, so it stays True even if GetColorElement throws.
                     ' From then on, content row entries stop overwriting star rating colours.
-                    Flag2 = True
+                    StarRatingRead = True
                     Colors.Panel.StarRating.Default = readerScope.SkinReaderInstance.GetColorElement
                   Case -170581859
                     Colors.Panel.StarRating.Highlight = readerScope.SkinReaderInstance.GetColorElement
@@ -315,8 +315,8 @@ Namespace Settings
                   Case 715084868
                     Colors.Tabs.CaptionBar.InactiveTabIconMask = readerScope.SkinReaderInstance.GetColorElement
                   Case -115417868
-                    ' Flag3 is set before the read, so it stays True even if the read fails.
-                    Flag3 = True
+                    ' NowPlayingTabsBarRead is set before the read, so it stays True even if the read fails.
+                    NowPlayingTabsBarRead = True
                     Colors.NowPlayingTabsBar.HeaderBar.Background = readerScope.SkinReaderInstance.GetColorElement
                   Case 920769191
                     Colors.NowPlayingTabsBar.HeaderBar.Tab.Default = readerScope.SkinReaderInstance.GetColorElement
@@ -371,11 +371,11 @@ Namespace Settings
                   Case 1502884812
                     Dim rowDefault As ColorElement = readerScope.SkinReaderInstance.GetColorElement
                     Colors.Content(0).Body.Row.Default = rowDefault
-                    ' Row colours only feed the star rating while Flag2 is still False. Flag2 is set
+                    ' Row colours only feed the star rating while StarRatingRead is still False. StarRatingRead is set
                     ' by the star rating Default entry, so row entries read before it still derive
                     ' star colours. Star rating Highlight or Lowlight entries read afterwards
                     ' replace what was derived.
-                    If Not Flag2 Then
+                    If Not StarRatingRead Then
                       Colors.Panel.StarRating.Default.ForeColor = ColorElement.GetDimColor(rowDefault.ForeColor)
                       Colors.Panel.StarRating.Default.ForeColor2 = ColorElement.GetLowEmphasisColor(rowDefault.BackColor)
                       Colors.Panel.StarRating.Default.BackColor = rowDefault.BackColor
@@ -383,7 +383,7 @@ Namespace Settings
                   Case 1674118020
                     Dim rowHighlight As ColorElement = readerScope.SkinReaderInstance.GetColorElement
                     Colors.Content(0).Body.Row.Highlight = rowHighlight
-                    If Not Flag2 Then
+                    If Not StarRatingRead Then
                       Colors.Panel.StarRating.Highlight.ForeColor = ColorElement.GetDimColor(rowHighlight.ForeColor)
                       Colors.Panel.StarRating.Highlight.ForeColor2 = ColorElement.GetLowEmphasisColor(rowHighlight.BackColor)
                       Colors.Panel.StarRating.Highlight.BackColor = rowHighlight.BackColor
@@ -393,7 +393,7 @@ Namespace Settings
                   Case -933729579
                     Dim rowLowlight As ColorElement = readerScope.SkinReaderInstance.GetColorElement
                     Colors.Content(0).Body.Row.Lowlight = rowLowlight
-                    If Not Flag2 Then
+                    If Not StarRatingRead Then
                       Colors.Panel.StarRating.Lowlight.ForeColor = ColorElement.GetDimColor(rowLowlight.ForeColor)
                       Colors.Panel.StarRating.Lowlight.ForeColor2 = ColorElement.GetLowEmphasisColor(rowLowlight.BackColor)
                       Colors.Panel.StarRating.Lowlight.BackColor = rowLowlight.BackColor
@@ -682,8 +682,8 @@ Namespace Settings
                   Case 158585009
                     Colors.PlayerTopFlat.ProgressBarMiddle = readerScope.SkinReaderInstance.GetColorElement
                   Case 1327017872
-                    ' Flag4 is set before the read, so it stays True even if the read fails.
-                    Flag4 = True
+                    ' ProgressButtonRead is set before the read, so it stays True even if the read fails.
+                    ProgressButtonRead = True
                     Colors.Player.ProgressButton = readerScope.SkinReaderInstance.GetColorElement
                   Case 455466111
                     Colors.PlayerFlat.ProgressButton = readerScope.SkinReaderInstance.GetColorElement
@@ -936,8 +936,8 @@ Namespace Settings
                   Case 1109605343
                     Colors.Controls.StarRating.Default = readerScope.SkinReaderInstance.GetColorElement
                   Case -996507976
-                    ' Flag5 is set before the read, so it stays True even if the read fails.
-                    Flag5 = True
+                    ' SliderButtonRead is set before the read, so it stays True even if the read fails.
+                    SliderButtonRead = True
                     Colors.Controls.SliderButton.Default = readerScope.SkinReaderInstance.GetColorElement
                   Case 391582139
                     Colors.Controls.SliderButton.Disabled = readerScope.SkinReaderInstance.GetColorElement
@@ -1243,8 +1243,8 @@ Namespace Settings
                   Case -626377651
                     ImageGallery.NowPlayingNode = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case -1876544697
-                    ' Flag6 is set before the read, so it stays True even if the read fails.
-                    Flag6 = True
+                    ' MusicExplorerNodeRead is set before the read, so it stays True even if the read fails.
+                    MusicExplorerNodeRead = True
                     ImageGallery.MusicExplorerNode = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case 2039839038
                     ImageGallery.SearchResultsNode = readerScope.SkinReaderInstance.ReadScaledBitmap
@@ -1253,8 +1253,8 @@ Namespace Settings
                     ' two comes later in the file wins.
                     ImageGallery.NowPlayingNode = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case -1108012255
-                    ' Flag7 is set before the read, so it stays True even if the read fails.
-                    Flag7 = True
+                    ' PlaylistNodeRead is set before the read, so it stays True even if the read fails.
+                    PlaylistNodeRead = True
                     ImageGallery.PlaylistNode = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case -721226683
                     ImageGallery.PlaylistSmartNode = readerScope.SkinReaderInstance.ReadScaledBitmap
@@ -1310,9 +1310,9 @@ Namespace Settings
                   Case 299336411
                     ImageGallery.DeviceReady(0).Dispose()
                     ImageGallery.DeviceReady(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
-                    ' Flag8 is set after the read, so it becomes True only when the bitmap was read
+                    ' DeviceReadyRead is set after the read, so it becomes True only when the bitmap was read
                     ' without an exception.
-                    Flag8 = True
+                    DeviceReadyRead = True
                   Case -1271236361
                     ImageGallery.DownloadButton(0).Dispose()
                     ImageGallery.DownloadButton(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
@@ -1443,9 +1443,9 @@ Namespace Settings
                 ' throws, dependsOn is Nothing and the log shows an empty name.
                 dependsOn = readerScope.SkinReaderInstance.GetDependsOn()
                 If Not String.IsNullOrEmpty(dependsOn) Then
-                  ' Flag9 is True only while Flag10.Invoke runs for the dependency. This changes which
+                  ' LoadingDependency is True only while LoadDependency.Invoke runs for the dependency. This changes which
                   ' branch of the replacement copy at the end can apply.
-                  Flag9 = True
+                  LoadingDependency = True
                   ' A dependency name without an .xml or .xmlc ending gets ".xml" appended. The
                   ' ending check ignores case. For example "base" becomes "base.xml", while
                   ' "base.xmlc" and "Base.XML" are used as given. "base.txt" becomes
@@ -1454,20 +1454,20 @@ Namespace Settings
                   ' The dependency is resolved against the folder of the skin being loaded, not
                   ' the current directory.
                   Dim dependencyUrl As Url = FileLocation.BuildUrl(skinUrl.FolderPath, fileName)
-                  Flag10.Invoke(dependencyUrl)
+                  LoadDependency.Invoke(dependencyUrl)
                 End If
               Catch ex As Exception
                 ErrorHandler.LogMessage("Unable to load dependency: " & dependsOn & " - " & ex.Message)
               End Try
-              ' This reset sits after the Try, so Flag9 goes back to False whether the dependency
+              ' This reset sits after the Try, so LoadingDependency goes back to False whether the dependency
               ' loaded or failed. Without it, the replacement copy at the end would keep treating
               ' this file as a dependency.
-              Flag9 = False
+              LoadingDependency = False
             End If
           Loop
           ' Copy the replacement collections to the currentTheme
-          If readerScope.SkinReaderInstance.ReplacementRulesConfigured OrElse (Not Flag9 AndAlso Not Flag11) Then
-            Flag11 = True
+          If readerScope.SkinReaderInstance.ReplacementRulesConfigured OrElse (Not LoadingDependency AndAlso Not ReplacementsCopied) Then
+            ReplacementsCopied = True
             BufferingMargin = readerScope.SkinReaderInstance.BufferingMargin
             SpectrumReplacement = readerScope.SkinReaderInstance.SpectrumReplacement
             TrackRatingReplacement = readerScope.SkinReaderInstance.TrackRatingReplacement
@@ -1483,15 +1483,15 @@ Namespace Settings
       End Sub
     End Class
     ''' <summary>
-    ''' Loads the skin file and, through Flag10, the files it depends on, all into one
+    ''' Loads the skin file and, through LoadDependency, the files it depends on, all into one
     ''' OptionsClosure, whose flags the whole chain shares.
     ''' </summary>
     Private Shared Sub LoadFileXml(ByVal skinUrl As Url)
       Dim loader As New OptionsClosure(Nothing)
-      loader.Flag10 = New ReadSkinDelegate(AddressOf loader.Load)
+      loader.LoadDependency = New ReadSkinDelegate(AddressOf loader.Load)
       loader.Load(skinUrl)
       ' What the skin files supplied decides the defaults LoadSkin fills in afterwards.
-      Skin.SetMetricsRead(loader.Flag5, loader.Flag3)
+      Skin.SetMetricsRead(loader.SliderButtonRead, loader.NowPlayingTabsBarRead)
       Colors.Controls.SearchBoxHeaderBar.BottomBorderHighlight = loader.ThemeColor
     End Sub
 
