@@ -388,33 +388,33 @@ Friend Class ImageGenerator
         ' icon size, with the icon or menu glyph drawn first and then DrawTextSelector.
         If bg1 = Color.Transparent Then
             Dim height As Integer = If(Display.DefaultFontHeight < Display.IconSize, Display.IconSize, Display.DefaultFontHeight)
-            Dim bmp1 As Bitmap = New Bitmap(margin + iconScreenWidth + musicBeeTextWidth + Display.DpiScaledPx(17), height, PixelFormat.Format32bppPArgb)
-            Using g = Graphics.FromImage(bmp1)
+            Dim unframedBitmap As Bitmap = New Bitmap(margin + iconScreenWidth + musicBeeTextWidth + Display.DpiScaledPx(17), height, PixelFormat.Format32bppPArgb)
+            Using g = Graphics.FromImage(unframedBitmap)
                 If Not Settings.EnvironmentConfiguration.IconPath.IsEmpty Then
                     g.DrawImage(ImageGallery.ApplicationIconImage, margin, 0)
                 Else
-                    DrawMenuIcon(g, New Point(margin, bmp1.Height - Display.DefaultFontHeight), ColorElement.GetBrightnessAdjustedColor(Settings.CurrentTheme.Colors.MenuButton.ForeColor, -0.1F), 80)
+                    DrawMenuIcon(g, New Point(margin, unframedBitmap.Height - Display.DefaultFontHeight), ColorElement.GetBrightnessAdjustedColor(Settings.CurrentTheme.Colors.MenuButton.ForeColor, -0.1F), 80)
                 End If
-                DrawTextSelector(g, New Rectangle(0, 0, bmp1.Width, bmp1.Height), New Size(margin + iconScreenWidth + Display.DpiScaledPx(4), If(Display.DefaultFontHeight >= Display.IconSize, 0, 1)), "MusicBee", Fonts.Bold, Settings.CurrentTheme.Colors.MenuButton.ForeColor, True, False, SelectorPadding.Default, True)
+                DrawTextSelector(g, New Rectangle(0, 0, unframedBitmap.Width, unframedBitmap.Height), New Size(margin + iconScreenWidth + Display.DpiScaledPx(4), If(Display.DefaultFontHeight >= Display.IconSize, 0, 1)), "MusicBee", Fonts.Bold, Settings.CurrentTheme.Colors.MenuButton.ForeColor, True, False, SelectorPadding.Default, True)
             End Using
-            Return bmp1
+            Return unframedBitmap
         End If
 
-        Dim height2 As Integer = Fonts.Bold.Height + Display.DpiScaledPx(6)
-        Dim topMargin2 As Integer = Display.DpiScaledPx(4)
+        Dim buttonHeight As Integer = Fonts.Bold.Height + Display.DpiScaledPx(6)
+        Dim topMargin As Integer = Display.DpiScaledPx(4)
         ' With native borders the button must fit under the caption bar. It is made one pixel
         ' shorter than CaptionHeight, and the top margin shrinks by the same amount, but not below
-        ' 0. For example, height2 30 and CaptionHeight 25 give a 24-pixel bitmap with topMargin2
+        ' 0. For example, buttonHeight 30 and CaptionHeight 25 give a 24-pixel bitmap with topMargin
         ' reduced by 6.
-        If Settings.GuiSettings.EffectiveUseNativeWindowBorders AndAlso height2 >= SystemInformation.CaptionHeight Then
+        If Settings.GuiSettings.EffectiveUseNativeWindowBorders AndAlso buttonHeight >= SystemInformation.CaptionHeight Then
             Dim newHeight As Integer = SystemInformation.CaptionHeight - 1
-            topMargin2 -= (height2 - newHeight)
-            If topMargin2 < 0 Then topMargin2 = 0
-            height2 = newHeight
+            topMargin -= (buttonHeight - newHeight)
+            If topMargin < 0 Then topMargin = 0
+            buttonHeight = newHeight
         End If
-        Dim bmp2 As Bitmap = New Bitmap(margin + iconScreenWidth + musicBeeTextWidth + Display.DpiScaledPx(5) + Display.IconSize \ 2 + Display.DpiScaledPx(10), height2, PixelFormat.Format32bppPArgb)
-        Dim size = bmp2.Size
-        Using g = Graphics.FromImage(bmp2)
+        Dim buttonBitmap As Bitmap = New Bitmap(margin + iconScreenWidth + musicBeeTextWidth + Display.DpiScaledPx(5) + Display.IconSize \ 2 + Display.DpiScaledPx(10), buttonHeight, PixelFormat.Format32bppPArgb)
+        Dim size = buttonBitmap.Size
+        Using g = Graphics.FromImage(buttonBitmap)
             Using lgb = New LinearGradientBrush(New Rectangle(0, 0, size.Width, size.Height), bg1, bg2, LinearGradientMode.Vertical)
                 g.FillRectangle(lgb, New Rectangle(0, 0, size.Width, size.Height))
             End Using
@@ -460,9 +460,9 @@ Friend Class ImageGenerator
                     If Not Settings.EnvironmentConfiguration.IconPath.IsEmpty Then
                         pt = New Point(menuIconX, (size.Height - 1 - Display.IconSize) \ 2)
                         g.DrawImage(ImageGallery.ApplicationIconImage, pt)
-                        pt.Y = topMargin2
+                        pt.Y = topMargin
                     Else
-                        pt = New Point(menuIconX, topMargin2)
+                        pt = New Point(menuIconX, topMargin)
                         DrawMenuIcon(g, pt, ColorElement.GetBrightnessAdjustedColor(fg, bg1, -0.2F), 80)
                     End If
                     Dim menuTextX As Integer = menuIconX + iconScreenWidth
@@ -490,12 +490,12 @@ Friend Class ImageGenerator
         If Not Settings.CurrentTheme.Settings.UseSquareTabCorners Then
             For x = 0 To 1
                 For y = 0 To 1 - x
-                    bmp2.SetPixel(x, size.Height - y - 1, Color.Transparent)
-                    bmp2.SetPixel(size.Width - x - 1, size.Height - y - 1, Color.Transparent)
+                    buttonBitmap.SetPixel(x, size.Height - y - 1, Color.Transparent)
+                    buttonBitmap.SetPixel(size.Width - x - 1, size.Height - y - 1, Color.Transparent)
                 Next
             Next
         End If
-        Return bmp2
+        Return buttonBitmap
     End Function
 
 #End Region 'Options

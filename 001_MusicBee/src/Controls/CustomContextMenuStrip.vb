@@ -46,12 +46,12 @@ Namespace Controls
 
 					If Me.OwnerItem Is Nothing Then
 
-						Dim intX As Integer
-						Dim pt As Rectangle
+						Dim screenRight As Integer
+						Dim area As Rectangle
 
 						If Me.IsSystemTray Then
-							pt = Screen.PrimaryScreen.Bounds
-							intX = pt.Right - 1
+							area = Screen.PrimaryScreen.Bounds
+							screenRight = area.Right - 1
 						Else
 							Dim owner As Form = If(MusicBeeApplication.ActiveWindow.OwnedForms.Length = 0, Nothing, TryCast(Control.FromHandle(Win32.GetForegroundWindow()), Form))
 
@@ -59,20 +59,20 @@ Namespace Controls
 								owner = MusicBeeApplication.ActiveWindow
 							End If
 
-							pt = owner.Bounds
+							area = owner.Bounds
 
 							' A point 16 px in from the owner's right edge and 8 px down,
 							' DPI-scaled, picks the monitor whose working area limits the menu.
-							Dim pt2 As Point = New Point(pt.Right - Display.DpiScaledPx(16), pt.Top + Display.DpiScaledPx(8))
+							Dim probePoint As Point = New Point(area.Right - Display.DpiScaledPx(16), area.Top + Display.DpiScaledPx(8))
 
-							pt = Screen.GetWorkingArea(pt2)
-							intX = pt.Right - 1
+							area = Screen.GetWorkingArea(probePoint)
+							screenRight = area.Right - 1
 						End If
 
-						' Shifts the menu left so its right edge stays on screen. With intX 1919,
+						' Shifts the menu left so its right edge stays on screen. With screenRight 1919,
 						' x 1800 and width 200, x becomes 1719.
-						If x + width > intX Then
-							x = intX - width
+						If x + width > screenRight Then
+							x = screenRight - width
 						End If
 					Else
 
@@ -84,21 +84,21 @@ Namespace Controls
 							item.DropDownDirection = ToolStripDropDownDirection.Default
 						Else
 
-							Dim pt As Rectangle = item.Owner.Bounds
-							Dim intX_path As Integer = pt.Right - Display.DpiScaledPx(16)
-							Dim intX As Integer
+							Dim area As Rectangle = item.Owner.Bounds
+							Dim openX As Integer = area.Right - Display.DpiScaledPx(16)
+							Dim screenRight As Integer
 
 							If Me.IsSystemTray Then
-								pt = Screen.PrimaryScreen.Bounds
-								intX = pt.Right - 1
+								area = Screen.PrimaryScreen.Bounds
+								screenRight = area.Right - 1
 							Else
-								pt = Screen.GetWorkingArea(New Point(intX_path, y))
-								intX = pt.Right - 1
+								area = Screen.GetWorkingArea(New Point(openX, y))
+								screenRight = area.Right - 1
 							End If
 
 							' The sub-menu opens leftwards when it would pass the monitor's right
 							' edge.
-							If intX_path + width > intX Then
+							If openX + width > screenRight Then
 								item.DropDownDirection = ToolStripDropDownDirection.Left
 							Else
 								item.DropDownDirection = ToolStripDropDownDirection.Default

@@ -27,12 +27,12 @@ Namespace Controls
 
 							' The monitor is taken at the point where the sub-menu opens, 16
 							' DPI-scaled px inside the parent's right edge.
-							Dim intX As Integer = item.Owner.Bounds.Right - Display.DpiScaledPx(16)
-							Dim intScreenX As Integer = Screen.GetWorkingArea(New Point(intX, y)).Right - 1
+							Dim openX As Integer = item.Owner.Bounds.Right - Display.DpiScaledPx(16)
+							Dim screenRight As Integer = Screen.GetWorkingArea(New Point(openX, y)).Right - 1
 
-							' With intX 1800, width 200 and screen right 1919, 2000 > 1919, so the
+							' With openX 1800, width 200 and screen right 1919, 2000 > 1919, so the
 							' sub-menu opens left.
-							If intX + width > intScreenX Then
+							If openX + width > screenRight Then
 								item.DropDownDirection = ToolStripDropDownDirection.Left
 							Else
 								item.DropDownDirection = ToolStripDropDownDirection.Default

@@ -1615,7 +1615,7 @@ Namespace Controls
 
                                                     If verticalScrollWidth > 3 Then
                                                         Using pen As New Pen(colors.Thumb.BorderColor)
-                                                            Using pen2 As New SolidBrush(colors.Thumb.ForeColor)
+                                                            Using arrowBrush As New SolidBrush(colors.Thumb.ForeColor)
                                                                 g.PixelOffsetMode = Drawing2D.PixelOffsetMode.None
                                                                 g.SmoothingMode = Drawing2D.SmoothingMode.None
                                                                 g.DrawRectangle(pen, 1, Margin.Top, bounds.Width - 3, thumbSize - 2)
@@ -1626,11 +1626,11 @@ Namespace Controls
                                                                 Dim yAdj As Integer = Margin.Top + (thumbSize - Display.DpiScaledPx(8)) \ 2
                                                                 Dim xAdj As Integer = 1 + (bounds.Width - Display.DpiScaledPx(10)) \ 2
 
-                                                                g.FillPolygon(pen2, {New PointF(xAdj, yAdj + 7 * Display.DpiScale), New PointF(xAdj + 4 * Display.DpiScale, yAdj), New PointF(xAdj + 5 * Display.DpiScale, yAdj), New PointF(xAdj + 9 * Display.DpiScale, yAdj + 7 * Display.DpiScale)})
+                                                                g.FillPolygon(arrowBrush, {New PointF(xAdj, yAdj + 7 * Display.DpiScale), New PointF(xAdj + 4 * Display.DpiScale, yAdj), New PointF(xAdj + 5 * Display.DpiScale, yAdj), New PointF(xAdj + 9 * Display.DpiScale, yAdj + 7 * Display.DpiScale)})
 
                                                                 yAdj = thumbBottom - thumbSize + 2 + (thumbSize - Display.DpiScaledPx(8)) \ 2
 
-                                                                g.FillPolygon(pen2, {New PointF(xAdj, yAdj), New PointF(xAdj + 4 * Display.DpiScale, yAdj + 7 * Display.DpiScale), New PointF(xAdj + 5 * Display.DpiScale, yAdj + 7 * Display.DpiScale), New PointF(xAdj + 9 * Display.DpiScale, yAdj)})
+                                                                g.FillPolygon(arrowBrush, {New PointF(xAdj, yAdj), New PointF(xAdj + 4 * Display.DpiScale, yAdj + 7 * Display.DpiScale), New PointF(xAdj + 5 * Display.DpiScale, yAdj + 7 * Display.DpiScale), New PointF(xAdj + 9 * Display.DpiScale, yAdj)})
 
                                                             End Using
                                                         End Using
@@ -1645,7 +1645,7 @@ Namespace Controls
                                                     If GuiSettings.HorizontalScrollBarHeight > 3 Then
 
                                                         Using pen As New Pen(colors.Thumb.BorderColor)
-                                                            Using pen2 As New SolidBrush(colors.Thumb.ForeColor)
+                                                            Using arrowBrush As New SolidBrush(colors.Thumb.ForeColor)
                                                                 g.PixelOffsetMode = Drawing2D.PixelOffsetMode.None
                                                                 g.SmoothingMode = Drawing2D.SmoothingMode.None
                                                                 g.DrawRectangle(pen, 0, 1, thumbSize - 2, bounds.Height - 3)
@@ -1656,12 +1656,12 @@ Namespace Controls
                                                                 Dim yAdj As Integer = (bounds.Height - Display.DpiScaledPx(8)) \ 2
                                                                 Dim xAdj As Integer = (thumbSize - Display.DpiScaledPx(8)) \ 2
 
-                                                                g.FillPolygon(pen2, {New PointF(xAdj + 7 * Display.DpiScale, yAdj), New PointF(xAdj, yAdj + 4 * Display.DpiScale), New PointF(xAdj, yAdj + 5 * Display.DpiScale), New PointF(xAdj + 7 * Display.DpiScale, yAdj + 9 * Display.DpiScale)})
+                                                                g.FillPolygon(arrowBrush, {New PointF(xAdj + 7 * Display.DpiScale, yAdj), New PointF(xAdj, yAdj + 4 * Display.DpiScale), New PointF(xAdj, yAdj + 5 * Display.DpiScale), New PointF(xAdj + 7 * Display.DpiScale, yAdj + 9 * Display.DpiScale)})
 
 
                                                                 xAdj = bounds.Width - thumbSize + 2 + (thumbSize - Display.DpiScaledPx(8)) \ 2
 
-                                                                g.FillPolygon(pen2, {New PointF(xAdj, yAdj), New PointF(xAdj + 7 * Display.DpiScale, yAdj + 4 * Display.DpiScale), New PointF(xAdj + 7 * Display.DpiScale, yAdj + 5 * Display.DpiScale), New PointF(xAdj, yAdj + 9 * Display.DpiScale)})
+                                                                g.FillPolygon(arrowBrush, {New PointF(xAdj, yAdj), New PointF(xAdj + 7 * Display.DpiScale, yAdj + 4 * Display.DpiScale), New PointF(xAdj + 7 * Display.DpiScale, yAdj + 5 * Display.DpiScale), New PointF(xAdj, yAdj + 9 * Display.DpiScale)})
 
                                                             End Using
                                                         End Using

@@ -100,9 +100,9 @@ Namespace Controls
           barValue = value
           ' The button is only redrawn when the pixel offset changes. With AvailableWidth 128,
           ' values 0.5 and 0.503 both give offset 64, so no redraw.
-          Dim intValue As Integer = CInt(AvailableWidth * barValue)
-          If intValue <> lastButtonOffset Then
-            lastButtonOffset = intValue
+          Dim buttonOffset As Integer = CInt(AvailableWidth * barValue)
+          If buttonOffset <> lastButtonOffset Then
+            lastButtonOffset = buttonOffset
             SetBarImage(lastButtonOffset)
             Invalidate()
           End If

@@ -405,8 +405,8 @@ Friend Class GuiSettings
 					Dim value as [Enum] = appSettings.GetEnum("HotKeys.KeyCommandPair.Command", GetType(ApplicationCommand), keyCommand)
 					Dim c as ApplicationCommand = ApplicationCommand.None
 					If value Is Nothing Then
-						Dim intVal as Integer = appSettings.GetInteger("HotKeys.KeyCommandPair.Command", keyCommand)
-						If intVal < 0 Then c = CType(intVal, ApplicationCommand)
+						Dim rawCommand as Integer = appSettings.GetInteger("HotKeys.KeyCommandPair.Command", keyCommand)
+						If rawCommand < 0 Then c = CType(rawCommand, ApplicationCommand)
 					Else
 						c = DirectCast(value, ApplicationCommand)
 					End If
@@ -425,8 +425,8 @@ Friend Class GuiSettings
 				Dim c as ApplicationCommand = ApplicationCommand.None
 				Dim b as String
 				If value Is Nothing Then
-					Dim intVal as Integer = appSettings.GetInteger("HotKeys.CommandLabelPair.Command", commandLabel)
-					If intVal < 0 Then c = CType(intVal, ApplicationCommand)
+					Dim rawCommand as Integer = appSettings.GetInteger("HotKeys.CommandLabelPair.Command", commandLabel)
+					If rawCommand < 0 Then c = CType(rawCommand, ApplicationCommand)
 				Else
 					c = DirectCast(value, ApplicationCommand)
 				End If
