@@ -769,16 +769,16 @@ Friend Class FieldSelector
          If Not e.Data.GetDataPresent(DataFormats.StringFormat) Then
             Return
          End If
-         Dim aFieldStr As String() = CStr(e.Data.GetData(DataFormats.StringFormat)).Split(New Char() {CChar(".")})
-         If aFieldStr.Length <> 2 Then
+         Dim payloadParts As String() = CStr(e.Data.GetData(DataFormats.StringFormat)).Split(New Char() {CChar(".")})
+         If payloadParts.Length <> 2 Then
             Return
          End If
-         If aFieldStr(0) <> "TickedItems" AndAlso aFieldStr(0) <> "CommonItems" AndAlso aFieldStr(0) <> "OtherItems" Then
+         If payloadParts(0) <> "TickedItems" AndAlso payloadParts(0) <> "CommonItems" AndAlso payloadParts(0) <> "OtherItems" Then
             Return
          End If
          ' The common and other lists accept only fields dragged out of the ticked list, which
          ' removes them. The ticked list accepts fields from all three lists.
-         If Not isTargetList AndAlso aFieldStr(0) <> "TickedItems" Then
+         If Not isTargetList AndAlso payloadParts(0) <> "TickedItems" Then
             Return
          End If
          e.Effect = DragDropEffects.Move
@@ -795,19 +795,19 @@ Friend Class FieldSelector
 
       Protected Overrides Sub OnGridDragDrop(e As DragEventArgs)
          Dim field As TagCode
-         Dim aFieldStr As String() = CStr(e.Data.GetData(DataFormats.StringFormat)).Split(New Char() {CChar(".")})
-         If aFieldStr.Length <> 2 Then
+         Dim payloadParts As String() = CStr(e.Data.GetData(DataFormats.StringFormat)).Split(New Char() {CChar(".")})
+         If payloadParts.Length <> 2 Then
             Return
          End If
          ' Payloads that do not parse to a field are ignored.
-         If Not MusicBee.Media.Fields.TryParse(aFieldStr(1), field) Then
+         If Not MusicBee.Media.Fields.TryParse(payloadParts(1), field) Then
             Return
          End If
          dragOverTargetActive = False
          If Not isTargetList Then
             dragSourceRowIndex = -1
             hotTrackRowIndex = -1
-            If aFieldStr(0) = "TickedItems" Then
+            If payloadParts(0) = "TickedItems" Then
                RaiseEvent FieldRemoved(field)
             End If
          Else
@@ -817,7 +817,7 @@ Friend Class FieldSelector
             If hotTrackRowIndex >= Fields.Count - 1 Then
                hotTrackRowIndex = Fields.Count - 2
             End If
-            If aFieldStr(0) = "TickedItems" Then
+            If payloadParts(0) = "TickedItems" Then
                ' A ticked-list payload whose drag did not start in this list, or a drop back onto
                ' its own row, changes nothing.
                If dragSourceRowIndex = -1 OrElse dragSourceRowIndex = hotTrackRowIndex Then
@@ -836,7 +836,7 @@ Friend Class FieldSelector
             ' target, so toIndex is that row plus one. Row numbers count the header as row 0, and
             ' toIndex is -1 when no row is hovered.
             Dim toIndex As Integer = If((hotTrackRowIndex = -1 OrElse hotTrackRowIndex >= Fields.Count), -1, hotTrackRowIndex + 1)
-            If aFieldStr(0) <> "TickedItems" Then
+            If payloadParts(0) <> "TickedItems" Then
                RaiseEvent FieldAdded(field, toIndex)
             Else
                RaiseEvent FieldMoved(field, toIndex)

@@ -595,11 +595,11 @@ Namespace Controls
       Dim sortDirection As SortOrder = GetColumnSortOrder(index)
 
       Dim txt As String = column.Text
-      Dim tSz As Size
-      ' Text is measured only when it is needed. Otherwise tSz stays 0x0.
+      Dim textSize As Size
+      ' Text is measured only when it is needed. Otherwise textSize stays 0x0.
       If column.TextAlign = HorizontalAlignment.Right OrElse sortDirection <> SortOrder.None Then
-        tSz = TextRendering.MeasureText(txt, Font)
-        tSz.Width += TextRendering.TextPadding \ 2 - 1
+        textSize = TextRendering.MeasureText(txt, Font)
+        textSize.Width += TextRendering.TextPadding \ 2 - 1
       End If
 
       Dim sortIconX As Integer
@@ -609,7 +609,7 @@ Namespace Controls
       Select Case column.TextAlign
         Case HorizontalAlignment.Right
           ' Right-aligned text that overflows drops a trailing space and shifts left 1 px.
-          If tSz.Width >= column.Width AndAlso txt.EndsWith(" ") Then
+          If textSize.Width >= column.Width AndAlso txt.EndsWith(" ") Then
             pt.X -= 1
             txt = txt.Substring(0, txt.Length - 1)
           End If
@@ -624,9 +624,9 @@ Namespace Controls
             End If
           End If
         Case HorizontalAlignment.Center
-          sortIconX = pt.X + (availTextWidth + tSz.Width - TextRendering.TextPadding) \ 2
+          sortIconX = pt.X + (availTextWidth + textSize.Width - TextRendering.TextPadding) \ 2
         Case Else
-          sortIconX = pt.X + tSz.Width
+          sortIconX = pt.X + textSize.Width
       End Select
 
       Dim iconY As Integer = pt.Y + columnPadding.Top + (columnHeaderHeight - columnPadding.Vertical) \ 2 - 2
@@ -649,7 +649,7 @@ Namespace Controls
 
         If AllowColumnSorting AndAlso sortDirection <> SortOrder.None Then
           ' The icon is drawn only if the text plus 14 scaled px fits inside the column.
-          If tSz.Width + Display.DpiScaledPx(14) < column.Width Then
+          If textSize.Width + Display.DpiScaledPx(14) < column.Width Then
             'draw sort icon
             g.PixelOffsetMode = PixelOffsetMode.HighQuality
             g.SmoothingMode = SmoothingMode.AntiAlias
@@ -661,10 +661,10 @@ Namespace Controls
                                                                                                New PointF(sortIconX + (6.25F * Display.DpiScale), iconY + 0.5F)})
               End If
             Else
-              Dim yy As Integer = iconY + 1
-              Header.Colors.Default.FillPolygon(g, ColorComponent.Foreground, New PointF() {New PointF(sortIconX + 3 * Display.DpiScale, yy),
-                                                                                            New PointF(sortIconX + 11 * Display.DpiScale, yy),
-                                                                                            New PointF(sortIconX + (7 * Display.DpiScale), yy + 4 * Display.DpiScale)})
+              Dim arrowTop As Integer = iconY + 1
+              Header.Colors.Default.FillPolygon(g, ColorComponent.Foreground, New PointF() {New PointF(sortIconX + 3 * Display.DpiScale, arrowTop),
+                                                                                            New PointF(sortIconX + 11 * Display.DpiScale, arrowTop),
+                                                                                            New PointF(sortIconX + (7 * Display.DpiScale), arrowTop + 4 * Display.DpiScale)})
             End If
             ' Smoothing is reset so later drawing on this Graphics is not antialiased.
             g.PixelOffsetMode = PixelOffsetMode.None

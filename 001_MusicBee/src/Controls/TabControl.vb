@@ -275,8 +275,8 @@ Namespace Controls
                 g.SmoothingMode = SmoothingMode.Default
                 ' Text starts the left margin plus 6 pixels in. With a left margin of 2 it begins
                 ' at x + 9.
-                Dim mar As Integer = textMargins.Left + 6
-                tabRect = New Rectangle(x + 1 + mar, textMargins.Top, tabRect.Width - mar - textMargins.Right, tabRect.Height + 3 - textMargins.Top - textMargins.Bottom)
+                Dim leftMargin As Integer = textMargins.Left + 6
+                tabRect = New Rectangle(x + 1 + leftMargin, textMargins.Top, tabRect.Width - leftMargin - textMargins.Right, tabRect.Height + 3 - textMargins.Top - textMargins.Bottom)
                 elementColor.DrawText(g, page.Text, page.Font, tabRect, ContentAlignment.TopLeft, TextPaddingStyle.None, TextTrimStyle.Clip, 1.0F)
             End Using
         End Sub

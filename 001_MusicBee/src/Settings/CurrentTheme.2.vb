@@ -107,11 +107,11 @@ Namespace Settings
             ' A menu in the glass caption bar always uses the main menubar colours, even when
             ' inline.
             Dim clrs As Skin.MenuColorSet = If(isInlineMenu AndAlso Not PanelConfiguration.MainForm.MenuInGlassCaptionBar, Colors.InLineMenubar, Colors.Menubar)
-            Dim k As New ColorElement
-            k = clrs.MenuItem
-            If Not GuiSettings.EffectiveUseNativeWindowBorders AndAlso isInlineMenu Then k.BackColor = Color.Transparent
+            Dim menuItemColors As New ColorElement
+            menuItemColors = clrs.MenuItem
+            If Not GuiSettings.EffectiveUseNativeWindowBorders AndAlso isInlineMenu Then menuItemColors.BackColor = Color.Transparent
             ' The border matches the background, so menu items show no separate border.
-            k.BorderColor = k.BackColor
+            menuItemColors.BorderColor = menuItemColors.BackColor
             ' These writes change the shared ToolStrip colours for every menu, not just the
             ' returned element.
             Colors.ToolStrip.MenuParentHighlightBorder = clrs.ParentItemHighlight.BorderColor
@@ -119,7 +119,7 @@ Namespace Settings
             Colors.ToolStrip.MenuParentHighlightForeColor = clrs.ParentItemHighlight.ForeColor
             Colors.ToolStrip.MenuParentPressedBackColor = clrs.ParentItemPressed.BackColor
             Colors.ToolStrip.MenuParentPressedForeColor = clrs.ParentItemPressed.ForeColor
-            Return k
+            Return menuItemColors
         End Function
 
         Private Shared customSkinWaveBarAvailable As Boolean
