@@ -1049,44 +1049,44 @@ Friend Class ImageGenerator
     ''' </summary>
     Private Shared Function GetCropToCircleMask(targetSize As Size, bg1 As Color, Optional bg2 As Color = Nothing, Optional bg3 As Color = Nothing, Optional bg3Height As Integer = 0) As Win32.SynchronisedBitmap
 
-        Dim sbNew As System.Text.StringBuilder
-        Dim sbNewTemp = ImageGenerator.maskKey
-        If sbNewTemp Is Nothing Then
+        Dim keyBuilder As System.Text.StringBuilder
+        Dim existingBuilder = ImageGenerator.maskKey
+        If existingBuilder Is Nothing Then
             ImageGenerator.maskKey = New System.Text.StringBuilder(32)
-            sbNew = ImageGenerator.maskKey
+            keyBuilder = ImageGenerator.maskKey
         Else
-            sbNew = sbNewTemp
+            keyBuilder = existingBuilder
         End If
         ' Reuses the thread's builder. The key is the decimal values of size, colours and bar
         ' height, appended in a fixed order.
-        sbNew.Length = 0
-        sbNew.Append(targetSize.Width.ToString()).Append(","c)
-        sbNew.Append(targetSize.Height.ToString()).Append(","c)
-        sbNew.Append(bg1.A.ToString()).Append(","c)
-        sbNew.Append(bg1.R.ToString()).Append(","c)
-        sbNew.Append(bg1.G.ToString()).Append(","c)
-        sbNew.Append(bg1.B.ToString()).Append(","c)
+        keyBuilder.Length = 0
+        keyBuilder.Append(targetSize.Width.ToString()).Append(","c)
+        keyBuilder.Append(targetSize.Height.ToString()).Append(","c)
+        keyBuilder.Append(bg1.A.ToString()).Append(","c)
+        keyBuilder.Append(bg1.R.ToString()).Append(","c)
+        keyBuilder.Append(bg1.G.ToString()).Append(","c)
+        keyBuilder.Append(bg1.B.ToString()).Append(","c)
         ' bg2 enters the key under the same condition that selects the gradient branch, so an
         ' empty or equal bg2 shares the entry of the plain mask.
         If bg2 <> bg1 AndAlso Not bg2.IsEmpty Then
-            sbNew.Append(bg2.A.ToString()).Append(","c)
-            sbNew.Append(bg2.R.ToString()).Append(","c)
-            sbNew.Append(bg2.G.ToString()).Append(","c)
-            sbNew.Append(bg2.B.ToString()).Append(","c)
+            keyBuilder.Append(bg2.A.ToString()).Append(","c)
+            keyBuilder.Append(bg2.R.ToString()).Append(","c)
+            keyBuilder.Append(bg2.G.ToString()).Append(","c)
+            keyBuilder.Append(bg2.B.ToString()).Append(","c)
         End If
         If bg3Height > 0 Then
-            sbNew.Append(bg3Height.ToString()).Append(","c)
-            sbNew.Append(bg3.A.ToString()).Append(","c)
-            sbNew.Append(bg3.R.ToString()).Append(","c)
-            sbNew.Append(bg3.G.ToString()).Append(","c)
-            sbNew.Append(bg3.B.ToString()).Append(","c)
+            keyBuilder.Append(bg3Height.ToString()).Append(","c)
+            keyBuilder.Append(bg3.A.ToString()).Append(","c)
+            keyBuilder.Append(bg3.R.ToString()).Append(","c)
+            keyBuilder.Append(bg3.G.ToString()).Append(","c)
+            keyBuilder.Append(bg3.B.ToString()).Append(","c)
         End If
 
         ' Lookup and creation happen under one lock, so two threads asking for the same key cannot
         ' both build it. Dictionary.Add would throw on the second insert.
         SyncLock ImageGenerator.maskCache
             Dim sync As Win32.SynchronisedBitmap
-            If ImageGenerator.maskCache.TryGetValue(sbNew.ToString(), sync) Then Return sync
+            If ImageGenerator.maskCache.TryGetValue(keyBuilder.ToString(), sync) Then Return sync
             ' Straight (non-premultiplied) ARGB is needed because the loop below writes colour
             ' bytes regardless of alpha. In a premultiplied format those bytes would have to be
             ' scaled by alpha.
@@ -1137,7 +1137,7 @@ Friend Class ImageGenerator
                     g.DrawImage(bmp, New Point(0, 0))
                 End Using
                 ' add to cache
-                ImageGenerator.maskCache.Add(sbNew.ToString(), sync)
+                ImageGenerator.maskCache.Add(keyBuilder.ToString(), sync)
                 Return sync
             End Using
         End SyncLock

@@ -426,12 +426,12 @@ Namespace Controls
 			End Function
 
 			Protected Function GetPictureArtworkBounds(ByVal pictureTopRowIndex As Integer) As Rectangle
-				Dim empty As Rectangle
+				Dim artworkBounds As Rectangle
 				SyncLock Me.pictureCacheLock
 					Dim picture As ListView.VirtualListViewGrid.CachedPicture = Nothing
-					empty = (If(Not Me.pictureCache.TryGetValue(pictureTopRowIndex, picture), Rectangle.Empty, picture.ArtworkBounds))
+					artworkBounds = (If(Not Me.pictureCache.TryGetValue(pictureTopRowIndex, picture), Rectangle.Empty, picture.ArtworkBounds))
 				End SyncLock
-				Return empty
+				Return artworkBounds
 			End Function
 
 			Protected Overridable Function OnRetrievePicture(ByVal pictureTopRowIndex As Integer, ByVal picture As ListView.VirtualListViewGrid.CachedPicture) As Boolean

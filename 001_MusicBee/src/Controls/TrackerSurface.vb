@@ -209,48 +209,48 @@ Namespace Controls
                 buttonOffset = CInt(Math.Round(Me.Value * Me.AvailableWidth, MidpointRounding.AwayFromZero))
             End If
             If Me.Visible AndAlso Not bufferingEnabled Then
-                Dim bounds1 As RectangleF
+                Dim fillBounds As RectangleF
                 If Me.LeftFillBrush IsNot Nothing AndAlso buttonOffset > Me.LeftFillMargin Then
                     ' The fill starts at LeftFillMargin and is only drawn once the button is past
                     ' it. In fraction mode it reaches 0.6 px beyond the button offset.
                     If leftFillWidth = Single.MinValue Then leftFillWidth = If(Me.AllowFractions, buttonOffset + 0.6F, buttonOffset) - Me.LeftFillMargin
-                    bounds1 = New RectangleF(bounds.Left + Me.LeftFillMargin, bounds.Top, leftFillWidth, bounds.Height)
+                    fillBounds = New RectangleF(bounds.Left + Me.LeftFillMargin, bounds.Top, leftFillWidth, bounds.Height)
                     Dim rescaleBrush As TextureBrush = TryCast(Me.LeftFillBrush, TextureBrush)
                     If rescaleBrush IsNot Nothing Then
                         ' The texture is anchored at the fill's top-left. The transform is reset
                         ' afterwards so the shared brush starts clean on the next call.
-                        rescaleBrush.TranslateTransform(bounds1.X, bounds1.Y)
-                        g.FillRectangle(rescaleBrush, bounds1)
+                        rescaleBrush.TranslateTransform(fillBounds.X, fillBounds.Y)
+                        g.FillRectangle(rescaleBrush, fillBounds)
                         rescaleBrush.ResetTransform()
                     Else
-                        g.FillRectangle(Me.LeftFillBrush, bounds1)
+                        g.FillRectangle(Me.LeftFillBrush, fillBounds)
                     End If
                 End If
-                Dim pt0 As PointF = New PointF(bounds.Left + buttonOffset, bounds.Top + Me.ButtonVerticalOffset)
+                Dim buttonLocation As PointF = New PointF(bounds.Left + buttonOffset, bounds.Top + Me.ButtonVerticalOffset)
                 If Not Me.ShowButton Then
-                    bounds1 = New RectangleF(pt0, New Size(0, 0))
+                    fillBounds = New RectangleF(buttonLocation, New Size(0, 0))
                 Else
                     ' This keeps the button inside the bar even when bounds is narrower than
                     ' Bounds.
-                    If pt0.X + buttonSize.Width > bounds.Right Then pt0.X = bounds.Right - buttonSize.Width
+                    If buttonLocation.X + buttonSize.Width > bounds.Right Then buttonLocation.X = bounds.Right - buttonSize.Width
                     Dim img As Bitmap = Me.Button
                     If Me.ButtonHighlighted AndAlso Me.ButtonHighlightImage IsNot Nothing Then img = Me.ButtonHighlightImage
                     ' In the standard player layout, a button that would overhang the bottom is
                     ' cropped to the bar height.
                     If Not MusicBee.Settings.CurrentTheme.IsStandardPlayerLayout OrElse Me.ButtonVerticalOffset + buttonSize.Height <= bounds.Height Then
-                        g.DrawImage(img, pt0)
+                        g.DrawImage(img, buttonLocation)
                     Else
-                        g.DrawImage(img, pt0.X, pt0.Y, New RectangleF(0, 0, buttonSize.Width, bounds.Height - Me.ButtonVerticalOffset), GraphicsUnit.Pixel)
+                        g.DrawImage(img, buttonLocation.X, buttonLocation.Y, New RectangleF(0, 0, buttonSize.Width, bounds.Height - Me.ButtonVerticalOffset), GraphicsUnit.Pixel)
                     End If
-                    ' bounds1 now marks the button's right edge. With no button that edge is the
+                    ' fillBounds now marks the button's right edge. With no button that edge is the
                     ' offset itself, so FillColor covers everything to its right.
-                    bounds1 = New RectangleF(pt0, New Size(buttonSize.Width, 0))
+                    fillBounds = New RectangleF(buttonLocation, New Size(buttonSize.Width, 0))
                 End If
                 If Not Me.FillColor.IsEmpty Then
-                    bounds1 = New RectangleF(bounds1.Right, bounds.Top, bounds.Right - bounds1.Right, bounds.Height)
-                    If bounds1.Width > 0 Then
+                    fillBounds = New RectangleF(fillBounds.Right, bounds.Top, bounds.Right - fillBounds.Right, bounds.Height)
+                    If fillBounds.Width > 0 Then
                         Using b As New SolidBrush(Me.FillColor)
-                            g.FillRectangle(b, bounds1)
+                            g.FillRectangle(b, fillBounds)
                         End Using
                     End If
                 End If

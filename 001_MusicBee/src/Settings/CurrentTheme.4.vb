@@ -460,14 +460,14 @@ Partial Friend Class CurrentTheme
 
     Private Shared Sub StretchProgressBar()
         Dim element = ControlElements(SkinElementType.ProgressBar)
-        Dim ht = Display.GetDpiScaledHeight(element.SourceImages(0)(0).Height)
+        Dim barHeight = Display.GetDpiScaledHeight(element.SourceImages(0)(0).Height)
         ' Enlarging applies only when PlayerFixedPanelHeight is -1 and the track text does not
         ' overlap the bar. This condition must stay in step with the one below.
         If PlayerFixedPanelHeight = -1 AndAlso Not IsPlayingTrackTextOverlapProgressBar AndAlso PanelConfiguration.MainPlayer.EnlargeProgressBar Then
-            ht += Display.DpiScaledPx(3)
+            barHeight += Display.DpiScaledPx(3)
         End If
         ' Images already at the target height need no rebuild.
-        If element.Images(0)(0).Height = ht Then Exit Sub
+        If element.Images(0)(0).Height = barHeight Then Exit Sub
 
         ' Array.Clone is shallow, so replacing entries in originalBmp below never changes
         ' SourceImages itself.

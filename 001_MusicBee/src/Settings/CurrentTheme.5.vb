@@ -134,9 +134,9 @@ Partial Class CurrentTheme
 		End Function
 
 		Public Sub ReadVariables()
-			Dim varsStringArray As String() = ReadString().Split((New Char() {ControlChars.Lf}))
-			For i As Integer = 0 To varsStringArray.Length - 1
-				Dim pair As String() = varsStringArray(i).Split((New Char() {"="c}))
+			Dim variableLines As String() = ReadString().Split((New Char() {ControlChars.Lf}))
+			For i As Integer = 0 To variableLines.Length - 1
+				Dim pair As String() = variableLines(i).Split((New Char() {"="c}))
 				' Only lines with exactly one "=" are used. For a repeated name the first
 				' definition wins, and quotes are removed from the value.
 				If pair.Length = 2 Then

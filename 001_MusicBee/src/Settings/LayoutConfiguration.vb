@@ -438,7 +438,7 @@ Namespace Settings
         ''' reads prefix plus "Fields.MediaField".
         ''' </summary>
         Public Shared Sub Save(ByVal writer As XmlStreamWriter)
-            Dim elemString As New StringBuilder(512)
+            Dim elementsText As New StringBuilder(512)
             Dim saveElements As New SaveLayoutElementsDelegate(
                 Sub(id As String, panelId As ApplicationPanelId)
                     ' With tabs shown, TabElements is written because it holds the order before
@@ -447,21 +447,21 @@ Namespace Settings
                     Dim elems = If(GuiSettings.ShowOverlayAsTabs,
                                    TabElements(CInt(panelId)), Elements(CInt(panelId)))
                     ' One builder serves every panel, so it is cleared before each.
-                    elemString.Length = 0
+                    elementsText.Length = 0
                     For i = 0 To elems.Length - 1
-                        If i > 0 Then elemString.Append("|"c)
-                        elemString.Append(CInt(elems(i).ClassId).ToString())
-                        elemString.Append(","c)
+                        If i > 0 Then elementsText.Append("|"c)
+                        elementsText.Append(CInt(elems(i).ClassId).ToString())
+                        elementsText.Append(","c)
                         ' One digit carries two flags: "0" not an overlay, "1" overlay, "2"
                         ' overlay and default tab. parseElements decodes exactly these values, so
                         ' both must change together. Example: class 12, overlay, default tab,
                         ' header hidden gives "12,2,1", and elements are joined with "|".
-                        elemString.Append(
+                        elementsText.Append(
                             If(Not elems(i).Overlay, "0"c, If(Not elems(i).DefaultTab, "1"c, "2"c)))
-                        elemString.Append(","c)
-                        elemString.Append(If(elems(i).HeaderHidden, "1"c, "0"c))
+                        elementsText.Append(","c)
+                        elementsText.Append(If(elems(i).HeaderHidden, "1"c, "0"c))
                     Next
-                    writer.WriteValue(id, elemString.ToString())
+                    writer.WriteValue(id, elementsText.ToString())
                 End Sub)
 
             saveElements("LC_HeaderBar", ApplicationPanelId.HeaderBar)

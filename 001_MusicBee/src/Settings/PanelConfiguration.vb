@@ -302,7 +302,7 @@ Namespace Settings
                 ' earlier load.
                 InitialTabs = New List(Of InitialTabConfiguration)
 
-                Dim npFound As Boolean = False
+                Dim nowPlayingFound As Boolean = False
                 For Each keyGroup As List(Of XmlField) In appSettings.GetFilteredGroup("NavigatorInitialTabs.NavigationLocation")
                     Dim contentType As ContentType
                     ' On an upgrade the stored number is an older folder type and is converted
@@ -317,11 +317,11 @@ Namespace Settings
                         ' Artist Info tab becomes Now Playing, and later tabs of either kind are
                         ' dropped.
                         If contentType = ContentType.NowPlaying Then
-                            If npFound Then Continue For
-                            npFound = True
+                            If nowPlayingFound Then Continue For
+                            nowPlayingFound = True
                         ElseIf contentType = ContentType.ArtistInfo Then
-                            If npFound Then Continue For
-                            npFound = True
+                            If nowPlayingFound Then Continue For
+                            nowPlayingFound = True
                             contentType = ContentType.NowPlaying
                         End If
                     End If
