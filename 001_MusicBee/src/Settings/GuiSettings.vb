@@ -195,15 +195,15 @@ Friend Class GuiSettings
 				' An empty list gives New String(-1) {}, which is a zero-length array. The
 				' fallback below then supplies "The ".
 				MediaFileComparer.SortFunctionIgnorePrefixes = New String(ignoreNamePrefixListValues.Count - 1) {}
-				Dim len1Chars As String = Nothing
+				Dim singleCharPrefixes As String = Nothing
 				Dim prefixes As List(Of String) = New List(Of String)
 				' Walks backwards but writes by index i, so SortFunctionIgnorePrefixes keeps the
-				' original order. Prefixes and len1Chars come out reversed.
+				' original order. Prefixes and singleCharPrefixes come out reversed.
 				For i As Integer = ignoreNamePrefixListValues.Count - 1 To 0 Step -1
 					Dim prefix as String = ignoreNamePrefixListValues(i)
 					' Each entry must be non-empty, because prefix(0) on "" throws. Letter
 					' prefixes keep their trailing space. Others are trimmed, and single
-					' characters are pooled. For example, {"The ", "( ", "'"} gives len1Chars "'("
+					' characters are pooled. For example, {"The ", "( ", "'"} gives singleCharPrefixes "'("
 					' and prefixes {"The "}.
 					If Char.IsLetter(prefix(0)) Then
 						prefixes.Add(prefix)
@@ -212,7 +212,7 @@ Friend Class GuiSettings
 						prefix = prefix.TrimEnd()
 						MediaFileComparer.SortFunctionIgnorePrefixes(i) = prefix
 						If prefix.Length = 1 Then
-							len1Chars &= prefix
+							singleCharPrefixes &= prefix
 						Else
 							prefixes.Add(prefix)
 						End If
@@ -230,7 +230,7 @@ Friend Class GuiSettings
                     MediaFileComparer.IgnoreNameChars = Nothing
                 Else
                     MediaFileComparer.IgnoreNamePrefixes = prefixes.ToArray()
-                    MediaFileComparer.IgnoreNameChars = len1Chars
+                    MediaFileComparer.IgnoreNameChars = singleCharPrefixes
                 End If
 
                 ' Runs last, after every comparer prefix field holds its new value.
