@@ -239,22 +239,22 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Next
 
                     ' An arrow rectangle stays Empty when that direction cannot scroll, so hit
-                    ' tests on it fail. The arrow is still drawn, in the dimmer fg3.
+                    ' tests on it fail. The arrow is still drawn, in dimArrowColor.
                     Me.fileArtworkArrowLeft = Rectangle.Empty
                     Me.fileArtworkArrowRight = Rectangle.Empty
                     If Me.fileArtworkDisplayCount < Me.fileArtworkThumbs.Count Then
-                        Dim fg2 As Color = ColorElement.GetMidColor(Me.fg, Me.bg, 0.66)
-                        Dim fg3 As Color = ColorElement.GetMidColor(Me.fg, Me.bg, 0.3)
-                        Using pen As New Pen(If(Me.fileArtworkStartIndex = 0, fg3, fg2), Display.DpiScaledPx(2))
-                            Dim pt0 As New Point(x - Display.DpiScaledPx(10), y + Me.fileArtworkThumbSize - Display.DpiScaledPx(13))
+                        Dim arrowColor As Color = ColorElement.GetMidColor(Me.fg, Me.bg, 0.66)
+                        Dim dimArrowColor As Color = ColorElement.GetMidColor(Me.fg, Me.bg, 0.3)
+                        Using pen As New Pen(If(Me.fileArtworkStartIndex = 0, dimArrowColor, arrowColor), Display.DpiScaledPx(2))
+                            Dim arrowPoint As New Point(x - Display.DpiScaledPx(10), y + Me.fileArtworkThumbSize - Display.DpiScaledPx(13))
                             If Me.fileArtworkStartIndex > 0 Then _
-                                Me.fileArtworkArrowLeft = New Rectangle(pt0.X - Display.DpiScaledPx(8), pt0.Y, Display.DpiScaledPx(16), Display.DpiScaledPx(16))
-                            g.DrawLines(pen, New Point() {pt0, New Point(pt0.X - Display.DpiScaledPx(4), pt0.Y + Display.DpiScaledPx(4)), New Point(pt0.X, pt0.Y + Display.DpiScaledPx(8))})
-                            pen.Color = If(Me.fileArtworkStartIndex + Me.fileArtworkDisplayCount >= Me.fileArtworkThumbs.Count, fg3, fg2)
-                            pt0.X = xFirst + Display.DpiScaledPx(7)
+                                Me.fileArtworkArrowLeft = New Rectangle(arrowPoint.X - Display.DpiScaledPx(8), arrowPoint.Y, Display.DpiScaledPx(16), Display.DpiScaledPx(16))
+                            g.DrawLines(pen, New Point() {arrowPoint, New Point(arrowPoint.X - Display.DpiScaledPx(4), arrowPoint.Y + Display.DpiScaledPx(4)), New Point(arrowPoint.X, arrowPoint.Y + Display.DpiScaledPx(8))})
+                            pen.Color = If(Me.fileArtworkStartIndex + Me.fileArtworkDisplayCount >= Me.fileArtworkThumbs.Count, dimArrowColor, arrowColor)
+                            arrowPoint.X = xFirst + Display.DpiScaledPx(7)
                             If Me.fileArtworkStartIndex + Me.fileArtworkDisplayCount < Me.fileArtworkThumbs.Count Then _
-                                Me.fileArtworkArrowRight = New Rectangle(pt0.X, pt0.Y, Display.DpiScaledPx(16), Display.DpiScaledPx(16))
-                            g.DrawLines(pen, New Point() {pt0, New Point(pt0.X + Display.DpiScaledPx(4), pt0.Y + Display.DpiScaledPx(4)), New Point(pt0.X, pt0.Y + Display.DpiScaledPx(8))})
+                                Me.fileArtworkArrowRight = New Rectangle(arrowPoint.X, arrowPoint.Y, Display.DpiScaledPx(16), Display.DpiScaledPx(16))
+                            g.DrawLines(pen, New Point() {arrowPoint, New Point(arrowPoint.X + Display.DpiScaledPx(4), arrowPoint.Y + Display.DpiScaledPx(4)), New Point(arrowPoint.X, arrowPoint.Y + Display.DpiScaledPx(8))})
                         End Using
                     End If
 
@@ -266,15 +266,15 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ''' </summary>
                 Private Sub DrawClosePanelButton(ByVal g As Graphics, ByVal fg As Color, ByVal bg As Color)
                     'draw close button
-                    Using imgg As Graphics = Graphics.FromImage(Me.closeButtonDrawingBuffer)
-                        imgg.Clear(Color.Transparent)
-                        imgg.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
+                    Using bufferGraphics As Graphics = Graphics.FromImage(Me.closeButtonDrawingBuffer)
+                        bufferGraphics.Clear(Color.Transparent)
+                        bufferGraphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
                         Using brush As New SolidBrush(Color.FromArgb(200, fg))
-                            imgg.FillEllipse(brush, New Rectangle(0, 0, 20, 20))
+                            bufferGraphics.FillEllipse(brush, New Rectangle(0, 0, 20, 20))
                         End Using
-                        Using pen0 As New Pen(bg, 2)
-                            imgg.DrawLine(pen0, 6, 6, 14, 14)
-                            imgg.DrawLine(pen0, 6, 14, 14, 6)
+                        Using crossPen As New Pen(bg, 2)
+                            bufferGraphics.DrawLine(crossPen, 6, 6, 14, 14)
+                            bufferGraphics.DrawLine(crossPen, 6, 14, 14, 6)
                         End Using
                     End Using
                     ' At 100% DPI the buffer is copied unscaled. Otherwise it is stretched into
@@ -293,15 +293,15 @@ Partial Friend NotInheritable Class MusicBeeMain
 
                     Dim picturePointerBitmap As Win32.GdiBitmap = If(ArtistPanelShown, Me.artistPointer, Me.albumPointer)
                     Dim itemArea As Rectangle = Me.parent.GetPictureBounds(Me.parent.SelectedItemIndex)
-                    Dim pt1 As New Point(itemArea.X + itemArea.Width \ 2 - Display.DpiScaledPx(13), Me.Area.Y + 2)
-                    picturePointerBitmap.Render(g, pt1)
+                    Dim pointerLocation As New Point(itemArea.X + itemArea.Width \ 2 - Display.DpiScaledPx(13), Me.Area.Y + 2)
+                    picturePointerBitmap.Render(g, pointerLocation)
 
                 End Sub
 
                 Private Sub DrawArtistPanelScrollButtons(ByVal g As Graphics, ByVal clear As Boolean, ByVal yOffset As Integer)
 
-                    Dim fg As Color = ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.9)
-                    Dim fg2 As Color = ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.5)
+                    Dim arrowColor As Color = ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.9)
+                    Dim dimArrowColor As Color = ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.5)
                     ' Filling the old arrow areas first stops a previous alpha-blended arrow
                     ' showing through the new one.
                     If clear Then
@@ -318,13 +318,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                     ' The left arrow dims at offset 0. Highlight index 0 is the left arrow and 1
                     ' is the right. The highlighted arrow is drawn at alpha 160 only when clear is
                     ' True.
-                    Using pen As New Pen(If(Me.artistPanelScrollOffset = 0, fg2, Color.FromArgb(If(Me.artistPanelScrollButtonHighlightIndex <> 0 OrElse Not clear, 255, 160), fg)), Display.DpiScaledPx(4))
+                    Using pen As New Pen(If(Me.artistPanelScrollOffset = 0, dimArrowColor, Color.FromArgb(If(Me.artistPanelScrollButtonHighlightIndex <> 0 OrElse Not clear, 255, 160), arrowColor)), Display.DpiScaledPx(4))
                         Dim rightMargin As Integer = Me.closeRect.X - Display.DpiScaledPx(10)
                         Dim baseY As Integer = Me.closeRect.Y + yOffset + Display.DpiScaledPx(4)
                         g.DrawLines(pen, New Point() {New Point(rightMargin - Display.DpiScaledPx(40), baseY), New Point(rightMargin - Display.DpiScaledPx(46), baseY + Display.DpiScaledPx(6)), New Point(rightMargin - Display.DpiScaledPx(40), baseY + Display.DpiScaledPx(12))})
                         ' The right arrow dims only when the offset plus the whole number of
                         ' pictures that fit exceeds the header file count.
-                        pen.Color = If(Me.artistPanelScrollOffset + Math.Truncate(Me.artistPanelMaxPictures) > Me.artistPanelHeaderFiles.Count, fg2, Color.FromArgb(If(Me.artistPanelScrollButtonHighlightIndex <> 1 OrElse Not clear, 255, 160), fg))
+                        pen.Color = If(Me.artistPanelScrollOffset + Math.Truncate(Me.artistPanelMaxPictures) > Me.artistPanelHeaderFiles.Count, dimArrowColor, Color.FromArgb(If(Me.artistPanelScrollButtonHighlightIndex <> 1 OrElse Not clear, 255, 160), arrowColor))
                         g.DrawLines(pen, New Point() {New Point(rightMargin - Display.DpiScaledPx(24), baseY), New Point(rightMargin - Display.DpiScaledPx(18), baseY + Display.DpiScaledPx(6)), New Point(rightMargin - Display.DpiScaledPx(24), baseY + Display.DpiScaledPx(12))})
                     End Using
 

@@ -654,9 +654,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ' Example: at 100% scale, a drag starting at X = 200 qualifies below 184.
                 Dim allow As Boolean = (mousePos.X < dragStartMousePos.X - Display.DpiScaledPx(16)) ' allow user to drag back before popup appears
                 If allow Then
-                    Dim pInfo As ApplicationPanelId
-                    If (TryFindControl(ControlClassId.PlayingTracks, pInfo) AndAlso pInfo = ApplicationPanelId.LeftMainPanel) OrElse _
-                        (TryFindControl(ControlClassId.Navigator, pInfo) AndAlso pInfo = ApplicationPanelId.LeftMainPanel) Then
+                    Dim panelId As ApplicationPanelId
+                    If (TryFindControl(ControlClassId.PlayingTracks, panelId) AndAlso panelId = ApplicationPanelId.LeftMainPanel) OrElse _
+                        (TryFindControl(ControlClassId.Navigator, panelId) AndAlso panelId = ApplicationPanelId.LeftMainPanel) Then
 
                         ' With the playing tracks or navigator in the left main panel, the mouse
                         ' must also pass half of panels(2)'s width left of this control. Example:
