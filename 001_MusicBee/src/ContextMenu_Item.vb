@@ -483,11 +483,12 @@ Friend Class OpenWebLinkMenuItems
         Dim youtubeMenuItem As New Controls.CustomToolStripMenuItem(prefix & "YouTube", AddressOf openWebLinkMenuItem_Click, Media.WebHost.YouTube)
         Dim songFactsMenuItem As New Controls.CustomToolStripMenuItem(prefix & "Song Facts", AddressOf openWebLinkMenuItem_Click, Media.WebHost.Songfacts)
         collection.AddRange({defaultWikipediaMenuItem, englishWikipediaMenuItem, lastFmMenuItem, youtubeMenuItem, songFactsMenuItem})
-        ' There are ten custom link slots, tagged 45 to 54 as WebHost values. The click
-        ' handler matches "Case 45 To 54" and reads slot host - 45, so all three must stay in
-        ' step. Slot 3 gets tag 48 and reads CustomWebLink(3).
+        ' There are ten custom link slots, tagged Custom1 to Custom10 (45 to 54) as WebHost
+        ' values. The click handler matches "Case Custom1 To Custom10" and reads slot
+        ' host - Custom1, so all three must stay in step. Slot 3 gets tag 48 and reads
+        ' CustomWebLink(3).
         For i As Integer = 0 To 9
-            collection.Add(New Controls.CustomToolStripMenuItem("", AddressOf openWebLinkMenuItem_Click, CType(45 + i, Media.WebHost)))
+            collection.Add(New Controls.CustomToolStripMenuItem("", AddressOf openWebLinkMenuItem_Click, CType(Media.WebHost.Custom1 + i, Media.WebHost)))
         Next
         menu.ResumeLayout()
         ' The Opening handler is added on each call, so call this once per menu.
@@ -543,11 +544,11 @@ Friend Class OpenWebLinkMenuItems
                 ' A scratch copy of the tags has Artist replaced by the search artist, so
                 ' custom templates see the same artist as the built-in sites. Values are
                 ' escaped for use in a URL.
-                Case 45 To 54
+                Case Media.WebHost.Custom1 To Media.WebHost.Custom10
                     Dim customWebLink = New Media.MediaFile
                     File.CopyTagsTo(customWebLink)
                     customWebLink(Media.TagCode.Artist) = searchArtist
-                    webLink = Media.NamingConvention.GetFormatedValue(Settings.EnvironmentConfiguration.Internet.CustomWebLink(CInt(host) - 45), customWebLink, Media.NamingFieldFormat.FormatEscapeData)
+                    webLink = Media.NamingConvention.GetFormatedValue(Settings.EnvironmentConfiguration.Internet.CustomWebLink(CInt(host) - Media.WebHost.Custom1), customWebLink, Media.NamingFieldFormat.FormatEscapeData)
             End Select
 
             Net.WebClient.OpenLink(webLink, True)

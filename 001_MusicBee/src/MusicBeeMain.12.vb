@@ -52,7 +52,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             End If
                         End If
 
-                        If CByte(subHeaderTagCode) <> 0 Then
+                        If subHeaderTagCode <> TagCode.None Then
                             Dim subHeaderValue As String = file(subHeaderTagCode)
                             ' Leading files with an empty value add no header, but once any value
                             ' has been seen, each change adds a row, even a change to empty. For

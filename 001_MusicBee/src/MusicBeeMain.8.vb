@@ -134,7 +134,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Dim playTrack As New CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.AllTracks", "  A-Z List of Tracks"))
                 ' Sorting happens after the album submenus are built, so they keep the original
                 ' order. The sort reorders the caller's list in place.
-                files.Sort(New MediaFileComparer(CType(65, TagCode)))
+                files.Sort(New MediaFileComparer(TagCode.Title))
                 playTrack.DropDown.SuspendLayout()
                 For Each file As MediaFile In files
                     Dim title As String = file(TagCode.Title)
