@@ -338,7 +338,7 @@ Partial Class CompactPlayerSettingsPanel
 
         Settings.PanelConfiguration.CompactPlayer.ApplicationOpacity = (1 - applicationOpacity.Value) / 2
         ' Index 0 maps to Taskbar. Any other index, including -1, maps to NotificationTray.
-        Settings.PanelConfiguration.CompactPlayer.ApplicationMinimiseTo = CType(If(applicationMinimiseTo.SelectedIndex = 0, ApplicationWindowType.Taskbar, ApplicationWindowType.NotificationTray), ApplicationWindowType)
+        Settings.PanelConfiguration.CompactPlayer.ApplicationMinimiseTo = If(applicationMinimiseTo.SelectedIndex = 0, ApplicationWindowType.Taskbar, ApplicationWindowType.NotificationTray)
 
         ' The compact player may not exist. The settings are still saved and are picked up
         ' whenever it is created.

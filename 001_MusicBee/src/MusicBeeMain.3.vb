@@ -83,8 +83,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' An active custom view takes the checkmark from the built-in layouts, and
                         ' nothing is checked when this is not the active control.
                         Dim hasCustomView As Boolean = Settings.ContentView.CustomViewName IsNot Nothing
-                        headerMenu.TracksMenuItem.CheckState = CType(If(activeControl AndAlso Settings.ListType = MediaListType.TrackDetail AndAlso Not hasCustomView, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
-                        headerMenu.AlbumAndTracksMenuItem.CheckState = CType(If(activeControl AndAlso Settings.ListType = MediaListType.LargeAlbumAndTracks AndAlso Not hasCustomView, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
+                        headerMenu.TracksMenuItem.CheckState = If(activeControl AndAlso Settings.ListType = MediaListType.TrackDetail AndAlso Not hasCustomView, CheckState.Checked, CheckState.Unchecked)
+                        headerMenu.AlbumAndTracksMenuItem.CheckState = If(activeControl AndAlso Settings.ListType = MediaListType.LargeAlbumAndTracks AndAlso Not hasCustomView, CheckState.Checked, CheckState.Unchecked)
                         ' Albums and Artists are never checked from this panel.
                         headerMenu.AlbumsMenuItem.Checked = False
                         headerMenu.ArtistsMenuItem.Checked = False
@@ -95,7 +95,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             itemList.Add(headerMenu.VideosMenuItem)
                         Else : itemList.AddRange(New ToolStripItem() {headerMenu.AlbumsMenuItem, headerMenu.ArtistsMenuItem})
                         End If
-                        headerMenu.CustomViewsMenuItem.CheckState = CType(If(activeControl AndAlso hasCustomView, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
+                        headerMenu.CustomViewsMenuItem.CheckState = If(activeControl AndAlso hasCustomView, CheckState.Checked, CheckState.Unchecked)
                         itemList.Add(headerMenu.CustomViewsMenuItem)
                         ' The separator and Customise entry are appended only for the panel-config
                         ' parent item.
@@ -108,9 +108,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' Outside the track detail list this is forced to -1, so Not Displayed
                         ' shows as checked even though the item is hidden.
                         Dim artworkColIdx As Integer = If(Settings.ListType <> MediaListType.TrackDetail, -1, GetColumnIndex(TagCode.Artwork))
-                        headerMenu.PictureSizeNoneMenuItem.CheckState = CType(If(artworkColIdx = -1, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
-                        headerMenu.PictureSizeSmallMenuItem.CheckState = CType(If(artworkColIdx <> -1 AndAlso MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Small, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
-                        headerMenu.PictureSizeMediumMenuItem.CheckState = CType(If(artworkColIdx <> -1 AndAlso MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Medium, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
+                        headerMenu.PictureSizeNoneMenuItem.CheckState = If(artworkColIdx = -1, CheckState.Checked, CheckState.Unchecked)
+                        headerMenu.PictureSizeSmallMenuItem.CheckState = If(artworkColIdx <> -1 AndAlso MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Small, CheckState.Checked, CheckState.Unchecked)
+                        headerMenu.PictureSizeMediumMenuItem.CheckState = If(artworkColIdx <> -1 AndAlso MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Medium, CheckState.Checked, CheckState.Unchecked)
                 End Select
                 Return itemList
             Else : Return Nothing
@@ -161,9 +161,9 @@ Partial Friend NotInheritable Class MusicBeeMain
             MyBase.InitialiseContextMenu()
             pictureSizeMenuItem.Visible = Settings.ListType = MediaListType.TrackDetail
             Dim artworkColIdx As Integer = GetColumnIndex(TagCode.Artwork)
-            pictureNoneMenuItem.CheckState = CType(If(artworkColIdx = -1, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
-            pictureSmallMenuItem.CheckState = CType(If(artworkColIdx <> -1 AndAlso MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Small, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
-            pictureMediumMenuItem.CheckState = CType(If(artworkColIdx <> -1 AndAlso MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Medium, CheckState.Checked, CheckState.Unchecked), System.Windows.Forms.CheckState)
+            pictureNoneMenuItem.CheckState = If(artworkColIdx = -1, CheckState.Checked, CheckState.Unchecked)
+            pictureSmallMenuItem.CheckState = If(artworkColIdx <> -1 AndAlso MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Small, CheckState.Checked, CheckState.Unchecked)
+            pictureMediumMenuItem.CheckState = If(artworkColIdx <> -1 AndAlso MusicBee.Settings.PanelConfiguration.MainPanel.PictureSize = PictureSize.Medium, CheckState.Checked, CheckState.Unchecked)
             CreateGroupByMenuItems(groupByMenuItem)
             ' Sort is hidden for podcasts and when sort overrides are not allowed; Group By also
             ' needs the track detail list and a non-radio location.

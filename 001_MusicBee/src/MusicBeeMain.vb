@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             ' This test relies on the enum order: only Bottom and Right are at or above Bottom, so
             ' None and InPlace fall through.
             If showTracksLocation >= AlbumTracksDisplayLocation.Bottom Then ' Bottom or right 
-                Dim classId = CType(If(showTracksLocation = AlbumTracksDisplayLocation.Bottom, ControlClassId.ArtworkTrackDetailsBottom, ControlClassId.ArtworkTrackDetailsRight), ControlClassId)
+                Dim classId = If(showTracksLocation = AlbumTracksDisplayLocation.Bottom, ControlClassId.ArtworkTrackDetailsBottom, ControlClassId.ArtworkTrackDetailsRight)
                 Dim sideBarListType = If(pictureGroupBy <> PictureFileGrouping.Album,
                                          MusicBee.Settings.PanelConfiguration.ArtworkPanel.TracksList.SideBarArtistsListType,
                                          MusicBee.Settings.PanelConfiguration.ArtworkPanel.TracksList.SideBarTracksListType)

@@ -183,7 +183,7 @@ Friend Class CdArtDisplay
                     Media.PlayManager.PlayPreviousTrack()
                 Case MB_SETVOLUME
                     ' Percent to fraction, with floating division: 75 becomes 0.75.
-                    Media.Player.Volume = CType(m.WParam.ToInt32 / 100, Double)
+                    Media.Player.Volume = m.WParam.ToInt32 / 100
                 Case MB_GETVOLUME
                     ' Fraction back to percent: 0.75 becomes 75.
                     m.Result = New IntPtr(CInt(Media.Player.Volume * 100))
@@ -208,7 +208,7 @@ Friend Class CdArtDisplay
                 Case MB_SEEKTO
                     If selectedTrack IsNot Nothing Then
                         ' WParam is in seconds: 90 becomes 90000 ms.
-                        Media.Player.SetPosition(CLng(m.WParam.ToInt32 * 1000), False, False)
+                        Media.Player.SetPosition(m.WParam.ToInt32 * 1000, False, False)
                     End If
                 Case MB_GETTRACKCURRENT
                     If selectedTrack Is Nothing Then
@@ -519,8 +519,8 @@ Friend Class MiniLyricsHelperPlugin
                     If Settings.ServicesConfiguration.MiniLyrics.SearchDownloaded Then
                         ' Both .lrc and .txt are checked: first with the flag False, then with it
                         ' True when a search path is set.
-                        Dim lyricsFile As Url = CType(Media.LyricsManager.GetMiniLyricsDownloadFileUrl(file, ".lrc", False), Url)
-                        Dim lyricsOldFile As Url = CType(Media.LyricsManager.GetMiniLyricsDownloadFileUrl(file, ".txt", False), Url)
+                        Dim lyricsFile As Url = Media.LyricsManager.GetMiniLyricsDownloadFileUrl(file, ".lrc", False)
+                        Dim lyricsOldFile As Url = Media.LyricsManager.GetMiniLyricsDownloadFileUrl(file, ".txt", False)
 
                         If Win32.NativeIO.File.Exists(lyricsFile) OrElse Win32.NativeIO.File.Exists(lyricsOldFile) Then
                             MusicBeeApplication.Invoke(New MethodInvoker(Sub()
@@ -534,8 +534,8 @@ Friend Class MiniLyricsHelperPlugin
                         End If
 
                         If Not(Settings.ServicesConfiguration.MiniLyrics.SearchPath.IsEmpty) Then
-                            lyricsFile = CType(Media.LyricsManager.GetMiniLyricsDownloadFileUrl(file, ".lrc", True), Url)
-                            lyricsOldFile = CType(Media.LyricsManager.GetMiniLyricsDownloadFileUrl(file, ".txt", True), Url)
+                            lyricsFile = Media.LyricsManager.GetMiniLyricsDownloadFileUrl(file, ".lrc", True)
+                            lyricsOldFile = Media.LyricsManager.GetMiniLyricsDownloadFileUrl(file, ".txt", True)
 
                             If Win32.NativeIO.File.Exists(lyricsFile) OrElse Win32.NativeIO.File.Exists(lyricsOldFile) Then
                                 MusicBeeApplication.Invoke(New MethodInvoker(Sub()
