@@ -374,9 +374,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 
                 Public Sub DrawTemplate(ByVal g As Graphics, ByVal pt As Point, ByVal file As MediaFile, ByVal outlineOnly As Boolean)
                     ' Draws the caption rows top to bottom. Text that does not fit is carried in
-                    ' text1, font1, y and width into the next row.
+                    ' carriedText, carriedFont, carriedContrast and carriedWidth into the next
+                    ' row.
                     SyncLock resourceLock ' needed to protect mutable variables when drawing asynchronously
-                        Dim y, width As Integer
+                        Dim carriedContrast, carriedWidth As Integer
                         Dim pictureDrawBounds As Rectangle
                         If Me.drawTextToPictureSize Then
                             pictureDrawBounds = New Rectangle(pt.X + Display.DpiScaledPx(2), pt.Y + Display.DpiScaledPx(3), Me.drawingArea.Width - Display.DpiScaledPx(4), Me.drawingArea.Height - Display.DpiScaledPx(4))
@@ -386,8 +387,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                         Using brush As New SolidBrush(TextColors.BackColor)
                             g.FillRectangle(brush, New Rectangle(pt, Me.drawingArea))
                         End Using
-                        Dim text1 As String = Nothing
-                        Dim font1 As Font = Nothing
+                        Dim carriedText As String = Nothing
+                        Dim carriedFont As Font = Nothing
                         For i As Integer = 0 To Me.templateLines.Length - 1
                             Dim nc As NamingConvention = Me.templateLines(i)
                             If nc Is Nothing Then Continue For
@@ -415,60 +416,60 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 ratingsHandler.DrawStars(g, rating / 20, -1, True)
                                 pictureDrawBounds.Y += Me.fontHeightValue(i)
                             Else
-                                Dim text2 As String = nc.GetFormatedValue(file, False)
+                                Dim lineText As String = nc.GetFormatedValue(file, False)
                                 ' Skip only when this line is empty and nothing is carried; a
                                 ' carry must still be drawn.
-                                If String.IsNullOrEmpty(text2) AndAlso String.IsNullOrEmpty(text1) Then Continue For
-                                Dim font2 As Font = Me.font(i)
+                                If String.IsNullOrEmpty(lineText) AndAlso String.IsNullOrEmpty(carriedText) Then Continue For
+                                Dim lineTextFont As Font = Me.font(i)
                                 If i = 1 AndAlso nc.Rules.Length = 1 AndAlso nc.Rules(0).Field = TagCode.None Then
                                     Select Case MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureTextAlign
                                     End Select
                                     ' The count text comes from the rule text set by the group
                                     ' overload. A contrast of -1 selects LowlightTextColor when
                                     ' one is set; otherwise 45 is used.
-                                    text2 = nc.Rules(0).Text
-                                    DrawCombinedText(g, pictureDrawBounds, Me.fontHeightValue(1), text1, font1, y, width, text2, Me.itemCountFont, If(Not LowlightTextColor.IsEmpty, -1, 45), TextRendering.MeasureText(text2, Me.itemCountFont).Width, Me.textOverflowTrimStyle, True)
+                                    lineText = nc.Rules(0).Text
+                                    DrawCombinedText(g, pictureDrawBounds, Me.fontHeightValue(1), carriedText, carriedFont, carriedContrast, carriedWidth, lineText, Me.itemCountFont, If(Not LowlightTextColor.IsEmpty, -1, 45), TextRendering.MeasureText(lineText, Me.itemCountFont).Width, Me.textOverflowTrimStyle, True)
                                 Else
-                                    Dim text2Width As Integer = TextRendering.MeasureText(text2, font2).Width
+                                    Dim lineTextWidth As Integer = TextRendering.MeasureText(lineText, lineTextFont).Width
                                     If Not Me.textMergeAllowed Then
                                         Dim alignment As ContentAlignment = MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureTextAlign
                                         ' Text wider than the area is left aligned so its start
                                         ' stays visible.
-                                        If text2Width > pictureDrawBounds.Width Then alignment = ContentAlignment.MiddleLeft
-                                        TextRendering.DrawText(g, text2, font2, TextColors.ContrastColor(Me.textContrast(i) / 100), TextColors.BackColor,
+                                        If lineTextWidth > pictureDrawBounds.Width Then alignment = ContentAlignment.MiddleLeft
+                                        TextRendering.DrawText(g, lineText, lineTextFont, TextColors.ContrastColor(Me.textContrast(i) / 100), TextColors.BackColor,
                                                                New Rectangle(pictureDrawBounds.X, pictureDrawBounds.Y, pictureDrawBounds.Width, Me.fontHeightValue(i)),
                                                                alignment, TextPaddingStyle.Standard, textOverflowTrimStyle)
                                     Else
-                                        Dim combinedWidth As Integer = (width + text2Width)
+                                        Dim combinedWidth As Integer = (carriedWidth + lineTextWidth)
                                         ' Draw the line whole when it fits after the carried text,
                                         ' or when this line must not spill into the next one.
                                         ' Either way the carry is cleared.
                                         If combinedWidth <= pictureDrawBounds.Width OrElse Me.forceEndWrap(i) Then
-                                            DrawCombinedText(g, pictureDrawBounds, Me.fontHeightValue(i), text1, font1, y, width, text2, font2,
-                                                             Me.textContrast(i), text2Width, Me.textOverflowTrimStyle, False)
-                                            text1 = Nothing
-                                            width = 0
+                                            DrawCombinedText(g, pictureDrawBounds, Me.fontHeightValue(i), carriedText, carriedFont, carriedContrast, carriedWidth, lineText, lineTextFont,
+                                                             Me.textContrast(i), lineTextWidth, Me.textOverflowTrimStyle, False)
+                                            carriedText = Nothing
+                                            carriedWidth = 0
                                             ' With no carried text, the contrast goes back to 100,
                                             ' full contrast.
-                                            y = 100
+                                            carriedContrast = 100
                                         Else
                                             Dim offset As Integer
                                             ' The carried text alone fills the row, so none of
-                                            ' text2 is placed on it. All of text2 becomes the next
-                                            ' carry.
-                                            If width >= pictureDrawBounds.Width Then
+                                            ' lineText is placed on it. All of lineText becomes the
+                                            ' next carry.
+                                            If carriedWidth >= pictureDrawBounds.Width Then
                                                 offset = 0
                                             Else
                                                 Dim left As Integer = 0
-                                                Dim right As Integer = text2.Length
-                                                ' Binary search for the longest prefix of text2 that
-                                                ' fits after the carried text. It stops early on an
+                                                Dim right As Integer = lineText.Length
+                                                ' Binary search for the longest prefix of lineText
+                                                ' that fits after the carried text. It stops early on an
                                                 ' exact fit, or when left and right are adjacent,
                                                 ' leaving offset at the last length that fitted.
                                                 While True
                                                     offset = left + (right - left) \ 2
                                                     If offset = left Then Exit While
-                                                    combinedWidth = width + TextRendering.MeasureText(text2.Substring(0, offset), font2).Width
+                                                    combinedWidth = carriedWidth + TextRendering.MeasureText(lineText.Substring(0, offset), lineTextFont).Width
                                                     If combinedWidth < pictureDrawBounds.Width Then
                                                         left = offset
                                                     ElseIf combinedWidth = pictureDrawBounds.Width Then
@@ -479,21 +480,21 @@ Partial Friend NotInheritable Class MusicBeeMain
                                                 End While
                                             End If
                                             ' The midpoint never reaches right, so offset stays
-                                            ' below text2.Length and text2(offset) is in range.
-                                            ' When text2 is empty or the carried text already
+                                            ' below lineText.Length and lineText(offset) is in range.
+                                            ' When lineText is empty or the carried text already
                                             ' fills the row, offset is 0 and no word search is
                                             ' done.
-                                            If offset > 0 AndAlso Not text2(offset) = " "c Then
+                                            If offset > 0 AndAlso Not lineText(offset) = " "c Then
                                                 Dim originalOffset As Integer = offset
                                                 Dim prev, nex As Integer
                                                 prev = originalOffset
                                                 While prev >= 0
-                                                    If text2(prev) = " "c Then Exit While
+                                                    If lineText(prev) = " "c Then Exit While
                                                     prev -= 1
                                                 End While
                                                 nex = originalOffset
-                                                While nex < text2.Length
-                                                    If text2(nex) = " "c Then Exit While
+                                                While nex < lineText.Length
+                                                    If lineText(nex) = " "c Then Exit While
                                                     nex += 1
                                                 End While
                                                 ' If the word cut by the break point is no longer
@@ -507,22 +508,20 @@ Partial Friend NotInheritable Class MusicBeeMain
                                                 ' this row still gets some text.
                                                 If offset <= 0 Then offset = originalOffset
                                             End If
-                                            Dim text2a As String = text2.Substring(0, offset).TrimEnd()
-                                            text2Width = TextRendering.MeasureText(text2a, font2).Width
-                                            DrawCombinedText(g, pictureDrawBounds, Me.fontHeightValue(i), text1, font1, y, width, text2a, font2, Me.textContrast(i),
-                                                             text2Width, Me.textOverflowTrimStyle, False)
+                                            Dim fittedText As String = lineText.Substring(0, offset).TrimEnd()
+                                            lineTextWidth = TextRendering.MeasureText(fittedText, lineTextFont).Width
+                                            DrawCombinedText(g, pictureDrawBounds, Me.fontHeightValue(i), carriedText, carriedFont, carriedContrast, carriedWidth, fittedText, lineTextFont, Me.textContrast(i),
+                                                             lineTextWidth, Me.textOverflowTrimStyle, False)
                                             ' The rest of this line is carried to the start of the
-                                            ' next row, in this line's font and contrast. Here y
-                                            ' holds the carried contrast and width holds the
-                                            ' carried width.
-                                            text1 = text2.Substring(offset).TrimStart()
-                                            font1 = font2
-                                            y = Me.textContrast(i)
+                                            ' next row, in this line's font and contrast.
+                                            carriedText = lineText.Substring(offset).TrimStart()
+                                            carriedFont = lineTextFont
+                                            carriedContrast = Me.textContrast(i)
                                             ' The carry is measured with ": " because
                                             ' DrawCombinedText draws it with a trailing colon when
                                             ' text follows. 4 scaled pixels of padding are taken
                                             ' off.
-                                            width = TextRendering.MeasureText(text1 + ": ", font1).Width - Display.DpiScaledPx(4)
+                                            carriedWidth = TextRendering.MeasureText(carriedText + ": ", carriedFont).Width - Display.DpiScaledPx(4)
                                         End If
                                     End If
                                     pictureDrawBounds.Y += Me.fontHeightValue(i)
