@@ -710,12 +710,12 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         If (index > 0) Then
             Dim source As ListViewItemData = Me.dspList.SelectedItem.ToItemData
             Dim dsp As Dsp = CType(source.Tag, Dsp)
-            Dim dsp2 As Dsp = CType(Me.dspList.Items(index - 1).Tag, Dsp)
+            Dim dspAbove As Dsp = CType(Me.dspList.Items(index - 1).Tag, Dsp)
             ' Only the two swapped ranks change, which relies on each rank equalling its list
             ' position.
             dsp.Rank -= 1
-            dsp2.Rank += 1
-            Player.UpdateDsp(New Dsp() {dsp, dsp2})
+            dspAbove.Rank += 1
+            Player.UpdateDsp(New Dsp() {dsp, dspAbove})
             Me.dspList.RemoveAt(index)
             Me.dspList.Insert(index - 1, source)
             Me.dspList.SelectedIndex = index - 1
@@ -734,11 +734,11 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         If (index >= 0 AndAlso index < (Me.dspList.ItemCount - 1)) Then
             Dim source As ListViewItemData = Me.dspList.SelectedItem.ToItemData
             Dim dsp As Dsp = CType(source.Tag, Dsp)
-            Dim dsp2 As Dsp = CType(Me.dspList.Items(index + 1).Tag, Dsp)
-            If Not dsp Is Nothing AndAlso Not dsp2 Is Nothing Then
+            Dim dspBelow As Dsp = CType(Me.dspList.Items(index + 1).Tag, Dsp)
+            If Not dsp Is Nothing AndAlso Not dspBelow Is Nothing Then
                 dsp.Rank += 1
-                dsp2.Rank -= 1
-                Player.UpdateDsp(New Dsp() {dsp, dsp2})
+                dspBelow.Rank -= 1
+                Player.UpdateDsp(New Dsp() {dsp, dspBelow})
             End If
             Me.dspList.RemoveAt(index)
             Me.dspList.Insert(index + 1, source)

@@ -129,9 +129,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                         End If
                         ' The buffer is cleared to transparent each time so a previous speaker
                         ' icon does not show through.
-                        Using g2 = Graphics.FromImage(speakerDrawingBuffer)
-                            g2.Clear(Color.Transparent)
-                            ImageGenerator.DrawSpeakerIcon(g2, New Point(0, 0), playIconColor, Media.Player.PlayState <> Media.PlayState.Paused, 1.33F)
+                        Using bufferGraphics = Graphics.FromImage(speakerDrawingBuffer)
+                            bufferGraphics.Clear(Color.Transparent)
+                            ImageGenerator.DrawSpeakerIcon(bufferGraphics, New Point(0, 0), playIconColor, Media.Player.PlayState <> Media.PlayState.Paused, 1.33F)
                         End Using
                         g.DrawImage(speakerDrawingBuffer, playIconLocation)
                     Else
@@ -530,9 +530,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
 
                     'album artist link
-                    Dim r1 = albumArtistRect
-                    r1.Y += Area.Y
-                    If r1.Contains(e.Location) Then
+                    Dim albumArtistBounds = albumArtistRect
+                    albumArtistBounds.Y += Area.Y
+                    If albumArtistBounds.Contains(e.Location) Then
                         'link cursor
                         If parent.Cursor Is Cursors.Default Then parent.Cursor = Cursors.Hand
                     Else

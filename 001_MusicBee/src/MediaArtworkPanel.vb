@@ -172,15 +172,15 @@ NextTagValue:
                     Dim lastFileId As Long = Long.MaxValue
                     Dim newSourceFiles As New List(Of MediaFile)(groupedFiles.Count)
                     For fileIndex As Integer = 0 To groupedFiles.Count - 1
-                        Dim pf As GroupedFile = groupedFiles(fileIndex)
-                        Dim file As MediaFile = pf.File
+                        Dim groupedItem As GroupedFile = groupedFiles(fileIndex)
+                        Dim file As MediaFile = groupedItem.File
                         ' lastCaption starts as Nothing, and any non-null name compares unequal to
                         ' Nothing, so the first item always opens a group.
-                        If String.Compare(pf.ComparableName, lastCaption, StringComparison.CurrentCultureIgnoreCase) = 0 Then
+                        If String.Compare(groupedItem.ComparableName, lastCaption, StringComparison.CurrentCultureIgnoreCase) = 0 Then
                             trackCount += 1
                         Else
                             If hasHeaders Then
-                                headerCaption = pf.ComparableName
+                                headerCaption = groupedItem.ComparableName
                                 ' The unknown text is shown as an empty heading.
                                 If headerCaption = unknownText Then headerCaption = String.Empty
                                 headerAction()
@@ -188,33 +188,33 @@ NextTagValue:
                             If (lastGroupedFile IsNot Nothing) Then
                                 lastGroupedFile.Count = trackCount + 1
                             End If
-                            lastGroupedFile = pf
+                            lastGroupedFile = groupedItem
                             ' A group's SourceIndex is its first file's position in the rebuilt
                             ' sourceFiles, because newSourceFiles gets exactly one entry per
                             ' groupedFiles item in the same order.
-                            pf.SourceIndex = fileIndex
+                            groupedItem.SourceIndex = fileIndex
                             trackCount = 0
                             If headerFiles.Count Mod columnsPerRow = 0 Then
                                 specificHeight += itemHeight
                                 headerRowPadding.Add(albumIndex)
                             End If
-                            headerFiles.Add(pf)
+                            headerFiles.Add(groupedItem)
                             groupCount += 1
-                            lastCaption = pf.ComparableName
+                            lastCaption = groupedItem.ComparableName
                         End If
                         ' This counts album runs per GroupId, adding one each time the album id or
                         ' the caption changes from the previous file. Albums are counted correctly
                         ' only if the sort keeps each album's tracks together within a group.
                         Dim albumId As Long = file.AlbumUniqueId
                         If albumId <> lastFileId OrElse _
-                           String.Compare(pf.ComparableName, lastCaption, StringComparison.OrdinalIgnoreCase) <> 0 Then
+                           String.Compare(groupedItem.ComparableName, lastCaption, StringComparison.OrdinalIgnoreCase) <> 0 Then
                             lastFileId = albumId
-                            lastCaption = pf.ComparableName
+                            lastCaption = groupedItem.ComparableName
                             Dim count As Integer
-                            If (albumCount.TryGetValue(pf.GroupId, count) = False) Then
-                                albumCount.Add(pf.GroupId, 1)
+                            If (albumCount.TryGetValue(groupedItem.GroupId, count) = False) Then
+                                albumCount.Add(groupedItem.GroupId, 1)
                             Else
-                                albumCount(pf.GroupId) = count + 1
+                                albumCount(groupedItem.GroupId) = count + 1
                             End If
                         End If
                         newSourceFiles.Add(file)

@@ -614,11 +614,11 @@ Partial Friend NotInheritable Class MusicBeeMain
 			End Function
 
 			Private Function GetFiles(index As Integer) As List(Of Media.MediaFile)
-				Dim count0 As Integer = Me.headerFiles(index).Count
-				Dim files As New List(Of Media.MediaFile)(count0)
+				Dim fileCount As Integer = Me.headerFiles(index).Count
+				Dim files As New List(Of Media.MediaFile)(fileCount)
 				Dim filter As BitArray = Me.parent.included
 				If filter Is Nothing OrElse Me.pictureGroupBy <> PictureFileGrouping.Track Then
-					Dim k As Integer = Me.headerFiles(index).SourceIndex + count0 - 1
+					Dim k As Integer = Me.headerFiles(index).SourceIndex + fileCount - 1
 					Dim l As Integer = Me.headerFiles(index).SourceIndex
 					Dim i As Integer = l
 					Do While i <= k
@@ -631,10 +631,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 					' contiguous. The walk skips excluded entries until Count files are gathered
 					' or the source ends. With SourceIndex 10, Count 2 and only 11 and 13
 					' included, the result is files 11 and 13.
-					Do While count0 > 0
+					Do While fileCount > 0
 						If j >= Me.sourceFiles.Length Then Exit Do
 						If filter(j) Then
-							count0 -= 1
+							fileCount -= 1
 							files.Add(Me.sourceFiles(j))
 						End If
 						j += 1

@@ -38,7 +38,7 @@ Friend NotInheritable Class NowPlayingSettingsPanel
         ' designer groups 2, 3, 5 and 6.
         Dim iGroupId = 0
         For Each rbList In {showLeftSidebarOption, showRightSidebarOption}
-            Dim lbX As Integer = rbPos.X
+            Dim buttonX As Integer = rbPos.X
             ' Index 0 is show, 1 is hide and 2 is hide (auto-open). Loading and Save both rely on
             ' this order.
             For j = 0 To 2
@@ -53,11 +53,11 @@ Friend NotInheritable Class NowPlayingSettingsPanel
                 End Select
                 rb.GroupId = iGroupId
                 rb.ShowFocusCues = False
-                rb.Location = New Point(lbX, rbPos.Y)
+                rb.Location = New Point(buttonX, rbPos.Y)
                 rb.Initialise()
                 rbList(j) = rb
                 ' Each button starts 2 scaled px past the previous one's right edge.
-                lbX = rb.Right + Display.DpiScaledPx(2)
+                buttonX = rb.Right + Display.DpiScaledPx(2)
             Next
             ' This cast is allowed because arrays of a reference type convert to arrays of a base
             ' type.

@@ -256,7 +256,7 @@ Friend NotInheritable Class SystemConfigurationPanel6
             Case Else : Settings.PlayerSettings.List.ListResetAction = ListResetAction.ClearListAndPlayAll
         End Select
         Settings.PlayerSettings.List.PlayClickedAlbumCoverOnly = Me.nowPlayingPlayAlbumOnly.Checked
-        Dim trc As Integer = Settings.PlayerSettings.List.RetainTrackCount
+        Dim previousRetainCount As Integer = Settings.PlayerSettings.List.RetainTrackCount
         ' Integer.TryParse writes straight into RetainTrackCount and leaves 0 there on bad input,
         ' so an unticked box or unparsable text both store 0 (pruning off).
         If Not Me.nowPlayingRemovePlayed.Checked OrElse Not Integer.TryParse(Me.nowPlayingRemovePlayedCount.Text, Settings.PlayerSettings.List.RetainTrackCount) Then
@@ -267,7 +267,7 @@ Friend NotInheritable Class SystemConfigurationPanel6
             Settings.PlayerSettings.List.RetainTrackCount += 1
             ' Pruning runs only when the stored count differs from its value on entry, so saving
             ' again without a change leaves the list alone.
-            If Settings.PlayerSettings.List.RetainTrackCount <> trc Then
+            If Settings.PlayerSettings.List.RetainTrackCount <> previousRetainCount Then
                 PlayManager.PruneNowPlayingList()
             End If
         End If

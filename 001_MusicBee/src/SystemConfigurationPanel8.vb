@@ -65,25 +65,25 @@ Partial Friend NotInheritable Class SystemConfigurationPanel8
 
         For i As Integer = 0 To 15
             Dim top As Integer = i * controlHeight
-            Dim control As New TextBox
-            control.Bounds = New Rectangle(Me.tagCustomNameLabel.Left, top, Me.tagCustomTagLabel.Left - Me.tagCustomNameLabel.Left - 5, TextBox.DefaultHeight)
+            Dim customNameBox As New TextBox
+            customNameBox.Bounds = New Rectangle(Me.tagCustomNameLabel.Left, top, Me.tagCustomTagLabel.Left - Me.tagCustomNameLabel.Left - 5, TextBox.DefaultHeight)
             ' Name and save-as boxes interleave in tab order: row i uses 2i and 2i+1.
-            control.TabIndex = i * 2
-            control.Text = Settings.TaggingSettings.MetaData.CustomTagName(i)
-            control.Initialise()
-            Me.errorProvider.SetIconAlignment(control, ErrorIconAlignment.MiddleLeft)
-            AddHandler control.Validating, AddressOf Me.tagsCustomId_Validating
-            Me.tagsCustom(i) = control
+            customNameBox.TabIndex = i * 2
+            customNameBox.Text = Settings.TaggingSettings.MetaData.CustomTagName(i)
+            customNameBox.Initialise()
+            Me.errorProvider.SetIconAlignment(customNameBox, ErrorIconAlignment.MiddleLeft)
+            AddHandler customNameBox.Validating, AddressOf Me.tagsCustomId_Validating
+            Me.tagsCustom(i) = customNameBox
 
-            Dim c2 As New ComboBox
-            c2.DropDownStyle = ComboBoxStyle.DropDownList
-            c2.MaxDropDownItems = 24
-            c2.MouseWheelMustBeFocused = True
-            c2.Bounds = New Rectangle(Me.tagCustomTagLabel.Left, top, Display.GetFontScaledWidth(190), TextBox.DefaultHeight)
-            c2.TabIndex = control.TabIndex + 1
-            c2.Initialise()
-            Me.PopulateCustomSaveAsControl(c2, i)
-            Me.tagsCustomSaveAs(i) = c2
+            Dim saveAsCombo As New ComboBox
+            saveAsCombo.DropDownStyle = ComboBoxStyle.DropDownList
+            saveAsCombo.MaxDropDownItems = 24
+            saveAsCombo.MouseWheelMustBeFocused = True
+            saveAsCombo.Bounds = New Rectangle(Me.tagCustomTagLabel.Left, top, Display.GetFontScaledWidth(190), TextBox.DefaultHeight)
+            saveAsCombo.TabIndex = customNameBox.TabIndex + 1
+            saveAsCombo.Initialise()
+            Me.PopulateCustomSaveAsControl(saveAsCombo, i)
+            Me.tagsCustomSaveAs(i) = saveAsCombo
         Next
         Me.customTagsPanel.Controls.AddRange(Me.tagsCustom)
         Me.customTagsPanel.Controls.AddRange(Me.tagsCustomSaveAs)
