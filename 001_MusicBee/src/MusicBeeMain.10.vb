@@ -88,8 +88,7 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                                 Next
                                 ' The stacked picture is returned directly and skips the size
                                 ' checks and rescaling below.
-                                Dim stackedImage As Bitmap = GetStackedImages(bitmaps, pictureSizePx, parent.Colors.Default.BackColor, CurrentTheme.Colors.Controls.ArtworkFrame)
-                                Return stackedImage
+                                Return GetStackedImages(bitmaps, pictureSizePx, parent.Colors.Default.BackColor, CurrentTheme.Colors.Controls.ArtworkFrame)
                             End If
                         End If
                         If sourceBitmap IsNot Nothing Then
