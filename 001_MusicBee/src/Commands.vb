@@ -32,11 +32,11 @@ Partial Friend Class MusicBeeApplication
 
             ' The match includes both quotes, which is why eight characters are cut out. An
             ' unquoted <urls> is not matched here and stays in the template.
-            Dim index1 As Integer = externalToolParameters.IndexOf("""<urls>""", StringComparison.OrdinalIgnoreCase)
-            If index1 <> -1 Then
+            Dim urlsIndex As Integer = externalToolParameters.IndexOf("""<urls>""", StringComparison.OrdinalIgnoreCase)
+            If urlsIndex <> -1 Then
                 ' ChrW(1) marks the spot, so the URL list is inserted only after formatting and
                 ' its text is never evaluated as part of the template.
-                externalToolParameters = externalToolParameters.Substring(0, index1) & ChrW(1) & externalToolParameters.Substring(index1 + 8)
+                externalToolParameters = externalToolParameters.Substring(0, urlsIndex) & ChrW(1) & externalToolParameters.Substring(urlsIndex + 8)
                 ' Example: two files give "C:\a.mp3" "C:\b.mp3", with each path quoted and a
                 ' single space between them.
                 For i As Integer = 0 To files.Count - 1

@@ -37,18 +37,18 @@ Friend NotInheritable Class RatingMenuItem
     ''' </summary>
     Shared Sub New()
         For i = 0 To 9
-            ' i = 0 gives v = 0.5 and i = 9 gives v = 5.
-            Dim v = (CDbl(i + 1)) / 2
+            ' i = 0 gives starCount = 0.5 and i = 9 gives starCount = 5.
+            Dim starCount = (CDbl(i + 1)) / 2
             Dim bmp As Bitmap = New Bitmap(Display.DpiScaledPx(94), Display.IconSize, Imaging.PixelFormat.Format32bppArgb)
             Using g As Graphics = Graphics.FromImage(bmp)
                 Dim x As Integer = 0
-                For n As Integer = 1 To CInt(Math.Truncate(v))
+                For n As Integer = 1 To CInt(Math.Truncate(starCount))
                     g.DrawImage(ImageGallery.Star16, New Rectangle(x, 0, Display.IconSize, Display.IconSize))
                     ' Full stars sit 19 scaled pixels apart, so five fit in the 94-pixel strip.
                     x += Display.DpiScaledPx(19)
                 Next
-                ' A fractional v adds one more star, clipped to its left half.
-                If (v > Math.Truncate(v)) Then
+                ' A fractional starCount adds one more star, clipped to its left half.
+                If (starCount > Math.Truncate(starCount)) Then
                     g.DrawImageUnscaledAndClipped(ImageGallery.Star16, New Rectangle(x, 0, (Display.IconSize \ 2), Display.IconSize))
                 End If
             End Using
@@ -130,24 +130,24 @@ Friend NotInheritable Class RatingMenuItem
             ' A value that does not parse counts as -1, which ticks Not Rated.
             If Not Integer.TryParse(files(0)(field), rating) Then rating = -1
         End If
-        Dim israteLoved = True
-        Dim israteBanned = True
+        Dim allLoved = True
+        Dim allBanned = True
         For Each file In files
             ' Love or Ban is ticked only when every file has that mark.
-            If (file(Media.TagCode.RatingLoveBan) <> "L") Then israteLoved = False
-            If (file(Media.TagCode.RatingLoveBan) <> "B") Then israteBanned = False
+            If (file(Media.TagCode.RatingLoveBan) <> "L") Then allLoved = False
+            If (file(Media.TagCode.RatingLoveBan) <> "B") Then allBanned = False
 
-            Dim rate As Integer
+            Dim fileRating As Integer
             If field = Media.TagCode.Rating Then
-                rate = file.Rating
+                fileRating = file.Rating
             Else
-                If Not Integer.TryParse(file(field), rate) Then rate = -1
+                If Not Integer.TryParse(file(field), fileRating) Then fileRating = -1
             End If
             ' Integer.MinValue marks mixed ratings, and then no rating item is ticked.
-            If rate <> rating Then rating = Integer.MinValue
+            If fileRating <> rating Then rating = Integer.MinValue
         Next
-        CType(menuItems(0), Controls.CustomToolStripMenuItem).Checked = israteLoved
-        CType(menuItems(1), Controls.CustomToolStripMenuItem).Checked = israteBanned
+        CType(menuItems(0), Controls.CustomToolStripMenuItem).Checked = allLoved
+        CType(menuItems(1), Controls.CustomToolStripMenuItem).Checked = allBanned
         ' Starts at 3 because index 2 is a separator and would fail the cast.
         For i = 3 To menuItems.Count - 1
             CType(menuItems(i), Controls.CustomToolStripMenuItem).Checked = False

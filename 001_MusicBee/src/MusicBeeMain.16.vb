@@ -93,7 +93,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 End Using
                                 ' The marker is painted after the cover, so it sits on top.
                                 If Not tileColor.IsEmpty OrElse tileIcon IsNot Nothing Then
-                                    p.SetImage(New Win32.BitmapGraphicHandler(Sub(g2 As Graphics)
+                                    p.SetImage(New Win32.BitmapGraphicHandler(Sub(tileGraphics As Graphics)
                                                                                   Dim rect As Rectangle = New Rectangle(New Point(0, 0), tileSize)
                                                                                   If Not tileColor.IsEmpty Then
                                                                                       rect.X = rect.Right - Display.IconSize
@@ -102,7 +102,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                                                                           ' The colour marker is a right triangle filling the
                                                                                           ' upper-right half of an IconSize square in the
                                                                                           ' tile's top-right corner.
-                                                                                          g2.FillPolygon(brush, New Point() {rect.Location, New Point(rect.Right, rect.Y), New Point(rect.Right, rect.Bottom)})
+                                                                                          tileGraphics.FillPolygon(brush, New Point() {rect.Location, New Point(rect.Right, rect.Y), New Point(rect.Right, rect.Bottom)})
                                                                                       End Using
                                                                                   Else
                                                                                       ' The icon marker is inset 1 px from the top and
@@ -110,7 +110,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                                                                       rect.X = rect.Right - Display.IconSize - 1
                                                                                       rect.Y = rect.Y + 1
                                                                                       rect.Size = New Size(Display.IconSize, Display.IconSize)
-                                                                                      tileIcon.Render(g2, rect)
+                                                                                      tileIcon.Render(tileGraphics, rect)
                                                                                   End If
                                                                               End Sub))
                                 End If
