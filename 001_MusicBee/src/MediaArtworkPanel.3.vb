@@ -49,24 +49,24 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim trackLeft As Integer 'The start of the track name
                     If clearBg Then
                         'clean area
-                        Dim r = New Rectangle(rect.X - Display.DpiScaledPx(5), rect.Y - 2, rect.Width - Display.DpiScaledPx(27), rect.Height - 2)
+                        Dim clearRect = New Rectangle(rect.X - Display.DpiScaledPx(5), rect.Y - 2, rect.Width - Display.DpiScaledPx(27), rect.Height - 2)
                         If PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeader Then
-                            r.X += Display.GetFontScaledWidth(10)
-                            r.Width -= Display.GetFontScaledWidth(10)
+                            clearRect.X += Display.GetFontScaledWidth(10)
+                            clearRect.Width -= Display.GetFontScaledWidth(10)
                         End If
                         If useSolidBg OrElse selected Then
                             Using brush = New SolidBrush(bgColor)
                                 ' The two fills, one widened and one heightened by a pixel, leave
                                 ' the four corner pixels unpainted, so the highlight gets slightly
                                 ' rounded corners.
-                                g.FillRectangle(brush, Rectangle.Inflate(r, 1, 0))
-                                g.FillRectangle(brush, Rectangle.Inflate(r, 0, 1))
+                                g.FillRectangle(brush, Rectangle.Inflate(clearRect, 1, 0))
+                                g.FillRectangle(brush, Rectangle.Inflate(clearRect, 0, 1))
                             End Using
                         Else
-                            Dim r2 = r
-                            r2.Width += Display.DpiScaledPx(32)
+                            Dim backdropRect = clearRect
+                            backdropRect.Width += Display.DpiScaledPx(32)
                             ' Restores the backdrop from backgroundBuffer instead of a flat fill.
-                            g.DrawImage(backgroundBuffer, rect.X - Display.DpiScaledPx(5) - 1, rect.Y - 3, Rectangle.Inflate(r2, 1, 1), GraphicsUnit.Pixel)
+                            g.DrawImage(backgroundBuffer, rect.X - Display.DpiScaledPx(5) - 1, rect.Y - 3, Rectangle.Inflate(backdropRect, 1, 1), GraphicsUnit.Pixel)
                         End If
 
                     End If
@@ -207,11 +207,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' with ";  ". Empty fields are skipped so no separators double up.
                         Dim line2Text = If(Cells(index).ShowArtist, file(Media.TagCode.Artist), "")
                         For i = 0 To MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields.Length - 1
-                            Dim col = MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields(i)
-                            Dim t = file(col)
-                            If t.Length > 0 Then
+                            Dim extraField = MusicBee.Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields(i)
+                            Dim fieldValue = file(extraField)
+                            If fieldValue.Length > 0 Then
                                 If line2Text.Length > 0 Then line2Text &= ";  "
-                                line2Text &= t
+                                line2Text &= fieldValue
                             End If
                         Next
                         If line2Text.Length > 0 Then
@@ -295,10 +295,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim fileId = file.FileId
                     Dim trackNo = file.TrackNo
                     For i = 0 To Cells.Length - 1
-                        Dim check As Media.MediaFile = Cells(i).File
+                        Dim cellFile As Media.MediaFile = Cells(i).File
                         ' Both FileId and TrackNo must match, so cells sharing a FileId are told
                         ' apart by TrackNo.
-                        If check IsNot Nothing AndAlso check.FileId = fileId AndAlso check.TrackNo = trackNo Then
+                        If cellFile IsNot Nothing AndAlso cellFile.FileId = fileId AndAlso cellFile.TrackNo = trackNo Then
                             currentPlayingIndex = i
                             Exit For
                         End If

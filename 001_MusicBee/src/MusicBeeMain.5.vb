@@ -537,7 +537,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 				If Me.sourceFiles Is Nothing OrElse Me.sourceFiles.Length = 0 Then
 					Return ""
 				Else
-					Dim files As Integer = 0
+					Dim fileCount As Integer = 0
 					Dim fileSize As Double = 0
 					Dim fileDuration As Long = 0
 					' Only track grouping applies the include filter to the totals.
@@ -546,7 +546,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 					Do While f <= Me.sourceFiles.Length - 1
 						If filter Is Nothing OrElse filter(f) Then
 							Dim file As Media.MediaFile = Me.sourceFiles(f)
-							files += 1
+							fileCount += 1
 							' Continuous streams count as files but add no size or duration.
 							If Not file.IsContinuousStream Then
 								fileSize += file.FileSizeAdjusted
@@ -602,10 +602,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 				If index >= Me.headerFileCount Then Return files
 				' A group covers the contiguous source range of Count files from SourceIndex. The
 				' include filter is not applied here.
-				Dim k As Integer = Me.headerFiles(index).SourceIndex + Me.headerFiles(index).Count - 1
-				Dim l As Integer = Me.headerFiles(index).SourceIndex
-				Dim i As Integer = l
-				Do While i <= k
+				Dim lastIndex As Integer = Me.headerFiles(index).SourceIndex + Me.headerFiles(index).Count - 1
+				Dim firstIndex As Integer = Me.headerFiles(index).SourceIndex
+				Dim i As Integer = firstIndex
+				Do While i <= lastIndex
 					files.Add(Me.sourceFiles(i))
 					i += 1
 				Loop
@@ -618,10 +618,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 				Dim files As New List(Of Media.MediaFile)(fileCount)
 				Dim filter As BitArray = Me.parent.included
 				If filter Is Nothing OrElse Me.pictureGroupBy <> PictureFileGrouping.Track Then
-					Dim k As Integer = Me.headerFiles(index).SourceIndex + fileCount - 1
-					Dim l As Integer = Me.headerFiles(index).SourceIndex
-					Dim i As Integer = l
-					Do While i <= k
+					Dim lastIndex As Integer = Me.headerFiles(index).SourceIndex + fileCount - 1
+					Dim firstIndex As Integer = Me.headerFiles(index).SourceIndex
+					Dim i As Integer = firstIndex
+					Do While i <= lastIndex
 						files.Add(Me.sourceFiles(i))
 						i += 1
 					Loop

@@ -323,22 +323,22 @@ Partial Friend NotInheritable Class MusicBeeMain
                         selectedIndexLookup.Clear()
                     End If
 
-                    Dim _text As String = text
+                    Dim searchText As String = text
                     ' A typed "#" becomes a single space, so the search lands on the first entry
                     ' that compares at or after a space.
-                    If (_text = "#"c) Then
-                        _text = " "
+                    If (searchText = "#"c) Then
+                        searchText = " "
                     End If
                     Dim comparisonTagCode As TagCode = GetGroupByTagCode(False)
 
-                    ' In descending AllFiles order inc = -1 flips every comparison below, so a
-                    ' match is the first entry at or before the search text rather than at or
-                    ' after it. ChrW(65535) is appended only in this case.
-                    Dim inc As Integer = 1
+                    ' In descending AllFiles order compareSign = -1 flips every comparison below,
+                    ' so a match is the first entry at or before the search text rather than at
+                    ' or after it. ChrW(65535) is appended only in this case.
+                    Dim compareSign As Integer = 1
                     If pictureGroupBy = PictureFileGrouping.Track AndAlso _
                         DefinedSorting.GetSortOrder(parent.SortingOrder) = SortOrder.Descending Then
-                        inc = -1
-                        _text &= ChrW(65535)
+                        compareSign = -1
+                        searchText &= ChrW(65535)
                     End If
 
                     Dim findYear As Integer
@@ -347,29 +347,29 @@ Partial Friend NotInheritable Class MusicBeeMain
                     If searchType = DataType.Date Then Integer.TryParse(text, findYear)
                     Dim nameSort As Boolean = MediaFileComparer.IsNameSortingField(comparisonTagCode)
                     For i As Integer = 0 To headerFileCount - 1
-                        Dim pic As GroupedFile = headerFiles(i)
-                        If pic.File Is Nothing Then Continue For
+                        Dim headerFile As GroupedFile = headerFiles(i)
+                        If headerFile.File Is Nothing Then Continue For
 
                         Dim found As Boolean
                         If searchType = DataType.Date Then
                             Dim year As Integer
-                            If Not Integer.TryParse(pic.File(TagCode.YearOnly), year) Then
+                            If Not Integer.TryParse(headerFile.File(TagCode.YearOnly), year) Then
                                 found = False
                             Else
                                 ' Example: searching 1990 ascending matches 1992 but not 1985;
-                                ' with inc = -1, 1985 gives (1985 - 1990) * -1 = 5 and matches,
-                                ' while 1992 does not.
-                                found = (year - findYear) * inc >= 0
+                                ' with compareSign = -1, 1985 gives (1985 - 1990) * -1 = 5 and
+                                ' matches, while 1992 does not.
+                                found = (year - findYear) * compareSign >= 0
                             End If
                         Else
                             ' A precomputed ComparableName wins, then the sort form of
                             ' name-sorting fields, then the raw tag value.
-                            If pic.ComparableName IsNot Nothing Then
-                                found = String.Compare(pic.ComparableName, _text, True) * inc >= 0
+                            If headerFile.ComparableName IsNot Nothing Then
+                                found = String.Compare(headerFile.ComparableName, searchText, True) * compareSign >= 0
                             ElseIf nameSort Then
-                                found = String.Compare(pic.File.ComparableValue(comparisonTagCode), _text, True) * inc >= 0
+                                found = String.Compare(headerFile.File.ComparableValue(comparisonTagCode), searchText, True) * compareSign >= 0
                             Else
-                                found = String.Compare(pic.File(comparisonTagCode), _text, True) * inc >= 0
+                                found = String.Compare(headerFile.File(comparisonTagCode), searchText, True) * compareSign >= 0
                             End If
                         End If
 

@@ -591,18 +591,18 @@ Partial Friend NotInheritable Class MusicBeePanelSettings
             PanelConfiguration.LyricsPanel.CustomColor = Me.lyricsCustomColour.Colors.Default.ForeColor
         End If
 
-        Dim newlength As UInt16
+        Dim newHeight As UInt16
         ' The localised "px" suffix is stripped before parsing. Empty, negative or non-numeric
         ' text, or a value not below the scaled limit, leaves the stored height unchanged.
         ' Example: where the scaled limit is 300, "299" is saved and "300" is ignored.
-        If UInt16.TryParse(Me.waveBarSize.Text.Replace(pxText, ""), newlength) AndAlso newlength < Display.GetDpiScaledHeight(300) Then
-            PanelConfiguration.WaveBarPanel.PanelHeight = newlength
+        If UInt16.TryParse(Me.waveBarSize.Text.Replace(pxText, ""), newHeight) AndAlso newHeight < Display.GetDpiScaledHeight(300) Then
+            PanelConfiguration.WaveBarPanel.PanelHeight = newHeight
         End If
         ' The combo's item order must match SpectrumVisualiserType's values, because
         ' InitialiseSettings casts the other way.
         PanelConfiguration.SpectrumVisualiserPanel.SpectrumType = CType(Me.spectrumType.SelectedIndex, SpectrumVisualiserType)
-        If UInt16.TryParse(Me.spectrumSize.Text.Replace(pxText, ""), newlength) AndAlso newlength < Display.GetDpiScaledHeight(300) Then
-            PanelConfiguration.SpectrumVisualiserPanel.PanelHeight = newlength
+        If UInt16.TryParse(Me.spectrumSize.Text.Replace(pxText, ""), newHeight) AndAlso newHeight < Display.GetDpiScaledHeight(300) Then
+            PanelConfiguration.SpectrumVisualiserPanel.PanelHeight = newHeight
         End If
 
         PanelConfiguration.SideBarPlayer.ShowTrackText = Me.sideBarPlayerShowText.Checked

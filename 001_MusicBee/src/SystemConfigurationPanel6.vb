@@ -42,9 +42,9 @@ Friend NotInheritable Class SystemConfigurationPanel6
         ' fix things where they don't line up
         Me.nowPlayingQueueNextMessage.Font = Fonts.Small
         ' Both action combos move right together to clear the wider of the two translated labels.
-        Dim l As Integer = Form.GetWidth({Me.nowPlayingActionStoppedLabel, Me.nowPlayingActionStartedLabel})
-        If Me.nowPlayingActionStoppedLabel.Left + l > Me.nowPlayingActionStopped.Left Then
-            Me.nowPlayingActionStopped.Left = Me.nowPlayingActionStoppedLabel.Left + l
+        Dim labelWidth As Integer = Form.GetWidth({Me.nowPlayingActionStoppedLabel, Me.nowPlayingActionStartedLabel})
+        If Me.nowPlayingActionStoppedLabel.Left + labelWidth > Me.nowPlayingActionStopped.Left Then
+            Me.nowPlayingActionStopped.Left = Me.nowPlayingActionStoppedLabel.Left + labelWidth
             Me.nowPlayingActionStarted.Left = Me.nowPlayingActionStopped.Left
         End If
 
@@ -161,18 +161,18 @@ Friend NotInheritable Class SystemConfigurationPanel6
         Me.popupOnlyWhenInactive.Checked = Settings.PlayerSettings.Notification.PopupWhenInactiveOnly
 
         Me.infoScrollPlayer.Checked = Settings.PanelConfiguration.MainPlayer.TextScroll
-        ' Must produce the same text as defaultpattern in UpdateConfiguration, or an untouched
+        ' Must produce the same text as defaultPattern in UpdateConfiguration, or an untouched
         ' default would be saved as a custom template.
-        Dim d As String = "<" + Fields.GetDisplayTitle(TagCode.Artist) + "> - <" + Fields.GetDisplayTitle(TagCode.Title) + ">"
+        Dim defaultPattern As String = "<" + Fields.GetDisplayTitle(TagCode.Artist) + "> - <" + Fields.GetDisplayTitle(TagCode.Title) + ">"
         If Settings.PanelConfiguration.MainPlayer.TextFormat.Rules.Length = 0 Then
-            Me.infoScrollPlayerAs.Text = d
+            Me.infoScrollPlayerAs.Text = defaultPattern
         Else
             Me.infoScrollPlayerAs.Text = Settings.PanelConfiguration.MainPlayer.TextFormat.ToString
         End If
         Me.scrollPlayerAsText = Me.infoScrollPlayerAs.Text
         Me.infoShowInTitleBar.Checked = Settings.GuiSettings.CustomTitleBarEnabled
         If Settings.GuiSettings.CustomTitleBarFormat.Rules.Length = 0 Then
-            Me.infoTitleBarFormat.Text = d
+            Me.infoTitleBarFormat.Text = defaultPattern
         Else
             Me.infoTitleBarFormat.Text = Settings.GuiSettings.CustomTitleBarFormat.ToString
         End If
@@ -308,10 +308,10 @@ Friend NotInheritable Class SystemConfigurationPanel6
         ' never be detected.
         Dim fireNotify As Boolean = (Me.infoScrollPlayer.Checked <> Settings.PanelConfiguration.MainPlayer.TextScroll)
         Settings.PanelConfiguration.MainPlayer.TextScroll = Me.infoScrollPlayer.Checked
-        Dim defaultpattern As String = "<" + Fields.GetDisplayTitle(TagCode.Artist) + "> - <" + Fields.GetDisplayTitle(TagCode.Title) + ">"
+        Dim defaultPattern As String = "<" + Fields.GetDisplayTitle(TagCode.Artist) + "> - <" + Fields.GetDisplayTitle(TagCode.Title) + ">"
         ' A template equal to the default, ignoring case, is stored as an empty convention; on
         ' load an empty rule set rebuilds the default from the current display titles.
-        If String.Compare(Me.infoScrollPlayerAs.Text, defaultpattern, StringComparison.OrdinalIgnoreCase) = 0 Then
+        If String.Compare(Me.infoScrollPlayerAs.Text, defaultPattern, StringComparison.OrdinalIgnoreCase) = 0 Then
             Settings.PanelConfiguration.MainPlayer.TextFormat = New NamingConvention
         Else
             ' The same parser instance serves both templates, so each Parse is immediately
