@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim dpiScale As Single
                     dpiScale = Display.DpiScale
                     Dim availableWidth As Integer
-                    availableWidth = CType(parent, Controls.Panel).Width - MusicBee.Settings.GuiSettings.VerticalScrollBarWidth
+                    availableWidth = parent.Width - MusicBee.Settings.GuiSettings.VerticalScrollBarWidth
                     MyClass.windowWidth = availableWidth
                     ' lastFocusedTicks is stamped only when the parent gains focus between calls.
                     If parent.Focused AndAlso Not MyClass.isFocused Then

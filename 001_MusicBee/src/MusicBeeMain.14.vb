@@ -106,8 +106,8 @@ Partial Friend NotInheritable Class MusicBeeMain
 
                     If ensureVisible AndAlso trackIndex <> -1 Then
                         'check if the track is visible
-                        If Me.Area.Y + Me.Cells(trackIndex).Bounds.Bottom >= DirectCast(Me.parent, MusicBee.Controls.Panel).Height Then
-                            parent.VerticalScrollPosition = parent.paintAutoScrollPosition - (DirectCast(Me.parent, MusicBee.Controls.Panel).Height - Me.Area.Y - Me.Cells(trackIndex).Bounds.Bottom)
+                        If Me.Area.Y + Me.Cells(trackIndex).Bounds.Bottom >= Me.parent.Height Then
+                            parent.VerticalScrollPosition = parent.paintAutoScrollPosition - (Me.parent.Height - Me.Area.Y - Me.Cells(trackIndex).Bounds.Bottom)
                         ElseIf Me.Area.Y + Me.Cells(trackIndex).Bounds.Top < 0 Then
                             ' For the first track the offset is measured from Area.Y itself,
                             ' so the area's own top comes into view.

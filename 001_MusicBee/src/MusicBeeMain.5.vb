@@ -295,7 +295,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
 			' this returns the image location including any header space above it
 			Private Function GetPictureBoxLocation(index As Integer) As Point
-				Dim loc As New Point(CInt((Me.leftMargin + ((index Mod Me.columnCount) * (Me.pictureSizePx + Me.pictureColumnPadding)))), CInt((((index \ Me.columnCount) * Me.RowHeight) - Me.paintAutoScrollPosition)))
+				Dim loc As New Point(Me.leftMargin + ((index Mod Me.columnCount) * (Me.pictureSizePx + Me.pictureColumnPadding)), ((index \ Me.columnCount) * Me.RowHeight) - Me.paintAutoScrollPosition)
 				If Me.headerRowPadding IsNot Nothing AndAlso Me.headerRowPadding.Length > 0 Then
 					Dim row As Integer = index \ Me.columnCount
 					loc.Y += Me.headerRowPadding(If(row < Me.headerRowPadding.Length, row, Me.headerRowPadding.Length - 1))

@@ -531,8 +531,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                         newScrollPosition = (mouseWheelVerticalScrollPosition \ scrollStep + 1) * scrollStep
                         ' Scrolling down is clamped so the view's bottom never passes
                         ' AutoScrollHeight.
-                        If newScrollPosition + DirectCast(Me, MusicBee.Controls.Panel).Height > Me.AutoScrollHeight Then
-                            newScrollPosition = Me.AutoScrollHeight - DirectCast(Me, MusicBee.Controls.Panel).Height
+                        If newScrollPosition + Me.Height > Me.AutoScrollHeight Then
+                            newScrollPosition = Me.AutoScrollHeight - Me.Height
                         End If
                     End If
                     ' expandedPanelTop is where the expanded panel's top would land after scrolling. The panel
