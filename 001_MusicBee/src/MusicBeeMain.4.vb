@@ -429,7 +429,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 					' BuildCache for it.
 					If isAlbumArt Then Me.buildCacheDone(cacheIndex, CInt(Me.Settings.ContentLocation.Type)) = True
 					Me.pictureCacheManager.RebuildCache()
-				ElseIf Not Me.buildCacheDone(cacheIndex, CInt(Me.Settings.ContentLocation.Type)) AndAlso (Me.pictureGroupBy = 0 OrElse Me.pictureGroupBy = PictureFileGrouping.File OrElse Me.parent.included Is Nothing) Then
+				ElseIf Not Me.buildCacheDone(cacheIndex, CInt(Me.Settings.ContentLocation.Type)) AndAlso (Me.pictureGroupBy = PictureFileGrouping.Album OrElse Me.pictureGroupBy = PictureFileGrouping.File OrElse Me.parent.included Is Nothing) Then
 					Me.buildCacheDone(cacheIndex, CInt(Me.Settings.ContentLocation.Type)) = True
 					Me.pictureCacheManager.BuildCache()
 				End If

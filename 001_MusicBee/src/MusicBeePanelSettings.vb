@@ -1068,7 +1068,7 @@ Partial Friend NotInheritable Class MusicBeePanelSettings
         End If
 
         ' A cleared primary grouping falls back to the first listed grouping.
-        If PanelConfiguration.LibraryExplorer.PrimaryGrouping = 0 Then
+        If PanelConfiguration.LibraryExplorer.PrimaryGrouping = TagCode.None Then
             PanelConfiguration.LibraryExplorer.PrimaryGrouping = PanelConfiguration.LibraryExplorer.AvailableGroupings.Item(0)
         End If
 
