@@ -84,8 +84,8 @@ Friend NotInheritable Class PanelLayoutEditor
         End Sub
 
         Public Overrides Sub ScaleToFont()
-            For Each Control As Win32Control In Me.Controls
-                Control.ScaleToFont()
+            For Each childControl As Win32Control In Me.Controls
+                childControl.ScaleToFont()
             Next
         End Sub
 
@@ -255,9 +255,9 @@ Friend NotInheritable Class PanelLayoutEditor
         Dim clientRect As Rectangle = Me.ClientRectangle
         ' Controls are laid out in design coordinates, scaled to the font, and then offset by the
         ' client area origin.
-        For Each Control As Win32Control In CustomControls
-            Control.ScaleToFont()
-            Control.Location = New Point(clientRect.X + Control.Left, clientRect.Y + Control.Top)
+        For Each customControl As Win32Control In CustomControls
+            customControl.ScaleToFont()
+            customControl.Location = New Point(clientRect.X + customControl.Left, clientRect.Y + customControl.Top)
         Next
 
         SetClientSize(formSize)
@@ -758,8 +758,8 @@ Friend NotInheritable Class PanelLayoutEditor
     End Function
 
     Private Sub configureFieldsButton_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Using FieldsLayoutEditor As New FieldsLayoutEditor(New Point(Me.Left + Display.DpiScaledPx(20), Me.Top + Display.DpiScaledPx(30)))
-            If FieldsLayoutEditor.ShowDialog(Me) = DialogResult.OK Then
+        Using fieldsEditor As New FieldsLayoutEditor(New Point(Me.Left + Display.DpiScaledPx(20), Me.Top + Display.DpiScaledPx(30)))
+            If fieldsEditor.ShowDialog(Me) = DialogResult.OK Then
                 ReloadContentTabs(New ContentView(ContentLayout.Artwork), False)
                 ReloadContentTabs(New ContentView(ContentLayout.AlbumAndTracks), False)
                 ReloadContentTabs(New ContentView(ContentLayout.TrackDetail), False)

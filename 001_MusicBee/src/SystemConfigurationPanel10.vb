@@ -224,15 +224,15 @@ Partial Friend NotInheritable Class SystemConfigurationPanel10
 
     Private Sub customArtistSortingButton_Click(sender As Object, e As EventArgs)
         Dim parentLocation As Point = ParentForm.Location
-        Using NameSortMappingDialog As New NameSortMappingDialog(New Point(parentLocation.X + 30, parentLocation.Y + 30), TagCode.Artist, Nothing, Nothing)
-            If NameSortMappingDialog.ShowDialog(Me) = DialogResult.OK Then parentDialog.IsFilesReloadNeeded = True
+        Using mappingDialog As New NameSortMappingDialog(New Point(parentLocation.X + 30, parentLocation.Y + 30), TagCode.Artist, Nothing, Nothing)
+            If mappingDialog.ShowDialog(Me) = DialogResult.OK Then parentDialog.IsFilesReloadNeeded = True
         End Using
     End Sub
 
     Private Sub customAlbumSortingButton_Click(sender As Object, e As EventArgs)
         Dim parentLocation As Point = ParentForm.Location
-        Using NameSortMappingDialog As New NameSortMappingDialog(New Point(parentLocation.X + 30, parentLocation.Y + 30), TagCode.Album, Nothing, Nothing)
-            If NameSortMappingDialog.ShowDialog(Me) = DialogResult.OK Then parentDialog.IsFilesReloadNeeded = True
+        Using mappingDialog As New NameSortMappingDialog(New Point(parentLocation.X + 30, parentLocation.Y + 30), TagCode.Album, Nothing, Nothing)
+            If mappingDialog.ShowDialog(Me) = DialogResult.OK Then parentDialog.IsFilesReloadNeeded = True
         End Using
     End Sub
 
@@ -240,9 +240,9 @@ Partial Friend NotInheritable Class SystemConfigurationPanel10
         Dim selector As SelectorButton = DirectCast(sender, SelectorButton)
         ' Tag was set to the row index when the field was built.
         Dim index As Integer = DirectCast(selector.Tag, Integer)
-        Using SortOrderingDialog As New SortOrderingDialog(New Point(Control.MousePosition.X - 250, Control.MousePosition.Y - 50))
-            SortOrderingDialog.Load(index)
-            If SortOrderingDialog.ShowDialog(Me) = DialogResult.OK Then
+        Using orderingDialog As New SortOrderingDialog(New Point(Control.MousePosition.X - 250, Control.MousePosition.Y - 50))
+            orderingDialog.Load(index)
+            If orderingDialog.ShowDialog(Me) = DialogResult.OK Then
                 ' Parent is the row's TextBoxLabel. It is refreshed only on OK, so a cancel leaves
                 ' the text unchanged.
                 selector.Parent.Text = DefinedSorting.ToString(DefinedSorting.CustomSortSet(index), False)
