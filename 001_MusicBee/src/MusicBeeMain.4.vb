@@ -539,19 +539,19 @@ Partial Friend NotInheritable Class MusicBeeMain
 				Return pictureSizeChanged
 			End Function
 			Private Sub SetAutoScrollHeight()
-				Dim height As Integer
+				Dim scrollHeight As Integer
 				If Me.headerFileCount = 0 Then
-					height = 0
+					scrollHeight = 0
 				Else
 					' This is ceiling division, so a partial last row counts as a row: 10 pictures
 					' in 4 columns give 3 rows.
-					height = (((Me.headerFileCount + Me.columnCount - 1) \ Me.columnCount) * Me.RowHeight)
-					If Me.Settings.Layout.FitPicturesToPanel Then height += Display.DpiScaledPx(3)
-					If Me.expandedPanel.Active Then height += Me.expandedPanel.Area.Height
-					' Only the last headerRowPadding entry is added to the height.
-					If Me.headerRowPadding IsNot Nothing AndAlso Me.headerRowPadding.Length > 0 Then height += Me.headerRowPadding(Me.headerRowPadding.Length - 1)
+					scrollHeight = (((Me.headerFileCount + Me.columnCount - 1) \ Me.columnCount) * Me.RowHeight)
+					If Me.Settings.Layout.FitPicturesToPanel Then scrollHeight += Display.DpiScaledPx(3)
+					If Me.expandedPanel.Active Then scrollHeight += Me.expandedPanel.Area.Height
+					' Only the last headerRowPadding entry is added to the scrollHeight.
+					If Me.headerRowPadding IsNot Nothing AndAlso Me.headerRowPadding.Length > 0 Then scrollHeight += Me.headerRowPadding(Me.headerRowPadding.Length - 1)
 				End If
-				MyBase.AutoScrollHeight = height
+				MyBase.AutoScrollHeight = scrollHeight
 			End Sub
 			Public Function OnPictureScalerChanged() As Boolean
 				' The circle mask is cleared so it is not reused after the picture size changes.
