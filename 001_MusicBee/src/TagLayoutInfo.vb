@@ -11,10 +11,10 @@ Friend NotInheritable Class TagLayoutInfo
 
     Public ReadOnly Bounds As Rectangle
 
-    Public Sub New(ByVal atoot As TagCode, ByVal strinhertie As String, ByVal cb As Rectangle)
-        Me.Code = atoot
-        Me.Label = strinhertie
-        Me.Bounds = cb
+    Public Sub New(ByVal code As TagCode, ByVal label As String, ByVal bounds As Rectangle)
+        Me.Code = code
+        Me.Label = label
+        Me.Bounds = bounds
     End Sub
 
 End Class
