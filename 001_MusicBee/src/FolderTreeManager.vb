@@ -205,7 +205,7 @@ Class FolderTreeManager
     Public Shared Function GetRootFolderTreeNodes(driveTypes As DriveCategories, fileSystemFoldersOnly As Boolean) As TreeNodeData()
         Dim folders As List(Of FolderInfo) = FolderManager.GetRootFolderNodes()
         Dim fixedDrives As New List(Of TreeNodeData)
-        Dim udp As FolderLocation = Library.RootDevicePath
+        Dim libraryRootDevicePath As FolderLocation = Library.RootDevicePath
         Dim shellLibraryNode As TreeNodeData = Nothing
         Dim shellLibraryChildren As New List(Of TreeNodeData)
         ' Starts at index 1, so the first entry from GetRootFolderNodes is never listed.
@@ -220,7 +220,7 @@ Class FolderTreeManager
                     removeableDevice = folderStorage.IsRemoveableDevice
                     ' The library root device is treated as fixed even when its storage is
                     ' removable.
-                    If folder.FolderPath = udp Then removeableDevice = False
+                    If folder.FolderPath = libraryRootDevicePath Then removeableDevice = False
                     ' This runs before the CD check, so a removable CD is still rewritten as a
                     ' plain file-system folder with the storage icon.
                     If removeableDevice AndAlso fileSystemFoldersOnly Then folder = New FolderInfo(New ContentLocation(ContentType.ComputerFiles, folder.FolderPath, folderStorage.Id), folder.PathLabel, FolderIcon.Storage)

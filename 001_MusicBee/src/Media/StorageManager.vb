@@ -265,10 +265,10 @@ Namespace Media
                             ' the drive is ready. A drive that is still not ready is scanned
                             ' anyway and may be skipped by the refresh.
                             If di.DriveType = DriveType.Removable AndAlso Array.IndexOf(lastDetectedDrives, drive) = -1 Then
-                                For intX As Integer = 1 To 60
+                                For attempt As Integer = 1 To 60
                                     If Win32.NativeIO.Drive.IsReady(drive) Then Exit For
                                     Threading.Thread.Sleep(1000)
-                                Next intX
+                                Next attempt
                             End If
                         Next
                         ' The list is stored after the wait loop, so a drive is waited for only
@@ -415,13 +415,13 @@ Namespace Media
         ''' </summary>
         Private Shared Function GetDrives(ByVal includeRemoveableDrives As Boolean) As List(Of DriveInfo)
             Dim result As New List(Of DriveInfo)
-            Dim specials As FolderLocation = Library.RootDevicePath
+            Dim libraryRootDevicePath As FolderLocation = Library.RootDevicePath
             Dim drives() As String = Directory.GetLogicalDrives()
 
             For Each drive As String In drives
                 Dim di As DriveInfo = New DriveInfo(drive)
                 If di.DriveType <> DriveType.Removable OrElse
-                    String.Compare(di.RootDirectory.FullName, CStr(specials), StringComparison.OrdinalIgnoreCase) = 0 Then
+                    String.Compare(di.RootDirectory.FullName, CStr(libraryRootDevicePath), StringComparison.OrdinalIgnoreCase) = 0 Then
 
                     result.Add(di)
 
