@@ -176,28 +176,28 @@ Friend NotInheritable Class TransferFileDialog
         files = FileHelper.GetConsolidatedFiles(files)
         Dim deletedFiles As New List(Of MediaFile)
         Dim startTime As Long = Date.UtcNow.Ticks
-        Dim rdev As Storage = Nothing
+        Dim removableDevice As Storage = Nothing
         Dim count As Integer = files.Count - 1
-        ' rdev is kept only if every file is on one removable device. A non-removable file or
-        ' a second device clears it. An empty list leaves rdev as Nothing, and the per-file
+        ' removableDevice is kept only if every file is on one removable device. A non-removable file or
+        ' a second device clears it. An empty list leaves removableDevice as Nothing, and the per-file
         ' branch then deletes nothing.
         For i As Integer = 0 To count
             Dim device As Storage = StorageManager.GetStorage(files(i).Url)
             If Not device.IsRemoveableDevice Then
-                rdev = Nothing
+                removableDevice = Nothing
                 Exit For
             End If
-            If rdev Is Nothing Then
-                rdev = device
-            ElseIf device IsNot rdev Then
-                rdev = Nothing
+            If removableDevice Is Nothing Then
+                removableDevice = device
+            ElseIf device IsNot removableDevice Then
+                removableDevice = Nothing
                 Exit For
             End If
         Next
 
         ' A portable device deletes all files in one call. If that call fails, every entry is
         ' reported as Nothing.
-        If TypeOf rdev Is WindowsPortableDevice Then
+        If TypeOf removableDevice Is WindowsPortableDevice Then
             MusicBeeMain.StatusActivityText = Localisation.GetTranslation("Tfr.msg.Defil", "Deleting files") & "..."
             For i As Integer = 0 To count
                 Dim f As MediaFile = files(i)
@@ -208,7 +208,7 @@ Friend NotInheritable Class TransferFileDialog
             Next
 
             Try
-                rdev.DeleteFiles(files, False)
+                removableDevice.DeleteFiles(files, False)
                 deletedFiles.AddRange(files)
 
                 For i As Integer = 0 To count
