@@ -214,20 +214,20 @@ Partial Class FileManager
             ' Codes 182 to 255 stay False.
             ReDim isWriteable(256 - 1)
 
-            Dim Q As Integer
-            For Q = 0 To 181
-                isWriteable(Q) = True
+            Dim i As Integer
+            For i = 0 To 181
+                isWriteable(i) = True
             Next
 
             ' Codes listed here are never written by the generic tag loop in WriteFileTags.
-            Dim NW As Integer() = New Integer() { _
+            Dim unwrittenCodes As Integer() = New Integer() { _
                 0, 1, 20, 21, 22, 23, 24, 6, 4, 108, 117, 126, 115, 107, _
                 40, 39, 79, 78, 95, 94, 109, 110, 111, 112, 113, 122, 123, 124, _
                 125, 135, 136, 137, 138, 139, 140, 141, 149, 150, 151, 152, _
                 153, 154, 155, 156, 157, 60, 25, 114, 103, 105, 100, 106, 35, _
                 143, 144, 145, 146, 147, 148, 38, 90, 159, 160, 161, 162, 178, 180}
-            For Q = 0 To NW.Length - 1
-                isWriteable(NW(Q)) = False
+            For i = 0 To unwrittenCodes.Length - 1
+                isWriteable(unwrittenCodes(i)) = False
             Next
 
         End Sub

@@ -1228,9 +1228,9 @@ Friend Class SmartPlaylist
 
 				If changed Then
 					' The playlist file sits next to its .snap file under the same name.
-					Dim pu As Url = snapUrl
-					pu.FilenameExtension = ".xautopf"
-					Dim playlist As SmartPlaylist = TryCast(Library.Playlists.GetPlaylist(pu), SmartPlaylist)
+					Dim playlistUrl As Url = snapUrl
+					playlistUrl.FilenameExtension = ".xautopf"
+					Dim playlist As SmartPlaylist = TryCast(Library.Playlists.GetPlaylist(playlistUrl), SmartPlaylist)
 					' The in-memory copy is replaced only for a playlist that already holds a
 					' snapshot.
 					If playlist IsNot Nothing AndAlso playlist.snappedFileUrls IsNot Nothing Then playlist.snappedFileUrls = newContents
