@@ -418,7 +418,7 @@ Friend Class Subscription
                                                         validRSS = True
 
                                                         Dim episode As New PodcastEpisode(newsubscription)
-                                                        Dim enclosureUrl As Url = Url.Empty
+                                                        Dim linkUrl As Url = Url.Empty
                                                         Dim validEpisodeUrl As Boolean = True
 
                                                         episode.Status = MediaFileStatus.Pending
@@ -449,9 +449,9 @@ Friend Class Subscription
                                                                                 episodeDate = New DateTime(episodeDate.Ticks + 100 - newsubscription.Episodes.Count) ' adding a little hack here to ensure episodes with the same publication date show in the original order in the RSS feed
                                                                             End If
                                                                         Case "enclosure"
-                                                                            Dim url2 = nl.GetAttribute("url")
-                                                                            If url2 IsNot Nothing Then
-                                                                                episode.Url = New Url(url2.Replace(vbCr, "").Replace(vbLf, "").Trim)
+                                                                            Dim enclosureUrl = nl.GetAttribute("url")
+                                                                            If enclosureUrl IsNot Nothing Then
+                                                                                episode.Url = New Url(enclosureUrl.Replace(vbCr, "").Replace(vbLf, "").Trim)
                                                                                 episode.OriginUrl = episode.Url
 
                                                                                 ' The enclosure length is used only when
@@ -469,7 +469,7 @@ Friend Class Subscription
                                                                             End If
                                                                         ' The link is used only as a fallback when there is
                                                                         ' no enclosure and the link is an audio file.
-                                                                        Case "link" : enclosureUrl = New Url(xmlreader.ReadString.Replace(vbCr, "").Replace(vbLf, ""))
+                                                                        Case "link" : linkUrl = New Url(xmlreader.ReadString.Replace(vbCr, "").Replace(vbLf, ""))
                                                                         Case "media:content"
                                                                             Dim fileSize As String = nl.GetAttribute("fileSize")
                                                                             If fileSize IsNot Nothing Then Long.TryParse(fileSize, episode.FileSizeInBytes)
@@ -492,10 +492,10 @@ Friend Class Subscription
                                                             End While
                                                             nl.Close()
 
-                                                            If episode.Url.IsEmpty AndAlso File.IsAudioFile(enclosureUrl) Then
-                                                                episode.Url = enclosureUrl
-                                                                episode.OriginUrl = enclosureUrl
-                                                                validEpisodeUrl = Not ImagingHelper.IsPictureUrl(enclosureUrl)
+                                                            If episode.Url.IsEmpty AndAlso File.IsAudioFile(linkUrl) Then
+                                                                episode.Url = linkUrl
+                                                                episode.OriginUrl = linkUrl
+                                                                validEpisodeUrl = Not ImagingHelper.IsPictureUrl(linkUrl)
                                                             End If
                                                         End Using
 
