@@ -237,9 +237,9 @@ Friend Class NamingConvention
           Dim start As Integer = charIndex
 
           'determine if it is a custom function
-          Dim end1 = template.IndexOfAny({"("c, ">"c}, start)
-          If end1 = -1 Then Return False
-          charIndex = end1
+          Dim nameEnd = template.IndexOfAny({"("c, ">"c}, start)
+          If nameEnd = -1 Then Return False
+          charIndex = nameEnd
 
           If template.Chars(charIndex) = "("c Then
 
@@ -427,15 +427,15 @@ Friend Class NamingConvention
                   conditionalRule.Parameter1 = param1(0).Text
                 End If
 
-                Dim end2 = template.IndexOf(")"c, charIndex)
-                If end2 = -1 Then Return False
+                Dim closeIndex = template.IndexOf(")"c, charIndex)
+                If closeIndex = -1 Then Return False
 
                 Dim count As Integer
                 ' The count is the raw text up to ")", e.g. $split(<Artist>,;,1); Integer.TryParse
                 ' allows surrounding spaces, and no range check is made here.
-                If Not Integer.TryParse(template.Substring(charIndex, end2 - charIndex), count) Then Return False
+                If Not Integer.TryParse(template.Substring(charIndex, closeIndex - charIndex), count) Then Return False
                 conditionalRule.Parameter2 = count
-                charIndex = end2 + 1
+                charIndex = closeIndex + 1
 
               Case NamingFunctionCode.Replace, NamingFunctionCode.RxReplace
 
@@ -567,12 +567,12 @@ Friend Class NamingConvention
           If trimTextPadding Then
 
             'quoted pair not found here - add all the text without padding chars
-            Dim end1 = charIndex - 1
-            While end1 >= start AndAlso Char.IsWhiteSpace(template.Chars(end1))
-              end1 -= 1
+            Dim textEnd = charIndex - 1
+            While textEnd >= start AndAlso Char.IsWhiteSpace(template.Chars(textEnd))
+              textEnd -= 1
             End While
-            If end1 >= start Then
-              unquotedText = template.Substring(start, end1 + 1 - start)
+            If textEnd >= start Then
+              unquotedText = template.Substring(start, textEnd + 1 - start)
             End If
 
           ElseIf charIndex > start Then
@@ -751,20 +751,20 @@ Friend Class NamingConvention
 
   Public Overridable Function IsAnyMissingTags(ByVal file As MediaFile, Optional ByVal excludeFilename As Boolean = False) As Boolean
 
-    Dim end1 As Integer = Me.Rules.Length - 1
+    Dim lastRuleIndex As Integer = Me.Rules.Length - 1
     If excludeFilename Then
       ' With excludeFilename, only rules up to the last one whose text holds a backslash are
       ' checked, so the file name part is ignored. Example: "<Artist>\<Album>\<Title>" checks
       ' Artist and Album.
       For index As Integer = Me.Rules.Length - 1 To 0 Step -1
         If Me.Rules(index).Text.IndexOf("\"c) <> -1 Then
-          end1 = index
+          lastRuleIndex = index
           Exit For
         End If
       Next
     End If
 
-    For index As Integer = 0 To end1
+    For index As Integer = 0 To lastRuleIndex
       Dim rule = Me.Rules(index)
       If NamingConvention.IsTagMissing(file, rule.Field) Then Return True
       ' Passing Nothing makes the nested check return True at the first missing tag instead of
