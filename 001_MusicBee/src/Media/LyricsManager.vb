@@ -109,10 +109,10 @@ Namespace Media
             End If
             ' Remaining order: lyrics read from the file's own tags, the sibling .txt, then the
             ' MiniLyrics download folder. Each step swallows its exceptions so the next is tried.
-            Dim sto As Storage = sourceFile.Storage
+            Dim sourceStorage As Storage = sourceFile.Storage
             Dim lyrics As String
             'check files
-            If sourceFile.Status = MediaFileStatus.Opened AndAlso Not File.IsVideoFile(sourceFile.Url) AndAlso sto.FileExists(sourceFile.Url) Then
+            If sourceFile.Status = MediaFileStatus.Opened AndAlso Not File.IsVideoFile(sourceFile.Url) AndAlso sourceStorage.FileExists(sourceFile.Url) Then
                 'try embedded lyric
                 Try
                     lyrics = File.GetFileTags(sourceFile.Url, TagCode.Lyrics)
@@ -123,7 +123,7 @@ Namespace Media
                 End Try
             End If
             ' Sibling lyric files are read only for system storage.
-            If sto.StorageType = StorageType.MassStorage Then
+            If sourceStorage.StorageType = StorageType.MassStorage Then
                 'try .txt lyrics file
                 Try
                     Dim targetFileUrl As Url = sourceFile.Url
@@ -198,10 +198,10 @@ Namespace Media
             ElseIf sourceFile(TagCode.SynchronisedLyrics).Length > 0 Then
                 Return New LyricsInformation(WebHost.None, sourceFile(TagCode.SynchronisedLyrics))
             End If
-            Dim sto As Storage = sourceFile.Storage
+            Dim sourceStorage As Storage = sourceFile.Storage
             Dim lyrics As String
             'check files
-            If sourceFile.Status = MediaFileStatus.Opened AndAlso Not File.IsVideoFile(sourceFile.Url) AndAlso sto.FileExists(sourceFile.Url) Then
+            If sourceFile.Status = MediaFileStatus.Opened AndAlso Not File.IsVideoFile(sourceFile.Url) AndAlso sourceStorage.FileExists(sourceFile.Url) Then
                 'try embedded lyric
                 Try
                     lyrics = File.GetFileTags(sourceFile.Url, TagCode.SynchronisedLyrics)
@@ -211,7 +211,7 @@ Namespace Media
                 Catch
                 End Try
             End If
-            If sto.StorageType = StorageType.MassStorage Then
+            If sourceStorage.StorageType = StorageType.MassStorage Then
                 'try .lrc lyrics file
                 Try
                     Dim targetFileUrl As Url = sourceFile.Url

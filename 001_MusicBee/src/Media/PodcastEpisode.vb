@@ -250,13 +250,13 @@ Friend NotInheritable Class PodcastEpisode
     Public Function [Delete]() As Boolean
         ' The episode is dropped when there is no origin, or when its origin is a local file that
         ' no longer exists. Non-file origins are never checked.
-        Dim del As Boolean = OriginUrl.IsEmpty
-        If Not del AndAlso OriginUrl.Scheme = UrlScheme.File Then
-            If Not StorageManager.FileExists(OriginUrl) Then del = True
+        Dim dropEpisode As Boolean = OriginUrl.IsEmpty
+        If Not dropEpisode AndAlso OriginUrl.Scheme = UrlScheme.File Then
+            If Not StorageManager.FileExists(OriginUrl) Then dropEpisode = True
         End If
 
         ' Otherwise the episode reverts to its origin address and stays in the library.
-        If Not del Then
+        If Not dropEpisode Then
             Me.Url = Me.OriginUrl
             Me.Status = MediaFileStatus.Opened
             Me.Tags(TagCode.StatusAlert) = ""
@@ -270,7 +270,7 @@ Friend NotInheritable Class PodcastEpisode
             Me.Status = MediaFileStatus.NotFound
         End If
         ' True means the episode was removed from the library.
-        Return del
+        Return dropEpisode
     End Function
 #End Region
 
