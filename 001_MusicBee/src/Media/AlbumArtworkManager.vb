@@ -1158,7 +1158,7 @@ NoPicture:
                                 ' Embedded pictures have no file of their own, so they are keyed
                                 ' by track URL plus slot, e.g. "C:\Music\a.mp3#0#".
                                 ' GetPrimaryArtworkLinkedFileUrl builds the same "#0#" form.
-                                Dim lookupKey As String = CStr(file.Url & "#"c & j & "#"c)
+                                Dim lookupKey As String = file.Url & "#"c & j & "#"c
                                 lookupUrl = lookupKey
                                 If Not TryGetLookup(lookupKey, info) Then
                                     If existingPictures Is Nothing Then

@@ -773,7 +773,7 @@ Namespace Media
 					' For example, with OverrideEpisodeAuthor set, author "A" and no
 					' username, the line is "|YA". Credentials are appended only when
 					' Username is not Nothing.
-					writer.WriteLine("|" & CStr(If(subscription.OverrideEpisodeAuthor, "Y", "N")) & GetEscapedString(subscription.Author & If(subscription.Username Is Nothing, "", "|~^" & subscription.Username & "|~^" & subscription.Password & "|~^")))
+					writer.WriteLine("|" & If(subscription.OverrideEpisodeAuthor, "Y", "N") & GetEscapedString(subscription.Author & If(subscription.Username Is Nothing, "", "|~^" & subscription.Username & "|~^" & subscription.Password & "|~^")))
 					' The loader reads exactly this many episode blocks, so the count must
 					' match the blocks written below.
 					writer.WriteLine(subscription.Episodes.Count)
@@ -1592,7 +1592,7 @@ Namespace Media
 					Else
 						subscription = New Subscription()
 						subscription.Url = subscriptionUrl
-						subscription.Name = If(Not file.AlbumHasValue, CStr(subscriptionUrl.Host), file(TagCode.Album))
+						subscription.Name = If(Not file.AlbumHasValue, subscriptionUrl.Host, file(TagCode.Album))
 					End If
 					' The subscription is marked customised so that loading does not replace
 					' DoNothing and AllEpisodes with the global policies.
