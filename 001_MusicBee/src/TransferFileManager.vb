@@ -692,7 +692,7 @@ Friend NotInheritable Class TransferFileManager
 
                         onlineSourceFiles = Nothing
 
-                        result = device.Synchronise(CType(sourceFiles, IList(Of Media.MediaFile)), taskParameters)
+                        result = device.Synchronise(sourceFiles, taskParameters)
                 End Select
             Finally
                 RemoveDeviceEventHandlers(device)

@@ -438,7 +438,7 @@ Namespace Media
         Try
           If Not File.IsPlaylistFile(playlist) Then Continue For
           If File.IsSmartPlaylist(playlist) Then
-            matchingPlaylists.Add(playlist, DirectCast(New SmartPlaylist(playlist), PlaylistInfo))
+            matchingPlaylists.Add(playlist, New SmartPlaylist(playlist))
           Else
             matchingPlaylists.Add(playlist, New PlaylistInfo(New ContentLocation(ContentType.Playlist, playlist, If(Not Me.IsRemoveableDevice, Nothing, Id))))
           End If

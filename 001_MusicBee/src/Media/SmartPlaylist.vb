@@ -434,7 +434,7 @@ Friend Class SmartPlaylist
 						Case "SortBy"
 							Dim value As Byte
 							If Byte.TryParse(element("Field"), value) Then
-								Dim orderText = CType(element("Order"), String)
+								Dim orderText = element("Order")
 								Dim so As SortOrder = SortOrder.None
 								If String.Compare(orderText, "Ascending", StringComparison.OrdinalIgnoreCase) = 0 Then
 									so = SortOrder.Ascending
@@ -508,7 +508,7 @@ Friend Class SmartPlaylist
 				If ms Is Nothing Then
 					SaveSnapshot()
 				Else
-					Using br As New IO.BinaryReader(CType(ms, IO.Stream))
+					Using br As New IO.BinaryReader(ms)
 						' Snapshot format: an Int32 count, then that many length-prefixed strings,
 						' as written by BinaryWriter in SaveSnapshot.
 						Dim count As Integer = br.ReadInt32()
@@ -546,7 +546,7 @@ Friend Class SmartPlaylist
 				' position 3 or later stops the loop. For example, Value1="a", Value2 empty,
 				' Value3="c", Value4 missing gives {a, c}.
 				Do
-					value = CType(element("Value" & counter), String)
+					value = element("Value" & counter)
 					If Not String.IsNullOrEmpty(value) Then
 						list.Add(value)
 					ElseIf counter >= 3 Then
