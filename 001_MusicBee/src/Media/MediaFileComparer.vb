@@ -61,7 +61,7 @@ Friend NotInheritable Class MediaFileComparer
         ' The field is passed through so one shared comparer can serve several fields.
         Dim value As Integer = sortingFieldComparer(file1, file2, sortingField)
         ' Descending order is produced by negating the field comparer's result.
-        Return CType(If(sortingOrder = SortOrder.Ascending, value, -value), Int32)
+        Return If(sortingOrder = SortOrder.Ascending, value, -value)
     End Function
 
     Private Shared Function DefaultComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
@@ -71,7 +71,7 @@ Friend NotInheritable Class MediaFileComparer
 
     Private Shared Function FileTickedComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
         ' CInt maps True to -1, so ticked files come before unticked ones in ascending order.
-        Return CType(CInt(file1.IsTicked) - CInt(file2.IsTicked), Int32)
+        Return CInt(file1.IsTicked) - CInt(file2.IsTicked)
     End Function
     Private Shared Function VirtualFieldComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
         Return Win32.StrCmpLogicalW(file1.VirtualTags(sortingField, -1), file2.VirtualTags(sortingField, -1))
@@ -226,7 +226,7 @@ Loop1:
         Return MediaFile.CompareYearSortField(file1, file2)
     End Function
     Private Shared Function DurationComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
-        Return CInt(file1.DurationAdjusted.MilliSeconds) - CInt(file2.DurationAdjusted.MilliSeconds)
+        Return file1.DurationAdjusted.MilliSeconds - file2.DurationAdjusted.MilliSeconds
     End Function
     Private Shared Function RatingComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
         Return file1.Rating - file2.Rating
@@ -287,11 +287,11 @@ Loop1:
     End Function
     Private Shared Function AlbumTrackCountComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
         ' A file with no album counts as a one-track album.
-        Return CInt(If(Not file1.AlbumHasValue, 1, Library.Stats.AlbumTrackCount(file1.AlbumUniqueId))) - CInt(If(Not file2.AlbumHasValue, 1, Library.Stats.AlbumTrackCount(file2.AlbumUniqueId)))
+        Return If(Not file1.AlbumHasValue, 1, Library.Stats.AlbumTrackCount(file1.AlbumUniqueId)) - If(Not file2.AlbumHasValue, 1, Library.Stats.AlbumTrackCount(file2.AlbumUniqueId))
     End Function
     Private Shared Function AlbumDurationComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
         ' A file with no album counts with its own duration.
-        Return CInt(If(Not file1.AlbumHasValue, file1.DurationAdjusted.MilliSeconds, Library.Stats.AlbumDuration(file1.AlbumUniqueId).MilliSeconds)) - CInt(If(Not file2.AlbumHasValue, file2.DurationAdjusted.MilliSeconds, Library.Stats.AlbumDuration(file2.AlbumUniqueId).MilliSeconds))
+        Return If(Not file1.AlbumHasValue, file1.DurationAdjusted.MilliSeconds, Library.Stats.AlbumDuration(file1.AlbumUniqueId).MilliSeconds) - If(Not file2.AlbumHasValue, file2.DurationAdjusted.MilliSeconds, Library.Stats.AlbumDuration(file2.AlbumUniqueId).MilliSeconds)
     End Function
     Private Shared Function AlbumDateAddedComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
         Dim value As Int64 = If(Not file1.AlbumHasValue, file1.DateAdded.Ticks, Library.Stats.AlbumDateAdded(file1.AlbumUniqueId).Ticks) - If(Not file2.AlbumHasValue, file2.DateAdded.Ticks, Library.Stats.AlbumDateAdded(file2.AlbumUniqueId).Ticks)
@@ -304,7 +304,7 @@ Loop1:
     End Function
     Private Shared Function ArtistTrackCountComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
         ' Counts are looked up by the artist tag text.
-        Return CInt(Library.Stats.ArtistTrackCount(file1(TagCode.Artist))) - CInt(Library.Stats.ArtistTrackCount(file2(TagCode.Artist)))
+        Return Library.Stats.ArtistTrackCount(file1(TagCode.Artist)) - Library.Stats.ArtistTrackCount(file2(TagCode.Artist))
     End Function
 
     Private Shared Function ReplayGainComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32

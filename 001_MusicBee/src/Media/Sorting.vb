@@ -235,7 +235,7 @@ Friend Class DefinedSorting
 		Dim reversedSetting As FieldSortOrder() = CustomSortSet(index)
 		Dim reversedSortSet As FieldSortOrder() = New FieldSortOrder(reversedSetting.Length - 1) {}
 		For n As Integer = 0 To reversedSetting.Length - 1
-			reversedSortSet(n) = New FieldSortOrder(reversedSetting(n).Field, CType(If(reversedSetting(n).SortOrder = SortOrder.Descending, SortOrder.Ascending, SortOrder.Descending), SortOrder))
+			reversedSortSet(n) = New FieldSortOrder(reversedSetting(n).Field, If(reversedSetting(n).SortOrder = SortOrder.Descending, SortOrder.Ascending, SortOrder.Descending))
 		Next
 
 		Return reversedSortSet

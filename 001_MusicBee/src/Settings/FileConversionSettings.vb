@@ -94,7 +94,7 @@ Namespace Settings
             EncodingCategory = appSettings.GetInteger("FileConverterEncodingCategory")
 
             LevelVolume = appSettings.GetBoolean("FileConverterLevelVolume")
-            LevelVolumeType = CInt(appSettings.GetInteger("FileConverterLevelVolumeType"))
+            LevelVolumeType = appSettings.GetInteger("FileConverterLevelVolumeType")
 
             ' A fresh list on every Load, so a reload replaces the overrides instead of appending
             ' to them.
