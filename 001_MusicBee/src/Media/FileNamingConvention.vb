@@ -73,7 +73,7 @@ Friend Class FileNamingConvention
     Public Sub SetPathFromRules()
         Dim path As FolderLocation = FolderLocation.Empty
         For i As Integer = 0 To Me.Rules.Length - 1
-            If Me.Rules(i).Field <> 0 OrElse Me.Rules(i).ConditionalRules IsNot Nothing OrElse String.IsNullOrEmpty(Me.Rules(i).Text) Then
+            If Me.Rules(i).Field <> TagCode.None OrElse Me.Rules(i).ConditionalRules IsNot Nothing OrElse String.IsNullOrEmpty(Me.Rules(i).Text) Then
                 If i > 0 Then
                     Me.RootFolderPath = path
                     Dim newRules(Me.Rules.Length - i - 1) As NamingRule
@@ -232,7 +232,7 @@ Friend Class FileNamingConvention
         If (KeepVirtualFilename AndAlso [file].IsVirtualFile) Then
             If Me.Rules.Length > 1 Then
                 formattedUrl.Location = formattedUrl.Location.Substring(0, formattedUrl.Location.LastIndexOf("\"c) + 1) & [file].Url.FilenameWithoutExtension & extension
-            ElseIf Me.Rules.Length = 1 AndAlso Me.Rules(0).Field <> 0 Then
+            ElseIf Me.Rules.Length = 1 AndAlso Me.Rules(0).Field <> TagCode.None Then
                 formattedUrl.Location = formattedUrl.Location.Substring(0, formattedUrl.Location.LastIndexOf("\"c) + 1) & [file].Url.FilenameWithoutExtension & extension
             End If
         End If

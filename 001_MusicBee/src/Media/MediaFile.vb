@@ -572,7 +572,7 @@ Friend Class MediaFile
                             If MusicBee.Settings.TaggingSettings.MetaData.AutoCalcAlbumRatings Then
                                 Exit For
                             End If
-                        ElseIf key = File.Tagging.CustomTags.InvolvedPeopleField AndAlso File.Tagging.CustomTags.InvolvedPeopleField <> 0 Then
+                        ElseIf key = File.Tagging.CustomTags.InvolvedPeopleField AndAlso File.Tagging.CustomTags.InvolvedPeopleField <> TagCode.None Then
                             Return File.Tagging.GetNormalisedInvolvedPeopleList(Me.tagCodeAndValues(index).Value)
                         End If
                         Return Me.tagCodeAndValues(index).Value

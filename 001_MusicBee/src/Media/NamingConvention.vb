@@ -113,7 +113,7 @@ Friend Class NamingConvention
   Private Shared Sub GetFields(ByVal rules As NamingRule(), ByVal lookup As HashSet(Of TagCode))
 
     For Each rule As NamingRule In rules
-      If rule.Field <> 0 Then lookup.Add(rule.Field)
+      If rule.Field <> TagCode.None Then lookup.Add(rule.Field)
       If rule.ConditionalRules IsNot Nothing Then
         Dim cr = rule.ConditionalRules
         If cr.CompareFromRules IsNot Nothing Then NamingConvention.GetFields(cr.CompareFromRules, lookup)
@@ -165,7 +165,7 @@ Friend Class NamingConvention
     Dim errorIndex As Integer = NamingConvention.ParseElements(template, parsedRules)
     ' Returns -1 when valid, the error position on a syntax error, and Integer.MaxValue when the
     ' excluded field is used.
-    If errorIndex <> -1 OrElse excludeField = 0 Then Return errorIndex
+    If errorIndex <> -1 OrElse excludeField = TagCode.None Then Return errorIndex
 
     ' Cleaning works on a throwaway array, so only the result matters here.
     If NamingConvention.ValidateAndClean(parsedRules.ToArray, excludeField) Then Return -1
@@ -588,7 +588,7 @@ Friend Class NamingConvention
       End If
 
       'add rule to list, if reason to
-      If rule.Field <> 0 OrElse rule.Text.Length > 0 OrElse rule.ConditionalRules IsNot Nothing OrElse endsWithQuote Then
+      If rule.Field <> TagCode.None OrElse rule.Text.Length > 0 OrElse rule.ConditionalRules IsNot Nothing OrElse endsWithQuote Then
         rules.Add(rule)
       End If
 
@@ -898,7 +898,7 @@ Friend Class NamingConvention
     ' Example: "<Artist>\<Album>\<TrackNo> - <Title>" with "D:\Music\Abba\Gold\01 - SOS.mp3" moves
     ' back three folders to "Abba\Gold\01 - SOS", giving Artist Abba, Album Gold, TrackNo 01,
     ' Title SOS.
-    If Me.Rules(0).Text.IndexOf("\"c) = -1 OrElse Me.Rules(0).Field <> 0 Then
+    If Me.Rules(0).Text.IndexOf("\"c) = -1 OrElse Me.Rules(0).Field <> TagCode.None Then
       'no slash found in first textual rule, possibly using VolumeLabel tag,
       'so remove one more parent folder from path
       folderStart = url.LastIndexOf("\"c, folderStart - 1)
@@ -1048,7 +1048,7 @@ Friend Class NamingConvention
 
       Dim rule As NamingRule = rules(index)
       Dim tagValue As String
-      If CByte(rule.Field) = 0 Then
+      If rule.Field = TagCode.None Then
         tagValue = ""
       ElseIf applyFileNamingRules AndAlso rule.Field = TagCode.FileName Then
         tagValue = mediaFile.Url.FilenameWithoutExtension
@@ -1059,7 +1059,7 @@ Friend Class NamingConvention
       If applyFileNamingRules Then
         Dim rootPathFound As Boolean = False
         If index = 0 Then
-          If CByte(rule.Field) = 0 Then
+          If rule.Field = TagCode.None Then
             If rule.Text.Length > 2 Then
               'look for root path indicator
               If rule.Text.Chars(1) = ":"c AndAlso rule.Text.Chars(2) = "\"c AndAlso Char.IsLetter(rule.Text.Chars(0)) OrElse _
@@ -1092,7 +1092,7 @@ Friend Class NamingConvention
           ' Leading text-only rules all count as root path; the first rule with a tag or function
           ' ends it, and rootPathLength is the buffer length before that rule's value. Example:
           ' "D:\Music\<Artist>" gives 9.
-          If CByte(rule.Field) <> 0 OrElse rule.ConditionalRules IsNot Nothing Then
+          If rule.Field <> TagCode.None OrElse rule.ConditionalRules IsNot Nothing Then
             detectRootPath = False
             rootPathLength = formatedValue.Length
           End If
@@ -1296,7 +1296,7 @@ Friend Class NamingConvention
     If rules IsNot Nothing Then
       For index As Integer = 0 To rules.Length - 1
         Dim rule = rules(index)
-        If rule.Field <> 0 Then
+        If rule.Field <> TagCode.None Then
           value.Append("<"c)
           If Not descriptiveTags Then
             value.Append(rule.Field.ToString)
