@@ -141,7 +141,7 @@ Partial Class Library
                       ' Zero for both Action and Issues means the file can be organised without
                       ' moving it. The target folder then decides the category, checked in the
                       ' order video, audiobook, music.
-                      If CByte(action.Action) = 0 AndAlso CByte(action.Issues) = 0 Then
+                      If action.Action = ReorganisationActions.None AndAlso action.Issues = ReorganisationIssues.None Then
                         If IsTargetInOrganisedFolder(assessedFile, assessedFile.Url, MediaCategory.Video) Then
                           action.Action = ReorganisationActions.MoveToVideo
                         ElseIf IsTargetInOrganisedFolder(assessedFile, assessedFile.Url, MediaCategory.AudioBook) Then
@@ -167,7 +167,7 @@ Partial Class Library
             End If
             ' Every action other than None, including Rescan, drops in-memory lyrics and queues
             ' the file for the folder artwork scan.
-            If CByte(action.Action) <> 0 Then
+            If action.Action <> ReorganisationActions.None Then
               assessedFile.RemoveLyrics()
               If scanFolderArtwork Then scannedFiles.Add(assessedFile)
             End If

@@ -1028,7 +1028,7 @@ Friend Class SmartPlaylist
 	End Function
 	Private Sub ExecuteSave()
 		' Nothing is written while FileSource is 0.
-		If CInt(FileSource) = 0 Then Exit Sub
+		If FileSource = FileSources.None Then Exit Sub
 
 		If Me.querySettings Is Nothing Then LoadQuery()
 

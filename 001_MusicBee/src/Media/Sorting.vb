@@ -383,11 +383,11 @@ Friend Class DefinedSorting
 
 		' The index follows the CustomSortSet split: 0 to 3, then 4, then 5 and up.
 		If customIndex < 4 Then
-			Return DefinedSorting.ToString(GetSortingFields(CType(6 + customIndex, DefinedSortOrder)))
+			Return DefinedSorting.ToString(GetSortingFields(CType(DefinedSortOrder.Custom1 + customIndex, DefinedSortOrder)))
 		ElseIf customIndex = 4 Then
 			Return DefinedSorting.ToString(GetSortingFields(DefinedSortOrder.Custom5))
 		Else
-			Return DefinedSorting.ToString(GetSortingFields(CType(14 + customIndex - 5, DefinedSortOrder)))
+			Return DefinedSorting.ToString(GetSortingFields(CType(DefinedSortOrder.Custom6 + customIndex - 5, DefinedSortOrder)))
 		End If
 
 	End Function

@@ -383,7 +383,7 @@ Friend Class TaggingSettings
             ' Clears the bit with value 4 from the stored byte. For example, stored 5 gives 1, and
             ' stored 4 gives 0, which then becomes LinkToOrganisedCopy.
             AlbumPictureLocations = CType(CByte(appSettings.GetByte("TagPictureLocations") And Not CByte(4)), Media.PictureLocations)
-            If CByte(AlbumPictureLocations) = 0 Then AlbumPictureLocations = Media.PictureLocations.LinkToOrganisedCopy
+            If AlbumPictureLocations = Media.PictureLocations.None Then AlbumPictureLocations = Media.PictureLocations.LinkToOrganisedCopy
 
             ScanFolders = appSettings.GetBoolean("TagArtworkScanFolders")
 
