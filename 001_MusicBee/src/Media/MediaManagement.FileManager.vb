@@ -85,8 +85,8 @@ Partial Class FileManager
 
                         ' Only the first match is handled, found scanning from the end of list 0
                         ' and then list 1.
-                        For recordState As Integer = 0 To 1
-                            Dim records As List(Of FileSaveInformation) = pendingUnsavedFiles(recordState)
+                        For listIndex As Integer = 0 To 1
+                            Dim records As List(Of FileSaveInformation) = pendingUnsavedFiles(listIndex)
 
                             For i As Integer = records.Count - 1 To 0 Step -1
                                 If records(i).File.Url <> url Then Continue For
@@ -97,7 +97,7 @@ Partial Class FileManager
                                 ' A deferred entry must move into the save queue, and playback is
                                 ' stopped below because list 1 otherwise waits for the stream to
                                 ' close.
-                                If recordState = 1 Then
+                                If listIndex = 1 Then
                                     isStatusFlag = True
                                     moveToStart = True
                                 ElseIf i > 0 Then
