@@ -219,17 +219,17 @@ Friend NotInheritable Class PodcastEpisode
         ' For an m4a read from an external file, a parsable Year tag takes precedence. Otherwise
         ' the order is the EpisodeDate tag, then Year, then the file's creation time.
         If loadFromExternalFile Then
-            Dim date_ As Date
-            If is_m4a AndAlso Date.TryParse(Me(TagCode.Year), date_) Then
-                Me.EpisodeDate = date_
+            Dim parsedYear As Date
+            If is_m4a AndAlso Date.TryParse(Me(TagCode.Year), parsedYear) Then
+                Me.EpisodeDate = parsedYear
                 Me(TagCode.EpisodeDate) = Me(TagCode.Year)
                 Exit Sub
             End If
         End If
 
-        Dim date__ As Date
-        If Date.TryParse(Me(TagCode.EpisodeDate), date__) Then
-            Me.EpisodeDate = date__
+        Dim parsedEpisodeDate As Date
+        If Date.TryParse(Me(TagCode.EpisodeDate), parsedEpisodeDate) Then
+            Me.EpisodeDate = parsedEpisodeDate
             ' For m4a files, the Year tag mirrors the episode date.
             If is_m4a Then Me(TagCode.Year) = Me(TagCode.EpisodeDate)
         ElseIf Me.EpisodeDate = Nothing Then

@@ -186,7 +186,7 @@ Friend Class Subscription
             ' ExistsOnWebsite flags stay exactly as they were.
             If Not isAvailable Then Return SubscriptionEpisodeChanges.NoChange
 
-            Dim existing_episodes_tmp As New Dictionary(Of String, PodcastEpisode)
+            Dim existingEpisodesByGuid As New Dictionary(Of String, PodcastEpisode)
             For Each episode As PodcastEpisode In Episodes
                 episode.ExistsOnWebsite = False
                 ' An episode whose Guid is just its local file path cannot match by Guid. It is
@@ -203,7 +203,7 @@ Friend Class Subscription
                 End If
                 ' When two stored episodes share a Guid, only the first is kept. The list is
                 ' rebuilt from this dictionary, so later duplicates are dropped from Episodes.
-                If Not existing_episodes_tmp.ContainsKey(episode.Guid) Then existing_episodes_tmp.Add(episode.Guid, episode)
+                If Not existingEpisodesByGuid.ContainsKey(episode.Guid) Then existingEpisodesByGuid.Add(episode.Guid, episode)
             Next
 
             ' LastPublished and LastChecked are always overwritten from the feed. The other fields
@@ -218,7 +218,7 @@ Friend Class Subscription
 
             For Each new_episode As PodcastEpisode In subscription.Episodes
                 Dim existingEpisode As PodcastEpisode = Nothing
-                If existing_episodes_tmp.TryGetValue(new_episode.Guid, existingEpisode) Then
+                If existingEpisodesByGuid.TryGetValue(new_episode.Guid, existingEpisode) Then
                     existingEpisode.ExistsOnWebsite = True
                     SyncLock existingEpisode
                         If existingEpisode.OriginUrl <> new_episode.OriginUrl Then
@@ -290,7 +290,7 @@ Friend Class Subscription
                     new_episode.BrandNewEpisode = True
                     new_episode.Tags(TagCode.Origin) = CStr(Me.Url)
                     new_episode.DateModified = LastChecked
-                    existing_episodes_tmp.Add(new_episode.Guid, new_episode)
+                    existingEpisodesByGuid.Add(new_episode.Guid, new_episode)
                 End If
             Next
 
@@ -306,7 +306,7 @@ Friend Class Subscription
             ' Episodes is replaced with a new list rather than edited in place. A caller holding
             ' the old list from EpisodesSorted(True) or Episodes keeps a stale copy.
             Me.Episodes = New List(Of PodcastEpisode)
-            For Each episode As PodcastEpisode In existing_episodes_tmp.Values
+            For Each episode As PodcastEpisode In existingEpisodesByGuid.Values
                 ' An episode survives only if it is still in the feed or has been downloaded, and
                 ' it has a non-empty Url. Anything else is dropped here, even when the loop above
                 ' left it in the cache.
