@@ -413,20 +413,20 @@ Friend Class NamingConditionalRule
       ' the "T"/"F" results returned by Contains, IsMatch, And and Or.
       Return Me.textValue.Length > 0 AndAlso Me.textValue.Chars(0) = "T"c
     End If
-    Dim index2 As Integer
+    Dim rootPathLength As Integer
     If Me.compareDataType = DataType.Number Then
       If Me.compareFromDataType <> (DataType.Number Or DataType.LiteralString) Then
         Me.textValue.Length = 0
-        index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
+        rootPathLength = 0
+        NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, rootPathLength)
         ' A failed TryParse leaves 0, so an empty or non-numeric value compares as 0 rather than
         ' failing the condition.
         Double.TryParse(Me.textValue.ToString, Me.compareNumberValue1)
       End If
       If Me.compareToDataType <> (DataType.Number Or DataType.LiteralString) Then
         Me.textValue.Length = 0
-        index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
+        rootPathLength = 0
+        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, rootPathLength)
         Double.TryParse(Me.textValue.ToString, Me.compareNumberValue2)
       End If
       Select Case Me.ComparisonType
@@ -446,16 +446,16 @@ Friend Class NamingConditionalRule
     ElseIf Me.compareDataType = DataType.Date Then
       If Me.compareFromDataType <> (DataType.Date Or DataType.LiteralString) Then
         Me.textValue.Length = 0
-        index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
+        rootPathLength = 0
+        NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, rootPathLength)
         ' A failed parse leaves DateTime.MinValue, so an empty or unparsable date sorts before
         ' every real date.
         DateTime.TryParse(Me.textValue.ToString, Me.compareDateValue1)
       End If
       If Me.compareToDataType <> (DataType.Date Or DataType.LiteralString) Then
         Me.textValue.Length = 0
-        index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
+        rootPathLength = 0
+        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, rootPathLength)
         DateTime.TryParse(Me.textValue.ToString, Me.compareDateValue2)
       End If
       Select Case Me.ComparisonType
@@ -480,16 +480,16 @@ Friend Class NamingConditionalRule
           Me.compareTextValue1 = file(If(Me.ComparisonType = QueryComparisonType.IsNull AndAlso Me.CompareFromRules(0).Field = TagCode.AlbumArtist, TagCode.AlbumArtistTagged, Me.CompareFromRules(0).Field))
         Else
           Me.textValue.Length = 0
-          index2 = 0
-          NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
+          rootPathLength = 0
+          NamingConvention.GetFormatedValue(Me.CompareFromRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, rootPathLength)
           Me.compareTextValue1 = Me.textValue.ToString
         End If
       End If
       ' CompareToRules is Nothing for single-operand comparisons.
       If Me.CompareToRules IsNot Nothing AndAlso Me.compareToDataType <> (DataType.String Or DataType.LiteralString) Then
         Me.textValue.Length = 0
-        index2 = 0
-        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, index2)
+        rootPathLength = 0
+        NamingConvention.GetFormatedValue(Me.CompareToRules, file, sourceFileIndex, NamingFieldFormat.Raw, False, Me.textValue, rootPathLength)
         Me.compareTextValue2 = Me.textValue.ToString
       End If
       Select Case Me.ComparisonType
