@@ -2810,8 +2810,8 @@ Friend Class MediaFile
     End Function
 
     Private Function ExecuteGetSummaryInformation(ByVal prompts As String(), ByVal namingRules As NamingConvention(), ByVal fillBlanks As Boolean, ByVal splitMultiValueTags As Boolean) As String()
-        Dim informationItem1 As Integer
-        Dim informationItem2 As Integer
+        Dim propertiesIndex As Integer
+        Dim locationIndex As Integer
         Dim information As String()
         If (namingRules Is Nothing) Then
             ' Default layout: 0 title, 1 artist, 2 album, 3 year, 4 properties, 5 location.
@@ -2891,38 +2891,38 @@ Friend Class MediaFile
                 End If
             End If
         End If
-        informationItem1 = (information.Length - 2)
-        informationItem2 = (information.Length - 1)
+        propertiesIndex = (information.Length - 2)
+        locationIndex = (information.Length - 1)
         If Me.IsContinuousStream Then
             Dim bitrateText As String = Me.Bitrate.ToString()
             ' Streams with no meaningful bitrate text show only the "Radio Stream" label.
             If (bitrateText = "Lossless") OrElse (bitrateText = Localisation.GetTranslation("Main.msg.UnkBitrat", "Unknown Bitrate")) OrElse (bitrateText = "0k") Then
-                information(informationItem1) = Localisation.GetTranslation("Main.msg.RaSt", "Radio Stream")
+                information(propertiesIndex) = Localisation.GetTranslation("Main.msg.RaSt", "Radio Stream")
             Else
-                information(informationItem1) = (bitrateText & If((Me.Tags(TagCode.FileFormat).Length = 0), "", (" " & Me.Tags(TagCode.FileFormat))) & " " & Localisation.GetTranslation("Main.msg.RaSt", "Radio Stream"))
+                information(propertiesIndex) = (bitrateText & If((Me.Tags(TagCode.FileFormat).Length = 0), "", (" " & Me.Tags(TagCode.FileFormat))) & " " & Localisation.GetTranslation("Main.msg.RaSt", "Radio Stream"))
             End If
-            information(informationItem2) = ""
+            information(locationIndex) = ""
         Else
             If (TypeOf Me Is PodcastEpisode) AndAlso (Me.Url.Scheme = UrlScheme.Web) Then
-                information(informationItem1) = Localisation.GetTranslation("Main.msg.PoEp", "Podcast Episode")
-                information(informationItem1) &= ", " & Me.DurationAdjusted.ToString()
-                information(informationItem2) = Me.Url.ToString()
+                information(propertiesIndex) = Localisation.GetTranslation("Main.msg.PoEp", "Podcast Episode")
+                information(propertiesIndex) &= ", " & Me.DurationAdjusted.ToString()
+                information(locationIndex) = Me.Url.ToString()
             ElseIf ((Me.Url.Scheme = UrlScheme.Web) AndAlso (Me.Duration.MilliSeconds = 0)) Then
-                information(informationItem1) = Localisation.GetTranslation("Main.msg.WeSt", "Web Stream")
-                information(informationItem2) = Me.Url.ToString()
+                information(propertiesIndex) = Localisation.GetTranslation("Main.msg.WeSt", "Web Stream")
+                information(locationIndex) = Me.Url.ToString()
             Else
                 If (Me.IsMissing) Then
-                    information(informationItem1) = Localisation.GetTranslation("Main.msg.Fnfael", "File not found at expected location")
+                    information(propertiesIndex) = Localisation.GetTranslation("Main.msg.Fnfael", "File not found at expected location")
                 Else
-                    information(informationItem1) = Me.GetPropertiesString()
+                    information(propertiesIndex) = Me.GetPropertiesString()
                     If (Me.DurationAdjusted.MilliSeconds > 0) Then
-                        If (information(informationItem1).Length > 0) Then
-                            information(informationItem1) &= ", "
+                        If (information(propertiesIndex).Length > 0) Then
+                            information(propertiesIndex) &= ", "
                         End If
-                        information(informationItem1) &= Me.DurationAdjusted.ToString()
+                        information(propertiesIndex) &= Me.DurationAdjusted.ToString()
                     End If
                 End If
-                information(informationItem2) = Me.Url.ToString()
+                information(locationIndex) = Me.Url.ToString()
             End If
         End If
         Return information
