@@ -349,10 +349,10 @@ Class FolderTreeManager
         For Each root As FolderInfo In rootFolders.Values
             Dim skipRoot As Boolean = False
             For k As Integer = expandedFolders.Count - 1 To 0 Step -1
-                Dim team As FolderInfo = expandedFolders(k)
-                If team.FolderPath.IsParentOf(root.FolderPath) Then
+                Dim expandedFolder As FolderInfo = expandedFolders(k)
+                If expandedFolder.FolderPath.IsParentOf(root.FolderPath) Then
                     expandedFolders.RemoveAt(k)
-                ElseIf root.FolderPath.IsParentOf(team.FolderPath) Then
+                ElseIf root.FolderPath.IsParentOf(expandedFolder.FolderPath) Then
                     skipRoot = True
                     Exit For
                 End If

@@ -30,8 +30,8 @@ Namespace Media
                 ' pictures. If any of them is embedded, the file must still be rewritten even when
                 ' the new picture is not embedded.
                 Dim embedArtwork As Boolean = False
-                For pictureIndex2 As Integer = 0 To toPictures.Count - 1
-                    If toPictures(pictureIndex2).Properties.EmbedInFile Then
+                For existingPictureIndex As Integer = 0 To toPictures.Count - 1
+                    If toPictures(existingPictureIndex).Properties.EmbedInFile Then
                         embedArtwork = True
                         Exit For
                     End If

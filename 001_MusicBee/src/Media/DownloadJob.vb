@@ -4,14 +4,14 @@ Namespace Media
     Class DownloadJobComparer
         Inherits Comparer(Of DownloadJob)
         Public Overrides Function Compare(ByVal job1 As DownloadJob, ByVal job2 As DownloadJob) As Integer
-            Dim tdiff As Long
+            Dim tickDifference As Long
             ' Subtracting in Long and mapping the sign to -1, 0 or 1 avoids the overflow that
             ' narrowing a tick difference to Integer would cause. Earlier request times sort
             ' first.
-            tdiff = job1.RequestTime.Ticks - job2.RequestTime.Ticks
-            If tdiff < 0 Then
+            tickDifference = job1.RequestTime.Ticks - job2.RequestTime.Ticks
+            If tickDifference < 0 Then
                 Return -1
-            ElseIf tdiff = 0 Then
+            ElseIf tickDifference = 0 Then
                 Return 0
             Else
                 Return 1

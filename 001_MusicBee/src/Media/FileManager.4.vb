@@ -41,12 +41,12 @@ Partial Friend Class FileManager
                 cacheLoading = True
                 Dim lyricsThread As New Thread(Sub()
                                                    Try
-                                                       Dim ed = cachedFiles
+                                                       Dim files = cachedFiles
                                                        Dim cacheExists = Win32.NativeIO.File.Exists(CacheUrl)
 
                                                        Dim filesToParseLyricsFrom As New List(Of Url)
                                                        If Not cacheExists Then
-                                                           For Each cachedFile In ed
+                                                           For Each cachedFile In files
                                                                If Not File.IsVideoFile(cachedFile.Url) Then
                                                                    filesToParseLyricsFrom.Add(cachedFile.Url)
                                                                End If
@@ -85,7 +85,7 @@ Partial Friend Class FileManager
                                                                End Using
                                                            End Using
 
-                                                           For Each cachedFile In ed
+                                                           For Each cachedFile In files
                                                                ' Podcasts and video files are never parsed. Neither
                                                                ' is a file already in the cache or not flagged with
                                                                ' lyrics.

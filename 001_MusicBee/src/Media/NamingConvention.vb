@@ -1280,11 +1280,11 @@ Friend Class NamingConvention
 
   Public Overloads Function ToString(ByVal wildCard As Boolean) As String
 
-    Dim tempString = NamingConvention.ToString(Me.Rules, True, False, False)
-    Dim index As Integer = tempString.LastIndexOf("."c)
+    Dim rulesText = NamingConvention.ToString(Me.Rules, True, False, False)
+    Dim index As Integer = rulesText.LastIndexOf("."c)
     ' The extension after the last dot becomes ".*", e.g. "<Artist> - <Title>.mp3" gives "<Artist>
     ' - <Title>.*"; with no dot ".*" is appended.
-    Return If(index = -1, tempString & ".*", tempString.Substring(0, index) & ".*")
+    Return If(index = -1, rulesText & ".*", rulesText.Substring(0, index) & ".*")
 
   End Function
 

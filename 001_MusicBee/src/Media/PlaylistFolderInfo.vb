@@ -93,11 +93,11 @@ Namespace Media
                 ' Unless playlists are grouped by name, types are ranked first: smart (1), then
                 ' radio (2), then all others (3).
                 If Not MusicBee.Settings.PanelConfiguration.Navigator.GroupPlaylistsByName Then
-                    Dim type1 = If(TypeOf (playlist1) Is SmartPlaylist, "1", If(TypeOf (playlist1) Is RadioPlaylist, "2", "3"))
-                    Dim type2 = If(TypeOf (playlist2) Is SmartPlaylist, "1", If(TypeOf (playlist2) Is RadioPlaylist, "2", "3"))
-                    If type1 < type2 Then
+                    Dim typeRank1 = If(TypeOf (playlist1) Is SmartPlaylist, "1", If(TypeOf (playlist1) Is RadioPlaylist, "2", "3"))
+                    Dim typeRank2 = If(TypeOf (playlist2) Is SmartPlaylist, "1", If(TypeOf (playlist2) Is RadioPlaylist, "2", "3"))
+                    If typeRank1 < typeRank2 Then
                         Return -1
-                    ElseIf type1 > type2 Then
+                    ElseIf typeRank1 > typeRank2 Then
                         Return 1
                     End If
                 End If

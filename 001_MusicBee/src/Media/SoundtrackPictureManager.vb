@@ -416,9 +416,9 @@ Namespace Media
 								Loop
 								If j = lyrics.Length OrElse lyrics(j) <> "["c OrElse (Not syncParsed) Then Exit While
 								Dim nextIndex As Integer = lyrics.IndexOfAny(New Char() {"]"c, ChrW(13), ChrW(10)}, j)
-								Dim timeTemp As TimePoint
-								If nextIndex = -1 OrElse lyrics(nextIndex) <> "]"c OrElse Not TimePoint.TryParse(lyrics.Substring(j + 1, nextIndex - j - 1), timeTemp) Then Exit While
-								time = timeTemp
+								Dim parsedTime As TimePoint
+								If nextIndex = -1 OrElse lyrics(nextIndex) <> "]"c OrElse Not TimePoint.TryParse(lyrics.Substring(j + 1, nextIndex - j - 1), parsedTime) Then Exit While
+								time = parsedTime
 								time.MilliSeconds -= offset
 								j = nextIndex + 1
 							End While
