@@ -953,7 +953,7 @@ Partial Friend Class FolderManager
                                 Dim iFetched As UInt32
                                 ' Comparison is ordinal and case-insensitive, so a folder reached
                                 ' twice is listed once.
-                                Dim _sortedItems As New HashSet(Of FolderLocation)(FolderLocationComparer.OrdinalIgnoreCase)
+                                Dim libraryFolderPaths As New HashSet(Of FolderLocation)(FolderLocationComparer.OrdinalIgnoreCase)
                                 While True
                                     hresult = enumFolders.Next(1, iPidl, iFetched)
                                     If hresult <> 0 OrElse iFetched < 1 Then Exit While
@@ -967,12 +967,12 @@ Partial Friend Class FolderManager
                                         ' Members with no file system path are skipped.
                                         If iItem2.GetDisplayName(SIGDN_FILESYSPATH, bufferPath) = 0 Then
                                             Dim url As New Url(Runtime.InteropServices.Marshal.PtrToStringAuto(bufferPath))
-                                            _sortedItems.Add(url.FolderPath)
+                                            libraryFolderPaths.Add(url.FolderPath)
                                             Runtime.InteropServices.Marshal.FreeCoTaskMem(bufferPath)
                                         End If
                                     End If
                                 End While
-                                shellLibrary.FolderPaths.AddRange(_sortedItems)
+                                shellLibrary.FolderPaths.AddRange(libraryFolderPaths)
                                 Runtime.InteropServices.Marshal.ReleaseComObject(enumFolders)
                                 End If
 

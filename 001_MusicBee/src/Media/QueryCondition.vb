@@ -150,11 +150,11 @@ Namespace Media
         ''' recognised.
         ''' </summary>
         Public Function TryParse(ByVal field As String, ByVal comparisonType As String, ByVal compareTo As String) As Boolean
-            Dim _field As TagCode
-            If Not Fields.TryParse(field, _field) Then Return False
-            Dim _comparisonType As [Enum]
-            If Not EnumHelper.TryParse(GetType(QueryComparisonType), comparisonType, _comparisonType) Then Return False
-            Initialise(_field, DirectCast(_comparisonType, QueryComparisonType), compareTo, Nothing, Nothing)
+            Dim parsedField As TagCode
+            If Not Fields.TryParse(field, parsedField) Then Return False
+            Dim parsedComparisonType As [Enum]
+            If Not EnumHelper.TryParse(GetType(QueryComparisonType), comparisonType, parsedComparisonType) Then Return False
+            Initialise(parsedField, DirectCast(parsedComparisonType, QueryComparisonType), compareTo, Nothing, Nothing)
             Return True
         End Function
 
@@ -162,29 +162,29 @@ Namespace Media
         ''' Uses an empty target, so Contains and StartsWith built this way match every file.
         ''' </summary>
         Public Function TryParse(ByVal field As String, ByVal comparisonType As String) As Boolean
-            Dim _field As TagCode
-            If Not Fields.TryParse(field, _field) Then Return False
-            Dim _comparisonType As [Enum]
-            If Not EnumHelper.TryParse(GetType(QueryComparisonType), comparisonType, _comparisonType) Then Return False
-            Initialise(_field, DirectCast(_comparisonType, QueryComparisonType), "", Nothing, Nothing)
+            Dim parsedField As TagCode
+            If Not Fields.TryParse(field, parsedField) Then Return False
+            Dim parsedComparisonType As [Enum]
+            If Not EnumHelper.TryParse(GetType(QueryComparisonType), comparisonType, parsedComparisonType) Then Return False
+            Initialise(parsedField, DirectCast(parsedComparisonType, QueryComparisonType), "", Nothing, Nothing)
             Return True
         End Function
 
         Public Function TryParse(ByVal field As String, ByVal comparisonType As String, ByVal compareStartOfRange As String, ByVal compareToEndOfRange As String) As Boolean
-            Dim _field As TagCode
-            If Not Fields.TryParse(field, _field) Then Return False
-            Dim _comparisonType As [Enum]
-            If Not EnumHelper.TryParse(GetType(QueryComparisonType), comparisonType, _comparisonType) Then Return False
-            Initialise(_field, DirectCast(_comparisonType, QueryComparisonType), compareStartOfRange, compareToEndOfRange, Nothing)
+            Dim parsedField As TagCode
+            If Not Fields.TryParse(field, parsedField) Then Return False
+            Dim parsedComparisonType As [Enum]
+            If Not EnumHelper.TryParse(GetType(QueryComparisonType), comparisonType, parsedComparisonType) Then Return False
+            Initialise(parsedField, DirectCast(parsedComparisonType, QueryComparisonType), compareStartOfRange, compareToEndOfRange, Nothing)
             Return True
         End Function
 
         Public Function TryParse(ByVal field As String, ByVal comparisonType As String, ByVal compareToList As List(Of String)) As Boolean
-            Dim _field As TagCode
-            If Not Fields.TryParse(field, _field) Then Return False
-            Dim _comparisonType As [Enum]
-            If Not EnumHelper.TryParse(GetType(QueryComparisonType), comparisonType, _comparisonType) Then Return False
-            Initialise(_field, DirectCast(_comparisonType, QueryComparisonType), Nothing, Nothing, compareToList)
+            Dim parsedField As TagCode
+            If Not Fields.TryParse(field, parsedField) Then Return False
+            Dim parsedComparisonType As [Enum]
+            If Not EnumHelper.TryParse(GetType(QueryComparisonType), comparisonType, parsedComparisonType) Then Return False
+            Initialise(parsedField, DirectCast(parsedComparisonType, QueryComparisonType), Nothing, Nothing, compareToList)
             Return True
         End Function
 
@@ -710,7 +710,7 @@ Namespace Media
                     Case Else : Me.numberCompareTo2 = 0
                 End Select
             End If
-            Dim _comparisonType As QueryComparisonType = ComparisonType
+            Dim effectiveComparisonType As QueryComparisonType = ComparisonType
             ' Rating targets from 1 to 5 are read as stars and multiplied by 20, so 4 becomes 80.
             ' Values of 0, or above 5, are taken as already being on the stored scale.
             If Field = TagCode.Rating Then
@@ -718,12 +718,12 @@ Namespace Media
                 If Me.numberCompareTo2 > 0 AndAlso Me.numberCompareTo2 <= 5 Then Me.numberCompareTo2 *= 20
             ElseIf Fields.GetDataType(Field) = DataType.Rating Then
                 Me.numberCompareTo1 = If(Me.numberCompareTo1 = 0, 0, StarRating.GetScaled1To5Rating(Me.numberCompareTo1) * 20 - 5)
-                Select Case _comparisonType
+                Select Case effectiveComparisonType
                     Case QueryComparisonType.Is, QueryComparisonType.IsNot
                         ' An exact Is or IsNot on a rating band is turned into an InRange or
                         ' NotInRange over that band. For example, 75 gives the range 75 to 75 + 10
                         ' - Double.Epsilon.
-                        _comparisonType = If(_comparisonType = QueryComparisonType.Is, QueryComparisonType.InRange, QueryComparisonType.NotInRange)
+                        effectiveComparisonType = If(effectiveComparisonType = QueryComparisonType.Is, QueryComparisonType.InRange, QueryComparisonType.NotInRange)
                         Me.numberCompareTo2 = GetUpperRatingLimit(Me.numberCompareTo1)
                         ' A positive lower bound under 15 is replaced by Double.Epsilon. Any
                         ' positive stored value then reaches the bottom band, and 0 stays outside
@@ -744,7 +744,7 @@ Namespace Media
             End If
 
             Compare = New CompareDelegate(AddressOf NumberFieldCompare)
-            Select Case _comparisonType
+            Select Case effectiveComparisonType
                 Case QueryComparisonType.Is : executeCompare = New ExecuteCompareDelegate(AddressOf NumberIsCompare)
                 Case QueryComparisonType.IsNot : executeCompare = New ExecuteCompareDelegate(AddressOf NumberIsNotCompare)
                 Case QueryComparisonType.LessThan : executeCompare = New ExecuteCompareDelegate(AddressOf NumberLessThanCompare)

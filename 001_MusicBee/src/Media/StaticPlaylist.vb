@@ -177,11 +177,11 @@ Namespace Media
         End Function
 
         Public Overrides Function GetLinks() As List(Of Url)
-            Dim _links As New List(Of Url)
+            Dim links As New List(Of Url)
             For Each file In files
-                _links.Add(file.Url)
+                links.Add(file.Url)
             Next
-            Return _links
+            Return links
         End Function
 
         ' not including sub-folders
