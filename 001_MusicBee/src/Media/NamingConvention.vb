@@ -481,11 +481,11 @@ Friend Class NamingConvention
                   conditionalRule.PluginFunctionName = pluginName
                   Dim parameters As New List(Of NamingRule())
                   Do
-                    Dim rules2 As New List(Of NamingRule)
-                    If Not NamingConvention.ParseElements(template, charIndex, False, True, {","c, ")"c}, rules2) Then
+                    Dim argumentRules As New List(Of NamingRule)
+                    If Not NamingConvention.ParseElements(template, charIndex, False, True, {","c, ")"c}, argumentRules) Then
                       Return False
                     End If
-                    parameters.Add(rules2.ToArray)
+                    parameters.Add(argumentRules.ToArray)
 
                   Loop While template.Chars(charIndex - 1) <> ")"c
                   conditionalRule.PluginFunctionParameters = parameters.ToArray
@@ -494,14 +494,14 @@ Friend Class NamingConvention
                   Dim parameterCount As Integer = pluginFunctionInfo.ParameterValues.Length
                   ReDim conditionalRule.PluginFunctionParameters(parameterCount - 1)
                   For parameter As Integer = 0 To parameterCount - 1
-                    Dim rules2 As New List(Of NamingRule)
+                    Dim argumentRules As New List(Of NamingRule)
                     ' Every argument but the last must end with ","; the last may end with either,
                     ' but the check below rejects anything but ")".
-                    If Not NamingConvention.ParseElements(template, charIndex, False, True, If(parameter < parameterCount - 1, {","c}, {","c, ")"c}), rules2) Then
+                    If Not NamingConvention.ParseElements(template, charIndex, False, True, If(parameter < parameterCount - 1, {","c}, {","c, ")"c}), argumentRules) Then
                       Return False
                     End If
                     If parameter = parameterCount - 1 AndAlso template.Chars(charIndex - 1) <> ")"c Then Return False
-                    conditionalRule.PluginFunctionParameters(parameter) = rules2.ToArray
+                    conditionalRule.PluginFunctionParameters(parameter) = argumentRules.ToArray
                   Next
                 End If
 
