@@ -187,9 +187,9 @@ Namespace Media
                   ' Preallocates the new file from free space rounded to whole GiB: 192000 bytes
                   ' per GiB plus 64000. With 10 GiB free that is 1984000 bytes, and from 21 GiB
                   ' free it reaches the 4096000 cap.
-                  Dim l = CLng(targetStorage.FreeSpace / (1 << 30)) * 192000L + 64000L
-                  If l > 4096000L Then l = 4096000L
-                  If fs.CanSeek Then fs.SetLength(l)
+                  Dim preallocatedLength = CLng(targetStorage.FreeSpace / (1 << 30)) * 192000L + 64000L
+                  If preallocatedLength > 4096000L Then preallocatedLength = 4096000L
+                  If fs.CanSeek Then fs.SetLength(preallocatedLength)
                   cacheManager.RewriteCache(fs)
                End Using
             Else
@@ -390,18 +390,18 @@ Namespace Media
       Public Shared Sub UndoChanges(batchId As Integer)
          Dim files As New List(Of MediaFile)()
          SyncLock UndoList
-            Dim tag As List(Of KeyValuePair(Of Url, Long)) = UndoList(batchId).Items
-            If tag.Count > 0 Then
+            Dim undoEntries As List(Of KeyValuePair(Of Url, Long)) = UndoList(batchId).Items
+            If undoEntries.Count > 0 Then
                ' load file tags
                Try
                   ' read files to undo
-                  Dim tags = New List(Of FileSaveInformation)()
+                  Dim saveInfos = New List(Of FileSaveInformation)()
                   Using fs = NativeIO.File.OpenReadStream(undoLogUrl, FileShare.Read, FileOptions.SequentialScan, False)
                      Using reader = New BinaryReader(fs)
-                        For i = 0 To tag.Count - 1
+                        For i = 0 To undoEntries.Count - 1
                            ' Tags are rolled back on a clone of the current library file, which is
                            ' then saved.
-                           Dim currentFile = FileManager.GetFile(tag(i).Key).Clone
+                           Dim currentFile = FileManager.GetFile(undoEntries(i).Key).Clone
                            files.Add(currentFile)
 
                            Dim newFile As New MediaFile ' placeholder for undo information
@@ -409,24 +409,24 @@ Namespace Media
                            Dim pictures As New List(Of Picture)  ' placeholder for embedded artwork
                            ' Each entry is read from its own recorded offset, so the order of
                            ' entries in the log does not matter.
-                           fs.Seek(tag(i).Value, SeekOrigin.Begin)
+                           fs.Seek(undoEntries(i).Value, SeekOrigin.Begin)
                            tagStore.ReadFileTags(reader, newFile, pictures)
                            ' Restores the numeric rating from the tag value stored when the entry
                            ' was written.
                            newFile.Rating = CInt(newFile(TagCode.Rating))
                            currentFile.Rollback(newFile)
-                           tags.Add(New FileSaveInformation(currentFile, pictures, -1, False))
+                           saveInfos.Add(New FileSaveInformation(currentFile, pictures, -1, False))
                         Next
                      End Using
                   End Using
                   ' restore file tags
-                  FileManager.SaveFiles(tags, True)
+                  FileManager.SaveFiles(saveInfos, True)
 
                   ' truncate the undo log
                   Using stream = NativeIO.File.OpenWriteStream(undoLogUrl, FileMode.Open, FileAccess.Write, FileShare.None, 4096, False)
                      ' Cuts the log at this batch's first entry, dropping it and everything
                      ' appended after it.
-                     stream.SetLength(tag(0).Value)
+                     stream.SetLength(undoEntries(0).Value)
                   End Using
 
                   ' truncate the list
