@@ -883,8 +883,8 @@ Friend NotInheritable Class TransferFileManager
     End Sub
 
     Private Shared Sub OnFileTransferStarted(ByVal sender As Media.Storage, ByVal callerParameters As Object, ByVal sourceUrl As Url, ByVal sourceFile As Media.MediaFile, ByVal transferType As FileTransferType)
-        Dim tpm As TaskManager.TaskParameters = DirectCast(callerParameters, TaskManager.TaskParameters)
-        Dim params As TransferFileManager.FileTransferParameters = DirectCast(tpm.Parameters, TransferFileManager.FileTransferParameters)
+        Dim taskParameters As TaskManager.TaskParameters = DirectCast(callerParameters, TaskManager.TaskParameters)
+        Dim params As TransferFileManager.FileTransferParameters = DirectCast(taskParameters.Parameters, TransferFileManager.FileTransferParameters)
 
         Dim filename As String = sourceFile(Media.TagCode.ArtistAndTitle)
 
@@ -894,25 +894,25 @@ Friend NotInheritable Class TransferFileManager
         If sender Is Nothing OrElse sender.SyncProgressFileTotal = 0 OrElse sender.SyncProgressWeightedTotal = 0 Then
             Select Case transferType
                 Case FileTransferType.EncodeFiles
-                    tpm.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Rip.msg.En{", "Encoding '{0}'"), filename))
+                    taskParameters.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Rip.msg.En{", "Encoding '{0}'"), filename))
 
                 Case FileTransferType.CopyFiles
-                    tpm.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Copy0", "Copying '{0}'"), filename))
+                    taskParameters.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Copy0", "Copying '{0}'"), filename))
 
                 Case FileTransferType.AutoSynchronisation, FileTransferType.SynchronisedFileCopy, FileTransferType.SynchronisedPlaylistCopy
-                    tpm.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Copy0to1", "Copying '{0}' to {1}"), filename, sender.NamedDeviceLabel.ToUpper))
+                    taskParameters.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Copy0to1", "Copying '{0}' to {1}"), filename, sender.NamedDeviceLabel.ToUpper))
 
                 Case FileTransferType.RenameFiles
-                    tpm.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Ren0", "Renaming '{0}'"), filename))
+                    taskParameters.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Ren0", "Renaming '{0}'"), filename))
 
                 Case FileTransferType.MoveFiles
-                    tpm.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Move0", "Moving '{0}'"), filename))
+                    taskParameters.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Move0", "Moving '{0}'"), filename))
 
                 Case FileTransferType.DeleteFiles
-                    tpm.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Del0", "Deleting '{0}'"), filename))
+                    taskParameters.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Tfr.msg.Del0", "Deleting '{0}'"), filename))
             End Select
         Else
-            UpdateProgress(sender, tpm)
+            UpdateProgress(sender, taskParameters)
         End If
 
         Dim file As New TransferedFile(sourceUrl, sourceFile, transferType)
@@ -923,7 +923,7 @@ Friend NotInheritable Class TransferFileManager
             params.TransferedFiles.Add(file)
         End SyncLock
 
-        RaiseEvent FileTransferStarted(tpm.Task, transferType, filename)
+        RaiseEvent FileTransferStarted(taskParameters.Task, transferType, filename)
     End Sub
 
     Private Shared Sub UpdateProgress(ByVal sender As Media.Storage, ByVal taskParameters As TaskManager.TaskParameters)
@@ -951,8 +951,8 @@ Friend NotInheritable Class TransferFileManager
     Private Shared Sub OnFileTransferFailed(ByVal sender As Media.Storage, ByVal callerParameters As Object, ByVal sourceUrl As Url, ByVal ex As Exception)
         ErrorHandler.LogMessage(ex.Message)
 
-        Dim tpm As TaskManager.TaskParameters = DirectCast(callerParameters, TaskManager.TaskParameters)
-        Dim params As TransferFileManager.FileTransferParameters = DirectCast(tpm.Parameters, TransferFileManager.FileTransferParameters)
+        Dim taskParameters As TaskManager.TaskParameters = DirectCast(callerParameters, TaskManager.TaskParameters)
+        Dim params As TransferFileManager.FileTransferParameters = DirectCast(taskParameters.Parameters, TransferFileManager.FileTransferParameters)
 
         SyncLock params.TransferedFiles
             Dim files As List(Of TransferedFile) = params.TransferedFiles
@@ -964,18 +964,18 @@ Friend NotInheritable Class TransferFileManager
                     file.Exception = ex
                     files(i) = file
 
-                    RaiseEvent FileTransferFailed(tpm.Task, file.TransferType, i, ex)
+                    RaiseEvent FileTransferFailed(taskParameters.Task, file.TransferType, i, ex)
                     Exit For
                 End If
             Next
         End SyncLock
 
-        UpdateProgress(sender, tpm)
+        UpdateProgress(sender, taskParameters)
     End Sub
 
     Private Shared Sub OnFileTransferCompleted(ByVal sender As Media.Storage, ByVal callerParameters As Object, ByVal sourceUrl As Url, ByVal targetFile As Media.MediaFile)
-        Dim tpm As TaskManager.TaskParameters = DirectCast(callerParameters, TaskManager.TaskParameters)
-        Dim params As TransferFileManager.FileTransferParameters = DirectCast(tpm.Parameters, TransferFileManager.FileTransferParameters)
+        Dim taskParameters As TaskManager.TaskParameters = DirectCast(callerParameters, TaskManager.TaskParameters)
+        Dim params As TransferFileManager.FileTransferParameters = DirectCast(taskParameters.Parameters, TransferFileManager.FileTransferParameters)
 
         SyncLock params.TransferedFiles
             Dim files As List(Of TransferedFile) = params.TransferedFiles
@@ -1001,13 +1001,13 @@ Friend NotInheritable Class TransferFileManager
                 ' row to the panel (AddItem live, or Initialise when rebuilding). Anything
                 ' that adds a list entry without a row, or a row without an entry, breaks that
                 ' pairing and makes UpdateItem change the wrong row.
-                RaiseEvent FileTransferCompleted(tpm.Task, file.TransferType, index)
+                RaiseEvent FileTransferCompleted(taskParameters.Task, file.TransferType, index)
 
                 Exit For
             Next
         End SyncLock
 
-        UpdateProgress(sender, tpm)
+        UpdateProgress(sender, taskParameters)
     End Sub
 
     Private Shared Sub device_FileEncodeStarted(ByVal sender As Media.Storage, ByVal callerParameters As Object, ByVal sourceUrl As Url, ByVal [file] As Media.MediaFile)

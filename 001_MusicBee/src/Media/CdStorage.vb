@@ -1343,8 +1343,8 @@ Friend NotInheritable Class CdStorage
                     Throw New IO.IOException()
                 End If
             End If
-            Dim br As Integer = 0
-            Dim result As Integer = NativeMethods.DeviceIoControl(cdHandle, NativeMethods.IOCTL_CDROM_READ_TOC, IntPtr.Zero, 0, toc, Convert.ToUInt32(Runtime.InteropServices.Marshal.SizeOf(toc)), br, IntPtr.Zero)
+            Dim bytesReturned As Integer = 0
+            Dim result As Integer = NativeMethods.DeviceIoControl(cdHandle, NativeMethods.IOCTL_CDROM_READ_TOC, IntPtr.Zero, 0, toc, Convert.ToUInt32(Runtime.InteropServices.Marshal.SizeOf(toc)), bytesReturned, IntPtr.Zero)
             ' A failed TOC read only leaves isTocValid False; no exception is raised.
             isTocValid = result <> 0
         End Sub
@@ -1381,9 +1381,9 @@ Friend NotInheritable Class CdStorage
             ' The raw read takes its disc offset in 2048-byte units, even though each CDDA sector
             ' returns 2352 bytes.
             rri.DiskOffset = (sectorOffset * numBytesOnCdRomSector)
-            Dim br As Integer = 0
-            NativeMethods.DeviceIoControl(cdHandle, NativeMethods.IOCTL_CDROM_RAW_READ, rri, Convert.ToUInt32(Runtime.InteropServices.Marshal.SizeOf(rri)), buffer, Convert.ToUInt32(sectorCount * CdInformation.NumBytesOnAudioSector), br, IntPtr.Zero)
-            Return br
+            Dim bytesReturned As Integer = 0
+            NativeMethods.DeviceIoControl(cdHandle, NativeMethods.IOCTL_CDROM_RAW_READ, rri, Convert.ToUInt32(Runtime.InteropServices.Marshal.SizeOf(rri)), buffer, Convert.ToUInt32(sectorCount * CdInformation.NumBytesOnAudioSector), bytesReturned, IntPtr.Zero)
+            Return bytesReturned
         End Function
 
         Public Function GetData(ByVal sector As Integer, ByVal buffer As Byte()) As Integer

@@ -227,9 +227,9 @@ Partial Friend Class FileManager
                                     ' Empty lyrics are skipped, so the file keeps its current
                                     ' SearchableLyrics.
                                     If Not String.IsNullOrEmpty(lyrics) Then
-                                        Dim mi As MediaFile = Nothing
-                                        If FileManager.TryGetFile(url, mi) Then
-                                            mi.SearchableLyrics = lyrics
+                                        Dim libraryFile As MediaFile = Nothing
+                                        If FileManager.TryGetFile(url, libraryFile) Then
+                                            libraryFile.SearchableLyrics = lyrics
                                         End If
                                     End If
                                 End While
@@ -560,10 +560,10 @@ Partial Friend Class FileManager
             Dim addedFiles As New List(Of MediaFile)
             For Each importableFile In importableFiles.Values
                 Dim url As Url = importableFile.Url
-                Dim mi As MediaFile = GetFile(url)
+                Dim importedFile As MediaFile = GetFile(url)
                 ' Files already in a library are never re-added. A cached entry that is not in a
                 ' library is synchronised and added again.
-                If Not mi Is Nothing AndAlso mi.IsInAnyLibrary Then
+                If Not importedFile Is Nothing AndAlso importedFile.IsInAnyLibrary Then
                     Continue For
                 End If
                 ' Size is compared in whole KB. For example, 100,000 bytes \ 1024 = 97, so with
@@ -571,17 +571,17 @@ Partial Friend Class FileManager
                 If Library.Settings.FolderMonitor.IgnoreSmallFiles AndAlso importableFile.Length \ 1024 <= Library.Settings.FolderMonitor.IgnoreSmallFileSize AndAlso Not url.Location.EndsWith(".asx", StringComparison.OrdinalIgnoreCase) Then
                     Continue For
                 End If
-                If mi Is Nothing Then
-                    mi = New MediaFile(url)
+                If importedFile Is Nothing Then
+                    importedFile = New MediaFile(url)
                 Else
-                    Synchronise(mi, True)
+                    Synchronise(importedFile, True)
                 End If
 
-                mi.FileSizeInBytes = importableFile.Length
-                mi.DateAdded = DateTime.UtcNow
-                mi.DateModified = importableFile.DateModified
-                mi.Category = MediaCategory.None
-                addedFiles.Add(mi)
+                importedFile.FileSizeInBytes = importableFile.Length
+                importedFile.DateAdded = DateTime.UtcNow
+                importedFile.DateModified = importableFile.DateModified
+                importedFile.Category = MediaCategory.None
+                addedFiles.Add(importedFile)
             Next
 
             addedFileCount = addedFiles.Count

@@ -404,14 +404,14 @@ Partial Class Library
       playlists = New List(Of PlaylistInfo)
 
       Dim wmp As New _WMP.WindowsMediaPlayer()
-      Dim l As _WMP.IWMPPlaylist = wmp.mediaCollection.getAll()
+      Dim allMedia As _WMP.IWMPPlaylist = wmp.mediaCollection.getAll()
 
-      For i As Integer = 0 To l.count - 1
+      For i As Integer = 0 To allMedia.count - 1
         Try
-          Dim media As _WMP.IWMPMedia = l(i)
+          Dim media As _WMP.IWMPMedia = allMedia(i)
           Dim mediaUrl As New Url(media.sourceURL)
           If StorageManager.FileExists(mediaUrl) AndAlso File.IsSupportedMediaFile(mediaUrl) Then
-            RaiseEvent ReadFile(mediaUrl, i, l.count)
+            RaiseEvent ReadFile(mediaUrl, i, allMedia.count)
 
             Dim wmpFile As New MediaFile(mediaUrl)
             ' Whether the file has lyrics is recorded before they are dropped from memory.
@@ -488,7 +488,7 @@ Partial Class Library
         Next
       Next
       ' An empty URL with the index equal to the count signals that reading has finished.
-      RaiseEvent ReadFile(Url.Empty, l.count, l.count)
+      RaiseEvent ReadFile(Url.Empty, allMedia.count, allMedia.count)
 
     End Sub
 

@@ -573,9 +573,9 @@ Namespace Media
                 Case QueryComparisonType.Is, QueryComparisonType.IsIn
                     Return [file].TagsContain(compareToValues, orIndices)
                 Case Else
-                    Dim l As List(Of TagCodeValuePair) = [file].GetTagList(False)
-                    For i As Integer = l.Count - 1 To 0 Step -1
-                        If executeCompare.Invoke(l(i).Value) Then Return True
+                    Dim tagList As List(Of TagCodeValuePair) = [file].GetTagList(False)
+                    For i As Integer = tagList.Count - 1 To 0 Step -1
+                        If executeCompare.Invoke(tagList(i).Value) Then Return True
                     Next
                     Return False
             End Select
@@ -589,11 +589,11 @@ Namespace Media
         Private Function StringFieldPlaylistsCompare(ByVal [file] As MediaFile) As Boolean
             Select Case ComparisonType
                 Case QueryComparisonType.IsNull
-                    Dim l As List(Of PlaylistInfo) = Library.Playlists.GetAssociatedPlaylists([file], False)
-                    Return l Is Nothing OrElse l.Count = 0
+                    Dim associatedPlaylists As List(Of PlaylistInfo) = Library.Playlists.GetAssociatedPlaylists([file], False)
+                    Return associatedPlaylists Is Nothing OrElse associatedPlaylists.Count = 0
                 Case QueryComparisonType.IsNotNull
-                    Dim l As List(Of PlaylistInfo) = Library.Playlists.GetAssociatedPlaylists([file], False)
-                    Return l IsNot Nothing AndAlso l.Count > 0
+                    Dim associatedPlaylists As List(Of PlaylistInfo) = Library.Playlists.GetAssociatedPlaylists([file], False)
+                    Return associatedPlaylists IsNot Nothing AndAlso associatedPlaylists.Count > 0
                 Case Else
                     If stringComparePlaylistFolders Then
                         If Library.Playlists.IsInPlaylistFolder([file].Url, CompareTo1) Then Return ComparisonType = QueryComparisonType.Is

@@ -451,17 +451,17 @@ Namespace Media
 							' Inline word timings made only of digits and colons are removed, so
 							' "<01:02>Hello" becomes "Hello", and "<>" is removed too. A tag with
 							' any other character, such as "<b>" or "<01:02.50>", is kept.
-							Dim tag As Integer = 0
+							Dim tagStart As Integer = 0
 							While True
-								tag = segment.Text.IndexOf("<"c, tag)
-								If tag = -1 Then Exit While
-								Dim tagEnd As Integer = segment.Text.IndexOf(">"c, tag + 1)
+								tagStart = segment.Text.IndexOf("<"c, tagStart)
+								If tagStart = -1 Then Exit While
+								Dim tagEnd As Integer = segment.Text.IndexOf(">"c, tagStart + 1)
 								If tagEnd = -1 Then
-									tag += 1
+									tagStart += 1
 									Continue While
 								End If
 								Dim validTag As Boolean = True
-								Dim timeIndex As Integer = tag + 1
+								Dim timeIndex As Integer = tagStart + 1
 								Do While timeIndex <= tagEnd - 1
 									If Not Char.IsDigit(segment.Text(timeIndex)) AndAlso (segment.Text(timeIndex) <> ":"c) Then
 										validTag = False
@@ -470,9 +470,9 @@ Namespace Media
 									timeIndex += 1
 								Loop
 								If validTag Then
-									segment.Text = segment.Text.Remove(tag, tagEnd - tag + 1)
+									segment.Text = segment.Text.Remove(tagStart, tagEnd - tagStart + 1)
 								Else
-									tag = tagEnd + 1
+									tagStart = tagEnd + 1
 								End If
 							End While
 							If segmentTimes.Count > 1 Then
