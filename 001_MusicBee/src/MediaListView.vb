@@ -264,7 +264,7 @@ Partial Friend Class MediaListView
 		' The base is 6 scaled pixels when compressed or without thumbs, 25 for large thumbs,
 		' otherwise 12. For example, a large thumb with two text fields in the default font is
 		' 25 plus two default font heights.
-		Dim height As Integer = If(compressVerticalSpacing, Display.DpiScaledPx(6),
+		Dim thumbItemHeight As Integer = If(compressVerticalSpacing, Display.DpiScaledPx(6),
 		                           If(Global.MusicBee.Settings.PanelConfiguration.PlayingTracks.SideBar.ThumbSize = PictureSize.None, Display.DpiScaledPx(6),
 		                              If(Global.MusicBee.Settings.PanelConfiguration.PlayingTracks.SideBar.ThumbSize = PictureSize.Large, Display.DpiScaledPx(25), Display.DpiScaledPx(12))))
 		
@@ -274,15 +274,15 @@ Partial Friend Class MediaListView
 				If Fields.GetDataType(thumbField) = DataType.Rating Then
 					' Rating fields add the fixed star height plus 6 pixels instead of a font
 					' height.
-					height += StarRating.FixedSize.Height + Display.DpiScaledPx(6)
+					thumbItemHeight += StarRating.FixedSize.Height + Display.DpiScaledPx(6)
 				Else
 					Dim thumbFont As Font = Global.MusicBee.Settings.PanelConfiguration.PlayingTracks.SideBar.LeftThumbFonts(i)
-					height += If(thumbFont Is Nothing, Display.DefaultFontHeight, Display.GetFontHeight(thumbFont))
+					thumbItemHeight += If(thumbFont Is Nothing, Display.DefaultFontHeight, Display.GetFontHeight(thumbFont))
 				End If
 			End If
 		Next
 		
-		Return height
+		Return thumbItemHeight
 	End Function
 	
 	Private Sub LoadPlaylistFileLinkagesCompleted()

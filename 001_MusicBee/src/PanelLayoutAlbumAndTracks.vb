@@ -272,16 +272,16 @@ Partial Friend NotInheritable Class PanelLayoutAlbumAndTracks
 	Private Sub albumTrackFontOverride_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs)
 		Me.IsDirty = True
 		Me.SetAlbumTrackFont0()
-		Dim enabled As Boolean = Me.albumTrackFontOverride.Checked
-		Me.albumTrackHeaderFont.Enabled = enabled
-		Me.albumTrackHeaderRightFont.Enabled = enabled
-		Me.albumTrackSubHeaderFont.Enabled = enabled
+		Dim overrideEnabled As Boolean = Me.albumTrackFontOverride.Checked
+		Me.albumTrackHeaderFont.Enabled = overrideEnabled
+		Me.albumTrackHeaderRightFont.Enabled = overrideEnabled
+		Me.albumTrackSubHeaderFont.Enabled = overrideEnabled
 		For i As Integer = 0 To Me.albumTrackFont.Length - 1
-			Me.albumTrackFont(i).Enabled = enabled
+			Me.albumTrackFont(i).Enabled = overrideEnabled
 		Next
 		' Turning the override off clears every selector, so saving stores Nothing for those
 		' fonts.
-		If Not enabled Then
+		If Not overrideEnabled Then
 			Me.albumTrackHeaderFont.Font = Nothing
 			Me.albumTrackHeaderRightFont.Font = Nothing
 			Me.albumTrackSubHeaderFont.Font = Nothing
@@ -296,18 +296,17 @@ Partial Friend NotInheritable Class PanelLayoutAlbumAndTracks
 		' This reads the stored layout settings, not the config passed to
 		' InitialisePanelSettings.
 		Me.albumTrackFont(0).Font = Settings.LayoutConfiguration.AlbumAndTracksLayout.Font(0)
-		Dim enabled As Boolean = Me.albumTrackFontOverride.Checked
-		Me.albumTrackFont(0).Enabled = enabled
+		Me.albumTrackFont(0).Enabled = Me.albumTrackFontOverride.Checked
 	End Sub
 
 	Private Sub albumTrackDisplayLine0_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
 		Me.IsDirty = True
-		Dim text As String = Me.albumTrackDisplayField(0).Text
-		If text.Length = 0 Then
-			text = Me.albumTrackHeaderRightDisplayLine.Text
+		Dim displayLineText As String = Me.albumTrackDisplayField(0).Text
+		If displayLineText.Length = 0 Then
+			displayLineText = Me.albumTrackHeaderRightDisplayLine.Text
 		End If
-		Me.albumTrackDisplayLine0b.Text = text
-		Me.albumTracksShowHeader.Text = Me.showHeaderText & If(text.Length = 0, "", " (" & text & ")")
+		Me.albumTrackDisplayLine0b.Text = displayLineText
+		Me.albumTracksShowHeader.Text = Me.showHeaderText & If(displayLineText.Length = 0, "", " (" & displayLineText & ")")
 	End Sub
 
 	Private Sub albumTrackSubHeaderDisplayLine_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
