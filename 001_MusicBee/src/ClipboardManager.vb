@@ -68,7 +68,7 @@ Class ClipboardManager
     Public Shared Function IsPasteValid(ByVal toFolderCategory As ContentType) As Boolean
         ' Pasting needs a prior Copy that stored files. Clear resets SourceFiles, so it disables
         ' pasting.
-        If Action = Nothing OrElse SourceFiles Is Nothing Then Return False
+        If Action = ClipboardAction.None OrElse SourceFiles Is Nothing Then Return False
 
         Select Case toFolderCategory
             Case ContentType.Music, ContentType.AudioBooks, ContentType.Video, ContentType.Inbox, _
@@ -110,7 +110,6 @@ Class ClipboardManager
         ' One temp file is created on the first call and overwritten by every later SetImage.
         If tempPictureUrl.IsEmpty Then tempPictureUrl = FileLocation.GetTempUrl(".dat")
 
-        tempPictureUrl = tempPictureUrl
         ImagingHelper.Save(imageData, tempPictureUrl)
     End Sub
 
