@@ -146,8 +146,8 @@ Friend Structure MediaListViewSettings
   ''' Fields must not be Nothing. An empty array returns False.
   ''' </summary>
   Public Function FieldsContains(key As Media.TagCode) As Boolean
-    Dim count As Integer = Me.Fields.Length - 1
-    For i As Integer = 0 To count
+    Dim lastIndex As Integer = Me.Fields.Length - 1
+    For i As Integer = 0 To lastIndex
       If Me.Fields(i).Code = key Then Return True
     Next
     Return False

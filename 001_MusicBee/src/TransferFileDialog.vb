@@ -177,11 +177,11 @@ Friend NotInheritable Class TransferFileDialog
         Dim deletedFiles As New List(Of MediaFile)
         Dim startTime As Long = Date.UtcNow.Ticks
         Dim removableDevice As Storage = Nothing
-        Dim count As Integer = files.Count - 1
+        Dim lastIndex As Integer = files.Count - 1
         ' removableDevice is kept only if every file is on one removable device. A non-removable file or
         ' a second device clears it. An empty list leaves removableDevice as Nothing, and the per-file
         ' branch then deletes nothing.
-        For i As Integer = 0 To count
+        For i As Integer = 0 To lastIndex
             Dim device As Storage = StorageManager.GetStorage(files(i).Url)
             If Not device.IsRemoveableDevice Then
                 removableDevice = Nothing
@@ -199,7 +199,7 @@ Friend NotInheritable Class TransferFileDialog
         ' reported as Nothing.
         If TypeOf removableDevice Is WindowsPortableDevice Then
             MusicBeeMain.StatusActivityText = Localisation.GetTranslation("Tfr.msg.Defil", "Deleting files") & "..."
-            For i As Integer = 0 To count
+            For i As Integer = 0 To lastIndex
                 Dim f As MediaFile = files(i)
                 ' Each file must finish any pending save before plugins are told it is being
                 ' deleted.
@@ -211,7 +211,7 @@ Friend NotInheritable Class TransferFileDialog
                 removableDevice.DeleteFiles(files, False)
                 deletedFiles.AddRange(files)
 
-                For i As Integer = 0 To count
+                For i As Integer = 0 To lastIndex
                     PluginManager.Notify(files(i), PluginNotifyType.FileDeleted, True)
                 Next
             Catch
@@ -220,7 +220,7 @@ Friend NotInheritable Class TransferFileDialog
                 Next
             End Try
         Else
-            For i As Integer = 0 To count
+            For i As Integer = 0 To lastIndex
                 Try
                     ' Taskbar progress is shown only after 1.5 s, so short deletes do not
                     ' flash it. For example, item 3 of 12 gives 3*100\12 = 25%.
