@@ -73,9 +73,9 @@ Friend NotInheritable Class ParallelSort
                         c = (c + 1)
                         ' Counts down from the number of remaining items minus one; for example,
                         ' with c = 998 out of 1001 items, positions 998 to 1000 are filled.
-                        For Append As Integer = (Items.Count - 1 - c) To 0 Step -1
-                            Items((c + Append)) = Subsets(1)((s1 + Append))
-                        Next Append
+                        For offset As Integer = (Items.Count - 1 - c) To 0 Step -1
+                            Items((c + offset)) = Subsets(1)((s1 + offset))
+                        Next offset
                         Exit Sub
                     End If
                 Else
@@ -83,9 +83,9 @@ Friend NotInheritable Class ParallelSort
                     s1 = (s1 + 1)
                     If (s1 = Subsets(1).Length) Then
                         c = (c + 1)
-                        For Append As Integer = (Items.Count - 1 - c) To 0 Step -1
-                            Items((c + Append)) = Subsets(0)((s0 + Append))
-                        Next Append
+                        For offset As Integer = (Items.Count - 1 - c) To 0 Step -1
+                            Items((c + offset)) = Subsets(0)((s0 + offset))
+                        Next offset
                         Exit Sub
                     End If
                 End If

@@ -69,18 +69,18 @@ Namespace Settings
 
             OrganisedFilename = appSettings.GetBoolean("FileConverterOrganisedFilename")
 
-            Dim NamingRules = appSettings.GetNamingRules("FileConverterOrganisedFileNaming.NamingRule")
+            Dim organisedNamingRules = appSettings.GetNamingRules("FileConverterOrganisedFileNaming.NamingRule")
             ' With no stored rules, converted files are named AlbumArtist\Album\TrackNo
             ' TrackTitle.
-            If NamingRules.Length = 0 Then
-                NamingRules = {
+            If organisedNamingRules.Length = 0 Then
+                organisedNamingRules = {
                     New Media.NamingRule(TagCode.AlbumArtist, "\"),
                     New Media.NamingRule(TagCode.Album, "\"),
                     New Media.NamingRule(TagCode.TrackNo, " "),
                     New Media.NamingRule(TagCode.Title)
                 }
             End If
-            OrganisedFileNaming.SetRules(NamingRules, False)
+            OrganisedFileNaming.SetRules(organisedNamingRules, False)
 
             TargetSampleRate = appSettings.GetInteger("FileConverterSampleRate")
 

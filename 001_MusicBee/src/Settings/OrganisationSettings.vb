@@ -265,15 +265,15 @@ Namespace Settings
         ''' </summary>
         Public ReadOnly Property EffectiveFolderPath As FolderLocation
             Get
-                Dim Path As FolderLocation
+                Dim effectivePath As FolderLocation
 
                 If Not BaseFolderPath.IsEmpty AndAlso BaseFolderPath.IsPathRooted() Then
-                    Path = BaseFolderPath
+                    effectivePath = BaseFolderPath
                 Else
-                    Path = FolderLocation.BuildPath(Media.Library.RootFolderPath, DefaultFolderName)
+                    effectivePath = FolderLocation.BuildPath(Media.Library.RootFolderPath, DefaultFolderName)
                 End If
 
-                Return Path
+                Return effectivePath
             End Get
         End Property
     End Class
