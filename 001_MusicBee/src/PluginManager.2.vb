@@ -454,17 +454,16 @@ Friend Class PluginManager
         Return items.ToArray()
     End Function
     ''' <summary>
-    ''' The parameter shadows the shared field, hence PluginManager.menuItems. Only keys one level
-    ''' below key are taken, meaning no further "/" after key.
+    ''' Only keys one level below key are taken, meaning no further "/" after key.
     ''' </summary>
     Public Shared Function GetMenuItems(ByVal key As String, ByVal parentItem As CustomToolStripMenuItem) As ToolStripItem()
-        Dim menuItems As New List(Of ToolStripItem)
+        Dim childItems As New List(Of ToolStripItem)
         SyncLock RegisteredCommands
             For i As Integer = 0 To PluginManager.menuItems.Count - 1
                 Dim kv = PluginManager.menuItems(i)
                 If kv.Key.StartsWith(key, StringComparison.Ordinal) AndAlso kv.Key.IndexOf("/"c, key.Length) = -1 Then
                     If kv.Key(key.Length) <> "["c Then
-                        menuItems.Add(kv.Value)
+                        childItems.Add(kv.Value)
                     Else
                         ' A key such as key + "[2]Name" is inserted straight into parentItem at
                         ' index 2, and is not returned. Indexes not below the current item count,
@@ -479,7 +478,7 @@ Friend Class PluginManager
                 End If
             Next i
         End SyncLock
-        Return menuItems.ToArray()
+        Return childItems.ToArray()
     End Function
     ''' <summary>
     ''' A command id is the case-insensitive hash of the command name, forced to zero or below. For

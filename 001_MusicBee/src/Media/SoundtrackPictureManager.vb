@@ -326,9 +326,9 @@ Namespace Media
 			Me.Text = text
 		End Sub
 
-		Public Function CompareTo(ByVal segment2 As LyricsSegment) As Integer Implements IComparable(Of LyricsSegment).CompareTo
+		Public Function CompareTo(ByVal other As LyricsSegment) As Integer Implements IComparable(Of LyricsSegment).CompareTo
 			' Orders by start time, earliest first, for the sorts in ParseLyrics.
-			Return Me.StartTime.MilliSeconds - segment2.StartTime.MilliSeconds
+			Return Me.StartTime.MilliSeconds - other.StartTime.MilliSeconds
 		End Function
 
 		Public Y As Integer
