@@ -121,11 +121,10 @@ Partial Friend Class MusicBeeApplication
                 RemapLibraryFolders()
             End If
 
-            ' Lets these window messages (0x400 is WM_USER, 0x4A is WM_COPYDATA) reach this
-            ' process from lower-integrity processes, which UIPI would otherwise block; 1 adds
-            ' them to the filter.
-            Win32.ChangeWindowMessageFilter(&H400UI, 1UI)
-            Win32.ChangeWindowMessageFilter(&H4AUI, 1UI)
+            ' Lets these window messages reach this process from lower-integrity processes,
+            ' which UIPI would otherwise block; 1 adds them to the filter.
+            Win32.ChangeWindowMessageFilter(Win32.WM_USER, 1UI)
+            Win32.ChangeWindowMessageFilter(Win32.WM_COPYDATA, 1UI)
 
             Media.File.SetOverrides(FileConversionSettings.ConverterOverrides)
 
