@@ -282,9 +282,9 @@ Friend Class CueSheetManager
             Dim cuesheetFileUrl As Url = FileLocation.BuildUrl(parentFile.Url.FolderPath, parentFile.Url.FilenameWithoutExtension & ".cue")
             If NativeIO.File.Exists(cuesheetFileUrl) Then
                 Try
-                    Using str As IO.FileStream = NativeIO.File.OpenWriteStream(cuesheetFileUrl, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 4096, False)
+                    Using fs As IO.FileStream = NativeIO.File.OpenWriteStream(cuesheetFileUrl, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 4096, False)
                         ' StreamWriter without an encoding writes UTF-8 without a byte order mark.
-                        Using sw As New IO.StreamWriter(str)
+                        Using sw As New IO.StreamWriter(fs)
                             ' Drops the single marker character that precedes stored sheet text.
                             sw.Write(sheet.ToString.Substring(1))
                         End Using
