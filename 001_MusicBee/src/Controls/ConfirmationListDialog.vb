@@ -147,33 +147,33 @@ Friend NotInheritable Class ConfirmationListDialog
     End Function
 
     Public Shared Function GetDialog(ByVal header As String, ByVal userPrompt As String, ByVal items As String(), ByVal formWidth As Integer, ByVal yesPrompt As String, ByVal noPrompt As String, ByVal applyButtonHandler As CancelEventHandler) As ConfirmationListDialog
-        Dim m As New ConfirmationListDialog(formWidth, False, False, applyButtonHandler)
+        Dim dialog As New ConfirmationListDialog(formWidth, False, False, applyButtonHandler)
 
-        m.ActiveControl = m.itemList
-        m.Text = header
-        m.userPrompt.Text = userPrompt
-        m.itemList.OwnerDraw = True
-        m.itemList.SelectionMode = SelectionMode.One
-        m.itemList.AddItems(items)
-        m.yesButton.Text = yesPrompt
-        m.noButton.Text = noPrompt
-        m.DialogResult = DialogResult.Cancel
-        m.SetFont(Fonts.Default)
+        dialog.ActiveControl = dialog.itemList
+        dialog.Text = header
+        dialog.userPrompt.Text = userPrompt
+        dialog.itemList.OwnerDraw = True
+        dialog.itemList.SelectionMode = SelectionMode.One
+        dialog.itemList.AddItems(items)
+        dialog.yesButton.Text = yesPrompt
+        dialog.noButton.Text = noPrompt
+        dialog.DialogResult = DialogResult.Cancel
+        dialog.SetFont(Fonts.Default)
         ' GetDialog makes the list nine rows taller and moves every button down by the same
         ' amount. With ItemHeight 17 that adds 153 px. The apply button exists only when a handler
         ' was passed, so callers must supply one.
-        Dim addHeight As Integer = m.itemList.ItemHeight * 9
+        Dim addHeight As Integer = dialog.itemList.ItemHeight * 9
 
-        m.Height += addHeight
-        m.mainPanel.Height += addHeight
-        m.itemList.Height += addHeight
-        m.applyButton.Top += addHeight
-        m.noButton.Top += addHeight
-        m.yesButton.Top += addHeight
+        dialog.Height += addHeight
+        dialog.mainPanel.Height += addHeight
+        dialog.itemList.Height += addHeight
+        dialog.applyButton.Top += addHeight
+        dialog.noButton.Top += addHeight
+        dialog.yesButton.Top += addHeight
 
-        m.itemList.SelectedIndex = 0
-        m.dontAskNextTime.Visible = False
-        Return m
+        dialog.itemList.SelectedIndex = 0
+        dialog.dontAskNextTime.Visible = False
+        Return dialog
     End Function
 
     Public Shared Function Prompt(ByVal owner As Form, ByVal userPrompt As String, ByVal items As String(), ByVal showPromptText As String, ByRef showPrompt As Boolean, Optional ByVal extraWidth As Integer = 0) As DialogResult
@@ -217,7 +217,7 @@ Friend NotInheritable Class ConfirmationListDialog
             Else
                 cd.dontAskNextTime.Text = showPromptText
             End If
-            Dim _res As DialogResult = cd.ShowDialog(owner)
+            Dim result As DialogResult = cd.ShowDialog(owner)
             ' The owner repaints the area the dialog covered before the caller continues.
             If owner IsNot Nothing Then
                 owner.Update()
@@ -228,12 +228,12 @@ Friend NotInheritable Class ConfirmationListDialog
                 showPrompt = False
             End If
             If Not returnSelectedIndex Then
-                Return CInt(_res)
+                Return CInt(result)
             End If
 
             ' Yes returns the selected row. If apply ran without a final Yes, the result is -2.
             ' Anything else returns -1.
-            If _res = DialogResult.Yes Then
+            If result = DialogResult.Yes Then
                 Return cd.itemList.SelectedIndex
             End If
             If cd.ApplyButtonClicked Then
@@ -245,27 +245,27 @@ Friend NotInheritable Class ConfirmationListDialog
 
     Private Sub itemList_DrawItem(ByVal sender As Object, ByVal e As ListViewDrawItemEventArgs)
         Dim li As ListView.ListViewItem = itemList(e.ItemIndex)
-        Dim text As String = li(0).Text
+        Dim rowText As String = li(0).Text
 
         ' Rows whose text starts with "-" are drawn as section headers. Each gets a default-colour
         ' fill, a line through the middle and bold text with the dash removed.
-        If text.StartsWith("-", StringComparison.Ordinal) Then
+        If rowText.StartsWith("-", StringComparison.Ordinal) Then
             itemList.RowColors.Default.FillRectangle(e.Graphics, e.Bounds)
             Dim gridlineColor As Color = itemList.RowColors.Default(0.35)
             Using linePen As New Pen(gridlineColor)
                 e.Graphics.DrawLine(linePen, 3, e.Bounds.Y + (e.Bounds.Height \ 2), e.Bounds.Width - 6, e.Bounds.Y + (e.Bounds.Height \ 2))
             End Using
 
-            TextRenderer.DrawText(e.Graphics, text.Substring(1), Fonts.Bold, New Point(6, e.Bounds.Y), gridlineColor, itemList.RowColors.Default.BackColor, TextFormatFlags.HidePrefix Or TextFormatFlags.LeftAndRightPadding)
+            TextRenderer.DrawText(e.Graphics, rowText.Substring(1), Fonts.Bold, New Point(6, e.Bounds.Y), gridlineColor, itemList.RowColors.Default.BackColor, TextFormatFlags.HidePrefix Or TextFormatFlags.LeftAndRightPadding)
         Else
             e.Colors.FillRectangle(e.Graphics, e.Bounds)
             Dim location As Point = e.Bounds.Location
             ' Rows whose text starts with a digit are moved to x = 6 and padded with two spaces.
-            If Char.IsDigit(text(0)) Then
+            If Char.IsDigit(rowText(0)) Then
                 location.X = 6
-                text = "  " & text
+                rowText = "  " & rowText
             End If
-            TextRenderer.DrawText(e.Graphics, text, Fonts.Default, location, e.Colors.ForeColor, TextFormatFlags.HidePrefix Or TextFormatFlags.LeftAndRightPadding)
+            TextRenderer.DrawText(e.Graphics, rowText, Fonts.Default, location, e.Colors.ForeColor, TextFormatFlags.HidePrefix Or TextFormatFlags.LeftAndRightPadding)
         End If
     End Sub
 
