@@ -96,29 +96,29 @@ Friend NotInheritable Partial Class AutoShutdownDialogPanel
 
       Settings.EnvironmentConfiguration.AutoShutdown.ShutdownMode = CType(autoShutdownMode.SelectedIndex - 1, ShutdownMode)
       Settings.EnvironmentConfiguration.AutoShutdown.ShutdownTrigger = CType(autoShutdownWhen.SelectedIndex, ShutdownTrigger)
-      Dim pv As Int32
+      Dim milliseconds As Int32
       ' Empty, non-numeric or negative minutes become 0. The box takes at most 3 digits, and 999
       ' minutes is 59,940,000 ms, which fits in Int32.
-      If Not Int32.TryParse(autoShutdownElapsed.Text, pv) OrElse pv < 0 Then
-         pv = 0
+      If Not Int32.TryParse(autoShutdownElapsed.Text, milliseconds) OrElse milliseconds < 0 Then
+         milliseconds = 0
       End If
-      pv *= 60000
+      milliseconds *= 60000
 
-      Settings.EnvironmentConfiguration.AutoShutdown.ShutdownPeriod = CType(pv, Duration)
+      Settings.EnvironmentConfiguration.AutoShutdown.ShutdownPeriod = CType(milliseconds, Duration)
       If Settings.EnvironmentConfiguration.AutoShutdown.ShutdownTrigger <> ShutdownTrigger.ElapsedDuration Then
          Settings.EnvironmentConfiguration.AutoShutdown.ShutdownFadeStart.MilliSeconds = 0
       Else
          ' An unchecked or invalid fade stores 0, which means no fade. An entered 0 stores 1000
          ' ms, so it stays above zero and counts as enabled; it reloads as 0 minutes. Other values
          ' are minutes, e.g. 5 gives 300,000.
-         If Not fadeVolumeEnabled.Checked OrElse Not Int32.TryParse(fadeVolume.Text, pv) OrElse pv < 0 Then
-            pv = 0
-         ElseIf pv = 0 Then
-            pv = 1000
+         If Not fadeVolumeEnabled.Checked OrElse Not Int32.TryParse(fadeVolume.Text, milliseconds) OrElse milliseconds < 0 Then
+            milliseconds = 0
+         ElseIf milliseconds = 0 Then
+            milliseconds = 1000
          Else
-            pv *= 60000
+            milliseconds *= 60000
          End If
-         Settings.EnvironmentConfiguration.AutoShutdown.ShutdownFadeStart.MilliSeconds = pv
+         Settings.EnvironmentConfiguration.AutoShutdown.ShutdownFadeStart.MilliSeconds = milliseconds
       End If
 
       MusicBeeApplication.AutoShutdownHandler.Activate(True)

@@ -68,22 +68,22 @@ Friend NotInheritable Class FileLocateAssistant
             Dim lastProgressValue As Integer = -1
             Dim missingUrls As New List(Of Url)()
             Dim thisFile As MediaFile = Nothing
-            Dim m As Integer = 0
+            Dim fileIndex As Integer = 0
             Dim count As Integer = files.Count
 
-            While m < count
+            While fileIndex < count
                 ' Progress is refreshed every third file, starting with the first. The count
-                ' of missing files found so far is included in the divisor. For example, m =
+                ' of missing files found so far is included in the divisor. For example, fileIndex =
                 ' 30 with 100 files and 20 missing gives 30 / 120 * 100 = 25.
-                If m Mod 3 = 0 Then
-                    Dim progressValue As Integer = CInt(m / (files.Count + missingUrls.Count) * 100)
+                If fileIndex Mod 3 = 0 Then
+                    Dim progressValue As Integer = CInt(fileIndex / (files.Count + missingUrls.Count) * 100)
                     If progressValue <> lastProgressValue Then
                         lastProgressValue = progressValue
                         TaskBar.SetActivityProgress(progressValue)
                     End If
-                    MusicBeeMain.StatusActivityText = String.Format(Localisation.Scanning, m + 1, files.Count)
+                    MusicBeeMain.StatusActivityText = String.Format(Localisation.Scanning, fileIndex + 1, files.Count)
                 End If
-                Dim thisUrl As Url = files(m).Url
+                Dim thisUrl As Url = files(fileIndex).Url
                 ' URLs with any other scheme are never reported as missing and their status is
                 ' left alone.
                 If thisUrl.Scheme = UrlScheme.File Then
@@ -108,7 +108,7 @@ Friend NotInheritable Class FileLocateAssistant
                         End If
                     End If
                 End If
-                m += 1
+                fileIndex += 1
             End While
 
             ' The dialog and status updates are touched only from the UI thread.

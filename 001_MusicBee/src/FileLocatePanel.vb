@@ -475,21 +475,21 @@ Partial Friend Class FileLocatePanel
             locatedUrls(index) = candidateFileUrl
 
             Dim mf As Media.MediaFile = Media.FileManager.GetFile(missingFileUrl)
-            Dim cf As Media.MediaFile = Media.FileManager.GetFile(candidateFileUrl)
+            Dim candidateFile As Media.MediaFile = Media.FileManager.GetFile(candidateFileUrl)
             Dim allMatch As Boolean = True
 
             Dim differencesStr As String = ""
-            If String.Compare(cf(Media.TagCode.ArtistAndTitle), mf(Media.TagCode.ArtistAndTitle), StringComparison.OrdinalIgnoreCase) = 0 Then
+            If String.Compare(candidateFile(Media.TagCode.ArtistAndTitle), mf(Media.TagCode.ArtistAndTitle), StringComparison.OrdinalIgnoreCase) = 0 Then
                 differencesStr &= "; " & Localisation.GetTranslation("Floc.msg.ArtTitMatch", "Artist, Title match")
             Else
                 allMatch = False
-                differencesStr &= "; " & Localisation.GetTranslation("Floc.msg.orignal", "original") & "=" & mf(Media.TagCode.ArtistAndTitle) & ", " & Localisation.GetTranslation("Floc.msg.replwith", "replace with") & "=" & cf(Media.TagCode.ArtistAndTitle)
+                differencesStr &= "; " & Localisation.GetTranslation("Floc.msg.orignal", "original") & "=" & mf(Media.TagCode.ArtistAndTitle) & ", " & Localisation.GetTranslation("Floc.msg.replwith", "replace with") & "=" & candidateFile(Media.TagCode.ArtistAndTitle)
             End If
-            If cf.FileSizeAdjusted = mf.FileSizeAdjusted Then
+            If candidateFile.FileSizeAdjusted = mf.FileSizeAdjusted Then
                 differencesStr &= "; " & Localisation.GetTranslation("Floc.msg.SizeMatch", "Sizes match")
             Else
                 allMatch = False
-                differencesStr &= "; " & Localisation.GetTranslation("Floc.msg.orignalSiz", "original size") & "=" & mf.FileSizeAdjusted & ", " & Localisation.GetTranslation("Floc.msg.replwith", "replace with") & "=" & cf.FileSizeAdjusted
+                differencesStr &= "; " & Localisation.GetTranslation("Floc.msg.orignalSiz", "original size") & "=" & mf.FileSizeAdjusted & ", " & Localisation.GetTranslation("Floc.msg.replwith", "replace with") & "=" & candidateFile.FileSizeAdjusted
             End If
             ' The parts are joined with a leading "; ", which Substring(2) strips; for example ";
             ' Artist, Title match; original size=…" becomes "Artist, Title match; original

@@ -324,7 +324,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         ' while isLoadComplete is True, do not write to the working file or re-enter this
         ' method while values are set; it is restored afterwards, so the caller's state is
         ' kept.
-        Dim lc As Boolean = isLoadComplete
+        Dim wasLoadComplete As Boolean = isLoadComplete
         isLoadComplete = False
 
         Dim setValues As New MethodInvoker _
@@ -350,7 +350,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         sortAsField = composerSortAsField
         setValues.Invoke()
 
-        isLoadComplete = lc
+        isLoadComplete = wasLoadComplete
 
     End Sub
 
