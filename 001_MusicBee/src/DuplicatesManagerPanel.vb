@@ -200,16 +200,16 @@ Partial Friend Class DuplicatesManagerPanel
 
       If Not areEqual Then
         If duplicateCount > 0 Then
-          Dim comparierubleTracks As New List(Of MediaFile)
+          Dim duplicateGroup As New List(Of MediaFile)
           ' The group is the run's first file plus the duplicateCount files that matched it, from
           ' runStartIndex up to fileIndex. Skipped files in that range are left out.
           For index As Integer = runStartIndex To fileIndex - 1
             If files(index).IsVirtualFile OrElse String.Compare(files(index).Url.FilenameExtension, ".asx", StringComparison.OrdinalIgnoreCase) = 0 Then Continue For
-            comparierubleTracks.Add(files(index))
+            duplicateGroup.Add(files(index))
           Next
           ' After this sort, entry 0 becomes the proposed file to keep.
-          comparierubleTracks.Sort(fileComparer)
-          duplicates.Add(comparierubleTracks)
+          duplicateGroup.Sort(fileComparer)
+          duplicates.Add(duplicateGroup)
         End If
         duplicateCount = 0
         runStartIndex = fileIndex
@@ -233,13 +233,13 @@ Partial Friend Class DuplicatesManagerPanel
     ' A run that reaches the end of the list is never closed inside the loop, so it is added here.
     ' Its range ends at the last file.
     If duplicateCount > 0 Then
-      Dim comparierubleTracks As New List(Of MediaFile)
+      Dim duplicateGroup As New List(Of MediaFile)
       For index As Integer = runStartIndex To files.Count - 1
         If files(index).IsVirtualFile OrElse String.Compare(files(index).Url.FilenameExtension, ".asx", StringComparison.OrdinalIgnoreCase) = 0 Then Continue For
-        comparierubleTracks.Add(files(index))
+        duplicateGroup.Add(files(index))
       Next
-      comparierubleTracks.Sort(fileComparer)
-      duplicates.Add(comparierubleTracks)
+      duplicateGroup.Sort(fileComparer)
+      duplicates.Add(duplicateGroup)
     End If
 
     Dim cachedFiles As HashSet(Of Url) = New HashSet(Of Url)(UrlComparer.OrdinalIgnoreCase)
@@ -259,18 +259,18 @@ Partial Friend Class DuplicatesManagerPanel
           items(2) = ""
           items(3) = ""
         Else
-          Dim file1 As MediaFile = tracks(0)
-          Dim url1 As Url = FileManager.GetFileUrl(file1)
-          items(1) = Me.GetTrackTitle(file1)
-          items(2) = url1.ToString
-          items(3) = Me.GetTrackAttributes(file1)
-          If Not cachedFiles.Contains(url1) Then cachedFiles.Add(url1)
+          Dim keptFile As MediaFile = tracks(0)
+          Dim keptUrl As Url = FileManager.GetFileUrl(keptFile)
+          items(1) = Me.GetTrackTitle(keptFile)
+          items(2) = keptUrl.ToString
+          items(3) = Me.GetTrackAttributes(keptFile)
+          If Not cachedFiles.Contains(keptUrl) Then cachedFiles.Add(keptUrl)
         End If
 
-        Dim file2 As MediaFile = tracks(i)
-        Dim fileUrl As Url = FileManager.GetFileUrl(file2)
+        Dim duplicateFile As MediaFile = tracks(i)
+        Dim fileUrl As Url = FileManager.GetFileUrl(duplicateFile)
         items(4) = fileUrl.ToString
-        items(5) = Me.GetTrackAttributes(file2)
+        items(5) = Me.GetTrackAttributes(duplicateFile)
 
         ' The row's own position is passed in. The draw, drag and action code treat a row whose
         ' Tag equals its index as the owner of a checkbox.
