@@ -5,7 +5,7 @@ Friend NotInheritable Class ArtworkPriorityDialog
 	Private folderJpgRemoved As Boolean
 	Private filtersAdded As Boolean
 	Private fileCount As String
-	Private artworkScannner As Threading.Thread
+	Private artworkScanner As Threading.Thread
 	Private ReadOnly scanningMessage As New Controls.Label
 	Private ReadOnly scanDirectories As New Controls.CheckBox
 	Private ReadOnly executeButton As New Controls.Button
@@ -45,22 +45,22 @@ Friend NotInheritable Class ArtworkPriorityDialog
 		Me.executeButton.Initialise()
 		
 		Dim items As List(Of CheckedItem) = New List(Of CheckedItem)()
-		Dim strEmbeddedInFile As String = Localisation.GetTranslation("Art.msg.embinfile", "Embedded")
+		Dim filterName As String = Localisation.GetTranslation("Art.msg.embinfile", "Embedded")
 		Dim i As Integer
 		' Only the first entry may be "Embedded". It is dropped anywhere else and added back at
 		' the end, so it is always first or last.
 		For i = 0 To Settings.TaggingSettings.Artwork.ScanFilter.Length - 1
-			If i = 0 OrElse String.Compare(Settings.TaggingSettings.Artwork.ScanFilter(i), strEmbeddedInFile, StringComparison.OrdinalIgnoreCase) <> 0 Then
+			If i = 0 OrElse String.Compare(Settings.TaggingSettings.Artwork.ScanFilter(i), filterName, StringComparison.OrdinalIgnoreCase) <> 0 Then
 				items.Add(New CheckedItem(True, Settings.TaggingSettings.Artwork.ScanFilter(i)))
 			End If
 		Next
 		
 		' This variable is reused for each candidate filter name.
-		strEmbeddedInFile = Settings.TaggingSettings.Artwork.NamingRules.ToString(True)
+		filterName = Settings.TaggingSettings.Artwork.NamingRules.ToString(True)
 		' Unchecked candidates are added only when the saved filter lacks them, so no name is
 		' listed twice.
-		If Not StringHelper.IsInList(Settings.TaggingSettings.Artwork.ScanFilter, strEmbeddedInFile, Integer.MaxValue) Then
-			items.Add(New CheckedItem(False, strEmbeddedInFile))
+		If Not StringHelper.IsInList(Settings.TaggingSettings.Artwork.ScanFilter, filterName, Integer.MaxValue) Then
+			items.Add(New CheckedItem(False, filterName))
 		End If
 		If Not StringHelper.IsInList(Settings.TaggingSettings.Artwork.ScanFilter, "Cover.*", Integer.MaxValue) Then
 			items.Add(New CheckedItem(False, "Cover.*"))
@@ -71,9 +71,9 @@ Friend NotInheritable Class ArtworkPriorityDialog
 		If Not StringHelper.IsInList(Settings.TaggingSettings.Artwork.ScanFilter, "Front.*", Integer.MaxValue) Then
 			items.Add(New CheckedItem(False, "Front.*"))
 		End If
-		strEmbeddedInFile = String.Concat("<", Media.Fields.GetDisplayTitle(Media.TagCode.FileName), ">.*")
-		If Not StringHelper.IsInList(Settings.TaggingSettings.Artwork.ScanFilter, strEmbeddedInFile, Integer.MaxValue) Then
-			items.Add(New CheckedItem(False, strEmbeddedInFile))
+		filterName = String.Concat("<", Media.Fields.GetDisplayTitle(Media.TagCode.FileName), ">.*")
+		If Not StringHelper.IsInList(Settings.TaggingSettings.Artwork.ScanFilter, filterName, Integer.MaxValue) Then
+			items.Add(New CheckedItem(False, filterName))
 		End If
 		' Folder.jpg depends on the artwork manager's flag, not on the saved filter list.
 		If Not Media.AlbumArtworkManager.ScanFolderJpg Then
@@ -86,9 +86,9 @@ Friend NotInheritable Class ArtworkPriorityDialog
 			items.Add(New CheckedItem(False, "*.*"))
 		End If
 		
-		strEmbeddedInFile = Localisation.GetTranslation("Art.msg.embinfile", "Embedded")
-		If String.Compare(Settings.TaggingSettings.Artwork.ScanFilter(0), strEmbeddedInFile, StringComparison.OrdinalIgnoreCase) <> 0 Then
-			items.Add(New CheckedItem(True, strEmbeddedInFile))
+		filterName = Localisation.GetTranslation("Art.msg.embinfile", "Embedded")
+		If String.Compare(Settings.TaggingSettings.Artwork.ScanFilter(0), filterName, StringComparison.OrdinalIgnoreCase) <> 0 Then
+			items.Add(New CheckedItem(True, filterName))
 		End If
 		
 		Me.Load(Localisation.GetTranslation("Art.msg.ARF", "Album Artwork Retrieval Filter"), Localisation.GetTranslation("Art.msg.srfaop", "set retrieval filters and order the priority for the primary displayed album cover"), items.ToArray())
@@ -99,8 +99,8 @@ Friend NotInheritable Class ArtworkPriorityDialog
 	
 	Protected Overrides Sub Dispose(ByVal disposing As Boolean)
 		' A scan still running is aborted so it does not outlive the dialog.
-		If Me.artworkScannner IsNot Nothing AndAlso Me.artworkScannner.IsAlive Then
-			Me.artworkScannner.Abort()
+		If Me.artworkScanner IsNot Nothing AndAlso Me.artworkScanner.IsAlive Then
+			Me.artworkScanner.Abort()
 		End If
 		
 		MyBase.Dispose(disposing)
@@ -138,10 +138,10 @@ Friend NotInheritable Class ArtworkPriorityDialog
 						Me.Close()
 					End Sub))
 			End Sub
-			Me.artworkScannner = New Threading.Thread(starter)
+			Me.artworkScanner = New Threading.Thread(starter)
 			' A background thread does not keep the process alive on exit.
-			Me.artworkScannner.IsBackground = True
-			Me.artworkScannner.Start()
+			Me.artworkScanner.IsBackground = True
+			Me.artworkScanner.Start()
 		Else
 			Me.DialogResult = DialogResult.OK
 			Me.Close()
@@ -205,8 +205,8 @@ Friend NotInheritable Class ArtworkPriorityDialog
 			End If
 		Next
 		
-		Dim strEmbeddedInFile As String = Localisation.GetTranslation("Art.msg.embinfile", "Embedded")
-		Dim embeddedInFileIndex As Integer = items.IndexOf(strEmbeddedInFile)
+		Dim embeddedInFile As String = Localisation.GetTranslation("Art.msg.embinfile", "Embedded")
+		Dim embeddedInFileIndex As Integer = items.IndexOf(embeddedInFile)
 		' "Embedded" must be checked and first or last. With 5 checked items, only index 0 or 4
 		' passes.
 		If embeddedInFileIndex = (-1) OrElse (embeddedInFileIndex > 0 AndAlso embeddedInFileIndex < items.Count - 1) Then
