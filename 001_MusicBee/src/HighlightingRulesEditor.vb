@@ -202,14 +202,14 @@ Friend NotInheritable Class HighlightingRulesEditor
         rulesDescriptionControl.Selector.Tag = index
         rulesDescriptionControl.Initialise()
 
-        Dim iconContolControl As New PictureBox
-        iconContolControl.ShowBorders = True
-        iconContolControl.SizeMode = PictureBoxSizeMode.CenterImage
-        iconContolControl.Bounds = New Rectangle(iconLabel.Left + Display.DpiScaledPx(10), rowTop, TextBox.DefaultHeight, TextBox.DefaultHeight)
-        iconContolControl.Tag = index
-        iconContolControl.Cursor = Cursors.Hand
-        iconContolControl.Initialise()
-        AddHandler iconContolControl.Click, AddressOf icon_Click
+        Dim iconControl As New PictureBox
+        iconControl.ShowBorders = True
+        iconControl.SizeMode = PictureBoxSizeMode.CenterImage
+        iconControl.Bounds = New Rectangle(iconLabel.Left + Display.DpiScaledPx(10), rowTop, TextBox.DefaultHeight, TextBox.DefaultHeight)
+        iconControl.Tag = index
+        iconControl.Cursor = Cursors.Hand
+        iconControl.Initialise()
+        AddHandler iconControl.Click, AddressOf icon_Click
 
         Dim colorControl As New System.Windows.Forms.Label
         colorControl.AutoSize = False
@@ -245,13 +245,13 @@ Friend NotInheritable Class HighlightingRulesEditor
         addButton.Tag = index
         AddHandler addButton.Click, AddressOf addFilterButton_Click
 
-        mainPanel.Controls.AddRange(New System.Windows.Forms.Control() {activeControl, rankControl, nameControl, rulesDescriptionControl, iconContolControl, colorControl, includeTextControl, deleteButton, addButton})
+        mainPanel.Controls.AddRange(New System.Windows.Forms.Control() {activeControl, rankControl, nameControl, rulesDescriptionControl, iconControl, colorControl, includeTextControl, deleteButton, addButton})
         addButton.Initialise()
         deleteButton.Initialise()
 
         ' Inserted at the index rather than appended, so an added row lands directly after the one
         ' whose "+" was clicked.
-        highlightingControls.Insert(index, New HighlightingControlsRow(activeControl, rankControl, nameControl, rulesDescriptionControl, iconContolControl, colorControl, includeTextControl, deleteButton, addButton))
+        highlightingControls.Insert(index, New HighlightingControlsRow(activeControl, rankControl, nameControl, rulesDescriptionControl, iconControl, colorControl, includeTextControl, deleteButton, addButton))
         Height += rowHeight
         With mainPanel
             .Height += rowHeight

@@ -560,13 +560,13 @@ Partial Friend NotInheritable Class TagEditorPanel
             End If
             ' Controls are moved only when the flag changes, so loading several files of the same
             ' kind does not move them again.
-            If (showClassical <> Me.showClassicialTags) Then
-                Me.showClassicialTags = showClassical
+            If (showClassical <> Me.showClassicalTags) Then
+                Me.showClassicalTags = showClassical
                 ' Two text-box rows are moved at once. For example, with a DefaultHeight of 20 in
                 ' the content pane the step is (20 + 2) * 2 = 44 px: down when the work and
                 ' movement rows appear, up by 44 when they hide.
                 Dim offset As Integer = ((TextBox.DefaultHeight + If((Me.dock = WindowDock.ContentPane), 2, 3)) * 2)
-                If (Not Me.showClassicialTags) Then
+                If (Not Me.showClassicalTags) Then
                     offset = -offset
                 End If
                 For Each shiftControl As Win32Control In Me.classicalShiftControls
@@ -577,17 +577,17 @@ Partial Friend NotInheritable Class TagEditorPanel
         End If
         ' Visibility follows the flag even when there is no working file, so the rows match
         ' whatever layout was applied last.
-        Me.workLabel.Visible = Me.showClassicialTags
-        Me.workField.Visible = Me.showClassicialTags
-        Me.movementNoLabel.Visible = Me.showClassicialTags
-        Me.movementNoField.Visible = Me.showClassicialTags
-        Me.movementCountLabel.Visible = Me.showClassicialTags
-        Me.movementCountField.Visible = Me.showClassicialTags
-        Me.movementNameLabel.Visible = Me.showClassicialTags
-        Me.movementNameField.Visible = Me.showClassicialTags
+        Me.workLabel.Visible = Me.showClassicalTags
+        Me.workField.Visible = Me.showClassicalTags
+        Me.movementNoLabel.Visible = Me.showClassicalTags
+        Me.movementNoField.Visible = Me.showClassicalTags
+        Me.movementCountLabel.Visible = Me.showClassicalTags
+        Me.movementCountField.Visible = Me.showClassicalTags
+        Me.movementNameLabel.Visible = Me.showClassicalTags
+        Me.movementNameField.Visible = Me.showClassicalTags
         ' Each call puts its control on top of the previous one, so movementNoField ends up
         ' frontmost. This keeps the classical fields above any controls they overlap.
-        If Me.showClassicialTags Then
+        If Me.showClassicalTags Then
             Me.workField.BringToFront()
             Me.movementNameField.BringToFront()
             Me.movementCountField.BringToFront()

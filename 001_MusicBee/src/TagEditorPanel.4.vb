@@ -58,7 +58,7 @@ Partial Friend NotInheritable Class TagEditorPanel
     Private ReadOnly trackRatingField As MusicBee.Controls.StarRatingSelector
     Private ReadOnly albumRatingLabel As MusicBee.Controls.CheckBox
     Private ReadOnly albumRatingField As MusicBee.Controls.StarRatingSelector
-    Private showClassicialTags As Boolean
+    Private showClassicalTags As Boolean
     Private Shared ReadOnly defaultArtworkMessage As String
 
 #Region "Artwork controls"
@@ -265,7 +265,7 @@ gotPicture:
     Private Sub titleField_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
         ' For a single file holding virtual tracks, the title is shared by all of them, so the
         ' user is warned while typing. The warning is not shown when classical tags are on.
-        If IsSingleVirtualFile AndAlso Not showClassicialTags Then errorProvider.SetError(titleField, Localisation.GetTranslation("Tag.msg.Ttwatavtit", "The title will apply to all virtual tracks in this file - to amend a specific track title, use the Edit Cuesheet button")) 'The title will apply to all virtual tracks in this file - to amend a specific track title, use the Edit Cuesheet button
+        If IsSingleVirtualFile AndAlso Not showClassicalTags Then errorProvider.SetError(titleField, Localisation.GetTranslation("Tag.msg.Ttwatavtit", "The title will apply to all virtual tracks in this file - to amend a specific track title, use the Edit Cuesheet button")) 'The title will apply to all virtual tracks in this file - to amend a specific track title, use the Edit Cuesheet button
     End Sub
 
     Private Sub titleField_Leave(ByVal sender As System.Object, ByVal e As MusicBee.Controls.TextChangedEventArgs)

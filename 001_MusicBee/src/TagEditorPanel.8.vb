@@ -139,7 +139,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         lyricsField.Text = StringHelper.ReplaceLfWithNewLine(workingFile(TagCode.SynchronisedLyrics))
     End Sub
 
-    Private Sub lyricsLabel_Click(ByVal sende3r As Object, ByVal e As EventArgs)
+    Private Sub lyricsLabel_Click(ByVal sender As Object, ByVal e As EventArgs)
         ' This remembers an explicit label click so that markNoLyrics_Click does not uncheck
         ' the label afterwards.
         lyricsClicked = True
@@ -802,7 +802,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         UpdateField(TagCode.PlaybackStartTime, silence(0).ToString(TimeFormatFlags.ShowFraction))
     End Sub
 
-    Private Sub endSilenceButton_Click(ByVal sener As Object, ByVal e As EventArgs)
+    Private Sub endSilenceButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         If Not isSilenceLoaded Then
             Cursor = Cursors.WaitCursor
 
