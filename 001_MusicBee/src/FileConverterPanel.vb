@@ -687,21 +687,21 @@ Partial Friend Class FileConverterPanel
             Dim tempTargetFile As Url = FileLocation.GetTempUrl(item.TargetUrl.FilenameExtension)
             Try
                 'Get level volume value if applicable
-                Dim gaindb As Double = 1
+                Dim amplificationLevel As Double = 1
                 If item.AdjustVolume Then
                     Dim gains As GainCollection = mfile.GetReplayGainValues(True)
                     If gains.Count = 0 Then
-                        gaindb = 1
+                        amplificationLevel = 1
                     ElseIf item.LevelVolumeType = GainType.Album AndAlso gains.ContainsKey(GainType.Album) Then
-                        gaindb = gains(GainType.Album).AdjustmentAmplification
+                        amplificationLevel = gains(GainType.Album).AdjustmentAmplification
                     ElseIf gains.ContainsKey(GainType.Track) Then
-                        gaindb = gains(GainType.Track).AdjustmentAmplification
+                        amplificationLevel = gains(GainType.Track).AdjustmentAmplification
                     End If
                 End If
 
                 'Encode
                 ShowMessage(item.Index, Localisation.GetTranslation("Cvt.msg.Encoding...", "Encoding..."), True)
-                File.Encode(mfile, item.EncodingProfile, item.TargetSampleRate, gaindb, tempTargetFile)
+                File.Encode(mfile, item.EncodingProfile, item.TargetSampleRate, amplificationLevel, tempTargetFile)
 
                 'Update library
                 SyncLock resourceLock

@@ -310,22 +310,22 @@ Friend Class TagEditorWindow
         If state = ShowState.Activate Then Me.tagEditPanel.Focus()
 
         'Initialise TaIn enabled state
-        Dim taInEnabled As Boolean = Me.tagEditPanel.Enabled
+        Dim tagToolsEnabled As Boolean = Me.tagEditPanel.Enabled
         If Not files Is Nothing Then
             For Each file As Media.MediaFile In files
                 ' Any video file other than an MP4 audio file disables the Tag Inspector for the
                 ' whole selection.
                 If Media.File.IsVideoFile(file) AndAlso Not Media.File.IsMp4AudioFile(file.Url) Then
-                    taInEnabled = False
+                    tagToolsEnabled = False
                     Exit For
                 End If
             Next
         End If
-        Me.tagInspectorButton.Enabled = taInEnabled
+        Me.tagInspectorButton.Enabled = tagToolsEnabled
 
         'Initialise Auto-Tag enabled state
-        taInEnabled = taInEnabled AndAlso (files.Count = 1 OrElse Me.tagEditPanel.IsSingleVirtualFile)
-        Me.autoTagToolButton.Enabled = taInEnabled
+        tagToolsEnabled = tagToolsEnabled AndAlso (files.Count = 1 OrElse Me.tagEditPanel.IsSingleVirtualFile)
+        Me.autoTagToolButton.Enabled = tagToolsEnabled
         Me.closeButton.Text = Localisation.CloseValue
         ' Overrides the Save state set in LoadFiles so it follows the panel's final enabled state.
         Me.saveButton.Enabled = Me.tagEditPanel.Enabled

@@ -73,7 +73,7 @@ Friend Partial Class VolumeAnalysisPanel
     ' must match files in length and order.
     Me.filesChecked = New Boolean(files.Count - 1) {}
     Me.fileMessage = New String(files.Count - 1) {}
-    Dim multiTrackAlbumWithgain As HashSet(Of Int64) = FileHelper.GetMultiTrackAlbumsWithNoGain(files)
+    Dim multiTrackAlbumsWithNoGain As HashSet(Of Int64) = FileHelper.GetMultiTrackAlbumsWithNoGain(files)
 
     For i As Integer = 0 To files.Count - 1
       Dim mediaFile As MediaFile = files(i)
@@ -99,7 +99,7 @@ Friend Partial Class VolumeAnalysisPanel
           ' from GetMultiTrackAlbumsWithNoGain.
           filesChecked(i) = trackGainEmpty = False OrElse mediaFile.GetReplayGainValues(GainType.Album).IsEmpty = False
         Else
-          filesChecked(i) = trackGainEmpty OrElse (mediaFile.AlbumHasValue AndAlso multiTrackAlbumWithgain.Contains(mediaFile.AlbumUniqueId))
+          filesChecked(i) = trackGainEmpty OrElse (mediaFile.AlbumHasValue AndAlso multiTrackAlbumsWithNoGain.Contains(mediaFile.AlbumUniqueId))
         End If
       End If
     Next
@@ -275,16 +275,16 @@ Friend Partial Class VolumeAnalysisPanel
       ' of 25 shows as "+2.5".
       errorProvider.SetError(adjustValuesLabel, String.Format(Localisation.GetTranslation("Vol.msg.Tcrvwbab", "The calculated replaygain values will be adjusted by {0}dB"), (adjustValues.Value / 10.0).ToString("+0.0;-0.0;0")))
     End If
-    Dim toolTip1 As String = (adjustValues.Value / 10.0).ToString("+0.0;-0.0;0") & " dB"
-    If adjustToolTip.GetToolTip(adjustValues) <> toolTip1 Then
-      adjustToolTip.SetToolTip(adjustValues, toolTip1)
+    Dim adjustmentText As String = (adjustValues.Value / 10.0).ToString("+0.0;-0.0;0") & " dB"
+    If adjustToolTip.GetToolTip(adjustValues) <> adjustmentText Then
+      adjustToolTip.SetToolTip(adjustValues, adjustmentText)
     End If
   End Sub
 
   Private Sub toolTip_Popup(sender As Object, e As PopupEventArgs)
-    Dim toolTip1 As String = (adjustValues.Value / 10.0).ToString("+0.0;-0.0;0") & " dB"
-    If adjustToolTip.GetToolTip(adjustValues) <> toolTip1 Then
-      adjustToolTip.SetToolTip(adjustValues, toolTip1)
+    Dim adjustmentText As String = (adjustValues.Value / 10.0).ToString("+0.0;-0.0;0") & " dB"
+    If adjustToolTip.GetToolTip(adjustValues) <> adjustmentText Then
+      adjustToolTip.SetToolTip(adjustValues, adjustmentText)
     End If
   End Sub
 
