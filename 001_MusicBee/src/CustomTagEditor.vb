@@ -397,31 +397,31 @@ Friend NotInheritable Class CustomTagEditor
         ' field that GetTagIndex reports as -1 is rejected.
         If tagIdControl.Text.Length = 0 Then Return
 
-        Dim _tagCode As Media.TagCode = Nothing
-        If Not Media.Fields.TryParse(tagIdControl.Text, _tagCode) Then Return
-        If Media.File.Tagging.VirtualTags.GetTagIndex(_tagCode) = -1 Then
+        Dim parsedTagCode As Media.TagCode = Nothing
+        If Not Media.Fields.TryParse(tagIdControl.Text, parsedTagCode) Then Return
+        If Media.File.Tagging.VirtualTags.GetTagIndex(parsedTagCode) = -1 Then
             e.Cancel = True
             errorProvider.SetError(tagIdControl, Localisation.GetTranslation("cTag.msg.Ttniakctai", "That tag name is a known tag already implemented in MusicBee - please choose another name"))
         End If
     End Sub
 
     Private Sub virtualValue_TextChanged(ByVal sender As Object, ByVal e As Controls.TextChangedEventArgs)
-        Dim Control As TextBox = CType(sender, TextBox)
-        Dim index As Integer = CInt(Control.Tag)
+        Dim valueBox As TextBox = CType(sender, TextBox)
+        Dim index As Integer = CInt(valueBox.Tag)
         Dim id As System.Windows.Forms.Control = virtualId(index)
         errorProvider.SetError(id, "")
 
-        If Control.Text.Length = 0 Then Return
+        If valueBox.Text.Length = 0 Then Return
 
         ' A result of -1 means valid, Integer.MaxValue means self-reference, and any other value
         ' is the character position where parsing failed. The error shows the text from there, or
         ' nothing if the position is past the end.
-        Dim i As Integer = Media.NamingConvention.Validate(Control.Text, Media.File.Tagging.VirtualTags.GetTagCode(index))
+        Dim i As Integer = Media.NamingConvention.Validate(valueBox.Text, Media.File.Tagging.VirtualTags.GetTagCode(index))
         If i <> -1 Then
             If i = Integer.MaxValue Then
                 errorProvider.SetError(id, String.Format(Localisation.GetTranslation("cTag.msg.Tvtecbp", "The virtual tag expression cannot be parsed @ ""{0}"""), "One or more fields is self-referring"))
             Else
-                errorProvider.SetError(id, String.Format(Localisation.GetTranslation("cTag.msg.Tvtecbp", "The virtual tag expression cannot be parsed @ ""{0}"""), If(i >= Control.Text.Length, "", Control.Text.Substring(i))))
+                errorProvider.SetError(id, String.Format(Localisation.GetTranslation("cTag.msg.Tvtecbp", "The virtual tag expression cannot be parsed @ ""{0}"""), If(i >= valueBox.Text.Length, "", valueBox.Text.Substring(i))))
             End If
         End If
     End Sub
