@@ -215,7 +215,7 @@ Friend NotInheritable Class TagSplitterDialog
         Else
             Me.grid = New InputGrid(Me.mainPanel, labelStart, 6,
                                     {GetType(TextBox)},
-                                    DirectCast(If(field = TagCode.Composer, "", Nothing), String),
+                                    If(field = TagCode.Composer, "", Nothing),
                                     {Display.GetFontScaledWidth(377)},
                                     {autoCompleteItems, Nothing},
                                     labelValues)
