@@ -60,7 +60,7 @@ Friend NotInheritable Class CueSheetEditor
         ' A first character with code 0 to 4 is a sheet type marker. It is removed for editing
         ' and added back on save. Empty text, or text starting with any other character, is
         ' treated as Embedded with no marker.
-        If Me.cuesheetTextBox.Text.Length = 0 OrElse AscW(Me.cuesheetTextBox.Text.Chars(0)) > 4 Then
+        If Me.cuesheetTextBox.Text.Length = 0 OrElse AscW(Me.cuesheetTextBox.Text.Chars(0)) > CueSheetType.LastValidType Then
             Me.sheetType = CueSheetType.Embedded
         Else
             Me.sheetType = CType(AscW(Me.cuesheetTextBox.Text.Chars(0)), CueSheetType)
