@@ -623,7 +623,7 @@ Partial Friend Class FileConverterPanel
     End Sub
 
     Private Sub ExecuteEncodeAndGain(parameters As Object)
-        Dim tiId As Integer
+        Dim taskItemId As Integer
         Dim item As TrackEncodeInformation = CType(CType(parameters, TaskManager.TaskParameters).Parameters, TrackEncodeInformation)
         Dim mfile As MediaFile = item.File
         Try
@@ -631,7 +631,7 @@ Partial Friend Class FileConverterPanel
             If Win32.NativeIO.File.Exists(item.TargetUrl) AndAlso item.FileExistsAction <> FileExistsAction.Overwrite Then
                 Select Case item.FileExistsAction
                     Case FileExistsAction.SynchroniseTags
-                        tiId = task.LogNewTaskItem(String.Format("Updating '{0}'", mfile(TagCode.ArtistAndTitle)))
+                        taskItemId = task.LogNewTaskItem(String.Format("Updating '{0}'", mfile(TagCode.ArtistAndTitle)))
 
                         ShowMessage(item.Index, "Updating...", True)
                         Dim mfileTarget As MediaFile = FileManager.GetFile(item.TargetUrl)
@@ -658,18 +658,18 @@ Partial Friend Class FileConverterPanel
                         FileManager.SaveFile(fileSaveInfo, False)
                         ShowMessage(item.Index, "Tags Updated", False)
 
-                        task.LogTaskStatus(tiId, TaskManager.TaskItemStatus.Completed, True)
+                        task.LogTaskStatus(taskItemId, TaskManager.TaskItemStatus.Completed, True)
                     Case FileExistsAction.Skip
-                        tiId = task.LogNewTaskItem(String.Format("Skipping '{0}'", mfile(TagCode.ArtistAndTitle)))
+                        taskItemId = task.LogNewTaskItem(String.Format("Skipping '{0}'", mfile(TagCode.ArtistAndTitle)))
 
                         ShowMessage(item.Index, "Skipped", True)
-                        task.LogTaskStatus(tiId, TaskManager.TaskItemStatus.Completed, True)
+                        task.LogTaskStatus(taskItemId, TaskManager.TaskItemStatus.Completed, True)
                 End Select
                 Exit Sub
             End If
 
             'Process File
-            tiId = task.LogNewTaskItem(String.Format(Localisation.GetTranslation("Cvt.msg.Co{", "Converting '{0}'"), mfile(TagCode.ArtistAndTitle)))
+            taskItemId = task.LogNewTaskItem(String.Format(Localisation.GetTranslation("Cvt.msg.Co{", "Converting '{0}'"), mfile(TagCode.ArtistAndTitle)))
 
             ' A missing source is counted for the redraw at completion. The catch shows it as "not
             ' located" and does not log it.
@@ -780,11 +780,11 @@ Partial Friend Class FileConverterPanel
                 ' Integer percentage. For example, 3 of 8 done gives 300 \ 8 = 37.
                 TaskBar.SetActivityProgress(convertedCount * 100 \ tracksToConvertTotal)
                 ShowMessage(item.Index, Localisation.GetTranslation("Cvt.msg.Done", "Done"), False)
-                task.LogTaskStatus(tiId, TaskManager.TaskItemStatus.Completed, True)
+                task.LogTaskStatus(taskItemId, TaskManager.TaskItemStatus.Completed, True)
             Finally
                 StorageManager.DeleteFile(tempTargetFile, True, True)
             End Try
-        Catch ex1 As Threading.ThreadAbortException
+        Catch ex As Threading.ThreadAbortException
             ShowMessage(item.Index, Localisation.GetTranslation("Main.status.Aborted", "Aborted"), False)
         Catch ex As Exception
             ' A failure keeps this source file on disk. Virtual tracks cut from one source share
@@ -802,7 +802,7 @@ Partial Friend Class FileConverterPanel
                 ErrorHandler.LogError(ex)
             End If
             ShowMessage(item.Index, String.Format(Localisation.GetTranslation("Cvt.msg.Fa-0", "Failed - {0}"), message), False)
-            task.LogTaskException(tiId, ex)
+            task.LogTaskException(taskItemId, ex)
         End Try
     End Sub
 

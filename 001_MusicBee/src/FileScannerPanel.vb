@@ -415,7 +415,7 @@ Partial Friend NotInheritable Class FileScannerPanel
                     ' The size equals the number of actions counted in the Case Else branch above.
                     ' New MediaFile(-1) {} is a valid empty array when only playlists or rescans
                     ' were found.
-                    Dim dupFiles As MediaFile() = New MediaFile(newFileCount - 1) {}
+                    Dim filesToCheck As MediaFile() = New MediaFile(newFileCount - 1) {}
                     Dim index As Integer = 0
 
                     For Each action As ReorganisationAction In actions
@@ -423,7 +423,7 @@ Partial Friend NotInheritable Class FileScannerPanel
                             Case ReorganisationActions.None, ReorganisationActions.AddPlaylist, ReorganisationActions.Rescan
                             Case Else
                                 Dim mediaFile As MediaFile = action.File
-                                dupFiles(index) = mediaFile
+                                filesToCheck(index) = mediaFile
                                 ' Cleared first so a mark from an earlier run doesn't carry over.
                                 mediaFile.IsDuplicate = False
                                 index += 1
@@ -432,7 +432,7 @@ Partial Friend NotInheritable Class FileScannerPanel
 
                     ' The result is read by position. The second pass must visit the actions in
                     ' the same order and skip the same kinds as the first pass.
-                    Dim isDupArray As Boolean() = Library.GetDuplicates(dupFiles)
+                    Dim isDupArray As Boolean() = Library.GetDuplicates(filesToCheck)
                     If isDupArray IsNot Nothing Then
                         index = 0
                         For Each action As ReorganisationAction In actions

@@ -235,17 +235,17 @@ Partial Friend NotInheritable Class TagEditorPanel
                 ' modified and IsDirty is already set.
                 Case TagCode.FilePlayCount
                     playCount.State = ControlElementState.Modified
-                    Dim value_short As UShort
-                    If UShort.TryParse(value, value_short) Then
-                        workingFile.PlayCount = value_short
+                    Dim parsedCount As UShort
+                    If UShort.TryParse(value, parsedCount) Then
+                        workingFile.PlayCount = parsedCount
                     End If
                 ' Same UShort rule as the play count. Unparsable or out-of-range text leaves
                 ' the skip count unchanged.
                 Case TagCode.FileSkipCount
                     skippedCount.State = ControlElementState.Modified
-                    Dim value_short As UShort
-                    If UShort.TryParse(value, value_short) Then
-                        workingFile.SkipCount = value_short
+                    Dim parsedCount As UShort
+                    If UShort.TryParse(value, parsedCount) Then
+                        workingFile.SkipCount = parsedCount
                     End If
                 Case TagCode.Origin
                     updateFieldDelegate(originWebsiteLabel, originWebsiteField)

@@ -108,8 +108,8 @@ gotPicture:
             Else
                 pictureBox.Load(picture)
             End If
-        Catch e2 As Exception
-            ErrorHandler.ReportError(e2, Nothing)
+        Catch ex As Exception
+            ErrorHandler.ReportError(ex, Nothing)
         End Try
     End Sub
 
