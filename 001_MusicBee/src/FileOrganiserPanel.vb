@@ -2047,12 +2047,12 @@ Friend NotInheritable Partial Class FileOrganiserPanel
             End If
 
             If (alteration <> 0) Then
-                Dim exceptionObj = exceptionList(ruleIndex)
-                Dim checked = exceptionObj.CriteriaCheck.Checked
-                Dim criteria = exceptionObj.CriteriaInfo.Text
-                Dim criteriaTag = DirectCast(exceptionObj.CriteriaInfo.Tag, Query)
-                Dim naming = exceptionObj.NamingTemplate.Text
-                Dim namingTag = DirectCast(exceptionObj.NamingTemplate.Tag, NamingConvention)
+                Dim exceptionRow = exceptionList(ruleIndex)
+                Dim checked = exceptionRow.CriteriaCheck.Checked
+                Dim criteria = exceptionRow.CriteriaInfo.Text
+                Dim criteriaTag = DirectCast(exceptionRow.CriteriaInfo.Tag, Query)
+                Dim naming = exceptionRow.NamingTemplate.Text
+                Dim namingTag = DirectCast(exceptionRow.NamingTemplate.Tag, NamingConvention)
 
                 ruleIndex += alteration
                 exceptionList(ruleIndex - alteration).CriteriaCheck.Checked = exceptionList(ruleIndex).CriteriaCheck.Checked
