@@ -79,7 +79,7 @@ Partial Friend Class FileLocatePanel
         Me.missingUrls = missingUrls
 
         ' Outside Music, AudioBooks and Inbox sources, files that already belong to a library are
-        ' not offered as replacements (see 243).
+        ' not offered as replacements (see the scan in LocateMissingFiles).
         excludeLibraryFiles = fileSource.Type <> ContentType.Music AndAlso _
                               fileSource.Type <> ContentType.AudioBooks AndAlso _
                               fileSource.Type <> ContentType.Inbox
@@ -114,7 +114,7 @@ Partial Friend Class FileLocatePanel
         fileList.InvalidateGrid()
     End Sub
     Private Sub startStopSearchButton_Click(sender As Object, e As EventArgs)
-        ' The button text doubles as the running state; the worker resets it at 271 when it
+        ' The button text doubles as the running state; the worker resets it when it
         ' finishes.
         If startStopSearchButton.Text = startSearchMessage Then
             ' start auto match
@@ -318,7 +318,7 @@ Partial Friend Class FileLocatePanel
                 Dim filename = candidateFile.Url.Filename
                 ' Two candidates with the same filename make that name ambiguous, so the entry is
                 ' blanked rather than removed. This stops a third duplicate from re-adding it.
-                ' Sizes (393) and artist+title keys (442) use the same rule.
+                ' Sizes and artist+title keys below use the same rule.
                 If nameMatchList.ContainsKey(filename) Then
                     nameMatchList(filename) = Url.Empty
                 Else
@@ -346,7 +346,7 @@ Partial Friend Class FileLocatePanel
                                                                                 Next
                                                                             End Sub)
                 ' The lambda rebuilds the extension set from the items still present, so after the
-                ' size pass (434) it only covers extensions that can still match.
+                ' size pass it only covers extensions that can still match.
                 setExtensions.Invoke()
 
                 Dim sizeMatchList As New Dictionary(Of Long, Url)
@@ -365,7 +365,7 @@ Partial Friend Class FileLocatePanel
                     missingFileUrl = kvp.Value
                     Dim sizeInBytes = Media.FileManager.GetFile(missingFileUrl).FileSizeInBytes
                     ' A zero size is not used for size matching; the item is kept and handled by
-                    ' the zero-size branch at 455.
+                    ' the zero-size branch of the final pass.
                     If sizeInBytes = 0 Then Continue For
 
                     If sizeMatchList.TryGetValue(sizeInBytes, candidateFileUrl) AndAlso Not candidateFileUrl.IsEmpty AndAlso _
@@ -377,7 +377,7 @@ Partial Friend Class FileLocatePanel
                         Dim matchedExtensionUrl As Url
                         ' If the name match and the size match point to different files, the item
                         ' is dropped as ambiguous. If they agree it stays, and if there was no
-                        ' name match the size match takes its place at 420.
+                        ' name match the size match takes its place.
                         If matchedNames.TryGetValue(missingFileUrl, matchedExtensionUrl) Then
                             If matchedExtensionUrl <> candidateFileUrl Then
                                 missingFileItems.RemoveAt(i)
@@ -464,7 +464,7 @@ Partial Friend Class FileLocatePanel
         ' are only updated under this lock.
         SyncLock candidateFilesAlreadyMatched
             ' A ticked row is never overwritten, so a manual pick (ticked here) survives a later
-            ' auto-match. Clearing the tick at 334 is what lets a new manual pick replace an
+            ' auto-match. Clearing the tick in locateButton_Click is what lets a new manual pick replace an
             ' earlier one.
             If checked(index) Then Return
             ' Releases the row's previous candidate so it can be matched to another row.

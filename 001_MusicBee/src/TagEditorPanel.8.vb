@@ -31,7 +31,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         ' The tab loads once. Reloading needs lyricsPanelLoaded cleared first.
         If Not lyricsPanelLoaded Then
             ' Only the single-file branch sets this URL, and the synchronised/unsynchronised
-            ' toggles at 85 depend on it.
+            ' toggles below depend on it.
             Dim lyricsFileUrl As Url = Url.Empty,
                     unsynchronisedLyrics As String = "",
                     synchronisedLyrics As String = ""
@@ -61,13 +61,13 @@ Partial Friend NotInheritable Class TagEditorPanel
                             unsynchronisedLyrics = ""
                             ' The loop keeps going after a mismatch only while the no-lyrics
                             ' flag is still set, because any later file that allows searching
-                            ' must still clear it at 51.
+                            ' must still clear it above.
                             If Not workingFile.IsLyricsSearchDisabled Then Exit For
                         End If
                     Next
 
                     ' With no original files the sentinel would survive, and the Length check
-                    ' at 89 needs a string.
+                    ' below needs a string.
                     If unsynchronisedLyrics Is Nothing Then unsynchronisedLyrics = ""
                 Else
                     Try
@@ -76,7 +76,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                         LoadLyricsFromFile()
 
                         ' These reads come after LoadLyricsFromFile, so if it throws, both
-                        ' strings stay empty. The tab is still marked loaded at 102.
+                        ' strings stay empty. The tab is still marked loaded below.
                         unsynchronisedLyrics = workingFile(TagCode.Lyrics)
                         synchronisedLyrics = workingFile(TagCode.SynchronisedLyrics)
                     Catch ex As Exception
@@ -283,7 +283,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         '           Fields
         '           ~~~~~~
         relativeVolumeAdjustmentField.LargeChange = 200
-        ' The -1000..1000 range matches the scaling at 396 and 569. Ticks every 200 mark 20%
+        ' The -1000..1000 range matches the scaling in LoadSettingsTab and relativeVolumeAdjustmentField_Scroll. Ticks every 200 mark 20%
         ' steps.
         relativeVolumeAdjustmentField.Maximum = 1000
         relativeVolumeAdjustmentField.Minimum = -1000
@@ -477,7 +477,7 @@ Partial Friend NotInheritable Class TagEditorPanel
 
             excludePlaybackField.Clear()
             ' The multi-file list starts with "No", so index 1 means full ban and 2 means only
-            ' when shuffling. The single-file list at 477 has no "No", so its indexes are one
+            ' when shuffling. The single-file list below has no "No", so its indexes are one
             ' lower.
             excludePlaybackField.AddItems(Localisation.GetTranslation("Main.btn.No", "No"), Localisation.GetTranslation("Tag.msg.Yesfb", "Full ban"), Localisation.GetTranslation("Tag.msg.Yessws", "Only when shuffling"))
 
@@ -494,7 +494,7 @@ Partial Friend NotInheritable Class TagEditorPanel
             disableCrossfadeOptions.Visible = True
 
             ' Multi-file mode puts the play-in-sequence row below the remember-position row,
-            ' and single-file mode puts it above (487). Swapping only when out of order keeps
+            ' and single-file mode puts it above. Swapping only when out of order keeps
             ' repeated loads from flipping the rows back.
             If playInSequenceCheck.Top < rememberPlaybackPos.Top Then
                 Dim swapTop As Integer
@@ -543,7 +543,7 @@ Partial Friend NotInheritable Class TagEditorPanel
             equaliserNameLabel.CheckVisible = False
             excludePlaybackField.Enabled = False
             ' A single track shows exclusion as a checked label with a two-item choice that is
-            ' enabled only while the label is checked (585).
+            ' enabled only while the label is checked (excludePlaybackLabel_CheckedChanged).
             excludePlaybackLabel.Checked = workingFile(TagCode.RatingLoveBan) = "B" OrElse workingFile(TagCode.SkipWhenShuffling).Length > 0
             excludePlaybackField.Clear()
             excludePlaybackField.AddItems(Localisation.GetTranslation("Tag.msg.Yesfb", "Full ban"), Localisation.GetTranslation("Tag.msg.Yessws", "Only when shuffling"))
@@ -657,7 +657,7 @@ Partial Friend NotInheritable Class TagEditorPanel
     End Sub
 
     Private Sub equaliserNameField_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
-        ' This skips the selection made during loading at 407, so only user changes write the
+        ' This skips the selection made during loading in LoadSettingsTab, so only user changes write the
         ' tag.
         If isLoadComplete _
                 Then UpdateField(TagCode.EqualiserName, equaliserNameField.Text)
@@ -687,7 +687,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         IsDirty = True
 
         ' A single track writes on the checkbox. Multi-file mode writes only from the Yes/No
-        ' list (615), which also checks the box as a changed flag.
+        ' list (disableCrossfadeOptions_SelectedIndexChanged), which also checks the box as a changed flag.
         If Not isMultiFile Then
             If disableCrossfadeCheck.Checked _
                     Then workingFile(TagCode.DisableCrossfade) = "1" _
@@ -723,7 +723,7 @@ Partial Friend NotInheritable Class TagEditorPanel
             If isMultiFile Then
                 playInSequenceCheck.Checked = True
                 ' Multi-file mode stores "x" followed by the track number, for example "x7",
-                ' where single-file mode stores "1". Loading at 444 and 499 only tests for a
+                ' where single-file mode stores "1". LoadSettingsTab only tests for a
                 ' non-empty value.
                 workingFile(TagCode.KeepTracksInSequence) = If(
                         playInSequenceOptions.SelectedIndex = 1, "", "x" & originalFile(TagCode.TrackNo)
@@ -798,7 +798,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         End If
 
         ' The first element of the range is where the audio starts after leading silence, and
-        ' the second (719) is where it ends.
+        ' the second (used by endSilenceButton_Click) is where it ends.
         UpdateField(TagCode.PlaybackStartTime, silence(0).ToString(TimeFormatFlags.ShowFraction))
     End Sub
 
@@ -821,7 +821,7 @@ Partial Friend NotInheritable Class TagEditorPanel
         IsDirty = True
 
         If Not isMultiFile Then
-            ' This stores "0" rather than "1". Loading at 505 treats any non-empty value as
+            ' This stores "0" rather than "1". LoadSettingsTab treats any non-empty value as
             ' on.
             workingFile(TagCode.RememberPlaybackPosition) = If(rememberPlaybackPos.Checked, "0", "")
         End If
