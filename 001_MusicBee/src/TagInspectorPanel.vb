@@ -366,11 +366,11 @@ Partial Friend NotInheritable Class TagInspectorPanel
                     Exit For
                 End If
             Next
-            Dim si = New FileSaveInformation(currentFile, batchId, True)
-            si.ShowFilesUpdatedCount = True
-            si.UpdatedTags = tags
-            si.UpdatedTagsFormat = formatFilter
-            information.Add(si)
+            Dim saveInfo = New FileSaveInformation(currentFile, batchId, True)
+            saveInfo.ShowFilesUpdatedCount = True
+            saveInfo.UpdatedTags = tags
+            saveInfo.UpdatedTagsFormat = formatFilter
+            information.Add(saveInfo)
         Next
 
         ' All files go to FileManager in one call, only after every file's tag list has been
@@ -480,9 +480,9 @@ Partial Friend NotInheritable Class TagInspectorPanel
         If tag.Code = TagCode.MusicianCredits OrElse IsCreditList(tag.Name) Then value = Media.File.Tagging.GetNormalisedArtistCreditList(value)
         Select Case tag.Code
             Case TagCode.OtherTags
-                Dim ctm = Media.File.Tagging.CustomTags.GetTagMapping(tag.Name, sourceTagFormat)
-                If ctm IsNot Nothing Then
-                    tagName = ctm.Id
+                Dim customMapping = Media.File.Tagging.CustomTags.GetTagMapping(tag.Name, sourceTagFormat)
+                If customMapping IsNot Nothing Then
+                    tagName = customMapping.Id
                 ElseIf sourceTagFormat = FileTagFormats.Id3 AndAlso tag.Name.StartsWith("TXXX/", StringComparison.OrdinalIgnoreCase) Then
                     tagName = tag.Name.Substring(5)
                 Else
@@ -649,11 +649,11 @@ Partial Friend NotInheritable Class TagInspectorPanel
 
     Private Sub editButton_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
         Using brush = New SolidBrush(editButton.PaintedForeColor)
-            Dim k = (editButton.Width - Display.DpiScaledPx(8)) \ 2
-            If Not Settings.CurrentTheme.Settings.UseNativeButtons Then k -= 1
-            e.Graphics.FillRectangle(brush, New Rectangle(k, Display.DpiScaledPx(13), Display.DpiScaledPx(2), Display.DpiScaledPx(2)))
-            e.Graphics.FillRectangle(brush, New Rectangle(k + Display.DpiScaledPx(4), Display.DpiScaledPx(13), Display.DpiScaledPx(2), Display.DpiScaledPx(2)))
-            e.Graphics.FillRectangle(brush, New Rectangle(k + Display.DpiScaledPx(8), Display.DpiScaledPx(13), Display.DpiScaledPx(2), Display.DpiScaledPx(2)))
+            Dim dotsLeft = (editButton.Width - Display.DpiScaledPx(8)) \ 2
+            If Not Settings.CurrentTheme.Settings.UseNativeButtons Then dotsLeft -= 1
+            e.Graphics.FillRectangle(brush, New Rectangle(dotsLeft, Display.DpiScaledPx(13), Display.DpiScaledPx(2), Display.DpiScaledPx(2)))
+            e.Graphics.FillRectangle(brush, New Rectangle(dotsLeft + Display.DpiScaledPx(4), Display.DpiScaledPx(13), Display.DpiScaledPx(2), Display.DpiScaledPx(2)))
+            e.Graphics.FillRectangle(brush, New Rectangle(dotsLeft + Display.DpiScaledPx(8), Display.DpiScaledPx(13), Display.DpiScaledPx(2), Display.DpiScaledPx(2)))
         End Using
     End Sub
     Private Sub editButton_Click(ByVal sender As Object, ByVal e As EventArgs)
@@ -677,10 +677,10 @@ Partial Friend NotInheritable Class TagInspectorPanel
         If index = -1 Then Exit Sub
         SetChanged()
         Dim item = tagGrid(index)
-        Dim tvp = CType(item.Tag, TagValuePair)
-        tvp.Value = Nothing
+        Dim tagPair = CType(item.Tag, TagValuePair)
+        tagPair.Value = Nothing
         item.Checked = True
-        item.Tag = tvp
+        item.Tag = tagPair
         item(3).Text = Localisation.GetTranslation("tIns.msg.<deleted>", "<deleted>")
         ' Selection moves to the next row, or stays put on the last row.
         If index < tagGrid.ItemCount - 1 Then index += 1
@@ -696,9 +696,9 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim selectedIndex = tagGrid.SelectedIndex
         If selectedIndex <= 0 Then Exit Sub
         SetChanged()
-        Dim temp = tagGrid(selectedIndex).ToItemData()
+        Dim movedItem = tagGrid(selectedIndex).ToItemData()
         tagGrid.RemoveAt(selectedIndex)
-        tagGrid.Insert(selectedIndex - 1, temp)
+        tagGrid.Insert(selectedIndex - 1, movedItem)
         tagGrid.SelectedIndex = selectedIndex - 1
         tagGrid.EnsureVisible(selectedIndex - 1)
         tagGrid.InvalidateGrid()
@@ -711,9 +711,9 @@ Partial Friend NotInheritable Class TagInspectorPanel
         Dim selectedIndex = tagGrid.SelectedIndex
         If selectedIndex = -1 OrElse selectedIndex >= tagGrid.ItemCount - 1 Then Exit Sub
         SetChanged()
-        Dim temp = tagGrid(selectedIndex).ToItemData()
+        Dim movedItem = tagGrid(selectedIndex).ToItemData()
         tagGrid.RemoveAt(selectedIndex)
-        tagGrid.Insert(selectedIndex + 1, temp)
+        tagGrid.Insert(selectedIndex + 1, movedItem)
         tagGrid.SelectedIndex = selectedIndex + 1
         tagGrid.EnsureVisible(selectedIndex + 1)
         tagGrid.InvalidateGrid()
