@@ -1449,7 +1449,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
 
                 If Not (copyFiles OrElse organisationType = FileOrganisationType.SingleFileInteractive) Then
                     If (organisationType = FileOrganisationType.Manual AndAlso Settings.OrganisationSettings.AddManualOrganisedToLibrary) Then
-                        Dim addToLibrary As New List(Of KeyValuePair(Of Url, Url))
+                        Dim renamedFiles As New List(Of KeyValuePair(Of Url, Url))
                         Dim addToSynchLibrary As New List(Of MediaFile)
                         Try
                             For reOrganiseIndex = 0 To fileReorganisationActions.Length - 1
@@ -1462,15 +1462,15 @@ Friend NotInheritable Partial Class FileOrganiserPanel
                                     If (fileAssessments(reOrganiseIndex).ExclusionReason <> ExclusionReason.Error AndAlso TypeOf fileReorganisationAction.File IsNot PodcastEpisode) Then
                                         If (File.IsAudioBookFile(fileReorganisationAction.File)) Then
                                             If (Not fileReorganisationAction.File.IsInAnyLibrary OrElse fileReorganisationAction.File.IsInInbox) Then
-                                                FileManager.MoveToLibrary(MediaCategory.AudioBook, fileReorganisationAction.File, addToLibrary, False, Nothing)
+                                                FileManager.MoveToLibrary(MediaCategory.AudioBook, fileReorganisationAction.File, renamedFiles, False, Nothing)
                                             End If
                                         ElseIf (File.IsVideoFile(fileReorganisationAction.File.Url)) Then
                                             If (Not fileReorganisationAction.File.IsInAnyLibrary OrElse fileReorganisationAction.File.IsInInbox) Then
-                                                FileManager.MoveToLibrary(MediaCategory.Video, fileReorganisationAction.File, addToLibrary, False, Nothing)
+                                                FileManager.MoveToLibrary(MediaCategory.Video, fileReorganisationAction.File, renamedFiles, False, Nothing)
                                             End If
                                         Else
                                             If (Not fileReorganisationAction.File.IsInAnyLibrary OrElse fileReorganisationAction.File.IsInInbox) Then
-                                                addToSynchLibrary.Add(FileManager.MoveToLibrary(MediaCategory.Music, fileReorganisationAction.File, addToLibrary, False, Nothing))
+                                                addToSynchLibrary.Add(FileManager.MoveToLibrary(MediaCategory.Music, fileReorganisationAction.File, renamedFiles, False, Nothing))
                                             End If
                                         End If
                                     End If
@@ -1479,7 +1479,7 @@ Friend NotInheritable Partial Class FileOrganiserPanel
                         Finally
                             ' Renames gathered so far are committed even if adding to the library
                             ' fails part way.
-                            FileManager.CommitRenamedFiles(addToLibrary)
+                            FileManager.CommitRenamedFiles(renamedFiles)
                         End Try
                         If (Settings.TaggingSettings.MetaData.AutoSaveReplayGainTags) Then
                             File.ReplayGain.ApplyReplayGain(addToSynchLibrary, Nothing, False)

@@ -37,7 +37,7 @@ Partial Friend NotInheritable Class TagEditorPanel
    Private Shared ReadOnly fontDeltaCenterHeight As Integer
 
    Private Sub AddPicture(pictureItem As Picture)
-      Dim artworkTab As DesignerPanel
+      Dim picturePanel As DesignerPanel
       Dim pictureView As PictureBox
       Dim pbContextMenu As PictureBoxContextMenu
       Dim pictureLabel As CheckBox
@@ -53,7 +53,7 @@ Partial Friend NotInheritable Class TagEditorPanel
       ' Released tabs are reused last-in first-out. Their child controls are found again by Name,
       ' so the names set below must stay identical to the lookups in the Else branch.
       If freeArtworkTabs.Count = 0 Then
-         artworkTab = New DesignerPanel
+         picturePanel = New DesignerPanel
 
          pictureView = New PictureBox
          pictureView.Name = "picture"
@@ -135,37 +135,37 @@ Partial Friend NotInheritable Class TagEditorPanel
          saveToButton.Text = Localisation.GetTranslation("Tag.btn.SaTo", "Save To...")
          AddHandler saveToButton.Click, AddressOf saveToPictureButton_click
 
-         artworkTab.Controls.AddRange(New Control() {pictureView, pictureLabel, pictureCategoryBox, pictureCategoryLabel, pictureComments, pictureCommentsLabel, pictureCheck, pictureLine, actionButton, saveToButton})
+         picturePanel.Controls.AddRange(New Control() {pictureView, pictureLabel, pictureCategoryBox, pictureCategoryLabel, pictureComments, pictureCommentsLabel, pictureCheck, pictureLine, actionButton, saveToButton})
          If isMultiFile Then
-            artworkTab.Controls.Add(pictureLabel)
+            picturePanel.Controls.Add(pictureLabel)
          End If
          AddHandler pictureCategoryBox.SelectedIndexChanged, AddressOf pictureCategory_SelectedIndexChanged
 
-         Win32Control.Initialise(artworkTab)
+         Win32Control.Initialise(picturePanel)
       Else
-         artworkTab = freeArtworkTabs(freeArtworkTabs.Count - 1)
+         picturePanel = freeArtworkTabs(freeArtworkTabs.Count - 1)
          freeArtworkTabs.RemoveAt(freeArtworkTabs.Count - 1)
 
-         pictureView = DirectCast(artworkTab.Controls("picture"), PictureBox)
+         pictureView = DirectCast(picturePanel.Controls("picture"), PictureBox)
          pbContextMenu = DirectCast(pictureView.ContextMenuStrip, PictureBoxContextMenu)
 
-         pictureLabel = DirectCast(artworkTab.Controls("pictureLabel"), CheckBox)
-         pictureCategoryLabel = DirectCast(artworkTab.Controls("pictureCategoryLabel"), CheckBox)
-         pictureCategoryBox = DirectCast(artworkTab.Controls("pictureCategory"), ComboBox)
-         pictureCommentsLabel = DirectCast(artworkTab.Controls("pictureCommentsLabel"), CheckBox)
-         pictureComments = DirectCast(artworkTab.Controls("pictureComments"), TextBox)
-         pictureCheck = DirectCast(artworkTab.Controls("primaryCheckBox"), CheckBox)
-         pictureLine = DirectCast(artworkTab.Controls("pictureLine"), Line)
-         actionButton = DirectCast(artworkTab.Controls("actionButton"), Button)
-         saveToButton = DirectCast(artworkTab.Controls("saveToButton"), Button)
+         pictureLabel = DirectCast(picturePanel.Controls("pictureLabel"), CheckBox)
+         pictureCategoryLabel = DirectCast(picturePanel.Controls("pictureCategoryLabel"), CheckBox)
+         pictureCategoryBox = DirectCast(picturePanel.Controls("pictureCategory"), ComboBox)
+         pictureCommentsLabel = DirectCast(picturePanel.Controls("pictureCommentsLabel"), CheckBox)
+         pictureComments = DirectCast(picturePanel.Controls("pictureComments"), TextBox)
+         pictureCheck = DirectCast(picturePanel.Controls("primaryCheckBox"), CheckBox)
+         pictureLine = DirectCast(picturePanel.Controls("pictureLine"), Line)
+         actionButton = DirectCast(picturePanel.Controls("actionButton"), Button)
+         saveToButton = DirectCast(picturePanel.Controls("saveToButton"), Button)
       End If
 
       pbContextMenu.DefaultPicturePath = originalFile.Url.FolderPath
 
-      artworkTab.SuspendLayout()
+      picturePanel.SuspendLayout()
       ' Tabs stack vertically under the current scroll offset. For example, with 2 tabs of height
       ' 200 and a scroll of 50, the new tab gets Y = 2 * 200 - 50 = 350.
-      artworkTab.Bounds = New Rectangle(0, artworkPanel.Controls.Count * artworkPanelHeight - artworkPanel.VerticalScrollPosition, artworkPanel.Width - [Settings].GuiSettings.VerticalScrollBarWidth, artworkPanelHeight)
+      picturePanel.Bounds = New Rectangle(0, artworkPanel.Controls.Count * artworkPanelHeight - artworkPanel.VerticalScrollPosition, artworkPanel.Width - [Settings].GuiSettings.VerticalScrollBarWidth, artworkPanelHeight)
 
       ' The new tab starts checked as primary only if no existing tab has an enabled primary check
       ' box.
@@ -199,9 +199,9 @@ Partial Friend NotInheritable Class TagEditorPanel
       End If
 
       If dock = WindowDock.ContentPane Then
-         pictureLine.Bounds = New Rectangle(10, artworkTab.Height - 3, Me.Width - 35, 1)
+         pictureLine.Bounds = New Rectangle(10, picturePanel.Height - 3, Me.Width - 35, 1)
       Else
-         pictureLine.Bounds = New Rectangle(10, artworkTab.Height - 3, Display.GetFontScaledWidth(490), 1)
+         pictureLine.Bounds = New Rectangle(10, picturePanel.Height - 3, Display.GetFontScaledWidth(490), 1)
       End If
 
       pictureLabel.Visible = isMultiFile
@@ -235,13 +235,13 @@ Partial Friend NotInheritable Class TagEditorPanel
          actionButton.Text = Localisation.GetTranslation("Tag.btn.Delete", "Delete")
          saveToButton.Visible = True
       End If
-      artworkPanel.Controls.Add(artworkTab)
+      artworkPanel.Controls.Add(picturePanel)
       ' The Tag is the tab's index into workingPictures, taken from a counter that only ever
       ' grows. Tags are never renumbered after a delete. The trailing empty Add tab is the one
       ' whose Tag equals workingPictures.Count.
-      artworkTab.Tag = Me.pictureCounter
+      picturePanel.Tag = Me.pictureCounter
       Me.pictureCounter += 1
-      artworkTab.ResumeLayout(False)
+      picturePanel.ResumeLayout(False)
    End Sub
 
    Private Sub SynchroniseWorkingArtwork()
@@ -470,17 +470,17 @@ Partial Friend NotInheritable Class TagEditorPanel
             Me.artworkPrimaryPicture = Nothing
             Me.artworkPrimaryPictureIndex = 0
             For Each actionPanel As Control In Me.artworkPanel.Controls
-               Dim primaryPictureIndex As Integer = CInt(actionPanel.Tag)
-               If primaryPictureIndex = Me.workingPictures.Count Then
+               Dim candidateIndex As Integer = CInt(actionPanel.Tag)
+               If candidateIndex = Me.workingPictures.Count Then
                   Me.artworkPrimaryPicture = Nothing
-                  Me.artworkPrimaryPictureIndex = primaryPictureIndex
+                  Me.artworkPrimaryPictureIndex = candidateIndex
                   Me.primaryPicturePanel = actionPanel
                   CType(actionPanel.Controls("primaryCheckBox"), CheckBox).Checked = True
                Else
-                  Dim primaryPicture As Picture = Me.workingPictures(primaryPictureIndex)
-                  If primaryPicture.Data.HasValue Then
-                     Me.artworkPrimaryPicture = primaryPicture
-                     Me.artworkPrimaryPictureIndex = primaryPictureIndex
+                  Dim candidatePicture As Picture = Me.workingPictures(candidateIndex)
+                  If candidatePicture.Data.HasValue Then
+                     Me.artworkPrimaryPicture = candidatePicture
+                     Me.artworkPrimaryPictureIndex = candidateIndex
                      Me.primaryPicturePanel = actionPanel
                      CType(actionPanel.Controls("primaryCheckBox"), CheckBox).Checked = True
                      Exit For

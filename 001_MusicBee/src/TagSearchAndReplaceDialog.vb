@@ -450,39 +450,38 @@ Friend NotInheritable Class TagSearchAndReplaceDialog
                     ' A field with nothing stored reads as empty, not as the value computed in its
                     ' place (a sort title from the title), so only the fields holding the text change.
                     Dim value As String = If(file.TagHasValue(searchField), file(searchField), "")
-                    ' Inside this loop the local replaceWith hides the combo box.
-                    ' GetReplaceWith still reads the box.
-                    Dim replaceValue, replaceWith As String
+                    ' shownReplacement holds a multi-value replacement in its "; " display form.
+                    Dim replaceValue, shownReplacement As String
                     ' Multi-value tags are searched in raw NUL-separated form and shown with
                     ' "; ". For example, "A" NUL "B" is shown as "A; B".
                     If searchField = TagCode.ArtistPeople Then
                         value = file(TagCode.ArtistPeople).Replace(vbNullChar, "; ")
                         replaceValue = GetReplaceWith(file(TagCode.ArtistPeople), comparison)
                         If replaceValue Is Nothing Then Continue For
-                        replaceWith = replaceValue.Replace(vbNullChar, "; ")
+                        shownReplacement = replaceValue.Replace(vbNullChar, "; ")
 
                     ElseIf searchField = TagCode.Genre AndAlso file.TagHasValue(TagCode.GenreSplits) Then
                         value = file(TagCode.GenreSplits).Replace(vbNullChar, "; ")
                         replaceValue = GetReplaceWith(file(TagCode.GenreSplits), comparison)
                         If replaceValue Is Nothing Then Continue For
-                        replaceWith = replaceValue.Replace(vbNullChar, "; ")
+                        shownReplacement = replaceValue.Replace(vbNullChar, "; ")
 
                     ElseIf searchField = TagCode.Composer AndAlso file.TagHasValue(TagCode.ComposerPeople) Then
                         value = file(TagCode.ComposerPeople).Replace(vbNullChar, "; ")
                         replaceValue = GetReplaceWith(file(TagCode.ComposerPeople), comparison)
                         If replaceValue Is Nothing Then Continue For
-                        replaceWith = replaceValue.Replace(vbNullChar, "; ")
+                        shownReplacement = replaceValue.Replace(vbNullChar, "; ")
 
                     Else
                         ' Nothing here means the row shows replaceValue itself.
-                        replaceWith = Nothing
+                        shownReplacement = Nothing
                         replaceValue = GetReplaceWith(value, comparison)
                     End If
 
                     If replaceValue IsNot Nothing Then
                         ' The row's Tag is the file that Apply Changes writes to. ArtistPeople
                         ' is shown under the Artists title.
-                        fileList.AddItem(New ListViewItemData({Nothing, FileHelper.GetRelativeFilename(file), Fields.GetDisplayTitle(If(searchField = TagCode.ArtistPeople, TagCode.Artists, searchField)), value, If(replaceWith Is Nothing, replaceValue, replaceWith)}, file, True))
+                        fileList.AddItem(New ListViewItemData({Nothing, FileHelper.GetRelativeFilename(file), Fields.GetDisplayTitle(If(searchField = TagCode.ArtistPeople, TagCode.Artists, searchField)), value, If(shownReplacement Is Nothing, replaceValue, shownReplacement)}, file, True))
                         replaceWithList.Add(New KeyValuePair(Of TagCode, String)(searchField, replaceValue))
                     End If
                 Next
@@ -656,12 +655,12 @@ Friend NotInheritable Class TagSearchAndReplaceDialog
             Dim existingIndex As Integer = historySearchFor.IndexOf(searchFor.Text)
             If existingIndex <> -1 Then historySearchFor.RemoveAt(existingIndex)
             historySearchFor.Insert(0, searchFor.Text)
-            Dim maxHistoryCount As Integer = historySearchFor.Count - 1
-            If maxHistoryCount >= 10 Then maxHistoryCount = 9
+            Dim lastHistoryIndex As Integer = historySearchFor.Count - 1
+            If lastHistoryIndex >= 10 Then lastHistoryIndex = 9
 
-            For i As Integer = 0 To maxHistoryCount
+            For i As Integer = 0 To lastHistoryIndex
                 buffer.Append(historySearchFor(i))
-                If i < maxHistoryCount Then buffer.Append(ChrW(1))
+                If i < lastHistoryIndex Then buffer.Append(ChrW(1))
             Next
 
             DialogWindowConfiguration.SearchAndReplaceSettings.SearchForHistory = buffer.ToString()
@@ -692,18 +691,18 @@ Friend NotInheritable Class TagSearchAndReplaceDialog
             historyWholeWord.Insert(0, matchWholeWordCheck.Checked)
             historyCaseCheck.Insert(0, matchCaseCheck.Checked)
 
-            Dim maxHistoryCount As Integer = historyReplaceWith.Count - 1
-            If maxHistoryCount >= 10 Then maxHistoryCount = 9
+            Dim lastHistoryIndex As Integer = historyReplaceWith.Count - 1
+            If lastHistoryIndex >= 10 Then lastHistoryIndex = 9
 
             ' The buffer is reused for the replace history.
             buffer.Length = 0
 
-            For i As Integer = 0 To maxHistoryCount
+            For i As Integer = 0 To lastHistoryIndex
                 buffer.Append(historyReplaceWith(i))
                 buffer.Append(If(historyUseRegx(i), "T", "F"))
                 buffer.Append(If(historyWholeWord(i), "T", "F"))
                 buffer.Append(If(historyCaseCheck(i), "T", "F"))
-                If i < maxHistoryCount Then buffer.Append(ChrW(1))
+                If i < lastHistoryIndex Then buffer.Append(ChrW(1))
             Next
 
             DialogWindowConfiguration.SearchAndReplaceSettings.ReplaceWithHistory = buffer.ToString()
