@@ -297,9 +297,9 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
     ' picture, each size label 3 px below, and both are 6 px wider on each side.
     If sourceArtwork IsNot Nothing AndAlso sourceArtwork.Host <> WebHost.None Then
       For Each item As WebHost In Me.allHosts
-        Dim bounds As Rectangle = Me.artworkSelectorPanel.Controls.Item(item.ToString & "Picture").Bounds
-        Me.artworkSelectorPanel.Controls.Item(item.ToString & "Label").Bounds = New Rectangle(bounds.Left - 6, bounds.Top - Display.DefaultFontHeight - 4, bounds.Width + 12, Display.DefaultFontHeight)
-        Me.artworkSelectorPanel.Controls.Item(item.ToString & "SizeLabel").Bounds = New Rectangle(bounds.Left - 6, bounds.Bottom + 3, bounds.Width + 12, Display.DefaultFontHeight)
+        Dim pictureBounds As Rectangle = Me.artworkSelectorPanel.Controls.Item(item.ToString & "Picture").Bounds
+        Me.artworkSelectorPanel.Controls.Item(item.ToString & "Label").Bounds = New Rectangle(pictureBounds.Left - 6, pictureBounds.Top - Display.DefaultFontHeight - 4, pictureBounds.Width + 12, Display.DefaultFontHeight)
+        Me.artworkSelectorPanel.Controls.Item(item.ToString & "SizeLabel").Bounds = New Rectangle(pictureBounds.Left - 6, pictureBounds.Bottom + 3, pictureBounds.Width + 12, Display.DefaultFontHeight)
       Next
     End If
 

@@ -37,14 +37,14 @@ Friend NotInheritable Class CharMappingEditor
 		Me.closeButton.Text = Localisation.CloseValue
 
 		Me.mainPanel.Controls.AddRange(New Control() {Me.with3Label, Me.replace3Label, Me.with2Label, Me.replace2Label, Me.infoMessage, Me.with1Label, Me.replace1Label, Me.actionButton, Me.closeButton})
-		Dim top As Integer = Me.replace1Label.Bottom + 1
+		Dim rowTop As Integer = Me.replace1Label.Bottom + 1
 		' Ten fixed mappings are laid out in three columns 106 px apart, with a new row after
 		' every third entry. For example, i = 4 has its label at x 120 and its box at x 165 on
 		' row two, while i = 9 (space) starts row four.
 		For i As Integer = 0 To 9
 			' standard chars
 			Dim replaceLabel As New TextBoxLabel()
-			replaceLabel.Bounds = New Rectangle(14 + 106 * (i Mod 3), top, 35, 19)
+			replaceLabel.Bounds = New Rectangle(14 + 106 * (i Mod 3), rowTop, 35, 19)
 			If i = 9 Then
 				replaceLabel.Text = Localisation.GetTranslation("Char.msg.space", "space")
 			Else
@@ -53,7 +53,7 @@ Friend NotInheritable Class CharMappingEditor
 				replaceLabel.Text = CStr(Me.invalidChars(i))
 			End If
 			Dim replaceWith As New TextBox()
-			replaceWith.Bounds = New Rectangle(59 + 106 * (i Mod 3), top, 35, 19)
+			replaceWith.Bounds = New Rectangle(59 + 106 * (i Mod 3), rowTop, 35, 19)
 			replaceWith.MaxLength = 1
 			replaceWith.TabIndex = i
 			' A null char means no replacement and is shown as an empty box. ExecuteSave maps
@@ -65,7 +65,7 @@ Friend NotInheritable Class CharMappingEditor
 			Me.controlIndices(i) = Me.mainPanel.Controls.Count + 1
 			Me.mainPanel.Controls.AddRange(New Control() {replaceLabel, replaceWith})
 			If i Mod 3 = 2 Then
-				top += 21
+				rowTop += 21
 			End If
 		Next
 		' The two custom entries continue row four after the space, in columns 1 and 2.
@@ -73,12 +73,12 @@ Friend NotInheritable Class CharMappingEditor
 			' custom chars
 			Dim custom As KeyValuePair(Of Char, String) = If(i - 10 < Settings.EnvironmentConfiguration.CustomInvalidCharMapping.Length, Settings.EnvironmentConfiguration.CustomInvalidCharMapping(i - 10), Nothing)
 			Dim replaceLabel As New TextBox()
-			replaceLabel.Bounds = New Rectangle(14 + 106 * (i Mod 3), top, 35, 19)
+			replaceLabel.Bounds = New Rectangle(14 + 106 * (i Mod 3), rowTop, 35, 19)
 			replaceLabel.MaxLength = 1
 			replaceLabel.TabIndex = i
 			replaceLabel.Text = CStr(custom.Key)
 			Dim replaceWith As New TextBox()
-			replaceWith.Bounds = New Rectangle(59 + 106 * (i Mod 3), top, 35, 19)
+			replaceWith.Bounds = New Rectangle(59 + 106 * (i Mod 3), rowTop, 35, 19)
 			' Unlike the fixed mappings, a custom replacement has no length limit and is not
 			' validated.
 			replaceWith.TabIndex = i
@@ -86,7 +86,7 @@ Friend NotInheritable Class CharMappingEditor
 			Me.controlIndices(i) = Me.mainPanel.Controls.Count + 1
 			Me.mainPanel.Controls.AddRange(New Control() {replaceLabel, replaceWith})
 			If i Mod 3 = 2 Then
-				top += 21
+				rowTop += 21
 			End If
 		Next
 

@@ -29,9 +29,9 @@ Friend NotInheritable Class FileScannerDialog
 
         ' Only the saved location is reused, never the size. An empty rectangle means nothing
         ' was saved yet, so the default window location is used.
-        Dim bounds As Rectangle = Settings.DialogStateSettings.GetValue(Of Rectangle)("Scan.Bounds")
-        If Not bounds.IsEmpty Then
-            SetBoundedLocation(Me, bounds.Location, True)
+        Dim savedBounds As Rectangle = Settings.DialogStateSettings.GetValue(Of Rectangle)("Scan.Bounds")
+        If Not savedBounds.IsEmpty Then
+            SetBoundedLocation(Me, savedBounds.Location, True)
         Else
             SetBoundedLocation(Me, MusicBeeApplication.DefaultWindowLocation, True)
         End If

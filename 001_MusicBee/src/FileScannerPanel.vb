@@ -277,12 +277,12 @@ Partial Friend NotInheritable Class FileScannerPanel
         For i As Integer = 0 To folderList.ItemCount - 1
             Dim item As Controls.ListView.ListViewItem = folderList(i)
             If item.Checked Then
-                Dim location As FolderLocation = CType(item.Tag, FolderLocation)
-                checkedLocations.Add(location)
-                If Not location.Location.StartsWith("::") Then
-                    sourceFolders.Add(location)
+                Dim folder As FolderLocation = CType(item.Tag, FolderLocation)
+                checkedLocations.Add(folder)
+                If Not folder.Location.StartsWith("::") Then
+                    sourceFolders.Add(folder)
                 Else
-                    Dim libraryPaths As List(Of FolderLocation) = FolderManager.GetShellLibraryFolderPaths(location)
+                    Dim libraryPaths As List(Of FolderLocation) = FolderManager.GetShellLibraryFolderPaths(folder)
                     If libraryPaths IsNot Nothing Then
                         sourceFolders.AddRange(libraryPaths)
                     End If

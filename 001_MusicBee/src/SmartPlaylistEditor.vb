@@ -58,9 +58,9 @@ Friend NotInheritable Class SmartPlaylistEditor
 		End If
 
 		' An empty rectangle means no position was saved, so the constructor's location stays.
-		Dim bounds As Rectangle = DialogStateSettings.GetValue(Of Rectangle)("AP.Bounds")
-		If Not bounds.IsEmpty Then
-			SetBoundedLocation(Me, bounds.Location, True)
+		Dim savedBounds As Rectangle = DialogStateSettings.GetValue(Of Rectangle)("AP.Bounds")
+		If Not savedBounds.IsEmpty Then
+			SetBoundedLocation(Me, savedBounds.Location, True)
 		End If
 
 		mainPanel.Load(playlist, header, actionPrompt)
@@ -75,9 +75,9 @@ Friend NotInheritable Class SmartPlaylistEditor
 
 		mainPanel.Load(query, header, actionPrompt, allowNesting, filter)
 
-		Dim bounds As Rectangle = DialogStateSettings.GetValue(Of Rectangle)("CustSearch.Bounds")
-		If Not bounds.IsEmpty Then
-			SetBoundedLocation(Me, bounds.Location, True)
+		Dim savedBounds As Rectangle = DialogStateSettings.GetValue(Of Rectangle)("CustSearch.Bounds")
+		If Not savedBounds.IsEmpty Then
+			SetBoundedLocation(Me, savedBounds.Location, True)
 		End If
 
 	End Sub

@@ -130,18 +130,18 @@ gotPicture:
             primaryPicture.ToolTipText = Nothing
             Exit Sub
         End If
-        Dim sb As String
+        Dim tipText As String
         Try
-            Dim size As Size = picture.GetSize()
+            Dim pictureSize As Size = picture.GetSize()
             ' Example: a 1024x768 JPEG of 150000 bytes reads "1024x768  [image/jpeg]" and "146
             ' KB", because the division is integer.
-            sb = size.Width & "x" & size.Height & "  [" & picture.MimeType & "]" & Environment.NewLine & (picture.Data.Length \ 1024).ToString & " KB" & Environment.NewLine
+            tipText = pictureSize.Width & "x" & pictureSize.Height & "  [" & picture.MimeType & "]" & Environment.NewLine & (picture.Data.Length \ 1024).ToString & " KB" & Environment.NewLine
         Catch
-            sb = ""
+            tipText = ""
         End Try
-        If picture.Properties.Category <> MusicBee.Media.PictureCategory.Unknown Then sb &= MusicBee.Media.Picture.GetPictureCategoryName(picture.Properties.Category)
-        If Not String.IsNullOrEmpty(picture.Properties.Comments) Then sb &= Environment.NewLine & picture.Properties.Comments
-        primaryPicture.ToolTipText = sb
+        If picture.Properties.Category <> MusicBee.Media.PictureCategory.Unknown Then tipText &= MusicBee.Media.Picture.GetPictureCategoryName(picture.Properties.Category)
+        If Not String.IsNullOrEmpty(picture.Properties.Comments) Then tipText &= Environment.NewLine & picture.Properties.Comments
+        primaryPicture.ToolTipText = tipText
     End Sub
 
     Private Sub primaryPicture_PictureChanging(ByVal sender As Object, ByVal e As MusicBee.Controls.PictureChangingEventArgs)

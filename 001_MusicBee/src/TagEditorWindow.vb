@@ -75,8 +75,8 @@ Friend Class TagEditorWindow
         Dim heightDelta As Integer = CInt(18 * (Display.DefaultFontHeight - 13) * (1 + (Display.DpiScale - 1) * 0.25))
 
         'Set the dialog size
-        Dim clientSize As New Size(564 + widthDelta, Display.DefaultFontHeight + 10 + 388 + heightDelta + MusicBee.Controls.Button.DefaultHeight + Display.DpiScaledPx(15))
-        Me.SetClientSize(clientSize)
+        Dim windowClientSize As New Size(564 + widthDelta, Display.DefaultFontHeight + 10 + 388 + heightDelta + MusicBee.Controls.Button.DefaultHeight + Display.DpiScaledPx(15))
+        Me.SetClientSize(windowClientSize)
         Dim clientRect As Rectangle = MyBase.ClientRectangle
 
         'Tag editor panel
@@ -177,9 +177,9 @@ Friend Class TagEditorWindow
         Me.controlsPanel.ResumeLayout(False)
         ' An empty point means nothing is stored. A window saved exactly at (0,0) is therefore
         ' treated as unsaved and placed 5px in from the main window's bottom-right corner.
-        Dim location As Point = Settings.DialogStateSettings.GetValue(Of Point)("Tag.Location")
-        If location.IsEmpty Then location = New Point(MusicBeeApplication.MainWindow.Right - Me.Width - 5, MusicBeeApplication.MainWindow.Bottom - Me.Height - 5)
-        MusicBee.Controls.Form.SetBoundedLocation(Me, location, True)
+        Dim windowLocation As Point = Settings.DialogStateSettings.GetValue(Of Point)("Tag.Location")
+        If windowLocation.IsEmpty Then windowLocation = New Point(MusicBeeApplication.MainWindow.Right - Me.Width - 5, MusicBeeApplication.MainWindow.Bottom - Me.Height - 5)
+        MusicBee.Controls.Form.SetBoundedLocation(Me, windowLocation, True)
         ' Enter saves and Escape closes without saving.
         Me.AcceptButton = Me.saveButton
         Me.CancelButton = Me.closeButton
@@ -278,14 +278,14 @@ Friend Class TagEditorWindow
         Else
 
             'Initialise enabled state
-            Dim enabled As Boolean = True
+            Dim editEnabled As Boolean = True
             For i As Integer = 0 To files.Count - 1
                 ' One bookmarked or web file makes the whole selection read-only.
                 If files(i).IsBookmarkedFile OrElse files(i).Url.Scheme = UrlScheme.Web Then
-                    enabled = False
+                    editEnabled = False
                 End If
             Next i
-            SetEnabled(enabled AndAlso Not Settings.EnvironmentSettings.ApplicationLocked)
+            SetEnabled(editEnabled AndAlso Not Settings.EnvironmentSettings.ApplicationLocked)
             Me.LoadFiles(state = ShowState.Activate)
             ' Rename additionally needs the panel to report the URL as editable after loading.
             Me.renameButton.Enabled = Me.renameButton.Enabled AndAlso tagEditPanel.UrlEnabled

@@ -259,13 +259,13 @@ Friend NotInheritable Class ConfirmationListDialog
             TextRenderer.DrawText(e.Graphics, rowText.Substring(1), Fonts.Bold, New Point(6, e.Bounds.Y), gridlineColor, itemList.RowColors.Default.BackColor, TextFormatFlags.HidePrefix Or TextFormatFlags.LeftAndRightPadding)
         Else
             e.Colors.FillRectangle(e.Graphics, e.Bounds)
-            Dim location As Point = e.Bounds.Location
+            Dim textLocation As Point = e.Bounds.Location
             ' Rows whose text starts with a digit are moved to x = 6 and padded with two spaces.
             If Char.IsDigit(rowText(0)) Then
-                location.X = 6
+                textLocation.X = 6
                 rowText = "  " & rowText
             End If
-            TextRenderer.DrawText(e.Graphics, rowText, Fonts.Default, location, e.Colors.ForeColor, TextFormatFlags.HidePrefix Or TextFormatFlags.LeftAndRightPadding)
+            TextRenderer.DrawText(e.Graphics, rowText, Fonts.Default, textLocation, e.Colors.ForeColor, TextFormatFlags.HidePrefix Or TextFormatFlags.LeftAndRightPadding)
         End If
     End Sub
 
