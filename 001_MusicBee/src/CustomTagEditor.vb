@@ -238,11 +238,11 @@ Friend NotInheritable Class CustomTagEditor
         If e.CloseReason = CloseReason.UserClosing AndAlso
             isChanged Then
 
-            Dim Response As DialogResult = ConfirmationDialog.ShowPrompt(MessageBoxIcon.Question, Localisation.GetTranslation("cTag.msg.Oomvhbc-dy", "One or more values has been changed - do you want to save the changes?"), MessageBoxButtons.YesNoCancel, DialogResult.Cancel)
-            If Response = DialogResult.Cancel Then
+            Dim answer As DialogResult = ConfirmationDialog.ShowPrompt(MessageBoxIcon.Question, Localisation.GetTranslation("cTag.msg.Oomvhbc-dy", "One or more values has been changed - do you want to save the changes?"), MessageBoxButtons.YesNoCancel, DialogResult.Cancel)
+            If answer = DialogResult.Cancel Then
                 e.Cancel = True
                 Return
-            ElseIf Response = DialogResult.Yes AndAlso Not SaveSettings() Then
+            ElseIf answer = DialogResult.Yes AndAlso Not SaveSettings() Then
                 e.Cancel = True
                 Return
             End If
@@ -368,8 +368,8 @@ Friend NotInheritable Class CustomTagEditor
 
             ' The Tag holds the current row index, which AdjustCustomTagRow keeps in step with the
             ' list.
-            Dim Row As Integer = CInt(tagIdControl.Tag)
-            With customTagRows(Row)
+            Dim rowIndex As Integer = CInt(tagIdControl.Tag)
+            With customTagRows(rowIndex)
                 ' Auto-fills only when every code box is empty, so codes typed by hand are never
                 ' overwritten. For example, "mood" gives an id3 code of "MOOD" and "mood" for the
                 ' other formats.
@@ -431,8 +431,8 @@ Friend NotInheritable Class CustomTagEditor
         If numCustomTags > 1 Then
             SetChanged()
 
-            Dim Row As Integer = CInt(CType(sender, Button).Tag)
-            With customTagRows(Row)
+            Dim rowIndex As Integer = CInt(CType(sender, Button).Tag)
+            With customTagRows(rowIndex)
                 ' Disposing each control also takes it off mainPanel.
                 .Id.Dispose()
                 .Id3Code.Dispose()
@@ -443,12 +443,12 @@ Friend NotInheritable Class CustomTagEditor
                 .DeleteButton.Dispose()
                 .AddButton.Dispose()
             End With
-            customTagRows.RemoveAt(Row)
+            customTagRows.RemoveAt(rowIndex)
             numCustomTags -= 1
 
             ' Rows below the removed one move up a row, and their RowNumber and button/id Tags
             ' drop by one.
-            For nextCustomTagRow As Integer = Row To numCustomTags - 1
+            For nextCustomTagRow As Integer = rowIndex To numCustomTags - 1
                 AdjustCustomTagRow(customTagRows(nextCustomTagRow), -1)
             Next
 
@@ -466,17 +466,17 @@ Friend NotInheritable Class CustomTagEditor
         SetChanged()
 
         ' The new row goes directly below the row whose "+" was clicked.
-        Dim Row As Integer = CInt(CType(sender, Button).Tag)
+        Dim rowIndex As Integer = CInt(CType(sender, Button).Tag)
 
         If numCustomTags = 1 Then
             customTagRows(0).DeleteButton.Enabled = True
         End If
 
         AdjustHeight(rowHeight)
-        CreateNewCustomTagRow(Row + 1)
+        CreateNewCustomTagRow(rowIndex + 1)
         Me.Invalidate()
-        ' Row + 1 is valid here because CreateNewCustomTagRow has just inserted at that position.
-        customTagRows(Row + 1).Id.Focus()
+        ' rowIndex + 1 is valid here because CreateNewCustomTagRow has just inserted at that position.
+        customTagRows(rowIndex + 1).Id.Focus()
     End Sub
 
     ''' <summary>

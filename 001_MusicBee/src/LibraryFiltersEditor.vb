@@ -289,11 +289,11 @@ Friend NotInheritable Class LibraryFiltersEditor
         ' Set before Close so the caller sees OK.
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Dim existingFilters As New List(Of SmartPlaylist)
-        Dim X As Integer
-        For X = 0 To filterControls.Count - 1
-            Dim row As FilterControlsRow = filterControls(X)
+        Dim rowIndex As Integer
+        For rowIndex = 0 To filterControls.Count - 1
+            Dim row As FilterControlsRow = filterControls(rowIndex)
             If row.Filter IsNot Nothing Then
-                Dim newName As String = filterControls(X).Name.Text.TrimEnd()
+                Dim newName As String = filterControls(rowIndex).Name.Text.TrimEnd()
                 Dim currentName As String = row.Filter.Name
                 ' Case-insensitive comparison, so a change of case alone does not repoint any
                 ' playlists.

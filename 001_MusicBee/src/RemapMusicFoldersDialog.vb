@@ -86,20 +86,20 @@ Friend NotInheritable Class RemapMusicFoldersDialog
             closeButton.Text = Localisation.GetTranslation("Main.btn.Skip", "Skip")
 
 
-            Dim UnsolvedCommonFolder As Boolean = False
+            Dim libraryFolderFound As Boolean = False
 
             For i = 0 To SourceFolders.Count - 1
                 ' Only the first root folder under the old library path is replaced by that
                 ' path, so one row covers the library's own folder.
-                If SourceFolders(i).IsChildOf(Media.Library.OriginalPath) AndAlso Not UnsolvedCommonFolder Then
-                    UnsolvedCommonFolder = True
+                If SourceFolders(i).IsChildOf(Media.Library.OriginalPath) AndAlso Not libraryFolderFound Then
+                    libraryFolderFound = True
                     SourceFolders(i) = Media.Library.OriginalPath
                     Exit For
                 End If
             Next
             ' If no root folder lies under the old library path, that path gets its own row
             ' and the list is re-sorted.
-            If Not UnsolvedCommonFolder Then
+            If Not libraryFolderFound Then
                 SourceFolders.Add(Media.Library.OriginalPath)
                 SourceFolders.Sort(FolderLocationComparer.OrdinalIgnoreCase)
             End If

@@ -358,7 +358,7 @@ Friend Partial NotInheritable Class TagEditorPanel
                 ' a 101 px label.
                 Dim columnWidth As Integer = panelWidth \ 2 - 10 - labelSize - Display.DpiScaledPx(8)
                 Dim column2Start As Integer = panelWidth \ 2 - 1
-                Dim StepSize As Integer = TextBox.DefaultHeight + 2
+                Dim rowStep As Integer = TextBox.DefaultHeight + 2
 
                 ' The tab control is 4 px wider than the panel on each side and 4 px taller at
                 ' the bottom, so its frame lies outside the panel's visible area.
@@ -383,13 +383,13 @@ Friend Partial NotInheritable Class TagEditorPanel
                 Dim col3Width As Integer = r.Width
                 For Each ctrl In {Me.fileTypeLabel, Me.fileSizeLabel, Me.fileDurationLabel, Me.fileDateModifiedLabel, Me.fileDateAddedLabel, Me.playCountLabel}
                     ctrl.Location = p
-                    p.Y += StepSize
+                    p.Y += rowStep
                 Next
 
 
                 For Each ctrl In {Me.fileType, Me.fileSize, Me.fileDuration, Me.fileDateModified, Me.fileDateAdded, Me.playCount}
                     ctrl.Bounds = r
-                    r.Y += StepSize
+                    r.Y += rowStep
                 Next
                 Me.fileTagVersionLabel.Visible = False
                 Me.fileTagVersion.Visible = False
@@ -400,8 +400,8 @@ Friend Partial NotInheritable Class TagEditorPanel
                 r.Width = Me.Width - 20 - labelSize + 1
                 Me.originWebsiteLabel.Location = p
                 Me.originWebsiteField.Bounds = r
-                p.Y += StepSize
-                r.Y += StepSize
+                p.Y += rowStep
+                r.Y += rowStep
                 Me.urlLabel.Location = p
                 Me.urlField.Bounds = r
 
@@ -409,13 +409,13 @@ Friend Partial NotInheritable Class TagEditorPanel
                 r = New Rectangle(col3Start + labelSize + 44, 14, col3Width, TextBox.DefaultHeight)
                 For Each ctrl In {Me.encoderLabel, Me.fileChannelsLabel, Me.fileBitrateLabel, Me.fileSampleRateLabel, Me.fileLevelingCalculatedLabel, Me.skippedCountLabel}
                     ctrl.Location = p
-                    p.Y += StepSize
+                    p.Y += rowStep
                 Next
 
 
                 For Each ctrl In {Me.encoderField, Me.fileChannels, Me.fileBitrate, Me.fileSampleRate, Me.fileLevelingCalculated, Me.skippedCount}
                     ctrl.Bounds = r
-                    r.Y += StepSize
+                    r.Y += rowStep
                 Next
 
                 p = New Point(10, 15 + Display.DpiScaledPx(3))
@@ -424,12 +424,12 @@ Friend Partial NotInheritable Class TagEditorPanel
                 Me.kindField.Bounds = r
                 For Each ctrl In {Me.titleLabel, Me.artistLabel, Me.albumArtistLabel, Me.albumLabel}
                     ctrl.Location = p
-                    p.Y += StepSize
+                    p.Y += rowStep
                 Next
 
                 For Each ctrl In {Me.titleField, Me.artistField, Me.albumArtistField, Me.albumField}
                     ctrl.Bounds = r
-                    r.Y += StepSize
+                    r.Y += rowStep
                 Next
 
                 Me.workLabel.Location = Me.artistLabel.Location
@@ -462,8 +462,8 @@ Friend Partial NotInheritable Class TagEditorPanel
                 Me.trackNoField.Bounds = New Rectangle(r.X, r.Y, Display.GetFontScaledWidth(30), TextBox.DefaultHeight)
                 SetTrackAndDiscFieldLayout(r.Right)
 
-                p.Y += StepSize
-                r.Y += StepSize
+                p.Y += rowStep
+                r.Y += rowStep
 
                 Me.publisherLabel.Location = p
                 Me.publisherField.Bounds = r
@@ -472,12 +472,12 @@ Friend Partial NotInheritable Class TagEditorPanel
                 r.Location = New Point(column2Start + 10 + labelSize, 14)
                 For Each ctrl In {Me.composerLabel, Me.conductorLabel, Me.genreLabel, Me.groupingLabel}
                     ctrl.Location = p
-                    p.Y += StepSize
+                    p.Y += rowStep
                 Next
 
                 For Each ctrl In {Me.composerField, Me.conductorField, Me.genreField, Me.groupingField}
                     ctrl.Bounds = r
-                    r.Y += StepSize
+                    r.Y += rowStep
                 Next
                 ' The tab order is set to follow this arrangement's visual order: genre,
                 ' grouping, track rating, album rating.
@@ -507,21 +507,21 @@ Friend Partial NotInheritable Class TagEditorPanel
                 Me.albumRatingLabel.Visible = Me.albumRatingLabel.Left > Me.trackRatingField.Right + Display.DpiScaledPx(3)
                 errorProvider.SetIconAlignment(Me.albumRatingField, ErrorIconAlignment.TopLeft)
 
-                p.Y += StepSize
-                r.Y += StepSize
+                p.Y += rowStep
+                r.Y += rowStep
                 Me.commentLabel.Location = p
                 Me.commentField.Bounds = New Rectangle(r.X, r.Y, columnWidth, Display.DefaultFontHeight * 3 + Display.DpiScaledPx(6))
-                Me.editCuesheetButton.Bounds = New Rectangle(p.X - 5, p.Y + StepSize, Display.GetFontScaledWidth(80), TextBox.DefaultHeight)
+                Me.editCuesheetButton.Bounds = New Rectangle(p.X - 5, p.Y + rowStep, Display.GetFontScaledWidth(80), TextBox.DefaultHeight)
 
                 p = New Point(10, 15 + Display.DpiScaledPx(2))
                 r.Location = New Point(10 + labelSize + Display.DpiScaledPx(7), 14)
                 For Each ctrl In {Me.originalArtistLabel, Me.originalTitleLabel, Me.originalYearLabel, Me.moodLabel, Me.occasionLabel, Me.tagListLabel, Me.languageLabel}
                     ctrl.Location = p
-                    p.Y += StepSize
+                    p.Y += rowStep
                 Next
                 For Each ctrl In {Me.originalArtistField, Me.originalTitleField, Me.originalYearField, Me.moodField, Me.occasionField, Me.tagListField, Me.languageField}
                     ctrl.Bounds = r
-                    r.Y += StepSize
+                    r.Y += rowStep
                 Next
                 Me.qualityLabel.Visible = False
                 Me.qualityField.Visible = False
@@ -542,7 +542,7 @@ Friend Partial NotInheritable Class TagEditorPanel
                 p = New Point(column2Start + 10, 16)
                 ' The panel shows CustomTagsDisplayCount rows at a time. The 2 px taken off
                 ' the height removes the spacing below the last row.
-                Me.customTagsPanel.Bounds = New Rectangle(column2Start, r.Top, r.Right - column2Start + Settings.GuiSettings.VerticalScrollBarWidth, CustomTagsDisplayCount * StepSize - 2)
+                Me.customTagsPanel.Bounds = New Rectangle(column2Start, r.Top, r.Right - column2Start + Settings.GuiSettings.VerticalScrollBarWidth, CustomTagsDisplayCount * rowStep - 2)
 
                 ' Coordinates from here on are inside customTagsPanel, so the rows start at
                 ' its top (y 0) and not at the tab's.
@@ -554,8 +554,8 @@ Friend Partial NotInheritable Class TagEditorPanel
                 For n As Integer = 0 To 15
                     Me.customLabels(n).Location = New Point(p.X, p.Y)
                     Me.customFields(n).Bounds = r
-                    p.Y += StepSize
-                    r.Y += StepSize
+                    p.Y += rowStep
+                    r.Y += rowStep
                 Next
                 p = New Point(10, 15 + Display.DpiScaledPx(3))
                 r.Location = New Point(10 + labelSize + Display.DpiScaledPx(7), p.Y - Display.DpiScaledPx(2))
@@ -567,7 +567,7 @@ Friend Partial NotInheritable Class TagEditorPanel
                 ' same controls in the same order.
                 For Each ctrl In {Me.albumArtistOriginalLabel, Me.albumArtistSortAsLabel, Me.artistOriginalLabel, Me.artistSortAsLabel, Me.composerOriginalLabel, Me.composerSortAsLabel, Me.albumOriginalLabel, Me.albumSortAsLabel, Me.titleOriginalLabel, Me.titleSortAsLabel}
                     ctrl.Location = p
-                    p.Y += StepSize
+                    p.Y += rowStep
                     j += 1
                     If j = 6 Then
                         p = New Point(column2Start + 10, 15 + Display.DpiScaledPx(3))
@@ -578,7 +578,7 @@ Friend Partial NotInheritable Class TagEditorPanel
                 j = 0
                 For Each ctrl In {Me.albumArtistOriginalField, Me.albumArtistSortAsField, Me.artistOriginalField, Me.artistSortAsField, Me.composerOriginalField, Me.composerSortAsField, Me.albumOriginalField, Me.albumSortAsField, Me.titleOriginalField, Me.titleSortAsField}
                     ctrl.Bounds = r
-                    r.Y += StepSize
+                    r.Y += rowStep
                     j += 1
                     If j = 6 Then
                         r.Location = New Point(column2Start + 10 + labelSize, 15 + Display.DpiScaledPx(3) - Display.DpiScaledPx(2))
@@ -620,14 +620,14 @@ Friend Partial NotInheritable Class TagEditorPanel
                 Me.equaliserNameLabel.Location = New Point(column2Start + 10 + Display.DpiScaledPx(40), 13 + Display.DpiScaledPx(2))
                 Me.equaliserNameField.Bounds = New Rectangle(column2Start + 10 + Display.DpiScaledPx(40) + labelSize, 12, columnWidth - Display.DpiScaledPx(40), ComboBox.DefaultHeight)
 
-                ' From here StepSize measures check-box rows rather than text-box rows.
-                StepSize = Display.DefaultFontHeight + Display.DpiScaledPx(5)
+                ' From here rowStep measures check-box rows rather than text-box rows.
+                rowStep = Display.DefaultFontHeight + Display.DpiScaledPx(5)
                 t += Display.DefaultFontHeight + Display.DpiScaledPx(12)
                 Me.excludePlaybackLabel.Location = New Point(10, t)
-                Me.disableCrossfadeCheck.Location = New Point(10, t + StepSize)
-                Me.compilationCheck.Location = New Point(10, t + StepSize * 2)
-                Me.playInSequenceCheck.Location = New Point(10, t + StepSize * 3)
-                Me.rememberPlaybackPos.Location = New Point(10, t + StepSize * 4)
+                Me.disableCrossfadeCheck.Location = New Point(10, t + rowStep)
+                Me.compilationCheck.Location = New Point(10, t + rowStep * 2)
+                Me.playInSequenceCheck.Location = New Point(10, t + rowStep * 3)
+                Me.rememberPlaybackPos.Location = New Point(10, t + rowStep * 4)
                 Dim actualLabelWidth = Form.GetWidth(Me.excludePlaybackLabel, Me.disableCrossfadeCheck, Me.compilationCheck, Me.rememberPlaybackPos) + Display.DpiScaledPx(15)
 
                 Dim yAdd As Integer = 1 + Display.DpiScaledPx(2)
@@ -646,7 +646,7 @@ Friend Partial NotInheritable Class TagEditorPanel
                 Me.playbackStartTimeLabel.Location = New Point(10 + tw, t)
                 Me.playbackStartTimeField.Bounds = New Rectangle(actualLabelWidth, t - yAdd, Display.GetFontScaledWidth(55), TextBox.DefaultHeight)
                 Me.startSilenceButton.Bounds = New Rectangle(Me.playbackStartTimeField.Right + Display.DpiScaledPx(5), Me.playbackStartTimeField.Top, playSilenceButtonWidth, TextBox.DefaultHeight)
-                Me.playbackEndTimeLabel.Location = New Point(10 + tw, t + yAdd + StepSize)
+                Me.playbackEndTimeLabel.Location = New Point(10 + tw, t + yAdd + rowStep)
                 Me.playbackEndTimeField.Bounds = New Rectangle(actualLabelWidth, Me.playbackEndTimeLabel.Top - yAdd, Display.GetFontScaledWidth(55), TextBox.DefaultHeight)
                 Me.endSilenceButton.Bounds = New Rectangle(Me.playbackEndTimeField.Right + Display.DpiScaledPx(5), Me.playbackEndTimeField.Top, playSilenceButtonWidth, TextBox.DefaultHeight)
 
