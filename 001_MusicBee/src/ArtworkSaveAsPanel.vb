@@ -182,11 +182,11 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
     ' Keeps the main picture square.
     Me.primaryPicture.Width = Me.primaryPicture.Height
 
-    Dim fs As Storage = targetFile.Storage
+    Dim targetStorage As Storage = targetFile.Storage
 
     Me.isFolderLinkAllowed = isFolderLinkAllowed
     ' Embedding needs writeable storage and a file rather than a continuous stream.
-    Me.isFileEmbedAllowed = fs.IsWriteable AndAlso Not targetFile.IsContinuousStream
+    Me.isFileEmbedAllowed = targetStorage.IsWriteable AndAlso Not targetFile.IsContinuousStream
     If Not Me.isFileEmbedAllowed Then
       Me.embedInFileCheck.Enabled = False
     Else
@@ -199,7 +199,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
     ' locations.
     If Not picture.Properties.LinkToFile Then
       Me.linkToCopyOption.Checked = True
-      If Not fs.IsRemoveableDevice Then
+      If Not targetStorage.IsRemoveableDevice Then
         Me.linkToFolderThumb.Checked = (TaggingSettings.Artwork.AlbumPictureLocations And PictureLocations.FolderThumb) = PictureLocations.FolderThumb
         ' The copy and source options clear each other through their CheckedChanged handlers. If
         ' both flags are set, the source option is set last and wins.
@@ -207,9 +207,9 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
         ' Linking to the source is only offered when there is a source path.
         Me.linkToSourceOption.Checked = (TaggingSettings.Artwork.AlbumPictureLocations And PictureLocations.LinkToSource) = PictureLocations.LinkToSource AndAlso Not sourcePictureUrl.IsEmpty
       Else
-        Me.linkToFolderThumb.Checked = (fs.SyncSettings.ArtworkLocation And PictureLocations.FolderThumb) = PictureLocations.FolderThumb
-        Me.linkToCopyOption.Checked = (fs.SyncSettings.ArtworkLocation And PictureLocations.LinkToOrganisedCopy) = PictureLocations.LinkToOrganisedCopy
-        Me.linkToSourceOption.Checked = (fs.SyncSettings.ArtworkLocation And PictureLocations.LinkToSource) = PictureLocations.LinkToSource AndAlso Not sourcePictureUrl.IsEmpty
+        Me.linkToFolderThumb.Checked = (targetStorage.SyncSettings.ArtworkLocation And PictureLocations.FolderThumb) = PictureLocations.FolderThumb
+        Me.linkToCopyOption.Checked = (targetStorage.SyncSettings.ArtworkLocation And PictureLocations.LinkToOrganisedCopy) = PictureLocations.LinkToOrganisedCopy
+        Me.linkToSourceOption.Checked = (targetStorage.SyncSettings.ArtworkLocation And PictureLocations.LinkToSource) = PictureLocations.LinkToSource AndAlso Not sourcePictureUrl.IsEmpty
       End If
     Else
       Me.linkToFolderThumb.Checked = (picture.Properties.Locations And PictureLocations.FolderThumb) = PictureLocations.FolderThumb
@@ -220,10 +220,10 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
     ' Storage that keeps tags and artwork in its own database has no folder picture and no copy
     ' path. The copy option moves up 24 px into the folder slot, and everything below the copy
     ' path moves up 42 px.
-    If fs.IsFileTagsAndArtworkInDatabase Then
+    If targetStorage.IsFileTagsAndArtworkInDatabase Then
       Me.linkToFolderThumb.Visible = False
       Me.linkToCopyOption.Top -= 24
-      If fs.PortableDeviceType = PortableDeviceType.Ipod Then
+      If targetStorage.PortableDeviceType = PortableDeviceType.Ipod Then
         Me.linkToCopyOption.Text = Localisation.GetTranslation("Art.msg.sttid", "save to the iPod database")
       End If
       Me.organisedCopyLocation.Visible = False
@@ -280,7 +280,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
     End If
 
     ' Read-only storage can only link to the original picture file.
-    If Not fs.IsWriteable Then
+    If Not targetStorage.IsWriteable Then
       Me.linkPictureCheck.Checked = True
       Me.embedInFileCheck.Enabled = False
       Me.linkToCopyOption.Enabled = False
