@@ -117,13 +117,13 @@ Friend NotInheritable Class NameSortMappingDialog
 
                     ' Any close other than Update or SaveAndClose reports Cancel.
                     DialogResult = DialogResult.Cancel
-                    Dim oldLoc = Settings.DialogStateSettings.GetValue(Of Point)("aSort.Location")
+                    Dim windowLocation = Settings.DialogStateSettings.GetValue(Of Point)("aSort.Location")
                     ' An empty stored point means no position was saved yet, so the caller's
                     ' location is used.
-                    If oldLoc.IsEmpty Then
-                        oldLoc = location
+                    If windowLocation.IsEmpty Then
+                        windowLocation = location
                     End If
-                    SetBoundedLocation(Me, oldLoc, True)
+                    SetBoundedLocation(Me, windowLocation, True)
                     ResumeLayout(False)
                 End With
             End With

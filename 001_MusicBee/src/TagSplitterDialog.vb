@@ -14,9 +14,9 @@ Friend NotInheritable Class TagSplitterDialog
     ''' </summary>
     Shared Sub New()
         Dim instrumentList = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        For Each i In Settings.EnvironmentSettings.Instruments.Split(";"c)
-            instrumentList.Add(i)
-        Next i
+        For Each instrument In Settings.EnvironmentSettings.Instruments.Split(";"c)
+            instrumentList.Add(instrument)
+        Next instrument
 
         FileManager.ProcessCachedFiles(
             Sub(files)
@@ -421,9 +421,9 @@ Friend NotInheritable Class TagSplitterDialog
             ' & ChrW(0).
             Dim value = ""
 
-            For Each Pair In Me.grid.Values
+            For Each gridRow In Me.grid.Values
                 ' Rows with an empty name are dropped.
-                If (Pair.Key.Length > 0) Then
+                If (gridRow.Key.Length > 0) Then
                     If Me.field = TagCode.Artist Then
                         Dim role As ArtistRole = ArtistRole.Performer
 
@@ -432,7 +432,7 @@ Friend NotInheritable Class TagSplitterDialog
                             ' Role text is matched without regard to case against knownRoles.
                             ' The index gives the role, so this depends on the order of that
                             ' array.
-                            If String.Compare(Pair.Value, Me.knownRoles(i), StringComparison.OrdinalIgnoreCase) = 0 Then
+                            If String.Compare(gridRow.Value, Me.knownRoles(i), StringComparison.OrdinalIgnoreCase) = 0 Then
                                 foundRole = True
 
                                 Select Case i
@@ -451,18 +451,18 @@ Friend NotInheritable Class TagSplitterDialog
                         Next i
 
                         If role = ArtistRole.Artist Then
-                            value &= Pair.Key & ChrW(0)
-                        ElseIf Not foundRole AndAlso (Pair.Value.Length > 0) Then
-                            value &= ChrW(role) & Pair.Key & " (" & Pair.Value & ")" & ChrW(0)
+                            value &= gridRow.Key & ChrW(0)
+                        ElseIf Not foundRole AndAlso (gridRow.Value.Length > 0) Then
+                            value &= ChrW(role) & gridRow.Key & " (" & gridRow.Value & ")" & ChrW(0)
                         Else
-                            value &= ChrW(role) & Pair.Key & ChrW(0)
+                            value &= ChrW(role) & gridRow.Key & ChrW(0)
                         End If
 
                     Else
-                        value &= Pair.Key & ChrW(0)
+                        value &= gridRow.Key & ChrW(0)
                     End If
                 End If
-            Next Pair
+            Next gridRow
 
             Select Case Me.field
                 Case TagCode.Artist

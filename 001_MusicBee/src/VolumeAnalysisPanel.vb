@@ -430,12 +430,12 @@ Friend Partial Class VolumeAnalysisPanel
     Dim taskParams As TaskManager.TaskParameters = CType(parameters, TaskManager.TaskParameters)
     Dim group As Grouping = CType(taskParams.Parameters, Grouping)
     activeTask = taskParams.Task
-    Dim itemIndex As Integer = activeTask.LogNewTaskItem(Localisation.GetTranslation("Vol.msg.CaVo", "Calculating Volume"))
-    Dim missingFiles As Integer = 0
+    Dim taskItemId As Integer = activeTask.LogNewTaskItem(Localisation.GetTranslation("Vol.msg.CaVo", "Calculating Volume"))
+    Dim groupMissingFileCount As Integer = 0
 
     Try
       If group.Tracks.Count > 0 Then
-        missingFiles += FileHelper.GetMissingFileCount(group.Files)
+        groupMissingFileCount += FileHelper.GetMissingFileCount(group.Files)
         Dim nonMissingFiles As New List(Of MediaFile)
         For Each track As TrackInformation In group.Tracks
           If track.File.IsMissing Then
@@ -506,11 +506,11 @@ Friend Partial Class VolumeAnalysisPanel
         TaskBar.SetActivityProgress(tracksToAdjustCount * 100 \ tracksToAdjustTotal)
       End If
 
-      If missingFiles > 0 Then
-        missingFileCount += missingFiles
-        activeTask.LogTaskException(itemIndex, New IO.FileNotFoundException)
+      If groupMissingFileCount > 0 Then
+        missingFileCount += groupMissingFileCount
+        activeTask.LogTaskException(taskItemId, New IO.FileNotFoundException)
       Else
-        activeTask.LogTaskStatus(itemIndex, TaskManager.TaskItemStatus.Completed, True)
+        activeTask.LogTaskStatus(taskItemId, TaskManager.TaskItemStatus.Completed, True)
       End If
     Catch ex As Threading.ThreadAbortException
         Return
@@ -521,7 +521,7 @@ Friend Partial Class VolumeAnalysisPanel
       For Each track As TrackInformation In group.Tracks
         ShowMessage(track.Index, String.Format(Localisation.GetTranslation("Vol.msg.Fa-0","Failed - {0}"), ex.Message), False)
       Next
-      activeTask.LogTaskException(itemIndex, ex)
+      activeTask.LogTaskException(taskItemId, ex)
     End Try
   End Sub
 
@@ -532,7 +532,7 @@ Friend Partial Class VolumeAnalysisPanel
   Private Sub ExecuteRestoreOriginalVolume(parameters As Object)
     Dim taskParams As TaskManager.TaskParameters = CType(parameters, TaskManager.TaskParameters)
     Dim track As TrackInformation = CType(taskParams.Parameters, TrackInformation)
-    Dim itemIndex As Integer = taskParams.Task.LogNewTaskItem(Localisation.GetTranslation("Vol.msg.UnVo", "Undoing Volume"))
+    Dim taskItemId As Integer = taskParams.Task.LogNewTaskItem(Localisation.GetTranslation("Vol.msg.UnVo", "Undoing Volume"))
 
     Try
       taskParams.Task.SetStatusMessage(String.Format(Localisation.GetTranslation("Vol.msg.Rva", "Removing volume adjustment '{0}'"), track.File(TagCode.ArtistAndTitle)))
@@ -541,13 +541,13 @@ Friend Partial Class VolumeAnalysisPanel
       track.File.ClearGain
       FileManager.UpdateCache(track.File)
       ShowMessage(track.Index, Localisation.GetTranslation("Vol.msg.Done", "Done"), True)
-      taskParams.Task.LogTaskStatus(itemIndex, TaskManager.TaskItemStatus.Completed, True)
+      taskParams.Task.LogTaskStatus(taskItemId, TaskManager.TaskItemStatus.Completed, True)
     Catch ex As Threading.ThreadAbortException
         Return
     Catch ex As Exception
       ErrorHandler.LogError(ex)
       ShowMessage(track.Index, String.Format(Localisation.GetTranslation("Vol.msg.Fa-0","Failed - {0}"), ex.Message), False)
-      taskParams.Task.LogTaskException(itemIndex, ex)
+      taskParams.Task.LogTaskException(taskItemId, ex)
     End Try
   End Sub
 
