@@ -436,12 +436,12 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
     Using dialog As New GoogleSearchDialog(New Drawing.Point(Me.parentDialog.Left + 30, Me.parentDialog.Top + 30), Me.targetFile(TagCode.AlbumArtist), Me.targetFile(TagCode.Album), Me.targetFile(TagCode.Title))
       If dialog.ShowDialog(Me) <> DialogResult.OK OrElse dialog.ClickedImage Is Nothing Then Return
       Try
-        Dim imageData As New Picture(PictureCategory.AlbumCover, ImagingHelper.GetData(dialog.ClickedImage))
-        Me.SetPicture(WebHost.GoogleArtwork, imageData)
+        Dim clickedPicture As New Picture(PictureCategory.AlbumCover, ImagingHelper.GetData(dialog.ClickedImage))
+        Me.SetPicture(WebHost.GoogleArtwork, clickedPicture)
         ' The size is read before the Finally block disposes ClickedImage.
         DirectCast(Me.artworkSelectorPanel.Controls.Item("GoogleArtworkSizeLabel"), Label).Text = dialog.ClickedImage.Width & "x" & dialog.ClickedImage.Height
         If Me.lastHighlightPicture <> WebHost.GoogleArtwork Then Me.HighlightPicture(WebHost.GoogleArtwork)
-        Me.primaryPicture.Load(imageData)
+        Me.primaryPicture.Load(clickedPicture)
         Me.EnableActionButton()
       Catch
         ConfirmationDialog.ShowError("Not a valid image file")

@@ -718,10 +718,10 @@ Partial Friend Class FileConverterPanel
                     targetFile.RefreshFileProperties(True, False)
 
                     If targetPictures.Count = 0 Then
-                        Dim pictureProperties As Picture = AlbumArtworkManager.FindPrimaryPicture(mfile, False)
-                        If pictureProperties IsNot Nothing Then
-                            targetPictures.Add(pictureProperties)
-                            targetFile.Artwork.Add(pictureProperties.Properties)
+                        Dim primaryPicture As Picture = AlbumArtworkManager.FindPrimaryPicture(mfile, False)
+                        If primaryPicture IsNot Nothing Then
+                            targetPictures.Add(primaryPicture)
+                            targetFile.Artwork.Add(primaryPicture.Properties)
                         End If
                     End If
                     ' Index j assumes targetFile.Artwork lists pictures in the same order as

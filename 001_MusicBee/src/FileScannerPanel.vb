@@ -180,13 +180,13 @@ Partial Friend NotInheritable Class FileScannerPanel
 #Region "Control Events"
 
     Private Sub folderList_ItemCheckedChanged(ByVal sender As Object, ByVal e As Controls.ItemEventArgs)
-        Dim checkedFolders As Integer = 0
+        Dim checkedFolderCount As Integer = 0
         For i As Integer = 0 To folderList.ItemCount - 1
             If folderList(i).Checked Then
-                checkedFolders += 1
+                checkedFolderCount += 1
             End If
         Next
-        actionButton.Enabled = checkedFolders > 0
+        actionButton.Enabled = checkedFolderCount > 0
     End Sub
 
     Private Sub chooseFolders_Click(ByVal sender As Object, ByVal e As EventArgs)

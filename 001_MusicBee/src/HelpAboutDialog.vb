@@ -42,8 +42,8 @@ Partial Friend NotInheritable Class HelpAboutDialog
       Me.version.ReadOnly = True
       Me.version.ShowBorders = False
       Me.version.TabStop = False
-      Dim separator As Integer = System.Windows.Forms.Application.ProductVersion.LastIndexOf("."c)
-      Me.version.Text = System.Windows.Forms.Application.ProductVersion.Substring(0, separator)
+      Dim lastDotIndex As Integer = System.Windows.Forms.Application.ProductVersion.LastIndexOf("."c)
+      Me.version.Text = System.Windows.Forms.Application.ProductVersion.Substring(0, lastDotIndex)
 
       Me.copyrightLabel.Location = New Point(67, 49)
       Me.copyrightLabel.Text = "Copyright © Example Author 2008-2017, All rights reserved."
