@@ -22,9 +22,9 @@ Partial Friend NotInheritable Class TagEditorPanel
             ' The focused handle is read once, before any case below touches a control. Every
             ' delegate call in this pass then sees the same value, captured together with the
             ' trimmed value and the key.
-            Dim focusedControlHandle As Control = Win32.GetFocusedControl()
+            Dim focusedControl As Control = Win32.GetFocusedControl()
             Dim updateFieldDelegate As New UpdateFieldDelegate(Sub(label As Control, field As Win32Control)
-                                                                   Delegate_UpdateField(label, field, focusedControlHandle,
+                                                                   Delegate_UpdateField(label, field, focusedControl,
                                                                                         value, key)
                                                                End Sub)
 
