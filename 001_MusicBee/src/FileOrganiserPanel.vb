@@ -2036,37 +2036,37 @@ Friend NotInheritable Partial Class FileOrganiserPanel
             e.Handled = True
             Dim exceptionParameters() = DirectCast(DirectCast(sender, Controls.TextBox).Selector.Tag, Object())
             Dim row As RuleRow = DirectCast((exceptionParameters(0)), RuleRow)
-            Dim ruleIndex As Integer = CInt((exceptionParameters(1)))
+            Dim exceptionIndex As Integer = CInt((exceptionParameters(1)))
 
             Dim exceptionList = row.Exceptions
             Dim alteration As Integer = 0
             If (e.KeyCode = Keys.Up) Then
-                If (ruleIndex >= 1) Then alteration = -1
+                If (exceptionIndex >= 1) Then alteration = -1
             ElseIf (e.KeyCode = Keys.Down) Then
-                If (ruleIndex < exceptionList.Count - 1) Then alteration = 1
+                If (exceptionIndex < exceptionList.Count - 1) Then alteration = 1
             End If
 
             If (alteration <> 0) Then
-                Dim exceptionRow = exceptionList(ruleIndex)
+                Dim exceptionRow = exceptionList(exceptionIndex)
                 Dim checked = exceptionRow.CriteriaCheck.Checked
                 Dim criteria = exceptionRow.CriteriaInfo.Text
                 Dim criteriaTag = DirectCast(exceptionRow.CriteriaInfo.Tag, Query)
                 Dim naming = exceptionRow.NamingTemplate.Text
                 Dim namingTag = DirectCast(exceptionRow.NamingTemplate.Tag, NamingConvention)
 
-                ruleIndex += alteration
-                exceptionList(ruleIndex - alteration).CriteriaCheck.Checked = exceptionList(ruleIndex).CriteriaCheck.Checked
-                exceptionList(ruleIndex - alteration).CriteriaInfo.Text = exceptionList(ruleIndex).CriteriaInfo.Text
-                exceptionList(ruleIndex - alteration).CriteriaInfo.Tag = exceptionList(ruleIndex).CriteriaInfo.Tag
-                exceptionList(ruleIndex - alteration).NamingTemplate.Text = exceptionList(ruleIndex).NamingTemplate.Text
-                exceptionList(ruleIndex - alteration).NamingTemplate.Tag = exceptionList(ruleIndex).NamingTemplate.Tag
-                exceptionList(ruleIndex).CriteriaCheck.Checked = checked
-                exceptionList(ruleIndex).CriteriaInfo.Text = criteria
-                exceptionList(ruleIndex).CriteriaInfo.Tag = criteriaTag
-                exceptionList(ruleIndex).NamingTemplate.Text = naming
-                exceptionList(ruleIndex).NamingTemplate.Tag = namingTag
+                exceptionIndex += alteration
+                exceptionList(exceptionIndex - alteration).CriteriaCheck.Checked = exceptionList(exceptionIndex).CriteriaCheck.Checked
+                exceptionList(exceptionIndex - alteration).CriteriaInfo.Text = exceptionList(exceptionIndex).CriteriaInfo.Text
+                exceptionList(exceptionIndex - alteration).CriteriaInfo.Tag = exceptionList(exceptionIndex).CriteriaInfo.Tag
+                exceptionList(exceptionIndex - alteration).NamingTemplate.Text = exceptionList(exceptionIndex).NamingTemplate.Text
+                exceptionList(exceptionIndex - alteration).NamingTemplate.Tag = exceptionList(exceptionIndex).NamingTemplate.Tag
+                exceptionList(exceptionIndex).CriteriaCheck.Checked = checked
+                exceptionList(exceptionIndex).CriteriaInfo.Text = criteria
+                exceptionList(exceptionIndex).CriteriaInfo.Tag = criteriaTag
+                exceptionList(exceptionIndex).NamingTemplate.Text = naming
+                exceptionList(exceptionIndex).NamingTemplate.Tag = namingTag
 
-                exceptionList(ruleIndex).NamingTemplate.Focus()
+                exceptionList(exceptionIndex).NamingTemplate.Focus()
 
                 SetDirty()
                 AssessReorganisation()
