@@ -200,10 +200,10 @@ gotPicture:
         IsDirty = True
         ' If the file has an album, this counts the library files that share its album id. If
         ' it has none, the count is 1, so no warning can appear.
-        Dim tracks As Integer = If(workingFile.AlbumHasValue, MusicBee.Media.Library.GetFiles(New MusicBee.Media.Query(New MusicBee.Media.QueryCondition(MusicBee.Media.TagCode.AlbumUniqueId, workingFile.AlbumUniqueId.ToString)), False).Count, 1)
+        Dim albumTrackCount As Integer = If(workingFile.AlbumHasValue, MusicBee.Media.Library.GetFiles(New MusicBee.Media.Query(New MusicBee.Media.QueryCondition(MusicBee.Media.TagCode.AlbumUniqueId, workingFile.AlbumUniqueId.ToString)), False).Count, 1)
         ' The warning shows when the album has more tracks than the files being edited. For
         ' example, 12 tracks with 5 selected gives a warning, while 12 with 12 clears it.
-        If tracks <= originalFiles.Count Then
+        If albumTrackCount <= originalFiles.Count Then
             errorProvider.SetError(albumRatingField, "")
         Else
             errorProvider.SetError(albumRatingField, Localisation.GetTranslation("Tag.msg.Nafitaabe-", "Not all files in the album are being edited - you need to apply the album rating to all the individual files in the album."))

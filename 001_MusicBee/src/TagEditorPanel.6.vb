@@ -184,8 +184,8 @@ Partial Friend NotInheritable Class TagEditorPanel
         ' The array lists controls in reverse visual order, so index 0 (editIndividualsButton)
         ' gets TabIndex 100 and index 21 (titleOriginalLabel) gets 79. Tabbing therefore runs
         ' from the title down to the button. The loop direction does not change the result.
-        For sc = sortingTabControls.Length - 1 To 0 Step -1
-            sortingTabControls(sc).TabIndex = 100 - sc
+        For controlIndex = sortingTabControls.Length - 1 To 0 Step -1
+            sortingTabControls(controlIndex).TabIndex = 100 - controlIndex
         Next
 
         AddHandler titleOriginalField.TextChanged, AddressOf titleOriginalField_TextChanged
@@ -229,8 +229,8 @@ Partial Friend NotInheritable Class TagEditorPanel
         ' This only disposes controls that were never added to the tab. Once activated, the
         ' array is Nothing and the tab holds them.
         If sortingTabControls IsNot Nothing Then
-            For Each swc As Win32Control In sortingTabControls
-                swc.Dispose()
+            For Each sortingControl As Win32Control In sortingTabControls
+                sortingControl.Dispose()
             Next
         End If
 
