@@ -179,9 +179,9 @@ Partial Friend NotInheritable Class TagEditorPanel
       Next
 
       ' This is the extra width DPI scaling adds to 135. For example, if 135 scales to 202, the
-      ' helper is 67 and the picture is 217 x 217.
-      Dim modifyLayoutHelper As Integer = Display.GetDpiScaledWidth(135) - 135
-      Dim newPictureBounds As New Rectangle(10, 10, 150 + modifyLayoutHelper, 150 + modifyLayoutHelper)
+      ' delta is 67 and the picture is 217 x 217.
+      Dim pictureSizeDelta As Integer = Display.GetDpiScaledWidth(135) - 135
+      Dim newPictureBounds As New Rectangle(10, 10, 150 + pictureSizeDelta, 150 + pictureSizeDelta)
       ' With several files, the picture moves down and shrinks by one font height, which leaves
       ' room for the multi-file label above it.
       If isMultiFile Then
