@@ -1394,46 +1394,46 @@ Namespace Settings
               readerScope.SkinReaderInstance.ReadVariables()
             ElseIf String.Compare(readerScope.SkinReaderInstance.Name, "layout", StringComparison.Ordinal) = 0 Then
               ' Add the element to the collection
-              Dim layoutElement As SkinElement = readerScope.SkinReaderInstance.ReadElement
+              Dim layoutSkinElement As SkinElement = readerScope.SkinReaderInstance.ReadElement
               ' Elements with Id None are kept in unnamedElements instead of the array. Ignore
               ' elements are dropped.
-              If layoutElement.Id = SkinElementType.None Then
-                unnamedElements.Add(layoutElement)
-              ElseIf layoutElement.Id <> SkinElementType.Ignore Then
+              If layoutSkinElement.Id = SkinElementType.None Then
+                unnamedElements.Add(layoutSkinElement)
+              ElseIf layoutSkinElement.Id <> SkinElementType.Ignore Then
                 ' The Id is used directly as an index into the target array, which replaces any
                 ' earlier layout node with the same Id. This branch has no Try, so an Id outside
                 ' the array bounds, or any other failure while reading a layout node, ends the
                 ' whole load. Element nodes, by contrast, are logged and skipped.
-                targetElements(layoutElement.Id) = layoutElement
+                targetElements(layoutSkinElement.Id) = layoutSkinElement
               End If
               ' Every Player layout marks the panel as custom. With a fixed height, the fixed
               ' panel height comes from the first image of the first source set, scaled for DPI.
-              If layoutElement.Id = SkinElementType.Player Then
+              If layoutSkinElement.Id = SkinElementType.Player Then
                 IsCustomPanel = True
-                targetElements(SkinElementType.Player).FixedHeight = layoutElement.FixedHeight
-                If layoutElement.FixedHeight Then
-                  PlayerFixedPanelHeight = Display.GetDpiScaledHeight(layoutElement.SourceImages(0)(0).Height)
+                targetElements(SkinElementType.Player).FixedHeight = layoutSkinElement.FixedHeight
+                If layoutSkinElement.FixedHeight Then
+                  PlayerFixedPanelHeight = Display.GetDpiScaledHeight(layoutSkinElement.SourceImages(0)(0).Height)
                 End If
-              ElseIf layoutElement.Id = SkinElementType.VolumeSlidebar Then
+              ElseIf layoutSkinElement.Id = SkinElementType.VolumeSlidebar Then
                 ' For new skins, volume bar is free-floating. For older skins (4 image sets), volume bar knob is separate from bar, and it is a child of the volume bar.
                 ' So when loading older skins add a dummy volume bar button element:
                 Dim borders(1) As SkinElementLocationRule
                 ' This needs at least two layout rules. With fewer, the index throws, and since
                 ' this branch has no Try, the load stops.
-                borders(0) = layoutElement.LayoutRules(0)
-                borders(1) = layoutElement.LayoutRules(1)
+                borders(0) = layoutSkinElement.LayoutRules(0)
+                borders(1) = layoutSkinElement.LayoutRules(1)
                 Dim imgsrc() As Bitmap = Nothing
                 ' With fewer than two image sets, the button gets a three-slot array whose entries
                 ' are all Nothing.
-                If layoutElement.ImageSetCount >= 2 Then
-                  imgsrc = layoutElement.Images(1)
+                If layoutSkinElement.ImageSetCount >= 2 Then
+                  imgsrc = layoutSkinElement.Images(1)
                 Else
                   ReDim imgsrc(2)
                 End If
                 ' This replaces any VolumeButton element read earlier. A VolumeButton layout node
                 ' read later replaces this one.
-                targetElements(SkinElementType.VolumeButton) = New SkinElement(SkinElementType.VolumeButton, borders, New Bitmap()() {imgsrc}, layoutElement.Parent, layoutElement.DrawButtonIcon, 0, 0, False, False)
-              ElseIf layoutElement.Id = SkinElementType.ShuffleButton AndAlso layoutElement.ImageSetCount = 3 Then
+                targetElements(SkinElementType.VolumeButton) = New SkinElement(SkinElementType.VolumeButton, borders, New Bitmap()() {imgsrc}, layoutSkinElement.Parent, layoutSkinElement.DrawButtonIcon, 0, 0, False, False)
+              ElseIf layoutSkinElement.Id = SkinElementType.ShuffleButton AndAlso layoutSkinElement.ImageSetCount = 3 Then
                 ' older 3-way skins
                 IsAutoDjInPlayerPanel = True
               End If
