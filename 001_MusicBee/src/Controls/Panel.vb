@@ -494,7 +494,7 @@ Namespace Controls
         End Sub
 
         Private Sub SetScrollBars()
-            ' ScrollBars is None 0, Horizontal 1, Vertical 2, Both 3, so Vertical or more means vertical.
+            ' ScrollBars is None 0, Horizontal 1, Vertical 2, Both 3, so Vertical or Both allows a vertical bar.
             ' A horizontal bar is allowed only with Both. Horizontal alone gives no bars.
             verticalScrollBarAllowed = ScrollBars >= System.Windows.Forms.ScrollBars.Vertical
             scrollAllowed(BarOrientation.Vertical) = verticalScrollBarAllowed
