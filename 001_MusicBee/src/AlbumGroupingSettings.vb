@@ -19,14 +19,14 @@ Friend NotInheritable Class AlbumGroupingSettings
 
         ' These album-level fields are never kept as grouping fields; a stored value from this
         ' list is reset to None.
-        Dim defaultTags() As MusicBee.Media.TagCode =
+        Dim excludedTags() As MusicBee.Media.TagCode =
             {
             MusicBee.Media.TagCode.DiscAndTrackNo, MusicBee.Media.TagCode.AlbumDuration, _
             MusicBee.Media.TagCode.AlbumComplete, MusicBee.Media.TagCode.AlbumPlayed, MusicBee.Media.TagCode.Album, MusicBee.Media.TagCode.AlbumAndYear, MusicBee.Media.TagCode.AlbumTrackCount
             }
         Dim i As Integer = 0
-        Do While (i < defaultTags.Length)
-            Dim excludedTag As MusicBee.Media.TagCode = defaultTags(i)
+        Do While (i < excludedTags.Length)
+            Dim excludedTag As MusicBee.Media.TagCode = excludedTags(i)
             If (GroupingField1 = excludedTag) Then
                 GroupingField1 = MusicBee.Media.TagCode.None
             End If
