@@ -691,18 +691,18 @@ Namespace Controls
 				SyncLock selectedIndices
 					Dim changed As Boolean = False
 					For position As Integer = 0 To indices.Count - 1
-						Dim item As Integer = indices(position)
-						If item >= 0 AndAlso item < parent.ItemCount Then
+						Dim itemIndex As Integer = indices(position)
+						If itemIndex >= 0 AndAlso itemIndex < parent.ItemCount Then
 							If position = 0 Then
-								If item < firstIndex Then
-									firstIndex = item
+								If itemIndex < firstIndex Then
+									firstIndex = itemIndex
 								End If
 								If parent.grid.AnchorSelectedIndex = -1 Then
-									parent.grid.AnchorSelectedIndex = item
+									parent.grid.AnchorSelectedIndex = itemIndex
 								End If
-								parent.grid.LastSelectedIndex = item
+								parent.grid.LastSelectedIndex = itemIndex
 							End If
-							If selectedIndices.Add(item) Then
+							If selectedIndices.Add(itemIndex) Then
 								changed = True
 							End If
 						End If
