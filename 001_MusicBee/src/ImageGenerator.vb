@@ -317,12 +317,12 @@ Friend Class ImageGenerator
             g.SmoothingMode = SmoothingMode.None
             ' This builds a right-pointing triangle, each column one pixel shorter at top and
             ' bottom. At 4x8 the columns cover rows 0-7, 1-6, 2-5 and 3-4.
-            Dim t As Integer = 0, b = size.Height - 1
+            Dim top As Integer = 0, bottom = size.Height - 1
             Using p = New Pen(fg)
                 For x = 0 To size.Width - 1
-                    g.DrawLine(p, x, t, x, b)
-                    t += 1
-                    b -= 1
+                    g.DrawLine(p, x, top, x, bottom)
+                    top += 1
+                    bottom -= 1
                 Next
                 ' SourceCopy makes the alpha-150 line replace pixels along the diagonal instead of
                 ' blending over them.
@@ -1200,18 +1200,18 @@ Friend Class ImageGenerator
 
                 ' borderSize -1 means no border, and 0 means automatic: 1 pixel under 100 scaled
                 ' pixels wide, 2 scaled pixels under 220, otherwise 4.
-                Dim b As Integer = If(borderSize <> 0, If(borderSize = -1, 0, borderSize), If(bounds.Width < Display.DpiScaledPx(100), 1, If(bounds.Width < Display.GetDpiScaledWidth(220), Display.DpiScaledPx(2), Display.DpiScaledPx(4))))
+                Dim borderWidth As Integer = If(borderSize <> 0, If(borderSize = -1, 0, borderSize), If(bounds.Width < Display.DpiScaledPx(100), 1, If(bounds.Width < Display.GetDpiScaledWidth(220), Display.DpiScaledPx(2), Display.DpiScaledPx(4))))
                 ' A 1-pixel pen draws the right and bottom edges at x + width, so the size is cut
                 ' by one. Thicker pens are centred on the line, so the rectangle is inset by half
                 ' the width.
-                If b = 1 Then
+                If borderWidth = 1 Then
                     bounds.Width -= 1
                     bounds.Height -= 1
                 Else
-                    bounds.Inflate(-b \ 2, -b \ 2)
+                    bounds.Inflate(-borderWidth \ 2, -borderWidth \ 2)
                 End If
-                If b > 0 Then
-                    Using p As Pen = New Pen(Settings.CurrentTheme.Colors.NoArtwork.BorderColor, b)
+                If borderWidth > 0 Then
+                    Using p As Pen = New Pen(Settings.CurrentTheme.Colors.NoArtwork.BorderColor, borderWidth)
                         g.DrawRectangle(p, bounds)
                     End Using
                 End If
