@@ -52,17 +52,16 @@ Class StorageSettings
     For Each settings As List(Of XmlField) In appSettings.GetFilteredGroup("Devices.DeviceSettings")
       Dim name As String = appSettings.GetString("Devices.DeviceSettings.Name", settings)
       Dim deviceId As String = appSettings.GetString("Devices.DeviceSettings.DeviceId", settings)
-      Dim dp As FolderLocation = New FolderLocation(appSettings.GetString("Devices.DeviceSettings.RootPath", settings))
+      Dim rootPath As FolderLocation = New FolderLocation(appSettings.GetString("Devices.DeviceSettings.RootPath", settings))
       ' When a virtual drive's label equals the stored DeviceId (ignoring case), the stored name,
       ' id and root path are replaced with those from a VirtualStorage on that drive. There is no
       ' exit from the loop, so the last matching drive wins.
-      For iVD As Integer = 0 To virtualDevices.Count - 1
-        Dim vd = virtualDevices(iVD)
-        If String.Compare(vd.Value, deviceId, StringComparison.OrdinalIgnoreCase) <> 0 Then Continue For
+      For i As Integer = 0 To virtualDevices.Count - 1
+        Dim virtualDevice = virtualDevices(i)
+        If String.Compare(virtualDevice.Value, deviceId, StringComparison.OrdinalIgnoreCase) <> 0 Then Continue For
 
-        Dim v = virtualDevices(iVD)
-        With New VirtualStorage(v.Key)
-          dp = .RootFolderPath
+        With New VirtualStorage(virtualDevice.Key)
+          rootPath = .RootFolderPath
           deviceId = .Id
           name = .DeviceName
         End With
@@ -79,15 +78,15 @@ Class StorageSettings
         Case 2
           d = New IpodDevice
         Case Else
-          If dp.IsEmpty OrElse (Not VirtualDeviceFolders.Contains(dp) AndAlso Not appSettings.GetBoolean("Devices.DeviceSettings.VirtualDevice", settings)) Then
+          If rootPath.IsEmpty OrElse (Not VirtualDeviceFolders.Contains(rootPath) AndAlso Not appSettings.GetBoolean("Devices.DeviceSettings.VirtualDevice", settings)) Then
             d = New MassStorage
           Else
-            d = New VirtualStorage(dp)
+            d = New VirtualStorage(rootPath)
           End If
       End Select
       ' Assigned after the type is chosen, so every device type ends up with the same path, id and
       ' name.
-      d.RootFolderPath = dp
+      d.RootFolderPath = rootPath
       d.Id = deviceId
       d.DeviceName = name
 
