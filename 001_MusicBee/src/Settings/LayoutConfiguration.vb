@@ -124,16 +124,16 @@ Namespace Settings
                 Dim parseElements As ParseLayoutElementsDelegate =
                         Function(text As String) As LayoutElement()
                             If String.IsNullOrEmpty(text) Then Return {}
-                            Dim s = text.Split("|"c)
-                            Dim e(s.Length - 1) As LayoutElement
-                            For i = 0 To s.Length - 1
-                                Dim t = s(i).Split(","c)
-                                e(i) =
-                                    New LayoutElement(CType(CInt(t(0)), ControlClassId),
-                                                      t.Length >= 3 AndAlso t(2) = "1",
-                                                      t(1) <> "0", t(1) = "2")
+                            Dim elementTexts = text.Split("|"c)
+                            Dim parsedElements(elementTexts.Length - 1) As LayoutElement
+                            For i = 0 To elementTexts.Length - 1
+                                Dim parts = elementTexts(i).Split(","c)
+                                parsedElements(i) =
+                                    New LayoutElement(CType(CInt(parts(0)), ControlClassId),
+                                                      parts.Length >= 3 AndAlso parts(2) = "1",
+                                                      parts(1) <> "0", parts(1) = "2")
                             Next
-                            Return e
+                            Return parsedElements
                         End Function
 
                 Elements(CInt(ApplicationPanelId.HeaderBar)) = parseElements(appSettings.GetString("LC_HeaderBar"))
