@@ -361,16 +361,16 @@ Namespace Controls
 		''' overwrite it.
 		''' </summary>
 		Private Sub option_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs)
-			Dim option1 As RadioButton = DirectCast(sender, RadioButton)
-			If option1.Checked Then Me.optionSelected = CInt(option1.Tag)
+			Dim optionButton As RadioButton = DirectCast(sender, RadioButton)
+			If optionButton.Checked Then Me.optionSelected = CInt(optionButton.Tag)
 		End Sub
 
 		''' <summary>
 		''' A double-click selects and confirms in one step, the same as choosing and pressing Yes.
 		''' </summary>
 		Private Sub option_MouseDoubleClick(ByVal sender As Object, ByVal e As MouseEventArgs)
-			Dim option1 As RadioButton = DirectCast(sender, RadioButton)
-			Me.optionSelected = CInt(option1.Tag)
+			Dim optionButton As RadioButton = DirectCast(sender, RadioButton)
+			Me.optionSelected = CInt(optionButton.Tag)
 			Me.DialogResult = DialogResult.Yes
 			Me.Close
 		End Sub

@@ -35,7 +35,7 @@ Namespace Controls
 
 		Public Function IsTextBoxInputKey(ByVal key As Keys) As Boolean
 
-			Dim intKeyCode As Integer = CInt(key)
+			Dim keyValue As Integer = CInt(key)
 
 			If Me.IsInputKey(key) Then
 				Return True
@@ -43,13 +43,13 @@ Namespace Controls
 
 				' Keys.Shift is a bit above &HFFFF, so only the low 16 bits are passed to ChrW as
 				' the character.
-				Return Me.IsInputChar(ChrW(intKeyCode And &HFFFF))
-			ElseIf intKeyCode >= &H10000 Then
+				Return Me.IsInputChar(ChrW(keyValue And &HFFFF))
+			ElseIf keyValue >= &H10000 Then
 				' Any other modifier bit leaves a value too large for a single character, so the
 				' key is rejected.
 				Return False
 			Else
-				Return MyBase.IsInputChar(ChrW(intKeyCode))
+				Return MyBase.IsInputChar(ChrW(keyValue))
 			End If
 
 		End Function
