@@ -109,28 +109,28 @@ Friend NotInheritable Class CustomTagEditor
         virtualTagsPanel.ScrollMouseWheelIncrement = heightIncrement
 
         For index As Integer = 0 To 24
-            Dim virtualId1 As New Controls.TextBox
+            Dim virtualIdBox As New Controls.TextBox
 
-            virtualId1.Bounds = New Rectangle(Display.GetFontScaledWidth(18), index * heightIncrement, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
+            virtualIdBox.Bounds = New Rectangle(Display.GetFontScaledWidth(18), index * heightIncrement, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
             ' Id and formula tab indices interleave (1000, 1001, 1002, ...) so Tab moves across
             ' each virtual row. Starting at 1000 keeps them after the custom rows, which start at
             ' 10.
-            virtualId1.TabIndex = 1000 + (index * 2)
-            virtualId1.Initialise()
-            errorProvider.SetIconAlignment(virtualId1, ErrorIconAlignment.MiddleLeft)
-            AddHandler virtualId1.Validating, AddressOf virtualId_Validating
-            Me.virtualId(index) = virtualId1
+            virtualIdBox.TabIndex = 1000 + (index * 2)
+            virtualIdBox.Initialise()
+            errorProvider.SetIconAlignment(virtualIdBox, ErrorIconAlignment.MiddleLeft)
+            AddHandler virtualIdBox.Validating, AddressOf virtualId_Validating
+            Me.virtualId(index) = virtualIdBox
 
-            Dim virtualValue1 As New Controls.TemplateBuilderTextBox
+            Dim virtualValueBox As New Controls.TemplateBuilderTextBox
 
-            virtualValue1.Bounds = New Rectangle(Display.GetFontScaledWidth(120), index * heightIncrement, Display.GetFontScaledWidth(520), TextBox.DefaultHeight)
-            virtualValue1.Padding = New Padding(2, 2, 22, 2)
-            virtualValue1.TabIndex = 1001 + (index * 2)
+            virtualValueBox.Bounds = New Rectangle(Display.GetFontScaledWidth(120), index * heightIncrement, Display.GetFontScaledWidth(520), TextBox.DefaultHeight)
+            virtualValueBox.Padding = New Padding(2, 2, 22, 2)
+            virtualValueBox.TabIndex = 1001 + (index * 2)
             ' The slot index lets virtualValue_TextChanged find the matching id box and tag code.
-            virtualValue1.Tag = index
-            virtualValue1.Initialise()
-            AddHandler virtualValue1.TextChanged, AddressOf virtualValue_TextChanged
-            Me.virtualValue(index) = virtualValue1
+            virtualValueBox.Tag = index
+            virtualValueBox.Initialise()
+            AddHandler virtualValueBox.TextChanged, AddressOf virtualValue_TextChanged
+            Me.virtualValue(index) = virtualValueBox
         Next
 
         virtualTagsPanel.Controls.AddRange(Me.virtualValue)
@@ -269,42 +269,42 @@ Friend NotInheritable Class CustomTagEditor
         ' Row top is: below the column headers, plus 3px, plus rowHeight per preceding row.
         Dim rowLocation As New Point(idLabel.Left, idLabel.Bottom + Display.DpiScaledPx(3) + (rowHeight * index))
 
-        Dim id1 As New Controls.TextBox
-        id1.Bounds = New Rectangle(rowLocation.X, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
-        id1.Tag = index
+        Dim idControl As New Controls.TextBox
+        idControl.Bounds = New Rectangle(rowLocation.X, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
+        idControl.Tag = index
         ' Each row owns the tab block 10 * index + 10 to + 15, one slot per column from id to wma.
-        id1.TabIndex = 10 + (index * 10)
-        id1.Initialise()
-        errorProvider.SetIconAlignment(id1, ErrorIconAlignment.MiddleLeft)
-        AddHandler id1.Validating, AddressOf tagId_Validating
+        idControl.TabIndex = 10 + (index * 10)
+        idControl.Initialise()
+        errorProvider.SetIconAlignment(idControl, ErrorIconAlignment.MiddleLeft)
+        AddHandler idControl.Validating, AddressOf tagId_Validating
 
-        Dim id1Comments As New Controls.TextBox
-        id1Comments.Bounds = New Rectangle(id3Label.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
-        id1Comments.TabIndex = 11 + (index * 10)
-        id1Comments.Initialise()
+        Dim id3CodeControl As New Controls.TextBox
+        id3CodeControl.Bounds = New Rectangle(id3Label.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
+        id3CodeControl.TabIndex = 11 + (index * 10)
+        id3CodeControl.Initialise()
 
-        Dim id1Vorbis As New Controls.TextBox
-        id1Vorbis.Bounds = New Rectangle(vorbisCommentsLabel.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
-        id1Vorbis.TabIndex = 12 + (index * 10)
-        id1Vorbis.Initialise()
+        Dim vorbisCommentsCodeControl As New Controls.TextBox
+        vorbisCommentsCodeControl.Bounds = New Rectangle(vorbisCommentsLabel.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
+        vorbisCommentsCodeControl.TabIndex = 12 + (index * 10)
+        vorbisCommentsCodeControl.Initialise()
 
-        Dim id1Ape As New Controls.TextBox
-        id1Ape.Bounds = New Rectangle(apeV2Label.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
-        id1Ape.TabIndex = 13 + (index * 10)
-        id1Ape.Initialise()
+        Dim apeV2CodeControl As New Controls.TextBox
+        apeV2CodeControl.Bounds = New Rectangle(apeV2Label.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
+        apeV2CodeControl.TabIndex = 13 + (index * 10)
+        apeV2CodeControl.Initialise()
 
-        Dim id1Mpeg As New Controls.TextBox
-        id1Mpeg.Bounds = New Rectangle(mpegLabel.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
-        id1Mpeg.TabIndex = 14 + (index * 10)
-        id1Mpeg.Initialise()
+        Dim mpegCodeControl As New Controls.TextBox
+        mpegCodeControl.Bounds = New Rectangle(mpegLabel.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
+        mpegCodeControl.TabIndex = 14 + (index * 10)
+        mpegCodeControl.Initialise()
 
-        Dim id1Wma As New Controls.TextBox
-        id1Wma.Bounds = New Rectangle(wmaLabel.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
-        id1Wma.TabIndex = 15 + (index * 10)
-        id1Wma.Initialise()
+        Dim wmaCodeControl As New Controls.TextBox
+        wmaCodeControl.Bounds = New Rectangle(wmaLabel.Left, rowLocation.Y, Display.GetFontScaledWidth(99), TextBox.DefaultHeight)
+        wmaCodeControl.TabIndex = 15 + (index * 10)
+        wmaCodeControl.Initialise()
 
         Dim delete As New Controls.Button
-        delete.Bounds = New Rectangle(id1Wma.Right + 2, rowLocation.Y, Display.DpiScaledPx(15), TextBox.DefaultHeight)
+        delete.Bounds = New Rectangle(wmaCodeControl.Right + 2, rowLocation.Y, Display.DpiScaledPx(15), TextBox.DefaultHeight)
         delete.Font = Fonts.Small
         delete.Padding = New Padding(0)
         delete.Tag = index
@@ -319,11 +319,11 @@ Friend NotInheritable Class CustomTagEditor
         add.Text = "+"
         AddHandler add.Click, AddressOf addButton_Click
 
-        mainPanel.Controls.AddRange(New System.Windows.Forms.Control() {id1, id1Comments, id1Vorbis, id1Ape, id1Mpeg, id1Wma, delete, add})
+        mainPanel.Controls.AddRange(New System.Windows.Forms.Control() {idControl, id3CodeControl, vorbisCommentsCodeControl, apeV2CodeControl, mpegCodeControl, wmaCodeControl, delete, add})
         add.Initialise()
         delete.Initialise()
 
-        Dim newCustomTagRow As New CustomTagRow(index, id1, id1Comments, id1Vorbis, id1Ape, id1Mpeg, id1Wma, delete, add)
+        Dim newCustomTagRow As New CustomTagRow(index, idControl, id3CodeControl, vorbisCommentsCodeControl, apeV2CodeControl, mpegCodeControl, wmaCodeControl, delete, add)
         ' index = numCustomTags means append. Otherwise the existing rows from index onward move
         ' down before the insert, so their RowNumber and Tag end up past the new row.
         If index = numCustomTags Then
