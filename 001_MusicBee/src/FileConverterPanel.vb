@@ -456,13 +456,13 @@ Partial Friend Class FileConverterPanel
         If outputToNewFolder.Checked AndAlso Not StorageManager.FolderExists(folder) Then StorageManager.CreateFolder(folder)
 
         'File Converter naming
-        Dim ofn As New FileNamingConvention
-        ofn.KeepVirtualFilename = False
+        Dim fileNaming As New FileNamingConvention
+        fileNaming.KeepVirtualFilename = False
         ' The template is parsed even when unused, so its text is still saved.
-        ofn.Parse(CType(fileNamingTemplate, MusicBee.Controls.TextBox).Text, False)
+        fileNaming.Parse(CType(fileNamingTemplate, MusicBee.Controls.TextBox).Text, False)
         'Save the file naming settings
         FileConversionSettings.OrganisedFilename = useFileNaming.Checked
-        FileConversionSettings.OrganisedFileNaming = ofn
+        FileConversionSettings.OrganisedFileNaming = fileNaming
         GuiSettings.AutoMinimiseDialogWindow = autoMinimise.Checked
 
         'Reset MissingFileCount
@@ -490,7 +490,7 @@ Partial Friend Class FileConverterPanel
                 Else
                     Dim filename As String
                     If useFileNaming.Checked Then
-                        filename = ofn.GetFormatedUrl(mfile, Nothing)
+                        filename = fileNaming.GetFormatedUrl(mfile, Nothing)
                         filename = filename.Substring(0, filename.LastIndexOf("."c))
                     ElseIf Not mfile.IsVirtualFile Then
                         filename = mfile.Url.FilenameWithoutExtension

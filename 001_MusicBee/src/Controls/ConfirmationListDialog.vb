@@ -273,26 +273,26 @@ Friend NotInheritable Class ConfirmationListDialog
 
     Private Sub itemList_MouseDoubleClick(ByVal sender As Object, ByVal e As MouseEventArgs)
         Me.ApplyButtonClicked = True
-        Dim ee As New CancelEventArgs()
-        applyButtonClickHandler.Invoke(Me, ee)
+        Dim cancelArgs As New CancelEventArgs()
+        applyButtonClickHandler.Invoke(Me, cancelArgs)
         ' The caller's action has already run, so the No button now reads Close.
         noButton.Text = Localisation.CloseValue
     End Sub
 
     Private Sub applyButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         Me.ApplyButtonClicked = True
-        Dim ee As New CancelEventArgs()
-        applyButtonClickHandler.Invoke(Me, ee)
+        Dim cancelArgs As New CancelEventArgs()
+        applyButtonClickHandler.Invoke(Me, cancelArgs)
         noButton.Text = Localisation.CloseValue
     End Sub
 
     Private Sub yesButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         If applyButtonClickHandler IsNot Nothing Then
             Me.ApplyButtonClicked = True
-            Dim ee As New CancelEventArgs()
-            applyButtonClickHandler.Invoke(Me, ee)
+            Dim cancelArgs As New CancelEventArgs()
+            applyButtonClickHandler.Invoke(Me, cancelArgs)
             ' The handler can set Cancel to keep the dialog open after Yes.
-            If ee.Cancel Then
+            If cancelArgs.Cancel Then
                 DialogResult = DialogResult.None
                 Return
             End If
