@@ -49,7 +49,7 @@ Friend NotInheritable Partial Class AutoShutdownDialogPanel
       AddHandler fadeVolumeEnabled.Click, AddressOf fadeVolumeEnabled_Click
       ' Fade is loaded only for the elapsed-minutes trigger, and a start of zero or less means no
       ' fade.
-      If Settings.EnvironmentConfiguration.AutoShutdown.ShutdownFadeStart <= 0 OrElse autoShutdownWhen.SelectedIndex <> 1 Then
+      If Settings.EnvironmentConfiguration.AutoShutdown.ShutdownFadeStart <= 0 OrElse autoShutdownWhen.SelectedIndex <> ShutdownTrigger.ElapsedDuration Then
          fadeVolumeEnabled.Checked = False
          fadeVolume.Text = ""
       Else
@@ -67,9 +67,9 @@ Friend NotInheritable Partial Class AutoShutdownDialogPanel
    ''' Changing the trigger reloads the fade from saved settings, so any unsaved fade entry is lost.
    ''' </summary>
    Private Sub autoShutdownWhen_SelectedIndexChanged(sender As Object, e As EventArgs)
-      autoShutdownElapsed.Visible = autoShutdownWhen.SelectedIndex = 1
-      autoShutdownElapsedLabel.Visible = autoShutdownWhen.SelectedIndex = 1
-      If autoShutdownWhen.SelectedIndex = 1 Then
+      autoShutdownElapsed.Visible = autoShutdownWhen.SelectedIndex = ShutdownTrigger.ElapsedDuration
+      autoShutdownElapsedLabel.Visible = autoShutdownWhen.SelectedIndex = ShutdownTrigger.ElapsedDuration
+      If autoShutdownWhen.SelectedIndex = ShutdownTrigger.ElapsedDuration Then
          fadeVolume.Text = (Settings.EnvironmentConfiguration.AutoShutdown.ShutdownFadeStart.MilliSeconds \ 60000).ToString()
          fadeVolumeEnabled.Checked = Settings.EnvironmentConfiguration.AutoShutdown.ShutdownFadeStart > CType(0, TimePoint)
       Else
@@ -86,7 +86,7 @@ Friend NotInheritable Partial Class AutoShutdownDialogPanel
    ''' This is Click, not CheckedChanged, so only a user click shows the message.
    ''' </summary>
    Private Sub fadeVolumeEnabled_Click(sender As Object, e As EventArgs)
-      If autoShutdownWhen.SelectedIndex <> 1 Then
+      If autoShutdownWhen.SelectedIndex <> ShutdownTrigger.ElapsedDuration Then
          fadeVolumeEnabled.Checked = False
          MusicBee.Controls.ConfirmationDialog.ShowInformation(Localisation.GetTranslation("AutoSD.msg.Fvisaw", "Fade volume is only available when the @ shutdown trigger is set to ""elapsed minutes"""))
       End If

@@ -400,7 +400,7 @@ Friend NotInheritable Class TagSearchAndReplaceDialog
 
             ' With Any Field the field column is shown. With one field it is hidden and the
             ' field name goes into the before/after headers.
-            If searchField = 0 Then
+            If searchField = TagCode.None Then
                 fieldCol.Width = Display.GetFontScaledWidth(100)
                 beforeCol.Width = Display.GetFontScaledWidth(110)
                 beforeCol.Text = ""
@@ -425,7 +425,7 @@ Friend NotInheritable Class TagSearchAndReplaceDialog
             Dim searchTags As TagCode()
             ' This list comes straight from Fields, without the selector's skipped tags or its
             ' AlbumArtist rewrite.
-            If searchField = 0 Then
+            If searchField = TagCode.None Then
                 Dim tags As New List(Of TagCode)
 
                 For Each fieldItem In Fields.GetValues(FieldOperations.Update, True)
