@@ -412,7 +412,7 @@ Partial Friend NotInheritable Class LibraryBackupPanel
         Dim message As String
         ' The lambda captures the variable rather than its current value, so each Invoke shows
         ' whatever message was last assigned.
-        Dim previousMessageMethod As New MethodInvoker(Sub() Me.message.Text = message & "...")
+        Dim updateMessageLabel As New MethodInvoker(Sub() Me.message.Text = message & "...")
         ' An abort ends the run with no message. Any other exception stops all remaining
         ' deletes and copies at that point.
         Try
@@ -534,7 +534,7 @@ Partial Friend NotInheritable Class LibraryBackupPanel
                 ' When minimised, only the task manager status is updated and the dialog label
                 ' is left alone.
                 If Not Settings.GuiSettings.AutoMinimiseDialogWindow Then
-                    MusicBeeApplication.Invoke(previousMessageMethod)
+                    MusicBeeApplication.Invoke(updateMessageLabel)
                 End If
 
                 ' Delete the file
@@ -555,7 +555,7 @@ Partial Friend NotInheritable Class LibraryBackupPanel
                 Me.task.SetStatusMessage(message)
 
                 If Not Settings.GuiSettings.AutoMinimiseDialogWindow Then
-                    MusicBeeApplication.Invoke(previousMessageMethod)
+                    MusicBeeApplication.Invoke(updateMessageLabel)
                 End If
 
                 ' Overwrites files queued because their times differ.
@@ -583,7 +583,7 @@ Partial Friend NotInheritable Class LibraryBackupPanel
             Me.lastException = ex
             Me.errorCount += 1
             message = ex.Message
-            MusicBeeApplication.Invoke(previousMessageMethod)
+            MusicBeeApplication.Invoke(updateMessageLabel)
             taskParameters.Task.LogTaskException(backupTaskItem, ex)
 
         End Try
