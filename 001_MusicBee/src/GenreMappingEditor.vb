@@ -324,14 +324,14 @@ Partial Friend NotInheritable Class GenreMappingEditor
       mapping.Sort(New GenreMappingComparer())
       sortedByGenre = True
 
-      Dim messageStringBuilder As New System.Text.StringBuilder(16834)
+      Dim mappingText As New System.Text.StringBuilder(16834)
       For i As Integer = 0 To mapping.Count - 1
-         messageStringBuilder.Append(mapping(i).Key)
-         messageStringBuilder.Append(": ")
-         messageStringBuilder.Append(mapping(i).Value)
-         messageStringBuilder.Append(Environment.NewLine)
+         mappingText.Append(mapping(i).Key)
+         mappingText.Append(": ")
+         mappingText.Append(mapping(i).Value)
+         mappingText.Append(Environment.NewLine)
       Next
-      Me.mappingPanel.Text = messageStringBuilder.ToString()
+      Me.mappingPanel.Text = mappingText.ToString()
       Me.mappingPanel.Select(0, 0)
    End Sub
 
@@ -340,14 +340,14 @@ Partial Friend NotInheritable Class GenreMappingEditor
       ' This must be set before the next parse so that ResetMappingList swaps the columns back.
       sortedByGenre = False
 
-      Dim messageStringBuilder As New System.Text.StringBuilder(16834)
+      Dim mappingText As New System.Text.StringBuilder(16834)
       For i As Integer = 0 To mapping.Count - 1
-         messageStringBuilder.Append(mapping(i).Value)
-         messageStringBuilder.Append(": ")
-         messageStringBuilder.Append(mapping(i).Key)
-         messageStringBuilder.Append(Environment.NewLine)
+         mappingText.Append(mapping(i).Value)
+         mappingText.Append(": ")
+         mappingText.Append(mapping(i).Key)
+         mappingText.Append(Environment.NewLine)
       Next
-      Me.mappingPanel.Text = messageStringBuilder.ToString()
+      Me.mappingPanel.Text = mappingText.ToString()
       Me.mappingPanel.Select(0, 0)
    End Sub
 #End Region
