@@ -17,13 +17,13 @@ Partial Friend NotInheritable Class PlaylistEditorPanel
            ' pixels right of the custom fields radio. Example: description at 269 and view label
            ' at 200 gives a shift of 69. With the radio's right edge at 216 the minimum left is
            ' 226, so the shift becomes 43.
-           Dim labelLeft As Integer = (Me.descriptionLabel.Left - Me.viewLabel.Left)
-           If Me.descriptionLabel.Left - labelLeft < (Me.displayedFieldsCustom.Right + 10) Then labelLeft = (Me.descriptionLabel.Left - Me.displayedFieldsCustom.Right - 10)
+           Dim labelShift As Integer = (Me.descriptionLabel.Left - Me.viewLabel.Left)
+           If Me.descriptionLabel.Left - labelShift < (Me.displayedFieldsCustom.Right + 10) Then labelShift = (Me.descriptionLabel.Left - Me.displayedFieldsCustom.Right - 10)
 
-           Me.descriptionLabel.Left -= labelLeft
+           Me.descriptionLabel.Left -= labelShift
            Me.descriptionLabel.Text = Localisation.GetTranslation("RSE.ctl.9DE36B46", "description:")
-           Me.description.Left -= labelLeft
-           Me.description.Width += labelLeft
+           Me.description.Left -= labelShift
+           Me.description.Width += labelShift
 
            Me.saveStaticCopy.Text = Localisation.GetTranslation("AP.ctl.C3E49CF9", "automatically export a static copy")
            Me.actionButton.Text = Localisation.SaveValue
