@@ -675,13 +675,13 @@ Partial Friend NotInheritable Class TagEditorPanel
         ' Panels are removed from the end so that removing one does not shift the indices
         ' still to be visited. They are not disposed. Instead their picture is cleared and
         ' they go to freeArtworkTabs for reuse.
-        For ci As Int32 = artworkPanel.Controls.Count - 1 To 0 Step -1
+        For panelIndex As Int32 = artworkPanel.Controls.Count - 1 To 0 Step -1
             ' Every child of artworkPanel must be a DesignerPanel with a PictureBox child
             ' named "picture", otherwise this cast fails.
-            Dim c As Controls.DesignerPanel = CType(artworkPanel.Controls(ci), Controls.DesignerPanel)
-            artworkPanel.Controls.RemoveAt(ci)
-            CType(c.Controls("picture"), Controls.PictureBox).Clear()
-            freeArtworkTabs.Add(c)
+            Dim picturePanel As Controls.DesignerPanel = CType(artworkPanel.Controls(panelIndex), Controls.DesignerPanel)
+            artworkPanel.Controls.RemoveAt(panelIndex)
+            CType(picturePanel.Controls("picture"), Controls.PictureBox).Clear()
+            freeArtworkTabs.Add(picturePanel)
         Next
 
         ' The counter, primary panel and index are reset together so the next load starts
