@@ -435,16 +435,16 @@ Partial Friend Class Player
       ''' </summary>
       Private Sub RampdownVolume(ByVal ms As Integer)
          'This is designed to provide a logarithmic rampdown of the volume and ends up sounding pretty good at 400ms
-         Dim time10Microsecond As Long = ms * 10000L
+         Dim rampTicks As Long = ms * 10000L
          Dim streamHandle As Integer = If(MusicBee.Settings.PlayerSettings.Output.Api = DeviceOutputApi.DirectSound, OutputStreamHandle, Handle)
 
          Dim initialVolume As Single
          If Bass.BASS_ChannelGetAttribute(streamHandle, Bass.BASSAttribute.BASS_ATTRIB_VOL, initialVolume) Then
             Dim originalTime As Long = DateTime.UtcNow.Ticks
-            Dim endTime As Long = originalTime + time10Microsecond
+            Dim endTime As Long = originalTime + rampTicks
             ' The denominator is 20 ms longer than the ramp, so the ratio stays under 100 and the
             ' volume stays positive when the loop ends.
-            time10Microsecond += 200000
+            rampTicks += 200000
             Dim ln100 As Double = Math.Log(100)
             While True
                Dim localTime As Long = DateTime.UtcNow.Ticks
@@ -453,7 +453,7 @@ Partial Friend Class Player
                ' giving about 96% of initial; halfway it is about 16%, and at the end time about
                ' 0.8%. The 50000 offset keeps the log argument above zero on the first pass. The
                ' loop also stops as soon as setting the volume fails.
-               If localTime > endTime OrElse Not Bass.BASS_ChannelSetAttribute(streamHandle, Bass.BASSAttribute.BASS_ATTRIB_VOL, CSng(initialVolume * (ln100 - Math.Log(CDbl((localTime + 50000 - originalTime) * 100) / time10Microsecond)) / ln100)) Then Exit While
+               If localTime > endTime OrElse Not Bass.BASS_ChannelSetAttribute(streamHandle, Bass.BASSAttribute.BASS_ATTRIB_VOL, CSng(initialVolume * (ln100 - Math.Log(CDbl((localTime + 50000 - originalTime) * 100) / rampTicks)) / ln100)) Then Exit While
                Thread.Sleep(10)
             End While
          End If
