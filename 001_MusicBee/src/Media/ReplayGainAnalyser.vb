@@ -128,17 +128,17 @@ Class ReplayGainAnalyser
     ''' lib1770.
     ''' </summary>
     Private Shared Sub ExecuteGainAnalysis(parameters As Object)
-        Dim tempArray() As Object = parameters
-        Dim mergeAudioEvent As AutoResetEvent = tempArray(0)
-        Dim analyseAudioEvent As AutoResetEvent = tempArray(1)
-        Dim ctx As IntPtr = tempArray(2)
-        Dim sampleRates() As Integer = tempArray(3)
-        Dim channels() As Integer = tempArray(4)
-        Dim currentBufferChannel() As Integer = tempArray(5)
-        Dim audioData As Single()() = tempArray(6)
-        Dim audioDataLens() As Integer = tempArray(7)
-        Dim windowPeak() As Double = tempArray(8)
-        Dim threadException() As Exception = tempArray(9)
+        Dim parameterValues() As Object = parameters
+        Dim mergeAudioEvent As AutoResetEvent = parameterValues(0)
+        Dim analyseAudioEvent As AutoResetEvent = parameterValues(1)
+        Dim ctx As IntPtr = parameterValues(2)
+        Dim sampleRates() As Integer = parameterValues(3)
+        Dim channels() As Integer = parameterValues(4)
+        Dim currentBufferChannel() As Integer = parameterValues(5)
+        Dim audioData As Single()() = parameterValues(6)
+        Dim audioDataLens() As Integer = parameterValues(7)
+        Dim windowPeak() As Double = parameterValues(8)
+        Dim threadException() As Exception = parameterValues(9)
         ' Only the abort from Analyse ends this loop. ThreadAbortException is re-raised after the
         ' inner handler, so it reaches the outer Catch.
         Try
