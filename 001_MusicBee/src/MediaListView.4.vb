@@ -381,7 +381,7 @@ Partial Friend Class MediaListView
         Protected Overloads Overrides Function GetPictureTopRowIndex(rowIndex As Integer) As Integer
             If Me.backingRowList Is Nothing Then
                 If settings.ContentLocation.Type = ContentType.Podcast AndAlso TypeOf Me.backingFileList(rowIndex).File Is Media.PodcastEpisode AndAlso CType(Me.backingFileList(rowIndex).File, Media.PodcastEpisode).Guid Is Nothing Then Return -1
-                If CInt(Me.Settings.GroupingField) = 0 Then Return rowIndex
+                If Me.Settings.GroupingField = Media.TagCode.None Then Return rowIndex
                 Return If(Me.backingFileList(rowIndex).SourceIndex = -1, -1, rowIndex)
             End If
             Return Me.backingRowList(rowIndex).PictureTopRowIndex

@@ -405,7 +405,7 @@ Partial Class MediaListView
                     If Media.Fields.SearchFields(field) Then list.Add(field)
                 Next
                 If Settings.ThumbListAllowGrouping Then
-                    list.Add(30)    ' group field
+                    list.Add(Media.TagCode.Album)    ' group field
                     If Settings.GroupingField <> Media.TagCode.None AndAlso Not list.Contains(Settings.GroupingField) Then
                         list.Add(Settings.GroupingField)
                     End If
@@ -550,7 +550,7 @@ Partial Class MediaListView
             End If
 
             ' Without grouping, every row in range can be selected.
-            If Settings.GroupingField = 0 Then Return rowIndex >= 0 AndAlso rowIndex < ItemCount
+            If Settings.GroupingField = Media.TagCode.None Then Return rowIndex >= 0 AndAlso rowIndex < ItemCount
 
             Return rowIndex >= 0 AndAlso rowIndex < ItemCount AndAlso backingFileList(rowIndex).IsFileDisplayed
         End Function
