@@ -183,8 +183,7 @@ Partial Friend Class MediaListView
                                     ' Text width, raised to at least minRightTextWidth, plus
                                     ' the scaled 20 px inset. A 30 px value with a minimum of
                                     ' 40 takes 40 plus the inset.
-                                    Dim lastFieldWidth As Integer = TextRendering.MeasureText(g, file(Settings.ThumbListFieldsRight(fieldIndex)), rightFont, Size.Empty, TextPaddingStyle.Standard, TextTrimStyle.Clip).Width
-                                    rightColWidth = lastFieldWidth
+                                    rightColWidth = TextRendering.MeasureText(g, file(Settings.ThumbListFieldsRight(fieldIndex)), rightFont, Size.Empty, TextPaddingStyle.Standard, TextTrimStyle.Clip).Width
                                     If rightColWidth < minRightTextWidth Then rightColWidth = minRightTextWidth
                                     rightColWidth += Display.DpiScaledPx(thumbRightInset)
                                 End If
