@@ -51,10 +51,10 @@ Friend NotInheritable Class SearchMenuItem : Inherits Controls.CustomToolStripMe
         Me.FindArtistMenuItem.Text = String.Format(Localisation.GetTranslation("Main.menu.FAiL.2", "Find Artist '{0}'"), artist)
         ' Tag keeps the raw name, while the menu text uses the shortened toolbar form.
         Me.FindArtistMenuItem.Tag = New Object() {artistField, artistName}
-        DirectCast(Me.FindArtistMenuItem, ToolStripMenuItem).Enabled = artistName.Length > 0
+        Me.FindArtistMenuItem.Enabled = artistName.Length > 0
         Me.FindSimilarArtistMenuItem.Text = String.Format(Localisation.GetTranslation("Main.menu.FSimiL", "Find Similar '{0}'"), artist)
         Me.FindSimilarArtistMenuItem.Tag = artistName
-        DirectCast(Me.FindSimilarArtistMenuItem, ToolStripMenuItem).Enabled = artistName.Length > 0
+        Me.FindSimilarArtistMenuItem.Enabled = artistName.Length > 0
 
         ' An empty selection falls back to a new MediaFile, so the Locate items still get a
         ' non-null Tag.

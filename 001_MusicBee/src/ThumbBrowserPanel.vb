@@ -1905,7 +1905,7 @@ Class ThumbBrowserPanel
                             ' all-items row nor an empty-value first row, a display field
                             ' other than album, and an image on the clipboard. Errors leave
                             ' the item's previous state.
-                            DirectCast(pasteArtworkMenuItem, ToolStripMenuItem).Enabled =
+                            pasteArtworkMenuItem.Enabled =
                                 SelectedIndex > 0 AndAlso
                                 (SelectedIndex > 1 OrElse
                                  String.Compare(Me(1)(0).Text, Localisation.EmptyValue,
