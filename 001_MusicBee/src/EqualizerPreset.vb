@@ -26,8 +26,7 @@ Friend NotInheritable Class EqualizerPreset
 		preset.Name = Name
 		preset.Preamp = Preamp
 		preset.Gains = New Single(Gains.Length - 1) {}
-		Dim result = preset
-		Array.Copy(Gains, result.Gains, Gains.Length)
-		Return result
+		Array.Copy(Gains, preset.Gains, Gains.Length)
+		Return preset
 	End Function
 End Class
