@@ -637,8 +637,8 @@ Namespace Media
                     ' The new byte offset is estimated by the share of the duration. Example:
                     ' 60000 of 240000 ms on an 8,000,000 byte file gives 2,000,000 extra bytes.
                     Dim fileSize As Long = MusicBee.Net.HttpSession.RequestContentLength(file.Url, CType(2500, Duration))
-                    Dim p As Double = CDbl(ms.MilliSeconds) / CDbl(file.DurationAdjusted.MilliSeconds)
-                    extraBytes = CInt(fileSize * p)
+                    Dim positionFraction As Double = CDbl(ms.MilliSeconds) / CDbl(file.DurationAdjusted.MilliSeconds)
+                    extraBytes = CInt(fileSize * positionFraction)
                 End If
                 ' The old stream and the shared output clone are closed before the replacement is
                 ' opened at the byte offset.
