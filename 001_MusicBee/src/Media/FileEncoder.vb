@@ -241,24 +241,23 @@ Namespace Media
                     Bass.BASS_FXSetParameters(stream.SoundAmplifierHandle, volumeEffect)
                 End If
 
-                Dim encodingProfileToUse As CustomEncodingProfile = encodingProfile
                 Dim info As Bass.BASS_CHANNELINFO = Bass.BASS_ChannelGetInfo(stream.Handle)
 
                 ' Float samples are passed through without conversion when the source is 32-bit.
-                Dim encodeFlags As Bass.BassWma.BASSWMAEncode = If(encodingProfileToUse.CodecProfile = FileCodecProfile.WmaProfessional, Bass.BassWma.BASSWMAEncode.BASS_WMA_ENCODE_PRO, Bass.BassWma.BASSWMAEncode.BASS_WMA_ENCODE_STANDARD)
+                Dim encodeFlags As Bass.BassWma.BASSWMAEncode = If(encodingProfile.CodecProfile = FileCodecProfile.WmaProfessional, Bass.BassWma.BASSWMAEncode.BASS_WMA_ENCODE_PRO, Bass.BassWma.BASSWMAEncode.BASS_WMA_ENCODE_STANDARD)
                 If info.Is32bit Then encodeFlags = encodeFlags Or Bass.BassWma.BASSWMAEncode.BASS_SAMPLE_FLOAT
                 ' Only the rate is changed: the encoder is opened with the source channel count,
                 ' not the profile's channels.
-                If info.freq <> encodingProfileToUse.SampleRate Then
+                If info.freq <> encodingProfile.SampleRate Then
                     ' resample if required by replacing with a mixer
                     Bass.BassMix.Load()
                     Dim originalHandle As Integer = stream.Handle
-                    stream.Handle = Bass.BassMix.BASS_Mixer_StreamCreate(encodingProfileToUse.SampleRate, info.chans, Bass.BASSFlag.BASS_SAMPLE_FLOAT Or Bass.BASSFlag.BASS_STREAM_DECODE)
+                    stream.Handle = Bass.BassMix.BASS_Mixer_StreamCreate(encodingProfile.SampleRate, info.chans, Bass.BASSFlag.BASS_SAMPLE_FLOAT Or Bass.BASSFlag.BASS_STREAM_DECODE)
                     encodeFlags = encodeFlags Or Bass.BassWma.BASSWMAEncode.BASS_SAMPLE_FLOAT
                     Bass.BassMix.BASS_Mixer_StreamAddChannel(stream.Handle, originalHandle, Bass.BASSFlag.BASS_MIXER_NORAMPIN Or Bass.BASSFlag.BASS_STREAM_AUTOFREE)
                 End If
 
-                Dim encoder As Integer = Bass.BassWma.BASS_WMA_EncodeOpenFile(encodingProfileToUse.SampleRate, info.chans, encodeFlags, encodingProfileToUse.BitrateValue, CStr(encodeToUrl))
+                Dim encoder As Integer = Bass.BassWma.BASS_WMA_EncodeOpenFile(encodingProfile.SampleRate, info.chans, encodeFlags, encodingProfile.BitrateValue, CStr(encodeToUrl))
                 If encoder = 0 Then
                     Throw New FileDecoderException("Unable to encode")
                 End If
