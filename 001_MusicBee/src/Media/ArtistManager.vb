@@ -602,11 +602,11 @@ Friend Class ArtistManager
                 ' the first host takes 15 s, the second gets up to 6 s more. A host still running
                 ' is aborted and its results are dropped.
                 Dim thisDate As DateTime = DateTime.UtcNow
-                Dim lastTicks As Long = thisDate.Ticks
+                Dim startTicks As Long = thisDate.Ticks
                 For i As Integer = 0 To 1
                     If workerThreads(i).IsAlive Then
                         thisDate = DateTime.UtcNow
-                        Dim elapsedTime As Long = (thisDate.Ticks - lastTicks) \ TimeSpan.TicksPerMillisecond
+                        Dim elapsedTime As Long = (thisDate.Ticks - startTicks) \ TimeSpan.TicksPerMillisecond
                         If elapsedTime > 20000 OrElse Not workerThreads(i).Join(21000 - CInt(elapsedTime)) Then
                             workerThreads(i).Abort()
                             Continue For
