@@ -233,12 +233,12 @@ Friend Partial NotInheritable Class TagEditorPanel
                 ' fit side by side as the window widens.
                 r = New Rectangle(101 + labelWidthDelta, 20, 170 + widthDelta \ 2 - labelWidthDelta, TextBox.DefaultHeight)
 
-                For Each ctrl In {Me.originalArtistLabel, Me.originalTitleLabel, Me.originalYearLabel, Me.qualityLabel, Me.tempoLabel, Me.beatsPerMinLabel, Me.moodLabel, Me.occasionLabel, Me.tagListLabel, Me.languageLabel}
+                For Each ctrl In {Me.originalArtistLabel, Me.originalAlbumLabel, Me.originalYearLabel, Me.qualityLabel, Me.tempoLabel, Me.beatsPerMinLabel, Me.moodLabel, Me.occasionLabel, Me.tagListLabel, Me.languageLabel}
                     ctrl.Location = p
                     p.Y += yStep
                 Next
 
-                For Each ctrl In {Me.originalArtistField, Me.originalTitleField, Me.originalYearField, Me.qualityField, Me.tempoField, Me.beatsPerMinField, Me.moodField, Me.occasionField, Me.tagListField, Me.languageField}
+                For Each ctrl In {Me.originalArtistField, Me.originalAlbumField, Me.originalYearField, Me.qualityField, Me.tempoField, Me.beatsPerMinField, Me.moodField, Me.occasionField, Me.tagListField, Me.languageField}
                     ctrl.Bounds = r
                     r.Y += yStep
                 Next
@@ -515,11 +515,11 @@ Friend Partial NotInheritable Class TagEditorPanel
 
                 p = New Point(10, 15 + Display.DpiScaledPx(2))
                 r.Location = New Point(10 + labelSize + Display.DpiScaledPx(7), 14)
-                For Each ctrl In {Me.originalArtistLabel, Me.originalTitleLabel, Me.originalYearLabel, Me.moodLabel, Me.occasionLabel, Me.tagListLabel, Me.languageLabel}
+                For Each ctrl In {Me.originalArtistLabel, Me.originalAlbumLabel, Me.originalYearLabel, Me.moodLabel, Me.occasionLabel, Me.tagListLabel, Me.languageLabel}
                     ctrl.Location = p
                     p.Y += rowStep
                 Next
-                For Each ctrl In {Me.originalArtistField, Me.originalTitleField, Me.originalYearField, Me.moodField, Me.occasionField, Me.tagListField, Me.languageField}
+                For Each ctrl In {Me.originalArtistField, Me.originalAlbumField, Me.originalYearField, Me.moodField, Me.occasionField, Me.tagListField, Me.languageField}
                     ctrl.Bounds = r
                     r.Y += rowStep
                 Next

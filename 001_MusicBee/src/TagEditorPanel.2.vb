@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class TagEditorPanel
                 Case TagCode.OriginalArtist
                     updateFieldDelegate(originalArtistLabel, originalArtistField)
                 Case TagCode.OriginalAlbum
-                    updateFieldDelegate(originalTitleLabel, originalTitleField)
+                    updateFieldDelegate(originalAlbumLabel, originalAlbumField)
                 Case TagCode.OriginalYear
                     updateFieldDelegate(originalYearLabel, originalYearField)
 

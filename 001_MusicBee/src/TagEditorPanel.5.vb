@@ -26,9 +26,9 @@ Partial Friend NotInheritable Class TagEditorPanel
 
 	Private ReadOnly languageField As TextBox
 
-	Private ReadOnly originalTitleLabel As CheckBox
+	Private ReadOnly originalAlbumLabel As CheckBox
 
-	Private ReadOnly originalTitleField As TextBox
+	Private ReadOnly originalAlbumField As TextBox
 
 	Private ReadOnly originalArtistLabel As CheckBox
 
@@ -67,11 +67,11 @@ Partial Friend NotInheritable Class TagEditorPanel
 		Me.originalArtistField.Tag = TagCode.OriginalArtist
 		Me.originalArtistField.TabIndex = 0
 
-		Me.originalTitleLabel.Text = Localisation.GetTranslation("Tag.ctl.origalb", "original album:")
-		Me.originalTitleLabel.Tag = TagCode.OriginalAlbum
-		Me.originalTitleField.Tag = TagCode.OriginalAlbum
-		Me.originalTitleField.AutoCompleteMode = AutoCompleteMode.Suggest
-		Me.originalTitleField.TabIndex = 1
+		Me.originalAlbumLabel.Text = Localisation.GetTranslation("Tag.ctl.origalb", "original album:")
+		Me.originalAlbumLabel.Tag = TagCode.OriginalAlbum
+		Me.originalAlbumField.Tag = TagCode.OriginalAlbum
+		Me.originalAlbumField.AutoCompleteMode = AutoCompleteMode.Suggest
+		Me.originalAlbumField.TabIndex = 1
 
 		Me.originalYearLabel.Text = Localisation.GetTranslation("Tag.ctl.origyear", "original year:")
 		Me.originalYearLabel.Tag = TagCode.OriginalYear
@@ -208,7 +208,7 @@ Partial Friend NotInheritable Class TagEditorPanel
 		Me.occasionField.AddItems(ReferenceData.List(TagCode.Occasion))
 		Me.occasionField.EndUpdate()
 
-		tabControls.AddRange(New Win32Control() {Me.languageField, Me.languageLabel, Me.tagListField, Me.tagListLabel, Me.moodField, Me.moodLabel, Me.occasionField, Me.occasionLabel, Me.beatsPerMinField, Me.beatsPerMinLabel, Me.tempoField, Me.tempoLabel, Me.qualityField, Me.qualityLabel, Me.originalYearField, Me.originalYearLabel, Me.originalTitleField, Me.originalTitleLabel, Me.originalArtistField, Me.originalArtistLabel})
+		tabControls.AddRange(New Win32Control() {Me.languageField, Me.languageLabel, Me.tagListField, Me.tagListLabel, Me.moodField, Me.moodLabel, Me.occasionField, Me.occasionLabel, Me.beatsPerMinField, Me.beatsPerMinLabel, Me.tempoField, Me.tempoLabel, Me.qualityField, Me.qualityLabel, Me.originalYearField, Me.originalYearLabel, Me.originalAlbumField, Me.originalAlbumLabel, Me.originalArtistField, Me.originalArtistLabel})
 		Me.tags2TabControls = tabControls.ToArray()
 		Me.tags2TabCustomControls = customTabControls.ToArray()
 
@@ -217,8 +217,8 @@ Partial Friend NotInheritable Class TagEditorPanel
 		AddHandler Me.originalArtistField.Enter, AddressOf Me.originalArtistField_Enter
 		AddHandler Me.originalArtistField.Leave, AddressOf Me.originalArtistField_Leave
 
-		AddHandler Me.originalTitleField.Enter, AddressOf Me.originalTitleField_Enter
-		AddHandler Me.originalTitleField.Leave, AddressOf Me.originalTitleField_Leave
+		AddHandler Me.originalAlbumField.Enter, AddressOf Me.originalAlbumField_Enter
+		AddHandler Me.originalAlbumField.Leave, AddressOf Me.originalAlbumField_Leave
 
 		AddHandler Me.originalYearField.Leave, AddressOf Me.originalYearField_Leave
 
@@ -287,7 +287,7 @@ Partial Friend NotInheritable Class TagEditorPanel
 
 	Private Sub ResetTags2Tab()
 		Me.originalArtistField.Text = ""
-		Me.originalTitleField.Text = ""
+		Me.originalAlbumField.Text = ""
 		Me.originalYearField.Text = ""
 
 		Me.qualityField.Text = ""
@@ -323,7 +323,7 @@ Partial Friend NotInheritable Class TagEditorPanel
 
 	Private Sub LoadTags2Tab()
 		Me.SetField(Me.originalArtistField, TagCode.OriginalArtist)
-		Me.SetField(Me.originalTitleField, TagCode.OriginalAlbum)
+		Me.SetField(Me.originalAlbumField, TagCode.OriginalAlbum)
 		Me.SetField(Me.originalYearField, TagCode.OriginalYear)
 
 		Me.SetField(Me.qualityField, TagCode.Quality)
@@ -383,7 +383,7 @@ Partial Friend NotInheritable Class TagEditorPanel
 
 	Private Sub SetTags2TabEnabled(enable As Boolean)
 		Me.originalArtistField.ResetState(enable)
-		Me.originalTitleField.ResetState(enable)
+		Me.originalAlbumField.ResetState(enable)
 		Me.originalYearField.ResetState(enable)
 
 		Me.qualityField.ResetState(enable)
@@ -416,15 +416,15 @@ Partial Friend NotInheritable Class TagEditorPanel
 		End If
 	End Sub
 
-	Private Sub originalTitleField_Enter(sender As Object, e As EventArgs)
-		If Me.originalTitleField.AutoCompleteItems Is Nothing Then
-			Me.originalTitleField.AutoCompleteItems = Library.GetDistinctValues(TagCode.OriginalAlbum)
+	Private Sub originalAlbumField_Enter(sender As Object, e As EventArgs)
+		If Me.originalAlbumField.AutoCompleteItems Is Nothing Then
+			Me.originalAlbumField.AutoCompleteItems = Library.GetDistinctValues(TagCode.OriginalAlbum)
 		End If
 	End Sub
 
-	Private Sub originalTitleField_Leave(sender As Object, e As TextChangedEventArgs)
+	Private Sub originalAlbumField_Leave(sender As Object, e As TextChangedEventArgs)
 		If e(TextChangeSource.User) Then
-			Me.UpdateField(TagCode.OriginalAlbum, Me.originalTitleField.Text)
+			Me.UpdateField(TagCode.OriginalAlbum, Me.originalAlbumField.Text)
 		End If
 	End Sub
 
