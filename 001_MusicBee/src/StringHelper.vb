@@ -218,13 +218,13 @@ Friend Class StringHelper
          Dim sb As StringBuilder = workingString
          sb.Append(source, 0, i)
 
-         Dim chr1 As Char
+         Dim mappedChar As Char
          For j As Integer = i To source.Length - 1
-             Dim chr2 = source(j)
-             If chr2 > lastAsciiChar AndAlso diacriticCharMapping.TryGetValue(chr2, chr1) Then
-                 sb.Append(chr1)
+             Dim sourceChar = source(j)
+             If sourceChar > lastAsciiChar AndAlso diacriticCharMapping.TryGetValue(sourceChar, mappedChar) Then
+                 sb.Append(mappedChar)
              Else
-                 sb.Append(chr2)
+                 sb.Append(sourceChar)
              End If
          Next j
          Return sb.ToString.IndexOf(searchForNormalised, StringComparison.OrdinalIgnoreCase) <> -1
