@@ -139,7 +139,7 @@ Friend Class TaskManager
             ElseIf AbortAndCloseHandler IsNot Nothing Then
                 AbortAndCloseHandler()
             Else
-                Dim msgbox As Controls.ConfirmationDialog = Nothing
+                Dim waitDialog As Controls.ConfirmationDialog = Nothing
                 Try
                     ' Twenty tries of 500 ms give the 10 seconds named in the message. The dialog
                     ' appears after the first failed try.
@@ -149,16 +149,16 @@ Friend Class TaskManager
                         Else
 
                             ' Show modeless dialog after first abort timeout
-                            If msgbox Is Nothing Then msgbox = Controls.ConfirmationDialog.ShowNoButtonMessage(Localisation.GetTranslation("Main.msg.AbpPw(s", "Aborting background processes, Please wait (10 seconds)..."))
+                            If waitDialog Is Nothing Then waitDialog = Controls.ConfirmationDialog.ShowNoButtonMessage(Localisation.GetTranslation("Main.msg.AbpPw(s", "Aborting background processes, Please wait (10 seconds)..."))
                         End If
                     Next
                     ' After the whole timeout period
-                    msgbox.Dispose()
-                    msgbox = Nothing
+                    waitDialog.Dispose()
+                    waitDialog = Nothing
                     Controls.ConfirmationDialog.ShowError(ThreadQueue.AbortFailedMessage)
                 Catch
                 Finally
-                    If msgbox IsNot Nothing Then msgbox.Dispose()
+                    If waitDialog IsNot Nothing Then waitDialog.Dispose()
                 End Try
             End If
         End Sub
@@ -184,8 +184,8 @@ Friend Class TaskManager
         Public Sub SetStatusMessage(ByVal message As String)
             MusicBeeMain.SetStatusActivityText(If(message Is Nothing, Nothing, message + "..."))
         End Sub
-        Public Sub SetStatusMessage(ByVal message As String, ByVal endEllipis As Boolean)
-            MusicBeeMain.SetStatusActivityText(If(endEllipis AndAlso message IsNot Nothing, message + "...", message))
+        Public Sub SetStatusMessage(ByVal message As String, ByVal appendEllipsis As Boolean)
+            MusicBeeMain.SetStatusActivityText(If(appendEllipsis AndAlso message IsNot Nothing, message + "...", message))
         End Sub
 
         Private ReadOnly completionHandler As TaskCompletionHandler
