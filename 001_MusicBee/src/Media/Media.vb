@@ -142,12 +142,12 @@ Namespace Media
                         ' Sets a minimum for the artwork column: a scaled 18 px plus five rows of
                         ' font height and a scaled 4 px. For example, with scaled values of 18 and
                         ' 4 and a font height of 15, this gives 18 + (15 + 4) * 5 = 113.
-                        Dim iArtMinWidth As Integer = Display.DpiScaledPx(18) + (Display.DefaultFontHeight + Display.DpiScaledPx(4)) * 5
-                        If iArtMinWidth > newField.MinimumWidth Then
-                            newField.MinimumWidth = iArtMinWidth
+                        Dim artworkMinWidth As Integer = Display.DpiScaledPx(18) + (Display.DefaultFontHeight + Display.DpiScaledPx(4)) * 5
+                        If artworkMinWidth > newField.MinimumWidth Then
+                            newField.MinimumWidth = artworkMinWidth
                             ' Width is only raised when the minimum was raised here. A declared
                             ' width above the minimum is kept.
-                            If newField.Width < iArtMinWidth Then newField.Width = iArtMinWidth
+                            If newField.Width < artworkMinWidth Then newField.Width = artworkMinWidth
                         End If
                     End If
 
