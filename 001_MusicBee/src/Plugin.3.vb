@@ -413,11 +413,11 @@ Partial Friend Class Plugin
     Public Function QueryReleases(ByVal searchArtist As String, ByVal searchAlbum As String, ByVal searchTitle As String, ByVal searchDiscNo As Integer, ByVal searchTrackCount As Integer, ByVal provider As String) As System.Collections.Generic.List(Of Media.WebServices.RequestResponse)
         If (managedQueryReleasesProc IsNot Nothing) Then
             ' Each inner array describes one release as tag-code/value pairs.
-            Dim reponsesTagPairs As Generic.KeyValuePair(Of Byte, String)()() = DirectCast(managedQueryReleasesProc.Invoke(managedPlugin, New Object() {searchArtist, searchAlbum, searchTitle, searchDiscNo, searchTrackCount, provider}), Generic.KeyValuePair(Of Byte, String)()())
-            If (reponsesTagPairs IsNot Nothing) Then
+            Dim responsesTagPairs As Generic.KeyValuePair(Of Byte, String)()() = DirectCast(managedQueryReleasesProc.Invoke(managedPlugin, New Object() {searchArtist, searchAlbum, searchTitle, searchDiscNo, searchTrackCount, provider}), Generic.KeyValuePair(Of Byte, String)()())
+            If (responsesTagPairs IsNot Nothing) Then
                 Dim responses As New System.Collections.Generic.List(Of MusicBee.Media.WebServices.RequestResponse)
-                For index As Integer = 0 To (reponsesTagPairs.Length - 1)
-                    Dim tagPairs As System.Collections.Generic.KeyValuePair(Of Byte, String)() = reponsesTagPairs(index)
+                For index As Integer = 0 To (responsesTagPairs.Length - 1)
+                    Dim tagPairs As System.Collections.Generic.KeyValuePair(Of Byte, String)() = responsesTagPairs(index)
                     Dim response As New Media.WebServices.RequestResponse
                     ' Every response is attributed to the host registered under the provider name.
                     response.Host = Media.MetadataProvider.GetHostFromName(provider)
