@@ -589,15 +589,15 @@ Partial Friend Class Plugin
 		MusicBeeApplication.Commands.Invoke(command, parameter, Nothing)
 	End Sub
 
-	Private Sub MB_ReleaseString_Unmanaged(ByVal p1 As IntPtr)
-		Marshal.FreeHGlobal(p1)
+	Private Sub MB_ReleaseString_Unmanaged(ByVal stringPointer As IntPtr)
+		Marshal.FreeHGlobal(stringPointer)
 	End Sub
 
-	Private Sub MB_ReleaseString_Managed(ByVal p1 As IntPtr)
+	Private Sub MB_ReleaseString_Managed(ByVal stringPointer As IntPtr)
 	End Sub
 
-	Private Sub MB_Trace(ByVal p1 As String)
-		ErrorHandler.LogMessage(p1)
+	Private Sub MB_Trace(ByVal traceMessage As String)
+		ErrorHandler.LogMessage(traceMessage)
 	End Sub
 
 	Private Function MB_GetWindowHandle() As IntPtr
