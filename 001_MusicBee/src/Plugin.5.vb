@@ -366,9 +366,9 @@ Partial Friend Class Plugin
                     MusicBeeApplication.Invoke(Sub() MusicBeeMain.InvalidateMediaFilePanels(True))
 
                 Case 5
-                    Dim res As Boolean = False
-                    MusicBeeApplication.Invoke(Sub() res = MusicBeeMain.SaveSettings())
-                    Return res
+                    Dim saved As Boolean = False
+                    MusicBeeApplication.Invoke(Sub() saved = MusicBeeMain.SaveSettings())
+                    Return saved
                 Case Else
                     Return False
             End Select
@@ -525,15 +525,15 @@ Partial Friend Class Plugin
             ' Ids 23 to 28 map to links 0 to 5, and 37 to 40 map to 6 to 9 (37 - 31 = 6). With
             ' no current track the result is False.
             Case 23 To 28, 37 To 40
-                Dim f As Media.MediaFile = Media.Player.CurrentMedia
-                If f Is Nothing Then Return False
+                Dim playingFile As Media.MediaFile = Media.Player.CurrentMedia
+                If playingFile Is Nothing Then Return False
                 ' Tags go onto a new file object, so replacing Artist with the search artist
                 ' leaves the playing track untouched. The link is then filled in with escaped
                 ' tag values.
-                Dim d As New Media.MediaFile()
-                f.CopyTagsTo(d)
-                d(TagCode.Artist) = f.GetSearchArtist
-                value = Media.NamingConvention.GetFormatedValue(Settings.EnvironmentConfiguration.Internet.CustomWebLink(settingId - If(settingId < 37, 23, 31)), d, NamingFieldFormat.FormatEscapeData)
+                Dim linkFile As New Media.MediaFile()
+                playingFile.CopyTagsTo(linkFile)
+                linkFile(TagCode.Artist) = playingFile.GetSearchArtist
+                value = Media.NamingConvention.GetFormatedValue(Settings.EnvironmentConfiguration.Internet.CustomWebLink(settingId - If(settingId < 37, 23, 31)), linkFile, NamingFieldFormat.FormatEscapeData)
             Case Else
                 Return False
         End Select
