@@ -16,10 +16,10 @@ Friend Class DateTimeHelper
         ElseIf DateTime.Compare(dt1.Date, dt2.Date) > 0 Then
             Return 1
         Else
-            Dim c = dt1.TimeOfDay - dt2.TimeOfDay
-            If Math.Abs(c.TotalSeconds) < 1 Then
+            Dim timeDifference = dt1.TimeOfDay - dt2.TimeOfDay
+            If Math.Abs(timeDifference.TotalSeconds) < 1 Then
                 Return 0
-            ElseIf c.TotalSeconds < 0 Then
+            ElseIf timeDifference.TotalSeconds < 0 Then
                 Return -1
             Else
                 Return 1
