@@ -94,8 +94,7 @@ Friend Class DataHelper
 
     Public Shared Function GetPointFromMessageParam(param As IntPtr) As Point
 
-        Dim t As New HiWordLowWord(param)
-        Return t.ToPoint()
+        Return New HiWordLowWord(param).ToPoint()
     End Function
 
     ''' <summary>
@@ -112,7 +111,7 @@ Friend Class DataHelper
         <FieldOffset(2)> Private highWord As Short
 
         Public Function ToPoint() As Point
-            Return New Point(CType(lowWord, Int32), CType(highWord, Int32))
+            Return New Point(lowWord, highWord)
         End Function
     End Structure
 End Class
