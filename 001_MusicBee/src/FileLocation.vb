@@ -250,15 +250,15 @@ Friend Class FileLocation
             ' Parts are full path prefixes, so a match at one level implies a match at every
             ' shallower level. Searching downward from the shared depth finds the deepest common
             ' folder.
-            Dim minVlen As Integer = If(prevLen < depth, prevLen, depth)
-            Dim vix As Integer = minVlen
+            Dim maxCommonDepth As Integer = If(prevLen < depth, prevLen, depth)
+            Dim matchLevel As Integer = maxCommonDepth
             Do
-                vix -= 1
-            Loop While vix >= 0 AndAlso String.Compare(prevParts(vix), pathParts(vix), StringComparison.OrdinalIgnoreCase) <> 0
+                matchLevel -= 1
+            Loop While matchLevel >= 0 AndAlso String.Compare(prevParts(matchLevel), pathParts(matchLevel), StringComparison.OrdinalIgnoreCase) <> 0
 
             ' No common folder: the previous run is closed and a new one starts with this file's
             ' full folder depth.
-            If vix = -1 Then
+            If matchLevel = -1 Then
                 'hierarchy does not match
                 If prevLen > 0 Then rootFolders.Add(New FilterListValue(prevParts(prevLen - 1), matchesHierarchy)) 'end of one folderSet
                 matchesHierarchy = 1 'start of new folderSet 
@@ -267,9 +267,9 @@ Friend Class FileLocation
             Else
                 matchesHierarchy += 1
                 ' The common prefix shrinks to the levels that still match.
-                vix += 1
-                Array.Copy(pathParts, prevParts, vix)
-                prevLen = vix
+                matchLevel += 1
+                Array.Copy(pathParts, prevParts, matchLevel)
+                prevLen = matchLevel
             End If
         Next
 
@@ -295,14 +295,14 @@ Friend Class FileLocation
 
             ' The key joins the drive or server root with a category digit (video 0, audiobook 1,
             ' other 2), so each category gets its own roots.
-            Dim dictIx As String = filepath.Substring(0, offset + 1) & If(file.Category = Media.MediaCategory.Video, "0", If(file.Category = Media.MediaCategory.AudioBook, "1", "2"))
+            Dim rootKey As String = filepath.Substring(0, offset + 1) & If(file.Category = Media.MediaCategory.Video, "0", If(file.Category = Media.MediaCategory.AudioBook, "1", "2"))
             Dim folderLevelArray() As HashSet(Of String) = Nothing
-            If Not groupedSets.TryGetValue(dictIx, folderLevelArray) Then
+            If Not groupedSets.TryGetValue(rootKey, folderLevelArray) Then
                 ReDim folderLevelArray(6)
                 For j As Integer = 0 To 6
                     folderLevelArray(j) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) 'filesystems are case insensitive
                 Next
-                groupedSets.Add(dictIx, folderLevelArray)
+                groupedSets.Add(rootKey, folderLevelArray)
             End If
 
             If Media.Library.KeepOrganised AndAlso category <> 0 Then
