@@ -305,7 +305,7 @@ Friend Class FileLocation
                 groupedSets.Add(rootKey, folderLevelArray)
             End If
 
-            If Media.Library.KeepOrganised AndAlso category <> 0 Then
+            If Media.Library.KeepOrganised AndAlso category <> Media.MediaCategory.None Then
                 Dim organisationFolder As FolderLocation = Media.Library.Organisation(file, category)
                 If Not organisationFolder.IsEmpty AndAlso organisationFolder.IsParentOf(file.Url) Then
                     'files in organisation folder are already grouped in one root
