@@ -205,8 +205,8 @@ Friend Structure TimePoint
         Try
             Dim index = value.IndexOf(":"c)
             If index = -1 AndAlso value.IndexOf(".") = -1 Then Return False
-            Dim h As Integer                             'hours plus minutes
-            If index = -1 Then h = 0 Else If Not Integer.TryParse(value.Substring(0, index), h) Then Return False
+            Dim m As Integer                             'minutes
+            If index = -1 Then m = 0 Else If Not Integer.TryParse(value.Substring(0, index), m) Then Return False
             ' When there is no colon, index is -1, so the search starts at 0 and the seconds field
             ' is the text before the dot.
             Dim dotIndex = value.IndexOf("."c, index + 1)  'the dot ends the seconds
@@ -216,7 +216,7 @@ Friend Structure TimePoint
             Dim fraction As Integer = 0
             ' A dot as the last character is allowed and leaves fraction at 0.
             If dotIndex < value.Length - 1 AndAlso Not Integer.TryParse(value.Substring(dotIndex + 1), fraction) Then Return False
-            result = New TimePoint(h * 60000 + s * 1000 + fraction)
+            result = New TimePoint(m * 60000 + s * 1000 + fraction)
             Return True
         Catch
             Return False
