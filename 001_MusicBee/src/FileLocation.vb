@@ -63,7 +63,7 @@ Friend Class FileLocation
     Public Shared Function GetNtfsCompliantUrl(ByVal url As Url, ByRef isTruncated As Boolean) As Url
         isTruncated = False
 
-        Dim ext As Integer = url.FilenameExtension.Length 'Only first iteration allows for existing extension that would push this over the limit
+        Dim extensionLength As Integer = url.FilenameExtension.Length 'Only first iteration allows for existing extension that would push this over the limit
 
         'iterate the backslashes starting from the end (most common case should be the first iteration unless an extended ext is used)
         Dim currentEndIndex As Integer = url.Location.Length - 1
@@ -78,11 +78,12 @@ Friend Class FileLocation
             If currentEndIndex - currentSlash > 255 Then
                 'Punt when we hit the file path limit
                 isTruncated = True
-                ' Keeps everything up to the slash, the first 255-ext characters of the segment,
-                ' then everything from the last ext characters of the segment onward.
-                url.Location = url.Location.Substring(0, currentSlash + 1) + url.Location.Substring(currentSlash + 1, 255 - ext) + url.Location.Substring(currentEndIndex - ext + 1)
+                ' Keeps everything up to the slash, the first 255-extensionLength characters of the
+                ' segment, then everything from the last extensionLength characters of the segment
+                ' onward.
+                url.Location = url.Location.Substring(0, currentSlash + 1) + url.Location.Substring(currentSlash + 1, 255 - extensionLength) + url.Location.Substring(currentEndIndex - extensionLength + 1)
             End If
-            ext = 0 'extension already prevented exceeding limit, just avoid repeating dotlen on the second cycle
+            extensionLength = 0 'extension already prevented exceeding limit, just avoid repeating extensionLength on the second cycle
 
             ' Truncation only changes text after currentSlash, so indices before it stay valid for
             ' the next pass.
