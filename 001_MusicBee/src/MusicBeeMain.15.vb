@@ -317,9 +317,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private Sub homeMenuItem_Click(sender As Object, e As EventArgs)
                     ' The selected file is cast to PodcastEpisode. The item is only visible in
                     ' podcast lists and only enabled with a selection.
-                    Dim subscription As Subscription = SubscriptionManager.GetSubscription(DirectCast(parent.SelectedFile, PodcastEpisode).SubscriptionId)
-                    If subscription IsNot Nothing AndAlso Not subscription.HomePage.IsEmpty Then
-                        Net.WebClient.OpenLink(subscription.HomePage, False)
+                    Dim episodeSubscription As Subscription = SubscriptionManager.GetSubscription(DirectCast(parent.SelectedFile, PodcastEpisode).SubscriptionId)
+                    If episodeSubscription IsNot Nothing AndAlso Not episodeSubscription.HomePage.IsEmpty Then
+                        Net.WebClient.OpenLink(episodeSubscription.HomePage, False)
                     Else
                         Global.MusicBee.Controls.ConfirmationDialog.ShowInformation(Localisation.GetTranslation("Main.msg.Tshnhpdef", "This subscription has no home page defined - you can set the home page in the subscription definition (right click/ Edit Subscription)."))
                     End If
@@ -345,16 +345,16 @@ Partial Friend NotInheritable Class MusicBeeMain
                     For n = moveEpisodeMenuItem.DropDownItems.Count - 1 To 0 Step -1
                         moveEpisodeMenuItem.DropDownItems(n).Dispose()
                     Next
-                    For Each subscription As Subscription In SubscriptionManager.GetSubscriptions
+                    For Each targetSubscription As Subscription In SubscriptionManager.GetSubscriptions
                         ' A single "&" would be read as a mnemonic marker and hidden, so it is
                         ' doubled to show literally, e.g. "Rock & Roll" stays "Rock & Roll".
-                        Dim submenuItem As New Controls.CustomToolStripMenuItem(subscription.Name.Replace("&", "&&"), AddressOf moveEpisodeMenuItem_Click)
-                        submenuItem.Tag = subscription.SubscriptionId
+                        Dim submenuItem As New Controls.CustomToolStripMenuItem(targetSubscription.Name.Replace("&", "&&"), AddressOf moveEpisodeMenuItem_Click)
+                        submenuItem.Tag = targetSubscription.SubscriptionId
                         ' A subscription is disabled when any downloaded selected episode already
                         ' belongs to it. Every selected item is cast to PodcastEpisode, so the
                         ' selection must hold only episodes.
                         For Each file As PodcastEpisode In files
-                            If file.Guid IsNot Nothing AndAlso file.IsDownloaded AndAlso file.SubscriptionId = subscription.SubscriptionId Then
+                            If file.Guid IsNot Nothing AndAlso file.IsDownloaded AndAlso file.SubscriptionId = targetSubscription.SubscriptionId Then
                                 submenuItem.Enabled = False
                             End If
                         Next
