@@ -160,21 +160,21 @@ Loop1:
             Case TagCode.FileDateModified : date1 = file1.DateModified : date2 = file2.DateModified
             Case TagCode.EpisodeDate
                 If Not TypeOf file1 Is PodcastEpisode Then
-                    Dim tmpDate As DateTime
-                    Dim tmpYear As Int32
+                    Dim parsedDate As DateTime
+                    Dim parsedYear As Int32
                     ' If a full date does not parse, a bare integer from 1 to 9999 is taken as January
                     ' 1 of that year. Otherwise the value stays DateTime.MinValue and sorts first.
-                    If Not DateTime.TryParse(file1(TagCode.EpisodeDate), tmpDate) AndAlso Int32.TryParse(file1(TagCode.EpisodeDate), tmpYear) AndAlso tmpYear > 0 AndAlso tmpYear <= 9999 Then tmpDate = New DateTime(tmpYear, 1, 1)
-                    date1 = tmpDate
+                    If Not DateTime.TryParse(file1(TagCode.EpisodeDate), parsedDate) AndAlso Int32.TryParse(file1(TagCode.EpisodeDate), parsedYear) AndAlso parsedYear > 0 AndAlso parsedYear <= 9999 Then parsedDate = New DateTime(parsedYear, 1, 1)
+                    date1 = parsedDate
                 Else
                     date1 = DirectCast(file1, PodcastEpisode).EpisodeDate
                 End If
 
                 If Not TypeOf file2 Is PodcastEpisode Then
-                    Dim tmpDate As DateTime
-                    Dim tmpYear As Int32
-                    If Not DateTime.TryParse(file2(TagCode.EpisodeDate), tmpDate) AndAlso Int32.TryParse(file2(TagCode.EpisodeDate), tmpYear) AndAlso tmpYear > 0 AndAlso tmpYear <= 9999 Then tmpDate = New DateTime(tmpYear, 1, 1)
-                    date2 = tmpDate
+                    Dim parsedDate As DateTime
+                    Dim parsedYear As Int32
+                    If Not DateTime.TryParse(file2(TagCode.EpisodeDate), parsedDate) AndAlso Int32.TryParse(file2(TagCode.EpisodeDate), parsedYear) AndAlso parsedYear > 0 AndAlso parsedYear <= 9999 Then parsedDate = New DateTime(parsedYear, 1, 1)
+                    date2 = parsedDate
                 Else
                     date2 = DirectCast(file2, PodcastEpisode).EpisodeDate
                 End If
@@ -185,36 +185,36 @@ Loop1:
         Return If(date1 = date2, 0, If(date1 < date2, -1, 1))
     End Function
     Public Shared Function CompareDates(value1 As String, value2 As String) As Integer
-        Dim tmpDate1 As DateTime
-        Dim tmpDate2 As DateTime
+        Dim date1 As DateTime
+        Dim date2 As DateTime
 
         ' A four-character value is read as a year, so "1999" becomes 1999-01-01. Four characters
         ' that are not an integer, or a year below 1, give MinValue. New DateTime throws for years outside 1 to 9999.
         If value1.Length = 4 Then
-            Dim tmpYear As Int32
-            If Not Int32.TryParse(value1, tmpYear) OrElse tmpYear < 1 Then
-                tmpDate1 = DateTime.MinValue
+            Dim parsedYear As Int32
+            If Not Int32.TryParse(value1, parsedYear) OrElse parsedYear < 1 Then
+                date1 = DateTime.MinValue
             Else
-                tmpDate1 = New DateTime(tmpYear, 1, 1)
+                date1 = New DateTime(parsedYear, 1, 1)
             End If
         Else
             ' Empty or unparsable text becomes MinValue, so all such values tie and sort first in
             ' ascending order. Parsing follows the current culture.
-            If Not DateTime.TryParse(value1, tmpDate1) Then tmpDate1 = DateTime.MinValue
+            If Not DateTime.TryParse(value1, date1) Then date1 = DateTime.MinValue
         End If
 
         If value2.Length = 4 Then
-            Dim tmpYear As Int32
-            If Not Int32.TryParse(value2, tmpYear) OrElse tmpYear < 1 Then
-                tmpDate2 = DateTime.MinValue
+            Dim parsedYear As Int32
+            If Not Int32.TryParse(value2, parsedYear) OrElse parsedYear < 1 Then
+                date2 = DateTime.MinValue
             Else
-                tmpDate2 = New DateTime(tmpYear, 1, 1)
+                date2 = New DateTime(parsedYear, 1, 1)
             End If
         Else
-            If Not DateTime.TryParse(value2, tmpDate2) Then tmpDate2 = DateTime.MinValue
+            If Not DateTime.TryParse(value2, date2) Then date2 = DateTime.MinValue
         End If
 
-        Return If(tmpDate1 = tmpDate2, 0, If(tmpDate1 < tmpDate2, -1, 1))
+        Return If(date1 = date2, 0, If(date1 < date2, -1, 1))
     End Function
     Private Shared Function YearComparer(file1 As MediaFile, file2 As MediaFile, sortingField As TagCode) As Int32
         If sortingField = TagCode.AlbumAndYear Then
