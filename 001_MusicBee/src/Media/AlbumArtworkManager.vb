@@ -1725,7 +1725,7 @@ NoPicture:
                 Else
                     Dim pictureInfo As PictureInformation = file.Artwork(0)
                     If pictureInfo.LinkToFile AndAlso Not pictureInfo.LinkedFileUrl.IsEmpty Then
-                        Return CType(pictureInfo.LinkedFileUrl, Url)
+                        Return pictureInfo.LinkedFileUrl
                     ElseIf (pictureInfo.Locations And PictureLocations.FolderThumb) = PictureLocations.FolderThumb Then
                         Return FileLocation.GetFolderThumbUrl(file)
                     End If

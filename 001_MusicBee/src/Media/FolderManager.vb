@@ -609,7 +609,7 @@ Partial Friend Class FolderManager
                             For pathIndex As Integer = 0 To paths.Length - 1
                                 If paths(pathIndex).IsParentOf(file.Url) Then
                                     episodesChanged = True
-                                    files(i) = CType(SubscriptionManager.LinkFile(file, Nothing, False), MediaFile)
+                                    files(i) = SubscriptionManager.LinkFile(file, Nothing, False)
                                     Exit For
                                 End If
                             Next
