@@ -254,91 +254,91 @@ Namespace Media
         ''' fields show their base tag. With True, translated display titles are used.
         ''' </summary>
         Public Overloads Function ToString(ByVal descriptiveTags As Boolean) As String
-            Dim f As String
+            Dim fieldText As String
             If Not descriptiveTags Then
                 Select Case Field
-                    Case TagCode.ArtistPeople : f = "Artist"
-                    Case TagCode.ComposerPeople : f = "Composer"
-                    Case TagCode.GenreSplits : f = "Genre"
-                    Case TagCode.None : f = "None"
-                    Case Else : f = Field.ToString
+                    Case TagCode.ArtistPeople : fieldText = "Artist"
+                    Case TagCode.ComposerPeople : fieldText = "Composer"
+                    Case TagCode.GenreSplits : fieldText = "Genre"
+                    Case TagCode.None : fieldText = "None"
+                    Case Else : fieldText = Field.ToString
                 End Select
             Else
                 Select Case Field
-                    Case TagCode.ArtistPeople : f = Fields.GetDisplayTitle(TagCode.Artist)
-                    Case TagCode.ComposerPeople : f = Fields.GetDisplayTitle(TagCode.Composer)
-                    Case TagCode.GenreSplits : f = Fields.GetDisplayTitle(TagCode.Genre)
-                    Case TagCode.FileTickedFlag : f = Localisation.GetTranslation("Main.msg.TickedM", "Ticked")
-                    Case TagCode.None : f = Localisation.GetTranslation("AP.msg.AnFi", "Any Field")
-                    Case Else : f = Fields.GetDisplayTitle(Field)
+                    Case TagCode.ArtistPeople : fieldText = Fields.GetDisplayTitle(TagCode.Artist)
+                    Case TagCode.ComposerPeople : fieldText = Fields.GetDisplayTitle(TagCode.Composer)
+                    Case TagCode.GenreSplits : fieldText = Fields.GetDisplayTitle(TagCode.Genre)
+                    Case TagCode.FileTickedFlag : fieldText = Localisation.GetTranslation("Main.msg.TickedM", "Ticked")
+                    Case TagCode.None : fieldText = Localisation.GetTranslation("AP.msg.AnFi", "Any Field")
+                    Case Else : fieldText = Fields.GetDisplayTitle(Field)
                 End Select
             End If
-            Dim v As String = CompareTo1
-            Dim r As Integer
+            Dim valueText As String = CompareTo1
+            Dim ratingValue As Integer
             ' Integer ratings are shown as star text, and "Unknown" is shown when that text is
             ' empty. Ticked conditions always display "true".
             If Field = TagCode.Rating Then
-                If Integer.TryParse(v, r) Then
-                    v = StringHelper.GetRating1To5String(r)
-                    If v.Length = 0 Then v = Localisation.GetTranslation("dSum.msg.Unknown", "Unknown")
+                If Integer.TryParse(valueText, ratingValue) Then
+                    valueText = StringHelper.GetRating1To5String(ratingValue)
+                    If valueText.Length = 0 Then valueText = Localisation.GetTranslation("dSum.msg.Unknown", "Unknown")
                 End If
             ElseIf Field = TagCode.FileTickedFlag Then
-                v = "true"
+                valueText = "true"
             End If
             Dim text As String = Nothing
             Select Case ComparisonType
                 Case QueryComparisonType.Contains
-                    text = String.Format(Localisation.GetTranslation("Main.msg.0co{", "{0} contains '{1}'"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.0co{", "{0} contains '{1}'"), fieldText, valueText)
                 Case QueryComparisonType.DoesNotContain
-                    text = String.Format(Localisation.GetTranslation("Main.msg.dnc", "{0} does not contain '{1}'"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.dnc", "{0} does not contain '{1}'"), fieldText, valueText)
                 Case QueryComparisonType.Is
-                    text = String.Format(Localisation.GetTranslation("Main.msg.0is{", "{0} is '{1}'"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.0is{", "{0} is '{1}'"), fieldText, valueText)
                 Case QueryComparisonType.IsNot
-                    text = String.Format(Localisation.GetTranslation("Main.msg.in", "{0} is not '{1}'"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.in", "{0} is not '{1}'"), fieldText, valueText)
                 Case QueryComparisonType.IsNull
-                    text = String.Format(Localisation.GetTranslation("Main.msg.0isnu", "{0} is null"), f)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.0isnu", "{0} is null"), fieldText)
                 Case QueryComparisonType.IsNotNull
-                    text = String.Format(Localisation.GetTranslation("Main.msg.inn", "{0} is not null"), f)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.inn", "{0} is not null"), fieldText)
                 Case QueryComparisonType.StartsWith
-                    text = String.Format(Localisation.GetTranslation("Main.msg.sw", "{0} starts with '{1}'"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.sw", "{0} starts with '{1}'"), fieldText, valueText)
                 Case QueryComparisonType.EndsWith
-                    text = String.Format(Localisation.GetTranslation("Main.msg.ew", "{0} ends with '{1}'"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.ew", "{0} ends with '{1}'"), fieldText, valueText)
                 Case QueryComparisonType.LessThan
-                    text = String.Format(Localisation.GetTranslation("Main.msg.0<1", "{0} < {1}"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.0<1", "{0} < {1}"), fieldText, valueText)
                 Case QueryComparisonType.LessThanEqual
-                    text = String.Format("{0} <= {1}", f, v)
+                    text = String.Format("{0} <= {1}", fieldText, valueText)
                 Case QueryComparisonType.GreaterThan
-                    text = String.Format(Localisation.GetTranslation("Main.msg.0>1", "{0} > {1}"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.0>1", "{0} > {1}"), fieldText, valueText)
                 Case QueryComparisonType.GreaterThanEqual
-                    text = String.Format("{0} >= {1}", f, v)
+                    text = String.Format("{0} >= {1}", fieldText, valueText)
                 Case QueryComparisonType.InRange
-                    text = String.Format(Localisation.GetTranslation("Main.msg.it", "{0} in {1} to {2}"), f, v, CompareTo2)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.it", "{0} in {1} to {2}"), fieldText, valueText, CompareTo2)
                 Case QueryComparisonType.NotInRange
-                    text = String.Format(Localisation.GetTranslation("Main.msg.nit", "{0} not in {1} to {2}"), f, v, CompareTo2)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.nit", "{0} not in {1} to {2}"), fieldText, valueText, CompareTo2)
                 Case QueryComparisonType.InTheLast
-                    text = String.Format(Localisation.GetTranslation("Main.msg.itl", "{0} in the last {1}"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.itl", "{0} in the last {1}"), fieldText, valueText)
                 Case QueryComparisonType.NotInTheLast
-                    text = String.Format(Localisation.GetTranslation("Main.msg.nitl", "{0} not in the last {1}"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.nitl", "{0} not in the last {1}"), fieldText, valueText)
                 Case QueryComparisonType.IsIn
                     ' Values are quoted and comma-joined, and Substring(1) drops the leading
                     ' comma. ["a", "b"] gives "a","b", and an empty list gives empty text.
-                    Dim vlist As String = ""
+                    Dim quotedValues As String = ""
                     For Each s As String In CompareToList
-                        vlist &= ",""" & s & """"
+                        quotedValues &= ",""" & s & """"
                     Next
-                    text = String.Format(Localisation.GetTranslation("Main.msg.0in1", "{0} in {1}"), f, If(vlist.Length = 0, "", vlist.Substring(1)))
+                    text = String.Format(Localisation.GetTranslation("Main.msg.0in1", "{0} in {1}"), fieldText, If(quotedValues.Length = 0, "", quotedValues.Substring(1)))
                 Case QueryComparisonType.IsNotIn
-                    Dim vlist As String = ""
+                    Dim quotedValues As String = ""
                     For Each s As String In CompareToList
-                        vlist &= ",""" & s & """"
+                        quotedValues &= ",""" & s & """"
                     Next
-                    text = String.Format(Localisation.GetTranslation("Main.msg.ni", "{0} not in {1}"), f, If(vlist.Length = 0, "", vlist.Substring(1)))
+                    text = String.Format(Localisation.GetTranslation("Main.msg.ni", "{0} not in {1}"), fieldText, If(quotedValues.Length = 0, "", quotedValues.Substring(1)))
                 Case QueryComparisonType.MatchesRegEx
-                    text = String.Format(Localisation.GetTranslation("Main.msg.mR", "{0} matches RegEx:  {1}"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.mR", "{0} matches RegEx:  {1}"), fieldText, valueText)
                 Case QueryComparisonType.MatchesRegExIgnoreCase
-                    text = String.Format(Localisation.GetTranslation("Main.msg.mR.2", "{0} matches RegEx/i:  {1}"), f, v)
+                    text = String.Format(Localisation.GetTranslation("Main.msg.mR.2", "{0} matches RegEx/i:  {1}"), fieldText, valueText)
                 Case QueryComparisonType.Similar
-                    text = String.Format("{0} similar to '{1}'", f, v)
+                    text = String.Format("{0} similar to '{1}'", fieldText, valueText)
             End Select
             ' The nest is always joined with the translated "and", whatever NestType holds. A
             ' comparison type with no case above leaves text as Nothing, so only this suffix is
