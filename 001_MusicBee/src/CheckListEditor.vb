@@ -33,13 +33,13 @@ Friend NotInheritable Class ListSelector
         selectionList.ShowHeader = False
         selectionList.Bounds = New Rectangle(6, 38, 316, 155)
         selectionList.TabStop = False
-        Dim chk As New Controls.ListView.ColumnHeader
+        Dim checkColumn As New Controls.ListView.ColumnHeader
         ' The check column is 1 pixel wide and hidden unless checkbox mode widens it to 16
         ' scaled pixels.
-        chk.Width = 1
-        Dim txt As New Controls.ListView.ColumnHeader
-        txt.Width = selectionList.Width
-        selectionList.Columns = New Controls.ListView.ColumnHeader() {chk, txt}
+        checkColumn.Width = 1
+        Dim textColumn As New Controls.ListView.ColumnHeader
+        textColumn.Width = selectionList.Width
+        selectionList.Columns = New Controls.ListView.ColumnHeader() {checkColumn, textColumn}
 
         mainPanel.Controls.AddRange(New Control() {selectionList, prompt})
         prompt.Initialise()
@@ -268,8 +268,8 @@ Friend NotInheritable Class ListSelector
             ' Only the full Environment.NewLine sequence splits entries. RemoveEmptyEntries
             ' drops empty lines, but a line of spaces survives the split and is dropped by the
             ' length check below.
-            Dim s() As String = Me.editBox.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
-            For Each currentString As String In s
+            Dim lines() As String = Me.editBox.Text.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+            For Each currentString As String In lines
                 currentString = currentString.Trim
                 If currentString.Length > 0 Then selectedItems.Add(currentString)
             Next
