@@ -960,13 +960,13 @@ Friend Class PlaylistInfo
                 ' title is everything after it. "#EXTINF:215,Artist - Song" gives 215000 ms and
                 ' the title Artist - Song. A length that does not parse still sets the title, and
                 ' a line without a comma is ignored.
-                Dim p As Integer = line.IndexOf(","c, 8)
-                If p <> -1 Then
+                Dim commaIndex As Integer = line.IndexOf(","c, 8)
+                If commaIndex <> -1 Then
                     Dim i As Integer
-                    If Int32.TryParse(line.Substring(8, p - 8), i) Then
+                    If Int32.TryParse(line.Substring(8, commaIndex - 8), i) Then
                         unsavedTrack.Duration = CType(i * 1000, Duration)
                     End If
-                    unsavedTrack(TagCode.Title) = line.Substring(p + 1)
+                    unsavedTrack(TagCode.Title) = line.Substring(commaIndex + 1)
                 End If
             ElseIf line.StartsWith("#EXTALBUMARTURL:", StringComparison.OrdinalIgnoreCase) Then
                 ' The art URL follows the 16-character prefix and is attached to the next entry.
@@ -1109,18 +1109,18 @@ Friend Class PlaylistInfo
     Protected Sub ReadWplPlaylist(reader As XmlTextReader, files As List(Of MediaFile), queryType As QueryType)
         Dim urlResolver As New RelativeUrlResolver(FolderPath, Nothing)
 
-        Dim strPath As String
+        Dim sourcePath As String
         Dim absoluteUrl As Url
         reader.WhitespaceHandling = WhitespaceHandling.None
         ' With no XmlResolver, external references in the file are not resolved.
         reader.XmlResolver = Nothing
         Do While (reader.Read())
             If reader.NodeType = XmlNodeType.Element AndAlso String.Compare(reader.Name, "media", StringComparison.OrdinalIgnoreCase) = 0 Then
-                strPath = reader.GetAttribute("src")
-                If strPath Is Nothing OrElse strPath.Length > 2083 Then Continue Do
+                sourcePath = reader.GetAttribute("src")
+                If sourcePath Is Nothing OrElse sourcePath.Length > 2083 Then Continue Do
                 ' Unresolvable paths are skipped, and unknown files are created through
                 ' InitialiseNewFile.
-                If urlResolver.TryGetAbsolutePath(strPath, absoluteUrl) Then
+                If urlResolver.TryGetAbsolutePath(sourcePath, absoluteUrl) Then
                     Dim file As MediaFile
                     If Not FileManager.TryGetFile(absoluteUrl, file) Then
                         file = New MediaFile()
@@ -1244,8 +1244,8 @@ Friend Class PlaylistInfo
         If reader.EndOfStream Then Return
         Dim urlResolver As New RelativeUrlResolver(FolderPath, Nothing)
 
-        Dim utf8 As Encoding = reader.CurrentEncoding
-        Dim encoding As Encoding = utf8
+        Dim readerEncoding As Encoding = reader.CurrentEncoding
+        Dim encoding As Encoding = readerEncoding
         Dim entryOn As Boolean = False
         Dim track As MediaFile
         Dim art As PictureInformation
@@ -1281,7 +1281,7 @@ Friend Class PlaylistInfo
                                             start += 1
                                             Dim [end] As Integer = GetClosingQuoteIndexOf(line, start)
                                             If [end] <> -1 Then
-                                                Dim path As String = GetText(line, start, [end] - start, utf8, encoding)
+                                                Dim path As String = GetText(line, start, [end] - start, readerEncoding, encoding)
                                                 Dim absoluteUrl As Url
                                                 If urlResolver.TryGetAbsolutePath(path, absoluteUrl) Then
                                                     art = New PictureInformation()
@@ -1306,14 +1306,14 @@ Friend Class PlaylistInfo
                                     start += 8
                                     Dim [end] As Integer = line.IndexOf("</author>", start, StringComparison.OrdinalIgnoreCase)
                                     If [end] <> -1 Then
-                                        track(TagCode.Artist) = GetText(line, start, [end] - start, utf8, encoding)
+                                        track(TagCode.Artist) = GetText(line, start, [end] - start, readerEncoding, encoding)
                                     End If
                                 End If
                             Else
                                 start += 7
                                 Dim [end] As Integer = line.IndexOf("</title>", start, StringComparison.OrdinalIgnoreCase)
                                 If [end] <> -1 Then
-                                    track(TagCode.Title) = GetText(line, start, [end] - start, utf8, encoding)
+                                    track(TagCode.Title) = GetText(line, start, [end] - start, readerEncoding, encoding)
                                 End If
                             End If
                         End If
@@ -1331,7 +1331,7 @@ Friend Class PlaylistInfo
                                 start += 1
                                 [end] = GetClosingQuoteIndexOf(line, start)
                                 If [end] <> -1 Then
-                                    Dim propertyVal As String = GetText(line, start, [end] - start, utf8, encoding).Replace("""""", """")
+                                    Dim propertyVal As String = GetText(line, start, [end] - start, readerEncoding, encoding).Replace("""""", """")
                                     If String.Compare(className, "Encoding", StringComparison.OrdinalIgnoreCase) = 0 Then
                                         Try
                                             Dim testEncoding As Encoding = System.Text.Encoding.GetEncoding(propertyVal)
@@ -1470,7 +1470,7 @@ Friend Class PlaylistInfo
                                 [end] -= 1
                             End While
                             If [end] = start Then [end] = actualEnd + 1
-                            Dim path As String = GetText(line, start + 1, [end] - start - 1, utf8, encoding)
+                            Dim path As String = GetText(line, start + 1, [end] - start - 1, readerEncoding, encoding)
                             Dim absoluteUrl As Url
                             If urlResolver.TryGetAbsolutePath(path, absoluteUrl) Then
                                 Dim cachedFile As MediaFile
