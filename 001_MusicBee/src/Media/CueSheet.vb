@@ -429,7 +429,7 @@ Namespace Media
 		End Function
 
 		Private Function ParseLine(text As String) As List(Of String)
-			Dim r As New List(Of String)()
+			Dim words As New List(Of String)()
 			Dim i As Integer = 0
 			Dim keepCommentLineAsOneText As Boolean = False
 			Dim word As New StringBuilder(256)
@@ -476,11 +476,11 @@ Namespace Media
 							End If
 						End While
 					End If
-					r.Add(word.ToString())
+					words.Add(word.ToString())
 
 					' After an unquoted "REM X", the rest of the line becomes one word, spaces
 					' included. This keeps REM values whole as the third word.
-					If Not quoted AndAlso r.Count = 2 AndAlso String.Compare(r(0), "REM", StringComparison.OrdinalIgnoreCase) = 0 Then
+					If Not quoted AndAlso words.Count = 2 AndAlso String.Compare(words(0), "REM", StringComparison.OrdinalIgnoreCase) = 0 Then
 						keepCommentLineAsOneText = True
 					End If
 
@@ -490,7 +490,7 @@ Namespace Media
 				End If
 			End While
 
-			Return r
+			Return words
 		End Function
 
 		Public Function Parse(cueSheetText As String, musicFolderPath As FolderLocation) As String
