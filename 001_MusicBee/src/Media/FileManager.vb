@@ -178,7 +178,7 @@ Partial Friend Class FileManager
         Dim offset As Integer = url.Length - 1
         If url(offset) = "#"c Then offset -= 1
 
-        Dim iEnd As Integer = offset
+        Dim lastDigitIndex As Integer = offset
         While offset > 0 AndAlso Char.IsDigit(url, offset)
             offset -= 1
         End While
@@ -191,7 +191,7 @@ Partial Friend Class FileManager
         Dim i As Integer
         ' If no digits were found, as in "a.flac#", the parse fails and the full string is looked
         ' up as an ordinary URL.
-        If Not Int32.TryParse(url.Substring(offset + 1, iEnd - offset), i) Then
+        If Not Int32.TryParse(url.Substring(offset + 1, lastDigitIndex - offset), i) Then
             Return GetFile(CType(url, Url))
         End If
 
@@ -687,8 +687,7 @@ Partial Friend Class FileManager
         cacheManager.Update(file)
 
         'update changes in fileSave queue to use new url in case the file is renamed 
-        Dim f As UpdatePendingFileSaveDelegate = AddressOf file.UpdateFileSync
-        FileSaveManager.UpdatePendingFileSave(oldUrl, f)
+        FileSaveManager.UpdatePendingFileSave(oldUrl, AddressOf file.UpdateFileSync)
 
         Return file
     End Function
