@@ -1776,8 +1776,7 @@ Friend Class MediaFile
         Me.TagVersion = sourceFile.TagVersion
         Me.Status = sourceFile.Status
         If TypeOf Me Is PodcastEpisode Then
-            Dim episode As PodcastEpisode = CType(Me, PodcastEpisode)
-            episode.SynchroniseEpisodeDateTags(True)
+            CType(Me, PodcastEpisode).SynchroniseEpisodeDateTags(True)
         End If
         If reset AndAlso sourceFile.Artwork.IsInitialised Then
             If scanFileArtwork Then
@@ -1859,8 +1858,7 @@ Friend Class MediaFile
         End If
         File.SetFileTags(Me, changedTags, Me.GetPictures(), saveAsFormat)
         If TypeOf Me Is PodcastEpisode Then
-            Dim episode As PodcastEpisode = CType(Me, PodcastEpisode)
-            episode.SynchroniseEpisodeDateTags(False)
+            CType(Me, PodcastEpisode).SynchroniseEpisodeDateTags(False)
         End If
         Me.RestoreUnchangedMultiTags(previousFile)
         ' The duplicate, lyrics-search and unticked flags are not stored in the file tags, so they
@@ -2802,8 +2800,7 @@ Friend Class MediaFile
         Dim index As Integer = 0
         Do While (index <= lastNonEmptyPromptIndex)
             selectedPrompts(index) = prompts(index)
-            Dim convention As NamingConvention = New NamingConvention(namingRules(index))
-            namingConventions(index) = convention
+            namingConventions(index) = New NamingConvention(namingRules(index))
             index += 1
         Loop
         Return ExecuteGetSummaryInformation(selectedPrompts, namingConventions, fillBlanks, splitMultiValueTags)

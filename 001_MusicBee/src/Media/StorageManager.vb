@@ -951,8 +951,7 @@ Namespace Media
         End Sub
 
         Public Shared Sub SetFileInfo(ByVal url As Url, ByVal fileInfo As FileInfo)
-            Dim urlStorage As Storage = StorageManager.GetStorage(url)
-            urlStorage.SetFileInfo(url, fileInfo)
+            StorageManager.GetStorage(url).SetFileInfo(url, fileInfo)
         End Sub
 
         ''' <summary>
@@ -975,8 +974,7 @@ Namespace Media
         End Sub
 
         Public Shared Sub UpdatePlaylist(ByVal playlist As PlaylistInfo, ByVal files As IList(Of MediaFile))
-            Dim playlistStorage As Storage = GetStorage(playlist.Url)
-            playlistStorage.UpdatePlaylist(playlist, files)
+            GetStorage(playlist.Url).UpdatePlaylist(playlist, files)
         End Sub
 
         ''' <summary>
