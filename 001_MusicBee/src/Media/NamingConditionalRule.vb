@@ -262,12 +262,12 @@ Friend Class NamingConditionalRule
       Case NamingFunctionCode.Pad
         Dim index As Integer = 0
         NamingConvention.GetFormatedValue(Me.Parameter0, file, sourceFileIndex, formatType, applyFileNamingRules, Me.textValue, index)
-        Dim len As Integer
+        Dim numericValue As Integer
         ' A non-integer value or a width over 10 returns the value unchanged. Pad("7",3) uses
         ' format "000" and gives "007". Values longer than the width are not cut: "1234" stays
         ' "1234".
-        If Not Integer.TryParse(Me.textValue.ToString, len) OrElse CInt(Me.Parameter1) > 10 Then Return Me.textValue.ToString
-        Return len.ToString("0000000000".Substring(0, CInt(Me.Parameter1)))
+        If Not Integer.TryParse(Me.textValue.ToString, numericValue) OrElse CInt(Me.Parameter1) > 10 Then Return Me.textValue.ToString
+        Return numericValue.ToString("0000000000".Substring(0, CInt(Me.Parameter1)))
       Case NamingFunctionCode.Length
         Dim index As Integer = 0
         NamingConvention.GetFormatedValue(Me.Parameter0, file, sourceFileIndex, formatType, applyFileNamingRules, Me.textValue, index)
