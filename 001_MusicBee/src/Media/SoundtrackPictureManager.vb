@@ -362,22 +362,22 @@ Namespace Media
 				If i >= lyrics.Length Then Exit While
 				Dim ignoreLine As Boolean = False
 				Select Case lyrics(i)
-					Case ChrW(10), ChrW(13)
+					Case lf, cr
 						Do
 							' Only LF adds a line break to the previous segment, so CRLF and LF
 							' count once each and blank lines survive as extra breaks.
-							If resultList.Count > 0 AndAlso lyrics(i) = ChrW(10) Then
+							If resultList.Count > 0 AndAlso lyrics(i) = lf Then
 								Dim segment As LyricsSegment = resultList(resultList.Count - 1)
 								segment.Text += Environment.NewLine
 								resultList(resultList.Count - 1) = segment
 							End If
 							i += 1
 							If i >= lyrics.Length Then Exit While
-						Loop While lyrics(i) = ChrW(13) OrElse lyrics(i) = ChrW(10)
+						Loop While lyrics(i) = cr OrElse lyrics(i) = lf
 					Case "["c
 						' A tag must close on the same line. Otherwise the whole text is not
 						' treated as synchronised.
-						Dim rightBracketIndex As Integer = lyrics.IndexOfAny(New Char() {"]"c, ChrW(13), ChrW(10)}, i)
+						Dim rightBracketIndex As Integer = lyrics.IndexOfAny(New Char() {"]"c, cr, lf}, i)
 						If rightBracketIndex = -1 OrElse lyrics(rightBracketIndex) <> "]"c Then
 							Return Nothing
 						End If
@@ -415,7 +415,7 @@ Namespace Media
 									j += 1
 								Loop
 								If j = lyrics.Length OrElse lyrics(j) <> "["c OrElse (Not syncParsed) Then Exit While
-								Dim nextIndex As Integer = lyrics.IndexOfAny(New Char() {"]"c, ChrW(13), ChrW(10)}, j)
+								Dim nextIndex As Integer = lyrics.IndexOfAny(New Char() {"]"c, cr, lf}, j)
 								Dim parsedTime As TimePoint
 								If nextIndex = -1 OrElse lyrics(nextIndex) <> "]"c OrElse Not TimePoint.TryParse(lyrics.Substring(j + 1, nextIndex - j - 1), parsedTime) Then Exit While
 								time = parsedTime
@@ -444,7 +444,7 @@ Namespace Media
 							If j = lyrics.Length Then
 								lineEndIndex = j
 							Else
-								lineEndIndex = lyrics.IndexOfAny(New Char() {ChrW(13), ChrW(10)}, j)
+								lineEndIndex = lyrics.IndexOfAny(New Char() {cr, lf}, j)
 								If lineEndIndex = -1 Then lineEndIndex = lyrics.Length
 							End If
 							Dim segment As New LyricsSegment(time, lyrics.Substring(j, lineEndIndex - j))
@@ -490,7 +490,7 @@ Namespace Media
 							End If
 							i = lineEndIndex + 1
 							If i >= lyrics.Length Then Exit While
-							If lyrics(lineEndIndex) = ChrW(13) AndAlso lyrics(i) = ChrW(10) Then
+							If lyrics(lineEndIndex) = cr AndAlso lyrics(i) = lf Then
 								i += 1
 								If i = lyrics.Length Then Exit While
 							End If
@@ -505,7 +505,7 @@ Namespace Media
 						ignoreLine = True
 				End Select
 				If ignoreLine Then
-					Dim lineEndIndex As Integer = lyrics.IndexOfAny(New Char() {ChrW(13), ChrW(10)}, i)
+					Dim lineEndIndex As Integer = lyrics.IndexOfAny(New Char() {cr, lf}, i)
 					If lineEndIndex = -1 Then lineEndIndex = lyrics.Length
 					If resultList.Count > 0 Then
 						Dim lastSegment As LyricsSegment = resultList(resultList.Count - 1)
@@ -514,7 +514,7 @@ Namespace Media
 					End If
 					i = lineEndIndex + 1
 					If i >= lyrics.Length Then Exit While
-					If lyrics(lineEndIndex) = ChrW(13) AndAlso lyrics(i) = ChrW(10) Then
+					If lyrics(lineEndIndex) = cr AndAlso lyrics(i) = lf Then
 						i += 1
 						If i = lyrics.Length Then Exit While
 					End If
