@@ -3671,14 +3671,14 @@ Friend Class MediaFile
                         If value.Length <= 4 Then
                             Me.cache(Me.cacheItemCount) = New ComparableTagData(value, existingCaseInsensitiveId, value)
                         Else
-                            Dim date1 As DateTime
-                            If Not DateTime.TryParse(value, date1) AndAlso Not DateTime.TryParse(value, MediaFile.alternativeCulture, System.Globalization.DateTimeStyles.None, date1) Then
+                            Dim parsedDate As DateTime
+                            If Not DateTime.TryParse(value, parsedDate) AndAlso Not DateTime.TryParse(value, MediaFile.alternativeCulture, System.Globalization.DateTimeStyles.None, parsedDate) Then
                                 Me.cache(Me.cacheItemCount) = New ComparableTagData(value, existingCaseInsensitiveId, value)
                             Else
                                 ' Dates are stored as yyyyMMdd so they sort as plain text. For
                                 ' example, 12 March 1987 becomes "19870312", and YearOnly takes
                                 ' its first four characters.
-                                Me.cache(Me.cacheItemCount) = New ComparableTagData(value, existingCaseInsensitiveId, date1.ToString("yyyyMMdd"))
+                                Me.cache(Me.cacheItemCount) = New ComparableTagData(value, existingCaseInsensitiveId, parsedDate.ToString("yyyyMMdd"))
                             End If
                         End If
                 End Select
