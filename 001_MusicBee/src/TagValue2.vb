@@ -24,7 +24,7 @@ Friend Structure TagValue2
     ''' <summary>
     ''' Equality compares Code only, ignoring Value.
     ''' </summary>
-    Private Function EqualsValue(ByVal other As TagValue2) As Boolean Implements IEquatable(Of TagValue2).Equals
+    Private Function EqualsCode(ByVal other As TagValue2) As Boolean Implements IEquatable(Of TagValue2).Equals
         Return Code = other.Code
     End Function
 
