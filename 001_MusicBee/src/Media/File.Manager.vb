@@ -375,7 +375,7 @@ Partial Class FileManager
 
       Dim startTime As Long = DateTime.UtcNow.Ticks
       Dim remainingUnsavedFilesCount As Integer = 0
-      Dim currentStatus As Integer = 0
+      Dim successfulSaveCount As Integer = 0
       Dim selectedFilesUpdatedIdx As Integer = -1
       Dim savedFilesCount As Integer = 0
       Dim selectedFilesUpdatedCount As Integer = 0
@@ -455,7 +455,7 @@ Partial Class FileManager
           Select Case SaveFile(currentSaveInfo, True, fromTo, dereferencedArtworkList)
 
             Case FileSaveStatus.Success
-              currentStatus += 1
+              successfulSaveCount += 1
 
               ' The save is done: lookups go back to the disk, and WaitForFileSave returns.
               SyncLock pendingUnsavedFiles

@@ -54,13 +54,13 @@ Namespace Media
      ' The first save of the process moves the current library file to the .bak file and writes a
      ' fresh one. Later saves overwrite the same file in place.
      If Not previousCommit Then
-      Dim file = NativeIO.File.GetFileInformation(cacheFileUrl)
+      Dim cacheFileInfo = NativeIO.File.GetFileInformation(cacheFileUrl)
       Dim size As Long
-      If Not file.Exists Then
+      If Not cacheFileInfo.Exists Then
        ' With no earlier file, 8192000 bytes are reserved up front.
        size = 8192000L
       Else
-       size = file.Length
+       size = cacheFileInfo.Length
        MassStorage.ReplaceFile(cacheFileUrl, backupFileUrl, False)
       End If
       ' This is set before writing, so even if this write fails, later saves write in place and do
