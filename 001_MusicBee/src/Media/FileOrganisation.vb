@@ -40,16 +40,16 @@ Namespace Media
 			' Looks for a "_<digits>" suffix before the extension, the form used for unique names.
 			' For "Song_2.mp3" the dot is at 6, so the scan steps back over "2" and stops on "_"
 			' at 4. A name with no dot starts at -2 and counts as needing a rename.
-			Dim dotPos As Int32 = fileName.LastIndexOf("."c) - 1
-			Do While dotPos >= 0 AndAlso Char.IsDigit(fileName.Chars(dotPos))
-				dotPos -= 1
+			Dim underscoreIndex As Int32 = fileName.LastIndexOf("."c) - 1
+			Do While underscoreIndex >= 0 AndAlso Char.IsDigit(fileName.Chars(underscoreIndex))
+				underscoreIndex -= 1
 			Loop
-			If dotPos < 0 OrElse fileName.Chars(dotPos) <> "_"c Then Return True
+			If underscoreIndex < 0 OrElse fileName.Chars(underscoreIndex) <> "_"c Then Return True
 			Dim extension As String = file.Url.FilenameExtension
 			Dim newUrl As Url = template.GetFormatedUrl(template.RootFolderPath, file, extension, -1)
 			' Compares the template target with the current folder plus the name without its
 			' suffix, e.g. "Song.mp3". Any other difference still needs a rename.
-			If newUrl <> FileLocation.BuildUrl(file.Url.FolderPath, fileName.Substring(0, dotPos) & extension) Then Return True
+			If newUrl <> FileLocation.BuildUrl(file.Url.FolderPath, fileName.Substring(0, underscoreIndex) & extension) Then Return True
 			' A numbered name is kept only while the plain target name is taken by another file.
 			' If that name is free, the file should be renamed to it.
 			Return Not StorageManager.FileExists(newUrl)
