@@ -121,8 +121,8 @@ Namespace Media
                 funcCategories.GetCount(numOfCategories)
                 ' CInt turns the count into Integer, so a count of 0 gives an upper bound of -1
                 ' and the loop simply does not run.
-                For co = 0 To CInt(numOfCategories) - 1
-                    Dim propVariant = GetPropertyVariant(funcCategories, co)
+                For i = 0 To CInt(numOfCategories) - 1
+                    Dim propVariant = GetPropertyVariant(funcCategories, i)
                     If propVariant.GuidValue = PortableDeviceGuids.WPD_FUNCTIONAL_CATEGORY_STORAGE Then
                         hasStorageCapability = True
                         Exit For
@@ -147,8 +147,8 @@ Namespace Media
             deviceCapabilities.GetSupportedContentTypes(PortableDeviceGuids.WPD_FUNCTIONAL_CATEGORY_ALL, contentTypes)
             contentTypes.GetCount(numOfContentTypes)
             Dim hasAudioCapability As Boolean = False
-            For co = 0 To CInt(numOfContentTypes) - 1
-                Dim propVariant = GetPropertyVariant(contentTypes, co)
+            For i = 0 To CInt(numOfContentTypes) - 1
+                Dim propVariant = GetPropertyVariant(contentTypes, i)
                 If propVariant.GuidValue = PortableDeviceGuids.WPD_CONTENT_TYPE_AUDIO Then
                     hasAudioCapability = True
                 ElseIf propVariant.GuidValue = PortableDeviceGuids.WPD_CONTENT_TYPE_PLAYLIST Then
@@ -171,8 +171,8 @@ Namespace Media
             Dim pvCollAudio As IPortableDevicePropVariantCollection
             deviceCapabilities.GetSupportedFormats(PortableDeviceGuids.WPD_CONTENT_TYPE_AUDIO, pvCollAudio)
             pvCollAudio.GetCount(numOfContentTypes)
-            For co = 0 To CInt(numOfContentTypes) - 1
-                Dim format = GetPropertyVariant(pvCollAudio, co).GuidValue
+            For i = 0 To CInt(numOfContentTypes) - 1
+                Dim format = GetPropertyVariant(pvCollAudio, i).GuidValue
                 If format = PortableDeviceGuids.WPD_OBJECT_FORMAT_MP3 Then
                     SupportedAudioFormats.Add(FileCodec.Mp3)
                 ElseIf format = PortableDeviceGuids.WPD_OBJECT_FORMAT_WMA Then
@@ -196,8 +196,8 @@ Namespace Media
             ' Only JFIF or EXIF is kept here, and whichever of the two is listed later wins. PNG,
             ' GIF and BMP are recorded as supported but are never queried for reference support.
             Dim imageFormat As Guid = Guid.Empty
-            For co = 0 To CInt(numOfContentTypes) - 1
-                Dim format = GetPropertyVariant(pvCollImage, co).GuidValue
+            For i = 0 To CInt(numOfContentTypes) - 1
+                Dim format = GetPropertyVariant(pvCollImage, i).GuidValue
                 If format = PortableDeviceGuids.WPD_OBJECT_FORMAT_JFIF Then
                     imageFormat = format
                     SupportedImageFormats.Add("JPEG")
@@ -220,8 +220,8 @@ Namespace Media
             pvCollPlaylist.GetCount(numOfContentTypes)
             ' This stays False unless the PLA playlist format is listed.
             IsNativePlaylistSupported = False
-            For co = 0 To CInt(numOfContentTypes) - 1
-                Dim format = GetPropertyVariant(pvCollPlaylist, co).GuidValue
+            For i = 0 To CInt(numOfContentTypes) - 1
+                Dim format = GetPropertyVariant(pvCollPlaylist, i).GuidValue
                 If format = PortableDeviceGuids.WPD_OBJECT_FORMAT_PLAPLAYLIST Then
                     IsNativePlaylistSupported = True
                     Exit For
@@ -237,9 +237,9 @@ Namespace Media
                     ' The count is UInt32, so "numOfContentTypes - 1" would overflow when the
                     ' count is 0 and throw under VB's default overflow checks. The "> 0" guard
                     ' around this loop and the loops at 249, 276 and 335 prevents that.
-                    For co As UInt32 = 0 To numOfContentTypes - 1
+                    For i As UInt32 = 0 To numOfContentTypes - 1
                         Dim key As PortableDeviceApiLib._tagpropertykey
-                        keys.GetAt(co, key)
+                        keys.GetAt(i, key)
                         If (key.fmtid.Equals(PortableDeviceKeys.WPD_OBJECT_REFERENCES.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_OBJECT_REFERENCES.pid) Then
                             isPictureReferencesSupported = True
                         End If
@@ -253,9 +253,9 @@ Namespace Media
             keys.GetCount(numOfContentTypes)
             If numOfContentTypes > 0 Then
 
-                For co As UInt32 = 0 To numOfContentTypes - 1
+                For i As UInt32 = 0 To numOfContentTypes - 1
                     Dim key As PortableDeviceApiLib._tagpropertykey
-                    keys.GetAt(co, key)
+                    keys.GetAt(i, key)
                     If (key.fmtid.Equals(PortableDeviceKeys.WPD_MEDIA_COMPOSER.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MEDIA_COMPOSER.pid) Then
                         supportedFileProperties.Add(TagCode.Composer)
                     ElseIf (key.fmtid.Equals(PortableDeviceKeys.WPD_MUSIC_MOOD.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_MUSIC_MOOD.pid) Then
@@ -282,9 +282,9 @@ Namespace Media
             commands.GetCount(numOfContentTypes)
             If numOfContentTypes > 0 Then
 
-                For co As UInt32 = 0 To numOfContentTypes - 1
+                For i As UInt32 = 0 To numOfContentTypes - 1
                     Dim key As PortableDeviceApiLib._tagpropertykey
-                    commands.GetAt(co, key)
+                    commands.GetAt(i, key)
                     If (key.fmtid.Equals(PortableDeviceKeys.WPD_COMMAND_OBJECT_MANAGEMENT_MOVE_OBJECTS.fmtid) AndAlso key.pid = PortableDeviceKeys.WPD_COMMAND_OBJECT_MANAGEMENT_MOVE_OBJECTS.pid) Then
                         IsFileMoveSupported = True
                     End If
@@ -348,8 +348,8 @@ Namespace Media
                     End If
                 End If
                 If objectIdsCount > 0 Then
-                    For co As UInt32 = 0 To objectIdsCount - 1
-                        Dim objectId As String = GetPropertyString(objectIds, co)
+                    For i As UInt32 = 0 To objectIdsCount - 1
+                        Dim objectId As String = GetPropertyString(objectIds, i)
                         ' Object ids that come back as Nothing are skipped and add nothing to
                         ' totalStorage.
                         If objectId IsNot Nothing Then
@@ -437,8 +437,8 @@ Namespace Media
             'get the device paths
             RootFolderPath = FolderLocation.Empty
             Dim firstStorageFolderPath = FolderLocation.Empty
-            For co = 0 To storageObjectIds.Count - 1
-                Dim objectId = storageObjectIds(co)
+            For i = 0 To storageObjectIds.Count - 1
+                Dim objectId = storageObjectIds(i)
                 Dim folderPath As FolderLocation
                 ' An id that is already cached reuses its path and is not added to StoragePaths
                 ' again.
@@ -455,7 +455,7 @@ Namespace Media
                 End If
                 ' The first storage's path is kept as the fallback root for when no storage
                 ' contains a Music folder.
-                If co = 0 Then firstStorageFolderPath = folderPath
+                If i = 0 Then firstStorageFolderPath = folderPath
 
                 For Each p In GetFoldersByObjectId(objectId) 'deep dive into subfolders to get a few known special folders
                     ' RootFolderPath becomes the storage path itself, not its Music folder, and
