@@ -236,7 +236,7 @@ Namespace Media
 
                     ' The count is UInt32, so "numOfContentTypes - 1" would overflow when the
                     ' count is 0 and throw under VB's default overflow checks. The "> 0" guard
-                    ' around this loop and the loops at 249, 276 and 335 prevents that.
+                    ' around this loop and the three UInt32 loops below it prevents that.
                     For i As UInt32 = 0 To numOfContentTypes - 1
                         Dim key As PortableDeviceApiLib._tagpropertykey
                         keys.GetAt(i, key)
