@@ -1504,9 +1504,8 @@ Partial Friend NotInheritable Class CdRipperPanel
         ' Album.Tracks gets one entry per row, data and unchecked rows included, so its index is
         ' the track number minus 1. ripInfo.Tracks lists only the tracks to rip, which in album
         ' mode are all audio tracks.
-        For ii As Integer = 0 To fileList.ItemCount - 1
-            Dim i As Integer = ii
-            Dim item As Controls.ListView.ListViewItem = fileList(ii)
+        For i As Integer = 0 To fileList.ItemCount - 1
+            Dim item As Controls.ListView.ListViewItem = fileList(i)
             item(5).Text = ""
             Dim isAudioTrack As Boolean = selectedCdDrive.IsAudioTrack(i)
             If isAudioTrack AndAlso (singleFileForAlbum.Checked OrElse item.Checked) Then
