@@ -1518,9 +1518,9 @@ Partial Friend NotInheritable Class CdRipperPanel
             track.TrackNo = i + 1
             track.DiscNo = ripInfo.Album.DiscNo
             track.TotalDiscs = ripInfo.Album.TotalDiscs
-            Dim albumInfo As String = item(1).Text
-            If Not String.IsNullOrEmpty(albumInfo) Then
-                track.DisplayArtist = albumInfo.TrimEnd()
+            Dim cellText As String = item(1).Text
+            If Not String.IsNullOrEmpty(cellText) Then
+                track.DisplayArtist = cellText.TrimEnd()
                 ' A single row artist that differs from the album artist, ignoring case, moves the
                 ' album artist into AlbumArtist instead of Artist.
                 If String.Compare(track.DisplayArtist, ripInfo.Album.Artist, StringComparison.OrdinalIgnoreCase) <> 0 Then
@@ -1529,9 +1529,9 @@ Partial Friend NotInheritable Class CdRipperPanel
             Else
                 track.DisplayArtist = ripInfo.Album.Artist
             End If
-            albumInfo = item(2).Text
-            If Not String.IsNullOrEmpty(albumInfo) Then
-                track.Title = albumInfo.TrimEnd()
+            cellText = item(2).Text
+            If Not String.IsNullOrEmpty(cellText) Then
+                track.Title = cellText.TrimEnd()
             Else
                 track.Title = Localisation.UnknownValue
             End If
