@@ -1850,11 +1850,11 @@ Partial Friend NotInheritable Class CdRipperPanel
                 If volumeLevelingList.Count = 0 Then
                     volumeLevelingList.AddRange(encodeList)
                 Else
-                    For Each encodeInfo1 As EncodeInformation In volumeLevelingList
-                        For Each encodeInfo2 As EncodeInformation In encodeList
-                            If encodeInfo1.File IsNot encodeInfo2.File Then Continue For
-                            encodeInfo1.SoundUrl = encodeInfo2.SoundUrl
-                            encodeInfo1.RipStatus = encodeInfo2.RipStatus
+                    For Each levelingInfo As EncodeInformation In volumeLevelingList
+                        For Each currentInfo As EncodeInformation In encodeList
+                            If levelingInfo.File IsNot currentInfo.File Then Continue For
+                            levelingInfo.SoundUrl = currentInfo.SoundUrl
+                            levelingInfo.RipStatus = currentInfo.RipStatus
                             Exit For
                         Next
                     Next
