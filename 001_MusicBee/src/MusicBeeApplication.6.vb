@@ -407,8 +407,8 @@ Partial Friend Class MusicBeeApplication
         Private Shared Sub SetFileRating(files As IList(Of MediaFile), parameter As Object, rating As Integer)
             ' The parameter is the rated field from a rating menu, or Nothing from a hotkey. Any
             ' value other than RatingAlbum is treated as the track rating.
-            Dim tc = If(CType(parameter, TagCode) = TagCode.RatingAlbum, TagCode.RatingAlbum, TagCode.Rating)
-            If tc = TagCode.Rating Then
+            Dim ratingField = If(CType(parameter, TagCode) = TagCode.RatingAlbum, TagCode.RatingAlbum, TagCode.Rating)
+            If ratingField = TagCode.Rating Then
                 For n = 0 To files.Count() - 1
                     FileManager.SaveRating(files(n), rating)
                 Next
@@ -419,15 +419,15 @@ Partial Friend Class MusicBeeApplication
                 Dim saveInfo As FileSaveInformation() = New FileSaveInformation(files.Count() - 1) {}
                 ' All album-rating changes share one undo batch, so a single undo reverts them
                 ' together.
-                Dim batchId = TagUndoManager.GetNextBatchId(Fields.GetDisplayTitle(tc))
+                Dim batchId = TagUndoManager.GetNextBatchId(Fields.GetDisplayTitle(ratingField))
                 For n = 0 To files.Count() - 1
                     Dim file = files(n)
                     Dim info = New FileSaveInformation(file, batchId, True)
                     ' The file object is locked while its tag value is written.
                     SyncLock file
-                        file(tc) = rating.ToString
+                        file(ratingField) = rating.ToString
                     End SyncLock
-                    info.UpdatedFields = {tc}
+                    info.UpdatedFields = {ratingField}
                     info.ShowFilesUpdatedCount = True
                     saveInfo(n) = info
                 Next
@@ -435,7 +435,7 @@ Partial Friend Class MusicBeeApplication
                 FileManager.SaveFiles(saveInfo, True)
             End If
 
-            OnNotifyFilesUpdated(files, tc, False)
+            OnNotifyFilesUpdated(files, ratingField, False)
         End Sub
 
         Private Shared Sub SetFileRating(files As IList(Of MediaFile), increment As Single)
