@@ -180,9 +180,9 @@ Friend NotInheritable Class SubscriptionEditorPanel
 
                   ' Parse into a temporary so the existing episodes in workingSubscription are not
                   ' replaced. Only the artwork URL is taken, and any failure is ignored.
-                  Dim temp As New Subscription
-                  If Subscription.TryParse(data, temp) Then
-                     workingSubscription.ArtworkUrl = temp.ArtworkUrl
+                  Dim parsedSubscription As New Subscription
+                  If Subscription.TryParse(data, parsedSubscription) Then
+                     workingSubscription.ArtworkUrl = parsedSubscription.ArtworkUrl
                   End If
 
                Catch
