@@ -117,8 +117,8 @@ Partial Friend NotInheritable Class RadioPlaylistEditorPanel
         playRandomly.Checked = playlist.ShuffleEntireMix
 
         ' Rows are appended in playlist order so that row i shows Criteria(i).
-        For Each sm As Media.SmartPlaylist In playlist.Criteria
-            AddCriteriaRow(criteriaRows.Count, sm)
+        For Each criteria As Media.SmartPlaylist In playlist.Criteria
+            AddCriteriaRow(criteriaRows.Count, criteria)
         Next
     End Sub
 
@@ -204,15 +204,15 @@ Partial Friend NotInheritable Class RadioPlaylistEditorPanel
         ' Later rows move down and their Tags go up by one before the insert, so each Tag
         ' again equals the row's list position.
         For i As Integer = index To criteriaRows.Count - 1
-            Dim ri As CriteriaRow = criteriaRows(i)
-            ri.CriteriaControl.Top += rowHeight
-            ri.CriteriaControl.Selector.Tag = i + 1
-            ri.CountControl.Tag = i + 1
-            ri.CountControl.Top += rowHeight
-            ri.AddButton.Tag = i + 1
-            ri.AddButton.Top += rowHeight
-            ri.DeleteButton.Tag = i + 1
-            ri.DeleteButton.Top += rowHeight
+            Dim movedRow As CriteriaRow = criteriaRows(i)
+            movedRow.CriteriaControl.Top += rowHeight
+            movedRow.CriteriaControl.Selector.Tag = i + 1
+            movedRow.CountControl.Tag = i + 1
+            movedRow.CountControl.Top += rowHeight
+            movedRow.AddButton.Tag = i + 1
+            movedRow.AddButton.Top += rowHeight
+            movedRow.DeleteButton.Tag = i + 1
+            movedRow.DeleteButton.Top += rowHeight
         Next
         criteriaRows.Insert(index, row)
 
