@@ -473,8 +473,8 @@ Partial Class WebServices
 						If idx <> -1 Then
 							' 8 is the length of "<lyrics>", so idx now points at the lyric text.
 							idx += 8
-							Dim idx2 = output.IndexOf("</lyrics>", idx, StringComparison.OrdinalIgnoreCase)
-							output = output.Substring(idx, idx2 - idx).Trim()
+							Dim lyricsEnd = output.IndexOf("</lyrics>", idx, StringComparison.OrdinalIgnoreCase)
+							output = output.Substring(idx, lyricsEnd - idx).Trim()
 							' A takedown marker in the text counts as no lyrics.
 							If output.IndexOf("{{gracenote_takedown}}", StringComparison.OrdinalIgnoreCase) <> -1 Then Return Nothing
 							Return New LyricsInformation(WebHost.LyricWiki, output)
