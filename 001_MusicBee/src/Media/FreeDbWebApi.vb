@@ -100,25 +100,25 @@ Partial Friend Class WebServices
             ' Track numbers become one-based, so TTITLE0 is track 1. Every track is placed on disc
             ' 1 of 1.
             For i As Integer = 0 To titles.Count - 1
-                Dim t As String = titles(i)
+                Dim trackTitle As String = titles(i)
                 Dim track As New AlbumTrack()
                 track.TrackNo = i + 1
                 track(TagCode.TrackNo) = track.TrackNo.ToString()
                 track.DiscNo = 1
                 track.TotalDiscs = 1
-                Dim index As Integer = t.IndexOf(" / ")
+                Dim index As Integer = trackTitle.IndexOf(" / ")
                 If index = -1 Then
                     track.DisplayArtist = Nothing
-                    If t.Length > 0 Then
-                        track.Title = t
+                    If trackTitle.Length > 0 Then
+                        track.Title = trackTitle
                     Else
                         ' An empty title gets a placeholder, e.g. "Track 03" for the third track.
                         track.Title = ("Track " & track.TrackNo.ToString("00"))
                     End If
                 Else
                     ' A track title containing " / " is split into its own artist and title.
-                    track.DisplayArtist = t.Substring(0, index).TrimEnd()
-                    track.Title = t.Substring(index + 3).Trim()
+                    track.DisplayArtist = trackTitle.Substring(0, index).TrimEnd()
+                    track.Title = trackTitle.Substring(index + 3).Trim()
                 End If
                 album.Tracks.Add(track)
             Next

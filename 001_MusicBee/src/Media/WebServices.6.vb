@@ -457,10 +457,10 @@ Partial Friend Class WebServices
                                 movieId = reader.ReadString()
                             ElseIf String.Compare(reader.Name, "title", StringComparison.Ordinal) = 0 OrElse _
                                     String.Compare(reader.Name, "original_title", StringComparison.Ordinal) = 0 Then
-                                Dim t = reader.ReadString()
+                                Dim resultTitle = reader.ReadString()
                                 ' Returns the first result whose title or original title is
                                 ' similar to the query.
-                                If StringHelper.IsSimilar(t, title) Then
+                                If StringHelper.IsSimilar(resultTitle, title) Then
                                     Return movieId
                                 End If
                             End If
@@ -484,8 +484,8 @@ Partial Friend Class WebServices
                         If reader.NodeType = XmlNodeType.Element AndAlso String.Compare(reader.Name, "ImdbEntity", StringComparison.Ordinal) = 0 Then
                             ' Read before ReadString, which moves the reader past the element.
                             Dim movieId = reader.GetAttribute("id")
-                            Dim t = reader.ReadString()
-                            If StringHelper.IsSimilar(t, title) Then
+                            Dim resultTitle = reader.ReadString()
+                            If StringHelper.IsSimilar(resultTitle, title) Then
                                 Return movieId
                             End If
                         End If
