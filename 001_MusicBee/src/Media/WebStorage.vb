@@ -134,8 +134,7 @@ Friend NotInheritable Class WebStorage
    End Function
 
    Public Overrides Function GetFile(ByVal url As Url) As MediaFile
-      Dim file As New MediaFile(url)
-      Return file
+      Return New MediaFile(url)
    End Function
 
    Protected Overrides Function GetMatchingFile(ByVal file As MediaFile) As MediaFile
