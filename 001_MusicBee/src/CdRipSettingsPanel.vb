@@ -74,7 +74,7 @@ Friend NotInheritable Class CdRipSettingsPanel
     ' A folder inside the library root is shown relative to it. Save resolves a relative path back
     ' under the same root.
     If (folder.IsChildOf(MusicBee.Media.Library.RootFolderPath)) Then
-      Me.destination.Text = CType(folder.RelativePath(MusicBee.Media.Library.RootFolderPath), FolderLocation).ToString
+      Me.destination.Text = folder.RelativePath(MusicBee.Media.Library.RootFolderPath).ToString
     Else
       Me.destination.Text = folder.ToString
     End If
