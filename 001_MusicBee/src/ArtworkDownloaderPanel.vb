@@ -375,14 +375,14 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                             Dim downloadInfo As New DownloadInformation(Not Media.AlbumArtworkManager.LocalArtworkExists(file), name)
                             coverDownloadInfo.Add(downloadInfo)
                         End If
-                        Dim fileList As List(Of Media.MediaFile) = Nothing
+                        Dim albumFileList As List(Of Media.MediaFile) = Nothing
                         ' Every file of the album is collected under its key, not only the
                         ' first, so a chosen cover is saved to all of them.
-                        If Not Me.albumFiles.TryGetValue(name, fileList) Then
-                            fileList = New List(Of Media.MediaFile)
-                            Me.albumFiles.Add(name, fileList)
+                        If Not Me.albumFiles.TryGetValue(name, albumFileList) Then
+                            albumFileList = New List(Of Media.MediaFile)
+                            Me.albumFiles.Add(name, albumFileList)
                         End If
-                        fileList.Add(file)
+                        albumFileList.Add(file)
                     End If
                 Case ArtworkDownloadCategory.MovieBackdrop
                     ' Key for movie lookups. It is the album name when Artist equals
@@ -1119,11 +1119,11 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                 If Me.DownloadCategory = ArtworkDownloadCategory.ArtistThumb Then
                     links = Media.WebServices.ArtistProfileQuery.GetArtistThumbPictureUrls(downloadInfo.Name)
                 Else
-                    Dim fileList As List(Of Media.MediaFile) = Nothing
-                    If Not Me.albumFiles.TryGetValue(downloadInfo.Name, fileList) Then
+                    Dim albumFileList As List(Of Media.MediaFile) = Nothing
+                    If Not Me.albumFiles.TryGetValue(downloadInfo.Name, albumFileList) Then
                         links = New KeyValuePair(Of Media.WebHost, Url)() {}
                     Else
-                        Dim file As Media.MediaFile = fileList.Item(0)
+                        Dim file As Media.MediaFile = albumFileList.Item(0)
                         links = Media.WebServices.ArtworkQuery.GetArtworkUrls(file(Media.TagCode.AlbumArtist), file(Media.TagCode.Album), Nothing, False)
                     End If
                 End If
@@ -1131,8 +1131,8 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                 If Me.DownloadCategory = ArtworkDownloadCategory.ArtistThumb Then
                     hasExisting = Media.ArtistManager.ThumbCache.IsUserPictureSaved(downloadInfo.Name) OrElse (Me.isPreviewMode AndAlso Media.ArtistManager.ThumbCache.PictureExists(downloadInfo.Name))
                 ElseIf Me.DownloadCategory = ArtworkDownloadCategory.AlbumCover Then
-                    Dim fileList As List(Of Media.MediaFile) = Nothing
-                    hasExisting = Me.albumFiles.TryGetValue(downloadInfo.Name, fileList) AndAlso Media.AlbumArtworkManager.LocalArtworkExists(fileList.Item(0))
+                    Dim albumFileList As List(Of Media.MediaFile) = Nothing
+                    hasExisting = Me.albumFiles.TryGetValue(downloadInfo.Name, albumFileList) AndAlso Media.AlbumArtworkManager.LocalArtworkExists(albumFileList.Item(0))
                 End If
                 Dim availableCount As Integer = 0
                 ' Links and the auto-selection are written together under the lock
@@ -1414,9 +1414,9 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
                 picData = If(currentPictureLocation.IsEmpty, New BufferedData, ImagingHelper.GetData(currentPictureLocation))
 
             Else
-                Dim fileList As List(Of Media.MediaFile) = Nothing
-                If Me.albumFiles.TryGetValue(fileInfo.Name, fileList) Then
-                    Dim pic As Media.Picture = Media.AlbumArtworkManager.FindPrimaryPicture(fileList.Item(0), True)
+                Dim albumFileList As List(Of Media.MediaFile) = Nothing
+                If Me.albumFiles.TryGetValue(fileInfo.Name, albumFileList) Then
+                    Dim pic As Media.Picture = Media.AlbumArtworkManager.FindPrimaryPicture(albumFileList.Item(0), True)
                     If pic IsNot Nothing Then
                         picData = pic.Data
                     End If
@@ -1581,15 +1581,15 @@ Partial Friend NotInheritable Class ArtworkDownloaderPanel
             ' Settings.TaggingSettings.Artwork.Providers. There is no direct download here:
             ' without the temp file nothing is saved.
             Dim dataFile As Url = FileLocation.BuildUrl(Me.tempArtworkPath, FileLocation.GetLocalFilename(albumTitle) & "_" & CInt(If(selectedPictureIndex = -1, Media.WebHost.None, Settings.TaggingSettings.Artwork.Providers(selectedPictureIndex))) & ".dat")
-            Dim fileList As List(Of Media.MediaFile) = Nothing
-            If Win32.NativeIO.File.Exists(dataFile) AndAlso Me.albumFiles.TryGetValue(albumTitle, fileList) Then
+            Dim albumFileList As List(Of Media.MediaFile) = Nothing
+            If Win32.NativeIO.File.Exists(dataFile) AndAlso Me.albumFiles.TryGetValue(albumTitle, albumFileList) Then
                 Dim picture As New Media.Picture(Media.PictureCategory.AlbumCover, ImagingHelper.GetData(dataFile))
                 ' The picture is written to every file of the album, but only when
                 ' SetSaveArtworkToInformation accepts it for the first file. Only then is the
                 ' save counted.
-                If Media.ArtworkHelper.SetSaveArtworkToInformation(fileList.Item(0), picture) Then
-                    Media.ArtworkHelper.SaveArtwork(fileList, picture, 0, True, False)
-                    Media.AlbumArtworkManager.ProperitesCache.RefreshFiles(fileList)
+                If Media.ArtworkHelper.SetSaveArtworkToInformation(albumFileList.Item(0), picture) Then
+                    Media.ArtworkHelper.SaveArtwork(albumFileList, picture, 0, True, False)
+                    Media.AlbumArtworkManager.ProperitesCache.RefreshFiles(albumFileList)
                     Me.TotalImagesSaved += 1
                 End If
             End If
