@@ -216,10 +216,10 @@ Partial Friend Class MusicBeeApplication
             Else
                 ' Keeps the playing track current by matching UniqueIdentifier against the new
                 ' order. The first match wins, and -1 is used when the track is not in the list.
-                Dim curr = Player.CurrentMedia
+                Dim currentMedia = Player.CurrentMedia
                 Dim trackIndex = -1
-                If curr IsNot Nothing Then
-                    Dim trackId = curr.UniqueIdentifier
+                If currentMedia IsNot Nothing Then
+                    Dim trackId = currentMedia.UniqueIdentifier
                     For n = 0 To files.Count - 1
                         If files(n).UniqueIdentifier = trackId Then
                             trackIndex = n
@@ -295,9 +295,9 @@ Partial Friend Class MusicBeeApplication
             ' The same matching is used as in UpdatePlaylistOrder. A playing track that is absent
             ' from the new list gives index -1.
             Dim trackIndex = -1
-            Dim curr = Player.CurrentMedia
-            If curr IsNot Nothing Then
-                Dim trackId = curr.UniqueIdentifier
+            Dim currentMedia = Player.CurrentMedia
+            If currentMedia IsNot Nothing Then
+                Dim trackId = currentMedia.UniqueIdentifier
                 For n = 0 To files.Count - 1
                     If files(n).UniqueIdentifier = trackId Then
                         trackIndex = n
