@@ -1637,12 +1637,12 @@ Partial Class CdBurnerPanel
                 eraseThread.Start
             End If
             
-            Dim fileList As New List(Of KeyValuePair(Of String, String))
+            Dim burnFiles As New List(Of KeyValuePair(Of String, String))
             
             For Each burnItem As CdBurnerPanel.BurnInfo In discItems
                 ' The source is the temp MP3 when one was made, else the original file. The target
                 ' drops the leading backslash.
-                fileList.Add(New KeyValuePair(Of String, String)(CType(If(burnItem.Mp3TempUrl.IsEmpty, burnItem.File.Url, burnItem.Mp3TempUrl), String), burnItem.TargetUrl.Location.Substring(1)))
+                burnFiles.Add(New KeyValuePair(Of String, String)(CType(If(burnItem.Mp3TempUrl.IsEmpty, burnItem.File.Url, burnItem.Mp3TempUrl), String), burnItem.TargetUrl.Location.Substring(1)))
             Next
             
             For Each folderPath As KeyValuePair(Of FolderLocation, Url) In artworkLookup
@@ -1650,7 +1650,7 @@ Partial Class CdBurnerPanel
                 If Not folderPath.Value.IsEmpty Then
                     ' Artwork goes into each folder as folder.jpg. Folders without artwork have an
                     ' empty Url and are skipped.
-                    fileList.Add(New KeyValuePair(Of String, String)(CType(folderPath.Value, String), folderPath.Key.Location.Substring(1) & "folder.jpg"))
+                    burnFiles.Add(New KeyValuePair(Of String, String)(CType(folderPath.Value, String), folderPath.Key.Location.Substring(1) & "folder.jpg"))
                 End If
                 
             Next
@@ -1668,7 +1668,7 @@ Partial Class CdBurnerPanel
             End If
             
             Me.ShowStatus(Localisation.GetTranslation("Burn.msg.Prep", "Burn: Preparing Files"))
-            DiscBurner.BurnDataDisc(Me.currentRecorder, CdBurnerPanel.BurnParameters.VolumeLabel, fileList, CdBurnerPanel.BurnParameters.WriteSpeed, True, CdBurnerPanel.BurnParameters.EjectMedia)
+            DiscBurner.BurnDataDisc(Me.currentRecorder, CdBurnerPanel.BurnParameters.VolumeLabel, burnFiles, CdBurnerPanel.BurnParameters.WriteSpeed, True, CdBurnerPanel.BurnParameters.EjectMedia)
             
         Finally
             
@@ -1700,7 +1700,7 @@ Partial Class CdBurnerPanel
     Private Sub ExecuteBurnAudioCd(ByVal discItems As List(Of CdBurnerPanel.BurnInfo))
         
         Dim eraseThread As Threading.Thread = Nothing
-        Dim fileList As New List(Of String)
+        Dim burnFiles As New List(Of String)
         
         Try
             
@@ -1719,7 +1719,7 @@ Partial Class CdBurnerPanel
             For Each burnItem As CdBurnerPanel.BurnInfo In discItems
                 Dim sourceFile As MediaFile = burnItem.File
                 Dim tempUrl As Url = FileLocation.GetTempUrl(".wav")
-                fileList.Add(CType(tempUrl, String))
+                burnFiles.Add(CType(tempUrl, String))
                 Dim levelVolumeLevel As Double = 1
                 
                 If CdBurnerPanel.BurnParameters.LevelVolume Then
@@ -1790,11 +1790,11 @@ Partial Class CdBurnerPanel
             End If
             
             Me.ShowStatus(Localisation.GetTranslation("Burn.msg.Write", "Burn: Writing"))
-            DiscBurner.BurnAudioCd(Me.currentRecorder, fileList, CdBurnerPanel.BurnParameters.WriteSpeed, CdBurnerPanel.BurnParameters.Gap, CdBurnerPanel.BurnParameters.EjectMedia)
+            DiscBurner.BurnAudioCd(Me.currentRecorder, burnFiles, CdBurnerPanel.BurnParameters.WriteSpeed, CdBurnerPanel.BurnParameters.Gap, CdBurnerPanel.BurnParameters.EjectMedia)
             
         Finally
             
-            For Each tempFile As String In fileList
+            For Each tempFile As String In burnFiles
                 StorageManager.DeleteFile(CType(tempFile, Url), True, True)
             Next
             
