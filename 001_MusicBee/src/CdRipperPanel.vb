@@ -1973,7 +1973,7 @@ Partial Friend NotInheritable Class CdRipperPanel
     ''' Otherwise the copy is deleted, the rip is kept, and the HDCD column shows "no". Exceptions
     ''' are only logged, so the rip continues undecoded.
     ''' </summary>
-    Private Sub DecodeHdCd(ByVal f As MediaFile, ByVal indices As IList(Of Integer), ByVal soundUrl As Url)
+    Private Sub DecodeHdCd(ByVal audioFile As MediaFile, ByVal indices As IList(Of Integer), ByVal soundUrl As Url)
         Try
             Dim destUrl As Url = FileLocation.GetTempUrl(".wav")
 
@@ -1999,7 +1999,7 @@ Partial Friend NotInheritable Class CdRipperPanel
             If Not success Then
                 StorageManager.DeleteFile(destUrl, True, True)
             Else
-                f(TagCode.FileFormat) = "24"
+                audioFile(TagCode.FileFormat) = "24"
                 StorageManager.DeleteFile(soundUrl, True, True)
                 MassStorage.MoveFile(destUrl, soundUrl)
             End If
