@@ -762,14 +762,14 @@ Namespace Media
       Else
         ' get largest artwork size
         Dim index As Integer = 0
-        Dim max As Integer = 0
+        Dim maxWidth As Integer = 0
         ' Picks the widest stored format. The first format wins a tie, and index stays 0 when
         ' every width is 0.
         For imageIndex As Integer = 0 To ipodTrack.Artwork.Count - 1
           Dim imageFormat As Parsers.Artwork.IPodImageFormat = ipodTrack.Artwork(imageIndex)
-          If imageFormat.Width > max Then
+          If imageFormat.Width > maxWidth Then
             index = imageIndex
-            max = CInt(imageFormat.Width)
+            maxWidth = CInt(imageFormat.Width)
           End If
         Next
         Return ImagingHelper.GetData(FileLocation.BuildUrl(CType(iPod.FileSystem.ArtworkFolderPath, FolderLocation), ipodTrack.Artwork(index).FileName))
@@ -833,7 +833,7 @@ Namespace Media
       ' The tracks are copied to a list first, because removing them while iterating the playlist
       ' would change the collection being enumerated.
       Dim currentTracks As New List(Of Parsers.iTunesDB.Track)
-      Dim hash As HashSet(Of Integer)
+      Dim addedTrackIds As HashSet(Of Integer)
       For Each playlistFile In iPodPlaylist.Tracks
         currentTracks.Add(playlistFile)
       Next
@@ -841,14 +841,14 @@ Namespace Media
         iPodPlaylist.RemoveTrack(playlistFile)
       Next
 
-      hash = New HashSet(Of Integer)
+      addedTrackIds = New HashSet(Of Integer)
       ' Files that are not on the device are skipped, and repeated tracks are added only once, at
       ' their first position.
       For Each playlistFile In files
         Dim playlistTrack As Parsers.iTunesDB.Track = Me.GetIpodTrack(playlistFile)
-        If playlistTrack IsNot Nothing AndAlso Not hash.Contains(playlistTrack.Id) Then
+        If playlistTrack IsNot Nothing AndAlso Not addedTrackIds.Contains(playlistTrack.Id) Then
           iPodPlaylist.AddTrack(playlistTrack)
-          hash.Add(playlistTrack.Id)
+          addedTrackIds.Add(playlistTrack.Id)
         End If
       Next
 
