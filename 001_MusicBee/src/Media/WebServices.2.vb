@@ -476,13 +476,13 @@ Partial Class WebServices
         Private Shared Function GetArtworkUrl(ByVal host As WebHost, ByVal artistName As String, ByVal albumName As String, ByVal title As String) As Url
             Dim hasAlbum As Boolean = Not String.IsNullOrEmpty(albumName)
             If hasAlbum Then
-                Dim iDisc As Integer = albumName.IndexOf("Disc ", StringComparison.OrdinalIgnoreCase)
+                Dim discIndex As Integer = albumName.IndexOf("Disc ", StringComparison.OrdinalIgnoreCase)
                 ' Drops a bracketed disc suffix. For "Greatest Hits (Disc 2)", "Disc " is at 15,
                 ' "(" at 14 and ")" at 21, so Remove(14, 8) and TrimEnd give "Greatest Hits". Only
                 ' the first "Disc " is checked, and the brackets need not match.
-                If iDisc > 0 AndAlso (albumName(iDisc - 1) = "("c OrElse albumName(iDisc - 1) = "["c) Then
-                    Dim closedBracket As Integer = albumName.IndexOfAny(New Char() {")"c, "]"c}, iDisc)
-                    If closedBracket <> -1 Then albumName = albumName.Remove(iDisc - 1, closedBracket - iDisc + 2).TrimEnd()
+                If discIndex > 0 AndAlso (albumName(discIndex - 1) = "("c OrElse albumName(discIndex - 1) = "["c) Then
+                    Dim closedBracket As Integer = albumName.IndexOfAny(New Char() {")"c, "]"c}, discIndex)
+                    If closedBracket <> -1 Then albumName = albumName.Remove(discIndex - 1, closedBracket - discIndex + 2).TrimEnd()
                 End If
                 Select Case host
                     Case WebHost.GoogleArtwork, WebHost.FanArt, WebHost.ItunesArtwork, WebHost.GraceNote

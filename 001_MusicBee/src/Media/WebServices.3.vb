@@ -71,25 +71,25 @@ Namespace Media
                     ' The match ignored case, so the matched text is split to take the page's own
                     ' spelling of artist and album. If either name itself contains " / ", the
                     ' split gives more than two parts and the input names are kept.
-                    Dim s As String() = searchRelease.Substring(pos, reference.Length()).Split(New String() {" / "}, StringSplitOptions.None)
-                    If s.Length = 2 Then
-                        refArtistName = s(0)
-                        refTitle = s(1)
+                    Dim matchedNames As String() = searchRelease.Substring(pos, reference.Length()).Split(New String() {" / "}, StringSplitOptions.None)
+                    If matchedNames.Length = 2 Then
+                        refArtistName = matchedNames(0)
+                        refTitle = matchedNames(1)
                     End If
 
                     pos = searchRelease.IndexOf("Tracks:", pos)
                     Dim pos2 As Integer = searchRelease.IndexOf("<"c, pos + 11)
-                    Dim trackCnt As Integer
+                    Dim listedTrackCount As Integer
                     ' The count text starts 11 characters after the start of "Tracks:". A missing
                     ' marker or an unparsable count ends the whole scan, not just this result.
-                    If pos = -1 OrElse pos2 = -1 OrElse Not Integer.TryParse(searchRelease.Substring(pos + 11, pos2 - pos - 11), trackCnt) Then Exit While
+                    If pos = -1 OrElse pos2 = -1 OrElse Not Integer.TryParse(searchRelease.Substring(pos + 11, pos2 - pos - 11), listedTrackCount) Then Exit While
 
                     ' The next result's anchor marks the end of this result's block; -1 means this
                     ' is the last one.
                     pos2 = searchRelease.IndexOf("/freedb_search.php#", pos, StringComparison.OrdinalIgnoreCase)
 
                     ' A trackCount of -1 accepts any number of tracks.
-                    If trackCount <> -1 AndAlso trackCnt <> trackCount Then
+                    If trackCount <> -1 AndAlso listedTrackCount <> trackCount Then
                         'continue loop
                     Else
                         Dim prefetchInfo As String
@@ -134,11 +134,11 @@ Namespace Media
                             .Tags(TagCode.FileKind) = "Album Official"
                             .Tags(TagCode.Album) = refTitle
                             .Tags(TagCode.AlbumArtist) = refArtistName
-                            .Tags(TagCode.TrackCount) = trackCnt.ToString()
+                            .Tags(TagCode.TrackCount) = listedTrackCount.ToString()
                             If yearNo > 0 Then .Tags(TagCode.Year) = yearNo.ToString()
                             If Not String.IsNullOrEmpty(genreName) Then .Tags(TagCode.Genre) = StringHelper.Capitalise(genreName)
 
-                            For trackNo As Int32 = 1 To trackCnt
+                            For trackNo As Int32 = 1 To listedTrackCount
                                 i = prefetchInfo.IndexOf([String].Concat(">", trackNo, ".<"))
                                 If i = -1 Then Exit For
 
@@ -244,14 +244,14 @@ Namespace Media
                     Dim track As AlbumTrack = New AlbumTrack()
                     ' Compilation titles come as "artist / title". The part before the separator
                     ' becomes the track artist, and "Various" is widened to "Various Artists".
-                    Dim sep As Integer = title.IndexOf(" / ")
-                    If sep <> -1 Then
-                        track.DisplayArtist = title.Substring(0, sep).Trim()
+                    Dim separatorIndex As Integer = title.IndexOf(" / ")
+                    If separatorIndex <> -1 Then
+                        track.DisplayArtist = title.Substring(0, separatorIndex).Trim()
                         If track.DisplayArtist = "Various" Then
 
                             track.DisplayArtist = "Various Artists"
                         End If
-                        track.Title = title.Substring(sep + 3).Trim()
+                        track.Title = title.Substring(separatorIndex + 3).Trim()
                     Else
                         track.DisplayArtist = albumInfo.Artist
                         track.Title = title
