@@ -2149,7 +2149,7 @@ Partial Friend NotInheritable Class CdRipperPanel
                 ShowMessage(activeRipInfo.FilelistOffset + trackNo, message, False)
                 ' Ticks are 100 ns, so dividing by 10,000 gives milliseconds since the first track
                 ' started.
-                Dim elapsedDuration As New Duration((Now.Ticks - startTime) \ 10000)
+                Dim elapsedDuration As New Duration((Now.Ticks - startTime) \ TimeSpan.TicksPerMillisecond)
                 Dim displayMessage As String
                 ' For the first 5 seconds, or while speed is unknown, only elapsed time is shown
                 ' and the running average is not updated.

@@ -525,7 +525,7 @@ Namespace Media
 
             Private Shared Sub ThrottleRequest()
                 ' ensure min 200ms spacing between requests
-                Dim elapsedMs = (DateTime.UtcNow.Ticks - lastRequestTime) \ 10000
+                Dim elapsedMs = (DateTime.UtcNow.Ticks - lastRequestTime) \ TimeSpan.TicksPerMillisecond
                 If elapsedMs < 200
                     Thread.Sleep(200 - CInt(elapsedMs))
                 End If

@@ -407,7 +407,7 @@ Partial Class WebServices
 					' Ticks are 100 ns, so dividing by 10000 gives milliseconds. If the last
 					' request was 400 ms ago, the call sleeps 1100 ms, keeping requests at least
 					' 1500 ms apart.
-					Dim interval = (DateTime.UtcNow.Ticks - lastRequestTime) \ 10000 ' 0.6 requests/sec
+					Dim interval = (DateTime.UtcNow.Ticks - lastRequestTime) \ TimeSpan.TicksPerMillisecond ' 0.6 requests/sec
 					If interval < 1500 Then Thread.Sleep(1500 - CInt(interval))
 					lastRequestTime = DateTime.UtcNow.Ticks
 					Return webApi.RequestXml("http://musicbrainz.org/ws/2/" + query)
@@ -569,7 +569,7 @@ Partial Class WebServices
 
 			If Not [String].IsNullOrEmpty(response.Id) Then
 				' 3 requests/sec for analyzing and fingerprint lookups
-				Dim interval = (DateTime.UtcNow.Ticks - lastRequestTime) \ 10000
+				Dim interval = (DateTime.UtcNow.Ticks - lastRequestTime) \ TimeSpan.TicksPerMillisecond
 				' This allows about 3 requests per second: if 100 ms have passed, the call sleeps
 				' 250 ms.
 				If interval <= 333 Then Thread.Sleep(350 - CInt(interval))
