@@ -347,11 +347,11 @@ Partial Friend NotInheritable Class RadioStationEditorPanel
     End Sub
 
     Private Sub closeButton_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Dim r As DialogResult = ConfirmClose()
-        If r <> Windows.Forms.DialogResult.Cancel Then
+        Dim confirmResult As DialogResult = ConfirmClose()
+        If confirmResult <> Windows.Forms.DialogResult.Cancel Then
             ' A No (changes discarded) closes the panel with Cancel, so only a saved or
             ' unchanged station closes with OK.
-            OnPanelClosing(If(r = Windows.Forms.DialogResult.OK, Windows.Forms.DialogResult.OK, Windows.Forms.DialogResult.Cancel))
+            OnPanelClosing(If(confirmResult = Windows.Forms.DialogResult.OK, Windows.Forms.DialogResult.OK, Windows.Forms.DialogResult.Cancel))
         End If
     End Sub
 
