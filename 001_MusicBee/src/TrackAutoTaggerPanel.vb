@@ -632,11 +632,11 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
         Me.fileList.Visible = True
 
         ' populate grid and set rules
-        Dim input(files.Count - 1) As Controls.ListViewItemData
+        Dim rowData(files.Count - 1) As Controls.ListViewItemData
         Me.filesChecked = New Boolean(files.Count - 1) {}
         For index As Integer = files.Count - 1 To 0 Step -1
             Dim file As MediaFile = files(index)
-            Dim filter As String = ""
+            Dim statusText As String = ""
 
             ' A row that cannot be processed starts unticked, with the first matching reason as
             ' its status. A MissingPictures row whose file already has artwork matches no reason,
@@ -645,26 +645,26 @@ Partial Friend NotInheritable Class TrackAutoTaggerPanel
              (Me.mode = AutoTagMode.MissingLyrics AndAlso (file.HasAnyLyrics OrElse file.IsLyricsSearchDisabled)) OrElse (file.IsVirtualFile AndAlso Me.mode <> AutoTagMode.MissingPictures) OrElse
              (Me.mode = AutoTagMode.MissingPictures AndAlso file.Artwork.Count > 0) Then
                 If file.IsMissing Then
-                    filter = Localisation.GetTranslation("tTag.msg.nolo", "not located")
+                    statusText = Localisation.GetTranslation("tTag.msg.nolo", "not located")
                 ElseIf file.Url.Scheme = UrlScheme.Web Then
-                    filter = Localisation.GetTranslation("tTag.msg.noonco", "not on computer")
+                    statusText = Localisation.GetTranslation("tTag.msg.noonco", "not on computer")
                 ElseIf Not file.Storage.IsWriteable Then
-                    filter = Localisation.GetTranslation("tTag.msg.nowr", "not writeable")
+                    statusText = Localisation.GetTranslation("tTag.msg.nowr", "not writeable")
                 ElseIf Me.mode = AutoTagMode.MissingLyrics AndAlso (file.HasAnyLyrics OrElse file.IsLyricsSearchDisabled) Then
-                    filter = Localisation.GetTranslation("tTag.msg.alhaly", "already has lyrics")
+                    statusText = Localisation.GetTranslation("tTag.msg.alhaly", "already has lyrics")
                 ElseIf file.IsVirtualFile AndAlso Me.mode <> AutoTagMode.MissingPictures Then
-                    filter = Localisation.GetTranslation("tTag.msg.fiaea", "file is an entire album")
+                    statusText = Localisation.GetTranslation("tTag.msg.fiaea", "file is an entire album")
                 End If
             Else
                 Me.filesChecked(index) = True
             End If
             ' In InferTags mode the name column shows file.Url(-2) rather than artist and title.
-            input(index) = New Controls.ListViewItemData(New String() {Nothing, If(Me.mode = AutoTagMode.InferTags, file.Url(-2).ToString, file(TagCode.ArtistAndTitle)), filter}, Nothing, Me.filesChecked(index))
+            rowData(index) = New Controls.ListViewItemData(New String() {Nothing, If(Me.mode = AutoTagMode.InferTags, file.Url(-2).ToString, file(TagCode.ArtistAndTitle)), statusText}, Nothing, Me.filesChecked(index))
         Next
 
         ' update grid
         Me.fileList.Clear()
-        Me.fileList.AddItems(input)
+        Me.fileList.AddItems(rowData)
         Me.actionButton.Visible = True
     End Sub
 
