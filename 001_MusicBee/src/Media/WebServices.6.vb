@@ -212,17 +212,17 @@ Partial Friend Class WebServices
                 Dim releaseDate(albumsArray.Length - 1) As Date
                 For y = 0 To albumsArray.Length - 1
                     Dim albumFields = albumsArray(y)
-                    Dim yearReleased As Date = Nothing
+                    Dim releasedOn As Date = Nothing
                     For i = 0 To albumFields.Length - 1
                         If albumFields(i).Key = Meta.YearReleased Then
-                            Date.TryParse(albumFields(i).Value, yearReleased)
+                            Date.TryParse(albumFields(i).Value, releasedOn)
                             Exit For
                         End If
                     Next
                     ' Inverts the date so an ascending sort puts the newest first: a later release
                     ' has more ticks and therefore a smaller key. A missing or unparsable date
                     ' keeps ticks 0, becomes Date.MaxValue, and sorts last.
-                    releaseDate(y) = New Date(Date.MaxValue.Ticks - yearReleased.Ticks)
+                    releaseDate(y) = New Date(Date.MaxValue.Ticks - releasedOn.Ticks)
                 Next
                 ' Sorts the albums in step with their keys.
                 Array.Sort(releaseDate, albumsArray)
