@@ -327,7 +327,7 @@ Friend NotInheritable Class SystemConfigurationPanel6
         End If
 
         Settings.GuiSettings.CustomTitleBarEnabled = Me.infoShowInTitleBar.Checked
-        If String.Compare(Me.infoTitleBarFormat.Text, defaultpattern, StringComparison.OrdinalIgnoreCase) = 0 Then
+        If String.Compare(Me.infoTitleBarFormat.Text, defaultPattern, StringComparison.OrdinalIgnoreCase) = 0 Then
             Settings.GuiSettings.CustomTitleBarFormat = New NamingConvention
         Else
             Me.namingTemplate.Parse(Me.infoTitleBarFormat.Text)
