@@ -81,7 +81,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         ' search condition matches on the group field, Album or Artist with a
                         ' default comparison type.
                         headerMenu.GroupByMenuItem.Visible = Settings.ContentLocation.Type <> ContentType.NowPlaying AndAlso
-                            (currentTab.CustomSearchFilter Is Nothing OrElse pictureGroupBy = Nothing OrElse currentTab.CustomSearchFilter.Conditions.Length = 0 _
+                            (currentTab.CustomSearchFilter Is Nothing OrElse pictureGroupBy = PictureFileGrouping.Album OrElse currentTab.CustomSearchFilter.Conditions.Length = 0 _
                                OrElse (currentTab.CustomSearchFilter.Conditions(0).Field <> GetGroupByTagCode(True) _
                                     AndAlso currentTab.CustomSearchFilter.Conditions(0).Field <> TagCode.Album AndAlso currentTab.CustomSearchFilter.Conditions(0).Field <> TagCode.Artist) _
                                OrElse currentTab.CustomSearchFilter.Conditions(0).ComparisonType <> Nothing)
@@ -284,9 +284,8 @@ Partial Friend NotInheritable Class MusicBeeMain
             Dim dropDownItems As ToolStripItemCollection = sortByMenu.DropDownItems
             Dim naturalSortingEnabled As Boolean = False
 
-            ' pictureGroupBy = Nothing compares against the enum's zero value. Playlist order
-            ' is offered only for a playlist with that grouping.
-            If Settings.ContentLocation.Type = ContentType.Playlist AndAlso pictureGroupBy = Nothing Then
+            ' Playlist order is offered only for a playlist grouped by album.
+            If Settings.ContentLocation.Type = ContentType.Playlist AndAlso pictureGroupBy = PictureFileGrouping.Album Then
                 ' Drop-down entries are addressed by position. Items 0 and 2 belong to
                 ' playlist order, while items 1 and 10 are always hidden in this panel.
                 dropDownItems(0).Visible = True
@@ -309,7 +308,7 @@ Partial Friend NotInheritable Class MusicBeeMain
         Private Sub sortByMenuItem_Click(sender As Object, e As EventArgs)
             Dim selectedSortByField As DefinedSortOrder = CType(CType(sender, CustomToolStripMenuItem).Tag, DefinedSortOrder)
 
-            If Settings.ContentLocation.Type = ContentType.Playlist AndAlso pictureGroupBy = Nothing Then
+            If Settings.ContentLocation.Type = ContentType.Playlist AndAlso pictureGroupBy = PictureFileGrouping.Album Then
                 ' Only the Rank entry turns playlist order on; any other choice turns it off.
                 ' The choice is kept in settings for ordinary playlists but never for smart
                 ' playlists.
@@ -353,11 +352,11 @@ Partial Friend NotInheritable Class MusicBeeMain
             pictureGroupBy = CType(CType(sender, CustomToolStripMenuItem).Tag, PictureFileGrouping)
 
             ' Both arrays are indexed by the integer value of the content type. The default
-            ' artist grouping is changed only for non-video content with a non-zero grouping.
+            ' artist grouping is changed only for non-video content not grouped by album.
             Dim applyGrouping = Sub()
                                     currentTab.ArtworkPanelGroupBy(CInt(currentTab.ContentLocation.Type)) = pictureGroupBy
                                     MusicBee.Settings.LayoutConfiguration.ArtworkPictureGrouping(CInt(currentTab.ContentLocation.Type)) = pictureGroupBy
-                                    If currentTab.ContentLocation.Type <> ContentType.Video AndAlso pictureGroupBy <> Nothing Then MusicBee.Settings.PanelConfiguration.ArtworkPanel.DefaultArtistGrouping = pictureGroupBy
+                                    If currentTab.ContentLocation.Type <> ContentType.Video AndAlso pictureGroupBy <> PictureFileGrouping.Album Then MusicBee.Settings.PanelConfiguration.ArtworkPanel.DefaultArtistGrouping = pictureGroupBy
                                 End Sub
 
             ' Only one place stores the new grouping, checked in this order: drill-down tab,
@@ -388,8 +387,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                         If pl.View.IsStandardArtworkLayout Then
                             pl.ArtworkGrouping = pictureGroupBy
                             pl.Save()
-                            ' File grouping is never made the default artist grouping.
-                            If pictureGroupBy <> Nothing AndAlso pictureGroupBy <> PictureFileGrouping.File Then
+                            ' Album and File grouping are never made the default artist grouping.
+                            If pictureGroupBy <> PictureFileGrouping.Album AndAlso pictureGroupBy <> PictureFileGrouping.File Then
                                 MusicBee.Settings.PanelConfiguration.ArtworkPanel.DefaultArtistGrouping = pictureGroupBy
                             End If
                         End If
