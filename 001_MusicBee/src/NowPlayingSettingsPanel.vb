@@ -175,11 +175,11 @@ Friend NotInheritable Class NowPlayingSettingsPanel
         If Settings.PanelConfiguration.NowPlayingPanel.DefaultTab <> 1 Then
             artistPicturesFromWeb.Visible = False
             fromFlickr.Visible = False
-            Dim d = showVisualiser.Top - artistPicturesFromWeb.Top
-            showVisualiser.Top -= d
-            showRightPanel.Top -= d
-            showLyricsRight.Top -= d
-            showArtistBioRight.Top -= d
+            Dim gap = showVisualiser.Top - artistPicturesFromWeb.Top
+            showVisualiser.Top -= gap
+            showRightPanel.Top -= gap
+            showLyricsRight.Top -= gap
+            showArtistBioRight.Top -= gap
         End If
         ResumeLayout()
 
@@ -245,11 +245,11 @@ Friend NotInheritable Class NowPlayingSettingsPanel
         Settings.PanelConfiguration.NowPlayingPanel.HideRightSidebar = showRightSidebarOption(1).Checked
 
         ' If neither show nor hide is ticked, the state is HideAutoOpen.
-        Dim ls = If(showLeftSidebarOption(0).Checked, PanelDisplayState.Show, If(showLeftSidebarOption(1).Checked, PanelDisplayState.Hide, PanelDisplayState.HideAutoOpen))
+        Dim leftSidebarState = If(showLeftSidebarOption(0).Checked, PanelDisplayState.Show, If(showLeftSidebarOption(1).Checked, PanelDisplayState.Hide, PanelDisplayState.HideAutoOpen))
         ' The main window is reconfigured only when the state actually changed. Paint resumes in
         ' Finally, so an exception cannot leave the window unpainted.
-        If ls <> MusicBeeMain.CurrentPanelState(ApplicationPanelId.LeftSidebar) Then
-            MusicBeeMain.CurrentPanelState(ApplicationPanelId.LeftSidebar) = ls
+        If leftSidebarState <> MusicBeeMain.CurrentPanelState(ApplicationPanelId.LeftSidebar) Then
+            MusicBeeMain.CurrentPanelState(ApplicationPanelId.LeftSidebar) = leftSidebarState
             Win32.SuspendPaint(MusicBeeApplication.MainWindow)
             Try
                 MusicBeeMain.OnPanelConfigurationChanged(False)
