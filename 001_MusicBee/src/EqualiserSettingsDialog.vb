@@ -16,10 +16,10 @@ Partial Friend NotInheritable Class EqualiserSettingsDialog
         If Not r.IsEmpty Then
             SetBoundedLocation(Me, r.Location, True)
         Else
-            Dim aw As Form = MusicBeeApplication.ActiveWindow
+            Dim activeWindow As Form = MusicBeeApplication.ActiveWindow
             ' Offsets from the active window's centre, e.g. a window at (0,0) sized 800x600
             ' gives (300,100).
-            SetBoundedLocation(Me, New Point(aw.Left + aw.Width \ 2 - 100, aw.Top + aw.Height \ 2 - 200), True)
+            SetBoundedLocation(Me, New Point(activeWindow.Left + activeWindow.Width \ 2 - 100, activeWindow.Top + activeWindow.Height \ 2 - 200), True)
         End If
 
         AddHandler mainPanel.PanelClosing, New MusicBee.Controls.DesignerPanel.PanelClosingEventHandler(AddressOf Me.mainPanel_PanelClosing)

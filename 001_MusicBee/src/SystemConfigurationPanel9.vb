@@ -214,15 +214,15 @@ Partial Friend NotInheritable Class SystemConfigurationPanel9
         ' The leading ";" plus one after each entry gives ";rock;pop;", so every value sits
         ' between two separators. An empty list stores just ";". 8192 is only the initial
         ' capacity, not a limit.
-        Dim retVal As New System.Text.StringBuilder(";", 8192)
+        Dim filterText As New System.Text.StringBuilder(";", 8192)
         For Each genre As String In dialog.Items
-          retVal.Append(genre)
-          retVal.Append(";"c)
+          filterText.Append(genre)
+          filterText.Append(";"c)
         Next
         ' The filter is written to the settings as soon as the dialog closes with OK, not in
         ' UpdateConfiguration. The load above splits with RemoveEmptyEntries, so the outer
         ' separators drop out.
-        TaggingSettings.AutoTag.GenreFilter = retVal.ToString()
+        TaggingSettings.AutoTag.GenreFilter = filterText.ToString()
       End If
     End Using
   End Sub
