@@ -97,11 +97,11 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
             ' goes on the left.
             errorProvider.SetIconAlignment(locationTextbox, ErrorIconAlignment.MiddleLeft)
 
-            Dim dParaWidth As Integer
+            Dim parameterBoxWidth As Integer
             If losslessConverter Then
                 ' 140+205 leaves room for the 95 px lossyWAV column at 350, which ends at 445 like
                 ' the location box (39+406).
-                dParaWidth = 205
+                parameterBoxWidth = 205
 
                 Dim lossyWavCheckbox As New Controls.CheckBox With {.Font = Fonts.Default,
                     .Text = Localisation.GetTranslation("Sys.msg.rfsu", "reduce file size using"),
@@ -111,14 +111,14 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
                     .Cursor = Cursors.Hand, .Font = Fonts.Underline, .Text = "lossyWAV"}
                 lossyWavUrl.Initialise()
 
-                Dim lossyWAVLabel As New Controls.Label With {.Location = New Point(140 + dParaWidth + 5, y + 22 + 60), .Text = "lossyWAV:"}
+                Dim lossyWAVLabel As New Controls.Label With {.Location = New Point(140 + parameterBoxWidth + 5, y + 22 + 60), .Text = "lossyWAV:"}
                 lossyWAVLabel.Initialise()
                 ' Computed before y moves down, so this box (y+98) lines up with slot 5 and the
                 ' next one (y+120) with slot 7.
-                Dim lossyWAVParameter As New Controls.TextBox With {.Bounds = New Rectangle(140 + dParaWidth + 5, y + 22 + 76, 95, 19), .TabIndex = baseTabIndex + 4}
+                Dim lossyWAVParameter As New Controls.TextBox With {.Bounds = New Rectangle(140 + parameterBoxWidth + 5, y + 22 + 76, 95, 19), .TabIndex = baseTabIndex + 4}
                 lossyWAVParameter.Initialise()
 
-                Dim lossyWAVParameterDecompress As New Controls.TextBox With {.Bounds = New Rectangle(140 + dParaWidth + 5, y + 22 + 98, 95, 19), .TabIndex = baseTabIndex + 6}
+                Dim lossyWAVParameterDecompress As New Controls.TextBox With {.Bounds = New Rectangle(140 + parameterBoxWidth + 5, y + 22 + 98, 95, 19), .TabIndex = baseTabIndex + 6}
                 lossyWAVParameterDecompress.Initialise()
 
                 convertersPanel.Controls.AddRange(New Win32Control() {lossyWavCheckbox, lossyWavUrl, lossyWAVParameter, lossyWAVParameterDecompress, lossyWAVLabel})
@@ -131,7 +131,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
                 ' 22" steps pull back over the hidden small-size and high-quality rows.
                 y += 22
             Else
-                dParaWidth = 305
+                parameterBoxWidth = 305
             End If
 
             Dim paramsLabel As New Controls.Label With {.Location = New Point(140, y + 60), .Text = Localisation.GetTranslation("Sys.msg.enpa", "encoding parameters:")}
@@ -142,7 +142,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
 
             ' Lossless codecs keep this box and the high-quality one, hidden, so slots 4 and 6
             ' always exist.
-            smfisiParameter.Bounds = New Rectangle(140, y + 76, dParaWidth, 19)
+            smfisiParameter.Bounds = New Rectangle(140, y + 76, parameterBoxWidth, 19)
             smfisiParameter.TabIndex = baseTabIndex + 2
             smfisiParameter.Initialise()
             smfisiParameter.Visible = Not losslessConverter
@@ -162,7 +162,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
             pode.Location = New Point(39, y + 100)
             pode.Initialise()
 
-            podeParameter.Bounds = New Rectangle(140, y + 98, dParaWidth, 19)
+            podeParameter.Bounds = New Rectangle(140, y + 98, parameterBoxWidth, 19)
             podeParameter.TabIndex = baseTabIndex + 3
             podeParameter.Initialise()
 
@@ -178,7 +178,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
                 fiar.Text = Localisation.GetTranslation("Sys.msg.fiar", "maximum quality:")
             End If
 
-            hiquParameter.Bounds = New Rectangle(140, y + 120, dParaWidth, 19)
+            hiquParameter.Bounds = New Rectangle(140, y + 120, parameterBoxWidth, 19)
             hiquParameter.TabIndex = baseTabIndex + 4
             hiquParameter.Visible = Not losslessConverter
             hiquParameter.Initialise()
@@ -186,7 +186,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel14
             fiar.Location = New Point(39, y + 144)
             fiar.Initialise()
 
-            fiarParameter.Bounds = New Rectangle(140, y + 142, dParaWidth, 19)
+            fiarParameter.Bounds = New Rectangle(140, y + 142, parameterBoxWidth, 19)
             fiarParameter.TabIndex = baseTabIndex + 5
             fiarParameter.Initialise()
 

@@ -321,8 +321,8 @@ Friend NotInheritable Class SystemConfigurationPanel4
         ' Confirmation is asked only when the key is new for this command and already belongs to
         ' another one. Answering No leaves every assignment unchanged.
         If keyPair Is Nothing OrElse key <> keyPair.Key Then
-            Dim currenctCommand As ApplicationCommand = KeyboardHandler.GetCommand(key)
-            If currenctCommand <> ApplicationCommand.None AndAlso MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Exclamation, String.Format(Localisation.GetTranslation("Sys.msg.iuf-dywt", "{0} is used for '{1}' - do you want to reassign it to '{2}'?"), Me.hotkeysKey.Text, CommandLabelPair.GetCommandLabel(currenctCommand), Me.hotKeysText.Text), MessageBoxButtons.YesNo, DialogResult.Yes) = DialogResult.No Then Return
+            Dim assignedCommand As ApplicationCommand = KeyboardHandler.GetCommand(key)
+            If assignedCommand <> ApplicationCommand.None AndAlso MusicBee.Controls.ConfirmationDialog.ShowPrompt(MessageBoxIcon.Exclamation, String.Format(Localisation.GetTranslation("Sys.msg.iuf-dywt", "{0} is used for '{1}' - do you want to reassign it to '{2}'?"), Me.hotkeysKey.Text, CommandLabelPair.GetCommandLabel(assignedCommand), Me.hotKeysText.Text), MessageBoxButtons.YesNo, DialogResult.Yes) = DialogResult.No Then Return
         End If
         ' This removes the command's old key and the new key's previous owner, so each command and
         ' each key ends up with a single pairing.
