@@ -43,16 +43,16 @@ Partial Friend NotInheritable Class SystemConfigurationPanel13
             nametextBox.Initialise()
             toolsNames(n) = nametextBox
 
-            nametextBox = New TextBox
+            Dim locationTextBox = New TextBox
 
-            nametextBox.Bounds = New Rectangle(toolsLocationLabel.Left, y, toolsParametersLabel.Left _
+            locationTextBox.Bounds = New Rectangle(toolsLocationLabel.Left, y, toolsParametersLabel.Left _
                 - toolsLocationLabel.Left - 2, TextBox.DefaultHeight)
-            nametextBox.Padding = New Padding(2, 2, 22, 2)
-            nametextBox.TabIndex = 1 + (n * 4)
-            nametextBox.EnableSelectorButton(AddressOf toolsLocationButton_Click)
-            nametextBox.Text = CType(EnvironmentConfiguration.ExternalTools.ToolLocation(n), String)
-            nametextBox.Initialise()
-            toolsLocations(n) = nametextBox
+            locationTextBox.Padding = New Padding(2, 2, 22, 2)
+            locationTextBox.TabIndex = 1 + (n * 4)
+            locationTextBox.EnableSelectorButton(AddressOf toolsLocationButton_Click)
+            locationTextBox.Text = CType(EnvironmentConfiguration.ExternalTools.ToolLocation(n), String)
+            locationTextBox.Initialise()
+            toolsLocations(n) = locationTextBox
 
             Dim paramtextBox = New TemplateBuilderTextBox
 
