@@ -172,11 +172,11 @@ Partial Friend NotInheritable Class MusicBeeMain
 
             Private Sub SetAlbumPlayButtonState(Optional ByVal resetOnly As Boolean = False)
                 If Not panelReady OrElse Not MusicBee.Settings.PlayerSettings.ShowClickToPlayButton Then Return
-                Dim tempAlbumPlayButtonIsCurrent As Boolean = albumPlayButtonIsCurrent
+                Dim wasAlbumPlayButtonCurrent As Boolean = albumPlayButtonIsCurrent
                 Dim mouseLocation As Point = PointToClient(MousePosition)
                 ' No play button while any owned form of the main window is open.
                 Dim index As Integer = If(MusicBeeMain.mainWindow.OwnedForms.Length > 0, -1, GetFileIndex(mouseLocation, AlbumSection.Picture))
-                Dim horizThresh As Integer
+                Dim cornerInset As Integer
                 Dim newBounds As Rectangle = Rectangle.Empty
                 If index = -1 Then
                     If expandedPanel.Active Then expandedPanel.SetAlbumPlayButtonState(mouseLocation, newBounds, albumPlayButtonIsCurrent)
@@ -184,8 +184,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim pictureBounds As Rectangle = GetPictureBounds(index)
                     ' Inset from the picture's bottom right corner, larger when artwork is cropped
                     ' to a circle. This is 6 or 10 DPI scaled pixels.
-                    horizThresh = If(Not cropToCircle, Display.DpiScaledPx(6), Display.DpiScaledPx(10))
-                    newBounds = New Rectangle(pictureBounds.Right - albumPlayButton.Width - horizThresh, pictureBounds.Bottom - albumPlayButton.Height - horizThresh, albumPlayButton.Width, albumPlayButton.Height)
+                    cornerInset = If(Not cropToCircle, Display.DpiScaledPx(6), Display.DpiScaledPx(10))
+                    newBounds = New Rectangle(pictureBounds.Right - albumPlayButton.Width - cornerInset, pictureBounds.Bottom - albumPlayButton.Height - cornerInset, albumPlayButton.Width, albumPlayButton.Height)
                 End If
                 If newBounds <> albumPlayButtonBounds Then
                     If Not albumPlayButtonBounds.IsEmpty Then Invalidate(albumPlayButtonBounds)
@@ -199,7 +199,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
                 End If
                 If Media.Player.CurrentMedia IsNot Nothing AndAlso index <> -1 AndAlso Not resetOnly Then
-                    If pictureGroupBy = TagCode.None Then
+                    If pictureGroupBy = PictureFileGrouping.Album Then
                         albumPlayButtonIsCurrent = (headerFiles(index).File.AlbumUniqueId = Media.Player.CurrentMedia.AlbumUniqueId)
                     Else
                         albumPlayButtonIsCurrent = False
@@ -214,7 +214,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
                 End If
                 ' Repaint when the current album state flips even if the bounds did not move.
-                If albumPlayButtonIsCurrent <> tempAlbumPlayButtonIsCurrent AndAlso Not albumPlayButtonBounds.IsEmpty Then Invalidate(albumPlayButtonBounds)
+                If albumPlayButtonIsCurrent <> wasAlbumPlayButtonCurrent AndAlso Not albumPlayButtonBounds.IsEmpty Then Invalidate(albumPlayButtonBounds)
             End Sub
 
             Private Sub playButtonHoverTimer_Tick(ByVal sender As Object, ByVal e As EventArgs)
@@ -234,13 +234,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                             Dim tc As TagCode = GetFieldAtPoint(e.Location)
                             If tc <> TagCode.None Then
                                 Dim fieldText As String = headerFiles(fileIndex).File(tc)
-                                Dim s As Size
+                                Dim textSize As Size
                                 Using gx As Graphics = CreateGraphics()
-                                    s = TextRendering.MeasureText(fieldText, lineFont(fieldIndex))
+                                    textSize = TextRendering.MeasureText(fieldText, lineFont(fieldIndex))
                                 End Using
                                 ' A tooltip appears only when the field is wider than the picture,
                                 ' so it would be cut off.
-                                If s.Width > pictureSizePx Then ToolTipText = fieldText
+                                If textSize.Width > pictureSizePx Then ToolTipText = fieldText
                             End If
                         End If
                     End If
@@ -277,11 +277,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                             ' 120 and star width 80 give x = 20.
                             Dim x As Integer = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureTextAlign = ContentAlignment.MiddleLeft, 0, (snappedAlbumRatingBounds.Width - StarRating.FixedSize.Width) \ 2)
                             Dim ratingLocation As New Point(snappedAlbumRatingBounds.X + x, ratingBounds.Y)
-                            Dim r As New BitmapGraphicHandler(AddressOf RenderStarRating)
+                            Dim starRatingRenderer As New BitmapGraphicHandler(AddressOf RenderStarRating)
                             If ratingBounds.Contains(e.Location) Then
                                 snappedAlbumRating = StarRating.GetRatingAtPoint(ratingLocation, e.Location, files(0)(albumRatingField).Length > 0)
                                 displayRating = -1
-                                starRatingBuffer.SetImage(r)
+                                starRatingBuffer.SetImage(starRatingRenderer)
                                 Using gx As Graphics = CreateGraphics()
                                     starRatingBuffer.Render(gx, ratingLocation)
                                 End Using
@@ -292,7 +292,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 ' once, tracked by snappedAlbumRatingInvalidated.
                                 displayRating = snappedAlbumRating / 20
                                 snappedAlbumRating = -1
-                                starRatingBuffer.SetImage(r)
+                                starRatingBuffer.SetImage(starRatingRenderer)
                                 Using gx As Graphics = CreateGraphics()
                                     starRatingBuffer.Render(gx, ratingLocation)
                                 End Using
