@@ -58,8 +58,7 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                                 ' added again.
                                 Dim groupAlbumFiles As New List(Of MediaFile)
                                 Dim previousAlbumUniqueId As Long = Long.MaxValue
-                                Dim origIndex As Integer = headerFiles(index).SourceIndex
-                                For i = origIndex To headerFiles(index).EndIndex
+                                For i = headerFiles(index).SourceIndex To headerFiles(index).EndIndex
                                     Dim curFile As MediaFile = sourceFiles(i)
                                     Dim albumUniqueId As Long = curFile.AlbumUniqueId
                                     If albumUniqueId <> previousAlbumUniqueId Then

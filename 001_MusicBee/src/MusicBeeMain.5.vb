@@ -603,8 +603,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 				' A group covers the contiguous source range of Count files from SourceIndex. The
 				' include filter is not applied here.
 				Dim lastIndex As Integer = Me.headerFiles(index).SourceIndex + Me.headerFiles(index).Count - 1
-				Dim firstIndex As Integer = Me.headerFiles(index).SourceIndex
-				Dim i As Integer = firstIndex
+				Dim i As Integer = Me.headerFiles(index).SourceIndex
 				Do While i <= lastIndex
 					files.Add(Me.sourceFiles(i))
 					i += 1
@@ -619,8 +618,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 				Dim filter As BitArray = Me.parent.included
 				If filter Is Nothing OrElse Me.pictureGroupBy <> PictureFileGrouping.Track Then
 					Dim lastIndex As Integer = Me.headerFiles(index).SourceIndex + fileCount - 1
-					Dim firstIndex As Integer = Me.headerFiles(index).SourceIndex
-					Dim i As Integer = firstIndex
+					Dim i As Integer = Me.headerFiles(index).SourceIndex
 					Do While i <= lastIndex
 						files.Add(Me.sourceFiles(i))
 						i += 1

@@ -364,8 +364,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Case Else
                     For n As Integer = 0 To headerFiles.Count - 1
                         With headerFiles(n)
-                            Dim firstIndex = .SourceIndex
-                            For i As Integer = firstIndex To .EndIndex
+                            For i As Integer = .SourceIndex To .EndIndex
                                 didFiles.Add(sourceFiles(i))
                             Next
                         End With
