@@ -236,9 +236,9 @@ Partial Friend NotInheritable Class MusicBeeMain
             Settings.SortColumns = SortColumns
 
             MyBase.Invalidate()
-            ' For ClassId 13 the new order is applied but not written to configuration or
-            ' defaults.
-            If ClassId <> 13 Then
+            ' For ClassId MainContent the new order is applied but not written to configuration
+            ' or defaults.
+            If ClassId <> ControlClassId.MainContent Then
                 UpdateConfiguration(False)
                 UpdateDefaultSettings()
             End If
@@ -296,8 +296,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Sub
 
         Protected Overrides Sub UpdateDefaultSettings()
-            ' ClassId 37 and 14 never save view defaults here.
-            If ClassId <> 37 AndAlso ClassId <> 14 Then
+            ' ClassId ArtworkPanelSideBar and TagManager never save view defaults here.
+            If ClassId <> ControlClassId.ArtworkPanelSideBar AndAlso ClassId <> ControlClassId.TagManager Then
                 ' Slot 0 holds the Tracks layout; every other layout shares slot 1.
                 Dim idx As Integer = If(Settings.ContentView.Layout = ContentLayout.Tracks, 0, 1)
                 ' The view the list was made from (CreateListSettings): the content type's own, or a playlist's.
@@ -414,8 +414,8 @@ Partial Friend NotInheritable Class MusicBeeMain
         End Sub
 
         Protected Overrides Sub OnFieldsConfigurationChanged()
-            ' ClassId 14 uses the base handling and saves nothing here.
-            If ClassId = 14 Then
+            ' ClassId TagManager uses the base handling and saves nothing here.
+            If ClassId = ControlClassId.TagManager Then
                 MyBase.OnFieldsConfigurationChanged()
             Else
                 UpdateConfiguration(False)
