@@ -14,12 +14,12 @@ Partial Friend NotInheritable Class MusicBeeMain
             Partial Private Class ExpandedAlbumPanel
                 Public ReadOnly Property SelectedFiles As List(Of Media.MediaFile)
                     Get
-                        Dim r As New List(Of Media.MediaFile)()
+                        Dim result As New List(Of Media.MediaFile)()
                         For Each i As Integer In Me.SelectedIndices
                             ' Cells without a file are left out of the result.
-                            If Me.Cells(i).File IsNot Nothing Then r.Add(Me.Cells(i).File)
+                            If Me.Cells(i).File IsNot Nothing Then result.Add(Me.Cells(i).File)
                         Next
-                        Return r
+                        Return result
                     End Get
                 End Property
                 Public ReadOnly Property SelectedPictureIndex As Integer
