@@ -76,10 +76,10 @@ Partial Friend Class MediaListView
                                             End If
                                         Else
                                             'textual fields
-                                            Dim text As String = file(mouseOverPictureFieldCode)
+                                            Dim fieldValue As String = file(mouseOverPictureFieldCode)
                                             ' Album and album artist take up a line even when
                                             ' empty, so the fields below keep their positions.
-                                            If text.Length > 0 OrElse mouseOverPictureFieldCode = TagCode.Album OrElse mouseOverPictureFieldCode = TagCode.AlbumArtist Then
+                                            If fieldValue.Length > 0 OrElse mouseOverPictureFieldCode = TagCode.Album OrElse mouseOverPictureFieldCode = TagCode.AlbumArtist Then
                                                 font = Me.GetPictureFieldFont(fieldIndex)
                                                 If font Is Nothing Then font = Me.Font
                                                 Dim fontHeight As Int32 = Display.GetFontHeight(font)
@@ -95,7 +95,7 @@ Partial Friend Class MediaListView
                                                 End If
                                                 ' In the small layout, text fields only advance the
                                                 ' position and never become links.
-                                                If text.Length > 0 AndAlso Me.Settings.ListType <> MediaListType.SmallAlbumAndTracks Then
+                                                If fieldValue.Length > 0 AndAlso Me.Settings.ListType <> MediaListType.SmallAlbumAndTracks Then
                                                     Dim ratingBounds As Rectangle
                                                     If Me.Settings.ListType = MediaListType.SmallAlbumAndTracks OrElse Not Me.Settings.AlbumAndTracksLayout.TextOnRight Then
                                                         mouseOverTextAlign = ContentAlignment.MiddleCenter
@@ -105,7 +105,7 @@ Partial Friend Class MediaListView
                                                         ratingBounds = New Rectangle(Me.artworkColumnWidth + Display.DpiScaledPx(3), top, Me.parent.Columns(1).Width - Display.IconSize - Display.DpiScaledPx(9), textLineHeight)
                                                     End If
                                                     If ratingBounds.Contains(e.Location) Then
-                                                        Dim mouseOverTextWidth As Int32 = TextRendering.MeasureText(text, font).Width - TextRendering.TextPadding
+                                                        Dim mouseOverTextWidth As Int32 = TextRendering.MeasureText(fieldValue, font).Width - TextRendering.TextPadding
                                                         ' The hotspot shrinks to the measured text, centred
                                                         ' when the text is below the picture. The blank
                                                         ' space beside short text is then not a link, so the
@@ -116,7 +116,7 @@ Partial Friend Class MediaListView
                                                         End If
                                                         If ratingBounds.Contains(e.Location) Then
                                                             'update link info
-                                                            newFieldText = text
+                                                            newFieldText = fieldValue
                                                             newFieldCode = mouseOverPictureFieldCode
                                                             newFieldIndex = fieldIndex
                                                             bounds = ratingBounds

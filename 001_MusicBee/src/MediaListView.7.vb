@@ -83,25 +83,25 @@ Partial Class MediaListView
         End Sub
 
         Public Overridable Function SelectUntickedFiles() As Boolean
-            Dim display As New List(Of Integer)
+            Dim untickedRows As New List(Of Integer)
             For i = 0 To backingFileList.Length - 1
                 Dim ifile As IndexedMediaFile = backingFileList(i)
-                If ifile.IsFileDisplayed AndAlso Not ifile.File.IsTicked Then display.Add(i)
+                If ifile.IsFileDisplayed AndAlso Not ifile.File.IsTicked Then untickedRows.Add(i)
             Next
-            If display.Count = 0 Then
+            If untickedRows.Count = 0 Then
                 Return False
             Else
-                If display.Count = SelectedIndices.Count Then
+                If untickedRows.Count = SelectedIndices.Count Then
                     Dim sameSelection As Boolean = True
                     For Each sel In SelectedIndices
-                        If Not display.Contains(sel) Then
+                        If Not untickedRows.Contains(sel) Then
                             sameSelection = False
                             Exit For
                         End If
                     Next
                     If sameSelection Then Return False
                 End If
-                SetSelectedIndices(display)
+                SetSelectedIndices(untickedRows)
                 Return True
             End If
         End Function
