@@ -67,8 +67,8 @@ Friend Class TrackInfoPanel
     Public Overrides Sub UpdateConfiguration(Optional ByVal reset As Boolean = False)
         ' The first call initialises the panel and, at the end, shows the current playing
         ' file.
-        Dim preInitialised As Boolean = Not isInitialised
-        If preInitialised Then Initialise()
+        Dim isFirstCall As Boolean = Not isInitialised
+        If isFirstCall Then Initialise()
         ' The now playing panel always shows playing tracks, whatever the configured source.
         panelSettings.DetailsSource = If(containerId = PanelContainer.NowPlayingPanel, TrackDisplaySource.PlayingTracks, Settings.PanelConfiguration.TrackInformationPanel.TrackSource)
         panelSettings.Details = Settings.PanelConfiguration.TrackInformationPanel.Details
@@ -118,7 +118,7 @@ Friend Class TrackInfoPanel
         renderer.Settings = panelSettings
 
         RefitControls()
-        If preInitialised Then
+        If isFirstCall Then
             Dim file As MediaFile = Player.CurrentMedia
             If file IsNot Nothing Then SetPlayingFile(file)
         End If
