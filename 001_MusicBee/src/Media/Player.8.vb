@@ -939,7 +939,7 @@ Namespace Media
 
                     ' Priority is 1000 + Rank, so the default Rank of -1 gives 999. BASS runs
                     ' higher-priority DSPs first.
-                    Return Bass.BassWaDsp.BASS_WADSP_ChannelSetDSP(winampPluginHandle, streamHandle, CInt(1000 + Me.Rank)) <> 0
+                    Return Bass.BassWaDsp.BASS_WADSP_ChannelSetDSP(winampPluginHandle, streamHandle, 1000 + Me.Rank) <> 0
 
 
 
@@ -953,7 +953,7 @@ Namespace Media
 
                     sourceStreamHandle = streamHandle
 
-                    Return dspPlugin.AssignDspToStream(Id, streamHandle, CInt(1000 + Me.Rank))
+                    Return dspPlugin.AssignDspToStream(Id, streamHandle, 1000 + Me.Rank)
 
             End Select
 
