@@ -827,7 +827,7 @@ Friend MustInherit Class PlayerControlsPanelBase
         MyBase.OnMouseMove(e)
         ' Only left-button drags are passed to the sliders; with no button pressed, hover
         ' states are updated instead.
-        If e.Button > 0 Then
+        If e.Button <> MouseButtons.None Then
             If e.Button = MouseButtons.Left Then
                 progressBar.OnMouseMove(e)
                 volumeSlider.OnMouseMove(e)
