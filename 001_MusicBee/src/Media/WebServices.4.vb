@@ -184,11 +184,10 @@ Partial Class WebServices
                 If String.IsNullOrEmpty(id) Then
                     releases.RemoveAt(k)
                 Else
-                    Dim r = releases(k)
                     Dim totalDiscs As Integer
                     ' Releases with one disc, or with a disc count that does not parse, are kept
                     ' without checking the medium.
-                    If Integer.TryParse(r.Tags(TagCode.DiscCount), totalDiscs) AndAlso totalDiscs > 1 Then
+                    If Integer.TryParse(release.Tags(TagCode.DiscCount), totalDiscs) AndAlso totalDiscs > 1 Then
                         Dim discNo = 0
                         ' On a cache miss TryGetValue leaves discNo at 0. If no medium lists this
                         ' disc id, the release is then kept only when its DiscNo tag is "0". The
@@ -217,7 +216,7 @@ Partial Class WebServices
                                 End While
                             End Using
                         End If
-                        If r.Tags(TagCode.DiscNo) <> discNo.ToString() Then releases.RemoveAt(k)
+                        If release.Tags(TagCode.DiscNo) <> discNo.ToString() Then releases.RemoveAt(k)
                     End If
                 End If
             Next
@@ -380,22 +379,22 @@ Partial Class WebServices
             If Not Integer.TryParse(cookie.Tags(TagCode.DiscNo), discNo) Then discNo = -1
             Dim releases As List(Of RequestResponse) = ParseReleases(RequestXml("release/" & releaseId & "/?inc=artist-credits+labels+recordings+release-groups+tags+artist-rels", 20000), discNo, False, False)
             If releases.Count > 0 Then
-                Dim r As RequestResponse = releases(0)
-                info.Name = r.Tags(TagCode.Album)
+                Dim release As RequestResponse = releases(0)
+                info.Name = release.Tags(TagCode.Album)
                 Dim index As Integer = info.Name.IndexOf("(disc ", StringComparison.OrdinalIgnoreCase)
                 If index <> -1 Then info.Name = info.Name.Substring(0, index).TrimEnd()
-                info.Artist = r.Tags(TagCode.AlbumArtist)
-                info.Year = r.Tags(TagCode.Year)
-                info.Genre = r.Tags(TagCode.Genre)
-                info.GenreSplits = r.Tags(TagCode.GenreSplits)
-                info.Publisher = r.Tags(TagCode.Publisher)
-                info.Composer = r.Tags(TagCode.Composer)
-                info.Country = r.Tags(TagCode.OtherTags)
-                Integer.TryParse(r.Tags(TagCode.DiscNo), info.DiscNo)
-                Integer.TryParse(r.Tags(TagCode.DiscCount), info.TotalDiscs)
+                info.Artist = release.Tags(TagCode.AlbumArtist)
+                info.Year = release.Tags(TagCode.Year)
+                info.Genre = release.Tags(TagCode.Genre)
+                info.GenreSplits = release.Tags(TagCode.GenreSplits)
+                info.Publisher = release.Tags(TagCode.Publisher)
+                info.Composer = release.Tags(TagCode.Composer)
+                info.Country = release.Tags(TagCode.OtherTags)
+                Integer.TryParse(release.Tags(TagCode.DiscNo), info.DiscNo)
+                Integer.TryParse(release.Tags(TagCode.DiscCount), info.TotalDiscs)
                 ' Custom1 holds NUL-separated records of five fields: display artist,
                 ' pipe-separated artists, title, duration and pipe-separated composers.
-                Dim artists = r.Tags(TagCode.Custom1).Split({ChrW(0)})
+                Dim artists = release.Tags(TagCode.Custom1).Split({ChrW(0)})
                 If artists.Length > 2 Then
                     ' A trailing partial record is skipped. With 11 fields, only i = 0 and 5 are
                     ' read.
