@@ -121,9 +121,9 @@ Namespace Media
                             discIdPos = prefetchInfo.IndexOf("href=""", discIdPos + 12, StringComparison.OrdinalIgnoreCase)
                             If discIdPos <> -1 Then
                                 discIdPos += 6
-                                Dim x = prefetchInfo.IndexOf(""">", discIdPos)
-                                If x <> -1 Then
-                                    discId = New Url(prefetchInfo.Substring(discIdPos, x - discIdPos))
+                                Dim linkEnd = prefetchInfo.IndexOf(""">", discIdPos)
+                                If linkEnd <> -1 Then
+                                    discId = New Url(prefetchInfo.Substring(discIdPos, linkEnd - discIdPos))
                                 End If
                             End If
                         End If
