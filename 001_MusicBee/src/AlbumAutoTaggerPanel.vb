@@ -714,8 +714,8 @@ Partial Class AlbumAutoTaggerPanel
                     genre.Text = albumInfo.Genre
                     ' The genre selector is enabled only with more than one suggestion. With
                     ' MultiGenreCount above 1, that many suggestions are combined into the field.
-                    DirectCast(genre.Selector, Controls.Button).Enabled = genres IsNot Nothing AndAlso genres.Length > 1
-                    If DirectCast(genre.Selector, Controls.Button).Enabled AndAlso Settings.TaggingSettings.AutoTag.MultiGenreCount > 1 Then
+                    genre.Selector.Enabled = genres IsNot Nothing AndAlso genres.Length > 1
+                    If genre.Selector.Enabled AndAlso Settings.TaggingSettings.AutoTag.MultiGenreCount > 1 Then
                         genre.Text = StringHelper.GetCombinedValue(genres, True, Settings.TaggingSettings.AutoTag.MultiGenreCount)
                     End If
                     DisplayOriginalValue(genre, TagCode.Genres)
