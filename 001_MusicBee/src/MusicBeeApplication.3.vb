@@ -192,9 +192,9 @@ Partial Friend Class MusicBeeApplication
 						If delayedStartupTimer Is Nothing Then
 							If action = PlayAction.Close Then
 								PlayManager.Stop(-1)
-								Dim ActiveWindow As Form = MusicBeeApplication.ActiveWindow
-								If ActiveWindow IsNot Nothing Then
-									ActiveWindow.Activate()
+								Dim activeForm As Form = MusicBeeApplication.ActiveWindow
+								If activeForm IsNot Nothing Then
+									activeForm.Activate()
 								End If
 							End If
 							delayedStartupAction = action
