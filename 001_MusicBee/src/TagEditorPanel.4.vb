@@ -132,10 +132,10 @@ gotPicture:
         End If
         Dim tipText As String
         Try
-            Dim pictureSize As Size = picture.GetSize()
+            Dim pixelSize As Size = picture.GetSize()
             ' Example: a 1024x768 JPEG of 150000 bytes reads "1024x768  [image/jpeg]" and "146
             ' KB", because the division is integer.
-            tipText = pictureSize.Width & "x" & pictureSize.Height & "  [" & picture.MimeType & "]" & Environment.NewLine & (picture.Data.Length \ 1024).ToString & " KB" & Environment.NewLine
+            tipText = pixelSize.Width & "x" & pixelSize.Height & "  [" & picture.MimeType & "]" & Environment.NewLine & (picture.Data.Length \ 1024).ToString & " KB" & Environment.NewLine
         Catch
             tipText = ""
         End Try
