@@ -115,7 +115,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
           Dim pictureSize As Integer = 68
           .AllowShowFullPicture = True
           .Bounds = New Rectangle(baseLeft + 5, 28, pictureSize, pictureSize)
-          DirectCast(hostPicture, Win32Control).Font = Fonts.Small
+          .Font = Fonts.Small
           .Enabled = False
           .Name = item.ToString & "Picture"
           ' thumbnail_Click and the full-picture title read the host back from Tag.
@@ -227,7 +227,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
         Me.linkToCopyOption.Text = Localisation.GetTranslation("Art.msg.sttid", "save to the iPod database")
       End If
       Me.organisedCopyLocation.Visible = False
-      CType(Me.sourceLocation, Controls.Panel).Top -= 42
+      Me.sourceLocation.Top -= 42
       Me.linkToSourceOption.Top -= 42
       Me.dontAskCheck.Top -= 42
       Me.actionButton.Top -= 42
@@ -239,7 +239,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
       Me.organisedCopyLocation.Visible = False
       Me.linkToSourceOption.Top -= 42
       Me.linkToSourceOption.Text = Localisation.GetTranslation("Art.msg.lttopf", "link to the original picture file")
-      CType(Me.sourceLocation, Controls.Panel).Top -= 42
+      Me.sourceLocation.Top -= 42
       Me.dontAskCheck.Top -= 42
       Me.actionButton.Top -= 42
       Me.closeButton.Top -= 42
@@ -304,7 +304,7 @@ Partial Friend NotInheritable Class ArtworkSaveAsPanel
     End If
 
     ' Defaults
-    Me.primaryPicture.Location = New Drawing.Point(CType(Me.organisedCopyLocation, Controls.Panel).Right - Me.primaryPicture.Width, Me.primaryPicture.Location.Y)
+    Me.primaryPicture.Location = New Drawing.Point(Me.organisedCopyLocation.Right - Me.primaryPicture.Width, Me.primaryPicture.Location.Y)
     Me.primaryPicture.Load(picture)
     If Me.saveToPanel.Top > 0 Then Me.HighlightPicture(sourceArtwork.Host)
 

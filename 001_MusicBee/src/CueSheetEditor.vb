@@ -13,10 +13,10 @@ Friend NotInheritable Class CueSheetEditor
         Me.cuesheetLabel.Location = New Point(15, 14)
         Me.cuesheetLabel.Size = New Size(57, 17)
         Me.cuesheetLabel.Text = Localisation.GetTranslation("Cue.ctl.6CC3DA9F", "cuesheet:")
-        CType(Me.cuesheetTextBox, Panel).Location = New Point(14, 32)
+        Me.cuesheetTextBox.Location = New Point(14, 32)
         Me.cuesheetTextBox.MultiLine = True
         Me.cuesheetTextBox.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
-        CType(Me.cuesheetTextBox, Panel).Size = New Size(324, 270)
+        Me.cuesheetTextBox.Size = New Size(324, 270)
         Me.cuesheetTextBox.TabIndex = 1
         Me.actionButton.Location = New Point(189, 323)
         Me.actionButton.Padding = New Padding(0)

@@ -459,7 +459,7 @@ Partial Friend Class FileConverterPanel
         Dim fileNaming As New FileNamingConvention
         fileNaming.KeepVirtualFilename = False
         ' The template is parsed even when unused, so its text is still saved.
-        fileNaming.Parse(CType(fileNamingTemplate, MusicBee.Controls.TextBox).Text, False)
+        fileNaming.Parse(fileNamingTemplate.Text, False)
         'Save the file naming settings
         FileConversionSettings.OrganisedFilename = useFileNaming.Checked
         FileConversionSettings.OrganisedFileNaming = fileNaming
@@ -547,8 +547,8 @@ Partial Friend Class FileConverterPanel
         destination.Enabled = False
         CType(destination.Selector, MusicBee.Controls.Button).Enabled = False
         useFileNaming.Enabled = False
-        CType(fileNamingTemplate, MusicBee.Controls.TextBox).Enabled = False
-        CType(fileNamingTemplate.Selector, MusicBee.Controls.Button).Enabled = False
+        fileNamingTemplate.Enabled = False
+        fileNamingTemplate.Selector.Enabled = False
         convertToFormat.Enabled = False
         encodingProfileList.Enabled = False
         artworkSettingsPanel.Enabled = False
@@ -560,7 +560,7 @@ Partial Friend Class FileConverterPanel
         actionButton.Visible = False
         actionButton.Enabled = False
         parentDialog.MinimizeBox = True
-        CType(closeButton, Win32Control).Cursor = Cursors.Default
+        closeButton.Cursor = Cursors.Default
         closeButton.Text = Localisation.CancelValue
 
         If autoMinimise.Checked Then

@@ -650,7 +650,7 @@ Partial Friend NotInheritable Class TagEditorPanel
             Dim caller As PictureBox = DirectCast(e.CallerParameters, PictureBox)
             ' The wait cursor and searching text are set on the picture box that started the
             ' search.
-            DirectCast(caller, Win32Control).Cursor = Cursors.WaitCursor
+            caller.Cursor = Cursors.WaitCursor
             caller.Text = Localisation.GetTranslation("Tag.ctl.sein", "searching internet...")
         End If
     End Sub

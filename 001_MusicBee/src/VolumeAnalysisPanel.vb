@@ -321,7 +321,7 @@ Friend Partial Class VolumeAnalysisPanel
     Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
     SetEnabled(false)
     closeButton.Text = Localisation.CancelValue
-    CType(Me.closeButton, Win32Control).Cursor = System.Windows.Forms.Cursors.Default
+    Me.closeButton.Cursor = System.Windows.Forms.Cursors.Default
     parentDialog.MinimizeBox = True
     If autoMinimise.Checked Then
       parentDialog.Visible = False

@@ -63,7 +63,7 @@ Friend NotInheritable Class ConfirmationListDialog
         dontAskNextTime.Text = Localisation.GetTranslation("Main.msg.aawa", "always allow without asking")
 
         itemList.ShowHeader = False
-        DirectCast(itemList, Win32Control).Font = f
+        itemList.Font = f
         itemList.SelectionMode = SelectionMode.None
         itemList.ItemHeight = f.Height + 2
         ' The height starts at 0 and is set near the end of the constructor.
