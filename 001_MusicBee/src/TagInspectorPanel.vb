@@ -30,7 +30,7 @@ Partial Friend NotInheritable Class TagInspectorPanel
     ''' </summary>
     Private NotInheritable Class ItemSorter : Inherits Comparer(Of ListViewItemData)
         Public Overloads Overrides Function Compare(ByVal item1 As ListViewItemData, ByVal item2 As ListViewItemData) As Integer
-            Dim result As Integer = String.Compare(CStr(item1.Values(1)), CStr(item2.Values(1)), StringComparison.OrdinalIgnoreCase)
+            Dim result As Integer = String.Compare(item1.Values(1), item2.Values(1), StringComparison.OrdinalIgnoreCase)
             If result = 0 Then result = CInt(item1.Values(4)) - CInt(item2.Values(4))
             Return result
         End Function
