@@ -219,9 +219,9 @@ Friend NotInheritable Class PodcastEpisode
         ' For an m4a read from an external file, a parsable Year tag takes precedence. Otherwise
         ' the order is the EpisodeDate tag, then Year, then the file's creation time.
         If loadFromExternalFile Then
-            Dim parsedYear As Date
-            If is_m4a AndAlso Date.TryParse(Me(TagCode.Year), parsedYear) Then
-                Me.EpisodeDate = parsedYear
+            Dim yearTagDate As Date
+            If is_m4a AndAlso Date.TryParse(Me(TagCode.Year), yearTagDate) Then
+                Me.EpisodeDate = yearTagDate
                 Me(TagCode.EpisodeDate) = Me(TagCode.Year)
                 Exit Sub
             End If
