@@ -786,15 +786,15 @@ Namespace Media
         End Function
 
         Private Function NumberIsCompare(ByVal compareFrom As String) As Boolean
-            Dim c As Double
-            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), c) Then Return False
-            Return (c = Me.numberCompareTo1)
+            Dim fileNumber As Double
+            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), fileNumber) Then Return False
+            Return (fileNumber = Me.numberCompareTo1)
         End Function
 
         Private Function NumberIsNotCompare(ByVal compareFrom As String) As Boolean
-            Dim c As Double
-            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), c) Then Return True
-            Return (c <> Me.numberCompareTo1)
+            Dim fileNumber As Double
+            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), fileNumber) Then Return True
+            Return (fileNumber <> Me.numberCompareTo1)
         End Function
 
         ''' <summary>
@@ -802,39 +802,39 @@ Namespace Media
         ''' and NotInRange. It never matches Is, GreaterThan, GreaterThanEqual or InRange.
         ''' </summary>
         Private Function NumberLessThanCompare(ByVal compareFrom As String) As Boolean
-            Dim c As Double
-            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), c) Then Return True
-            Return (c < Me.numberCompareTo1)
+            Dim fileNumber As Double
+            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), fileNumber) Then Return True
+            Return (fileNumber < Me.numberCompareTo1)
         End Function
 
         Private Function NumberLessThanEqualCompare(ByVal compareFrom As String) As Boolean
-            Dim c As Double
-            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), c) Then Return True
-            Return (c <= Me.numberCompareTo1)
+            Dim fileNumber As Double
+            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), fileNumber) Then Return True
+            Return (fileNumber <= Me.numberCompareTo1)
         End Function
 
         Private Function NumberGreaterThanCompare(ByVal compareFrom As String) As Boolean
-            Dim c As Double
-            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), c) Then Return False
-            Return (c > Me.numberCompareTo1)
+            Dim fileNumber As Double
+            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), fileNumber) Then Return False
+            Return (fileNumber > Me.numberCompareTo1)
         End Function
 
         Private Function NumberGreaterThanEqualCompare(ByVal compareFrom As String) As Boolean
-            Dim c As Double
-            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), c) Then Return False
-            Return (c >= Me.numberCompareTo1)
+            Dim fileNumber As Double
+            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), fileNumber) Then Return False
+            Return (fileNumber >= Me.numberCompareTo1)
         End Function
 
         Private Function NumberInRange(ByVal compareFrom As String) As Boolean
-            Dim c As Double
-            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), c) Then Return False
-            Return (c >= Me.numberCompareTo1) AndAlso (c <= Me.numberCompareTo2)
+            Dim fileNumber As Double
+            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), fileNumber) Then Return False
+            Return (fileNumber >= Me.numberCompareTo1) AndAlso (fileNumber <= Me.numberCompareTo2)
         End Function
 
         Private Function NumberNotInRange(ByVal compareFrom As String) As Boolean
-            Dim c As Double
-            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), c) Then Return True
-            Return (c < Me.numberCompareTo1) OrElse (c > Me.numberCompareTo2)
+            Dim fileNumber As Double
+            If Not Double.TryParse(If(Settings.EnvironmentSettings.IsAmericanDecimal, compareFrom, compareFrom.Replace("."c, Settings.EnvironmentSettings.NumberDecimalSeparator)), fileNumber) Then Return True
+            Return (fileNumber < Me.numberCompareTo1) OrElse (fileNumber > Me.numberCompareTo2)
         End Function
 
         Private Function NumberIsNullCompare(ByVal compareFrom As String) As Boolean
@@ -944,10 +944,10 @@ Namespace Media
         End Function
 
         Private Function DateIsCompare(ByVal compareFrom As String) As Boolean
-            Dim dt1 As DateTime
+            Dim fileDate As DateTime
             Select Case Field
                 Case TagCode.FileDateAdded, TagCode.FileDateModified, TagCode.FileLastPlayed
-                    dt1 = New DateTime(CLng(compareFrom), DateTimeKind.Local)
+                    fileDate = New DateTime(CLng(compareFrom), DateTimeKind.Local)
                 Case TagCode.Year
                     ' Years are compared as ordinal strings. This orders equal-length digit
                     ' strings correctly, but "999" sorts after "1000".
@@ -956,13 +956,13 @@ Namespace Media
                     If compareFrom.Length = 4 Then
                         Dim y As Integer
                         If Not Integer.TryParse(compareFrom, y) Then Return False
-                        dt1 = New DateTime(y, 1, 1)
-                    ElseIf Not DateTime.TryParse(compareFrom, dt1) Then
+                        fileDate = New DateTime(y, 1, 1)
+                    ElseIf Not DateTime.TryParse(compareFrom, fileDate) Then
                         Return False
                     End If
             End Select
             ' Only the date part is compared, so the time of day is ignored.
-            Return (DateTime.Compare(dt1.Date, Me.dateCompareToValue1.Date) = 0)
+            Return (DateTime.Compare(fileDate.Date, Me.dateCompareToValue1.Date) = 0)
         End Function
 
         Private Function DateIsNotCompare(ByVal compareFrom As String) As Boolean
@@ -982,65 +982,65 @@ Namespace Media
         End Function
 
         Private Function DateGreaterThanCompare(ByVal compareFrom As String) As Boolean
-            Dim dt1 As DateTime
+            Dim fileDate As DateTime
             Select Case Field
                 Case TagCode.FileDateAdded, TagCode.FileDateModified, TagCode.FileLastPlayed
-                    dt1 = New DateTime(CLng(compareFrom), DateTimeKind.Local)
+                    fileDate = New DateTime(CLng(compareFrom), DateTimeKind.Local)
                 Case TagCode.Year
                     Return (String.Compare(compareFrom, CompareTo1, StringComparison.Ordinal) > 0)
                 Case Else
                     If compareFrom.Length = 4 Then
                         Dim y As Integer
                         If Not Integer.TryParse(compareFrom, y) Then Return False
-                        dt1 = New DateTime(y, 1, 1)
-                    ElseIf Not DateTime.TryParse(compareFrom, dt1) Then
+                        fileDate = New DateTime(y, 1, 1)
+                    ElseIf Not DateTime.TryParse(compareFrom, fileDate) Then
                         Return False
                     End If
             End Select
-            Return (DateTime.Compare(dt1.Date, Me.dateCompareToValue1.Date) > 0)
+            Return (DateTime.Compare(fileDate.Date, Me.dateCompareToValue1.Date) > 0)
         End Function
 
         Private Function DateGreaterThanEqualCompare(ByVal compareFrom As String) As Boolean
-            Dim dt1 As DateTime
+            Dim fileDate As DateTime
             Select Case Field
                 Case TagCode.FileDateAdded, TagCode.FileDateModified, TagCode.FileLastPlayed
-                    dt1 = New DateTime(CLng(compareFrom), DateTimeKind.Local)
+                    fileDate = New DateTime(CLng(compareFrom), DateTimeKind.Local)
                 Case TagCode.Year
                     Return (String.Compare(compareFrom, CompareTo1, StringComparison.Ordinal) >= 0)
                 Case Else
                     If compareFrom.Length = 4 Then
                         Dim y As Integer
                         If Not Integer.TryParse(compareFrom, y) Then Return False
-                        dt1 = New DateTime(y, 1, 1)
-                    ElseIf Not DateTime.TryParse(compareFrom, dt1) Then
+                        fileDate = New DateTime(y, 1, 1)
+                    ElseIf Not DateTime.TryParse(compareFrom, fileDate) Then
                         Return False
                     End If
             End Select
-            Return (DateTime.Compare(dt1.Date, Me.dateCompareToValue1.Date) >= 0)
+            Return (DateTime.Compare(fileDate.Date, Me.dateCompareToValue1.Date) >= 0)
         End Function
 
         Private Function DateInRange(ByVal compareFrom As String) As Boolean
-            Dim dt1 As DateTime
+            Dim fileDate As DateTime
             Select Case Field
                 Case TagCode.FileDateAdded, TagCode.FileDateModified, TagCode.FileLastPlayed
-                    dt1 = New DateTime(CLng(compareFrom), DateTimeKind.Local)
+                    fileDate = New DateTime(CLng(compareFrom), DateTimeKind.Local)
                 Case TagCode.Year
                     Return (String.Compare(compareFrom, CompareTo1, StringComparison.Ordinal) >= 0) AndAlso (String.Compare(compareFrom, CompareTo2, StringComparison.Ordinal) <= 0)
                 Case Else
                     If compareFrom.Length = 4 Then
                         Dim y As Integer
                         If Not Integer.TryParse(compareFrom, y) Then Return False
-                        dt1 = New DateTime(y, 1, 1)
-                    ElseIf Not DateTime.TryParse(compareFrom, dt1) Then
+                        fileDate = New DateTime(y, 1, 1)
+                    ElseIf Not DateTime.TryParse(compareFrom, fileDate) Then
                         Return False
                     End If
             End Select
             ' dateCompareToSpan is set only for InTheLast and NotInTheLast. When its Period is
             ' None, full timestamps are compared; otherwise only date parts are compared.
             If Me.dateCompareToSpan.Period = DateSpanPeriod.None Then
-                Return (DateTime.Compare(dt1, Me.dateCompareToValue1) >= 0) AndAlso (DateTime.Compare(dt1, Me.dateCompareToValue2) <= 0)
+                Return (DateTime.Compare(fileDate, Me.dateCompareToValue1) >= 0) AndAlso (DateTime.Compare(fileDate, Me.dateCompareToValue2) <= 0)
             End If
-            Return (DateTime.Compare(dt1.Date, Me.dateCompareToValue1.Date) >= 0) AndAlso (DateTime.Compare(dt1.Date, Me.dateCompareToValue2.Date) <= 0)
+            Return (DateTime.Compare(fileDate.Date, Me.dateCompareToValue1.Date) >= 0) AndAlso (DateTime.Compare(fileDate.Date, Me.dateCompareToValue2.Date) <= 0)
         End Function
 
         Private Function DateNotInRange(ByVal compareFrom As String) As Boolean
