@@ -403,12 +403,12 @@ Friend NotInheritable Class CdStorage
                 cueSheetTrack.Type = CueSheetTrackType.Data
 
                 'calculate the length of the data track
-                Dim cddbTackOffset As Integer
+                Dim dataTrackEndFrame As Integer
                 ' Element trackIndex + 1 is read as the absolute frame where this data track ends,
                 ' with the 150 lead-in frames included.
-                If trackIndex + 1 < cddbTrackOffsetValues.Length AndAlso Integer.TryParse(cddbTrackOffsetValues(trackIndex + 1), cddbTackOffset) Then
+                If trackIndex + 1 < cddbTrackOffsetValues.Length AndAlso Integer.TryParse(cddbTrackOffsetValues(trackIndex + 1), dataTrackEndFrame) Then
                     'the cddb data offset is based in 75 frames/second, convert to 44100 frames/seconds
-                    trackByteCount = (cddbTackOffset - 150 - startingFrame) * 588 * 4
+                    trackByteCount = (dataTrackEndFrame - 150 - startingFrame) * 588 * 4
                 End If
             Else
                 cueSheetTrack.Type = CueSheetTrackType.Audio

@@ -17,14 +17,14 @@ Friend Class CueSheetManager
         If sheet Is Nothing Then Return Nothing
         Dim singleFileAlbum As Boolean = sheet.IsSingleFileAlbum
 
-        Dim blsSourceFiles As New HashSet(Of Url)(UrlComparer.OrdinalIgnoreCase)
+        Dim wavSourceFiles As New HashSet(Of Url)(UrlComparer.OrdinalIgnoreCase)
         ' Only .wav references can be swapped for another audio file with the same base name in
         ' the same folder.
-        If String.Compare(sheet.SourceMusicFileUrl.FilenameExtension, ".wav", StringComparison.OrdinalIgnoreCase) = 0 Then blsSourceFiles.Add(sheet.SourceMusicFileUrl)
+        If String.Compare(sheet.SourceMusicFileUrl.FilenameExtension, ".wav", StringComparison.OrdinalIgnoreCase) = 0 Then wavSourceFiles.Add(sheet.SourceMusicFileUrl)
         For Each track As CueSheetTrack In sheet.Tracks
-            If String.Compare(track.SourceMusicFileUrl.FilenameExtension, ".wav", StringComparison.OrdinalIgnoreCase) = 0 Then blsSourceFiles.Add(track.SourceMusicFileUrl)
+            If String.Compare(track.SourceMusicFileUrl.FilenameExtension, ".wav", StringComparison.OrdinalIgnoreCase) = 0 Then wavSourceFiles.Add(track.SourceMusicFileUrl)
         Next
-        If blsSourceFiles.Count > 0 Then
+        If wavSourceFiles.Count > 0 Then
             Dim urlSameFilename As New Dictionary(Of String, Url)(StringComparer.OrdinalIgnoreCase)
             ' A single-file album searches only names starting with its source's base name.
             ' Otherwise the whole folder is scanned, not subfolders, since tracks may name
@@ -41,7 +41,7 @@ Friend Class CueSheetManager
                     End If
                 End If
             Next
-            For Each urlSourceFile As Url In blsSourceFiles
+            For Each urlSourceFile As Url In wavSourceFiles
                 Dim sourceFile As Url
                 If urlSameFilename.TryGetValue(urlSourceFile.FilenameWithoutExtension, sourceFile) Then
                     If sheet.SourceMusicFileUrl = urlSourceFile Then sheet.SourceMusicFileUrl = sourceFile

@@ -142,12 +142,12 @@ Partial Friend Class FileManager
                                                                    End If
 
                                                                    For Each fileUrl In filesToParseLyricsFrom
-                                                                       Dim fileMI As MediaFile = Nothing
-                                                                       If FileManager.TryGetFile(fileUrl, fileMI) AndAlso fileMI.Storage.StorageType = StorageType.MassStorage Then
+                                                                       Dim libraryFile As MediaFile = Nothing
+                                                                       If FileManager.TryGetFile(fileUrl, libraryFile) AndAlso libraryFile.Storage.StorageType = StorageType.MassStorage Then
                                                                            Dim lyricsString As String = Nothing
                                                                            Dim hasUnsync = False
                                                                            Dim hasSync = False
-                                                                           Dim lyricsInfo = LyricsManager.GetSynchronisedLyrics(fileMI, Nothing)
+                                                                           Dim lyricsInfo = LyricsManager.GetSynchronisedLyrics(libraryFile, Nothing)
                                                                            If lyricsInfo IsNot Nothing Then
                                                                                hasSync = True
                                                                                lyricsString = lyricsInfo.Text
@@ -155,7 +155,7 @@ Partial Friend Class FileManager
                                                                            ' Unsynchronised lyrics are read second, so their
                                                                            ' text replaces synchronised text in the cache. Text
                                                                            ' with timestamps still counts as synchronised.
-                                                                           lyricsInfo = LyricsManager.GetUnsynchronisedLyrics(fileMI, Nothing)
+                                                                           lyricsInfo = LyricsManager.GetUnsynchronisedLyrics(libraryFile, Nothing)
                                                                            If lyricsInfo IsNot Nothing Then
                                                                                If MusicBee.Media.Lyrics.IsSynchronisedLyrics(lyricsInfo.Text) Then
                                                                                    hasSync = True
@@ -167,13 +167,13 @@ Partial Friend Class FileManager
                                                                            ' Flags are set even when no lyrics were found,
                                                                            ' which clears flags left over from earlier tag
                                                                            ' data.
-                                                                           fileMI.SetHasLyrics(hasUnsync, hasSync)
-                                                                           If lyricsString IsNot Nothing AndAlso fileMI.Category <> MediaCategory.Podcast Then
+                                                                           libraryFile.SetHasLyrics(hasUnsync, hasSync)
+                                                                           If lyricsString IsNot Nothing AndAlso libraryFile.Category <> MediaCategory.Podcast Then
                                                                                cacheWriter.Write(CStr(fileUrl))
                                                                                cacheWriter.Write(lyricsString)
                                                                            End If
                                                                            If LoadLyricsOnStartup Then
-                                                                               fileMI.SearchableLyrics = lyricsString
+                                                                               libraryFile.SearchableLyrics = lyricsString
                                                                            End If
                                                                        End If
                                                                    Next
