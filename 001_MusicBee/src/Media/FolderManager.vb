@@ -360,13 +360,13 @@ Partial Friend Class FolderManager
                                                                           ' under the new path. Only the old path is reported,
                                                                           ' as removed.
                                                                           If Win32.NativeIO.Directory.Exists(CType(fsEvent.ToUrl, FolderLocation)) Then
-                                                                              Dim iOldPath As New FolderLocation(url)
-                                                                              Dim iNewPath As New FolderLocation(fsEvent.ToUrl)
-                                                                              Dim files As List(Of MediaFile) = FileManager.GetCachedFiles(iOldPath)
+                                                                              Dim oldFolderPath As New FolderLocation(url)
+                                                                              Dim newFolderPath As New FolderLocation(fsEvent.ToUrl)
+                                                                              Dim files As List(Of MediaFile) = FileManager.GetCachedFiles(oldFolderPath)
                                                                               For Each file In files
-                                                                                  eventsToProcess.Add(New FileSystemEvent(WatcherChangeTypes.Renamed, file.Url, FileLocation.BuildUrl(iNewPath, CStr(file.Url(iOldPath)))))
+                                                                                  eventsToProcess.Add(New FileSystemEvent(WatcherChangeTypes.Renamed, file.Url, FileLocation.BuildUrl(newFolderPath, CStr(file.Url(oldFolderPath)))))
                                                                               Next
-                                                                              raiseEventRemoved.Add(iOldPath)
+                                                                              raiseEventRemoved.Add(oldFolderPath)
                                                                           End If
                                                                   End Select
                                                               End If
