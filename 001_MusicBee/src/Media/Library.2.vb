@@ -231,8 +231,8 @@ Partial Class Library
           Dim displayName As String = name
           ' For a name of the form "a-b", the image is saved as "b" plus the picture's extension.
           ' Names with the same suffix share one file, and an existing file is never overwritten.
-          Dim minus As Integer = displayName.IndexOf("-"c)
-          If minus <> -1 Then displayName = displayName.Substring(minus + 1)
+          Dim dashIndex As Integer = displayName.IndexOf("-"c)
+          If dashIndex <> -1 Then displayName = displayName.Substring(dashIndex + 1)
           Dim artworkFile As Url = FileLocation.BuildUrl(artworkFolder, displayName + artwork.Picture.GetDefaultFileExtension())
           ' The folder is created only once a first artwork file has been read.
           If Not artworkFolderExists Then
