@@ -159,13 +159,13 @@ Namespace Media
                 ''' </summary>
                 Public Function GetDrives() As List(Of Char)
                     Dim drives As New List(Of Char)
-                    Dim driveI As Integer = AscW("A"c)
+                    Dim driveLetterCode As Integer = AscW("A"c)
                     Do
-                        If (CLng(dbcvUnitmask) And (CLng(1) << (driveI - AscW("A"c)))) <> 0 Then
-                            drives.Add(ChrW(driveI))
+                        If (CLng(dbcvUnitmask) And (CLng(1) << (driveLetterCode - AscW("A"c)))) <> 0 Then
+                            drives.Add(ChrW(driveLetterCode))
                         End If
-                        driveI += 1
-                    Loop While (driveI <= AscW("Z"c))
+                        driveLetterCode += 1
+                    Loop While (driveLetterCode <= AscW("Z"c))
                     Return drives
                 End Function
             End Structure
@@ -338,8 +338,8 @@ Namespace Media
         ''' </summary>
         Public Shared Function GetActiveDevice(ByVal deviceId As String) As Storage
             SyncLock ActiveDevices
-                For deviceI As Integer = ActiveDevices.Count - 1 To 0 Step -1
-                    If ActiveDevices(deviceI).Id = deviceId Then Return ActiveDevices(deviceI)
+                For deviceIndex As Integer = ActiveDevices.Count - 1 To 0 Step -1
+                    If ActiveDevices(deviceIndex).Id = deviceId Then Return ActiveDevices(deviceIndex)
                 Next
             End SyncLock
             Return Nothing
@@ -454,9 +454,9 @@ Namespace Media
                     Dim driveStorage As Storage
                     ' Drive ids are root paths, so an active drive is found by its root and reused
                     ' instead of being rebuilt.
-                    Dim deviceI As Integer = activeDeviceIds.IndexOf(rootPath)
-                    If deviceI <> -1 Then
-                        driveStorage = ActiveDevices(deviceI)
+                    Dim deviceIndex As Integer = activeDeviceIds.IndexOf(rootPath)
+                    If deviceIndex <> -1 Then
+                        driveStorage = ActiveDevices(deviceIndex)
                     Else
                         Select Case di.DriveType
                             Case DriveType.Removable
@@ -559,8 +559,8 @@ Namespace Media
         ''' must hold the ActiveDevices lock.
         ''' </summary>
         Private Shared Sub ExecuteRefresh(ByVal addedDevices As List(Of Storage), ByVal removedDevices As List(Of Storage))
-            For deviceI As Integer = ActiveDevices.Count - 1 To 0 Step -1
-                Dim device As Storage = ActiveDevices(deviceI)
+            For deviceIndex As Integer = ActiveDevices.Count - 1 To 0 Step -1
+                Dim device As Storage = ActiveDevices(deviceIndex)
                 ' A device is dropped when it is no longer ready, or when it is a virtual drive
                 ' whose folder has been removed from the settings. Only entries in ActiveDevices
                 ' are checked, so fixed drives, CD drives and media servers are never dropped
@@ -573,8 +573,8 @@ Namespace Media
                     ' Close runs after both lookup maps have released the device, so lookups
                     ' during the close no longer return it.
                     device.Close()
-                    ActiveDevices.RemoveAt(deviceI)
-                    activeDeviceIds.RemoveAt(deviceI)
+                    ActiveDevices.RemoveAt(deviceIndex)
+                    activeDeviceIds.RemoveAt(deviceIndex)
                 End If
             Next
 
@@ -604,8 +604,8 @@ Namespace Media
                     ErrorHandler.LogMessage("MTP device detection failed=" & ex.Message)
                 End Try
                 If deviceIds IsNot Nothing Then
-                    For deviceI As Integer = 0 To deviceIds.Length - 1
-                        Dim deviceId As String = deviceIds(deviceI)
+                    For deviceIndex As Integer = 0 To deviceIds.Length - 1
+                        Dim deviceId As String = deviceIds(deviceIndex)
                         Try
                             If StorageManager.activeDeviceIds.IndexOf(deviceId) = -1 Then
                                 Dim winPortableStorage = New WindowsPortableDevice(deviceId)
@@ -657,8 +657,8 @@ Namespace Media
 
         Private Shared Sub SynchroniseSettingsWithActiveDevices()
             SyncLock ActiveDevices
-                For deviceI As Integer = ActiveDevices.Count - 1 To 0 Step -1
-                    SynchroniseSettingsWithActiveDevices(ActiveDevices(deviceI))
+                For deviceIndex As Integer = ActiveDevices.Count - 1 To 0 Step -1
+                    SynchroniseSettingsWithActiveDevices(ActiveDevices(deviceIndex))
                 Next
             End SyncLock
         End Sub
@@ -933,13 +933,13 @@ Namespace Media
         Public Shared Sub RemoveActiveDevice(ByVal deviceId As String)
             Dim removedDevices = New List(Of Storage)
             SyncLock ActiveDevices
-                For deviceI As Integer = 0 To ActiveDevices.Count - 1
-                    Dim activeDevice As Storage = ActiveDevices(deviceI)
+                For deviceIndex As Integer = 0 To ActiveDevices.Count - 1
+                    Dim activeDevice As Storage = ActiveDevices(deviceIndex)
                     If activeDevice.Id = deviceId Then
                         StorageManager.storageByDeviceId.Remove(deviceId)
                         StorageManager.storageByPath.Remove(activeDevice.DevicePath)
-                        ActiveDevices.RemoveAt(deviceI)
-                        activeDeviceIds.RemoveAt(deviceI)
+                        ActiveDevices.RemoveAt(deviceIndex)
+                        activeDeviceIds.RemoveAt(deviceIndex)
                         activeDevice.Close()
                         removedDevices.Add(activeDevice)
                         Exit For
