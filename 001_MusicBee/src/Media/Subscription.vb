@@ -400,18 +400,18 @@ Friend Class Subscription
                                                         If href IsNot Nothing Then newsubscription.ArtworkUrl = New Url(href.Replace(vbCr, "").Replace(vbLf, "").Trim)
                                                         Continue While
                                                     Case "image"
-                                                        Using nl As Xml.XmlReader = xmlreader.ReadSubtree
-                                                            While nl.Read
-                                                                If nl.NodeType = Xml.XmlNodeType.Element Then
-                                                                    Select Case nl.Name.ToLower
+                                                        Using imageReader As Xml.XmlReader = xmlreader.ReadSubtree
+                                                            While imageReader.Read
+                                                                If imageReader.NodeType = Xml.XmlNodeType.Element Then
+                                                                    Select Case imageReader.Name.ToLower
                                                                         ' The last url or href inside image wins. Whichever
                                                                         ' of image and itunes:image comes later in the
                                                                         ' channel sets ArtworkUrl.
-                                                                        Case "url", "href" : newsubscription.ArtworkUrl = New Url(nl.ReadString.Replace(vbCr, "").Replace(vbLf, "").Trim)
+                                                                        Case "url", "href" : newsubscription.ArtworkUrl = New Url(imageReader.ReadString.Replace(vbCr, "").Replace(vbLf, "").Trim)
                                                                     End Select
                                                                 End If
                                                             End While
-                                                            nl.Close()
+                                                            imageReader.Close()
                                                         End Using
                                                         Continue While
                                                     Case "item"
@@ -429,14 +429,14 @@ Friend Class Subscription
                                                         ' parsed, is dated now, so it sorts as the newest
                                                         ' episode.
                                                         Dim episodeDate As DateTime = DateTime.UtcNow
-                                                        Using nl As Xml.XmlReader = xmlreader.ReadSubtree
-                                                            While nl.Read
-                                                                If nl.NodeType = Xml.XmlNodeType.Element Then
-                                                                    Select Case nl.Name.ToLower
-                                                                        Case "guid" : episode.Guid = nl.ReadString.Trim
-                                                                        Case "title" : episode.Tags(TagCode.Title) = nl.ReadString.Trim
+                                                        Using itemReader As Xml.XmlReader = xmlreader.ReadSubtree
+                                                            While itemReader.Read
+                                                                If itemReader.NodeType = Xml.XmlNodeType.Element Then
+                                                                    Select Case itemReader.Name.ToLower
+                                                                        Case "guid" : episode.Guid = itemReader.ReadString.Trim
+                                                                        Case "title" : episode.Tags(TagCode.Title) = itemReader.ReadString.Trim
                                                                         Case "pubdate"
-                                                                            If Not DateTimeHelper.TryParse(nl.ReadString.Trim(), episodeDate) Then
+                                                                            If Not DateTimeHelper.TryParse(itemReader.ReadString.Trim(), episodeDate) Then
                                                                                 episodeDate = DateTime.UtcNow
                                                                             Else
                                                                                 ' Worked example: the first kept item gets +100
@@ -449,7 +449,7 @@ Friend Class Subscription
                                                                                 episodeDate = New DateTime(episodeDate.Ticks + 100 - newsubscription.Episodes.Count) ' adding a little hack here to ensure episodes with the same publication date show in the original order in the RSS feed
                                                                             End If
                                                                         Case "enclosure"
-                                                                            Dim enclosureUrl = nl.GetAttribute("url")
+                                                                            Dim enclosureUrl = itemReader.GetAttribute("url")
                                                                             If enclosureUrl IsNot Nothing Then
                                                                                 episode.Url = New Url(enclosureUrl.Replace(vbCr, "").Replace(vbLf, "").Trim)
                                                                                 episode.OriginUrl = episode.Url
@@ -458,23 +458,23 @@ Friend Class Subscription
                                                                                 ' media:content has not already set a size. A later
                                                                                 ' media:content always overwrites it.
                                                                                 If episode.FileSizeInBytes = 0 Then
-                                                                                    Dim fileSize As String = nl.GetAttribute("length")
+                                                                                    Dim fileSize As String = itemReader.GetAttribute("length")
                                                                                     If fileSize IsNot Nothing Then Long.TryParse(fileSize, episode.FileSizeInBytes)
                                                                                 End If
 
                                                                                 ' An enclosure that points at a picture disqualifies
                                                                                 ' the whole item.
                                                                                 validEpisodeUrl = Not ImagingHelper.IsPictureUrl(episode.Url)
-                                                                                episode.Tags(TagCode.FileMimeType) = nl.GetAttribute("type")
+                                                                                episode.Tags(TagCode.FileMimeType) = itemReader.GetAttribute("type")
                                                                             End If
                                                                         ' The link is used only as a fallback when there is
                                                                         ' no enclosure and the link is an audio file.
                                                                         Case "link" : linkUrl = New Url(xmlreader.ReadString.Replace(vbCr, "").Replace(vbLf, ""))
                                                                         Case "media:content"
-                                                                            Dim fileSize As String = nl.GetAttribute("fileSize")
+                                                                            Dim fileSize As String = itemReader.GetAttribute("fileSize")
                                                                             If fileSize IsNot Nothing Then Long.TryParse(fileSize, episode.FileSizeInBytes)
                                                                         Case "description", "itunes:summary", "content:encoded"
-                                                                            Dim sb As New System.Text.StringBuilder(nl.ReadString())
+                                                                            Dim sb As New System.Text.StringBuilder(itemReader.ReadString())
                                                                             ' Raw line breaks become spaces first, then
                                                                             ' paragraph and break tags become line breaks. This
                                                                             ' way only the markup decides where lines end.
@@ -484,13 +484,13 @@ Friend Class Subscription
                                                                             ' content:encoded, the longest decoded text is kept,
                                                                             ' whatever their order.
                                                                             If description.Length > episode.Tags(TagCode.EpisodeDescription).Length Then episode.Tags(TagCode.EpisodeDescription) = description
-                                                                        Case "itunes:author", "author" : episode.Tags(TagCode.Artist) = nl.ReadString.Trim
-                                                                        Case "itunes:keywords", "keywords" : episode.Tags(TagCode.Keywords) = nl.ReadString.Trim()
-                                                                        Case "itunes:duration", "duration" : Duration.TryParse(nl.ReadString(), episode.Duration)
+                                                                        Case "itunes:author", "author" : episode.Tags(TagCode.Artist) = itemReader.ReadString.Trim
+                                                                        Case "itunes:keywords", "keywords" : episode.Tags(TagCode.Keywords) = itemReader.ReadString.Trim()
+                                                                        Case "itunes:duration", "duration" : Duration.TryParse(itemReader.ReadString(), episode.Duration)
                                                                     End Select
                                                                 End If
                                                             End While
-                                                            nl.Close()
+                                                            itemReader.Close()
 
                                                             If episode.Url.IsEmpty AndAlso File.IsAudioFile(linkUrl) Then
                                                                 episode.Url = linkUrl
