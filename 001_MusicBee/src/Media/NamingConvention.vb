@@ -1133,12 +1133,12 @@ Friend Class NamingConvention
 
           Case TagCode.DiscAndTrackNo
             Dim discNo As String = mediaFile(TagCode.DiscNo)
-            Dim dNo As Integer
-            If discNo.Length > 0 AndAlso discNo.Length < Settings.TaggingSettings.MetaData.FormatDiscNo.Length AndAlso Int32.TryParse(discNo, dNo) Then discNo = dNo.ToString(Settings.TaggingSettings.MetaData.FormatDiscNo)
+            Dim parsedDiscNo As Integer
+            If discNo.Length > 0 AndAlso discNo.Length < Settings.TaggingSettings.MetaData.FormatDiscNo.Length AndAlso Int32.TryParse(discNo, parsedDiscNo) Then discNo = parsedDiscNo.ToString(Settings.TaggingSettings.MetaData.FormatDiscNo)
 
             Dim trackNo As String = mediaFile(TagCode.TrackNo)
-            Dim tNo As Integer
-            If trackNo.Length > 0 AndAlso trackNo.Length < Settings.TaggingSettings.MetaData.FormatTrackNo.Length AndAlso Int32.TryParse(trackNo, tNo) Then trackNo = tNo.ToString(Settings.TaggingSettings.MetaData.FormatTrackNo)
+            Dim parsedTrackNo As Integer
+            If trackNo.Length > 0 AndAlso trackNo.Length < Settings.TaggingSettings.MetaData.FormatTrackNo.Length AndAlso Int32.TryParse(trackNo, parsedTrackNo) Then trackNo = parsedTrackNo.ToString(Settings.TaggingSettings.MetaData.FormatTrackNo)
 
             ' A disc number that equals the disc format string counts as no disc; with no disc and
             ' no track the value is "#".
