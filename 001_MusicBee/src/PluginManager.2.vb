@@ -257,11 +257,11 @@ Friend Class PluginManager
                 End If
                 exists = False
                 For i As Integer = EnvironmentConfiguration.PluginState.Count - 1 To 0 Step -1
-                    Dim s = EnvironmentConfiguration.PluginState(i)
-                    If String.Compare(CStr(s.Url), CStr(pluginUrl), StringComparison.OrdinalIgnoreCase) = 0 Then
+                    Dim state = EnvironmentConfiguration.PluginState(i)
+                    If String.Compare(CStr(state.Url), CStr(pluginUrl), StringComparison.OrdinalIgnoreCase) = 0 Then
                         exists = True
-                        s.Enabled = True
-                        s.SettingsPanelHeight = newPlugin.SettingsPanelHeight
+                        state.Enabled = True
+                        state.SettingsPanelHeight = newPlugin.SettingsPanelHeight
                         Exit For
                     End If
                 Next i
