@@ -402,37 +402,37 @@ Friend Class GuiSettings
 				For Each keyCommand as List(Of XmlField) in keyCommands
 					' Commands are saved by name. If the name does not resolve, a raw integer is
 					' accepted only when negative, and anything else is skipped as None.
-					Dim value as [Enum] = appSettings.GetEnum("HotKeys.KeyCommandPair.Command", GetType(ApplicationCommand), keyCommand)
-					Dim c as ApplicationCommand = ApplicationCommand.None
-					If value Is Nothing Then
+					Dim storedCommand as [Enum] = appSettings.GetEnum("HotKeys.KeyCommandPair.Command", GetType(ApplicationCommand), keyCommand)
+					Dim command as ApplicationCommand = ApplicationCommand.None
+					If storedCommand Is Nothing Then
 						Dim rawCommand as Integer = appSettings.GetInteger("HotKeys.KeyCommandPair.Command", keyCommand)
-						If rawCommand < 0 Then c = CType(rawCommand, ApplicationCommand)
+						If rawCommand < 0 Then command = CType(rawCommand, ApplicationCommand)
 					Else
-						c = DirectCast(value, ApplicationCommand)
+						command = DirectCast(storedCommand, ApplicationCommand)
 					End If
-					If c <> ApplicationCommand.None Then
+					If command <> ApplicationCommand.None Then
 						' Appends to KeyboardHandler, which the top-level Load clears first.
-						KeyboardHandler.AddKeyCommandPair(CType(appSettings.GetInteger("HotKeys.KeyCommandPair.Key", keyCommand), Keys), appSettings.GetBoolean("HotKeys.KeyCommandPair.IsGlobal", keyCommand), c)
-						Dim b as String = appSettings.GetString("HotKeys.KeyCommandPair.Button", keyCommand)
-						If Not String.IsNullOrEmpty(b) Then
-							Buttons.Add(New CommandLabelPair(c, b))
+						KeyboardHandler.AddKeyCommandPair(CType(appSettings.GetInteger("HotKeys.KeyCommandPair.Key", keyCommand), Keys), appSettings.GetBoolean("HotKeys.KeyCommandPair.IsGlobal", keyCommand), command)
+						Dim buttonText as String = appSettings.GetString("HotKeys.KeyCommandPair.Button", keyCommand)
+						If Not String.IsNullOrEmpty(buttonText) Then
+							Buttons.Add(New CommandLabelPair(command, buttonText))
 						End If
 					End If
 				Next
 			End If
 			For Each commandLabel as List(Of XmlField) in commandLabels
-				Dim value as [Enum] = appSettings.GetEnum("HotKeys.CommandLabelPair.Command", GetType(ApplicationCommand), commandLabel)
-				Dim c as ApplicationCommand = ApplicationCommand.None
-				Dim b as String
-				If value Is Nothing Then
+				Dim storedCommand as [Enum] = appSettings.GetEnum("HotKeys.CommandLabelPair.Command", GetType(ApplicationCommand), commandLabel)
+				Dim command as ApplicationCommand = ApplicationCommand.None
+				Dim buttonText as String
+				If storedCommand Is Nothing Then
 					Dim rawCommand as Integer = appSettings.GetInteger("HotKeys.CommandLabelPair.Command", commandLabel)
-					If rawCommand < 0 Then c = CType(rawCommand, ApplicationCommand)
+					If rawCommand < 0 Then command = CType(rawCommand, ApplicationCommand)
 				Else
-					c = DirectCast(value, ApplicationCommand)
+					command = DirectCast(storedCommand, ApplicationCommand)
 				End If
-				b = appSettings.GetString("HotKeys.CommandLabelPair.Button", commandLabel)
-				If c <> ApplicationCommand.None AndAlso Not String.IsNullOrEmpty(b) Then
-					Buttons.Add(New CommandLabelPair(c, b))
+				buttonText = appSettings.GetString("HotKeys.CommandLabelPair.Button", commandLabel)
+				If command <> ApplicationCommand.None AndAlso Not String.IsNullOrEmpty(buttonText) Then
+					Buttons.Add(New CommandLabelPair(command, buttonText))
 				End If
 			Next
 			MouseX1Button = DirectCast(appSettings.GetEnum("HotkeysMouseX1", GetType(ApplicationCommand)), ApplicationCommand)
