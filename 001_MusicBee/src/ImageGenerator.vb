@@ -215,7 +215,7 @@ Friend Class ImageGenerator
             highlight = Settings.CurrentTheme.Colors.Controls.Button.Highlight
         End If
 
-        Dim c As New Win32.BitmapGraphicHandler(
+        Dim paintBackground As New Win32.BitmapGraphicHandler(
             Sub(g)
                 g.SmoothingMode = SmoothingMode.AntiAlias
                 g.PixelOffsetMode = PixelOffsetMode.Half
@@ -239,18 +239,18 @@ Friend Class ImageGenerator
         ' The glyph area is 20/32 of the button, so a 64-pixel button gets 40.
         Dim contentSize As Integer = buttonSize * 20 \ 32
         Using g = Graphics.FromImage(albumPlayButton)
-            c.Invoke(g)
+            paintBackground.Invoke(g)
             ' Container sizes change by 2 pixels to move the centred glyph: narrower when
             ' PictureScale is below 0.2, taller at 125% or less. Nothing as the colour set means
             ' no ring.
             DrawPlayButton(g, New Size(buttonSize - If(Settings.PanelConfiguration.ArtworkPanel.PictureScale >= 0.2, 0, 2), buttonSize + If(Display.DpiScale > 1.25, 0, 2)), New Size(contentSize, contentSize), highlight.ForeColor, Nothing)
         End Using
         Using g = Graphics.FromImage(albumPauseButton)
-            c.Invoke(g)
+            paintBackground.Invoke(g)
             DrawPauseButton(g, New Size(buttonSize, buttonSize + If(Display.DpiScale > 1.25, 0, 2)), New Size(contentSize, contentSize), highlight.ForeColor, Nothing)
         End Using
         Using g = Graphics.FromImage(albumStopButton)
-            c.Invoke(g)
+            paintBackground.Invoke(g)
             DrawPlayStopButton(g, New Size(buttonSize, buttonSize), New Size(contentSize, contentSize), highlight.ForeColor)
         End Using
     End Sub
