@@ -706,28 +706,28 @@ Partial Friend Class ListView
                     itemDragScrollStartTicks = Long.MinValue
                     Return True
                 End If
-                Dim n = 0
+                Dim scrollRows = 0
                 If itemDragScrollStartTicks = Long.MinValue Then
                     delayMs = 50
                     itemDragScrollStartTicks = DateTime.UtcNow.Ticks
-                    n = 1
+                    scrollRows = 1
                 Else
                     Dim elapsed As Long = (DateTime.UtcNow.Ticks - itemDragScrollStartTicks) \ 10000L ' elapsed milliseconds
                     If elapsed > 50 * 45 Then
                         delayMs = 5
-                        n = 5
+                        scrollRows = 5
                     Else
                         ' The scroll speeds up the longer the pointer stays at the edge. After 500
-                        ' ms, delayMs = 40 and n = 1; after 1000 ms, 30 and 2; after 2000 ms, 10
+                        ' ms, delayMs = 40 and scrollRows = 1; after 1000 ms, 30 and 2; after 2000 ms, 10
                         ' and 4. From 2250 ms (50 * 45) on, it stays at 5 ms and 5 rows per step.
                         delayMs = 50 - CInt(elapsed \ 50)
-                        n = 5 - (delayMs \ 10)
+                        scrollRows = 5 - (delayMs \ 10)
                     End If
                 End If
                 If up Then
-                    TopIndex -= n
+                    TopIndex -= scrollRows
                 Else
-                    TopIndex += n
+                    TopIndex += scrollRows
                 End If
                 Return True
             End If

@@ -167,20 +167,20 @@ Partial Friend Class ListView
                 ' Each row is packed with its check byte and tag so the comparer reorders all
                 ' three parallel arrays together. Missing arrays are filled with 0 or Nothing,
                 ' which are never written back.
-                Dim sortedItemIndices(ItemCount - 1)() As Object
+                Dim sortedRows(ItemCount - 1)() As Object
                 For n As Integer = 0 To ItemCount - 1
-                    sortedItemIndices(n) = {itemData(n), If(itemsChecked Is Nothing, CByte(0), itemsChecked(n)), If(tags Is Nothing, Nothing, tags(n))}
+                    sortedRows(n) = {itemData(n), If(itemsChecked Is Nothing, CByte(0), itemsChecked(n)), If(tags Is Nothing, Nothing, tags(n))}
                 Next n
                 ' Array.Sort is not stable, so rows equal on every sorting column can change their
                 ' relative order.
-                Array.Sort(sortedItemIndices, comparer)
-                For n As Integer = 0 To sortedItemIndices.Length - 1
-                    itemData(n) = CType(sortedItemIndices(n)(0), String())
+                Array.Sort(sortedRows, comparer)
+                For n As Integer = 0 To sortedRows.Length - 1
+                    itemData(n) = CType(sortedRows(n)(0), String())
                     If itemsChecked IsNot Nothing Then
-                        itemsChecked(n) = CType(sortedItemIndices(n)(1), Byte)
+                        itemsChecked(n) = CType(sortedRows(n)(1), Byte)
                     End If
                     If tags IsNot Nothing Then
-                        tags(n) = sortedItemIndices(n)(2)
+                        tags(n) = sortedRows(n)(2)
                     End If
                 Next n
             End If
@@ -589,45 +589,45 @@ Partial Friend Class ListView
                         ' moves up 60 pixels and a strip at the bottom is exposed.
                         pixelsShift *= Me.verticalScrollItemHeight
                     End If
-                    Dim tempRect As Rectangle = Me.ClientRectangle
+                    Dim clientBounds As Rectangle = Me.ClientRectangle
                     If e.ScrollOrientation = ScrollOrientation.HorizontalScroll Then
-                        If pixelsShift >= tempRect.Width - 1 Then
-                            Me.Invalidate(tempRect)
+                        If pixelsShift >= clientBounds.Width - 1 Then
+                            Me.Invalidate(clientBounds)
                             Me.Update()
                             Return
                         End If
                         Dim exposedArea As Rectangle
                         If pixelsShift > 0 Then
-                            exposedArea = New Rectangle(0, 0, pixelsShift, tempRect.Height)
+                            exposedArea = New Rectangle(0, 0, pixelsShift, clientBounds.Height)
                         Else
-                            exposedArea = New Rectangle(tempRect.Width + pixelsShift, 0, -pixelsShift, tempRect.Height)
+                            exposedArea = New Rectangle(clientBounds.Width + pixelsShift, 0, -pixelsShift, clientBounds.Height)
                         End If
                         ' The exposed strip is drawn into the buffer first, then ScrollWindow
                         ' shifts the existing pixels, then only the strip is copied from the
                         ' buffer.
                         Me.DrawGridPanel(Nothing, exposedArea)
-                        Win32.ScrollWindow(Me.Handle, tempRect, pixelsShift, 0, &H0)
+                        Win32.ScrollWindow(Me.Handle, clientBounds, pixelsShift, 0, &H0)
                         Using graph As Graphics = Me.CreateGraphics()
-                            Win32.drawingBuffer.Render(graph, tempRect.Location, exposedArea)
+                            Win32.drawingBuffer.Render(graph, clientBounds.Location, exposedArea)
                         End Using
                     Else
                         ' A shift within one row of the full height leaves little to reuse, so the
                         ' whole area is repainted.
-                        If Math.Abs(pixelsShift) >= tempRect.Height - Me.ItemHeight Then
-                            Me.Invalidate(tempRect)
+                        If Math.Abs(pixelsShift) >= clientBounds.Height - Me.ItemHeight Then
+                            Me.Invalidate(clientBounds)
                             Me.Update()
                             Return
                         End If
                         Dim exposedArea As Rectangle
                         If pixelsShift > 0 Then
-                            exposedArea = New Rectangle(0, 0, tempRect.Width, pixelsShift)
+                            exposedArea = New Rectangle(0, 0, clientBounds.Width, pixelsShift)
                         Else
-                            exposedArea = New Rectangle(0, tempRect.Height + pixelsShift, tempRect.Width, -pixelsShift)
+                            exposedArea = New Rectangle(0, clientBounds.Height + pixelsShift, clientBounds.Width, -pixelsShift)
                         End If
                         Me.DrawGridPanel(Nothing, exposedArea)
-                        Win32.ScrollWindow(Me.Handle, tempRect, 0, pixelsShift, &H0)
+                        Win32.ScrollWindow(Me.Handle, clientBounds, 0, pixelsShift, &H0)
                         Using graph As Graphics = Me.CreateGraphics()
-                            Win32.drawingBuffer.Render(graph, tempRect.Location, exposedArea)
+                            Win32.drawingBuffer.Render(graph, clientBounds.Location, exposedArea)
                         End Using
                     End If
                 End If

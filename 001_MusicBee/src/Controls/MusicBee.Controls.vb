@@ -224,12 +224,12 @@ Namespace Controls
 
     Public Overloads Sub EndUpdate()
       If cachedAddItems IsNot Nothing Then
-        Dim arr As String()() = cachedAddItems.ToArray()
+        Dim bufferedRows As String()() = cachedAddItems.ToArray()
         ' The buffer is cleared first so that AddItems sends the rows to the grid instead of
         ' buffering them again.
         cachedAddItems = Nothing
 
-        AddItems(arr)
+        AddItems(bufferedRows)
       End If
       grid.Invalidate()
     End Sub
@@ -268,17 +268,17 @@ Namespace Controls
 
     Public Overloads Sub AddItems(ByVal values As String())
       ' Each string becomes a single-column row.
-      Dim arr As String()() = New String(values.Length - 1)() {}
+      Dim rows As String()() = New String(values.Length - 1)() {}
       For i As Integer = 0 To values.Length - 1
-        arr(i) = New String() {values(i)}
+        rows(i) = New String() {values(i)}
       Next
 
       If cachedAddItems IsNot Nothing Then
-        cachedAddItems.AddRange(arr)
+        cachedAddItems.AddRange(rows)
         Return
       End If
 
-      grid.AddItems(arr)
+      grid.AddItems(rows)
       RefitControls()
     End Sub
 
@@ -672,8 +672,8 @@ Namespace Controls
 
             'draw sort column position number
             If SortColumns IsNot Nothing AndAlso SortColumns.Length > 1 Then
-              Dim sIndex As Integer = GetColumnSortIndex(index) + 1
-              Header.Colors.Default.DrawText(g, sIndex.ToString(), Fonts.Tiny, New Point(sortIconX + Display.DpiScaledPx(12), iconY - Display.DpiScaledPx(3)), TextPaddingStyle.None)
+              Dim sortPosition As Integer = GetColumnSortIndex(index) + 1
+              Header.Colors.Default.DrawText(g, sortPosition.ToString(), Fonts.Tiny, New Point(sortIconX + Display.DpiScaledPx(12), iconY - Display.DpiScaledPx(3)), TextPaddingStyle.None)
             End If
           End If
         End If
@@ -735,15 +735,15 @@ Namespace Controls
         End If
 
         Dim newWidth As Integer = column.Width + offset
-        Dim e2 As New ColumnWidthChangingEventArgs(dragColumnIndex, newWidth)
-        OnColumnWidthChanging(e2)
+        Dim widthChangingArgs As New ColumnWidthChangingEventArgs(dragColumnIndex, newWidth)
+        OnColumnWidthChanging(widthChangingArgs)
         ' Handlers may cancel or change NewWidth, so the offset is recomputed from the returned
         ' width.
-        If e2.Cancel Then Return
+        If widthChangingArgs.Cancel Then Return
 
-        offset = e2.NewWidth - column.Width
+        offset = widthChangingArgs.NewWidth - column.Width
         If Not AutoFit Then
-          column.Width = e2.NewWidth
+          column.Width = widthChangingArgs.NewWidth
         Else
           ' Growing under AutoFit: the width is taken from the columns to the right, each down to
           ' its minimum. The dragged column grows only by what was actually taken. Example: offset
@@ -867,10 +867,10 @@ Namespace Controls
             ' Other modifiers do nothing.
             If Control.ModifierKeys = Keys.None OrElse Control.ModifierKeys = Keys.Control Then
               ' The copy restores the previous order if a handler cancels.
-              Dim value As ColumnSortOrder() = Nothing
+              Dim previousSortColumns As ColumnSortOrder() = Nothing
               If SortColumns IsNot Nothing Then
-                value = New ColumnSortOrder(SortColumns.Length - 1) {}
-                Array.Copy(SortColumns, value, SortColumns.Length)
+                previousSortColumns = New ColumnSortOrder(SortColumns.Length - 1) {}
+                Array.Copy(SortColumns, previousSortColumns, SortColumns.Length)
               End If
               If Control.ModifierKeys = Keys.None Then
                 If SortColumns IsNot Nothing AndAlso SortColumns.Length = 1 AndAlso SortColumns(0).ColumnIndex = columnIndex Then
@@ -899,11 +899,11 @@ Namespace Controls
                 End If
               End If
 
-              Dim e2 As New SortOrderChangingEventArgs(columnIndex)
-              OnSortOrderChanging(e2)
+              Dim sortChangingArgs As New SortOrderChangingEventArgs(columnIndex)
+              OnSortOrderChanging(sortChangingArgs)
 
-              If e2.Cancel Then
-                SortColumns = value
+              If sortChangingArgs.Cancel Then
+                SortColumns = previousSortColumns
               Else
                 ' The whole control is repainted when grid.Sort returns True, otherwise only the
                 ' header.
