@@ -556,12 +556,12 @@ Friend Class FieldSelector
                Dim margin As Integer = (MyBase.ItemHeight - tickItemImage.Height) \ 2
                Dim p As New Point(r.X, r.Y + margin)
                margin -= 1
-               Dim r2 As New Rectangle(1, p.Y - margin, tickItemImage.Width + (margin * 2), tickItemImage.Height + (margin * 2))
+               Dim tickBoxBounds As New Rectangle(1, p.Y - margin, tickItemImage.Width + (margin * 2), tickItemImage.Height + (margin * 2))
                Using b As New SolidBrush(tickBg)
-                  e.Graphics.FillRectangle(b, r2)
+                  e.Graphics.FillRectangle(b, tickBoxBounds)
                End Using
-               Using p1 As New Pen(If(Settings.CurrentTheme.Colors.ToolStrip.MenuItemCheckBox.BorderColor.IsEmpty, Color.FromArgb(70, 70, 70), Settings.CurrentTheme.Colors.ToolStrip.MenuItemCheckBox.BorderColor))
-                  e.Graphics.DrawRectangle(p1, r2)
+               Using borderPen As New Pen(If(Settings.CurrentTheme.Colors.ToolStrip.MenuItemCheckBox.BorderColor.IsEmpty, Color.FromArgb(70, 70, 70), Settings.CurrentTheme.Colors.ToolStrip.MenuItemCheckBox.BorderColor))
+                  e.Graphics.DrawRectangle(borderPen, tickBoxBounds)
                End Using
                e.Graphics.DrawImage(tickMarginImage, p)
                r.X += Display.IconSize

@@ -701,12 +701,12 @@ Namespace Controls
             Dim node As Tree.TreeNode = Me.treeData.SelectedNodes(0)
             ' One entry per level from root to node, using ComparableValue when set, else Text.
             ' Returns Nothing when no node is selected.
-            Dim value(node.Level) As String
+            Dim path(node.Level) As String
             For i As Integer = node.Level To 0 Step -1
-                value(i) = If(node.ComparableValue Is Nothing, node.Text, node.ComparableValue)
+                path(i) = If(node.ComparableValue Is Nothing, node.Text, node.ComparableValue)
                 node = node.Parent
             Next
-            Return value
+            Return path
         End Function
         Private Sub SetSelectedPath(ByVal path As String(), ByVal sorting As SortOrder)
             Dim pathNode As Tree.TreeNode = Nothing
