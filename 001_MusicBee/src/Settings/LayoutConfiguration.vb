@@ -219,39 +219,39 @@ Namespace Settings
             ' every default block must stay directly after its own call, because the next call
             ' overwrites them. albumHiddenFields changes only on calls with includeAlbumLayout.
             Dim setContentView =
-                    Sub(contenType As ContentType, prefix As String, includeAlbumLayout As Boolean)
-                        ContentView(contenType, 0) = New ContentViewConfiguration(ContentLayout.TrackDetail)
+                    Sub(viewContentType As ContentType, prefix As String, includeAlbumLayout As Boolean)
+                        ContentView(viewContentType, 0) = New ContentViewConfiguration(ContentLayout.TrackDetail)
 
                         ' Rank is hidden only for playlists, and only when NavigatorShowRank is
                         ' stored as False.
                         defaultHiddenFields =
                             appSettings.GetFields(prefix + "Fields.MediaField",
-                                                  (contenType = ContentType.Playlist) AndAlso hideRank).ToArray()
+                                                  (viewContentType = ContentType.Playlist) AndAlso hideRank).ToArray()
 
-                        ContentView(contenType, 0).Fields = defaultHiddenFields
-                        ContentView(contenType, 0).SortColumns =
+                        ContentView(viewContentType, 0).Fields = defaultHiddenFields
+                        ContentView(viewContentType, 0).SortColumns =
                             appSettings.GetColumnSortOrder(prefix + "SortColumns.ColumnSortOrder").ToArray()
-                        ArtworkPictureGrouping(contenType) =
+                        ArtworkPictureGrouping(viewContentType) =
                             CType(appSettings.GetInteger(prefix + "ArtworkGrouping"), PictureFileGrouping)
 
                         If (includeAlbumLayout) Then
-                            ContentView(contenType, 0).ConsolidateAlbums =
+                            ContentView(viewContentType, 0).ConsolidateAlbums =
                                 appSettings.GetBoolean(prefix + "ConsolidateAlbums")
-                            ContentView(contenType, 0).GroupingField = appSettings.GetTagCode(prefix + "Grouping")
-                            ContentView(contenType, 0).SortOverride =
+                            ContentView(viewContentType, 0).GroupingField = appSettings.GetTagCode(prefix + "Grouping")
+                            ContentView(viewContentType, 0).SortOverride =
                                 CType(appSettings.GetInteger(prefix + "SortOverride"), DefinedSortOrder)
 
-                            ContentView(contenType, 1) = New ContentViewConfiguration(ContentLayout.AlbumAndTracks)
+                            ContentView(viewContentType, 1) = New ContentViewConfiguration(ContentLayout.AlbumAndTracks)
 
                             albumHiddenFields =
                                 appSettings.GetFields(prefix + "ByAlbumFields.MediaField",
-                                                      (contenType = ContentType.Playlist) AndAlso
+                                                      (viewContentType = ContentType.Playlist) AndAlso
                                                       hideRank).ToArray()
 
-                            ContentView(contenType, 1).Fields = albumHiddenFields
-                            ContentView(contenType, 1).SortColumns =
+                            ContentView(viewContentType, 1).Fields = albumHiddenFields
+                            ContentView(viewContentType, 1).SortColumns =
                                 appSettings.GetColumnSortOrder(prefix + "ByAlbumSortColumns.ColumnSortOrder").ToArray()
-                            ContentView(contenType, 1).SortOverride =
+                            ContentView(viewContentType, 1).SortOverride =
                                 CType(appSettings.GetInteger(prefix + "ByAlbumSortOverride"), DefinedSortOrder)
                         End If
                     End Sub
@@ -839,7 +839,7 @@ Namespace Settings
 
         Private Delegate Function ParseLayoutElementsDelegate(ByVal text As String) As LayoutElement()
 
-        Private Delegate Sub LayoutSettingsDelegate(ByVal contenType As ContentType, ByVal prefix As String,
+        Private Delegate Sub LayoutSettingsDelegate(ByVal viewContentType As ContentType, ByVal prefix As String,
                                                     ByVal includeAlbumLayout As Boolean)
 
         ''' <summary>
