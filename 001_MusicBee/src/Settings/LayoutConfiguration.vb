@@ -504,9 +504,9 @@ Namespace Settings
                         writer.WriteValue(prefix + "Fields", ContentView(CInt(contentType), 0).Fields)
                         writer.WriteValue(prefix + "SortColumns", ContentView(CInt(contentType), 0).SortColumns)
 
-                        ' A zero artwork grouping is not written; the other per-type values always
+                        ' A zero (Album) artwork grouping is not written; the other per-type values always
                         ' are.
-                        If ArtworkPictureGrouping(CInt(contentType)) <> 0 Then _
+                        If ArtworkPictureGrouping(CInt(contentType)) <> PictureFileGrouping.Album Then _
                             writer.WriteValue(prefix + "ArtworkGrouping",
                                               CInt(ArtworkPictureGrouping(CInt(contentType))))
 
