@@ -138,7 +138,7 @@ Friend NotInheritable Class FolderBrowser
                     browseInfo.lpszTitle = Me.Description
                 End If
 
-                browseInfo.ulFlags = 113
+                browseInfo.ulFlags = NativeMethods.Shell32.BffStyles.RestrictToFilesystem Or NativeMethods.Shell32.BffStyles.ShowTextBox Or NativeMethods.Shell32.BffStyles.ValidateSelection Or NativeMethods.Shell32.BffStyles.NewDialogStyle
                 ' This call blocks until the dialog closes, so the callback and buffer are only
                 ' needed for its duration.
                 returnValue = NativeMethods.Shell32.SHBrowseForFolder(browseInfo)
