@@ -289,12 +289,12 @@ Namespace Controls
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             Dim gHandler = New Win32.BitmapGraphicHandler(Sub(g As Graphics)
                                                               g.Clear(Me.Colors.[Default].BackColor)
-                                                              Dim clientRectangle = Me.ClientRectangle
+                                                              Dim paintBounds = Me.ClientRectangle
                                                               Dim boxSize = Me.CheckBoxWidth
                                                               ' Centres the box vertically, then nudges it down 1
                                                               ' pixel. For example, height 20 and box 13 give 3 +
                                                               ' 1 = 4.
-                                                              Dim y = clientRectangle.Top + (clientRectangle.Height - boxSize) \ 2 + 1
+                                                              Dim y = paintBounds.Top + (paintBounds.Height - boxSize) \ 2 + 1
                                                               If Display.IsHighDpi Then
                                                                   y += Display.DpiScaledPx(1)
                                                               End If
@@ -303,37 +303,37 @@ Namespace Controls
                                                                   ' The border covers the full square. The state fill
                                                                   ' is inset by 1 pixel on every side so the border
                                                                   ' stays visible.
-                                                                  Me.CheckBoxColors.[Default].DrawBorder(g, New Rectangle(clientRectangle.X, y, boxSize, boxSize))
-                                                                  Dim colorElement = Me.CheckBoxColors(Me.elementState)
-                                                                  colorElement.FillRectangle(g, New Rectangle(clientRectangle.X + 1, y + 1, boxSize - 2, boxSize - 2))
-                                                                  Dim location = New Point(clientRectangle.X + 3, y + 3)
+                                                                  Me.CheckBoxColors.[Default].DrawBorder(g, New Rectangle(paintBounds.X, y, boxSize, boxSize))
+                                                                  Dim stateColors = Me.CheckBoxColors(Me.elementState)
+                                                                  stateColors.FillRectangle(g, New Rectangle(paintBounds.X + 1, y + 1, boxSize - 2, boxSize - 2))
+                                                                  Dim tickLocation = New Point(paintBounds.X + 3, y + 3)
                                                                   If Me.Checked Then
-                                                                      g.DrawImage(If(Me.Enabled, ImageGallery.SmallCheckTick, ImageGallery.SmallCheckTickDisabled), location)
+                                                                      g.DrawImage(If(Me.Enabled, ImageGallery.SmallCheckTick, ImageGallery.SmallCheckTickDisabled), tickLocation)
                                                                   End If
 
                                                                   ' Moves the label area past the box and the label
                                                                   ' margin.
                                                                   boxSize += Me.LabelMargin
-                                                                  clientRectangle.X += boxSize
-                                                                  clientRectangle.Width -= boxSize
+                                                                  paintBounds.X += boxSize
+                                                                  paintBounds.Width -= boxSize
                                                               End If
 
                                                               If Not Me.AutoSize Then
-                                                                  Dim colorElement = Me.Colors(Me.elementState)
-                                                                  colorElement.DrawText(g, Me.Text, Me.Font, clientRectangle, ContentAlignment.MiddleLeft, TextPaddingStyle.None, Me.TextTrimStyle, 1.0)
+                                                                  Dim stateColors = Me.Colors(Me.elementState)
+                                                                  stateColors.DrawText(g, Me.Text, Me.Font, paintBounds, ContentAlignment.MiddleLeft, TextPaddingStyle.None, Me.TextTrimStyle, 1.0)
                                                               Else
-                                                                  Dim colorElement = Me.Colors(Me.elementState)
+                                                                  Dim stateColors = Me.Colors(Me.elementState)
                                                                   ' With AutoSize on, the text rectangle is as wide as
                                                                   ' the current Text measures, and it always clips,
                                                                   ' whatever TextTrimStyle says.
-                                                                  colorElement.DrawText(g, Me.Text, Me.Font, New Rectangle(clientRectangle.X, clientRectangle.Y, TextRendering.MeasureText(Me.Text, Me.Font).Width, clientRectangle.Height), ContentAlignment.MiddleLeft, TextPaddingStyle.None, TextTrimStyle.Clip, 1.0)
+                                                                  stateColors.DrawText(g, Me.Text, Me.Font, New Rectangle(paintBounds.X, paintBounds.Y, TextRendering.MeasureText(Me.Text, Me.Font).Width, paintBounds.Height), ContentAlignment.MiddleLeft, TextPaddingStyle.None, TextTrimStyle.Clip, 1.0)
                                                               End If
 
                                                               If Me.ShowFocusCues AndAlso MyBase.Focused AndAlso Me.CheckVisible Then
                                                                   ' The focus rectangle starts 3 pixels left of the
                                                                   ' label and spans the full control height. It is
                                                                   ' drawn only when the box is visible.
-                                                                  ControlPaint.DrawFocusRectangle(g, New Rectangle(clientRectangle.X - 3, 0, clientRectangle.Width, MyBase.Height))
+                                                                  ControlPaint.DrawFocusRectangle(g, New Rectangle(paintBounds.X - 3, 0, paintBounds.Width, MyBase.Height))
                                                               End If
 
                                                           End Sub)
