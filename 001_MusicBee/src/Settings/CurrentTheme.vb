@@ -420,8 +420,8 @@ Namespace Settings
             ' marks the rounded corner for filling with the bottom-left border colour.
             If EnvironmentSettings.OsVersion < WindowsVersion.Win8 AndAlso Not GuiSettings.EffectiveUseNativeWindowBorders AndAlso ImageGallery.FormTopLeftBorder IsNot Nothing Then
                 Try
-                    Dim color = ImageGallery.FormTopLeftBorder.GetPixel(0, 0)
-                    If color.A < 128 OrElse (color.R > 220 AndAlso color.G < 50 AndAlso color.B < 50) Then
+                    Dim cornerColor = ImageGallery.FormTopLeftBorder.GetPixel(0, 0)
+                    If cornerColor.A < 128 OrElse (cornerColor.R > 220 AndAlso cornerColor.G < 50 AndAlso cornerColor.B < 50) Then
                         Dim fillColor = ImageGallery.FormBottomLeftBorder.GetPixel(0, 0)
                         ' Both corners are cloned before SetPixel so the edits land on private
                         ' copies rather than on the images loaded from the skin.
