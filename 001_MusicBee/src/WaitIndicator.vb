@@ -26,10 +26,9 @@ End Sub
 
 Private Sub DisposeImages()
     If images IsNot Nothing Then
-        Dim n As Int32 = images.Length - 1
-        For c As Int32 = 0 To n
-            images(c).Dispose()
-        Next c
+        For i As Int32 = 0 To images.Length - 1
+            images(i).Dispose()
+        Next i
         images = Nothing
     End If
 End Sub
