@@ -344,18 +344,18 @@ Friend Class TextRendering
             maskBounds.Width = fg2Offset
             ' Region for the fg2 part. With bounds.X 10, width 100 and fg2Offset 40 this is
             ' CreateRectRgn(10, top, 49, bottom - 1).
-            Dim r As IntPtr = TextRendering.CreateRectRgn(maskBounds.X, maskBounds.Y, maskBounds.Right - 1, maskBounds.Bottom - 1)
+            Dim clipRegion As IntPtr = TextRendering.CreateRectRgn(maskBounds.X, maskBounds.Y, maskBounds.Right - 1, maskBounds.Bottom - 1)
 
             ' Get the device context from the Graphics object.
             Dim dc As IntPtr = g.GetHdc()
             ' Use SelectClipRgn() to install the clipping region.
-            TextRendering.SelectClipRgn(dc, r)
+            TextRendering.SelectClipRgn(dc, clipRegion)
 
             ' Release the device context.
             g.ReleaseHdc(dc)
             ' The region handle is deleted once selected, because SelectClipRgn gives the
             ' device context its own copy.
-            Win32.DeleteObject(r)
+            Win32.DeleteObject(clipRegion)
             TextRenderer.DrawText(g, text, font, textBounds, fg2, flags)
 
             ' The second region starts one pixel left of the first one's right edge. In the
@@ -363,16 +363,16 @@ Friend Class TextRendering
             ' bottom - 1).
             maskBounds.X = maskBounds.Right - 1
             maskBounds.Width = bounds.Width - maskBounds.Width
-            r = TextRendering.CreateRectRgn(maskBounds.X, maskBounds.Y, maskBounds.Right - 1, maskBounds.Bottom - 1)
+            clipRegion = TextRendering.CreateRectRgn(maskBounds.X, maskBounds.Y, maskBounds.Right - 1, maskBounds.Bottom - 1)
 
             ' Get the device context from the Graphics object.
             dc = g.GetHdc()
             ' Use SelectClipRgn() to install the clipping region.
-            TextRendering.SelectClipRgn(dc, r)
+            TextRendering.SelectClipRgn(dc, clipRegion)
             ' Release the device context.
             g.ReleaseHdc(dc)
 
-            Win32.DeleteObject(r)
+            Win32.DeleteObject(clipRegion)
         End If
         TextRenderer.DrawText(g, text, font, textBounds, fg1, flags)
     End Sub
@@ -505,13 +505,13 @@ Friend Class TextRendering
                     TextRendering.textDrawingBuffer.Dispose()
                     TextRendering.textDrawingBuffer = buffer
                 End If
-                Using g2 As Graphics = Graphics.FromImage(buffer)
+                Using bufferGraphics As Graphics = Graphics.FromImage(buffer)
                     ' The whole buffer is cleared, since an earlier call may have drawn over a
                     ' larger area.
-                    g2.Clear(Color.Transparent)
+                    bufferGraphics.Clear(Color.Transparent)
                     ' Drawn at (3, 3) to match the 3-pixel inflation. DrawShadow seeds only
                     ' from pixels whose alpha is 255.
-                    TextRenderer.DrawText(g2, text, font, New Rectangle(New Point(3, 3), bounds.Size), Color.Black, flags)
+                    TextRenderer.DrawText(bufferGraphics, text, font, New Rectangle(New Point(3, 3), bounds.Size), Color.Black, flags)
                 End Using
 
                 TextRendering.DrawShadow(g, buffer, maskDisplayArea, shadowWeight, overlayOpacity, textContrast)
@@ -558,10 +558,10 @@ Friend Class TextRendering
             ' cleared above. Rows above the start row therefore lose their old contents and
             ' keep only what spreads into them; in ring 0 these are the empty 3-pixel margin.
             Do While row < rowEnd
-                Dim r As Byte() = rows(0)
+                Dim recycledRow As Byte() = rows(0)
                 rows(0) = rows(1)
                 rows(1) = rows(2)
-                rows(2) = r
+                rows(2) = recycledRow
                 Marshal.Copy(IntPtr.Add(bmpData.Scan0, row * bmpData.Stride), rows(2), 0, width)
                 For j As Integer = 4 To width - 4 Step 4
                     ' Only alpha bytes are examined and changed, at offset 3 in each B, G, R,
