@@ -36,18 +36,18 @@ Friend NotInheritable Class TextDecoder
         End If
         Select Case textEncoding
             Case BitConverterEncoding.Iso
-                Dim iBytes As Integer
+                Dim textByteCount As Integer
                 If ignoreTerminator Then
-                    iBytes = data.Length - offset
+                    textByteCount = data.Length - offset
                 Else
                     ' Text ends at the first zero byte, or at the end of data. For "AB" followed
-                    ' by 0 at offset 0: iBytes 2, endIndex 3. Without a zero, endIndex lands one
+                    ' by 0 at offset 0: textByteCount 2, endIndex 3. Without a zero, endIndex lands one
                     ' past data.Length.
-                    iBytes = Array.IndexOf(Of Byte)(data, 0, offset, data.Length - offset) - offset
-                    If iBytes < 0 Then iBytes = data.Length - offset
-                    endIndex = offset + iBytes + 1
+                    textByteCount = Array.IndexOf(Of Byte)(data, 0, offset, data.Length - offset) - offset
+                    If textByteCount < 0 Then textByteCount = data.Length - offset
+                    endIndex = offset + textByteCount + 1
                 End If
-                Return TextDecoder.DefaultEncoding.GetString(data, offset, iBytes)
+                Return TextDecoder.DefaultEncoding.GetString(data, offset, textByteCount)
             Case BitConverterEncoding.UTF16
                 Dim encodingToUse As Encoding, textByteCount As Integer
                 ' Fewer than two bytes left, or a double zero first, means an empty string.
@@ -134,15 +134,15 @@ Friend NotInheritable Class TextDecoder
                 endIndex = offset + textByteCount + 2
                 Return System.Text.Encoding.BigEndianUnicode.GetString(data, offset, textByteCount)
             Case BitConverterEncoding.UTF8
-                Dim iBytes As Integer
+                Dim textByteCount As Integer
                 If ignoreTerminator Then
-                    iBytes = data.Length - offset
+                    textByteCount = data.Length - offset
                 Else
-                    iBytes = Array.IndexOf(Of Byte)(data, 0, offset, data.Length - offset) - offset
-                    If iBytes < 0 Then iBytes = data.Length - offset
-                    endIndex = offset + iBytes + 1
+                    textByteCount = Array.IndexOf(Of Byte)(data, 0, offset, data.Length - offset) - offset
+                    If textByteCount < 0 Then textByteCount = data.Length - offset
+                    endIndex = offset + textByteCount + 1
                 End If
-                Return System.Text.Encoding.UTF8.GetString(data, offset, iBytes)
+                Return System.Text.Encoding.UTF8.GetString(data, offset, textByteCount)
             Case Else
                 endIndex = offset + 1
                 Return ""
@@ -157,23 +157,23 @@ Friend NotInheritable Class TextDecoder
                 If index < 0 Then index = endIndexOfData
                 Return TextDecoder.DefaultEncoding.GetString(data, offset, index)
             Case BitConverterEncoding.UTF16
-                Dim iBytes As Integer = endIndexOfData - 2
+                Dim textByteCount As Integer = endIndexOfData - 2
                 For i = offset + 2 To offset + endIndexOfData - 2 Step 2
-                    If data(i) = 0 AndAlso data(i + 1) = 0 Then iBytes = i - offset - 2 : Exit For
+                    If data(i) = 0 AndAlso data(i + 1) = 0 Then textByteCount = i - offset - 2 : Exit For
                 Next i
                 ' Only the first byte of the two-byte mark at offset is checked. FE selects
                 ' big-endian, anything else little-endian.
                 If data(offset) = &HFE Then
-                    Return System.Text.Encoding.BigEndianUnicode.GetString(data, offset + 2, iBytes)
+                    Return System.Text.Encoding.BigEndianUnicode.GetString(data, offset + 2, textByteCount)
                 Else
-                    Return System.Text.Encoding.Unicode.GetString(data, offset + 2, iBytes)
+                    Return System.Text.Encoding.Unicode.GetString(data, offset + 2, textByteCount)
                 End If
             Case BitConverterEncoding.Utf16be
-                Dim iBytes As Integer = endIndexOfData
+                Dim textByteCount As Integer = endIndexOfData
                 For i = offset To offset + endIndexOfData - 2 Step 2
-                    If data(i) = 0 AndAlso data(i + 1) = 0 Then iBytes = i - offset : Exit For
+                    If data(i) = 0 AndAlso data(i + 1) = 0 Then textByteCount = i - offset : Exit For
                 Next i
-                Return System.Text.Encoding.BigEndianUnicode.GetString(data, offset, iBytes)
+                Return System.Text.Encoding.BigEndianUnicode.GetString(data, offset, textByteCount)
             Case BitConverterEncoding.UTF8
                 Dim index As Integer = Array.IndexOf(Of Byte)(data, 0, offset, endIndexOfData) - offset
                 If index < 0 Then index = endIndexOfData
