@@ -308,11 +308,11 @@ Partial Friend Class MediaListView
             Me.lookAheadCount = If(Me.Settings.ListType <> MediaListType.LargeAlbumAndTracks, 0, 250)
             Me.isHighlightFieldDisplayed = (Me.parent.GetColumnIndex(Media.TagCode.Highlight) <> -1)
 
-            Dim hi As Integer() = Display.GetFontTopAndBase(Fonts.Default)
-            ' Centres the star bitmap between hi(0) and hi(1), after offsetting by half the space
-            ' the item height leaves around hi(2). Example: ItemHeight 21, hi = {3, 14, 16}, star
-            ' height 9, gives 2 + 3 + 1 = 6.
-            Me.ratingsYOffset = ((Me.ItemHeight - 1 - hi(2)) \ 2) + hi(0) + ((hi(1) - hi(0) - StarRating.FixedSize.Height) \ 2)
+            Dim fontTopAndBase As Integer() = Display.GetFontTopAndBase(Fonts.Default)
+            ' Centres the star bitmap between fontTopAndBase(0) and fontTopAndBase(1), after
+            ' offsetting by half the space the item height leaves around fontTopAndBase(2).
+            ' Example: ItemHeight 21, fontTopAndBase = {3, 14, 16}, star height 9, gives 2 + 3 + 1 = 6.
+            Me.ratingsYOffset = ((Me.ItemHeight - 1 - fontTopAndBase(2)) \ 2) + fontTopAndBase(0) + ((fontTopAndBase(1) - fontTopAndBase(0) - StarRating.FixedSize.Height) \ 2)
         End Sub
         Private Const partialLineGap As Double = 0.9
         Public Sub UpdatePictureSize()
