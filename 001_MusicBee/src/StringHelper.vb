@@ -1028,15 +1028,15 @@ Rescan:
       number = 0
       total = 0
       If value.Length = 0 Then Exit Sub
-      Dim ui16 As UShort
+      Dim parsedNumber As UShort
       Dim i As Integer = value.IndexOf("/")
       If i = -1 Then
          ' Parts that are not UShort numbers (negative, over 65535 or text) stay 0.
          ' UShort.TryParse allows surrounding spaces, so "3 / 12" gives 3 and 12.
-         If UShort.TryParse(value, ui16) Then number = ui16
+         If UShort.TryParse(value, parsedNumber) Then number = parsedNumber
       Else
-         If UShort.TryParse(value.Substring(0, i), ui16) Then number = ui16
-         If UShort.TryParse(value.Substring(i + 1), ui16) Then total = ui16
+         If UShort.TryParse(value.Substring(0, i), parsedNumber) Then number = parsedNumber
+         If UShort.TryParse(value.Substring(i + 1), parsedNumber) Then total = parsedNumber
       End If
    End Sub
 #End Region
