@@ -120,34 +120,34 @@ Friend Class Localisation
                     useLngc = False
                     fpLngcExists = True
                 Else
-                    Dim German As String
+                    Dim englishName As String
 
                     Select Case language
                         Case mappings(0)
-                            German = "Russian"
+                            englishName = "Russian"
                         Case mappings(1)
-                            German = "Simplified Chinese"
+                            englishName = "Simplified Chinese"
                         Case mappings(2)
-                            German = "Portuguese (BR)"
+                            englishName = "Portuguese (BR)"
                         Case mappings(3)
-                            German = "Portuguese (PT)"
+                            englishName = "Portuguese (PT)"
                         Case mappings(4)
-                            German = "French"
+                            englishName = "French"
                         Case mappings(5)
-                            German = "Traditional Chinese"
+                            englishName = "Traditional Chinese"
                         Case mappings(6)
-                            German = "Japanese"
+                            englishName = "Japanese"
                         Case mappings(7)
-                            German = "Spanish"
+                            englishName = "Spanish"
                         Case Else
-                            German = language
+                            englishName = language
                     End Select
-                    fp = FileLocation.BuildUrl(EnvironmentSettings.StartupPath, "Localisation", German & ".lngc")
+                    fp = FileLocation.BuildUrl(EnvironmentSettings.StartupPath, "Localisation", englishName & ".lngc")
                     useLngc = True
                     fpLngcExists = Win32.NativeIO.File.Exists(fp)
                     ' If the mapped English file name is missing, a file named after the
                     ' display name itself is tried.
-                    If Not fpLngcExists AndAlso language <> German Then
+                    If Not fpLngcExists AndAlso language <> englishName Then
                         fp = FileLocation.BuildUrl(EnvironmentSettings.StartupPath, "Localisation", language & ".lngc")
                         fpLngcExists = Win32.NativeIO.File.Exists(fp)
                     End If
@@ -159,9 +159,9 @@ Friend Class Localisation
                     Using fs = Win32.NativeIO.File.OpenReadStream(fp, FileShare.Read, FileOptions.SequentialScan, False)
                         Using br = New BinaryReader(fs)
                             br.ReadInt32()
-                            Dim c = br.ReadInt32
-                            lookup = New Dictionary(Of String, String)(c, StringComparer.Ordinal)
-                            For i = 1 To c
+                            Dim entryCount = br.ReadInt32
+                            lookup = New Dictionary(Of String, String)(entryCount, StringComparer.Ordinal)
+                            For i = 1 To entryCount
                                 key = br.ReadString()
                                 value = br.ReadString()
                                 If Not key.StartsWith("Image.", StringComparison.Ordinal) Then
