@@ -38,22 +38,14 @@ Friend Class Localisation
     Private Shared mappings(7) As String
 
     Shared Sub New()
-        Const c1 = ChrW(1056) & ChrW(1091) & ChrW(1089) & ChrW(1089) & ChrW(1082) & ChrW(1080) & ChrW(1081)
-        Const c2 = ChrW(31616) & ChrW(20307) & ChrW(20013) & ChrW(25991)
-        Const c3 = "Portugu" & ChrW(234) & "s (BR)"
-        Const c4 = "Portugu" & ChrW(234) & "s (PT)"
-        Const c5 = "Fran" & ChrW(231) & "ais"
-        Const c6 = ChrW(32321) & ChrW(20307) & ChrW(20013) & ChrW(25991)
-        Const c7 = ChrW(26085) & ChrW(26412) & ChrW(35486)
-        Const c8 = "Espa" & ChrW(241) & "ol"
-        mappings(0) = c1
-        mappings(1) = c2
-        mappings(2) = c3
-        mappings(3) = c4
-        mappings(4) = c5
-        mappings(5) = c6
-        mappings(6) = c7
-        mappings(7) = c8
+        mappings(0) = ChrW(1056) & ChrW(1091) & ChrW(1089) & ChrW(1089) & ChrW(1082) & ChrW(1080) & ChrW(1081)
+        mappings(1) = ChrW(31616) & ChrW(20307) & ChrW(20013) & ChrW(25991)
+        mappings(2) = "Portugu" & ChrW(234) & "s (BR)"
+        mappings(3) = "Portugu" & ChrW(234) & "s (PT)"
+        mappings(4) = "Fran" & ChrW(231) & "ais"
+        mappings(5) = ChrW(32321) & ChrW(20307) & ChrW(20013) & ChrW(25991)
+        mappings(6) = ChrW(26085) & ChrW(26412) & ChrW(35486)
+        mappings(7) = "Espa" & ChrW(241) & "ol"
     End Sub
 
     Public Shared Function GetLanguages() As String()
