@@ -33,7 +33,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Private autoTagByTrackMenuItem As New AutoTagByTrackMenuItem
                 Private editHighlightingRulesSeparator As New ToolStripSeparator
                 Private editHighlightingRulesMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.SetHiRul", "Set Highlighting Rules"), ApplicationCommand.EditHighlightingRules)
-                Private fileListMenuSeparator6 As New ToolStripSeparator
+                Private searchSectionSeparator As New ToolStripSeparator
                 Private searchInternetMenuItem As Controls.SearchInternetMenuItem
                 Private customisePanelMenuItem As New Controls.CustomToolStripMenuItem(Localisation.GetTranslation("Main.menu.CuPaSe", "Customise Panel") & "...", AddressOf customisePanelMenuItem_Click)
 
@@ -57,7 +57,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                        podcastsSectionSeparator, homeMenuItem, refreshPodcastsMenuItem, downloadSectionSeparator, _
                                        downloadMenuItem, downloadToMenuItem, addStationMenuItem, openWebPageMenuItem, dontDeleteMenuItem, _
                                        toggleListenedMenuItem, moveEpisodeMenuItem, autoTagSectionSeparator, autoTagByAlbumMenuItem, _
-                                       autoTagByTrackMenuItem, searchInternetMenuItem, fileListMenuSeparator6, searchMenuItem, _
+                                       autoTagByTrackMenuItem, searchInternetMenuItem, searchSectionSeparator, searchMenuItem, _
                                        editHighlightingRulesSeparator, editHighlightingRulesMenuItem})
                 End Sub
 
@@ -102,7 +102,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                         dontDeleteMenuItem.Visible = False
                         toggleListenedMenuItem.Visible = False
                         moveEpisodeMenuItem.Visible = False
-                        fileListMenuSeparator6.Visible = True
+                        searchSectionSeparator.Visible = True
                         searchMenuItem.Visible = True
                         searchMenuItem.Enabled = hasSelection
                         ' Locating in playlists is only offered for exactly one file.
@@ -229,7 +229,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 searchMenuItem.LocateInPlaylistsMenuItem.Visible = False
                                 ' The search section is shown only for real episodes stored on a
                                 ' mass storage device.
-                                fileListMenuSeparator6.Visible = If(isDummyFile, False, isInMassStorage)
+                                searchSectionSeparator.Visible = If(isDummyFile, False, isInMassStorage)
                                 searchMenuItem.Visible = If(isDummyFile, False, isInMassStorage)
                             Case Global.MusicBee.ContentType.Radio
                                 removeMenuItem.Enabled = (fileCount = 1)
@@ -237,7 +237,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 sendToMenuItem.Visible = False
                                 addToPlaylistMenuItem.Visible = False
                                 searchMenuItem.Visible = False
-                                fileListMenuSeparator6.Visible = False
+                                searchSectionSeparator.Visible = False
                             Case Global.MusicBee.ContentType.Bookmarks
                                 ratingTrackMenuItem.Visible = False
                                 sendToMenuItem.Visible = False
