@@ -23,8 +23,7 @@ Friend Structure RelativeTime
         Dim start As Date
         Select Case Me.Unit
             Case DateSpanPeriod.Hour
-                Dim temp As Date = Date.Now
-                start = temp.AddHours(-Me.Amount)
+                start = Date.Now.AddHours(-Me.Amount)
             Case DateSpanPeriod.Day
                 Dim temp As Date = Date.Now
                 temp = temp.Date
