@@ -25,17 +25,17 @@ Friend Structure RelativeTime
             Case DateSpanPeriod.Hour
                 start = Date.Now.AddHours(-Me.Amount)
             Case DateSpanPeriod.Day
-                Dim temp As Date = Date.Now
-                temp = temp.Date
-                start = temp.AddDays(-Me.Amount)
+                Dim startOfDay As Date = Date.Now
+                startOfDay = startOfDay.Date
+                start = startOfDay.AddDays(-Me.Amount)
             Case DateSpanPeriod.Week
-                Dim temp As Date = Date.Now
-                temp = temp.Date
-                start = temp.AddDays(-Me.Amount * 7)
+                Dim startOfDay As Date = Date.Now
+                startOfDay = startOfDay.Date
+                start = startOfDay.AddDays(-Me.Amount * 7)
             Case DateSpanPeriod.Month
-                Dim temp As Date = Date.Now
-                temp = temp.Date
-                start = temp.AddMonths(-Me.Amount)
+                Dim startOfDay As Date = Date.Now
+                startOfDay = startOfDay.Date
+                start = startOfDay.AddMonths(-Me.Amount)
             Case Else
                 start = Date.MinValue
         End Select
