@@ -486,24 +486,24 @@ Partial Friend NotInheritable Class MusicBeeMain
                                             ' done.
                                             If offset > 0 AndAlso Not lineText(offset) = " "c Then
                                                 Dim originalOffset As Integer = offset
-                                                Dim prev, nex As Integer
-                                                prev = originalOffset
-                                                While prev >= 0
-                                                    If lineText(prev) = " "c Then Exit While
-                                                    prev -= 1
+                                                Dim spaceBefore, spaceAfter As Integer
+                                                spaceBefore = originalOffset
+                                                While spaceBefore >= 0
+                                                    If lineText(spaceBefore) = " "c Then Exit While
+                                                    spaceBefore -= 1
                                                 End While
-                                                nex = originalOffset
-                                                While nex < lineText.Length
-                                                    If lineText(nex) = " "c Then Exit While
-                                                    nex += 1
+                                                spaceAfter = originalOffset
+                                                While spaceAfter < lineText.Length
+                                                    If lineText(spaceAfter) = " "c Then Exit While
+                                                    spaceAfter += 1
                                                 End While
                                                 ' If the word cut by the break point is no longer
                                                 ' than wordBreakCharCount, the break moves back to
                                                 ' the start of that word so it drops whole onto the
                                                 ' next row. A longer word is split at the measured
                                                 ' point.
-                                                If nex - prev - 1 <= Me.wordBreakCharCount Then offset = prev + 1
-                                                ' No space before the break leaves prev at -1 and
+                                                If spaceAfter - spaceBefore - 1 <= Me.wordBreakCharCount Then offset = spaceBefore + 1
+                                                ' No space before the break leaves spaceBefore at -1 and
                                                 ' offset at 0. Fall back to the measured split so
                                                 ' this row still gets some text.
                                                 If offset <= 0 Then offset = originalOffset
@@ -541,48 +541,48 @@ Partial Friend NotInheritable Class MusicBeeMain
                 End Sub
 
                 Private Sub DrawCombinedText(ByVal g As Graphics, ByVal bounds As Rectangle, ByVal lineHeight As Integer,
-                                             ByVal text1 As String, ByVal font1 As Font, ByVal textContrast1 As Integer, ByVal text1Width As Integer,
-                                             ByVal text2 As String, ByVal font2 As Font, ByVal textContrast2 As Integer, ByVal text2Width As Integer,
+                                             ByVal carriedText As String, ByVal carriedFont As Font, ByVal carriedContrast As Integer, ByVal carriedWidth As Integer,
+                                             ByVal lineText As String, ByVal lineTextFont As Font, ByVal lineTextContrast As Integer, ByVal lineTextWidth As Integer,
                                              ByVal textOverflowTrimStyle As TextTrimStyle, ByVal fitItemCount As Boolean)
                     bounds.Height = lineHeight
                     ' The pair overflows the row. With fitItemCount, room for the count plus 6
                     ' scaled pixels is kept at the right, and the count is clipped, not trimmed.
-                    If text1Width + text2Width >= bounds.Width Then
-                        If text1 IsNot Nothing Then
+                    If carriedWidth + lineTextWidth >= bounds.Width Then
+                        If carriedText IsNot Nothing Then
                             If fitItemCount Then
-                                bounds.Width -= (text2Width + Display.DpiScaledPx(6))
-                                TextRendering.DrawText(g, text1, font1, TextColors.ContrastColor(textContrast1 / 100), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, textOverflowTrimStyle)
+                                bounds.Width -= (lineTextWidth + Display.DpiScaledPx(6))
+                                TextRendering.DrawText(g, carriedText, carriedFont, TextColors.ContrastColor(carriedContrast / 100), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, textOverflowTrimStyle)
                                 textOverflowTrimStyle = TextTrimStyle.Clip
                                 bounds.X += bounds.Width + Display.DpiScaledPx(6)
-                                bounds.Width = text2Width
+                                bounds.Width = lineTextWidth
                                 bounds.Y += Me.itemCountYAdj
                                 bounds.Height = Display.SmallFontHeight
                             Else
                                 ' The colon is added only when text follows on the same row.
-                                TextRendering.DrawText(g, If(text2.Length = 0, text1, text1 + ":"), font1, TextColors.ContrastColor(textContrast1 / 100), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, textOverflowTrimStyle)
-                                bounds.X += text1Width
-                                bounds.Width -= text1Width
+                                TextRendering.DrawText(g, If(lineText.Length = 0, carriedText, carriedText + ":"), carriedFont, TextColors.ContrastColor(carriedContrast / 100), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, textOverflowTrimStyle)
+                                bounds.X += carriedWidth
+                                bounds.Width -= carriedWidth
                             End If
                         End If
-                        TextRendering.DrawText(g, text2, font2, TextColors.ForeColor, TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, textOverflowTrimStyle)
+                        TextRendering.DrawText(g, lineText, lineTextFont, TextColors.ForeColor, TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, textOverflowTrimStyle)
                     Else
                         ' The pair fits. It is left aligned with 2 scaled pixels of padding, or
                         ' centred. For example, width 120 with texts of 40 and 30 gives an offset
                         ' of (120 - 40 - 30) \ 2 = 25.
-                        Dim offset As Integer = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureTextAlign = ContentAlignment.MiddleLeft, Display.DpiScaledPx(2), (bounds.Width - text1Width - text2Width) \ 2)
+                        Dim offset As Integer = If(MusicBee.Settings.PanelConfiguration.ArtworkPanel.PictureTextAlign = ContentAlignment.MiddleLeft, Display.DpiScaledPx(2), (bounds.Width - carriedWidth - lineTextWidth) \ 2)
                         bounds.X += offset
                         bounds.Width -= offset
-                        If text1 IsNot Nothing Then
-                            TextRendering.DrawText(g, If(text2.Length = 0, text1, text1 + ":"), font1, TextColors.ContrastColor(textContrast1 / 100), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, TextTrimStyle.Clip)
-                            bounds.X += text1Width
-                            bounds.Width -= text1Width
+                        If carriedText IsNot Nothing Then
+                            TextRendering.DrawText(g, If(lineText.Length = 0, carriedText, carriedText + ":"), carriedFont, TextColors.ContrastColor(carriedContrast / 100), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, TextTrimStyle.Clip)
+                            bounds.X += carriedWidth
+                            bounds.Width -= carriedWidth
                             If fitItemCount Then
                                 bounds.Y += Me.itemCountYAdj
                                 bounds.Height = Display.SmallFontHeight
                             End If
                         End If
                         ' A contrast of -1 means LowlightTextColor.
-                        TextRendering.DrawText(g, text2, font2, If(textContrast2 = -1, LowlightTextColor, TextColors.ContrastColor(textContrast2 / 100)), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, TextTrimStyle.Clip)
+                        TextRendering.DrawText(g, lineText, lineTextFont, If(lineTextContrast = -1, LowlightTextColor, TextColors.ContrastColor(lineTextContrast / 100)), TextColors.BackColor, bounds, ContentAlignment.MiddleLeft, TextPaddingStyle.Standard, TextTrimStyle.Clip)
                     End If
                 End Sub
             End Class
