@@ -26,12 +26,12 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ' Starts just below the picture. When pictures fit the panel, text below moves
                 ' down 3 scaled px, and overlaid text moves up by the caption height less 3 px
                 ' so it sits over the picture.
-                Dim ty As Integer = pt.Y + pictureSizePx + textGapY
+                Dim textTop As Integer = pt.Y + pictureSizePx + textGapY
                 If Settings.Layout.FitPicturesToPanel Then
                     If Not Settings.Layout.OverlayTextOnPicture Then
-                        ty += Display.DpiScaledPx(3)
+                        textTop += Display.DpiScaledPx(3)
                     Else
-                        ty -= (renderer.DrawingSize.Height - Display.DpiScaledPx(3))
+                        textTop -= (renderer.DrawingSize.Height - Display.DpiScaledPx(3))
                     End If
                 End If
                 ' Walks the four template lines and adds each line's height (renderer(i)).
@@ -46,11 +46,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 ' The bounds include paintAutoScrollPosition. Because \ binds
                                 ' tighter than +, only DpiScaledPx(3) \ 2 is added, which is 1
                                 ' px at 100% scaling.
-                                snappedAlbumRatingBounds = New Rectangle(pt.X, ty + paintAutoScrollPosition + Display.DpiScaledPx(3) \ 2, renderer.DrawingSize.Width, StarRating.FixedSize.Height + Display.DpiScaledPx(3))
+                                snappedAlbumRatingBounds = New Rectangle(pt.X, textTop + paintAutoScrollPosition + Display.DpiScaledPx(3) \ 2, renderer.DrawingSize.Width, StarRating.FixedSize.Height + Display.DpiScaledPx(3))
                             End If
                         End If
                     End If
-                    ty += renderer(i)
+                    textTop += renderer(i)
                 Next
             End Sub
 
@@ -91,13 +91,13 @@ Partial Friend NotInheritable Class MusicBeeMain
                 ' If the track area starts above the top, its hidden part is removed from the
                 ' scroll offset. That is -Y while it still crosses the top edge, or its full
                 ' height once it is fully above.
-                Dim ty As Integer = paintAutoScrollPosition - If(expandedPanel.Area.Y < 0, Display.DpiScaledPx(5) + If(expandedPanel.Area.Y + expandedPanel.Area.Height > 0, -expandedPanel.Area.Y, expandedPanel.Area.Height), Display.DpiScaledPx(5))
+                Dim gridScrollTop As Integer = paintAutoScrollPosition - If(expandedPanel.Area.Y < 0, Display.DpiScaledPx(5) + If(expandedPanel.Area.Y + expandedPanel.Area.Height > 0, -expandedPanel.Area.Y, expandedPanel.Area.Height), Display.DpiScaledPx(5))
                 Dim first As Integer
                 If headerRowPadding Is Nothing Then
-                    ' Starts one row above the first visible row. For example, ty=450,
+                    ' Starts one row above the first visible row. For example, gridScrollTop=450,
                     ' RowHeight=200 and columnCount=4 give (2-1)*4=4, and a negative result is
                     ' clamped to 0.
-                    first = (ty \ RowHeight - 1) * columnCount
+                    first = (gridScrollTop \ RowHeight - 1) * columnCount
                     If first < 0 Then first = 0
                 Else
                     Dim row As Integer
@@ -105,10 +105,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                         first = 0
                     Else
                         row = 0
-                        ty -= RowHeight
+                        gridScrollTop -= RowHeight
                         ' headerRowPadding holds extra offset per row. The search stops at its
                         ' last entry, so rows past the array use the final padding.
-                        Do While headerRowPadding(row) + row * RowHeight < ty
+                        Do While headerRowPadding(row) + row * RowHeight < gridScrollTop
                             If row = headerRowPadding.Length - 1 Then Exit Do
                             row += 1
                         Loop

@@ -25,8 +25,8 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Dim rect = Cells(index).Bounds
                     rect.Width -= Display.DpiScaledPx(15)
                     ' Above 1.1x scaling the text is raised one pixel.
-                    Dim oneOffset = (Display.DpiScale > 1.1)
-                    Dim y = If(oneOffset, rect.Y - 1, rect.Y)
+                    Dim raiseOnePixel = (Display.DpiScale > 1.1)
+                    Dim y = If(raiseOnePixel, rect.Y - 1, rect.Y)
 
                     '*** draw background
 

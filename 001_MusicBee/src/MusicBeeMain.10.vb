@@ -234,8 +234,8 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                     Else
                         cacheBuilderThread = New Threading.Thread(
                             Sub()
-                                Dim consideredFiles As HashSet(Of Long) = Nothing
-                                Dim consideredFilesStr As HashSet(Of Url) = Nothing
+                                Dim consideredAlbumIds As HashSet(Of Long) = Nothing
+                                Dim consideredUrls As HashSet(Of Url) = Nothing
                                 Dim file As MediaFile = Nothing
                                 Dim sourceFiles As MediaFile() = Me.sourceFiles
                                 Dim headerFiles As GroupedFile() = Me.headerFiles
@@ -249,8 +249,8 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                                     ' Files with an album are deduplicated by AlbumUniqueId, and
                                     ' the others by Url ignoring case. HashSet.Add returns False
                                     ' for an item already seen.
-                                    consideredFiles = New HashSet(Of Long)
-                                    consideredFilesStr = New HashSet(Of Url)(UrlComparer.OrdinalIgnoreCase)
+                                    consideredAlbumIds = New HashSet(Of Long)
+                                    consideredUrls = New HashSet(Of Url)(UrlComparer.OrdinalIgnoreCase)
                                 End If
                                 Dim getPicture As MethodInvoker =
                                     Sub()
@@ -261,9 +261,9 @@ Partial Friend NotInheritable Class MusicBeeMain : Inherits Controls.Form : Impl
                                         If Not iteratePanelHeaders Then
                                             file = sourceFiles(i)
                                             If file.AlbumHasValue Then
-                                                If Not consideredFiles.Add(file.AlbumUniqueId) Then Continue For
+                                                If Not consideredAlbumIds.Add(file.AlbumUniqueId) Then Continue For
                                             Else
-                                                If Not consideredFilesStr.Add(file.Url) Then Continue For
+                                                If Not consideredUrls.Add(file.Url) Then Continue For
                                             End If
                                             getPicture()
                                         Else

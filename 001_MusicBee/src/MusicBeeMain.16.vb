@@ -73,27 +73,27 @@ Partial Friend NotInheritable Class MusicBeeMain
                                 End If
                             Next
                         End If
-                        Dim p As Win32.GdiBitmap
+                        Dim tileBitmap As Win32.GdiBitmap
                         tileSize = New Size(Me.artistPanelPictureSize, Me.artistPanelPictureSize)
                         ' A tile is rebuilt when it is not cached yet or the picture size changed.
                         ' Otherwise the cached bitmap is drawn as it is.
                         If n >= Me.artistPanelCachedPictures.Count OrElse Me.artistPanelPictureSizeChanged Then
                             If n >= Me.artistPanelCachedPictures.Count Then
-                                p = New Win32.GdiBitmap(tileSize)
-                                Me.artistPanelCachedPictures.Add(p)
+                                tileBitmap = New Win32.GdiBitmap(tileSize)
+                                Me.artistPanelCachedPictures.Add(tileBitmap)
                             Else
-                                p = Me.artistPanelCachedPictures(n)
+                                tileBitmap = Me.artistPanelCachedPictures(n)
                             End If
                             ' Any failure while building a tile is swallowed. The tile keeps what
                             ' it held and the strip carries on.
                             Try
                                 Using bitmap As Bitmap = AlbumArtworkManager.ThumbCache.GetPicture(file, PictureSize.Small)
                                     ' A missing thumbnail falls back to the unknown-album image.
-                                    p.SetImage((If(bitmap Is Nothing, Win32.SynchronisedBitmap.CreateFromImage(Me.parent.UnknownAlbumImage), Win32.SynchronisedBitmap.CreateFromImage(bitmap))), tileSize, Me.artistPanelBg, Color.FromArgb(180, ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.25)), ContentAlignment.BottomLeft)
+                                    tileBitmap.SetImage((If(bitmap Is Nothing, Win32.SynchronisedBitmap.CreateFromImage(Me.parent.UnknownAlbumImage), Win32.SynchronisedBitmap.CreateFromImage(bitmap))), tileSize, Me.artistPanelBg, Color.FromArgb(180, ColorElement.GetMidColor(Me.artistPanelFg, Me.artistPanelBg, 0.25)), ContentAlignment.BottomLeft)
                                 End Using
                                 ' The marker is painted after the cover, so it sits on top.
                                 If Not tileColor.IsEmpty OrElse tileIcon IsNot Nothing Then
-                                    p.SetImage(New Win32.BitmapGraphicHandler(Sub(tileGraphics As Graphics)
+                                    tileBitmap.SetImage(New Win32.BitmapGraphicHandler(Sub(tileGraphics As Graphics)
                                                                                   Dim rect As Rectangle = New Rectangle(New Point(0, 0), tileSize)
                                                                                   If Not tileColor.IsEmpty Then
                                                                                       rect.X = rect.Right - Display.IconSize
@@ -117,9 +117,9 @@ Partial Friend NotInheritable Class MusicBeeMain
                             Catch ex As Exception
                             End Try
                         Else
-                            p = Me.artistPanelCachedPictures(n)
+                            tileBitmap = Me.artistPanelCachedPictures(n)
                         End If
-                        p.Render(g, pictureRect)
+                        tileBitmap.Render(g, pictureRect)
                         Dim titleRect As Rectangle = New Rectangle(pictureRect.X, pictureRect.Y, tileSize.Width, tileSize.Height)
                         ' The title sits 3 px under the tile, and the year one title line lower.
                         titleRect.Y = titleRect.Bottom + Display.DpiScaledPx(3)

@@ -82,7 +82,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 				Dim columnIndex As Integer = If(pt.X < Me.leftMargin, 0, (pt.X - Me.leftMargin + (Me.pictureColumnPadding \ 2)) \ (Me.pictureSizePx + Me.pictureColumnPadding))
 				If columnIndex >= Me.columnCount Then columnIndex = (Me.columnCount - 1)
 				Dim fileIndex As Integer = (rowIndex * Me.columnCount) + columnIndex
-				Dim ret As Boolean
+				Dim inSection As Boolean
 				Dim ptYInItem As Integer
 				If fileIndex < 0 OrElse fileIndex >= Me.headerFileCount OrElse fileIndex >= Me.headerFiles.Length OrElse Me.headerFiles(fileIndex).File Is Nothing Then
 					Return -1
@@ -97,12 +97,12 @@ Partial Friend NotInheritable Class MusicBeeMain
 					End If
 					Select Case section
 						Case MusicBeeMain.MediaArtworkPanel.PicturesDisplayPanel.AlbumSection.All
-							ret = True
+							inSection = True
 						Case MusicBeeMain.MediaArtworkPanel.PicturesDisplayPanel.AlbumSection.Picture
 							If Not Me.GetPictureBounds(fileIndex).Contains(pt) Then
 								Return -1
 							Else
-								ret = True
+								inSection = True
 							End If
 						Case MusicBeeMain.MediaArtworkPanel.PicturesDisplayPanel.AlbumSection.PictureAndText, MusicBeeMain.MediaArtworkPanel.PicturesDisplayPanel.AlbumSection.TextAndRating, MusicBeeMain.MediaArtworkPanel.PicturesDisplayPanel.AlbumSection.TextNotRating
 							Dim rc As New Rectangle(Me.GetPictureLocation(fileIndex), New Size(Me.pictureSizePx, pictureSize + Me.textGapY))
@@ -121,12 +121,12 @@ Partial Friend NotInheritable Class MusicBeeMain
 									If ptYInItem < (pictureSize + Me.textGapY) OrElse ptYInItem > (pictureSize + Me.textGapY + Me.renderer(0) + Me.renderer(1) + Me.renderer(2) + Me.renderer(3) + Display.DpiScaledPx(2)) OrElse (section = MusicBeeMain.MediaArtworkPanel.PicturesDisplayPanel.AlbumSection.TextNotRating AndAlso Me.GetFieldAtPoint(pt) = Media.TagCode.RatingAlbum) Then
 										Return -1
 									Else
-										ret = True
+										inSection = True
 									End If
 								ElseIf ptYInItem < (pictureSize + Me.textGapY) OrElse ptYInItem >= ((pictureSize + Me.textGapY) + If(Me.Settings.Layout.HideAlbumCount, 0, Display.SmallFontHeight) + Me.renderer(0)) Then
 									Return -1
 								Else
-									ret = True
+									inSection = True
 								End If
 							End If
 
@@ -134,17 +134,17 @@ Partial Friend NotInheritable Class MusicBeeMain
 							If ptYInItem < (pictureSize + Me.textGapY + Me.artistNameOffset.Y) OrElse ptYInItem > ((pictureSize + Me.textGapY) + Me.artistNameOffset.Bottom) Then
 								Return -1
 							Else
-								ret = True
+								inSection = True
 							End If
 						Case MusicBeeMain.MediaArtworkPanel.PicturesDisplayPanel.AlbumSection.AlbumName
 							If ptYInItem < (pictureSize + Me.textGapY + Me.albumNameOffset.Y) OrElse ptYInItem > (pictureSize + Me.textGapY + Me.albumNameOffset.Bottom) Then
 								Return -1
 							Else
-								ret = True
+								inSection = True
 							End If
 					End Select
 				End If
-				If ret Then
+				If inSection Then
 					Return fileIndex
 				End If
 				Return 0

@@ -349,7 +349,7 @@ Partial Friend NotInheritable Class MusicBeeMain
             ' With no inclusion filter, all source files are returned with that selection.
             If included Is Nothing Then Return New ItemList(Of MediaFile)(sourceFiles, selectedFile)
 
-            Dim didFiles As New ItemList(Of MediaFile)()
+            Dim displayedFiles As New ItemList(Of MediaFile)()
             ' Album and file views filter source files by included, and map the selected index to
             ' its position in the filtered list. Artist views add every header's inclusive range
             ' SourceIndex to EndIndex in header order.
@@ -357,20 +357,20 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Case PictureFileGrouping.Album, PictureFileGrouping.File
                     For n As Integer = 0 To sourceFiles.Length - 1
                         If included(n) Then
-                            If n = selectedFile Then didFiles.SelectedIndex = didFiles.Count
-                            didFiles.Add(sourceFiles(n))
+                            If n = selectedFile Then displayedFiles.SelectedIndex = displayedFiles.Count
+                            displayedFiles.Add(sourceFiles(n))
                         End If
                     Next
                 Case Else
                     For n As Integer = 0 To headerFiles.Count - 1
                         With headerFiles(n)
                             For i As Integer = .SourceIndex To .EndIndex
-                                didFiles.Add(sourceFiles(i))
+                                displayedFiles.Add(sourceFiles(i))
                             Next
                         End With
                     Next
             End Select
-            Return didFiles
+            Return displayedFiles
         End Function
 
         Public ReadOnly Property SelectedFiles As ItemList(Of MediaFile) Implements IMainMediaFilePanel.SelectedFiles
