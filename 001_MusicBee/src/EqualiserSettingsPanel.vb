@@ -267,22 +267,22 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
 
         ' Only trackbars are registered with this tooltip; any other control would make this
         ' cast throw.
-        Dim control As TrackBar = CType(e.AssociatedControl, TrackBar)
+        Dim slider As TrackBar = CType(e.AssociatedControl, TrackBar)
         ' A value of 15 shows "+1.5 dB", -15 shows "-1.5 dB", and 0 shows "0 dB".
-        Dim positionText As String = (control.Value / 10.0).ToString("+0.0;-0.0;0") & " dB"
-        If (Not positionText = Me.toolTip.GetToolTip(control)) Then Me.toolTip.SetToolTip(control, positionText)
+        Dim positionText As String = (slider.Value / 10.0).ToString("+0.0;-0.0;0") & " dB"
+        If (Not positionText = Me.toolTip.GetToolTip(slider)) Then Me.toolTip.SetToolTip(slider, positionText)
 
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
-        Dim pre As String = Localisation.GetTranslation("EQ.msg.pre-amp", "pre-amp")
+        Dim preAmpText As String = Localisation.GetTranslation("EQ.msg.pre-amp", "pre-amp")
         ' After the 270 degree rotation the text runs upward from the origin. The origin is
         ' placed half the text's length below the 0 dB label, so the text is centred on it.
-        e.Graphics.TranslateTransform(Me.equaliserActivator.Left - Display.DefaultFontHeight \ 2 + 3, Me.dbZero.Top + CInt(e.Graphics.MeasureString(pre, Fonts.[Default], 0).Width * 0.5) + 6)
+        e.Graphics.TranslateTransform(Me.equaliserActivator.Left - Display.DefaultFontHeight \ 2 + 3, Me.dbZero.Top + CInt(e.Graphics.MeasureString(preAmpText, Fonts.[Default], 0).Width * 0.5) + 6)
         e.Graphics.RotateTransform(270) 'this vertical alignment
 
         Using backgroundBrush As New SolidBrush(Colors.Default.ForeColor)
-            e.Graphics.DrawString(pre, Fonts.[Default], backgroundBrush, New Point(0, 0))
+            e.Graphics.DrawString(preAmpText, Fonts.[Default], backgroundBrush, New Point(0, 0))
         End Using
     End Sub
 
@@ -508,13 +508,13 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
     Private Sub band_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs)
 
         If (e.Button And MouseButtons.Right) = MouseButtons.Right Then
-            Dim control As TrackBar = DirectCast(sender, TrackBar)
-            Dim pointInClientCoordinates As Point = control.PointToClient(Control.MousePosition)
-            If (pointInClientCoordinates.Y >= 0 AndAlso pointInClientCoordinates.Y <= control.Height) Then
+            Dim slider As TrackBar = DirectCast(sender, TrackBar)
+            Dim pointInClientCoordinates As Point = slider.PointToClient(Control.MousePosition)
+            If (pointInClientCoordinates.Y >= 0 AndAlso pointInClientCoordinates.Y <= slider.Height) Then
                 ' Right-dragging maps the pointer position directly: the top is +150 and the
                 ' bottom is -150. For example, height 139 with Y = 35 gives 150 - CInt(75.5) =
                 ' 74, which is +7.4 dB.
-                control.Value = (150 - CInt(((pointInClientCoordinates.Y / control.Height) * 300)))
+                slider.Value = (150 - CInt(((pointInClientCoordinates.Y / slider.Height) * 300)))
                 Dim settings As EqualiserSettings = EqualiserManager.GetSettings("Manual")
                 Me.SetEqualiserSettings(settings)
                 Player.UpdateEqualiser(settings, Me.equaliserActivator.Checked)
@@ -526,11 +526,11 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
 
     Private Sub band_Scroll(ByVal sender As Object, ByVal e As EventArgs)
 
-        Dim control As TrackBar = CType(sender, TrackBar)
+        Dim slider As TrackBar = CType(sender, TrackBar)
         ' Snaps values within 0.1 dB of zero to exactly 0.
-        If (control.Value >= -1 AndAlso control.Value <= 1) Then control.Value = 0
-        Dim positionText As String = (control.Value / 10.0).ToString("+0.0;-0.0;0") & " dB"
-        If (Not positionText = Me.toolTip.GetToolTip(control)) Then Me.toolTip.SetToolTip(control, positionText)
+        If (slider.Value >= -1 AndAlso slider.Value <= 1) Then slider.Value = 0
+        Dim positionText As String = (slider.Value / 10.0).ToString("+0.0;-0.0;0") & " dB"
+        If (Not positionText = Me.toolTip.GetToolTip(slider)) Then Me.toolTip.SetToolTip(slider, positionText)
         Me.ResetToManualEqualiser()
 
     End Sub
@@ -692,9 +692,9 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
         Me.dspList.ItemChecked(index2) = checkState
         ' Column 0 is the checkbox column with empty text, so only columns 1 to 3 are swapped.
         For subItemIndex As Integer = 1 To 3
-            Dim val As String = item1.SubItems(subItemIndex).Text
+            Dim subItemText As String = item1.SubItems(subItemIndex).Text
             item1.SubItems(subItemIndex).Text = item2.SubItems(subItemIndex).Text
-            item2.SubItems(subItemIndex).Text = val
+            item2.SubItems(subItemIndex).Text = subItemText
         Next
         Dim dsp As Dsp = CType(item1.Tag, Dsp)
         item1.Tag = item2.Tag

@@ -121,7 +121,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
 
         Dim nextLocation As Integer = Display.GetFontScaledHeight(55)
         ' Rows are spaced one pixel less than a text box's height.
-        Dim nextSectionVal As Integer = TextBox.DefaultHeight - 1
+        Dim rowSpacing As Integer = TextBox.DefaultHeight - 1
 
         headerLabel.Location = New Point(leftColumn, nextLocation)
         headerLabel.Text = Localisation.GetTranslation("NPP.ctl.C035755C", "header:")
@@ -147,7 +147,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
         albumFont.Initialise()
         albumFont.Font = PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumTextFont
 
-        nextLocation += nextSectionVal
+        nextLocation += rowSpacing
 
         albumArtistField.Bounds = New Rectangle(leftCtrlCol, nextLocation, ctrlWidth, TextBox.DefaultHeight)
         albumArtistField.Text = Localisation.GetTranslation(TagCode.AlbumArtist, "Album Artist") & " (" & Localisation.GetTranslation(TagCode.Year, "Year") & ")"
@@ -158,7 +158,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
         albumArtistFont.Initialise()
         albumArtistFont.Font = PanelConfiguration.ArtworkPanel.ExpandedPanel.AlbumArtistTextFont
 
-        nextLocation += nextSectionVal + Display.DpiScaledPx(8)
+        nextLocation += rowSpacing + Display.DpiScaledPx(8)
 
         '--------------------------
         ' Grouping
@@ -181,7 +181,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
         subHeaderFont.Initialise()
         subHeaderFont.Font = PanelConfiguration.ArtworkPanel.ExpandedPanel.SubHeaderTextFont
 
-        nextLocation += nextSectionVal + Display.DpiScaledPx(8)
+        nextLocation += rowSpacing + Display.DpiScaledPx(8)
 
         '--------------------------
         ' Fields
@@ -222,7 +222,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
         line1Font.Font = PanelConfiguration.ArtworkPanel.ExpandedPanel.Line1TextFont
         ' line2Font sits on the next row, which is also the first extra field's row. Extra
         ' fields start at this Y.
-        ctrlLoc.Y += nextSectionVal
+        ctrlLoc.Y += rowSpacing
 
         line2Font.Bounds = New Rectangle(rightCtrlCol, ctrlLoc.Y, ctrlWidth, TextBox.DefaultHeight)
         line2Font.Configure(Nothing, Fonts.Small2, False)
@@ -239,7 +239,7 @@ Friend NotInheritable Class ExpandedPanelSettingsEditor
             ' entries. Missing columns show None, and entries beyond the fourth are ignored.
             FieldHelper.PopulateFieldBox(extraField, If(column < PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields.Length, PanelConfiguration.ArtworkPanel.ExpandedPanel.ExtraFields(column), TagCode.None), True, Nothing, Nothing)
             extraField.Initialise()
-            ctrlLoc.Y += nextSectionVal
+            ctrlLoc.Y += rowSpacing
 
             Me.extraFields(column) = extraField
         Next column

@@ -182,12 +182,12 @@ Partial Friend NotInheritable Class SystemConfigurationPanel10
             generateFileTags = True
             Settings.AlbumGroupingOptions.GroupByFolder = albumTrackGroupByFolder.Checked
         End If
-        Dim exludeArtist As Boolean = (albumTrackGroupBy0.SelectedIndex = 0)
-        If exludeArtist <> Settings.AlbumGroupingOptions.ExcludeArtist Then
+        Dim excludeArtist As Boolean = (albumTrackGroupBy0.SelectedIndex = 0)
+        If excludeArtist <> Settings.AlbumGroupingOptions.ExcludeArtist Then
             ' Uses GroupByFolder as already updated above. Field changes only matter when grouping
             ' by fields, so this update must stay first.
             If Not Settings.AlbumGroupingOptions.GroupByFolder Then generateFileTags = True
-            Settings.AlbumGroupingOptions.ExcludeArtist = exludeArtist
+            Settings.AlbumGroupingOptions.ExcludeArtist = excludeArtist
         End If
         ' The combo must hold a Field item here or the cast fails.
         Dim field1 As TagCode = CType(albumTrackGroupBy1.SelectedItem, Field).Code

@@ -64,9 +64,9 @@ Partial Friend NotInheritable Class SystemConfigurationPanel8
 
 
         For i As Integer = 0 To 15
-            Dim top As Integer = i * controlHeight
+            Dim rowTop As Integer = i * controlHeight
             Dim customNameBox As New TextBox
-            customNameBox.Bounds = New Rectangle(Me.tagCustomNameLabel.Left, top, Me.tagCustomTagLabel.Left - Me.tagCustomNameLabel.Left - 5, TextBox.DefaultHeight)
+            customNameBox.Bounds = New Rectangle(Me.tagCustomNameLabel.Left, rowTop, Me.tagCustomTagLabel.Left - Me.tagCustomNameLabel.Left - 5, TextBox.DefaultHeight)
             ' Name and save-as boxes interleave in tab order: row i uses 2i and 2i+1.
             customNameBox.TabIndex = i * 2
             customNameBox.Text = Settings.TaggingSettings.MetaData.CustomTagName(i)
@@ -79,7 +79,7 @@ Partial Friend NotInheritable Class SystemConfigurationPanel8
             saveAsCombo.DropDownStyle = ComboBoxStyle.DropDownList
             saveAsCombo.MaxDropDownItems = 24
             saveAsCombo.MouseWheelMustBeFocused = True
-            saveAsCombo.Bounds = New Rectangle(Me.tagCustomTagLabel.Left, top, Display.GetFontScaledWidth(190), TextBox.DefaultHeight)
+            saveAsCombo.Bounds = New Rectangle(Me.tagCustomTagLabel.Left, rowTop, Display.GetFontScaledWidth(190), TextBox.DefaultHeight)
             saveAsCombo.TabIndex = customNameBox.TabIndex + 1
             saveAsCombo.Initialise()
             Me.PopulateCustomSaveAsControl(saveAsCombo, i)
@@ -173,14 +173,14 @@ Partial Friend NotInheritable Class SystemConfigurationPanel8
         ' Rows scroll with the panel. Each label is offset by the scroll position and steps by the
         ' same row height as the text boxes. For example, with a row height of 21 and a scroll of
         ' 42, row 3 is drawn at DpiScaledPx(2) + 1.
-        Dim top As Integer = -Me.customTagsPanel.VerticalScrollPosition + Display.DpiScaledPx(2) + 1
+        Dim rowTop As Integer = -Me.customTagsPanel.VerticalScrollPosition + Display.DpiScaledPx(2) + 1
         For i As Integer = 0 To 15
             ' Rows below the visible area end the loop. Rows scrolled off the top are skipped.
-            If top > Me.customTagsPanel.Height Then Exit For
-            If top + Display.DefaultFontHeight > 0 Then
-                Settings.CurrentTheme.Colors.InputPanel.Default.DrawText(e.Graphics, Localisation.GetTranslation("Sys.msg.custom", "custom") + " " + CStr(i + 1) + ":", Fonts.Default, New Point(Display.GetFontScaledWidth(31), top), TextPaddingStyle.Standard)
+            If rowTop > Me.customTagsPanel.Height Then Exit For
+            If rowTop + Display.DefaultFontHeight > 0 Then
+                Settings.CurrentTheme.Colors.InputPanel.Default.DrawText(e.Graphics, Localisation.GetTranslation("Sys.msg.custom", "custom") + " " + CStr(i + 1) + ":", Fonts.Default, New Point(Display.GetFontScaledWidth(31), rowTop), TextPaddingStyle.Standard)
             End If
-            top += TextBox.DefaultHeight + 2
+            rowTop += TextBox.DefaultHeight + 2
         Next i
     End Sub
 

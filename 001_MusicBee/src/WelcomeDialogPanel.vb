@@ -382,11 +382,11 @@ Partial Friend Class WelcomeDialogPanel
     Private Sub ExecuteImport()
         Try
             Dim successMessage As String = Localisation.GetTranslation("Scan.msg.Imfi.2", "Importing files...")
-            Dim seperator As String = "  "
+            Dim separator As String = "  "
             Dim total As Integer = assessment.Count
             ' The text is drawn straight onto the label without clearing it. The Space(50) padding
             ' paints over the end of any longer earlier message.
-            ShowProcessingMessage(successMessage & seperator & total.ToString("#,##0") & Space(50))
+            ShowProcessingMessage(successMessage & separator & total.ToString("#,##0") & Space(50))
             ' An empty assessment gives a zero-length array, and the loop does not run.
             ReDim fileUrls(assessment.Count - 1)
             For i As Integer = 0 To fileUrls.Length - 1
