@@ -38,7 +38,7 @@ Friend NotInheritable Class RatingMenuItem
     Shared Sub New()
         For i = 0 To 9
             ' i = 0 gives starCount = 0.5 and i = 9 gives starCount = 5.
-            Dim starCount = (CDbl(i + 1)) / 2
+            Dim starCount = (i + 1) / 2
             Dim bmp As Bitmap = New Bitmap(Display.DpiScaledPx(94), Display.IconSize, Imaging.PixelFormat.Format32bppArgb)
             Using g As Graphics = Graphics.FromImage(bmp)
                 Dim x As Integer = 0
@@ -82,34 +82,34 @@ Friend NotInheritable Class RatingMenuItem
             Text = Localisation.GetTranslation("Main.menu.Rating", "Rating")
         End If
 
-        Dim sz = Display.GetDpiScaledSize(228, 20)
+        Dim itemSize = Display.GetDpiScaledSize(228, 20)
 
-        Dim lovemenuitem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.Love", "Love"), commandLove, False, Nothing) With {.AutoSize = False, .Size = sz}
-        Dim banmenuitem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.Ban", "Ban"), commandBan, False, Nothing) With {.AutoSize = False, .Size = sz}
+        Dim loveMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.Love", "Love"), commandLove, False, Nothing) With {.AutoSize = False, .Size = itemSize}
+        Dim banMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.Ban", "Ban"), commandBan, False, Nothing) With {.AutoSize = False, .Size = itemSize}
 
         ' Love and Ban are built without the field, so they are disabled for the album rating.
         If field = Media.TagCode.RatingAlbum Then
-            lovemenuitem.Enabled = False
-            banmenuitem.Enabled = False
+            loveMenuItem.Enabled = False
+            banMenuItem.Enabled = False
         End If
 
         ' SetMenu reads the rated field back from this item's Tag, so it must stay at index 3.
-        Dim nostarMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.Nost", "No stars"), commands(0), False, field) With {.AutoSize = False, .Image = ImageGallery.ZeroRating, .Size = lovemenuitem.Size}
+        Dim nostarMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.Nost", "No stars"), commands(0), False, field) With {.AutoSize = False, .Image = ImageGallery.ZeroRating, .Size = loveMenuItem.Size}
         Dim starMenuItems(9) As Controls.CustomToolStripMenuItem
         For i = 0 To 9
             ' Odd i is a whole star with key "Main.menu.<n>st". Even i is a half star with
             ' "Main.menu.<n>.st". For example, i = 0 gives "Main.menu.0.st" and "0.5 stars", and i
             ' = 1 gives "Main.menu.1st" and "1 stars".
             Dim translationKey = "Main.menu." & CStr((i + 1) \ 2) & If(i Mod 2 = 1, "st", ".st")
-            Dim starMenuItem As New ToolStripCommandItem(Localisation.GetTranslation(translationKey, ((CDbl(i + 1)) / 2).ToString(If(i Mod 2 = 1, "0", "0.0")) & " stars"), commands(i + 1), False, field) With {.AutoSize = False, .Image = stars(i), .ImageScaling = ToolStripItemImageScaling.None, .Size = sz}
+            Dim starMenuItem As New ToolStripCommandItem(Localisation.GetTranslation(translationKey, ((i + 1) / 2).ToString(If(i Mod 2 = 1, "0", "0.0")) & " stars"), commands(i + 1), False, field) With {.AutoSize = False, .Image = stars(i), .ImageScaling = ToolStripItemImageScaling.None, .Size = itemSize}
             ' Half-star items stay in the list but are hidden, so the indexes used by SetMenu
             ' still hold.
             starMenuItem.Visible = ((i Mod 2 = 1) OrElse (Not Settings.TaggingSettings.MetaData.DisableHalfRatings))
             starMenuItems(i) = starMenuItem
         Next
-        Dim norateMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.NoRa", "Not Rated"), commands(11), False, field) With {.AutoSize = False, .Size = sz}
+        Dim norateMenuItem As New ToolStripCommandItem(Localisation.GetTranslation("Main.menu.NoRa", "Not Rated"), commands(11), False, field) With {.AutoSize = False, .Size = itemSize}
 
-        DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {lovemenuitem, banmenuitem, New System.Windows.Forms.ToolStripSeparator(), nostarMenuItem})
+        DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {loveMenuItem, banMenuItem, New System.Windows.Forms.ToolStripSeparator(), nostarMenuItem})
         DropDownItems.AddRange(starMenuItems)
         DropDownItems.Add(norateMenuItem)
     End Sub

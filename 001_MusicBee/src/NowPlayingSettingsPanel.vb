@@ -90,9 +90,9 @@ Friend NotInheritable Class NowPlayingSettingsPanel
         nowPlayingThumbAndDetail.Left = nowPlayingTrackDetails.Left
         ' The button sits 20 scaled px past the wider of the album and thumbnail options. Track
         ' details is left out of the width because the button is disabled for it.
-        Dim maxlayoutoptionswidth = nowPlayingAlbumAndTracks.Width
-        If nowPlayingThumbAndDetail.Width > maxlayoutoptionswidth Then maxlayoutoptionswidth = nowPlayingThumbAndDetail.Width
-        playingTracksLayoutButton.Left = nowPlayingTrackDetails.Left + maxlayoutoptionswidth + Display.DpiScaledPx(20)
+        Dim maxLayoutOptionsWidth = nowPlayingAlbumAndTracks.Width
+        If nowPlayingThumbAndDetail.Width > maxLayoutOptionsWidth Then maxLayoutOptionsWidth = nowPlayingThumbAndDetail.Width
+        playingTracksLayoutButton.Left = nowPlayingTrackDetails.Left + maxLayoutOptionsWidth + Display.DpiScaledPx(20)
 
         ' Handlers are attached before the saved values load. This lets the CheckedChanged
         ' handlers enable the left and right sub-options, which start disabled.

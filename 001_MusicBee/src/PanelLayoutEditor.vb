@@ -249,13 +249,13 @@ Friend NotInheritable Class PanelLayoutEditor
         closeButton.Bounds = New Rectangle(491, 559 - heightReduction, 75, 21)
         closeButton.Text = Localisation.CloseValue
 
-        Dim CustomControls() As Win32Control = {customViewsSelector, optionsSelector, layoutOverrides, configureFieldsButton, applyButton, actionButton, closeButton}
-        Me.Controls.AddRange(CustomControls)
+        Dim customControls() As Win32Control = {customViewsSelector, optionsSelector, layoutOverrides, configureFieldsButton, applyButton, actionButton, closeButton}
+        Me.Controls.AddRange(customControls)
 
         Dim clientRect As Rectangle = Me.ClientRectangle
         ' Controls are laid out in design coordinates, scaled to the font, and then offset by the
         ' client area origin.
-        For Each customControl As Win32Control In CustomControls
+        For Each customControl As Win32Control In customControls
             customControl.ScaleToFont()
             customControl.Location = New Point(clientRect.X + customControl.Left, clientRect.Y + customControl.Top)
         Next

@@ -199,21 +199,21 @@ Friend NotInheritable Class SystemConfigurationPanel6
 
         ' Lines up the skip and play rows: the "less than"/"more than" labels start after the
         ' wider "+1" label, and the number boxes after the wider of those.
-        Dim maxlabelright As Integer = Me.playCountSkipP1Label.Right
-        If Me.playCountPlayP1Label.Right > maxlabelright Then
-            maxlabelright = Me.playCountPlayP1Label.Right
+        Dim maxLabelRight As Integer = Me.playCountSkipP1Label.Right
+        If Me.playCountPlayP1Label.Right > maxLabelRight Then
+            maxLabelRight = Me.playCountPlayP1Label.Right
         End If
-        Me.playCountSkippedLabel.Left = maxlabelright
-        Me.playCountPlayedLabel.Left = maxlabelright
-        maxlabelright = Me.playCountSkippedLabel.Right
-        If Me.playCountPlayedLabel.Right > maxlabelright Then
-            maxlabelright = Me.playCountPlayedLabel.Right
+        Me.playCountSkippedLabel.Left = maxLabelRight
+        Me.playCountPlayedLabel.Left = maxLabelRight
+        maxLabelRight = Me.playCountSkippedLabel.Right
+        If Me.playCountPlayedLabel.Right > maxLabelRight Then
+            maxLabelRight = Me.playCountPlayedLabel.Right
         End If
-        Me.playCountSkippedPercent.Left = maxlabelright + 2
+        Me.playCountSkippedPercent.Left = maxLabelRight + 2
         Me.playCountSkippedLabel2.Left = Me.playCountSkippedPercent.Right + 5
         Me.playCountSkippedSecs.Left = Me.playCountSkippedLabel2.Right + 2
         Me.playCountSkippedLabel3.Left = Me.playCountSkippedSecs.Right + 5
-        Me.playCountPlayedPercent.Left = maxlabelright + 2
+        Me.playCountPlayedPercent.Left = maxLabelRight + 2
         Me.playCountPlayedLabel2.Left = Me.playCountPlayedPercent.Right + 5
         Me.playCountPlayedSecs.Left = Me.playCountPlayedLabel2.Right + 2
         Me.playCountPlayedLabel3.Left = Me.playCountPlayedSecs.Right + 5
