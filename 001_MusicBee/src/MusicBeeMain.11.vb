@@ -175,7 +175,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                             ' The picture size minus 1 in the numerator rounds up, so a partly
                             ' visible picture still counts. For example, with availableWidth 1000, margin 15,
                             ' spacing 10 and size 150, the result is 1144 / 160 = 7.15.
-                            MyClass.artistPanelMaxPictures = CDbl(availableWidth - MyClass.artistPanelLeftMargin + MyClass.artistPanelColumnSpacing + MyClass.artistPanelPictureSize - 1) / CDbl(MyClass.artistPanelPictureSize + MyClass.artistPanelColumnSpacing)
+                            MyClass.artistPanelMaxPictures = (availableWidth - MyClass.artistPanelLeftMargin + MyClass.artistPanelColumnSpacing + MyClass.artistPanelPictureSize - 1) / (MyClass.artistPanelPictureSize + MyClass.artistPanelColumnSpacing)
                             ' Scroll buttons appear once the album count reaches the truncated
                             ' capacity. In the example above that is 7 albums.
                             If MyClass.artistPanelHeaderFiles.Count >= Math.Truncate(MyClass.artistPanelMaxPictures) Then

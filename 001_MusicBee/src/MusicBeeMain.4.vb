@@ -265,10 +265,10 @@ Partial Friend NotInheritable Class MusicBeeMain
 				End If
 			End Sub
 			Public Function GetState() As PanelState
-				Return New PanelState(Me.VerticalScrollPosition, CDbl(Me.VerticalScrollPosition) / Me.AutoScrollHeight, False, Me.SelectedIndices.ToArray, Me.SelectedFiles.ToArray) With {.ExpandedPanelActive = Me.expandedPanel.Active}
+				Return New PanelState(Me.VerticalScrollPosition, Me.VerticalScrollPosition / Me.AutoScrollHeight, False, Me.SelectedIndices.ToArray, Me.SelectedFiles.ToArray) With {.ExpandedPanelActive = Me.expandedPanel.Active}
 			End Function
 			Public Function GetStateWithTopFile() As PanelState
-				Dim state As New PanelState(Me.VerticalScrollPosition, CDbl(Me.VerticalScrollPosition) / Me.AutoScrollHeight, False, Me.SelectedIndices.ToArray, Me.SelectedFiles.ToArray)
+				Dim state As New PanelState(Me.VerticalScrollPosition, Me.VerticalScrollPosition / Me.AutoScrollHeight, False, Me.SelectedIndices.ToArray, Me.SelectedFiles.ToArray)
 				Dim index As Integer = Me.GetFileIndex(New Point(0, 0), AlbumSection.All)
 				If index <> -1 Then
 					' The top picture's Y offset is saved so a restore can put the same item back
