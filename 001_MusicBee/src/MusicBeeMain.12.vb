@@ -139,7 +139,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     End If
 
                     Me.bg = dominantColors(0)
-                    Dim fg As Color = ColorElement.GetContrastColor(Me.bg)
+                    Dim contrastColor As Color = ColorElement.GetContrastColor(Me.bg)
 
                     If Not PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor AndAlso
                             Not CurrentTheme.Colors.ExpandedPanel.Default.ForeColor.IsEmpty Then
@@ -147,7 +147,7 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Else
                         ' The contrast colour is brightness-adjusted by 0.25 unless the theme
                         ' supplies its own fore colour.
-                        Me.fg = ColorElement.GetBrightnessAdjustedColor(fg, fg, 0.25F)
+                        Me.fg = ColorElement.GetBrightnessAdjustedColor(contrastColor, contrastColor, 0.25F)
                     End If
 
                     Me.fg2 = dominantColors(1)
