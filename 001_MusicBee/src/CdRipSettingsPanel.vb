@@ -109,6 +109,10 @@ Friend NotInheritable Class CdRipSettingsPanel
     ' stored values into the drive controls.
     Me.driveSelector.SelectedIndex = 0
     Me.driveSelector.EndUpdate()
+    ' With no CD drive there is no entry for the drive controls to edit, so they are disabled.
+    For Each driveControl As Windows.Forms.Control In New Windows.Forms.Control() {Me.offsetCorrection, Me.findOffsetButton, Me.ripSpeed, Me.accurateRip, Me.accurateRipAlwaysShow, Me.verifySettingsPanel}
+      driveControl.Enabled = (Me.cdDrives.Count > 0)
+    Next
   End Sub
 
   Public Sub AlignControls()

@@ -254,6 +254,18 @@ Public Class PreferencesTests
         End Try
     End Sub
 
+    ''' <summary>Preferences > CD Ripping with no CD drive: the drive settings (whose handlers edit the selected drive's entry) can't be changed.</summary>
+    <Fact>
+    Public Sub WithNoCdDriveTheDriveSettingsCannotBeChanged()
+        Settings.RipSettings.TargetCodec = Media.FileCodec.Wave
+        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty), page As New SystemConfigurationPanel12(dialog)
+            Dim ripSettings As Object = GetField(page, "cdRipSettings")
+
+            Assert.False(CType(GetField(ripSettings, "accurateRip"), Controls.CheckBox).Enabled)
+            Assert.False(CType(GetField(ripSettings, "dontVerifyRip"), Controls.RadioButton).Enabled)
+        End Using
+    End Sub
+
     ''' <summary>Preferences > Player > on startup 'resume playback': the track playing at the last exit plays on at the next start.</summary>
     <Fact>
     Public Sub ResumePlaybackOnStartupPlaysTheTrackLeftPlaying()
