@@ -1763,7 +1763,7 @@ Partial Friend NotInheritable Class CdRipperPanel
                 Else
                     Dim ripFileUrl As Url = FileLocation.GetTempUrl(".wav")
 
-                    For i As Integer = 0 To ripInfo.Tracks.Count - 1
+                    For i As Integer = 0 To ripInfo.Album.Tracks.Count - 1
                         Dim track As AlbumTrack = ripInfo.Album.Tracks(i)
                         If Not track.IsAudioTrack Then Continue For
                         Dim trackStub As CueSheetTrack = cueSheetStub.Tracks(i)
