@@ -631,6 +631,13 @@ Friend NotInheritable Class AppSettings
             RetainCount = reader.ReadInt("FormNowPlayingRetain")
         End Sub
         Public Shared Sub WriteNowPlaying(ByVal writer As XmlSettingsWriter)
+            writer.WriteElement("PlayerOriginContentType", CInt(OriginContent.Kind))
+            writer.WriteOptionalPath("PlayerOriginUrl", OriginContent.Source)
+            writer.WriteOptionalPath("PlayerLastTrackUrl", LastTrackUrl)
+            writer.WriteElement("PlayerLastTrackIndex", LastTrackIndex)
+            writer.WriteElement("PlayerSavedTrackPosition", CType(SavedTrackPosition, Integer))
+            writer.WriteElement("PlayerSavedQueue", SavedQueue)
+            writer.WriteElement("PlayerSavedSkipList", SavedSkipList)
             writer.WriteElement("PlayerNowPlayingWhenStoppedAction", CInt(WhenStoppedAction))
             writer.WriteElement("PlayerNowPlayingWhenStartedAction", CInt(WhenStartedAction))
             writer.WriteElement("CoversPlayDefaultSettings", Not CoversPlayDefaultsOff)
