@@ -142,9 +142,6 @@ Friend NotInheritable Class ArtworkPriorityDialog
 			' A background thread does not keep the process alive on exit.
 			Me.artworkScanner.IsBackground = True
 			Me.artworkScanner.Start()
-		Else
-			Me.DialogResult = DialogResult.OK
-			Me.Close()
 		End If
 	End Sub
 	

@@ -840,6 +840,39 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>
+    ''' Rescan Artwork in the artwork priority dialog with "Embedded" moved between two filters
+    ''' shows the order error and leaves the dialog open on the edited order, to be corrected.
+    ''' </summary>
+    <Fact>
+    Public Sub RescanArtworkWithEmbeddedInTheMiddleKeepsThePriorityDialogOpen()
+        Fonts.Initialise()
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Dim filter As String() = MusicBee.Settings.TaggingSettings.Artwork.ScanFilter
+        Dim rules As FileNamingConvention = MusicBee.Settings.TaggingSettings.Artwork.NamingRules
+        MusicBee.Settings.TaggingSettings.Artwork.NamingRules = New FileNamingConvention With {.Rules = {New NamingRule(CType(0, TagCode), "Cover.jpg")}}
+        MusicBee.Settings.TaggingSettings.Artwork.ScanFilter = {"Cover.*", "Front.*"}
+        Try
+            Using user As New Timer With {.Interval = 100}, dialog As New ArtworkPriorityDialog(Point.Empty)
+                AddHandler user.Tick, Sub() Application.OpenForms.OfType(Of MusicBee.Controls.ConfirmationDialog)().ToList().ForEach(Sub(box) box.Close())
+                user.Start()
+                dialog.Show()
+                Dim list = DirectCast(GetType(ListSortDialog).GetField("selectionList", flags).GetValue(dialog), MusicBee.Controls.ListBox)
+                ' "Embedded", added last, is moved up to second place, between Cover.* and Front.*.
+                list.SelectedIndex = list.ItemCount - 1
+                For i As Integer = 1 To list.ItemCount - 2
+                    DirectCast(GetType(ListSortDialog).GetField("moveUpButton", flags).GetValue(dialog), ToolStripButton).PerformClick()
+                Next
+                DirectCast(GetType(ArtworkPriorityDialog).GetField("executeButton", flags).GetValue(dialog), MusicBee.Controls.Button).PerformClick()
+                Assert.False(dialog.IsDisposed)
+                Assert.Equal("Embedded", list(1).ToString())
+            End Using
+        Finally
+            MusicBee.Settings.TaggingSettings.Artwork.NamingRules = rules
+            If filter IsNot Nothing Then MusicBee.Settings.TaggingSettings.Artwork.ScanFilter = filter
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The tag editor's Artwork page shows a panel to add a picture to, and a picture added there
     ''' (as its Add button does with the chosen file) is embedded in the file on Save.
     ''' </summary>
