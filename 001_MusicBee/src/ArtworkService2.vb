@@ -1595,7 +1595,7 @@ Friend NotInheritable Class ArtworkService2
 										If TagSettings.ArtworkSettings.AutoSaveDownloaded AndAlso _track.IsPlayable() Then
 											_pendingTracks = New List(Of MediaFile) From {_track}
 											If _track.HasAlbum() Then
-												For Each trackLinked As MediaFile In AppState.hsm(New PlaylistCriteria(New TagCondition(MusicBee.Media.TagCode.ArtistId, _track.GetAlbumKey().ToString())), False)
+												For Each trackLinked As MediaFile In AppState.hsm(New PlaylistCriteria(New TagCondition(MusicBee.Media.TagCode.AlbumUniqueId, _track.GetAlbumKey().ToString())), False)
 													If trackLinked.Path <> _track.Path AndAlso trackLinked.Artwork.alxw() = 0 Then
 														_pendingTracks.Add(trackLinked)
 													End If
