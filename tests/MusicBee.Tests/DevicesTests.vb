@@ -642,6 +642,30 @@ Public Class WebServicesTests
         End Try
     End Sub
 
+    ''' <summary>A touring check that changes no file's flag (the library already marks the artist) still takes the service's website for the artist, not the one the last check's cache file kept.</summary>
+    <Fact>
+    Public Sub ATouringCheckThatChangesNoFlagStillUpdatesTheArtistsWebsite()
+        Dim nora As MediaFile = OpenLibraryOf({"Nora Field", "Morning Light", ""})(0)
+        nora.IsArtistTouring = True
+        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(standIn.StateFolder)
+        Settings.ServicesConfiguration.Concerts.RefreshCache = True
+        WebServices.Concerts.ChangeLocation("24426")
+        Using writer As New BinaryWriter(IO.File.Create(Path.Combine(standIn.StateFolder, "SongkickArtists.dat")))
+            writer.Write("Nora Field")
+            writer.Write("http://www.songkick.com/artists/old-page?a=1")
+            writer.Write(String.Empty)
+        End Using
+        Try
+            ConcertsHelper.Initialise()
+            Assert.False(ConcertsHelper.SetTouringArtists())
+            Assert.Contains("utm_source=stand-in", CStr(ConcertsHelper.GetArtistWebsiteUrl("Nora Field")))
+        Finally
+            Settings.ServicesConfiguration.Concerts.RefreshCache = False
+            Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End Try
+    End Sub
+
     ''' <summary>The artist biography comes from Last.fm and is kept in the artist data cache.</summary>
     <Fact>
     Public Sub AnArtistBiographyIsRetrievedAndCached()

@@ -71,9 +71,9 @@ Class ConcertsHelper
 
                 If foundChanges Then
                     FileManager.SetCacheDirty(True)
-                    ' The in-memory map is replaced only when some flag changed.
-                    artists = touringArtists
                 End If
+                ' The in-memory map always takes this check's artists and websites.
+                artists = touringArtists
 
                 ' The file is rewritten on change, or when it does not exist yet.
                 If foundChanges OrElse Not Win32.NativeIO.File.Exists(artistsCacheUrl) Then
