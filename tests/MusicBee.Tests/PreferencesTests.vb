@@ -219,6 +219,20 @@ Public Class PreferencesTests
         End Using
     End Sub
 
+    ''' <summary>Preferences > Sorting/Grouping with a saved album grouping by track number, which the grouping boxes don't list: the box shows None, not the field listed after it.</summary>
+    <Fact>
+    Public Sub AnAlbumGroupingFieldTheBoxDoesNotListShowsNone()
+        Dim field1 As Media.TagCode = AlbumGroupingOptions.Field1
+        AlbumGroupingOptions.Field1 = Media.TagCode.TrackNo
+        Try
+            Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty), page As New SystemConfigurationPanel10(dialog)
+                Assert.Equal(Media.TagCode.None, CType(CType(GetField(page, "albumTrackGroupBy1"), Controls.ComboBox).SelectedItem, Media.Field).Code)
+            End Using
+        Finally
+            AlbumGroupingOptions.Field1 = field1
+        End Try
+    End Sub
+
     ''' <summary>Preferences > Player: unticking 'minimise stutter' while 'load entire file' is ticked leaves the buffer slider disabled.</summary>
     <Fact>
     Public Sub UntickingMinimiseStutterDisablesTheBufferSlider()

@@ -21,7 +21,6 @@ Namespace Media
             For Each displayField As Field In Fields.GetValues(FieldOperations.Display, True)
                 If restrictedFields Is Nothing OrElse Array.IndexOf(restrictedFields, displayField.Code) <> -1 Then
                     If excludeFields Is Nothing OrElse Array.IndexOf(excludeFields, displayField.Code) = -1 Then
-                        If displayField.Code = defaultField Then selectedIndex = control.ItemCount
                         Select Case displayField.Code
                             Case TagCode.Artwork
                                 ' do nothing
@@ -30,6 +29,7 @@ Namespace Media
                             Case Else
                                 control.AddItem(displayField)
                         End Select
+                        If displayField.Code = defaultField AndAlso control(control.ItemCount - 1) Is displayField Then selectedIndex = control.ItemCount - 1
                     End If
                 End If
             Next
