@@ -244,6 +244,42 @@ Public Class LibraryTests
     End Sub
 
     ''' <summary>
+    ''' A title edit of a library file, saved in the background: once it is written, a rescan of the
+    ''' file reads what the disk holds (here a later title set by another program), not the save.
+    ''' </summary>
+    <Fact>
+    Public Sub ARescanAfterABackgroundSaveReadsTheFileOnDisk()
+        LoadSupportedFiles()
+        Dim musicFolder As String = NewFolder("backgroundsave")
+        Dim song As New MediaFile(New Url(WriteWav(musicFolder, "song")))
+        song(TagCode.Title) = "Old"
+        Media.File.SaveFile(song, Nothing)
+        Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Library.OpenLibrary(New FolderLocation(NewFolder("backgroundsavelibrary")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        Dim file As MediaFile = FileManager.GetLibraryFiles(MediaCategory.Music, False)(0)
+        Dim pending As MediaFile = Nothing
+        Try
+            file(TagCode.Title) = "New"
+            FileManager.SaveFiles({New FileSaveInformation(file)})
+            For i As Integer = 1 To 100
+                If Not FileManager.TryGetPendingUnsavedFile(file.Url, pending) AndAlso New MediaFile(file.Url).Tags(TagCode.Title) = "New" Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Dim outside As New MediaFile(file.Url)
+            outside(TagCode.Title) = "Outside"
+            Media.File.SaveFile(outside, Nothing)
+
+            FileManager.Synchronise(file, True)
+        Finally
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End Try
+        Assert.Equal("Outside", file(TagCode.Title))
+        FileManager.FlushCache()
+    End Sub
+
+    ''' <summary>
     ''' With auto-organise on, a title edit of a library file, saved in the background, moves the
     ''' file to the path the organisation rule's pattern gives.
     ''' </summary>

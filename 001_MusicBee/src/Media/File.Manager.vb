@@ -19,7 +19,7 @@ Partial Class FileManager
     Shared ReadOnly fileSaveLock As New Object()
     ''' <summary>
     ''' Starts signalled. It is reset when a background save begins, and set again when that save
-    ''' aborts or throws.
+    ''' ends: done, aborted or thrown.
     ''' </summary>
     Shared ReadOnly fileSaveComplete As New ManualResetEvent(True)
     Shared ReadOnly fileCleanupLock As New Object()
