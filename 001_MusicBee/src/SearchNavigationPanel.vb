@@ -1591,7 +1591,7 @@ Friend NotInheritable Class SearchNavigationPanel
                     Exit For
                 End If
             Next
-            Me.skipMenuItem.Visible = True
+            Me.removeFromQueueMenuItem.Visible = True
         End If
 
         Select Case activeGroupingIndex

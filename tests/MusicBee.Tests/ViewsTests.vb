@@ -409,6 +409,31 @@ Public Class ViewsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The Now Playing Assistant's track menu, opened in the Tracks view (which hides Remove from
+    ''' Queue) and then in Now Playing, offers Remove from Queue there again.
+    ''' </summary>
+    <Fact>
+    Public Sub AssistantMenuOffersRemoveFromQueueInNowPlayingAfterTheTracksView()
+        Fonts.Initialise()
+        Const flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Using panel As New SearchNavigationPanel(PanelContainer.NowPlayingAssistant, ContentType.Music)
+            Dim member As Func(Of String, Object) = Function(name) GetType(SearchNavigationPanel).GetField(name, flags).GetValue(panel)
+            Dim invoke As Action(Of String, Object()) = Sub(name, args) GetType(SearchNavigationPanel).GetMethod(name, flags).Invoke(panel, args)
+            Dim list As MediaListView = DirectCast(member("fileList"), MediaListView)
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(New List(Of MediaFile) From {NewTrack("Nora Field", "Tide")}, False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            list.SelectAll()
+            invoke("fileList_MouseDown", {list, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0)})
+            invoke("fileListContextMenu_Opening", {member("fileListContextMenu"), New ComponentModel.CancelEventArgs()})
+            Assert.False(DirectCast(member("removeFromQueueMenuItem"), ToolStripItem).Available)
+            invoke("SetView", {ContentType.NowPlaying})
+            invoke("fileListContextMenu_Opening", {member("fileListContextMenu"), New ComponentModel.CancelEventArgs()})
+            Assert.True(DirectCast(member("removeFromQueueMenuItem"), ToolStripItem).Available)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>
