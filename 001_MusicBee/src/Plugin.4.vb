@@ -222,12 +222,13 @@ Partial Friend Class Plugin
 					Enabled = False
 					RemoveSettings()
 				Case CallbackType.FullscreenOn
-					' Entering fullscreen restores the saved lock mode, and leaving it forces the
-					' application locked.
-					EnvironmentSettings.ApplicationLocked = savedLockMode
+					' Entering fullscreen saves the lock mode and locks the application; leaving
+					' it restores the saved lock mode.
+					savedLockMode = EnvironmentSettings.ApplicationLocked
+					EnvironmentSettings.ApplicationLocked = True
 					MusicBeeMain.SetPanelFullscreen(True, AddressOf closeButton_Click)
 				Case CallbackType.FullscreenOff
-					EnvironmentSettings.ApplicationLocked = True
+					EnvironmentSettings.ApplicationLocked = savedLockMode
 					MusicBeeMain.SetPanelFullscreen(False, AddressOf closeButton_Click)
 				Case CallbackType.RenderingDevicesChanged
 					If PlayerSettings.Output.UpnpDeviceName IsNot Nothing Then

@@ -173,6 +173,21 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub LeavingFullscreenGivesBackTheLockModeItHadBefore()
+        Dim plugin As New MusicBee.Plugin(pluginPath)
+        Dim locked As Boolean = MusicBee.Settings.EnvironmentSettings.ApplicationLocked
+        MusicBee.Settings.EnvironmentSettings.ApplicationLocked = False
+        Try
+            Api(plugin).MB_SendNotification(MusicBee.CallbackType.FullscreenOn)
+            Api(plugin).MB_SendNotification(MusicBee.CallbackType.FullscreenOff)
+            Assert.False(MusicBee.Settings.EnvironmentSettings.ApplicationLocked)
+        Finally
+            MusicBee.Settings.EnvironmentSettings.ApplicationLocked = locked
+            plugin.Unload()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DownloadOfAWebFileIsQueuedAndAnUnknownCommandRefused()
         Dim plugin As New MusicBee.Plugin(pluginPath)
         Dim applicationData As MusicBee.FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
