@@ -311,7 +311,7 @@ Partial Friend Class MediaListView
 		' Repaints only when sort columns were set, so stale sort markers disappear.
 		If SortColumns.Length > 0 Then SortColumns = New ColumnSortOrder(-1) {} : Invalidate()
 		fileCount = 0
-		mediaGrid.SetSourceFiles(Nothing, False)
+		If includeSourceFiles Then mediaGrid.SetSourceFiles(Nothing, False)
 	End Sub
 			
 	<DefaultValue(True)>

@@ -57,6 +57,24 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' Clearing the rows but not the source files (Clear(False)) keeps the files, so the next
+    ''' filter lists them again.
+    ''' </summary>
+    <Fact>
+    Public Sub ClearWithoutSourceFilesKeepsThemForTheNextFilter()
+        Fonts.Initialise()
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(New List(Of MediaFile) From {NewTrack("The Beatles", "Let It Be"), NewTrack("Nina Simone", "Feeling Good")}, False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            list.Clear(False)
+            Assert.Equal(0, DisplayedCount(list))
+            list.ApplyTextSearchFilter("")
+            Assert.Equal(2, WaitForCount(list, 2))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Hiding the track information panel hides its scroll bar, which stands beside it in the
     ''' parent: the panel's OnVisibleChanged never called the base, so the bar stayed on screen.
     ''' </summary>
