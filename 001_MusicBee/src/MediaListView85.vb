@@ -447,8 +447,8 @@ Partial Friend Class MediaListView
 
                 If TypeOf Settings.ContentSourceFolder Is Media.SmartPlaylist AndAlso included Is Nothing Then ResetRankingToDisplayOrder()
 
-                parent.fileCount = includedCount
-                parent.SetRankingColumnWidth(includedCount, True)
+                parent.fileCount = If(included Is Nothing, files.Length, includedCount)
+                parent.SetRankingColumnWidth(parent.fileCount, True)
             End SyncLock
         End Sub
         ''' <summary>

@@ -789,6 +789,19 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' A playlist loaded in a tab without a search gets a # column wide enough for its numbers.
+    ''' </summary>
+    <Fact>
+    Public Sub PlaylistRankColumnIsWideEnoughForItsNumbers()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {New ContentLocation(ContentType.NowPlaying), False, Nothing, Nothing, False, New ContentView(), NewTracks("Alpha", "Bravo").ToArray(), False})
+        Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", flags).GetValue(Nothing)
+        Dim list = DirectCast(tab.GetType().GetField("MainPanel").GetValue(tab), MediaListView)
+        Dim rankColumn As Integer = Array.FindIndex(list.Settings.Fields, Function(field) field.Code = TagCode.Rank)
+        Assert.True(list.Columns(rankColumn).Width >= TextRenderer.MeasureText("2.", list.Font).Width)
+    End Sub
+
+    ''' <summary>
     ''' Ticking Keep Columns Sized to Panel in the column header menu fits the shown list's columns
     ''' into the panel at once (nothing left to scroll sideways).
     ''' </summary>
