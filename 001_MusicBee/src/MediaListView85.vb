@@ -445,23 +445,24 @@ Partial Friend Class MediaListView
 
                 End Select
 
-                If TypeOf Settings.ContentSourceFolder Is Media.SmartPlaylist AndAlso included Is Nothing Then ResetRankingToDisplayOrder()
+                ' Not where one row stands for several files (consolidated or compressed albums).
+                If TypeOf Settings.ContentSourceFolder Is Media.SmartPlaylist AndAlso included Is Nothing AndAlso Not Settings.ConsolidateAlbums AndAlso Not compressAlbumFiles Then ResetRankingToDisplayOrder()
 
                 parent.fileCount = If(included Is Nothing, files.Length, includedCount)
                 parent.SetRankingColumnWidth(parent.fileCount, True)
             End SyncLock
         End Sub
         ''' <summary>
-        ''' Rewrites SourceFiles in the order shown and renumbers each shown file's SourceIndex from
-        ''' 0, skipping header and spacer rows that have no file.
+        ''' Rewrites SourceFiles in the order of the rows just built and renumbers each file row's
+        ''' SourceIndex from 0, skipping header and spacer rows (SourceIndex -1 or no file).
         ''' </summary>
         Private Sub ResetRankingToDisplayOrder()
             Dim rank As Integer = 0
-            For i = 0 To backingFileList.Length - 1
-                Dim file As Media.MediaFile = backingFileList(i).File
-                If file IsNot Nothing Then
+            For i = 0 To buildFileList.Length - 1
+                Dim file As Media.MediaFile = buildFileList(i).File
+                If buildFileList(i).IsFileDisplayed Then
                     SourceFiles(rank) = file
-                    backingFileList(i).SourceIndex = rank
+                    buildFileList(i).SourceIndex = rank
                     rank += 1
                 End If
             Next

@@ -123,6 +123,30 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' A smart playlist is ranked in the order it is shown: after a sort by Title each row's
+    ''' source index is its place in the list.
+    ''' </summary>
+    <Fact>
+    Public Sub SmartPlaylistIsRankedInTheOrderShown()
+        Fonts.Initialise()
+        Using list As New MediaListView(PanelContainer.None, ControlClassId.Control)
+            Dim url As New Url(IO.Path.Combine(IO.Path.GetTempPath(), "ViewsTests Top.xautopf"))
+            list.Settings = New MediaListViewSettings With {
+                .ListType = MediaListType.TrackDetail,
+                .ContentLocation = New ContentLocation(ContentType.Playlist, url),
+                .ContentSourceFolder = New SmartPlaylist(url),
+                .Fields = {Fields.GetValue(TagCode.Title)},
+                .SortColumns = {New ColumnSortOrder(0, SortOrder.Ascending)}}
+            list.UpdateConfiguration()
+            Dim loaded As New ManualResetEvent(False)
+            list.LoadFiles(New List(Of MediaFile) From {NewTrack("Cast", "Third"), NewTrack("Cast", "First"), NewTrack("Cast", "Second")}, False, False, Nothing, Sub() loaded.Set())
+            Assert.True(loaded.WaitOne(10000))
+            list.SelectAll()
+            Assert.Equal({0, 1, 2}, list.GetSelectedIndices(SelectedIndexType.SourceFileIndex))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The Time column shows each track's length as m:ss (a plain field, not a virtual tag).
     ''' </summary>
     <Fact>
