@@ -34,7 +34,7 @@ Partial Friend NotInheritable Class MusicBeeMain
 
             Dim columnsPerRow As Integer = picturesPanel.ColumnsPerRow
             Dim headerCaption As String
-            ' This captures headerCaption, groupCount, albumFile and albumIndex by reference, so
+            ' This captures headerCaption, albumFile and albumIndex by reference, so
             ' headerCaption must be set before each call. It must also run before the group's
             ' first GroupedFile is added, because headerFiles.Count at that moment is the header's
             ' start index and decides whether the group begins a row.
@@ -42,7 +42,6 @@ Partial Friend NotInheritable Class MusicBeeMain
                 Sub()
                     'Add header (but only if all files have not been filtered out in the group)
                     headerInfo.Add(New GroupHeaderInfo(headerCaption, headerFiles.Count))
-                    groupCount += 1
                     albumFile = Nothing
                     albumIndex = 0
                     ' At the start of a row, the header's padding height is recorded for that row.

@@ -736,6 +736,32 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' Album covers grouped under artist headers fill the rest of their last row with blank cells.
+    ''' </summary>
+    <Fact>
+    Public Sub GroupedAlbumCoversFillTheirLastRow()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim groupBy As TagCode = Settings.LayoutConfiguration.ArtworkLayout.AlbumContentGroupBy
+        Settings.LayoutConfiguration.ArtworkLayout.AlbumContentGroupBy = TagCode.Artist
+        Try
+            Dim tracks As List(Of MediaFile) = NewTracks("Alpha")
+            tracks(0)(TagCode.Artist) = "Nora Field"
+            tracks(0)(TagCode.Album) = "Dusk"
+            GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {New ContentLocation(ContentType.Music), False, Nothing, Nothing, False, New ContentView(ContentLayout.Artwork), tracks.ToArray(), False})
+            Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", flags).GetValue(Nothing)
+            Dim panel As Object = tab.GetType().GetField("MainPanel").GetValue(tab)
+            Dim cells As Integer = DirectCast(panel.GetType().GetField("headerFiles", flags).GetValue(panel), ICollection).Count
+            Dim columns As Integer = DirectCast(panel, Control).Controls(0).GetType().GetProperty("ColumnsPerRow").GetValue(DirectCast(panel, Control).Controls(0))
+            Assert.True(columns > 1)
+            Assert.Equal(columns, cells)
+        Finally
+            Settings.LayoutConfiguration.ArtworkLayout.AlbumContentGroupBy = groupBy
+            ' The tab goes back to a track list, which commands of the other test classes refresh.
+            GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {New ContentLocation(ContentType.Music), False, Nothing, Nothing, False, New ContentView(), New MediaFile() {}, False})
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' With the tracks shown in place, a click on an album cover opens the expanded album panel
     ''' under its row, with the album's tracks laid out in it (one row each).
     ''' </summary>
