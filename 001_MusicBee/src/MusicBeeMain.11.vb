@@ -499,9 +499,10 @@ Partial Friend NotInheritable Class MusicBeeMain
                                         Dim sampleX As Integer
                                         ' Here the sample is taken under the selected strip album,
                                         ' allowing for the strip scroll offset. It is clamped to
-                                        ' the panel width.
+                                        ' the panel width, and taken at x = 0 when the selected
+                                        ' album is scrolled off to the left.
                                         sampleX = MyClass.artistPanelLeftMargin + (MyClass.ArtistPanelSelectedIndex - MyClass.artistPanelScrollOffset) * (MyClass.artistPanelPictureSize + MyClass.artistPanelColumnSpacing) + MyClass.artistPanelPictureSize \ 2 + Display.DpiScaledPx(6)
-                                        MyClass.arrowPointer.ForeColor = MyClass.backgroundBuffer.GetPixel(If(sampleX >= MyClass.backgroundBuffer.Width, 0, If(sampleX < availableWidth, sampleX, availableWidth - 1)), 0)
+                                        MyClass.arrowPointer.ForeColor = MyClass.backgroundBuffer.GetPixel(If(sampleX >= MyClass.backgroundBuffer.Width OrElse sampleX < 0, 0, If(sampleX < availableWidth, sampleX, availableWidth - 1)), 0)
                                     End If
                                     MyClass.arrowPointer.BackColor = MyClass.artistPanelBg
                                     MyClass.arrowPointerMirrored = MyClass.ArtistPanelShown

@@ -789,6 +789,52 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' In the Artists view, with an album of the artist strip open and the strip scrolled on past
+    ''' it, the expanded panel is laid out again (as on a resize) without an error.
+    ''' </summary>
+    <Fact>
+    Public Sub ArtistStripScrolledPastTheOpenAlbumLaysOutAgain()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public
+        Dim location As AlbumTracksDisplayLocation = Settings.PanelConfiguration.ArtworkPanel.TracksList.PanelLocation
+        Dim autoColor As Boolean = Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor
+        Settings.PanelConfiguration.ArtworkPanel.TracksList.PanelLocation = AlbumTracksDisplayLocation.InPlace
+        Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor = True
+        ' A cover in the application data folder is read as it stands, with no thumbnail cache.
+        Dim applicationData As FolderLocation = Settings.EnvironmentSettings.ApplicationDataPath
+        Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(Win32.NativeIO.FromSystemPath(IO.Path.GetTempPath()))
+        Dim cover As String = IO.Path.Combine(IO.Path.GetTempPath(), "ViewsTests_cover.png")
+        Using picture As New Bitmap(64, 64)
+            Graphics.FromImage(picture).Clear(Color.Red)
+            picture.Save(cover, Imaging.ImageFormat.Png)
+        End Using
+        Dim grouping As PictureFileGrouping() = Nothing
+        Try
+            Dim tracks As List(Of MediaFile) = NewTracks("One", "Two", "Three", "Four")
+            For i As Integer = 0 To tracks.Count - 1
+                tracks(i)(TagCode.Artist) = "Ana Berg"
+                tracks(i)(TagCode.Album) = "Album " & (i + 1)
+                tracks(i).Artwork.Add(New PictureInformation(PictureCategory.AlbumCover, "", PictureLocations.LinkToSource, New Url(Win32.NativeIO.FromSystemPath(cover)), Nothing))
+            Next
+            Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", flags).GetValue(Nothing)
+            grouping = DirectCast(tab.GetType().GetField("ArtworkPanelGroupBy").GetValue(tab), PictureFileGrouping())
+            grouping(ContentType.Music) = PictureFileGrouping.AlbumArtist
+            GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {New ContentLocation(ContentType.Music), False, Nothing, Nothing, False, New ContentView(ContentLayout.VariableHeightArtwork), tracks.ToArray(), False})
+            Dim pictures As Control = DirectCast(tab.GetType().GetField("MainPanel").GetValue(tab), Control).Controls(0)
+            Dim selectionOne As Object = [Enum].ToObject(pictures.GetType().GetNestedType("SelectionType", flags), 0)
+            pictures.GetType().GetMethod("SelectPicture", flags).Invoke(pictures, {0, True, selectionOne, False})
+            Dim expanded As Object = pictures.GetType().GetField("expandedPanel", flags).GetValue(pictures)
+            expanded.GetType().GetMethod("GotoItem", flags).Invoke(expanded, {tracks(0), False})
+            expanded.GetType().GetField("artistPanelScrollOffset", flags).SetValue(expanded, 2)
+            expanded.GetType().GetMethod("LoadSelectedFiles", flags).Invoke(expanded, {True, False, False})
+        Finally
+            Settings.PanelConfiguration.ArtworkPanel.TracksList.PanelLocation = location
+            Settings.PanelConfiguration.ArtworkPanel.ExpandedPanel.AutoColor = autoColor
+            Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+            If grouping IsNot Nothing Then grouping(ContentType.Music) = Settings.LayoutConfiguration.ArtworkPictureGrouping(ContentType.Music)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The expanded album panel's settings with only a custom line 1 font: saved unchanged, the
     ''' font is kept.
     ''' </summary>
