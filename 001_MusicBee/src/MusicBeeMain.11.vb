@@ -50,10 +50,11 @@ Partial Friend NotInheritable Class MusicBeeMain
                     Me.artistPanelScrollButtonHighlightIndex = -1
                 End Sub
                 Public Sub ResetFileArtwork()
-                    ' The loader is aborted before the thumbnails are disposed, so it is not still
-                    ' running while they are freed.
+                    ' The loader is aborted, and waited for, before the thumbnails are disposed, so
+                    ' it is not still running while they are freed.
                     If Me.fileArtworkLoader IsNot Nothing AndAlso Me.fileArtworkLoader.IsAlive Then
                         Me.fileArtworkLoader.Abort()
+                        Me.fileArtworkLoader.Join()
                     End If
                     If Not Me.fileArtworkThumbs Is Nothing Then
                         For Each image As Win32.GdiBitmap In Me.fileArtworkThumbs
