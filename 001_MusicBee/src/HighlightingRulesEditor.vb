@@ -129,12 +129,12 @@ Friend NotInheritable Class HighlightingRulesEditor
         mainPanel.Location = SetClientSize(mainPanel.Size)
         Controls.Add(mainPanel)
 
-        ' Each existing rule gets a row built first and then filled. The row object keeps the same
-        ' rule instance that the manager's array holds.
+        ' Each existing rule gets a row built first and then filled. The row object keeps a copy
+        ' of the manager's rule, so edits reach the manager only through Save.
         For Each item In If(fileLevelRules, HighlightingRulesManager.FileRules, HighlightingRulesManager.AlbumRules)
             CreateNewHighlightingRule(highlightingControls.Count)
             With highlightingControls(highlightingControls.Count - 1)
-                .HighlightRule = item
+                .HighlightRule = New HighlightingRule(item.Name, item.Filter.Clone, item.IconFilename, item.Color, item.IncludeText, item.Disabled)
                 .Active.Checked = Not item.Disabled
                 .Name.Text = item.Name.ToString
                 .RulesDescription.Text = item.Filter.ToString

@@ -351,6 +351,34 @@ Public Class ViewsTests
     End Sub
 
     ''' <summary>
+    ''' A rule made inactive in the editor stays active when the editor is cancelled.
+    ''' </summary>
+    <Fact>
+    Public Sub HighlightingRulesEditorCancelKeepsTheRuleActive()
+        Fonts.Initialise()
+        Dim savedFileRules As HighlightingRule() = HighlightingRulesManager.FileRules
+        HighlightingRulesManager.FileRules = {New HighlightingRule("Nina", New Query(New QueryCondition(TagCode.Artist, "Nina Simone")), Nothing, Color.Red, False, False)}
+        Try
+            Using editor As New HighlightingRulesEditor(Point.Empty, True)
+                Dim click = Sub(target As Control) GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, {EventArgs.Empty})
+                Dim found As New List(Of Control)
+                Dim pending As New Stack(Of Control)({editor})
+                While pending.Count > 0
+                    For Each child As Control In pending.Pop().Controls
+                        found.Add(child)
+                        pending.Push(child)
+                    Next
+                End While
+                click(found.OfType(Of MusicBee.Controls.CheckBox)().OrderBy(Function(box) box.Left).First())
+                click(found.OfType(Of MusicBee.Controls.Button)().First(Function(button) button.Text = Localisation.CancelValue))
+                Assert.False(HighlightingRulesManager.FileRules(0).Disabled)
+            End Using
+        Finally
+            HighlightingRulesManager.FileRules = savedFileRules
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A refresh of the files (a rating set by a hotkey) empties the album view's picture cache,
     ''' which only a paint fills again: the pictures are redrawn.
     ''' </summary>
