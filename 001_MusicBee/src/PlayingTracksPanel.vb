@@ -268,7 +268,7 @@ Friend Class PlayingTracksPanel
                             Dim indexTracked As Integer = 0
                             Dim hiddenRowsSeen As Integer = 0
                             For i As Integer = 0 To backingFileList.Length - 1
-                                If i = selectedIndices(indexTracked) Then
+                                If indexTracked < selectedIndices.Length AndAlso i = selectedIndices(indexTracked) Then
                                     selectedIndices(indexTracked) -= hiddenRowsSeen
                                     indexTracked += 1
                                     If indexTracked = selectedIndices.Length Then Exit For

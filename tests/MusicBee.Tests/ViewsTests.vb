@@ -539,6 +539,37 @@ Public Class PlayingTracksPanelTests
         PlayManager.Stop(0)
     End Sub
 
+    ''' <summary>
+    ''' In the upcoming view laid out as albums and tracks, Delete on a selection of album header
+    ''' rows only (rows with no track) removes nothing, and throws nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub DeletingOnlyAlbumHeaderRowsOfTheUpcomingAlbumsRemovesNothing()
+        Fonts.Initialise()
+        StartPlayer()
+        MusicBee.Settings.PanelConfiguration.PlayingTracks.Load(New MusicBee.Settings.ApplicationSettings("", False, Nothing))
+        Dim files As MediaFile() = {"four", "five"}.Select(Function(name) Player.GetFileInformation(WriteWav(name))).ToArray()
+        PlayManager.ShuffleEnabled = False
+        PlayManager.PlayFiles(files, New ContentLocation(ContentType.Music))
+        Thread.Sleep(400)
+        Using panel As New PlayingTracksPanel(PanelContainer.NowPlayingPopup, ControlClassId.Control)
+            panel.Settings.ListType = MediaListType.SmallAlbumAndTracks
+            panel.Settings.AlbumAndTracksLayout = MusicBee.Settings.LayoutConfiguration.AlbumAndTracksLayout
+            panel.ShowUpcomingTracks(True)
+            Dim list = DirectCast(GetType(PlayingTracksPanel).GetField("tracksPanel", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(panel), MediaListView)
+            Dim deadline As Date = Date.UtcNow.AddSeconds(10)
+            Do While panel.GetDisplayedFiles().Count < 2 AndAlso Date.UtcNow < deadline
+                Thread.Sleep(20)
+            Loop
+            Thread.Sleep(200)
+            Dim grid As Object = list.Controls(0)
+            list.SelectedIndices.Add(Enumerable.Range(0, list.ItemCount).First(Function(row) Not grid.IsRowSelectable(row)))
+            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid, {New KeyEventArgs(Keys.Delete)})
+            Assert.Equal(2, PlayManager.NowPlayingListCount)
+        End Using
+        PlayManager.Stop(0)
+    End Sub
+
     ''' <summary>Settings as on a first start, playing through the default output.</summary>
     Friend Shared Sub StartPlayer()
         If Player.IsInitialised Then Return
