@@ -259,6 +259,7 @@ Friend NotInheritable Class CdRipSettingsPanel
 
   Private Sub destination_Validating(ByVal sender As Object, ByVal e As CancelEventArgs)
     Dim targetRipLocation As New FolderLocation(Me.destination.Text)
+    If Not targetRipLocation.IsPathRooted Then targetRipLocation = FolderLocation.BuildPath(MusicBee.Media.Library.RootFolderPath, CType(targetRipLocation, String))
     If Media.StorageManager.FolderExists(targetRipLocation) Then
       ' The error is shown only as a marker. e.Cancel is never set, so focus can still leave the
       ' box.

@@ -280,6 +280,27 @@ Public Class PreferencesTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Preferences > CD Ripping: the destination inside the library folder (the default Ripped
+    ''' Files) is shown relative to it, and leaving the box finds that folder.
+    ''' </summary>
+    <Fact>
+    Public Sub LeavingARipDestinationShownInsideTheLibraryFindsTheFolder()
+        Settings.RipSettings.TargetCodec = Media.FileCodec.Wave
+        ' The library folder as the player holds it.
+        Media.Library.RootFolderPath = New FolderLocation(Win32.NativeIO.FromSystemPath(Path.Combine(dataFolder, "Library")))
+        Directory.CreateDirectory(Path.Combine(dataFolder, "Library", "Ripped Files"))
+        Using dialog As New SystemConfigurationDialog(System.Drawing.Point.Empty), page As New SystemConfigurationPanel12(dialog)
+            Dim ripSettings As Object = GetField(page, "cdRipSettings")
+            Dim destination = CType(GetField(ripSettings, "destination"), Controls.TextBox)
+
+            ripSettings.GetType().GetMethod("destination_Validating", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ripSettings, {destination, New System.ComponentModel.CancelEventArgs()})
+
+            Assert.False(Path.IsPathRooted(destination.Text))
+            Assert.Equal("", CType(GetField(ripSettings, "errorProvider"), Windows.Forms.ErrorProvider).GetError(destination))
+        End Using
+    End Sub
+
     ''' <summary>Preferences > Player > on startup 'resume playback': the track playing at the last exit plays on at the next start.</summary>
     <Fact>
     Public Sub ResumePlaybackOnStartupPlaysTheTrackLeftPlaying()
