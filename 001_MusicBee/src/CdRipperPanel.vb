@@ -680,6 +680,8 @@ Partial Friend NotInheritable Class CdRipperPanel
                 LoadCdTableOfContents()
 
             Case CdMediaStatusChangeType.CdRemoved
+                ' A disc removed from another drive leaves the selected drive and its rip alone.
+                If e.Drive IsNot selectedCdDrive Then Exit Select
                 ' Handlers are removed while selectedCdDrive still refers to the drive they were
                 ' added to; it is cleared last.
                 RemoveRipEventHandlers()

@@ -301,6 +301,30 @@ Public Class PreferencesTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Rip CD with two drives: a disc taken out of the drive that isn't selected leaves the selected
+    ''' drive (whose disc is still in) selected.
+    ''' </summary>
+    <Fact>
+    Public Sub ADiscRemovedFromTheOtherDriveKeepsTheSelectedDrive()
+        Dim cdDrives = CType(GetType(Media.StorageManager).GetField("cdDrives", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), List(Of Media.CdStorage))
+        Dim selectedDrive As New Media.CdStorage(New DriveInfo("/")), otherDrive As New Media.CdStorage(New DriveInfo("/"))
+        cdDrives.AddRange({selectedDrive, otherDrive})
+        Try
+            Using dialog As New CdRipperDialog()
+                dialog.Load(selectedDrive)
+                Dim panel As Object = GetField(dialog, "mainPanel")
+
+                panel.GetType().GetMethod("StorageManager_CdMediaStatusChange", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(panel, {New Media.CdMediaStatusChangeEventArgs(otherDrive, Media.CdMediaStatusChangeType.CdRemoved)})
+
+                Assert.Same(selectedDrive, GetField(panel, "selectedCdDrive"))
+            End Using
+        Finally
+            cdDrives.Remove(selectedDrive)
+            cdDrives.Remove(otherDrive)
+        End Try
+    End Sub
+
     ''' <summary>Preferences > Player > on startup 'resume playback': the track playing at the last exit plays on at the next start.</summary>
     <Fact>
     Public Sub ResumePlaybackOnStartupPlaysTheTrackLeftPlaying()
