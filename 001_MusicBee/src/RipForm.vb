@@ -288,6 +288,8 @@ Partial Friend NotInheritable Class RipForm
                 noDiscLabel.SetEnabled(False)
                 ReadDisc()
             Case DeviceAction.Removed
+                ' A disc removed from another drive leaves the selected drive and its rip alone.
+                If args.Library IsNot _drive Then Exit Select
                 ' Handlers are detached while _drive is still set, because detaching goes through
                 ' _drive.
                 DetachDriveHandlers()
