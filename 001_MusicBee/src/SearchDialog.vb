@@ -153,7 +153,6 @@ Friend NotInheritable Class RemoteFileStream : Inherits Stream
     ' The open response is dropped and a new GET is sent starting at offset. Setting Position
     ' throws, so Seek is the only way to move.
     Me.Dispose(False)
-    Dim result As Long
     Dim request As Net.HttpWebRequest = DirectCast(Net.WebRequest.Create(New Uri(CStr(_path))), Net.HttpWebRequest)
     If NetworkState.UseProxy Then request.Proxy = NetworkState.Proxy
     request.UserAgent = "Mozilla/5.0 (compatible; MSIE 10.0; Windows NT 6.1; Trident/6.0)"
@@ -173,7 +172,7 @@ Friend NotInheritable Class RemoteFileStream : Inherits Stream
     ' bytes from offset on. Seeking to 400 in a 1000-byte file leaves Length at 600 if the server
     ' honours the range.
     _length = CInt(_response.ContentLength)
-    Return result
+    Return _position
   End Function
   Public Overrides Sub SetLength(ByVal value As Long)
     Throw New InvalidOperationException
