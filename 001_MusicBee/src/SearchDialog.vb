@@ -168,10 +168,9 @@ Friend NotInheritable Class RemoteFileStream : Inherits Stream
     _response = DirectCast(request.GetResponse, Net.HttpWebResponse)
     _stream = _response.GetResponseStream
     _position = CInt(offset)
-    ' After a seek, Length is the ContentLength of the ranged response, which counts only the
-    ' bytes from offset on. Seeking to 400 in a 1000-byte file leaves Length at 600 if the server
-    ' honours the range.
-    _length = CInt(_response.ContentLength)
+    ' The ranged response counts only the bytes from offset on, so offset is added back: seeking
+    ' to 400 in a 1000-byte file keeps Length at 1000 if the server honours the range.
+    _length = CInt(offset + _response.ContentLength)
     Return _position
   End Function
   Public Overrides Sub SetLength(ByVal value As Long)
