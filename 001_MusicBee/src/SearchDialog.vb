@@ -448,7 +448,7 @@ End Class
 			Return String.Compare(left.GetRaw(), right.Path.Substring(0, right.Path.Length - 1), StringComparison.OrdinalIgnoreCase) = 0
 		End Operator
 		Public Overloads Shared Operator =(ByVal left As FolderPath, ByVal right As FilePath2) As Boolean
-			Return String.Compare(left.Path, right.ToString(), StringComparison.OrdinalIgnoreCase) = 0
+			Return right = left
 		End Operator
 		Public Overloads Shared Operator <>(ByVal left As FolderPath, ByVal right As FolderPath) As Boolean
 			Return Not (left = right)
