@@ -411,11 +411,10 @@ Friend Structure FolderLocation
     End Operator
 
     ''' <summary>
-    ''' With the FolderLocation first, this compares the raw text, without the trailing-separator
-    ''' allowance that the reversed overload makes.
+    ''' The same as the reversed overload, with its trailing-separator allowance.
     ''' </summary>
     Public Shared Operator =(url1 As FolderLocation, url2 As Url) As Boolean
-        Return (String.Compare(url1.Location, url2.ToString, StringComparison.OrdinalIgnoreCase) = 0)
+        Return (url2 = url1)
     End Operator
 
     Public Shared Operator <>(url1 As FolderLocation, url2 As FolderLocation) As Boolean

@@ -44,6 +44,14 @@ Public Class CoreFileTests
     End Sub
 
     <Fact>
+    Public Sub AFolderEqualsItsPathWrittenWithoutTheLastSeparatorInEitherOrder()
+        Dim written As New Url(NativeIO.FromSystemPath(Path.Combine(root, "Sub")))
+        Dim folder As New FolderLocation(written.Location)
+        Assert.True(written = folder)
+        Assert.True(folder = written)
+    End Sub
+
+    <Fact>
     Public Sub SuppressedErrorsGiveNothingOrFalse()
         Dim missing As New Url(Path.Combine(root, "missing.mp3"))
         Assert.Null(NativeIO.File.OpenReadStream(missing, FileShare.Read, FileOptions.SequentialScan, True))
