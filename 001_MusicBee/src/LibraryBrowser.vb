@@ -1358,7 +1358,7 @@ Partial Friend NotInheritable Class LibraryBrowser
 
     Private Sub QueueNextItem_Click(sender As Object, e As EventArgs)
         If _currentKind = PlaylistKind.NowPlaying Then
-            NowPlayingQueue.DeleteIndices(GetSelectedSourceIndices())
+            NowPlayingQueue.QueueAdd(GetSelectedSourceIndices())
         Else
             NowPlayingQueue.QueueNextTracks(_trackList.__n59bedd0ceb1874d1a2ec9a37(QueueAction.QueueNext), False)
         End If
