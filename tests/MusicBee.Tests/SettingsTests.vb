@@ -124,6 +124,30 @@ Public Class SettingsTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A skin image entry that holds no picture is logged and skipped: the image in use (here the
+    ''' header's panel layout button, which the theme recolours next) can still be drawn.
+    ''' </summary>
+    <Fact>
+    Public Sub ASkinImageThatCannotBeReadKeepsTheImageInUse()
+        Dim skinFile As String = Path.ChangeExtension(settingsFile, ".xmlc")
+        ' A binary skin: its header, one element (the panel layout image, id 1110147132) whose
+        ' text is no picture, and the end marker.
+        Using writer As New BinaryWriter(File.Create(skinFile))
+            writer.Write(0)
+            writer.Write(CByte(1)) : writer.Write(1110147132) : writer.Write(CByte(6)) : writer.Write("AAAA") : writer.Write(CByte(0))
+            writer.Write(CByte(0))
+        End Using
+        Dim width As Integer = ImageGallery.PanelLayout(0).Width
+        Try
+            Dim loader As New CurrentTheme.OptionsClosure(Nothing)
+            loader.Load(New Url(skinFile))
+            Assert.Equal(width, ImageGallery.PanelLayout(0).Width)
+        Finally
+            File.Delete(skinFile)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PlayerElementsBuiltAgainForAnotherHeightKeepTheStandardLayout()
         ' The main window builds the player elements, then the compact player builds them for its own height.

@@ -1168,9 +1168,12 @@ Namespace Settings
                   ' ----  images ----
                   Case 688282679
                     ' When the splash screen is off, this entry is skipped and no bitmap is read.
+                    ' Here and below, the new image is read before the old one is disposed, so an
+                    ' entry that cannot be read leaves the old image in use.
                     If GuiSettings.ShowSplashScreen Then
+                      Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadBitmap
                       ImageGallery.SplashScreenBackground.Dispose()
-                      ImageGallery.SplashScreenBackground = readerScope.SkinReaderInstance.ReadBitmap
+                      ImageGallery.SplashScreenBackground = newImage
                     End If
                   Case -663114390
                     ' A failure here is swallowed without logging and the previous tick image
@@ -1197,14 +1200,16 @@ Namespace Settings
                   Case -888402318
                     ImageGallery.UnknownAlbumImageOverride = readerScope.SkinReaderInstance.ReadBitmap
                   Case -1744040843
-                    ' The override flag is set before the old icon is disposed and the new one
-                    ' read, so it is True even if the read fails.
+                    ' The override flag is set before the new icon is read, so it is True even if
+                    ' the read fails.
                     ImageGallery.UnknownArtistImageOverride = True
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadBitmap
                     ImageGallery.ArtistIconLarge.Dispose()
-                    ImageGallery.ArtistIconLarge = readerScope.SkinReaderInstance.ReadBitmap
+                    ImageGallery.ArtistIconLarge = newImage
                   Case -26496748
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadBitmap
                     ImageGallery.RssFeed.Dispose()
-                    ImageGallery.RssFeed = readerScope.SkinReaderInstance.ReadBitmap
+                    ImageGallery.RssFeed = newImage
                   Case -1891350560
                     ImageGallery.LastFmLove = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case -1740007276
@@ -1269,8 +1274,9 @@ Namespace Settings
                   Case 1377681682
                     ' TrackSearchNode is the only image here checked for Nothing before Dispose.
                     ' The other Dispose calls expect an image to be there already.
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadScaledBitmap
                     If ImageGallery.TrackSearchNode IsNot Nothing Then ImageGallery.TrackSearchNode.Dispose()
-                    ImageGallery.TrackSearchNode = readerScope.SkinReaderInstance.ReadScaledBitmap
+                    ImageGallery.TrackSearchNode = newImage
                   Case -1969524411
                     ImageGallery.UpcomingConcertsNode = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case -1915061455
@@ -1282,40 +1288,48 @@ Namespace Settings
                   Case 438517797
                     ImageGallery.VisualiserNode = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case -670367035
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadScaledBitmap
                     ImageGallery.EditSave.Dispose()
-                    ImageGallery.EditSave = readerScope.SkinReaderInstance.ReadScaledBitmap
+                    ImageGallery.EditSave = newImage
                   Case -933019973
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadBitmap
                     ImageGallery.ZeroRating.Dispose()
-                    ImageGallery.ZeroRating = readerScope.SkinReaderInstance.ReadBitmap
+                    ImageGallery.ZeroRating = newImage
                   Case 1921835931
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadScaledBitmap
                     ImageGallery.BrowseBackOn(0).Dispose()
-                    ImageGallery.BrowseBackOn(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
+                    ImageGallery.BrowseBackOn(0) = newImage
                   Case 1650336927
                     ImageGallery.BrowseBackOff(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case 2052821860
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadScaledBitmap
                     ImageGallery.BrowseForwardOn(0).Dispose()
-                    ImageGallery.BrowseForwardOn(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
+                    ImageGallery.BrowseForwardOn(0) = newImage
                   Case -1404040789
                     ImageGallery.BrowseForwardOff(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case 1110147132
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadScaledBitmap
                     ImageGallery.PanelLayout(0).Dispose()
-                    ImageGallery.PanelLayout(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
+                    ImageGallery.PanelLayout(0) = newImage
                   Case -1525747304
                     ImageGallery.PanelLayoutDisabled(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
                   ' Both ids load the same notifications image, and the later one in the file
                   ' wins.
                   Case -17022367, 1245982853
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadScaledBitmap
                     ImageGallery.Notifications(0).Dispose()
-                    ImageGallery.Notifications(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
+                    ImageGallery.Notifications(0) = newImage
                   Case 299336411
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadScaledBitmap
                     ImageGallery.DeviceReady(0).Dispose()
-                    ImageGallery.DeviceReady(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
+                    ImageGallery.DeviceReady(0) = newImage
                     ' DeviceReadyRead is set after the read, so it becomes True only when the bitmap was read
                     ' without an exception.
                     DeviceReadyRead = True
                   Case -1271236361
+                    Dim newImage As Bitmap = readerScope.SkinReaderInstance.ReadScaledBitmap
                     ImageGallery.DownloadButton(0).Dispose()
-                    ImageGallery.DownloadButton(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
+                    ImageGallery.DownloadButton(0) = newImage
                   Case -675157424
                     ImageGallery.SearchMenuButton(0) = readerScope.SkinReaderInstance.ReadScaledBitmap
                   Case -1563468785
