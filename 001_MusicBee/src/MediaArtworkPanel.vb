@@ -121,9 +121,9 @@ Partial Friend NotInheritable Class MusicBeeMain
 
                 Case PictureFileGrouping.File
                     For sourceIndex As Integer = 0 To sourceFiles.Length - 1
-                        ' Every source file gets its own thumbnail with a count of 1, regardless
-                        ' of included.
-                        headerFiles.Add(New GroupedFile(sourceFiles(sourceIndex), sourceIndex, 1))
+                        ' Every included source file gets its own thumbnail with a count of 1. A
+                        ' Nothing mask means every file is included.
+                        If included Is Nothing OrElse included(sourceIndex) Then headerFiles.Add(New GroupedFile(sourceFiles(sourceIndex), sourceIndex, 1))
                     Next
                     contentGroupByFirstLetter = False
 

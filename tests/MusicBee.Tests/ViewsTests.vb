@@ -821,6 +821,29 @@ Public Class MainWindowViewsTests
     End Sub
 
     ''' <summary>
+    ''' Album covers grouped by file (Group By > Video) built with a filter mask show a thumbnail
+    ''' for each included file only.
+    ''' </summary>
+    <Fact>
+    Public Sub CoversGroupedByFileShowOnlyTheIncludedFiles()
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim tab As Object = GetType(MusicBeeMain).GetField("currentTab", flags).GetValue(Nothing)
+        Dim groupBy = DirectCast(tab.GetType().GetField("ArtworkPanelGroupBy").GetValue(tab), PictureFileGrouping())
+        groupBy(ContentType.Music) = PictureFileGrouping.File
+        Try
+            GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {New ContentLocation(ContentType.Music), False, Nothing, Nothing, False, New ContentView(ContentLayout.Artwork), NewTracks("Alpha", "Bravo").ToArray(), False})
+            Dim panel As Object = tab.GetType().GetField("MainPanel").GetValue(tab)
+            DirectCast(panel, MusicBeeMain.IMainMediaFilePanel).BuildPanel(New BitArray({True, False}), 1)
+            Dim cells = DirectCast(panel.GetType().GetField("headerFiles", flags).GetValue(panel), IEnumerable).Cast(Of Object)()
+            Assert.Equal(1, cells.Count(Function(cell) cell.GetType().GetProperty("File").GetValue(cell) IsNot Nothing))
+        Finally
+            groupBy(ContentType.Music) = PictureFileGrouping.Album
+            ' The tab goes back to a track list, which commands of the other test classes refresh.
+            GetType(MusicBeeMain).GetMethod("LoadCurrentTab", flags).Invoke(Nothing, {New ContentLocation(ContentType.Music), False, Nothing, Nothing, False, New ContentView(), New MediaFile() {}, False})
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' With the tracks shown in place, a click on an album cover opens the expanded album panel
     ''' under its row, with the album's tracks laid out in it (one row each).
     ''' </summary>
