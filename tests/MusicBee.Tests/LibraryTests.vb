@@ -280,6 +280,48 @@ Public Class LibraryTests
     End Sub
 
     ''' <summary>
+    ''' An edit saved at once to a library file that another program holds open fails and asks to
+    ''' retry; with the file let go and Retry chosen, the edit is written to the file.
+    ''' </summary>
+    <Fact>
+    Public Sub RetryAfterAFailedSaveWritesTheEditToTheFile()
+        LoadSupportedFiles()
+        Dim musicFolder As String = NewFolder("retrysave")
+        Dim song As String = WriteWav(musicFolder, "song")
+        Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Library.OpenLibrary(New FolderLocation(NewFolder("retrysavelibrary")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        Dim file As MediaFile = FileManager.GetLibraryFiles(MediaCategory.Music, False)(0).Clone()
+        file(TagCode.Title) = "New"
+        Dim guiThread As Integer = MusicBeeApplication.GuiThreadId
+        MusicBeeApplication.GuiThreadId = Threading.Thread.CurrentThread.ManagedThreadId
+        Dim otherProgram As New FileStream(song, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        Dim asked As Boolean = False
+        Using user As New Windows.Forms.Timer With {.Interval = 100}
+            AddHandler user.Tick, Sub()
+                                      For Each prompt As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Controls.OfType(Of Windows.Forms.Button)().Any(Function(b) b.Text = "Retry")).ToArray()
+                                          asked = True
+                                          otherProgram.Dispose()
+                                          prompt.Controls.OfType(Of Windows.Forms.Button)().First(Function(b) b.Text = "Retry").PerformClick()
+                                      Next
+                                  End Sub
+            user.Start()
+            Try
+                FileManager.SaveFiles({New FileSaveInformation(file, -1, True)}, False)
+            Finally
+                user.Stop()
+                otherProgram.Dispose()
+                MusicBeeApplication.GuiThreadId = guiThread
+                MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+            End Try
+        End Using
+        Assert.True(asked)
+        Assert.Equal("New", New MediaFile(file.Url).Tags(TagCode.Title))
+        FileManager.FlushCache()
+    End Sub
+
+    ''' <summary>
     ''' With auto-organise on, a title edit of a library file, saved in the background, moves the
     ''' file to the path the organisation rule's pattern gives.
     ''' </summary>

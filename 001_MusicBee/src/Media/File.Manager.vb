@@ -350,8 +350,12 @@ Partial Class FileManager
             ' Immediate saves stop playback of the file instead of deferring the write.
             If Player.IsFilePlaying(.File, True) Then PlayManager.StopNow(False)
             If .ShowFilesUpdatedCount Then MusicBeeMain.StatusActivityText = String.Format(Localisation.GetTranslation("Main.msg.SavFi01", "Saving file {0} of {1}..."), c + 1, immediateUnsavedFiles.Count)
-            SaveFile(immediateUnsavedFiles(c), False, fromTo, dereferencedArtworkList)
-            If .ShowFilesUpdatedCount Then selectedFilesUpdatedCount += 1
+            ' Retry saves the file again; only a save that went through counts as updated.
+            Dim saveStatus As FileSaveStatus
+            Do
+              saveStatus = SaveFile(immediateUnsavedFiles(c), False, fromTo, dereferencedArtworkList)
+            Loop While saveStatus = FileSaveStatus.FailedRetry
+            If .ShowFilesUpdatedCount AndAlso saveStatus = FileSaveStatus.Success Then selectedFilesUpdatedCount += 1
             immediateUnsavedFiles(c) = Nothing ' release file and pictures to the garbage collector
           End With
         Next
