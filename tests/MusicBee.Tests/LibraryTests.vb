@@ -322,6 +322,52 @@ Public Class LibraryTests
     End Sub
 
     ''' <summary>
+    ''' A cover kept beside a library file, given to it while its title edit waits to be saved
+    ''' (the save queue held here, as while the saver is busy), joins that save: the file is
+    ''' queued once, and the title reaches the file.
+    ''' </summary>
+    <Fact>
+    Public Sub ArtworkGivenToAFileWaitingToBeSavedJoinsItsSave()
+        LoadSupportedFiles()
+        Dim musicFolder As String = NewFolder("pendingartwork")
+        WriteWav(musicFolder, "song")
+        Dim cover As String = Path.Combine(musicFolder, "cover.jpg")
+        Using image As New Drawing.Bitmap(8, 8)
+            image.Save(cover, Drawing.Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim applicationData As FolderLocation = MusicBee.Settings.EnvironmentSettings.ApplicationDataPath
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Library.OpenLibrary(New FolderLocation(NewFolder("pendingartworklibrary")))
+        Library.Import.ImportFiles(Library.Import.GetAssessment(New List(Of FolderLocation) From {New FolderLocation(musicFolder)}, False, False, False, Nothing, False, Nothing))
+        Dim file As MediaFile = FileManager.GetLibraryFiles(MediaCategory.Music, False)(0)
+        Dim edited As MediaFile = file.Clone()
+        edited(TagCode.Title) = "New"
+        Dim picture As New Picture(New PictureInformation(PictureCategory.FrontCover, "", PictureLocations.LinkToSource, New Url(Win32.NativeIO.FromSystemPath(cover)), Nothing), New BufferedData(IO.File.ReadAllBytes(cover)))
+        Dim queue As Object = GetType(FileManager).GetNestedType("FileSaveManager", Reflection.BindingFlags.NonPublic).GetField("pendingUnsavedFiles", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim queued As Integer
+        Dim pending As MediaFile = Nothing
+        Try
+            Threading.Monitor.Enter(queue)
+            Try
+                FileManager.SaveFile(New FileSaveInformation(edited, TagUndoManager.GetNextBatchId("Edit")))
+                ArtworkHelper.SaveArtwork(New List(Of MediaFile) From {file}, picture)
+                queued = FileManager.PendingUnsavedFileCount
+            Finally
+                Threading.Monitor.Exit(queue)
+            End Try
+            For i As Integer = 1 To 100
+                If Not FileManager.TryGetPendingUnsavedFile(file.Url, pending) AndAlso New MediaFile(file.Url).Tags(TagCode.Title) = "New" Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+        Finally
+            MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = applicationData
+        End Try
+        Assert.Equal(1, queued)
+        Assert.Equal("New", New MediaFile(file.Url).Tags(TagCode.Title))
+        FileManager.FlushCache()
+    End Sub
+
+    ''' <summary>
     ''' With auto-organise on, a title edit of a library file, saved in the background, moves the
     ''' file to the path the organisation rule's pattern gives.
     ''' </summary>

@@ -264,6 +264,7 @@ Partial Class FileManager
                 ' none.
                 potentiallyOverwriteOtherPendingSave = True
                 placeOnBackgroundSaveList = False
+                saveArtworkOnly = False
 
                 'merge info with other already pending unsaved file
                 info.OriginalFile = pendingSave.OriginalFile
