@@ -707,6 +707,44 @@ Public Class PlayerTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Effects turned on, started in the background as the player starts: a Winamp plug-in ahead
+    ''' in the list that fails to start (it loads through the main window, and this run has none)
+    ''' leaves the effects after it starting: Skip Silence is on.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEffectThatFailsToStartLeavesTheNextEffectsStarting()
+        StartPlayer()
+        Assert.True(SkipSilenceStartsAfterAFailingEffect())
+    End Sub
+
+    ''' <summary>
+    ''' Starts the enabled effects as the player's start does, with a failing Winamp plug-in and
+    ''' Skip Silence enabled, and tells whether Skip Silence is on. (The effects' class reads the
+    ''' player's settings when it is first used, so it is used only here, after the start.)
+    ''' </summary>
+    Private Shared Function SkipSilenceStartsAfterAFailingEffect() As Boolean
+        DspManager.GetClonedDspChain()
+        Dim failing As New Dsp(Nothing, DspCategory.WinAmp, "Echo", "Echo effect", New Url("C:\Program Files\Winamp\Plugins\dsp_echo.dll"), 0) With {.Enabled = True}
+        Dim skipSilence As Dsp = DspManager.DspChain.Single(Function(dsp) dsp.Category = DspCategory.SkipSilence)
+        Dim states As List(Of DspState) = PlayerSettings.Dsp.DspState
+        PlayerSettings.Dsp.DspState = New List(Of DspState) From {New DspState(failing.Id, True), New DspState(skipSilence.Id, True)}
+        DspManager.DspChain.Insert(0, failing)
+        skipSilence.Enabled = True
+        PlayerSettings.Dsp.SilenceRemoverEnabled = False
+        DspManager.DspChainLoaded.Reset()
+        Try
+            DspManager.Initialise(IntPtr.Zero)
+            Return DspManager.DspChainLoaded.WaitOne(10000) AndAlso PlayerSettings.Dsp.SilenceRemoverEnabled
+        Finally
+            DspManager.DspChain.Remove(failing)
+            skipSilence.Enabled = False
+            PlayerSettings.Dsp.SilenceRemoverEnabled = False
+            PlayerSettings.Dsp.DspState = states
+            DspManager.DspChainLoaded.Set()
+        End Try
+    End Function
+
     ''' <summary>Skip count +1: less than 20 % of the track played: Next past that counts no skip, Next before it does.</summary>
     <Fact>
     Public Sub NextCountsASkipOnlyBelowTheSkipRule()

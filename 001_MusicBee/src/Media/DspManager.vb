@@ -37,12 +37,18 @@ Class DspManager
                         'start all enabled plugins
                         For Each plugin In DspChain
                             If plugin.Enabled Then
-                                plugin.Start()
+                                ' A plugin that fails to start is logged, and the others are still started.
+                                Try
+                                    plugin.Start()
+                                Catch ex As Exception
+                                    ErrorHandler.LogError(ex)
+                                End Try
                             End If
                         Next
 
                     Catch ex As Exception
                         'typically these will be DLL not found or method not found
+                        ErrorHandler.LogError(ex)
                     Finally
                         ' Set in Finally so threads waiting on DspChainLoaded are released even
                         ' when a plugin fails to load.
