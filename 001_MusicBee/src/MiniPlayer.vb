@@ -1827,7 +1827,7 @@ Friend NotInheritable Class MiniPlayer
 
 		Private Function SelectFieldsMove(movedField As Media.TagCode, toIndex As Integer) As Media.TagCode()
 			' -1 means the end of the list.
-			If toIndex = -1 Then toIndex = Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields.Count
+			If toIndex = -1 Then toIndex = Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields.Count - 1
 			Dim curIndex As Integer = -1
 			For i As Integer = 0 To Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields.Count - 1
 				If Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields(i).Code = movedField Then curIndex = i

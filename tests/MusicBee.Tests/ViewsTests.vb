@@ -675,6 +675,29 @@ Public Class MiniPlayerTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The mini player's Set Displayed Fields: a field dropped where the selector finds no row
+    ''' (position -1, the end of the list) becomes the last column of the playing tracks list.
+    ''' </summary>
+    <Fact>
+    Public Sub AFieldMovedToTheEndBecomesTheLastColumn()
+        Dim panelType As Type = GetType(MiniPlayer).GetNestedType("MiniPlayerPanel", Reflection.BindingFlags.NonPublic)
+        ' Not constructed, as above: a panel of a mini player whose playing tracks list is closed.
+        Dim panel As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(panelType)
+        GC.SuppressFinalize(panel)
+        Dim miniPlayer As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(MiniPlayer))
+        GC.SuppressFinalize(miniPlayer)
+        panelType.GetField("playerForm", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(panel, miniPlayer)
+        Dim saved As List(Of Field) = MusicBee.Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields
+        MusicBee.Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields = New List(Of Field)(FieldHelper.GetFields({TagCode.StatusAlert, TagCode.Rank, TagCode.Title, TagCode.Artist}))
+        Try
+            panelType.GetMethod("SelectFieldsMove", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(panel, {TagCode.Rank, -1})
+            Assert.Equal(New TagCode() {TagCode.StatusAlert, TagCode.Title, TagCode.Artist, TagCode.Rank}, MusicBee.Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields.Select(Function(field) field.Code).ToArray())
+        Finally
+            MusicBee.Settings.PanelConfiguration.PlayingTracks.FloatingWindow.TrackDetailFields = saved
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>
