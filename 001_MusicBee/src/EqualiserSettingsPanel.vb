@@ -7,8 +7,8 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
 
 #Region "Ctor"
     ''' <summary>
-    ''' parentWindow is resized and invalidated by SetBandCountLabels, which also runs from this
-    ''' constructor.
+    ''' parentWindow, when given, is resized and invalidated by SetBandCountLabels, which also
+    ''' runs from this constructor.
     ''' </summary>
     Public Sub New(Optional ByVal parentWindow As Form = Nothing)
         Me.parentWindow = parentWindow
@@ -341,9 +341,8 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
                 Me.dspFileColumn.Width -= bandStep \ 3
                 Me.dspList.Width -= bandStep
                 Me.Width -= bandStep
-                ' parentWindow is dereferenced here and at the 15-band branch below, so any
-                ' band-count change needs a non-null parent window.
-                Me.parentWindow.Width -= bandStep
+                ' A panel made without a parent window has no window to resize.
+                If Me.parentWindow IsNot Nothing Then Me.parentWindow.Width -= bandStep
             End If
             labels = New String() {"32", "64", "125", "250", "500", "1K", "2K", "4K", "8K", "16KHz"}
         Else
@@ -356,7 +355,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
             Me.dspFileColumn.Width += bandStep \ 3
             Me.dspList.Width += bandStep
             Me.Width += bandStep
-            Me.parentWindow.Width += bandStep
+            If Me.parentWindow IsNot Nothing Then Me.parentWindow.Width += bandStep
             labels = New String() {"32", "50", "80", "125", "200", "300", "500", "750", "1.2K", "1.9K", "3K", "4.6K", "7K", "11K", "18KHz"}
         End If
 
@@ -372,7 +371,7 @@ Partial Friend NotInheritable Class EqualiserSettingsPanel
             If (Me.bandCount15.Checked) Then Me.bandValue(bandIndex).BringToFront()
         Next
 
-        Me.parentWindow.Invalidate(True)
+        If Me.parentWindow IsNot Nothing Then Me.parentWindow.Invalidate(True)
 
     End Sub
 

@@ -293,6 +293,24 @@ Public Class DialogsTests
         IO.File.SetAttributes(filePath, FileAttributes.Normal)
     End Sub
 
+    ''' <summary>
+    ''' The equaliser panel made without a parent window (its optional argument left out) opens,
+    ''' and 15-band shows the 15 band labels up to 18KHz.
+    ''' </summary>
+    <Fact>
+    Public Sub TheEqualiserPanelWithoutAParentWindowSwitchesTo15Bands()
+        Fonts.Initialise()
+        MusicBee.Settings.EnvironmentSettings.ApplicationDataPath = New FolderLocation(root)
+        Directory.CreateDirectory(EqualiserManager.SettingsFolderPath.ToString())
+        ' The player's settings as on a first start.
+        MusicBee.Settings.PlayerSettings.Load(New MusicBee.Settings.ApplicationSettings("", False, Nothing))
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using panel As New EqualiserSettingsPanel()
+            DirectCast(GetType(EqualiserSettingsPanel).GetField("bandCount15", flags).GetValue(panel), MusicBee.Controls.RadioButton).Checked = True
+            Assert.Equal("18KHz", DirectCast(GetType(EqualiserSettingsPanel).GetField("bandLabel", flags).GetValue(panel), MusicBee.Controls.Label())(14).Text)
+        End Using
+    End Sub
+
     ''' <summary>A library of one tagged WAV per artist, the title being the artist's first word.</summary>
     Private Shared Sub OpenLibraryOf(ParamArray artists As String())
         LoadSupportedFiles()
