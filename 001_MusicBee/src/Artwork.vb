@@ -176,8 +176,10 @@ Partial Friend Class NowPlayingPanel
                     e.Handled = True
                     ShowFindBar(True)
                     ' ShowFindBar clears the find text, so the typed character is replayed only
-                    ' after the bar is shown. Otherwise the clear would wipe it out.
-                    SendKeys.Send(CStr(e.KeyChar))
+                    ' after the bar is shown. Otherwise the clear would wipe it out. SendKeys reads
+                    ' + ^ % ~ ( { as keys, so those go in braces, which send the character itself;
+                    ' ) and } go as typed, as Mono refuses "{)}" and "{}}".
+                    SendKeys.Send(If("+^%~({".IndexOf(e.KeyChar) = -1, CStr(e.KeyChar), "{" & e.KeyChar & "}"))
                 End If
             End Sub))
         _trackList.SubscribeLayoutChanged(New EventHandler(

@@ -640,11 +640,12 @@ Friend Class PlayingTracksPanel
     Private Sub tracksPanel_KeyPress(ByVal sender As Object, ByVal e As KeyPressEventArgs)
         ' Typing a printable character opens the finder and sends the key again so that the
         ' character goes into the finder. Control characters such as Enter and Backspace stay
-        ' with the list.
+        ' with the list. SendKeys reads + ^ % ~ ( { as keys, so those go in braces, which send
+        ' the character itself; ) and } go as typed, as Mono refuses "{)}" and "{}}".
         If Not Char.IsControl(e.KeyChar) Then
             e.Handled = True
             ShowTrackFinder(True)
-            SendKeys.Send(e.KeyChar)
+            SendKeys.Send(If("+^%~({".IndexOf(e.KeyChar) = -1, CStr(e.KeyChar), "{" & e.KeyChar & "}"))
         End If
     End Sub
 
